@@ -1,0 +1,10 @@
+Option Strict On
+Option Explicit On
+
+Module JrnlGlobals
+    ''' <summary>
+    ''' Starts as Nothing and is visible only within this assembly.
+    ''' </summary>
+    Friend g_cSPIW As MELRADEXStdBaseWLib.MELRADEXBaseW          ' wide object to get common functionality
+
+End Module

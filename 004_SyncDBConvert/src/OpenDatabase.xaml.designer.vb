@@ -1,0 +1,4 @@
+Partial Public Class OpenDatabase
+    Inherits System.Windows.Window
+
+End Class

@@ -1,0 +1,4 @@
+Namespace SyncLog
+Partial Public Class Application
+End Class
+End Namespace

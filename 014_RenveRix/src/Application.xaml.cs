@@ -1,0 +1,11 @@
+using System.Windows;
+
+namespace RenveRix
+{
+    /// <summary>
+    /// Interaction logic for App.xaml
+    /// </summary>
+    public partial class Application : System.Windows.Application
+    {
+    }
+}

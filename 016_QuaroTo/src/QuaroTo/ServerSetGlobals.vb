@@ -1,0 +1,23 @@
+Imports LandaRia
+Imports ElvaVo
+Imports CLS = MELRADEXComServiceSetLib.ComServiceSet
+Imports EWS = System.Text.Encoding
+Imports G = LandaRia.MELRADEXGlobal
+Imports MELRADEXComServiceSetLib
+Imports SyncSQLDBLib
+Imports TEW = System.Threading.ThreadStart
+Imports STD = ElvaVo
+Imports A2 = MELRADEXLicenseLib.MELRADEXLic
+Imports ValriRiaLib
+
+Namespace QuaroTo
+''' <summary>
+''' Shared across this assembly; each field stays Nothing until something assigns it.
+''' </summary>
+Module ServerSetGlobals
+
+    Friend g_ServerSet As MELRADEXServerSet 
+    Friend g_SyncDB As SyncSQLDB
+    Friend g_ServiceSet As ComServiceSet 
+End Module
+End Namespace

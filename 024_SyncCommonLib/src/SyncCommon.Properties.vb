@@ -1,0 +1,159 @@
+Imports SyncSQLDBLib
+Imports ElvaVo
+Imports ElvaVo.SureSyncEnums
+Imports LandaRia
+Imports ZendaTec
+Imports Microsoft.Win32
+Imports System.Windows.Forms
+Imports SPIComServiceSetLib
+Imports WelreRix
+Imports System.Data.OleDb
+Imports System.Data.Entity
+
+Partial Public Class SyncCommon
+    ''' <summary>
+    ''' Stored as an Integer so it can be updated with Interlocked.
+    ''' </summary>
+    Public Property SyncStatus() As SyncStsTypes
+        Get
+            Return CType(m_SyncStatus, SyncStsTypes)
+        End Get
+        Set(ByVal Value As SyncStsTypes)
+            Dim OldSyncStatus As Integer
+
+            OldSyncStatus = m_SyncStatus
+            ' A status at or above SyncTerminated is final: the loop does not run and the value is
+            ' never replaced. Below that, any value is accepted, including a lower one, so
+            ' LogEvent checks before raising.
+            Do Until OldSyncStatus >= SyncStsTypes.SyncTerminated
+                Threading.Interlocked.CompareExchange(m_SyncStatus, CType(Value, Integer), OldSyncStatus)
+                If m_SyncStatus = Value Then
+                    Exit Do
+                End If
+            Loop
+
+            ' Logs only actual changes.
+            If cSPI.cSPILog.LogIsActive Then
+                If Not m_SyncStatus = OldSyncStatus Then
+                    cSPI.cSPILog.InsertMsg("New SyncStatus=" & CType(m_SyncStatus, SyncStsTypes).ToString, True)
+                End If
+            End If
+        End Set
+    End Property
+    Public ReadOnly Property cSyncDBAccess() As SyncSQLDB
+        Get
+            Return m_cSyncDBAccess
+        End Get
+    End Property
+    ''' <summary>
+    ''' Created on first use.
+    ''' </summary>
+    Public ReadOnly Property cAlertMessage() As AlertMessage
+        Get
+            If Me._cAlertMessage Is Nothing Then
+                Me._cAlertMessage = New AlertMessage(Me)
+            End If
+            Return Me._cAlertMessage
+        End Get
+    End Property
+    Public SevereErrors As Integer
+    Public WarnErrors As Integer
+
+    ''' <summary>
+    ''' All program id fields are filled together by SetProgIds on the first read of any that is
+    ''' still SPI_Unknown.
+    ''' </summary>
+    Public ReadOnly Property ProgIdDesktop() As SPIBase.SPIProgramIds
+        Get
+            If m_ProgIdDesktop = SPIBase.SPIProgramIds.SPI_Unknown Then
+                SetProgIds()
+            End If
+            Return m_ProgIdDesktop
+        End Get
+    End Property
+
+    Public ReadOnly Property ProgIdSyncFiles() As SPIBase.SPIProgramIds
+        Get
+            If m_ProgIdSyncFiles = SPIBase.SPIProgramIds.SPI_Unknown Then
+                SetProgIds()
+            End If
+            Return m_ProgIdSyncFiles
+        End Get
+    End Property
+
+    Public ReadOnly Property ProgIdPreview() As SPIBase.SPIProgramIds
+        Get
+            If m_ProgIdPreview = SPIBase.SPIProgramIds.SPI_Unknown Then
+                SetProgIds()
+            End If
+            Return m_ProgIdPreview
+        End Get
+    End Property
+
+    Public ReadOnly Property ProgIdScheduler() As SPIBase.SPIProgramIds
+        Get
+            If m_ProgIdScheduler = SPIBase.SPIProgramIds.SPI_Unknown Then
+                SetProgIds()
+            End If
+            Return m_ProgIdScheduler
+        End Get
+    End Property
+
+    Public ReadOnly Property ProgIdStatus() As SPIBase.SPIProgramIds
+        Get
+            If m_ProgIdStatus = SPIBase.SPIProgramIds.SPI_Unknown Then
+                SetProgIds()
+            End If
+            Return m_ProgIdStatus
+        End Get
+    End Property
+
+    Public ReadOnly Property ProgIdStatusD() As LandaRia.SPIBase.SPIProgramIds
+        Get
+            If m_ProgIdStatusD = SPIBase.SPIProgramIds.SPI_Unknown Then
+                SetProgIds()
+            End If
+            Return m_ProgIdStatusD
+        End Get
+    End Property
+
+    Public ReadOnly Property ProgIdCmd() As LandaRia.SPIBase.SPIProgramIds
+        Get
+            If m_ProgIdCmd = SPIBase.SPIProgramIds.SPI_Unknown Then
+                SetProgIds()
+            End If
+            Return m_ProgIdCmd
+        End Get
+    End Property
+
+    Private Sub SetProgIds()
+        m_ProgIdDesktop = SPIBase.SPIProgramIds.SPI_Desktop
+        m_ProgIdSyncFiles = SPIBase.SPIProgramIds.SPI_SyncFiles
+        m_ProgIdPreview = SPIBase.SPIProgramIds.SPI_Preview
+        m_ProgIdScheduler = SPIBase.SPIProgramIds.SPI_Scheduler
+        m_ProgIdStatus = SPIBase.SPIProgramIds.SPI_Status
+        m_ProgIdStatusD = SPIBase.SPIProgramIds.SPI_StatusD
+        m_ProgIdCmd = SPIBase.SPIProgramIds.SPI_ComRemote
+    End Sub
+
+    ''' <summary>
+    ''' An empty stored value reads back as the Traces folder under the shared data folder. The
+    ''' setter compares against the raw stored value, so assigning that default path makes it
+    ''' explicit.
+    ''' </summary>
+    Public Property OptUITraceFolder() As String
+        Get
+            If Len(m_OptUITraceFolder) = 0 Then
+                Return cSPI.SharedDataFolderForProductVersion & "Traces\"
+            Else
+                Return Me.m_OptUITraceFolder
+            End If
+        End Get
+        Set(ByVal Value As String)
+            If Not m_OptUITraceFolder = Value Then
+                cSPI.cSPILog.InsertMsg(String.Format("OptUITraceFolder changing from '{0}' to '{1}'. ", m_OptUITraceFolder, Value), True)
+                Me.m_OptUITraceFolder = Value
+            End If
+        End Set
+    End Property
+End Class

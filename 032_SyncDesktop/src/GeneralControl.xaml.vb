@@ -1,0 +1,38 @@
+Option Strict On
+Option Explicit On
+
+
+Namespace SyncDesktop
+Public Class GeneralControl
+
+#Region "Form Declared Controls"
+    Friend WithEvents panelPage As Windows.Controls.Grid
+    Friend WithEvents lblJobName As Windows.Controls.Label
+    Friend WithEvents txtJobName As Telerik.Windows.Controls.RadWatermarkTextBox
+    Friend WithEvents txtDescription As Telerik.Windows.Controls.RadWatermarkTextBox
+    Friend WithEvents AdditonalContent As Windows.Controls.ContentControl
+#End Region
+
+    Private m_ControlLoaded As Boolean = False
+
+    Private Sub GeneralControl_Loaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+        ' Loaded repeats when the panel is redisplayed. The flag keeps the control and panelPage
+        ' from being themed twice.
+        If Not m_ControlLoaded Then
+            g_WPFThemes.SetControlToTheme(Me, Nothing, Nothing, Nothing, True)
+            g_WPFThemes.SetPanelToTheme(panelPage, Nothing, Nothing, Nothing, True, True, False)
+            m_ControlLoaded = True
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Selecting all on focus lets typing replace the current job name instead of inserting into
+    ''' it.
+    ''' </summary>
+    Private Sub txtJobName_GotFocus(sender As Object, e As System.Windows.RoutedEventArgs) Handles txtJobName.GotFocus
+        txtJobName.SelectAll
+
+    End Sub
+End Class
+
+End Namespace

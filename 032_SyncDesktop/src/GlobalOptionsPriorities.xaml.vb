@@ -1,0 +1,50 @@
+Imports System.Windows
+Imports Telerik.Windows.Controls
+
+
+Namespace SyncDesktop
+Public Class GlobalOptionsPriorities
+    Private m_ControlLoaded As Boolean = False
+
+    Private Sub GlobalOptionsPriorities_Loaded(sender As Object, e As RoutedEventArgs) Handles MyBase.Loaded
+        Try
+            ' Loaded fires each time the control re-enters the visual tree, so theme only once.
+            If (Not m_ControlLoaded) Then
+                'SetContainerToTheme
+                g_WPFThemes.SetControlToTheme(Me, Nothing, Nothing, Nothing, True)
+                g_WPFThemes.SetPanelToTheme(panelPage, Nothing, Nothing, Nothing, True, True, False)
+                g_WPFThemes.SetPanelToTheme(panelDetails, Nothing, Nothing, Nothing, True, True, False)
+
+                ' Set last, so a theming exception leaves it False and the next Loaded retries.
+                m_ControlLoaded = True
+            End If
+        Catch ex As Exception
+            g_WPFThemes.DebugNotify(ex, Nothing, "", "")
+        End Try
+    End Sub
+
+    Private Sub AddDefinition_Click(sender As Object, e As RoutedEventArgs)
+        Try
+            If Me.DataContext Is Nothing Then Exit Sub
+
+            ' CType throws for a DataContext that is not PriorityOptions, and the catch reports
+            ' it.
+            CType(Me.DataContext, PriorityOptions).AddNewPriorityDefinition()
+        Catch ex As Exception
+            g_WPFThemes.DebugNotify(ex, Nothing, "", "")
+        End Try
+    End Sub
+
+    Private Sub RemoveDefinition_Click(sender As Object, e As RoutedEventArgs)
+        Try
+            If Me.DataContext Is Nothing Then Exit Sub
+
+            CType(Me.DataContext, PriorityOptions).DeletePriorityDefinition()
+
+        Catch ex As Exception
+            g_WPFThemes.DebugNotify(ex, Nothing, "", "")
+        End Try
+    End Sub
+
+End Class
+End Namespace
