@@ -5,10 +5,10 @@ Imports System.ServiceModel
 
 Imports ValriRiaLib
 Imports AltaNix
-Imports MELRADEXComServiceSetLib
+Imports SPIComServiceSetLib
 Imports SPIDBLib.MELRADEXAdoNet
 Imports LandaRia.MELRADEXBase
-Imports MELRADEXStdBaseWLib
+Imports SPIStdBaseWLib
 Imports ElvaVo
 Imports ZendaTec
 #End Region
@@ -34,12 +34,12 @@ Partial Public Class MELRADEXStatus
         Static DDLGUID As New Guid(DBGUID_STATUS)
 
         Try
-            cMELRADEX.LogTaskId = m_ServiceLogTaskId
-            ModuleId = cMELRADEX.MELRADEXEnter(ModuleName & ".GetConfiguration", LandaRia.MELRADEXBase.EnterExitTraceLevels.TRACE_INFO)
+            cSPI.LogTaskId = m_ServiceLogTaskId
+            ModuleId = cSPI.MELRADEXEnter(ModuleName & ".GetConfiguration", LandaRia.MELRADEXBase.EnterExitTraceLevels.TRACE_INFO)
             GetConfigOptions = CType(Options, ZendaTec.CommandRequest.GetConfigurationOptions)
             ExtractHeaderValues(SentFrom, HdrVer, SourceMachine)
-            If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Options={0}, SourceMachine={1}", GetConfigOptions, SourceMachine), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive = True Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("Options={0}, SourceMachine={1}", GetConfigOptions, SourceMachine), True, True)
             End If
 
             Dim AgentConfig As New DBAgentConfig
@@ -47,9 +47,9 @@ Partial Public Class MELRADEXStatus
 
             AgentConfig = m_clsValriRia.CloneConfigDataset
 
-            If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
-                If cMELRADEX.DebugMode = True OrElse ((cMELRADEX.cMELRADEXLog.DetailLevel And 128) <> 0) Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg("From CloneConfigDataset: " & Environment.NewLine & DisplayDatasetRows(AgentConfig, True), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive = True Then
+                If cSPI.DebugMode = True OrElse ((cSPI.cMELRADEXLog.DetailLevel And 128) <> 0) Then
+                    cSPI.cMELRADEXLog.InsertMsg("From CloneConfigDataset: " & Environment.NewLine & DisplayDatasetRows(AgentConfig, True), True, True)
                 End If
             End If
 
@@ -276,9 +276,9 @@ Partial Public Class MELRADEXStatus
                 SourceConfig2.AcceptChanges()
             End If
 
-            If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
-                If cMELRADEX.DebugMode = True OrElse ((cMELRADEX.cMELRADEXLog.DetailLevel And 128) <> 0) Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg("GetConfiguration: " & Environment.NewLine & DisplayDatasetRows(SourceConfig2, True), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive = True Then
+                If cSPI.DebugMode = True OrElse ((cSPI.cMELRADEXLog.DetailLevel And 128) <> 0) Then
+                    cSPI.cMELRADEXLog.InsertMsg("GetConfiguration: " & Environment.NewLine & DisplayDatasetRows(SourceConfig2, True), True, True)
                 End If
             End If
             ' In subset mode the caller's row is always added, so the count is 0 only in full mode
@@ -293,18 +293,18 @@ Partial Public Class MELRADEXStatus
                     sConfigString = SW.GetStringBuilder.ToString
                 End Using
             End If
-            If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
-                cMELRADEX.cMELRADEXLog.InsertMsg("Returning dataset: " & Environment.NewLine & sConfigString, True, True)
+            If cSPI.cMELRADEXLog.LogIsActive = True Then
+                cSPI.cMELRADEXLog.InsertMsg("Returning dataset: " & Environment.NewLine & sConfigString, True, True)
             End If
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex, "", "")
+            SPI_AssertErrAttach(ex, "", "")
             ' Any failure is logged and rethrown as a FaultException carrying the message, so the
             ' WCF caller gets a fault rather than a broken channel.
             Throw New FaultException(LandaRia.MELRADEXException.MELRADEX_ExceptionMessage(ex))
         Finally
             ' Always runs, pairing with MELRADEXEnter, including after a fault.
-            cMELRADEX.MELRADEXExit(ModuleId)
+            cSPI.MELRADEXExit(ModuleId)
         End Try
         Return sConfigString
     End Function

@@ -6,16 +6,16 @@ Imports System.Reflection
 Imports System.ServiceModel
 Imports AltaNix
 Imports AltaNix.MELRADEXComServiceBase
-Imports MELRADEXComServiceSetLib.MELRADEXComServiceSet
+Imports SPIComServiceSetLib.MELRADEXComServiceSet
 Imports SPIDBLib.SPIDB
 Imports ZendaTec
 Imports ZendaTec.FileTransferFileIOShared
-Imports MELRADEXLicenseLib.MELRADEXLicense
+Imports SPILicenseLib.MELRADEXLicense
 Imports LandaRia
 Imports LandaRia.MELRADEXBase
 Imports LandaRia.MELRADEXReaderWriterWait
 Imports LandaRia.MELRADEXReaderWriterLockSlim
-Imports MELRADEXStdBaseWLib
+Imports SPIStdBaseWLib
 Imports ElvaVo.MELRADEXEnums
 Imports RalveTec.ServiceBus
 
@@ -92,8 +92,8 @@ Partial Public Class MELRADEXStatus
           ' This one is too old and the publisher has gone away... Toss it.
           Dim Key As String = SubItem.PublisherStatus.Keys(ndx)
           SubItem.PublisherStatus.Remove(Key)
-          If cMELRADEX.cMELRADEXLog.LogIsActive Then
-            cMELRADEX.cMELRADEXLog.InsertMsg($"Dropping obsolete status for JobId={Key.ToString}")
+          If cSPI.cMELRADEXLog.LogIsActive Then
+            cSPI.cMELRADEXLog.InsertMsg($"Dropping obsolete status for JobId={Key.ToString}")
           End If
         Else
           If StatusPkg.ChangesPending Then
@@ -110,11 +110,11 @@ Partial Public Class MELRADEXStatus
             Dim MoveAmt As Integer = MaxBytesToSend - BytesToSend
             Dim MovedPkg As StatusPackage = StatusPkg.MoveStatus(MoveAmt)
             BytesToSend += MovedPkg.ClassSize
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-              cMELRADEX.cMELRADEXLog.InsertMsg($"Pub Pkg.ChangesPending={StatusPkg.ChangesPending}, BytesToSend={BytesToSend:n0}, BytesAvail={MaxBytesToSend - BytesToSend:n0}, ScheduleId={StatusPkg.ScheduleId:n0}, RuleSetId={StatusPkg.RuleSetId}")
+            If cSPI.cMELRADEXLog.LogIsActive Then
+              cSPI.cMELRADEXLog.InsertMsg($"Pub Pkg.ChangesPending={StatusPkg.ChangesPending}, BytesToSend={BytesToSend:n0}, BytesAvail={MaxBytesToSend - BytesToSend:n0}, ScheduleId={StatusPkg.ScheduleId:n0}, RuleSetId={StatusPkg.RuleSetId}")
             End If
-            If BytesToSend > MaxBytesToSend AndAlso cMELRADEX.cMELRADEXLog.LogIsActive Then
-              cMELRADEX.cMELRADEXLog.InsertMsg("Buffer overfilled with package: " & Environment.NewLine & MovedPkg.ToString)
+            If BytesToSend > MaxBytesToSend AndAlso cSPI.cMELRADEXLog.LogIsActive Then
+              cSPI.cMELRADEXLog.InsertMsg("Buffer overfilled with package: " & Environment.NewLine & MovedPkg.ToString)
             End If
             Pkgs.Add(MovedPkg)  ' this only makes copies of the package, so I don't free anything up.
             ' This package may never be sent to the subscriber, b/c we're asking about the publisher
@@ -133,12 +133,12 @@ Partial Public Class MELRADEXStatus
 
     Dim EnterExitId As Integer
     Try
-      cMELRADEX.LogTaskId = m_ServiceLogTaskId
+      cSPI.LogTaskId = m_ServiceLogTaskId
       ' There is a worker process invoked by the DBLink Component Services when
       ' this is started.  This process removes the next status package from the queue.
-      EnterExitId = cMELRADEX.MELRADEXEnter(ModuleName & "." & MethodBase.GetCurrentMethod.Name, LandaRia.MELRADEXBase.EnterExitTraceLevels.High)
+      EnterExitId = cSPI.MELRADEXEnter(ModuleName & "." & MethodBase.GetCurrentMethod.Name, LandaRia.MELRADEXBase.EnterExitTraceLevels.High)
 
-      While cMELRADEX.MELRADEX_TerminateProgram = False
+      While cSPI.MELRADEX_TerminateProgram = False
         Dim PubWrapper As PubInfoWrapper
         Dim ThisTimeout As TimeSpan = TimeSpan.FromMilliseconds(15)
         ' The wait is 15 ms when an immediate send is pending. Otherwise it lasts until the next
@@ -154,7 +154,7 @@ Partial Public Class MELRADEXStatus
           End If
         End If
         m_WorkPending.WaitOne(ThisTimeout)
-        If cMELRADEX.MELRADEX_TerminateProgram Then
+        If cSPI.MELRADEX_TerminateProgram Then
           Exit While
         End If
         PubWrapper = Nothing
@@ -163,8 +163,8 @@ Partial Public Class MELRADEXStatus
         ' semaphore.
         If m_NumActiveWorkers < 10 OrElse Date.UtcNow < m_NextSendToSubscribers Then
           SyncLock m_PublishQueue
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-              cMELRADEX.cMELRADEXLog.InsertMsg($"m_PublishQueue.Count={m_PublishQueue.Count:n0}, m_NextSendToSubscribers.ToLocalTime={m_NextSendToSubscribers.ToLocalTime:yyyy-MM-dd HH:mm:ss.fff}")
+            If cSPI.cMELRADEXLog.LogIsActive Then
+              cSPI.cMELRADEXLog.InsertMsg($"m_PublishQueue.Count={m_PublishQueue.Count:n0}, m_NextSendToSubscribers.ToLocalTime={m_NextSendToSubscribers.ToLocalTime:yyyy-MM-dd HH:mm:ss.fff}")
             End If
             If m_PublishQueue.Count = 0 Then
               ' Reset only when the queue is empty, so the wait above times out instead of
@@ -188,8 +188,8 @@ Partial Public Class MELRADEXStatus
           ' This pauses the thread if we've got max active workers maxed.
           m_PublishWorkersSemaphore.WaitOne()
           Threading.Interlocked.Increment(m_NumActiveWorkers)
-          If cMELRADEX.cMELRADEXLog.LogIsActive Then
-            cMELRADEX.cMELRADEXLog.InsertMsg($"Starting ProcessPublish on worker thread. m_NumActiveWorkers={m_NumActiveWorkers:n0}")
+          If cSPI.cMELRADEXLog.LogIsActive Then
+            cSPI.cMELRADEXLog.InsertMsg($"Starting ProcessPublish on worker thread. m_NumActiveWorkers={m_NumActiveWorkers:n0}")
           End If
           Task.Factory.StartNew(Sub()
                                   ProcessPublish(PubWrapper)
@@ -205,9 +205,9 @@ Partial Public Class MELRADEXStatus
         End If
       End While
     Catch ex As Exception
-      MELRADEX_AssertNotify(ex)
+      SPI_AssertNotify(ex)
     Finally
-      cMELRADEX.MELRADEXExit(EnterExitId)
+      cSPI.MELRADEXExit(EnterExitId)
     End Try
   End Sub
   ''' <summary>
@@ -220,13 +220,13 @@ Partial Public Class MELRADEXStatus
   Private Sub ProcessPublish(PubInfoWrapper As PubInfoWrapper)
     Dim EnterExitId As Integer
     Try
-      cMELRADEX.LogTaskId = m_ServiceLogTaskId
+      cSPI.LogTaskId = m_ServiceLogTaskId
       ' Directly insert the status passed to the database.
-      EnterExitId = cMELRADEX.MELRADEXEnter(ModuleName & "." & MethodBase.GetCurrentMethod.Name, LandaRia.MELRADEXBase.EnterExitTraceLevels.High)
+      EnterExitId = cSPI.MELRADEXEnter(ModuleName & "." & MethodBase.GetCurrentMethod.Name, LandaRia.MELRADEXBase.EnterExitTraceLevels.High)
 
       Dim PublisherInfo As PublisherInfo = PubInfoWrapper.PublisherInfo
-      If cMELRADEX.cMELRADEXLog.LogIsActive Then
-        cMELRADEX.cMELRADEXLog.InsertMsg($"PublisherInfo RequestId={PublisherInfo.RequestId}, m_PublishQueue.Count={m_PublishQueue.Count:n0}, m_NumActiveWorkers={m_NumActiveWorkers:n0}" &
+      If cSPI.cMELRADEXLog.LogIsActive Then
+        cSPI.cMELRADEXLog.InsertMsg($"PublisherInfo RequestId={PublisherInfo.RequestId}, m_PublishQueue.Count={m_PublishQueue.Count:n0}, m_NumActiveWorkers={m_NumActiveWorkers:n0}" &
                                Environment.NewLine &
                                $"    PublisherType={PublisherInfo.PublisherType}, Flags={PublisherInfo.Flags}")
       End If
@@ -312,15 +312,15 @@ Partial Public Class MELRADEXStatus
           If LocalJobPubScrb.SubscriptionLock Is Nothing Then
             ' If this occurs, the subscription is about to be removed from the subscription
             ' dictionary.
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-              cMELRADEX.cMELRADEXLog.InsertMsg($"Subscription disposed. LastUpdateTime={LocalJobPubScrb.LastUpdateTime:yyyy-MM-dd HH:mm:ss}, SubscriberType={LocalJobPubScrb.Request.SubscriberType}" & Environment.NewLine &
+            If cSPI.cMELRADEXLog.LogIsActive Then
+              cSPI.cMELRADEXLog.InsertMsg($"Subscription disposed. LastUpdateTime={LocalJobPubScrb.LastUpdateTime:yyyy-MM-dd HH:mm:ss}, SubscriberType={LocalJobPubScrb.Request.SubscriberType}" & Environment.NewLine &
                                       If(LocalJobPubScrb.PublisherCurrentStatus Is Nothing, "    PublisherCurrentStatus=Nothing", $"    PublisherType={LocalJobPubScrb.PublisherCurrentStatus.PublisherType}, Flags={LocalJobPubScrb.PublisherCurrentStatus.Flags}"))
             End If
           Else
             Using MELRADEXReaderWriterWait.CreateWriteLock(LocalJobPubScrb.SubscriptionLock)
               For Each GoneSub As Guid In SubscriptionCopy
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                  cMELRADEX.cMELRADEXLog.InsertMsg($"Removing SubscriptionKey={GoneSub}")
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                  cSPI.cMELRADEXLog.InsertMsg($"Removing SubscriptionKey={GoneSub}")
                 End If
                 LocalJobPubScrb.SubscriberKeys.Remove(GoneSub)
               Next
@@ -371,14 +371,14 @@ Partial Public Class MELRADEXStatus
       End If
       m_WorkPending.Set()
     Catch ex As Exception
-      MELRADEX_AssertNotify(ex)
+      SPI_AssertNotify(ex)
     Finally
-      cMELRADEX.MELRADEXExit(EnterExitId)
+      cSPI.MELRADEXExit(EnterExitId)
       ' In Finally so the worker count and semaphore are given back even when processing throws.
       ' Otherwise StatusWorker would eventually block on the semaphore forever.
       Threading.Interlocked.Decrement(m_NumActiveWorkers)
-      If cMELRADEX.cMELRADEXLog.LogIsActive Then
-        cMELRADEX.cMELRADEXLog.InsertMsg($"m_NumActiveWorkers={m_NumActiveWorkers:n0}")
+      If cSPI.cMELRADEXLog.LogIsActive Then
+        cSPI.cMELRADEXLog.InsertMsg($"m_NumActiveWorkers={m_NumActiveWorkers:n0}")
       End If
       m_PublishWorkersSemaphore.Release()
     End Try
@@ -392,7 +392,7 @@ Partial Public Class MELRADEXStatus
 
     Dim EnterExitId As Integer
     Try
-      EnterExitId = cMELRADEX.MELRADEXEnter(ModuleName & "." & MethodBase.GetCurrentMethod.Name, LandaRia.MELRADEXBase.EnterExitTraceLevels.High)
+      EnterExitId = cSPI.MELRADEXEnter(ModuleName & "." & MethodBase.GetCurrentMethod.Name, LandaRia.MELRADEXBase.EnterExitTraceLevels.High)
 
       ' We only need to find the first subscriber that has something pending to send.
       Dim SubscriberId As MELRADEXProgramIds
@@ -451,8 +451,8 @@ Partial Public Class MELRADEXStatus
                 ComServiceId = .Request.ComServiceId
                 ClientVersion = .Request.ClientVersion
                 ' Now form the messages that we need to transmit to the client.
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                  cMELRADEX.cMELRADEXLog.InsertMsg($"Preparing msg for SubscriberJobId={SubscriberJobId}, SubscriberMachine={SubscriberMachine}, SubscriberType={SubscriberId}")
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                  cSPI.cMELRADEXLog.InsertMsg($"Preparing msg for SubscriberJobId={SubscriberJobId}, SubscriberMachine={SubscriberMachine}, SubscriberType={SubscriberId}")
                 End If
                 OpContext = .OpContext
                 CallbackContext = .CallbackContext
@@ -469,7 +469,7 @@ Partial Public Class MELRADEXStatus
                   Dim AddedMFTPkg As Boolean = False
                   ' For these three subscriber types under MFT, MFT packages are prepared first.
                   ' A full pass runs only if that one left nothing pending.
-                  If cMELRADEX.IsMFT Then
+                  If cSPI.IsMFT Then
                     If SubItem.Request.SubscriberType = MELRADEXProgramIds.ControlCenter OrElse
                        SubItem.Request.SubscriberType = MELRADEXProgramIds.WebController OrElse
                        SubItem.Request.SubscriberType = MELRADEXProgramIds.SGMGRTray Then
@@ -508,8 +508,8 @@ Partial Public Class MELRADEXStatus
               ' The task gets its own copy of the collection and of every value it needs, so
               ' later passes of this loop cannot change what it sends.
               Dim SendCommands As New Queue(Of CommandRequest)(CommandsToSend)
-              If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg($"Starting SendCommandToDest task to send {SendCommands.Count:n0} command to {SendMachine}")
+              If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg($"Starting SendCommandToDest task to send {SendCommands.Count:n0} command to {SendMachine}")
               End If
               Task.Factory.StartNew(Sub()
                                       SendCommandToDest(SendCommands, SendSubscriberId, SendJobId, SendUserId, SendMachine, SendNeeds, SendComSvcId, SendClientVersion, SendCallback, SendOpContext)
@@ -533,8 +533,8 @@ Partial Public Class MELRADEXStatus
               Dim SendComSvcId As Guid = ComServiceId
               Dim SendSubscriberId As MELRADEXProgramIds = SubscriberId
               Dim SendChanges As New List(Of ObjectChange)(ChangesToSend)
-              If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg($"Starting SendObjChangeToDest task to send {SendChanges.Count:n0} Object Changes to {SendMachine}")
+              If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg($"Starting SendObjChangeToDest task to send {SendChanges.Count:n0} Object Changes to {SendMachine}")
               End If
               Task.Factory.StartNew(Sub()
                                       SendObjChangeToDest(SendChanges, SendSubscriberId, SendJobId, SendUserId, SendMachine, SendNeeds, SendComSvcId, SendCallback, SendOpContext)
@@ -551,8 +551,8 @@ Partial Public Class MELRADEXStatus
               Dim SendComSvcId As Guid = ComServiceId
               Dim SendSubscriberId As MELRADEXProgramIds = SubscriberId
               Dim SendPkgs As New List(Of StatusPackage)(PkgsToSend)
-              If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg($"Starting SendPkgsToDest task to send {SendPkgs.Count:n0} StatusPackages to {SendMachine}, MaxBytesToSend={BufferSize:n0}, MaxMessageSize={MaxMessageSize:n0}")
+              If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg($"Starting SendPkgsToDest task to send {SendPkgs.Count:n0} StatusPackages to {SendMachine}, MaxBytesToSend={BufferSize:n0}, MaxMessageSize={MaxMessageSize:n0}")
               End If
               ' Each one of these takes over a megabtye of stack user address space. Thus they can cause a strain on resources.
               ' Limit them with a semaphore count
@@ -570,9 +570,9 @@ Partial Public Class MELRADEXStatus
       NotifyPublishers(PublisherNeeds)
 
     Catch ex As Exception
-      MELRADEX_AssertNotify(ex)
+      SPI_AssertNotify(ex)
     Finally
-      cMELRADEX.MELRADEXExit(EnterExitId)
+      cSPI.MELRADEXExit(EnterExitId)
     End Try
   End Sub
   ''' <summary>
@@ -585,7 +585,7 @@ Partial Public Class MELRADEXStatus
 
     Dim EnterExitId As Integer
     Try
-      EnterExitId = cMELRADEX.MELRADEXEnter(ModuleName & "." & MethodBase.GetCurrentMethod.Name, LandaRia.MELRADEXBase.EnterExitTraceLevels.High)
+      EnterExitId = cSPI.MELRADEXEnter(ModuleName & "." & MethodBase.GetCurrentMethod.Name, LandaRia.MELRADEXBase.EnterExitTraceLevels.High)
 
       Dim ServiceId As Guid
       Dim NeedsDetailedPubStatus As SubscribeRequest.StatusDetailFlags
@@ -645,12 +645,12 @@ Partial Public Class MELRADEXStatus
                               End Sub)
       End While
     Catch ex As Exception
-      MELRADEX_AssertErrAttach(ex)
+      SPI_AssertErrAttach(ex)
       ' Unlike the other routines, this rethrows, so ProcessSendToSubscribers' handler reports
       ' the error.
       Throw
     Finally
-      cMELRADEX.MELRADEXExit(EnterExitId)
+      cSPI.MELRADEXExit(EnterExitId)
     End Try
   End Sub
 

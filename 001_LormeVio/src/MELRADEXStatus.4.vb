@@ -6,10 +6,10 @@ Imports ElvaVo
 Imports RalveTec
 Imports RalveTec.ServiceBus
 Imports AltaNix
-Imports MELRADEXComServiceSetLib
+Imports SPIComServiceSetLib
 Imports System.Runtime.InteropServices
-Imports MELRADEXStdBaseWLib
-Imports MELRADEXCommonSource.cMELRADEX
+Imports SPIStdBaseWLib
+Imports SPICommonSource.cSPI
 
 Partial Public Class MELRADEXStatus
     Inherits MELRADEXServiceBase

@@ -10,7 +10,7 @@ Imports SPISQLDataLib
 Imports ComLib40Source
 Imports System.Threading
 Imports System.Linq
-Imports MELRADEXCommonSource
+Imports SPICommonSource
 Partial Public Class MELRADEXStatus
     Inherits AltaNix.MELRADEXServiceBase
     Implements ISPIStatus, IDisposable
@@ -24,7 +24,7 @@ Partial Public Class MELRADEXStatus
     ''' acquisitions.
     ''' </summary>
     Private m_LimitSendWorkers As Semaphore
-    Private m_ServiceSet As MELRADEXComServiceSetLib.ComServiceSet
+    Private m_ServiceSet As SPIComServiceSetLib.ComServiceSet
     ''' <summary>
     ''' Client version threshold. Subscribers below it get a pause between text segments.
     ''' </summary>
@@ -38,14 +38,14 @@ Partial Public Class MELRADEXStatus
     Private Sub CallbackToPublisher(ByVal StatusNeedChangeInfo As PublisherRequest, ByVal Callback As ISPIStatusCallback, ByVal OpContext As OperationContext, ByVal PublisherJobId As Guid, ByVal PublisherMachineName As String)
         Dim lId As Integer = 0
         Try
-            cMELRADEX.LogTaskId = m_ServiceLogTaskId
-            lId = cMELRADEX.MELRADEXEnter(ModuleName & ".CallbackToPublisher", MELRADEXBase.EnterExitTraceLevels.Low)
+            cSPI.LogTaskId = m_ServiceLogTaskId
+            lId = cSPI.MELRADEXEnter(ModuleName & ".CallbackToPublisher", MELRADEXBase.EnterExitTraceLevels.Low)
             StatusNeedChangeInfo.RuleSetId = PublisherJobId
             If StatusNeedChangeInfo.RequestId = Guid.Empty Then
                 StatusNeedChangeInfo.RequestId = Guid.NewGuid
             End If
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg("CallbackStatusPublisherRequest PublisherMachineName=" & PublisherMachineName & Environment.NewLine & StatusNeedChangeInfo.ToString, True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg("CallbackStatusPublisherRequest PublisherMachineName=" & PublisherMachineName & Environment.NewLine & StatusNeedChangeInfo.ToString, True, True)
             End If
             ' With no OpContext the call goes out with no routing headers. With one, a scope is
             ' opened over its channel so the headers set here go with this single callback.
@@ -63,16 +63,16 @@ Partial Public Class MELRADEXStatus
                 End Using
             End If
         Catch ex As Exception
-            cMELRADEX.MELRADEX_ErrAttach(, , , , , , , ex)
+            cSPI.MELRADEX_ErrAttach(, , , , , , , ex)
             Dim Subscription As Subscription = FindSubscription(PublisherJobId)
             If Subscription IsNot Nothing Then
                 DropSubscription(PublisherJobId, Subscription.Request.SubscriberType)
             End If
         Finally
-            cMELRADEX.MELRADEXExit(lId)
+            cSPI.MELRADEXExit(lId)
             ' Runs in Finally, so the exit trace and ThreadRelease happen even when the callback
             ' throws.
-            cMELRADEX.ThreadRelease()
+            cSPI.ThreadRelease()
         End Try
     End Sub
     ''' <summary>
@@ -84,8 +84,8 @@ Partial Public Class MELRADEXStatus
     Private Sub SendCommandToDest(ByVal Cmds As Queue(Of CommandRequest), ByVal SubscriberType As MELRADEXProgramIds, ByVal SubscriberJobId As Guid, ByVal SubscriberUser As String, ByVal SubscriberMachine As String, ByVal SubscriberDetailsNeeded As SubscribeRequest.StatusDetailFlags, ByVal SubscriberComServiceId As Guid, ByVal SubscriberClientVersion As Integer, ByVal Callback As ISPIStatusCallback, ByVal OpContext As OperationContext)
         Dim lId As Integer = 0
         Try
-            cMELRADEX.LogTaskId = m_ServiceLogTaskId
-            lId = cMELRADEX.MELRADEXEnter(ModuleName & ".SendCommandToDest", MELRADEXBase.EnterExitTraceLevels.Low)
+            cSPI.LogTaskId = m_ServiceLogTaskId
+            lId = cSPI.MELRADEXEnter(ModuleName & ".SendCommandToDest", MELRADEXBase.EnterExitTraceLevels.Low)
             ' Drains Cmds in order. Processing stops at the first callback failure, and any
             ' commands still queued stay in Cmds.
             Do While Cmds.Count > 0
@@ -134,8 +134,8 @@ Partial Public Class MELRADEXStatus
                                     Else
                                         .Flags = .Flags Or CommandRequest.CommandFlags.MoreSegmentsComing
                                     End If
-                                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                        cMELRADEX.cMELRADEXLog.InsertMsg("CallbackCommandCompletedWithReply to SubscriberType=" & SubscriberType.ToString & ", JobId=" & SubscriberJobId.ToString & ", SubscriberUser=" & SubscriberUser & " on " & SubscriberMachine & ", SubscriberDetailsNeeded=" & SubscriberDetailsNeeded.ToString & Environment.NewLine & Cmd.ToString, True, True)
+                                    If cSPI.cMELRADEXLog.LogIsActive Then
+                                        cSPI.cMELRADEXLog.InsertMsg("CallbackCommandCompletedWithReply to SubscriberType=" & SubscriberType.ToString & ", JobId=" & SubscriberJobId.ToString & ", SubscriberUser=" & SubscriberUser & " on " & SubscriberMachine & ", SubscriberDetailsNeeded=" & SubscriberDetailsNeeded.ToString & Environment.NewLine & Cmd.ToString, True, True)
                                     End If
                                     SendCommandCompleted(OpContext, Callback, Cmd, SubscriberComServiceId, StatusAlertBytes)
                                     ' The same Cmd object is resent for every segment. CommandText
@@ -176,8 +176,8 @@ Partial Public Class MELRADEXStatus
                                     Else
                                         .Flags = .Flags Or CommandRequest.CommandFlags.MoreSegmentsComing
                                     End If
-                                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                        cMELRADEX.cMELRADEXLog.InsertMsg("CallbackCommandCompletedWithReply to SubscriberType=" & SubscriberType.ToString & ", JobId=" & SubscriberJobId.ToString & ", SubscriberUser=" & SubscriberUser & " on " & SubscriberMachine & ", SubscriberDetailsNeeded=" & SubscriberDetailsNeeded.ToString & Environment.NewLine & Cmd.ToString, True, True)
+                                    If cSPI.cMELRADEXLog.LogIsActive Then
+                                        cSPI.cMELRADEXLog.InsertMsg("CallbackCommandCompletedWithReply to SubscriberType=" & SubscriberType.ToString & ", JobId=" & SubscriberJobId.ToString & ", SubscriberUser=" & SubscriberUser & " on " & SubscriberMachine & ", SubscriberDetailsNeeded=" & SubscriberDetailsNeeded.ToString & Environment.NewLine & Cmd.ToString, True, True)
                                     End If
                                     SendCommandCompleted(OpContext, Callback, Cmd, SubscriberComServiceId, LogRecordBytes)
                                     ' In the same way, CommandText goes only with the first
@@ -207,8 +207,8 @@ Partial Public Class MELRADEXStatus
                                         CommandText = ""
                                         .Flags = .Flags And Not CommandRequest.CommandFlags.MoreSegmentsComing
                                     End If
-                                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                        cMELRADEX.cMELRADEXLog.InsertMsg("CallbackCommandCompletedWithReply to SubscriberType=" & SubscriberType.ToString & ", JobId=" & SubscriberJobId.ToString & ", SubscriberUser=" & SubscriberUser & " on " & SubscriberMachine & ", SubscriberDetailsNeeded=" & SubscriberDetailsNeeded.ToString & Environment.NewLine & Cmd.ToString, True, True)
+                                    If cSPI.cMELRADEXLog.LogIsActive Then
+                                        cSPI.cMELRADEXLog.InsertMsg("CallbackCommandCompletedWithReply to SubscriberType=" & SubscriberType.ToString & ", JobId=" & SubscriberJobId.ToString & ", SubscriberUser=" & SubscriberUser & " on " & SubscriberMachine & ", SubscriberDetailsNeeded=" & SubscriberDetailsNeeded.ToString & Environment.NewLine & Cmd.ToString, True, True)
                                     End If
                                     SendCommandCompleted(OpContext, Callback, Cmd, SubscriberComServiceId, Len(.CommandText))
                                     ' Clients older than m_MultiSegmentSupported get a 500 ms
@@ -224,7 +224,7 @@ Partial Public Class MELRADEXStatus
                         ' A failure while sending a failure report is not turned into another
                         ' failure response. The subscriber is dropped and the rest of the queue is
                         ' left unsent.
-                        cMELRADEX.MELRADEX_ErrAttach(, , , , , , , ex)
+                        cSPI.MELRADEX_ErrAttach(, , , , , , , ex)
                         DropSubscription(SubscriberJobId, SubscriberType)
                         Exit Do
                     End Try
@@ -247,8 +247,8 @@ Partial Public Class MELRADEXStatus
                                     CommandText = ""
                                     .Flags = .Flags And Not CommandRequest.CommandFlags.MoreSegmentsComing
                                 End If
-                                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                    cMELRADEX.cMELRADEXLog.InsertMsg("CallbackCommandWithReply to SubscriberType=" & SubscriberType.ToString & ", JobId=" & SubscriberJobId.ToString & ", SubscriberUser=" & SubscriberUser & " on " & SubscriberMachine & ", SubscriberDetailsNeeded=" & SubscriberDetailsNeeded.ToString & Environment.NewLine & Cmd.ToString, True, True)
+                                If cSPI.cMELRADEXLog.LogIsActive Then
+                                    cSPI.cMELRADEXLog.InsertMsg("CallbackCommandWithReply to SubscriberType=" & SubscriberType.ToString & ", JobId=" & SubscriberJobId.ToString & ", SubscriberUser=" & SubscriberUser & " on " & SubscriberMachine & ", SubscriberDetailsNeeded=" & SubscriberDetailsNeeded.ToString & Environment.NewLine & Cmd.ToString, True, True)
                                 End If
                                 If OpContext Is Nothing Then
                                     Callback.CallbackCommandWithReply(Cmd, SubscriberComServiceId)
@@ -272,9 +272,9 @@ Partial Public Class MELRADEXStatus
                             Loop While Len(CommandText) > 0
                         End With
                     Catch ex As Exception
-                        cMELRADEX.MELRADEX_ErrAttach(, , , , , , , ex)
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                            cMELRADEX.cMELRADEXLog.InsertMsg("Failed command/reply for SubscriberType=" & SubscriberType.ToString & ", JobId=" & SubscriberJobId.ToString & ", SubscriberUser=" & SubscriberUser & " on " & SubscriberMachine & ", SubscriberDetailsNeeded=" & SubscriberDetailsNeeded.ToString & Environment.NewLine & Cmd.ToString, True, True)
+                        cSPI.MELRADEX_ErrAttach(, , , , , , , ex)
+                        If cSPI.cMELRADEXLog.LogIsActive Then
+                            cSPI.cMELRADEXLog.InsertMsg("Failed command/reply for SubscriberType=" & SubscriberType.ToString & ", JobId=" & SubscriberJobId.ToString & ", SubscriberUser=" & SubscriberUser & " on " & SubscriberMachine & ", SubscriberDetailsNeeded=" & SubscriberDetailsNeeded.ToString & Environment.NewLine & Cmd.ToString, True, True)
                         End If
                         ' After the subscriber is dropped, the command goes back as CommandFailed
                         ' with the exception attached. JobId is replaced by RequestorJobId so
@@ -292,10 +292,10 @@ Partial Public Class MELRADEXStatus
         Catch ex As Exception
             ' Only errors outside the per-command handlers reach here. They are reported, but the
             ' subscriber is not dropped.
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
         Finally
-            cMELRADEX.MELRADEXExit(lId)
-            cMELRADEX.ThreadRelease()
+            cSPI.MELRADEXExit(lId)
+            cSPI.ThreadRelease()
         End Try
     End Sub
     ''' <summary>
@@ -330,19 +330,19 @@ Partial Public Class MELRADEXStatus
     Private Sub SendObjChangeToDest(ByVal ObjChanges As List(Of ZendaTec.ObjectChange), ByVal SubscriberType As MELRADEXBase.MELRADEXProgramIds, ByVal SubscriberJobId As Guid, ByVal SubscriberUser As String, ByVal SubscriberMachine As String, ByVal SubscriberDetailsNeeded As ZendaTec.SubscribeRequest.StatusDetailFlags, ByVal SubscriberComServiceId As Guid, ByVal OpContext As OperationContext, ByVal Callback As ZendaTec.ISPIStatusCallback)
         Dim lId As Integer = 0
         Try
-            cMELRADEX.LogTaskId = m_ServiceLogTaskId
-            lId = cMELRADEX.MELRADEXEnter(ModuleName & ".SendObjChangeToDest", MELRADEXBase.EnterExitTraceLevels.Low)
+            cSPI.LogTaskId = m_ServiceLogTaskId
+            lId = cSPI.MELRADEXEnter(ModuleName & ".SendObjChangeToDest", MELRADEXBase.EnterExitTraceLevels.Low)
             For Each Change In ObjChanges
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg("CallbackObjectChanged to SubscriberType=" & SubscriberType.ToString & ", Subscriber JobId=" & SubscriberJobId.ToString & ", SubscriberUser=" & SubscriberUser & " on " & SubscriberMachine & ", SubscriberDetailsNeeded=" & SubscriberDetailsNeeded.ToString & Environment.NewLine & Change.ToString, True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg("CallbackObjectChanged to SubscriberType=" & SubscriberType.ToString & ", Subscriber JobId=" & SubscriberJobId.ToString & ", SubscriberUser=" & SubscriberUser & " on " & SubscriberMachine & ", SubscriberDetailsNeeded=" & SubscriberDetailsNeeded.ToString & Environment.NewLine & Change.ToString, True, True)
                 End If
                 ' Remote SureSyncEndpointService subscribers receive only Connection and All
                 ' changes. A local one, matched by computer name in upper case, receives every
                 ' change, as do all other subscriber types.
-                If SubscriberType = MELRADEXProgramIds.SureSyncEndpointService AndAlso SubscriberMachine.ToUpperInvariant <> MELRADEXStdBaseWLib.MachineName.LocalMachine.ComputerNameUpper AndAlso Change.PropertyType <> MELRADEXEnums.PropertyPageTypes.Connection AndAlso Change.PropertyType <> MELRADEXEnums.PropertyPageTypes.All Then
+                If SubscriberType = MELRADEXProgramIds.SureSyncEndpointService AndAlso SubscriberMachine.ToUpperInvariant <> SPIStdBaseWLib.MachineName.LocalMachine.ComputerNameUpper AndAlso Change.PropertyType <> MELRADEXEnums.PropertyPageTypes.Connection AndAlso Change.PropertyType <> MELRADEXEnums.PropertyPageTypes.All Then
                     'this is a swag of internal state changes in SureSync Configuration that we don't need for remote systems
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg("Ignoring ObjectChange event that is not for a SureSync Endpoint client. ", True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("Ignoring ObjectChange event that is not for a SureSync Endpoint client. ", True, True)
                     End If
                 Else
                     ' A failed callback drops the subscription but the loop goes on. Later changes
@@ -364,16 +364,16 @@ Partial Public Class MELRADEXStatus
                             End Using
                         End If
                     Catch ex As Exception
-                        cMELRADEX.MELRADEX_ErrAttach(, , , , , , , ex)
+                        cSPI.MELRADEX_ErrAttach(, , , , , , , ex)
                         DropSubscription(SubscriberJobId, SubscriberType)
                     End Try
                 End If
             Next
         Catch ex As Exception
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
         Finally
-            cMELRADEX.MELRADEXExit(lId)
-            cMELRADEX.ThreadRelease()
+            cSPI.MELRADEXExit(lId)
+            cSPI.ThreadRelease()
         End Try
     End Sub
     ''' <summary>
@@ -383,12 +383,12 @@ Partial Public Class MELRADEXStatus
     Private Sub SendPkgsToDest(ByVal Pkgs As List(Of StatusPackage), ByVal SubscriberType As MELRADEXBase.MELRADEXProgramIds, ByVal SubscriberJobId As Guid, ByVal SubscriberUser As String, ByVal SubscriberMachine As String, ByVal SubscriberDetailsNeeded As SubscribeRequest.StatusDetailFlags, ByVal SubscriberComServiceId As Guid, ByVal Callback As ZendaTec.ISPIStatusCallback, ByVal OpContext As OperationContext)
         Dim lId As Integer = 0
         Try
-            cMELRADEX.LogTaskId = m_ServiceLogTaskId
-            lId = cMELRADEX.MELRADEXEnter(ModuleName & ".SendPkgsToDest", MELRADEXBase.EnterExitTraceLevels.Low)
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("CallbackStatusPackages to SubscriberType={0}, JobId={1}" & Environment.NewLine & "    SubscriberUser={2} on {3}, SubscriberDetailsNeeded={4}, Pkgs={5:n0}", SubscriberType.ToString, SubscriberJobId.ToString, SubscriberUser, SubscriberMachine, SubscriberDetailsNeeded.ToString, Pkgs.Count), True, True)
+            cSPI.LogTaskId = m_ServiceLogTaskId
+            lId = cSPI.MELRADEXEnter(ModuleName & ".SendPkgsToDest", MELRADEXBase.EnterExitTraceLevels.Low)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("CallbackStatusPackages to SubscriberType={0}, JobId={1}" & Environment.NewLine & "    SubscriberUser={2} on {3}, SubscriberDetailsNeeded={4}, Pkgs={5:n0}", SubscriberType.ToString, SubscriberJobId.ToString, SubscriberUser, SubscriberMachine, SubscriberDetailsNeeded.ToString, Pkgs.Count), True, True)
                 For Each Pkg In Pkgs
-                    cMELRADEX.cMELRADEXLog.InsertMsg(Pkg.ToString, True, True)
+                    cSPI.cMELRADEXLog.InsertMsg(Pkg.ToString, True, True)
                 Next
             End If
             Try
@@ -411,8 +411,8 @@ Partial Public Class MELRADEXStatus
                         Dim StatusPackages As New StatusPackages With {.ComServiceId = SubscriberComServiceId, .Packages = Pkgs.ToArray}
                         Dim sUnpacked As New MELRADEXSerialized With {.Method = MELRADEXSerialized.Methods.ProtoBuf, .ObjectType = MELRADEXSerialized.ObjectTypes.StatusPackages}
                         sUnpacked.SerializeObjectWithProtoBuf(StatusPackages)
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                            cMELRADEX.cMELRADEXLog.InsertMsg(sUnpacked.ToString, True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then
+                            cSPI.cMELRADEXLog.InsertMsg(sUnpacked.ToString, True, True)
                         End If
                         ' ClassSize is read after serialization, so the header gives the
                         ' serialized size rather than the sum of package sizes.
@@ -421,15 +421,15 @@ Partial Public Class MELRADEXStatus
                     End Using
                 End If
             Catch ex As Exception
-                cMELRADEX.MELRADEX_ErrAttach(, , , , , , , ex)
+                cSPI.MELRADEX_ErrAttach(, , , , , , , ex)
                 DropSubscription(SubscriberJobId, SubscriberType)
             End Try
         Catch ex As Exception
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
         Finally
-            cMELRADEX.MELRADEXExit(lId)
+            cSPI.MELRADEXExit(lId)
             m_LimitSendWorkers.Release()
-            cMELRADEX.ThreadRelease()
+            cSPI.ThreadRelease()
         End Try
     End Sub
 End Class

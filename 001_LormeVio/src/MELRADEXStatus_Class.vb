@@ -1,11 +1,11 @@
-Imports MELRADEXComServiceSetLib.MELRADEXComConstants
+Imports SPIComServiceSetLib.MELRADEXComConstants
 Imports AltaNix
 Imports RalveTec
 Imports LandaRia.MELRADEXErrorClass
 Imports LandaRia
 Imports ElvaVo.MELRADEXEnums
 Imports ValriRiaLib
-Imports MELRADEXStdBaseWLib
+Imports SPIStdBaseWLib
 Imports SPIDBLib
 Imports ZendaTec
 Imports System.Data.SqlClient
@@ -43,7 +43,7 @@ Partial Public Class MELRADEXStatus
 		Dim EnterTicks As Int32
 		Dim objSubscriptionLockForPublisher As MELRADEXReaderWriterWait = Nothing
 		Try
-			EnterTicks = cMELRADEX.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name)
+			EnterTicks = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name)
 
 			'Get the read lock to see from the object changing whether it is still valid or not.
 			Using (MELRADEXReaderWriterWait.CreateReadLock(m_LockSubscriptionDictionary))
@@ -51,8 +51,8 @@ Partial Public Class MELRADEXStatus
 				' subscription gets nothing.
 				If SubItem.SubscriptionLock Is Nothing Then
 					'Subscription can be disposed while processing publication
-					If cMELRADEX.cMELRADEXLog.LogIsActive Then
-						cMELRADEX.cMELRADEXLog.InsertMsg(
+					If cSPI.cMELRADEXLog.LogIsActive Then
+						cSPI.cMELRADEXLog.InsertMsg(
 							String.Format("Subscription disposed. LastUpdateTime={0:yyyy-MM-dd HH:mm:ss}, SubscriberType={1}",
 								SubItem.LastUpdateTime,
 								SubItem.Request.SubscriberType) &
@@ -81,8 +81,8 @@ Partial Public Class MELRADEXStatus
 					' Read before the endpoint logic can set .ChangesPending, so PassJobStatus
 					' gets the value as it was on entry.
 					Dim ChangesPending As Boolean = .ChangesPending
-					If cMELRADEX.cMELRADEXLog.LogIsActive Then
-						cMELRADEX.cMELRADEXLog.InsertMsg(
+					If cSPI.cMELRADEXLog.LogIsActive Then
+						cSPI.cMELRADEXLog.InsertMsg(
 							String.Format("UpdateStatusForSubscriber SubscriberType={0}, SubscriptionKey={1}" & Environment.NewLine &
 							"    PublishersJobKey={2}",
 								.Request.SubscriberType,
@@ -153,8 +153,8 @@ Partial Public Class MELRADEXStatus
 
 					If (EffectivePermissions And PermissionGrantedFlags.Status) = 0 Then
 						'Subscriber can't monitor this publisher.
-						If cMELRADEX.cMELRADEXLog.LogIsActive Then
-							cMELRADEX.cMELRADEXLog.InsertMsg(
+						If cSPI.cMELRADEXLog.LogIsActive Then
+							cSPI.cMELRADEXLog.InsertMsg(
 								String.Format("Subscriber lacks permission to view status of this job, RuleSetId={0}, ScheduleId={1}, EffectivePermissions={2}",
 								PublisherInfo.RuleSetId,
 								PublisherInfo.ScheduleId,
@@ -162,10 +162,10 @@ Partial Public Class MELRADEXStatus
 								SubItem.Request.ToString, True, True)
 						End If
 						' Group names are logged only in debug mode or at detail level.
-						If cMELRADEX.DebugMode OrElse
-								((cMELRADEX.cMELRADEXLog.DetailLevel And LogDetailLevels.Details) <> 0) Then
-							If cMELRADEX.cMELRADEXLog.LogIsActive Then
-								cMELRADEX.cMELRADEXLog.InsertMsg("RequestorGroups=" & SubItem.Request.RequestorGroups, True, True)
+						If cSPI.DebugMode OrElse
+								((cSPI.cMELRADEXLog.DetailLevel And LogDetailLevels.Details) <> 0) Then
+							If cSPI.cMELRADEXLog.LogIsActive Then
+								cSPI.cMELRADEXLog.InsertMsg("RequestorGroups=" & SubItem.Request.RequestorGroups, True, True)
 							End If
 						End If
 						Exit Sub
@@ -182,7 +182,7 @@ Partial Public Class MELRADEXStatus
 							' Endpoint filtering applies to a remote publisher, or to a SureSync
 							' publisher whose change lacks EnvironmentDetails. Both machine names
 							' are compared in upper case.
-							If PublisherMachine <> MELRADEXStdBaseWLib.MachineName.LocalMachine.ComputerNameUpper OrElse
+							If PublisherMachine <> SPIStdBaseWLib.MachineName.LocalMachine.ComputerNameUpper OrElse
 									(PublisherInfo.PublisherType = MELRADEXProgramIds.SureSync AndAlso
 									(PublisherInfo.StatusChange And ZendaTec.PublisherInfo.StatusChangeFlags.EnvironmentDetails) = 0) Then
 								'Remote Publisher sending endpoint status. Add
@@ -190,7 +190,7 @@ Partial Public Class MELRADEXStatus
 								If (.Request.SubscriberType <> MELRADEXProgramIds.StatusPgm) AndAlso
 										(.Request.SubscriberType <> MELRADEXProgramIds.NotifyPgm) AndAlso
 										(.Request.SubscriberType <> MELRADEXProgramIds.StatusProxy) Then
-									cMELRADEX.cMELRADEXLog.InsertMsg("Endpoint status is ignoring non-status Subscription", True, True)
+									cSPI.cMELRADEXLog.InsertMsg("Endpoint status is ignoring non-status Subscription", True, True)
 									Exit Sub
 								End If
 								Dim SubscriberClientMachine As String = ""
@@ -288,7 +288,7 @@ Partial Public Class MELRADEXStatus
 								Else
 									'Ignoring event for client not assigned to this 
 									'process.
-									cMELRADEX.cMELRADEXLog.InsertMsg("Ignoring event for filtered Endpoint client", True, True)
+									cSPI.cMELRADEXLog.InsertMsg("Ignoring event for filtered Endpoint client", True, True)
 									' A Notify subscriber tied to another client machine gets
 									' nothing from this event.
 									Exit Sub
@@ -335,13 +335,13 @@ Partial Public Class MELRADEXStatus
 		Catch ex As Exception
 			' Exceptions go to MELRADEX_AssertErrAttach; Finally still releases the publisher lock
 			' and closes the entry trace.
-			MELRADEX_AssertErrAttach(ex)
+			SPI_AssertErrAttach(ex)
 		Finally
 			If Not objSubscriptionLockForPublisher Is Nothing Then
 				objSubscriptionLockForPublisher.Dispose()
 				objSubscriptionLockForPublisher = Nothing
 			End If
-			cMELRADEX.MELRADEXExit(EnterTicks)
+			cSPI.MELRADEXExit(EnterTicks)
 		End Try
 	End Sub
 

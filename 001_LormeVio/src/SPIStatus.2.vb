@@ -1,6 +1,6 @@
 Imports LandaRia
-Imports LandaRia.SPIBase
-Imports ElvaVo.SPIEnumerations
+Imports LandaRia.MELRADEXBase
+Imports ElvaVo.MELRADEXEnumerations
 Imports ZendaTec
 Imports ZendaTec.SPIClientSvcShared
 Imports ZendaTec.BatchPubSub
@@ -19,8 +19,8 @@ Imports System.ServiceModel.Description
 Imports Microsoft.VisualBasic.MyServices
 Imports System.Reflection
 
-Partial Public Class SPIStatus
-    Inherits SPIServiceBase
+Partial Public Class MELRADEXStatus
+    Inherits MELRADEXServiceBase
 #Region "Status Management"
     ''' <summary>
     ''' Accepts the status changes from a publisher belonging to this node and merges it with the latest version of status. Also
@@ -30,18 +30,18 @@ Partial Public Class SPIStatus
     ''' merging the status into.</param>
     ''' <remarks>Should be called with no locks on Control.PublisherStatus or a deadlock will result.</remarks>
     Private Function SavePublisherStatus(ByVal PubInfoWrapper As PubInfoWrapper) As Boolean
-        Dim SPITrace As Integer
+        Dim MELRADEXTrace As Integer
         Dim PublisherHasNewLocks As Boolean = False
 
         Try
-            SPITrace = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name, SPIBase.EnterExitTraceLevels.WorkTasks)
+            MELRADEXTrace = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name, MELRADEXBase.EnterExitTraceLevels.WorkTasks)
             Dim JobSub As Subscription = PubInfoWrapper.JobPubSub
             Dim PublisherInfo As PublisherInfo = PubInfoWrapper.PublisherInfo
 
             ' The write lock on SubscriptionLock covers the whole merge, so lock list, current
             ' status and endpoint table change together. It is released by the Using block even
             ' when an exception is rethrown below.
-            Using SPIReaderWriterWait.CreateWriteLock(JobSub.SubscriptionLock)
+            Using MELRADEXReaderWriterWait.CreateWriteLock(JobSub.SubscriptionLock)
                 Dim IsPublisherLocalToFIO As Boolean
 
                 ' Case-insensitive compare against the local computer name. Every later choice
@@ -59,14 +59,14 @@ Partial Public Class SPIStatus
                                 JobSub.PublisherLockStatus.Clear()    ' full list of locks is being updated
                                 ' This is the only place the return value becomes True.
                                 PublisherHasNewLocks = True           ' avoid extra status send action
-                                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("PublisherLockStatus cleared to prepare for full lock list refresh from SyncFiles.", True, True)
+                                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("PublisherLockStatus cleared to prepare for full lock list refresh from SyncFiles.", True, True)
                             Else
                                 ' An empty FileName means the lock is gone. An unknown LockId with
                                 ' an empty FileName is ignored.
                                 If Len(.FileName) = 0 Then
                                     If JobSub.PublisherLockStatus.ContainsKey(.LockId) Then
-                                        If cSPI.cSPILog.LogIsActive Then
-                                            cSPI.cSPILog.InsertMsg(String.Format("Deleting LockId={0}, JobKey={1}, for Publisher JobId={2}", .LockId, .JobKey, PublisherInfo.JobId.ToString), True, True)
+                                        If cSPI.cMELRADEXLog.LogIsActive Then
+                                            cSPI.cMELRADEXLog.InsertMsg(String.Format("Deleting LockId={0}, JobKey={1}, for Publisher JobId={2}", .LockId, .JobKey, PublisherInfo.JobId.ToString), True, True)
                                         End If
                                         JobSub.PublisherLockStatus.Remove(.LockId)
                                     End If
@@ -77,10 +77,10 @@ Partial Public Class SPIStatus
                                     PubLockStatus.NextLockTestTime = Date.UtcNow
                                     If JobSub.PublisherLockStatus.ContainsKey(.LockId) Then
                                         JobSub.PublisherLockStatus(.LockId) = PubLockStatus
-                                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Updated LockId={0}, JobKey={1}, for Publisher JobId={2}", .LockId, .JobKey, PublisherInfo.JobId.ToString), True, True)
+                                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Updated LockId={0}, JobKey={1}, for Publisher JobId={2}", .LockId, .JobKey, PublisherInfo.JobId.ToString), True, True)
                                     Else
                                         JobSub.PublisherLockStatus.Add(.LockId, PubLockStatus)
-                                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Added LockId={0}, JobKey={1}, for Publisher JobId={2}", .LockId, .JobKey, PublisherInfo.JobId.ToString), True, True)
+                                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Added LockId={0}, JobKey={1}, for Publisher JobId={2}", .LockId, .JobKey, PublisherInfo.JobId.ToString), True, True)
                                     End If
                                 End If
                             End If
@@ -95,7 +95,7 @@ Partial Public Class SPIStatus
                     ' Bit value 4 is tested on the incoming flags here, but on the stored flags
                     ' further down.
                     If (CInt(PublisherInfo.Flags) And 4) <> 0 Then
-                        If Not IsPublisherLocalToFIO OrElse PublisherInfo.PublisherType = SPIProgramIds.SPIFileIOPublisher Then
+                        If Not IsPublisherLocalToFIO OrElse PublisherInfo.PublisherType = MELRADEXProgramIds.SPIFileIOPublisher Then
                             ' EndpointCounterClearTime is moved to the next local midnight
                             ' expressed in UTC. At UTC+2 on day D, that is 22:00 UTC on day D.
                             If Date.Compare(Date.UtcNow, JobSub.EndpointCounterClearTime) > 0 Then    ' clear end point statistics every day
@@ -108,12 +108,12 @@ Partial Public Class SPIStatus
                                 Else
                                     .JobStatistics = New JobStatistics()
                                 End If
-                                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Cleared Endpoint statistics for JobId={0}", .JobId), True, True)
+                                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Cleared Endpoint statistics for JobId={0}", .JobId), True, True)
                             End If
                         End If
                     End If
 
-                    If PublisherInfo.PublisherType = SPIProgramIds.SPIFileIOPublisher Then
+                    If PublisherInfo.PublisherType = MELRADEXProgramIds.SPIFileIOPublisher Then
                         If PublisherInfo.DBConnectInfo IsNot Nothing Then
                             .DBConnectInfo = PublisherInfo.DBConnectInfo.Clone()
                             .DBGuid = PublisherInfo.DBGuid
@@ -448,7 +448,7 @@ Partial Public Class SPIStatus
             SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPIExit(SPITrace)
+            cSPI.MELRADEXExit(MELRADEXTrace)
         End Try
 
         ' True tells the caller the full lock list was just refreshed, so no separate status send
@@ -496,14 +496,14 @@ Partial Public Class SPIStatus
                         .LastChangeDate = Date.UtcNow
                     End With
                     .PublisherStatus.Add(StatusPubKey, StatusPkg)
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("GetStatusPkgForPublisher created new StatusPackage for Publisher Key={0}" & Environment.NewLine & "    Subscriber Key={1}, StatusPkg.RequestId={2}", StatusPubKey, .Key, StatusPkg.RequestId), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("GetStatusPkgForPublisher created new StatusPackage for Publisher Key={0}" & Environment.NewLine & "    Subscriber Key={1}, StatusPkg.RequestId={2}", StatusPubKey, .Key, StatusPkg.RequestId), True, True)
                 End If
             End If
 
             ' Publishers other than FileIO refresh flags, type, detail level and change time on
             ' every call, even for an existing package. A FileIO publisher's package keeps the
             ' values it was created with.
-            If PublisherInfo.PublisherType <> SPIProgramIds.SPIFileIOPublisher Then
+            If PublisherInfo.PublisherType <> MELRADEXProgramIds.SPIFileIOPublisher Then
                 With StatusPkg
                     .Flags = PublisherInfo.Flags
                     .PublisherType = PublisherInfo.PublisherType

@@ -2,12 +2,12 @@ Imports System.ServiceModel
 Imports SPICommonSource
 Imports ZendaTec
 Imports LandaRia
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports SPIStdBaseWLib
 
 
-Partial Public Class SPIStatus
-    Inherits AltaNix.SPIServiceBase
+Partial Public Class MELRADEXStatus
+    Inherits AltaNix.MELRADEXServiceBase
 
     '
     ' Code stored here are
@@ -27,7 +27,7 @@ Partial Public Class SPIStatus
             cSPI.LogTaskId = m_ServiceLogTaskId
             ' If SPIEnter throws, the token stays 0 and SPIExit is still called with it in
             ' Finally.
-            lMyEnterExitToken = cSPI.SPIEnter(ModuleName & ".GetServiceStatus", SPIBase.EnterExitTraceLevels.Lite)
+            lMyEnterExitToken = cSPI.MELRADEXEnter(ModuleName & ".GetServiceStatus", MELRADEXBase.EnterExitTraceLevels.Lite)
 
 
             Dim lClientFlags As StatusServiceStatus.Status_Flags
@@ -39,7 +39,7 @@ Partial Public Class SPIStatus
                 ' clients that don't still don't return anything from GetServiceStatus
 
                 .CurrentUTCTime = System.DateTime.UtcNow
-                .DBDateZero = SPIBase.DBDateZero
+                .DBDateZero = MELRADEXBase.DBDateZero
                 ' Flags start empty on every call so only flags set below reach the client.
                 .Flags = CType(0, StatusServiceStatus.Status_Flags)
                 .ServiceStartTime = m_ServiceStartTime
@@ -56,10 +56,10 @@ Partial Public Class SPIStatus
                     Dim lSourceMachine As String = MachineName.LocalMachine.ComputerNameUpper
                     If Not OperationContext.Current Is Nothing Then
                         ' A missing SourceMachine header falls back to an empty string.
-                        lSourceMachine = If(SPIMsgHeader(Of String).ValueFromHeaders(OperationContext.Current.IncomingMessageHeaders, "SourceMachine"), "").ToUpperInvariant
+                        lSourceMachine = If(MELRADEXMsgHeader(Of String).ValueFromHeaders(OperationContext.Current.IncomingMessageHeaders, "SourceMachine"), "").ToUpperInvariant
                     End If
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(String.Format("ClientVersionString is missing. ClientMustUpgrade. SourceMachine={0}", lSourceMachine), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg(String.Format("ClientVersionString is missing. ClientMustUpgrade. SourceMachine={0}", lSourceMachine), True, True)
                     End If
                     .Flags = .Flags Or StatusServiceStatus.Status_Flags.ClientMustUpgrade
                     ' Exit Try skips version checks, callback registration and the license
@@ -132,8 +132,8 @@ Partial Public Class SPIStatus
                         ' unless the old one is still open. If open then remove the new one.
                         '
                         If Not lOperationContext.SessionId = lOldOperationContext.SessionId Then
-                            If cSPI.cSPILog.LogIsActive Then
-                                cSPI.cSPILog.InsertMsg("OperationContext changed. Removing old reference.", True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then
+                                cSPI.cMELRADEXLog.InsertMsg("OperationContext changed. Removing old reference.", True, True)
                             End If
                             lOldOperationContext = Nothing
                             m_ServiceStatusOperationContexts.Remove(RequestorMachine.ToUpperInvariant)
@@ -146,8 +146,8 @@ Partial Public Class SPIStatus
                             ' nothing is stored on this call and the next poll registers a fresh
                             ' one.
                             If Not (lTmp1.State = System.ServiceModel.CommunicationState.Opened OrElse lTmp1.State = System.ServiceModel.CommunicationState.Opening) Then
-                                If cSPI.cSPILog.LogIsActive Then
-                                    cSPI.cSPILog.InsertMsg("Removing callback connection that is not open. ", True, True)
+                                If cSPI.cMELRADEXLog.LogIsActive Then
+                                    cSPI.cMELRADEXLog.InsertMsg("Removing callback connection that is not open. ", True, True)
                                 End If
                                 lOperationContext = Nothing
                                 lOldOperationContext = Nothing
@@ -163,8 +163,8 @@ Partial Public Class SPIStatus
                         '
                         ' Only add what is expected.
                         Select Case ProgramType
-                            Case SPIProgramIds.ProfileStatus,
-                                 SPIProgramIds.StatusClient
+                            Case MELRADEXProgramIds.ProfileStatus,
+                                 MELRADEXProgramIds.StatusClient
                                 ' A callback is stored only when this machine's configuration says
                                 ' the client creates the connection.
                                 If m_clsValriRia.FindOrCreateComputerConfig(RequestorMachine).ClientCreatesConnection Then
@@ -210,11 +210,11 @@ Partial Public Class SPIStatus
         Finally
             '
             ' Debug statements.
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(clsServiceStatus.ToString & System.Environment.NewLine & String.Format("    RequestorProgramType={0}, RequestorMachine={1}, RequestorJobId={2}", (CType(ProgramType, SPIBase.SPIProgramIds)).ToString, RequestorMachine, JobId.ToString) & System.Environment.NewLine & String.Format("    ClientVersionString={0}, ClientFlags={1}", ClientVersionString, ClientFlags.ToString), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(clsServiceStatus.ToString & System.Environment.NewLine & String.Format("    RequestorProgramType={0}, RequestorMachine={1}, RequestorJobId={2}", (CType(ProgramType, MELRADEXBase.MELRADEXProgramIds)).ToString, RequestorMachine, JobId.ToString) & System.Environment.NewLine & String.Format("    ClientVersionString={0}, ClientFlags={1}", ClientVersionString, ClientFlags.ToString), True, True)
             End If
 
-            Call cSPI.SPIExit(lMyEnterExitToken)
+            Call cSPI.MELRADEXExit(lMyEnterExitToken)
         End Try
 
         Return clsServiceStatus

@@ -13,8 +13,8 @@ Imports System.Runtime.InteropServices
 Imports System.ServiceModel
 Imports System.ServiceModel.Channels
 
-Partial Public Class SPIStatus
-    Inherits SPIServiceBase
+Partial Public Class MELRADEXStatus
+    Inherits MELRADEXServiceBase
 
 #Region "ISPI interface"
     Public Sub RestartService(AuthKey As String)
@@ -34,18 +34,18 @@ Partial Public Class SPIStatus
 
         Try
             cSPI.LogTaskId = m_ServiceLogTaskId
-            iMethodId = cSPI.SPIEnter(ModuleName & ".SendLicenseUpdates")
+            iMethodId = cSPI.MELRADEXEnter(ModuleName & ".SendLicenseUpdates")
 
-            using( SPIReaderWriterWait.CreateWriteLock( m_LockLicenseCheck ))
+            using( MELRADEXReaderWriterWait.CreateWriteLock( m_LockLicenseCheck ))
                 If m_NeedClientLicenseExchange = False Then Return '    Important: maintain this order of reader-writer locks in the program or you risk deadlock.
                 m_NeedClientLicenseExchange = False
 
                 lstSinceId = New HashSet(Of Guid)
                 Do   'Loop through each agent
                     pSubscription = Nothing
-                    Using SPIReaderWriterWait.CreateReadLock( m_LockSubscriptionDictionary )
+                    Using MELRADEXReaderWriterWait.CreateReadLock( m_LockSubscriptionDictionary )
                         For Each kvp As KeyValuePair( Of Guid, Subscription ) In m_Subscriptions
-                            If kvp.Value.Request.SubscriberType = SPIBase.SPIProgramIds.SS_Scheduler _
+                            If kvp.Value.Request.SubscriberType = MELRADEXBase.MELRADEXProgramIds.SS_Scheduler _
                               AndAlso Not lstSinceId.Contains( kvp.Key ) Then
                                 pSubscription = kvp.Value
                                 lstSinceId.Add( kvp.Key )
@@ -62,7 +62,7 @@ Partial Public Class SPIStatus
                             .Activations = New List( Of SPI_ActiveMachine )
                             .Flags = 0
                             'Shift ProductID for sync clients as a different licensewas originally set up for development and two ways sync.
-                            If cSPI.SPI_ProductId = SPIBase.ProductIds.SPIHUBSYNC Then .ProductIntId = SPIBase.ProductIds.SPICONNECTION
+                            If cSPI.MELRADEX_ProductId = MELRADEXBase.ProductIds.SPIHUBSYNC Then .ProductIntId = MELRADEXBase.ProductIds.SPICONNECTION
                             .ServersAvailable = 0
                             .WorkstationsAvailable = 0
                         End With
@@ -71,14 +71,14 @@ Partial Public Class SPIStatus
                     Try
                         clsLicFromSched = pSubscription.CallbackContext.CallbackLicenseUpdate( clsLicenseUpdate )
                     Catch ex As Exception
-                        cSPI.SPI_ErrAttach(0, , , , , , , ex)
+                        cSPI.MELRADEX_ErrAttach(0, , , , , , , ex)
                         DropSubscription( pSubscription.Key, pSubscription.Request.SubscriberType )
                     End Try
                     If clsLicFromSched Is Nothing Then Continue Do
 
 
                     'Since clsLicFromSched is not nothing, we know the service is up
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("CallbackLicenseUpdate ServiceLicenses:" & System.Environment.NewLine & clsLicenseUpdate.ToString & System.Environment.NewLine & "LicFromSched: " & clsLicFromSched.ToString, True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("CallbackLicenseUpdate ServiceLicenses:" & System.Environment.NewLine & clsLicenseUpdate.ToString & System.Environment.NewLine & "LicFromSched: " & clsLicFromSched.ToString, True, True)
 
                     'Allow initial LockStatus to happen.
                     SyncLock m_Lock_Activations
@@ -92,7 +92,7 @@ Partial Public Class SPIStatus
                             .Activations = New List( Of SPI_ActiveMachine )( m_SyncEndpointActivations.Values )
                             .Flags = 0
                             'Shift ProductID for sync clients as a different licensewas originally set up for development and two ways sync.
-                            If cSPI.SPI_ProductId = SPIBase.ProductIds.SPIHUBSYNC Then .ProductIntId = SPIBase.ProductIds.SPIHUBSYNCCLIENTZ
+                            If cSPI.MELRADEX_ProductId = MELRADEXBase.ProductIds.SPIHUBSYNC Then .ProductIntId = MELRADEXBase.ProductIds.SPIHUBSYNCCLIENTZ
                             .ServersAvailable = 0
                             .WorkstationsAvailable = m_AvailSyncEndpointLicenses
                         End With
@@ -101,14 +101,14 @@ Partial Public Class SPIStatus
                     Try
                         clsLicFromSched = pSubscription.CallbackContext.CallbackLicenseUpdate( clsLicenseUpdate )
                     Catch ex As Exception
-                        cSPI.SPI_ErrAttach(0, , , , , , , ex)
+                        cSPI.MELRADEX_ErrAttach(0, , , , , , , ex)
                         DropSubscription( pSubscription.Key, pSubscription.Request.SubscriberType )
                     End Try
                     If clsLicFromSched Is Nothing Then Continue Do
 
 
                     'Since clsLicFromSched is not nothing, we know the service is up
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("CallbackLicenseUpdate ServiceLicenses:" & System.Environment.NewLine & clsLicenseUpdate.ToString & System.Environment.NewLine & "LicFromSched: " & clsLicFromSched.ToString(), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("CallbackLicenseUpdate ServiceLicenses:" & System.Environment.NewLine & clsLicenseUpdate.ToString & System.Environment.NewLine & "LicFromSched: " & clsLicFromSched.ToString(), True, True)
 
                     SyncLock m_Lock_Activations
                         m_AvailSyncEndpointLicenses = clsLicFromSched.WorkstationsAvailable
@@ -128,7 +128,7 @@ Partial Public Class SPIStatus
         Catch ex As Exception
             SPI_AssertErrAttach(ex)
         Finally
-            cSPI.SPIExit(iMethodId)
+            cSPI.MELRADEXExit(iMethodId)
             cSPI.ThreadRelease()
         End Try
     End Sub
@@ -140,20 +140,20 @@ Partial Public Class SPIStatus
         Dim lstRemoveFromClientDict As List(Of String)
 
         Try
-            iMethodId = cSPI.SPIEnter(ModuleName & ".RemoveDeletedObjStatus")
+            iMethodId = cSPI.MELRADEXEnter(ModuleName & ".RemoveDeletedObjStatus")
 
             For Each pSubscription In SubscriptionDictionary.Values
-                Using SPIReaderWriterWait.CreateReadLock( m_LockSubscriptionDictionary )
+                Using MELRADEXReaderWriterWait.CreateReadLock( m_LockSubscriptionDictionary )
                     If pSubscription.SubscriptionLock Is Nothing Then
-                        If cSPI.cSPILog.LogIsActive Then
-                            cSPI.cSPILog.InsertMsg($"Subscription disposed. LastUpdateTime={pSubscription.LastUpdateTime:yyyy-MM-dd HH:mm:ss}, SubscriberType={pSubscription.Request.SubscriberType}" & System.Environment.NewLine &
+                        If cSPI.cMELRADEXLog.LogIsActive Then
+                            cSPI.cMELRADEXLog.InsertMsg($"Subscription disposed. LastUpdateTime={pSubscription.LastUpdateTime:yyyy-MM-dd HH:mm:ss}, SubscriberType={pSubscription.Request.SubscriberType}" & System.Environment.NewLine &
                                                    If(pSubscription.PublisherCurrentStatus Is Nothing, "    PublisherCurrentStatus=Nothing", $"    PublisherType={pSubscription.PublisherCurrentStatus.PublisherType}, Flags={pSubscription.PublisherCurrentStatus.Flags}"), True, True)
                         End If
 
                         Continue For
                     End If
                 End Using
-                Using SPIReaderWriterWait.CreateWriteLock( pSubscription.SubscriptionLock )
+                Using MELRADEXReaderWriterWait.CreateWriteLock( pSubscription.SubscriptionLock )
                     lstKeys = New List(Of String)
 
                     If pSubscription.PublisherStatus IsNot Nothing Then
@@ -172,7 +172,7 @@ Partial Public Class SPIStatus
 
                     If lstKeys.Count Then
                         For Each sKey As String In lstKeys
-                            cSPI.cSPILog.InsertMsg($"Removing status package key={sKey}" & System.Environment.NewLine &
+                            cSPI.cMELRADEXLog.InsertMsg($"Removing status package key={sKey}" & System.Environment.NewLine &
                                 "Package=" & pSubscription.PublisherStatus(sKey).ToString, True, True)
                             pSubscription.PublisherStatus.Remove(sKey)
                         Next
@@ -185,7 +185,7 @@ Partial Public Class SPIStatus
                             If kvp.Value.DBGuid = ObjChange.DBGuid AndAlso
                               kvp.Value.ScheduleId = ObjChange.ScheduleId AndAlso
                               kvp.Value.RuleSetId = ObjChange.RuleSetId Then
-                                cSPI.cSPILog.InsertMsg($"Removing status from endpoint clients key={kvp.Key}, Pubinfo={kvp.Value}", True, True)
+                                cSPI.cMELRADEXLog.InsertMsg($"Removing status from endpoint clients key={kvp.Key}, Pubinfo={kvp.Value}", True, True)
                                 lstRemoveFromClientDict.Add(kvp.Key)
                             End If
                         Next
@@ -198,7 +198,7 @@ Partial Public Class SPIStatus
                       pSubscription.PublisherCurrentStatus.DBGuid = ObjChange.DBGuid AndAlso
                       pSubscription.PublisherCurrentStatus.ScheduleId = ObjChange.ScheduleId AndAlso
                       pSubscription.PublisherCurrentStatus.RuleSetId = ObjChange.RuleSetId Then
-                        cSPI.cSPILog.InsertMsg("Clearing PublisherCurrentStatus", True, True)
+                        cSPI.cMELRADEXLog.InsertMsg("Clearing PublisherCurrentStatus", True, True)
                         pSubscription.PublisherCurrentStatus = Nothing
                     End If
 
@@ -208,11 +208,11 @@ Partial Public Class SPIStatus
         Catch ex As Exception
             SPI_AssertErrAttach(ex)
         Finally
-            cSPI.SPIExit(iMethodId)
+            cSPI.MELRADEXExit(iMethodId)
         End Try
     End Sub
 
-    Public Function MergeConfig(ConnectionDB As String, JobDisplayId As String, Options As Integer) As SPIExceptionData
+    Public Function MergeConfig(ConnectionDB As String, JobDisplayId As String, Options As Integer) As MELRADEXExceptionData
         'Request from a subscriber to reload a particular subscriber type into current config.
         ' In occasional laest column instances, same package may not contain entire chunck.
         ' So cumulative appened was added with a flag MergerConfig_Options.PartialPacket to indicate 
@@ -222,12 +222,12 @@ Partial Public Class SPIStatus
         ' and processed as no flag is added again.
         Static dictCumulative As New Dictionary(Of String, String)(256, StringComparer.OrdinalIgnoreCase)
         Dim iMethodId As Integer
-        Dim clsReturn As SPIExceptionData
+        Dim clsReturn As MELRADEXExceptionData
 
         clsReturn = Nothing
         Try
             cSPI.LogTaskId = m_ServiceLogTaskId
-            iMethodId = cSPI.SPIEnter(ModuleName & ".MergeConfig")
+            iMethodId = cSPI.MELRADEXEnter(ModuleName & ".MergeConfig")
 
             Dim iOptions As StatusServiceStatus.MergeConfig_Options = CType(Options, StatusServiceStatus.MergeConfig_Options)
 
@@ -235,17 +235,17 @@ Partial Public Class SPIStatus
             Dim SessionId As String = ""
             Dim SourceId As Guid
             ExtractHeaderValues(SourceId, SessionId, SourceMachine)
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"SourceMachine={SourceMachine}, Options={iOptions}, SourceId={SourceId},SessionId={SessionId}")
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"SourceMachine={SourceMachine}, Options={iOptions}, SourceId={SourceId},SessionId={SessionId}")
 
-            If cSPI.ProductCategory = SPIBase.ProductCategories.ProductMFTHUB AndAlso OperationContext.Current IsNot Nothing Then 'Raise Exception.
-                Throw New SPIException(cSPI, Nothing, 0, "Ignoring publish of agent configuration data to a different MFT Hub. ")
+            If cSPI.ProductCategory = MELRADEXBase.ProductCategories.ProductMFTHUB AndAlso OperationContext.Current IsNot Nothing Then 'Raise Exception.
+                Throw New MELRADEXException(cSPI, Nothing, 0, "Ignoring publish of agent configuration data to a different MFT Hub. ")
             End If
 
             If OperationContext.Current IsNot Nothing Then
                 If Not OperationContext.Current.Channel.State.Equals(CommunicationState.Opened) Then  'Both MFTC and MFTS status adapter closes channel when done with the service. For SPI & other clients
                     'channel will be available at time of this call as it is explicitly dropped when client diconnects.
                     If Not OperationContext.Current.Channel.State.Equals(CommunicationState.Opening) Then
-                        Throw New SPIException(cSPI, Nothing, 0, "Unable to process connect request. Callback channel is closed. ", SPIBase.EventSeverity.ESError)
+                        Throw New MELRADEXException(cSPI, Nothing, 0, "Unable to process connect request. Callback channel is closed. ", MELRADEXBase.EventSeverity.ESError)
                     End If
                 End If
 
@@ -263,11 +263,11 @@ Partial Public Class SPIStatus
                     '   SSMgmt   net.pipe://localhost/28141c47-c02c-43f9-92de-30f96246194c
                     '
                     Dim sAdr As String = prop.Address
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"MergeConfig from {sAdr}:{prop.Port}")
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"MergeConfig from {sAdr}:{prop.Port}")
 
 
                     If Len(SourceMachine) = 0 Then
-                        Throw New SPIException(cSPI, Nothing, 0, "Machine identification is missing. ", SPIBase.EventSeverity.ESCritical, SPIBase.EventCategory.ECSecurity)
+                        Throw New MELRADEXException(cSPI, Nothing, 0, "Machine identification is missing. ", MELRADEXBase.EventSeverity.ESCritical, MELRADEXBase.EventCategory.ECSecurity)
                     Else
                         m_clsValriRia.ValidateSendersIPAddress(SourceMachine, sAdr)
                     End If
@@ -284,7 +284,7 @@ Partial Public Class SPIStatus
                 Else
                     dictCumulative.Add(SessionId, ConnectionDB)
                 End If
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"Saved partial configuration from {SourceMachine}. {dictCumulative(SessionId).Length:n0} characters saved for SessionId={SessionId}")
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Saved partial configuration from {SourceMachine}. {dictCumulative(SessionId).Length:n0} characters saved for SessionId={SessionId}")
             Else
                 If dictCumulative.ContainsKey(SessionId) Then
                     ConnectionDB = dictCumulative(SessionId) & ConnectionDB
@@ -306,23 +306,23 @@ Partial Public Class SPIStatus
                     clsComputerConfig = m_ServiceSet.LocalServiceItem.ComputerConfig
                     If Len(sPriorTrace) = 0 AndAlso
                       Len(clsComputerConfig.TracePath) > 0 AndAlso
-                      Not cSPI.cSPILog.LogFolder.ToUpperInvariant = cSPI.SPI_BackslashAtEnd(clsComputerConfig.TracePath).ToUpperInvariant Then
+                      Not cSPI.cMELRADEXLog.LogFolder.ToUpperInvariant = cSPI.MELRADEX_BackslashAtEnd(clsComputerConfig.TracePath).ToUpperInvariant Then
                         'TracePath parameter has changed. Close trace so a new trace will be created in new path.
-                        If cSPI.cSPILog.LogIsOpen Then
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Closing trace to change trace path to " & clsComputerConfig.TracePath)
-                            cSPI.cSPILog.LogStop()
+                        If cSPI.cMELRADEXLog.LogIsOpen Then
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Closing trace to change trace path to " & clsComputerConfig.TracePath)
+                            cSPI.cMELRADEXLog.LogStop()
                             'init LogFolder
-                            cSPI.cSPILog.LogFolder = clsComputerConfig.TracePath
+                            cSPI.cMELRADEXLog.LogFolder = clsComputerConfig.TracePath
                             If 0 <> (clsComputerConfig.ServiceConfigsFlags And MFTEnums.Server_ServiceConfigsFlags.LogToFile) Then
                                 If 0 <> (clsComputerConfig.ServiceConfigsFlags And MFTEnums.Server_ServiceConfigsFlags.TraceHiResTimeStamp) Then
-                                    cSPI.cSPILog.LogStart(, True, CSPILog.enumLimitLogSize.LimitLogTo1Gb)
+                                    cSPI.cMELRADEXLog.LogStart(, True, CSPILog.enumLimitLogSize.LimitLogTo1Gb)
                                 Else
-                                    cSPI.cSPILog.LogStart(, True)
+                                    cSPI.cMELRADEXLog.LogStart(, True)
                                 End If
                             End If
                         Else
                             'init LogFolder
-                            cSPI.cSPILog.LogFolder = clsComputerConfig.TracePath
+                            cSPI.cMELRADEXLog.LogFolder = clsComputerConfig.TracePath
                         End If
                     End If
 
@@ -330,13 +330,13 @@ Partial Public Class SPIStatus
                         'Start new trace
                         If 0 <> (clsComputerConfig.ServiceConfigsFlags And MFTEnums.Server_ServiceConfigsFlags.LogToFile) Then
                             If 0 <> (clsComputerConfig.ServiceConfigsFlags And MFTEnums.Server_ServiceConfigsFlags.TraceHiResTimeStamp) Then
-                                cSPI.cSPILog.LogStart(, True, CSPILog.enumLimitLogSize.LimitLogTo1Gb)
+                                cSPI.cMELRADEXLog.LogStart(, True, CSPILog.enumLimitLogSize.LimitLogTo1Gb)
                             Else
-                                cSPI.cSPILog.LogStart(, True)
+                                cSPI.cMELRADEXLog.LogStart(, True)
                             End If
                         Else
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Stopping trace because status trace is no longer requested. ")
-                            cSPI.cSPILog.LogStop()
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Stopping trace because status trace is no longer requested. ")
+                            cSPI.cMELRADEXLog.LogStop()
                         End If
 
                         Dim clsRequestTrace As New RequestTrace
@@ -345,7 +345,7 @@ Partial Public Class SPIStatus
                         clsRequestTrace.JobDisplayId = ""   'Disables job trace. Job trace is plugin implementation specific.
                         clsRequestTrace.JobId = Guid.Empty  'Disables SPI Engine job trace
                         clsRequestTrace.JobKey = Guid.Empty
-                        clsRequestTrace.LogDetailLevel = SPIEnums.LogDetailLevels.Always
+                        clsRequestTrace.LogDetailLevel = MELRADEXEnums.LogDetailLevels.Always
                         clsRequestTrace.RequestorMachine = MachineName.LocalMachine.ComputerName
                         clsRequestTrace.RequestorUserId = "System"
                         clsRequestTrace.RequestType = RequestTrace.RequestTypes.Request_StartLogging
@@ -354,9 +354,9 @@ Partial Public Class SPIStatus
                         'Check for Trace Flag
                         If 0 <> (clsComputerConfig.ServiceConfigsFlags And MFTEnums.Server_ServiceConfigsFlags.SSTRACE) Then
                             If 0 <> (clsComputerConfig.ServiceConfigsFlags And MFTEnums.Server_ServiceConfigsFlags.SSTRACEVerbose) Then
-                                clsRequestTrace.LogDetailLevel = SPIEnums.LogDetailLevels.SSSRCCVerbose
+                                clsRequestTrace.LogDetailLevel = MELRADEXEnums.LogDetailLevels.SSSRCCVerbose
                             Else
-                                clsRequestTrace.LogDetailLevel = SPIEnums.LogDetailLevels.Always
+                                clsRequestTrace.LogDetailLevel = MELRADEXEnums.LogDetailLevels.Always
                             End If
                             If 0 <> (clsComputerConfig.ServiceConfigsFlags And MFTEnums.Server_ServiceConfigsFlags.TraceReset) Then
                                 clsRequestTrace.RequestType = RequestTrace.RequestTypes.Request_StartNewLogging
@@ -373,12 +373,12 @@ Partial Public Class SPIStatus
                         'Check for Trace Flag
                         If 0 <> (clsComputerConfig.ServiceConfigsFlags And MFTEnums.Server_ServiceConfigsFlags.SSJAT) Then
                             If 0 <> (clsComputerConfig.ServiceConfigsFlags And MFTEnums.Server_ServiceConfigsFlags.SSJATLimit) Then
-                                clsRequestTrace.LogDetailLevel = SPIEnums.LogDetailLevels.SPIJ_HiResTime
+                                clsRequestTrace.LogDetailLevel = MELRADEXEnums.LogDetailLevels.SPIJ_HiResTime
                             Else
-                                clsRequestTrace.LogDetailLevel = SPIEnums.LogDetailLevels.Always
+                                clsRequestTrace.LogDetailLevel = MELRADEXEnums.LogDetailLevels.Always
                             End If
                             If 0 <> (clsComputerConfig.ServiceConfigsFlags And MFTEnums.Server_ServiceConfigsFlags.SSJATLowOverhead) Then
-                                clsRequestTrace.LogDetailLevel = clsRequestTrace.LogDetailLevel Or SPIEnums.LogDetailLevels.SPIJ_LowOverhead
+                                clsRequestTrace.LogDetailLevel = clsRequestTrace.LogDetailLevel Or MELRADEXEnums.LogDetailLevels.SPIJ_LowOverhead
                             End If
                             If 0 <> (clsComputerConfig.ServiceConfigsFlags And MFTEnums.Server_ServiceConfigsFlags.SSJTReset) Then
                                 clsRequestTrace.RequestType = RequestTrace.RequestTypes.Request_StartNewLogging
@@ -390,17 +390,17 @@ Partial Public Class SPIStatus
                             clsRequestTrace.RequestType = RequestTrace.RequestTypes.Request_StopLogging
                         End If
 
-                        SPIJrnlBus.ExecuteRequest(clsRequestTrace)
+                        MELRADEXJrnlBus.ExecuteRequest(clsRequestTrace)
                     End If
                 End If
             End If
-        Catch ex As SPIException
-            clsReturn = New SPIExceptionData(ex)
+        Catch ex As MELRADEXException
+            clsReturn = New MELRADEXExceptionData(ex)
         Catch ex As Exception
             SPI_AssertErrAttach(ex)
-            clsReturn = New SPIExceptionData(ex)
+            clsReturn = New MELRADEXExceptionData(ex)
         Finally
-            cSPI.SPIExit(iMethodId)
+            cSPI.MELRADEXExit(iMethodId)
         End Try
         Return clsReturn
     End Function
@@ -421,16 +421,16 @@ Partial Public Class SPIStatus
         End If
 
         SessionId = OperationContext.Current.SessionId
-        SourceMachine = (SPIMsgHeader(Of String).ValueFromHeaders(OperationContext.Current.IncomingMessageHeaders, "SourceMachine") & "").ToUpperInvariant()
-        SourceId = SPIMsgHeader(Of Guid).ValueFromHeaders(OperationContext.Current.IncomingMessageHeaders, "SourceId")
+        SourceMachine = (MELRADEXMsgHeader(Of String).ValueFromHeaders(OperationContext.Current.IncomingMessageHeaders, "SourceMachine") & "").ToUpperInvariant()
+        SourceId = MELRADEXMsgHeader(Of Guid).ValueFromHeaders(OperationContext.Current.IncomingMessageHeaders, "SourceId")
 
         If Len(SourceMachine) = 0 Then SourceMachine = MachineName.LocalMachine.ComputerName
     End Sub
-    Private Sub DropSubscription(SubscriberJobId As Guid, SubscriberType As SPIBase.SPIProgramIds)
+    Private Sub DropSubscription(SubscriberJobId As Guid, SubscriberType As MELRADEXBase.MELRADEXProgramIds)
         Select Case SubscriberType
-            Case SPIBase.SPIProgramIds.SC_Trace
-            Case SPIBase.SPIProgramIds.SS_Authenticated_Trusted
-            Case SPIBase.SPIProgramIds.SS_Pulse
+            Case MELRADEXBase.MELRADEXProgramIds.SC_Trace
+            Case MELRADEXBase.MELRADEXProgramIds.SS_Authenticated_Trusted
+            Case MELRADEXBase.MELRADEXProgramIds.SS_Pulse
             Case Else
                 DeleteSubscription(SubscriberJobId, "DropSubscription request. ")
         End Select

@@ -5,10 +5,10 @@ Imports System.ServiceModel.Activation
 Imports System.Security
 Imports System.Security.AccessControl
 Imports System.Data.SqlClient
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports SPIStdBaseWLib.SPIBaseW
-Imports ElvaVo.SPIEnums
-Imports ZendaTec.SPIEnumerations
+Imports ElvaVo.MELRADEXEnums
+Imports ZendaTec.MELRADEXEnumerations
 Imports SPIDBLib.SPIDBFile
 Imports SPIDBLib
 Imports SPIDBReadWriteShared
@@ -26,8 +26,8 @@ Imports ValriRiaLib.ValriRia
 ''' client support requirements, this class can focus on the specifics of is services and leave the
 ''' mechanics of WebSvc, WcfSvc, and CommSvc to SPIComServiceBase.
 ''' </remarks>
-Partial Public Class SPIStatus
-    Inherits AltaNix.SPIServiceBase
+Partial Public Class MELRADEXStatus
+    Inherits AltaNix.MELRADEXServiceBase
     Implements ZendaTec.ISPIStatus
     Implements IDisposable
 
@@ -36,15 +36,15 @@ Partial Public Class SPIStatus
             ' Runs only when file action details are asked for, or when object changes are
             ' asked for and this round produced some. An empty JobId or DBGuid in the request
             ' means any job or database.
-            If (.Request.DetailsNeeded And ZendaTec.SPIEnumerations.DetailedStatusFlags.FileActionStatus) <> 0 OrElse
-               (((.Request.DetailsNeeded And ZendaTec.SPIEnumerations.DetailedStatusFlags.ObjectChanges) <> 0) AndAlso NewChangeList.Count > 0) Then
+            If (.Request.DetailsNeeded And ZendaTec.MELRADEXEnumerations.DetailedStatusFlags.FileActionStatus) <> 0 OrElse
+               (((.Request.DetailsNeeded And ZendaTec.MELRADEXEnumerations.DetailedStatusFlags.ObjectChanges) <> 0) AndAlso NewChangeList.Count > 0) Then
 
                 If PublisherInfo.JobId = .Request.JobId OrElse .Request.JobId = Guid.Empty Then
 
                     If .Request.DBGuid = Guid.Empty OrElse .Request.DBGuid = PublisherInfo.DBGuid Then
                         GetStatusPkgForPublisher(SubItem, StatusPkg, PublisherInfo)
 
-                        If (.Request.DetailsNeeded And ZendaTec.SPIEnumerations.DetailedStatusFlags.ObjectChanges) <> 0 AndAlso NewChangeList.Count > 0 Then
+                        If (.Request.DetailsNeeded And ZendaTec.MELRADEXEnumerations.DetailedStatusFlags.ObjectChanges) <> 0 AndAlso NewChangeList.Count > 0 Then
                             With StatusPkg
                                 If .ObjectChangeList Is Nothing Then .ObjectChangeList = New List(Of ZendaTec.ObjectChange)
 
@@ -65,10 +65,10 @@ Partial Public Class SPIStatus
                                 .ObjectChangeList.AddRange(NewChangeList)
                                 .StatusChange = .StatusChange Or ZendaTec.PublisherInfo.StatusChangeFlags.ObjectChangeList
                                 .ChangesPending = True
-                                If SPICommonSource.cSPI.cSPILog.LogIsActive Then SPICommonSource.cSPI.cSPILog.InsertMsg("Updated  ObjectChangeList.", True, True)
+                                If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Updated  ObjectChangeList.", True, True)
                             End With
                         End If
-                        If (.Request.DetailsNeeded And ZendaTec.SPIEnumerations.DetailedStatusFlags.FileActionStatus) <> 0 Then
+                        If (.Request.DetailsNeeded And ZendaTec.MELRADEXEnumerations.DetailedStatusFlags.FileActionStatus) <> 0 Then
                             With StatusPkg
                                 If PublisherInfo.FileActionStatuses IsNot Nothing Then
                                     ' UBound of an empty array is -1, so ReDim gives an empty
@@ -83,7 +83,7 @@ Partial Public Class SPIStatus
                                     Next I
                                     .StatusChange = .StatusChange Or ZendaTec.PublisherInfo.StatusChangeFlags.FileActionStatuses
                                     .ChangesPending = True
-                                    If SPICommonSource.cSPI.cSPILog.LogIsActive Then SPICommonSource.cSPI.cSPILog.InsertMsg("Updated  FileActionStatuses.", True, True)
+                                    If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Updated  FileActionStatuses.", True, True)
                                 End If
 
                                 If PublisherInfo.PendingActions IsNot Nothing Then
@@ -93,7 +93,7 @@ Partial Public Class SPIStatus
                                     Next I
                                     .StatusChange = .StatusChange Or ZendaTec.PublisherInfo.StatusChangeFlags.PendingActions
                                     .ChangesPending = True
-                                    If SPICommonSource.cSPI.cSPILog.LogIsActive Then SPICommonSource.cSPI.cSPILog.InsertMsg("Updated  PendingActions.", True, True)
+                                    If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Updated  PendingActions.", True, True)
                                 End If
 
                                 If PublisherInfo.QueuedForRetry IsNot Nothing Then
@@ -103,7 +103,7 @@ Partial Public Class SPIStatus
                                     Next I
                                     .StatusChange = .StatusChange Or ZendaTec.PublisherInfo.StatusChangeFlags.QueuedForRetry
                                     .ChangesPending = True
-                                    If SPICommonSource.cSPI.cSPILog.LogIsActive Then SPICommonSource.cSPI.cSPILog.InsertMsg("Updated  QueuedForRetry.", True, True)
+                                    If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Updated  QueuedForRetry.", True, True)
                                 End If
                             End With
                         End If
@@ -127,12 +127,12 @@ Partial Public Class SPIStatus
 
                 If PublisherInfo.DBGuid = .Request.DBGuid OrElse .Request.DBGuid = Guid.Empty Then
 
-                    If ((.Request.DetailsNeeded) And ZendaTec.SPIEnumerations.DetailedStatusFlags.ObjectChanges) <> 0 Then
+                    If ((.Request.DetailsNeeded) And ZendaTec.MELRADEXEnumerations.DetailedStatusFlags.ObjectChanges) <> 0 Then
 
                         ' An UpdatingMaster publisher's changes are withheld from Client
                         ' subscribers, unless the publisher is the job scheduler.
                         If ((PublisherInfo.Flags And ZendaTec.PublisherInfo.PubInfoFlags.UpdatingMaster) = 0) OrElse
-                        (.Request.SubscriberType <> SPIProgramIds.Client) OrElse (PublisherInfo.PublisherType = SPIProgramIds.JobScheduler) Then
+                        (.Request.SubscriberType <> MELRADEXProgramIds.Client) OrElse (PublisherInfo.PublisherType = MELRADEXProgramIds.JobScheduler) Then
                             Dim DidUpdate = False
                             If PublisherInfo.ObjectChangeList Is Nothing Then
                                 PublisherInfo.ObjectChangeList = New List(Of ZendaTec.ObjectChange)
@@ -153,10 +153,10 @@ Partial Public Class SPIStatus
                                 ' stored in upper case to match. Other subscriber types skip
                                 ' this test.
                                 If Chg.EndpointClients Is Nothing OrElse Chg.EndpointClients.Count = 0 OrElse
-                               .Request.SubscriberType <> SPIProgramIds.Gizmo OrElse Chg.EndpointClients.Contains(.Request.RequestorMachine.ToUpperInvariant) Then
+                               .Request.SubscriberType <> MELRADEXProgramIds.Gizmo OrElse Chg.EndpointClients.Contains(.Request.RequestorMachine.ToUpperInvariant) Then
 
                                     ' Gizmo subscribers get database state changes only.
-                                    If .Request.SubscriberType <> SPIProgramIds.Gizmo OrElse (Chg.Flags And ZendaTec.ObjectChange.ObjectChangeFlags.IsDbStateChange) <> 0 Then
+                                    If .Request.SubscriberType <> MELRADEXProgramIds.Gizmo OrElse (Chg.Flags And ZendaTec.ObjectChange.ObjectChangeFlags.IsDbStateChange) <> 0 Then
 
                                         ' This stamps the shared change object, which every
                                         ' subscription that receives it will see.
@@ -170,8 +170,8 @@ Partial Public Class SPIStatus
                                 End If
                             Next Chg
 
-                            If DidUpdate AndAlso SPICommonSource.cSPI.cSPILog.LogIsActive Then
-                                SPICommonSource.cSPI.cSPILog.InsertMsg("Updated  ObjectChanges.", True, True)
+                            If DidUpdate AndAlso SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+                                SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Updated  ObjectChanges.", True, True)
                             End If
                         End If
                     End If
@@ -184,7 +184,7 @@ Partial Public Class SPIStatus
         With SubItem
             ' Leaves at once unless PublisherDbInfo is requested and the job filter matches.
             ' The request's DBGuid is not checked in this method.
-            If (.Request.DetailsNeeded And ZendaTec.SPIEnumerations.DetailedStatusFlags.PublisherDbInfo) = 0 Then Exit Sub
+            If (.Request.DetailsNeeded And ZendaTec.MELRADEXEnumerations.DetailedStatusFlags.PublisherDbInfo) = 0 Then Exit Sub
 
             If PublisherInfo.JobId <> .Request.JobId AndAlso .Request.JobId <> Guid.Empty Then Exit Sub
 
@@ -197,7 +197,7 @@ Partial Public Class SPIStatus
                 ' PermissionsGroups(i) pairs with PermissionsGranted(i). The arrays are
                 ' rebuilt on each call and written into the publisher's own DBConnectInfo.
                 PublisherInfo.DBConnectInfo.PermissionsGroups = PublisherInfo.PermissionsDictionary.Keys.ToArray
-                PublisherInfo.DBConnectInfo.PermissionsGranted = CType(PublisherInfo.PermissionsDictionary.Values.ToArray, ZendaTec.SPIEnumerations.PermissionGrantedFlags())
+                PublisherInfo.DBConnectInfo.PermissionsGranted = CType(PublisherInfo.PermissionsDictionary.Values.ToArray, ZendaTec.MELRADEXEnumerations.PermissionGrantedFlags())
 
             End If
 
@@ -207,7 +207,7 @@ Partial Public Class SPIStatus
             ' While an UpdatingMaster publisher other than the scheduler is running, database
             ' info goes only to subscribers on the publisher's own machine. Machine names
             ' compare case-insensitively.
-            If PublisherInfo.PublisherType <> SPIProgramIds.JobScheduler AndAlso (PublisherInfo.Flags And ZendaTec.PublisherInfo.PubInfoFlags.UpdatingMaster) <> 0 _
+            If PublisherInfo.PublisherType <> MELRADEXProgramIds.JobScheduler AndAlso (PublisherInfo.Flags And ZendaTec.PublisherInfo.PubInfoFlags.UpdatingMaster) <> 0 _
             AndAlso Not PublisherInfo.PublisherMachine.Equals(.Request.RequestorMachine, StringComparison.InvariantCultureIgnoreCase) Then Exit Sub
 
             GetStatusPkgForPublisher(SubItem, StatusPkg, PublisherInfo)
@@ -232,7 +232,7 @@ Partial Public Class SPIStatus
                 If .ChangesPending Then
                     SubItem.ChangesPending = True
                     SubItem.LastUpdateTime = Date.UtcNow
-                    If SPICommonSource.cSPI.cSPILog.LogIsActive Then SPICommonSource.cSPI.cSPILog.InsertMsg("Updated  DBConnectInfo.", True, True)
+                    If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Updated  DBConnectInfo.", True, True)
                 End If
             End With
         End With
@@ -247,7 +247,7 @@ Partial Public Class SPIStatus
     Private Function PassSummaryInfo(SubItem As Subscription, PublisherInfo As ZendaTec.PublisherInfo, StatusPkg As ZendaTec.StatusPackage) As Boolean
         PassSummaryInfo = False
 
-        If SPICommonSource.cSPI.cSPILog.LogIsActive Then SPICommonSource.cSPI.cSPILog.InsertMsg("PassSummaryInfo ", True, True)
+        If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("PassSummaryInfo ", True, True)
 
         With SubItem
             If .Request.DBGuid = Guid.Empty AndAlso .Request.JobId = Guid.Empty Then
@@ -256,9 +256,9 @@ Partial Public Class SPIStatus
                 ' unknown job stops here only when the publisher carries no object changes.
                 If PublisherInfo.DBGuid = Guid.Empty OrElse PublisherInfo.JobId = Guid.Empty AndAlso
                 (PublisherInfo.ObjectChangeList Is Nothing OrElse PublisherInfo.ObjectChangeList.Count = 0) Then
-                    If SPICommonSource.cSPI.cSPILog.LogIsActive Then
-                        SPICommonSource.cSPI.cSPILog.InsertMsg($"PassSummaryInfo PublisherJobId={PublisherInfo.JobId.ToString}, RequestorJobId={.Request.RequestorJobId.ToString}, ChangesPending={.ChangesPending}", True, True)
-                        SPICommonSource.cSPI.cSPILog.InsertMsg("Cannot update subscriber because publisher database and job are not yet known. ", True, True)
+                    If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+                        SPICommonSource.cSPI.cMELRADEXLog.InsertMsg($"PassSummaryInfo PublisherJobId={PublisherInfo.JobId.ToString}, RequestorJobId={.Request.RequestorJobId.ToString}, ChangesPending={.ChangesPending}", True, True)
+                        SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Cannot update subscriber because publisher database and job are not yet known. ", True, True)
                     End If
                     Exit Function
                 End If
@@ -272,7 +272,7 @@ Partial Public Class SPIStatus
             ' A subscription passes when it asks for summary info and its JobId and DBGuid are
             ' each empty or equal to the publisher's. The DBGuid tested here may have been set
             ' just above.
-            If (.Request.DetailsNeeded And ZendaTec.SPIEnumerations.DetailedStatusFlags.SummaryInfo) = 0 OrElse
+            If (.Request.DetailsNeeded And ZendaTec.MELRADEXEnumerations.DetailedStatusFlags.SummaryInfo) = 0 OrElse
                 ((PublisherInfo.JobId <> .Request.JobId AndAlso .Request.JobId <> Guid.Empty) OrElse
                  ((.Request.DBGuid <> Guid.Empty) AndAlso (.Request.DBGuid <> PublisherInfo.DBGuid))) Then
                 PassSummaryInfo = True
@@ -282,7 +282,7 @@ Partial Public Class SPIStatus
 
             GetStatusPkgForPublisher(SubItem, StatusPkg, PublisherInfo)
             With StatusPkg
-                If PublisherInfo.PublisherType = SPIProgramIds.JobScheduler Then
+                If PublisherInfo.PublisherType = MELRADEXProgramIds.JobScheduler Then
                     ' Internal Property Details Flags are sent by Scheduler (JobPrep) to indicate when a JobPrep
                     ' was initiated from the package and the status when JobPrep started. 
                     ' These are the only flags sent by JobPrep and they are sent to us via StatusPkg until we have
@@ -299,14 +299,14 @@ Partial Public Class SPIStatus
                         If .JobStatus.JobStatus <> PublisherInfo.JobStatus.JobStatus Then
 
                             ' Set LastChangeData which will be used to see if JobStatus should be ignored.
-                            SPICommonSource.cSPI.cSPILog.InsertMsg("Updating JobStatus in status package from  Publisher status", True, True)
+                            SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Updating JobStatus in status package from  Publisher status", True, True)
                             .JobStatus.JobStatus = PublisherInfo.JobStatus.JobStatus
                             ' This timestamp drives the two-minute hold below.
                             .LastChangeDate = Date.UtcNow
 
                         End If
                     ElseIf .JobStatus Is Nothing AndAlso PublisherInfo.JobStatus IsNot Nothing Then
-                        SPICommonSource.cSPI.cSPILog.InsertMsg("Setting JobStatus in status package from publisher status", True, True)
+                        SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Setting JobStatus in status package from publisher status", True, True)
                         ' The publisher's JobStatus object itself is taken, not a copy.
                         .JobStatus = PublisherInfo.JobStatus
                         .LastChangeDate = Date.UtcNow
@@ -316,7 +316,7 @@ Partial Public Class SPIStatus
 
                 ' Freeze status received from Scheduler since we are still waiting for the real Publisher to check in.
                 ' This prevents a lot of flitter of status as the Scheduler changes it's status info as part of it's operations.
-                If (PublisherInfo.PublisherType = SPIProgramIds.JobScheduler) AndAlso (PublisherInfo.JobStatus IsNot Nothing) Then
+                If (PublisherInfo.PublisherType = MELRADEXProgramIds.JobScheduler) AndAlso (PublisherInfo.JobStatus IsNot Nothing) Then
                     If PublisherInfo.JobStatus.JobStatus = JobObjectStatus.JobRunning OrElse
                     PublisherInfo.JobStatus.JobStatus = JobObjectStatus.JobQueued OrElse
                     PublisherInfo.JobStatus.JobStatus = JobObjectStatus.JobPrepRunning Then
@@ -326,10 +326,10 @@ Partial Public Class SPIStatus
                         ' already holds the new status and JobPrep flags, but this call
                         ' returns False without raising a change flag. AlertAdmin and
                         ' VaultSvcs subscribers are never held.
-                        If .LastChangeDate > (Date.UtcNow.AddMinutes(-2)) AndAlso (SubItem.Request.SubscriberType <> SPIProgramIds.AlertAdmin) AndAlso (SubItem.Request.SubscriberType <> SPIProgramIds.VaultSvcs) Then
-                            If SPICommonSource.cSPI.cSPILog.LogIsActive Then
-                                SPICommonSource.cSPI.cSPILog.InsertMsg($"PassSummaryInfo PublisherJobId={PublisherInfo.JobId.ToString}, RequestorJobId={SubItem.Request.RequestorJobId.ToString}, ChangesPending={SubItem.ChangesPending}", True, True)
-                                SPICommonSource.cSPI.cSPILog.InsertMsg("Ignoring scheduler status for active job.", True, True)
+                        If .LastChangeDate > (Date.UtcNow.AddMinutes(-2)) AndAlso (SubItem.Request.SubscriberType <> MELRADEXProgramIds.AlertAdmin) AndAlso (SubItem.Request.SubscriberType <> MELRADEXProgramIds.VaultSvcs) Then
+                            If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+                                SPICommonSource.cSPI.cMELRADEXLog.InsertMsg($"PassSummaryInfo PublisherJobId={PublisherInfo.JobId.ToString}, RequestorJobId={SubItem.Request.RequestorJobId.ToString}, ChangesPending={SubItem.ChangesPending}", True, True)
+                                SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Ignoring scheduler status for active job.", True, True)
                             End If
                             Exit Function
                         End If
@@ -353,14 +353,14 @@ Partial Public Class SPIStatus
                     .PublisherMachine = PublisherInfo.PublisherMachine
                     .JobId = PublisherInfo.JobId
                     If .PublisherDetailLevel <> PublisherInfo.PublisherDetailLevel Then
-                        If SPICommonSource.cSPI.cSPILog.LogIsActive Then SPICommonSource.cSPI.cSPILog.InsertMsg($"Changing PublisherDetailLevel from {.PublisherDetailLevel} to {PublisherInfo.PublisherDetailLevel}, JobId={PublisherInfo.JobId}", True, True)
+                        If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg($"Changing PublisherDetailLevel from {.PublisherDetailLevel} to {PublisherInfo.PublisherDetailLevel}, JobId={PublisherInfo.JobId}", True, True)
                         .PublisherDetailLevel = PublisherInfo.PublisherDetailLevel
                     End If
                     .PublisherType = PublisherInfo.PublisherType
                     .RuleSetId = PublisherInfo.RuleSetId
                     .StatusChange = .StatusChange Or ZendaTec.PublisherInfo.StatusChangeFlags.Summary
                     .ChangesPending = True
-                    If SPICommonSource.cSPI.cSPILog.LogIsActive Then SPICommonSource.cSPI.cSPILog.InsertMsg("Updated Basic values. ", True, True)
+                    If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Updated Basic values. ", True, True)
                 End If
 
                 If PublisherInfo.Messages IsNot Nothing Then
@@ -368,7 +368,7 @@ Partial Public Class SPIStatus
                         .Messages = PublisherInfo.Messages
                         .StatusChange = .StatusChange Or ZendaTec.PublisherInfo.StatusChangeFlags.Summary
                         .ChangesPending = True
-                        If SPICommonSource.cSPI.cSPILog.LogIsActive Then SPICommonSource.cSPI.cSPILog.InsertMsg("Updated Messages. ", True, True)
+                        If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Updated Messages. ", True, True)
                     End If
                 End If
 
@@ -377,7 +377,7 @@ Partial Public Class SPIStatus
                         .ScanSubFolder = PublisherInfo.ScanSubFolder
                         .StatusChange = .StatusChange Or ZendaTec.PublisherInfo.StatusChangeFlags.Summary
                         .ChangesPending = True
-                        If SPICommonSource.cSPI.cSPILog.LogIsActive Then SPICommonSource.cSPI.cSPILog.InsertMsg("Updated ScanSubfolder. ", True, True)
+                        If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Updated ScanSubfolder. ", True, True)
                     End If
                 End If
 
@@ -392,9 +392,9 @@ Partial Public Class SPIStatus
                         ' differ, the test above stays true and the JobStatus flag is raised
                         ' on every call.
                         If .JobStatus Is Nothing OrElse
-                    PublisherInfo.PublisherType = SPIProgramIds.FileChangeAgent OrElse
-                    PublisherInfo.PublisherType = SPIProgramIds.MergeActivity OrElse
-                    PublisherInfo.PublisherType = SPIProgramIds.AFAnalyzer Then
+                    PublisherInfo.PublisherType = MELRADEXProgramIds.FileChangeAgent OrElse
+                    PublisherInfo.PublisherType = MELRADEXProgramIds.MergeActivity OrElse
+                    PublisherInfo.PublisherType = MELRADEXProgramIds.AFAnalyzer Then
 
                             ' Takes the publisher's object itself, so later changes to it show
                             ' in the package.
@@ -404,14 +404,14 @@ Partial Public Class SPIStatus
                         End If
                         .StatusChange = .StatusChange Or ZendaTec.PublisherInfo.StatusChangeFlags.JobStatus
                         .ChangesPending = True
-                        If SPICommonSource.cSPI.cSPILog.LogIsActive Then SPICommonSource.cSPI.cSPILog.InsertMsg("Updated JobStatus. ", True, True)
+                        If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Updated JobStatus. ", True, True)
                     End If
                 End If
 
                 ' Client subscribers leave here, before the statistics and before the
                 ' subscription itself is marked below. A summary or JobStatus change for a
                 ' Client therefore sets ChangesPending on the package only.
-                If SubItem.Request.SubscriberType = SPIProgramIds.Client Then
+                If SubItem.Request.SubscriberType = MELRADEXProgramIds.Client Then
                     PassSummaryInfo = True
                     Exit Function
                 End If
@@ -441,7 +441,7 @@ Partial Public Class SPIStatus
                         .JobStatistics = PublisherInfo.JobStatistics
                         .StatusChange = .StatusChange Or ZendaTec.PublisherInfo.StatusChangeFlags.JobStatistics
                         .ChangesPending = True
-                        If SPICommonSource.cSPI.cSPILog.LogIsActive Then SPICommonSource.cSPI.cSPILog.InsertMsg("Updated JobStatistics. ", True, True)
+                        If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Updated JobStatistics. ", True, True)
                     End If
                 End If
 
@@ -480,7 +480,7 @@ Partial Public Class SPIStatus
                         .JobStatisticsL = PublisherInfo.JobStatisticsL
                         .StatusChange = .StatusChange Or ZendaTec.PublisherInfo.StatusChangeFlags.JobStatistics2
                         .ChangesPending = True
-                        If SPICommonSource.cSPI.cSPILog.LogIsActive Then SPICommonSource.cSPI.cSPILog.InsertMsg("Updated JobStatisticsL. ", True, True)
+                        If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Updated JobStatisticsL. ", True, True)
                     End If
                 End If
                 ' As elsewhere, the package flag may come from an earlier pass.

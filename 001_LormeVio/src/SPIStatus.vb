@@ -7,15 +7,15 @@ Imports SPICommonSource
 Imports SPIDB
 Imports ZendaTec
 Imports SPILicenseLib.SPILicense
-Imports RalveTec.SPIStatusBus
+Imports RalveTec.MELRADEXStatusBus
 Imports LandaRia
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports SPIStdBaseWLib
-Imports ElvaVo.SPIEnums
+Imports ElvaVo.MELRADEXEnums
 
 <ServiceBehavior(InstanceContextMode:=InstanceContextMode.Single, UseSynchronizationContext:=False, ConcurrencyMode:=ConcurrencyMode.Multiple, Namespace:="http://status.example/SPIStatus")>
-Partial Public Class SPIStatus
-    Inherits AltaNix.SPIServiceBase
+Partial Public Class MELRADEXStatus
+    Inherits AltaNix.MELRADEXServiceBase
     Implements ZendaTec.ISPIStatus, IDisposable
 #Region "Private Vars and Property Accessors"
 
@@ -28,7 +28,7 @@ Partial Public Class SPIStatus
     ''' <summary>
     ''' Used to coordinate access to the Subscription List.
     ''' </summary>
-    Private m_LockSubscriptionDictionary As SPIReaderWriterLockSlim
+    Private m_LockSubscriptionDictionary As MELRADEXReaderWriterLockSlim
     ''' <summary>
     ''' A worker thread on a timer to send messages under the timing policy of the subscriber. 
     ''' </summary>
@@ -63,8 +63,8 @@ Partial Public Class SPIStatus
         Set(ByVal value As Date)
             If DateTime.Compare(value, _m_NextSendToSubscribers) <> 0 Then
                 _m_NextSendToSubscribers = value
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg($"m_NextSendToSubscribers.ToLocalTime={_m_NextSendToSubscribers.ToLocalTime():yyyy-MM-dd HH:mm:ss.FFF}", True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg($"m_NextSendToSubscribers.ToLocalTime={_m_NextSendToSubscribers.ToLocalTime():yyyy-MM-dd HH:mm:ss.FFF}", True, True)
                 End If
             End If
         End Set
@@ -86,7 +86,7 @@ Partial Public Class SPIStatus
     Private m_SyncEndpointActivations As Dictionary(Of String, SPI_ActiveMachine)
     Private m_AvailSyncEndpointLicenses As Integer
     Private m_NeedClientLicenseExchange As Boolean
-    Private m_LockLicenseCheck As SPIReaderWriterLockSlim
+    Private m_LockLicenseCheck As MELRADEXReaderWriterLockSlim
 
     Private m_ServiceStatusOperationContexts As Dictionary(Of String, OperationContext)
 
@@ -100,7 +100,7 @@ Partial Public Class SPIStatus
 
 #End Region
 
-    Public Function Subscribe(ByVal Request As SubscribeRequest) As SPIExceptionData Implements ISPIStatus.Subscribe
+    Public Function Subscribe(ByVal Request As SubscribeRequest) As MELRADEXExceptionData Implements ISPIStatus.Subscribe
 
         Dim intCurEnter As Integer
         Dim cSub As Subscription = Nothing
@@ -108,11 +108,11 @@ Partial Public Class SPIStatus
 
         Try
             cSPI.LogTaskId = m_ServiceLogTaskId
-            intCurEnter = cSPI.SPIEnter(ModuleName & ".Subscribe")
+            intCurEnter = cSPI.MELRADEXEnter(ModuleName & ".Subscribe")
 
             'Debug Trace Code Start
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(Request.ToString, True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(Request.ToString, True, True)
             End If
             'Debug Trace Code End
 
@@ -133,7 +133,7 @@ Partial Public Class SPIStatus
                         If Not cSub.PublisherCurrentStatus Is Nothing AndAlso ( _
                                 Not cSub.PublisherCurrentStatus.JobStatus Is Nothing) Then
 
-                            If cSub.Request.SubscriberType = SPIProgramIds.ExecProgressDesktop OrElse cSub.Request.SubscriberType = SPIProgramIds.eSyncDesktop OrElse cSub.Request.SubscriberType = SPIProgramIds.SPIEngineGUI Then
+                            If cSub.Request.SubscriberType = MELRADEXProgramIds.ExecProgressDesktop OrElse cSub.Request.SubscriberType = MELRADEXProgramIds.eSyncDesktop OrElse cSub.Request.SubscriberType = MELRADEXProgramIds.SPIEngineGUI Then
                                 If Request.DetailsNeeded And StatusDetailsNeededValues.DesktopFolderName Then
                                     If cSub.PublisherCurrentStatus.JobStatus.DesktopFolderName.ToUpperInvariant <> Request.CommandText.ToUpperInvariant Then
                                         'no match
@@ -164,12 +164,12 @@ Partial Public Class SPIStatus
                             .Request = Request
                             .OpContext = OperationContext.Current
                             If .OpContext Is Nothing Then
-                                .CallbackContext = RalveTec.SPIStatusBus.CallbackStatus
+                                .CallbackContext = RalveTec.MELRADEXStatusBus.CallbackStatus
                             Else
                                 .CallbackContext = .OpContext.GetCallbackChannel(Of ISPIStatusCallback)()
                             End If
                             .LastUpdateTime = Date.UtcNow
-                            If .Request.SubscriberType = SPIProgramIds.ExecProgressDesktop OrElse .Request.SubscriberType = SPIProgramIds.eSyncDesktop OrElse .Request.SubscriberType = SPIProgramIds.SPIEngineGUI Then
+                            If .Request.SubscriberType = MELRADEXProgramIds.ExecProgressDesktop OrElse .Request.SubscriberType = MELRADEXProgramIds.eSyncDesktop OrElse .Request.SubscriberType = MELRADEXProgramIds.SPIEngineGUI Then
                                 .PublisherLockStatus = New Dictionary(Of Guid, LockStatus)
                             End If
 
@@ -186,7 +186,7 @@ Partial Public Class SPIStatus
                             .Request = Request
                             .OpContext = OperationContext.Current
                             If .OpContext Is Nothing Then
-                                .CallbackContext = RalveTec.SPIStatusBus.CallbackStatus
+                                .CallbackContext = RalveTec.MELRADEXStatusBus.CallbackStatus
                             Else
                                 .CallbackContext = .OpContext.GetCallbackChannel(Of ISPIStatusCallback)()
                             End If
@@ -208,9 +208,9 @@ Partial Public Class SPIStatus
                     If Request.JobId = Guid.Empty Then
                         'Special requset to get all statuses
                         For Each cSubItem As Subscription In SubscriptionDictionary().Values
-                            If cSubItem.Request.SubscriberType = SPIProgramIds.ExecProgressDesktop OrElse
-                                        cSubItem.Request.SubscriberType = SPIProgramIds.eSyncDesktop OrElse
-                                        cSubItem.Request.SubscriberType = SPIProgramIds.SPIEngineGUI Then
+                            If cSubItem.Request.SubscriberType = MELRADEXProgramIds.ExecProgressDesktop OrElse
+                                        cSubItem.Request.SubscriberType = MELRADEXProgramIds.eSyncDesktop OrElse
+                                        cSubItem.Request.SubscriberType = MELRADEXProgramIds.SPIEngineGUI Then
                                 cSubItem.PublisherNeedsRefresh = True
                             End If
                         Next
@@ -224,26 +224,26 @@ Partial Public Class SPIStatus
                 End If
             End If
 
-            If Request.SubscriberType = SPIProgramIds.SPIEngineService AndAlso
+            If Request.SubscriberType = MELRADEXProgramIds.SPIEngineService AndAlso
                     (Request.DetailsNeeded And StatusDetailsNeededValues.CheckSubscriber) = StatusDetailsNeededValues.None Then
                 m_NeedClientLicenseExchange = True
             End If
             If dtExpires <> DBDateZero Then
-                If Request.SubscriberType = SPIProgramIds.SureSyncEndpoint Then
-                    Subscribe = New SPIExceptionData(0, $"Your temporary SureSync Endpoint license expires on {dtExpires:d}. ",
+                If Request.SubscriberType = MELRADEXProgramIds.SureSyncEndpoint Then
+                    Subscribe = New MELRADEXExceptionData(0, $"Your temporary SureSync Endpoint license expires on {dtExpires:d}. ",
                                                      EventSeverity.Warning, EventCategory.Licensing)
                 Else
-                    Subscribe = New SPIExceptionData(0, String.Format(SPI_Msg(SPI_Msgs.LicenseExpiration), dtExpires), EventSeverity.Warning, EventCategory.Licensing)
+                    Subscribe = New MELRADEXExceptionData(0, String.Format(SPI_Msg(SPI_Msgs.LicenseExpiration), dtExpires), EventSeverity.Warning, EventCategory.Licensing)
                 End If
             End If
-        Catch ex As SPIException
+        Catch ex As MELRADEXException
 
-            cSPI.SPI_ErrAttach(, , , , , , , ex)
+            cSPI.MELRADEX_ErrAttach(, , , , , , , ex)
 
-            Subscribe = New SPIExceptionData(ex)
+            Subscribe = New MELRADEXExceptionData(ex)
         Catch ex As Exception
             SPI_AssertNotify(ex)
-            Subscribe = New SPIExceptionData(ex)
+            Subscribe = New MELRADEXExceptionData(ex)
         Finally
             If Subscribe IsNot Nothing Then
                 If CInt(Subscribe.EventSeverity) >= EventSeverity.Alert Then
@@ -263,7 +263,7 @@ Partial Public Class SPIStatus
                     m_WorkPending.Set()
                 End If
             End If
-            cSPI.SPIExit(intCurEnter)
+            cSPI.MELRADEXExit(intCurEnter)
         End Try
 
     End Function
@@ -273,9 +273,9 @@ Partial Public Class SPIStatus
 
         Dim cSub As Subscription = SubItem
         ClientLicenseCheck = DBDateZero
-        If cSub.Request.SubscriberType = SPIProgramIds.SyncSchedulerGUI OrElse cSub.Request.SubscriberType = SPIProgramIds.SureSyncEndpoint _
+        If cSub.Request.SubscriberType = MELRADEXProgramIds.SyncSchedulerGUI OrElse cSub.Request.SubscriberType = MELRADEXProgramIds.SureSyncEndpoint _
             Then
-            If (cSub.Request.DetailsNeeded And StatusDetailsNeededValues.LicenseCheck) <> StatusDetailsNeededValues.None OrElse cSub.Request.SubscriberType <> SPIProgramIds.SureSyncEndpoint Then
+            If (cSub.Request.DetailsNeeded And StatusDetailsNeededValues.LicenseCheck) <> StatusDetailsNeededValues.None OrElse cSub.Request.SubscriberType <> MELRADEXProgramIds.SureSyncEndpoint Then
 
                 Using CreateReadLock(m_LockLicenseCheck)
                     'It does impact throughput, however all subsequent changes to code protected by the m_Lock_Activations must be done under the read lock.
@@ -285,14 +285,14 @@ Partial Public Class SPIStatus
                         Dim strMachineId As String = cSub.Request.RequestorMachine.ToUpperInvariant
 
                         Select Case SubItem.Request.SubscriberType
-                            Case SPIProgramIds.SyncSchedulerGUI
+                            Case MELRADEXProgramIds.SyncSchedulerGUI
 
                                 If Not m_AllowSyncLockStatusUse Then
-                                    Throw New SPIException(cSPI, Nothing, 0, SPI_Msg(SPI_Msgs.SPIMainAppsNotLicensed) & SPI_Msg(SPI_Msgs.SPIServiceLockStatus),
+                                    Throw New MELRADEXException(cSPI, Nothing, 0, SPI_Msg(SPI_Msgs.SPIMainAppsNotLicensed) & SPI_Msg(SPI_Msgs.SPIServiceLockStatus),
                                                            EventSeverity.Alert, EventCategory.Licensing, "")
 
                                 End If
-                            Case SPIProgramIds.SureSyncEndpoint
+                            Case MELRADEXProgramIds.SureSyncEndpoint
 
                                 'dtExpires is previously set to DBDateZero, if no errors find the record
                                 'Else need to set initial value and any errors.
@@ -301,10 +301,10 @@ Partial Public Class SPIStatus
                                     If m_AvailSyncEndpointLicenses <= 0 Then
                                         m_NeedClientLicenseExchange = True
                                         If m_SyncEndpointActivations.Count = 0 Then
-                                            Throw New SPIException(cSPI, Nothing, 0, "No SureSync Endpoint licenses were found. Perhaps SyncScheduler is not running. ",
+                                            Throw New MELRADEXException(cSPI, Nothing, 0, "No SureSync Endpoint licenses were found. Perhaps SyncScheduler is not running. ",
                                                                    EventSeverity.Alert, EventCategory.Licensing, "")
                                         Else
-                                            Throw New SPIException(cSPI, Nothing, 0, "There are no more available SureSync Endpoint licenses. ",
+                                            Throw New MELRADEXException(cSPI, Nothing, 0, "There are no more available SureSync Endpoint licenses. ",
                                                                    EventSeverity.Alert, EventCategory.Licensing, "")
                                         End If
                                     End If
@@ -332,12 +332,12 @@ Partial Public Class SPIStatus
                                                 strExpire &= SPI_Msg(SPI_Msgs.NoPermLicense)
                                             End If
                                             m_NeedClientLicenseExchange = True
-                                            Throw New SPIException(cSPI, Nothing, 0, strExpire, EventSeverity.Alert, EventCategory.Licensing, "")
+                                            Throw New MELRADEXException(cSPI, Nothing, 0, strExpire, EventSeverity.Alert, EventCategory.Licensing, "")
                                         End If
                                     End If
                                     If Not .IsLicensed Then
                                         m_NeedClientLicenseExchange = True
-                                        Throw New SPIException(cSPI, Nothing, 0,
+                                        Throw New MELRADEXException(cSPI, Nothing, 0,
                                             "A valid SureSync Endpoint license is not available for this machine. The license might have expired or been deactivated. ",
                                             EventSeverity.Alert, EventCategory.Licensing, "")
                                     End If
@@ -352,24 +352,24 @@ Partial Public Class SPIStatus
         End If
     End Function
 
-    Public Function TraceRequest(Request As RequestTrace) As SPIExceptionData Implements ISPIStatus.TraceRequest
+    Public Function TraceRequest(Request As RequestTrace) As MELRADEXExceptionData Implements ISPIStatus.TraceRequest
 
         Dim intCurEnter As Integer
         TraceRequest = Nothing
         Try
             cSPI.LogTaskId = m_ServiceLogTaskId
 
-            intCurEnter = cSPI.SPIEnter(ModuleName & ".TraceRequest")
+            intCurEnter = cSPI.MELRADEXEnter(ModuleName & ".TraceRequest")
             With Request
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg(Request.ToString, True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg(Request.ToString, True, True)
                 End If
 
                 If cSPI.ProductCategory = ProductCategories.FileCloudCommandPlatform AndAlso OperationContext.Current IsNot Nothing Then
                     'This method is exposed through SPIServiceConnector.SPICalllbackChanne0, 
                     'These callbacks are only generated by the services, which runs on the hub.
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg("Ignoring TraceRequest that is not from the hub service. ", True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("Ignoring TraceRequest that is not from the hub service. ", True, True)
                     End If
                     Exit Function
 
@@ -392,52 +392,52 @@ Partial Public Class SPIStatus
                             End If
                             .LogDetailLevel = .LogDetailLevel Or m_ServiceTraceFlags
                             TraceSetNewTracePath(.TraceFolder)
-                            cSPI.cSPILog.DetailLevel = CInt(.LogDetailLevel)
+                            cSPI.cMELRADEXLog.DetailLevel = CInt(.LogDetailLevel)
                             If .RequestType = RequestTrace.RequestTypes.TraceStillLive Then
-                                cSPI.cSPILog.LogStart(True, True, 1000)
+                                cSPI.cMELRADEXLog.LogStart(True, True, 1000)
                             Else
-                                cSPI.cSPILog.LogStart(True, True)
+                                cSPI.cMELRADEXLog.LogStart(True, True)
                             End If
                             If (.LogDetailLevel And LogDetailLevels.Memory) <> LogDetailLevels.None Then
-                                cSPI.cSPILog.MemoryStatsStart()
+                                cSPI.cMELRADEXLog.MemoryStatsStart()
                             End If
                             If Len(.RequestorUserId) > 0 Then
-                                cSPI.cSPILog.InsertMsg($"Trace Start received from '{.RequestorUserId}' on {.RequestorMachine}. ", True, True)
+                                cSPI.cMELRADEXLog.InsertMsg($"Trace Start received from '{.RequestorUserId}' on {.RequestorMachine}. ", True, True)
                             End If
                         Case RequestTrace.RequestTypes.TraceStop
                             If Len(.RequestorUserId) > 0 Then
-                                cSPI.cSPILog.InsertMsg($"Trace Stop received from '{.RequestorUserId}' on {.RequestorMachine}. ", True, True)
+                                cSPI.cMELRADEXLog.InsertMsg($"Trace Stop received from '{.RequestorUserId}' on {.RequestorMachine}. ", True, True)
                             End If
 
-                            cSPI.cSPILog.LogStop()
-                            cSPI.cSPILog.MemoryStatsStop()
+                            cSPI.cMELRADEXLog.LogStop()
+                            cSPI.cMELRADEXLog.MemoryStatsStop()
 
                             TraceSetNewTracePath(.TraceFolder)
                         Case RequestTrace.RequestTypes.TraceSplit
                             If Len(.RequestorUserId) > 0 Then
-                                cSPI.cSPILog.InsertMsg($"Trace Split received from '{.RequestorUserId}' on {.RequestorMachine}. ", True, True)
+                                cSPI.cMELRADEXLog.InsertMsg($"Trace Split received from '{.RequestorUserId}' on {.RequestorMachine}. ", True, True)
                             End If
-                            Dim bolLogIsOpen As Boolean = cSPI.cSPILog.LogIsOpen
+                            Dim bolLogIsOpen As Boolean = cSPI.cMELRADEXLog.LogIsOpen
                             If bolLogIsOpen Then
-                                cSPI.cSPILog.LogStop()
+                                cSPI.cMELRADEXLog.LogStop()
                             End If
 
                             TraceSetNewTracePath(.TraceFolder)
 
-                            cSPI.cSPILog.DetailLevel = CInt(.LogDetailLevel)
+                            cSPI.cMELRADEXLog.DetailLevel = CInt(.LogDetailLevel)
                             If (.LogDetailLevel And LogDetailLevels.Memory) <> LogDetailLevels.None Then
-                                cSPI.cSPILog.MemoryStatsStart()
+                                cSPI.cMELRADEXLog.MemoryStatsStart()
                             End If
 
                             If bolLogIsOpen Then
-                                cSPI.cSPILog.LogStart(True, True)
+                                cSPI.cMELRADEXLog.LogStart(True, True)
                                 If Len(.RequestorUserId) > 0 Then
-                                    cSPI.cSPILog.InsertMsg($"Trace Split received from '{.RequestorUserId}' on {.RequestorMachine}. ", True, True)
+                                    cSPI.cMELRADEXLog.InsertMsg($"Trace Split received from '{.RequestorUserId}' on {.RequestorMachine}. ", True, True)
                                 End If
                             End If
                         Case RequestTrace.RequestTypes.TraceDump, RequestTrace.RequestTypes.TraceClear
                             TraceSetNewTracePath(.TraceFolder)
-                            cSPI.cSPILog.DumpWrapTrace((.RequestType = RequestTrace.RequestTypes.TraceClear))
+                            cSPI.cMELRADEXLog.DumpWrapTrace((.RequestType = RequestTrace.RequestTypes.TraceClear))
                         Case Else
                             Throw New ApplicationException("Unrecognized Request Type=" & CInt(.RequestType))
                     End Select
@@ -446,36 +446,36 @@ Partial Public Class SPIStatus
         Catch ex As Exception
             'Don't let exceptions bubble up here. Probably should have thunk and back-up for Clear/Dump, etc...
             SPI_AssertNotify(ex)
-            TraceRequest = New SPIExceptionData(ex)
+            TraceRequest = New MELRADEXExceptionData(ex)
             With TraceRequest
                 .Message = "Trace request failed. " & Environment.NewLine & (.ToString)
 
             End With
         Finally
-            cSPI.SPIExit(intCurEnter)
+            cSPI.MELRADEXExit(intCurEnter)
         End Try
     End Function
 
     Private Sub TraceSetNewTracePath(TraceFolder As String)
         If Len(TraceFolder) > 0 Then
-            If cSPI.cSPILog.LogFolder <> TraceFolder Then
-                If cSPI.cSPILog.LogIsOpen Then
+            If cSPI.cMELRADEXLog.LogFolder <> TraceFolder Then
+                If cSPI.cMELRADEXLog.LogIsOpen Then
 
-                    cSPI.cSPILog.LogStop()
+                    cSPI.cMELRADEXLog.LogStop()
                 End If
-                cSPI.cSPILog.LogFolder = TraceFolder
+                cSPI.cMELRADEXLog.LogFolder = TraceFolder
             End If
         End If
     End Sub
 
-    Public Function Publish(ByVal PublisherInfo As PublisherInfo) As SPIExceptionData Implements ISPIStatus.Publish
+    Public Function Publish(ByVal PublisherInfo As PublisherInfo) As MELRADEXExceptionData Implements ISPIStatus.Publish
         Dim intCurEnter As Integer
         Publish = Nothing
 
         Try
             cSPI.LogTaskId = m_ServiceLogTaskId
 
-            intCurEnter = cSPI.SPIEnter(ModuleName & ".Publish")
+            intCurEnter = cSPI.MELRADEXEnter(ModuleName & ".Publish")
 
             With PublisherInfo
                 If cSPI.IsMFT Then
@@ -549,8 +549,8 @@ Partial Public Class SPIStatus
                     SyncLock m_RemoteToLocalScheduleId
 
                         If Not m_RemoteToLocalScheduleId.TryGetValue(.JobKey, .ScheduleId) Then
-                            If cSPI.cSPILog.LogIsActive Then
-                                cSPI.cSPILog.InsertMsg($"Ignoring publish because we have no translation of the remote JobKet to the ScheduleId. " &
+                            If cSPI.cMELRADEXLog.LogIsActive Then
+                                cSPI.cMELRADEXLog.InsertMsg($"Ignoring publish because we have no translation of the remote JobKet to the ScheduleId. " &
                                                        Environment.NewLine & .ToString, True, True)
                             End If
                             Exit Function
@@ -594,8 +594,8 @@ Partial Public Class SPIStatus
             End With
 
             'Debug Trace Code Start
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(PublisherInfo.ToString, True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(PublisherInfo.ToString, True, True)
             End If
 
 
@@ -608,10 +608,10 @@ Partial Public Class SPIStatus
 
         Catch ex As Exception
             SPI_AssertNotify(ex)
-            Publish = New SPIExceptionData(ex)
+            Publish = New MELRADEXExceptionData(ex)
         Finally
 
-            cSPI.SPIExit(intCurEnter)
+            cSPI.MELRADEXExit(intCurEnter)
         End Try
     End Function
 End Class

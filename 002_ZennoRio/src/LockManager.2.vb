@@ -5,7 +5,7 @@ Option Strict On
 Imports ZendaTec
 Imports System.Runtime.InteropServices
 Imports LandaRia
-Imports MELRADEXStdBaseWLib
+Imports SPIStdBaseWLib
 Imports ElvaVo
 Imports System.ServiceModel
 Imports AltaNix
@@ -26,8 +26,8 @@ Partial Friend Class LockManager
       Dim BytesReturned As Int32
       Dim bAssert As Boolean = False
       Try
-         cMELRADEX.LogTaskId = ServiceLogTaskId
-         hr = cMELRADEX.MELRADEXEnter(ModuleName & ".LockingGetMessagesEnd")
+         cSPI.LogTaskId = ServiceLogTaskId
+         hr = cSPI.MELRADEXEnter(ModuleName & ".LockingGetMessagesEnd")
          Dim SPIMFCmd As SPIMFCmd = Nothing
          Dim AssertMsg As String
          Dim ldRequest As RootPath = Nothing
@@ -39,7 +39,7 @@ Partial Friend Class LockManager
             ' A Win32 error is passed on as a negative number.
             If Not GetOverlappedResult(m_LockDriverHandle, m_ptrLockOverlap, BytesReturned, True) Then
                Dim lastError As Integer = Marshal.GetLastWin32Error
-               Throw New MELRADEXException(cMELRADEX, , If(lastError < 0, lastError, -lastError), $"Error on FilterGetMessage from locking driver on {MachineName.LocalMachine.DisplayName}. ")
+               Throw New MELRADEXException(cSPI, , If(lastError < 0, lastError, -lastError), $"Error on FilterGetMessage from locking driver on {MachineName.LocalMachine.DisplayName}. ")
             End If
             ' The overlapped structure is read back from unmanaged memory after completion.
             m_LockOverlap = CType(Marshal.PtrToStructure(m_ptrLockOverlap, GetType(System.Threading.NativeOverlapped)), System.Threading.NativeOverlapped)
@@ -60,14 +60,14 @@ Partial Friend Class LockManager
                'message and use the FilterMessageHeader.
 
                'release the buffer
-               JrnlGlobals.g_cSPIW.MELRADEX_MemoryFree(m_ptrLockBuffer)
+               JrnlGlobals.g_cSPIW.SPI_MemoryFree(m_ptrLockBuffer)
                ' The new size is the reported message length plus the header. Returning without
                ' setting bAssert lets Finally call LockingGetMessagesBegin, which fetches the
                ' message again into the larger buffer.
                m_LockBufferSize = fltMsg.FltMsgLen + Marshal.SizeOf(FilterMessageHeader)
                'reallocate the buffer
-               m_ptrLockBuffer = JrnlGlobals.g_cSPIW.MELRADEX_MemoryAllocate(m_LockBufferSize)
-               cMELRADEX.cMELRADEXLog.InsertMsg(
+               m_ptrLockBuffer = JrnlGlobals.g_cSPIW.SPI_MemoryAllocate(m_LockBufferSize)
+               cSPI.cMELRADEXLog.InsertMsg(
                   $"m_ptrLockBuffer re-allocated to {m_LockBufferSize:n0} bytes. ",
                   True, True)
                'allow the thread to call FilterGetMessage to get the new message from the driver now that we reallocated the buffer
@@ -83,20 +83,20 @@ Partial Friend Class LockManager
             Dim ActiveJob As ActiveJob = Nothing
             ' An unknown JobKey is still processed. No rules can match it, so the open is allowed.
             If Not m_ActiveJobs.TryGetValue(fltMsg.JobKey, ActiveJob) Then
-               cMELRADEX.cMELRADEXLog.InsertMsg($"JobKey={fltMsg.JobKey} was not found.", True, True)
+               cSPI.cMELRADEXLog.InsertMsg($"JobKey={fltMsg.JobKey} was not found.", True, True)
             Else
                ' Log lines now carry the job's id. Finally restores the service id on every exit.
-               cMELRADEX.LogTaskId = ActiveJob.Job.JobDisplayId
+               cSPI.LogTaskId = ActiveJob.Job.JobDisplayId
                ActiveJob.LockRecordsProcessed += 1
             End If
             If FullPath.EndsWith(" ") Then
-               If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                  cMELRADEX.cMELRADEXLog.InsertMsg($"FullPath contained a trailing blank: '{FullPath}'", True, True)
+               If cSPI.cMELRADEXLog.LogIsActive Then
+                  cSPI.cMELRADEXLog.InsertMsg($"FullPath contained a trailing blank: '{FullPath}'", True, True)
                End If
                FullPath = Trim(FullPath)
             End If
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-               cMELRADEX.cMELRADEXLog.InsertMsg($"{fltMsg.ToString}{Environment.NewLine}{FullPath}", True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+               cSPI.cMELRADEXLog.InsertMsg($"{fltMsg.ToString}{Environment.NewLine}{FullPath}", True, True)
             End If
 
             ' Cleanup events return before the reply step. Nothing is sent to the driver, and
@@ -118,8 +118,8 @@ Partial Friend Class LockManager
                      OrderBy(Function(r) r.Request.RootIndex).
                      Select(Function(r) r).FirstOrDefault
                   If LastRoot IsNot Nothing Then
-                     If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg($"Changing RootIndex from {fltMsg.RootIndex:n0} to {LastRoot.Request.RootIndex:n0}", True, True)
+                     If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg($"Changing RootIndex from {fltMsg.RootIndex:n0} to {LastRoot.Request.RootIndex:n0}", True, True)
                      End If
                      fltMsg.RootIndex = LastRoot.Request.RootIndex
                   End If
@@ -135,13 +135,13 @@ Partial Friend Class LockManager
             End If
             Dim NewEvent As New LockStatus
             With NewEvent
-               .ComputerName = MELRADEXStdBaseWLib.MachineName.LocalMachine.ComputerName
-               .FileName = cMELRADEX.MELRADEX_GetFileFromPath(FullPath)
+               .ComputerName = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
+               .FileName = cSPI.MELRADEX_GetFileFromPath(FullPath)
                If CBool(fltMsg.Flags And MELRADEXFltMsg.MELRADEXFltMsg_Flags.FLTMSG_FLAG_MEMMAP) Then
                   .Flags = .Flags Or LockStatus.LockStatus_Flags.UseMasterlist
                End If
                .Flags = .Flags Or LockStatus.LockStatus_Flags.UseMasterlist
-               .Folder = cMELRADEX.MELRADEX_GetDirFromPath(FullPath, True)
+               .Folder = cSPI.MELRADEX_GetDirFromPath(FullPath, True)
                .JobKey = fltMsg.JobKey
                .LockId = Guid.NewGuid
                .LockingServiceSID = m_LocalComputerUpper
@@ -178,7 +178,7 @@ Partial Friend Class LockManager
 
                   Else
                      Dim lastError As Integer = Marshal.GetLastWin32Error
-                     cMELRADEX.cMELRADEXLog.InsertMsg(
+                     cSPI.cMELRADEXLog.InsertMsg(
                         $"LookupAccountSid failed. " &
                         $"ptrSID=0x{ptrSID.ToInt64:x}, " &
                         $"ErrorCode=0x{lastError:x} {MELRADEXBaseW.DecodeAPIError(lastError)}",
@@ -189,8 +189,8 @@ Partial Friend Class LockManager
                         Dim mySID As New System.Security.Principal.SecurityIdentifier(ptrSID)
                         NewEvent.LockOwner = mySID.Value.ToLower
                      Catch ex As Exception
-                        cMELRADEX.MELRADEX_ErrAttach(, "SidIdentifier failed.",,,, , , ex)
-                        NewEvent.LockOwner = MELRADEX_Msg(5830)
+                        cSPI.MELRADEX_ErrAttach(, "SidIdentifier failed.",,,, , , ex)
+                        NewEvent.LockOwner = SPI_Msg(5830)
                      End Try
                   End If
                End If
@@ -199,7 +199,7 @@ Partial Friend Class LockManager
                AssertMsg = FullPath.ToUpperInvariant
                Dim ExistingItem As MasterLockItem = Nothing
                If m_MasterLockList.TryGetValue(AssertMsg, ExistingItem) Then
-                  cMELRADEX.cMELRADEXLog.InsertMsg($"ExistingItem found in m_MasterLockList", True, True)
+                  cSPI.cMELRADEXLog.InsertMsg($"ExistingItem found in m_MasterLockList", True, True)
                   'We have already recorded a lock on this file.
                   Dim lockKey As String = GetActiveLocksKey(NewEvent)
                   If ActiveJob IsNot Nothing AndAlso
@@ -229,16 +229,16 @@ Partial Friend Class LockManager
                         ' seconds and wakes the job's request processing.
                         .LockStatus.NextLockTestTime = Date.UtcNow.AddSeconds(3)
                         UpdateLockTestTime(ActiveJob, ExistingItem.LockStatus, True)
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                           cMELRADEX.cMELRADEXLog.InsertMsg($"Lock updated to test close: {ExistingItem.ToString}", True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then
+                           cSPI.cMELRADEXLog.InsertMsg($"Lock updated to test close: {ExistingItem.ToString}", True, True)
                         End If
                         If ActiveJob IsNot Nothing Then
                            ActiveJob.Job.RequestPending.Set()
                         End If
                      End With
                   Else
-                     If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg(
+                     If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg(
                            "Close event ignored because we failed to find item in our lock list. " & Environment.NewLine &
                            NewEvent.ToString, True, True)
                      End If
@@ -257,8 +257,8 @@ Partial Friend Class LockManager
                   If Len(NewEvent.LockOwner) > 0 AndAlso ActiveJob IsNot Nothing Then
                      ActiveJob.Job.SaveAlteredBy(AssertMsg, NewEvent.LockOwner)
                   End If
-                  If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                     cMELRADEX.cMELRADEXLog.InsertMsg($"Suppressing lock creation for a delete. ", True, True)
+                  If cSPI.cMELRADEXLog.LogIsActive Then
+                     cSPI.cMELRADEXLog.InsertMsg($"Suppressing lock creation for a delete. ", True, True)
                   End If
                   lRequestReply = MELRADEXFltMsg.LockRequestReplies.AllowOpen
                End If
@@ -287,8 +287,8 @@ Partial Friend Class LockManager
                            ' ShowDeleted, Deleted and ShowAll come from the new event, and all
                            ' other flags are kept.
                            .LockStatus.Flags = (.LockStatus.Flags And Not (LockStatus.LockStatus_Flags.IsClosed Or LockStatus.LockStatus_Flags.CheckCloseOnReopen)) Or LockStatus.LockStatus_Flags.UseMasterlist Or (NewEvent.Flags And (LockStatus.LockStatus_Flags.ShowDeleted Or LockStatus.LockStatus_Flags.Deleted Or LockStatus.LockStatus_Flags.ShowAll))
-                           If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                              cMELRADEX.cMELRADEXLog.InsertMsg($"Lock updated from: {NewEvent.ToString}", True, True)
+                           If cSPI.cMELRADEXLog.LogIsActive Then
+                              cSPI.cMELRADEXLog.InsertMsg($"Lock updated from: {NewEvent.ToString}", True, True)
                            End If
                            AddToLockListToSend(ActiveJob, .LockStatus.Clone)
                         End With
@@ -302,8 +302,8 @@ Partial Friend Class LockManager
                         ' send, so later events on the same path find it.
                         AddLockToMasterList(NewEvent, ActiveJob)
                         UpdateLockTestTime(ActiveJob, NewEvent, False)
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                           cMELRADEX.cMELRADEXLog.InsertMsg($"Lock created: {NewEvent.ToString}", True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then
+                           cSPI.cMELRADEXLog.InsertMsg($"Lock created: {NewEvent.ToString}", True, True)
                         End If
                         AddToLockListToSend(ActiveJob, NewEvent.Clone)
                      End If
@@ -335,8 +335,8 @@ Partial Friend Class LockManager
                            ' Here the flags come from the new event, but Deleted is kept from the
                            ' existing lock.
                            ExistingItem.LockStatus.Flags = (.Flags And Not (LockStatus.LockStatus_Flags.IsClosed Or LockStatus.LockStatus_Flags.CheckCloseOnReopen)) Or LockStatus.LockStatus_Flags.UseMasterlist Or (ExistingItem.LockStatus.Flags And LockStatus.LockStatus_Flags.Deleted)
-                           If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                              cMELRADEX.cMELRADEXLog.InsertMsg($"Lock updated from: {NewEvent.ToString}", True, True)
+                           If cSPI.cMELRADEXLog.LogIsActive Then
+                              cSPI.cMELRADEXLog.InsertMsg($"Lock updated from: {NewEvent.ToString}", True, True)
                            End If
                         End With
                         UpdateLockTestTime(ActiveJob, ExistingItem.LockStatus, False)
@@ -345,19 +345,19 @@ Partial Friend Class LockManager
                         End If
 
                      End If
-                     If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg($"Open allowed for locked file: {ExistingItem.ToString}" & Environment.NewLine &
+                     If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg($"Open allowed for locked file: {ExistingItem.ToString}" & Environment.NewLine &
                                                "NewEvent: " & NewEvent.ToString, True, True)
                      End If
                   Else
-                     If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg($"Open allowed for unlocked file: {NewEvent.ToString}", True, True)
+                     If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg($"Open allowed for unlocked file: {NewEvent.ToString}", True, True)
                      End If
                   End If
                Else
                   If ExistingItem IsNot Nothing AndAlso ActiveJob IsNot Nothing Then
-                     If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg($"Access blocked to locked file: {ExistingItem.ToString}" &
+                     If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg($"Access blocked to locked file: {ExistingItem.ToString}" &
                                                Environment.NewLine & $"Existing LockId={ExistingItem.LockStatus.LockId}, " &
                                                "NewEvent: " & NewEvent.ToString, True, True)
                      End If
@@ -382,16 +382,16 @@ Partial Friend Class LockManager
                      'keeping the system from releasing the locks.
                      ActiveJob.Job.SendLockStatus.Set()
                   Else
-                     If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg($"Access blocked to file not in lock list: {NewEvent.ToString}", True, True)
+                     If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg($"Access blocked to file not in lock list: {NewEvent.ToString}", True, True)
                      End If
                   End If
                End If
 
                ' Else no rule client to send message to
             Else
-               If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                  cMELRADEX.cMELRADEXLog.InsertMsg($"No rule applies. {NewEvent.ToString}", True, True)
+               If cSPI.cMELRADEXLog.LogIsActive Then
+                  cSPI.cMELRADEXLog.InsertMsg($"No rule applies. {NewEvent.ToString}", True, True)
                End If
             End If
 SendReply:
@@ -434,8 +434,8 @@ SendReply:
          ' The reply is sent after the write lock is released. Only a reply built in the block
          ' above, with a nonzero IOResult, goes to the driver.
          If SPIMFCmd.IOResult <> 0 Then
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-               cMELRADEX.cMELRADEXLog.InsertMsg($"Sending Reply to driver: {SPIMFCmd.ToString}", True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+               cSPI.cMELRADEXLog.InsertMsg($"Sending Reply to driver: {SPIMFCmd.ToString}", True, True)
             End If
 
             ' The reply overwrites the received message in the same buffer. Every field of fltMsg
@@ -455,12 +455,12 @@ SendReply:
                End If
                Dim LowOrder_hrMF As Integer = Math.Abs(hrMF) And 65535
                If Retries >= 3 Then
-                  Throw New MELRADEXException(cMELRADEX,
+                  Throw New MELRADEXException(cSPI,
                      ErrNumber:=-(LowOrder_hrMF),
                      Message:=$"HResult={hrMF} 0x{hrMF:x} returned from FilterSendMessage call to driver. ")
                Else
-                  If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                     cMELRADEX.cMELRADEXLog.InsertMsg(
+                  If cSPI.cMELRADEXLog.LogIsActive Then
+                     cSPI.cMELRADEXLog.InsertMsg(
                         $"HResult={hrMF} 0x{hrMF:x} returned from FilterSendMessage call to driver. ",
                         True, True)
                   End If
@@ -470,7 +470,7 @@ SendReply:
             ' send.
             SPIMFCmd = CType(Marshal.PtrToStructure(m_ptrLockBuffer, GetType(SPIMFCmd)), SPIMFCmd)
             If SPIMFCmd.RetVal <> 0 Then
-               Throw New MELRADEXException(cMELRADEX,
+               Throw New MELRADEXException(cSPI,
                   ErrNumber:=If(SPIMFCmd.RetVal < 0, SPIMFCmd.RetVal, -SPIMFCmd.RetVal),
                   Message:=$"RetVal={SPIMFCmd.RetVal} 0x{SPIMFCmd.RetVal:x} returned from Locking driver when sending a reply. ")
             End If
@@ -479,13 +479,13 @@ SendReply:
          ' bAssert stops Finally from re-arming the read after a failure. The exception is passed
          ' on to the caller.
          bAssert = True
-         MELRADEX_AssertErrAttach(ex)
-         cMELRADEX.LogTaskId = ServiceLogTaskId
-         MELRADEX_AssertErrAttach(ex)
+         SPI_AssertErrAttach(ex)
+         cSPI.LogTaskId = ServiceLogTaskId
+         SPI_AssertErrAttach(ex)
          Throw
       Finally
-         cMELRADEX.LogTaskId = ServiceLogTaskId
-         cMELRADEX.MELRADEXExit(hr)
+         cSPI.LogTaskId = ServiceLogTaskId
+         cSPI.MELRADEXExit(hr)
          If Not bAssert Then LockingGetMessagesBegin()
       End Try
 

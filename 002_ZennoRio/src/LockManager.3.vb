@@ -49,7 +49,7 @@ Partial Friend Class LockManager
 		Dim Cmd As SPIMFCmd
 		Dim BytesReturned As Integer
 		Try
-			EnterId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".LockingStartRoot", SPIBase.EnterExitTraceLevels.Normal)
+			EnterId = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & ".LockingStartRoot", MELRADEXBase.EnterExitTraceLevels.Normal)
 			' Reset first so any failure below leaves -1, which LockingStopRoot treats as "no
 			' rule to delete".
 			Root.LockRuleIndex = -1
@@ -57,7 +57,7 @@ Partial Friend Class LockManager
 				Return
 			End If
 
-			Using SPIReaderWriterWait.CreateWriteLock(s_LockLockManager)
+			Using MELRADEXReaderWriterWait.CreateWriteLock(s_LockLockManager)
 				' The caller's flag is set before InitializeUNCShares runs, under the write
 				' lock. The shares are set up at most once per flag, even if that call throws.
 				If Not UNCLockingInitialized Then
@@ -80,8 +80,8 @@ Partial Friend Class LockManager
 			Cmd.RetVal = 0
 			Cmd.RootIndex = Root.Request.RootIndex
 			Cmd.SessionThreadID = m_ThreadId
-			If SPICommonSource.cSPI.cSPILog.LogIsActive Then
-				SPICommonSource.cSPI.cSPILog.InsertMsg(Cmd.ToString() & Environment.NewLine & "Path=" & Root.Request.RootPath, True, True)
+			If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+				SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(Cmd.ToString() & Environment.NewLine & "Path=" & Root.Request.RootPath, True, True)
 			End If
 
 			CmdBuffer = JrnlGlobals.g_cSPIW.SPI_MemoryAllocate(Cmd.Length)
@@ -98,24 +98,24 @@ Partial Friend Class LockManager
 			End SyncLock
 			If HResult <> 0 Then
 				' The error code is passed on as negative whatever sign the driver used.
-				Throw New SPIException(SPICommonSource.cSPI, Nothing, If(HResult < 0, HResult, -HResult), String.Format("LockingStartRoot error from Locking driver for Command={2} for drive '{0}:' on {1}. ", Root.RootVolume.DriveLetter, MachineName.LocalMachine.DisplayName, Cmd.Cmd.ToString()), SPIBase.EventSeverity.Severe, SPIBase.EventCategory.FileLocking, "")
+				Throw New MELRADEXException(SPICommonSource.cSPI, Nothing, If(HResult < 0, HResult, -HResult), String.Format("LockingStartRoot error from Locking driver for Command={2} for drive '{0}:' on {1}. ", Root.RootVolume.DriveLetter, MachineName.LocalMachine.DisplayName, Cmd.Cmd.ToString()), MELRADEXBase.EventSeverity.Severe, MELRADEXBase.EventCategory.FileLocking, "")
 			End If
 
 			' The driver writes its result back into the command buffer, so RetVal and
 			' MonRuleIdx are read from there.
 			Cmd = CType(Marshal.PtrToStructure(CmdBuffer, GetType(SPIMFCmd)), SPIMFCmd)
 			If Cmd.RetVal <> 0 Then
-				Throw New SPIException(SPICommonSource.cSPI, Nothing, If(Cmd.RetVal < 0, Cmd.RetVal, -Cmd.RetVal), String.Format("LockingStartRoot error return code from Locking driver for Command={2} for drive '{0}:' on {1}. ", Root.RootVolume.DriveLetter, MachineName.LocalMachine.DisplayName, Cmd.Cmd.ToString()), SPIBase.EventSeverity.Severe, SPIBase.EventCategory.FileLocking, "")
+				Throw New MELRADEXException(SPICommonSource.cSPI, Nothing, If(Cmd.RetVal < 0, Cmd.RetVal, -Cmd.RetVal), String.Format("LockingStartRoot error return code from Locking driver for Command={2} for drive '{0}:' on {1}. ", Root.RootVolume.DriveLetter, MachineName.LocalMachine.DisplayName, Cmd.Cmd.ToString()), MELRADEXBase.EventSeverity.Severe, MELRADEXBase.EventCategory.FileLocking, "")
 			End If
 
 			Root.LockRuleIndex = Cmd.MonRuleIdx
-			If SPICommonSource.cSPI.cSPILog.LogIsActive Then
-				SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("LockRuleIndex={0:n0} (MonRuleIdx) returned from driver.", Root.LockRuleIndex), True, True)
+			If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+				SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("LockRuleIndex={0:n0} (MonRuleIdx) returned from driver.", Root.LockRuleIndex), True, True)
 			End If
 
 			' The worker thread is created once, after the first rule the driver accepts. The
 			' write lock keeps concurrent roots from starting two.
-			Using SPIReaderWriterWait.CreateWriteLock(s_LockLockManager)
+			Using MELRADEXReaderWriterWait.CreateWriteLock(s_LockLockManager)
 				If m_Thread Is Nothing Then
 					m_Thread = New Thread(AddressOf WorkerThread)
 					m_Thread.IsBackground = True
@@ -132,7 +132,7 @@ Partial Friend Class LockManager
 		Finally
 			' Runs on the early return too, when CmdBuffer is still IntPtr.Zero.
 			JrnlGlobals.g_cSPIW.SPI_MemoryFree(CmdBuffer)
-			SPICommonSource.cSPI.SPIExit(EnterId)
+			SPICommonSource.cSPI.MELRADEXExit(EnterId)
 		End Try
 	End Sub
 
@@ -142,7 +142,7 @@ Partial Friend Class LockManager
 		Dim Cmd As SPIMFCmd
 		Dim BytesReturned As Integer
 		Try
-			EnterId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".LockingStopRoot", SPIBase.EnterExitTraceLevels.Normal)
+			EnterId = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & ".LockingStopRoot", MELRADEXBase.EnterExitTraceLevels.Normal)
 			' Returning here still runs the Finally, which removes this root's active locks
 			' even when no driver rule exists.
 			If Root.LockRuleIndex < 0 OrElse m_LockDriverHandle Is Nothing Then
@@ -160,8 +160,8 @@ Partial Friend Class LockManager
 			Cmd.RetVal = 0
 			Cmd.RootIndex = Root.Request.RootIndex
 			Cmd.SessionThreadID = m_ThreadId
-			If SPICommonSource.cSPI.cSPILog.LogIsActive Then
-				SPICommonSource.cSPI.cSPILog.InsertMsg(Cmd.ToString() & Environment.NewLine & "Path=" & Root.Request.RootPath, True, True)
+			If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+				SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(Cmd.ToString() & Environment.NewLine & "Path=" & Root.Request.RootPath, True, True)
 			End If
 			' Cleared before the send, so a failed delete leaves the root marked as having no
 			' rule and it is not retried.
@@ -176,12 +176,12 @@ Partial Friend Class LockManager
 				HResult = FilterSendMessage(m_LockDriverHandle, CmdBuffer, Cmd.Length, IntPtr.Zero, 0, BytesReturned)
 			End SyncLock
 			If HResult <> 0 Then
-				Throw New SPIException(SPICommonSource.cSPI, Nothing, If(HResult < 0, HResult, -HResult), String.Format("LockingStopRoot error from Locking driver for Command={2} for drive '{0}:' on {1}. ", Root.RootVolume.DriveLetter, MachineName.LocalMachine.DisplayName, Cmd.Cmd.ToString()), SPIBase.EventSeverity.Severe, SPIBase.EventCategory.FileLocking, "")
+				Throw New MELRADEXException(SPICommonSource.cSPI, Nothing, If(HResult < 0, HResult, -HResult), String.Format("LockingStopRoot error from Locking driver for Command={2} for drive '{0}:' on {1}. ", Root.RootVolume.DriveLetter, MachineName.LocalMachine.DisplayName, Cmd.Cmd.ToString()), MELRADEXBase.EventSeverity.Severe, MELRADEXBase.EventCategory.FileLocking, "")
 			End If
 
 			Cmd = CType(Marshal.PtrToStructure(CmdBuffer, GetType(SPIMFCmd)), SPIMFCmd)
 			If Cmd.RetVal <> 0 Then
-				Throw New SPIException(SPICommonSource.cSPI, Nothing, If(Cmd.RetVal < 0, Cmd.RetVal, -Cmd.RetVal), String.Format("LockingStopRoot error return code from Locking driver for Command={2} for drive '{0}:' on {1}. ", Root.RootVolume.DriveLetter, MachineName.LocalMachine.DisplayName, Cmd.Cmd.ToString()), SPIBase.EventSeverity.Severe, SPIBase.EventCategory.FileLocking, "")
+				Throw New MELRADEXException(SPICommonSource.cSPI, Nothing, If(Cmd.RetVal < 0, Cmd.RetVal, -Cmd.RetVal), String.Format("LockingStopRoot error return code from Locking driver for Command={2} for drive '{0}:' on {1}. ", Root.RootVolume.DriveLetter, MachineName.LocalMachine.DisplayName, Cmd.Cmd.ToString()), MELRADEXBase.EventSeverity.Severe, MELRADEXBase.EventCategory.FileLocking, "")
 			End If
 
 			Root.LockRuleIndex = Cmd.MonRuleIdx
@@ -189,7 +189,7 @@ Partial Friend Class LockManager
 			SPICommonSource.SPI_AssertErrAttach(ex, "", "")
 		Finally
 			JrnlGlobals.g_cSPIW.SPI_MemoryFree(CmdBuffer)
-			Using SPIReaderWriterWait.CreateWriteLock(s_LockLockManager)
+			Using MELRADEXReaderWriterWait.CreateWriteLock(s_LockLockManager)
 				Dim JobInfo As ActiveJob = Nothing
 				If m_ActiveJobs.TryGetValue(Root.Job.JobKey, JobInfo) Then
 					With JobInfo
@@ -208,7 +208,7 @@ Partial Friend Class LockManager
 					End With
 				End If
 			End Using
-			SPICommonSource.cSPI.SPIExit(EnterId)
+			SPICommonSource.cSPI.MELRADEXExit(EnterId)
 		End Try
 	End Sub
 
@@ -220,8 +220,8 @@ Partial Friend Class LockManager
 		Dim EnterId As Integer
 		Dim JobInfo As ActiveJob
 		Try
-			EnterId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".LockingEndJob", SPIBase.EnterExitTraceLevels.Normal)
-			Using SPIReaderWriterWait.CreateWriteLock(s_LockLockManager)
+			EnterId = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & ".LockingEndJob", MELRADEXBase.EnterExitTraceLevels.Normal)
+			Using MELRADEXReaderWriterWait.CreateWriteLock(s_LockLockManager)
 				JobInfo = Nothing
 				If Not m_ActiveJobs.TryGetValue(Job.JobKey, JobInfo) Then
 					Return
@@ -235,75 +235,75 @@ Partial Friend Class LockManager
 			SPICommonSource.SPI_AssertErrAttach(ex, "", "")
 			Throw
 		Finally
-			SPICommonSource.cSPI.SPIExit(EnterId)
+			SPICommonSource.cSPI.MELRADEXExit(EnterId)
 		End Try
 	End Sub
 
 	''' <summary>
 	''' Errors are returned, not thrown. Nothing means the volume is attached or already was.
 	''' </summary>
-	Private Function AttachVolume(ByVal DriveLetter As String) As SPIException
+	Private Function AttachVolume(ByVal DriveLetter As String) As MELRADEXException
 		Dim EnterId As Integer
-		Dim Result As SPIException = Nothing
+		Dim Result As MELRADEXException = Nothing
 		' Uppercased so "c" and "C" map to one m_VolumeLocks entry such as "C:".
 		DriveLetter = DriveLetter.ToUpperInvariant()
 		If m_VolumeLocks.Contains(DriveLetter & ":") Then
-			If SPICommonSource.cSPI.cSPILog.LogIsActive Then
-				SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("Volume '{0}:' is already initialized for locking. ", DriveLetter), True, True)
+			If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+				SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("Volume '{0}:' is already initialized for locking. ", DriveLetter), True, True)
 			End If
 		Else
 			Try
-				EnterId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".AttachVolume " & DriveLetter, SPIBase.EnterExitTraceLevels.Normal)
-				If SPICommonSource.cSPI.cSPILog.LogIsActive Then
-					SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("AttachVolume '{0}', m_LockDriverInstanceName={1}, InstanceAltitude={2}", DriveLetter & ":", m_LockDriverInstanceName, m_InstanceAltitude), True, True)
+				EnterId = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & ".AttachVolume " & DriveLetter, MELRADEXBase.EnterExitTraceLevels.Normal)
+				If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+					SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("AttachVolume '{0}', m_LockDriverInstanceName={1}, InstanceAltitude={2}", DriveLetter & ":", m_LockDriverInstanceName, m_InstanceAltitude), True, True)
 				End If
 				Dim CreatedInstanceName As New StringBuilder(260)
 				' The buffer length is passed in bytes: 260 characters * 2 = 520.
 				Dim HResult As Integer = FilterAttach(m_LockDriverName, DriveLetter & ":", m_LockDriverInstanceName, CreatedInstanceName.Capacity * 2, CreatedInstanceName)
-				If SPICommonSource.cSPI.cSPILog.LogIsActive Then
-					SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("FilterAttach HResult=0x{0:x}", HResult), True, True)
+				If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+					SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("FilterAttach HResult=0x{0:x}", HResult), True, True)
 				End If
 				Select Case HResult
 					Case &H80070032
-						If SPICommonSource.cSPI.cSPILog.LogIsActive Then
-							SPICommonSource.cSPI.cSPILog.InsertMsg("ERROR_NOT_SUPPORTED", True, True)
+						If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+							SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("ERROR_NOT_SUPPORTED", True, True)
 						End If
-						Result = New SPIException(SPICommonSource.cSPI, Nothing, If(HResult < 0, HResult, -HResult), String.Format("ERROR_NOT_SUPPORTED while attaching the {0} driver, required for File Locking, on {1} for drive {2}:. ", m_LockDriverName, MachineName.LocalMachine.DisplayName, DriveLetter), SPIBase.EventSeverity.Severe, SPIBase.EventCategory.FileLocking, "")
+						Result = New MELRADEXException(SPICommonSource.cSPI, Nothing, If(HResult < 0, HResult, -HResult), String.Format("ERROR_NOT_SUPPORTED while attaching the {0} driver, required for File Locking, on {1} for drive {2}:. ", m_LockDriverName, MachineName.LocalMachine.DisplayName, DriveLetter), MELRADEXBase.EventSeverity.Severe, MELRADEXBase.EventCategory.FileLocking, "")
 					Case &H801F0010, &H801F0013
-						Result = New SPIException(SPICommonSource.cSPI, Nothing, If(HResult < 0, HResult, -HResult), String.Format(SPICommonSource.SPI_Msg(4906), m_LockDriverName, MachineName.LocalMachine.DisplayName, DriveLetter), SPIBase.EventSeverity.Severe, SPIBase.EventCategory.FileLocking, "")
+						Result = New MELRADEXException(SPICommonSource.cSPI, Nothing, If(HResult < 0, HResult, -HResult), String.Format(SPICommonSource.SPI_Msg(4906), m_LockDriverName, MachineName.LocalMachine.DisplayName, DriveLetter), MELRADEXBase.EventSeverity.Severe, MELRADEXBase.EventCategory.FileLocking, "")
 					' An existing instance counts as success and is recorded, so later calls
 					' skip FilterAttach.
 					Case &H801F0011, &H801F0012
-						If SPICommonSource.cSPI.cSPILog.LogIsActive Then
-							SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("HResult=0x{0:x} Already attached", HResult), True, True)
+						If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+							SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("HResult=0x{0:x} Already attached", HResult), True, True)
 						End If
 						m_VolumeLocks.Add(DriveLetter & ":")
 					Case &H801F0014
-						If SPICommonSource.cSPI.cSPILog.LogIsActive Then
-							SPICommonSource.cSPI.cSPILog.InsertMsg("ERROR_FLT_VOLUME_NOT_FOUND", True, True)
+						If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+							SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("ERROR_FLT_VOLUME_NOT_FOUND", True, True)
 						End If
-						Result = New SPIException(SPICommonSource.cSPI, Nothing, If(HResult < 0, HResult, -HResult), String.Format("ERROR_FLT_VOLUME_NOT_FOUND while attaching the {0} driver, required for File Locking, on {1} for drive {2}:. ", m_LockDriverName, MachineName.LocalMachine.DisplayName, DriveLetter), SPIBase.EventSeverity.Severe, SPIBase.EventCategory.FileLocking, "")
+						Result = New MELRADEXException(SPICommonSource.cSPI, Nothing, If(HResult < 0, HResult, -HResult), String.Format("ERROR_FLT_VOLUME_NOT_FOUND while attaching the {0} driver, required for File Locking, on {1} for drive {2}:. ", m_LockDriverName, MachineName.LocalMachine.DisplayName, DriveLetter), MELRADEXBase.EventSeverity.Severe, MELRADEXBase.EventCategory.FileLocking, "")
 					Case &H801F000F
-						If SPICommonSource.cSPI.cSPILog.LogIsActive Then
-							SPICommonSource.cSPI.cSPILog.InsertMsg("ERROR_FLT_DO_NOT_ATTACH - Volume type not supported", True, True)
+						If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+							SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("ERROR_FLT_DO_NOT_ATTACH - Volume type not supported", True, True)
 						End If
-						Result = New SPIException(SPICommonSource.cSPI, Nothing, If(HResult < 0, HResult, -HResult), String.Format("Cannot attaching the {0} driver, required for File Locking, on {1} for drive {2}: because the volume type is not supported. ", m_LockDriverName, MachineName.LocalMachine.DisplayName, DriveLetter), SPIBase.EventSeverity.Severe, SPIBase.EventCategory.FileLocking, "")
+						Result = New MELRADEXException(SPICommonSource.cSPI, Nothing, If(HResult < 0, HResult, -HResult), String.Format("Cannot attaching the {0} driver, required for File Locking, on {1} for drive {2}: because the volume type is not supported. ", m_LockDriverName, MachineName.LocalMachine.DisplayName, DriveLetter), MELRADEXBase.EventSeverity.Severe, MELRADEXBase.EventCategory.FileLocking, "")
 					Case 0
 						m_VolumeLocks.Add(DriveLetter & ":")
-						If SPICommonSource.cSPI.cSPILog.LogIsActive Then
-							SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("Successfully attached {0}:. CreatedInstanceName={1}", DriveLetter, CreatedInstanceName.ToString()), True, True)
+						If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+							SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("Successfully attached {0}:. CreatedInstanceName={1}", DriveLetter, CreatedInstanceName.ToString()), True, True)
 						End If
 					Case Else
-						Result = New SPIException(SPICommonSource.cSPI, Nothing, If(HResult < 0, HResult, -HResult), String.Format(SPICommonSource.SPI_Msg(4906), m_LockDriverName, MachineName.LocalMachine.DisplayName, DriveLetter), SPIBase.EventSeverity.Severe, SPIBase.EventCategory.FileLocking, "")
+						Result = New MELRADEXException(SPICommonSource.cSPI, Nothing, If(HResult < 0, HResult, -HResult), String.Format(SPICommonSource.SPI_Msg(4906), m_LockDriverName, MachineName.LocalMachine.DisplayName, DriveLetter), MELRADEXBase.EventSeverity.Severe, MELRADEXBase.EventCategory.FileLocking, "")
 				End Select
-			Catch ex As SPIException
+			Catch ex As MELRADEXException
 				Result = ex
 			Catch ex As Exception
 				' Unexpected exceptions are wrapped with code 0 so callers always get an
 				' SPIException.
-				Result = New SPIException(SPICommonSource.cSPI, ex, 0, "", SPIBase.EventSeverity.Severe, SPIBase.EventCategory.Internal, "")
+				Result = New MELRADEXException(SPICommonSource.cSPI, ex, 0, "", MELRADEXBase.EventSeverity.Severe, MELRADEXBase.EventCategory.Internal, "")
 			Finally
-				SPICommonSource.cSPI.SPIExit(EnterId)
+				SPICommonSource.cSPI.MELRADEXExit(EnterId)
 			End Try
 		End If
 		Return Result
@@ -323,34 +323,34 @@ Partial Friend Class LockManager
 		Dim TokenHandle As IntPtr = IntPtr.Zero
 		Result = False
 		Try
-			EnterId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".EnablePrivilege", SPIBase.EnterExitTraceLevels.Normal)
+			EnterId = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & ".EnablePrivilege", MELRADEXBase.EnterExitTraceLevels.Normal)
 			Dim ErrorCode As Integer
 			Dim ComputerName As String = MachineName.LocalMachine.ComputerName
-			If SPICommonSource.cSPI.cSPILog.LogIsActive Then
-				SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("Enabling privilege {0} on {1}", PrivilegeName, ComputerName), True, True)
+			If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+				SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("Enabling privilege {0} on {1}", PrivilegeName, ComputerName), True, True)
 			End If
 			' The thread token is tried first in case the thread is impersonating.
 			' ERROR_NO_TOKEN means it is not, and the process token is used instead.
 			If Not WinAPIs.OpenThreadToken(WinAPIs.GetCurrentThread(), TOKEN_ADJUST_PRIVILEGES_QUERY, True, TokenHandle) Then
 				ErrorCode = Marshal.GetLastWin32Error()
 				If ErrorCode <> ERROR_NO_TOKEN Then
-					If SPICommonSource.cSPI.cSPILog.LogIsActive Then
-						SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("OpentThreadToken error=0x{0:x} {1}", ErrorCode, SPIBaseW.DecodeAPIError(ErrorCode)), True, True)
+					If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+						SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("OpentThreadToken error=0x{0:x} {1}", ErrorCode, SPIBaseW.DecodeAPIError(ErrorCode)), True, True)
 					End If
 					Return Result
 				End If
 				If Not WinAPIs.OpenProcessToken(Process.GetCurrentProcess().Handle, TOKEN_ADJUST_PRIVILEGES_QUERY, TokenHandle) Then
 					ErrorCode = Marshal.GetLastWin32Error()
-					If SPICommonSource.cSPI.cSPILog.LogIsActive Then
-						SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("OpenProcessToken error=0x{0:x} {1}", ErrorCode, SPIBaseW.DecodeAPIError(ErrorCode)), True, True)
+					If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+						SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("OpenProcessToken error=0x{0:x} {1}", ErrorCode, SPIBaseW.DecodeAPIError(ErrorCode)), True, True)
 					End If
 					Return Result
 				End If
 			End If
 			If Not WinAPIs.LookupPrivilegeValue(ComputerName, PrivilegeName, TokenPrivileges.TheLuid) Then
 				ErrorCode = Marshal.GetLastWin32Error()
-				If SPICommonSource.cSPI.cSPILog.LogIsActive Then
-					SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("LookupPrivilegeValue error={0:x} {1}", ErrorCode, SPIBaseW.DecodeAPIError(ErrorCode)), True, True)
+				If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+					SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("LookupPrivilegeValue error={0:x} {1}", ErrorCode, SPIBaseW.DecodeAPIError(ErrorCode)), True, True)
 				End If
 				Return Result
 			End If
@@ -363,8 +363,8 @@ Partial Friend Class LockManager
 			WinAPIs.AdjustTokenPrivileges(TokenHandle, False, TokenPrivileges, 0, IntPtr.Zero, IntPtr.Zero)
 			ErrorCode = Marshal.GetLastWin32Error()
 			If ErrorCode <> 0 Then
-				If SPICommonSource.cSPI.cSPILog.LogIsActive Then
-					SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("AdjustTokenPrivileges error=0x{0:x} {1}", ErrorCode, SPIBaseW.DecodeAPIError(ErrorCode)), True, True)
+				If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+					SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("AdjustTokenPrivileges error=0x{0:x} {1}", ErrorCode, SPIBaseW.DecodeAPIError(ErrorCode)), True, True)
 				End If
 				Return Result
 			End If
@@ -377,7 +377,7 @@ Partial Friend Class LockManager
 			If TokenHandle <> IntPtr.Zero Then
 				WinAPIs.CloseHandle(TokenHandle)
 			End If
-			SPICommonSource.cSPI.SPIExit(EnterId)
+			SPICommonSource.cSPI.MELRADEXExit(EnterId)
 		End Try
 		Return Result
 	End Function
@@ -386,8 +386,8 @@ Partial Friend Class LockManager
 	''' Returns AllowOpen when nothing is held and the new event has no owner. It returns
 	''' AllowLock when nothing is held and an owner is given.
 	''' </summary>
-	Private Function ProcessLocalLockList(ByVal NewLockEvent As LockStatus, ByVal ActiveJob As ActiveJob, ByVal ExistingMasterLockItem As MasterLockItem, ByVal FullPathUpper As String) As SPIFltMsg.LockRequestReplies
-		Dim Reply As SPIFltMsg.LockRequestReplies = SPIFltMsg.LockRequestReplies.AllowOpen
+	Private Function ProcessLocalLockList(ByVal NewLockEvent As LockStatus, ByVal ActiveJob As ActiveJob, ByVal ExistingMasterLockItem As MasterLockItem, ByVal FullPathUpper As String) As MELRADEXFltMsg.LockRequestReplies
+		Dim Reply As MELRADEXFltMsg.LockRequestReplies = MELRADEXFltMsg.LockRequestReplies.AllowOpen
 		If ExistingMasterLockItem IsNot Nothing Then
 			With ExistingMasterLockItem.LockStatus
 				If Len(.ComputerName) > 0 Then
@@ -395,7 +395,7 @@ Partial Friend Class LockManager
 					' is refreshed.
 					If ExistingMasterLockItem.IsLockedPath Then
 						UpdateLockTestTime(ActiveJob, ExistingMasterLockItem.LockStatus, False)
-						Return SPIFltMsg.LockRequestReplies.AllowOpen
+						Return MELRADEXFltMsg.LockRequestReplies.AllowOpen
 					End If
 					If .BlockedUsers Is Nothing Then
 						.BlockedUsers = New String(0) {}
@@ -409,13 +409,13 @@ Partial Friend Class LockManager
 					End If
 					' Someone else holds the file, so the open is denied and the requester is
 					' recorded once in BlockedUsers.
-					Reply = SPIFltMsg.LockRequestReplies.DenyOpen
+					Reply = MELRADEXFltMsg.LockRequestReplies.DenyOpen
 				ElseIf Len(NewLockEvent.LockOwner) > 0 Then
-					Reply = SPIFltMsg.LockRequestReplies.AllowLock
+					Reply = MELRADEXFltMsg.LockRequestReplies.AllowLock
 				End If
 			End With
 		ElseIf Len(NewLockEvent.LockOwner) > 0 Then
-			Reply = SPIFltMsg.LockRequestReplies.AllowLock
+			Reply = MELRADEXFltMsg.LockRequestReplies.AllowLock
 		End If
 		Return Reply
 	End Function
@@ -433,7 +433,7 @@ Partial Friend Class LockManager
 				LockKey = CStr(.RelationId) & (.Subfolder & .FileName).Substring(Root.RootPathUpper.Length - 1).ToUpperInvariant()
 			End With
 			ExistingLock = Nothing
-			Using SPIReaderWriterWait.CreateWriteLock(s_LockLockManager)
+			Using MELRADEXReaderWriterWait.CreateWriteLock(s_LockLockManager)
 				If JobInfo.ActiveLocks.TryGetValue(LockKey, ExistingLock) Then
 					' The same key owned by another relation or root is not this root's lock,
 					' so False is returned.
@@ -449,8 +449,8 @@ Partial Friend Class LockManager
 							.NextLockTestTime = DateTime.UtcNow.AddSeconds(3)
 						End With
 						UpdateLockTestTime(JobInfo, ExistingLock, True)
-						If SPICommonSource.cSPI.cSPILog.LogIsActive Then
-							SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("Close test expedited for locked file. Key={0}", LockKey), True, True)
+						If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+							SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("Close test expedited for locked file. Key={0}", LockKey), True, True)
 						End If
 						Root.Job.RequestPending.Set()
 					End If
@@ -465,7 +465,7 @@ Partial Friend Class LockManager
 	''' </summary>
 	Default Friend ReadOnly Property LockRecordsProcessed(ByVal JobKey As Guid) As Long
 		Get
-			Using SPIReaderWriterWait.CreateReadLock(s_LockLockManager)
+			Using MELRADEXReaderWriterWait.CreateReadLock(s_LockLockManager)
 				If JobKey = Guid.Empty Then
 					Return m_LockRecordsProcessed
 				End If
@@ -480,7 +480,7 @@ Partial Friend Class LockManager
 
 	Friend ReadOnly Property LocksCreated(ByVal JobKey As Guid) As Long
 		Get
-			Using SPIReaderWriterWait.CreateReadLock(s_LockLockManager)
+			Using MELRADEXReaderWriterWait.CreateReadLock(s_LockLockManager)
 				If JobKey = Guid.Empty Then
 					Return m_LocksCreated
 				End If
@@ -495,7 +495,7 @@ Partial Friend Class LockManager
 
 	Friend ReadOnly Property LockBlockedOpens(ByVal JobKey As Guid) As Long
 		Get
-			Using SPIReaderWriterWait.CreateReadLock(s_LockLockManager)
+			Using MELRADEXReaderWriterWait.CreateReadLock(s_LockLockManager)
 				If JobKey = Guid.Empty Then
 					Return m_LockBlockedOpens
 				End If
@@ -511,8 +511,8 @@ Partial Friend Class LockManager
 	Friend Function NextLockTestTime(ByVal JobKey As Guid, ByRef NumActiveLockTests As Integer, ByRef NumLocksToTest As Integer) As DateTime
 		' DBDateZero is also returned when the job has no active locks or nothing to test.
 		' NumLocksToTest is still filled in.
-		Dim Result As DateTime = SPIBase.DBDateZero
-		Using SPIReaderWriterWait.CreateReadLock(s_LockLockManager)
+		Dim Result As DateTime = MELRADEXBase.DBDateZero
+		Using MELRADEXReaderWriterWait.CreateReadLock(s_LockLockManager)
 			NumActiveLockTests = m_NumActiveLockTests
 			Dim JobInfo As ActiveJob = Nothing
 			If m_ActiveJobs.TryGetValue(JobKey, JobInfo) Then
@@ -521,8 +521,8 @@ Partial Friend Class LockManager
 					' The first LocksToTest entry is taken as the next due test.
 					Result = JobInfo.LocksToTest.First.Value.NextLockTestTime
 					' DBDateSafeMax is reported as DBDateZero, meaning no test is due.
-					If Result = SPIBase.DBDateSafeMax Then
-						Result = SPIBase.DBDateZero
+					If Result = MELRADEXBase.DBDateSafeMax Then
+						Result = MELRADEXBase.DBDateZero
 					End If
 				End If
 			Else

@@ -1,6 +1,6 @@
 Imports System.Threading
 Imports ZendaTec
-Imports MELRADEXCommonSource
+Imports SPICommonSource
 Imports LandaRia
 Imports System.Runtime.InteropServices
 Imports System.Runtime.ConstrainedExecution
@@ -29,8 +29,8 @@ Partial Friend Class LockManager
             Dim AJob As ActiveJob = Nothing
             ' A list from a job that is not registered is ignored.
             If Not m_ActiveJobs.TryGetValue(JobKey, AJob) Then Return
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg("ProcessLockListFromJob: " & JobLockList.ToString(), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg("ProcessLockListFromJob: " & JobLockList.ToString(), True, True)
             End If
             With JobLockList
                 If (.Flags And ZendaTec.LockList.LockList_Flags.FullLockListIncluded) _
@@ -76,7 +76,7 @@ Partial Friend Class LockManager
                                 ' entries.
                                 Dim LockPath As String = (Root.FullRootPath & InputLock.Folder & InputLock.FileName).ToUpperInvariant()
                                 If m_MasterLockList.TryGetValue(LockPath.ToUpperInvariant, LocalMasterLock) Then
-                                    cMELRADEX.cMELRADEXLog.InsertMsg("ExistingItem found in m_MasterLockList", True, True)
+                                    cSPI.cMELRADEXLog.InsertMsg("ExistingItem found in m_MasterLockList", True, True)
                                     If Not AJob.ActiveLocks.ContainsKey(LockKey) Then
                                         AJob.ActiveLocks.Add(LockKey, LocalMasterLock.LockStatus)
                                     End If
@@ -98,7 +98,7 @@ Partial Friend Class LockManager
                                             AJob.ActiveLocks.Remove(LockKey)
                                             RemoveLockFromMasterList(InputLock, AJob)
                                             ReportedInput = True
-                                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Removed Lock: " & .ToString(), True, True)
+                                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Removed Lock: " & .ToString(), True, True)
                                         End If
                                     Else
                                         ' The job says another service holds a lock this machine
@@ -106,8 +106,8 @@ Partial Friend Class LockManager
                                         ' this machine stops trying to keep it.
                                         If .LockingServiceSID <> m_LocalComputerUpper AndAlso _
                                                 LocalMasterLock.LockStatus.LockingServiceSID = m_LocalComputerUpper Then
-                                            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                                cMELRADEX.cMELRADEXLog.InsertMsg("This machine thinks it holds the lock, but the job is reporting another service holds the lock. ", True, True)
+                                            If cSPI.cMELRADEXLog.LogIsActive Then
+                                                cSPI.cMELRADEXLog.InsertMsg("This machine thinks it holds the lock, but the job is reporting another service holds the lock. ", True, True)
                                             End If
                                             RemoveLockToTest(InputLock)
                                         End If
@@ -129,7 +129,7 @@ Partial Friend Class LockManager
                                         UpdateLockTestTime(AJob, LocalMasterLock.LockStatus, False)
                                         UpdateFolderHandle(LockPath, InputLock)
 
-                                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Updated Lock: " & LocalMasterLock.ToString(), True, True)
+                                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Updated Lock: " & LocalMasterLock.ToString(), True, True)
                                     End If
                                 Else
                                     'No local copy, either somethings went wrong, or it's someone elses lock.
@@ -149,7 +149,7 @@ Partial Friend Class LockManager
                                         End If
                                         AddLockToMasterList(InputLock, AJob)
                                         UpdateLockTestTime(AJob, InputLock, False)
-                                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Added new Lock: " & .ToString(), True, True)
+                                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Added new Lock: " & .ToString(), True, True)
                                     End If
                                 End If
                             End If
@@ -158,7 +158,7 @@ Partial Friend Class LockManager
                         ' A release that matched no master lock changes nothing and is only
                         ' logged.
                         If Len(.ComputerName) = 0 AndAlso Not ReportedInput Then
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Failed to find lock to release: " & .ToString(), True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Failed to find lock to release: " & .ToString(), True, True)
                         End If
                     End With
                 Next
@@ -189,7 +189,7 @@ Partial Friend Class LockManager
                     AJob.Job.SendLockStatus.Set()
                 End If
             End With 'JobLockList
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("{0:n0} locks active for job. ", AJob.ActiveLocks.Count), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("{0:n0} locks active for job. ", AJob.ActiveLocks.Count), True, True)
         End Using
     End Sub
 
@@ -242,8 +242,8 @@ Partial Friend Class LockManager
                         End If
                     End With
                 Else
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg("Waiting to get next item from LocksToTest: " & Environment.NewLine & GetLockToTestClose.ToString(), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("Waiting to get next item from LocksToTest: " & Environment.NewLine & GetLockToTestClose.ToString(), True, True)
                     End If
                     GetLockToTestClose = Nothing
                     Exit Do
@@ -276,7 +276,7 @@ Partial Friend Class LockManager
         SendLockList = Nothing
         Dim LevelToExit As Integer
         Try
-            LevelToExit = cMELRADEX.MELRADEXEnter(ModuleName & ".SendLockList", LandaRia.MELRADEXBase.EnterExitTraceLevels.L4_Init)
+            LevelToExit = cSPI.MELRADEXEnter(ModuleName & ".SendLockList", LandaRia.MELRADEXBase.EnterExitTraceLevels.L4_Init)
 
             lockList.RequestId = Guid.NewGuid()
             Using MELRADEXReaderWriterWait.CreateWriteLock(s_LockLockManager)
@@ -284,7 +284,7 @@ Partial Friend Class LockManager
                 ' The ActiveJob may still point at an older Job object for the same key. It is
                 ' switched to the caller's instance, so later flag changes reach the live object.
                 If aJob.Job IsNot Job Then
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Updating ActiveJob.Job reference to current class. ", True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Updating ActiveJob.Job reference to current class. ", True, True)
                     aJob.Job = Job
                 End If
                 ' When the job takes no locks, Nothing is returned and nothing is re-queued,
@@ -316,7 +316,7 @@ Partial Friend Class LockManager
                 ' DBDateZero and the event.
                 aJob.LockListToSend.MoveLockStatus(lockList, Job.MaxBufferSize)
                 If aJob.LockListToSend.Locks.Count > 0 Then
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("{0:n0} locks remaining to be transmitted. ", aJob.LockListToSend.Locks.Count), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("{0:n0} locks remaining to be transmitted. ", aJob.LockListToSend.Locks.Count), True, True)
                     Job.NextLockSend = MELRADEXBase.DBDateZero
                     Job.SendLockStatus.Set()
                 End If
@@ -340,7 +340,7 @@ Partial Friend Class LockManager
                                 If Len(.ComputerName) <> 0 Then
                                     'Other instances will filter this list and remove it, but it seems to be 
                                     'Required at this instance for the list to properly be returned. 20090415
-                                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Discarding lock to send because it no longer exists. " & Environment.NewLine & .ToString(), True, True)
+                                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Discarding lock to send because it no longer exists. " & Environment.NewLine & .ToString(), True, True)
                                     lockList.Locks.RemoveAt(i)
                                 End If
                             End If
@@ -357,7 +357,7 @@ Partial Friend Class LockManager
                                                                                     Or LockList.LockList_Flags.FullLockListIncluded)
                     aJob.Job.RequestFullLockListFromJob = False
                     Success = True
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("{0:n0} locks active for job. ", aJob.ActiveLocks.Count), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("{0:n0} locks active for job. ", aJob.ActiveLocks.Count), True, True)
                 End Using
             End If
 
@@ -365,8 +365,8 @@ Partial Friend Class LockManager
             ' On an exception the send signal is reset, so the sender does not spin on a failing
             ' job.
             Job.SendLockStatus.Reset()
-            MELRADEXCommonSource.MELRADEX_AssertNotify(ex, "", "")
-            SendLockList = New MELRADEXException(cMELRADEX, ex, 0, "", MELRADEXBase.EventSeverity.MELRADEXSeverity_Failure, MELRADEXBase.EventCategory.MELRADEXCategory_LoadBalance, "")
+            SPICommonSource.SPI_AssertNotify(ex, "", "")
+            SendLockList = New MELRADEXException(cSPI, ex, 0, "", MELRADEXBase.EventSeverity.MELRADEXSeverity_Failure, MELRADEXBase.EventCategory.MELRADEXCategory_LoadBalance, "")
         Finally
             ' If the send failed or threw, the batch goes back ahead of whatever is still queued,
             ' so the original order is kept for the next attempt. This also covers the case where
@@ -379,7 +379,7 @@ Partial Friend Class LockManager
                     aJob.LockListToSend.Locks = NewLockList
                 End Using
             End If
-            cMELRADEX.MELRADEXExit(LevelToExit)
+            cSPI.MELRADEXExit(LevelToExit)
         End Try
     End Function
 #End Region 'send locks to job
@@ -442,7 +442,7 @@ Partial Friend Class LockManager
         Dim LevelToExit As Integer
         QueueLockEventToSend = False
         Try
-            LevelToExit = cMELRADEX.MELRADEXEnter(ModuleName & ".QueueLockEventToSend", LandaRia.MELRADEXBase.EnterExitTraceLevels.L4_Init)
+            LevelToExit = cSPI.MELRADEXEnter(ModuleName & ".QueueLockEventToSend", LandaRia.MELRADEXBase.EnterExitTraceLevels.L4_Init)
 
             Using MELRADEXReaderWriterWait.CreateWriteLock(s_LockLockManager)
                 Dim aJob As ActiveJob = Nothing
@@ -480,8 +480,8 @@ Partial Friend Class LockManager
                         End If
                         If ReleaseIndex >= 0 Then
                             aJob.LockListToSend.Locks.RemoveAt(ReleaseIndex)
-                            If cMELRADEX.cMELRADEXLog.LogIsActive() Then
-                                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Removed LockId={0} from LockListToSend due to release.", LockEvent.LockId), True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive() Then
+                                cSPI.cMELRADEXLog.InsertMsg(String.Format("Removed LockId={0} from LockListToSend due to release.", LockEvent.LockId), True, True)
                             End If
                         Else
                             If (LockEvent.Flags And ZendaTec.LockStatus.LockStatus_Flags.LockClosed) <> ZendaTec.LockStatus.LockStatus_Flags.None Then
@@ -492,8 +492,8 @@ Partial Friend Class LockManager
                                 ' drop it from ActiveLocks and the master list.
                                 If aJob.ActiveLocks.TryGetValue(LocalLockKey, LocalLock) AndAlso _
                                         (LocalLock.Flags And ZendaTec.LockStatus.LockStatus_Flags.ReportedToJob) = ZendaTec.LockStatus.LockStatus_Flags.None Then
-                                    If cMELRADEX.cMELRADEXLog.LogIsActive() Then
-                                        cMELRADEX.cMELRADEXLog.InsertMsg("Changing lock close to a release for unreported lock. " & Environment.NewLine & LockEvent.ToString(), True, True)
+                                    If cSPI.cMELRADEXLog.LogIsActive() Then
+                                        cSPI.cMELRADEXLog.InsertMsg("Changing lock close to a release for unreported lock. " & Environment.NewLine & LockEvent.ToString(), True, True)
                                     End If
                                     LockEvent.ComputerName = ""
                                 End If
@@ -516,17 +516,17 @@ Partial Friend Class LockManager
                         If aJob.ActiveLocks.TryGetValue(LocalLockKey, LocalLock) Then
                             aJob.ActiveLocks.Remove(LocalLockKey)
                             RemoveLockFromMasterList(LocalLock, aJob)
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                cMELRADEX.cMELRADEXLog.InsertMsg("Queued Lock Release, and removed from job lock list: " & Environment.NewLine & LocalLock.ToString(), True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then
+                                cSPI.cMELRADEXLog.InsertMsg("Queued Lock Release, and removed from job lock list: " & Environment.NewLine & LocalLock.ToString(), True, True)
                             End If
                         Else
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                cMELRADEX.cMELRADEXLog.InsertMsg("Lock Release lock was not found in job lock list: " & Environment.NewLine & LockEvent.ToString(), True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then
+                                cSPI.cMELRADEXLog.InsertMsg("Lock Release lock was not found in job lock list: " & Environment.NewLine & LockEvent.ToString(), True, True)
                             End If
                         End If
                     Else
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                            cMELRADEX.cMELRADEXLog.InsertMsg("Queued: " & LockEvent.ToString(), True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then
+                            cSPI.cMELRADEXLog.InsertMsg("Queued: " & LockEvent.ToString(), True, True)
                         End If
                     End If
                 Else
@@ -537,18 +537,18 @@ Partial Friend Class LockManager
                         If aJob.ActiveLocks.TryGetValue(LocalLockKey, LocalLock) Then
                             aJob.ActiveLocks.Remove(LocalLockKey)
                             RemoveLockFromMasterList(LocalLock, aJob)
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                cMELRADEX.cMELRADEXLog.InsertMsg("Removed lock while disconnected. " & Environment.NewLine & LockEvent.ToString(), True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then
+                                cSPI.cMELRADEXLog.InsertMsg("Removed lock while disconnected. " & Environment.NewLine & LockEvent.ToString(), True, True)
                             End If
                         End If
                     End If
                 End If
             End Using
         Catch ex As Exception
-            MELRADEXCommonSource.MELRADEX_AssertErrAttach(ex, "", "")
+            SPICommonSource.SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(LevelToExit)
+            cSPI.MELRADEXExit(LevelToExit)
         End Try
     End Function
 
@@ -599,7 +599,7 @@ Partial Friend Class LockManager
             If disposing Then
                 Dim Level2Exit As Integer
                 Try
-                    Level2Exit = cMELRADEX.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name, MELRADEXBase.EnterExitTraceLevels.L4_Init)
+                    Level2Exit = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name, MELRADEXBase.EnterExitTraceLevels.L4_Init)
                     m_Terminate = True
                     If Not m_Thread Is Nothing Then
                         m_RequestPending.Set()
@@ -615,9 +615,9 @@ Partial Friend Class LockManager
                     _LockManagerInstance = Nothing
 
                 Catch ex As Exception
-                    MELRADEX_AssertNotify(ex, "", "")
+                    SPI_AssertNotify(ex, "", "")
                 Finally
-                    cMELRADEX.MELRADEXExit(Level2Exit)
+                    cSPI.MELRADEXExit(Level2Exit)
                 End Try
             End If
         End If

@@ -5,7 +5,7 @@ Imports System.Text
 Imports Microsoft.Win32.SafeHandles
 Imports ZendaTec
 Imports LandaRia
-Imports MELRADEXStdBaseWLib
+Imports SPIStdBaseWLib
 Imports ElvaVo
 #End Region
 
@@ -114,7 +114,7 @@ Partial Friend Class LockManager : Implements IDisposable
 			' If the stored job is gone, the stale node and key are dropped and the item is not
 			' rescheduled.
 			If Not m_ActiveJobs.TryGetValue(LockItem.ActiveJobKeyForLockTestNode, ActiveJob) Then
-				If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"UpdateLockTestTime ActiveJobKeyForLockTestNode={LockItem.ActiveJobKeyForLockTestNode} was not found. ", True, True)
+				If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"UpdateLockTestTime ActiveJobKeyForLockTestNode={LockItem.ActiveJobKeyForLockTestNode} was not found. ", True, True)
 				'Drop the invalid values
 				LockItem.LockTestNode = Nothing : LockItem.ActiveJobKeyForLockTestNode = Guid.Empty
 				Exit Sub
@@ -124,11 +124,11 @@ Partial Friend Class LockManager : Implements IDisposable
 		' LinkedList.Remove throws if the node belongs to another list, which is caught and
 		' reported here.
 		If LockItem.LockTestNode IsNot Nothing Then
-			If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Removing LockId={LockItem.LockId} from LocksToTest for ActiveJobKeyForLockTestNode={LockItem.ActiveJobKeyForLockTestNode}", True, True)
+			If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Removing LockId={LockItem.LockId} from LocksToTest for ActiveJobKeyForLockTestNode={LockItem.ActiveJobKeyForLockTestNode}", True, True)
 			Try
 				ActiveJob.LocksToTest.Remove(LockItem.LockTestNode)
 			Catch ex As Exception
-				MELRADEX_AssertErrAttach(ex, "", "")
+				SPI_AssertErrAttach(ex, "", "")
 			End Try
 			LockItem.LockTestNode = Nothing : LockItem.ActiveJobKeyForLockTestNode = Guid.Empty
 		End If
@@ -142,7 +142,7 @@ Partial Friend Class LockManager : Implements IDisposable
 					' entry is due no later than now plus 10 seconds.
 					LockItem.NextLockTestTime = Date.UtcNow.AddSeconds(10)
 					LockItem.LockTestNode = ActiveJob.LocksToTest.AddLast(LockItem)
-					If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Added to end of LocksToTest: " & Environment.NewLine & LockItem.ToString(), True, True)
+					If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Added to end of LocksToTest: " & Environment.NewLine & LockItem.ToString(), True, True)
 				Else
 					Dim CurLock As LinkedListNode(Of LockStatus) = ActiveJob.LocksToTest.First
 					' Entries with an equal time are passed, so ties keep arrival order. For
@@ -154,7 +154,7 @@ Partial Friend Class LockManager : Implements IDisposable
 					Else
 						LockItem.LockTestNode = ActiveJob.LocksToTest.AddBefore(CurLock, LockItem)
 					End If
-					If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Sorted into LocksToTest: " & Environment.NewLine & LockItem.ToString(), True, True)
+					If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Sorted into LocksToTest: " & Environment.NewLine & LockItem.ToString(), True, True)
 				End If
 			End If
 		End With
@@ -163,11 +163,11 @@ Partial Friend Class LockManager : Implements IDisposable
 		If LockItem.ActiveJobKeyForLockTestNode <> Guid.Empty Then
 			Dim ActiveJob As ActiveJob = Nothing
 			If Not m_ActiveJobs.TryGetValue(LockItem.ActiveJobKeyForLockTestNode, ActiveJob) Then
-				If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"RemoveLockToTest failed to find JobKey={LockItem.ActiveJobKeyForLockTestNode}", True, True)
+				If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"RemoveLockToTest failed to find JobKey={LockItem.ActiveJobKeyForLockTestNode}", True, True)
 				LockItem.LockTestNode = Nothing : LockItem.ActiveJobKeyForLockTestNode = Guid.Empty
 				Exit Sub
 			End If
-			If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Removing LockId={LockItem.LockId} from LocksToTest for ActiveJobKeyForLockTestNode={LockItem.ActiveJobKeyForLockTestNode}", True, True)
+			If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Removing LockId={LockItem.LockId} from LocksToTest for ActiveJobKeyForLockTestNode={LockItem.ActiveJobKeyForLockTestNode}", True, True)
 			' Node and key are cleared on both paths so a later call never meets a stale node.
 			ActiveJob.LocksToTest.Remove(LockItem.LockTestNode)
 			LockItem.LockTestNode = Nothing : LockItem.ActiveJobKeyForLockTestNode = Guid.Empty
@@ -188,7 +188,7 @@ Partial Friend Class LockManager : Implements IDisposable
 				Dim FullPathUpper As String = (sjrpItem.FullRootPath & NewLockItem.Folder & NewLockItem.FileName).ToUpperInvariant()
 				Dim ExistingMasterLock As MasterLockItem = Nothing
 				If m_MasterLockList.TryGetValue(FullPathUpper, ExistingMasterLock) Then
-					If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"MasterLockList already contains FullPath={FullPathUpper}{Environment.NewLine}RootIndex={sjrpItem.Request.RootIndex}, FullRootPath={sjrpItem.FullRootPath}, LockItem.RootIndex={NewLockItem.RootIndex}{Environment.NewLine}ExistingEntry: {ExistingMasterLock.ToString()}", True, True)
+					If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"MasterLockList already contains FullPath={FullPathUpper}{Environment.NewLine}RootIndex={sjrpItem.Request.RootIndex}, FullRootPath={sjrpItem.FullRootPath}, LockItem.RootIndex={NewLockItem.RootIndex}{Environment.NewLine}ExistingEntry: {ExistingMasterLock.ToString()}", True, True)
 					' For an existing entry, only the status is replaced. IsLockedPath and any
 					' folder handle are left as they were.
 					ExistingMasterLock.LockStatus = NewLockItem
@@ -198,7 +198,7 @@ Partial Friend Class LockManager : Implements IDisposable
 					Dim MLI As New MasterLockItem With {
 						.IsLockedPath = sjrpItem.Request.RelationId = NewLockItem.RelationId AndAlso sjrpItem.Request.RootIndex = NewLockItem.RootIndex, .LockStatus = NewLockItem}
 					m_MasterLockList.Add(FullPathUpper, MLI)
-					If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Added to MasterLockList FullPath={FullPathUpper}, IsLockedPath={MLI.IsLockedPath}, m_MasterLockList.Count={m_MasterLockList.Count:n0}", True, True)
+					If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Added to MasterLockList FullPath={FullPathUpper}, IsLockedPath={MLI.IsLockedPath}, m_MasterLockList.Count={m_MasterLockList.Count:n0}", True, True)
 					' Handles are taken only on the other roots, not on the root the lock came
 					' from.
 					If NewLockItem.RootIndex <> sjrpItem.Request.RootIndex Then
@@ -220,7 +220,7 @@ Partial Friend Class LockManager : Implements IDisposable
 			If sjrpItem.Request.RelationId = LockItem.RelationId Then
 				Dim FullPathUpper As String = (sjrpItem.FullRootPath & LockItem.Folder & LockItem.FileName).ToUpperInvariant()
 				If m_MasterLockList.Remove(FullPathUpper) Then
-					If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Removed from MasterLockList FullPath={FullPathUpper}" & Environment.NewLine & LockItem.ToString(), True, True)
+					If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Removed from MasterLockList FullPath={FullPathUpper}" & Environment.NewLine & LockItem.ToString(), True, True)
 					RemoveLockToTest(LockItem)
 					' The altered-by owner is saved only for the lock's own root and only when an
 					' owner is known.
@@ -235,10 +235,10 @@ Partial Friend Class LockManager : Implements IDisposable
 	''' <summary>Get the CreateFile status of the folder for the specified path.</summary>
 	''' <remarks>Replicated folders are locked at the folder level to prevent renaming or deletion while others are copying files out.</remarks>
 	Private Sub UpdateFolderHandle(FullPathUpper As String, LockEvent As LockStatus)
-		Dim FolderPath As String = cMELRADEX.MELRADEX_GetDirFromPath(FullPathUpper, False)
+		Dim FolderPath As String = cSPI.MELRADEX_GetDirFromPath(FullPathUpper, False)
 		' A bare drive such as "C:" is never opened or tracked as a folder lock.
 		If Len(FolderPath) = 2 AndAlso FolderPath.Substring(1, 1) = ":" Then Exit Sub
-		Dim FileName As String = cMELRADEX.MELRADEX_GetFileFromPath(FullPathUpper)
+		Dim FileName As String = cSPI.MELRADEX_GetFileFromPath(FullPathUpper)
 		Dim FL As FolderLock = Nothing
 		m_FolderLockList.TryGetValue(FolderPath, FL)
 		' An empty ComputerName means release. Anything else means lock.
@@ -247,7 +247,7 @@ Partial Friend Class LockManager : Implements IDisposable
 				Dim sfh As SafeFileHandle = Nothing
 				If FL.LockKeysInFolder.TryGetValue(FileName, sfh) Then
 					If sfh IsNot Nothing Then
-						If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Releasing file handle on {FullPathUpper}", True, True)
+						If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Releasing file handle on {FullPathUpper}", True, True)
 						sfh.Dispose() : sfh = Nothing
 					End If
 					FL.LockKeysInFolder.Remove(FileName)
@@ -256,12 +256,12 @@ Partial Friend Class LockManager : Implements IDisposable
 				' the last key closes it and drops the folder entry.
 				If FL.LockKeysInFolder.Count = 0 Then
 					If FL.ParentFolderHandle IsNot Nothing Then
-						If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Releasing folder handle on: {FolderPath}", True, True)
+						If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Releasing folder handle on: {FolderPath}", True, True)
 						FL.ParentFolderHandle.Dispose() : FL.ParentFolderHandle = Nothing
 					End If
 					m_FolderLockList.Remove(FolderPath)
 				Else
-					If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"{FL.LockKeysInFolder.Count:n0} files remain locked within folder={FolderPath}", True, True)
+					If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"{FL.LockKeysInFolder.Count:n0} files remain locked within folder={FolderPath}", True, True)
 				End If
 			End If
 		Else
@@ -269,7 +269,7 @@ Partial Friend Class LockManager : Implements IDisposable
 			If LockEvent.LockingServiceSID = m_LocalComputerUpper Then Exit Sub
 			If FL Is Nothing Then
 				FL = New FolderLock
-				If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Opening folder handle on: {FolderPath}", True, True)
+				If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Opening folder handle on: {FolderPath}", True, True)
 				' The share mode allows read and write but not delete, so while this handle is
 				' open Windows refuses renames and deletes of the folder.
 				FL.ParentFolderHandle = WinAPIs.CreateFile(FolderPath, MELRADEXEnums.AccessFlags.GENERIC_READ, MELRADEXEnums.ShareFlags.FILE_SHARE_READ Or MELRADEXEnums.ShareFlags.FILE_SHARE_WRITE, IntPtr.Zero, CType(MELRADEXEnums.CreationFlags.OPEN_EXISTING, MELRADEXEnums.CreationFlags), &H2000010, IntPtr.Zero)
@@ -279,8 +279,8 @@ Partial Friend Class LockManager : Implements IDisposable
 					'Path not found
 					If (LastError = 2 OrElse LastError = 3) AndAlso LockEvent.ComputerName.ToUpperInvariant() = MachineName.LocalMachine.ComputerNameUpper Then
 						'The other service may have released a lock or deleted the file
-					ElseIf cMELRADEX.cMELRADEXLog.LogIsActive Then
-						Dim SPIex As New MELRADEXException(cMELRADEX, "UpdateFolderHandle failed to open handle. ", -LastError)
+					ElseIf cSPI.cMELRADEXLog.LogIsActive Then
+						Dim SPIex As New MELRADEXException(cSPI, "UpdateFolderHandle failed to open handle. ", -LastError)
 					End If
 				Else
 					m_FolderLockList.Add(FolderPath, FL)
@@ -299,8 +299,8 @@ Partial Friend Class LockManager : Implements IDisposable
 						' On failure the file key is still recorded with Nothing, so it still
 						' keeps the folder handle alive.
 						sfh = Nothing
-					ElseIf cMELRADEX.cMELRADEXLog.LogIsActive Then
-						cMELRADEX.cMELRADEXLog.InsertMsg($"Created file handle for {FullPathUpper}", True, True)
+					ElseIf cSPI.cMELRADEXLog.LogIsActive Then
+						cSPI.cMELRADEXLog.InsertMsg($"Created file handle for {FullPathUpper}", True, True)
 					End If
 				End If
 				FL.LockKeysInFolder.Add(FileName, sfh)
@@ -319,22 +319,22 @@ Partial Friend Class LockManager : Implements IDisposable
 					FL.LockKeysInFolder.Remove(FileName)
 					If FL.LockKeysInFolder.Count = 0 Then
 						If FL.ParentFolderHandle IsNot Nothing Then
-							If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Releasing folder lock handle on: {FolderPath}", True, True)
+							If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Releasing folder lock handle on: {FolderPath}", True, True)
 							FL.ParentFolderHandle.Dispose() : FL.ParentFolderHandle = Nothing
 						End If
 						m_FolderLockList.Remove(FolderPath)
-					ElseIf cMELRADEX.cMELRADEXLog.LogIsActive Then
-						cMELRADEX.cMELRADEXLog.InsertMsg($"{FL.LockKeysInFolder.Count:n0} files remain locked within folder={FolderPath}", True, True)
+					ElseIf cSPI.cMELRADEXLog.LogIsActive Then
+						cSPI.cMELRADEXLog.InsertMsg($"{FL.LockKeysInFolder.Count:n0} files remain locked within folder={FolderPath}", True, True)
 					End If
 				End If
 			Else
 				If FL Is Nothing Then
 					FL = New FolderLock
-					If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Opening folder lock handle on: {FolderPath}", True, True)
+					If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Opening folder lock handle on: {FolderPath}", True, True)
 					FL.ParentFolderHandle = WinAPIs.CreateFile(FolderPath, MELRADEXEnums.AccessFlags.GENERIC_READ, MELRADEXEnums.ShareFlags.FILE_SHARE_READ Or MELRADEXEnums.ShareFlags.FILE_SHARE_WRITE, IntPtr.Zero, CType(MELRADEXEnums.CreationFlags.OPEN_EXISTING, MELRADEXEnums.CreationFlags), &H2000010, IntPtr.Zero)
 					If FL.ParentFolderHandle.IsInvalid Then
-						If cMELRADEX.cMELRADEXLog.LogIsActive Then
-							Dim SPIex As New MELRADEXException(cMELRADEX, "Folder lock failed. ", -Marshal.GetLastWin32Error())
+						If cSPI.cMELRADEXLog.LogIsActive Then
+							Dim SPIex As New MELRADEXException(cSPI, "Folder lock failed. ", -Marshal.GetLastWin32Error())
 						End If
 					Else
 						m_FolderLockList.Add(FolderPath, FL)
@@ -388,18 +388,18 @@ Partial Friend Class LockManager : Implements IDisposable
 		If OpenHandlesOnLockedReplicaFiles Then
 			Dim ModName As String = ModuleName & "." & MethodInfo.GetCurrentMethod.Name, iEnter As Integer
 			Try
-				iEnter = cMELRADEX.MELRADEXEnter(ModName, MELRADEXBase.EnterExitTraceLevels.ProcessLockItem)
+				iEnter = cSPI.MELRADEXEnter(ModName, MELRADEXBase.EnterExitTraceLevels.ProcessLockItem)
 				Using MELRADEXReaderWriterWait.CreateWriteLock(s_LockLockManager)
-					Dim FolderPath As String = cMELRADEX.MELRADEX_GetDirFromPath(FullPathUpper, False)
+					Dim FolderPath As String = cSPI.MELRADEX_GetDirFromPath(FullPathUpper, False)
 					If FolderPath = "\" Then
 						Exit Sub
 					End If
-					Dim FileName As String = cMELRADEX.MELRADEX_GetFileFromPath(FullPathUpper)
+					Dim FileName As String = cSPI.MELRADEX_GetFileFromPath(FullPathUpper)
 					Dim FL As FolderLock = Nothing
 					If m_FolderLockList.TryGetValue(FolderPath, FL) Then
 						Dim sfh As SafeFileHandle = Nothing
 						If FL.LockKeysInFolder.TryGetValue(FileName, sfh) AndAlso sfh IsNot Nothing Then
-							If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Releasing file handle on {FullPathUpper}", True, True)
+							If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Releasing file handle on {FullPathUpper}", True, True)
 							sfh.Dispose() : sfh = Nothing
 							' The key stays, set to Nothing, so the file still counts toward the
 							' folder's lock count and the folder handle stays open. Only the
@@ -409,16 +409,16 @@ Partial Friend Class LockManager : Implements IDisposable
 					End If
 				End Using
 			Catch ex As Exception
-				MELRADEX_AssertNotify(ex, "", "")
+				SPI_AssertNotify(ex, "", "")
 			Finally
-				cMELRADEX.MELRADEXExit(iEnter)
+				cSPI.MELRADEXExit(iEnter)
 			End Try
 		End If
 	End Sub
 	Private Sub AddToLockListToSend(ActiveJob As ActiveJob, LockEvent As LockStatus)
 		If ActiveJob.Job.ReturnLocks Then
 			ActiveJob.LockListToSend.Locks.Add(LockEvent)
-			If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Queued to LockListToSend: " & Environment.NewLine & LockEvent.ToString(), True, True)
+			If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Queued to LockListToSend: " & Environment.NewLine & LockEvent.ToString(), True, True)
 			' A release resets NextLockSend so the send is due at once. Set wakes the sender.
 			If Len(LockEvent.ComputerName) = 0 Then ActiveJob.Job.NextLockSend = MELRADEXBase.DBDateZero
 			ActiveJob.Job.SendLockStatus.Set()
@@ -433,7 +433,7 @@ Partial Friend Class LockManager : Implements IDisposable
 	Friend Sub ReleaseLocksForRenamedFolder(Root As RootPath, RelativePath As String)
 		Dim ModName As String = ModuleName & "." & MethodInfo.GetCurrentMethod.Name, iEnter As Integer
 		Try
-			iEnter = cMELRADEX.MELRADEXEnter(ModName, MELRADEXBase.EnterExitTraceLevels.ProcessLockItem)
+			iEnter = cSPI.MELRADEXEnter(ModName, MELRADEXBase.EnterExitTraceLevels.ProcessLockItem)
 			Dim ActiveJob As ActiveJob = Nothing
 			Using MELRADEXReaderWriterWait.CreateWriteLock(s_LockLockManager)
 				If Not m_ActiveJobs.TryGetValue(Root.Job.JobKey, ActiveJob) Then
@@ -456,9 +456,9 @@ Partial Friend Class LockManager : Implements IDisposable
 				Next
 			End Using
 		Catch ex As Exception
-			MELRADEX_AssertNotify(ex, "", "")
+			SPI_AssertNotify(ex, "", "")
 		Finally
-			cMELRADEX.MELRADEXExit(iEnter)
+			cSPI.MELRADEXExit(iEnter)
 		End Try
 	End Sub
 

@@ -16,7 +16,7 @@ Imports System.Threading
 Imports System.Threading.Monitor
 Imports System.Threading.Thread
 Imports System.Net.Mime.MediaTypeNames
-Imports JalviLia.MELRADEXThrottle
+Imports JalviLia.SPIThrottle
 #End Region ' Imports
 
 Partial Friend Class LockManager : Implements IDisposable
@@ -350,7 +350,7 @@ Partial Friend Class LockManager : Implements IDisposable
     Private Sub RestartServicesAsync(sTaskId As String)
         gTaskMgr.QueueTask(sTaskId,
                            Sub()
-                               cMELRADEX.LogTaskId = sTaskId
+                               cSPI.LogTaskId = sTaskId
                                RestartServicesAsync()
                            End Sub)
     End Sub
@@ -399,7 +399,7 @@ Friend Class RootPath : Implements IDisposable
             ModuleName += "[" & m_Request.RootKey & "]"
             ' Entered only after ModuleName carries the root key, so the trace name identifies the
             ' root.
-            MELRADEXEnterID = cMELRADEX.MELRADEXEnter(ModuleName & ".New", LandaRia.MELRADEXBase.EnterExitTraceLevels.Moderate)
+            MELRADEXEnterID = cSPI.MELRADEXEnter(ModuleName & ".New", LandaRia.MELRADEXBase.EnterExitTraceLevels.Moderate)
             ' Drops the first two characters, the drive letter and colon, and keeps the trailing
             ' backslash added above. For example "c:\Data\" becomes "\DATA\". A root path shorter
             ' than two characters throws here.
@@ -430,16 +430,16 @@ Friend Class RootPath : Implements IDisposable
             ' is what blocks renames and deletes of the root while it is held. A failed open does
             ' not throw, so the root is built without its lock. The Win32 error is only captured,
             ' negated (5 becomes -5), when logging is active.
-            If FolderLockHandle.IsInvalid AndAlso cMELRADEX.cMELRADEXLog.LogIsActive Then
+            If FolderLockHandle.IsInvalid AndAlso cSPI.cMELRADEXLog.LogIsActive Then
                 Dim W32Err As Integer = System.Runtime.InteropServices.Marshal.GetLastWin32Error()
                 Dim Cause As String = "Root Folder lock failed. "
-                Dim MELRADEXExcept As New LandaRia.MELRADEXException(cMELRADEX, Cause, -W32Err)
+                Dim MELRADEXExcept As New LandaRia.MELRADEXException(cSPI, Cause, -W32Err)
             End If
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex, "", "")
+            SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(MELRADEXEnterID)
+            cSPI.MELRADEXExit(MELRADEXEnterID)
         End Try
     End Sub
 
@@ -452,7 +452,7 @@ Friend Class RootPath : Implements IDisposable
                 'dispose managed state (managed objects).
                 Dim MELRADEXEnterID As Integer
                 Try
-                    MELRADEXEnterID = cMELRADEX.MELRADEXEnter(ModuleName & ".Dispose", LandaRia.MELRADEXBase.EnterExitTraceLevels.Moderate)
+                    MELRADEXEnterID = cSPI.MELRADEXEnter(ModuleName & ".Dispose", LandaRia.MELRADEXBase.EnterExitTraceLevels.Moderate)
 
                     ' Removal has to happen while RootVolume is still set, since it is cleared
                     ' further down. The collection is locked on itself while this root is taken
@@ -476,10 +476,10 @@ Friend Class RootPath : Implements IDisposable
                     RootVolume = Nothing
 
                 Catch ex As Exception
-                    MELRADEX_AssertErrAttach(ex, "", "")
+                    SPI_AssertErrAttach(ex, "", "")
                     Throw
                 Finally
-                    cMELRADEX.MELRADEXExit(MELRADEXEnterID)
+                    cSPI.MELRADEXExit(MELRADEXEnterID)
                 End Try
             End If
         End If

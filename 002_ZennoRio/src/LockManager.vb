@@ -20,7 +20,7 @@ Imports SigningLib = ZendaTec.SigningLib
 Imports LandaRia
 Imports LandaRia.MELRADEXBase
 Imports LandaRia.VI
-Imports MELRADEXStdBaseWLib
+Imports SPIStdBaseWLib
 
 Imports ElvaVo.WinAPIs
 
@@ -76,7 +76,7 @@ Partial Friend Class LockManager
             If m_DriverLoaded Then Exit Sub
 
             Try
-                l_nTraceCookie = MELRADEXCommonSource.cMELRADEX.MELRADEXEnter(ModuleName & ".LoadDriver", MELRADEXBase.EnterExitTraceLevels.BothDebugEnterLeaveAberrant)
+                l_nTraceCookie = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & ".LoadDriver", MELRADEXBase.EnterExitTraceLevels.BothDebugEnterLeaveAberrant)
 
                 ' FilterLoad requires SeLoadDriverPrivilege to be enabled in the process token.
                 Call EnablePrivilege("SeLoadDriverPrivilege")
@@ -88,7 +88,7 @@ Partial Friend Class LockManager
 
                 ' Both branches use the same driver; only the instance name and the default
                 ' altitude differ.
-                If MELRADEXCommonSource.cMELRADEX.IsMFT Then
+                If SPICommonSource.cSPI.IsMFT Then
                     m_LockDriverName = "MELRADEXLock8"          ' Name in services
                     m_LockDriverInstanceName = m_LockDriverName & "MFTInstance"
                     m_InstanceAltitude = "100901"
@@ -107,7 +107,7 @@ Partial Friend Class LockManager
                     ' below is still attempted.
                     l_hKeyServices = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Default).OpenSubKey("System\CurrentControlSet\Services\" & m_LockDriverName, True)
                     If l_hKeyServices Is Nothing Then
-                        If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg("Failed to find registry root key.", True, True)
+                        If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Failed to find registry root key.", True, True)
                         Exit Try
                     End If
 
@@ -118,7 +118,7 @@ Partial Friend Class LockManager
 
                     l_hKeyInstances = l_hKeyServices.OpenSubKey("Instances", True)
                     If l_hKeyInstances Is Nothing Then
-                        If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg("Filed to find registry Instances key.", True, True)
+                        If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Filed to find registry Instances key.", True, True)
                         Exit Try
                     End If
                     ' Exactly one instance key is taken to mean a fresh install. Any other count,
@@ -147,7 +147,7 @@ Partial Friend Class LockManager
 
                     '       Set the instance altitude new style for the file opens
                     If Not l_FilterGroupNameCorrect = l_FilterGroupName Then
-                        If MELRADEXCommonSource.cMELRADEX.IsMFT Then
+                        If SPICommonSource.cSPI.IsMFT Then
                             m_InstanceAltitude = "363300"
                         Else
                             m_InstanceAltitude = "363301"
@@ -177,7 +177,7 @@ Partial Friend Class LockManager
 
                     '       Should then be able to call FilterLoad successfully
                 Catch ex As Exception
-                    MELRADEXCommonSource.cMELRADEX.MELRADEX_ErrAttach(0, "Unable to set Altitude registry key for driver.", False, -1, False, EventSeverity.Critical, EventCategory.None, ex, "")
+                    SPICommonSource.cSPI.MELRADEX_ErrAttach(0, "Unable to set Altitude registry key for driver.", False, -1, False, EventSeverity.Critical, EventCategory.None, ex, "")
                 Finally
                     If Not l_hKeyInstance Is Nothing Then l_hKeyInstance.Close()
                     If Not l_hKeyInstances Is Nothing Then l_hKeyInstances.Close()
@@ -187,8 +187,8 @@ Partial Friend Class LockManager
                     End If
                 End Try
 
-                If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then _
-                    MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("DriverName={0}, InstanceName={1}, InstanceAltitude={2}, FilterGroupName={3}", _
+                If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then _
+                    SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("DriverName={0}, InstanceName={1}, InstanceAltitude={2}, FilterGroupName={3}", _
                                                                     m_LockDriverName, m_LockDriverInstanceName, _
                                                                     m_InstanceAltitude, l_FilterGroupNameCorrect), True, True)
 
@@ -197,10 +197,10 @@ Partial Friend Class LockManager
                 ' After the mask l_rc is never negative, so the exception code is -l_rc, for
                 ' example -2.
                 If l_rc = 2 Then
-                    Throw New MELRADEXException(MELRADEXCommonSource.cMELRADEX,
+                    Throw New MELRADEXException(SPICommonSource.cSPI,
                                            Nothing,
                                            If(l_rc < 0, l_rc, -l_rc),
-                                           String.Format(MELRADEXCommonSource.MELRADEX_Msg(4904), m_LockDriverName, MachineName.LocalMachine.DisplayName), _
+                                           String.Format(SPICommonSource.SPI_Msg(4904), m_LockDriverName, MachineName.LocalMachine.DisplayName), _
                                               EventSeverity.Error, EventCategory.FileIO, "")
                 End If
 
@@ -209,20 +209,20 @@ Partial Friend Class LockManager
                 Select Case l_rc
                     Case 0
                         '   Load successful
-                        If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg("Driver loaded successfully.", True, True)
+                        If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Driver loaded successfully.", True, True)
                         m_DriverLoaded = True
                         ' The mutex is named per product id, as "MELRADEXLockManager-<id>", and is
                         ' created once per manager.
                         If m_DriverSystemLock Is Nothing Then
-                            m_DriverSystemLock = New Mutex(False, String.Format("MELRADEXLockManager-{0}", CInt(MELRADEXCommonSource.cMELRADEX.MELRADEX_ProductId)))
+                            m_DriverSystemLock = New Mutex(False, String.Format("MELRADEXLockManager-{0}", CInt(SPICommonSource.cSPI.MELRADEX_ProductId)))
                             ' WaitOne(0) takes ownership without waiting. Ownership belongs to the
                             ' calling thread, and only that thread can release it.
                             If m_DriverSystemLock.WaitOne(0) Then
-                                If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then _
-                                    MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Created and locked MELRADEXLockManager-{0} for {1}", CInt(MELRADEXCommonSource.cMELRADEX.MELRADEX_ProductId), MELRADEXCommonSource.cMELRADEX.MELRADEX_ProductId), True, True)
+                                If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then _
+                                    SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("Created and locked MELRADEXLockManager-{0} for {1}", CInt(SPICommonSource.cSPI.MELRADEX_ProductId), SPICommonSource.cSPI.MELRADEX_ProductId), True, True)
                             Else
-                                If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then _
-                                    MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Failed to lock MELRADEXLockManager-{0} for {1}", CInt(MELRADEXCommonSource.cMELRADEX.MELRADEX_ProductId), MELRADEXCommonSource.cMELRADEX.MELRADEX_ProductId), True, True)
+                                If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then _
+                                    SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("Failed to lock MELRADEXLockManager-{0} for {1}", CInt(SPICommonSource.cSPI.MELRADEX_ProductId), SPICommonSource.cSPI.MELRADEX_ProductId), True, True)
                                 ' Another holder already exists, so this manager keeps no mutex
                                 ' and UnloadDriver has nothing to release.
                                 m_DriverSystemLock.Dispose()
@@ -232,28 +232,28 @@ Partial Friend Class LockManager
                     ' 183 and 1056 mean the driver is already running, which counts as loaded.
                     Case APIErrors.ERROR_ALREADY_EXISTS, APIErrors.ERROR_SERVICE_ALREADY_RUNNING
                         '   Already loaded - should be ok
-                        If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg( _
+                        If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg( _
                             String.Format( _
                             "Driver was already loaded. HResult=0x{0:x} {1}", _
                                 l_rc, _
                                 CType(l_rc, APIErrors)), True, True)
                         m_DriverLoaded = True
                         If m_DriverSystemLock Is Nothing Then
-                            m_DriverSystemLock = New Mutex(False, String.Format("MELRADEXLockManager-{0}", CInt(MELRADEXCommonSource.cMELRADEX.MELRADEX_ProductId)))
+                            m_DriverSystemLock = New Mutex(False, String.Format("MELRADEXLockManager-{0}", CInt(SPICommonSource.cSPI.MELRADEX_ProductId)))
                             If m_DriverSystemLock.WaitOne(0) Then
-                                If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Failed to lock MELRADEXLockManager-{0}", CInt(MELRADEXCommonSource.cMELRADEX.MELRADEX_ProductId)), True, True)
+                                If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("Failed to lock MELRADEXLockManager-{0}", CInt(SPICommonSource.cSPI.MELRADEX_ProductId)), True, True)
                                 m_DriverSystemLock.Dispose()
                                 m_DriverSystemLock = Nothing
                             Else
-                                If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Created and locked MELRADEXLockManager-{0}", CInt(MELRADEXCommonSource.cMELRADEX.MELRADEX_ProductId)), True, True)
+                                If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("Created and locked MELRADEXLockManager-{0}", CInt(SPICommonSource.cSPI.MELRADEX_ProductId)), True, True)
                             End If
                         End If
                     Case Else
                         '   An error occured that we need to deal with.
-                        Throw New MELRADEXException(MELRADEXCommonSource.cMELRADEX,
+                        Throw New MELRADEXException(SPICommonSource.cSPI,
                                                Nothing,
                                                If(l_rc < 0, l_rc, -l_rc),
-                                               String.Format(MELRADEXCommonSource.MELRADEX_Msg(4905), m_LockDriverName, MachineName.LocalMachine.DisplayName), _
+                                               String.Format(SPICommonSource.SPI_Msg(4905), m_LockDriverName, MachineName.LocalMachine.DisplayName), _
                                                   EventSeverity.Error, EventCategory.FileIO, "")
                 End Select
 
@@ -284,7 +284,7 @@ Partial Friend Class LockManager
                             m_LockDriverHandle = Nothing
                         End If
 
-                        Throw New MELRADEXException(MELRADEXCommonSource.cMELRADEX, _
+                        Throw New MELRADEXException(SPICommonSource.cSPI, _
                                                Nothing, _
                                                If(l_rc < 0, l_rc, -l_rc), _
                                                "Unexpected error on FilterConnectCommunicationPort for the MELRADEXLock driver required for file locking", _
@@ -302,10 +302,10 @@ Partial Friend Class LockManager
                     End With
                     ' The structure is copied to unmanaged memory so its address stays fixed while
                     ' overlapped I/O is pending. UnloadDriver frees this block.
-                    m_ptrLockOverlap = JrnlGlobals.g_cSPIW.MELRADEX_MemoryAllocate(Marshal.SizeOf(m_LockOverlap))
+                    m_ptrLockOverlap = JrnlGlobals.g_cSPIW.SPI_MemoryAllocate(Marshal.SizeOf(m_LockOverlap))
                     Marshal.StructureToPtr(m_LockOverlap, m_ptrLockOverlap, False)
 
-                    MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg( _
+                    SPICommonSource.cSPI.cMELRADEXLog.InsertMsg( _
                         String.Format("FilterConnectCommunicationPort successful. LockDriverHandle=0x{0:x},ProcessID={1}, UMBufLen={2:n0}", _
                                       m_LockDriverHandle.DangerousGetHandle.ToInt64, _
                                       m_UMAppID.ProcessID, _
@@ -330,10 +330,10 @@ Partial Friend Class LockManager
                 End If
 
             Catch ex As Exception
-                MELRADEXCommonSource.MELRADEX_AssertErrAttach(ex, "", "")
+                SPICommonSource.SPI_AssertErrAttach(ex, "", "")
                 Throw
             Finally
-                MELRADEXCommonSource.cMELRADEX.MELRADEXExit(l_nTraceCookie)
+                SPICommonSource.cSPI.MELRADEXExit(l_nTraceCookie)
             End Try
         End Using
     End Sub
@@ -349,7 +349,7 @@ Partial Friend Class LockManager
 
         Try
 
-            l_nTraceCookie = MELRADEXCommonSource.cMELRADEX.MELRADEXEnter(ModuleName & ".UnloadDriver", MELRADEXBase.EnterExitTraceLevels.BothDebugEnterLeaveAberrant)
+            l_nTraceCookie = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & ".UnloadDriver", MELRADEXBase.EnterExitTraceLevels.BothDebugEnterLeaveAberrant)
 
             Using l_CS_Locks = MELRADEXReaderWriterWait.CreateWriteLock(s_LockLockManager)
                 '   If we had not loaded it successfully, no need to unload it.
@@ -363,7 +363,7 @@ Partial Friend Class LockManager
                             Call CancelIo(m_LockDriverHandle)
                             m_LockIOBusy = False
                         Catch ex As Exception
-                            MELRADEXCommonSource.cMELRADEX.MELRADEX_ErrAttach(0, "", False, -1, False, EventSeverity.None, EventCategory.None, ex, "")
+                            SPICommonSource.cSPI.MELRADEX_ErrAttach(0, "", False, -1, False, EventSeverity.None, EventCategory.None, ex, "")
                         End Try
                     End If
 
@@ -375,16 +375,16 @@ Partial Friend Class LockManager
                     ' Detach failures are logged and the loop continues with the remaining
                     ' volumes.
                     For Each l_VolumeLock As String In m_VolumeLocks
-                        MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("FilterDetach m_LockDriverName={0}, VolumeLock={1}", m_LockDriverName, l_VolumeLock), True, True)
+                        SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("FilterDetach m_LockDriverName={0}, VolumeLock={1}", m_LockDriverName, l_VolumeLock), True, True)
                         l_rc = FilterDetach(m_LockDriverName, l_VolumeLock, m_LockDriverInstanceName)
-                        If l_rc Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Error Code=0x{0:x} returned from FilterDetach", l_rc), True, True)
+                        If l_rc Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("Error Code=0x{0:x} returned from FilterDetach", l_rc), True, True)
                     Next
                 End If
 
                 ' These blocks are freed only after the port handle is closed, so no pending I/O
                 ' still refers to them.
-                If m_ptrLockOverlap <> IntPtr.Zero Then g_cSPIW.MELRADEX_MemoryFree(m_ptrLockOverlap)
-                If m_ptrLockBuffer <> IntPtr.Zero Then g_cSPIW.MELRADEX_MemoryFree(m_ptrLockBuffer)
+                If m_ptrLockOverlap <> IntPtr.Zero Then g_cSPIW.SPI_MemoryFree(m_ptrLockOverlap)
+                If m_ptrLockBuffer <> IntPtr.Zero Then g_cSPIW.SPI_MemoryFree(m_ptrLockBuffer)
 
                 Call m_LockOverlapWaitHandle.Close()
                 m_DriverLoaded = False
@@ -397,7 +397,7 @@ Partial Friend Class LockManager
                         m_DriverSystemLock.ReleaseMutex()
                         m_DriverSystemLock.Dispose()
                     Catch ex As Exception
-                        MELRADEXCommonSource.MELRADEX_AssertErrAttach(ex, "", "")
+                        SPICommonSource.SPI_AssertErrAttach(ex, "", "")
                     End Try
                     m_DriverSystemLock = Nothing
                 End If
@@ -417,8 +417,8 @@ Partial Friend Class LockManager
                         End If
                     End Using
 
-                    If Not l_doUnload AndAlso MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then _
-                    MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Skipping unload because a {0} agent appears to be using the locking driver. ", CType(ProductIds.PI_SPIKA_STD, ProductIds)), True, True)
+                    If Not l_doUnload AndAlso SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then _
+                    SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("Skipping unload because a {0} agent appears to be using the locking driver. ", CType(ProductIds.PI_SPIKA_STD, ProductIds)), True, True)
                 End If
                 ' Each later probe runs only while l_doUnload is still True, so the first product
                 ' found holding its mutex stops the checks.
@@ -430,8 +430,8 @@ Partial Friend Class LockManager
                             l_doUnload = False
                         End If
                     End Using
-                    If Not l_doUnload AndAlso MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then _
-                        MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Skipping unload because a {0} agent appears to be using the locking driver. ", CType(ProductIds.PI_SPIKA_ADV, ProductIds)), True, True)
+                    If Not l_doUnload AndAlso SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then _
+                        SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("Skipping unload because a {0} agent appears to be using the locking driver. ", CType(ProductIds.PI_SPIKA_ADV, ProductIds)), True, True)
                 End If
                 If l_doUnload Then
                     Using l_Mutex = New Mutex(False, String.Format("MELRADEXLockManager-{0}", CInt(ProductIds.PI_SPIKA_FJS)))
@@ -441,8 +441,8 @@ Partial Friend Class LockManager
                             l_doUnload = False
                         End If
                     End Using
-                    If Not l_doUnload AndAlso MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then _
-                        MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Skipping unload because a {0} agent appears to be using the locking driver. ", CType(ProductIds.PI_SPIKA_FJS, ProductIds)), True, True)
+                    If Not l_doUnload AndAlso SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then _
+                        SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("Skipping unload because a {0} agent appears to be using the locking driver. ", CType(ProductIds.PI_SPIKA_FJS, ProductIds)), True, True)
                 End If
                 If l_doUnload Then
                     Using l_Mutex = New Mutex(False, String.Format("MELRADEXLockManager-{0}", CInt(ProductIds.PI_SPIKA_WBS)))
@@ -452,23 +452,23 @@ Partial Friend Class LockManager
                             l_doUnload = False
                         End If
                     End Using
-                    If Not l_doUnload AndAlso MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then _
-                        MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Skipping unload because a {0} agent appears to be using the locking driver. ", CType(ProductIds.PI_SPIKA_WBS, ProductIds)), True, True)
+                    If Not l_doUnload AndAlso SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then _
+                        SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("Skipping unload because a {0} agent appears to be using the locking driver. ", CType(ProductIds.PI_SPIKA_WBS, ProductIds)), True, True)
                 End If
 
                 If l_doUnload Then
-                    MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("FilterUnload m_LockDriverName={0}", m_LockDriverName), True, True)
+                    SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("FilterUnload m_LockDriverName={0}", m_LockDriverName), True, True)
                     ' The low word is kept as in LoadDriver, and 0 means the unload succeeded.
                     l_rc = FilterUnload(m_LockDriverName) And 65535
-                    If l_rc Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Error Code=0x{0:x} returned from FilterUnload", l_rc), True, True)
+                    If l_rc Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("Error Code=0x{0:x} returned from FilterUnload", l_rc), True, True)
                 End If
             End Using
         Catch ex As Exception
             ' Failures are reported and swallowed, so callers of UnloadDriver never see an
             ' exception.
-            MELRADEXCommonSource.MELRADEX_AssertNotify(ex, "", "")
+            SPICommonSource.SPI_AssertNotify(ex, "", "")
         Finally
-            MELRADEXCommonSource.cMELRADEX.MELRADEXExit(l_nTraceCookie)
+            SPICommonSource.cSPI.MELRADEXExit(l_nTraceCookie)
         End Try
     End Sub
 
@@ -486,13 +486,13 @@ Partial Friend Class LockManager
 
         Try
             '   Makes sure the trace log will be happy when exiting all the nested functions
-            l_nTraceCookie = MELRADEXCommonSource.cMELRADEX.MELRADEXEnter(ModuleName & ".InitializeUNCShares", MELRADEXBase.EnterExitTraceLevels.BothDebugEnterLeaveAberrant)
+            l_nTraceCookie = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & ".InitializeUNCShares", MELRADEXBase.EnterExitTraceLevels.BothDebugEnterLeaveAberrant)
 
             '   Make sure we attach to the LanmanRedirector volume
             Dim l_VolumeToAttach = "\Device\LanmanRedirector"
             ' Vista and later route UNC traffic through \Device\Mup. Earlier systems use
             ' \Device\LanmanRedirector.
-            If MELRADEXCommonSource.cMELRADEX.MELRADEX_IsVista Then
+            If SPICommonSource.cSPI.SPI_IsVista Then
                 l_VolumeToAttach = "\Device\Mup"
             End If
 
@@ -507,26 +507,26 @@ Partial Friend Class LockManager
                     ' Already attached counts as success, so the volume is still added to
                     ' m_VolumeLocks below and UnloadDriver detaches it.
                     Case APIErrors.FLT_E_INSTANCE_NAME_COLLISION, APIErrors.FLTP_ALREADY_ATTACHED
-                        If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then _
-                            MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("HResult=0x{0:x} Already attached", l_rc), True, True)
+                        If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then _
+                            SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("HResult=0x{0:x} Already attached", l_rc), True, True)
 
                     Case 0
 
                     Case Else
-                        Throw New MELRADEXException(MELRADEXCommonSource.cMELRADEX, _
+                        Throw New MELRADEXException(SPICommonSource.cSPI, _
                                                Nothing, _
                                                If(l_rc < 0, l_rc, -l_rc), _
-                                               String.Format(MELRADEXCommonSource.MELRADEX_Msg(4906), m_LockDriverName, MachineName.LocalMachine.DisplayName, l_VolumeToAttach), _
+                                               String.Format(SPICommonSource.SPI_Msg(4906), m_LockDriverName, MachineName.LocalMachine.DisplayName, l_VolumeToAttach), _
                                                   EventSeverity.Error, EventCategory.FileIO, "")
                 End Select
 
-                MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Attached VolName={0}, HResult=0x{1:x}", l_VolumeToAttach, l_rc), True, True)
+                SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("Attached VolName={0}, HResult=0x{1:x}", l_VolumeToAttach, l_rc), True, True)
 
                 '   Adjust the locking drivers volume lock list.
                 m_VolumeLocks.Add(l_VolumeToAttach)
             End If
 
-            MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Current user={0}\{1}", Environment.UserDomainName, Environment.UserName), True, True)
+            SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("Current user={0}\{1}", Environment.UserDomainName, Environment.UserName), True, True)
             ' When running as SYSTEM, share enumeration runs under a service account token.
             If Environment.UserName.ToUpperInvariant = "SYSTEM" Then
                 ' Try login in as Network Service
@@ -534,10 +534,10 @@ Partial Friend Class LockManager
                     ' The exception is built now so it captures the NetworkService error code
                     ' before the second LogonUser call overwrites the last error. It is thrown
                     ' only if LocalService also fails.
-                    Dim l_MELRADEXException As New MELRADEXException(MELRADEXCommonSource.cMELRADEX,
+                    Dim l_MELRADEXException As New MELRADEXException(SPICommonSource.cSPI,
                                                            Nothing,
                                                            -Marshal.GetLastWin32Error,
-                                                           MELRADEXCommonSource.MELRADEX_Msg(4907),
+                                                           SPICommonSource.SPI_Msg(4907),
                                                            EventSeverity.Warning, EventCategory.Permission, "")
 
                     If Not LogonUser("LocalService", "NT AUTHORITY", "", LogonType.LOGON32_LOGON_SERVICE, LogonProvider.LOGON32_PROVIDER_DEFAULT, l_TokenDuplicate) Then
@@ -547,7 +547,7 @@ Partial Friend Class LockManager
 
                 ' must use ImpersonateLoggedOnUser to complete the logon process on Windows 2003
                 l_context = (New WindowsIdentity(l_TokenDuplicate)).Impersonate
-                MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg("Successful login as NETWORK SERVICE", True, True)
+                SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Successful login as NETWORK SERVICE", True, True)
             End If
 
             '   Use WMI to find the list of shared names.
@@ -565,8 +565,8 @@ Partial Friend Class LockManager
                     If Len(l_LocalPath) > 2 AndAlso l_LocalPath.Substring(0, 1).ToUpperInvariant = Volume.DriveLetter AndAlso l_LocalPath.Substring(1, 2) = ":\" Then
                         AddShareToDriver(l_UNCShareName, l_LocalPath, JobKey)
                     Else
-                        If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then _
-                            MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Skipping ShareName={0}, LocalPath={1}", l_UNCShareName, l_LocalPath), True, True)
+                        If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then _
+                            SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("Skipping ShareName={0}, LocalPath={1}", l_UNCShareName, l_LocalPath), True, True)
                     End If
                     ' Each WMI object is disposed inside the loop rather than left for the
                     ' finalizer.
@@ -575,7 +575,7 @@ Partial Friend Class LockManager
             End Using
 
         Catch ex As Exception
-            MELRADEXCommonSource.MELRADEX_AssertErrAttach(ex, "", "")
+            SPICommonSource.SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
             If Not l_context Is Nothing Then
@@ -592,7 +592,7 @@ Partial Friend Class LockManager
                 End If
             End If
 
-            MELRADEXCommonSource.cMELRADEX.MELRADEXExit(l_nTraceCookie)
+            SPICommonSource.cSPI.MELRADEXExit(l_nTraceCookie)
         End Try
     End Sub
 
@@ -614,9 +614,9 @@ Partial Friend Class LockManager
 
         Try
             '       Needs to know who to pass the share to, so must be a handle to the specific lock agent.
-            l_nTraceCookie = MELRADEXCommonSource.cMELRADEX.MELRADEXEnter(ModuleName & ".AddShareToDriver", MELRADEXBase.EnterExitTraceLevels.BothDebugEnterLeaveAberrant)
+            l_nTraceCookie = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & ".AddShareToDriver", MELRADEXBase.EnterExitTraceLevels.BothDebugEnterLeaveAberrant)
 
-            If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg( _
+            If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg( _
                 String.Format("Passing UNC share to drive for ShareName={0}, LocalPath={1}", ShareName, LocalPath), True, True)
             ' Byte counts include the terminating null: "Docs" takes (4 + 1) * 2 = 10 bytes.
             Dim l_ShareNameLen As Integer = (ShareName.Length + 1) * 2
@@ -637,7 +637,7 @@ Partial Friend Class LockManager
             l_mfcmd.SessionThreadID = m_ThreadId
 
             ' The block is freed in Finally whether or not the send succeeds.
-            l_ptrBuffer = JrnlGlobals.g_cSPIW.MELRADEX_MemoryAllocate(l_mfcmd.Length)
+            l_ptrBuffer = JrnlGlobals.g_cSPIW.SPI_MemoryAllocate(l_mfcmd.Length)
             Marshal.StructureToPtr(l_mfcmd, l_ptrBuffer, False)
 
             '       Append the strings to the buffer
@@ -666,18 +666,18 @@ Partial Friend Class LockManager
             ' A nonzero HRESULT is a failure. The whole buffer is dumped to the log before the
             ' exception is raised.
             If l_rc Then
-                MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(MELRADEXCommonSource.cMELRADEX.MELRADEX_DumpMemory(l_ptrBuffer, l_mfcmd.Length), True, True)
-                Throw New MELRADEXException(MELRADEXCommonSource.cMELRADEX, False, Nothing, If(l_rc < 0, l_rc, -l_rc), String.Format("FilterSendMessage error from Locking driver for Command={1} on {0}. ", MachineName.LocalMachine.DisplayName, l_mfcmd.Cmd.ToString), EventSeverity.Error, EventCategory.FileIO, "")
+                SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(SPICommonSource.cSPI.MELRADEX_DumpMemory(l_ptrBuffer, l_mfcmd.Length), True, True)
+                Throw New MELRADEXException(SPICommonSource.cSPI, False, Nothing, If(l_rc < 0, l_rc, -l_rc), String.Format("FilterSendMessage error from Locking driver for Command={1} on {0}. ", MachineName.LocalMachine.DisplayName, l_mfcmd.Cmd.ToString), EventSeverity.Error, EventCategory.FileIO, "")
             End If
 
         Catch ex As Exception
             ' The error is logged and not rethrown, so one failing share does not stop
             ' InitializeUNCShares from passing the rest.
-            MELRADEXCommonSource.MELRADEX_AssertErrAttach(ex, "", "")
+            SPICommonSource.SPI_AssertErrAttach(ex, "", "")
 
         Finally
-            JrnlGlobals.g_cSPIW.MELRADEX_MemoryFree(l_ptrBuffer)
-            MELRADEXCommonSource.cMELRADEX.MELRADEXExit(l_nTraceCookie)
+            JrnlGlobals.g_cSPIW.SPI_MemoryFree(l_ptrBuffer)
+            SPICommonSource.cSPI.MELRADEXExit(l_nTraceCookie)
         End Try
     End Sub
 
@@ -694,7 +694,7 @@ Partial Friend Class LockManager
         Dim l_MELRADEXEx As MELRADEXException = Nothing
 
         Try
-            l_nTraceCookie = MELRADEXCommonSource.cMELRADEX.MELRADEXEnter(ModuleName & ".InitializeLockingVolume", MELRADEXBase.EnterExitTraceLevels.BothDebugEnterLeaveAberrant)
+            l_nTraceCookie = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & ".InitializeLockingVolume", MELRADEXBase.EnterExitTraceLevels.BothDebugEnterLeaveAberrant)
 
             ' LoadDriver takes s_LockLockManager itself, so it is called before the write lock
             ' below is acquired.
@@ -722,9 +722,9 @@ Partial Friend Class LockManager
 
         Catch ex As Exception
             ' return error to be sent back to Job Engine
-            l_MELRADEXEx = New MELRADEXException(MELRADEXCommonSource.cMELRADEX, ex, 0, "", EventSeverity.Error, EventCategory.Permission, "")
+            l_MELRADEXEx = New MELRADEXException(SPICommonSource.cSPI, ex, 0, "", EventSeverity.Error, EventCategory.Permission, "")
         Finally
-            MELRADEXCommonSource.cMELRADEX.MELRADEXExit(l_nTraceCookie)
+            SPICommonSource.cSPI.MELRADEXExit(l_nTraceCookie)
         End Try
 Done:
         Return l_MELRADEXEx

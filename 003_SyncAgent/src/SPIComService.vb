@@ -1,14 +1,14 @@
 Imports System.ServiceProcess
 Imports LandaRia
-Imports LandaRia.SPIBase
-Imports LandaRia.SPIException
+Imports LandaRia.MELRADEXBase
+Imports LandaRia.MELRADEXException
 Imports SPIStdBaseWLib
 Imports ValriRiaLib.ComputerConfig
 Imports GalveZo
 Imports ZennoRio
 Imports LormeVio
 Imports SPIComServiceSetLib
-Imports ElvaVo.SPIEnums.LogDetailLevels
+Imports ElvaVo.MELRADEXEnums.LogDetailLevels
 
 ''' <summary>
 ''' Windows service that owns the shared SPICommonSource.cSPI instance. The constructor creates it,
@@ -56,8 +56,8 @@ Public Class SPIComService
     Private m_FileIOService As FileIOService
     Private cSPIW As SPIStdBaseWLib.SPIBaseW
     Private m_Config As ValriRiaLib.ServiceConfig
-    Private m_FileJrnl As ZennoRio.SPIFileJrnl
-    Private m_StatusService As LormeVio.SPIStatus
+    Private m_FileJrnl As ZennoRio.MELRADEXFileJrnl
+    Private m_StatusService As LormeVio.MELRADEXStatus
     Private m_ServiceSet As SPIComServiceSetLib.ComServiceSet
     Private WithEvents m_ServiceBus As RalveTec.ServiceBus
 
@@ -68,7 +68,7 @@ Public Class SPIComService
         ZendaTec.RequestTrace.RequestTypes.None
     Private m_TraceStatusServices As ZendaTec.RequestTrace.RequestTypes = _
         ZendaTec.RequestTrace.RequestTypes.None
-    Private m_TraceRequestFlags As ElvaVo.SPIEnums.LogDetailLevels
+    Private m_TraceRequestFlags As ElvaVo.MELRADEXEnums.LogDetailLevels
     '
     ' Override OnStart to do any initialization before starting
     Protected Overrides Sub OnStart(ByVal args() As String)
@@ -84,7 +84,7 @@ Public Class SPIComService
                 Threading.Thread.CurrentThread.Name = "Service Thread"
             End If
 
-            Rc = SPICommonSource.cSPI.SPIEnter("SPIComService.OnStart")
+            Rc = SPICommonSource.cSPI.MELRADEXEnter("SPIComService.OnStart")
             ' Parse and accumulate the Command line operands
             CmdLineString = Join(args, " ")
             ' Invalid operands are reported to the event log inside ProcessCommandLine and do not
@@ -101,19 +101,19 @@ Public Class SPIComService
             Dim ComputerConfig As ValriRiaLib.ComputerConfig = _
                 ConfigMgr.FindOrCreateComputerConfig(SPIStdBaseWLib.MachineName.LocalMachine.ComputerName)
 
-            Dim ChkCert As SPIException
+            Dim ChkCert As MELRADEXException
             ' The log is closed here only when ProcessCommandLine stopped it because no
             ' per-service trace was requested. So the config trace flags take effect only when the
             ' command line asked for none.
-            If SPICommonSource.cSPI.cSPILog.LogIsOpen = False Then
+            If SPICommonSource.cSPI.cMELRADEXLog.LogIsOpen = False Then
                 With ComputerConfig
                     If (.ServiceConfigsFlags And _
                         (ValriRiaLib.ValriRia.ServiceConfigFlagValues.BitMask_TraceFlagsMask Or _
                         (ValriRiaLib.ValriRia.ServiceConfigFlagValues.SPIPrimaryTraceFilesOpen))) <> 0 Then
                         ' A folder set by /P on the command line wins over the configured
                         ' TracePath.
-                        If Len(SPICommonSource.cSPI.cSPILog.LogFolder) = 0 Then
-                            SPICommonSource.cSPI.cSPILog.LogFolder = .TracePath
+                        If Len(SPICommonSource.cSPI.cMELRADEXLog.LogFolder) = 0 Then
+                            SPICommonSource.cSPI.cMELRADEXLog.LogFolder = .TracePath
                         End If
                         ' LogStart gets 0 if any enabled trace file still allows async IO, and
                         ' 1000 only when every enabled file has async IO disabled.
@@ -125,17 +125,17 @@ Public Class SPIComService
                             ((.ServiceConfigsFlags And ValriRiaLib.ValriRia.ServiceConfigFlagValues.JournalTraceAsyncIODisabled) = 0)) OrElse _
                             ((.ServiceConfigsFlags And ValriRiaLib.ValriRia.ServiceConfigFlagValues.OpenStatusSrvTraceFile) <> 0 AndAlso _
                             ((.ServiceConfigsFlags And ValriRiaLib.ValriRia.ServiceConfigFlagValues.StatusSrvTraceAsyncIODisabled) = 0)) Then
-                            SPICommonSource.cSPI.cSPILog.LogStart(True, True, 0)
+                            SPICommonSource.cSPI.cMELRADEXLog.LogStart(True, True, 0)
                         Else
-                            SPICommonSource.cSPI.cSPILog.LogStart(True, True, 1000)
+                            SPICommonSource.cSPI.cMELRADEXLog.LogStart(True, True, 1000)
                         End If
                     End If
                 End With
             End If
-            ChkCert = AltaNix.SPIServiceBase.FindOrCreateCert(SPICommonSource.cSPI, ComputerConfig.CertFindType, ComputerConfig.CertMatchValue)
+            ChkCert = AltaNix.MELRADEXServiceBase.FindOrCreateCert(SPICommonSource.cSPI, ComputerConfig.CertFindType, ComputerConfig.CertMatchValue)
             If ChkCert IsNot Nothing Then
                 ' On startup we tolerate cert issues without giving up since the exied and maintained certs may allow sessions to come up
-                cSPIW.SPI_LogEvent(SPI_ExceptionMessage(ChkCert), EventLogEntryType.Warning, 0)
+                cSPIW.SPI_LogEvent(MELRADEX_ExceptionMessage(ChkCert), EventLogEntryType.Warning, 0)
             End If
 
             ' Set the priority to High priority class
@@ -145,9 +145,9 @@ Public Class SPIComService
             m_ServiceSet = New SPIComServiceSetLib.ComServiceSet(SPICommonSource.cSPI, ConfigMgr)
 
             ' Create the File Journal (JS) service
-            m_FileJrnl = New ZennoRio.SPIFileJrnl(m_TraceJrnlServices, m_TraceRequestFlags, _
+            m_FileJrnl = New ZennoRio.MELRADEXFileJrnl(m_TraceJrnlServices, m_TraceRequestFlags, _
                                                         m_ServiceSet.clsValriRia, _
-                                                        SPICommonSource.cSPI.cSPILog.MemoryStatsActive, SPICommonSource.cSPI, _
+                                                        SPICommonSource.cSPI.cMELRADEXLog.MemoryStatsActive, SPICommonSource.cSPI, _
                                                         cSPIW, m_ServiceSet)
             ' Put the task id back to this module after each service constructor, so the trace
             ' lines that follow are attributed to the service host.
@@ -155,12 +155,12 @@ Public Class SPIComService
 
             ' Create the File IO Service for business logic
             m_FileIOService = New FileIOService(m_TraceIOServices, m_TraceRequestFlags, _
-                                                SPICommonSource.cSPI.cSPILog.MemoryStatsActive, SPICommonSource.cSPI, cSPIW, m_ServiceSet)
+                                                SPICommonSource.cSPI.cMELRADEXLog.MemoryStatsActive, SPICommonSource.cSPI, cSPIW, m_ServiceSet)
             SPICommonSource.cSPI.LogTaskId = ModuleName
 
             ' Create the Facility Administration Web Service
-            m_StatusService = New LormeVio.SPIStatus(m_TraceStatusServices, m_TraceRequestFlags, _
-                                                      SPICommonSource.cSPI.cSPILog.MemoryStatsActive, _
+            m_StatusService = New LormeVio.MELRADEXStatus(m_TraceStatusServices, m_TraceRequestFlags, _
+                                                      SPICommonSource.cSPI.cMELRADEXLog.MemoryStatsActive, _
                                                       m_ServiceSet.clsValriRia, SPICommonSource.cSPI, _
                                                       m_ServiceSet)
             SPICommonSource.cSPI.LogTaskId = ModuleName
@@ -175,7 +175,7 @@ Public Class SPIComService
         Finally
             ' This runs on every path, including the Exit Sub above, and pairs with the SPIEnter
             ' call.
-            SPICommonSource.cSPI.SPIExit(Rc)
+            SPICommonSource.cSPI.MELRADEXExit(Rc)
         End Try
     End Sub
     ' Override OnStop to close all open resources prior to a Stop command
@@ -186,9 +186,9 @@ Public Class SPIComService
         If IsSPICommonInitialized Then
             Try
                 SPICommonSource.cSPI.LogTaskId = ModuleName
-                Rc = SPICommonSource.cSPI.SPIEnter("SPIComService.OnStop")
+                Rc = SPICommonSource.cSPI.MELRADEXEnter("SPIComService.OnStop")
 
-                SPICommonSource.cSPI.SPI_TerminateProgram = True
+                SPICommonSource.cSPI.MELRADEX_TerminateProgram = True
 
                 ' Ask OS to delay stopping for up to 20 seconds in order for us to gracefully close 
                 RequestAdditionalTime(20000)
@@ -221,7 +221,7 @@ Public Class SPIComService
                 SPI_AssertErrAttach(ex, "", "")
             Finally
                 ' SPIExit must run before cSPI is disposed. After this point cSPI is Nothing.
-                SPICommonSource.cSPI.SPIExit(Rc)
+                SPICommonSource.cSPI.MELRADEXExit(Rc)
                 ' Release the reference to the SPIBase class instance,
                 ' thus disposing that instance as well
                 SPICommonSource.cSPI.Dispose()
@@ -246,7 +246,7 @@ Public Class SPIComService
         Dim OrgCmdLine As String = CmdOperands
         ProcessCommandLine = False
         Try
-            Rc = SPICommonSource.cSPI.SPIEnter("SPIComService.ProcessCommandLine")
+            Rc = SPICommonSource.cSPI.MELRADEXEnter("SPIComService.ProcessCommandLine")
             ' Look for a quoted program name
             If Len(CmdOperands) > 0 AndAlso CmdOperands.StartsWith("""") Then
                 Dim PgmNameEndPos As Integer = CmdOperands.IndexOf(""""c, 1)
@@ -265,14 +265,14 @@ Public Class SPIComService
             Dim UcCmdToken As String
             Do While Len(CmdOperands) <> 0
                 ' Get the "/[XY]..." command
-                CmdToken = Trim(SPICommonSource.cSPI.SPI_ParseDelimitedString(CmdOperands, " "))
+                CmdToken = Trim(SPICommonSource.cSPI.MELRADEX_ParseDelimitedString(CmdOperands, " "))
                 If Len(CmdToken) <> 0 Then
                     ' The command is the first two characters, uppercased, and the operand is the
                     ' rest up to any space. Example: "/tjsw" gives "/T" with operand "jsw", which
                     ' the /T case uppercases to "JSW".
                     UcCmdToken = UCase(Left(CmdToken, 2))
                     If Len(CmdToken) > 2 Then
-                        Operand = Trim(SPICommonSource.cSPI.SPI_ParseDelimitedString(Mid(CmdToken, 3), " "))
+                        Operand = Trim(SPICommonSource.cSPI.MELRADEX_ParseDelimitedString(Mid(CmdToken, 3), " "))
                     Else
                         Operand = ""
                     End If
@@ -290,7 +290,7 @@ Public Class SPIComService
                                     ' Require distinct start command for FileJrnl tracing...
                                     m_TraceJrnlServices = ZendaTec.RequestTrace.RequestTypes.StartTraceFull
                                 Case "JJ"
-                                    m_TraceRequestFlags = m_TraceRequestFlags Or ElvaVo.SPIEnums.LogDetailLevels.ValriRiaTrace
+                                    m_TraceRequestFlags = m_TraceRequestFlags Or ElvaVo.MELRADEXEnums.LogDetailLevels.ValriRiaTrace
                                 Case "IS"
                                     ' Require distinct start command for FileIO tracing...
                                     m_TraceIOServices = ZendaTec.RequestTrace.RequestTypes.StartTraceBasic
@@ -298,7 +298,7 @@ Public Class SPIComService
                                     ' Require distinct start command for FileIO tracing...
                                     m_TraceIOServices = ZendaTec.RequestTrace.RequestTypes.StartTraceFull
                                 Case "IJ"
-                                    m_TraceRequestFlags = m_TraceRequestFlags Or ElvaVo.SPIEnums.LogDetailLevels.FileServiceTrace
+                                    m_TraceRequestFlags = m_TraceRequestFlags Or ElvaVo.MELRADEXEnums.LogDetailLevels.FileServiceTrace
                                 Case "SS"
                                     ' Require distinct start command for Status tracing...
                                     m_TraceStatusServices = ZendaTec.RequestTrace.RequestTypes.StartTraceBasic
@@ -311,36 +311,36 @@ Public Class SPIComService
                                     m_TraceIOServices = ZendaTec.RequestTrace.RequestTypes.StartTraceBasic
                                     m_TraceStatusServices = ZendaTec.RequestTrace.RequestTypes.StartTraceBasic
                                     m_TraceRequestFlags = m_TraceRequestFlags Or _
-                                        ElvaVo.SPIEnums.LogDetailLevels.ValriRiaTrace Or _
-                                        ElvaVo.SPIEnums.LogDetailLevels.FileServiceTrace
+                                        ElvaVo.MELRADEXEnums.LogDetailLevels.ValriRiaTrace Or _
+                                        ElvaVo.MELRADEXEnums.LogDetailLevels.FileServiceTrace
                                 Case "AW"
                                     m_TraceJrnlServices = ZendaTec.RequestTrace.RequestTypes.StartTraceFull
                                     m_TraceIOServices = ZendaTec.RequestTrace.RequestTypes.StartTraceFull
                                     m_TraceStatusServices = ZendaTec.RequestTrace.RequestTypes.StartTraceFull
                                     m_TraceRequestFlags = m_TraceRequestFlags Or _
-                                        ElvaVo.SPIEnums.LogDetailLevels.ValriRiaTrace Or _
-                                        ElvaVo.SPIEnums.LogDetailLevels.FileServiceTrace
+                                        ElvaVo.MELRADEXEnums.LogDetailLevels.ValriRiaTrace Or _
+                                        ElvaVo.MELRADEXEnums.LogDetailLevels.FileServiceTrace
                                 Case "M"
-                                    SPICommonSource.cSPI.cSPILog.MemoryStatsStart()
-                                    m_TraceRequestFlags = m_TraceRequestFlags Or ElvaVo.SPIEnums.LogDetailLevels.MemoryStats
+                                    SPICommonSource.cSPI.cMELRADEXLog.MemoryStatsStart()
+                                    m_TraceRequestFlags = m_TraceRequestFlags Or ElvaVo.MELRADEXEnums.LogDetailLevels.MemoryStats
                                 Case "D"
                                     ' Trace into SPIDebug.LOG
-                                    m_TraceRequestFlags = m_TraceRequestFlags Or ElvaVo.SPIEnums.LogDetailLevels.DebugTrace
+                                    m_TraceRequestFlags = m_TraceRequestFlags Or ElvaVo.MELRADEXEnums.LogDetailLevels.DebugTrace
                                 Case "S"
                                     ' Trace SPI to SPlus.LOG
-                                    m_TraceRequestFlags = m_TraceRequestFlags Or ElvaVo.SPIEnums.LogDetailLevels.SPIStdBaseTrace
+                                    m_TraceRequestFlags = m_TraceRequestFlags Or ElvaVo.MELRADEXEnums.LogDetailLevels.SPIStdBaseTrace
                                 Case "TB"   ' Trace breakpoints 
                                     m_TraceRequestFlags = m_TraceRequestFlags Or _
-                                         ElvaVo.SPIEnums.LogDetailLevels.SPITraceBreakPoints Or _
-                                         ElvaVo.SPIEnums.LogDetailLevels.SPITerseBreakpoints Or _
-                                         ElvaVo.SPIEnums.LogDetailLevels.SPIVerboseBreakpoints
+                                         ElvaVo.MELRADEXEnums.LogDetailLevels.SPITraceBreakPoints Or _
+                                         ElvaVo.MELRADEXEnums.LogDetailLevels.SPITerseBreakpoints Or _
+                                         ElvaVo.MELRADEXEnums.LogDetailLevels.SPIVerboseBreakpoints
                                 Case "TH"   ' Trace headings 
                                     m_TraceRequestFlags = m_TraceRequestFlags Or _
-                                         ElvaVo.SPIEnums.LogDetailLevels.SPITerseBreakpoints Or _
-                                         ElvaVo.SPIEnums.LogDetailLevels.SPIVerboseBreakpoints
+                                         ElvaVo.MELRADEXEnums.LogDetailLevels.SPITerseBreakpoints Or _
+                                         ElvaVo.MELRADEXEnums.LogDetailLevels.SPIVerboseBreakpoints
                                 Case "TS"   ' Trace verbose detailed SPI "Spi_Trace statements
                                     m_TraceRequestFlags = m_TraceRequestFlags Or _
-                                         ElvaVo.SPIEnums.LogDetailLevels.SPIVerboseBreakpoints
+                                         ElvaVo.MELRADEXEnums.LogDetailLevels.SPIVerboseBreakpoints
                                 Case Else
                                     ' An unknown trace verb is only logged. It makes the function
                                     ' return False but sets nothing.
@@ -410,7 +410,7 @@ Public Class SPIComService
             Loop
             ' If an alternate trace location was passed in the CMDline, use it; else default location
             If Len(DataPath) > 0 Then
-                SPICommonSource.cSPI.cSPILog.LogFolder = DataPath
+                SPICommonSource.cSPI.cMELRADEXLog.LogFolder = DataPath
             End If
             ' Basic is tested before Full, so if any one service asks for basic tracing the basic
             ' branch wins, even when another asks for full. With no per-service trace request the
@@ -420,17 +420,17 @@ Public Class SPIComService
                     m_TraceJrnlServices = ZendaTec.RequestTrace.RequestTypes.StartTraceBasic OrElse _
                     m_TraceStatusServices = ZendaTec.RequestTrace.RequestTypes.StartTraceBasic Then
                 ' Start Standard Trace logging if it hasn't been started already
-                SPICommonSource.cSPI.cSPILog.LogStart(True, True, 0)
+                SPICommonSource.cSPI.cMELRADEXLog.LogStart(True, True, 0)
             ElseIf m_TraceIOServices = ZendaTec.RequestTrace.RequestTypes.StartTraceFull OrElse _
                     m_TraceJrnlServices = ZendaTec.RequestTrace.RequestTypes.StartTraceFull OrElse _
                     m_TraceStatusServices = ZendaTec.RequestTrace.RequestTypes.StartTraceFull Then
                 ' Start Full Trace logging if it hasn't been started already
-                SPICommonSource.cSPI.cSPILog.LogStart(True, True, 1000)
+                SPICommonSource.cSPI.cMELRADEXLog.LogStart(True, True, 1000)
             Else
-                SPICommonSource.cSPI.cSPILog.LogStop()
+                SPICommonSource.cSPI.cMELRADEXLog.LogStop()
             End If
             ' Generate an event log entry detailing the startup command line
-            SPICommonSource.cSPI.cSPILog.InsertMsg("Command Line: " & OrgCmdLine, True, True)
+            SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Command Line: " & OrgCmdLine, True, True)
             ' Log any "ProcessCmd" failures here after .SPI_TraceOpen()
             If LogMsg.Length > 0 Then
                 ' All operand errors are reported together in one event log entry.
@@ -440,10 +440,10 @@ Public Class SPIComService
             End If
         Catch ex As Exception
             SPI_AssertErrAttach(ex, "", "")
-            cSPIW.SPI_LogEvent(SPI_ExceptionMessage(ex), EventLogEntryType.Error, 0)
+            cSPIW.SPI_LogEvent(MELRADEX_ExceptionMessage(ex), EventLogEntryType.Error, 0)
         End Try
 
-        SPICommonSource.cSPI.SPIExit(Rc)
+        SPICommonSource.cSPI.MELRADEXExit(Rc)
         Exit Function
     End Function
 
@@ -460,8 +460,8 @@ Public Class SPIComService
         If IsSPICommonInitialized Then
             Try
                 SPICommonSource.cSPI.LogTaskId = ModuleName
-                Rc = SPICommonSource.cSPI.SPIEnter("SPIComService.OnShutdown")
-                SPICommonSource.cSPI.SPI_TerminateProgram = True
+                Rc = SPICommonSource.cSPI.MELRADEXEnter("SPIComService.OnShutdown")
+                SPICommonSource.cSPI.MELRADEX_TerminateProgram = True
 
                 If m_FileIOService IsNot Nothing Then
                     m_FileIOService.Dispose()
@@ -486,7 +486,7 @@ Public Class SPIComService
                 ' Rechecked because the Try block may have failed before or after cSPI was
                 ' released.
                 If IsSPICommonInitialized Then
-                    SPICommonSource.cSPI.SPIExit(Rc)
+                    SPICommonSource.cSPI.MELRADEXExit(Rc)
                     SPICommonSource.cSPI.Dispose()
                     SPICommonSource.cSPI = Nothing
                 End If
@@ -507,26 +507,26 @@ Public Class SPIComService
             'Construct the global module class for the transient library
             ' (All of the required constructor arguments are specified except for CallerTaskId
             ' which is set to the appropriate task id as the thread executes COMM modules)
-            SPICommonSource.cSPI = New SPIBase(ModuleName, ProductIds.SPIComSvcApp, SPICommonSource.SPI_ProductVersion(), _
+            SPICommonSource.cSPI = New MELRADEXBase(ModuleName, ProductIds.SPIComSvcApp, SPICommonSource.SPI_ProductVersion(), _
                 SPICommonSource.SPI_AssemblyFileVersion, _
-                False, SPIProgramIds.PolicyAdmin)
+                False, MELRADEXProgramIds.PolicyAdmin)
             SPICommonSource.cSPI.LogTaskId = ModuleName
             ' A fixed file name without a date means each start writes to the same prefixed log
             ' file.
-            SPICommonSource.cSPI.cSPILog.StartFileNameWithDate = False
-            SPICommonSource.cSPI.cSPILog.LogFileNamePrefix = SPICommonSource.cSPI.ProductTracePrefix & "ComService"
+            SPICommonSource.cSPI.cMELRADEXLog.StartFileNameWithDate = False
+            SPICommonSource.cSPI.cMELRADEXLog.LogFileNamePrefix = SPICommonSource.cSPI.ProductTracePrefix & "ComService"
             ' The log is opened before the command line is known, so the constructor and early
             ' OnStart tracing are captured. ProcessCommandLine may stop it again.
-            SPICommonSource.cSPI.cSPILog.LogStart(True, True, 1000)
+            SPICommonSource.cSPI.cMELRADEXLog.LogStart(True, True, 1000)
             cSPIW = New SPIStdBaseWLib.SPIBaseW(SPICommonSource.cSPI)
-            Rc = SPICommonSource.cSPI.SPIEnter("SPIComService.New")
+            Rc = SPICommonSource.cSPI.MELRADEXEnter("SPIComService.New")
             CanShutdown = True
             ' Registered once per service instance, for the life of the process.
             AddHandler Threading.Tasks.TaskScheduler.UnobservedTaskException, AddressOf HandleUnobserveredTaskExceptions
         Catch ex As Exception
             SPI_AssertNotify(ex, "", "")
         Finally
-            SPICommonSource.cSPI.SPIExit(Rc)
+            SPICommonSource.cSPI.MELRADEXExit(Rc)
         End Try
     End Sub
 

@@ -33,7 +33,7 @@ Public Class AppInitializeUtil
 
         Try
 
-            iHandle = cSPI.SPIEnter(ModuleName & ".AppInit", SPIBase.EnterExitTraceLevels.Normal)
+            iHandle = cSPI.MELRADEXEnter(ModuleName & ".AppInit", MELRADEXBase.EnterExitTraceLevels.Normal)
 
             ' Startup goes on only when the command line produced no messages at all.
             If ProcessCommandLine() = False Then GoTo ExitNow
@@ -47,7 +47,7 @@ Public Class AppInitializeUtil
         Finally
             ' The trace handle from SPIEnter is closed on every path, including the exception
             ' path.
-            cSPI.SPIExit(iHandle)
+            cSPI.MELRADEXExit(iHandle)
         End Try
 
 ExitNow:
@@ -76,7 +76,7 @@ ExitNow:
         Parsed = False
         Try
 
-            iHandle = cSPI.SPIEnter(ModuleName & ".ProcessCommandLine", SPIBase.EnterExitTraceLevels.Normal)
+            iHandle = cSPI.MELRADEXEnter(ModuleName & ".ProcessCommandLine", MELRADEXBase.EnterExitTraceLevels.Normal)
 
             '==========================================================================================
             'Scan Operands as presented on the command line. 
@@ -86,7 +86,7 @@ ExitNow:
 
             Do While Len(sRead) <> 0
 
-                sKeyWord = Trim(cSPI.SPI_ParseDelimitedString(sRead, " "))
+                sKeyWord = Trim(cSPI.MELRADEX_ParseDelimitedString(sRead, " "))
 
                 'Try the next keyword
                 If Len(sKeyWord) = 0 Then
@@ -102,7 +102,7 @@ ExitNow:
                 If Len(sKeyWord) > 2 Then
                     ' The value is the text from the third character on, run through the same
                     ' blank-delimited parse and trimmed. For "/Zfr-FR" the value is "fr-FR".
-                    Value = Trim(cSPI.SPI_ParseDelimitedString(Mid$(sKeyWord, 3), " "))
+                    Value = Trim(cSPI.MELRADEX_ParseDelimitedString(Mid$(sKeyWord, 3), " "))
                 Else
                     Value = ""
                 End If
@@ -114,7 +114,7 @@ ExitNow:
                     ' stops after the help is displayed.
                     Case "/?"
                         With ErrorMessages
-                            .Append(String.Format("{0} operands", cSPI.SPI_ProgramName))
+                            .Append(String.Format("{0} operands", cSPI.MELRADEX_ProgramName))
                             .Append(ControlChars.NewLine)
                             .Append("Operands are identified by case insensitive keywords, separated by blanks. ")
                             .Append("Values for a keyword must follow immediately with no space. ")
@@ -167,7 +167,7 @@ ExitNow:
                             Thread.CurrentThread.CurrentUICulture = Culture
                         Catch ex As Exception
                             ErrorMessages.Append(String.Format("Unable to set culture to {0}. ", Value))
-                            ErrorMessages.Append(SPIException.SPI_ExceptionMessage(ex))
+                            ErrorMessages.Append(MELRADEXException.MELRADEX_ExceptionMessage(ex))
                         End Try
 
                     Case "/T"
@@ -180,7 +180,7 @@ ExitNow:
                             Case "M" 'trace memory usage
                                 ' Memory statistics start at once during parsing, before the log
                                 ' folder is set and before any trace is started below.
-                                cSPI.cSPILog.MemoryStatsStart()
+                                cSPI.cMELRADEXLog.MemoryStatsStart()
                             Case Else
                                 If Len(Value) = 0 Then 'start a normal trace
                                     OK = True
@@ -214,7 +214,7 @@ ExitNow:
             'Pickup or set certain supplied operands
             '==========================================================================================
 
-            cSPI.cSPILog.LogFolder = paramLogFolder
+            cSPI.cMELRADEXLog.LogFolder = paramLogFolder
 
             '==========================================================================================
             'Start Trace if requested
@@ -223,9 +223,9 @@ ExitNow:
             If m_paramTraceWrap = True Then
                 ' The wrap branch is tested first, so a /TW anywhere on the line wins over a plain
                 ' /T and the trace starts in wrap mode.
-                cSPI.cSPILog.LogStart(True, True, 1000)
+                cSPI.cMELRADEXLog.LogStart(True, True, 1000)
             ElseIf OK = True Then
-                cSPI.cSPILog.LogStart(True, True, 0)
+                cSPI.cMELRADEXLog.LogStart(True, True, 0)
             End If
 
             '==========================================================================================
@@ -246,7 +246,7 @@ ExitNow:
             SPI_AssertErrAttach(ex, "", "")
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            cSPI.SPIExit(iHandle)
+            cSPI.MELRADEXExit(iHandle)
         End Try
         Return Parsed
 

@@ -20,7 +20,7 @@ Partial Public Class MainWindow
     ''' rather than rethrown. The Finally block always tells the user whether the upgrade succeeded.
     ''' </summary>
     Private Sub ConvertDatabase()
-        Dim nTraceKey As Integer = cSPI.SPIEnter("MainWindow.ConvertDatabase")
+        Dim nTraceKey As Integer = cSPI.MELRADEXEnter("MainWindow.ConvertDatabase")
         Dim bDbConverted As Boolean = False
         Try
             SetStatusMessage("Database conversion started.")
@@ -59,8 +59,8 @@ Partial Public Class MainWindow
             ' user to delete the new database.
             Using cDB = g_cSyncDB.CreateDBContext
                 '   DesktopFolder must come first
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg("Adding DesktopFolders", True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg("Adding DesktopFolders", True, True)
                 End If
                 ' A nonzero Count acts as True, so an empty list skips both the add and the save.
                 If m_MigratedDesktopFolders.Count Then
@@ -70,7 +70,7 @@ Partial Public Class MainWindow
 
                 '   Remove all predefined priority definitions
                 If m_MigratedDesktopFolders.Count Then
-                    cSPI.cSPILog.InsertMsg("Removing default PriorityDefinitions.", True, True)
+                    cSPI.cMELRADEXLog.InsertMsg("Removing default PriorityDefinitions.", True, True)
                     ' The existing priority rows are loaded once so each migrated definition can
                     ' be matched in memory. A match needs the same RelationPriority and
                     ' StatisticPriority pair.
@@ -87,21 +87,21 @@ Partial Public Class MainWindow
                     g_cSyncDB.SaveChanges(cDB)
 
                     '   Add the PriorityDefinitions
-                    cSPI.cSPILog.InsertMsg("Adding PriorityDefinitions.", True, True)
+                    cSPI.cMELRADEXLog.InsertMsg("Adding PriorityDefinitions.", True, True)
                     cDB.PriorityDefinitions.AddRange(m_MigratedPriorityDefinitions)
                     g_cSyncDB.SaveChanges(cDB)
                 End If
 
                 '   Add Schedules first
                 If m_MigratedSchedules.Count Then
-                    cSPI.cSPILog.InsertMsg("Adding Schedules.", True, True)
+                    cSPI.cMELRADEXLog.InsertMsg("Adding Schedules.", True, True)
                     cDB.Schedules.AddRange(m_MigratedSchedules)
                     g_cSyncDB.SaveChanges(cDB)
                 End If
 
                 '   Add MonitorIntervals, but skip intervals that are orphaned
                 If m_MigratedIntervals.Count Then
-                    cSPI.cSPILog.InsertMsg("Adding MonitorIntervals.", True, True)
+                    cSPI.cMELRADEXLog.InsertMsg("Adding MonitorIntervals.", True, True)
                     ' Intervals whose ScheduleId is in the skip list are left out.
                     Dim cIntervals As List(Of MonitorInterval) = (From j In m_MigratedIntervals
                                                                   Where Not m_ScheduleIdsToSkip.Contains(j.ScheduleId)).Select(Function(j) j).ToList
@@ -111,7 +111,7 @@ Partial Public Class MainWindow
 
                 '   Add Servers before they are referenced
                 If m_MigratedServers.Count Then
-                    cSPI.cSPILog.InsertMsg("Adding Servers.", True, True)
+                    cSPI.cMELRADEXLog.InsertMsg("Adding Servers.", True, True)
                     '   Convert old fully qualified server names to unqualified names when possible
                     If m_SourceDBVersion < 70 Then
                         ' The domain suffix is the host's fully qualified name with the computer
@@ -148,7 +148,7 @@ Partial Public Class MainWindow
 
                 '   Add AgentConfigs before AgentAdapters reference them
                 If m_MigratedAgentConfigs.Count Then
-                    cSPI.cSPILog.InsertMsg("Adding AgentConfigs.", True, True)
+                    cSPI.cMELRADEXLog.InsertMsg("Adding AgentConfigs.", True, True)
                     cDB.AgentConfigs.AddRange(m_MigratedAgentConfigs.Values)
                     ' Generated configs are added in the same save as the migrated ones, and only
                     ' when at least one config was migrated.
@@ -160,56 +160,56 @@ Partial Public Class MainWindow
 
                 '   Add AgentAdapters before AgentConnections
                 If m_ConvertedAgentAdapters.Count Then
-                    cSPI.cSPILog.InsertMsg("Adding AgentAdapters.", True, True)
+                    cSPI.cMELRADEXLog.InsertMsg("Adding AgentAdapters.", True, True)
                     cDB.AgentAdapters.AddRange(m_ConvertedAgentAdapters)
                     g_cSyncDB.SaveChanges(cDB)
                 End If
 
                 '   Add AgentConnections
                 If m_MigratedAgentConnections.Count Then
-                    cSPI.cSPILog.InsertMsg("Adding AgentConnections.", True, True)
+                    cSPI.cMELRADEXLog.InsertMsg("Adding AgentConnections.", True, True)
                     cDB.AgentConnections.AddRange(m_MigratedAgentConnections)
                     g_cSyncDB.SaveChanges(cDB)
                 End If
 
                 '   Add ArchiveRules before adding RelationJobs
                 If m_MigratedArchiveRules.Count Then
-                    cSPI.cSPILog.InsertMsg("Adding ArchiveRules.", True, True)
+                    cSPI.cMELRADEXLog.InsertMsg("Adding ArchiveRules.", True, True)
                     cDB.ArchiveRules.AddRange(m_MigratedArchiveRules.Values)
                     g_cSyncDB.SaveChanges(cDB)
                 End If
 
                 '   Add ArchiveRuleIntervals before adding RelationJobs
                 If m_MigratedArchiveRuleIntervals.Count Then
-                    cSPI.cSPILog.InsertMsg("Adding ArchiveRuleIntervals.", True, True)
+                    cSPI.cMELRADEXLog.InsertMsg("Adding ArchiveRuleIntervals.", True, True)
                     cDB.ArchiveRuleIntervals.AddRange(m_MigratedArchiveRuleIntervals)
                     g_cSyncDB.SaveChanges(cDB)
                 End If
 
                 '   Add SmtpProfiles before adding alerts
                 If m_MigratedSmtpProfiles.Count Then
-                    cSPI.cSPILog.InsertMsg("Adding SMTPProfiles.", True, True)
+                    cSPI.cMELRADEXLog.InsertMsg("Adding SMTPProfiles.", True, True)
                     cDB.SmtpProfiles.AddRange(m_MigratedSmtpProfiles)
                     g_cSyncDB.SaveChanges(cDB)
                 End If
 
                 '   Add AlertDefns before RelationJobs
                 If m_MigratedAlertDefns.Count Then
-                    cSPI.cSPILog.InsertMsg("Adding AlertDefns.", True, True)
+                    cSPI.cMELRADEXLog.InsertMsg("Adding AlertDefns.", True, True)
                     cDB.AlertDefns.AddRange(m_MigratedAlertDefns)
                     g_cSyncDB.SaveChanges(cDB)
                 End If
 
                 '   Add AlertFilters before RelationJobs
                 If m_MigratedAlertFilters.Count Then
-                    cSPI.cSPILog.InsertMsg("Adding AlertFilters.", True, True)
+                    cSPI.cMELRADEXLog.InsertMsg("Adding AlertFilters.", True, True)
                     cDB.AlertFilters.AddRange(m_MigratedAlertFilters)
                     g_cSyncDB.SaveChanges(cDB)
                 End If
 
                 '   Add FtpProfiles before RelationJobs
                 If m_MigratedFtpProfiles.Count Then
-                    cSPI.cSPILog.InsertMsg("Adding FTPProfiles.", True, True)
+                    cSPI.cMELRADEXLog.InsertMsg("Adding FTPProfiles.", True, True)
                     cDB.FtpProfiles.AddRange(m_MigratedFtpProfiles)
                     g_cSyncDB.SaveChanges(cDB)
                 End If
@@ -217,7 +217,7 @@ Partial Public Class MainWindow
                 '   Add RelationJobs before RelationRules and RootPaths, but skip jobs that are orphaned
                 '   and groups that merge to either ancestors or descendants
                 If m_MigratedJobs.Count Then
-                    cSPI.cSPILog.InsertMsg("Adding RelationJobs.", True, True)
+                    cSPI.cMELRADEXLog.InsertMsg("Adding RelationJobs.", True, True)
 
                     ' Jobs whose RelationId is in the skip list are left out. RootPaths,
                     ' RelationRules, RelationRulePaths and SecurityDefns use the same RelationId
@@ -233,7 +233,7 @@ Partial Public Class MainWindow
 
                 '   Add RootPaths after RelationJobs
                 If m_MigratedRootPaths.Count Then
-                    cSPI.cSPILog.InsertMsg("Adding RootPaths.", True, True)
+                    cSPI.cMELRADEXLog.InsertMsg("Adding RootPaths.", True, True)
 
                     Dim cRoots As List(Of RootPath) = (From j In m_MigratedRootPaths.Values
                                                 Where Not m_RelationIdsToSkip.Contains(j.RelationId)).Select(Function(j) j).ToList
@@ -244,7 +244,7 @@ Partial Public Class MainWindow
 
                 '   Add RelationRules after RelationJobs
                 If m_MigratedRelationRules.Count Then
-                    cSPI.cSPILog.InsertMsg("Adding RelationRules.", True, True)
+                    cSPI.cMELRADEXLog.InsertMsg("Adding RelationRules.", True, True)
 
                     Dim cRoots As List(Of RelationRule) = (From j In m_MigratedRelationRules.Values
                                                 Where Not m_RelationIdsToSkip.Contains(j.RelationId)).Select(Function(j) j).ToList
@@ -255,7 +255,7 @@ Partial Public Class MainWindow
 
                 '   Add RelationRulePaths after parent rows
                 If m_MigratedRulePaths.Count Then
-                    cSPI.cSPILog.InsertMsg("Adding RelationRulePaths.", True, True)
+                    cSPI.cMELRADEXLog.InsertMsg("Adding RelationRulePaths.", True, True)
 
                     Dim cRoots As List(Of RelationRulePath) = (From j In m_MigratedRulePaths
                                                 Where Not m_RelationIdsToSkip.Contains(j.RelationId)).Select(Function(j) j).ToList
@@ -266,14 +266,14 @@ Partial Public Class MainWindow
 
                 '   Add JobDefinitions after  AlertDefns, RelationJobs, ArchiveRules and ArchiveRuleIntervals
                 If m_MigratedJobDefinitions.Count Then
-                    cSPI.cSPILog.InsertMsg("Adding JobDefinitions.", True, True)
+                    cSPI.cMELRADEXLog.InsertMsg("Adding JobDefinitions.", True, True)
                     cDB.JobDefinitions.AddRange(m_MigratedJobDefinitions)
                     g_cSyncDB.SaveChanges(cDB)
                 End If
 
                 '   Add SecurityDefns after RelationJobs
                 If m_MigratedSecurity.Count Then
-                    cSPI.cSPILog.InsertMsg("Adding SecurityDefns.", True, True)
+                    cSPI.cMELRADEXLog.InsertMsg("Adding SecurityDefns.", True, True)
 
                     Dim cSecurities As List(Of SecurityDefn) = (From j In m_MigratedSecurity
                                                 Where Not m_RelationIdsToSkip.Contains(j.RelationId)).Select(Function(j) j).ToList
@@ -298,10 +298,10 @@ Partial Public Class MainWindow
 
                 '   Add SPI_Control rows
                 If m_MigratedControlRows.Count Then
-                    cSPI.cSPILog.InsertMsg("Adding SPI_Controls.", True, True)
+                    cSPI.cMELRADEXLog.InsertMsg("Adding SPI_Controls.", True, True)
                     For Each cSetting In m_MigratedControlRows
                         '   Detect if the item name was already inserted and update it instead
-                        Dim cRow As SPI_Control = (From c In cDB.SPI_Controls Where c.ItemName = cSetting.ItemName Select (c)).FirstOrDefault
+                        Dim cRow As MELRADEX_Control = (From c In cDB.MELRADEX_Controls Where c.ItemName = cSetting.ItemName Select (c)).FirstOrDefault
                         If cRow IsNot Nothing Then
                             cRow.AlterDate = cSetting.AlterDate
                             cRow.AlterUser = cSetting.AlterUser
@@ -312,7 +312,7 @@ Partial Public Class MainWindow
                             cRow.ItemDescription = cSetting.ItemDescription
                             cRow.StringValue = cSetting.StringValue
                         Else
-                            cDB.SPI_Controls.Add(cSetting)
+                            cDB.MELRADEX_Controls.Add(cSetting)
                         End If
                     Next
                     g_cSyncDB.SaveChanges(cDB)
@@ -343,7 +343,7 @@ Partial Public Class MainWindow
             Else
                 g_WPFThemes.DisplayAlert("Your upgrade failed. The SureSync database that was created must not be used and should be deleted. ")
             End If
-            cSPI.SPIExit(nTraceKey)
+            cSPI.MELRADEXExit(nTraceKey)
         End Try
     End Sub
 

@@ -40,7 +40,7 @@ Partial Public Class MainWindow
 
         Try
             ' enterLevel is matched by the SPIExit call in Finally, on every exit path.
-            enterLevel = (cSPI.SPIEnter("MainWindow.ConvertAlertFilters"))
+            enterLevel = (cSPI.MELRADEXEnter("MainWindow.ConvertAlertFilters"))
             BusyTaskMessage = "Converting AlertFilters..."
 
             Copy_ResetCounter()
@@ -85,7 +85,7 @@ Partial Public Class MainWindow
                             Rec.Flags = 0
                             Rec.RelationId = 0
                             Rec.ScheduleId = alertFilterToUpgrade.ScheduleId
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(Rec.ToString, True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(Rec.ToString, True, True)
                             m_MigratedAlertFilters.Add(Rec)
                         End If
                         ' This test is not an ElseIf, so a record that passed the previous block
@@ -103,7 +103,7 @@ Partial Public Class MainWindow
                             Rec.Flags = 0
                             Rec.RelationId = 0
                             Rec.ScheduleId = alertFilterToUpgrade.ScheduleId
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(Rec.ToString, True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(Rec.ToString, True, True)
                             m_MigratedAlertFilters.Add(Rec)
                         End If
                         If alertFilterToUpgrade.AlertThreshold <= 50 Then
@@ -118,7 +118,7 @@ Partial Public Class MainWindow
                             Rec.Flags = 0
                             Rec.RelationId = 0
                             Rec.ScheduleId = alertFilterToUpgrade.ScheduleId
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(Rec.ToString, True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(Rec.ToString, True, True)
                             m_MigratedAlertFilters.Add(Rec)
 
                             Rec = New AlertFilter
@@ -131,7 +131,7 @@ Partial Public Class MainWindow
                             Rec.Flags = 0
                             Rec.RelationId = 0
                             Rec.ScheduleId = alertFilterToUpgrade.ScheduleId
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(Rec.ToString, True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(Rec.ToString, True, True)
                             m_MigratedAlertFilters.Add(Rec)
 
                             Rec = New AlertFilter
@@ -144,7 +144,7 @@ Partial Public Class MainWindow
                             Rec.Flags = 0
                             Rec.RelationId = 0
                             Rec.ScheduleId = alertFilterToUpgrade.ScheduleId
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(Rec.ToString, True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(Rec.ToString, True, True)
                             m_MigratedAlertFilters.Add(Rec)
 
                             Rec = New AlertFilter
@@ -157,7 +157,7 @@ Partial Public Class MainWindow
                             Rec.Flags = 0
                             Rec.RelationId = 0
                             Rec.ScheduleId = alertFilterToUpgrade.ScheduleId
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(Rec.ToString, True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(Rec.ToString, True, True)
                             m_MigratedAlertFilters.Add(Rec)
 
                             Rec = New AlertFilter
@@ -170,7 +170,7 @@ Partial Public Class MainWindow
                             Rec.Flags = 0
                             Rec.RelationId = 0
                             Rec.ScheduleId = alertFilterToUpgrade.ScheduleId
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(Rec.ToString, True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(Rec.ToString, True, True)
                             m_MigratedAlertFilters.Add(Rec)
 
                             Rec = New AlertFilter
@@ -183,7 +183,7 @@ Partial Public Class MainWindow
                             Rec.Flags = 0
                             Rec.RelationId = 0
                             Rec.ScheduleId = alertFilterToUpgrade.ScheduleId
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(Rec.ToString, True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(Rec.ToString, True, True)
                             m_MigratedAlertFilters.Add(Rec)
                         End If
 
@@ -198,7 +198,7 @@ Partial Public Class MainWindow
                         Rec.Flags = 0
                         Rec.RelationId = 0
                         Rec.ScheduleId = alertFilterToUpgrade.ScheduleId
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(Rec.ToString, True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(Rec.ToString, True, True)
                         m_MigratedAlertFilters.Add(Rec)
 
                         Rec = New AlertFilter
@@ -211,7 +211,7 @@ Partial Public Class MainWindow
                         Rec.Flags = 0
                         Rec.RelationId = 0
                         Rec.ScheduleId = alertFilterToUpgrade.ScheduleId
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(Rec.ToString, True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(Rec.ToString, True, True)
                         m_MigratedAlertFilters.Add(Rec)
                     End If
                 Next
@@ -258,7 +258,7 @@ Partial Public Class MainWindow
                         Rec.Flags = .GetInt32(nFlags)
                         Rec.AlterDate = .GetDateTime(nAlterDate)
                         Rec.AlterUser = .GetString(nAlterUser)
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(Rec.ToString, True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(Rec.ToString, True, True)
                         m_MigratedAlertFilters.Add(Rec)
                     Loop
                 End With
@@ -279,7 +279,7 @@ Partial Public Class MainWindow
             End If
             cSyncDBAccess.DataAdapterFree(cSyncDBAccess.Tables.AlertFilters)
             cSyncDBAccess.Tables.AlertFilters.Clear()
-            cSPI.SPIExit(enterLevel)
+            cSPI.MELRADEXExit(enterLevel)
         End Try
     End Sub
 
@@ -347,7 +347,7 @@ Partial Public Class MainWindow
         Dim nAgentAccessName As Int32
 
         Try
-            enterLevel = (cSPI.SPIEnter("MainWindow.ConvertServers"))
+            enterLevel = (cSPI.MELRADEXEnter("MainWindow.ConvertServers"))
             BusyTaskMessage = "Converting Servers..."
 
             Copy_ResetCounter()
@@ -637,7 +637,7 @@ Read_Server_Records:
                         If String.IsNullOrEmpty(pServer.StorageAccessName) Then
                             pServer.StorageAccessName = pServer.ServerName ' Default the access name to the Server Name
                             Dim msg As String = String.Format("Access Name for FTP Server '{0}' defaulted to '{0}'.", pServer.ServerName)
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(msg, True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(msg, True, True)
                         End If
                     End If
 
@@ -646,7 +646,7 @@ Read_Server_Records:
                     pServer.Security = ""
                     pServer.Security2 = 0
 
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(pServer.ToString, True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(pServer.ToString, True, True)
                     ' Dictionary.Add throws ArgumentException on a repeated ServerId. That ends
                     ' the conversion through the Catch block.
                     m_MigratedServers.Add(lServerId, pServer)
@@ -680,7 +680,7 @@ Read_Server_Records:
                 pDbReader.Close()
                 pDbReader = Nothing
             End If
-            cSPI.SPIExit(enterLevel)
+            cSPI.MELRADEXExit(enterLevel)
         End Try
     End Sub
 

@@ -1,6 +1,6 @@
 Imports Microsoft.VisualBasic.CompilerServices
 Imports SPIDBLib
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports ElvaVo
 Imports SyncDBLib
 Imports SyncSQLDBLib
@@ -25,7 +25,7 @@ Partial Public Class MainWindow
         Dim iFunc As Integer
         Dim cReader As DbDataReader = Nothing
         Try
-            iFunc = cSPI.SPIEnter("MainWindow.ConvertSmtpProfiles", EnterExitTraceLevels.Normal)
+            iFunc = cSPI.MELRADEXEnter("MainWindow.ConvertSmtpProfiles", EnterExitTraceLevels.Normal)
             BusyTaskMessage = "Converting SmtpProfiles..."
             Copy_ResetCounter()
             cAdoNet.OpenDatabase("", False, True)
@@ -101,7 +101,7 @@ Partial Public Class MainWindow
                     ' "Upgrade", even when the source has audit columns.
                     cSMTPProfile.AlterDate = DateTime.UtcNow
                     cSMTPProfile.AlterUser = "Upgrade"
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(cSMTPProfile.ToString, True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(cSMTPProfile.ToString, True, True)
                     m_MigratedSmtpProfiles.Add(cSMTPProfile)
                 End While
             End With
@@ -119,7 +119,7 @@ Partial Public Class MainWindow
                 cReader.Close()
                 cReader = Nothing
             End If
-            cSPI.SPIExit(iFunc)
+            cSPI.MELRADEXExit(iFunc)
         End Try
     End Sub
 
@@ -130,7 +130,7 @@ Partial Public Class MainWindow
         Dim iFunc As Integer
         Dim cReader As DbDataReader = Nothing
         Try
-            iFunc = cSPI.SPIEnter("MainWindow.ConvertAlertDefns", EnterExitTraceLevels.Normal)
+            iFunc = cSPI.MELRADEXEnter("MainWindow.ConvertAlertDefns", EnterExitTraceLevels.Normal)
             BusyTaskMessage = "Converting AlertDefns..."
             Copy_ResetCounter()
             cAdoNet.OpenDatabase("", False, True)
@@ -211,7 +211,7 @@ Partial Public Class MainWindow
                         End If
                         If _SMTPProfileId Is Nothing Then
                             'Bad Alert. The SmtpProfile missing. User must re-create profile
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Failed to file SMTP profile={0}", ProfileName), True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Failed to file SMTP profile={0}", ProfileName), True, True)
                             Continue While
                         Else
                             ' The looked-up id comes back as a string and is parsed into a Guid; a
@@ -228,7 +228,7 @@ Partial Public Class MainWindow
                         cAlertDefn.AlterDate = DateTime.UtcNow
                         cAlertDefn.AlterUser = "Upgrade"
                     End If
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(cAlertDefn.ToString, True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(cAlertDefn.ToString, True, True)
                     m_MigratedAlertDefns.Add(cAlertDefn)
                 End While
             End With
@@ -245,7 +245,7 @@ Partial Public Class MainWindow
                 cReader.Close()
                 cReader = Nothing
             End If
-            cSPI.SPIExit(iFunc)
+            cSPI.MELRADEXExit(iFunc)
         End Try
     End Sub
 #End Region
@@ -256,7 +256,7 @@ Partial Public Class MainWindow
         Dim iFunc As Integer
         Dim cReader As DbDataReader = Nothing
         Try
-            iFunc = cSPI.SPIEnter("MainWindow.ConvertFtpProfiles", EnterExitTraceLevels.Normal)
+            iFunc = cSPI.MELRADEXEnter("MainWindow.ConvertFtpProfiles", EnterExitTraceLevels.Normal)
             BusyTaskMessage = "Converting FtpProfiles..."
             Copy_ResetCounter()
             cAdoNet.OpenDatabase("", False, True)
@@ -453,7 +453,7 @@ Partial Public Class MainWindow
                         cFtpProfile.ClientIdentifier = ""
                         cFtpProfile.LocalWorkingDirectory = ""
                     End If
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(cFtpProfile.ToString, True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(cFtpProfile.ToString, True, True)
                     m_MigratedFtpProfiles.Add(cFtpProfile)
                 End While
             End With
@@ -466,7 +466,7 @@ Partial Public Class MainWindow
             SPI_AssertErrAttach(ex, "", "")
             Throw 'Throw same exception
         End Try
-        cSPI.SPIExit(iFunc)
+        cSPI.MELRADEXExit(iFunc)
     End Sub
 #End Region
 
@@ -475,7 +475,7 @@ Partial Public Class MainWindow
         Dim iFunc As Integer
         Dim cReader As DbDataReader = Nothing
         Try
-            iFunc = cSPI.SPIEnter("MainWindow.ConvertDesktopFolders", EnterExitTraceLevels.Normal)
+            iFunc = cSPI.MELRADEXEnter("MainWindow.ConvertDesktopFolders", EnterExitTraceLevels.Normal)
             ' Sources before version 50 are skipped. The Return still passes through Finally, so
             ' SPIExit runs, but no status message is set.
             If Me.m_SourceDBVersion < 50 Then
@@ -543,9 +543,9 @@ Partial Public Class MainWindow
                         ' Flags value 4 marks what the log text calls an Endpoint folder. Such
                         ' folders are logged but not added to the migrated list.
                         If (cDesktopFolder.Flags And 4) <> 0 Then
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Skipping Endpoint folder. " & Environment.NewLine & cDesktopFolder.ToString, True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Skipping Endpoint folder. " & Environment.NewLine & cDesktopFolder.ToString, True, True)
                         Else
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(cDesktopFolder.ToString, True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(cDesktopFolder.ToString, True, True)
                             m_MigratedDesktopFolders.Add(cDesktopFolder)
                         End If
                     End If
@@ -564,7 +564,7 @@ Partial Public Class MainWindow
                 cReader.Close()
                 cReader = Nothing
             End If
-            cSPI.SPIExit(iFunc)
+            cSPI.MELRADEXExit(iFunc)
         End Try
     End Sub
 #End Region
@@ -578,7 +578,7 @@ Partial Public Class MainWindow
         Dim enoSchedId As Guid = Guid.Empty
 
         Try
-            iFunc = cSPI.SPIEnter("MainWindow.ConvertMonitorIntervals", EnterExitTraceLevels.Normal)
+            iFunc = cSPI.MELRADEXEnter("MainWindow.ConvertMonitorIntervals", EnterExitTraceLevels.Normal)
             BusyTaskMessage = "Converting MonitorIntervals..."
             Copy_ResetCounter()
 
@@ -604,7 +604,7 @@ Partial Public Class MainWindow
                 ' LogIsActive.
                 If nCnt > 0 Then
                     strOrphan = String.Format("Deleted {0:n0} orphaned MonitorIntervals records due to ScheduleId.", nCnt)
-                    cSPI.cSPILog.InsertMsg(strOrphan, True, True)
+                    cSPI.cMELRADEXLog.InsertMsg(strOrphan, True, True)
                 End If
             End If
             cAdoNet.OpenDatabase("", False, True)
@@ -667,10 +667,10 @@ Partial Public Class MainWindow
                         ' Before version 50, start and end times are DateTime values.
                         ' SPI_DBDuration turns them into the Double form that later versions store
                         ' directly.
-                        cInterval.StartTime = cSPI.SPI_DBDuration(.GetDateTime(ordStartTime))
-                        cInterval.EndTime = cSPI.SPI_DBDuration(.GetDateTime(ordEndTime))
+                        cInterval.StartTime = cSPI.MELRADEX_DBDuration(.GetDateTime(ordStartTime))
+                        cInterval.EndTime = cSPI.MELRADEX_DBDuration(.GetDateTime(ordEndTime))
                     End If
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(cInterval.ToString, True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(cInterval.ToString, True, True)
                     m_MigratedIntervals.Add(cInterval)
                 End While
             End With
@@ -687,7 +687,7 @@ Partial Public Class MainWindow
                 cReader.Close()
                 cReader = Nothing
             End If
-            cSPI.SPIExit(iFunc)
+            cSPI.MELRADEXExit(iFunc)
         End Try
 
     End Sub

@@ -4,7 +4,7 @@ Imports System.ComponentModel
 Imports System.IO
 Imports Telerik.Windows.Controls
 
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports ElvaVo.ErrReturnCodes
 Imports SPIDBLib
 Imports GalbeTec
@@ -69,7 +69,7 @@ Partial Public Class MainWindow
     Try
       ' Paired with SPIExit in the Finally block, so the exit is recorded on both success and
       ' failure.
-      MethRes = cSPI.SPIEnter("MainWindow.ConvertRelationRoots")
+      MethRes = cSPI.MELRADEXEnter("MainWindow.ConvertRelationRoots")
       BusyTaskMessage = "Converting RelationRoots..."
 
       Copy_ResetCounter()
@@ -243,8 +243,8 @@ Partial Public Class MainWindow
             oRelationJob.LastCompleted = DBDateZero
             ' Before version 50, durations were stored as date/time values. SPI_DBDuration turns
             ' them into the Double that version 50+ sources store directly.
-            oRelationJob.LastDuration = cSPI.SPI_DBDuration(.GetDateTime(LastDurationCol))
-            oRelationJob.RetryFileWait = cSPI.SPI_DBDuration(.GetDateTime(RetryFileWaitCol))
+            oRelationJob.LastDuration = cSPI.MELRADEX_DBDuration(.GetDateTime(LastDurationCol))
+            oRelationJob.RetryFileWait = cSPI.MELRADEX_DBDuration(.GetDateTime(RetryFileWaitCol))
             ' Read with GetValue rather than GetDateTime, leaving the conversion to
             ' SPI_UseDBDateZero.
             oRelationJob.LastExecuted = SPI_UseDBDateZero(.GetValue(LastExecutedCol))
@@ -270,8 +270,8 @@ Partial Public Class MainWindow
           '  We are done building this relation.  It is ready to insert into the table.  However, we will wait to populate the RootPaths table and then
           '   calculate the Security on this new row in SyncDB.
 
-          If cSPI.cSPILog.LogIsActive = True Then
-            cSPI.cSPILog.InsertMsg(oRelationJob.ToString, True, True)
+          If cSPI.cMELRADEXLog.LogIsActive = True Then
+            cSPI.cMELRADEXLog.InsertMsg(oRelationJob.ToString, True, True)
           End If
           ' Dictionary.Add throws on a duplicate RelationId, which aborts the whole conversion
           ' through the Catch block.
@@ -297,7 +297,7 @@ Partial Public Class MainWindow
         cReader.Close()
         cReader = Nothing
       End If
-      cSPI.SPIExit(MethRes)
+      cSPI.MELRADEXExit(MethRes)
     End Try
 
   End Sub
@@ -347,7 +347,7 @@ Partial Public Class MainWindow
     Dim AlternateConnectionName2Col As Integer
     Dim IsSourceCol As Integer
     Try
-      MethRes = cSPI.SPIEnter("MainWindow.ConvertRootPaths")
+      MethRes = cSPI.MELRADEXEnter("MainWindow.ConvertRootPaths")
       BusyTaskMessage = "Converting RootPaths..."
 
 
@@ -368,7 +368,7 @@ Partial Public Class MainWindow
         ' ExecuteNonQuery returns the number of deleted rows. Only a non-zero count is logged.
         If RecCount > 0 Then
           Dim Msg As String = String.Format("Deleted {0:n0} orphaned RootPaths records.", RecCount)
-          cSPI.cSPILog.InsertMsg(Msg, True, True)
+          cSPI.cMELRADEXLog.InsertMsg(Msg, True, True)
         End If
       End If
       cSyncDBAccess.Tables.JobDefinitions.Clear()
@@ -468,7 +468,7 @@ Partial Public Class MainWindow
           ' m_MigratedRootPaths.
           If (Not m_MigratedJobs.TryGetValue(RelationId, oRelationJob)) Then
             Dim Msg As String = String.Format("Could not find the converted Job for RelationId={0}.  Root path skipped.", RelationId)
-            If cSPI.cSPILog.LogIsActive = True Then cSPI.cSPILog.InsertMsg(Msg, True, True)
+            If cSPI.cMELRADEXLog.LogIsActive = True Then cSPI.cMELRADEXLog.InsertMsg(Msg, True, True)
             SetStatusMessage(Msg)
             Continue Do
           End If
@@ -496,13 +496,13 @@ Partial Public Class MainWindow
             oServer = g_LocalServer
             Dim Msg As String = String.Format("Local agent reference for root path {0} was changed to reference {1}",
                                               CVar(oRootPath.Path), CVar(oServer.ServerName))
-            If cSPI.cSPILog.LogIsActive = True Then cSPI.cSPILog.InsertMsg(Msg, True, True)
+            If cSPI.cMELRADEXLog.LogIsActive = True Then cSPI.cMELRADEXLog.InsertMsg(Msg, True, True)
             SetStatusMessage(Msg)
           ElseIf (Not m_MigratedServers.TryGetValue(OldAgentId, oServer)) Then
             Dim Msg As String = String.Format("Could not find the Agent for root path {0}, AgentId={1}.  Root path skipped.",
                                               CVar(oRootPath.Path), CVar(OldAgentId))
-            If cSPI.cSPILog.LogIsActive = True Then
-              cSPI.cSPILog.InsertMsg(Msg, True, True)
+            If cSPI.cMELRADEXLog.LogIsActive = True Then
+              cSPI.cMELRADEXLog.InsertMsg(Msg, True, True)
             End If
             SetStatusMessage(Msg)
             Continue Do
@@ -518,8 +518,8 @@ Partial Public Class MainWindow
           ElseIf (Not m_MigratedServers.TryGetValue(OldServerId, oAgent)) Then
             Dim Msg As String = String.Format("Could not find the Server for root path {0}, AgentId={1}.  Root path skipped.",
                                               CVar(oRootPath.Path), CVar(OldServerId))
-            If cSPI.cSPILog.LogIsActive = True Then
-              cSPI.cSPILog.InsertMsg(Msg, True, True)
+            If cSPI.cMELRADEXLog.LogIsActive = True Then
+              cSPI.cMELRADEXLog.InsertMsg(Msg, True, True)
             End If
             SetStatusMessage(Msg)
             Continue Do
@@ -578,8 +578,8 @@ Partial Public Class MainWindow
 
           Dim KeyValue As String = String.Format("{0}|{1}", CVar(RelationId), CVar(RootNumber))
 
-          If cSPI.cSPILog.LogIsActive = True Then
-            cSPI.cSPILog.InsertMsg(oRootPath.ToString, True, True)
+          If cSPI.cMELRADEXLog.LogIsActive = True Then
+            cSPI.cMELRADEXLog.InsertMsg(oRootPath.ToString, True, True)
           End If
           ' Add throws if two source rows share the same RelationId and RootNumber.
           m_MigratedRootPaths.Add(KeyValue, oRootPath)
@@ -629,7 +629,7 @@ Partial Public Class MainWindow
         cReader.Close()
         cReader = Nothing
       End If
-      cSPI.SPIExit(MethRes)
+      cSPI.MELRADEXExit(MethRes)
     End Try
 
   End Sub

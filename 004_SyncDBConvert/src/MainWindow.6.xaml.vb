@@ -9,10 +9,10 @@ Imports System.Threading.Tasks
 Imports System.Windows
 Imports System.Windows.Threading
 
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports ElvaVo.WinAPIs
 Imports SPIDBLib
-Imports SPIDBLib.SPIAdoNet
+Imports SPIDBLib.MELRADEXAdoNet
 Imports SPIStdBaseWLib.SPIBaseW
 Imports SPIDBLib.SPIAdoNetW
 Imports ValriRiaLib
@@ -100,10 +100,10 @@ Partial Public Class MainWindow
 
             ' create a crypto context and associate it with our "user" keyset
             If Not CryptAcquireContext(hProv, szProvider, szContainer, PROV_RSA_FULL, CRYPT_MACHINE_KEYSET Or CRYPT_NEWKEYSET) Then
-                If cSPI.cSPILog.LogIsActive Then
+                If cSPI.cMELRADEXLog.LogIsActive Then
                     Dim iLastError As Integer = Marshal.GetLastWin32Error
                     Dim szErrorDescription As String = String.Format("Error={0} 0x{0:x}, {1}, from CryptAcquireContext. Encrypted value set to an empty string. ", iLastError, SPIStdBaseWLib.SPIBaseW.DecodeAPIError(iLastError))
-                    cSPI.cSPILog.InsertMsg(szErrorDescription, True, True)
+                    cSPI.cMELRADEXLog.InsertMsg(szErrorDescription, True, True)
                 End If
                 If Not _staticLocalsReady Then
                     'popup only once
@@ -119,10 +119,10 @@ Partial Public Class MainWindow
 
             ' create hash object
             If Not CryptCreateHash(hProv, CALG_MD5, IntPtr.Zero, 0, hHash) Then
-                If cSPI.cSPILog.LogIsActive Then
+                If cSPI.cMELRADEXLog.LogIsActive Then
                     Dim iLastError As Integer = Marshal.GetLastWin32Error
                     Dim szErrorDescription As String = String.Format("Error={0} 0x{0:x}, {1}, from CryptCreateHash. Encrypted value set to an empty string. ", iLastError, SPIStdBaseWLib.SPIBaseW.DecodeAPIError(iLastError))
-                    cSPI.cSPILog.InsertMsg(szErrorDescription, True, True)
+                    cSPI.cMELRADEXLog.InsertMsg(szErrorDescription, True, True)
                 End If
                 If Not _staticLocalsReady Then
                     'popup only once
@@ -138,10 +138,10 @@ Partial Public Class MainWindow
             Dim hKey As IntPtr = IntPtr.Zero
             Const CALG_RC4 As Integer = &H6801
             If Not CryptDeriveKey(hProv, CALG_RC4, hHash, 0, hKey) Then
-                If cSPI.cSPILog.LogIsActive Then
+                If cSPI.cMELRADEXLog.LogIsActive Then
                     Dim iLastError As Integer = Marshal.GetLastWin32Error
                     Dim szErrorDescription As String = String.Format("Error={0} 0x{0:x}, {1}, from CryptDeriveKey. Encrypted value set to an empty string. ", iLastError, SPIStdBaseWLib.SPIBaseW.DecodeAPIError(iLastError))
-                    cSPI.cSPILog.InsertMsg(szErrorDescription, True, True)
+                    cSPI.cMELRADEXLog.InsertMsg(szErrorDescription, True, True)
                 End If
                 If Not _staticLocalsReady Then
                     'popup only once
@@ -156,10 +156,10 @@ Partial Public Class MainWindow
             ' decrypt data
             Dim pbData As New System.Text.StringBuilder(256)
             If Not CryptDecrypt(hKey, IntPtr.Zero, True, 0, pbData, pbData.Capacity) Then
-                If cSPI.cSPILog.LogIsActive Then
+                If cSPI.cMELRADEXLog.LogIsActive Then
                     Dim iLastError As Integer = Marshal.GetLastWin32Error
                     Dim szErrorDescription As String = String.Format("Error={0} 0x{0:x}, {1}, from CryptDecrypt. Encrypted value set to an empty string. ", iLastError, SPIStdBaseWLib.SPIBaseW.DecodeAPIError(iLastError))
-                    cSPI.cSPILog.InsertMsg(szErrorDescription, True, True)
+                    cSPI.cMELRADEXLog.InsertMsg(szErrorDescription, True, True)
                 End If
                 If Not _staticLocalsReady Then
                     'popup only once
@@ -203,8 +203,8 @@ Partial Public Class MainWindow
             Return
         End If
 
-        If cSPI.cSPILog.LogIsActive Then
-            cSPI.cSPILog.InsertMsg("Status Message: " & Message, True, True)
+        If cSPI.cMELRADEXLog.LogIsActive Then
+            cSPI.cMELRADEXLog.InsertMsg("Status Message: " & Message, True, True)
         End If
         'we're in the UIThread, so it is safe to manipulate the UI object
         If Len(txtStatus.Text) > 0 Then
@@ -230,7 +230,7 @@ Partial Public Class MainWindow
     Private Sub MainWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         Dim lLogLevel As Integer
         Try
-            lLogLevel = cSPI.SPIEnter("MainWindow." & MethodBase.GetCurrentMethod.Name)
+            lLogLevel = cSPI.MELRADEXEnter("MainWindow." & MethodBase.GetCurrentMethod.Name)
 
             Dim appInit As New AppInitializeUtil
 
@@ -245,14 +245,14 @@ Partial Public Class MainWindow
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(lLogLevel)
+            cSPI.MELRADEXExit(lLogLevel)
         End Try
     End Sub
 
     Private Sub cmdOpenSureSyncDB_Click(sender As Object, e As RoutedEventArgs) Handles cmdOpenSureSyncDB.Click
         Dim lLogLevel As Integer
         Try
-            lLogLevel = cSPI.SPIEnter("MainWindow." & MethodBase.GetCurrentMethod.Name)
+            lLogLevel = cSPI.MELRADEXEnter("MainWindow." & MethodBase.GetCurrentMethod.Name)
 
             ' The previous source connection is closed and disposed before a new one is made, so
             ' opening another database replaces the first. cSyncDBAccess is rebuilt because it is
@@ -262,7 +262,7 @@ Partial Public Class MainWindow
                 cAdoNet.Dispose()
                 cAdoNet = Nothing
             End If
-            cAdoNet = New SPIAdoNet(cSPI)
+            cAdoNet = New MELRADEXAdoNet(cSPI)
 
             cSyncDBAccess = New SyncDBAccess(cSPI, cAdoNet)
 
@@ -296,14 +296,14 @@ Partial Public Class MainWindow
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(lLogLevel)
+            cSPI.MELRADEXExit(lLogLevel)
         End Try
     End Sub
 
     Private Sub cmdCreateDB_Click(sender As Object, e As RoutedEventArgs) Handles cmdCreateDB.Click
         Dim lLogLevel As Integer
         Try
-            lLogLevel = cSPI.SPIEnter("MainWindow." & MethodBase.GetCurrentMethod.Name)
+            lLogLevel = cSPI.MELRADEXEnter("MainWindow." & MethodBase.GetCurrentMethod.Name)
 
             'validate the database object we are creating now
             'note we do not tell the OS about it here, only set the MRU item on save
@@ -336,7 +336,7 @@ Partial Public Class MainWindow
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(lLogLevel)
+            cSPI.MELRADEXExit(lLogLevel)
         End Try
 
     End Sub
@@ -344,7 +344,7 @@ Partial Public Class MainWindow
     Private Sub cmdCancel_Click(sender As Object, e As RoutedEventArgs) Handles cmdCancel.Click
         Dim lLogLevel As Integer
         Try
-            lLogLevel = cSPI.SPIEnter("MainWindow." & MethodBase.GetCurrentMethod.Name)
+            lLogLevel = cSPI.MELRADEXEnter("MainWindow." & MethodBase.GetCurrentMethod.Name)
 
             ' This only sets a flag. The conversion in progress is not stopped here and has to
             ' observe CancelRequested itself.
@@ -353,7 +353,7 @@ Partial Public Class MainWindow
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(lLogLevel)
+            cSPI.MELRADEXExit(lLogLevel)
         End Try
     End Sub
 
@@ -362,7 +362,7 @@ Partial Public Class MainWindow
     Private Sub cmdConvert_Click(sender As Object, e As RoutedEventArgs) Handles cmdConvert.Click
         Dim lLogLevel As Integer
         Try
-            lLogLevel = cSPI.SPIEnter("MainWindow." & MethodBase.GetCurrentMethod.Name)
+            lLogLevel = cSPI.MELRADEXEnter("MainWindow." & MethodBase.GetCurrentMethod.Name)
 
             ' Reset first so a cancel left over from an earlier run does not end this one at once.
             CancelRequested = False
@@ -386,7 +386,7 @@ Partial Public Class MainWindow
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(lLogLevel)
+            cSPI.MELRADEXExit(lLogLevel)
         End Try
     End Sub
 
@@ -397,7 +397,7 @@ Partial Public Class MainWindow
     Private Function GetSourceDatabaseVersion() As Integer
         Dim lLogLevel As Integer
         Try
-            lLogLevel = cSPI.SPIEnter("MainWindow." & MethodBase.GetCurrentMethod.Name)
+            lLogLevel = cSPI.MELRADEXEnter("MainWindow." & MethodBase.GetCurrentMethod.Name)
 
             cAdoNet.OpenDatabase("", False, True)
 
@@ -438,7 +438,7 @@ Partial Public Class MainWindow
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(lLogLevel)
+            cSPI.MELRADEXExit(lLogLevel)
         End Try
     End Function
 
@@ -453,7 +453,7 @@ Partial Public Class MainWindow
         Dim objReader As DbDataReader = Nothing
 
         Try
-            lLogLevel = cSPI.SPIEnter("MainWindow.ConvertSecurity")
+            lLogLevel = cSPI.MELRADEXEnter("MainWindow.ConvertSecurity")
 
             BusyTaskMessage = "Converting Security Table."
 
@@ -523,8 +523,8 @@ Partial Public Class MainWindow
                     NewSecurity.AlterDate = .GetDateTime(iAlterDateOrdinal)
                     NewSecurity.AlterUser = .GetString(iAlterUserOrdinal)
                     NewSecurity.Flags = .GetInt32(iFlagsOrdinal)
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(NewSecurity.ToString, True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg(NewSecurity.ToString, True, True)
                     End If
                     ' Rows are collected in m_MigratedSecurity. Nothing is added to
                     ' Tables.Security in this loop.
@@ -552,7 +552,7 @@ Partial Public Class MainWindow
                 objReader.Close()
                 objReader = Nothing
             End If
-            cSPI.SPIExit(lLogLevel)
+            cSPI.MELRADEXExit(lLogLevel)
         End Try
 
     End Sub
@@ -566,7 +566,7 @@ Partial Public Class MainWindow
         Dim objReader As DbDataReader = Nothing
 
         Try
-            lLogLevel = cSPI.SPIEnter("MainWindow.CopyPriorityDefinitionsTable")
+            lLogLevel = cSPI.MELRADEXEnter("MainWindow.CopyPriorityDefinitionsTable")
 
             BusyTaskMessage = "Converting PriorityDefinitions..."
 
@@ -683,13 +683,13 @@ Partial Public Class MainWindow
                     Select Case m_SourceDBVersion
                         Case 32
                             NewPriorityDefinition.AlterDate = .GetDateTime(iLastAlterDateOrdinal)
-                            NewPriorityDefinition.EventDelay = cSPI.SPI_DBDuration(.GetDateTime(iEventDelayOrdinal))
+                            NewPriorityDefinition.EventDelay = cSPI.MELRADEX_DBDuration(.GetDateTime(iEventDelayOrdinal))
                         Case Is >= 50
                             NewPriorityDefinition.AlterDate = .GetDateTime(iAlterDateOrdinal)
                             NewPriorityDefinition.EventDelay = .GetDouble(iEventDelayOrdinal)
                         Case Else
                             NewPriorityDefinition.AlterDate = .GetDateTime(iLastAlterDateOrdinal)
-                            NewPriorityDefinition.EventDelay = cSPI.SPI_DBDuration(.GetDateTime(iEventDelayOrdinal))
+                            NewPriorityDefinition.EventDelay = cSPI.MELRADEX_DBDuration(.GetDateTime(iEventDelayOrdinal))
                     End Select
 
                     ' Only 6.0 and later sources supply thread count, block size and peak
@@ -705,8 +705,8 @@ Partial Public Class MainWindow
                         NewPriorityDefinition.PeakBandwidth = 0
                     End If
 
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(NewPriorityDefinition.ToString, True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg(NewPriorityDefinition.ToString, True, True)
                     End If
                     ' Rows are collected in m_MigratedPriorityDefinitions. Nothing is written to a
                     ' database in this loop.
@@ -722,7 +722,7 @@ Partial Public Class MainWindow
         Catch ex As Exception
             Throw
         End Try
-        cSPI.SPIExit(lLogLevel)
+        cSPI.MELRADEXExit(lLogLevel)
     End Sub
 
 #End Region

@@ -40,7 +40,7 @@ Partial Public Class MainWindow
     ''' </summary>
     Private Sub ConvertJobDefinitions()
         Const MODULE_NAME As String = "MainWindow.CopyJobDefinitionsTable"
-        Dim lWeDidThis As Integer = cMELRADEX.MELRADEXEnter(MODULE_NAME, LandaRia.MELRADEXBase.EnterExitTraceLevels.Component)
+        Dim lWeDidThis As Integer = cSPI.MELRADEXEnter(MODULE_NAME, LandaRia.MELRADEXBase.EnterExitTraceLevels.Component)
 
         Try
             BusyTaskMessage = "Converting JobDefinitions..."
@@ -67,7 +67,7 @@ Partial Public Class MainWindow
                     lRecs = New System.Data.OleDb.OleDbCommand("Delete * from JobDefinitions where RelationId not in (Select RelationId from RelationRoots)", cAdoNet.OleDBConnection).ExecuteNonQuery()
                 End If
                 If lRecs > 0 Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Deleted {0:n0} orphaned JobDefinitions records due to RelationId.", lRecs), True, True)
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("Deleted {0:n0} orphaned JobDefinitions records due to RelationId.", lRecs), True, True)
 
                 End If
 
@@ -77,7 +77,7 @@ Partial Public Class MainWindow
                     lRecs = New System.Data.OleDb.OleDbCommand("Delete * from JobDefinitions where ScheduleId not in (Select ScheduleId from Schedules)", cAdoNet.OleDBConnection).ExecuteNonQuery()
                 End If
                 If lRecs > 0 Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Deleted {0:n0} orphaned JobDefinitions records due to ScheduleId.", lRecs), True, True)
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("Deleted {0:n0} orphaned JobDefinitions records due to ScheduleId.", lRecs), True, True)
 
                 End If
             End If
@@ -161,12 +161,12 @@ Partial Public Class MainWindow
                         ' each job step under a skipped schedule. The record is built before this
                         ' check so that its RelationId is known.
                         Me.m_RelationIdsToSkip.Add(lHostJobDef.RelationId)
-                        If cMELRADEX.cMELRADEXLog.LogIsActive = True Then cMELRADEX.cMELRADEXLog.InsertMsg("Skipping: " & lHostJobDef.ToString, True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive = True Then cSPI.cMELRADEXLog.InsertMsg("Skipping: " & lHostJobDef.ToString, True, True)
                         Continue Do
                     End If
 
                     'Copy Record
-                    If cMELRADEX.cMELRADEXLog.LogIsActive = True Then cMELRADEX.cMELRADEXLog.InsertMsg(lHostJobDef.ToString, True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive = True Then cSPI.cMELRADEXLog.InsertMsg(lHostJobDef.ToString, True, True)
 
                     Me.m_MigratedJobDefinitions.Add(lHostJobDef)
                 Loop
@@ -191,7 +191,7 @@ Partial Public Class MainWindow
             Throw 'do not consume just throw
         End Try
 
-        cMELRADEX.MELRADEXExit(lWeDidThis)
+        cSPI.MELRADEXExit(lWeDidThis)
         Return
 
 #Enable Warning BC42105 ' Function doesn't return a value on all code paths

@@ -4,9 +4,9 @@ Imports System.Windows
 
 Imports SPIDBLib.ADODB
 Imports SPILicenseLib
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports SPIStdBaseWLib.SPIBaseW
-Imports ElvaVo.SPIEnums
+Imports ElvaVo.MELRADEXEnums
 Imports ElvaVo.SPIEnumsBW
 Imports GalbeTec
 Imports SyncCommonLib.Copy
@@ -49,7 +49,7 @@ Partial Public Class MainWindow
         Dim oSqlReader As DbDataReader = Nothing
 
         Try
-            lPos = cSPI.SPIEnter("MainWindow.ConvertAgentConfigs", LandaRia.SPIBase.EnterExitTraceLevels.[Public])
+            lPos = cSPI.MELRADEXEnter("MainWindow.ConvertAgentConfigs", LandaRia.MELRADEXBase.EnterExitTraceLevels.[Public])
 
             ' Exit Sub inside Try still runs Finally, so SPIExit stays paired with SPIEnter.
             ' Sources below version 70 have no AgentConfigs to read.
@@ -123,7 +123,7 @@ Partial Public Class MainWindow
                         .AlterDate = oSqlReader.GetDateTime(ndxAlterDate)
                         .AlterUser = oSqlReader.GetString(ndxAlterUser)
                     End With
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(pAgentConfig.ToString(), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(pAgentConfig.ToString(), True, True)
                     ' Keyed by the raw AgentConfigId string. ConvertAgentConnections looks configs
                     ' up by the same unparsed text, so ids that parse to the same Guid but differ
                     ' in case or format will not match. A duplicate id makes Add throw and aborts
@@ -174,7 +174,7 @@ Partial Public Class MainWindow
                                 .SourceAgentId = 0
                                 .TimeoutSeconds = CShort(defTimeoutSeconds)
                             End With
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(pConnection.ToString(), True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(pConnection.ToString(), True, True)
                             m_MigratedAgentConnections.Add(pConnection)
                         End If
 
@@ -190,7 +190,7 @@ Partial Public Class MainWindow
                             pLegacyConfig.Flags = pAgentConfig.Flags Or 64
                             pLegacyConfig.ListenAccessName = pAgentConfig.ListenAccessName
                             pLegacyConfig.PortNumber = pAgentConfig.PortNumber
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(pLegacyConfig.ToString(), True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(pLegacyConfig.ToString(), True, True)
                             m_GeneratedConfigs.Add(pLegacyConfig)
                         End If
                     End If
@@ -212,7 +212,7 @@ Partial Public Class MainWindow
                 oSqlReader.Close()
                 oSqlReader = Nothing
             End If
-            cSPI.SPIExit(lPos)
+            cSPI.MELRADEXExit(lPos)
         End Try
     End Sub
 
@@ -230,7 +230,7 @@ Partial Public Class MainWindow
         Dim oSqlReader As DbDataReader = Nothing
 
         Try
-            lPos = cSPI.SPIEnter("MainWindow.ConvertAgentAdapters", LandaRia.SPIBase.EnterExitTraceLevels.[Public])
+            lPos = cSPI.MELRADEXEnter("MainWindow.ConvertAgentAdapters", LandaRia.MELRADEXBase.EnterExitTraceLevels.[Public])
             ' Adapters exist only in sources of version 80 and later.
             If m_SourceDBVersion < 80 Then Exit Sub
             BusyTaskMessage = "Converting AgentAdapters..."
@@ -275,7 +275,7 @@ Partial Public Class MainWindow
                         .AlterDate = oSqlReader.GetDateTime(ndxAlterDate)
                         .AlterUser = oSqlReader.GetString(ndxAlterUser)
                     End With
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(pRecord.ToString(), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(pRecord.ToString(), True, True)
                     m_ConvertedAgentAdapters.Add(pRecord)
                 Loop
             End With
@@ -293,7 +293,7 @@ Partial Public Class MainWindow
                 oSqlReader.Close()
                 oSqlReader = Nothing
             End If
-            cSPI.SPIExit(lPos)
+            cSPI.MELRADEXExit(lPos)
         End Try
     End Sub
 
@@ -327,7 +327,7 @@ Partial Public Class MainWindow
         Dim oSqlReader As DbDataReader = Nothing
 
         Try
-            lPos = cSPI.SPIEnter("MainWindow.ConvertAgentConnections", LandaRia.SPIBase.EnterExitTraceLevels.[Public])
+            lPos = cSPI.MELRADEXEnter("MainWindow.ConvertAgentConnections", LandaRia.MELRADEXBase.EnterExitTraceLevels.[Public])
             ' Sources below version 80 have no AgentConnections table. Their connections are
             ' derived from AgentConfigs in ConvertAgentConfigs.
             If m_SourceDBVersion < 80 Then Exit Sub
@@ -374,14 +374,14 @@ Partial Public Class MainWindow
                     Dim pSrcServer As Server = Nothing
                     If Not m_MigratedServers.TryGetValue(srcAgentId, pSrcServer) Then
                         Dim msg = String.Format("Could not find Source Agent for AgentId={0}. Connection skipped.", srcAgentId)
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(msg, True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(msg, True, True)
                         Continue Do
                     End If
                     Dim desAgentId As Integer = .GetInt32(ndxDestAgentId)
                     Dim pDestServer As Server = Nothing
                     If Not m_MigratedServers.TryGetValue(desAgentId, pDestServer) Then
                         Dim msg = String.Format("Could not find Destination Agent for AgentId={0}. Connection skipped.", desAgentId)
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(msg, True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(msg, True, True)
                         Continue Do
                     End If
                     Dim routeAgentId = .GetInt32(ndxRoutingAgentId)
@@ -390,7 +390,7 @@ Partial Public Class MainWindow
                         Dim pRouteServer As Server = Nothing
                         If Not m_MigratedServers.TryGetValue(routeAgentId, pRouteServer) Then
                             Dim msg = String.Format("Could not find Routing Agent for AgentId={0}. Connection skipped.", routeAgentId)
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(msg, True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(msg, True, True)
                             Continue Do
                         End If
                         Dim routeServerId = pRouteServer.ServerId
@@ -399,7 +399,7 @@ Partial Public Class MainWindow
                     Dim pAgentconfig As AgentConfig = Nothing
                     If Not m_MigratedAgentConfigs.TryGetValue(agentConfigId, pAgentconfig) Then
                         Dim msg = String.Format("Could not find AgentConfig for AgentConfigId={0}. Connection skipped.", agentConfigId)
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(msg, True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(msg, True, True)
                         Continue Do
                     End If
                     Dim pAgentConnection As New AgentConnection
@@ -428,7 +428,7 @@ Partial Public Class MainWindow
                         .AlterDate = oSqlReader.GetDateTime(ndxAlterDate)
                         .AlterUser = oSqlReader.GetString(ndxAlterUser)
                     End With
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(pAgentConnection.ToString(), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(pAgentConnection.ToString(), True, True)
                     m_MigratedAgentConnections.Add(pAgentConnection)
                 Loop
             End With
@@ -446,7 +446,7 @@ Partial Public Class MainWindow
                 oSqlReader.Close()
                 oSqlReader = Nothing
             End If
-            cSPI.SPIExit(lPos)
+            cSPI.MELRADEXExit(lPos)
         End Try
     End Sub
 
@@ -476,7 +476,7 @@ Partial Public Class MainWindow
         Dim oSqlReader As DbDataReader = Nothing
 
         Try
-            lPos = cSPI.SPIEnter("MainWindow.ConvertArchiveRules", LandaRia.SPIBase.EnterExitTraceLevels.[Public])
+            lPos = cSPI.MELRADEXEnter("MainWindow.ConvertArchiveRules", LandaRia.MELRADEXBase.EnterExitTraceLevels.[Public])
             Dim intDay = 86400I
             BusyTaskMessage = "Converting ArchiveRules..."
             Copy_ResetCounter()
@@ -561,14 +561,14 @@ Partial Public Class MainWindow
                         ' Below version 70 the flags belong to the intervals built below, so the
                         ' rule's own flags are cleared.
                         If m_SourceDBVersion < 70 Then pArchiveRule.Flags = 0
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(pArchiveRule.ToString(), True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(pArchiveRule.ToString(), True, True)
                         m_MigratedArchiveRules.Add(archiveRuleId, pArchiveRule)
                         newDailyNeeded += 1
                         ' This runs once, on the first source rule, so an empty ArchiveRules table
                         ' leaves the target's rules and intervals untouched. Intervals are deleted
                         ' before rules.
                         If Not bDatabasePrepared Then
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Deleting default archive intervals and rules from database creation. ", True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Deleting default archive intervals and rules from database creation. ", True, True)
                             Using sdb = g_cSyncDB.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
                                 g_cSyncDB.ExecuteSqlCommand(sdb, "DELETE FROM ArchiveRuleIntervals")
                                 g_cSyncDB.ExecuteSqlCommand(sdb, "DELETE FROM ArchiveRules WHERE ArchiveRuleId != '00000000-0000-0000-0000-000000000000'")
@@ -593,12 +593,12 @@ Partial Public Class MainWindow
                             ' Below version 50, IntervalEnd is stored as a date. It is converted
                             ' to a duration and capped at DBDateSafeMax minus DBDateZero, in
                             ' seconds.
-                            pArchiveRuleInterval.IntervalEnd = cSPI.SPI_DBDuration(.GetDateTime(ndxIntervalEnd))
+                            pArchiveRuleInterval.IntervalEnd = cSPI.MELRADEX_DBDuration(.GetDateTime(ndxIntervalEnd))
                             If pArchiveRuleInterval.IntervalEnd > DBDateSafeMax.Subtract(DBDateZero).TotalSeconds Then pArchiveRuleInterval.IntervalEnd = DBDateSafeMax.Subtract(DBDateZero).TotalSeconds
                         End If
                         pArchiveRuleInterval.AlterDate = DateTime.UtcNow
                         pArchiveRuleInterval.AlterUser = "Upgrade"
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(pArchiveRuleInterval.ToString(), True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(pArchiveRuleInterval.ToString(), True, True)
                         m_MigratedArchiveRuleIntervals.Add(pArchiveRuleInterval)
                         newDailyNeeded += 1
                     End If
@@ -618,7 +618,7 @@ Partial Public Class MainWindow
                 oSqlReader.Close()
                 oSqlReader = Nothing
             End If
-            cSPI.SPIExit(lPos)
+            cSPI.MELRADEXExit(lPos)
         End Try
     End Sub
 
@@ -640,7 +640,7 @@ Partial Public Class MainWindow
         Dim oSqlReader As DbDataReader = Nothing
 
         Try
-            lPos = cSPI.SPIEnter("MainWindow.ConvertArchiveRuleIntervals", LandaRia.SPIBase.EnterExitTraceLevels.[Public])
+            lPos = cSPI.MELRADEXEnter("MainWindow.ConvertArchiveRuleIntervals", LandaRia.MELRADEXBase.EnterExitTraceLevels.[Public])
             'This is converted from the ArchiveRules if the archive rules are from a old version installation.
             If m_SourceDBVersion < 70 Then Exit Sub
             ' Only intervals read from this table remain in the list.
@@ -683,7 +683,7 @@ Partial Public Class MainWindow
                     ' the log.
                     If Not m_MigratedArchiveRules.TryGetValue(archiveRuleId, pArchiveRule) Then
                         Dim msg = String.Format("Could not find Archive Rule for ArchiveRuleId={0}. Archive Rule Interval skipped. ", archiveRuleId)
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(msg, True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(msg, True, True)
                         SetStatusMessage(msg)
                         Continue Do
                     End If
@@ -699,7 +699,7 @@ Partial Public Class MainWindow
                         .AlterDate = oSqlReader.GetDateTime(ndxAlterDate)
                         .AlterUser = oSqlReader.GetString(ndxAlterUser)
                     End With
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(pArchiveRuleIntervals.ToString(), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(pArchiveRuleIntervals.ToString(), True, True)
                     m_MigratedArchiveRuleIntervals.Add(pArchiveRuleIntervals)
                 Loop
             End With
@@ -718,7 +718,7 @@ Partial Public Class MainWindow
                 oSqlReader.Close()
                 oSqlReader = Nothing
             End If
-            cSPI.SPIExit(lPos)
+            cSPI.MELRADEXExit(lPos)
         End Try
     End Sub
 

@@ -1,6 +1,6 @@
 Imports System.ComponentModel
 Imports System.Windows
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports SPIStdBaseWLib
 Imports GalbeTec
 Imports SyncSQLDBLib
@@ -43,7 +43,7 @@ Partial Public Class MainWindow
     Private m_MigratedAlertFilters As List(Of AlertFilter) = New List(Of AlertFilter)
     Private m_MigratedFtpProfiles As List(Of FtpProfile) = New List(Of FtpProfile)
     Private m_MigratedSchedules As List(Of Schedule) = New List(Of Schedule)
-    Private m_MigratedControlRows As List(Of SPI_Control) = New List(Of SPI_Control)
+    Private m_MigratedControlRows As List(Of MELRADEX_Control) = New List(Of MELRADEX_Control)
     Private m_MigratedDesktopFolders As List(Of DesktopFolder) = New List(Of DesktopFolder)
     Private m_MigratedJobs As Dictionary(Of Integer, RelationJob) = New Dictionary(Of Integer, RelationJob)
     Private m_MigratedIntervals As List(Of MonitorInterval) = New List(Of MonitorInterval)
@@ -75,9 +75,9 @@ Partial Public Class MainWindow
         ' cSPI and logging are created before InitializeComponent, because the themes and later
         ' setters read cSPI.
         cSPI =
-            New SPIBase("SureSync", ProductIds.SureSync, SPI_ProductVersion(), SPI_AssemblyFileVersion(), True,
-                        SPIProgramIds.Convert)
-        cSPI.cSPILog.LogStart(True, True, 1000)
+            New MELRADEXBase("SureSync", ProductIds.SureSync, SPI_ProductVersion(), SPI_AssemblyFileVersion(), True,
+                        MELRADEXProgramIds.Convert)
+        cSPI.cMELRADEXLog.LogStart(True, True, 1000)
 
         g_cSPIW = New SPIBaseW(cSPI)
         g_WPFThemes = New WPFTheme(cSPI, Application.Current, "")
@@ -86,9 +86,9 @@ Partial Public Class MainWindow
 
         ' The log file settings are applied after the first LogStart, and LogStart is then called
         ' again with them in place.
-        cSPI.cSPILog.StartFileNameWithDate = False
-        cSPI.cSPILog.LogFileNamePrefix = cSPI.ProductTracePrefix & "SyncDBConvert"
-        cSPI.cSPILog.LogStart(True, True, 1000)
+        cSPI.cMELRADEXLog.StartFileNameWithDate = False
+        cSPI.cMELRADEXLog.LogFileNamePrefix = cSPI.ProductTracePrefix & "SyncDBConvert"
+        cSPI.cMELRADEXLog.LogStart(True, True, 1000)
         ' The global window reference is set only once construction has finished.
         g_MainWindow = Me
 
@@ -219,8 +219,8 @@ Partial Public Class MainWindow
             ' just left unlogged.
             If IsSPICommonInitialized Then
                 'This code was causing crash, I suspect when text is set in another thread.  Log instead.
-                If cSPI.cSPILog.LogIsActive AndAlso Len(value) > 0 Then
-                    cSPI.cSPILog.InsertMsg("BusyProgressMessage=" & value, True, True)
+                If cSPI.cMELRADEXLog.LogIsActive AndAlso Len(value) > 0 Then
+                    cSPI.cMELRADEXLog.InsertMsg("BusyProgressMessage=" & value, True, True)
                 End If
                 _BusyProgressMessage = value
                 ' ElapsedMessage is recomputed only when its change is raised, so the elapsed time

@@ -7,7 +7,7 @@ Imports ElvaVo
 Imports GalbeTec
 Imports SyncCommonLib
 Imports SyncDBLib
-Imports SyncDBConvert.MELRADEXCommonSource
+Imports SyncDBConvert.SPICommonSource
 Imports SyncSQLDBLib
 Imports Telerik.Windows.Controls
 
@@ -23,7 +23,7 @@ Partial Public Class MainWindow
       Dim rdrRules As DbDataReader = Nothing
       Dim rdrPaths As DbDataReader = Nothing
       Try
-         nEnter = cMELRADEX.MELRADEXEnter(strMethodName:="MainWindow.ConvertRules", iTraceLevel:=1)
+         nEnter = cSPI.MELRADEXEnter(strMethodName:="MainWindow.ConvertRules", iTraceLevel:=1)
          BusyTaskMessage = "Converting RelationRules..."
          Copy_ResetCounter()
          ' Before version 70, rules whose RelationId has no row in RelationRoots are deleted from
@@ -44,7 +44,7 @@ Partial Public Class MainWindow
             End If
             If RecsDeleted > 0 Then
                Dim sMsg As String = $"Deleted {RecsDeleted:n0} orphaned RelationRules records due to RelationId."
-               cMELRADEX.cMELRADEXLog.InsertMsg(sMsg, True, True)
+               cSPI.cMELRADEXLog.InsertMsg(sMsg, True, True)
             End If
          End If
          cAdoNet.OpenDatabase()
@@ -196,7 +196,7 @@ Partial Public Class MainWindow
                      If m_MigratedArchiveRules.TryGetValue(OldArchiveRuleId, RestoreRule) Then
                         RelationRule.ArchiveRuleId = RestoreRule.ArchiveRuleId
                      End If
-                     RelationRule.RestoreDate = MELRADEX_UseDBDateZero(.GetValue(RestoreDatePos), False)
+                     RelationRule.RestoreDate = SPI_UseDBDateZero(.GetValue(RestoreDatePos), False)
                   End If
                   ' From version 50 these columns already hold their final types. Older rows may
                   ' have null dates, and their RetryBusyWait is stored as a DateTime that is
@@ -211,19 +211,19 @@ Partial Public Class MainWindow
                      If .IsDBNull(DateLowPos) Then
                         RelationRule.DateLow = MELRADEXBase.DBDateZero
                      Else
-                        RelationRule.DateLow = MELRADEX_UseDBDateZero(.GetValue(DateLowPos), False)
+                        RelationRule.DateLow = SPI_UseDBDateZero(.GetValue(DateLowPos), False)
                         ' Old DateLow values above DBDateSafeMax are capped rather than rejected.
                         If RelationRule.DateLow > MELRADEXBase.DBDateSafeMax Then RelationRule.DateLow = MELRADEXBase.DBDateSafeMax
                      End If
                      If .IsDBNull(DateHighPos) Then
                         RelationRule.DateHigh = MELRADEXBase.DBDateZero
                      Else
-                        RelationRule.DateHigh = MELRADEX_UseDBDateZero(.GetValue(DateHighPos), False)
+                        RelationRule.DateHigh = SPI_UseDBDateZero(.GetValue(DateHighPos), False)
                         ' DateHigh is capped at the end of 2099, which is a different limit from
                         ' the one used for DateLow.
                         If RelationRule.DateHigh > #12/31/2099# Then RelationRule.DateHigh = #12/31/2099#
                      End If
-                     RelationRule.RetryBusyWait = cMELRADEX.MELRADEX_DBDuration(.GetDateTime(RetryBusyWaitPos))
+                     RelationRule.RetryBusyWait = cSPI.MELRADEX_DBDuration(.GetDateTime(RetryBusyWaitPos))
                   End If
                   If m_SourceDBVersion < 55 Then
                      RelationRule.Flags2 = 0
@@ -273,8 +273,8 @@ Partial Public Class MainWindow
                   End If
                   ' For example, RelationId 12 and RuleNumber 3 give the key "12|3".
                   Dim RelationRuleKey As String = $"{RelationId}|{RuleNumber}"
-                  If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                     cMELRADEX.cMELRADEXLog.InsertMsg(RelationRule.ToString())
+                  If cSPI.cMELRADEXLog.LogIsActive Then
+                     cSPI.cMELRADEXLog.InsertMsg(RelationRule.ToString())
                   End If
                   ' Dictionary.Add throws on a duplicate key, so two source rows with the same
                   ' RelationId and RuleNumber abort the run.
@@ -324,7 +324,7 @@ Partial Public Class MainWindow
                         RelationRulePath.Flags = .GetInt32(PathFlagsPos)
                         If m_SourceDBVersion >= 50 Then
                            RelationRulePath.AlterUser = .GetString(PathAlterUserPos)
-                           RelationRulePath.AlterDate = MELRADEX_UseDBDateZero(.GetValue(PathAlterDatePos), False)
+                           RelationRulePath.AlterDate = SPI_UseDBDateZero(.GetValue(PathAlterDatePos), False)
                         Else
                            ' Paths older than version 50 have no alter columns, so they are
                            ' stamped as changed by "Upgrade" at conversion time, in UTC.
@@ -350,7 +350,7 @@ Partial Public Class MainWindow
       Catch ex As Exception
          ' The error context is attached and the exception rethrown. Finally still closes both
          ' readers and ends the trace scope.
-         MELRADEX_AssertErrAttach(ex, "", "")
+         SPI_AssertErrAttach(ex, "", "")
          Throw
       Finally
          If rdrRules IsNot Nothing Then
@@ -361,7 +361,7 @@ Partial Public Class MainWindow
             rdrPaths.Close()
             rdrPaths = Nothing
          End If
-         cMELRADEX.MELRADEXExit(nEnter)
+         cSPI.MELRADEXExit(nEnter)
       End Try
    End Sub
 
@@ -370,7 +370,7 @@ Partial Public Class MainWindow
       Dim strItemName As String
       Dim rdrControl As DbDataReader = Nothing
       Try
-         nEnter = cMELRADEX.MELRADEXEnter(strMethodName:="MainWindow.CopyControlTable", iTraceLevel:=1)
+         nEnter = cSPI.MELRADEXEnter(strMethodName:="MainWindow.CopyControlTable", iTraceLevel:=1)
          BusyTaskMessage = "Converting Control Table."
          Copy_ResetCounter()
          'Empty the destination table
@@ -491,7 +491,7 @@ Partial Public Class MainWindow
                               If .IsDBNull(DateValuePos) Then
                                  ctItem.DateValue = MELRADEXBase.DBDateZero
                               Else
-                                 ctItem.DateValue = MELRADEX_UseDBDateZero(.GetValue(DateValuePos), False)
+                                 ctItem.DateValue = SPI_UseDBDateZero(.GetValue(DateValuePos), False)
                               End If
                               If .IsDBNull(FloatValuePos) Then
                                  ctItem.FloatValue = 0
@@ -509,8 +509,8 @@ Partial Public Class MainWindow
                               End If
                               ctItem.AlterUser = AlterUser
                               ctItem.AlterDate = .GetDateTime(AlterDatePos)
-                              If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                 cMELRADEX.cMELRADEXLog.InsertMsg(ctItem.ToString())
+                              If cSPI.cMELRADEXLog.LogIsActive Then
+                                 cSPI.cMELRADEXLog.InsertMsg(ctItem.ToString())
                               End If
                               m_MigratedControlRows.Add(ctItem)
                         End Select
@@ -522,14 +522,14 @@ Partial Public Class MainWindow
          rdrControl = Nothing
          SetStatusMessage($"Converted {m_RecCount:n0} Control records.")
       Catch ex As Exception
-         MELRADEX_AssertErrAttach(ex, "", "")
+         SPI_AssertErrAttach(ex, "", "")
          Throw
       Finally
          If rdrControl IsNot Nothing Then
             rdrControl.Close()
             rdrControl = Nothing
          End If
-         cMELRADEX.MELRADEXExit(nEnter)
+         cSPI.MELRADEXExit(nEnter)
       End Try
    End Sub
 
@@ -543,7 +543,7 @@ Partial Public Class MainWindow
          ' Cancelling needs confirmation. If the user confirms, error 1001 is reported through
          ' MELRADEX_ErrAttach.
          If g_WPFThemes.DisplayConfirm("Do you want to cancel the processing of your database? ", Nothing, Nothing, WindowStartupLocation.CenterOwner) Then
-            cMELRADEX.MELRADEX_ErrAttach(1001, "Job canceled by user.", True)
+            cSPI.MELRADEX_ErrAttach(1001, "Job canceled by user.", True)
          Else
             ' Declining clears the request so the dialog does not reappear on the next row.
             CancelRequested = False

@@ -47,7 +47,7 @@ Partial Public Class OpenDatabase
         Dim Index As Integer
         Try
             ' The Index from SPIEnter must reach SPIExit in Finally, including on early Exit Sub.
-            Index = SPICommonSource.cSPI.SPIEnter("OpenDatabase.Continue_Click", LandaRia.SPIBase.EnterExitTraceLevels.Normal)
+            Index = SPICommonSource.cSPI.MELRADEXEnter("OpenDatabase.Continue_Click", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
             txtDbPath.Text = txtDbPath.Text.Trim
             ' The path is converted with SPI_UNCPath before validation, so the checks below see
             ' the converted form.
@@ -166,10 +166,10 @@ Partial Public Class OpenDatabase
         Catch SQLEx As SqlClient.SqlException
             If Len(txtAccount.Text.Trim) > 0 _
             AndAlso SQLEx.Message.Contains("Login failed") Then
-                Dim ex As New SPIException(SPICommonSource.cSPI, SQLEx, 0 _
+                Dim ex As New MELRADEXException(SPICommonSource.cSPI, SQLEx, 0 _
                                            , "Your SQL account login was rejected. Make sure your have enabled SQL account logins on your database server. " _
-                                           , LandaRia.SPIBase.EventSeverity.Catastrophe _
-                                           , (LandaRia.SPIBase.EventCategory.DevWarning Or LandaRia.SPIBase.EventCategory.SecurityAccessDenied) _
+                                           , LandaRia.MELRADEXBase.EventSeverity.Catastrophe _
+                                           , (LandaRia.MELRADEXBase.EventCategory.DevWarning Or LandaRia.MELRADEXBase.EventCategory.SecurityAccessDenied) _
                                            , "")
                 Call Globals.g_WPFThemes.DebugNotify(ex, Me, "", "")
             Else
@@ -178,7 +178,7 @@ Partial Public Class OpenDatabase
         Catch ex As Exception
             Call Globals.g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            Call SPICommonSource.cSPI.SPIExit(Index)
+            Call SPICommonSource.cSPI.MELRADEXExit(Index)
         End Try
     End Sub
 
@@ -304,8 +304,8 @@ Partial Public Class OpenDatabase
             If txtDbPath.Text.EndsWith("\") Then
                 txtDbPath.Text = txtDbPath.Text & SPICommonSource.cSPI.ProductName & ".mdb"
             End If
-            dlg.InitialDirectory = SPICommonSource.cSPI.SPI_GetDirFromPath(txtDbPath.Text, True)
-            dlg.FileName = SPICommonSource.cSPI.SPI_GetFileFromPath(txtDbPath.Text)
+            dlg.InitialDirectory = SPICommonSource.cSPI.MELRADEX_GetDirFromPath(txtDbPath.Text, True)
+            dlg.FileName = SPICommonSource.cSPI.MELRADEX_GetFileFromPath(txtDbPath.Text)
             If rbExistingAccess.IsChecked Then
                 dlg.DefaultExt = ".mdb"
                 dlg.Filter = "Jet/Access Database (*.mdb)|*.mdb|All Files (*.*)|*.*"
@@ -336,7 +336,7 @@ Partial Public Class OpenDatabase
         Dim boolResult As Boolean
 
         Try
-            Index = SPICommonSource.cSPI.SPIEnter("OpenDatabase.OpenExistingDB", LandaRia.SPIBase.EnterExitTraceLevels.Normal)
+            Index = SPICommonSource.cSPI.MELRADEXEnter("OpenDatabase.OpenExistingDB", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
             Title = "Open an Exiting SureSync Database"
             m_DBOpenType = OpenType.OpenExisting
             txtDbPath.Text = ""
@@ -349,7 +349,7 @@ Partial Public Class OpenDatabase
         Catch ex As Exception
             Call Globals.g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            Call SPICommonSource.cSPI.SPIExit(Index)
+            Call SPICommonSource.cSPI.MELRADEXExit(Index)
         End Try
         Return boolResult
     End Function

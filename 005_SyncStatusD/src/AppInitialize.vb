@@ -34,7 +34,7 @@ Friend Class AppInitialize
 
         Try
 
-            iEnter = cSPI.SPIEnter(ModuleName & "." & MethodName)
+            iEnter = cSPI.MELRADEXEnter(ModuleName & "." & MethodName)
 
             With g_CurrentStatus
 
@@ -44,9 +44,9 @@ Friend Class AppInitialize
                 .JobStatus = New JobStatus
 
                 With g_CurrentStatus.JobStatus
-                    .JobCompletedTime = SPIBase.DBDateZero
-                    .JobStartTime = SPIBase.DBDateZero
-                    .RelationStartTime = SPIBase.DBDateZero
+                    .JobCompletedTime = MELRADEXBase.DBDateZero
+                    .JobStartTime = MELRADEXBase.DBDateZero
+                    .RelationStartTime = MELRADEXBase.DBDateZero
                     .ServerName = ""
                 End With
 
@@ -54,7 +54,7 @@ Friend Class AppInitialize
 
             End With
 
-            Dim clsValriRia As New ValriRia(cSPI, SPIBase.ProductIds.None)
+            Dim clsValriRia As New ValriRia(cSPI, MELRADEXBase.ProductIds.None)
 
             clsValriRia.InitServiceConfig2(False)
 
@@ -70,7 +70,7 @@ Friend Class AppInitialize
             cSyncCommon.SyncOptionsGet()                                                      'get all the system options.
 
             If ProcessCommandLine(clsValriRia) = False Then                                    'Handle operands from Command Line
-                cSPI.cSPILog.InsertMsg("Command line not valid", True)
+                cSPI.cMELRADEXLog.InsertMsg("Command line not valid", True)
                 GoTo AppInitExit
             End If
 
@@ -81,11 +81,11 @@ AppInitExit:
         Catch ex As Exception
 
             Call SPI_AssertErrAttach(ex)
-            g_WPFThemes.DebugNotify(New SPIException(cSPI, ex))
+            g_WPFThemes.DebugNotify(New MELRADEXException(cSPI, ex))
 
         Finally
 
-            cSPI.SPIExit(iEnter)
+            cSPI.MELRADEXExit(iEnter)
 
         End Try
 
@@ -140,12 +140,12 @@ AppInitExit:
         Dim nDisplayType As Integer = -1  ' -1 = none given, 0=hover, 1=toast, 2 = toast, no auto dismiss
 
         Try
-            nEnter = cSPI.SPIEnter(ModuleName & "." & MethodName)
+            nEnter = cSPI.MELRADEXEnter(ModuleName & "." & MethodName)
 
             CmdLineOperands = Command()                        'Get all the Cmd line Operands
 
             Operand = CmdLineOperands
-            cSPI.cSPILog.InsertMsg("CmdOperands = " & CmdLineOperands, True)
+            cSPI.cMELRADEXLog.InsertMsg("CmdOperands = " & CmdLineOperands, True)
 
             ' A blank command line counts as success but skips everything below: no job ID is
             ' made, no start command is built and no service connection is attempted.
@@ -157,14 +157,14 @@ AppInitExit:
             ' The loop ends only when Operand is empty, and nothing in the loop body other than
             ' the parse call changes Operand.
             While Len(Operand) <> 0
-                Arguments = Trim(cSPI.SPI_ParseDelimitedString(Operand, " "))
+                Arguments = Trim(cSPI.MELRADEX_ParseDelimitedString(Operand, " "))
                 If Len(Arguments) <> 0 Then
                     ' The first two characters select the option and are upper-cased, so /r and /R
                     ' match, while the value keeps its case. For example /Rpayroll gives Argument
                     ' "/R" and Operand2 "payroll".
                     Argument = UCase(Left(Arguments, 2))
                     If Len(Arguments) > 2 Then
-                        Operand2 = Trim(cSPI.SPI_ParseDelimitedString(Mid(Arguments, 3), " "))
+                        Operand2 = Trim(cSPI.MELRADEX_ParseDelimitedString(Mid(Arguments, 3), " "))
                     Else
                         ' An option of exactly two characters gets an empty value.
                         Operand2 = ""
@@ -175,7 +175,7 @@ AppInitExit:
                         ' startup ends after the help text is shown.
                         Case "/?"                                        'Check for Help
                             With ErrorMessage
-                                .Append(String.Format(SPI_Msg(2810), cSPI.SPI_ProgramName))                         '2810	The following commands can be used with
+                                .Append(String.Format(SPI_Msg(2810), cSPI.MELRADEX_ProgramName))                         '2810	The following commands can be used with
                                 .Append(vbCrLf)
                                 .Append(SPI_Msg(2831))                                                  '2831	If a command contains spaces it must be enclosed in quotes.
                                 .Append(SPI_Msg(2811))                                                  '2811	 Example: MyCmd /A"Option Test"
@@ -249,20 +249,20 @@ AppInitExit:
                         Case "/E"                                       'Spi Product ID
                             ' A non-numeric value makes CInt throw, which reaches the outer Catch
                             ' and fails startup.
-                            cSPI.SPI_ProductId = CType(CInt(Operand2), SPIBase.ProductIds)
+                            cSPI.MELRADEX_ProductId = CType(CInt(Operand2), MELRADEXBase.ProductIds)
                         Case "/T"                                        'Trace
                             ' Values are compared upper-cased. W, A, M, TB, TH or no value are
                             ' accepted; anything else is reported and fails startup.
                             If UCase(Operand2) = "W" Then
                                 bTraceScanWarn = True
                             ElseIf UCase(Operand2) = "M" Then
-                                cSPI.cSPILog.MemoryStatsStart()
+                                cSPI.cMELRADEXLog.MemoryStatsStart()
                             ElseIf UCase(Operand2) = "A" Then
                                 TraceUserInterface = True
                             ElseIf UCase(Operand2) = "TB" Then
-                                cSPI.cSPILog.DetailLevel = 1792
+                                cSPI.cMELRADEXLog.DetailLevel = 1792
                             ElseIf UCase(Operand2) = "TH" Then
-                                cSPI.cSPILog.DetailLevel = 1536
+                                cSPI.cMELRADEXLog.DetailLevel = 1536
                             Else
                                 If Len(Operand2) = 0 Then
                                     TraceUserInterface = True
@@ -276,7 +276,7 @@ AppInitExit:
                         Case "/G"
                             ' /G takes no value. It deletes the saved status grid file under the
                             ' user's Documents folder, if the file exists.
-                            Dim JobLocation = cSPI.SPI_NoBackslashAtEnd(Environment.GetFolderPath(Environment.SpecialFolder.Personal), "") & "\Example Vendor\ExampleSync\StatusDGrid.xml"
+                            Dim JobLocation = cSPI.MELRADEX_NoBackslashAtEnd(Environment.GetFolderPath(Environment.SpecialFolder.Personal), "") & "\Example Vendor\ExampleSync\StatusDGrid.xml"
 
                             If File.Exists(JobLocation) Then
                                 File.Delete(JobLocation)
@@ -530,7 +530,7 @@ AppInitExit:
                                 Thread.CurrentThread.CurrentUICulture = uiCulture
                             Catch ex As Exception
                                 ErrorMessage.AppendFormat(SPI_Msg(2865), Operand2)  '2865	Invalid culture '&1'
-                                ErrorMessage.Append(SPIException.SPI_ExceptionMessage(ex))
+                                ErrorMessage.Append(MELRADEXException.MELRADEX_ExceptionMessage(ex))
                             End Try
 
 
@@ -548,7 +548,7 @@ AppInitExit:
                                 End If
                             Catch ex As Exception
                                 ErrorMessage.AppendFormat(SPI_Msg(6132), Operand2)  '6132	Invalid number '&1' for alert option override on command line. Option ignored.
-                                ErrorMessage.Append(SPIException.SPI_ExceptionMessage(ex))
+                                ErrorMessage.Append(MELRADEXException.MELRADEX_ExceptionMessage(ex))
                             End Try
 
                         Case "/$"
@@ -608,7 +608,7 @@ AppInitExit:
             ' The trace folder from the system options is applied first, so a /P value from the
             ' command line overrides it.
             If Len(cSyncCommon.OptUITraceFolder) > 0 Then
-                cSPI.cSPILog.LogFolder = cSyncCommon.OptUITraceFolder
+                cSPI.cMELRADEXLog.LogFolder = cSyncCommon.OptUITraceFolder
             End If
 
             If cSyncCommon.OptTraceUserInterface Then
@@ -617,19 +617,19 @@ AppInitExit:
 
             If Len(sOption_UITraceFolder) > 0 Then
                 ' The folder from /P always ends in a backslash once stored here.
-                cSPI.cSPILog.LogFolder = cSPI.SPI_BackslashAtEnd(sOption_UITraceFolder, "\")
+                cSPI.cMELRADEXLog.LogFolder = cSPI.MELRADEX_BackslashAtEnd(sOption_UITraceFolder, "\")
             End If
 
             ' The log folder must be set before LogStart. The operands are logged again because
             ' the earlier entry was written before tracing was configured. /T, /TA or the system
             ' option give level 0; /TW alone gives level 1000; with neither, logging is stopped.
             If TraceUserInterface Then
-                cSPI.cSPILog.LogStart(True, True, 0)
-                cSPI.cSPILog.InsertMsg("CmdOperands = " & CmdLineOperands, True)
+                cSPI.cMELRADEXLog.LogStart(True, True, 0)
+                cSPI.cMELRADEXLog.InsertMsg("CmdOperands = " & CmdLineOperands, True)
             ElseIf bTraceScanWarn Then
-                cSPI.cSPILog.LogStart(True, True, 1000)   'Start Trace with a Warning level
+                cSPI.cMELRADEXLog.LogStart(True, True, 1000)   'Start Trace with a Warning level
             Else
-                cSPI.cSPILog.LogStop()
+                cSPI.cMELRADEXLog.LogStop()
             End If
 
             ' This app can only be run by the Job Scheduler as a snap in control or by the user to specify a Job Name to status
@@ -769,7 +769,7 @@ AppInitExit:
                 StatusServer = ServiceSet.FindOrCreateServiceItem(SchedulerEndpoint)
             End If
 
-            Dim connectError As SPIException = Nothing
+            Dim connectError As MELRADEXException = Nothing
             ' Apart from a blank command line, a successful connection is the only path that
             ' returns True.
             If StatusServer.StatusConnectToService(connectError) Then
@@ -795,10 +795,10 @@ AppInitExit:
 
         Catch ex As Exception
             Call SPI_AssertErrAttach(ex)
-            g_WPFThemes.DebugNotify(New SPIException(cSPI, ex))
+            g_WPFThemes.DebugNotify(New MELRADEXException(cSPI, ex))
         Finally
 
-            cSPI.SPIExit(nEnter)
+            cSPI.MELRADEXExit(nEnter)
 
         End Try
 

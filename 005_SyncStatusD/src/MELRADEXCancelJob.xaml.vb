@@ -13,7 +13,7 @@ Partial Public Class CancelJobDialog
     Friend Overloads Function GetUserResponse(ByRef StopComment As String, ByRef PreserveLocks As Boolean) As SyncCancelChoices
         Dim LogWSEntered As Integer
         Try
-            LogWSEntered = cMELRADEX.MELRADEXEnter(ModuleName & ".GetUserResponse", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
+            LogWSEntered = cSPI.MELRADEXEnter(ModuleName & ".GetUserResponse", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
             ' ShowDialog throws if the window is already visible, so it is hidden first.
             Me.Hide()
             ' Keeps locks released if an error occurs before the checkbox is read.
@@ -59,21 +59,21 @@ Partial Public Class CancelJobDialog
         Finally
             ' Runs even after an exception, so the caller always gets a choice.
             GetUserResponse = m_GetUserResponse
-            cMELRADEX.MELRADEXExit(LogWSEntered)
+            cSPI.MELRADEXExit(LogWSEntered)
         End Try
     End Function
 
     Private Sub MELRADEXCancelJob_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         Dim LogWSEntered As Integer
         Try
-            LogWSEntered = cMELRADEX.MELRADEXEnter(ModuleName & ".MELRADEXCancelJob_Loaded", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
+            LogWSEntered = cSPI.MELRADEXEnter(ModuleName & ".MELRADEXCancelJob_Loaded", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
             g_WPFThemes.SetWindowToTheme(Me)
             g_WPFThemes.SetPanelToTheme(panelPage, Nothing, Nothing, Nothing, True, True, False)
             Me.Icon = g_frmStatus.Icon
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            cMELRADEX.MELRADEXExit(LogWSEntered)
+            cSPI.MELRADEXExit(LogWSEntered)
         End Try
     End Sub
 
@@ -98,28 +98,28 @@ Partial Public Class CancelJobDialog
     Private Sub btnCancelPkg_Click(sender As Object, e As RoutedEventArgs) Handles btnCancelPkg.Click
         Dim LogWSEntered As Integer
         Try
-            LogWSEntered = cMELRADEX.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name, LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
+            LogWSEntered = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name, LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
             'do all your processing in the click button
             m_GetUserResponse = SyncCancelChoices.CancelSkipJob
             Me.Close()
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            cMELRADEX.MELRADEXExit(LogWSEntered)
+            cSPI.MELRADEXExit(LogWSEntered)
         End Try
     End Sub
 
     Private Sub btnCancelStep_Click(sender As Object, e As RoutedEventArgs) Handles btnCancelStep.Click
         Dim LogWSEntered As Integer
         Try
-            LogWSEntered = cMELRADEX.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name, LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
+            LogWSEntered = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name, LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
             'do all your processing in the click button
             m_GetUserResponse = SyncCancelChoices.CancelSkipStep
             Me.Close()
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            cMELRADEX.MELRADEXExit(LogWSEntered)
+            cSPI.MELRADEXExit(LogWSEntered)
         End Try
     End Sub
 End Class

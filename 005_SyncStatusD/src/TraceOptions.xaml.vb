@@ -1,8 +1,8 @@
 Imports System.ComponentModel
 Imports System.Windows
 Imports SPICommonSource.cSPI
-Imports SPIEnums = ElvaVo.SPIEnums
-Imports ElvaVo.SPIEnums
+Imports MELRADEXEnums = ElvaVo.MELRADEXEnums
+Imports ElvaVo.MELRADEXEnums
 Imports LandaRia
 Imports System.Windows.Controls
 Imports GalbeTec
@@ -22,7 +22,7 @@ Public Class TraceOptions
         Const MethodName As String = ModuleName & ".TraceOptions_Closing"
         Dim ExitTraceLevel As Integer
         Try
-            ExitTraceLevel = SPIEnter(MethodName) 'register this method for profiling
+            ExitTraceLevel = MELRADEXEnter(MethodName) 'register this method for profiling
 
             ' Refuses to close while a button handler has the window disabled, so the dialog stays
             ' open until its request finishes and the Finally block re-enables it.
@@ -33,7 +33,7 @@ Public Class TraceOptions
         Catch ex As Exception
             Globals.g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            SPIExit(ExitTraceLevel)
+            MELRADEXExit(ExitTraceLevel)
         End Try
     End Sub
 
@@ -41,13 +41,13 @@ Public Class TraceOptions
         Const MethodName As String = ModuleName & ".TraceOptions_Initialized"
         Dim ExitTraceLevel As Integer
         Try
-            ExitTraceLevel = SPIEnter(MethodName)
+            ExitTraceLevel = MELRADEXEnter(MethodName)
             Globals.g_WPFThemes.SetWindowToTheme(Me)
             Me.Icon = Globals.g_frmStatus.Icon 'Set icon to the same icon as Status
         Catch ex As Exception
             SPI_AssertNotify(ex)
         Finally
-            SPIExit(ExitTraceLevel)
+            MELRADEXExit(ExitTraceLevel)
         End Try
     End Sub
 
@@ -55,13 +55,13 @@ Public Class TraceOptions
         Const MethodName As String = ModuleName & ".TraceOptions_Loaded"
         Dim ExitTraceLevel As Integer
         Try
-            ExitTraceLevel = SPIEnter(MethodName)
+            ExitTraceLevel = MELRADEXEnter(MethodName)
             Globals.g_WPFThemes.SetWindowToTheme(Me)
             Globals.g_WPFThemes.SetPanelToTheme(panelOptions, Nothing, Nothing, Nothing, True, True, False)
         Catch ex As Exception
             SPI_AssertNotify(ex)
         Finally
-            SPIExit(ExitTraceLevel)
+            MELRADEXExit(ExitTraceLevel)
         End Try
     End Sub
 
@@ -80,7 +80,7 @@ Public Class TraceOptions
         Dim ExitTraceLevel As Integer
         Const MethodName As String = ModuleName & ".btnStartTrace_Click"
         Try
-            ExitTraceLevel = SPIEnter(MethodName)
+            ExitTraceLevel = MELRADEXEnter(MethodName)
             Me.IsEnabled = False
             Me.Cursor = System.Windows.Input.Cursors.Wait
             Dim req As New CommandRequest
@@ -156,14 +156,14 @@ Public Class TraceOptions
             End If
 
             Me.Close()
-        Catch ex As SPIException
-            g_WPFThemes.DisplayAlert(SPIException.SPI_ExceptionMessage(ex), Me)
+        Catch ex As MELRADEXException
+            g_WPFThemes.DisplayAlert(MELRADEXException.MELRADEX_ExceptionMessage(ex), Me)
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
             Me.IsEnabled = True
             Me.Cursor = Cursors.Arrow
-            SPIExit(ExitTraceLevel)
+            MELRADEXExit(ExitTraceLevel)
         End Try
     End Sub
 
@@ -176,7 +176,7 @@ Public Class TraceOptions
         Const MethodName As String = ModuleName & ".btnStopTrace_Click"
 
         Try
-            ExitTraceLevel = SPIEnter(MethodName)
+            ExitTraceLevel = MELRADEXEnter(MethodName)
             Me.IsEnabled = False
             Me.Cursor = System.Windows.Input.Cursors.Wait
 
@@ -221,14 +221,14 @@ Public Class TraceOptions
             End If
 
             Me.Close()
-        Catch ex As SPIException
-            g_WPFThemes.DisplayAlert(SPIException.SPI_ExceptionMessage(ex), Me)
+        Catch ex As MELRADEXException
+            g_WPFThemes.DisplayAlert(MELRADEXException.MELRADEX_ExceptionMessage(ex), Me)
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
             Me.IsEnabled = True
             Me.Cursor = Cursors.Arrow
-            SPIExit(ExitTraceLevel)
+            MELRADEXExit(ExitTraceLevel)
         End Try
     End Sub
 

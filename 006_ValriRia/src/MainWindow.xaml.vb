@@ -3,10 +3,10 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Input
 Imports ValriRiaLib
-Imports MELRADEXComServiceSetLib
+Imports SPIComServiceSetLib
 Imports ZendaTec
 Imports LandaRia
-Imports MELRADEXStdBaseWLib
+Imports SPIStdBaseWLib
 Imports ElvaVo
 Imports GalbeTec
 Imports Telerik.Windows.Controls
@@ -20,7 +20,7 @@ Imports Telerik.Windows.Controls.TabControl
 Public Class MainWindow
     Private Const ModuleName As String = "MainWindow"
 
-    Private cSPIW As MELRADEXStdBaseWLib.MELRADEXBaseW
+    Private cSPIW As SPIStdBaseWLib.SPIBaseW
 
     Private m_LastOutListenItemSelected As ConnectionConfig
     Private m_LastListenItemSelected As ConnectionConfig
@@ -45,27 +45,27 @@ Public Class MainWindow
         Try
             'Should be one of the first classa in use so we can log it correctly
             ' any others that are created after this and before MELRADEXBaseWPF will see this existing and do nothing. 
-            cMELRADEX = New MELRADEXBase("MELRADEXComService", MELRADEXBase.ProductIds.Agent6, MELRADEX_ProductVersion, MELRADEX_AssemblyFileVersion, True, MELRADEXBase.MELRADEXProgramIds.ComConfig)
-            cMELRADEX.cMELRADEXLog.LogFileNamePrefix = cMELRADEX.ProductTracePrefix & "ComConfig"
-            cMELRADEX.cMELRADEXLog.StartFileNameWithDate = False
-            cMELRADEX.cMELRADEXLog.LogStart(True, True, 1000)
+            cSPI = New MELRADEXBase("MELRADEXComService", MELRADEXBase.ProductIds.Agent6, SPI_ProductVersion, SPI_AssemblyFileVersion, True, MELRADEXBase.MELRADEXProgramIds.ComConfig)
+            cSPI.cMELRADEXLog.LogFileNamePrefix = cSPI.ProductTracePrefix & "ComConfig"
+            cSPI.cMELRADEXLog.StartFileNameWithDate = False
+            cSPI.cMELRADEXLog.LogStart(True, True, 1000)
 
-            cSPIW = New MELRADEXBaseW(cMELRADEX)
+            cSPIW = New SPIBaseW(cSPI)
 
-            cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+            cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
             Dim Theme As String = ""
             Dim RK As Microsoft.Win32.RegistryKey = Nothing
 
             ' A missing key or value leaves Theme as an empty string, which is passed on to
             ' WPFTheme as is.
-            RK = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(cMELRADEX.ProductRegBaseKeyWithVer & "\Options", False)
+            RK = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(cSPI.ProductRegBaseKeyWithVer & "\Options", False)
             If RK IsNot Nothing Then
                 Theme = CStr(RK.GetValue("Theme", ""))
                 RK.Close()
                 RK = Nothing
             End If
 
-            g_WPFThemes = New WPFTheme(cMELRADEX, Application.Current, Theme)
+            g_WPFThemes = New WPFTheme(cSPI, Application.Current, Theme)
             InitializeComponent()
 
             ' This must follow InitializeComponent, because tabsMain does not exist before it.
@@ -74,7 +74,7 @@ Public Class MainWindow
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cMELRADEX.MELRADEXExit(intEnter)
+            cSPI.MELRADEXExit(intEnter)
         End Try
     End Sub
 
@@ -88,7 +88,7 @@ Public Class MainWindow
         If m_SkipEvents Then Exit Sub
 
         Try
-            intEnter = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+            intEnter = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
             m_SkipEvents = True
             SetButtonStates()
@@ -97,8 +97,8 @@ Public Class MainWindow
             ' m_SkipEvents stays True while the selection is forced back, so the SelectionChanged
             ' raised by that assignment is ignored.
             If HasUnsavedChanges AndAlso m_LastTabSelected IsNot Nothing AndAlso m_LastTabSelected IsNot tabsMain(tabsMain.SelectedIndex) Then
-                Dim strMsg As String = String.Format(MELRADEX_Msg(4861), CStr(m_LastTabSelected.Header)) ' Have unsaved changes on the "{0}" page.  Do you wish to discard these changes? 
-                strMsg &= vbNewLine & vbNewLine & MELRADEX_Msg(4862) 'Once selected, changes cannot be undone without restarting the application.
+                Dim strMsg As String = String.Format(SPI_Msg(4861), CStr(m_LastTabSelected.Header)) ' Have unsaved changes on the "{0}" page.  Do you wish to discard these changes? 
+                strMsg &= vbNewLine & vbNewLine & SPI_Msg(4862) 'Once selected, changes cannot be undone without restarting the application.
                 If g_WPFThemes.DisplayConfirm(strMsg, Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400, False) = False Then
                     ' m_LastTabSelected is left unchanged here, so the page holding the unsaved
                     ' changes stays the reference for the next switch.
@@ -115,7 +115,7 @@ Public Class MainWindow
 
         Finally
             m_SkipEvents = False
-            cMELRADEX.MELRADEXExit(intEnter)
+            cSPI.MELRADEXExit(intEnter)
 
         End Try
 
@@ -141,9 +141,9 @@ Public Class MainWindow
 
         If g_MainWindow IsNot Nothing Then
             Try
-                intEnter = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+                intEnter = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
                 If HasUnsavedChanges Then
-                    If g_WPFThemes.DisplayConfirm(MELRADEX_Msg(807) & MELRADEX_Msg(4863), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400) = False Then
+                    If g_WPFThemes.DisplayConfirm(SPI_Msg(807) & SPI_Msg(4863), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400) = False Then
                         e.Cancel = True  'Dont close yet
                     End If
                 End If
@@ -155,14 +155,14 @@ Public Class MainWindow
                  Servers.Count = 0 AndAlso m_LocalService.DiscoverOtherServices = False Then
                     'We have a configuration that is all empty so perhaps they ran the service one time then deleted all devices. 
                     'Now they are closing and there is no purpose to retaining this configuration. Axe it!
-                    g_WPFThemes.DisplayAlert(MELRADEX_Msg(6499), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
-                    g_clsValriRia.DeleteXMLDatabase(cMELRADEX)
+                    g_WPFThemes.DisplayAlert(SPI_Msg(6499), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
+                    g_clsValriRia.DeleteXMLDatabase(cSPI)
                 End If
 
             Catch ex As Exception
                 g_WPFThemes.DebugNotify(ex, Me)
             Finally
-                cMELRADEX.MELRADEXExit(intEnter)
+                cSPI.MELRADEXExit(intEnter)
             End Try
         End If
     End Sub
@@ -183,7 +183,7 @@ Public Class MainWindow
         Const ProcName As String = "MainWindow_Loaded"
 
         Try
-            intEnter = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+            intEnter = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
             ' The command line is processed before the configuration is loaded, so the log folder
             ' and level are set before the loading is traced.
@@ -192,7 +192,7 @@ Public Class MainWindow
             ' The Closing handler does nothing until this is set. A window closed before Loaded
             ' finishes skips the unsaved-changes prompt and the empty-configuration cleanup.
             g_MainWindow = Me
-            g_clsValriRia = New ValriRiaLib.ValriRia(cMELRADEX, MELRADEXBase.ProductIds.[Nothing])
+            g_clsValriRia = New ValriRiaLib.ValriRia(cSPI, MELRADEXBase.ProductIds.[Nothing])
             g_clsValriRia.ForLocalConfigUtility = True
 
             g_clsValriRia.InitServiceConfig2(False, True)
@@ -228,7 +228,7 @@ Public Class MainWindow
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cMELRADEX.MELRADEXExit(intEnter)
+            cSPI.MELRADEXExit(intEnter)
         End Try
     End Sub
 
@@ -239,14 +239,14 @@ Public Class MainWindow
         Const ProcName As String = "btnListenSaveConfig_Click"
 
         Try
-            intEnter = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+            intEnter = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
             SaveNewListenerChange()
         Catch ex As LandaRia.MELRADEXException
             g_WPFThemes.DisplayAlert(LandaRia.MELRADEXException.MELRADEX_ExceptionMessage(ex), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cMELRADEX.MELRADEXExit(intEnter)
+            cSPI.MELRADEXExit(intEnter)
         End Try
     End Sub
 
@@ -255,10 +255,10 @@ Public Class MainWindow
 
         Const ProcName As String = "SaveChanges"
 
-        Dim clsSet As MELRADEXComServiceSetLib.ComServiceSet = Nothing
+        Dim clsSet As SPIComServiceSetLib.ComServiceSet = Nothing
 
         Try
-            intEnter = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+            intEnter = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
             BusyIndicator.IsBusy = True
             GalbeTec.WPFTheme.DoEvents()
@@ -283,7 +283,7 @@ Public Class MainWindow
                 Dim TargetErr As MELRADEXException = Nothing
 
                 ' Service seems to be running, Try to refresh the settings in the service. 
-                clsSet = New ComServiceSet(cMELRADEX, g_clsValriRia)
+                clsSet = New ComServiceSet(cSPI, g_clsValriRia)
                 clsItem = clsSet.LocalServiceItem
 
 
@@ -302,7 +302,7 @@ Public Class MainWindow
                                 ' does not stay set when a trace request throws.
                                 clsItem.ForceSendingTraceCommand = True
 
-                                cMELRADEX.cMELRADEXLog.LogFolder = m_LocalService.TracePath
+                                cSPI.cMELRADEXLog.LogFolder = m_LocalService.TracePath
 
                                 ' This adds the Traffic bit to the existing detail level with Or;
                                 ' it never removes bits.
@@ -347,7 +347,7 @@ Public Class MainWindow
                         Catch ex As Exception
                             ' Errors from the refresh requests are not rethrown here, so the save
                             ' still reaches the messages and restart prompt below.
-                            MELRADEX_AssertErrAttach(ex)
+                            SPI_AssertErrAttach(ex)
                         End Try
 
                     Finally
@@ -359,18 +359,18 @@ Public Class MainWindow
             End If
 
             If ForOptions Then
-                g_WPFThemes.DisplayAlert(MELRADEX_Msg(5741) & MELRADEX_Msg(5742))
+                g_WPFThemes.DisplayAlert(SPI_Msg(5741) & SPI_Msg(5742))
             Else
                 ' For listener changes, a stop and start is offered on top of the re-read request.
                 ' Start is attempted only if every stop succeeded.
-                If g_WPFThemes.DisplayConfirm(MELRADEX_Msg(4439) & MELRADEX_Msg(5743) & MELRADEX_Msg(5691) & vbNewLine & vbNewLine & MELRADEX_Msg(5692), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400, True) Then
+                If g_WPFThemes.DisplayConfirm(SPI_Msg(4439) & SPI_Msg(5743) & SPI_Msg(5691) & vbNewLine & vbNewLine & SPI_Msg(5692), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400, True) Then
                     If ServicesStop() = False Then
-                        g_WPFThemes.DisplayAlert(MELRADEX_Msg(6307), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
+                        g_WPFThemes.DisplayAlert(SPI_Msg(6307), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
                     Else
                         If ServicesStart() Then
-                            g_WPFThemes.DisplayAlert(MELRADEX_Msg(5693), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
+                            g_WPFThemes.DisplayAlert(SPI_Msg(5693), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
                         Else
-                            g_WPFThemes.DisplayAlert(MELRADEX_Msg(5694), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
+                            g_WPFThemes.DisplayAlert(SPI_Msg(5694), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
                         End If
                     End If
 
@@ -386,7 +386,7 @@ Public Class MainWindow
 
             IsEnabled = True   'dont need to set the controls disabled as the whole form is disabled now and the binding wont kick in updating the UI until the form is renabled
             BusyIndicator.IsBusy = False
-            cMELRADEX.MELRADEXExit(intEnter)
+            cSPI.MELRADEXExit(intEnter)
         End Try
 
     End Sub
@@ -407,7 +407,7 @@ Public Class MainWindow
 
         ProcessCommandLine = False
         Try
-            intEnter = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+            intEnter = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
             Command = Microsoft.VisualBasic.Command()
 
@@ -417,11 +417,11 @@ Public Class MainWindow
             ' example, "/TW" gives switch "/T" and argument "W", and "/PC:\Logs" gives "/P" and
             ' "C:\Logs".
             Do While Len(Command) <> 0
-                strArgVal = Trim(cMELRADEX.MELRADEX_ParseDelimitedString(Command, " "))
+                strArgVal = Trim(cSPI.MELRADEX_ParseDelimitedString(Command, " "))
                 If Len(strArgVal) <> 0 Then
                     strSwitch = UCase(Strings.Left(strArgVal, 2))
                     If Len(strArgVal) > 2 Then
-                        strArg = Trim(cMELRADEX.MELRADEX_ParseDelimitedString(Mid(strArgVal, 3), " "))
+                        strArg = Trim(cSPI.MELRADEX_ParseDelimitedString(Mid(strArgVal, 3), " "))
                     Else
                         strArg = ""
                     End If
@@ -435,21 +435,21 @@ Public Class MainWindow
                             ElseIf Len(strArg) = 0 Then
                                 NewWindowRequested = True
                             Else
-                                CommandError.Append(String.Format(MELRADEX_Msg(2825), strSwitch, strArg))
+                                CommandError.Append(String.Format(SPI_Msg(2825), strSwitch, strArg))
                                 CommandError.Append(vbNewLine)
                             End If
                         Case "/P"
                             ' A second "/P" is reported as a duplicate only if the first one gave
                             ' a non-empty path.
                             If Len(DefaultPath) > 0 Then
-                                CommandError.Append(String.Format(MELRADEX_Msg(2838), strSwitch))
+                                CommandError.Append(String.Format(SPI_Msg(2838), strSwitch))
                                 CommandError.Append(vbNewLine)
                             Else
                                 DefaultPath = strArg
 
                             End If
                         Case Else
-                            CommandError.Append(String.Format(MELRADEX_Msg(2841), strArgVal)) 'Command line "{0}" is invalid.
+                            CommandError.Append(String.Format(SPI_Msg(2841), strArgVal)) 'Command line "{0}" is invalid.
                             CommandError.Append(vbNewLine)
                     End Select
                 End If
@@ -458,15 +458,15 @@ Public Class MainWindow
 
             ' The folder is applied even when no "/P" was given, and logging is stopped when there
             ' is no "/T". This overrides the LogStart in the constructor.
-            cMELRADEX.cMELRADEXLog.LogFolder = DefaultPath
+            cSPI.cMELRADEXLog.LogFolder = DefaultPath
             If StartWithDebugLogging Then
-                cMELRADEX.cMELRADEXLog.LogStart(True, True, 1000)
+                cSPI.cMELRADEXLog.LogStart(True, True, 1000)
             ElseIf NewWindowRequested Then
-                cMELRADEX.cMELRADEXLog.LogStart(True, True, 0)
+                cSPI.cMELRADEXLog.LogStart(True, True, 0)
             Else
-                cMELRADEX.cMELRADEXLog.LogStop()
+                cSPI.cMELRADEXLog.LogStop()
             End If
-            cMELRADEX.cMELRADEXLog.InsertMsg("Command Line: " & CommandsLine, True)
+            cSPI.cMELRADEXLog.InsertMsg("Command Line: " & CommandsLine, True)
 
 
             If CommandError.Length > 0 Then
@@ -480,7 +480,7 @@ Public Class MainWindow
             g_WPFThemes.DebugNotify(ex, Me)
         End Try
 
-        cMELRADEX.MELRADEXExit(intEnter)
+        cSPI.MELRADEXExit(intEnter)
 
     End Function
 
@@ -495,7 +495,7 @@ Public Class MainWindow
             Const ConfigsonhelpID As String = "616"
             Const RemoteConfigsonhelpID As String = "617"
 
-            intEnter = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+            intEnter = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
             ' The Instructions tab and any unknown tab use the options topic.
             Dim TabName As String = CType(tabsMain.SelectedItem, RadTabItem).Name
@@ -519,13 +519,13 @@ Public Class MainWindow
 
             ' The current directory is moved to the help file's folder before the help viewer
             ' opens it.
-            System.Environment.CurrentDirectory = cMELRADEX.MELRADEX_GetDirFromPath(MyHelpFile)
+            System.Environment.CurrentDirectory = cSPI.MELRADEX_GetDirFromPath(MyHelpFile)
             System.Windows.Forms.Help.ShowHelp(New System.Windows.Forms.Form(), MyHelpFile, System.Windows.Forms.HelpNavigator.TopicId, TopicId)
 
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cMELRADEX.MELRADEXExit(intEnter)
+            cSPI.MELRADEXExit(intEnter)
         End Try
 
     End Sub
@@ -541,7 +541,7 @@ Public Class MainWindow
         Const ProcName As String = "btnCancelOptions_Click"
 
         Try
-            intEnter = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+            intEnter = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
             ' Both Cancel buttons end here. AllPropertiesChanged makes the bound controls reread
             ' the discarded values before the form is reloaded.
@@ -560,7 +560,7 @@ Public Class MainWindow
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
 
-            cMELRADEX.MELRADEXExit(intEnter)
+            cSPI.MELRADEXExit(intEnter)
         End Try
     End Sub
 
@@ -590,7 +590,7 @@ Public Class MainWindow
         Dim Servicex As ServiceConfig
 
         Try
-            intEnter = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+            intEnter = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
             m_SkipEvents = True
 
@@ -600,7 +600,7 @@ Public Class MainWindow
 
 
             comboListenEncryption.ItemsSource = ConnectionConfig.DisplayEncryptionTypes
-            m_LocalService = g_clsValriRia.FindOrCreateServiceConfig(MELRADEXStdBaseWLib.MachineName.LocalMachine.ComputerName, "")
+            m_LocalService = g_clsValriRia.FindOrCreateServiceConfig(SPIStdBaseWLib.MachineName.LocalMachine.ComputerName, "")
 
             comboListeners.DataContext = m_LocalService.ListenPorts
 
@@ -623,7 +623,7 @@ Public Class MainWindow
             If comboListeners.Items.Count > 0 Then comboListeners.SelectedIndex = 0
 
             For Each Servicex In g_clsValriRia.ServiceConfigList
-                If Servicex.ComputerNameUpper <> MELRADEXStdBaseWLib.MachineName.LocalMachine.ComputerNameUpper Then
+                If Servicex.ComputerNameUpper <> SPIStdBaseWLib.MachineName.LocalMachine.ComputerNameUpper Then
                     _Servers.Add(New AgentServiceItem(Servicex))
                 End If
             Next
@@ -634,7 +634,7 @@ Public Class MainWindow
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
             m_SkipEvents = False
-            cMELRADEX.MELRADEXExit(intEnter)
+            cSPI.MELRADEXExit(intEnter)
         End Try
     End Sub
 
@@ -645,7 +645,7 @@ Public Class MainWindow
         Const ProcName As String = "btnSaveOptions_Click"
 
         Try
-            intEnter = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+            intEnter = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
             ' An empty trace path is allowed and skips the checks. A relative path is rejected. A
             ' rooted path is normalised, for example C:\Logs\..\Trace becomes C:\Trace, and
@@ -680,7 +680,7 @@ Public Class MainWindow
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cMELRADEX.MELRADEXExit(intEnter)
+            cSPI.MELRADEXExit(intEnter)
         End Try
 
     End Sub
@@ -695,28 +695,28 @@ Public Class MainWindow
         If btnListenSaveConfig.IsEnabled = False Then Exit Sub 'No Changes
 
         Try
-            intEnter = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+            intEnter = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
             txtListenAccessName.Text = Trim(txtListenAccessName.Text)
-            If Len(txtListenAccessName.Text) = 0 Then txtListenAccessName.Text = MELRADEXStdBaseWLib.MachineName.LocalMachine.ComputerName
+            If Len(txtListenAccessName.Text) = 0 Then txtListenAccessName.Text = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
             ' Empty, "." and "localhost" are all replaced with the real computer name, so other
             ' machines are never given a loopback name to connect to.
             If txtListenAccessName.Text = "." OrElse txtListenAccessName.Text.ToUpperInvariant = "LOCALHOST" Then
-                txtListenAccessName.Text = MELRADEXStdBaseWLib.MachineName.LocalMachine.ComputerName
+                txtListenAccessName.Text = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
             End If
 
 
-            If numListenPort.Value < 0 Then Throw New MELRADEXException(cMELRADEX, MELRADEX_Msg(4865))
+            If numListenPort.Value < 0 Then Throw New MELRADEXException(cSPI, SPI_Msg(4865))
 
-            If numListenPort.Value > 65535 Then Throw New MELRADEXException(cMELRADEX, MELRADEX_Msg(5744) & MELRADEX_Msg(5745))
+            If numListenPort.Value > 65535 Then Throw New MELRADEXException(cSPI, SPI_Msg(5744) & SPI_Msg(5745))
 
             ' This rejects fractional ports. CInt rounds, so 8080.5 becomes 8080 and no longer
             ' equals the entered value.
-            If numListenPort.Value <> CInt(numListenPort.Value) Then Throw New MELRADEXException(cMELRADEX, MELRADEX_Msg(5746))
+            If numListenPort.Value <> CInt(numListenPort.Value) Then Throw New MELRADEXException(cSPI, SPI_Msg(5746))
             Try
                 Dim test = New Uri(String.Format("net.tcp://{0}:{1}", txtListenAccessName.Text, CInt(numListenPort.Value)))
             Catch ex As Exception
-                Throw New MELRADEXException(cMELRADEX, MELRADEX_Msg(5747))
+                Throw New MELRADEXException(cSPI, SPI_Msg(5747))
             End Try
 
             'Good to save. 
@@ -735,11 +735,11 @@ Public Class MainWindow
             End With
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
 
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(intEnter)
+            cSPI.MELRADEXExit(intEnter)
         End Try
 
     End Sub
@@ -749,7 +749,7 @@ Public Class MainWindow
         Const ProcName As String = "LoadListenerDisplay"
 
         Try
-            intEnter = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+            intEnter = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
 
             ' With no listener selected, the fields are reset and the whole configuration group is
@@ -767,11 +767,11 @@ Public Class MainWindow
             End If
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
 
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(intEnter)
+            cSPI.MELRADEXExit(intEnter)
         End Try
 
     End Sub
@@ -781,14 +781,14 @@ Public Class MainWindow
         Const ProcName As String = "comboEncryption_SelectionChanged"
 
         Try
-            intEnter = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+            intEnter = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
             SetButtonStates()
 
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cMELRADEX.MELRADEXExit(intEnter)
+            cSPI.MELRADEXExit(intEnter)
         End Try
 
     End Sub
@@ -820,25 +820,25 @@ Public Class MainWindow
         Good = True
 
         Try
-            intEnter = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+            intEnter = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
             ServiceCtl = New ServiceProcess.ServiceController()
 
-            ServiceCtl.MachineName = MELRADEXStdBaseWLib.MachineName.LocalMachine.ComputerName
+            ServiceCtl.MachineName = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
 
             ' The scheduler is stopped before the agent and started after it (see ServicesStart),
             ' so in this utility it is never running while the agent is down.
-            If cMELRADEX.MELRADEX_ProductId = MELRADEXBase.ProductIds.Agent6 Then
+            If cSPI.MELRADEX_ProductId = MELRADEXBase.ProductIds.Agent6 Then
                 Try
                     Good = Good And ServiceStop("SureSyncScheduler9", ServiceCtl)
                 Catch ex As Exception
-                    cMELRADEX.MELRADEX_ErrAttach(ex:=ex)
+                    cSPI.MELRADEX_ErrAttach(ex:=ex)
                 End Try
                 ' Each service is stopped with a non-short-circuit And, so later services are
                 ' still stopped after an earlier one fails. Scheduler failures are caught and left
                 ' out of the result.
                 Good = Good And ServiceStop("SyncAgent9", ServiceCtl)
-            ElseIf cMELRADEX.MELRADEX_ProductId = MELRADEXBase.ProductIds.Agent8 Then
+            ElseIf cSPI.MELRADEX_ProductId = MELRADEXBase.ProductIds.Agent8 Then
                 Good = Good And ServiceStop("SyncEndpointAgent9", ServiceCtl)
             Else
                 Good = Good And ServiceStop("SyncAgent9", ServiceCtl)
@@ -854,7 +854,7 @@ Public Class MainWindow
                 ServiceCtl = Nothing
             End If
 
-            cMELRADEX.MELRADEXExit(intEnter)
+            cSPI.MELRADEXExit(intEnter)
         End Try
 
         Return Good
@@ -871,7 +871,7 @@ Public Class MainWindow
             Do
                 ServiceCtl.Refresh()
                 If ServiceCtl.Status = ServiceProcess.ServiceControllerStatus.Stopped Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg(ServiceCtl.ServiceName & " service successfully stopped. ")
+                    cSPI.cMELRADEXLog.InsertMsg(ServiceCtl.ServiceName & " service successfully stopped. ")
                     Exit Do
                 End If
 
@@ -887,13 +887,13 @@ Public Class MainWindow
             If Wait Then System.Threading.Thread.Sleep(1500)
 
         Catch ex As InvalidOperationException
-            cMELRADEX.MELRADEX_ErrAttach(ex:=ex)  'just log it
+            cSPI.MELRADEX_ErrAttach(ex:=ex)  'just log it
             If ServiceName = "SureSyncScheduler9" Then
                 'We will do this on purpose. 
                 'just ignore
             Else
                 'Ignoring the error never helped, so an error should alert the user.
-                g_WPFThemes.DisplayAlert(String.Format(MELRADEX_Msg(5049), ServiceCtl.ServiceName, ServiceCtl.MachineName) & vbNewLine & MELRADEXException.MELRADEX_ExceptionMessage(ex), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
+                g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(5049), ServiceCtl.ServiceName, ServiceCtl.MachineName) & vbNewLine & MELRADEXException.MELRADEX_ExceptionMessage(ex), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
                 Good = False
             End If
 
@@ -915,19 +915,19 @@ Public Class MainWindow
         Const ProcName As String = "ServicesStart"
 
         Try
-            intEnter = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+            intEnter = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
             ServiceCtl = New ServiceProcess.ServiceController()
-            ServiceCtl.MachineName = MELRADEXStdBaseWLib.MachineName.LocalMachine.ComputerName
+            ServiceCtl.MachineName = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
 
-            If cMELRADEX.MELRADEX_ProductId = MELRADEXBase.ProductIds.Agent6 Then
+            If cSPI.MELRADEX_ProductId = MELRADEXBase.ProductIds.Agent6 Then
                 Good = Good And ServiceStart("SyncAgent9", ServiceCtl)
                 Try
                     Good = Good And ServiceStart("SureSyncScheduler9", ServiceCtl)
                 Catch ex As Exception
-                    cMELRADEX.MELRADEX_ErrAttach(ex:=ex)
+                    cSPI.MELRADEX_ErrAttach(ex:=ex)
                 End Try
-            ElseIf cMELRADEX.MELRADEX_ProductId = MELRADEXBase.ProductIds.Agent8 Then
+            ElseIf cSPI.MELRADEX_ProductId = MELRADEXBase.ProductIds.Agent8 Then
                 Good = Good And ServiceStart("SyncEndpointAgent9", ServiceCtl)
             Else
                 Good = Good And ServiceStart("SyncAgent9", ServiceCtl)
@@ -943,7 +943,7 @@ Public Class MainWindow
                 ServiceCtl = Nothing
             End If
 
-            cMELRADEX.MELRADEXExit(intEnter)
+            cSPI.MELRADEXExit(intEnter)
         End Try
 
         Return Good
@@ -963,7 +963,7 @@ Public Class MainWindow
                 If ServiceCtl.Status = ServiceProcess.ServiceControllerStatus.Paused Then
                     ServiceCtl.Continue()
                 ElseIf ServiceCtl.Status = ServiceProcess.ServiceControllerStatus.Running Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg(ServiceCtl.ServiceName & " service successfully started. ")
+                    cSPI.cMELRADEXLog.InsertMsg(ServiceCtl.ServiceName & " service successfully started. ")
                     Exit Do
                 ElseIf ServiceCtl.Status = ServiceProcess.ServiceControllerStatus.StartPending Then
                     System.Threading.Thread.Sleep(500) ' milliseconds, half a second.
@@ -972,8 +972,8 @@ Public Class MainWindow
                     Wait = True  'After we start it, we have to wait.
                 Else
                     ' we are into a state we don't handle, log it and check again.
-                    cMELRADEX.MELRADEX_ErrClear()
-                    cSPIW.MELRADEX_LogEvent(String.Format(MELRADEX_Msg(5045), ServiceCtl.ServiceName), EventLogEntryType.Warning) 'Service "{0}" can't be accessed. 
+                    cSPI.MELRADEX_ErrClear()
+                    cSPIW.SPI_LogEvent(String.Format(SPI_Msg(5045), ServiceCtl.ServiceName), EventLogEntryType.Warning) 'Service "{0}" can't be accessed. 
                 End If
             Loop
 
@@ -981,13 +981,13 @@ Public Class MainWindow
             If Wait Then System.Threading.Thread.Sleep(1500)
 
         Catch ex As InvalidOperationException
-            cMELRADEX.MELRADEX_ErrAttach(ex:=ex)  'just log it
+            cSPI.MELRADEX_ErrAttach(ex:=ex)  'just log it
             If ServiceName = "SureSyncScheduler9" Then
                 'We will do this on purpose. 
                 'just ignore
             Else
                 'Ignoring the error never helped, so an error should alert the user.
-                g_WPFThemes.DisplayAlert(String.Format(MELRADEX_Msg(5047), ServiceCtl.ServiceName, ServiceCtl.MachineName) & vbNewLine & MELRADEXException.MELRADEX_ExceptionMessage(ex), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
+                g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(5047), ServiceCtl.ServiceName, ServiceCtl.MachineName) & vbNewLine & MELRADEXException.MELRADEX_ExceptionMessage(ex), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
                 Good = False
             End If
         Catch ex As Exception
@@ -1013,15 +1013,15 @@ Public Class MainWindow
         Good = False
 
         Try
-            intEnter = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+            intEnter = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
             ServiceCtl = New ServiceProcess.ServiceController()
 
-            ServiceCtl.MachineName = MELRADEXStdBaseWLib.MachineName.LocalMachine.ComputerName
+            ServiceCtl.MachineName = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
 
-            If cMELRADEX.MELRADEX_ProductId = MELRADEXBase.ProductIds.Agent6 Then
+            If cSPI.MELRADEX_ProductId = MELRADEXBase.ProductIds.Agent6 Then
                 ServiceCtl.ServiceName = "SyncAgent9"
-            ElseIf cMELRADEX.MELRADEX_ProductId = MELRADEXBase.ProductIds.Agent8 Then
+            ElseIf cSPI.MELRADEX_ProductId = MELRADEXBase.ProductIds.Agent8 Then
                 ServiceCtl.ServiceName = "SyncEndpointAgent9"
             Else
                 ServiceCtl.ServiceName = "SyncAgent9"
@@ -1039,7 +1039,7 @@ Public Class MainWindow
                 ServiceCtl = Nothing
             End If
 
-            cMELRADEX.MELRADEXExit(intEnter)
+            cSPI.MELRADEXExit(intEnter)
         End Try
 
         Return Good
@@ -1052,26 +1052,26 @@ Public Class MainWindow
         Const ProcName As String = "btnResetConfig_Click"
 
         Try
-            intEnter = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+            intEnter = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
             ' A reset is refused while options edits are pending, so those edits are not silently
             ' lost with the deleted database.
             If btnSaveOptions.IsEnabled Then
-                g_WPFThemes.DisplayAlert(MELRADEX_Msg(5752))
+                g_WPFThemes.DisplayAlert(SPI_Msg(5752))
                 Exit Sub
             End If
 
 
-            If g_WPFThemes.DisplayConfirm(MELRADEX_Msg(6501) & MELRADEX_Msg(6502), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400, True) = False Then Exit Sub
+            If g_WPFThemes.DisplayConfirm(SPI_Msg(6501) & SPI_Msg(6502), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400, True) = False Then Exit Sub
 
             Servers.Clear()
             ' Setting this to Nothing makes the Closing handler skip its empty-configuration check
             ' after the reset.
             m_LocalService = Nothing
 
-            g_clsValriRia.DeleteXMLDatabase(cMELRADEX)
+            g_clsValriRia.DeleteXMLDatabase(cSPI)
 
-            g_WPFThemes.DisplayAlert(MELRADEX_Msg(6503) & MELRADEX_Msg(6504), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
+            g_WPFThemes.DisplayAlert(SPI_Msg(6503) & SPI_Msg(6504), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
 
             'Close down the utility now, restart to load the default options. 
             'Otherwise the startinfg and stoping of the service just isnt enough tto guarantee they will be reloaded.
@@ -1080,7 +1080,7 @@ Public Class MainWindow
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cMELRADEX.MELRADEXExit(intEnter)
+            cSPI.MELRADEXExit(intEnter)
         End Try
     End Sub
 
@@ -1101,7 +1101,7 @@ Public Class MainWindow
         Const ProcName As String = "comboListeners_SelectionChanged"
 
         Try
-            intEnter = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+            intEnter = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
             ' Any pending edit on the previously selected listener is saved before the selection
             ' moves. m_LastListenItemSelected is reassigned only after that save succeeds, so the
@@ -1125,7 +1125,7 @@ Public Class MainWindow
             comboListeners.SelectedItem = m_LastListenItemSelected
 
         Finally
-            cMELRADEX.MELRADEXExit(intEnter)
+            cSPI.MELRADEXExit(intEnter)
         End Try
 
     End Sub
@@ -1136,17 +1136,17 @@ Public Class MainWindow
         Const ProcName As String = "btnListenConfigAdd_Click"
 
         Try
-            intEnter = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+            intEnter = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
             ' Adding is blocked while a listener edit is unsaved, because SaveNewListenerChange
             ' below would otherwise save it without confirmation.
             If btnListenSaveConfig.IsEnabled Then
-                g_WPFThemes.DisplayAlert(MELRADEX_Msg(5752))
+                g_WPFThemes.DisplayAlert(SPI_Msg(5752))
                 Exit Sub
             End If
 
             SaveNewListenerChange()
-            Dim NewConnection As ConnectionConfig = g_clsValriRia.FindOrCreateServiceConfig(MELRADEXStdBaseWLib.MachineName.LocalMachine.ComputerNameUpper, "").AddConnection
+            Dim NewConnection As ConnectionConfig = g_clsValriRia.FindOrCreateServiceConfig(SPIStdBaseWLib.MachineName.LocalMachine.ComputerNameUpper, "").AddConnection
 
             ' This is cleared before the combo selection changes, so
             ' comboListeners_SelectionChanged does not save the previous listener a second time.
@@ -1163,7 +1163,7 @@ Public Class MainWindow
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cMELRADEX.MELRADEXExit(intEnter)
+            cSPI.MELRADEXExit(intEnter)
         End Try
 
     End Sub
@@ -1175,17 +1175,17 @@ Public Class MainWindow
         Const ProcName As String = "btnListenConfigRemove_Click"
 
         Try
-            intEnter = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+            intEnter = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
             ' Removing is blocked while a listener edit is unsaved, because that edit belongs to
             ' the currently selected connection.
             If btnListenSaveConfig.IsEnabled Then
-                g_WPFThemes.DisplayAlert(MELRADEX_Msg(5752))
+                g_WPFThemes.DisplayAlert(SPI_Msg(5752))
                 Exit Sub
             End If
 
             If comboListeners.SelectedItem Is Nothing Then
-                g_WPFThemes.DisplayAlert(MELRADEX_Msg(4616), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400) '"Please first select the client you wish to remove. 
+                g_WPFThemes.DisplayAlert(SPI_Msg(4616), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400) '"Please first select the client you wish to remove. 
                 Exit Sub
             End If
 
@@ -1203,7 +1203,7 @@ Public Class MainWindow
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cMELRADEX.MELRADEXExit(intEnter)
+            cSPI.MELRADEXExit(intEnter)
         End Try
 
     End Sub

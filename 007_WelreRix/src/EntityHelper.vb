@@ -1,6 +1,6 @@
 Imports System.Text
 Imports LandaRia
-Imports MELRADEXStdBaseWLib
+Imports SPIStdBaseWLib
 Imports System.Data.Entity
 Imports System.Data.Entity.Infrastructure
 Imports System.Data.Entity.Validation
@@ -27,8 +27,8 @@ Partial Public Class EntityHelper
 	''' Only the DataTable time methods test IsMELRADEXCommonInitialized.
 	''' </summary>
 	Public Shared Sub SetMELRADEXCommon(clsMELRADEX As MELRADEXBase)
-		cMELRADEX = clsMELRADEX
-		cMELRADEX.TraceDLLVersion()
+		cSPI = clsMELRADEX
+		cSPI.TraceDLLVersion()
 	End Sub
 
 	''' <summary>
@@ -77,7 +77,7 @@ Partial Public Class EntityHelper
 						' Once it passes, RetryCommand stays False and the caller throws. Each
 						' retry waits a random 500 to 1500 ms first.
 						If DateTime.UtcNow < RetryTimeout Then
-							cMELRADEX.MELRADEX_SleepRandom(500, 1500)
+							cSPI.MELRADEX_SleepRandom(500, 1500)
 							RetryCommand = True
 						End If
 					End If
@@ -105,8 +105,8 @@ Partial Public Class EntityHelper
 			' callback.
 			ProcessSQLException = MsgBuilder.ToString
 			MsgBuilder.Append(MELRADEXException.MELRADEX_ExceptionMessage(ex))
-			Using MELRADEX As New MELRADEXBaseW(cMELRADEX)
-				MELRADEX.MELRADEX_LogEvent(MsgBuilder.ToString, EventLogEntryType.Error, 0)
+			Using MELRADEX As New SPIBaseW(cSPI)
+				MELRADEX.SPI_LogEvent(MsgBuilder.ToString, EventLogEntryType.Error, 0)
 			End Using
 			SevereDBErrorCallback(MsgBuilder.ToString)
 		Else
@@ -242,14 +242,14 @@ Partial Public Class EntityHelper
 		' minutes.
 		Dim RetryTimeout As DateTime = DateTime.UtcNow.AddMinutes(4)
 		Dim Entities As List(Of T) = Nothing
-		Dim SaveTaskId As String = cMELRADEX.LogTaskId
+		Dim SaveTaskId As String = cSPI.LogTaskId
 
 		Do
 			RetryCommand = False
 			Try
 				' The statement is logged here only when no Database.Log interceptor is attached,
 				' so it is not written twice.
-				If cMELRADEX.cMELRADEXLog.LogIsActive AndAlso EntitiesContext.Database.Log Is Nothing Then
+				If cSPI.cMELRADEXLog.LogIsActive AndAlso EntitiesContext.Database.Log Is Nothing Then
 					' Only log the Query if the logging is active and an interceptor process is not monitoring this
 					'  Normal unitary SaveChanges call will have the interceptor called from a separate tread later
 					Dim MsgBuilder As New StringBuilder(4096)
@@ -277,18 +277,18 @@ Partial Public Class EntityHelper
 						' Drops the trailing ", " left by the last parameter.
 						MsgBuilder.Remove(MsgBuilder.Length - 2, 2)
 					End If
-					cMELRADEX.cMELRADEXLog.InsertMsg(MsgBuilder.ToString, True, True)
+					cSPI.cMELRADEXLog.InsertMsg(MsgBuilder.ToString, True, True)
 				End If
 				' Place values into a list
 				Entities = EntitiesContext.Database.SqlQuery(Of T)(sql, parameters).ToList
 				' LogTaskId is restored after the query, after a failure and in Finally. The query
 				' and the exception handling run with the ID the caller started with.
-				cMELRADEX.LogTaskId = SaveTaskId
-				If cMELRADEX.cMELRADEXLog.LogIsActive Then
-					cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("{0:n0} records returned.", Entities.Count), True, True)
+				cSPI.LogTaskId = SaveTaskId
+				If cSPI.cMELRADEXLog.LogIsActive Then
+					cSPI.cMELRADEXLog.InsertMsg(String.Format("{0:n0} records returned.", Entities.Count), True, True)
 				End If
 			Catch ex As Exception
-				cMELRADEX.LogTaskId = SaveTaskId
+				cSPI.LogTaskId = SaveTaskId
 				Dim ExMELRADEX As MELRADEXException = ProcessEntityException(ex, RetryCommand, RetryTimeout, DBProviderConnectionString)
 				' When ProcessEntityException asks for a retry, the exception is dropped and the
 				' loop runs the query again.
@@ -297,7 +297,7 @@ Partial Public Class EntityHelper
 					Throw ExMELRADEX
 				End If
 			Finally
-				cMELRADEX.LogTaskId = SaveTaskId
+				cSPI.LogTaskId = SaveTaskId
 			End Try
 		Loop While RetryCommand
 		Return Entities
@@ -313,12 +313,12 @@ Partial Public Class EntityHelper
 		Dim RetryCommand As Boolean
 		Dim RetryTimeout As DateTime = DateTime.UtcNow.AddMinutes(4)
 		Dim Entities As List(Of T) = Nothing
-		Dim SaveTaskId As String = cMELRADEX.LogTaskId
+		Dim SaveTaskId As String = cSPI.LogTaskId
 
 		Do
 			RetryCommand = False
 			Try
-				If cMELRADEX.cMELRADEXLog.LogIsActive AndAlso EntitiesContext.Database.Log Is Nothing Then
+				If cSPI.cMELRADEXLog.LogIsActive AndAlso EntitiesContext.Database.Log Is Nothing Then
 					' Only log the query if the logging is active and an interceptor process is not monitoring this
 					' Normal unitary SaveChanges call will have the interceptor called from a separate tread later
 					Dim MsgBuilder As New StringBuilder(4096)
@@ -343,25 +343,25 @@ Partial Public Class EntityHelper
 						Next
 						MsgBuilder.Remove(MsgBuilder.Length - 2, 2)
 					End If
-					cMELRADEX.cMELRADEXLog.InsertMsg(MsgBuilder.ToString, True, True)
+					cSPI.cMELRADEXLog.InsertMsg(MsgBuilder.ToString, True, True)
 				End If
 				' Place values into a list
 				Entities = Await EntitiesContext.Database.SqlQuery(Of T)(sql, parameters).ToListAsync
 				' Restored after the await, so the caller's LogTaskId is in place for the record
 				' count line.
-				cMELRADEX.LogTaskId = SaveTaskId
-				If cMELRADEX.cMELRADEXLog.LogIsActive Then
-					cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("{0:n0} records returned.", Entities.Count), True, True)
+				cSPI.LogTaskId = SaveTaskId
+				If cSPI.cMELRADEXLog.LogIsActive Then
+					cSPI.cMELRADEXLog.InsertMsg(String.Format("{0:n0} records returned.", Entities.Count), True, True)
 				End If
 			Catch ex As Exception
-				cMELRADEX.LogTaskId = SaveTaskId
+				cSPI.LogTaskId = SaveTaskId
 				Dim ExMELRADEX As MELRADEXException = ProcessEntityException(ex, RetryCommand, RetryTimeout, DBProviderConnectionString)
 				If Not RetryCommand Then
 					ExMELRADEX.AddMessage(Environment.NewLine & MELRADEXBase.StackTrace(True, 1))
 					Throw ExMELRADEX
 				End If
 			Finally
-				cMELRADEX.LogTaskId = SaveTaskId
+				cSPI.LogTaskId = SaveTaskId
 			End Try
 		Loop While RetryCommand
 		Return Entities
@@ -392,14 +392,14 @@ Partial Public Class EntityHelper
 			RetryCommand = False
 			MELRADEXEx = Nothing
 			Try
-				If cMELRADEX.cMELRADEXLog.LogIsActive Then
+				If cSPI.cMELRADEXLog.LogIsActive Then
 					' Clear the entity interceptor log so the following routine can log the SaveChanges
 					Timer = Stopwatch.StartNew
 					TraceSaveChanges(EntitiesContext)
 					RecordsUpdated = EntitiesContext.SaveChanges
-					If cMELRADEX.cMELRADEXLog.LogIsActive AndAlso Timer IsNot Nothing Then
+					If cSPI.cMELRADEXLog.LogIsActive AndAlso Timer IsNot Nothing Then
 						Timer.Stop()
-						cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("SaveChanges: {0:n0} records updated, Duration={1:n3}ms, {2}", RecordsUpdated, Timer.ElapsedMilliseconds, CallingRoutine), True, True)
+						cSPI.cMELRADEXLog.InsertMsg(String.Format("SaveChanges: {0:n0} records updated, Duration={1:n3}ms, {2}", RecordsUpdated, Timer.ElapsedMilliseconds, CallingRoutine), True, True)
 						Timer = Nothing
 					End If
 				Else
@@ -440,7 +440,7 @@ Partial Public Class EntityHelper
 	Private Shared Sub TraceSaveChanges(EntitiesContext As DbContext)
 		' Only log the SaveChanges event if the logging is active and an interceptor process is not monitoring this
 		' Normal unitary SaveChanges call will have the interceptor called from a separate tread later
-		If ((cMELRADEX.cMELRADEXLog.DetailLevel And 65536) <> 0) OrElse ((cMELRADEX.cMELRADEXLog.DetailLevel And 1048576) <> 0) Then
+		If ((cSPI.cMELRADEXLog.DetailLevel And 65536) <> 0) OrElse ((cSPI.cMELRADEXLog.DetailLevel And 1048576) <> 0) Then
 			' Turning off the context's Log here keeps the interceptor from logging the same save
 			' again. The caller saves the previous Log delegate and puts it back in its Finally
 			' block.
@@ -473,7 +473,7 @@ Partial Public Class EntityHelper
 				Dim val As EntityChangeCounts = Cnt.Value
 				If val.Adds > 0 OrElse val.Deletes > 0 OrElse val.Updates > 0 Then StringBuild.AppendLine(String.Format("{0}: {1:n0} adds, {2:n0} deletes, {3:n0} updates", Cnt.Key, val.Adds, val.Deletes, val.Updates))
 			Next
-			cMELRADEX.cMELRADEXLog.InsertMsg(StringBuild.ToString, True, True)
+			cSPI.cMELRADEXLog.InsertMsg(StringBuild.ToString, True, True)
 		End If
 	End Sub
 
@@ -493,14 +493,14 @@ Partial Public Class EntityHelper
 			' If ExecuteSqlCommand failed, then this status could be looping back and starting over again.
 			RetryCommand = False
 			Try
-				If cMELRADEX.cMELRADEXLog.LogIsActive AndAlso EntitiesContext.Database.Log Is Nothing Then
+				If cSPI.cMELRADEXLog.LogIsActive AndAlso EntitiesContext.Database.Log Is Nothing Then
 					' Only log the SqlCommand if the logging is active and an interceptor process is not monitoring this
 					' Normal unitary SaveChanges call will have the interceptor called from a separate tread later
 					TraceExecuteSqlParameters(sql, parameters)
 				End If
 				RecordsUpdated = EntitiesContext.Database.ExecuteSqlCommand(sql, parameters)
-				If cMELRADEX.cMELRADEXLog.LogIsActive Then
-					cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("{0:n0} records affected, {1}", RecordsUpdated, CallingRoutine), True, True)
+				If cSPI.cMELRADEXLog.LogIsActive Then
+					cSPI.cMELRADEXLog.InsertMsg(String.Format("{0:n0} records affected, {1}", RecordsUpdated, CallingRoutine), True, True)
 				End If
 			Catch ex As Exception
 				Dim ExMELRADEX As MELRADEXException = ProcessEntityException(ex, RetryCommand, RetryTimeout, DBProviderConnectionString)
@@ -536,7 +536,7 @@ Partial Public Class EntityHelper
 			Next
 			MsgBuilder.Remove(MsgBuilder.Length - 2, 2)
 		End If
-		cMELRADEX.cMELRADEXLog.InsertMsg(MsgBuilder.ToString, True, True)
+		cSPI.cMELRADEXLog.InsertMsg(MsgBuilder.ToString, True, True)
 	End Sub
 
 	''' <summary>
@@ -550,7 +550,7 @@ Partial Public Class EntityHelper
 		Dim RetryTimeout As DateTime = DateTime.UtcNow.AddMinutes(4)
 		Dim Executions As Integer = 0
 		Dim Result As T = Nothing
-		Dim SaveTaskId As String = cMELRADEX.LogTaskId
+		Dim SaveTaskId As String = cSPI.LogTaskId
 		Dim Timer As New Stopwatch
 
 		Do
@@ -560,13 +560,13 @@ Partial Public Class EntityHelper
 			' earlier attempts.
 			Timer.Start()
 			Try
-				If Not String.IsNullOrEmpty(Description) AndAlso cMELRADEX.cMELRADEXLog.LogIsActive Then
-					cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Executing Query for {0}", Description), True, True)
+				If Not String.IsNullOrEmpty(Description) AndAlso cSPI.cMELRADEXLog.LogIsActive Then
+					cSPI.cMELRADEXLog.InsertMsg(String.Format("Executing Query for {0}", Description), True, True)
 				End If
 				Result = LinqFunction.Invoke
-				cMELRADEX.LogTaskId = SaveTaskId
+				cSPI.LogTaskId = SaveTaskId
 			Catch ex As Exception
-				cMELRADEX.LogTaskId = SaveTaskId
+				cSPI.LogTaskId = SaveTaskId
 				Dim SqlEx As SqlException = Nothing
 				If TypeOf ex Is SqlException Then
 					SqlEx = CType(ex, SqlException)
@@ -582,18 +582,18 @@ Partial Public Class EntityHelper
 					'   to call the execution strategy below based on MELRADEXEntityConfiguration.SuspendExecutionStrategy.
 					If SqlEx IsNot Nothing Then
 						Dim RetMsg As String = ProcessSQLException(SqlEx, RetryCommand, RetryTimeout, "")
-						If cMELRADEX.cMELRADEXLog.LogIsActive Then
-							cMELRADEX.cMELRADEXLog.InsertMsg(RetMsg, True, True)
+						If cSPI.cMELRADEXLog.LogIsActive Then
+							cSPI.cMELRADEXLog.InsertMsg(RetMsg, True, True)
 						End If
 					Else
-						If cMELRADEX.cMELRADEXLog.LogIsActive Then
-							cMELRADEX.cMELRADEXLog.InsertMsg(MELRADEXException.MELRADEX_ExceptionMessage(ex), True, True)
+						If cSPI.cMELRADEXLog.LogIsActive Then
+							cSPI.cMELRADEXLog.InsertMsg(MELRADEXException.MELRADEX_ExceptionMessage(ex), True, True)
 						End If
 					End If
 				Else
 					If SqlEx IsNot Nothing AndAlso (SqlEx.Message.Contains("Physical connection is not usable") OrElse SqlEx.Message.Contains("wait operation timed out") OrElse SqlEx.Message.Contains("deadlocked")) Then
 						If Executions < 3 Then
-							If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Retrying error: " & MELRADEXException.MELRADEX_ExceptionMessage(ex), True, True)
+							If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Retrying error: " & MELRADEXException.MELRADEX_ExceptionMessage(ex), True, True)
 							RetryCommand = True
 						End If
 					End If
@@ -602,21 +602,21 @@ Partial Public Class EntityHelper
 				' Unlike the other methods, it is not wrapped in MELRADEXException.
 				If Not RetryCommand Then Throw
 			Finally
-				cMELRADEX.LogTaskId = SaveTaskId
+				cSPI.LogTaskId = SaveTaskId
 				Timer.Stop()
-				If cMELRADEX.cMELRADEXLog.LogIsActive Then
+				If cSPI.cMELRADEXLog.LogIsActive Then
 					' Up to 2000 ms the time is logged in milliseconds, for example "1,234.567
 					' ms". Longer times are logged as TimeSpan text, for example
 					' "00:00:02.5000000".
 					If Timer.Elapsed.TotalMilliseconds > 2000 Then
-						cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Query Duration={0}", Timer.Elapsed.ToString), True, True)
+						cSPI.cMELRADEXLog.InsertMsg(String.Format("Query Duration={0}", Timer.Elapsed.ToString), True, True)
 					Else
-						cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Query Duration={0:n3} ms", Timer.Elapsed.TotalMilliseconds), True, True)
+						cSPI.cMELRADEXLog.InsertMsg(String.Format("Query Duration={0:n3} ms", Timer.Elapsed.TotalMilliseconds), True, True)
 					End If
 				End If
 			End Try
 		Loop While RetryCommand
-		cMELRADEX.LogTaskId = SaveTaskId
+		cSPI.LogTaskId = SaveTaskId
 		Return Result
 	End Function
 
@@ -657,8 +657,8 @@ Partial Public Class EntityHelper
 			End With
 		Next
 		' Checked so this method can run before SetMELRADEXCommon has set cMELRADEX.
-		If IsMELRADEXCommonInitialized AndAlso cMELRADEX.cMELRADEXLog.LogIsActive Then
-			cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("AdjustTimeValues altered {0} values for table={1}", CountModified, Table.TableName), True, True)
+		If IsSPICommonInitialized AndAlso cSPI.cMELRADEXLog.LogIsActive Then
+			cSPI.cMELRADEXLog.InsertMsg(String.Format("AdjustTimeValues altered {0} values for table={1}", CountModified, Table.TableName), True, True)
 		End If
 	End Sub
 
@@ -682,8 +682,8 @@ Partial Public Class EntityHelper
 					End If
 				End With
 			Next
-			If IsMELRADEXCommonInitialized AndAlso cMELRADEX.cMELRADEXLog.LogIsActive Then
-				cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("AdjustTimeValues altered {0} values for table={1}", CountModified, Table.TableName), True, True)
+			If IsSPICommonInitialized AndAlso cSPI.cMELRADEXLog.LogIsActive Then
+				cSPI.cMELRADEXLog.InsertMsg(String.Format("AdjustTimeValues altered {0} values for table={1}", CountModified, Table.TableName), True, True)
 			End If
 		End If
 	End Sub
@@ -720,9 +720,9 @@ Partial Public Class EntityHelper
 				End If
 			End With
 		Next
-		If IsMELRADEXCommonInitialized AndAlso cMELRADEX.cMELRADEXLog.LogIsActive Then
+		If IsSPICommonInitialized AndAlso cSPI.cMELRADEXLog.LogIsActive Then
 			If FindAdjustTime <> TimeSpan.Zero Then
-				cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("FindAdjustTime computed as {0} minutes from table={1}", FindAdjustTime.TotalMinutes, Table.TableName), True, True)
+				cSPI.cMELRADEXLog.InsertMsg(String.Format("FindAdjustTime computed as {0} minutes from table={1}", FindAdjustTime.TotalMinutes, Table.TableName), True, True)
 			End If
 		End If
 	End Function
@@ -744,7 +744,7 @@ Partial Public Class EntityHelper
 			Next
 			Return Sb.ToString
 		Catch ex As Exception
-			MELRADEX_AssertErrAttach(ex, "", "")
+			SPI_AssertErrAttach(ex, "", "")
 			Throw
 		End Try
 	End Function
@@ -774,7 +774,7 @@ Partial Public Class EntityHelper
 				Next
 			End With
 		Catch ex As Exception
-			MELRADEX_AssertErrAttach(ex, "", "")
+			SPI_AssertErrAttach(ex, "", "")
 			Throw
 		End Try
 	End Sub
@@ -831,7 +831,7 @@ Partial Public Class EntityHelper
 			Next
 			DisplayRow = Sb.ToString
 		Catch ex As Exception
-			MELRADEX_AssertErrAttach(ex, "", "")
+			SPI_AssertErrAttach(ex, "", "")
 			Throw
 		End Try
 	End Function
@@ -859,14 +859,14 @@ Partial Public Class EntityHelper
 			RetryCommand = False
 			MELRADEXEx = Nothing
 			Try
-				If cMELRADEX.cMELRADEXLog.LogIsActive Then
+				If cSPI.cMELRADEXLog.LogIsActive Then
 					' Clear the entity interceptor log so the following routine can log the SaveChanges
 					Timer = Stopwatch.StartNew
 					TraceSaveChanges(EntitiesContext)
 					RecordsUpdated = Await EntitiesContext.SaveChangesAsync()
-					If cMELRADEX.cMELRADEXLog.LogIsActive AndAlso Timer IsNot Nothing Then
+					If cSPI.cMELRADEXLog.LogIsActive AndAlso Timer IsNot Nothing Then
 						Timer.Stop()
-						cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("SaveChanges: {0:n0} records updated, Duration={1:n3}ms, {2}", RecordsUpdated, Timer.ElapsedMilliseconds, CallingRoutine), True, True)
+						cSPI.cMELRADEXLog.InsertMsg(String.Format("SaveChanges: {0:n0} records updated, Duration={1:n3}ms, {2}", RecordsUpdated, Timer.ElapsedMilliseconds, CallingRoutine), True, True)
 						Timer = Nothing
 					End If
 				Else
@@ -916,14 +916,14 @@ Partial Public Class EntityHelper
 			' If ExecuteSqlCommand failed, then this status could be looping back and starting over again.
 			RetryCommand = False
 			Try
-				If cMELRADEX.cMELRADEXLog.LogIsActive AndAlso EntitiesContext.Database.Log Is Nothing Then
+				If cSPI.cMELRADEXLog.LogIsActive AndAlso EntitiesContext.Database.Log Is Nothing Then
 					' Only log the SqlCommand if the logging is active and an interceptor process is not monitoring this
 					' Normal unitary SaveChanges call will have the interceptor called from a separate tread later
 					TraceExecuteSqlParameters(sql, parameters)
 				End If
 				RecordsUpdated = Await EntitiesContext.Database.ExecuteSqlCommandAsync(sql, parameters)
-				If cMELRADEX.cMELRADEXLog.LogIsActive Then
-					cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("{0:n0} records affected, {1}", RecordsUpdated, CallingRoutine), True, True)
+				If cSPI.cMELRADEXLog.LogIsActive Then
+					cSPI.cMELRADEXLog.InsertMsg(String.Format("{0:n0} records affected, {1}", RecordsUpdated, CallingRoutine), True, True)
 				End If
 			Catch ex As Exception
 				Dim ExMELRADEX As MELRADEXException = ProcessEntityException(ex, RetryCommand, RetryTimeout, DBProviderConnectionString)

@@ -2,9 +2,9 @@ Imports System.Data.Entity
 Imports LandaRia
 Imports ElvaVo
 Imports ZendaTec
-Imports MELRADEXComServiceSetLib
+Imports SPIComServiceSetLib
 Imports WelreRix
-Imports MELRADEXStdBaseWLib
+Imports SPIStdBaseWLib
 Imports SyncSQLDBLib
 Imports SyncObjSecurityLib
 Imports SyncCommonLib
@@ -19,7 +19,7 @@ Partial Public Class Scheduler
     Private Sub ProcessAlertQuery(Command As CommandRequest)
         Dim loc_func_id As Integer
         Try
-            loc_func_id = cMELRADEX.MELRADEXEnter("Scheduler.ProcessAlertQuery")
+            loc_func_id = cSPI.MELRADEXEnter("Scheduler.ProcessAlertQuery")
 
             Using ctx = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted)
                 '10/25/2016: Set NoTracking option to AlertList query to improve performance 
@@ -91,12 +91,12 @@ Partial Public Class Scheduler
                 Next
             End Using
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             ' Rethrows with the original stack trace. The Finally block still runs the matching
             ' exit.
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(loc_func_id)
+            cSPI.MELRADEXExit(loc_func_id)
         End Try
     End Sub
 End Class

@@ -29,7 +29,7 @@ Partial Public Class Scheduler
         Dim sMessage As String = ""
         Dim hThread As Integer
         Try
-            hThread = cSPI.SPIEnter("Scheduler.ProcessSatisfyAlert")
+            hThread = cSPI.MELRADEXEnter("Scheduler.ProcessSatisfyAlert")
             Using ctx As SureSyncEntities = cSyncDBAccess.CreateDBContext(System.Data.IsolationLevel.ReadCommitted, 0, False)
                 Dim a = Command
                 ' Only unresolved alerts are selected, so repeating a request does not
@@ -101,7 +101,7 @@ Partial Public Class Scheduler
         Catch ex As Exception
             SPI_AssertErrAttach(ex, "", "")
             If Len(sMessage) > 0 Then sMessage = sMessage + vbCrLf
-            sMessage = sMessage + "Unexpected error while processing satisfy alert request. " + SPI_ExceptionMessage(ex)
+            sMessage = sMessage + "Unexpected error while processing satisfy alert request. " + MELRADEX_ExceptionMessage(ex)
 
         Finally
             If Len(sMessage) > 0 Then sMessage = sMessage + vbCrLf
@@ -110,7 +110,7 @@ Partial Public Class Scheduler
             Command.FolderId = nTotalAlert
             sMessage = sMessage + String.Format("{0:n0} alerts marked as resolved on {1}. ", nTotalAlert, MachineName.LocalMachine.ComputerName)
             Command.CommandText = sMessage
-            cSPI.SPIExit(hThread)
+            cSPI.MELRADEXExit(hThread)
         End Try
     End Sub
 

@@ -16,8 +16,8 @@ Imports SyncSchedulerLib.Scheduler
 Imports XT = SyncSQLDBLib.ExecutionTrace
 Imports LL = SPIStdBaseWLib.LocalLog
 Imports LLDT = SPIStdBaseWLib.LocalLog_DTrace
-Imports S = LandaRia.SPIBase
-Imports SX = LandaRia.SPIException
+Imports S = LandaRia.MELRADEXBase
+Imports SX = LandaRia.MELRADEXException
 Imports SEC = ElvaVo.SureSyncEnums
 
 
@@ -28,7 +28,7 @@ Imports Db = SyncSQLDBLib.cSyncDBCommon.LogDBCommon
 
 Imports ZendaTec
 
-Imports ElvaVo.SPIEnums
+Imports ElvaVo.MELRADEXEnums
 
 Imports ElvaVo.SureSyncEnums
 
@@ -46,7 +46,7 @@ Partial Public Class Scheduler
         Dim TotalRetries As Integer = 0
         Dim ResponseString As String = ""
         Try
-            jStart = SPIEnter("Scheduler.ProcessRetryAlert", S.EnterExitTraceLevels.Normal)
+            jStart = MELRADEXEnter("Scheduler.ProcessRetryAlert", S.EnterExitTraceLevels.Normal)
             cSyncCommon.LockTables.WaitOne()
             Using ctx = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
                 Dim AlertList As List(Of Integer) = Nothing
@@ -108,7 +108,7 @@ Partial Public Class Scheduler
                 PublishCommand.CommandType = CommandRequest.CommandTypes.StatusPublish
                 PublishCommand.DBGuid = New Guid(cSyncCommon.GetDatabaseGUID(False))
                 PublishCommand.PermissionsGranted = PermissionGrantedFlags.None
-                PublishCommand.ProgramType = cSPI.SPIProgramId
+                PublishCommand.ProgramType = cSPI.MELRADEXProgramId
                 PublishCommand.RelationId = 0
                 PublishCommand.RequestorGroups = Command.RequestorGroups
                 PublishCommand.RequestorMachine = Command.RequestorMachine
@@ -144,7 +144,7 @@ Partial Public Class Scheduler
                                 PublishCommand.FolderId = SchedRow.DesktopFolderId
                                 PublishCommand.JobId = BusyJobId
                                 PublishCommand.PermissionsGranted = PermissionGrantedFlags.None
-                                PublishCommand.ProgramType = cSPI.SPIProgramId
+                                PublishCommand.ProgramType = cSPI.MELRADEXProgramId
                                 PublishCommand.RelationId = Alert.RelationId
                                 PublishCommand.RequestorGroups = Command.RequestorGroups
                                 PublishCommand.RequestorMachine = Command.RequestorMachine
@@ -178,7 +178,7 @@ Partial Public Class Scheduler
                             Dim Temp As String = String.Format("Failed to find root path for RelationId={0}, DestRootId={1}, SourceRootId={2}", Alert.RelationId, Alert.DestRootId, Alert.SourceRootId)
                             If Len(ResponseString) > 0 Then ResponseString += vbCrLf
                             ResponseString += Temp
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(Temp, True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(Temp, True, True)
                             Continue For
                         End If
                         ' The root is removed case-insensitively. Root "D:\Data" and path
@@ -189,7 +189,7 @@ Partial Public Class Scheduler
                             Dim Temp As String = String.Format("Path did not start with the root path for RelationId={0}, DestRootId={1}, SourceRootId={2}", Alert.RelationId, Alert.DestRootId, Alert.SourceRootId)
                             If Len(ResponseString) > 0 Then ResponseString += vbCrLf
                             ResponseString += Temp
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(Temp, True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(Temp, True, True)
                             Continue For
                         End If
                     End If
@@ -244,7 +244,7 @@ Partial Public Class Scheduler
                         ' Without a relation or root the alert is only logged. It is neither
                         ' queued nor resolved.
                         If Alert.RelationId = 0 OrElse DestRootId = Guid.Empty Then
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("No RelationId or DestRootId available for AlertId={0}", Alert.AlertId), True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("No RelationId or DestRootId available for AlertId={0}", Alert.AlertId), True, True)
                         Else
                             Dim QueuedScan = New QueuedScan
                             With QueuedScan
@@ -292,7 +292,7 @@ Partial Public Class Scheduler
             ' CommandText.
             SPICommonSource.SPI_AssertErrAttach(ex, "", "")
             If Len(ResponseString) > 0 Then ResponseString += vbCrLf
-            ResponseString += "Unexpected error while processing retry request. " & SX.SPI_ExceptionMessage(ex)
+            ResponseString += "Unexpected error while processing retry request. " & SX.MELRADEX_ExceptionMessage(ex)
         Finally
             If Len(ResponseString) > 0 Then ResponseString += vbCrLf
             ' FolderId carries the retry count back to the requester. It is set even after an
@@ -300,7 +300,7 @@ Partial Public Class Scheduler
             Command.FolderId = TotalRetries
             ResponseString += String.Format("{0:n0} retries queued on {1}. ", TotalRetries, SPIStdBaseWLib.MachineName.LocalMachine.ComputerName)
             Command.CommandText = ResponseString
-            SPIExit(jStart)
+            MELRADEXExit(jStart)
             ' LockTables is taken at the start of the Try and released here on every path.
             ' ReleaseMutex must run on the thread that called WaitOne.
             cSyncCommon.LockTables.ReleaseMutex()

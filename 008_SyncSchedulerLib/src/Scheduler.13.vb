@@ -2,7 +2,7 @@ Imports System.ServiceProcess
 Imports System.IO.Pipes
 Imports System.Security.Principal
 Imports System.Threading
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports SPICommonSource
 Imports ElvaVo.SureSyncEnums
 Imports ZendaTec
@@ -18,7 +18,7 @@ Partial Public Class Scheduler
         Dim SchedRow As SyncSQLDBLib.Schedule
         Dim ResultScheduleId As Integer = 0
         Try
-            Ent = cSPI.SPIEnter("Scheduler." + System.Reflection.MethodBase.GetCurrentMethod().Name, EnterExitTraceLevels.Normal)
+            Ent = cSPI.MELRADEXEnter("Scheduler." + System.Reflection.MethodBase.GetCurrentMethod().Name, EnterExitTraceLevels.Normal)
             'Look up remote ScheduleId in in-memory table.
             cSyncCommon.LockTables.WaitOne()
 
@@ -46,8 +46,8 @@ Partial Public Class Scheduler
                         'If row doesn't exist, we need to create a Schedule row for it.
                         Dim DFRow = WelreRix.EntityHelper.ExecuteLinqQuery(Function() (dbContext.DesktopFolders.Where(Function(folders) folders.Description = "LogReceiver")).SingleOrDefault, "SchedRow")
                         If DFRow Is Nothing Then
-                            If cSPI.cSPILog.LogIsActive Then
-                                cSPI.cSPILog.InsertMsg("Cannot save log records because there is no DesktopFolder record for LogReceiver.", True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then
+                                cSPI.cMELRADEXLog.InsertMsg("Cannot save log records because there is no DesktopFolder record for LogReceiver.", True, True)
                             End If
                             ' Nothing is cached here, so every later call for this JobKey queries
                             ' the database again until the folder exists.
@@ -131,7 +131,7 @@ Partial Public Class Scheduler
             SPI_AssertNotify(ex, "", "")
         Finally
             ' Runs even after an exception, so the mutex is always released.
-            cSPI.SPIExit(Ent)
+            cSPI.MELRADEXExit(Ent)
             'Release the table lock.
             cSyncCommon.LockTables.ReleaseMutex()
         End Try

@@ -3,8 +3,8 @@ Imports ZendaTec
 Imports SyncCommonLib
 Imports SyncSQLDBLib
 Imports LandaRia
-Imports MELRADEXCommonSource
-Imports MELRADEXComServiceSetLib
+Imports SPICommonSource
+Imports SPIComServiceSetLib
 Imports QuaroTo
 Imports System.Data.SqlClient
 Imports System.Data.Entity
@@ -32,7 +32,7 @@ Partial Public Class Scheduler
 	Private Sub ProcessReturnLogJobList(ByVal Command As CommandRequest)
 		Dim Caller As Integer
 		Try
-			Caller = cMELRADEX.MELRADEXEnter("Scheduler." & System.Reflection.MethodBase.GetCurrentMethod().Name, MELRADEXBase.EnterExitTraceLevels.Normal)
+			Caller = cSPI.MELRADEXEnter("Scheduler." & System.Reflection.MethodBase.GetCurrentMethod().Name, MELRADEXBase.EnterExitTraceLevels.Normal)
 
 			' make the connection
 			Using dbContext As SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
@@ -85,11 +85,11 @@ Partial Public Class Scheduler
 			Exit Sub
 
 		Catch ex As Exception
-			MELRADEX_AssertErrAttach(ex, "", "")
+			SPI_AssertErrAttach(ex, "", "")
 			' Rethrowing keeps the stack trace, and Finally still passes Caller to MELRADEXExit.
 			Throw
 		Finally
-			cMELRADEX.MELRADEXExit(Caller)
+			cSPI.MELRADEXExit(Caller)
 		End Try
 	End Sub
 

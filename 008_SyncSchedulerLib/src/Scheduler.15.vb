@@ -9,7 +9,7 @@ Imports System.Security.Cryptography
 Imports SPILicenseLib.SPILicense
 Imports System.Data.Entity
 Imports sz_NET_ADOWrapperLib.ADOWrapper
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports ZendaTec.FileIOShared
 Imports ZendaTec.FileIOShared.JobStatistics
 Imports SPIHTMLLogLib.HTMLLog
@@ -84,7 +84,7 @@ Partial Public Class Scheduler
 
         Try
             cSPI.LogTaskId = ModuleName
-            TracingEnabled = cSPI.SPIEnter(ThisMethod, EnterExitTraceLevels.Normal)
+            TracingEnabled = cSPI.MELRADEXEnter(ThisMethod, EnterExitTraceLevels.Normal)
 
             Dim sSPIServiceUpdate As String
             If cSPI.DebugMode Then
@@ -98,7 +98,7 @@ Partial Public Class Scheduler
             sSPIServiceUpdate &= "/" & "N" & """SureSyncScheduler9""" & " "
             sSPIServiceUpdate &= "/" & "W" & "300" & " "
 
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Shell: " & sSPIServiceUpdate, True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Shell: " & sSPIServiceUpdate, True, True)
             ' Wait is False, so this only launches the update program and returns without
             ' waiting for it to finish.
             Shell(sSPIServiceUpdate, AppWinStyle.MinimizedFocus, False, -1)
@@ -106,7 +106,7 @@ Partial Public Class Scheduler
         Catch ex As Exception
             SPI_AssertNotify(ex, "", "")
         Finally
-            cSPI.SPIExit(TracingEnabled)
+            cSPI.MELRADEXExit(TracingEnabled)
             cSPI.LogTaskId = saveLogTaskId
         End Try
     End Sub
@@ -121,7 +121,7 @@ Partial Public Class Scheduler
         Dim TracingEnabled As Integer
         Try
 
-            TracingEnabled = cSPI.SPIEnter(ThisMethod, EnterExitTraceLevels.Normal)
+            TracingEnabled = cSPI.MELRADEXEnter(ThisMethod, EnterExitTraceLevels.Normal)
 
             For Each StatusPackage In StatusPackages
                 ' Packages without a change list carry nothing to forward and are skipped.
@@ -135,7 +135,7 @@ Partial Public Class Scheduler
         Catch ex As Exception
             SPI_AssertNotify(ex, "", "")
         Finally
-            cSPI.SPIExit(TracingEnabled)
+            cSPI.MELRADEXExit(TracingEnabled)
         End Try
     End Sub
 

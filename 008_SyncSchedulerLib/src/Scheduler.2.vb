@@ -8,7 +8,7 @@ Imports System.Data.Entity
 Imports System.Threading
 
 
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports SPIStdBaseWLib.SPIWLib
 
 Imports SyncSQLDBLib
@@ -32,7 +32,7 @@ Partial Public Class Scheduler
   'Setup
   ''' <summary>Handles all the server details</summary>
   ''' <remarks></remarks>
-  Friend Overridable Property ServerSet As QuaroTo.SPIServerSet
+  Friend Overridable Property ServerSet As QuaroTo.MELRADEXServerSet
 
   ''' <summary>Handles all the service details.</summary>
   ''' <remarks></remarks>
@@ -72,7 +72,7 @@ Partial Public Class Scheduler
 
     Try
 
-      iTraceEnterLevel = SPICommonSource.cSPI.SPIEnter("Scheduler.ComputeSchedulerBalancing", EnterExitTraceLevels.Medium)
+      iTraceEnterLevel = SPICommonSource.cSPI.MELRADEXEnter("Scheduler.ComputeSchedulerBalancing", EnterExitTraceLevels.Medium)
       cSyncCommon.LockTables.WaitOne()
 
       'First, compute the number of monitors most recently scheduled on all schedulers, independent of what machines the schedules choose.
@@ -84,7 +84,7 @@ Partial Public Class Scheduler
 
       '---------------------------------------
       'First.  Finds All Active Schedulers
-      For Each extServerItem As QuaroTo.SPIServerItem In ServerSet.Servers
+      For Each extServerItem As QuaroTo.MELRADEXServerItem In ServerSet.Servers
 
         With extServerItem
 
@@ -97,7 +97,7 @@ Partial Public Class Scheduler
             Dim cComService As ComServiceItem = Me.ServiceSet.FindOrCreateServiceItem(extServerItem.ServerName, "", AgentConfig_Flags.Scheduler)
 
             'Check against the Windows Service, we are going to check that the service is running
-            Dim cSPIdotNetException As LandaRia.SPIException = Nothing
+            Dim cSPIdotNetException As LandaRia.MELRADEXException = Nothing
             ' A server marked busy whose scheduler service cannot be reached is marked stopped and
             ' left out of the counts. Schedules pinned to it then count as unassigned and are
             ' spread across the remaining schedulers.
@@ -115,7 +115,7 @@ Partial Public Class Scheduler
               ' Keys are upper-cased and compared ignoring case. A server listed twice makes Add
               ' throw, and the Catch below ends the pass.
               schedulersCounts.Add(.ServerName.ToUpperInvariant(), cSchedulerCountUsed)
-              If SPICommonSource.cSPI.cSPILog.LogIsActive Then SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("Scheduler {0} is active. ", .ServerName), True, True)
+              If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("Scheduler {0} is active. ", .ServerName), True, True)
 
             End If
           End If
@@ -126,7 +126,7 @@ Partial Public Class Scheduler
 
       'If we had Problems ACTIVATING a Scheudler, this should prevent an infinite Rollover.
       'If we are one of the Active Schedulers, just allow me to run Maximum Jobs.
-      If SPICommonSource.cSPI.cSPILog.LogIsActive Then SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("{0:n0} Active Schedulers found. ", ActiveSchedulersCount), True, True)
+      If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("{0:n0} Active Schedulers found. ", ActiveSchedulersCount), True, True)
       ' With no other live scheduler there is nothing to balance. Monitors are unlimited and
       ' schedules are capped only by the max-jobs option, where zero or less means unlimited. The
       ' Finally still releases the lock on this early return.
@@ -282,15 +282,15 @@ Partial Public Class Scheduler
       SPICommonSource.SPI_AssertNotify(ex, "", "")
 
     Finally
-      If SPICommonSource.cSPI.cSPILog.LogIsActive Then
+      If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
         ' log information about the counts for the current schedulers
         For Each oKvp As KeyValuePair(Of String, CountsForScheduler) In schedulersCounts
           Dim countUsed As CountsForScheduler = oKvp.Value
-          SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("Scheduler '{0}', NumActiveJobs={1:n0}, NumActiveSchedules={2:n0}", oKvp.Key, countUsed.NumActiveJobs, countUsed.NumActiveSchedules), True, True)
+          SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("Scheduler '{0}', NumActiveJobs={1:n0}, NumActiveSchedules={2:n0}", oKvp.Key, countUsed.NumActiveJobs, countUsed.NumActiveSchedules), True, True)
         Next
-        SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("{0:n0} schedules and {1:n0} monitors may be started on the current scheduler. ", Me.m_AllowedSchedules, Me.m_AllowedMonitors), True, True)
+        SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("{0:n0} schedules and {1:n0} monitors may be started on the current scheduler. ", Me.m_AllowedSchedules, Me.m_AllowedMonitors), True, True)
       End If
-      SPICommonSource.cSPI.SPIExit(iTraceEnterLevel)
+      SPICommonSource.cSPI.MELRADEXExit(iTraceEnterLevel)
       ' ReleaseMutex must run on the thread that called WaitOne, which holds here because both
       ' calls are in this method.
       cSyncCommon.LockTables.ReleaseMutex()

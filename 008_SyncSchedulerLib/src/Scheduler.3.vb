@@ -1,6 +1,6 @@
 Imports LandaRia
-Imports LandaRia.SPIBase
-Imports LandaRia.SPIBase.EnterExitTraceLevels
+Imports LandaRia.MELRADEXBase
+Imports LandaRia.MELRADEXBase.EnterExitTraceLevels
 Imports LandaRia.SPIString
 Imports ElvaVo
 Imports ElvaVo.SureSyncEnums
@@ -32,12 +32,12 @@ Partial Public Class Scheduler
         Dim TraceId As Integer
         Dim missedJobsOption As JobMissedOptions
         Dim missedJobsMax As TimeSpan
-        Dim schedBusyCtrl As SPI_Control = Nothing
+        Dim schedBusyCtrl As MELRADEX_Control = Nothing
 
         Try
-            TraceId = cSPI.SPIEnter("Scheduler.ScanScheduler")
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(String.Format("SQLServerName={0}, SQLDatabaseName={1}, SQLFailoverPartner={2}", _
+            TraceId = cSPI.MELRADEXEnter("Scheduler.ScanScheduler")
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("SQLServerName={0}, SQLDatabaseName={1}, SQLFailoverPartner={2}", _
                                         cSyncDBAccess.SQLServerName, cSyncDBAccess.SQLDatabaseName, cSyncDBAccess.SQLFailoverPartner), _
                                         True, True)
             End If
@@ -93,7 +93,7 @@ Partial Public Class Scheduler
                 'shouldn't ever get here - control value get catches general exceptions (such as connection failures) 
                 '    and returns default value. We cheat here by using current time, vs. actual error return value 
                 If (Date.UtcNow - CachedWindowEnd).TotalMinutes > 20 Then
-                    cSPI.SPI_TerminateProgram = True
+                    cSPI.MELRADEX_TerminateProgram = True
                 End If
                 m_NextScanTimeUTC = Date.UtcNow.AddSeconds(30)
             End Try
@@ -102,24 +102,24 @@ Partial Public Class Scheduler
 
             'Check trace settings
             If paramTrace = False AndAlso paramTraceWrap = False Then
-                cSPI.cSPILog.LogFolder = cSyncDBAccess.ControlValueGet("TraceFolder", "")
+                cSPI.cMELRADEXLog.LogFolder = cSyncDBAccess.ControlValueGet("TraceFolder", "")
                 Select Case cSyncDBAccess.ControlValueGet("SchedTrace", 0)
                     Case 1
-                        cSPI.cSPILog.LogStart(True, True)
+                        cSPI.cMELRADEXLog.LogStart(True, True)
                     Case 2
-                        cSPI.cSPILog.LogStart(True, True, 1000)
+                        cSPI.cMELRADEXLog.LogStart(True, True, 1000)
                     Case Else
-                        cSPI.cSPILog.LogStop()
+                        cSPI.cMELRADEXLog.LogStop()
                 End Select
             End If
 
             'Check our persistent Schedule Engine busy signal; if true, get out 
-            Using cSPIM As New SPIMutexWait(cSyncCommon.LockTables)
+            Using cSPIM As New MELRADEXMutexWait(cSyncCommon.LockTables)
                 Using dbContext = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted)
-                    schedBusyCtrl = EntityHelper.ExecuteLinqQuery(Function() dbContext.SPI_Controls.FirstOrDefault(Function(ct) ct.ItemName = "SchedControl"), _
+                    schedBusyCtrl = EntityHelper.ExecuteLinqQuery(Function() dbContext.MELRADEX_Controls.FirstOrDefault(Function(ct) ct.ItemName = "SchedControl"), _
                                 "SchedControl")
                     If schedBusyCtrl Is Nothing Then
-                        schedBusyCtrl = New SPI_Control With {
+                        schedBusyCtrl = New MELRADEX_Control With {
                             .AlterDate = DBDateZero,
                             .AlterUser = ModuleName,
                             .DateValue = DBDateZero,
@@ -127,7 +127,7 @@ Partial Public Class Scheduler
                             .ItemName = "SchedControl",
                             .ItemDescription = ""
                         }
-                        dbContext.SPI_Controls.Add(schedBusyCtrl)
+                        dbContext.MELRADEX_Controls.Add(schedBusyCtrl)
                         cSyncDBAccess.SaveChanges(dbContext)
                     End If
 
@@ -144,8 +144,8 @@ Partial Public Class Scheduler
                         schedBusyCtrl.StringValue = MachineName.LocalMachine.ComputerNameUpper
                         cSyncDBAccess.SaveChanges(dbContext)
                     Else
-                        If cSPI.cSPILog.LogIsActive Then
-                            cSPI.cSPILog.InsertMsg(String.Format("The Scheduler on '{0}' is busy selecting jobs since local time {1:yyyy-MM-dd HH:mm:ss}. ",
+                        If cSPI.cMELRADEXLog.LogIsActive Then
+                            cSPI.cMELRADEXLog.InsertMsg(String.Format("The Scheduler on '{0}' is busy selecting jobs since local time {1:yyyy-MM-dd HH:mm:ss}. ",
                                                                 schedBusyCtrl.StringValue, schedBusyCtrl.DateValue.ToLocalTime()), True, True)
                         End If
                         ' Another server holds the lock. Retrying after a random delay between
@@ -208,7 +208,7 @@ Partial Public Class Scheduler
 
                 ' DBDateZero means no earlier retry time has been set during this pass.
                 m_NextRunUTC = DBDateZero
-                Using scopedMutex As New SPIMutexWait(cSyncCommon.LockTables)
+                Using scopedMutex As New MELRADEXMutexWait(cSyncCommon.LockTables)
                     '* Get list of Schedules
                     Dim schedules As List(Of Schedule) = GetSchedulesList()
                     If schedules Is Nothing Then
@@ -235,7 +235,7 @@ Partial Public Class Scheduler
                         If startJob Then Exit For
                         ' Leaving here still goes through Finally, which clears the SchedControl
                         ' row.
-                        If cSPI.SPI_TerminateProgram Then Exit Sub
+                        If cSPI.MELRADEX_TerminateProgram Then Exit Sub
                         ' Only monitor and normal schedules are handled; other types are skipped.
                         If scheduleItem.ScheduleType = ScheduleTypes.ScheduleTypeMonitor OrElse scheduleItem.ScheduleType = ScheduleTypes.ScheduleTypeNormal Then
                             cSyncCommon.ScheduleId = scheduleItem.ScheduleId
@@ -254,8 +254,8 @@ Partial Public Class Scheduler
                                 'Bypass temp schedule until schedule properly set
                             Else
                                 Dim nextExecTime As Date = scheduleItem.NextExecution.ToUniversalTime
-                                If cSPI.cSPILog.LogIsActive Then
-                                    cSPI.cSPILog.InsertMsg(String.Format("Processing Schedule Id={0}, Name={1}, NextExecution={2}, ScheduleStatus={3}, SchedServer={4}", _
+                                If cSPI.cMELRADEXLog.LogIsActive Then
+                                    cSPI.cMELRADEXLog.InsertMsg(String.Format("Processing Schedule Id={0}, Name={1}, NextExecution={2}, ScheduleStatus={3}, SchedServer={4}", _
                                                             scheduleItem.ScheduleId, scheduleItem.ScheduleName, scheduleItem.NextExecution, scheduleItem.Status, scheduleItem.SchedServer) & vbCrLf &
                                                         String.Format("LastStarted.ToLocalTime={0}, SchedulerUsed={1}", scheduleItem.LastStarted.ToLocalTime, scheduleItem.SchedulerUsed), _
                                                               True, True)
@@ -277,7 +277,7 @@ Partial Public Class Scheduler
                                         runNow = True
                                     Else
                                         schedServerFound = False
-                                        For Each oneServer As SPIServerItem In ServerSet.Servers
+                                        For Each oneServer As MELRADEXServerItem In ServerSet.Servers
                                             If oneServer.HasScheduler AndAlso oneServer.ServerName.Equals(scheduleItem.SchedServer, StringComparison.InvariantCultureIgnoreCase) Then
                                                 schedServerFound = True
                                                 If oneServer.SchedBusyProcessId = 0 AndAlso (scheduleItem.Flags And 64) <> 0 Then
@@ -299,7 +299,7 @@ Partial Public Class Scheduler
                                                     If m_AllowedMonitors > 0 Then
                                                         startJob = startJob Or RunJob(scheduleItem, False)
                                                     Else
-                                                        cSPI.cSPILog.InsertMsg("Too many Monitors active. Monitor will not start yet. Schedule=" & scheduleItem.ScheduleName, True, True)
+                                                        cSPI.cMELRADEXLog.InsertMsg("Too many Monitors active. Monitor will not start yet. Schedule=" & scheduleItem.ScheduleName, True, True)
                                                         NumPendingStarts += 1
                                                         If m_NextRunUTC > Date.UtcNow.AddMinutes(1) Then
                                                             m_NextRunUTC = Date.UtcNow.AddMinutes(1)
@@ -320,7 +320,7 @@ Partial Public Class Scheduler
                                                             SetNextRunTime(nextExecTime, True, scheduleItem)
                                                         End If
                                                     Else
-                                                        cSPI.cSPILog.InsertMsg("Too many Job Packages active. Job Package will not start yet. Schedule=" & scheduleItem.ScheduleName, True, True)
+                                                        cSPI.cMELRADEXLog.InsertMsg("Too many Job Packages active. Job Package will not start yet. Schedule=" & scheduleItem.ScheduleName, True, True)
                                                         NumPendingStarts += 1
                                                         ' When the job package limit is reached, the retry
                                                         ' is one minute with several schedulers and five
@@ -339,7 +339,7 @@ Partial Public Class Scheduler
 
                                             Case ScheduleStatus_Busy, ScheduleStatus_BetweenIntervals
                                                 ' Continuation schedules and monitor intervals only
-                                                Dim test As New SPISyncBusy(cSyncCommon)
+                                                Dim test As New MELRADEXSyncBusy(cSyncCommon)
                                                 ' When the busy state is reset the list is stale, so
                                                 ' the pass stops and the loop reloads it.
                                                 If test.ScheduleResetBusy(scheduleItem.ScheduleId, False) Then
@@ -352,7 +352,7 @@ Partial Public Class Scheduler
                                                 If m_AllowedSchedules > 0 OrElse scheduleItem.ScheduleType = ScheduleTypes.ScheduleTypeMonitor Then
                                                     startJob = startJob Or RunJob(scheduleItem, False)
                                                 Else
-                                                    cSPI.cSPILog.InsertMsg("Too many Job Packages active. Job Package will not start yet. Schedule=" & scheduleItem.ScheduleName, True, True)
+                                                    cSPI.cMELRADEXLog.InsertMsg("Too many Job Packages active. Job Package will not start yet. Schedule=" & scheduleItem.ScheduleName, True, True)
                                                     NumPendingStarts += 1
                                                     If SchedulerCount > 1 Then
                                                         If m_NextRunUTC > Date.UtcNow.AddMinutes(1) Then
@@ -368,7 +368,7 @@ Partial Public Class Scheduler
                                     ElseIf scheduleItem.Status = ScheduleStatus_Waiting Then
                                         ' Waiting Schedules
                                         If Date.UtcNow.Subtract(nextExecTime) > CachedRetryInterval AndAlso scheduleItem.ScheduleType = 0 Then
-                                            cSPI.SPI_ErrClear()
+                                            cSPI.MELRADEX_ErrClear()
                                             If (scheduleItem.Flags And 64) <> 0 Then
                                                 ' o	NoRemote && not run by deadline -> run now as watchdog detects & re-schedules
                                                 SpiBase.SPI_LogEvent(
@@ -386,7 +386,7 @@ Partial Public Class Scheduler
                                             SetNextRunTime(nextExecTime, False, scheduleItem)
                                         End If
                                     ElseIf scheduleItem.Status = ScheduleStatus_Busy OrElse scheduleItem.Status = ScheduleStatus_BetweenIntervals Then
-                                        Dim test As New SPISyncBusy(cSyncCommon)
+                                        Dim test As New MELRADEXSyncBusy(cSyncCommon)
                                         If test.ScheduleResetBusy(scheduleItem.ScheduleId, False) Then
                                             startJob = True
                                             Exit For
@@ -421,8 +421,8 @@ Partial Public Class Scheduler
             ' 10:00:15.
             If CheckNextRun < CachedWindowStart Then CheckNextRun = CachedWindowStart
 
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(String.Format("NextRun.ToLocalTime={0}, NextAlarm.ToLocalTime={1}, NumPendingStarts={2:n0}", m_NextRunUTC.ToLocalTime, CheckNextRun.ToLocalTime, NumPendingStarts), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("NextRun.ToLocalTime={0}, NextAlarm.ToLocalTime={1}, NumPendingStarts={2:n0}", m_NextRunUTC.ToLocalTime, CheckNextRun.ToLocalTime, NumPendingStarts), True, True)
             End If
 
             SetNextScanTime(-1, CheckNextRun)
@@ -434,13 +434,13 @@ Partial Public Class Scheduler
             ' on every exit, including the early returns and exceptions, resets the row to an
             ' empty owner and DBDateZero.
             If schedBusyCtrl IsNot Nothing Then
-                Using cSPIM As New SPIMutexWait(cSyncCommon.LockTables)
+                Using cSPIM As New MELRADEXMutexWait(cSyncCommon.LockTables)
                     Using dbContext = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted)
                         cSyncDBAccess.ExecuteSqlCommand(dbContext, "Update SPI_Controls Set DateValue=@P0, StringValue='' Where ItemName='SchedControl' ", DBDateZero)
                     End Using
                 End Using
             End If
-            cSPI.SPIExit(TraceId)
+            cSPI.MELRADEXExit(TraceId)
         End Try
 
     End Sub
@@ -479,7 +479,7 @@ Partial Public Class Scheduler
                     End If
                 End If
                 If IsJustStarted Then
-                    cSPI.cSPILog.InsertMsg(String.Format("Schedule was recently started and will be skipped for now. Schedule={0}, LastStarted.ToLocalTime={1} on {2}",
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("Schedule was recently started and will be skipped for now. Schedule={0}, LastStarted.ToLocalTime={1} on {2}",
                                                         ScheduleItem.ScheduleName, .LastStarted.ToLocalTime, .SchedulerUsed), True, True)
                 End If
             End If
@@ -495,7 +495,7 @@ Partial Public Class Scheduler
 
         Dim TraceId As Integer
         Try
-            TraceId = cSPI.SPIEnter("Scheduler.SendObjChange")
+            TraceId = cSPI.MELRADEXEnter("Scheduler.SendObjChange")
 
             'Do instead of running publisher - client just needs job name & type
             Dim publisherInfo As New PublisherInfo
@@ -521,26 +521,26 @@ Partial Public Class Scheduler
                     'Set new Status
                     Select Case ScheduleItem.Status
                         Case ScheduleStatus_Hold
-                            .NewStatus = SPIEnums.JobObjectStatus.Disabled
+                            .NewStatus = MELRADEXEnums.JobObjectStatus.Disabled
                         Case ScheduleStatus_Busy
-                            .NewStatus = SPIEnums.JobObjectStatus.InProcess
+                            .NewStatus = MELRADEXEnums.JobObjectStatus.InProcess
                         Case ScheduleStatus_Done
-                            .NewStatus = SPIEnums.JobObjectStatus.Complete
+                            .NewStatus = MELRADEXEnums.JobObjectStatus.Complete
                         Case ScheduleStatus_BetweenIntervals
-                            .NewStatus = SPIEnums.JobObjectStatus.Blocked
+                            .NewStatus = MELRADEXEnums.JobObjectStatus.Blocked
                         Case ScheduleStatus_Ready
-                            .NewStatus = SPIEnums.JobObjectStatus.FwdReady
+                            .NewStatus = MELRADEXEnums.JobObjectStatus.FwdReady
                         Case Else 'waiting
-                            .NewStatus = SPIEnums.JobObjectStatus.WaitNextExecution
+                            .NewStatus = MELRADEXEnums.JobObjectStatus.WaitNextExecution
                     End Select
 
                     .NextExecution = ScheduleItem.NextExecution
                     If ScheduleItem.ScheduleType = ScheduleTypes.ScheduleTypeMonitor Then
-                        .PropertyType = SPIEnums.PropertyPageTypes.Monitor
+                        .PropertyType = MELRADEXEnums.PropertyPageTypes.Monitor
                     Else
-                        .PropertyType = SPIEnums.PropertyPageTypes.Sync
+                        .PropertyType = MELRADEXEnums.PropertyPageTypes.Sync
                     End If
-                    .PublisherType = cSPI.SPIProgramId
+                    .PublisherType = cSPI.MELRADEXProgramId
                     .RelationId = 0
                     .RuleNumber = 0
                     .ScheduleId = ScheduleItem.ScheduleId
@@ -564,7 +564,7 @@ Partial Public Class Scheduler
                         .JobStartTime = ScheduleItem.LastStarted
                         ' This copies NewStatus, so the Select Case above must run first.
                         .JobStatus = publisherInfo.ObjectChange.NewStatus
-                        .JobType = SPIEnums.SyncObjectTypes.Schedule
+                        .JobType = MELRADEXEnums.SyncObjectTypes.Schedule
                         .NextExecution = DBDateZero
                         .NumSteps = 1
                         .RelationId = 0
@@ -586,7 +586,7 @@ Partial Public Class Scheduler
         Catch ex As System.Exception
             cSyncCommon.DebugNotify(ex, "", MsgBoxStyle.Critical)
         Finally
-            cSPI.SPIExit(TraceId)
+            cSPI.MELRADEXExit(TraceId)
         End Try
     End Sub
 

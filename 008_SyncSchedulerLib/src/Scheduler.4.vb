@@ -27,7 +27,7 @@ Imports SPIComServiceSetLib.ComServiceSet.StatusFlags
 Imports SPIComServiceSetLib.ComServiceSet.ActionFlags
 Imports SPIStdBaseWLib
 Imports LandaRia
-Imports SPIComServiceSetLib.SPIComServiceSet
+Imports SPIComServiceSetLib.MELRADEXComServiceSet
 Imports ZendaTec.PublisherInfo
 #End Region
 
@@ -43,7 +43,7 @@ Partial Public Class Scheduler
 	Private Function ProcessMissedJobs(ByVal optMissedJob As JobMissedOptions, ByVal OptMissedJobMax As TimeSpan, ByVal NextExecutionUTC As Date, ByVal ScheduleItem As Schedule) As Boolean
 
 		ProcessMissedJobs = False
-		Dim Ent As Integer = cSPI.SPIEnter("Scheduler.ProcessMissedJobs")
+		Dim Ent As Integer = cSPI.MELRADEXEnter("Scheduler.ProcessMissedJobs")
 		Try
 
 			Select Case optMissedJob
@@ -85,7 +85,7 @@ Partial Public Class Scheduler
 
 			cSyncCommon.DebugNotify(ex)
 		Finally
-			cSPI.SPIExit(Ent)
+			cSPI.MELRADEXExit(Ent)
 		End Try
 
 	End Function
@@ -104,14 +104,14 @@ Partial Public Class Scheduler
 		Dim dt As Schedule = ScheduleItem
 		Try
 
-			Ent = cSPI.SPIEnter("Scheduler.RunJob")
+			Ent = cSPI.MELRADEXEnter("Scheduler.RunJob")
 
 			' Has this schedule id has from the schedules table been processed yet, skip.
 			SyncLock m_StartedSchedules
 				' This is the in-process guard against a second start; the database claim below
 				' guards against other machines.
 				If m_StartedSchedules.ContainsKey(dt.ScheduleId) Then
-					cSPI.cSPILog.InsertMsg("Job Package start skipped because Job Package was recently started. ", True)
+					cSPI.cMELRADEXLog.InsertMsg("Job Package start skipped because Job Package was recently started. ", True)
 					Exit Try
 				End If
 			End SyncLock
@@ -128,7 +128,7 @@ Partial Public Class Scheduler
 				' another machine got there first and this one backs out before starting a
 				' process.
 				If cSyncDBAccess.ExecuteSqlCommand(sdb, "Update Schedules Set LastStarted=@P0, SchedulerUsed=@P1 Where ScheduleId=@P2 and SchedulerUsed=@P3 ", DateTime.UtcNow, MachineName.LocalMachine.ComputerNameUpper, dt.ScheduleId, dt.SchedulerUsed) = 0 Then
-					cSPI.cSPILog.InsertMsg("Job Package start skipped because Job Package was recently started on another machine. ", True)
+					cSPI.cMELRADEXLog.InsertMsg("Job Package start skipped because Job Package was recently started on another machine. ", True)
 					Exit Try
 				End If
 
@@ -142,7 +142,7 @@ Partial Public Class Scheduler
 									  AndAlso (j.Flags And 524288) = 0 _
 									  Select j.RelationId).ToList
 
-					Dim busy As New SyncCommonLib.SPISyncBusy(cSyncCommon)
+					Dim busy As New SyncCommonLib.MELRADEXSyncBusy(cSyncCommon)
 					Dim rId As Integer
 					For Each rId In ReleaseJobs
 						busy.JobResetBusy(rId, sdb)
@@ -181,7 +181,7 @@ Partial Public Class Scheduler
 			Dim sFile As String = SPICommonSource.AppPath
 			sFile = sFile & "SyncFiles.exe "
 
-			If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Starting Job Package: " & sFile & sb.ToString, True)
+			If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Starting Job Package: " & sFile & sb.ToString, True)
 			Dim P As Process = Process.Start(New System.Diagnostics.ProcessStartInfo(sFile, sb.ToString))
 
 			' A failed start and any exception both go to RescheduleOrHold, even after the row has
@@ -218,7 +218,7 @@ Partial Public Class Scheduler
 			cSyncCommon.DebugNotify(ex)
 			RescheduleOrHold(dt)
 		Finally
-			cSPI.SPIExit(Ent)
+			cSPI.MELRADEXExit(Ent)
 		End Try
 
 	End Function
@@ -240,7 +240,7 @@ Partial Public Class Scheduler
 		Dim Ent As Integer
 
 		Try
-			Ent = cSPI.SPIEnter("Scheduler.GetSchedulesList")
+			Ent = cSPI.MELRADEXEnter("Scheduler.GetSchedulesList")
 
 			Using sdb = cSyncDBAccess.CreateDBContext
 
@@ -264,7 +264,7 @@ Partial Public Class Scheduler
 													  Order By s.ScheduleType, s.ScheduleId Select s).ToList, "SchedulesList")
 
 				' Debug code!!
-				If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("{0:n0} Schedule records will be processed. ", List.Count), True)
+				If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("{0:n0} Schedule records will be processed. ", List.Count), True)
 
 				' add up the remotetolocal values
 				Dim rmtval = (From s In List Where s.ScheduleType = ScheduleType.Remote Select New With {.RmtJobKey = s.JobKey, .ScheduleId = s.ScheduleId, .ExecId = s.ExecId, .LastStarted = s.LastStarted}).ToList
@@ -316,7 +316,7 @@ Partial Public Class Scheduler
 			SPI_AssertNotify(ex, "Error filling Schedules Table. ")
 			List = Nothing
 		Finally
-			cSPI.SPIExit(Ent)
+			cSPI.MELRADEXExit(Ent)
 		End Try
 
 
@@ -338,7 +338,7 @@ Partial Public Class Scheduler
 
 		Try
 
-			Ent = cSPI.SPIEnter("Scheduler." & Reflection.MethodBase.GetCurrentMethod.Name)
+			Ent = cSPI.MELRADEXEnter("Scheduler." & Reflection.MethodBase.GetCurrentMethod.Name)
 
 			LocalScheduleIds = New Dictionary(Of Guid, Integer)
 			LocalExecIds = New Dictionary(Of Guid, Integer)
@@ -367,7 +367,7 @@ Partial Public Class Scheduler
 			SPI_AssertNotify(ex)
 		Finally
 
-			cSPI.SPIExit(Ent)
+			cSPI.MELRADEXExit(Ent)
 		End Try
 
 	End Sub
@@ -375,14 +375,14 @@ Partial Public Class Scheduler
 	Private Sub ScheduleWasMissed(ByVal ScheduleItem As Schedule)
 
 		Dim SavedNextExecution As Date
-		Dim Severity As Global.LandaRia.SPIBase.EventSeverity
-		Dim Category As Global.LandaRia.SPIBase.EventCategory
+		Dim Severity As Global.LandaRia.MELRADEXBase.EventSeverity
+		Dim Category As Global.LandaRia.MELRADEXBase.EventCategory
 		Dim Msg As String = ""
 
 		Dim Ent As Integer
 
 		Try
-			Ent = cSPI.SPIEnter("Scheduler.ScheduleWasMissed")
+			Ent = cSPI.MELRADEXEnter("Scheduler.ScheduleWasMissed")
 
 			' The LockTables mutex is held across the database work and released in Finally.
 			cSyncCommon.LockTables.WaitOne()
@@ -396,7 +396,7 @@ Partial Public Class Scheduler
 				' changes.
 				sdb.Schedules.Attach(ScheduleItem)
 				ScheduleItem.Status = ScheduleStatus_Done
-				cSPI.cSPILog.InsertMsg(String.Format("Schedule Status set to {0} for {1}.", ScheduleItem.Status, ScheduleItem.ScheduleName), True)
+				cSPI.cMELRADEXLog.InsertMsg(String.Format("Schedule Status set to {0} for {1}.", ScheduleItem.Status, ScheduleItem.ScheduleName), True)
 
 				If (ScheduleItem.Flags And 262144) = 0 Then
 
@@ -436,9 +436,9 @@ Partial Public Class Scheduler
 			SendObjChange(ScheduleItem)
 
 			' Log a msg if the trace is > 0.
-			If Severity Then SpiBase.SPI_LogEvent(Msg, If(Severity < Global.LandaRia.SPIBase.EventSeverity.Error, EventLogEntryType.Information, EventLogEntryType.Warning))
+			If Severity Then SpiBase.SPI_LogEvent(Msg, If(Severity < Global.LandaRia.MELRADEXBase.EventSeverity.Error, EventLogEntryType.Information, EventLogEntryType.Warning))
 
-			cSyncCommon.LogEvent(Global.LandaRia.SPIBase.EventSeverity.Warning, Global.LandaRia.SPIBase.EventCategory.Schedule, String.Format("Schedule '{0}' missed its scheduled execution date and time of {1} and has been rescheduled to run {2}. ", ScheduleItem.ScheduleName, SavedNextExecution, ScheduleItem.NextExecution))
+			cSyncCommon.LogEvent(Global.LandaRia.MELRADEXBase.EventSeverity.Warning, Global.LandaRia.MELRADEXBase.EventCategory.Schedule, String.Format("Schedule '{0}' missed its scheduled execution date and time of {1} and has been rescheduled to run {2}. ", ScheduleItem.ScheduleName, SavedNextExecution, ScheduleItem.NextExecution))
 			cSyncCommon.cAlertMessage.SendPendingAlerts(True, ScheduleItem.ScheduleName, New Dictionary(Of Integer, String))
 
 		Catch ex As Exception
@@ -446,7 +446,7 @@ Partial Public Class Scheduler
 			cSyncCommon.DebugNotify(ex, SPI_Msg(3612), MsgBoxStyle.Critical)
 		Finally
 
-			cSPI.SPIExit(Ent)
+			cSPI.MELRADEXExit(Ent)
 			cSyncCommon.LockTables.ReleaseMutex()
 		End Try
 
@@ -463,15 +463,15 @@ Partial Public Class Scheduler
 		'               executing a relation job, we return to the caller.
 		'============================================================================
 
-		Dim Ent As Integer = cSPI.SPIEnter("Scheduler.SetNextRunTime")
+		Dim Ent As Integer = cSPI.MELRADEXEnter("Scheduler.SetNextRunTime")
 
-		If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Original NextRunUTC.ToLocalTime= " & Me.m_NextRunUTC.ToLocalTime().ToString & _
+		If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Original NextRunUTC.ToLocalTime= " & Me.m_NextRunUTC.ToLocalTime().ToString & _
 																", NextExecutionUTC.ToLocalTime= " & NextExecutionUTC.ToLocalTime().ToString, True)
 
 		' m_NextRunUTC only ever moves earlier, or is set when it holds DBDateZero. With
 		' m_NextRunUTC 10:00 and NextExecutionUTC 09:30, a direct schedule sets 09:30 and any
 		' other sets 09:35.
-		If (Me.m_NextRunUTC = Global.LandaRia.SPIBase.DBDateZero OrElse NextExecutionUTC < Me.m_NextRunUTC) Then
+		If (Me.m_NextRunUTC = Global.LandaRia.MELRADEXBase.DBDateZero OrElse NextExecutionUTC < Me.m_NextRunUTC) Then
 
 			'NextRunUTC > NextExecutionUTC; next schedule will run before the waiting time.
 			If OurJob Then
@@ -483,12 +483,12 @@ Partial Public Class Scheduler
 				End If
 			End If
 
-			If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("New      NextRunUTC.ToLocalTime= " & Me.m_NextRunUTC.ToLocalTime().ToString & _
+			If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("New      NextRunUTC.ToLocalTime= " & Me.m_NextRunUTC.ToLocalTime().ToString & _
 																	", NextExecutionUTC.ToLocalTime= " & NextExecutionUTC.ToLocalTime().ToString, True)
 
 		End If
 
-		cSPI.SPIExit(Ent)
+		cSPI.MELRADEXExit(Ent)
 
 	End Sub
 

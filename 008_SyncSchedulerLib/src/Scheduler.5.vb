@@ -21,11 +21,11 @@ Partial Public Class Scheduler
     Dim LogFlags As Int32 = 0
     Try
       Dim iRowsAffected As Integer = 0
-      LogFlags = SPICommonSource.cSPI.SPIEnter("Scheduler.RescheduleOrHold", LandaRia.SPIBase.EnterExitTraceLevels.Verbose)
+      LogFlags = SPICommonSource.cSPI.MELRADEXEnter("Scheduler.RescheduleOrHold", LandaRia.MELRADEXBase.EnterExitTraceLevels.Verbose)
 
       ' The table lock is taken before the database context and held across the update. The change
       ' notice below is sent only after both blocks have ended.
-      Using LockSchedules As New SPIMutexWait(cSyncCommon.LockTables)
+      Using LockSchedules As New MELRADEXMutexWait(cSyncCommon.LockTables)
 
         Using cEntities As SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
 
@@ -41,7 +41,7 @@ Partial Public Class Scheduler
                 "Update Schedules Set Status=@P0 " &
                 "Where ScheduleId=@P1 ",
               ScheduleItem.Status, ScheduleItem.ScheduleId)
-              cSPI.cSPILog.InsertMsg(String.Format("Schedule Status set to {0} for {1}.", ScheduleItem.Status, ScheduleItem.ScheduleName),
+              cSPI.cMELRADEXLog.InsertMsg(String.Format("Schedule Status set to {0} for {1}.", ScheduleItem.Status, ScheduleItem.ScheduleName),
                                      True, True)
               SpiBase.SPI_LogEvent(String.Format(SPI_Msg(313), ScheduleItem.ScheduleName), EventLogEntryType.Warning, 0)
             End If
@@ -61,7 +61,7 @@ Partial Public Class Scheduler
                 "Update Schedules Set Status=@P0, LastNumFilesScanned=@P1, NextExecution=@P2, Flags=@P3 " &
                 "Where ScheduleId=@P4 ",
               ScheduleItem.Status, ScheduleItem.LastNumFilesScanned, ScheduleItem.NextExecution, ScheduleItem.Flags, ScheduleItem.ScheduleId)
-            cSPI.cSPILog.InsertMsg(String.Format("Schedule Status set to {0} for {1}.", ScheduleItem.Status, ScheduleItem.ScheduleName),
+            cSPI.cMELRADEXLog.InsertMsg(String.Format("Schedule Status set to {0} for {1}.", ScheduleItem.Status, ScheduleItem.ScheduleName),
               True, True)
             '  DEVNOTE: This will be received by the Status Service.  Status will send appropriate notifications.
             SpiBase.SPI_LogEvent(
@@ -74,7 +74,7 @@ Partial Public Class Scheduler
     Catch ex As Exception
       cSyncCommon.DebugNotify(ex, "", MsgBoxStyle.Critical)
     Finally
-      cSPI.SPIExit(LogFlags)
+      cSPI.MELRADEXExit(LogFlags)
     End Try
   End Sub  '  RescheduleOrHold
 
@@ -98,12 +98,12 @@ Partial Public Class Scheduler
     Dim CmdOperandSave As String = CmdOperands
     ProcessCommandLine = False
     Try
-      hLog = SPICommonSource.cSPI.SPIEnter("Scheduler.ProcessCommandLine", LandaRia.SPIBase.EnterExitTraceLevels.Verbose)
+      hLog = SPICommonSource.cSPI.MELRADEXEnter("Scheduler.ProcessCommandLine", LandaRia.MELRADEXBase.EnterExitTraceLevels.Verbose)
       ' Process the command line switches.
       While Len(CmdOperands) <> 0
 
         ' Get the next switch from the command line.
-        OperandString = Trim(SPICommonSource.cSPI.SPI_ParseDelimitedString(CmdOperands, " "))
+        OperandString = Trim(SPICommonSource.cSPI.MELRADEX_ParseDelimitedString(CmdOperands, " "))
         If Len(OperandString) = 0 Then
           Continue While
         End If
@@ -113,7 +113,7 @@ Partial Public Class Scheduler
         ' is compared as "W".
         Switch = UCase(Left(OperandString, 2))
         If Len(OperandString) > 2 Then
-          SwitchValue = Trim(SPICommonSource.cSPI.SPI_ParseDelimitedString(Mid(OperandString, 3), " "))
+          SwitchValue = Trim(SPICommonSource.cSPI.MELRADEX_ParseDelimitedString(Mid(OperandString, 3), " "))
         Else
           SwitchValue = ""
         End If
@@ -229,13 +229,13 @@ Partial Public Class Scheduler
       Threading.Thread.Sleep(paramInitialWait)
       ' The log folder must be set before logging starts, so the command line logged below goes to
       ' that folder.
-      cSPI.cSPILog.LogFolder = LogFolder
+      cSPI.cMELRADEXLog.LogFolder = LogFolder
       If paramTraceWrap Then
-        cSPI.cSPILog.LogStart(True, True, 1000)
+        cSPI.cMELRADEXLog.LogStart(True, True, 1000)
       ElseIf paramTrace Then
-        cSPI.cSPILog.LogStart(True, True, 0)
+        cSPI.cMELRADEXLog.LogStart(True, True, 0)
       End If
-      cSPI.cSPILog.InsertMsg("Command Line: " & CmdOperandSave, True, True)
+      cSPI.cMELRADEXLog.InsertMsg("Command Line: " & CmdOperandSave, True, True)
 
       ' Any switch error stops startup here: the database is not opened and the function returns
       ' False.
@@ -247,12 +247,12 @@ Partial Public Class Scheduler
           AgentName = MachineName.LocalMachine.ComputerName
         End If
         ' Open the SureSync Control database tables
-        Dim PassiveException As SPIException
+        Dim PassiveException As MELRADEXException
 
         PassiveException = cSyncDBAccess.ValidateDB(CType(0, SyncSQLDB.ValidateDB_Options), Nothing, Nothing)
         If PassiveException IsNot Nothing Then
           Throw New ApplicationException("Database is not valid for this application. " &
-                                         SPIException.SPI_ExceptionMessage(PassiveException) &
+                                         MELRADEXException.MELRADEX_ExceptionMessage(PassiveException) &
                                          vbCrLf & String.Format("SQLDatabaseName={0}, SQLServerName={1} ",
                                                                 cSyncDBAccess.SQLDatabaseName, cSyncDBAccess.SQLServerName))
         End If
@@ -273,8 +273,8 @@ Partial Public Class Scheduler
               cSyncDBAccess.ControlValueGet("DatabaseGuid", Guid.Empty)
             Catch SQLEx As SqlException
               If SQLEx.Number = 18456 AndAlso SQLEx.Class = 11 Then
-                If cSPI.SPIErr_Description.EndsWith(" ") = False Then cSPI.SPIErr_Description &= " "
-                cSPI.SPIErr_Description &= SPI_Msg(4128)
+                If cSPI.MELRADEXErr_Description.EndsWith(" ") = False Then cSPI.MELRADEXErr_Description &= " "
+                cSPI.MELRADEXErr_Description &= SPI_Msg(4128)
               End If
 
               ' Errors of class 20 or higher are retried with no time limit. Error 18456 with
@@ -297,32 +297,32 @@ Partial Public Class Scheduler
                 Throw  '  bring in master catch block
               End If
             Catch
-              cSPI.cSPILog.InsertMsg("DatabaseOpen retry failed with something other than a SQL exception. ex.gettype = " & ex.GetType.ToString, True, True)
+              cSPI.cMELRADEXLog.InsertMsg("DatabaseOpen retry failed with something other than a SQL exception. ex.gettype = " & ex.GetType.ToString, True, True)
               Throw  '  something other than a SQL exception
             End Try
           Loop While Retry
         Catch Ex As Exception
           ' This rethrow reaches the outer handler, which logs the error to the event log and
           ' returns False.
-          cSPI.cSPILog.InsertMsg("DatabaseOpen failed with something other than a SQL exception. ex.gettype = " & Ex.GetType.ToString, True, True)
+          cSPI.cMELRADEXLog.InsertMsg("DatabaseOpen failed with something other than a SQL exception. ex.gettype = " & Ex.GetType.ToString, True, True)
           Throw  '  something other than a SQL exception
         End Try
         If hDB <> 0 Then
           SpiBase.SPI_LogEvent(String.Format("Error opening the {0} database. ", cSPI.ProductName),
                              EventLogEntryType.Error, 0)
         Else
-          cSPI.cSPILog.LogFolder = cSyncDBAccess.ControlValueGet("TraceFolder", "")
+          cSPI.cMELRADEXLog.LogFolder = cSyncDBAccess.ControlValueGet("TraceFolder", "")
           Dim LogFlags As Integer = cSyncDBAccess.ControlValueGet("SchedTrace", 0)
           ' The trace setting from the database applies only when no /T switch turned tracing on.
           ' A value of 1 or -1 starts the log, 2 starts it with a wrap size of 1000, and any other
           ' value stops it.
           If Not paramTrace AndAlso Not paramTraceWrap Then
             If LogFlags = 1 OrElse LogFlags = -1 Then
-              cSPI.cSPILog.LogStart(True, True, 0)
+              cSPI.cMELRADEXLog.LogStart(True, True, 0)
             ElseIf LogFlags = 2 Then
-              cSPI.cSPILog.LogStart(True, True, 1000)
+              cSPI.cMELRADEXLog.LogStart(True, True, 1000)
             Else
-              cSPI.cSPILog.LogStop()
+              cSPI.cMELRADEXLog.LogStop()
             End If
           End If
 
@@ -332,9 +332,9 @@ Partial Public Class Scheduler
 
     Catch ex As Exception
       SPICommonSource.SPI_AssertErrAttach(ex, "", "")
-      SpiBase.SPI_LogEvent("Error while initializing. " & SPIException.SPI_ExceptionMessage(ex), EventLogEntryType.Error, 0)
+      SpiBase.SPI_LogEvent("Error while initializing. " & MELRADEXException.MELRADEX_ExceptionMessage(ex), EventLogEntryType.Error, 0)
     End Try
-    cSPI.SPIExit(hLog)
+    cSPI.MELRADEXExit(hLog)
 
   End Function  '  ProcessCommandLine
 
@@ -354,7 +354,7 @@ Partial Public Class Scheduler
       Thread.CurrentThread.Name = "Main Thread"
       Thread.Sleep(1000)
 
-      LogFlags = cSPI.SPIEnter("Scheduler.ServiceThread", LandaRia.SPIBase.EnterExitTraceLevels.Default)
+      LogFlags = cSPI.MELRADEXEnter("Scheduler.ServiceThread", LandaRia.MELRADEXBase.EnterExitTraceLevels.Default)
 
       Thread.Sleep(2000)
 
@@ -367,7 +367,7 @@ Partial Public Class Scheduler
 
       InitializeScheduler()  '  initialize & start runcore
 
-      m_NextScanTimeUTC = LandaRia.SPIBase.DBDateZero
+      m_NextScanTimeUTC = LandaRia.MELRADEXBase.DBDateZero
       Do
         Dim TimeNow As DateTime
 
@@ -392,7 +392,7 @@ Partial Public Class Scheduler
           ' scan due in 20 minutes gives a 5 minute wait, and one due in 2 minutes gives 2 minutes
           ' plus 15 ms.
           If WaitTime.TotalMinutes > 5 Then WaitTime = TimeSpan.FromMinutes(5)
-          If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Waiting duration=" & WaitTime.ToString, True, True)
+          If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Waiting duration=" & WaitTime.ToString, True, True)
           m_WakeServiceEvent.WaitOne(WaitTime)
         End If
 
@@ -418,7 +418,7 @@ Partial Public Class Scheduler
 
         Loop
 
-        If cSPI.SPI_TerminateProgram Then
+        If cSPI.MELRADEX_TerminateProgram Then
           Exit Do
         End If
         'Recalculate the next scan in case a new job was added and it has become the earliest in the list of tasks.
@@ -429,7 +429,7 @@ Partial Public Class Scheduler
       cSyncCommon.DebugNotify(ex, "", MsgBoxStyle.Critical)
     Finally
       Terminate()
-      cSPI.SPIExit(LogFlags)
+      cSPI.MELRADEXExit(LogFlags)
     End Try
   End Sub  '  ServiceThread
 
@@ -439,13 +439,13 @@ Partial Public Class Scheduler
     Try
       Thread.CurrentThread.Name = "Service Thread"
       If SPICommonSource.IsSPICommonInitialized Then
-        LogFlags = cSPI.SPIEnter("Scheduler.OnShutdown", LandaRia.SPIBase.EnterExitTraceLevels.Default)
-        cSPI.SPI_TerminateProgram = True
+        LogFlags = cSPI.MELRADEXEnter("Scheduler.OnShutdown", LandaRia.MELRADEXBase.EnterExitTraceLevels.Default)
+        cSPI.MELRADEX_TerminateProgram = True
       End If
       m_TerminationPending = True
 
       If m_SchedInitialized Then
-        cSPI.SPI_TerminateProgram = True
+        cSPI.MELRADEX_TerminateProgram = True
 
         ' This wakes the service thread from its timed wait so it sees the terminate flag without
         ' waiting out the rest of the delay.
@@ -468,7 +468,7 @@ Partial Public Class Scheduler
     Finally
       ' cSPI is disposed last, after the waits above, because the other threads log through it.
       If SPICommonSource.IsSPICommonInitialized Then
-        cSPI.SPIExit(LogFlags)
+        cSPI.MELRADEXExit(LogFlags)
         cSPI.Dispose()
         cSPI = Nothing
       End If
@@ -485,25 +485,25 @@ Partial Public Class Scheduler
   ' 
   '****************************************************************************** 
   Private Sub ServerSet_ServerSet_LogEvent(
-    ByVal EventSeverity As LandaRia.SPIBase.EventSeverity,
-    ByVal EventCategory As LandaRia.SPIBase.EventCategory,
+    ByVal EventSeverity As LandaRia.MELRADEXBase.EventSeverity,
+    ByVal EventCategory As LandaRia.MELRADEXBase.EventCategory,
     ByVal EventDesc As String,
     ByVal FileName As String,
     ByVal ForceEntry As Boolean,
     ByVal AgentName As String,
-    ByVal SPIException As LandaRia.SPIException
+    ByVal MELRADEXException As LandaRia.MELRADEXException
   ) Handles ServerSet.ServerSet_LogEvent
-    If SPIException Is Nothing Then
-      SPIException = New LandaRia.SPIException(SPICommonSource.cSPI, SPIException, 0, EventDesc, EventSeverity, EventCategory, "")
+    If MELRADEXException Is Nothing Then
+      MELRADEXException = New LandaRia.MELRADEXException(SPICommonSource.cSPI, MELRADEXException, 0, EventDesc, EventSeverity, EventCategory, "")
     Else
       ' When merged, the higher severity is kept, the category is filled in only when it is 0, and
       ' the new description is added to the existing messages.
-      If SPIException.EventSeverity < EventSeverity Then SPIException.EventSeverity = EventSeverity
-      If SPIException.EventCategory = 0 Then SPIException.EventCategory = EventCategory
-      If Len(EventDesc) > 0 Then SPIException.AddMessage(EventDesc)
+      If MELRADEXException.EventSeverity < EventSeverity Then MELRADEXException.EventSeverity = EventSeverity
+      If MELRADEXException.EventCategory = 0 Then MELRADEXException.EventCategory = EventCategory
+      If Len(EventDesc) > 0 Then MELRADEXException.AddMessage(EventDesc)
     End If
     SpiBase.SPI_LogEvent(String.Format("Error from {0}: ", AgentName) &
-                       SPIException.SPI_ExceptionMessage(SPIException), EventLogEntryType.Information, 0)
+                       MELRADEXException.MELRADEX_ExceptionMessage(MELRADEXException), EventLogEntryType.Information, 0)
   End Sub
 
   Private Function ConnectToStatusService() As Boolean
@@ -517,16 +517,16 @@ Partial Public Class Scheduler
     Else
       ConnectToStatusService = False
       Try
-        LogFlags = SPICommonSource.cSPI.SPIEnter("Scheduler.ConnectToStatusService", LandaRia.SPIBase.EnterExitTraceLevels.Default)
+        LogFlags = SPICommonSource.cSPI.MELRADEXEnter("Scheduler.ConnectToStatusService", LandaRia.MELRADEXBase.EnterExitTraceLevels.Default)
 
         '   DEVNOTE: this cannot be called while tables are locked.
-        Dim SER As SPIException = Nothing
+        Dim SER As MELRADEXException = Nothing
 
         If Not StatusServer.StatusConnectToService(SER) Then
           CachedSchedulerEnabled = False
 
           SER.AddMessagePrefix(SPI_Msg(5500))
-          SpiBase.SPI_LogEvent(SPIException.SPI_ExceptionMessage(SER), EventLogEntryType.Warning, 0)
+          SpiBase.SPI_LogEvent(MELRADEXException.MELRADEX_ExceptionMessage(SER), EventLogEntryType.Warning, 0)
         Else
           If Not CachedSchedulerEnabled Then
             SpiBase.SPI_LogEvent(SPI_Msg(5501), EventLogEntryType.Information, 0)
@@ -551,11 +551,11 @@ Partial Public Class Scheduler
           End Try
         End If
       Catch ex As Exception
-        SPICommonSource.cSPI.SPI_ErrAttach(0, "", False, -1, False,
-                                           CType(0, LandaRia.SPIBase.EventSeverity),
-                                           CType(0, LandaRia.SPIBase.EventCategory), ex, "")
+        SPICommonSource.cSPI.MELRADEX_ErrAttach(0, "", False, -1, False,
+                                           CType(0, LandaRia.MELRADEXBase.EventSeverity),
+                                           CType(0, LandaRia.MELRADEXBase.EventCategory), ex, "")
       Finally
-        SPICommonSource.cSPI.SPIExit(LogFlags)
+        SPICommonSource.cSPI.MELRADEXExit(LogFlags)
       End Try
     End If
   End Function
@@ -563,12 +563,12 @@ Partial Public Class Scheduler
   Private Sub MarkSchedulerAsBusyInDB()
     Dim LogFlags As Int32 = 0
     Try
-      LogFlags = SPICommonSource.cSPI.SPIEnter("Scheduler.MarkSchedulerAsBusyInDB", LandaRia.SPIBase.EnterExitTraceLevels.Default)
+      LogFlags = SPICommonSource.cSPI.MELRADEXEnter("Scheduler.MarkSchedulerAsBusyInDB", LandaRia.MELRADEXBase.EnterExitTraceLevels.Default)
 
       ' The in-memory server item and its Servers row are updated together, and the change is
       ' published only after the context is closed.
       Using EnginesBeingLaunched As SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
-        Dim Server As SPIServerItem = ServerSet.LocalServer
+        Dim Server As MELRADEXServerItem = ServerSet.LocalServer
         With Server
           .HasScheduler = True
           .SchedBusyProcessId = Diagnostics.Process.GetCurrentProcess.Id
@@ -587,7 +587,7 @@ Partial Public Class Scheduler
     Catch ex As Exception
       cSyncCommon.DebugNotify(ex, SPI_Msg(2876), MsgBoxStyle.Critical)
     Finally
-      SPICommonSource.cSPI.SPIExit(LogFlags)
+      SPICommonSource.cSPI.MELRADEXExit(LogFlags)
     End Try
   End Sub
 
@@ -598,15 +598,15 @@ Partial Public Class Scheduler
   ''' <param name="Increment">Increment value</param>
   ''' <returns>Reserved value</returns>
   Friend Function GetNewControlNum(ByVal ItemName As String, Optional ByVal Increment As Integer = 1) As Integer
-    Dim cLock As SPIMutexWait = Nothing
+    Dim cLock As MELRADEXMutexWait = Nothing
     Dim NewControlNum As Integer
     Try
       ' The table lock is held across the increment, so concurrent callers cannot reserve the same
       ' number. It is released in Finally even when the increment fails, and any error goes on to
       ' the caller.
-      cLock = New SPIMutexWait(cSyncCommon.LockTables)
+      cLock = New MELRADEXMutexWait(cSyncCommon.LockTables)
       NewControlNum = CInt(cSyncDBAccess.ControlNumIncrement(ItemName, Increment, False, 0, 0))
-      SPICommonSource.cSPI.cSPILog.InsertMsg("ItemName =" & ItemName & ", GetNewControlNum=" & NewControlNum,
+      SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("ItemName =" & ItemName & ", GetNewControlNum=" & NewControlNum,
                                              True, True)
     Finally
       If cLock IsNot Nothing Then cLock.Dispose()
@@ -621,7 +621,7 @@ Partial Public Class Scheduler
   Private Sub PublishSchedulerStatusChanged()
     Dim LogFlags As Integer = 0
     Try
-      LogFlags = SPICommonSource.cSPI.SPIEnter("Scheduler.PublishSchedulerStatusChanged", LandaRia.SPIBase.EnterExitTraceLevels.Default)
+      LogFlags = SPICommonSource.cSPI.MELRADEXEnter("Scheduler.PublishSchedulerStatusChanged", LandaRia.MELRADEXBase.EnterExitTraceLevels.Default)
 
 
       Dim SendInfo As PublisherInfo = New PublisherInfo()
@@ -639,9 +639,9 @@ Partial Public Class Scheduler
         .JobId = ServiceSet.JobId
         .JobName = String.Empty
         .NewStatus = 0
-        .NextExecution = LandaRia.SPIBase.DBDateZero
-        .PropertyType = CType(10, ElvaVo.SPIEnums.PropertyPageTypes)
-        .PublisherType = cSPI.SPIProgramId
+        .NextExecution = LandaRia.MELRADEXBase.DBDateZero
+        .PropertyType = CType(10, ElvaVo.MELRADEXEnums.PropertyPageTypes)
+        .PublisherType = cSPI.MELRADEXProgramId
         .RelationId = 0
         .RuleNumber = 0
         .ScheduleId = 0
@@ -659,7 +659,7 @@ Partial Public Class Scheduler
       ' handle it.
       Throw  '  let the real exception out
     Finally
-      SPICommonSource.cSPI.SPIExit(LogFlags)
+      SPICommonSource.cSPI.MELRADEXExit(LogFlags)
     End Try
   End Sub
 

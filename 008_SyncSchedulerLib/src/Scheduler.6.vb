@@ -16,7 +16,7 @@ Imports QuaroTo
 Imports LandaRia
 Imports SPIStdBaseWLib
 Imports ElvaVo
-Imports ElvaVo.SPIEnums
+Imports ElvaVo.MELRADEXEnums
 Imports SyncCommonLib
 Imports SyncLicenseLib
 Imports SyncSQLDBLib
@@ -25,12 +25,12 @@ Imports System.Threading.Tasks
 
 Partial Public Class Scheduler
 
-  Public Sub MarkSchedulerAsStoppedInDB(SchedulerServerItem As SPIServerItem)
+  Public Sub MarkSchedulerAsStoppedInDB(SchedulerServerItem As MELRADEXServerItem)
 
     Dim ProcessReturn As Integer
 
     Try
-      ProcessReturn = cSPI.SPIEnter("Scheduler.MarkSchedulerAsStoppedInDB", LandaRia.SPIBase.EnterExitTraceLevels.Normal)
+      ProcessReturn = cSPI.MELRADEXEnter("Scheduler.MarkSchedulerAsStoppedInDB", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
 
       Using dbCtx As SyncSQLDB.SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
 
@@ -49,17 +49,17 @@ Partial Public Class Scheduler
     Catch exception As Exception
       Me.cSyncCommon.DebugNotify(exception, SPI_Msg(2876), MsgBoxStyle.Critical)
     Finally
-      cSPI.SPIExit(ProcessReturn)
+      cSPI.MELRADEXExit(ProcessReturn)
     End Try
 
   End Sub
 
-  Private Sub ServiceSet_ConnectionLost(ServiceItem As ComServiceItem, exSPI As SPIException, ServiceName As String) Handles ServiceSet.ConnectionLost
+  Private Sub ServiceSet_ConnectionLost(ServiceItem As ComServiceItem, exSPI As MELRADEXException, ServiceName As String) Handles ServiceSet.ConnectionLost
     Dim ProcessReturn As Integer
     Try
-      ProcessReturn = cSPI.SPIEnter("Scheduler.ServiceSet_ConnectionLost", LandaRia.SPIBase.EnterExitTraceLevels.Normal)
+      ProcessReturn = cSPI.MELRADEXEnter("Scheduler.ServiceSet_ConnectionLost", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
       If exSPI IsNot Nothing Then
-        cSPI.cSPILog.InsertMsg(exSPI.ToString(), True, True)
+        cSPI.cMELRADEXLog.InsertMsg(exSPI.ToString(), True, True)
       End If
       ' Only a lost service that hosts a scheduler brings the scan forward and wakes the loop.
       If (ServiceItem.HasScheduler) Then
@@ -69,7 +69,7 @@ Partial Public Class Scheduler
     Catch exception As Exception
       SPI_AssertNotify(exception, "", "")
     Finally
-      cSPI.SPIExit(ProcessReturn)
+      cSPI.MELRADEXExit(ProcessReturn)
     End Try
   End Sub
 
@@ -77,7 +77,7 @@ Partial Public Class Scheduler
     Dim ProcessReturn As Integer
 
     Try
-      ProcessReturn = cSPI.SPIEnter("Scheduler.ServiceSet_StatusCommand", LandaRia.SPIBase.EnterExitTraceLevels.Normal)
+      ProcessReturn = cSPI.MELRADEXEnter("Scheduler.ServiceSet_StatusCommand", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
 
       ' The command queue is only touched under m_LockCommandQueue.
       SyncLock m_LockCommandQueue
@@ -89,7 +89,7 @@ Partial Public Class Scheduler
     Catch exception As Exception
       SPI_AssertNotify(exception, "", "")
     Finally
-      cSPI.SPIExit(ProcessReturn)
+      cSPI.MELRADEXExit(ProcessReturn)
     End Try
   End Sub
 
@@ -99,22 +99,22 @@ Partial Public Class Scheduler
     Dim LicenseSummary As SPI_LicenseSummary
 
     Try
-      ProcessReturn = cSPI.SPIEnter("Scheduler.ServiceSet_StatusLicenseUpdate", LandaRia.SPIBase.EnterExitTraceLevels.Normal)
+      ProcessReturn = cSPI.MELRADEXEnter("Scheduler.ServiceSet_StatusLicenseUpdate", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
       m_LockLicenses.WaitOne()
 
       ' WorkstationsAvailable is zeroed before any other step, so an early exit for an unsupported
       ' product or a failed token check answers with no workstations offered.
       SchedLicenses.WorkstationsAvailable = 0
       Select Case ServiceLicenses.ProductIntId
-        Case LandaRia.SPIBase.ProductIds.Sync_516, LandaRia.SPIBase.ProductIds.SPX_516
+        Case LandaRia.MELRADEXBase.ProductIds.Sync_516, LandaRia.MELRADEXBase.ProductIds.SPX_516
           ' Process as normal.
 
         Case Else
           Exit Sub
       End Select
 
-      If cSPI.cSPILog.LogIsActive Then
-        cSPI.cSPILog.InsertMsg("ServiceLicenses: " & ServiceLicenses.ToString(), True, True)
+      If cSPI.cMELRADEXLog.LogIsActive Then
+        cSPI.cMELRADEXLog.InsertMsg("ServiceLicenses: " & ServiceLicenses.ToString(), True, True)
       End If
 
       Try
@@ -122,7 +122,7 @@ Partial Public Class Scheduler
         ' licence lock in Finally, with nothing shared.
         SPI_MsgToken(6801470203690309862UL, True)
       Catch eX
-        cSPI.SPI_ErrAttach(0, "", False, -1, False, LandaRia.SPIBase.EventSeverity.None, LandaRia.SPIBase.EventCategory.None, eX, "")
+        cSPI.MELRADEX_ErrAttach(0, "", False, -1, False, LandaRia.MELRADEXBase.EventSeverity.None, LandaRia.MELRADEXBase.EventCategory.None, eX, "")
         Exit Sub
       End Try
 
@@ -138,11 +138,11 @@ Partial Public Class Scheduler
       End If
 
       Select Case ServiceLicenses.ProductIntId
-        Case LandaRia.SPIBase.ProductIds.Sync_516
-          LicenseSummary = m_cSyncLicense.cSPILicense.LicenseSummary(LandaRia.SPIBase.ProductIds.Sync_516)
+        Case LandaRia.MELRADEXBase.ProductIds.Sync_516
+          LicenseSummary = m_cSyncLicense.cSPILicense.LicenseSummary(LandaRia.MELRADEXBase.ProductIds.Sync_516)
 
           SchedLicenses.Flags = 0
-          SchedLicenses.ProductIntId = LandaRia.SPIBase.ProductIds.Sync_516
+          SchedLicenses.ProductIntId = LandaRia.MELRADEXBase.ProductIds.Sync_516
           SchedLicenses.ServersAvailable = 0
           ' Free seats are the licence total minus those in use. For example, Workstations 10 and
           ' UsedWrksta 7 give 3, so only the first three new machines in this request get a seat.
@@ -179,11 +179,11 @@ Partial Public Class Scheduler
 
           LicenseSummary = Nothing
 
-        Case LandaRia.SPIBase.ProductIds.SPX_516
-          LicenseSummary = m_cSyncLicense.cSPILicense.LicenseSummary(LandaRia.SPIBase.ProductIds.SPX_516)
+        Case LandaRia.MELRADEXBase.ProductIds.SPX_516
+          LicenseSummary = m_cSyncLicense.cSPILicense.LicenseSummary(LandaRia.MELRADEXBase.ProductIds.SPX_516)
 
           SchedLicenses.Flags = 0
-          SchedLicenses.ProductIntId = LandaRia.SPIBase.ProductIds.SPX_516
+          SchedLicenses.ProductIntId = LandaRia.MELRADEXBase.ProductIds.SPX_516
           SchedLicenses.ServersAvailable = 0
           SchedLicenses.WorkstationsAvailable = LicenseSummary.Workstations - LicenseSummary.UsedWrksta
 
@@ -220,13 +220,13 @@ Partial Public Class Scheduler
         m_WakeServiceEvent.Set()
       End If
 
-      If (cSPI.cSPILog.LogIsActive) Then
-        cSPI.cSPILog.InsertMsg("SchedLicenses: " & SchedLicenses.ToString(), True, True)
+      If (cSPI.cMELRADEXLog.LogIsActive) Then
+        cSPI.cMELRADEXLog.InsertMsg("SchedLicenses: " & SchedLicenses.ToString(), True, True)
       End If
     Catch exception As Exception
       SPI_AssertNotify(exception, "", "")
     Finally
-      cSPI.SPIExit(ProcessReturn)
+      cSPI.MELRADEXExit(ProcessReturn)
       m_LockLicenses.ReleaseMutex()
     End Try
 
@@ -239,7 +239,7 @@ Partial Public Class Scheduler
     Dim sError As String
 
     Try
-      ProcessReturn = cSPI.SPIEnter("Scheduler.RefreshLicenses", LandaRia.SPIBase.EnterExitTraceLevels.Normal)
+      ProcessReturn = cSPI.MELRADEXEnter("Scheduler.RefreshLicenses", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
       ' This is reached with m_LockLicenses already held by ServiceSet_StatusLicenseUpdate on this
       ' thread, and the lock is taken again here.
       m_LockLicenses.WaitOne()
@@ -255,7 +255,7 @@ Partial Public Class Scheduler
 
         m_NeedLicenseSave = False
 
-        LicenseSummary = m_cSyncLicense.cSPILicense.LicenseSummary(LandaRia.SPIBase.ProductIds.Sync_516)
+        LicenseSummary = m_cSyncLicense.cSPILicense.LicenseSummary(LandaRia.MELRADEXBase.ProductIds.Sync_516)
         For Each ActMachine In m_SyncLockStatusMachines.Values
           ' Only entries not from the primary licence are copied. Each is added only if absent and
           ' a seat is free, so a full licence leaves it out.
@@ -278,7 +278,7 @@ Partial Public Class Scheduler
         Next
         LicenseSummary = Nothing
 
-        LicenseSummary = m_cSyncLicense.cSPILicense.LicenseSummary(LandaRia.SPIBase.ProductIds.SPX_516)
+        LicenseSummary = m_cSyncLicense.cSPILicense.LicenseSummary(LandaRia.MELRADEXBase.ProductIds.SPX_516)
         For Each ActMachine In m_SyncEndpointStatusMachines.Values
           If Not ActMachine.FromPrimaryLicense Then
             ' This entry is a special/temp license added to the sync scheduler license.
@@ -303,14 +303,14 @@ Partial Public Class Scheduler
         m_cSyncLicense.SaveLicenseChanges(Status, NewMachines, False)
       End If
 
-      If (cSPI.cSPILog.LogIsActive) Then
-        cSPI.cSPILog.InsertMsg(m_cSyncLicense.DisplayLicenses(), True, True)
+      If (cSPI.cMELRADEXLog.LogIsActive) Then
+        cSPI.cMELRADEXLog.InsertMsg(m_cSyncLicense.DisplayLicenses(), True, True)
       End If
 
       ' Update the service lock status machine list.
       m_SyncLockStatusMachines.Clear()
-      If (m_cSyncLicense.cSPILicense.LicenseSummary(LandaRia.SPIBase.ProductIds.Sync_516).ActiveMachines IsNot Nothing) Then
-        For Each ActMachine In m_cSyncLicense.cSPILicense.LicenseSummary(LandaRia.SPIBase.ProductIds.Sync_516).ActiveMachines.Values
+      If (m_cSyncLicense.cSPILicense.LicenseSummary(LandaRia.MELRADEXBase.ProductIds.Sync_516).ActiveMachines IsNot Nothing) Then
+        For Each ActMachine In m_cSyncLicense.cSPILicense.LicenseSummary(LandaRia.MELRADEXBase.ProductIds.Sync_516).ActiveMachines.Values
           With ActMachine
             m_SyncLockStatusMachines.Add(.ComputerName.ToUpperInvariant(), ActMachine)
           End With
@@ -319,8 +319,8 @@ Partial Public Class Scheduler
 
       ' Update the service endpoint status machine list.
       m_SyncEndpointStatusMachines.Clear()
-      If (m_cSyncLicense.cSPILicense.LicenseSummary(LandaRia.SPIBase.ProductIds.SPX_516).ActiveMachines IsNot Nothing) Then
-        For Each ActMachine In m_cSyncLicense.cSPILicense.LicenseSummary(LandaRia.SPIBase.ProductIds.SPX_516).ActiveMachines.Values
+      If (m_cSyncLicense.cSPILicense.LicenseSummary(LandaRia.MELRADEXBase.ProductIds.SPX_516).ActiveMachines IsNot Nothing) Then
+        For Each ActMachine In m_cSyncLicense.cSPILicense.LicenseSummary(LandaRia.MELRADEXBase.ProductIds.SPX_516).ActiveMachines.Values
           With ActMachine
             m_SyncEndpointStatusMachines.Add(.ComputerName.ToUpperInvariant(), ActMachine)
           End With
@@ -330,7 +330,7 @@ Partial Public Class Scheduler
     Catch exception As Exception
       SPI_AssertNotify(exception, "", "")
     Finally
-      cSPI.SPIExit(ProcessReturn)
+      cSPI.MELRADEXExit(ProcessReturn)
       m_LockLicenses.ReleaseMutex()
     End Try
 
@@ -341,10 +341,10 @@ Partial Public Class Scheduler
     Dim ProcessReturn As Integer
 
     Try
-      ProcessReturn = cSPI.SPIEnter("Scheduler.ServiceSet_StatusObjectChange", LandaRia.SPIBase.EnterExitTraceLevels.Normal)
+      ProcessReturn = cSPI.MELRADEXEnter("Scheduler.ServiceSet_StatusObjectChange", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
 
-      If cSPI.cSPILog.LogIsActive Then
-        cSPI.cSPILog.InsertMsg(ObjectChange.ToString(), True, True)
+      If cSPI.cMELRADEXLog.LogIsActive Then
+        cSPI.cMELRADEXLog.InsertMsg(ObjectChange.ToString(), True, True)
       End If
 
       ' A server-wide settings or contact change clears the desktop folder cache and refreshes the
@@ -398,7 +398,7 @@ Partial Public Class Scheduler
     Catch exception As Exception
       SPI_AssertNotify(exception, "", "")
     Finally
-      cSPI.SPIExit(ProcessReturn)
+      cSPI.MELRADEXExit(ProcessReturn)
     End Try
   End Sub
 
@@ -406,7 +406,7 @@ Partial Public Class Scheduler
     Dim ProcessReturn As Integer
 
     Try
-      ProcessReturn = cSPI.SPIEnter("Scheduler." & MethodBase.GetCurrentMethod().Name, LandaRia.SPIBase.EnterExitTraceLevels.Normal)
+      ProcessReturn = cSPI.MELRADEXEnter("Scheduler." & MethodBase.GetCurrentMethod().Name, LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
 
       ' LockTables is taken before the context opens and released in Finally, including on the
       ' early exit when no schedule matches.
@@ -461,7 +461,7 @@ Partial Public Class Scheduler
     Catch exception As Exception
       SPI_AssertNotify(exception, "", "")
     Finally
-      cSPI.SPIExit(ProcessReturn)
+      cSPI.MELRADEXExit(ProcessReturn)
       cSyncCommon.LockTables.ReleaseMutex()
       cSPI.ThreadRelease()
     End Try

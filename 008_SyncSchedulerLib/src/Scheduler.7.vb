@@ -31,15 +31,15 @@ Partial Public Class Scheduler
         Dim PublishStatus As Boolean = False
         Dim SchedId, RelId As Integer
         Try 'Debug Recovery Block
-            EntObj = cSPI.SPIEnter("Scheduler.ProcessCommand", SPI_TRACE)
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(Command.ToString)
+            EntObj = cSPI.MELRADEXEnter("Scheduler.ProcessCommand", SPI_TRACE)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(Command.ToString)
 
-            If cSPI.SPI_TerminateProgram Then Exit Sub
+            If cSPI.MELRADEX_TerminateProgram Then Exit Sub
 
             With Command
                 .ExData = Nothing
                 .FileVerisons = Nothing
-                .PermissionsGranted = CType(0, ElvaVo.SPIEnums.PermissionGrantedFlags)
+                .PermissionsGranted = CType(0, ElvaVo.MELRADEXEnums.PermissionGrantedFlags)
                 If .RequesterGroups Is Nothing Then .RequesterGroups = ""
                 If .RequesterGroups.StartsWith("*") Then
                     Using cSPIL As SPILicenseLib.SPILicense = New SPILicenseLib.SPILicense(cSPI)
@@ -49,8 +49,8 @@ Partial Public Class Scheduler
 
                 'Check for terminal dependent commands
                 If (.Flags And CommandRequest.CommandFlagMask.TermDependent) <> 0 AndAlso .CommandType <> CommandRequest.CommandTypes.CommandSubmitLogRecord Then
-                    .ExData = New SPIExceptionData(0, "The command is not valid for this object type. ",
-                        LandaRia.SPIBase.EventSeverity.Err, LandaRia.SPIBase.EventCategory.CommandFailure)
+                    .ExData = New MELRADEXExceptionData(0, "The command is not valid for this object type. ",
+                        LandaRia.MELRADEXBase.EventSeverity.Err, LandaRia.MELRADEXBase.EventCategory.CommandFailure)
                     Exit Sub
                 End If
 
@@ -65,7 +65,7 @@ Partial Public Class Scheduler
 
                         'Need to get permissions to run
                         Dim Processor As String
-                        Using mtx As New SPIMutexWait(cSyncCommon.LockTables)
+                        Using mtx As New MELRADEXMutexWait(cSyncCommon.LockTables)
                             Using S As New SyncObjSecurityLib.SyncObjSecurity(cSPI, SpiBase, cSyncCommon)
                                 .PermissionsGranted = S.EffectiveRights(.FolderId, .ScheduleId, .RelationId,
                                     True, .RequestorGroups)
@@ -74,8 +74,8 @@ Partial Public Class Scheduler
                         If (.PermissionsGranted And (SyncObjSecurityLib.SyncObjSecurity.PermissionsFlags.OBJECT_FULL Or
                             SyncObjSecurityLib.SyncObjSecurity.PermissionsFlags.OBJECT_START)) = 0 Then
                             'Permission denied
-                            .ExData = New SPIExceptionData(0, SPI_Msg(ScheduleMsg.SPI_SSR_NoStart),
-                                LandaRia.SPIBase.EventSeverity.Err, LandaRia.SPIBase.EventCategory.CommandFailure)
+                            .ExData = New MELRADEXExceptionData(0, SPI_Msg(ScheduleMsg.SPI_SSR_NoStart),
+                                LandaRia.MELRADEXBase.EventSeverity.Err, LandaRia.MELRADEXBase.EventCategory.CommandFailure)
                             Exit Sub
                         End If
 
@@ -98,27 +98,27 @@ Partial Public Class Scheduler
                     Case CommandRequest.CommandTypes.CommandSetTrace
                         With .RequestTrace
                             If (.LogDetailLevel And RequestTrace.LogDetailTypes.VMStat) <> 0 Then
-                                cSPI.cSPILog.MemoryStatsStart()
+                                cSPI.cMELRADEXLog.MemoryStatsStart()
                             Else
-                                cSPI.cSPILog.MemoryStatsStop()
+                                cSPI.cMELRADEXLog.MemoryStatsStop()
                             End If
 
                             Select Case .RequestType
                                 Case RequestTrace.RequestTypes.LogStart
-                                    cSPI.cSPILog.LogStart(True, True, 0)
+                                    cSPI.cMELRADEXLog.LogStart(True, True, 0)
                                 Case RequestTrace.RequestTypes.LogStartLimit
-                                    cSPI.cSPILog.LogStart(True, True, 1000)
+                                    cSPI.cMELRADEXLog.LogStart(True, True, 1000)
                                 Case RequestTrace.RequestTypes.LogStop
-                                    cSPI.cSPILog.LogStop()
+                                    cSPI.cMELRADEXLog.LogStop()
                                 Case RequestTrace.RequestTypes.LogRecycle
-                                    If cSPI.cSPILog.LogIsOpen Then
-                                        cSPI.cSPILog.LogStop()
-                                        cSPI.cSPILog.LogStart(True, True, 0)
+                                    If cSPI.cMELRADEXLog.LogIsOpen Then
+                                        cSPI.cMELRADEXLog.LogStop()
+                                        cSPI.cMELRADEXLog.LogStart(True, True, 0)
                                     End If
                                 Case RequestTrace.RequestTypes.LogDumpWrap
-                                    cSPI.cSPILog.DumpWrapTrace(False)
+                                    cSPI.cMELRADEXLog.DumpWrapTrace(False)
                                 Case RequestTrace.RequestTypes.LogDumpWrapClear
-                                    cSPI.cSPILog.DumpWrapTrace(True)
+                                    cSPI.cMELRADEXLog.DumpWrapTrace(True)
                             End Select
                         End With
 
@@ -156,7 +156,7 @@ Partial Public Class Scheduler
 
                     Case CommandRequest.CommandTypes.CommandAlertSatisfy
                         'Need to get permissions to Stop
-                        Using mtx As New SPIMutexWait(cSyncCommon.LockTables)
+                        Using mtx As New MELRADEXMutexWait(cSyncCommon.LockTables)
                             Using S As New SyncObjSecurityLib.SyncObjSecurity(cSPI, SpiBase, cSyncCommon)
                                 .PermissionsGranted = S.EffectiveRights(.FolderId, .ScheduleId, .RelationId,
                                     True, .RequestorGroups)
@@ -165,8 +165,8 @@ Partial Public Class Scheduler
                         If (.PermissionsGranted And (SyncObjSecurityLib.SyncObjSecurity.PermissionsFlags.OBJECT_FULL Or
                             SyncObjSecurityLib.SyncObjSecurity.PermissionsFlags.OBJECT_STOP)) = 0 Then
                             'Permission denied
-                            .ExData = New SPIExceptionData(0, "You lack sufficient permissions to resolve Alerts for this job. Job Stop permission is required. ",
-                                LandaRia.SPIBase.EventSeverity.Err, LandaRia.SPIBase.EventCategory.CommandFailure)
+                            .ExData = New MELRADEXExceptionData(0, "You lack sufficient permissions to resolve Alerts for this job. Job Stop permission is required. ",
+                                LandaRia.MELRADEXBase.EventSeverity.Err, LandaRia.MELRADEXBase.EventCategory.CommandFailure)
                             Exit Sub
                         End If
                         ProcessSatisfyAlert(Command)
@@ -187,7 +187,7 @@ Partial Public Class Scheduler
 
         Catch ex As Exception
             cSyncCommon.DebugNotify(ex, , MsgBoxStyle.Critical)
-            Command.ExData = New SPIExceptionData(ex)
+            Command.ExData = New MELRADEXExceptionData(ex)
 
         Finally
             If Command.CommandType <> CommandRequest.CommandTypes.CommandSubmitLogRecord Then
@@ -197,7 +197,7 @@ Partial Public Class Scheduler
             If PublishStatus Then
                 PublishScheduleStatus(SchedId, False, RelId, 0)
             End If
-            Call cSPI.SPIExit(EntObj)
+            Call cSPI.MELRADEXExit(EntObj)
         End Try
     End Sub
 
@@ -205,7 +205,7 @@ Partial Public Class Scheduler
     Private Sub ProcessSyncEndpointEnableDisable(Command As CommandRequest)
         Dim EntObj As Integer
         Try
-            EntObj = cSPI.SPIEnter("Scheduler.ProcessSyncEndpointEnableDisable", SPI_TRACE)
+            EntObj = cSPI.MELRADEXEnter("Scheduler.ProcessSyncEndpointEnableDisable", SPI_TRACE)
             Using db As SureSyncEntities = cSyncDBAccess.CreateDBContext()
                 Dim newStatus As String = ScheduleStatus_Ready
                 If Command.CommandType = CommandRequest.CommandTypes.CommandHoldSyncEndpointJob Then
@@ -227,7 +227,7 @@ Partial Public Class Scheduler
 
                 'Send complete schedule
                 Dim Sched As Schedule
-                Using mtx As New SPIMutexWait(cSyncCommon.LockTables)
+                Using mtx As New MELRADEXMutexWait(cSyncCommon.LockTables)
                     Sched = EntityHelper.ExecuteLinqQuery(Of Schedule)(
                         Function() (From S In db.Schedules Where S.ScheduleId = Command.ScheduleId).FirstOrDefault(),
                         "SchedRow")
@@ -240,7 +240,7 @@ Partial Public Class Scheduler
             Throw
 
         Finally
-            cSPI.SPIExit(EntObj)
+            cSPI.MELRADEXExit(EntObj)
         End Try
     End Sub
 
@@ -248,38 +248,38 @@ Partial Public Class Scheduler
     Private Sub ProcessSyncEndpointJob(ByVal Command As CommandRequest)
         Dim EntObj As Integer
         Try
-            EntObj = cSPI.SPIEnter("Scheduler.ProcessSyncEndpointJob", SPI_TRACE)
+            EntObj = cSPI.MELRADEXEnter("Scheduler.ProcessSyncEndpointJob", SPI_TRACE)
             'Confirm authenticated request
 
             ServerSet.InitializeFromDatabase() 'Make sure we have active data
             Command.DBGuid = New Guid(cSyncCommon.GetDatabaseGUID()) 'Use local DBGuid
 
-            Dim epl As IEnumerable(Of SPIServerItem) = ServerSet.Servers.Where(Function(s) String.Compare(s.ServerName, Command.RequestorMachine, True) = 0)
-            Dim MatchingServer As SPIServerItem = epl.Select(Function(s) s).FirstOrDefault
+            Dim epl As IEnumerable(Of MELRADEXServerItem) = ServerSet.Servers.Where(Function(s) String.Compare(s.ServerName, Command.RequestorMachine, True) = 0)
+            Dim MatchingServer As MELRADEXServerItem = epl.Select(Function(s) s).FirstOrDefault
 
             If MatchingServer Is Nothing Then
-                Command.ExData = New SPIExceptionData(0,
+                Command.ExData = New MELRADEXExceptionData(0,
                     String.Format(SPI_Msg(ScheduleMsg.SPI_SSR_NotAuthenticated) +
                     SPI_Msg(ScheduleMsg.SPI_SSR_NoStartUnauth), Command.RequestorMachine),
-                    LandaRia.SPIBase.EventSeverity.Technical, LandaRia.SPIBase.EventCategory.Security)
+                    LandaRia.MELRADEXBase.EventSeverity.Technical, LandaRia.MELRADEXBase.EventCategory.Security)
                 Exit Sub
             End If
 
             If (MatchingServer.Flags And (1024 Or 2048)) = 0 Then
                 'No Permission grant
-                Command.ExData = New SPIExceptionData(0,
+                Command.ExData = New MELRADEXExceptionData(0,
                     String.Format(SPI_Msg(ScheduleMsg.SPI_SSR_NotConfigured) +
                     SPI_Msg(ScheduleMsg.SPI_SSR_NoStopUnauth), Command.RequestorMachine),
-                    LandaRia.SPIBase.EventSeverity.Technical, LandaRia.SPIBase.EventCategory.Security)
+                    LandaRia.MELRADEXBase.EventSeverity.Technical, LandaRia.MELRADEXBase.EventCategory.Security)
                 Exit Sub
             End If
 
             If (MatchingServer.Flags And 2048) = 0 Then
                 'Upgrade required
-                Command.ExData = New SPIExceptionData(0,
+                Command.ExData = New MELRADEXExceptionData(0,
                     String.Format(SPI_Msg(ScheduleMsg.SPI_SSR_UpgradeReqCommand) +
                     SPI_Msg(ScheduleMsg.SPI_SSR_NoStopUnauth), Command.RequestorMachine),
-                    LandaRia.SPIBase.EventSeverity.Technical, LandaRia.SPIBase.EventCategory.Security)
+                    LandaRia.MELRADEXBase.EventSeverity.Technical, LandaRia.MELRADEXBase.EventCategory.Security)
                 Exit Sub
             End If
 
@@ -288,7 +288,7 @@ Partial Public Class Scheduler
             Throw
 
         Finally
-            cSPI.SPIExit(EntObj)
+            cSPI.MELRADEXExit(EntObj)
         End Try
     End Sub
 
@@ -300,17 +300,17 @@ Partial Public Class Scheduler
         GetLocalExecId = 0
         Dim rji As RemoteJobInfo = Nothing
         If m_RemoteToLocalValues.TryGetValue(JobKey, rji) Then GetLocalExecId = rji.LocalExecId
-        If LogRecord.EventCategory = LandaRia.SPIBase.EventCategory.BeginJob OrElse
-            LogRecord.EventCategory = LandaRia.SPIBase.EventCategory.PartEndJob OrElse
-            LogRecord.EventCategory = LandaRia.SPIBase.EventCategory.ExceptionRollbackAlertThird Then
+        If LogRecord.EventCategory = LandaRia.MELRADEXBase.EventCategory.BeginJob OrElse
+            LogRecord.EventCategory = LandaRia.MELRADEXBase.EventCategory.PartEndJob OrElse
+            LogRecord.EventCategory = LandaRia.MELRADEXBase.EventCategory.ExceptionRollbackAlertThird Then
             'Replace the logged ExecuteId with the "local" one.
-            Using mtx As SPIMutexWait = New SPIMutexWait(cSyncCommon.LockTables)
+            Using mtx As MELRADEXMutexWait = New MELRADEXMutexWait(cSyncCommon.LockTables)
                 Using cDbAccess As SureSyncEntities = cSyncDBAccess.CreateDBContext()
                     Dim Sched As Schedule = EntityHelper.ExecuteLinqQuery(Of Schedule)(
                         Function() (From Sc In cDbAccess.Schedules Where Sc.ScheduleId = LogRecord.ScheduleId).FirstOrDefault(),
                         "SchedulesRow")
 
-                    If LogRecord.EventCategory = LandaRia.SPIBase.EventCategory.BeginJob Then
+                    If LogRecord.EventCategory = LandaRia.MELRADEXBase.EventCategory.BeginJob Then
                         GetLocalExecId = GetNewControlNum("ExecId", 1)
                         If rji Is Nothing Then
                             rji = New RemoteJobInfo() With {.LocalExecId = GetLocalExecId}
@@ -327,7 +327,7 @@ Partial Public Class Scheduler
                         Sched.BusyJobId = JobId
                         cSyncDBAccess.SaveChanges(cDbAccess)
                         PublishRemoteToLocalValues()
-                    ElseIf LogRecord.EventCategory = LandaRia.SPIBase.EventCategory.PartEndJob OrElse LogRecord.EventCategory = LandaRia.SPIBase.EventCategory.ExceptionRollbackAlertThird Then
+                    ElseIf LogRecord.EventCategory = LandaRia.MELRADEXBase.EventCategory.PartEndJob OrElse LogRecord.EventCategory = LandaRia.MELRADEXBase.EventCategory.ExceptionRollbackAlertThird Then
                         'Post completion information
                         Sched.LastCompleted = LogRecord.EventTime
                         Sched.LastDuration = LogRecord.Duration
@@ -341,8 +341,8 @@ Partial Public Class Scheduler
     Private Sub UpdateEndpointClientVersion(ByVal StartMsg As String, ByVal MachineName As String)
         Dim EntObj As Integer
         Try
-            EntObj = cSPI.SPIEnter("Scheduler.UpdateEndpointClientVersion", SPI_TRACE)
-            Dim s As SPIServerItem = ServerSet.FindServerByName(MachineName)
+            EntObj = cSPI.MELRADEXEnter("Scheduler.UpdateEndpointClientVersion", SPI_TRACE)
+            Dim s As MELRADEXServerItem = ServerSet.FindServerByName(MachineName)
             If s Is Nothing Then Exit Sub
             'Find the Version (SureSync 9.3.0)
             Dim si As Integer = StartMsg.LastIndexOf("Ver=")
@@ -369,7 +369,7 @@ Partial Public Class Scheduler
             SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPIExit(EntObj)
+            cSPI.MELRADEXExit(EntObj)
         End Try
     End Sub
 
@@ -379,7 +379,7 @@ Partial Public Class Scheduler
         '  and fill in Command.FolderId, Command.ScheduleId or Command.RelationId
         Dim EntObj As Integer
         Try
-            EntObj = cSPI.SPIEnter("Scheduler.ParseCommandText", SPI_TRACE)
+            EntObj = cSPI.MELRADEXEnter("Scheduler.ParseCommandText", SPI_TRACE)
             cSyncCommon.LockTables.WaitOne()
             Dim Tokens As String = If(Command.CommandText, "")
             Dim TokenI, TokenValue, TokenKey As String
@@ -389,11 +389,11 @@ Partial Public Class Scheduler
             schedName = ""
             relName = ""
             While Len(Tokens)
-                TokenI = Trim(cSPI.SPI_ParseDelimitedString(Tokens, " "))
+                TokenI = Trim(cSPI.MELRADEX_ParseDelimitedString(Tokens, " "))
                 If Len(TokenI) Then
                     TokenKey = UCase(Left(TokenI, 2))
                     If Len(TokenI) > 2 Then
-                        TokenValue = Trim(cSPI.SPI_ParseDelimitedString(Mid(TokenI, 3), " "))
+                        TokenValue = Trim(cSPI.MELRADEX_ParseDelimitedString(Mid(TokenI, 3), " "))
                     Else
                         TokenValue = ""
                     End If
@@ -446,7 +446,7 @@ Partial Public Class Scheduler
             Throw
 
         Finally
-            Call cSPI.SPIExit(EntObj)
+            Call cSPI.MELRADEXExit(EntObj)
             cSyncCommon.LockTables.ReleaseMutex()
         End Try
     End Sub

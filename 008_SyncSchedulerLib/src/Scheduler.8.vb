@@ -11,11 +11,11 @@ Imports ZendaTec
 Imports ZendaTec.MELRADEXExceptionHandling
 Imports ZendaTec.MELRADEXEnumerations
 Imports ZendaTec.ConfigSettings
-Imports MELRADEXStdBaseWLib
+Imports SPIStdBaseWLib
 Imports ElvaVo.MELRADEXEnums
 Imports ElvaVo.SureSyncEnums
 Imports QuaroTo
-Imports MELRADEXComServiceSetLib
+Imports SPIComServiceSetLib
 
 Partial Public Class Scheduler
 
@@ -25,7 +25,7 @@ Partial Public Class Scheduler
 
 #Region " Component Variables "
 
-    Friend Shared MelradexBase As MELRADEXStdBaseWLib.MELRADEXBaseW
+    Friend Shared MelradexBase As SPIStdBaseWLib.SPIBaseW
 
 #End Region    ' Component Variables
 
@@ -46,9 +46,9 @@ Partial Public Class Scheduler
         Dim LogIndent As Integer
 
         Try
-            LogIndent = cMELRADEX.MELRADEXEnter("Scheduler.PublishScheduleStatus", EnterExitTraceLevels.Normal)
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("ScheduleId={0}, RelationId={1}, FolderId={2}, RefreshAlerts={3}, PublishStandAloneJobs={4}", ScheduleId, RelationId, FolderId, RefreshAlerts, m_PublishStandAloneJobs), True, True)
+            LogIndent = cSPI.MELRADEXEnter("Scheduler.PublishScheduleStatus", EnterExitTraceLevels.Normal)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("ScheduleId={0}, RelationId={1}, FolderId={2}, RefreshAlerts={3}, PublishStandAloneJobs={4}", ScheduleId, RelationId, FolderId, RefreshAlerts, m_PublishStandAloneJobs), True, True)
             End If
 
             cSyncCommon.LockTables.WaitOne()
@@ -58,8 +58,8 @@ Partial Public Class Scheduler
                 If FullStatusUpdateInProgress Then
                     ' don't publish a detail request if a request is already in progress, multiple submissions are possible
                     ' over multiple events.  Get one done then get the next when necessary.
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg("Ignoring duplicate full status request. ", True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("Ignoring duplicate full status request. ", True, True)
                     End If
                     ' Exit Try still runs the Finally block. GettingFullStatus stays False on this
                     ' path, so the flag belonging to the update already in progress is not
@@ -94,7 +94,7 @@ Partial Public Class Scheduler
                 End If
                 Dim SchedList = ExecuteLinqQuery(Of List(Of SyncSQLDBLib.Schedule))(Function() Schedules.ToList(), "SchedulesList")
 
-                Using cSyncObjSecurity As New SyncObjSecurityLib.SyncObjSecurity(cMELRADEX, MelradexBase, cSyncCommon)
+                Using cSyncObjSecurity As New SyncObjSecurityLib.SyncObjSecurity(cSPI, MelradexBase, cSyncCommon)
                     ' loop through each job
                     For Each Schedule In SchedList
 
@@ -124,8 +124,8 @@ Partial Public Class Scheduler
                             ' A job whose folder is missing is skipped entirely, so no status is
                             ' published for it.
                             If Folder Is Nothing Then
-                                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("DesktopFolder was not found for ScheduleId={0}, ScheduleName={1}", Schedule.ScheduleId, Schedule.ScheduleName), True, True)
+                                If cSPI.cMELRADEXLog.LogIsActive Then
+                                    cSPI.cMELRADEXLog.InsertMsg(String.Format("DesktopFolder was not found for ScheduleId={0}, ScheduleName={1}", Schedule.ScheduleId, Schedule.ScheduleName), True, True)
                                 End If
                                 Continue For
                             End If
@@ -306,7 +306,7 @@ Partial Public Class Scheduler
                                         cr.DBGuid = New Guid(cSyncCommon.GetDatabaseGUID(False))
                                         cr.JobId = bj
                                         cr.PermissionsGranted = 0
-                                        cr.ProgramType = cMELRADEX.MELRADEXProgramId
+                                        cr.ProgramType = cSPI.MELRADEXProgramId
                                         cr.RelationId = 0
                                         cr.RequestorGroups = ""
                                         cr.RequestorMachine = MachineName.LocalMachine.ComputerName
@@ -361,7 +361,7 @@ Partial Public Class Scheduler
                 FullStatusUpdateInProgress = False
             End If
 
-            cMELRADEX.MELRADEXExit(LogIndent)
+            cSPI.MELRADEXExit(LogIndent)
             ' Every path, including the duplicate-request exit, releases LockTables here.
             cSyncCommon.LockTables.ReleaseMutex()
         End Try

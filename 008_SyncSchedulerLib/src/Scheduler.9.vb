@@ -3,7 +3,7 @@ Option Strict Off
 
 Imports SyncSQLDBLib
 Imports WelreRix
-Imports ZendaTec.SPIEnumerations
+Imports ZendaTec.MELRADEXEnumerations
 Imports ZendaTec
 Imports SyncCommonLib
 Imports SPICommonSource
@@ -32,8 +32,8 @@ Partial Public Class Scheduler
         Dim LogIndex As Integer
 
         Try
-            LogIndex = cSPI.SPIEnter("Scheduler.PublishStandAloneJobs", SPIBase.EnterExitTraceLevels.Normal)
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("RelationId={0}, RefreshAlerts={1}", RelationId, RefreshAlerts), True, True)
+            LogIndex = cSPI.MELRADEXEnter("Scheduler.PublishStandAloneJobs", MELRADEXBase.EnterExitTraceLevels.Normal)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("RelationId={0}, RefreshAlerts={1}", RelationId, RefreshAlerts), True, True)
             ' The context is created outside the Using block, so it is disposed in the Finally
             ' below, after the security object.
             Dim dbContext As SyncSQLDBContext = Me.cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
@@ -42,7 +42,7 @@ Partial Public Class Scheduler
                     'First update all of the stand-alone job's statuses
                     Dim RelationJobsList As List(Of RelationJob) = EntityHelper.ExecuteLinqQuery(Of List(Of RelationJob))(Function() _
                                                             (From rw In dbContext.RelationJobs
-                                                             Where rw.RelationType = 1 And rw.LastExecuted <> SPIBase.DBDateZero
+                                                             Where rw.RelationType = 1 And rw.LastExecuted <> MELRADEXBase.DBDateZero
                                                              Where (rw.Flags And 4) > 0
                                                              Order By rw.LastCompleted).ToList, "JobsList")
                     ' The query keeps only relation type 1 jobs that have run at least once and
@@ -61,7 +61,7 @@ Partial Public Class Scheduler
                                                     Where rw.DesktopFolderId = Job.DesktopFolderId _
                                                      AndAlso rw.FolderGuid Is Nothing _
                                                      AndAlso rw.Flags >= 0 _
-                                                     AndAlso (rw.SystemFlags Is Nothing OrElse (rw.SystemFlags And SPIEnumerations.ServerFolderSystemFlags.SystemFolder_Recycle) = 0)
+                                                     AndAlso (rw.SystemFlags Is Nothing OrElse (rw.SystemFlags And MELRADEXEnumerations.ServerFolderSystemFlags.SystemFolder_Recycle) = 0)
                                                     Select rw.Flags, rw.FolderDescription, rw.FolderName).FirstOrDefault
                                     ' Under Option Strict Off the masked integer converts to
                                     ' Boolean, so any nonzero result counts. Folder flag 16
@@ -99,7 +99,7 @@ Partial Public Class Scheduler
                                         .Register1 = Me.cSyncDBAccess.Register1
                                         .Register2 = Me.cSyncDBAccess.Register2
                                         .SQLFailServer = Me.cSyncDBAccess.SQLFailoverPartner
-                                        Dim PermGrantedFlags() As ElvaVo.SPIEnums.PermissionGrantedFlags = Nothing
+                                        Dim PermGrantedFlags() As ElvaVo.MELRADEXEnums.PermissionGrantedFlags = Nothing
                                         ' Flag 2048 is passed as a Boolean. The call fills
                                         ' PermissionsGroups and PermGrantedFlags, and the flags
                                         ' are copied in on the next line.
@@ -130,11 +130,11 @@ Partial Public Class Scheduler
                                             .JobStatus = JobObjectStatus.Active
                                         End If
                                         .JobType = SyncObjectTypes.StandAlone
-                                        .NextExecution = SPIBase.DBDateZero
+                                        .NextExecution = MELRADEXBase.DBDateZero
                                         .NumSteps = 1
                                         .RelationId = Job.RelationId
                                         .RelationName = Job.RelationName
-                                        .RelationStartTime = SPIBase.DBDateZero
+                                        .RelationStartTime = MELRADEXBase.DBDateZero
                                         .ScheduleId = -Job.RelationId
                                         .ServerName = MachineName.LocalMachine.ComputerName
 
@@ -212,8 +212,8 @@ Partial Public Class Scheduler
                                                 ' The refresh is issued as the "System" user with
                                                 ' default permissions rather than on behalf of a
                                                 ' requesting user.
-                                                .PermissionsGranted = ElvaVo.SPIEnums.PermissionGrantedFlags.DefaultPermissions
-                                                .ProgramType = cSPI.SPIProgramId
+                                                .PermissionsGranted = ElvaVo.MELRADEXEnums.PermissionGrantedFlags.DefaultPermissions
+                                                .ProgramType = cSPI.MELRADEXProgramId
                                                 .RelationId = Job.RelationId
                                                 .RequestorGroups = ""
                                                 .RequestorMachine = MachineName.LocalMachine.ComputerName
@@ -245,7 +245,7 @@ Partial Public Class Scheduler
             cSyncCommon.DebugNotify(ex, "", MsgBoxStyle.Critical)
         Finally
             ' Pairs with the SPIEnter index and runs on every exit path.
-            cSPI.SPIExit(LogIndex)
+            cSPI.MELRADEXExit(LogIndex)
         End Try
     End Sub
 #End Region

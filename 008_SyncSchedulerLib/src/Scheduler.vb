@@ -23,7 +23,7 @@ Partial Public Class Scheduler
     Friend cSyncDBAccess As SyncSQLDB
     Friend cSyncCommon As SyncCommon
 
-    Friend WithEvents ServerSet As SPIServerSet
+    Friend WithEvents ServerSet As MELRADEXServerSet
     Friend WithEvents ServiceSet As ComServiceSet
     Friend StatusServer As ComServiceItem
     ''' <summary>
@@ -47,7 +47,7 @@ Partial Public Class Scheduler
     Dim m_Paused As Boolean
 
     Dim m_ArgString As String
-    Dim m_NextRunUTC As DateTime = LandaRia.SPIBase.DBDateZero
+    Dim m_NextRunUTC As DateTime = LandaRia.MELRADEXBase.DBDateZero
     Dim m_TerminationPending As Boolean
 
     Dim m_AllowedMonitors As Integer = Integer.MaxValue
@@ -59,7 +59,7 @@ Partial Public Class Scheduler
     Dim m_CommandQueue As New System.Collections.Generic.Queue(Of CommandRequest)
     Dim m_LockCommandQueue As Object = New Object
     Dim m_cSyncLicense As SyncLicense
-    Dim m_LockLicenses As New SPIMutexTraced("m_LockLicenses")
+    Dim m_LockLicenses As New MELRADEXMutexTraced("m_LockLicenses")
     Dim m_NeedLicenseSave As Boolean
     Dim m_NeedLicenseRefresh As Boolean = True
     Dim m_StartedSchedules As New Dictionary(Of Integer, Integer)
@@ -77,7 +77,7 @@ Partial Public Class Scheduler
         MyBase.New()
     End Sub
 
-    Public Sub New(ByVal clsSPI As LandaRia.SPIBase, ByVal cSyncCommon As SyncCommon, ByVal ServiceSet As ComServiceSet, ArgString As String)
+    Public Sub New(ByVal clsSPI As LandaRia.MELRADEXBase, ByVal cSyncCommon As SyncCommon, ByVal ServiceSet As ComServiceSet, ArgString As String)
         MyBase.New()
 
         SPICommonSource.cSPI = clsSPI
@@ -89,7 +89,7 @@ Partial Public Class Scheduler
             'Main diagnostic log starts in the routine that begins processing
 
             'This new method is called if the Scheduler is started from within Studio
-            lIndent = SPICommonSource.cSPI.SPIEnter("Scheduler.New", LandaRia.SPIBase.EnterExitTraceLevels.EnterExit)
+            lIndent = SPICommonSource.cSPI.MELRADEXEnter("Scheduler.New", LandaRia.MELRADEXBase.EnterExitTraceLevels.EnterExit)
             SPICommonSource.cSPI.TraceDLLVersion()
 
             Me.cSyncCommon = cSyncCommon
@@ -112,28 +112,28 @@ Partial Public Class Scheduler
             Throw
 
         Finally
-            SPICommonSource.cSPI.SPIExit(lIndent)
+            SPICommonSource.cSPI.MELRADEXExit(lIndent)
         End Try
 
     End Sub
 
     Public Sub OnStart(ByVal args() As String)
-        cSPI = New LandaRia.SPIBase("SureSync", LandaRia.SPIBase.ProductIds.SureSync, SPI_ProductVersion(), SPI_AssemblyFileVersion(), False, LandaRia.SPIBase.SPIProgramIds.SyncCmd)
-        cSPI.cSPILog.StartFileNameWithDate = False
-        cSPI.cSPILog.LogFileNamePrefix = cSPI.ProductTracePrefix & ModuleName
-        cSPI.cSPILog.LogStart()
+        cSPI = New LandaRia.MELRADEXBase("SureSync", LandaRia.MELRADEXBase.ProductIds.SureSync, SPI_ProductVersion(), SPI_AssemblyFileVersion(), False, LandaRia.MELRADEXBase.MELRADEXProgramIds.SyncCmd)
+        cSPI.cMELRADEXLog.StartFileNameWithDate = False
+        cSPI.cMELRADEXLog.LogFileNamePrefix = cSPI.ProductTracePrefix & ModuleName
+        cSPI.cMELRADEXLog.LogStart()
 
         Dim lIndent As Integer
         Try
             'Main diagnostic log starts in the routine that begins processing
 
-            lIndent = SPICommonSource.cSPI.SPIEnter("Scheduler.OnStart", LandaRia.SPIBase.EnterExitTraceLevels.EnterExit)
+            lIndent = SPICommonSource.cSPI.MELRADEXEnter("Scheduler.OnStart", LandaRia.MELRADEXBase.EnterExitTraceLevels.EnterExit)
 
             'Connect to db
             cSyncDBAccess = New SyncSQLDB(SPICommonSource.cSPI)
 
             'Read db specs from info file.
-            If SPICommonSource.cSPI.SPIProgramId = LandaRia.SPIBase.SPIProgramIds.SyncCmd Then
+            If SPICommonSource.cSPI.MELRADEXProgramId = LandaRia.MELRADEXBase.MELRADEXProgramIds.SyncCmd Then
                 ' An existing local info file is never overwritten. The standard-location copy is
                 ' used only when no local file exists.
                 If Not IO.File.Exists(cSyncDBAccess.DBInfoFolder & cSyncDBAccess.DBInfoFileName) Then
@@ -170,7 +170,7 @@ Partial Public Class Scheduler
             SPI_AssertNotify(ex)
 
         Finally
-            SPICommonSource.cSPI.SPIExit(lIndent)
+            SPICommonSource.cSPI.MELRADEXExit(lIndent)
         End Try
 
     End Sub
@@ -178,7 +178,7 @@ Partial Public Class Scheduler
     Public Sub OnStop()
         Dim lIndent As Integer
         Try
-            lIndent = SPICommonSource.cSPI.SPIEnter("Scheduler.OnStop", LandaRia.SPIBase.EnterExitTraceLevels.EnterExit)
+            lIndent = SPICommonSource.cSPI.MELRADEXEnter("Scheduler.OnStop", LandaRia.MELRADEXBase.EnterExitTraceLevels.EnterExit)
 
             ' Detached first, so a lost connection during shutdown no longer reaches
             ' ServiceSet_ConnectionLost.
@@ -188,7 +188,7 @@ Partial Public Class Scheduler
             ' internal shutdown.
             m_TerminationPending = True
             If m_SchedInitialized Then
-                SPICommonSource.cSPI.SPI_TerminateProgram = True
+                SPICommonSource.cSPI.MELRADEX_TerminateProgram = True
                 m_WakeServiceEvent.Set()
 
                 ' Only a task already running is waited for, and for at most 15 seconds.
@@ -201,14 +201,14 @@ Partial Public Class Scheduler
                 ' finished.
                 m_threadService.Join(30000)
             Else
-                SpiBase.SPI_LogEvent(SPIException.SPI_ExceptionMessage(m_SchedInitException), EventLogEntryType.Error)
+                SpiBase.SPI_LogEvent(MELRADEXException.MELRADEX_ExceptionMessage(m_SchedInitException), EventLogEntryType.Error)
             End If
 
         Catch ex As Exception
             SPI_AssertNotify(ex)
 
         Finally
-            SPICommonSource.cSPI.SPIExit(lIndent)
+            SPICommonSource.cSPI.MELRADEXExit(lIndent)
 
         End Try
     End Sub
@@ -216,7 +216,7 @@ Partial Public Class Scheduler
     Public Sub OnPause()
         Dim lIndent As Integer
         Try
-            lIndent = SPICommonSource.cSPI.SPIEnter("Scheduler.OnPause", LandaRia.SPIBase.EnterExitTraceLevels.EnterExit)
+            lIndent = SPICommonSource.cSPI.MELRADEXEnter("Scheduler.OnPause", LandaRia.MELRADEXBase.EnterExitTraceLevels.EnterExit)
             ' Only the flag changes here. The worker is not woken.
             m_Paused = True
 
@@ -224,7 +224,7 @@ Partial Public Class Scheduler
             SPI_AssertNotify(ex)
 
         Finally
-            SPICommonSource.cSPI.SPIExit(lIndent)
+            SPICommonSource.cSPI.MELRADEXExit(lIndent)
 
         End Try
     End Sub
@@ -232,7 +232,7 @@ Partial Public Class Scheduler
     Public Sub OnContinue()
         Dim lIndent As Integer
         Try
-            lIndent = SPICommonSource.cSPI.SPIEnter("Scheduler.OnContinue", LandaRia.SPIBase.EnterExitTraceLevels.EnterExit)
+            lIndent = SPICommonSource.cSPI.MELRADEXEnter("Scheduler.OnContinue", LandaRia.MELRADEXBase.EnterExitTraceLevels.EnterExit)
             m_Paused = False
             ' Asks for an immediate scan. Because the earliest time wins, this always wakes the
             ' worker.
@@ -242,7 +242,7 @@ Partial Public Class Scheduler
             SPI_AssertNotify(ex)
 
         Finally
-            SPICommonSource.cSPI.SPIExit(lIndent)
+            SPICommonSource.cSPI.MELRADEXExit(lIndent)
 
         End Try
     End Sub
@@ -250,11 +250,11 @@ Partial Public Class Scheduler
     Private Sub SetNextScanTime(Optional ByVal NewInterval As Integer = -1,
                                Optional ByVal NewAlarmTimeUTC As DateTime? = Nothing)
         ' With no alarm time given, DBDateZero is used.
-        If NewAlarmTimeUTC Is Nothing Then NewAlarmTimeUTC = LandaRia.SPIBase.DBDateZero
+        If NewAlarmTimeUTC Is Nothing Then NewAlarmTimeUTC = LandaRia.MELRADEXBase.DBDateZero
 
         Dim lIndent As Integer
         Try
-            lIndent = SPICommonSource.cSPI.SPIEnter("Scheduler.SetNextScanTime", LandaRia.SPIBase.EnterExitTraceLevels.EnterExit)
+            lIndent = SPICommonSource.cSPI.MELRADEXEnter("Scheduler.SetNextScanTime", LandaRia.MELRADEXBase.EnterExitTraceLevels.EnterExit)
 
             SyncLock m_LockNextScanTime
                 ' A non-negative interval overrides any alarm time passed in. For example, 500
@@ -263,9 +263,9 @@ Partial Public Class Scheduler
                 ' Only an earlier time replaces the pending one, and DBDateZero means nothing is
                 ' pending. With 10:05 pending, 10:10 is ignored, while 10:02 replaces it and wakes
                 ' the worker.
-                If NewAlarmTimeUTC < m_NextScanTimeUTC OrElse m_NextScanTimeUTC = LandaRia.SPIBase.DBDateZero Then
+                If NewAlarmTimeUTC < m_NextScanTimeUTC OrElse m_NextScanTimeUTC = LandaRia.MELRADEXBase.DBDateZero Then
                     m_NextScanTimeUTC = NewAlarmTimeUTC
-                    If SPICommonSource.cSPI.cSPILog.LogIsActive Then SPICommonSource.cSPI.cSPILog.InsertMsg("Next local scan time set to " & m_NextScanTimeUTC.ToLocalTime.ToString)
+                    If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Next local scan time set to " & m_NextScanTimeUTC.ToLocalTime.ToString)
 
                     ' Signalled inside the lock, so the worker never wakes before the new time is
                     ' stored.
@@ -277,7 +277,7 @@ Partial Public Class Scheduler
             cSyncCommon.DebugNotify(ex)
 
         Finally
-            SPICommonSource.cSPI.SPIExit(lIndent)
+            SPICommonSource.cSPI.MELRADEXExit(lIndent)
 
         End Try
     End Sub
@@ -293,7 +293,7 @@ Partial Public Class Scheduler
         If m_SchedInitialized OrElse InitializingScheduler Then Return
 
         Try
-            lIndent = SPICommonSource.cSPI.SPIEnter("Scheduler.InitializeScheduler", LandaRia.SPIBase.EnterExitTraceLevels.EnterExit)
+            lIndent = SPICommonSource.cSPI.MELRADEXEnter("Scheduler.InitializeScheduler", LandaRia.MELRADEXBase.EnterExitTraceLevels.EnterExit)
 
             InitializingScheduler = True
             'We must wait here for the DB layer to init before firing off any calls that attempt bus access
@@ -301,7 +301,7 @@ Partial Public Class Scheduler
 
             SPICommonSource.cSPI.TraceDLLVersion()
 
-            If SPICommonSource.cSPI.cSPILog.LogIsActive Then SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("SQLServerName={0}, SQLDatabaseName={1}, SQLFailoverPartner={2}", cSyncDBAccess.SQLServerName, cSyncDBAccess.SQLDatabaseName, cSyncDBAccess.SQLFailoverPartner), True, True)
+            If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("SQLServerName={0}, SQLDatabaseName={1}, SQLFailoverPartner={2}", cSyncDBAccess.SQLServerName, cSyncDBAccess.SQLDatabaseName, cSyncDBAccess.SQLFailoverPartner), True, True)
 
             'Get our database GUID to be used to clear 'DB Service' records
             m_OurDBGUID = New Guid(cSyncCommon.GetDatabaseGUID(False))
@@ -319,14 +319,14 @@ Partial Public Class Scheduler
             End If
 
             'Get all connected database server names
-            ServerSet = New SPIServerSet(cSPI, ServiceSet, cSyncDBAccess)
+            ServerSet = New MELRADEXServerSet(cSPI, ServiceSet, cSyncDBAccess)
             ServerSet.InitializeFromDatabase()
 
             'Get Status Server now that is initialized with latest data
             StatusServer = ServiceSet.LocalServiceItem
 
             ' SyncLicense is created only while m_LockLicenses is held.
-            Using New SPIMutexWait(m_LockLicenses)
+            Using New MELRADEXMutexWait(m_LockLicenses)
                 m_cSyncLicense = New SyncLicense(cSPI, SpiBase, cSyncCommon, ServiceSet, ServerSet)
             End Using
 
@@ -344,7 +344,7 @@ Partial Public Class Scheduler
             MarkSchedulerAsBusyInDB()
 
             'set-up the default level of logging required
-            cSyncCommon.NTLogLevel = cSyncDBAccess.ControlValueGet("NTLogLevel", LandaRia.SPIBase.EventSeverity.Message)
+            cSyncCommon.NTLogLevel = cSyncDBAccess.ControlValueGet("NTLogLevel", LandaRia.MELRADEXBase.EventSeverity.Message)
 
             'Start async deletes now (load last status) once we know the default log level
             cSyncDBAccess.StartBackgroundDeletes()
@@ -361,7 +361,7 @@ Partial Public Class Scheduler
 
         Finally
             InitializingScheduler = False
-            SPICommonSource.cSPI.SPIExit(lIndent)
+            SPICommonSource.cSPI.MELRADEXExit(lIndent)
             cSyncCommon.LockTables.ReleaseMutex()
         End Try
 
@@ -370,20 +370,20 @@ Partial Public Class Scheduler
     Private Sub Terminate()
         Dim lIndent As Integer
         Try
-            lIndent = SPICommonSource.cSPI.SPIEnter("Scheduler.Terminate", LandaRia.SPIBase.EnterExitTraceLevels.EnterExit)
+            lIndent = SPICommonSource.cSPI.MELRADEXEnter("Scheduler.Terminate", LandaRia.MELRADEXBase.EnterExitTraceLevels.EnterExit)
 
             'Set status that we are quiting
             MarkSchedulerAsStoppedInDB(ServerSet.LocalServer) 'Send status back
 
             'do not logstop yet, so we still have error logging for termination errors
-            SPICommonSource.cSPI.SPI_TerminateProgram = False
+            SPICommonSource.cSPI.MELRADEX_TerminateProgram = False
 
             If ServerSet IsNot Nothing Then
                 ServerSet.Dispose()
                 ServerSet = Nothing
             End If
 
-            SPICommonSource.cSPI.SPI_TerminateProgram = True
+            SPICommonSource.cSPI.MELRADEX_TerminateProgram = True
             If ServiceSet IsNot Nothing Then
                 ServiceSet.Dispose()
                 ServiceSet = Nothing
@@ -401,23 +401,23 @@ Partial Public Class Scheduler
                     ' failure is logged and not rethrown, so LogStop still runs.
                     If sc.Status = ServiceProcess.ServiceControllerStatus.Running Then
                         'if the service is running then we should stop - if not then no need
-                        If SPICommonSource.cSPI.cSPILog.LogIsActive Then SPICommonSource.cSPI.cSPILog.InsertMsg("Attempting to stop the Scheduler service.")
+                        If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Attempting to stop the Scheduler service.")
                         If sc.CanStop Then sc.Stop()
                     End If
                 Catch ex As Exception
-                    SPICommonSource.cSPI.SPI_ErrAttach(, , , , , , , ex)
+                    SPICommonSource.cSPI.MELRADEX_ErrAttach(, , , , , , , ex)
                 End Try
             End If
 
             ' Stopped last so errors from the steps above are still written to the log.
-            SPICommonSource.cSPI.cSPILog.LogStop()
+            SPICommonSource.cSPI.cMELRADEXLog.LogStop()
 
         Catch ex As Exception
             cSyncCommon.DebugNotify(ex)
 
         Finally
             m_TerminationPending = False
-            SPICommonSource.cSPI.SPIExit(lIndent)
+            SPICommonSource.cSPI.MELRADEXExit(lIndent)
         End Try
 
     End Sub

@@ -10,7 +10,7 @@ using System.Reflection;
 using Telerik.Windows.Controls;
 using Microsoft.Win32;
 using LandaRia;
-using MELRADEXStdBaseWLib;
+using SPIStdBaseWLib;
 using Convert = System.Convert;
 
 namespace GalbeTec
@@ -1352,9 +1352,9 @@ namespace GalbeTec
             }
             // The event is written to the event log before the UI check, so services with no user
             // interface still record it.
-            using (var melradexBaseW = new MELRADEXBaseW(MELRADEXBaseSource.cMELRADEX))
+            using (var melradexBaseW = new SPIBaseW(MELRADEXBaseSource.cMELRADEX))
             {
-                melradexBaseW.MELRADEX_LogEvent(Ex.ToString(), Severity);
+                melradexBaseW.SPI_LogEvent(Ex.ToString(), Severity);
             }
 
             // Display alert message to user
@@ -1523,9 +1523,9 @@ namespace GalbeTec
                 // Information messages reach the event log only when there is no user interface.
                 if (MELRADEXBaseSource.cMELRADEX.NoUserInterface || LogType != System.Diagnostics.EventLogEntryType.Information)
                 {
-                    using (var melradexBaseW = new MELRADEXBaseW(MELRADEXBaseSource.cMELRADEX))
+                    using (var melradexBaseW = new SPIBaseW(MELRADEXBaseSource.cMELRADEX))
                     {
-                        melradexBaseW.MELRADEX_LogEvent(messageBoxText, LogType);
+                        melradexBaseW.SPI_LogEvent(messageBoxText, LogType);
                     }
                 }
             }

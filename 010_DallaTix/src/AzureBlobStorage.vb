@@ -4,7 +4,7 @@ Imports Azure.Storage.Blobs
 Imports Azure.Storage.Blobs.Models
 Imports Azure.Storage.Blobs.Specialized
 Imports ZendaTec
-Imports MELRADEXLicenseLib
+Imports SPILicenseLib
 Imports LandaRia
 Imports ElvaVo
 Imports ElvaVo.WinAPIs
@@ -76,7 +76,7 @@ Public Class AzureBlobStorage
             Return BlobFileName
 
         Catch ex As Exception
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
             Throw
         End Try
 
@@ -92,15 +92,15 @@ Public Class AzureBlobStorage
     '''<remarks></remarks>
     Public Sub New(ByVal Common As MELRADEXBase, ByVal ServerProf As AzureStorageAccountProfile)
         ' This is assigned before the Try so that the Finally block can always call MELRADEXExit.
-        cMELRADEX = Common
+        cSPI = Common
 
         Dim Method As Integer
         Try
-            Method = cMELRADEX.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name, MELRADEXBase.EnterExitTraceLevels.Normal)
-            cMELRADEX.TraceDLLVersion()
+            Method = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name, MELRADEXBase.EnterExitTraceLevels.Normal)
+            cSPI.TraceDLLVersion()
 
             m_Profile = ServerProf
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(m_Profile.ToString)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(m_Profile.ToString)
 
             ' This is a process-wide setting. It applies to every connection endpoint created
             ' afterwards, not only to this client.
@@ -110,10 +110,10 @@ Public Class AzureBlobStorage
             CreateClient()
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(Method)
+            cSPI.MELRADEXExit(Method)
         End Try
 
     End Sub
@@ -124,7 +124,7 @@ Public Class AzureBlobStorage
 
         Dim Method As Integer
         Try
-            Method = cMELRADEX.MELRADEXEnter(ModuleName & ".CreateContainer" & " ContainerName=" & ContainerName, MELRADEXBase.EnterExitTraceLevels.Normal)
+            Method = cSPI.MELRADEXEnter(ModuleName & ".CreateContainer" & " ContainerName=" & ContainerName, MELRADEXBase.EnterExitTraceLevels.Normal)
 
             '''Container names must be in the following format: ^(([a-z\d]((-(?=[a-z\d]))|([a-z\d])){2,62})|(\$root))$
             Dim RegExPattern As New Regex("^(([a-z\d]((-(?=[a-z\d]))|([a-z\d])){2,62})|(\$root))$")
@@ -139,10 +139,10 @@ Public Class AzureBlobStorage
             m_BlobClient.GetBlobContainerClient(ContainerName).Create()
 
         Catch ex As Exception
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(Method)
+            cSPI.MELRADEXExit(Method)
         End Try
 
     End Sub
@@ -153,16 +153,16 @@ Public Class AzureBlobStorage
 
         Dim Method As Integer
         Try
-            Method = cMELRADEX.MELRADEXEnter(ModuleName & ".DeleteContainer" & " ContainerName=" & ContainerName, MELRADEXBase.EnterExitTraceLevels.Normal)
+            Method = cSPI.MELRADEXEnter(ModuleName & ".DeleteContainer" & " ContainerName=" & ContainerName, MELRADEXBase.EnterExitTraceLevels.Normal)
 
             ' DeleteIfExists does not raise an error when the container is missing.
             m_BlobClient.GetBlobContainerClient(ContainerName).DeleteIfExists()
 
         Catch ex As Exception
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(Method)
+            cSPI.MELRADEXExit(Method)
         End Try
 
     End Sub
@@ -176,12 +176,12 @@ Public Class AzureBlobStorage
         Dim Method As Integer
         DeleteBlob = False
         Try
-            Method = cMELRADEX.MELRADEXEnter(ModuleName & ".DeleteBlob", MELRADEXBase.EnterExitTraceLevels.Normal)
+            Method = cSPI.MELRADEXEnter(ModuleName & ".DeleteBlob", MELRADEXBase.EnterExitTraceLevels.Normal)
 
             ' The name is normalised here so that the log shows the same name that
             ' GetBlobReference uses.
             BlobName = BlobName.Replace("\"c, "/"c)
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"ContainerName={ContainerName}, BlobName={BlobName}")
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"ContainerName={ContainerName}, BlobName={BlobName}")
 
             ' DeleteIfExists returns False for a missing blob rather than raising an error. Every
             ' path that does not throw therefore returns True.
@@ -189,7 +189,7 @@ Public Class AzureBlobStorage
             DeleteBlob = True
 
         Catch ex As Exception
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
 
             'Azure.Storage errors appear to embed the HTTP status code in the exception in parentheses with the phrase "(404)" embedded in the message
             If ex.Message.Contains("(404)") Then
@@ -198,7 +198,7 @@ Public Class AzureBlobStorage
                 Throw
             End If
         Finally
-            cMELRADEX.MELRADEXExit(Method)
+            cSPI.MELRADEXExit(Method)
         End Try
 
     End Function
@@ -212,18 +212,18 @@ Public Class AzureBlobStorage
         Dim Method As Integer
         ValidateContainer = False
         Try
-            Method = cMELRADEX.MELRADEXEnter(ModuleName & ".ValidateContainer", MELRADEXBase.EnterExitTraceLevels.Normal)
+            Method = cSPI.MELRADEXEnter(ModuleName & ".ValidateContainer", MELRADEXBase.EnterExitTraceLevels.Normal)
 
             ' Exists makes a service call. Authentication or network failures propagate instead of
             ' returning False.
             ValidateContainer = m_BlobClient.GetBlobContainerClient(ContainerName).Exists.Value
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"ContainerName={ContainerName}, Exists={ValidateContainer}")
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"ContainerName={ContainerName}, Exists={ValidateContainer}")
 
         Catch ex As Exception
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(Method)
+            cSPI.MELRADEXExit(Method)
         End Try
 
     End Function
@@ -234,8 +234,8 @@ Public Class AzureBlobStorage
 
         Dim Method As Integer
         Try
-            Method = cMELRADEX.MELRADEXEnter(ModuleName & ".EnumerateAzure", MELRADEXBase.EnterExitTraceLevels.Normal)
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(Request.ToString)
+            Method = cSPI.MELRADEXEnter(ModuleName & ".EnumerateAzure", MELRADEXBase.EnterExitTraceLevels.Normal)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(Request.ToString)
 
             ' An empty Path lists the containers. Otherwise Path has the form
             ' "container:\relative\search".
@@ -246,11 +246,11 @@ Public Class AzureBlobStorage
             End If
 
         Catch ex As Exception
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
             ' Errors are reported through Request.ExceptionData and are not thrown to the caller.
-            Request.ExceptionData = New MELRADEXExceptionData(cMELRADEX, ex)
+            Request.ExceptionData = New MELRADEXExceptionData(cSPI, ex)
         Finally
-            cMELRADEX.MELRADEXExit(Method)
+            cSPI.MELRADEXExit(Method)
         End Try
 
     End Sub
@@ -265,8 +265,8 @@ Public Class AzureBlobStorage
 
         Dim Method As Integer
         Try
-            Method = cMELRADEX.MELRADEXEnter(ModuleName & ".EnumerateContainers", MELRADEXBase.EnterExitTraceLevels.Normal)
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(Request.ToString)
+            Method = cSPI.MELRADEXEnter(ModuleName & ".EnumerateContainers", MELRADEXBase.EnterExitTraceLevels.Normal)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(Request.ToString)
 
             '''Get the specified containers
             'https://docs.microsoft.com/en-us/rest/api/storageservices/List-Containers2?redirectedfrom=MSDN
@@ -300,10 +300,10 @@ Public Class AzureBlobStorage
             Request.Flags = BrowseRequest.BrowseFlags.FinalBatch
 
         Catch ex As Exception
-            MELRADEX_AssertNotify(ex)
-            Request.ExceptionData = New MELRADEXExceptionData(cMELRADEX, ex)
+            SPI_AssertNotify(ex)
+            Request.ExceptionData = New MELRADEXExceptionData(cSPI, ex)
         Finally
-            cMELRADEX.MELRADEXExit(Method)
+            cSPI.MELRADEXExit(Method)
         End Try
 
     End Sub
@@ -315,7 +315,7 @@ Public Class AzureBlobStorage
 
         Dim Method As Integer
         Try
-            Method = cMELRADEX.MELRADEXEnter(ModuleName & ".EnumerateContainer", MELRADEXBase.EnterExitTraceLevels.Normal)
+            Method = cSPI.MELRADEXEnter(ModuleName & ".EnumerateContainer", MELRADEXBase.EnterExitTraceLevels.Normal)
 
             ' StartSearch builds a new listing and CancelSearch drops it. Any other request type
             ' continues the listing from the last batch. Without an earlier StartSearch the
@@ -354,14 +354,14 @@ Public Class AzureBlobStorage
 
                     ' A Path such as ":\x" yields an empty container name.
                     If String.IsNullOrEmpty(ContainerName) Then
-                        Request.ExceptionData = New MELRADEXExceptionData(cMELRADEX, New ArgumentException("No container name found in Request.Path"))
+                        Request.ExceptionData = New MELRADEXExceptionData(cSPI, New ArgumentException("No container name found in Request.Path"))
                         Exit Sub
                     End If
 
                     ' This client is kept because later batches use its Name to build FullPath.
                     m_BlobContainerClient = m_BlobClient.GetBlobContainerClient(ContainerName)
 
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.
                         InsertMsg($"GetBlobs for container={ContainerName}, prefix={m_ListSearchValue}")
                     ' The "/" delimiter limits results to direct children, with one prefix item
                     ' per subfolder. BlobTraits.Metadata is required so that the "attributes",
@@ -408,7 +408,7 @@ Public Class AzureBlobStorage
                 End If
 
                 Dim Items As BlobHierarchyItem = m_ContentsListEnumerator.Current()
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.
                     InsertMsg(String.Format("BlobItem IsBlob={0}, IsPrefix={1}, Prefix={2}, Name={3}",
                                             Items.IsBlob, Items.IsPrefix, Items.Prefix,
                                             If(Items.Blob Is Nothing, "", Items.Blob.Name)))
@@ -443,7 +443,7 @@ Public Class AzureBlobStorage
                             .ObjLength = 0
                         End With
 
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(Folder.ToString)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(Folder.ToString)
                         ObjectList.Add(Folder)
                     Else
                         Dim DirFFD As New MELRADEXFindDataMember
@@ -463,7 +463,7 @@ Public Class AzureBlobStorage
                             .ftLastWriteTime = .ftCreationTime
                             .FileSize = 0
                         End With
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(DirFFD.ToString)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(DirFFD.ToString)
 
                         ObjectList.Add(DirFFD)
                     End If
@@ -509,7 +509,7 @@ Public Class AzureBlobStorage
                             End If
                         End With
 
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(NewFile.ToString)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(NewFile.ToString)
                         ObjectList.Add(NewFile)
 
                     Else
@@ -548,7 +548,7 @@ Public Class AzureBlobStorage
                                 .ftCreationTime = createdate.ToFileTimeUtc
                             End If
                         End With
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.
                             InsertMsg(FileFFD.ToString)
 
                         ObjectList.Add(FileFFD)
@@ -557,14 +557,14 @@ Public Class AzureBlobStorage
 
             Loop While ObjectList.Count < Request.NumberToReturn
 
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Returning EnumeratedObjects={ObjectList.Count:n0}, Request.Flags={Request.Flags}")
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Returning EnumeratedObjects={ObjectList.Count:n0}, Request.Flags={Request.Flags}")
             Request.EnumeratedObjects = ObjectList.ToArray
 
         Catch ex As Exception
-            MELRADEX_AssertNotify(ex)
-            Request.ExceptionData = New MELRADEXExceptionData(cMELRADEX, ex)
+            SPI_AssertNotify(ex)
+            Request.ExceptionData = New MELRADEXExceptionData(cSPI, ex)
         Finally
-            cMELRADEX.MELRADEXExit(Method)
+            cSPI.MELRADEXExit(Method)
         End Try
 
     End Sub
@@ -579,7 +579,7 @@ Public Class AzureBlobStorage
         Dim Method As Integer
         GetBlobReference = Nothing
         Try
-            Method = cMELRADEX.MELRADEXEnter(ModuleName & ".GetBlockBlobReference", MELRADEXBase.EnterExitTraceLevels.Normal)
+            Method = cSPI.MELRADEXEnter(ModuleName & ".GetBlockBlobReference", MELRADEXBase.EnterExitTraceLevels.Normal)
             ' The length check counts characters.
             If String.IsNullOrEmpty(BlobName) OrElse BlobName.Length > 1024 Then
                 Throw New ArgumentException("The blob name must be from 1 to 1024 bytes in length.")
@@ -588,7 +588,7 @@ Public Class AzureBlobStorage
             ''Services stores filenames with forward slashes instead of back slashes, so faking the latter doesn't work out. So convert them prior to relaying to Services.
             BlobName = BlobName.Replace("\"c, "/"c)
 
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.
                 InsertMsg($"ContainerName={ContainerName}, BlobName={BlobName}")
 
             '''Return the specified blob reference.
@@ -596,10 +596,10 @@ Public Class AzureBlobStorage
             GetBlobReference = m_BlobClient.GetBlobContainerClient(ContainerName).GetBlockBlobClient(BlobName)
 
         Catch ex As Exception
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(Method)
+            cSPI.MELRADEXExit(Method)
         End Try
 
     End Function
@@ -610,7 +610,7 @@ Public Class AzureBlobStorage
         GetBlobStream = Nothing
         Dim Method As Integer
         Try
-            Method = cMELRADEX.MELRADEXEnter(ModuleName & ".GetBlobStream", MELRADEXBase.EnterExitTraceLevels.Normal)
+            Method = cSPI.MELRADEXEnter(ModuleName & ".GetBlobStream", MELRADEXBase.EnterExitTraceLevels.Normal)
 
             ' For example, a 10 MB file uses 8,388,608, a 100,000-byte file uses 100,000, and a
             ' 1,000-byte, empty or negative size uses 16,384. CInt cannot overflow here because
@@ -632,7 +632,7 @@ Public Class AzureBlobStorage
                     ' is being read.
                     Dim BlobOpenReadOptions As New BlobOpenReadOptions(allowModifications:=False) With {
                         .BufferSize = buffersize2use}
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.
                         InsertMsg($"ContainerName={ContainerName}, BlobName={BlobName}" & Environment.NewLine &
                                   $"FileSize={FileSize:n0}, BufSize={buffersize2use:n0}, DefaultConnectionLimit={ServicePointManager.DefaultConnectionLimit:n0}")
 
@@ -652,10 +652,10 @@ Public Class AzureBlobStorage
             End Select
 
         Catch ex As Exception
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(Method)
+            cSPI.MELRADEXExit(Method)
         End Try
 
     End Function
@@ -668,11 +668,11 @@ Public Class AzureBlobStorage
             BlobExists = GetBlobReference(ContainerName, BlobName).Exists().Value
 
             BlobName = BlobName.Replace("\"c, "/"c)
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.
                 InsertMsg($"BlobExists={BlobExists}, ContainerName={ContainerName}, BlobName={BlobName}")
 
         Catch ex As Exception
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
             Throw
         End Try
     End Function
@@ -684,9 +684,9 @@ Public Class AzureBlobStorage
 
         Dim Method As Integer
         Try
-            Method = cMELRADEX.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name, MELRADEXBase.EnterExitTraceLevels.Normal)
+            Method = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name, MELRADEXBase.EnterExitTraceLevels.Normal)
 
-            Using New MELRADEXLicense(cMELRADEX)
+            Using New MELRADEXLicense(cSPI)
                 ''Establish the credentials. Valid for 1+ call
                 'Decrypt the IDs
                 Dim rawName As String = MELRADEXCrypto.Symmetric.TranslateFrom(m_Profile.Reg1, 1)
@@ -698,17 +698,17 @@ Public Class AzureBlobStorage
                     URL = $"https://{rawName}.blob.core.windows.net"
                 End If
 
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Creating client for '{URL}'. ")
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Creating client for '{URL}'. ")
                 ' An invalid URL raises UriFormatException here, which propagates out of the
                 ' constructor.
                 m_BlobClient = New BlobServiceClient(New Uri(URL), credentials)
             End Using
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(Method)
+            cSPI.MELRADEXExit(Method)
         End Try
     End Sub
 
@@ -725,12 +725,12 @@ Public Class AzureBlobStorage
 
         Dim Method As Integer
         Try
-            Method = cMELRADEX.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name, MELRADEXBase.EnterExitTraceLevels.Normal)
+            Method = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name, MELRADEXBase.EnterExitTraceLevels.Normal)
 
             ''Services stores filenames with forward slashes instead of back slashes, so faking the latter doesn't work out. So convert them prior to relaying to Services.
             FolderName = FolderName.Replace("\"c, "/"c)
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg($"ContainerName={ContainerName}, FolderName={FolderName}")
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg($"ContainerName={ContainerName}, FolderName={FolderName}")
             End If
 
             Dim Container As BlobContainerClient = m_BlobClient.GetBlobContainerClient(ContainerName)
@@ -747,8 +747,8 @@ Public Class AzureBlobStorage
             ' matches "logs2/x".
             Dim blobItems As Pageable(Of BlobItem) = Container.GetBlobs(prefix:=FolderName)
             For Each blobItem As BlobItem In blobItems
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg($"Deleting blob={FolderName}{blobItem.Name}")
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg($"Deleting blob={FolderName}{blobItem.Name}")
                 End If
 
                 Dim blob As BlockBlobClient = Container.GetBlockBlobClient(blobItem.Name)
@@ -756,7 +756,7 @@ Public Class AzureBlobStorage
 
                 ''Hey, don't throw an unhandled exception when this gets called multipe times for one folder and several bunches of deeply nested folders!
                 If DateTime.UtcNow >= MaxTime Then
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.
                         InsertMsg($"Exiting due to long duration. ")
                     ' Deleted blobs are gone, so a repeat call resumes with whatever remains under
                     ' the prefix.
@@ -767,10 +767,10 @@ Public Class AzureBlobStorage
             Next
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(Method)
+            cSPI.MELRADEXExit(Method)
         End Try
     End Sub
 #End Region

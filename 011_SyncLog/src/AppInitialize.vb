@@ -30,7 +30,7 @@ Friend Class AppInitialize
         Dim AppInitDone As Boolean = False
 
         Try
-            Dim enterLevel As Integer = cSPI.SPIEnter(ModuleName & ".AppInit", EnterExitTraceLevels.Low)
+            Dim enterLevel As Integer = cSPI.MELRADEXEnter(ModuleName & ".AppInit", EnterExitTraceLevels.Low)
 
             ' Instantiate the syncsql db access
             Globals.cSyncDBAccess = New SyncSQLDBLib.SyncSQLDB(cSPI, g_WPFThemes) ' assign the WPF themes for the alerts.
@@ -53,32 +53,32 @@ Friend Class AppInitialize
                 cSyncCommon.NTLogLevel = CType(cSyncCommon.cSyncDBAccess.ControlValueGet("NTLogLevel", 50), EventSeverity)
 
                 ' The UI trace goes in the UI trace folder
-                If cSPI.cSPILog.LogIsOpen() = False Then  ' Don't change trace folders if already open and future processing opens a new file
-                    cSPI.cSPILog.LogFolder = cSyncCommon.OptUITraceFolder
+                If cSPI.cMELRADEXLog.LogIsOpen() = False Then  ' Don't change trace folders if already open and future processing opens a new file
+                    cSPI.cMELRADEXLog.LogFolder = cSyncCommon.OptUITraceFolder
                 End If
 
                 If cSyncCommon.OptTraceUserInterface Then
                     If traceWrapped Then
                         ' These are the same LogStart arguments used for /TW and /T in
                         ' ProcessCommandLine, so the saved option and the switch behave alike.
-                        cSPI.cSPILog.LogStart(True, True, 1000)
+                        cSPI.cMELRADEXLog.LogStart(True, True, 1000)
                     Else
-                        cSPI.cSPILog.LogStart(True, True, 0)
+                        cSPI.cMELRADEXLog.LogStart(True, True, 0)
                     End If
                 Else  ' UI trace is off
                     ' A /TW switch keeps the trace running even when the saved options turn UI
                     ' tracing off. A trace started by /T alone is stopped here if its file has not
                     ' been opened yet.
-                    If cSPI.cSPILog.LogIsActive AndAlso cSPI.cSPILog.LogIsOpen() = False AndAlso m_paramTraceWrap = False Then
+                    If cSPI.cMELRADEXLog.LogIsActive AndAlso cSPI.cMELRADEXLog.LogIsOpen() = False AndAlso m_paramTraceWrap = False Then
                         ' if the decorators are on, and the file hasn't been opened yet then turn the trace off.
-                        cSPI.cSPILog.LogStop()
+                        cSPI.cMELRADEXLog.LogStop()
                     End If
                 End If
 
                 AppInitDone = True
             End If
 
-            cSPI.SPIExit(enterLevel)
+            cSPI.MELRADEXExit(enterLevel)
 
         Catch ex As Exception
             SPI_AssertErrAttach(ex)
@@ -111,21 +111,21 @@ Friend Class AppInitialize
         ProcessCommandLine = False
 
         Try
-            enterLevel = cSPI.SPIEnter(ModuleName & ".ProcessCommandLine", EnterExitTraceLevels.Low)
+            enterLevel = cSPI.MELRADEXEnter(ModuleName & ".ProcessCommandLine", EnterExitTraceLevels.Low)
 
             Line = Command()
 
             ' Line changes only through SPI_ParseDelimitedString, so the loop ends once parsing
             ' has consumed the whole argument string.
             Do While Len(Line) <> 0
-                Delimited = Trim(cSPI.SPI_ParseDelimitedString(Line, " "))
+                Delimited = Trim(cSPI.MELRADEX_ParseDelimitedString(Line, " "))
                 If Len(Delimited) <> 0 Then
                     ' The switch is the first two characters, upper-cased, and the rest of the
                     ' token is its value. For example, "/dSales" gives Parm "/D" and Value
                     ' "Sales", and "/TW" gives Parm "/T" and Value "W".
                     Parm = UCase(Left(Delimited, 2))
                     If Len(Delimited) > 2 Then
-                        Value = Trim(cSPI.SPI_ParseDelimitedString(Mid(Delimited, 3), " "))
+                        Value = Trim(cSPI.MELRADEX_ParseDelimitedString(Mid(Delimited, 3), " "))
                     Else
                         Value = ""
                     End If
@@ -135,7 +135,7 @@ Friend Class AppInitialize
                         ' Help is shown on its own and the function returns False. Any errors
                         ' gathered from earlier switches are not displayed.
                         Case "/?"   'Help
-                            AlertMessages.Append(String.Format(SPI_Msg(2810), cSPI.SPI_ProgramName))   '"The command line switches for {0} are..."
+                            AlertMessages.Append(String.Format(SPI_Msg(2810), cSPI.MELRADEX_ProgramName))   '"The command line switches for {0} are..."
                             AlertMessages.Append(ControlChars.CrLf)
                             AlertMessages.Append(SPI_Msg(2831))             ' one of the following
                             AlertMessages.Append(SPI_Msg(2811))             ' DB name
@@ -198,7 +198,7 @@ Friend Class AppInitialize
                             ' A non-numeric value makes CInt throw. The outer handler catches it,
                             ' so the result is a debug notification and False rather than an
                             ' alert.
-                            cSPI.SPI_ProductId = CInt(Value)
+                            cSPI.MELRADEX_ProductId = CInt(Value)
 
                         Case "/C"  ' set the culture to something other than the OS current language
                             Try
@@ -210,7 +210,7 @@ Friend Class AppInitialize
                                 AlertMessages.Append("Unable to set culture to ")
                                 AlertMessages.Append(Value)
                                 AlertMessages.Append(". ")
-                                AlertMessages.Append(SPIException.SPI_ExceptionMessage(ex))
+                                AlertMessages.Append(MELRADEXException.MELRADEX_ExceptionMessage(ex))
 
                             End Try
 
@@ -317,14 +317,14 @@ Friend Class AppInitialize
 
             ' This runs after the loop, so /P takes effect wherever it appears. It is set before
             ' LogStart so the trace file is written to that folder.
-            cSPI.cSPILog.LogFolder = CmdTraceFolder   'change to the path defined on the command line, when no command line parameter then reset to the default location.
+            cSPI.cMELRADEXLog.LogFolder = CmdTraceFolder   'change to the path defined on the command line, when no command line parameter then reset to the default location.
 
             ' When both /TW and /T are given, /TW decides the wrap setting.
             If m_paramTraceWrap Then
                 ' if the command line includes the trace wrap parameter then trace is on. With or without the On command. This overrides the control value.
-                cSPI.cSPILog.LogStart(True, True, 1000)
+                cSPI.cMELRADEXLog.LogStart(True, True, 1000)
             ElseIf TurnTraceOn Then  ' the command line included the Trace On flag.
-                cSPI.cSPILog.LogStart(True, True, 0)
+                cSPI.cMELRADEXLog.LogStart(True, True, 0)
             End If
 
             ' Every syntax error is shown together in one alert, and the database is not opened.
@@ -340,9 +340,9 @@ Friend Class AppInitialize
                 End If
 
                 ' A Nothing result means the database opened.
-                Dim spiEx As SPIException = Globals.cSyncDBAccess.ValidateDB(ValidateDB_Options.FileOpen, mruItem)
+                Dim spiEx As MELRADEXException = Globals.cSyncDBAccess.ValidateDB(ValidateDB_Options.FileOpen, mruItem)
                 If spiEx IsNot Nothing Then
-                    g_WPFThemes.DisplayAlert(String.Format("Failed to open the database. " & Environment.NewLine & SPIException.SPI_ExceptionMessage(spiEx)))
+                    g_WPFThemes.DisplayAlert(String.Format("Failed to open the database. " & Environment.NewLine & MELRADEXException.MELRADEX_ExceptionMessage(spiEx)))
                     Exit Function
                 End If
 
@@ -367,7 +367,7 @@ Friend Class AppInitialize
         Finally
             ' Finally makes sure SPIExit is matched on every early Exit Function as well as on
             ' exceptions.
-            cSPI.SPIExit(enterLevel)
+            cSPI.MELRADEXExit(enterLevel)
         End Try
 
     End Function

@@ -17,7 +17,7 @@ Public Class ByteDisplayConverter : Implements IValueConverter
          Return ""
       End If
 
-      Return cSPI.SPI_ByteCountToString(nBytes)
+      Return cSPI.MELRADEX_ByteCountToString(nBytes)
    End Function
 
    Public Function ConvertBack(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.ConvertBack

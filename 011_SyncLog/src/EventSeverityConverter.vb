@@ -1,7 +1,7 @@
 Imports System.Windows.Data
 Imports System.Globalization
 
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports SPICommonSource
 
 Namespace SyncLog

@@ -14,7 +14,7 @@ Class ExportSelectWindow
 		Const ProcName As String = "btnBrowse_Click"
 		Dim EnterLevel As Integer
 		Try
-			EnterLevel = cSPI.SPIEnter(ModuleName & "." & ProcName)
+			EnterLevel = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 			Using SyncFileBrowser As New Forms.FolderBrowserDialog
 				With SyncFileBrowser
 					.RootFolder = Environment.SpecialFolder.Desktop
@@ -31,7 +31,7 @@ Class ExportSelectWindow
 		Catch ex As System.Exception
 			g_WPFThemes.DebugNotify(ex, Me)
 		Finally
-			cSPI.SPIExit(EnterLevel)
+			cSPI.MELRADEXExit(EnterLevel)
 		End Try
 	End Sub
 
@@ -39,12 +39,12 @@ Class ExportSelectWindow
 		Const ProcName As String = "ExportSelectWindow_Loaded"
 		Dim EnterLevel As Integer
 		Try
-			EnterLevel = cSPI.SPIEnter(ModuleName & "." & ProcName)
+			EnterLevel = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 			g_WPFThemes.SetWindowToTheme(Me)
 			g_WPFThemes.SetPanelToTheme(panelExportOptions)
-			Dim LastDate As Date = cSyncDBAccess.ControlValueGet("LastLogExportDate", SPIBase.DBDateZero)
+			Dim LastDate As Date = cSyncDBAccess.ControlValueGet("LastLogExportDate", MELRADEXBase.DBDateZero)
 			' DBDateZero is the default returned when no earlier export date is stored.
-			If LastDate = SPIBase.DBDateZero Then
+			If LastDate = MELRADEXBase.DBDateZero Then
 				lblLastExport.Text = "This is the first time you are exporting logs. "
 			Else
 				' The stored date is passed through ToLocalTime and shown with the "f" format
@@ -57,7 +57,7 @@ Class ExportSelectWindow
 		Catch ex As System.Exception
 			g_WPFThemes.DebugNotify(ex, Me)
 		Finally
-			cSPI.SPIExit(EnterLevel)
+			cSPI.MELRADEXExit(EnterLevel)
 		End Try
 	End Sub
 
@@ -73,7 +73,7 @@ Class ExportSelectWindow
 		ExportAll = False
 		ExportSingle = False
 		Try
-			EnterLevel = cSPI.SPIEnter(ModuleName & "." & ProcName)
+			EnterLevel = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 			Me.ShowDialog()
 			' The controls keep their state after Close, so they can still be read once ShowDialog
 			' returns.
@@ -84,7 +84,7 @@ Class ExportSelectWindow
 		Catch ex As System.Exception
 			g_WPFThemes.DebugNotify(ex, Me)
 		Finally
-			cSPI.SPIExit(EnterLevel)
+			cSPI.MELRADEXExit(EnterLevel)
 		End Try
 		Return Result
 	End Function
@@ -92,12 +92,12 @@ Class ExportSelectWindow
 		Const ProcName As String = "btnCancel_Click"
 		Dim EnterLevel As Integer
 		Try
-			EnterLevel = cSPI.SPIEnter(ModuleName & "." & ProcName)
+			EnterLevel = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 			Me.Close()
 		Catch ex As System.Exception
 			g_WPFThemes.DebugNotify(ex, Me)
 		Finally
-			cSPI.SPIExit(EnterLevel)
+			cSPI.MELRADEXExit(EnterLevel)
 		End Try
 	End Sub
 
@@ -105,7 +105,7 @@ Class ExportSelectWindow
 		Const ProcName As String = "btnExport_Click"
 		Dim EnterLevel As Integer
 		Try
-			EnterLevel = cSPI.SPIEnter(ModuleName & "." & ProcName)
+			EnterLevel = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 			' Appending "" turns Nothing into an empty string so the length check below cannot
 			' fail.
 			txtExportFolder.Text = Trim(txtExportFolder.Text & "")
@@ -140,7 +140,7 @@ Class ExportSelectWindow
 		Catch ex As System.Exception
 			g_WPFThemes.DebugNotify(ex, Me)
 		Finally
-			cSPI.SPIExit(EnterLevel)
+			cSPI.MELRADEXExit(EnterLevel)
 		End Try
 	End Sub
 

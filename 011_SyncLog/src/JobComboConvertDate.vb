@@ -1,6 +1,6 @@
 Imports System.Windows.Data
 Imports System.Globalization
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Namespace SyncLog
 Public Class JobComboConvertDate : Implements IValueConverter
    Public Function Convert(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.Convert

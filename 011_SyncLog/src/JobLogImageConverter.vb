@@ -2,7 +2,7 @@ Imports System.Windows.Data
 Imports System.Globalization
 Imports System.Windows
 
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 
 Namespace SyncLog
 ''' <summary>

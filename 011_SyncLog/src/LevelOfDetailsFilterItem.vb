@@ -16,12 +16,12 @@ Public Class LevelOfDetailsFilterItem
 		End Set
 	End Property
 
-	Private m_Value As SPIBase.EventSeverity
-	Property Value As SPIBase.EventSeverity
+	Private m_Value As MELRADEXBase.EventSeverity
+	Property Value As MELRADEXBase.EventSeverity
 		Get
 			Return m_Value
 		End Get
-		Set(value As SPIBase.EventSeverity)
+		Set(value As MELRADEXBase.EventSeverity)
 			m_Value = value
 			RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Value"))
 		End Set

@@ -30,7 +30,7 @@ Partial Public Class SyncLog
         Dim regKey As Microsoft.Win32.RegistryKey = Nothing
 
         Try
-            SPI_hndl = cSPI.SPIEnter("MainWindow.MRUDatabaseUpdate", SPIBase.EnterExitTraceLevels.Standard)
+            SPI_hndl = cSPI.MELRADEXEnter("MainWindow.MRUDatabaseUpdate", MELRADEXBase.EnterExitTraceLevels.Standard)
 
             ' First update the in-memory list
             Dim i, j As Integer
@@ -117,8 +117,8 @@ Partial Public Class SyncLog
             If regKey Is Nothing Then
                 regKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(cSPI.ProductRegBaseKeyWithVer & "\Options")
                 If regKey Is Nothing Then
-                    cSPI.SPI_ErrAttach(1010, SPI_Msg(2872) & cSPI.ProductRegBaseKeyWithVer & "\Options", False, -1, False, SPIBase.EventSeverity.None, SPIBase.EventCategory.None, Nothing, "")
-                    cSPI.SPI_ErrRaise()
+                    cSPI.MELRADEX_ErrAttach(1010, SPI_Msg(2872) & cSPI.ProductRegBaseKeyWithVer & "\Options", False, -1, False, MELRADEXBase.EventSeverity.None, MELRADEXBase.EventCategory.None, Nothing, "")
+                    cSPI.MELRADEX_ErrRaise()
                 End If
             End If
 
@@ -217,7 +217,7 @@ Partial Public Class SyncLog
         Finally
             ' The trace handle is released here, after both Try blocks, so it closes once on every
             ' path, including the early Exit Try.
-            cSPI.SPIExit(SPI_hndl)
+            cSPI.MELRADEXExit(SPI_hndl)
         End Try
     End Sub
 
@@ -230,7 +230,7 @@ Partial Public Class SyncLog
         Dim oldProduct As String = "", oldSQLServerName As String = "", _
             oldSQLFailoverPartner As String = "", oldRegister1 As String = "", oldRegister2 As String = ""
         Try
-            newOptionsHndl = cSPI.SPIEnter("MainWindow.SwitchDatabase", SPIBase.EnterExitTraceLevels.Standard)
+            newOptionsHndl = cSPI.MELRADEXEnter("MainWindow.SwitchDatabase", MELRADEXBase.EnterExitTraceLevels.Standard)
             ' This keeps the current execution ID so it can be reselected if the switch falls back
             ' to the old database.
             m_SelectedExecIdOnRefresh = g_ExecId
@@ -241,7 +241,7 @@ Partial Public Class SyncLog
             oldRegister2 = cSyncDBAccess.Register2
 
             BusyTaskMessage = "Switching databases..."
-            cSPI.SPI_ErrClear()
+            cSPI.MELRADEX_ErrClear()
 
             Dim valDBOptions As SyncSQLDB.ValidateDB_Options = SyncSQLDB.ValidateDB_Options.VALIDATE_DB_IGNORE_DB_VERSION
             ' An empty database name is validated with the DB version check ignored. A named
@@ -257,14 +257,14 @@ Partial Public Class SyncLog
                         .SQLInstanceName = NewSQLServer,
                         .SQLFailoverPartner = NewSQLFailServer
                     }
-            Dim spiExcpt As SPIException = cSyncDBAccess.ValidateDB(valDBOptions, mruDbItemForDbVal, Nothing)
+            Dim spiExcpt As MELRADEXException = cSyncDBAccess.ValidateDB(valDBOptions, mruDbItemForDbVal, Nothing)
             If spiExcpt IsNot Nothing Then
-                cSPI.SPIErr_Description = SPIException.SPI_ExceptionMessage(spiExcpt)
+                cSPI.MELRADEXErr_Description = MELRADEXException.MELRADEX_ExceptionMessage(spiExcpt)
                 ' Errors 1001 and -2147217842 show no alert. The code still falls through to
                 ' restore the previous database.
                 If cSPI.SPIErr_Number <> 1001 AndAlso _
                     cSPI.SPIErr_Number <> -2147217842 Then
-                    g_WPFThemes.DisplayAlert(SPI_Msg(4692) & vbCrLf & SPI_Msg(1871) & cSPI.SPIErr_Number & vbCrLf & cSPI.SPIErr_Description, Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
+                    g_WPFThemes.DisplayAlert(SPI_Msg(4692) & vbCrLf & SPI_Msg(1871) & cSPI.SPIErr_Number & vbCrLf & cSPI.MELRADEXErr_Description, Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
                 End If
             Else
                 ' On success the saved exec ID is dropped, so the refresh does not try to reselect
@@ -285,7 +285,7 @@ Partial Public Class SyncLog
                                         }
             Dim spiExcptRestore = cSyncDBAccess.ValidateDB(SyncSQLDB.ValidateDB_Options.VALIDATE_DB_CONNECT, mruDbItemForDbRestore, Nothing)
             If spiExcptRestore IsNot Nothing Then
-                g_WPFThemes.DisplayAlert(SPI_Msg(786) & SPIException.SPI_ExceptionMessage(spiExcptRestore) & vbCrLf & vbCrLf & _
+                g_WPFThemes.DisplayAlert(SPI_Msg(786) & MELRADEXException.MELRADEX_ExceptionMessage(spiExcptRestore) & vbCrLf & vbCrLf & _
                                              SPI_Msg(3184), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
                 Me.Close()
             End If
@@ -306,13 +306,13 @@ Partial Public Class SyncLog
                                             }
                 Dim spiExcptRestore = cSyncDBAccess.ValidateDB(SyncSQLDB.ValidateDB_Options.VALIDATE_DB_CONNECT, mruDbItemForDbRestore, Nothing)
                 If spiExcptRestore IsNot Nothing Then
-                    g_WPFThemes.DisplayAlert(SPI_Msg(786) & SPIException.SPI_ExceptionMessage(spiExcptRestore) & vbCrLf & vbCrLf & _
+                    g_WPFThemes.DisplayAlert(SPI_Msg(786) & MELRADEXException.MELRADEX_ExceptionMessage(spiExcptRestore) & vbCrLf & vbCrLf & _
                                                  SPI_Msg(3184), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
                     Me.Close()
                     Exit Try
                 End If
             Catch exRestore As System.Exception
-                g_WPFThemes.DisplayAlert(SPI_Msg(786) & SPI_Msg(3184) & vbCrLf & SPIException.SPI_ExceptionMessage(exRestore), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
+                g_WPFThemes.DisplayAlert(SPI_Msg(786) & SPI_Msg(3184) & vbCrLf & MELRADEXException.MELRADEX_ExceptionMessage(exRestore), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
                 Me.Close()
                 Exit Try
             End Try
@@ -342,7 +342,7 @@ Partial Public Class SyncLog
         Finally
             ' The busy message is cleared on every path, including a failed switch.
             BusyTaskMessage = ""
-            cSPI.SPIExit(newOptionsHndl)
+            cSPI.MELRADEXExit(newOptionsHndl)
         End Try
     End Sub
 
@@ -351,7 +351,7 @@ Partial Public Class SyncLog
 
         ' This closes the window whenever it is activated after program termination has been
         ' requested.
-        If cSPI.SPI_TerminateProgram Then
+        If cSPI.MELRADEX_TerminateProgram Then
             Me.Close()
         End If
     End Sub

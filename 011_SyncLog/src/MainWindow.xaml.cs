@@ -18,7 +18,7 @@ using Microsoft.Win32;
 using Telerik.Windows.Controls;
 using Telerik.Windows.Controls.GridView;
 using Telerik.Windows.Data;
-using SPIBase = LandaRia.SPIBase;
+using MELRADEXBase = LandaRia.MELRADEXBase;
 using SyncSQLDBSource = SyncSQLDBLib;
 using SyncSQLEnumSource = ElvaVo.SureSyncEnums;
 
@@ -89,17 +89,17 @@ namespace SyncLog
         /// DBDateZero and DBDateSafeMax mean no bound. LogSelectionGroupTitle compares against
         /// these same values.
         /// </summary>
-        private DateTime m_JobStartDateFilter = SPIBase.DBDateZero;
-        private DateTime m_JobEndDateFilter = SPIBase.DBDateSafeMax;
+        private DateTime m_JobStartDateFilter = MELRADEXBase.DBDateZero;
+        private DateTime m_JobEndDateFilter = MELRADEXBase.DBDateSafeMax;
 
-        private SPIBase.EventSeverity m_LogLevelOfDetailsFilter;
-        private DateTime m_LogStartDateFilter = SPIBase.DBDateZero;
-        private DateTime m_LogEndDateFilter = SPIBase.DBDateSafeMax;
+        private MELRADEXBase.EventSeverity m_LogLevelOfDetailsFilter;
+        private DateTime m_LogStartDateFilter = MELRADEXBase.DBDateZero;
+        private DateTime m_LogEndDateFilter = MELRADEXBase.DBDateSafeMax;
         private string m_LogFileNameFilter = "";
         private ObservableItemCollection<LevelOfDetailsFilterItem> m_FileDetailsFilterCollection = new ObservableItemCollection<LevelOfDetailsFilterItem>();
         private ObservableItemCollection<LevelOfDetailsFilterItem> m_DetailsLevelToDeleteCollection = new ObservableItemCollection<LevelOfDetailsFilterItem>();
 
-        private SPIBase.EventSeverity m_LevelOfDetailsOnEntry;
+        private MELRADEXBase.EventSeverity m_LevelOfDetailsOnEntry;
         private int m_SelectedScheduleId;
         /// <summary>
         /// -1 means no run is waiting to be reselected after a reload.
@@ -124,14 +124,14 @@ namespace SyncLog
         /// </summary>
         public MainWindow()
         {
-            SPIBaseSource.cSPI = new LandaRia.SPIBase("SureSync", SPIBase.ProductIds.S0736SPILogFileManager, SPIBaseSource.SPI_ProductVersion(),
-                SPIBaseSource.SPI_AssemblyFileVersion(), true, SPIBase.SPIProgramIds.S1523SPILogFileManager);
-            SPIBaseSource.cSPI.cSPILog.LogFileNamePrefix = SPIBaseSource.cSPI.ProductTracePrefix + "SyncLog";
-            SPIBaseSource.cSPI.cSPILog.StartFileNameWithDate = false;
-            SPIBaseSource.cSPI.cSPILog.LogStart(true, true);
-            Globals.cSPIW = new SPIStdBaseWLib.SPIBaseW(SPIBaseSource.cSPI);
+            MELRADEXBaseSource.cMELRADEX = new LandaRia.MELRADEXBase("SureSync", MELRADEXBase.ProductIds.S0736SPILogFileManager, MELRADEXBaseSource.MELRADEX_ProductVersion(),
+                MELRADEXBaseSource.MELRADEX_AssemblyFileVersion(), true, MELRADEXBase.MELRADEXProgramIds.S1523SPILogFileManager);
+            MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogFileNamePrefix = MELRADEXBaseSource.cMELRADEX.ProductTracePrefix + "SyncLog";
+            MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.StartFileNameWithDate = false;
+            MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogStart(true, true);
+            Globals.cSPIW = new SPIStdBaseWLib.SPIBaseW(MELRADEXBaseSource.cMELRADEX);
 
-            Globals.g_WPFThemes = new GalbeTec.WPFTheme(SPIBaseSource.cSPI, Application.Current, "");
+            Globals.g_WPFThemes = new GalbeTec.WPFTheme(MELRADEXBaseSource.cMELRADEX, Application.Current, "");
 
 
             InitializeComponent();
@@ -171,9 +171,9 @@ namespace SyncLog
             set
             {
                 _BusyTaskMessage = value;
-                if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
+                if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
                 {
-                    SPIBaseSource.cSPI.cSPILog.InsertMsg("BusyTaskMessage=" + _BusyTaskMessage, true, true);
+                    MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("BusyTaskMessage=" + _BusyTaskMessage, true, true);
                 }
                 // Worker tasks (export, delete) also set this property, but the busy indicator and
                 // label may only be touched on the dispatcher thread. Off that thread the update
@@ -212,9 +212,9 @@ namespace SyncLog
             {
                 _BusyProgressMessage = value;
 
-                if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
+                if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
                 {
-                    SPIBaseSource.cSPI.cSPILog.InsertMsg("BusyProgressMessage=" + _BusyProgressMessage, true, true);
+                    MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("BusyProgressMessage=" + _BusyProgressMessage, true, true);
                 }
                 // Same thread rule as BusyTaskMessage. Setting this property never shows or hides
                 // the indicator by itself.
@@ -328,7 +328,7 @@ namespace SyncLog
             }
         }
 
-        private SPIBase.EventSeverity LevelOfDetailsFilter
+        private MELRADEXBase.EventSeverity LevelOfDetailsFilter
         {
             get { return m_LogLevelOfDetailsFilter; }
             set { m_LogLevelOfDetailsFilter = value; }
@@ -363,7 +363,7 @@ namespace SyncLog
 
         public string ProductName
         {
-            get { return SPIBaseSource.cSPI.ProductName; }
+            get { return MELRADEXBaseSource.cMELRADEX.ProductName; }
         }
 
         public string LogSelectionGroupTitle
@@ -371,7 +371,7 @@ namespace SyncLog
             get
             {
                 // The title reads "Filtered" when any job filter differs from its default.
-                if (JobScheduleFilter != 0 || JobRelationFilter != 0 || JobStartDateFilter != SPIBase.DBDateZero || JobEndDateFilter != SPIBase.DBDateSafeMax)
+                if (JobScheduleFilter != 0 || JobRelationFilter != 0 || JobStartDateFilter != MELRADEXBase.DBDateZero || JobEndDateFilter != MELRADEXBase.DBDateSafeMax)
                     return "Log Selection (Filtered)";
                 else
                     return "Log Selection";
@@ -389,7 +389,7 @@ namespace SyncLog
         /// </summary>
         private void SyncLog_Activated(object sender, EventArgs e)
         {
-            if (SPIBaseSource.cSPI.SPI_TerminateProgram)
+            if (MELRADEXBaseSource.cMELRADEX.MELRADEX_TerminateProgram)
                 this.Close();
         }
 
@@ -398,14 +398,14 @@ namespace SyncLog
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow.SyncLog_Loaded", SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.SyncLog_Loaded", MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
                 Globals.g_MainLogForm = this;
                 bool AppInitialized = new AppInitialize().AppInit();
                 if (!AppInitialized)
                 {
                     // Setting the flag, rather than calling Close here, lets Activated close the
                     // window.
-                    SPIBaseSource.cSPI.SPI_TerminateProgram = true;
+                    MELRADEXBaseSource.cMELRADEX.MELRADEX_TerminateProgram = true;
                     return;
                 }
 
@@ -414,14 +414,14 @@ namespace SyncLog
                 // Remembered so ReselectLog can select this run once the job list is loaded.
                 m_SelectedExecIdOnRefresh = Globals.g_ExecId;
 
-                RegistryKey oRegSubkey = Registry.CurrentUser.OpenSubKey(SPIBaseSource.cSPI.ProductRegBaseKeyWithVer + @"\JobLog", true);
+                RegistryKey oRegSubkey = Registry.CurrentUser.OpenSubKey(MELRADEXBaseSource.cMELRADEX.ProductRegBaseKeyWithVer + @"\JobLog", true);
                 if (oRegSubkey == null)
                 {
-                    oRegSubkey = Registry.CurrentUser.CreateSubKey(SPIBaseSource.cSPI.ProductRegBaseKeyWithVer + @"\JobLog");
+                    oRegSubkey = Registry.CurrentUser.CreateSubKey(MELRADEXBaseSource.cMELRADEX.ProductRegBaseKeyWithVer + @"\JobLog");
                     if (oRegSubkey == null)
                     {
-                        SPIBaseSource.cSPI.SPI_ErrAttach(1010, SPIBaseSource.SPI_Msg(2872) + SPIBaseSource.cSPI.ProductRegBaseKeyWithVer + @"\JobLog");
-                        SPIBaseSource.cSPI.SPI_ErrRaise();
+                        MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrAttach(1010, MELRADEXBaseSource.MELRADEX_Msg(2872) + MELRADEXBaseSource.cMELRADEX.ProductRegBaseKeyWithVer + @"\JobLog");
+                        MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrRaise();
                     }
                 }
 
@@ -452,19 +452,19 @@ namespace SyncLog
 
                 // The items are identified by Value. The registry DetailLevel value and
                 // lbLevelOfDetails.SelectedValue must match one of these severities.
-                FileDetailsFilterCollection.Add(new LevelOfDetailsFilterItem() { DisplayText = SPIBaseSource.SPI_Msg(160), Value = SPIBase.EventSeverity.Connection });
-                FileDetailsFilterCollection.Add(new LevelOfDetailsFilterItem() { DisplayText = SPIBaseSource.SPI_Msg(161), Value = SPIBase.EventSeverity.Warning });
-                FileDetailsFilterCollection.Add(new LevelOfDetailsFilterItem() { DisplayText = SPIBaseSource.SPI_Msg(50), Value = SPIBase.EventSeverity.Info });
-                FileDetailsFilterCollection.Add(new LevelOfDetailsFilterItem() { DisplayText = SPIBaseSource.SPI_Msg(162), Value = SPIBase.EventSeverity.Success });
-                FileDetailsFilterCollection.Add(new LevelOfDetailsFilterItem() { DisplayText = SPIBaseSource.SPI_Msg(163), Value = SPIBase.EventSeverity.Error });
-                FileDetailsFilterCollection.Add(new LevelOfDetailsFilterItem() { DisplayText = SPIBaseSource.SPI_Msg(52), Value = SPIBase.EventSeverity.Terminate });
+                FileDetailsFilterCollection.Add(new LevelOfDetailsFilterItem() { DisplayText = MELRADEXBaseSource.MELRADEX_Msg(160), Value = MELRADEXBase.EventSeverity.Connection });
+                FileDetailsFilterCollection.Add(new LevelOfDetailsFilterItem() { DisplayText = MELRADEXBaseSource.MELRADEX_Msg(161), Value = MELRADEXBase.EventSeverity.Warning });
+                FileDetailsFilterCollection.Add(new LevelOfDetailsFilterItem() { DisplayText = MELRADEXBaseSource.MELRADEX_Msg(50), Value = MELRADEXBase.EventSeverity.Info });
+                FileDetailsFilterCollection.Add(new LevelOfDetailsFilterItem() { DisplayText = MELRADEXBaseSource.MELRADEX_Msg(162), Value = MELRADEXBase.EventSeverity.Success });
+                FileDetailsFilterCollection.Add(new LevelOfDetailsFilterItem() { DisplayText = MELRADEXBaseSource.MELRADEX_Msg(163), Value = MELRADEXBase.EventSeverity.Error });
+                FileDetailsFilterCollection.Add(new LevelOfDetailsFilterItem() { DisplayText = MELRADEXBaseSource.MELRADEX_Msg(52), Value = MELRADEXBase.EventSeverity.Terminate });
                 ((CollectionViewSource)this.Resources["LevelOfDetailsFilter"]).Source = FileDetailsFilterCollection;
 
-                LevelOfDetailsToDeleteCollection.Add(new LevelOfDetailsFilterItem() { DisplayText = SPIBaseSource.SPI_Msg(5383), Value = SPIBase.EventSeverity.Connection });
-                LevelOfDetailsToDeleteCollection.Add(new LevelOfDetailsFilterItem() { DisplayText = SPIBaseSource.SPI_Msg(5384), Value = SPIBase.EventSeverity.Warning });
-                LevelOfDetailsToDeleteCollection.Add(new LevelOfDetailsFilterItem() { DisplayText = SPIBaseSource.SPI_Msg(5385), Value = SPIBase.EventSeverity.Info });
-                LevelOfDetailsToDeleteCollection.Add(new LevelOfDetailsFilterItem() { DisplayText = SPIBaseSource.SPI_Msg(3636), Value = SPIBase.EventSeverity.Success });
-                LevelOfDetailsFilterItem DeleteAllLevelsItem = new LevelOfDetailsFilterItem() { DisplayText = SPIBaseSource.SPI_Msg(5386), Value = SPIBase.EventSeverity.Diagnostic };
+                LevelOfDetailsToDeleteCollection.Add(new LevelOfDetailsFilterItem() { DisplayText = MELRADEXBaseSource.MELRADEX_Msg(5383), Value = MELRADEXBase.EventSeverity.Connection });
+                LevelOfDetailsToDeleteCollection.Add(new LevelOfDetailsFilterItem() { DisplayText = MELRADEXBaseSource.MELRADEX_Msg(5384), Value = MELRADEXBase.EventSeverity.Warning });
+                LevelOfDetailsToDeleteCollection.Add(new LevelOfDetailsFilterItem() { DisplayText = MELRADEXBaseSource.MELRADEX_Msg(5385), Value = MELRADEXBase.EventSeverity.Info });
+                LevelOfDetailsToDeleteCollection.Add(new LevelOfDetailsFilterItem() { DisplayText = MELRADEXBaseSource.MELRADEX_Msg(3636), Value = MELRADEXBase.EventSeverity.Success });
+                LevelOfDetailsFilterItem DeleteAllLevelsItem = new LevelOfDetailsFilterItem() { DisplayText = MELRADEXBaseSource.MELRADEX_Msg(5386), Value = MELRADEXBase.EventSeverity.Diagnostic };
                 LevelOfDetailsToDeleteCollection.Add(DeleteAllLevelsItem);
                 ((CollectionViewSource)this.Resources["LevelOfDetailsToDelete"]).Source = LevelOfDetailsToDeleteCollection;
                 // Preselects DeleteAllLevelsItem. DeleteLogEntries_Click uses the same Diagnostic
@@ -493,7 +493,7 @@ namespace SyncLog
 
                 // A missing DetailLevel value means Info. The level read here is also the one that
                 // ClearDetailFilters_Click restores.
-                LevelOfDetailsFilter = (SPIBase.EventSeverity)oRegSubkey.GetValue("DetailLevel", Convert.ToInt32(SPIBase.EventSeverity.Info));
+                LevelOfDetailsFilter = (MELRADEXBase.EventSeverity)oRegSubkey.GetValue("DetailLevel", Convert.ToInt32(MELRADEXBase.EventSeverity.Info));
                 m_LevelOfDetailsOnEntry = LevelOfDetailsFilter;
                 lbLevelOfDetails.SelectedValue = LevelOfDetailsFilter;
                 oRegSubkey.Close();
@@ -502,27 +502,27 @@ namespace SyncLog
                 // delete and replace events only narrow the log at severity values up to Warning.
                 // Above that the list stays empty.
                 FileEventFilter.Clear();
-                if (LevelOfDetailsFilter <= SPIBase.EventSeverity.Warning)
+                if (LevelOfDetailsFilter <= MELRADEXBase.EventSeverity.Warning)
                 {
                     if (chkAdds.IsChecked == true)
                     {
-                        FileEventFilter.Add((short)SPIBase.FileEventType.RightOnlyAdd);
-                        FileEventFilter.Add((short)SPIBase.FileEventType.LeftOnlyAdd);
+                        FileEventFilter.Add((short)MELRADEXBase.FileEventType.RightOnlyAdd);
+                        FileEventFilter.Add((short)MELRADEXBase.FileEventType.LeftOnlyAdd);
                     }
                     if (chkAlters.IsChecked == true)
                     {
-                        FileEventFilter.Add((short)SPIBase.FileEventType.RightOnlyAlter);
-                        FileEventFilter.Add((short)SPIBase.FileEventType.LeftOnlyAlter);
+                        FileEventFilter.Add((short)MELRADEXBase.FileEventType.RightOnlyAlter);
+                        FileEventFilter.Add((short)MELRADEXBase.FileEventType.LeftOnlyAlter);
                     }
                     if (chkDeletes.IsChecked == true)
                     {
-                        FileEventFilter.Add((short)SPIBase.FileEventType.RightOnlyDelete);
-                        FileEventFilter.Add((short)SPIBase.FileEventType.LeftOnlyDelete);
+                        FileEventFilter.Add((short)MELRADEXBase.FileEventType.RightOnlyDelete);
+                        FileEventFilter.Add((short)MELRADEXBase.FileEventType.LeftOnlyDelete);
                     }
                     // Only the right-side replace event type is added for Replaces.
                     if (chkReplaces.IsChecked == true)
                     {
-                        FileEventFilter.Add((short)SPIBase.FileEventType.RightOnlyReplace);
+                        FileEventFilter.Add((short)MELRADEXBase.FileEventType.RightOnlyReplace);
                     }
                 }
 
@@ -566,11 +566,11 @@ namespace SyncLog
             }
             catch (Exception ex)
             {
-                SPIBaseSource.SPI_AssertErrAttach(ex);
+                MELRADEXBaseSource.MELRADEX_AssertErrAttach(ex);
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
             }
         }
 
@@ -636,17 +636,17 @@ namespace SyncLog
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow.MainWindow_Closed", SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.MainWindow_Closed", MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
 
 
-                RegistryKey oRegSubkey = Registry.CurrentUser.OpenSubKey(SPIBaseSource.cSPI.ProductRegBaseKeyWithVer + @"\JobLog", true);
+                RegistryKey oRegSubkey = Registry.CurrentUser.OpenSubKey(MELRADEXBaseSource.cMELRADEX.ProductRegBaseKeyWithVer + @"\JobLog", true);
                 if (oRegSubkey == null)
                 {
-                    oRegSubkey = Registry.CurrentUser.CreateSubKey(SPIBaseSource.cSPI.ProductRegBaseKeyWithVer + @"\JobLog");
+                    oRegSubkey = Registry.CurrentUser.CreateSubKey(MELRADEXBaseSource.cMELRADEX.ProductRegBaseKeyWithVer + @"\JobLog");
                     if (oRegSubkey == null)
                     {
-                        SPIBaseSource.cSPI.SPI_ErrAttach(1010, SPIBaseSource.SPI_Msg(2872) + SPIBaseSource.cSPI.ProductRegBaseKeyWithVer + @"\JobLog");
-                        SPIBaseSource.cSPI.SPI_ErrRaise();
+                        MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrAttach(1010, MELRADEXBaseSource.MELRADEX_Msg(2872) + MELRADEXBaseSource.cMELRADEX.ProductRegBaseKeyWithVer + @"\JobLog");
+                        MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrRaise();
                     }
                 }
 
@@ -682,11 +682,11 @@ namespace SyncLog
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
 
                 // cSPI is released last. Any code that runs after this and uses it will fail.
-                SPIBaseSource.cSPI.Dispose();
-                SPIBaseSource.cSPI = null;
+                MELRADEXBaseSource.cMELRADEX.Dispose();
+                MELRADEXBaseSource.cMELRADEX = null;
             }
         }
 
@@ -700,7 +700,7 @@ namespace SyncLog
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow.JobSelectionChanged", SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.JobSelectionChanged", MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
                 // The selection is null while the job list is cleared or reloaded. No log refresh
                 // happens then.
                 if (rcbJobs.SelectedItem == null)
@@ -729,7 +729,7 @@ namespace SyncLog
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
             }
         }
 
@@ -738,7 +738,7 @@ namespace SyncLog
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow.LoadJobsInSchedule", SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.LoadJobsInSchedule", MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
                 m_JobsInSchedule.Clear();
                 m_LoggingMachineName = "";
                 // Runs that are not part of a schedule have no jobs to pick from. The
@@ -792,7 +792,7 @@ namespace SyncLog
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
             }
         }
 
@@ -802,7 +802,7 @@ namespace SyncLog
 
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow.ReselectLog", SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.ReselectLog", MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
                 // -1 means no run is waiting to be reselected. The value is cleared after one use,
                 // so later reloads keep the user's own selection.
                 if (m_SelectedExecIdOnRefresh != -1)
@@ -830,7 +830,7 @@ namespace SyncLog
             finally
             {
                 BusyTaskMessage = "";
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
             }
         }
 
@@ -845,7 +845,7 @@ namespace SyncLog
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow.RefreshLogAsync", SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.RefreshLogAsync", MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
                 // Each refresh disposes the previous retriever and builds a new one from the
                 // current filter values. Changing a filter has no effect until the next refresh.
                 if (m_JobLogDataProvider != null)
@@ -887,7 +887,7 @@ namespace SyncLog
             finally
             {
                 BusyTaskMessage = "";
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
             }
         }
 
@@ -900,7 +900,7 @@ namespace SyncLog
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow.RefreshLog", SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.RefreshLog", MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
                 if (m_JobLogDataProvider != null)
                 {
                     m_JobLogDataProvider.Dispose();
@@ -936,7 +936,7 @@ namespace SyncLog
             finally
             {
                 BusyTaskMessage = "";
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
             }
         }
 
@@ -949,15 +949,15 @@ namespace SyncLog
 
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow.MRUDatabaseLoad", SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
-                oRegSubkey = Registry.CurrentUser.OpenSubKey(SPIBaseSource.cSPI.ProductRegBaseKeyWithVer + @"\Options", true);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.MRUDatabaseLoad", MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                oRegSubkey = Registry.CurrentUser.OpenSubKey(MELRADEXBaseSource.cMELRADEX.ProductRegBaseKeyWithVer + @"\Options", true);
                 if (oRegSubkey == null)
                 {
-                    oRegSubkey = Registry.CurrentUser.CreateSubKey(SPIBaseSource.cSPI.ProductRegBaseKeyWithVer + @"\Options");
+                    oRegSubkey = Registry.CurrentUser.CreateSubKey(MELRADEXBaseSource.cMELRADEX.ProductRegBaseKeyWithVer + @"\Options");
                     if (oRegSubkey == null)
                     {
-                        SPIBaseSource.cSPI.SPI_ErrAttach(1010, SPIBaseSource.SPI_Msg(2872) + SPIBaseSource.cSPI.ProductRegBaseKeyWithVer + @"\Options");
-                        SPIBaseSource.cSPI.SPI_ErrRaise();
+                        MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrAttach(1010, MELRADEXBaseSource.MELRADEX_Msg(2872) + MELRADEXBaseSource.cMELRADEX.ProductRegBaseKeyWithVer + @"\Options");
+                        MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrRaise();
                     }
                 }
 
@@ -1040,7 +1040,7 @@ namespace SyncLog
                     oRegSubkey.Close();
                     oRegSubkey = null;
                 }
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
             }
         }
 
@@ -1065,7 +1065,7 @@ namespace SyncLog
             MRUDbItem DbMruItem = null;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow.MRUDatabaseUpdate", SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.MRUDatabaseUpdate", MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
                 DbMruItem = new MRUDbItem();
                 DbMruItem.IsSQL = true;
                 DbMruItem.Register1 = Globals.cSyncDBAccess.Register1;
@@ -1125,14 +1125,14 @@ namespace SyncLog
                 }
                 ((CollectionViewSource)this.Resources["dbMRUView"]).View.Refresh();
                 {
-                    oRegSubkey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(SPIBaseSource.cSPI.ProductRegBaseKeyWithVer + @"\Options", true);
+                    oRegSubkey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(MELRADEXBaseSource.cMELRADEX.ProductRegBaseKeyWithVer + @"\Options", true);
                     if (oRegSubkey == null)
                     {
-                        oRegSubkey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(SPIBaseSource.cSPI.ProductRegBaseKeyWithVer + @"\Options");
+                        oRegSubkey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(MELRADEXBaseSource.cMELRADEX.ProductRegBaseKeyWithVer + @"\Options");
                         if (oRegSubkey == null)
                         {
-                            SPIBaseSource.cSPI.SPI_ErrAttach(1010, SPIBaseSource.SPI_Msg(2872) + SPIBaseSource.cSPI.ProductRegBaseKeyWithVer + @"\Options");
-                            SPIBaseSource.cSPI.SPI_ErrRaise();
+                            MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrAttach(1010, MELRADEXBaseSource.MELRADEX_Msg(2872) + MELRADEXBaseSource.cMELRADEX.ProductRegBaseKeyWithVer + @"\Options");
+                            MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrRaise();
                         }
                     }
                     int MaxMruIndex = 0;
@@ -1237,7 +1237,7 @@ namespace SyncLog
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
             }
 
         }
@@ -1261,7 +1261,7 @@ namespace SyncLog
 
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow.SwitchDatabase", SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.SwitchDatabase", MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
                 // Remembers the current run so it can be reselected if the switch fails and the
                 // old database is reconnected.
                 m_SelectedExecIdOnRefresh = Globals.g_ExecId;
@@ -1273,7 +1273,7 @@ namespace SyncLog
 
                 BusyTaskMessage = "Switching databases...";
 
-                SPIBaseSource.cSPI.SPI_ErrClear();
+                MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrClear();
                 SyncSQLDBSource.SyncSQLDB.ValidateDB_Options ValidationOption = SyncSQLDBSource.SyncSQLDB.ValidateDB_Options.SilentOnPreviousFailure;
 
                 // With no database name, validation runs with SilentOnPreviousFailure. A named
@@ -1281,16 +1281,16 @@ namespace SyncLog
                 if ((NewSQLDBName ?? string.Empty).Length > 0)
                     ValidationOption = SyncSQLDBSource.SyncSQLDB.ValidateDB_Options.ConnectSyncingDB;
                 SyncSQLDBSource.DbMRUItem DbMruItem = new SyncSQLDBSource.DbMRUItem() { DatabaseName = NewSQLDBName, Register1 = Register1, Register2 = Register2, SQLInstanceName = NewSQLServer, SQLFailoverPartner = NewSQLFailServer };
-                LandaRia.SPIException ValidateFailure = Globals.cSyncDBAccess.ValidateDB(ValidationOption, DbMruItem);
+                LandaRia.MELRADEXException ValidateFailure = Globals.cSyncDBAccess.ValidateDB(ValidationOption, DbMruItem);
 
                 // On failure the previous connection is restored. If that also fails, the window
                 // is closed.
                 if (ValidateFailure != null)
                 {
-                    SPIBaseSource.cSPI.SPIErr_Description = LandaRia.SPIException.SPI_ExceptionMessage(ValidateFailure);
-                    if (SPIBaseSource.cSPI.SPIErr_Number != 1001 && SPIBaseSource.cSPI.SPIErr_Number != -2147217842) //not license or db mismatch error
+                    MELRADEXBaseSource.cMELRADEX.MELRADEXErr_Description = LandaRia.MELRADEXException.MELRADEX_ExceptionMessage(ValidateFailure);
+                    if (MELRADEXBaseSource.cMELRADEX.SPIErr_Number != 1001 && MELRADEXBaseSource.cMELRADEX.SPIErr_Number != -2147217842) //not license or db mismatch error
                     {
-                        Globals.g_WPFThemes.DisplayAlert(SPIBaseSource.SPI_Msg(4692) + System.Environment.NewLine + SPIBaseSource.SPI_Msg(1871) + SPIBaseSource.cSPI.SPIErr_Number.ToString() + System.Environment.NewLine + SPIBaseSource.cSPI.SPIErr_Description, this);
+                        Globals.g_WPFThemes.DisplayAlert(MELRADEXBaseSource.MELRADEX_Msg(4692) + System.Environment.NewLine + MELRADEXBaseSource.MELRADEX_Msg(1871) + MELRADEXBaseSource.cMELRADEX.SPIErr_Number.ToString() + System.Environment.NewLine + MELRADEXBaseSource.cMELRADEX.MELRADEXErr_Description, this);
                     }
 
                     // Attempt previous database config
@@ -1298,7 +1298,7 @@ namespace SyncLog
                     ValidateFailure = Globals.cSyncDBAccess.ValidateDB(SyncSQLDBSource.SyncSQLDB.ValidateDB_Options.ConnectSyncingDB, DbMruItem);
                     if (ValidateFailure != null)
                     {
-                        Globals.g_WPFThemes.DisplayAlert(SPIBaseSource.SPI_Msg(786) + LandaRia.SPIException.SPI_ExceptionMessage(ValidateFailure) + System.Environment.NewLine + System.Environment.NewLine + SPIBaseSource.SPI_Msg(3184), this);
+                        Globals.g_WPFThemes.DisplayAlert(MELRADEXBaseSource.MELRADEX_Msg(786) + LandaRia.MELRADEXException.MELRADEX_ExceptionMessage(ValidateFailure) + System.Environment.NewLine + System.Environment.NewLine + MELRADEXBaseSource.MELRADEX_Msg(3184), this);
                         Close();
                     }
                 }
@@ -1317,16 +1317,16 @@ namespace SyncLog
                 try
                 {
                     SyncSQLDBSource.DbMRUItem PreviousDbMruItem = new SyncSQLDBSource.DbMRUItem() { DatabaseName = PreviousSqlDatabaseName, Register1 = PreviousRegister1, Register2 = PreviousRegister2, SQLInstanceName = PreviousSqlServerName, SQLFailoverPartner = PreviousSQLFailoverPartner };
-                    LandaRia.SPIException PreviousFailure = Globals.cSyncDBAccess.ValidateDB(SyncSQLDBSource.SyncSQLDB.ValidateDB_Options.ConnectSyncingDB, PreviousDbMruItem);
+                    LandaRia.MELRADEXException PreviousFailure = Globals.cSyncDBAccess.ValidateDB(SyncSQLDBSource.SyncSQLDB.ValidateDB_Options.ConnectSyncingDB, PreviousDbMruItem);
                     if (PreviousFailure != null)
                     {
-                        Globals.g_WPFThemes.DisplayAlert(SPIBaseSource.SPI_Msg(786) + LandaRia.SPIException.SPI_ExceptionMessage(PreviousFailure) + System.Environment.NewLine + System.Environment.NewLine + SPIBaseSource.SPI_Msg(3184), this);
+                        Globals.g_WPFThemes.DisplayAlert(MELRADEXBaseSource.MELRADEX_Msg(786) + LandaRia.MELRADEXException.MELRADEX_ExceptionMessage(PreviousFailure) + System.Environment.NewLine + System.Environment.NewLine + MELRADEXBaseSource.MELRADEX_Msg(3184), this);
                         Close();
                     }
                 }
                 catch (Exception exPrevious)
                 {
-                    Globals.g_WPFThemes.DisplayAlert(SPIBaseSource.SPI_Msg(786) + SPIBaseSource.SPI_Msg(3184) + "\r\n" + LandaRia.SPIException.SPI_ExceptionMessage(exPrevious), this);
+                    Globals.g_WPFThemes.DisplayAlert(MELRADEXBaseSource.MELRADEX_Msg(786) + MELRADEXBaseSource.MELRADEX_Msg(3184) + "\r\n" + LandaRia.MELRADEXException.MELRADEX_ExceptionMessage(exPrevious), this);
                     Close();
                 }
             }
@@ -1353,7 +1353,7 @@ namespace SyncLog
             finally
             {
                 BusyTaskMessage = "";
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
             }
         }
 
@@ -1362,7 +1362,7 @@ namespace SyncLog
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow.menuExit_Click", SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.menuExit_Click", MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
                 Close();
             }
             catch (Exception ex)
@@ -1371,7 +1371,7 @@ namespace SyncLog
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
             }
         }
 
@@ -1380,7 +1380,7 @@ namespace SyncLog
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow.menuSwitchDB_Click", SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.menuSwitchDB_Click", MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
                 // Empty arguments make SwitchDatabase validate with SilentOnPreviousFailure
                 // instead of connecting to a named database.
                 SwitchDatabase("", "", "", "", "");
@@ -1391,7 +1391,7 @@ namespace SyncLog
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
             }
         }
 
@@ -1400,7 +1400,7 @@ namespace SyncLog
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow.menuExport_Click", SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.menuExport_Click", MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
                 ExportSelectWindow ExportSelect = new ExportSelectWindow();
                 ExportSelect.Owner = this;
                 bool ExportAll = false;
@@ -1412,12 +1412,12 @@ namespace SyncLog
                     return;
 
                 // Unless everything is exported, continue where the previous export stopped
-                DateTime ExportStartDate = SPIBase.DBDateZero;
+                DateTime ExportStartDate = MELRADEXBase.DBDateZero;
                 if (!ExportAll)
                 {
                     // Without "export all", the export starts at the time saved by the last
                     // multi-instance export.
-                    ExportStartDate = Globals.cSyncDBAccess.ControlValueGet("LastLogExportDate", SPIBase.DBDateZero);
+                    ExportStartDate = Globals.cSyncDBAccess.ControlValueGet("LastLogExportDate", MELRADEXBase.DBDateZero);
                 }
 
                 BusyTaskMessage = "Exporting log entries...";
@@ -1431,7 +1431,7 @@ namespace SyncLog
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
             }
         }
 
@@ -1446,8 +1446,8 @@ namespace SyncLog
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow.ExportLogFiles", SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
-                ExportFolder = SPIBaseSource.cSPI.SPI_BackslashAtEnd(ExportFolder, "\\");
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.ExportLogFiles", MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                ExportFolder = MELRADEXBaseSource.cMELRADEX.MELRADEX_BackslashAtEnd(ExportFolder, "\\");
                 // ReadUncommitted lets the export read without waiting on locks held by running
                 // jobs. It may see rows that are not yet committed.
                 using (SyncSQLDBSource.SureSyncEntitiesWrapper EntitiesContextWrapper = Globals.cSyncDBAccess.CreateSureSyncEntitiesWrapper(System.Data.IsolationLevel.ReadUncommitted, 0, false))
@@ -1470,7 +1470,7 @@ namespace SyncLog
                     // from the beginning of that instance.
                     if (ExportSingle)
                     {
-                        ExportStartDate = SPIBase.DBDateZero;
+                        ExportStartDate = MELRADEXBase.DBDateZero;
                         JobsQuery = JobsQuery.Where(r => r.ExecId == Globals.g_ExecId);
                     }
                     else
@@ -1479,7 +1479,7 @@ namespace SyncLog
                     }
                     var JobsList = JobsQuery.OrderBy(r => r.ExecId).ThenBy(r => r.EventTime).Distinct().ToList();
 
-                    DateTime LastEventTime = SPIBase.DBDateZero;
+                    DateTime LastEventTime = MELRADEXBase.DBDateZero;
                     int PreviousExecId = -2;
                     int FilesExported = 0;
                     int RecordsExported = 0;
@@ -1514,7 +1514,7 @@ namespace SyncLog
                             .FirstOrDefault();
                         // An instance with no entries at or after the export start produces no
                         // file.
-                        if (JobStartTimeUTC <= SPIBase.DBDateZero)
+                        if (JobStartTimeUTC <= MELRADEXBase.DBDateZero)
                             continue;
 
                         int FileSuffix = 0;
@@ -1558,7 +1558,7 @@ namespace SyncLog
                             // Name pattern is "<ScheduleId:00>-<ExecId:000> <yyMMdd local> <job
                             // name cut to 50 chars>". For example, ScheduleId 3, ExecId 42 and job
                             // "Nightly" give "03-042 yyMMdd Nightly".
-                            string BaseFileName = string.Format("{0:00}-{1:000} {2:yyMMdd} {3}", JobsListItem.ScheduleId, JobsListItem.ExecId, JobStartTimeLocal, SPIBaseSource.cSPI.ForceValidFileName(SPIBase.Left(JobName, 50)));
+                            string BaseFileName = string.Format("{0:00}-{1:000} {2:yyMMdd} {3}", JobsListItem.ScheduleId, JobsListItem.ExecId, JobStartTimeLocal, MELRADEXBaseSource.cMELRADEX.ForceValidFileName(MELRADEXBase.Left(JobName, 50)));
                             string ExportFileName = ExportFolder + BaseFileName + ".txt";
                             // Files are never overwritten. A taken name gets " 001", " 002" and so
                             // on before ".txt".
@@ -1605,7 +1605,7 @@ namespace SyncLog
                                     LineBuilder.Append(LogRow.Flags).Append('\t');
                                     // The source text is only exported for rows at Error severity
                                     // or above. For other rows the last column stays empty.
-                                    if ((LogRow.EventSource ?? string.Empty).Length > 0 && LogRow.EventSeverity >= (int)SPIBase.EventSeverity.Error)
+                                    if ((LogRow.EventSource ?? string.Empty).Length > 0 && LogRow.EventSeverity >= (int)MELRADEXBase.EventSeverity.Error)
                                     {
                                         LineBuilder.Append('"').Append(LogRow.EventSource.Replace("\r\n", "; ").Replace("\"", "\"\"")).Append('"');
                                     }
@@ -1618,7 +1618,7 @@ namespace SyncLog
                                     // Job start lines are kept so that the job list stays complete
                                     foreach (SyncSQLDBSource.JobLog LogRow in LogRows)
                                     {
-                                        if (LogRow.EventSeverity != (int)SPIBase.EventSeverity.Info || (LogRow.EventCategory != (int)SPIBase.EventCategory.Program && LogRow.EventCategory != 62))
+                                        if (LogRow.EventSeverity != (int)MELRADEXBase.EventSeverity.Info || (LogRow.EventCategory != (int)MELRADEXBase.EventCategory.Program && LogRow.EventCategory != 62))
                                         {
                                             // The rows were read with AsNoTracking, so each one
                                             // must be attached before the context can delete it.
@@ -1662,7 +1662,7 @@ namespace SyncLog
             finally
             {
                 BusyTaskMessage = "";
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
             }
         }
 
@@ -1675,7 +1675,7 @@ namespace SyncLog
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow.HelpRequested", SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.HelpRequested", MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
                 Globals.cSyncCommon.DisplayHelpTopic(m_HelpTopicId);
             }
             catch (Exception ex)
@@ -1684,7 +1684,7 @@ namespace SyncLog
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
             }
         }
 
@@ -1693,7 +1693,7 @@ namespace SyncLog
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow.CmdHelp_Executed", SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.CmdHelp_Executed", MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
                 Globals.cSyncCommon.DisplayHelpTopic(m_HelpTopicId);
             }
             catch (Exception ex)
@@ -1702,7 +1702,7 @@ namespace SyncLog
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
             }
         }
         #endregion
@@ -1720,28 +1720,28 @@ namespace SyncLog
             string ProductType = null;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow.About_Click", SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
-                if (SPIBaseSource.cSPI.ProductCategory == SPIBase.ProductCategories.S0006SVR)
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.About_Click", MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                if (MELRADEXBaseSource.cMELRADEX.ProductCategory == MELRADEXBase.ProductCategories.S0006SVR)
                 {
-                    ProductType = SPIBaseSource.SPI_Msg(3994);
+                    ProductType = MELRADEXBaseSource.MELRADEX_Msg(3994);
                 }
-                else if (SPIBaseSource.cSPI.ProductCategory == SPIBase.ProductCategories.S0009Client)
+                else if (MELRADEXBaseSource.cMELRADEX.ProductCategory == MELRADEXBase.ProductCategories.S0009Client)
                 {
                     ProductType = "SureSync Endpoint";
                 }
                 else
                 {
-                    ProductType = SPIBaseSource.SPI_Msg(3415);
+                    ProductType = MELRADEXBaseSource.MELRADEX_Msg(3415);
                 }
-                About oAboutWindow = new About(SPIBaseSource.cSPI);
+                About oAboutWindow = new About(MELRADEXBaseSource.cMELRADEX);
                 oAboutWindow.Owner = this;
-                oAboutWindow.DisplayAbout(SPIBaseSource.cSPI.ProductName, ProductType, "1997-" + DateTime.Now.Year.ToString(), SPIBaseSource.SPI_ProductVersion() + " (" + System.Diagnostics.FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly().Location).FileBuildPart + ")");
+                oAboutWindow.DisplayAbout(MELRADEXBaseSource.cMELRADEX.ProductName, ProductType, "1997-" + DateTime.Now.Year.ToString(), MELRADEXBaseSource.MELRADEX_ProductVersion() + " (" + System.Diagnostics.FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly().Location).FileBuildPart + ")");
             }
             catch (Exception ex)
             {
                 Globals.g_WPFThemes.DebugNotify(ex, this, "");
             }
-            SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+            MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
         }
 
         private void RibbonApplicationMenuItem_Hover(object sender, Telerik.Windows.RadRoutedEventArgs e)
@@ -1785,7 +1785,7 @@ namespace SyncLog
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow.ClearDetailFilters_Click", SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.ClearDetailFilters_Click", MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
 
                 rdtLogStartDate.SelectedValue = null;
                 rdtLogEndDate.SelectedValue = null;
@@ -1809,7 +1809,7 @@ namespace SyncLog
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
             }
         }
 
@@ -1822,7 +1822,7 @@ namespace SyncLog
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow." + MethodBase.GetCurrentMethod().Name, SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow." + MethodBase.GetCurrentMethod().Name, MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
 
                 cmbJobNameFilter.SelectedIndex = 0;
                 cmbRelationNameFilter.SelectedIndex = 0;
@@ -1836,7 +1836,7 @@ namespace SyncLog
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
             }
         }
 
@@ -1845,7 +1845,7 @@ namespace SyncLog
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow.SetJobFilter", SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.SetJobFilter", MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
                 BusyTaskMessage = "Updating log filters...";
 
                 //Take Schedule/Relation Filter 
@@ -1858,7 +1858,7 @@ namespace SyncLog
                 JobRelationFilter = RelationItem.RelationId;
 
                 //Take Start Date filter
-                JobStartDateFilter = SPIBase.DBDateZero;
+                JobStartDateFilter = MELRADEXBase.DBDateZero;
 
                 if (rdtJobStartTime.SelectedValue.HasValue)
                 {
@@ -1868,7 +1868,7 @@ namespace SyncLog
                 }
 
                 //Take End Date filter
-                JobEndDateFilter = SPIBase.DBDateSafeMax;
+                JobEndDateFilter = MELRADEXBase.DBDateSafeMax;
                 if (rdtJobEndTime.SelectedValue.HasValue)
                 {
                     JobEndDateFilter = rdtJobEndTime.SelectedValue.Value.ToUniversalTime();
@@ -1885,7 +1885,7 @@ namespace SyncLog
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
             }
         }
 
@@ -1897,7 +1897,7 @@ namespace SyncLog
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow.SetLogDetailsFilter", SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.SetLogDetailsFilter", MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
 
                 //First get the joblog instance number of job selected in a schedule
                 m_JobIdInScheduleFilter = 0;
@@ -1923,49 +1923,49 @@ namespace SyncLog
                 FileNameFilter = txtFileFilter.Text;
                 LevelOfDetailsFilter = ((LevelOfDetailsFilterItem)(lbLevelOfDetails.SelectedItem)).Value;
 
-                EventStartDateFilter = SPIBase.DBDateZero;
+                EventStartDateFilter = MELRADEXBase.DBDateZero;
                 if (rdtLogStartDate.SelectedValue.HasValue)
                 {
                     EventStartDateFilter = Convert.ToDateTime(rdtLogStartDate.SelectedValue).ToUniversalTime();
                 }
 
-                EventEndDateFitler = SPIBase.DBDateSafeMax;
+                EventEndDateFitler = MELRADEXBase.DBDateSafeMax;
                 if (rdtLogEndDate.SelectedValue.HasValue)
                 {
                     EventEndDateFitler = Convert.ToDateTime(rdtLogEndDate.SelectedValue).ToUniversalTime();
                 }
 
                 FileEventFilter.Clear();
-                if (LevelOfDetailsFilter <= SPIBase.EventSeverity.Warning)
+                if (LevelOfDetailsFilter <= MELRADEXBase.EventSeverity.Warning)
                 {
                     if (chkAdds.IsChecked == true)
                     {
-                        FileEventFilter.Add((short)SPIBase.FileEventType.RightOnlyAdd);
-                        FileEventFilter.Add((short)SPIBase.FileEventType.LeftOnlyAdd);
+                        FileEventFilter.Add((short)MELRADEXBase.FileEventType.RightOnlyAdd);
+                        FileEventFilter.Add((short)MELRADEXBase.FileEventType.LeftOnlyAdd);
                     }
                     if (chkAlters.IsChecked == true)
                     {
-                        FileEventFilter.Add((short)SPIBase.FileEventType.RightOnlyAlter);
-                        FileEventFilter.Add((short)SPIBase.FileEventType.LeftOnlyAlter);
+                        FileEventFilter.Add((short)MELRADEXBase.FileEventType.RightOnlyAlter);
+                        FileEventFilter.Add((short)MELRADEXBase.FileEventType.LeftOnlyAlter);
                     }
                     if (chkDeletes.IsChecked == true)
                     {
-                        FileEventFilter.Add((short)SPIBase.FileEventType.RightOnlyDelete);
-                        FileEventFilter.Add((short)SPIBase.FileEventType.LeftOnlyDelete);
+                        FileEventFilter.Add((short)MELRADEXBase.FileEventType.RightOnlyDelete);
+                        FileEventFilter.Add((short)MELRADEXBase.FileEventType.LeftOnlyDelete);
                     }
                     if (chkReplaces.IsChecked == true)
                     {
-                        FileEventFilter.Add((short)SPIBase.FileEventType.RightOnlyReplace);
+                        FileEventFilter.Add((short)MELRADEXBase.FileEventType.RightOnlyReplace);
                     }
                 }
-                RegistryKey oRegSubkey = Registry.CurrentUser.OpenSubKey(SPIBaseSource.cSPI.ProductRegBaseKeyWithVer + @"\JobLog", true);
+                RegistryKey oRegSubkey = Registry.CurrentUser.OpenSubKey(MELRADEXBaseSource.cMELRADEX.ProductRegBaseKeyWithVer + @"\JobLog", true);
                 if (oRegSubkey == null)
                 {
-                    oRegSubkey = Registry.CurrentUser.CreateSubKey(SPIBaseSource.cSPI.ProductRegBaseKeyWithVer + @"\JobLog");
+                    oRegSubkey = Registry.CurrentUser.CreateSubKey(MELRADEXBaseSource.cMELRADEX.ProductRegBaseKeyWithVer + @"\JobLog");
                     if (oRegSubkey == null)
                     {
-                        SPIBaseSource.cSPI.SPI_ErrAttach(1010, SPIBaseSource.SPI_Msg(2872) + SPIBaseSource.cSPI.ProductRegBaseKeyWithVer + @"\JobLog");
-                        SPIBaseSource.cSPI.SPI_ErrRaise();
+                        MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrAttach(1010, MELRADEXBaseSource.MELRADEX_Msg(2872) + MELRADEXBaseSource.cMELRADEX.ProductRegBaseKeyWithVer + @"\JobLog");
+                        MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrRaise();
                     }
                 }
                 // Saves the chosen level so the next start uses it.
@@ -1987,7 +1987,7 @@ namespace SyncLog
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
             }
 
         }
@@ -1997,7 +1997,7 @@ namespace SyncLog
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow.rgvLog_sorting", SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.rgvLog_sorting", MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
                 BusyTaskMessage = "Sorting log entries...";
 
                 // The retriever receives the column's UniqueName. The same names key the saved
@@ -2012,7 +2012,7 @@ namespace SyncLog
             finally
             {
                 BusyTaskMessage = "";
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
             }
         }
 
@@ -2022,15 +2022,15 @@ namespace SyncLog
             int RoutineIdx = 0;
             // Diagnostic is the same value as the preselected DeleteAllLevelsItem. It is used when
             // no level is selected.
-            SPIBase.EventSeverity LogFilter = SPIBase.EventSeverity.Diagnostic;
+            MELRADEXBase.EventSeverity LogFilter = MELRADEXBase.EventSeverity.Diagnostic;
             string Msg = "";
             bool DeleteJob = false;
             bool DeleteAll = false;
             bool KeepUnscheduled = false;
-            DateTime DeleteOlderThan = SPIBase.DBDateZero;
+            DateTime DeleteOlderThan = MELRADEXBase.DBDateZero;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow.DeleteLogEntries_Click", SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.DeleteLogEntries_Click", MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
 
                 BusyTaskMessage = "Deleting log entries...";
                 if (rcbLevelToDelete.SelectedIndex > -1)
@@ -2064,14 +2064,14 @@ namespace SyncLog
                     }
                     else
                     {
-                        Msg = SPIBaseSource.SPI_Msg(5381) + SPIBaseSource.SPI_Msg(4721);
+                        Msg = MELRADEXBaseSource.MELRADEX_Msg(5381) + MELRADEXBaseSource.MELRADEX_Msg(4721);
                     }
                 }
                 else
                 {
                     // No mode chosen. Every flag stays false, so the task only shows this message
                     // and reloads the list.
-                    Msg = SPIBaseSource.SPI_Msg(5382);
+                    Msg = MELRADEXBaseSource.MELRADEX_Msg(5382);
                 }
 
                 // Deletion, the result message and the job list reload run off the UI thread. Msg
@@ -2093,7 +2093,7 @@ namespace SyncLog
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
             }
 
         }
@@ -2114,7 +2114,7 @@ namespace SyncLog
             ReturnValue = null;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow." + MethodBase.GetCurrentMethod().Name, SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow." + MethodBase.GetCurrentMethod().Name, MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
                 // Depth-first search. The first element whose Name matches, ignoring case, is
                 // returned even if it is not of type T. In that case the cast throws, and the
                 // exception is logged and rethrown. Returns null when nothing matches.
@@ -2139,12 +2139,12 @@ namespace SyncLog
             }
             catch (Exception ex)
             {
-                SPIBaseSource.SPI_AssertErrAttach(ex);
+                MELRADEXBaseSource.MELRADEX_AssertErrAttach(ex);
                 throw;
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
             }
             return ReturnValue;
         }
@@ -2153,12 +2153,12 @@ namespace SyncLog
         /// Runs on a worker task. Exactly one mode applies: current job, all, or older-than. With
         /// none set, nothing is deleted and the caller's message stays as it was.
         /// </summary>
-        private void DeleteLogsFromDb(ref string MsgToDisplay, SPIBase.EventSeverity LogFilter, bool DeleteCurrentJob, bool DeleteAll, bool KeepUnscheduled, DateTime DeleteOlderThan)
+        private void DeleteLogsFromDb(ref string MsgToDisplay, MELRADEXBase.EventSeverity LogFilter, bool DeleteCurrentJob, bool DeleteAll, bool KeepUnscheduled, DateTime DeleteOlderThan)
         {
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow.DeleteLogsFromDb", SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.DeleteLogsFromDb", MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
 
                 using (SyncSQLDBSource.SureSyncEntitiesWrapper EntitiesContextWrapper = Globals.cSyncDBAccess.CreateSureSyncEntitiesWrapper(System.Data.IsolationLevel.ReadCommitted, 0, false))
                 {
@@ -2173,7 +2173,7 @@ namespace SyncLog
                         // below the chosen level.
                         while (Globals.cSyncDBAccess.ExecuteSqlCommand(EntitiesContext, "Delete d from (Select top 1000 * from JobLogs Where ExecId=@P0 and EventSeverity<=@P1) as d ", Globals.g_ExecId, Convert.ToInt32(LogFilter)) >= 1000)
                         { }
-                        MsgToDisplay = SPIBaseSource.SPI_Msg(246);
+                        MsgToDisplay = MELRADEXBaseSource.MELRADEX_Msg(246);
                     }
                     else if (DeleteAll)
                     {
@@ -2184,29 +2184,29 @@ namespace SyncLog
                             DelJobLog(new DateTime(2099, 1, 1), LogFilter, EntitiesContext);
                             // Start lines are skipped by the batched deletes. They are only
                             // removed when the chosen level reaches Info.
-                            if (LogFilter >= SPIBase.EventSeverity.Info)
+                            if (LogFilter >= MELRADEXBase.EventSeverity.Info)
                                 DelJobLogStartLines(new DateTime(2099, 1, 1), EntitiesContext);
                         }
                         else
                         {
                             DelJobLogAndUnsched(new DateTime(2099, 1, 1), (int)LogFilter, EntitiesContext);
-                            if (LogFilter >= SPIBase.EventSeverity.Info)
+                            if (LogFilter >= MELRADEXBase.EventSeverity.Info)
                                 DelJobLogStartLines(new DateTime(2099, 1, 1), EntitiesContext);
                         }
-                        MsgToDisplay = SPIBaseSource.SPI_Msg(247);
+                        MsgToDisplay = MELRADEXBaseSource.MELRADEX_Msg(247);
                     }
-                    else if (DeleteOlderThan != SPIBase.DBDateZero)
+                    else if (DeleteOlderThan != MELRADEXBase.DBDateZero)
                     {
                         if (!KeepUnscheduled)
                         {
                             DelJobLog(DeleteOlderThan, LogFilter, EntitiesContext);
-                            if (LogFilter >= SPIBase.EventSeverity.Info)
+                            if (LogFilter >= MELRADEXBase.EventSeverity.Info)
                                 DelJobLogStartLines(DeleteOlderThan, EntitiesContext);
                         }
                         else
                         {
                             DelJobLogAndUnsched(DeleteOlderThan, (int)LogFilter, EntitiesContext);
-                            if (LogFilter >= SPIBase.EventSeverity.Info)
+                            if (LogFilter >= MELRADEXBase.EventSeverity.Info)
                                 DelJobLogStartLines(DeleteOlderThan, EntitiesContext);
                         }
                         // The cutoff is in UTC, because it comes from DateTime.UtcNow.
@@ -2220,7 +2220,7 @@ namespace SyncLog
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
             }
         }
         // session/server logs are not deleted if the associated schedule is running
@@ -2229,11 +2229,11 @@ namespace SyncLog
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow." + MethodBase.GetCurrentMethod().Name, SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow." + MethodBase.GetCurrentMethod().Name, MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
                 // Removes job start lines older than the cutoff in one statement. The LEFT JOIN
                 // keeps entries without a schedule row eligible (Status is null). Only the run
                 // currently recorded on a schedule whose Status is 'B' or 'M' is kept.
-                Globals.cSyncDBAccess.ExecuteSqlCommand(EntitiesContext, "DELETE j FROM JobLogs as j LEFT JOIN Schedules ON j.ScheduleId = Schedules.ScheduleId WHERE j.EventTime < @P0 AND j.EventSeverity = @P1 AND j.EventCategory = @P2 AND (Schedules.Status Is Null OR NOT (Schedules.Status In('B','M') AND j.ExecId = Schedules.ExecId))", EventTime, Convert.ToInt32(SPIBase.EventSeverity.Info), Convert.ToInt32(SPIBase.EventCategory.Program));
+                Globals.cSyncDBAccess.ExecuteSqlCommand(EntitiesContext, "DELETE j FROM JobLogs as j LEFT JOIN Schedules ON j.ScheduleId = Schedules.ScheduleId WHERE j.EventTime < @P0 AND j.EventSeverity = @P1 AND j.EventCategory = @P2 AND (Schedules.Status Is Null OR NOT (Schedules.Status In('B','M') AND j.ExecId = Schedules.ExecId))", EventTime, Convert.ToInt32(MELRADEXBase.EventSeverity.Info), Convert.ToInt32(MELRADEXBase.EventCategory.Program));
             }
             catch (Exception ex)
             {
@@ -2241,7 +2241,7 @@ namespace SyncLog
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
 
             }
         }
@@ -2251,13 +2251,13 @@ namespace SyncLog
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow." + MethodBase.GetCurrentMethod().Name, SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow." + MethodBase.GetCurrentMethod().Name, MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
 
                 EntitiesContext.Database.CommandTimeout = 300;
                 // Same batching as the single-job delete, across all instances, including rows
                 // with ExecId 0. Info rows of category 1 are excluded here and handled by
                 // DelJobLogStartLines.
-                while (Globals.cSyncDBAccess.ExecuteSqlCommand(EntitiesContext, "Delete d from (Select top 1000 * from JobLogs Where EventTime < @P0 and EventSeverity <= @P1 and not (EventSeverity = @P2 and EventCategory = 1)) as d ", EventDate, EventSeverity, Convert.ToInt32(SPIBase.EventSeverity.Info), Convert.ToInt32(SPIBase.EventCategory.Program)) >= 1000)
+                while (Globals.cSyncDBAccess.ExecuteSqlCommand(EntitiesContext, "Delete d from (Select top 1000 * from JobLogs Where EventTime < @P0 and EventSeverity <= @P1 and not (EventSeverity = @P2 and EventCategory = 1)) as d ", EventDate, EventSeverity, Convert.ToInt32(MELRADEXBase.EventSeverity.Info), Convert.ToInt32(MELRADEXBase.EventCategory.Program)) >= 1000)
                 {
 
                 }
@@ -2268,20 +2268,20 @@ namespace SyncLog
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
             }
         }
 
-        void DelJobLog(DateTime EventDate, SPIBase.EventSeverity EventSeverity, SyncSQLDBSource.SureSyncEntities EntitiesContext)
+        void DelJobLog(DateTime EventDate, MELRADEXBase.EventSeverity EventSeverity, SyncSQLDBSource.SureSyncEntities EntitiesContext)
         {
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow." + MethodBase.GetCurrentMethod().Name, SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow." + MethodBase.GetCurrentMethod().Name, MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
                 EntitiesContext.Database.CommandTimeout = 300;
                 // Like DelJobLogAndUnsched but keeps rows with ExecId 0. Callers use this variant
                 // when entries not run by a schedule are to be kept.
-                while (Globals.cSyncDBAccess.ExecuteSqlCommand(EntitiesContext, "Delete d from (Select top 1000 * from JobLogs Where EventTime < @P0 and ExecId <> 0 and EventSeverity <= @P1 and not (EventSeverity = @P2 and EventCategory = 1)) as d ", EventDate, Convert.ToInt32(EventSeverity), Convert.ToInt32(SPIBase.EventSeverity.Info), Convert.ToInt32(SPIBase.EventCategory.Program)) >= 1000)
+                while (Globals.cSyncDBAccess.ExecuteSqlCommand(EntitiesContext, "Delete d from (Select top 1000 * from JobLogs Where EventTime < @P0 and ExecId <> 0 and EventSeverity <= @P1 and not (EventSeverity = @P2 and EventCategory = 1)) as d ", EventDate, Convert.ToInt32(EventSeverity), Convert.ToInt32(MELRADEXBase.EventSeverity.Info), Convert.ToInt32(MELRADEXBase.EventCategory.Program)) >= 1000)
                 {
 
                 }
@@ -2292,7 +2292,7 @@ namespace SyncLog
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
             }
         }
 
@@ -2301,31 +2301,31 @@ namespace SyncLog
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow." + System.Reflection.MethodBase.GetCurrentMethod().Name, SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow." + System.Reflection.MethodBase.GetCurrentMethod().Name, MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
                 if (JobLogRow != null)
                 {
                     StringBuilder LogDetail = new StringBuilder(4096);
                     // Log times are stored in UTC and shown here in local time.
                     LogDetail.AppendFormat("{0:F} ", JobLogRow.EventTime.ToLocalTime());
                     LogDetail.Append("\r\n");
-                    switch ((SPIBase.EventSeverity)JobLogRow.EventSeverity)
+                    switch ((MELRADEXBase.EventSeverity)JobLogRow.EventSeverity)
                     {
-                        case SPIBase.EventSeverity.Connection: LogDetail.AppendLine("Connection"); break;
-                        case SPIBase.EventSeverity.Warning: LogDetail.AppendLine("Warning"); break;
-                        case SPIBase.EventSeverity.Info: LogDetail.AppendLine("Information"); break;
-                        case SPIBase.EventSeverity.Success: LogDetail.AppendLine("Success"); break;
-                        case SPIBase.EventSeverity.Error: LogDetail.AppendLine("Error"); break;
-                        case SPIBase.EventSeverity.Terminate: LogDetail.AppendLine("Terminate"); break;
-                        case SPIBase.EventSeverity.Diagnostic: LogDetail.AppendLine("Diagnostic"); break;
+                        case MELRADEXBase.EventSeverity.Connection: LogDetail.AppendLine("Connection"); break;
+                        case MELRADEXBase.EventSeverity.Warning: LogDetail.AppendLine("Warning"); break;
+                        case MELRADEXBase.EventSeverity.Info: LogDetail.AppendLine("Information"); break;
+                        case MELRADEXBase.EventSeverity.Success: LogDetail.AppendLine("Success"); break;
+                        case MELRADEXBase.EventSeverity.Error: LogDetail.AppendLine("Error"); break;
+                        case MELRADEXBase.EventSeverity.Terminate: LogDetail.AppendLine("Terminate"); break;
+                        case MELRADEXBase.EventSeverity.Diagnostic: LogDetail.AppendLine("Diagnostic"); break;
                         // An unknown severity gives a blank line instead of a name.
                         default: LogDetail.Append("\r\n"); break;
                     }
                     if (JobLogRow.BytesCopied > 0)
                     {
-                        LogDetail.AppendFormat(SPIBaseSource.SPI_Msg(6191), SPIBaseSource.cSPI.SPI_ByteCountToString(JobLogRow.BytesCopied));
+                        LogDetail.AppendFormat(MELRADEXBaseSource.MELRADEX_Msg(6191), MELRADEXBaseSource.cMELRADEX.MELRADEX_ByteCountToString(JobLogRow.BytesCopied));
                         LogDetail.Append("\r\n");
                     }
-                    LogDetail.Append(SPIBaseSource.SPI_Msg(5394));
+                    LogDetail.Append(MELRADEXBaseSource.MELRADEX_Msg(5394));
                     LogDetail.Append(JobLogRow.EventDesc);
                     if ((JobLogRow.FileName ?? string.Empty).Length > 0)
                     {
@@ -2344,12 +2344,12 @@ namespace SyncLog
                             {
                                 if (ScheduleInfo.ScheduleType == 1)
                                 {
-                                    LogDetail.AppendFormat(SPIBaseSource.SPI_Msg(5395), ScheduleInfo.ScheduleName);
+                                    LogDetail.AppendFormat(MELRADEXBaseSource.MELRADEX_Msg(5395), ScheduleInfo.ScheduleName);
 
                                 }
                                 else
                                 {
-                                    LogDetail.AppendFormat(SPIBaseSource.SPI_Msg(5396), ScheduleInfo.ScheduleName);
+                                    LogDetail.AppendFormat(MELRADEXBaseSource.MELRADEX_Msg(5396), ScheduleInfo.ScheduleName);
                                 }
                                 LogDetail.Append("\r\n");
 
@@ -2365,7 +2365,7 @@ namespace SyncLog
 
                             if (!string.IsNullOrEmpty(relationjobname))
                             {
-                                LogDetail.AppendFormat(SPIBaseSource.SPI_Msg(5397), relationjobname);
+                                LogDetail.AppendFormat(MELRADEXBaseSource.MELRADEX_Msg(5397), relationjobname);
                                 LogDetail.Append("\r\n");
                             }
                         }
@@ -2373,7 +2373,7 @@ namespace SyncLog
 
                     if ((JobLogRow.EventSource ?? string.Empty).Length > 0)
                     {
-                        LogDetail.AppendFormat(SPIBaseSource.SPI_Msg(5398), JobLogRow.EventSource);
+                        LogDetail.AppendFormat(MELRADEXBaseSource.MELRADEX_Msg(5398), JobLogRow.EventSource);
                         LogDetail.Append("\r\n");
                     }
                     // Clipboard calls can fail when another process holds the clipboard. The catch
@@ -2388,7 +2388,7 @@ namespace SyncLog
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
 
             }
         }
@@ -2436,7 +2436,7 @@ namespace SyncLog
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow.btnCopyDetails_Click", SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.btnCopyDetails_Click", MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
                 // The button sits in the row details, so its DataContext is that row's JobLog.
                 // Anything else gives null, and CopyDetailsToClipboard then does nothing.
                 SyncSQLDBSource.JobLog JobLogRow = ((FrameworkElement)sender).DataContext as SyncSQLDBSource.JobLog;
@@ -2448,7 +2448,7 @@ namespace SyncLog
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
             }
         }
 
@@ -2458,7 +2458,7 @@ namespace SyncLog
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindowRefreshCommand_Executed.", SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindowRefreshCommand_Executed.", MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
                 BusyTaskMessage = "Refreshing display...";
 
                 // Remembers the selected run so ReselectLog can select it again after the list
@@ -2476,7 +2476,7 @@ namespace SyncLog
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
             }
         }
 
@@ -2488,7 +2488,7 @@ namespace SyncLog
             MRUDbItem DbMruItem = null;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow.SwitchDatabase_Executed", SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.SwitchDatabase_Executed", MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
                 // Closes the backstage before the switch starts, so the busy indicator is visible.
                 RibbonBar.IsBackstageOpen = false;
                 string Parms = e.Parameter == null ? null : Convert.ToString(e.Parameter);
@@ -2540,12 +2540,12 @@ namespace SyncLog
             }
             catch (Exception ex)
             {
-                SPIBaseSource.SPI_AssertErrAttach(ex);
+                MELRADEXBaseSource.MELRADEX_AssertErrAttach(ex);
                 Globals.cSyncCommon.DebugNotify();
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
             }
         }
         #endregion
@@ -2555,7 +2555,7 @@ namespace SyncLog
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = SPIBaseSource.cSPI.SPIEnter("MainWindow." + MethodBase.GetCurrentMethod().Name, SPIBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
+                RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow." + MethodBase.GetCurrentMethod().Name, MELRADEXBase.EnterExitTraceLevels.S0148DisplayEnterExitMessages);
                 Globals.cSyncCommon.DisplayHelpTopic(m_HelpTopicId);
             }
             catch (Exception ex)
@@ -2564,7 +2564,7 @@ namespace SyncLog
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
             }
         }
 

@@ -13,7 +13,7 @@ Imports SyncSQLDBLib
 Imports System.Data.Entity
 Imports System.Linq
 Imports LandaRia
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports WelreRix
 Imports System.Windows
 Imports System.Windows.Data
@@ -32,7 +32,7 @@ Partial Public Class SyncLog
     Private Sub SyncLog_Loaded(sender As Object, e As RoutedEventArgs)
         Dim traceId As Integer
         Try
-            traceId = cSPI.SPIEnter("MainWindow.SyncLog_Loaded")
+            traceId = cSPI.MELRADEXEnter("MainWindow.SyncLog_Loaded")
             Dim success As Boolean = False
 
             g_MainLogForm = Me
@@ -43,7 +43,7 @@ Partial Public Class SyncLog
             End If
 
             If success = False Then
-                cSPI.SPI_TerminateProgram = True
+                cSPI.MELRADEX_TerminateProgram = True
                 Exit Sub
             End If
 
@@ -59,9 +59,9 @@ Partial Public Class SyncLog
             If RegKey Is Nothing Then
                 RegKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(cSPI.ProductRegBaseKeyWithVer & "\JobLog")
                 If RegKey Is Nothing Then
-                    cSPI.SPI_ErrAttach(1010, SPI_Msg(2872) & cSPI.ProductRegBaseKeyWithVer & "\JobLog")
+                    cSPI.MELRADEX_ErrAttach(1010, SPI_Msg(2872) & cSPI.ProductRegBaseKeyWithVer & "\JobLog")
                     ' Registry Key not found
-                    cSPI.SPI_ErrRaise()
+                    cSPI.MELRADEX_ErrRaise()
                 End If
             End If
 
@@ -91,42 +91,42 @@ Partial Public Class SyncLog
             Dim levelOfDetailsItem As New LevelOfDetailsFilterItem
             With levelOfDetailsItem
                 .DisplayText = SPI_Msg(160) ' "All"
-                .Value = LandaRia.SPIBase.EventSeverity.DebugInfoVerbose
+                .Value = LandaRia.MELRADEXBase.EventSeverity.DebugInfoVerbose
             End With
             FileDetailsFilterCollection.Add(levelOfDetailsItem)
 
             levelOfDetailsItem = New LevelOfDetailsFilterItem
             With levelOfDetailsItem
                 .DisplayText = SPI_Msg(161) ' "Notes and above"
-                .Value = LandaRia.SPIBase.EventSeverity.DebugInfoDetail
+                .Value = LandaRia.MELRADEXBase.EventSeverity.DebugInfoDetail
             End With
             FileDetailsFilterCollection.Add(levelOfDetailsItem)
 
             levelOfDetailsItem = New LevelOfDetailsFilterItem
             With levelOfDetailsItem
                 .DisplayText = SPI_Msg(50) ' "Informational and above"
-                .Value = LandaRia.SPIBase.EventSeverity.DebugInfoInfo
+                .Value = LandaRia.MELRADEXBase.EventSeverity.DebugInfoInfo
             End With
             FileDetailsFilterCollection.Add(levelOfDetailsItem)
 
             levelOfDetailsItem = New LevelOfDetailsFilterItem
             With levelOfDetailsItem
                 .DisplayText = SPI_Msg(162) ' "Warnings and above"
-                .Value = LandaRia.SPIBase.EventSeverity.DebugInfoWarning
+                .Value = LandaRia.MELRADEXBase.EventSeverity.DebugInfoWarning
             End With
             FileDetailsFilterCollection.Add(levelOfDetailsItem)
 
             levelOfDetailsItem = New LevelOfDetailsFilterItem
             With levelOfDetailsItem
                 .DisplayText = SPI_Msg(163) ' "Errors only"
-                .Value = LandaRia.SPIBase.EventSeverity.DebugInfoError
+                .Value = LandaRia.MELRADEXBase.EventSeverity.DebugInfoError
             End With
             FileDetailsFilterCollection.Add(levelOfDetailsItem)
 
             levelOfDetailsItem = New LevelOfDetailsFilterItem
             With levelOfDetailsItem
                 .DisplayText = SPI_Msg(52) ' "None"
-                .Value = LandaRia.SPIBase.EventSeverity.DebugInfoNone
+                .Value = LandaRia.MELRADEXBase.EventSeverity.DebugInfoNone
             End With
             FileDetailsFilterCollection.Add(levelOfDetailsItem)
 
@@ -139,35 +139,35 @@ Partial Public Class SyncLog
             levelOfDetailsItem = New LevelOfDetailsFilterItem
             With levelOfDetailsItem
                 .DisplayText = SPI_Msg(5383) ' "Notes only"
-                .Value = LandaRia.SPIBase.EventSeverity.DebugInfoVerbose
+                .Value = LandaRia.MELRADEXBase.EventSeverity.DebugInfoVerbose
             End With
             LevelOfDetailsToDeleteCollection.Add(levelOfDetailsItem)
 
             levelOfDetailsItem = New LevelOfDetailsFilterItem
             With levelOfDetailsItem
                 .DisplayText = SPI_Msg(5384) ' "Warnings and below"
-                .Value = LandaRia.SPIBase.EventSeverity.DebugInfoDetail
+                .Value = LandaRia.MELRADEXBase.EventSeverity.DebugInfoDetail
             End With
             LevelOfDetailsToDeleteCollection.Add(levelOfDetailsItem)
 
             levelOfDetailsItem = New LevelOfDetailsFilterItem
             With levelOfDetailsItem
                 .DisplayText = SPI_Msg(5385) ' "Errors and below"
-                .Value = LandaRia.SPIBase.EventSeverity.DebugInfoInfo
+                .Value = LandaRia.MELRADEXBase.EventSeverity.DebugInfoInfo
             End With
             LevelOfDetailsToDeleteCollection.Add(levelOfDetailsItem)
 
             levelOfDetailsItem = New LevelOfDetailsFilterItem
             With levelOfDetailsItem
                 .DisplayText = SPI_Msg(3636) ' "None"
-                .Value = LandaRia.SPIBase.EventSeverity.DebugInfoWarning
+                .Value = LandaRia.MELRADEXBase.EventSeverity.DebugInfoWarning
             End With
             LevelOfDetailsToDeleteCollection.Add(levelOfDetailsItem)
 
             levelOfDetailsItem = New LevelOfDetailsFilterItem
             With levelOfDetailsItem
                 .DisplayText = SPI_Msg(5386) ' "Delete all logs"
-                .Value = LandaRia.SPIBase.EventSeverity.DebugInfoOff
+                .Value = LandaRia.MELRADEXBase.EventSeverity.DebugInfoOff
             End With
             LevelOfDetailsToDeleteCollection.Add(levelOfDetailsItem)
 
@@ -201,7 +201,7 @@ Partial Public Class SyncLog
             ' Defaults to DebugInfoInfo when DetailLevel was never saved. The value is kept in
             ' m_LevelOfDetailsOnEntry so that ClearDetailFilters_Click restores this level rather
             ' than a fixed one.
-            LevelOfDetailsFilter = CType(RegKey.GetValue("DetailLevel", LandaRia.SPIBase.EventSeverity.DebugInfoInfo), EventSeverity)
+            LevelOfDetailsFilter = CType(RegKey.GetValue("DetailLevel", LandaRia.MELRADEXBase.EventSeverity.DebugInfoInfo), EventSeverity)
             m_LevelOfDetailsOnEntry = LevelOfDetailsFilter
             lbLevelOfDetails.SelectedValue = LevelOfDetailsFilter
 
@@ -210,21 +210,21 @@ Partial Public Class SyncLog
             'set the debug operations where FileEventType filter is valid -- only adds, deletes and changes, not (re)setting dirs
             FileEventFilter.Clear()
             ' At coarser levels FileEventFilter stays empty after the Clear above.
-            If LevelOfDetailsFilter <= LandaRia.SPIBase.EventSeverity.DebugInfoDetail Then
+            If LevelOfDetailsFilter <= LandaRia.MELRADEXBase.EventSeverity.DebugInfoDetail Then
                 If chkAdds.IsChecked Then
-                    FileEventFilter.Add(SPIBase.FileEventType.FileAddSucceed)
-                    FileEventFilter.Add(SPIBase.FileEventType.FileAddDryRun)
+                    FileEventFilter.Add(MELRADEXBase.FileEventType.FileAddSucceed)
+                    FileEventFilter.Add(MELRADEXBase.FileEventType.FileAddDryRun)
                 End If
                 If chkAlters.IsChecked Then
-                    FileEventFilter.Add(SPIBase.FileEventType.FileAlterSucceed)
-                    FileEventFilter.Add(SPIBase.FileEventType.FileAlterDryRun)
+                    FileEventFilter.Add(MELRADEXBase.FileEventType.FileAlterSucceed)
+                    FileEventFilter.Add(MELRADEXBase.FileEventType.FileAlterDryRun)
                 End If
                 If chkDeletes.IsChecked Then
-                    FileEventFilter.Add(SPIBase.FileEventType.FileDeleteSucceed)
-                    FileEventFilter.Add(SPIBase.FileEventType.FileDeleteDryRun)
+                    FileEventFilter.Add(MELRADEXBase.FileEventType.FileDeleteSucceed)
+                    FileEventFilter.Add(MELRADEXBase.FileEventType.FileDeleteDryRun)
                 End If
                 If chkReplaces.IsChecked Then
-                    FileEventFilter.Add(SPIBase.FileEventType.FileReplace)
+                    FileEventFilter.Add(MELRADEXBase.FileEventType.FileReplace)
                 End If
             End If
 
@@ -273,7 +273,7 @@ Partial Public Class SyncLog
         Catch ex As Exception
             SPI_AssertNotify(ex)
         Finally
-            cSPI.SPIExit(traceId)
+            cSPI.MELRADEXExit(traceId)
         End Try
     End Sub
 
@@ -324,13 +324,13 @@ Partial Public Class SyncLog
     Private Sub HelpRequested(sender As Object, e As RadRoutedEventArgs)
         Dim traceId As Integer
         Try
-            traceId = cSPI.SPIEnter("MainWindow.HelpRequested")
+            traceId = cSPI.MELRADEXEnter("MainWindow.HelpRequested")
             cSyncCommon.DisplayHelpTopic(m_HelpTopicId)
 
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(traceId)
+            cSPI.MELRADEXExit(traceId)
         End Try
     End Sub
 
@@ -343,12 +343,12 @@ Partial Public Class SyncLog
     Private Sub About_Click(sender As Object, e As RoutedEventArgs)
         Dim traceId As Integer
         Try
-            traceId = cSPI.SPIEnter("MainWindow.About_Click")
+            traceId = cSPI.MELRADEXEnter("MainWindow.About_Click")
 
             Dim productName As String
-            If cSPI.ProductCategory = LandaRia.SPIBase.ProductCategories.SureMirror Then
+            If cSPI.ProductCategory = LandaRia.MELRADEXBase.ProductCategories.SureMirror Then
                 productName = SPI_Msg(3994)
-            ElseIf cSPI.ProductCategory = LandaRia.SPIBase.ProductCategories.SureSyncEndpoint Then
+            ElseIf cSPI.ProductCategory = LandaRia.MELRADEXBase.ProductCategories.SureSyncEndpoint Then
                 productName = "SureSync Endpoint"
             Else
                 productName = SPI_Msg(3415)
@@ -361,7 +361,7 @@ Partial Public Class SyncLog
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         End Try
-        cSPI.SPIExit(traceId)
+        cSPI.MELRADEXExit(traceId)
     End Sub
 
     Private Sub Website_Click(sender As Object, e As RoutedEventArgs)
@@ -382,7 +382,7 @@ Partial Public Class SyncLog
     Private Sub ClearDetailFilters_Click(sender As Object, e As RoutedEventArgs)
         Dim traceId As Integer
         Try
-            traceId = cSPI.SPIEnter("MainWindow." & System.Reflection.MethodBase.GetCurrentMethod().Name)
+            traceId = cSPI.MELRADEXEnter("MainWindow." & System.Reflection.MethodBase.GetCurrentMethod().Name)
 
             rdtLogStartDate.SelectedValue = Nothing
             rdtLogEndDate.SelectedValue = Nothing
@@ -403,14 +403,14 @@ Partial Public Class SyncLog
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(traceId)
+            cSPI.MELRADEXExit(traceId)
         End Try
     End Sub
 
     Private Sub ClearJobFilters_Click(sender As Object, e As RoutedEventArgs)
         Dim traceId As Integer
         Try
-            traceId = cSPI.SPIEnter("MainWindow." & System.Reflection.MethodBase.GetCurrentMethod().Name)
+            traceId = cSPI.MELRADEXEnter("MainWindow." & System.Reflection.MethodBase.GetCurrentMethod().Name)
 
             cmbJobNameFilter.SelectedIndex = 0
             cmbRelationNameFilter.SelectedIndex = 0
@@ -423,7 +423,7 @@ Partial Public Class SyncLog
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(traceId)
+            cSPI.MELRADEXExit(traceId)
         End Try
     End Sub
 
@@ -435,36 +435,36 @@ Partial Public Class SyncLog
     Private Sub menuExit_Click(sender As Object, e As RoutedEventArgs) Handles menuExit.Click
         Dim traceId As Integer
         Try
-            traceId = cSPI.SPIEnter("MainWindow.menuExit_Click")
+            traceId = cSPI.MELRADEXEnter("MainWindow.menuExit_Click")
             Me.Close()
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(traceId)
+            cSPI.MELRADEXExit(traceId)
         End Try
     End Sub
 
     Private Sub menuSwitchDB_Click(sender As Object, e As RoutedEventArgs) Handles menuSwitchDB.Click
         Dim traceId As Integer
         Try
-            traceId = cSPI.SPIEnter("MainWindow.menuSwitchDB_Click")
+            traceId = cSPI.MELRADEXEnter("MainWindow.menuSwitchDB_Click")
             SwitchDatabase()
 
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(traceId)
+            cSPI.MELRADEXExit(traceId)
         End Try
     End Sub
 
     Private Sub menuExport_Click(sender As Object, e As RoutedEventArgs) Handles menuExport.Click
         Dim traceId As Integer
         Try
-            traceId = cSPI.SPIEnter("MainWindow.menuExport_Click")
+            traceId = cSPI.MELRADEXEnter("MainWindow.menuExport_Click")
             Dim exportFilename As String
             Dim exportAll As Boolean
             Dim headers As Boolean
-            Dim exportFileType As SPIBase.FileExtensionType
+            Dim exportFileType As MELRADEXBase.FileExtensionType
 
             ' Get the file name and type of output
             Dim exportSelection As New ExportSelectWindow
@@ -478,9 +478,9 @@ Partial Public Class SyncLog
 
             'Determine if we should export everything in the db or only what has been
             'exported before.  If we have never exported, must export everything.
-            Dim ExportFromDate As DateTime = SPIBase.DBDateZero
+            Dim ExportFromDate As DateTime = MELRADEXBase.DBDateZero
             If Not exportAll Then
-                ExportFromDate = cSyncDBAccess.ControlValueGet("LastLogExportDate", SPIBase.DBDateZero)
+                ExportFromDate = cSyncDBAccess.ControlValueGet("LastLogExportDate", MELRADEXBase.DBDateZero)
             End If
 
             BusyTaskMessage = "Exporting log entries..."
@@ -492,7 +492,7 @@ Partial Public Class SyncLog
         Catch Ex As Exception
             g_WPFThemes.DebugNotify(Ex, Me)
         Finally
-            cSPI.SPIExit(traceId)
+            cSPI.MELRADEXExit(traceId)
         End Try
 
     End Sub

@@ -35,7 +35,7 @@ Partial Public Class SyncLog
         Try
             Const cFUNCTION_NAME As String = "MainWindow.LoadJobsInSchedule"
 
-            dwCookie = cSPI.SPIEnter(cFUNCTION_NAME, SPIBase.EnterExitTraceLevels.Normal)
+            dwCookie = cSPI.MELRADEXEnter(cFUNCTION_NAME, MELRADEXBase.EnterExitTraceLevels.Normal)
 
             ' A new schedule always clears the endpoint machine filter.
             m_JobsInSchedule.Clear()
@@ -96,7 +96,7 @@ Partial Public Class SyncLog
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            cSPI.SPIExit(dwCookie)
+            cSPI.MELRADEXExit(dwCookie)
         End Try
     End Sub
 
@@ -106,7 +106,7 @@ Partial Public Class SyncLog
         Try
 
             Const cFUNCTION_NAME As String = "MainWindow.ReselectLog"
-            dwCookie = cSPI.SPIEnter(cFUNCTION_NAME, SPIBase.EnterExitTraceLevels.Normal)
+            dwCookie = cSPI.MELRADEXEnter(cFUNCTION_NAME, MELRADEXBase.EnterExitTraceLevels.Normal)
 
             ' -1 means no reselection is pending. The pending ExecId is cleared after one attempt,
             ' whether or not it was found.
@@ -131,7 +131,7 @@ Partial Public Class SyncLog
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
             BusyTaskMessage = ""
-            cSPI.SPIExit(dwCookie)
+            cSPI.MELRADEXExit(dwCookie)
         End Try
     End Sub
 
@@ -146,7 +146,7 @@ Partial Public Class SyncLog
 
             Const cFUNCTION_NAME As String = "MainWindow.RefreshLog"
 
-            dwCookie = cSPI.SPIEnter(cFUNCTION_NAME, SPIBase.EnterExitTraceLevels.Normal)
+            dwCookie = cSPI.MELRADEXEnter(cFUNCTION_NAME, MELRADEXBase.EnterExitTraceLevels.Normal)
 
             ' The previous provider is disposed before it is replaced, so only one retriever is
             ' alive at a time.
@@ -179,7 +179,7 @@ Partial Public Class SyncLog
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
             BusyTaskMessage = ""
-            cSPI.SPIExit(dwCookie)
+            cSPI.MELRADEXExit(dwCookie)
         End Try
     End Sub
 
@@ -190,7 +190,7 @@ Partial Public Class SyncLog
         Try
             Const cFUNCTION_NAME As String = "MainWindow.MRUDatabaseLoad"
 
-            dwCookie = cSPI.SPIEnter(cFUNCTION_NAME, SPIBase.EnterExitTraceLevels.Normal)
+            dwCookie = cSPI.MELRADEXEnter(cFUNCTION_NAME, MELRADEXBase.EnterExitTraceLevels.Normal)
 
             ' The key is opened writable and created if it is missing. If creation also fails, an
             ' error is raised and the catch block reports it.
@@ -198,11 +198,11 @@ Partial Public Class SyncLog
             If OptionsKey Is Nothing Then
                 OptionsKey = Registry.CurrentUser.CreateSubKey(cSPI.ProductRegBaseKeyWithVer & "\Options")
                 If OptionsKey Is Nothing Then
-                    cSPI.SPI_ErrAttach(1010,
+                    cSPI.MELRADEX_ErrAttach(1010,
                                             SPI_Msg(2872) & cSPI.ProductRegBaseKeyWithVer &
                                                 "\Options",
-                                            False, -1, False, SPIBase.EventSeverity.None, SPIBase.EventCategory.None, Nothing, "")
-                    cSPI.SPI_ErrRaise()
+                                            False, -1, False, MELRADEXBase.EventSeverity.None, MELRADEXBase.EventCategory.None, Nothing, "")
+                    cSPI.MELRADEX_ErrRaise()
                 End If
             End If
 
@@ -273,7 +273,7 @@ Partial Public Class SyncLog
                 OptionsKey.Close()
                 OptionsKey = Nothing
             End If
-            cSPI.SPIExit(dwCookie)
+            cSPI.MELRADEXExit(dwCookie)
         End Try
     End Sub
 

@@ -14,7 +14,7 @@ Imports Telerik.Windows.Controls
 Imports Telerik.Windows.Data
 Imports Telerik.Windows.Controls.GridView
 
-Imports ElvaVo.SPIEnums
+Imports ElvaVo.MELRADEXEnums
 
 Namespace SyncLog
     ''' <summary>
@@ -45,23 +45,23 @@ Namespace SyncLog
         End Function
 
         Public Sub New(execId As Integer)
-            Dim SPITrace As Integer
+            Dim MELRADEXTrace As Integer
             Try
-                SPITrace = cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod().Name, SPIBase.EnterExitTraceLevels.FunctionEntryAndExit)
+                MELRADEXTrace = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod().Name, MELRADEXBase.EnterExitTraceLevels.FunctionEntryAndExit)
                 currentExecId = execId
                 m_EntitiesContext = Globals.cSyncDBAccess.CreateDBContext(System.Data.IsolationLevel.ReadCommitted, 0, False) 'Use infinite timeout
             Catch ex As Exception
                 SPI_AssertErrAttach(ex, "", "")
                 Throw
             Finally
-                cSPI.SPIExit(SPITrace)
+                cSPI.MELRADEXExit(MELRADEXTrace)
             End Try
         End Sub
 #Region "Filter Criteria Properties"
-        Public Property LevelOfDetailFilter As SPIBase.EventSeverity
+        Public Property LevelOfDetailFilter As MELRADEXBase.EventSeverity
         Public Property FileEventsFilter As New List(Of Short)
-        Public Property EventsStartDateFilter As System.DateTime = SPIBase.DBDateZero
-        Public Property EventsEndDateFitler As System.DateTime = SPIBase.DBDateSafeMax
+        Public Property EventsStartDateFilter As System.DateTime = MELRADEXBase.DBDateZero
+        Public Property EventsEndDateFitler As System.DateTime = MELRADEXBase.DBDateSafeMax
         Public Property FileNameFilter As String = ""
         Public Property JobIdInSchedule As Integer
         Public Property LoggingMachineName As String
@@ -75,9 +75,9 @@ Namespace SyncLog
         Private rowCountValue As Integer = -1
 
         Public Sub CreateNewVirtualList()
-            Dim SPITrace As Integer
+            Dim MELRADEXTrace As Integer
             Try
-                SPITrace = cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod().Name, SPIBase.EnterExitTraceLevels.FunctionEntryAndExit)
+                MELRADEXTrace = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod().Name, MELRADEXBase.EnterExitTraceLevels.FunctionEntryAndExit)
 
                 'Query with all Dates, Parent Id
                 Dim LogsQuery As IQueryable(Of JobLog)
@@ -98,7 +98,7 @@ Namespace SyncLog
                 SPI_AssertErrAttach(ex, "", "")
                 Throw
             Finally
-                cSPI.SPIExit(SPITrace)
+                cSPI.MELRADEXExit(MELRADEXTrace)
             End Try
         End Sub
 
@@ -141,24 +141,24 @@ Namespace SyncLog
             ' An enum compared with Nothing compares with its zero value, so a severity whose
             ' value is zero means no severity filter at all.
             If Not LevelOfDetailFilter = Nothing Then
-                If LevelOfDetailFilter > SPIBase.EventSeverity.eInformation Then
+                If LevelOfDetailFilter > MELRADEXBase.EventSeverity.eInformation Then
                     RawQuery = (From r In RawQuery
                             Where r.EventSeverity >= LevelOfDetailFilter
                                 Select r)
-                ElseIf LevelOfDetailFilter = SPIBase.EventSeverity.eFileDetail Then
+                ElseIf LevelOfDetailFilter = MELRADEXBase.EventSeverity.eFileDetail Then
                     ' An empty category list hides every file action category at information
                     ' level. A non-empty list shows only the listed categories.
                     If FileEventsFilter.Count = 0 Then
                         Dim AllFileCategs As List(Of Short) = AllFileCatagoriesFilter()
                         RawQuery = (From r In RawQuery
-                                Where (r.EventSeverity <> SPIBase.EventSeverity.eInformation) OrElse
-                                      ((r.EventSeverity = SPIBase.EventSeverity.eInformation) _
+                                Where (r.EventSeverity <> MELRADEXBase.EventSeverity.eInformation) OrElse
+                                      ((r.EventSeverity = MELRADEXBase.EventSeverity.eInformation) _
                                        AndAlso Not AllFileCategs.Contains(r.EventCategory))
                                     Select r)
                     Else
                         RawQuery = (From r In RawQuery
-                                Where (r.EventSeverity <> SPIBase.EventSeverity.eInformation) OrElse
-                                      ((r.EventSeverity = SPIBase.EventSeverity.eInformation) _
+                                Where (r.EventSeverity <> MELRADEXBase.EventSeverity.eInformation) OrElse
+                                      ((r.EventSeverity = MELRADEXBase.EventSeverity.eInformation) _
                                        AndAlso FileEventsFilter.Contains(r.EventCategory))
                                     Select r)
                     End If
@@ -169,14 +169,14 @@ Namespace SyncLog
                     If FileEventsFilter.Count = 0 Then
                         Dim AllFileCategs As List(Of Short) = AllFileCatagoriesFilter()
                         RawQuery = (From r In RawQuery
-                                Where (r.EventSeverity > SPIBase.EventSeverity.eInformation) OrElse
-                                      ((r.EventSeverity = SPIBase.EventSeverity.eInformation) _
+                                Where (r.EventSeverity > MELRADEXBase.EventSeverity.eInformation) OrElse
+                                      ((r.EventSeverity = MELRADEXBase.EventSeverity.eInformation) _
                                        AndAlso Not AllFileCategs.Contains(r.EventCategory))
                                     Select r)
                     Else
                         RawQuery = (From r In RawQuery
-                                Where (r.EventSeverity > SPIBase.EventSeverity.eInformation) OrElse
-                                      ((r.EventSeverity = SPIBase.EventSeverity.eInformation) _
+                                Where (r.EventSeverity > MELRADEXBase.EventSeverity.eInformation) OrElse
+                                      ((r.EventSeverity = MELRADEXBase.EventSeverity.eInformation) _
                                        AndAlso FileEventsFilter.Contains(r.EventCategory))
                                     Select r)
                     End If
@@ -184,7 +184,7 @@ Namespace SyncLog
             End If
 
             ' The default DBDateZero leaves the start unbounded.
-            If EventsStartDateFilter <> SPIBase.DBDateZero Then
+            If EventsStartDateFilter <> MELRADEXBase.DBDateZero Then
                 RawQuery = (From r In RawQuery
                                 Where r.EventTime >= EventsStartDateFilter
                             Select r)
@@ -192,7 +192,7 @@ Namespace SyncLog
 
             ' This is tested against DBDateZero, so the default DBDateSafeMax is still added as an
             ' upper bound.
-            If EventsEndDateFitler <> SPIBase.DBDateZero Then
+            If EventsEndDateFitler <> MELRADEXBase.DBDateZero Then
                 RawQuery = (From r In RawQuery
                                 Where r.EventTime <= EventsEndDateFitler
                             Select r)
@@ -211,11 +211,11 @@ Namespace SyncLog
 
         ' IDisposable
         Protected Overridable Sub Dispose(disposing As Boolean)
-            Dim SPITrace As Integer
+            Dim MELRADEXTrace As Integer
             If Not Me.disposedValue Then
                 If disposing Then
                     Try
-                        SPITrace = cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod().Name, SPIBase.EnterExitTraceLevels.FunctionEntryAndExit)
+                        MELRADEXTrace = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod().Name, MELRADEXBase.EnterExitTraceLevels.FunctionEntryAndExit)
                         If Not Me.VirtualCollection Is Nothing Then
                             Me.VirtualCollection.Dispose()
                             Me.VirtualCollection = Nothing
@@ -229,7 +229,7 @@ Namespace SyncLog
                         ' fails the caller.
                         SPI_AssertNotify(ex, "", "")
                     Finally
-                        cSPI.SPIExit(SPITrace)
+                        cSPI.MELRADEXExit(MELRADEXTrace)
                     End Try
                 End If
             End If

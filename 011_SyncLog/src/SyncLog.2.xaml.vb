@@ -21,11 +21,11 @@ Partial Public Class SyncLog
          Dim RunningTotalEvents As Integer
          Dim RunningTotalFiles As Integer
 
-         m = cMELRADEX.MELRADEXEnter("MainWindow.ExportLogFiles")
+         m = cSPI.MELRADEXEnter("MainWindow.ExportLogFiles")
 
          ' The folder must end in a backslash, because file paths are built below by plain
          ' concatenation.
-         ExportFolder = cMELRADEX.MELRADEX_BackslashAtEnd(ExportFolder, "\")
+         ExportFolder = cSPI.MELRADEX_BackslashAtEnd(ExportFolder, "\")
 
          'Export the log bundle
          Using db As SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
@@ -122,7 +122,7 @@ Partial Public Class SyncLog
                   ' ScheduleId 3 and ExecId 42 give "03-042 yyMMdd Label". The widths are
                   ' minimums. The label is cut to 50 characters before the name is made valid.
                   FileName = String.Format("{0:00}-{1:000} {2:yyMMdd} {3}", LogInstance.ScheduleId, LogInstance.ExecId,
-                                                LocalStartDate, cMELRADEX.ForceValidFileName(Strings.Left(JobLabel, 50)))
+                                                LocalStartDate, cSPI.ForceValidFileName(Strings.Left(JobLabel, 50)))
                   Dim dbfilespec As String = ExportFolder & FileName & ".txt"
 
                   ' Existing files are never overwritten; a " 001"-style suffix is added instead.
@@ -285,7 +285,7 @@ Partial Public Class SyncLog
          g_WPFThemes.DebugNotify(ex, Me, "", "")
       Finally
          BusyTaskMessage = ""
-         cMELRADEX.MELRADEXExit(m)
+         cSPI.MELRADEXExit(m)
       End Try
    End Sub
 

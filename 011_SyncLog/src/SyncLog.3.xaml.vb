@@ -10,7 +10,7 @@ Imports Telerik.Windows.Controls.GridView
 Imports System.Windows.Controls
 Imports System.Windows
 Imports System.Windows.Threading
-Imports SPI_Common
+Imports MELRADEX_Common
 Imports SyncErrorsDB
 Imports SyncSQLDBLib
 Imports System.Data.Entity

@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.ComponentModel
 Imports System.Data.Entity
 Imports System.Windows.Threading
-Imports MELRADEXCommonSource
+Imports SPICommonSource
 Imports System.Text
 Imports System.Reflection
 Imports Telerik.Windows.Data
@@ -55,7 +55,7 @@ Partial Public Class SyncLog
 
         Dim nEntryId As Integer
         Try
-            nEntryId = cMELRADEX.MELRADEXEnter("MainWindow.DeleteLogsFromDb", EnterExitTraceLevels.FunctionOnly)
+            nEntryId = cSPI.MELRADEXEnter("MainWindow.DeleteLogsFromDb", EnterExitTraceLevels.FunctionOnly)
             ' This one context, with any timeout set on it, is shared by every delete below.
             Using syncentities As SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
                 If DeleteCurrentJob = True Then
@@ -69,7 +69,7 @@ Partial Public Class SyncLog
                         'The insert statement uses a more complicated where statement.
                         ExecuteResults = cSyncDBAccess.ExecuteSqlCommand(syncentities, "Delete d from (Select top 1000 * from JobLogs Where ExecId=@P0 and EventSeverity<=@P1) as d ", g_ExecId, CInt(LogFilter))
                     Loop Until ExecuteResults < 1000
-                    MsgToDisplay = MELRADEX_Msg(MsgID.MID_log_msg_cleared_for_job)
+                    MsgToDisplay = SPI_Msg(MsgID.MID_log_msg_cleared_for_job)
                 ElseIf DeleteAll = True Then
                     'Start bulk deletes of log entries, oldest entries first. Takes priority over delete older than options. If 'keep unscheduled' is checked the
                     'user is doing option 1. Skip unscheduled jobs. Interactive logs come first. We can't let too many of these get queued up, as it will lock out
@@ -96,7 +96,7 @@ Partial Public Class SyncLog
                         End If
 
                     End If
-                    MsgToDisplay = MELRADEX_Msg(MsgID.MID_log_msg_all_cleared)
+                    MsgToDisplay = SPI_Msg(MsgID.MID_log_msg_all_cleared)
                 ElseIf DeleteOlderThan <> DBDateZero Then
                     If KeepUnscheduled = True Then
                         DelJobLog(DeleteOlderThan, LogFilter, syncentities)
@@ -117,7 +117,7 @@ Partial Public Class SyncLog
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            cMELRADEX.MELRADEXExit(nEntryId)
+            cSPI.MELRADEXExit(nEntryId)
         End Try
     End Sub
 
@@ -129,12 +129,12 @@ Partial Public Class SyncLog
     Private Sub DelJobLogStartLines(EventTime As DateTime, ByVal EntitiesContext As SureSyncEntities)
         Dim nEntryId As Integer
         Try
-            nEntryId = cMELRADEX.MELRADEXEnter($"MainWindow.{MethodBase.GetCurrentMethod().Name}", EnterExitTraceLevels.FunctionOnly)
+            nEntryId = cSPI.MELRADEXEnter($"MainWindow.{MethodBase.GetCurrentMethod().Name}", EnterExitTraceLevels.FunctionOnly)
             cSyncDBAccess.ExecuteSqlCommand(EntitiesContext, "DELETE j FROM JobLogs as j LEFT JOIN Schedules ON j.ScheduleId = Schedules.ScheduleId WHERE j.EventTime < @P0 AND j.EventSeverity = @P1 AND j.EventCategory = @P2 AND (Schedules.Status Is Null OR NOT (Schedules.Status In('B','M') AND j.ExecId = Schedules.ExecId))", EventTime, CInt(EventSeverity.ProgSchedTaskStopped), CInt(CreateUpdateDeleteFetchStatus.NoEvent))
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            cMELRADEX.MELRADEXExit(nEntryId)
+            cSPI.MELRADEXExit(nEntryId)
         End Try
     End Sub
 
@@ -145,7 +145,7 @@ Partial Public Class SyncLog
     Private Sub DelJobLogAndUnsched(EventDate As DateTime, EventSeverity As Integer, EntitiesContext As SureSyncEntities)
         Dim nEntryId As Integer
         Try
-            nEntryId = cMELRADEX.MELRADEXEnter($"MainWindow.{MethodBase.GetCurrentMethod().Name}", EnterExitTraceLevels.FunctionOnly)
+            nEntryId = cSPI.MELRADEXEnter($"MainWindow.{MethodBase.GetCurrentMethod().Name}", EnterExitTraceLevels.FunctionOnly)
             EntitiesContext.Database.CommandTimeout = 300 'seconds
             Dim ExecuteResults As Integer
             Do
@@ -156,7 +156,7 @@ Partial Public Class SyncLog
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            cMELRADEX.MELRADEXExit(nEntryId)
+            cSPI.MELRADEXExit(nEntryId)
         End Try
     End Sub
 
@@ -168,7 +168,7 @@ Partial Public Class SyncLog
     Private Sub DelJobLog(EventDate As DateTime, EventSeverity As EventSeverity, EntitiesContext As SureSyncEntities)
         Dim nEntryId As Integer
         Try
-            nEntryId = cMELRADEX.MELRADEXEnter($"MainWindow.{MethodBase.GetCurrentMethod().Name}", EnterExitTraceLevels.FunctionOnly)
+            nEntryId = cSPI.MELRADEXEnter($"MainWindow.{MethodBase.GetCurrentMethod().Name}", EnterExitTraceLevels.FunctionOnly)
             ' The timeout applies to each batch command, not to the whole loop. It also stays on
             ' the passed context for any later commands.
             EntitiesContext.Database.CommandTimeout = 300 'seconds
@@ -184,7 +184,7 @@ Partial Public Class SyncLog
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            cMELRADEX.MELRADEXExit(nEntryId)
+            cSPI.MELRADEXExit(nEntryId)
         End Try
     End Sub
 
@@ -195,7 +195,7 @@ Partial Public Class SyncLog
         Dim InfoMsgBuilder As StringBuilder
 
         Try
-            nEntryId = cMELRADEX.MELRADEXEnter($"MainWindow.{MethodBase.GetCurrentMethod().Name}", EnterExitTraceLevels.FunctionOnly)
+            nEntryId = cSPI.MELRADEXEnter($"MainWindow.{MethodBase.GetCurrentMethod().Name}", EnterExitTraceLevels.FunctionOnly)
             ' Exit Try still runs Finally, so the trace exit is recorded and the clipboard is
             ' untouched.
             If JobLogRow Is Nothing Then Exit Try
@@ -210,19 +210,19 @@ Partial Public Class SyncLog
                 'Write out EventSeverity for the unusual ones or else skip a line
                 Select Case .EventSeverity
                     Case EventSeverity.ProgSchedTaskStarted
-                        InfoMsgBuilder.AppendLine(MELRADEX_Msg(MsgID.MID_LogDetail_ProgScheduled_task_started_3))
+                        InfoMsgBuilder.AppendLine(SPI_Msg(MsgID.MID_LogDetail_ProgScheduled_task_started_3))
                     Case EventSeverity.MainSchedTaskStarted
-                        InfoMsgBuilder.AppendLine(MELRADEX_Msg(MsgID.MID_LogDetail_Unscheduled_task_started_5))
+                        InfoMsgBuilder.AppendLine(SPI_Msg(MsgID.MID_LogDetail_Unscheduled_task_started_5))
                     Case EventSeverity.ProgSchedTaskCanceled
-                        InfoMsgBuilder.AppendLine(MELRADEX_Msg(MsgID.MID_LogDetail_Scheduled_task_canceled_10))
+                        InfoMsgBuilder.AppendLine(SPI_Msg(MsgID.MID_LogDetail_Scheduled_task_canceled_10))
                     Case EventSeverity.MainSyncTaskCanceled
-                        InfoMsgBuilder.AppendLine(MELRADEX_Msg(MsgID.MID_LogDetail_Unscheduled_task_canceled_15))
+                        InfoMsgBuilder.AppendLine(SPI_Msg(MsgID.MID_LogDetail_Unscheduled_task_canceled_15))
                     Case EventSeverity.ProgSchedTaskStopped
-                        InfoMsgBuilder.AppendLine(MELRADEX_Msg(MsgID.MID_LogDetail_Scheduled_task_stopped_20))
+                        InfoMsgBuilder.AppendLine(SPI_Msg(MsgID.MID_LogDetail_Scheduled_task_stopped_20))
                     Case EventSeverity.MainSyncTaskStopped
-                        InfoMsgBuilder.AppendLine(MELRADEX_Msg(MsgID.MID_LogDetail_Unscheduled_task_stopped_25))
+                        InfoMsgBuilder.AppendLine(SPI_Msg(MsgID.MID_LogDetail_Unscheduled_task_stopped_25))
                     Case EventSeverity.AbnormalTaskStop
-                        InfoMsgBuilder.AppendLine(MELRADEX_Msg(MsgID.MID_LogDetail_Abnormal_task_stop_35))
+                        InfoMsgBuilder.AppendLine(SPI_Msg(MsgID.MID_LogDetail_Abnormal_task_stop_35))
                     ' Keeps a blank second line, so the layout is the same whether or not a
                     ' severity label is printed.
                     Case Else
@@ -232,12 +232,12 @@ Partial Public Class SyncLog
                 'Write out bytes copied if amount is significant. Caller has to determine if line is printed
                 If .BytesCopied > 0 Then
                     ' Zero or negative counts are left out.
-                    InfoMsgBuilder.AppendFormat(MELRADEX_Msg(MsgID.MID_log_bytes_copied), cMELRADEX.MELRADEX_ByteCountToString(.BytesCopied))
+                    InfoMsgBuilder.AppendFormat(SPI_Msg(MsgID.MID_log_bytes_copied), cSPI.MELRADEX_ByteCountToString(.BytesCopied))
                     InfoMsgBuilder.Append(vbNewLine)
                 End If
 
                 'Write out event description
-                InfoMsgBuilder.Append(MELRADEX_Msg(MsgID.MID_log_msg_Message))
+                InfoMsgBuilder.Append(SPI_Msg(MsgID.MID_log_msg_Message))
                 ' No line break follows the description. The path, or the next section when there
                 ' is no file name, continues on the same line.
                 InfoMsgBuilder.Append(.EventDesc)
@@ -262,9 +262,9 @@ Partial Public Class SyncLog
                             ' Only region-type schedules get the region label. Every other type is
                             ' shown as a folder.
                             If ScheduleSlct.ScheduleType = ScheduleType.ScheduleTypeRegion Then
-                                InfoMsgBuilder.AppendFormat(MELRADEX_Msg(MsgID.MID_LogDetail_Region_name), scheduleName)
+                                InfoMsgBuilder.AppendFormat(SPI_Msg(MsgID.MID_LogDetail_Region_name), scheduleName)
                             Else
-                                InfoMsgBuilder.AppendFormat(MELRADEX_Msg(MsgID.MID_LogDetail_Folder_name), scheduleName)
+                                InfoMsgBuilder.AppendFormat(SPI_Msg(MsgID.MID_LogDetail_Folder_name), scheduleName)
                             End If
                             InfoMsgBuilder.Append(vbNewLine)
                         End If
@@ -279,7 +279,7 @@ Partial Public Class SyncLog
                                           Select s.RelationName).FirstOrDefault()
                         ' Len covers both a missing relation row (Nothing) and an empty name.
                         If Len(relationNm) > 0 Then
-                            InfoMsgBuilder.AppendFormat(MELRADEX_Msg(MsgID.MID_LogDetail_Relation_name), relationNm)
+                            InfoMsgBuilder.AppendFormat(SPI_Msg(MsgID.MID_LogDetail_Relation_name), relationNm)
                             InfoMsgBuilder.Append(vbNewLine)
                         End If
                     End Using
@@ -287,7 +287,7 @@ Partial Public Class SyncLog
 
                 'The source procedure or function that caused event to be logged
                 If Len(.EventSource) > 0 Then
-                    InfoMsgBuilder.AppendFormat(MELRADEX_Msg(MsgID.MID_Logdetail_Procedure_name), .EventSource)
+                    InfoMsgBuilder.AppendFormat(SPI_Msg(MsgID.MID_Logdetail_Procedure_name), .EventSource)
                     InfoMsgBuilder.Append(vbNewLine)
                 End If
 
@@ -298,7 +298,7 @@ Partial Public Class SyncLog
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            cMELRADEX.MELRADEXExit(nEntryId)
+            cSPI.MELRADEXExit(nEntryId)
         End Try
     End Sub
 
@@ -329,7 +329,7 @@ Partial Public Class SyncLog
     Private Sub btnCopyDetails_Click(sender As Object, e As RoutedEventArgs)
         Dim nEntryId As Integer
         Try
-            nEntryId = cMELRADEX.MELRADEXEnter("MainWindow.btnCopyDetails_Click", EnterExitTraceLevels.FunctionOnly)
+            nEntryId = cSPI.MELRADEXEnter("MainWindow.btnCopyDetails_Click", EnterExitTraceLevels.FunctionOnly)
             ' DirectCast throws if the sender is not a RadButton. TryCast gives Nothing for any
             ' other data context, which CopyDetailsToClipboard ignores.
             Dim JobLogRow As JobLog = TryCast(DirectCast(sender, RadButton).DataContext, JobLog)
@@ -337,14 +337,14 @@ Partial Public Class SyncLog
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            cMELRADEX.MELRADEXExit(nEntryId)
+            cSPI.MELRADEXExit(nEntryId)
         End Try
     End Sub
 
     Private Sub RefreshCommand_Executed(sender As Object, e As ExecutedRoutedEventArgs)
         Dim nEntryId As Integer
         Try
-            nEntryId = cMELRADEX.MELRADEXEnter("MainWindowRefreshCommand_Executed.", EnterExitTraceLevels.FunctionOnly)
+            nEntryId = cSPI.MELRADEXEnter("MainWindowRefreshCommand_Executed.", EnterExitTraceLevels.FunctionOnly)
             BusyTaskMessage = "Refreshing display..."
 
             'Save the selected exec id before the refresh to be applied as this is not bound to the combo, is a value component
@@ -368,7 +368,7 @@ Partial Public Class SyncLog
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            cMELRADEX.MELRADEXExit(nEntryId)
+            cSPI.MELRADEXExit(nEntryId)
         End Try
     End Sub
 
@@ -381,7 +381,7 @@ Partial Public Class SyncLog
         Dim sqlFailoverName As String
 
         Try
-            nEntryId = cMELRADEX.MELRADEXEnter("MainWindow.SwitchDatabase_Executed", EnterExitTraceLevels.FunctionOnly)
+            nEntryId = cSPI.MELRADEXEnter("MainWindow.SwitchDatabase_Executed", EnterExitTraceLevels.FunctionOnly)
             RibbonBar.IsBackstageOpen = False
 
             'Currently using Command Parameter to accept the Registry subkey to indicate which
@@ -432,10 +432,10 @@ Partial Public Class SyncLog
                 End If
             End If
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex, "", "")
+            SPI_AssertErrAttach(ex, "", "")
             cSyncCommon.DebugNotify("", MsgBoxStyle.OkOnly, False, "", "", Nothing)
         Finally
-            cMELRADEX.MELRADEXExit(nEntryId)
+            cSPI.MELRADEXExit(nEntryId)
         End Try
     End Sub
 

@@ -59,7 +59,7 @@ Partial Public Class SyncLog
         Dim iEnter As Integer
 
         Try
-            iEnter = cSPI.SPIEnter("MainWindow.MainWindow_Closed")
+            iEnter = cSPI.MELRADEXEnter("MainWindow.MainWindow_Closed")
 
             ' The key is opened writable and created if missing. If creation also fails, error
             ' 1010 is raised, caught below and reported, and no settings are saved.
@@ -67,8 +67,8 @@ Partial Public Class SyncLog
             If (RegKey Is Nothing) Then
                 RegKey = Registry.CurrentUser.CreateSubKey(cSPI.ProductRegBaseKeyWithVer & "\JobLog")
                 If (RegKey Is Nothing) Then
-                    cSPI.SPI_ErrAttach(1010, SPI_Msg(2872) & cSPI.ProductRegBaseKeyWithVer & "\JobLog")
-                    cSPI.SPI_ErrRaise()
+                    cSPI.MELRADEX_ErrAttach(1010, SPI_Msg(2872) & cSPI.ProductRegBaseKeyWithVer & "\JobLog")
+                    cSPI.MELRADEX_ErrRaise()
                 End If
             End If
 
@@ -101,7 +101,7 @@ Partial Public Class SyncLog
         Finally
             ' SPIExit still uses cSPI, so Dispose and clearing it must come last. Any handler that
             ' runs after this point would find cSPI set to Nothing.
-            cSPI.SPIExit(iEnter)
+            cSPI.MELRADEXExit(iEnter)
             cSPI.Dispose()
             cSPI = Nothing
         End Try
@@ -111,7 +111,7 @@ Partial Public Class SyncLog
         Dim iEnter As Integer
 
         Try
-            iEnter = cSPI.SPIEnter("MainWindow.JobSelectionChanged")
+            iEnter = cSPI.MELRADEXEnter("MainWindow.JobSelectionChanged")
 
             ' The selection becomes Nothing when the list is cleared or reloaded. In that case
             ' there is nothing to load.
@@ -139,7 +139,7 @@ Partial Public Class SyncLog
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(iEnter)
+            cSPI.MELRADEXExit(iEnter)
         End Try
     End Sub
 
@@ -147,7 +147,7 @@ Partial Public Class SyncLog
         Dim iEnter As Integer
 
         Try
-            iEnter = cSPI.SPIEnter("MainWindow.SetJobFilter")
+            iEnter = cSPI.MELRADEXEnter("MainWindow.SetJobFilter")
 
             BusyTaskMessage = "Updating log filters..."
 
@@ -161,11 +161,11 @@ Partial Public Class SyncLog
 
             ' An empty picker leaves the range open, from DBDateZero to DBDateSafeMax. A picked
             ' local time is converted to UTC. For example, 10:00 at UTC+2 becomes 08:00.
-            JobStartDateFilter = SPIBase.DBDateZero
+            JobStartDateFilter = MELRADEXBase.DBDateZero
             If (rdtJobStartTime.SelectedValue.HasValue = True) Then
                 JobStartDateFilter = rdtJobStartTime.SelectedValue.Value.ToUniversalTime
             End If
-            JobEndDateFilter = SPIBase.DBDateSafeMax
+            JobEndDateFilter = MELRADEXBase.DBDateSafeMax
             If (rdtJobEndTime.SelectedValue.HasValue = True) Then
                 JobEndDateFilter = rdtJobEndTime.SelectedValue.Value.ToUniversalTime
             End If
@@ -174,7 +174,7 @@ Partial Public Class SyncLog
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(iEnter)
+            cSPI.MELRADEXExit(iEnter)
         End Try
 
     End Sub
@@ -188,7 +188,7 @@ Partial Public Class SyncLog
         Dim LevelFilterItem As LevelOfDetailsFilterItem
 
         Try
-            iEnter = cSPI.SPIEnter("MainWindow.SetLogDetailsFilter")
+            iEnter = cSPI.MELRADEXEnter("MainWindow.SetLogDetailsFilter")
 
             m_JobIdInScheduleFilter = 0
             If Not rcbJobFilter.SelectedItem Is Nothing Then
@@ -208,11 +208,11 @@ Partial Public Class SyncLog
 
             ' The same open-range rule as the job dates applies, and picked times are converted to
             ' UTC.
-            Me.EventStartDateFilter = SPIBase.DBDateZero
+            Me.EventStartDateFilter = MELRADEXBase.DBDateZero
             If (rdtLogStartDate.SelectedValue.HasValue = True) Then
                 Me.EventStartDateFilter = rdtLogStartDate.SelectedValue.Value.ToUniversalTime
             End If
-            EventEndDateFitler = SPIBase.DBDateSafeMax
+            EventEndDateFitler = MELRADEXBase.DBDateSafeMax
             If (rdtLogEndDate.SelectedValue.HasValue = True) Then
                 EventEndDateFitler = rdtLogEndDate.SelectedValue.Value.ToUniversalTime
             End If
@@ -221,21 +221,21 @@ Partial Public Class SyncLog
             ' Adds, alters and deletes each cover both a file code and a directory code, while
             ' replaces cover files only.
             FileEventFilter.Clear()
-            If (Me.LevelOfDetailsFilter <= SPIBase.EventSeverity.Info_FileOps) Then
+            If (Me.LevelOfDetailsFilter <= MELRADEXBase.EventSeverity.Info_FileOps) Then
                 If (chkAdds.IsChecked.GetValueOrDefault = True) Then
-                    FileEventFilter.Add(SPIBase.EventCode.FileApply)
-                    FileEventFilter.Add(SPIBase.EventCode.DirApply)
+                    FileEventFilter.Add(MELRADEXBase.EventCode.FileApply)
+                    FileEventFilter.Add(MELRADEXBase.EventCode.DirApply)
                 End If
                 If (chkAlters.IsChecked.GetValueOrDefault = True) Then
-                    FileEventFilter.Add(SPIBase.EventCode.DirAttrApply)
-                    FileEventFilter.Add(SPIBase.EventCode.FileAttrApply)
+                    FileEventFilter.Add(MELRADEXBase.EventCode.DirAttrApply)
+                    FileEventFilter.Add(MELRADEXBase.EventCode.FileAttrApply)
                 End If
                 If (chkDeletes.IsChecked.GetValueOrDefault = True) Then
-                    FileEventFilter.Add(SPIBase.EventCode.FileDelete)
-                    FileEventFilter.Add(SPIBase.EventCode.DirDelete)
+                    FileEventFilter.Add(MELRADEXBase.EventCode.FileDelete)
+                    FileEventFilter.Add(MELRADEXBase.EventCode.DirDelete)
                 End If
                 If (chkReplaces.IsChecked.GetValueOrDefault = True) Then
-                    FileEventFilter.Add(SPIBase.EventCode.FileReplace)
+                    FileEventFilter.Add(MELRADEXBase.EventCode.FileReplace)
                 End If
             End If
 
@@ -243,8 +243,8 @@ Partial Public Class SyncLog
             If (RegKey Is Nothing) Then
                 RegKey = Registry.CurrentUser.CreateSubKey(cSPI.ProductRegBaseKeyWithVer & "\JobLog")
                 If (RegKey Is Nothing) Then
-                    cSPI.SPI_ErrAttach(1010, SPI_Msg(2872) & cSPI.ProductRegBaseKeyWithVer & "\JobLog")
-                    cSPI.SPI_ErrRaise()
+                    cSPI.MELRADEX_ErrAttach(1010, SPI_Msg(2872) & cSPI.ProductRegBaseKeyWithVer & "\JobLog")
+                    cSPI.MELRADEX_ErrRaise()
                 End If
             End If
             ' The detail level is stored as an Integer on every change, even when no job is
@@ -261,7 +261,7 @@ Partial Public Class SyncLog
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(iEnter)
+            cSPI.MELRADEXExit(iEnter)
         End Try
     End Sub
 
@@ -269,7 +269,7 @@ Partial Public Class SyncLog
         Dim iEnter As Integer
 
         Try
-            iEnter = cSPI.SPIEnter("MainWindow.rgvLog_sorting")
+            iEnter = cSPI.MELRADEXEnter("MainWindow.rgvLog_sorting")
 
             BusyTaskMessage = "Sorting log entries..."
 
@@ -282,7 +282,7 @@ Partial Public Class SyncLog
         Finally
             ' The busy message is cleared here even if recording the sort failed.
             BusyTaskMessage = ""
-            cSPI.SPIExit(iEnter)
+            cSPI.MELRADEXExit(iEnter)
         End Try
     End Sub
 
@@ -290,15 +290,15 @@ Partial Public Class SyncLog
         Dim iEnter As Integer
 
         ' If no level is picked, Fatal is used as the level passed to each delete procedure.
-        Dim LogLevel As SPIBase.EventSeverity = SPIBase.EventSeverity.Fatal
+        Dim LogLevel As MELRADEXBase.EventSeverity = MELRADEXBase.EventSeverity.Fatal
         Dim ExceptionText As String = ""
         Dim DeleteOneJob As Boolean = False
         Dim DeleteAll As Boolean = False
         Dim OnlyRemoveOldUnsched As Boolean = False
-        Dim DeleteBeforeDate As DateTime = SPIBase.DBDateZero
+        Dim DeleteBeforeDate As DateTime = MELRADEXBase.DBDateZero
 
         Try
-            iEnter = cSPI.SPIEnter("MainWindow.DeleteLogEntries_Click")
+            iEnter = cSPI.MELRADEXEnter("MainWindow.DeleteLogEntries_Click")
 
             BusyTaskMessage = "Deleting log entries..."
 
@@ -376,7 +376,7 @@ Partial Public Class SyncLog
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(iEnter)
+            cSPI.MELRADEXExit(iEnter)
         End Try
 
     End Sub
@@ -393,7 +393,7 @@ Partial Public Class SyncLog
 
         FoundChild = Nothing
         Try
-            iEnter = cSPI.SPIEnter("MainWindow." & System.Reflection.MethodInfo.GetCurrentMethod.Name)
+            iEnter = cSPI.MELRADEXEnter("MainWindow." & System.Reflection.MethodInfo.GetCurrentMethod.Name)
 
             For ChildIdx As Integer = 0 To System.Windows.Media.VisualTreeHelper.GetChildrenCount(parent) - 1
                 Dim child As System.Windows.DependencyObject = System.Windows.Media.VisualTreeHelper.GetChild(parent, ChildIdx)
@@ -414,7 +414,7 @@ Partial Public Class SyncLog
             SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPIExit(iEnter)
+            cSPI.MELRADEXExit(iEnter)
         End Try
 
         Return FoundChild
@@ -423,14 +423,14 @@ Partial Public Class SyncLog
     Private Sub CmdHelp_Executed(ByVal sender As Object, ByVal e As ExecutedRoutedEventArgs)
         Dim iEnter As Integer
         Try
-            iEnter = cSPI.SPIEnter("MainWindow.CmdHelp_Executed")
+            iEnter = cSPI.MELRADEXEnter("MainWindow.CmdHelp_Executed")
 
             cSyncCommon.DisplayHelpTopic(m_HelpTopicId)
 
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(iEnter)
+            cSPI.MELRADEXExit(iEnter)
         End Try
 
     End Sub

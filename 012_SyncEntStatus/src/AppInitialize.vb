@@ -31,14 +31,14 @@ Friend Class AppInitialize
         Dim EnterID As Integer
 
         Try
-            EnterID = cSPI.SPIEnter("AppInitialize.AppInit", SPIBase.EnterExitTraceLevels.Normal)
+            EnterID = cSPI.MELRADEXEnter("AppInitialize.AppInit", MELRADEXBase.EnterExitTraceLevels.Normal)
             ' Must come before ProcessCommandLine, which reads OptUITraceFolder and
             ' OptTraceUserInterface from the options loaded here.
             cSyncCommon = New SyncCommonLib.SyncCommon(cSPI, SpiWrapper, True, Nothing)
             cSyncCommon.SyncOptionsGet()
 
             If Not ProcessCommandLine() Then
-                cSPI.cSPILog.InsertMsg("Command line not valid", True, True)
+                cSPI.cMELRADEXLog.InsertMsg("Command line not valid", True, True)
                 Exit Function
             End If
 
@@ -57,14 +57,14 @@ Friend Class AppInitialize
             SPI_AssertErrAttach(ex, "", "")
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            cSPI.SPIExit(EnterID)
+            cSPI.MELRADEXExit(EnterID)
         End Try
     End Function
 
     Private Sub DatabaseLoadFromXML(FirstUse As Boolean)
         Dim EnterID As Integer
         Try
-            EnterID = cSPI.SPIEnter("AppInitialize.DatabaseLoadFromXML", SPIBase.EnterExitTraceLevels.Normal)
+            EnterID = cSPI.MELRADEXEnter("AppInitialize.DatabaseLoadFromXML", MELRADEXBase.EnterExitTraceLevels.Normal)
 
             'Load any existing Schedulers from the database connection string in
             'the SyncOptions file
@@ -87,12 +87,12 @@ Friend Class AppInitialize
                 Exit Sub
             End If
 
-        Catch ex As SPIException
-            g_WPFThemes.DisplayAlert(SPIException.SPI_ExceptionMessage(ex), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
+        Catch ex As MELRADEXException
+            g_WPFThemes.DisplayAlert(MELRADEXException.MELRADEX_ExceptionMessage(ex), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            cSPI.SPIExit(EnterID)
+            cSPI.MELRADEXExit(EnterID)
         End Try
     End Sub
 
@@ -117,17 +117,17 @@ Friend Class AppInitialize
         Dim ReportBuilder As New StringBuilder(512)
 
         Try
-            EnterID = cSPI.SPIEnter("AppInitialize.ProcessCommandLine", SPIBase.EnterExitTraceLevels.Normal)
+            EnterID = cSPI.MELRADEXEnter("AppInitialize.ProcessCommandLine", MELRADEXBase.EnterExitTraceLevels.Normal)
             CmdOperands = Trim(Command)
             ' The loop ends only when parsing has emptied CmdOperands, so the untouched text is
             ' kept for the trace log.
             CmdOperandsOrig = CmdOperands
-            cSPI.cSPILog.InsertMsg("CmdOperands = " & CmdOperands, True, True)
+            cSPI.cMELRADEXLog.InsertMsg("CmdOperands = " & CmdOperands, True, True)
 
             'Process command line entry parms
             '--------------------------------
             Do While Len(CmdOperands)
-                Operand = Trim(cSPI.SPI_ParseDelimitedString(CmdOperands, " "))
+                Operand = Trim(cSPI.MELRADEX_ParseDelimitedString(CmdOperands, " "))
                 If Len(Operand) Then
                     ' The first two characters select the option and the rest of the token is its
                     ' value. For example, "/tw" gives Item "/T" and Value "W", and "/Pc:\logs"
@@ -135,7 +135,7 @@ Friend Class AppInitialize
                     ' space cannot be passed.
                     Item = UCase(Left(Operand, 2))
                     If Len(Operand) > 2 Then
-                        Value = Trim(cSPI.SPI_ParseDelimitedString(Mid(Operand, 3), " "))
+                        Value = Trim(cSPI.MELRADEX_ParseDelimitedString(Mid(Operand, 3), " "))
                     Else
                         Value = ""
                     End If
@@ -145,7 +145,7 @@ Friend Class AppInitialize
                             With ReportBuilder
                                 ' Error text from earlier operands is already in ReportBuilder and
                                 ' appears above the help.
-                                .Append(String.Format(SPI_Msg(2810), cSPI.SPI_ProgramName))
+                                .Append(String.Format(SPI_Msg(2810), cSPI.MELRADEX_ProgramName))
                                 .Append(vbCrLf)
                                 .Append(SPI_Msg(2831))
                                 .Append(SPI_Msg(2811))
@@ -197,10 +197,10 @@ Friend Class AppInitialize
                                     LogThreadMem = True
 
                                 Case "TB"
-                                    cSPI.cSPILog.DetailLevel = 1792
+                                    cSPI.cMELRADEXLog.DetailLevel = 1792
 
                                 Case "TH"
-                                    cSPI.cSPILog.DetailLevel = 1536
+                                    cSPI.cMELRADEXLog.DetailLevel = 1536
 
                                 Case Else
 
@@ -219,7 +219,7 @@ Friend Class AppInitialize
                             Dim myPath As String
                             ' Deleting the saved grid layout happens immediately while parsing,
                             ' even if a later operand makes the command line invalid.
-                            myPath = cSPI.SPI_NoBackslashAtEnd(System.Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments),
+                            myPath = cSPI.MELRADEX_NoBackslashAtEnd(System.Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments),
                                                                 "") & "\BravaDor\SureSync\EStatusGrid.xml"
                             If File.Exists(myPath) Then
                                 File.Delete(myPath)
@@ -254,7 +254,7 @@ Friend Class AppInitialize
             'If there is a logfolder specified in the options, apply it here
             '--------------------------------------------------------------
             If Len(cSyncCommon.OptUITraceFolder) > 0 Then
-                cSPI.cSPILog.LogFolder = cSyncCommon.OptUITraceFolder
+                cSPI.cMELRADEXLog.LogFolder = cSyncCommon.OptUITraceFolder
             End If
 
             'Apply the logfolder from Command Line
@@ -264,7 +264,7 @@ Friend Class AppInitialize
             End If
             If Len(TraceUIFolder) > 0 Then
                 ' Only the /P folder gets a trailing backslash added.
-                cSPI.cSPILog.LogFolder = cSPI.SPI_BackslashAtEnd(TraceUIFolder, "\")
+                cSPI.cMELRADEXLog.LogFolder = cSPI.MELRADEX_BackslashAtEnd(TraceUIFolder, "\")
             End If
 
             'Start wrap tracing if requested
@@ -272,17 +272,17 @@ Friend Class AppInitialize
             If LogWrap Then
                 ' A bare /T or the trace option takes precedence over /TW. The operands are logged
                 ' again because the log at the start ran before tracing was started.
-                cSPI.cSPILog.LogStart(True, True, 0)
-                cSPI.cSPILog.InsertMsg("CmdOperands = " & CmdOperandsOrig, True, True)
+                cSPI.cMELRADEXLog.LogStart(True, True, 0)
+                cSPI.cMELRADEXLog.InsertMsg("CmdOperands = " & CmdOperandsOrig, True, True)
             ElseIf WrapTracingOn Then
-                cSPI.cSPILog.LogStart(True, True, 1000)
+                cSPI.cMELRADEXLog.LogStart(True, True, 1000)
             End If
 
             'Start memory monitoring if requested
             '--------------------------------------
-            If cSPI.cSPILog.LogIsActive Then
+            If cSPI.cMELRADEXLog.LogIsActive Then
                 If LogThreadMem Then
-                    cSPI.cSPILog.MemoryStatsStart()
+                    cSPI.cMELRADEXLog.MemoryStatsStart()
                 End If
             End If
 
@@ -295,7 +295,7 @@ ProcessCmdLineErrExit:
             SPI_AssertErrAttach(ex, "", "")
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            cSPI.SPIExit(EnterID)
+            cSPI.MELRADEXExit(EnterID)
         End Try
 
     End Function

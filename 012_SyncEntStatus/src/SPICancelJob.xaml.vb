@@ -1,8 +1,8 @@
 Imports System.Windows
 Imports System.Windows.Controls
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports ObleRen
-Imports ElvaVo.SPIEnums
+Imports ElvaVo.MELRADEXEnums
 Imports GalbeTec
 
 Class CancelJobDialog
@@ -13,7 +13,7 @@ Class CancelJobDialog
     Friend Function GetUserResponse(JobsRow As JobStatusItem, ByRef StopComment As String, UsesLocking As Boolean, ByRef PreserveLocks As Boolean) As SyncStatusGlobals.SyncCancelChoices
         Dim Entered As Integer
         Try
-            Entered = cSPI.SPIEnter("SPICancelJob.GetUserResponse")
+            Entered = cSPI.MELRADEXEnter("SPICancelJob.GetUserResponse")
 
             Me.Icon = SyncStatusGlobals.frmEntStatus.Icon
 
@@ -66,14 +66,14 @@ Class CancelJobDialog
             ' Set in Finally so a value is returned even after an exception. It stays
             ' IgnoreRequest unless a cancel button was clicked.
             GetUserResponse = m_GetUserResponse
-            cSPI.SPIExit(Entered)
+            cSPI.MELRADEXExit(Entered)
         End Try
     End Function
 
     Private Sub SPICancelJob_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         Dim Entered As Integer
         Try
-            Entered = cSPI.SPIEnter("SPICancelJob.SPICancelJob_Loaded")
+            Entered = cSPI.MELRADEXEnter("SPICancelJob.SPICancelJob_Loaded")
             'mimic the UnAcknowledge Dlg
             SyncStatusGlobals.g_WPFThemes.SetWindowToTheme(Me)
             SyncStatusGlobals.g_WPFThemes.SetPanelToTheme(panelPage, Nothing, Nothing, Nothing, True, True, False)
@@ -81,7 +81,7 @@ Class CancelJobDialog
         Catch ex As Exception
             SyncStatusGlobals.g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(Entered)
+            cSPI.MELRADEXExit(Entered)
         End Try
     End Sub
 
@@ -104,7 +104,7 @@ Class CancelJobDialog
     Private Sub btnCancelPkg_Click(sender As Object, e As RoutedEventArgs) Handles btnCancelPkg.Click
         Dim Entered As Integer
         Try
-            Entered = cSPI.SPIEnter("SPICancelJob." + System.Reflection.MethodBase.GetCurrentMethod.Name)
+            Entered = cSPI.MELRADEXEnter("SPICancelJob." + System.Reflection.MethodBase.GetCurrentMethod.Name)
 
             ' Must be set before Close, because GetUserResponse reads it once ShowDialog returns.
             m_GetUserResponse = SyncStatusGlobals.SyncCancelChoices.CancelSkipJob
@@ -113,14 +113,14 @@ Class CancelJobDialog
         Catch ex As Exception
             SyncStatusGlobals.g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(Entered)
+            cSPI.MELRADEXExit(Entered)
         End Try
     End Sub
 
     Private Sub btnCancelStep_Click(sender As Object, e As RoutedEventArgs) Handles btnCancelStep.Click
         Dim Entered As Integer
         Try
-            Entered = cSPI.SPIEnter("SPICancelJob." + System.Reflection.MethodBase.GetCurrentMethod.Name)
+            Entered = cSPI.MELRADEXEnter("SPICancelJob." + System.Reflection.MethodBase.GetCurrentMethod.Name)
 
             m_GetUserResponse = SyncStatusGlobals.SyncCancelChoices.CancelSkipStep
             Me.Close()
@@ -128,7 +128,7 @@ Class CancelJobDialog
         Catch ex As Exception
             SyncStatusGlobals.g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(Entered)
+            cSPI.MELRADEXExit(Entered)
         End Try
     End Sub
 End Class

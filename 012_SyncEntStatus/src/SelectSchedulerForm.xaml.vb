@@ -29,7 +29,7 @@ Public Class SelectSchedulerForm
         Dim EnterID As Integer
 
         Try
-            EnterID = cSPI.SPIEnter("SelectSchedulerForm.SelectSchedulerForm_Loaded", SPIBase.EnterExitTraceLevels.Normal)
+            EnterID = cSPI.MELRADEXEnter("SelectSchedulerForm.SelectSchedulerForm_Loaded", MELRADEXBase.EnterExitTraceLevels.Normal)
             g_WPFThemes.SetWindowToTheme(Me)
             ' ItemsSource is set in SelectServer before ShowDialog, so on load the first machine
             ' in display-name order is preselected.
@@ -37,7 +37,7 @@ Public Class SelectSchedulerForm
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            cSPI.SPIExit(EnterID)
+            cSPI.MELRADEXExit(EnterID)
         End Try
 
     End Sub
@@ -46,7 +46,7 @@ Public Class SelectSchedulerForm
         Dim EnterID As Integer
 
         Try
-            EnterID = cSPI.SPIEnter("SelectSchedulerForm.SelectServer", SPIBase.EnterExitTraceLevels.Normal)
+            EnterID = cSPI.MELRADEXEnter("SelectSchedulerForm.SelectServer", MELRADEXBase.EnterExitTraceLevels.Normal)
             txtComments.Text = String.Format("Job {0} is configured to start on more than one machine. Please select the machine where you want this job to run.", MonName)
             Dim comboList As List(Of ComServiceItem) = Servers.OrderBy(Function(s) s.DisplayName(False)).Select(Function(s) s).ToList
             comboComputerList.ItemsSource = comboList
@@ -58,7 +58,7 @@ Public Class SelectSchedulerForm
             ' The result is taken in Finally, so a caught exception still returns whatever was
             ' selected, or Nothing.
             SelectServer = m_SelectedServer
-            cSPI.SPIExit(EnterID)
+            cSPI.MELRADEXExit(EnterID)
         End Try
     End Function
 
@@ -66,12 +66,12 @@ Public Class SelectSchedulerForm
         Dim EnterID As Integer
 
         Try
-            EnterID = cSPI.SPIEnter("SelectSchedulerForm.btnCancel_Click", SPIBase.EnterExitTraceLevels.Normal)
+            EnterID = cSPI.MELRADEXEnter("SelectSchedulerForm.btnCancel_Click", MELRADEXBase.EnterExitTraceLevels.Normal)
             Close()
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            cSPI.SPIExit(EnterID)
+            cSPI.MELRADEXExit(EnterID)
         End Try
     End Sub
 
@@ -79,7 +79,7 @@ Public Class SelectSchedulerForm
         Dim EnterID As Integer
 
         Try
-            EnterID = cSPI.SPIEnter("SelectSchedulerForm.btnStartJob_Click", SPIBase.EnterExitTraceLevels.Normal)
+            EnterID = cSPI.MELRADEXEnter("SelectSchedulerForm.btnStartJob_Click", MELRADEXBase.EnterExitTraceLevels.Normal)
             ' Without a selection the dialog stays open after the alert.
             If comboComputerList.SelectedIndex < 0 Then
                 g_WPFThemes.DisplayAlert("You must select the machine to run your job. ", Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
@@ -92,7 +92,7 @@ Public Class SelectSchedulerForm
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            cSPI.SPIExit(EnterID)
+            cSPI.MELRADEXExit(EnterID)
         End Try
     End Sub
 

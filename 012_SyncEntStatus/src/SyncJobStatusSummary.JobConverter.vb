@@ -2,7 +2,7 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Data
 Imports ElvaVo
-Imports ElvaVo.SPIEnums
+Imports ElvaVo.MELRADEXEnums
 
 #Region "Converters"
 ''' <summary>

@@ -1,5 +1,5 @@
 Option Explicit On 
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports SyncSQLDBLib
 Imports ObleRen
 Imports SPIComServiceSetLib
@@ -48,7 +48,7 @@ Friend Module SyncStatusGlobals
     Public Sub ShowJobLog(JetDBName As String, SQLDBName As String, SQLServer As String, SQLFailServer As String, Register1 As String, Register2 As String, Optional Parameters As String = "")
         Dim strPath As String
         Dim ProcessID As UInteger
-        Dim Entered As Integer = cSPI.SPIEnter("SyncStatusGlobals.ShowJobLog")
+        Dim Entered As Integer = cSPI.MELRADEXEnter("SyncStatusGlobals.ShowJobLog")
 
         ' Matches AppWinStyle.NormalFocus.
         Const vbNormalFocus As Integer = 1
@@ -62,8 +62,8 @@ Friend Module SyncStatusGlobals
             If Len(SQLDBName) = 0 Then
                 If IO.File.Exists(JetDBName) Then
                     Parameters &= " /J""" & JetDBName & """ "
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg("Shell: " & strPath & " " & Parameters, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("Shell: " & strPath & " " & Parameters, True)
                     End If
                     ' Shell runs on a thread-pool task so the caller is not blocked while the
                     ' process starts. A failure inside the task surfaces on the task, not in the
@@ -78,8 +78,8 @@ Friend Module SyncStatusGlobals
                 ' SQL mode ignores JetDBName. For example, SQLDBName "Sync" and SQLServer "S1"
                 ' append ` /D"Sync" /I"S1" ...`. Values are quoted so spaces survive.
                 Parameters &= String.Format(" /D""{0}"" /I""{1}"" /H""{2}"" /$""{3}"" /#""{4}"" ", SQLDBName, SQLServer, SQLFailServer, Register1, Register2)
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg("Shell: " & strPath & " " & Parameters, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg("Shell: " & strPath & " " & Parameters, True)
                 End If
                 System.Threading.Tasks.Task.Factory.StartNew(
                 Sub()
@@ -89,7 +89,7 @@ Friend Module SyncStatusGlobals
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(Entered)
+            cSPI.MELRADEXExit(Entered)
         End Try
 
     End Sub
@@ -112,12 +112,12 @@ Friend Module SyncStatusGlobals
         Dim Entered As Integer
         Dim ConfigPath As String = ""
         Try
-            Entered = cSPI.SPIEnter("SyncStatusGlobals.LoadSchedulersFromDatabase")
+            Entered = cSPI.MELRADEXEnter("SyncStatusGlobals.LoadSchedulersFromDatabase")
 
             'Add ComServices based on DB Contents
             Dim cDB As New SyncSQLDB(cSPI, g_WPFThemes, "")
             ConfigPath = cDB.SQLDatabaseName
-            Using cSvrSet As New SPIServerSet(cSPI, g_cStatusMon.ServiceSet, cDB)
+            Using cSvrSet As New MELRADEXServerSet(cSPI, g_cStatusMon.ServiceSet, cDB)
 
                 'if not initialized already
                 cSvrSet.InitializeFromDatabase(True) 'Read Right ComService DLLs, device groups and DDs from the database
@@ -133,9 +133,9 @@ Friend Module SyncStatusGlobals
         Catch ex As Exception
             SPI_AssertErrAttach(ex)
             g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(5537), ConfigPath) & vbCrLf &
-                                     LandaRia.SPIException.SPI_ExceptionMessage(ex))
+                                     LandaRia.MELRADEXException.MELRADEX_ExceptionMessage(ex))
         Finally
-            cSPI.SPIExit(Entered)
+            cSPI.MELRADEXExit(Entered)
         End Try
 
     End Sub
@@ -146,7 +146,7 @@ Friend Module SyncStatusGlobals
     Friend Sub CreateClientsFromDB()
         Dim Entered As Integer
         Try
-            Entered = cSPI.SPIEnter("SyncStatusGlobals.CreateClientsFromDB")
+            Entered = cSPI.MELRADEXEnter("SyncStatusGlobals.CreateClientsFromDB")
 
             'gather Schedulers from ValriRia
             Dim DBServers = g_cStatusMon.ServiceSet.clsValriRia.ServiceConfigList
@@ -169,7 +169,7 @@ Friend Module SyncStatusGlobals
             ' LoadSchedulersFromDatabase shows an alert.
             Throw
         Finally
-            cSPI.SPIExit(Entered)
+            cSPI.MELRADEXExit(Entered)
         End Try
 
     End Sub
@@ -183,12 +183,12 @@ Friend Module SyncStatusGlobals
                                                e As System.Collections.Specialized.NotifyCollectionChangedEventArgs) Handles g_cStatusMon.StatusListChanged
         Dim Entered As Integer
         Try
-            Entered = cSPI.SPIEnter("SyncStatusGlobals." & System.Reflection.MethodBase.GetCurrentMethod.Name)
+            Entered = cSPI.MELRADEXEnter("SyncStatusGlobals." & System.Reflection.MethodBase.GetCurrentMethod.Name)
             LastRuleSetListChange = Date.UtcNow
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(Entered)
+            cSPI.MELRADEXExit(Entered)
         End Try
     End Sub
 

@@ -5,7 +5,7 @@ Imports SelriTo
 Imports SPIComServiceSetLib
 Imports QuaroTo
 Imports LandaRia
-Imports ElvaVo.SPIEnums
+Imports ElvaVo.MELRADEXEnums
 Imports ZendaTec
 Imports GalbeTec
 ''' <summary>
@@ -27,7 +27,7 @@ Public Class TraceOptions
         Dim Cookie As Integer
 
         Try
-            Cookie = cSPI.SPIEnter(ModuleName & "." & ThisMethod)
+            Cookie = cSPI.MELRADEXEnter(ModuleName & "." & ThisMethod)
             '-------------------------------------------------------------
 
             m_StatusServer = StatusServer
@@ -37,12 +37,12 @@ Public Class TraceOptions
 
             ShowDialog()
             '-------------------------------------------------------------
-        Catch ex As SPIException
-            g_WPFThemes.DisplayAlert(SPIException.SPI_ExceptionMessage(ex), Me)
+        Catch ex As MELRADEXException
+            g_WPFThemes.DisplayAlert(MELRADEXException.MELRADEX_ExceptionMessage(ex), Me)
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(Cookie)
+            cSPI.MELRADEXExit(Cookie)
         End Try
     End Sub
 
@@ -51,7 +51,7 @@ Public Class TraceOptions
         Dim Cookie As Integer
 
         Try
-            Cookie = cSPI.SPIEnter(ModuleName & "." & ThisMethod)
+            Cookie = cSPI.MELRADEXEnter(ModuleName & "." & ThisMethod)
             '-------------------------------------------------------------
 
             g_WPFThemes.SetWindowToTheme(Me)
@@ -61,7 +61,7 @@ Public Class TraceOptions
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(Cookie)
+            cSPI.MELRADEXExit(Cookie)
         End Try
     End Sub
 
@@ -77,7 +77,7 @@ Public Class TraceOptions
         Dim Cookie As Integer
 
         Try
-            Cookie = cSPI.SPIEnter(ModuleName & "." & ThisMethod)
+            Cookie = cSPI.MELRADEXEnter(ModuleName & "." & ThisMethod)
             '-------------------------------------------------------------
 
             IsEnabled = False
@@ -123,14 +123,14 @@ Public Class TraceOptions
             ' Close is skipped when an exception is thrown, so the operator can retry.
             Close()
             '-------------------------------------------------------------
-        Catch ex As SPIException
-            g_WPFThemes.DisplayAlert(SPIException.SPI_ExceptionMessage(ex), Me)
+        Catch ex As MELRADEXException
+            g_WPFThemes.DisplayAlert(MELRADEXException.MELRADEX_ExceptionMessage(ex), Me)
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
             IsEnabled = True
             Cursor = Cursors.Arrow
-            cSPI.SPIExit(Cookie)
+            cSPI.MELRADEXExit(Cookie)
         End Try
     End Sub
 
@@ -139,7 +139,7 @@ Public Class TraceOptions
         Dim Cookie As Integer
 
         Try
-            Cookie = cSPI.SPIEnter(ModuleName & "." & ThisMethod)
+            Cookie = cSPI.MELRADEXEnter(ModuleName & "." & ThisMethod)
             '-------------------------------------------------------------
 
             IsEnabled = False
@@ -173,14 +173,14 @@ Public Class TraceOptions
             End If
             Close()
             '-------------------------------------------------------------
-        Catch ex As SPIException
-            g_WPFThemes.DisplayAlert(SPIException.SPI_ExceptionMessage(ex), Me)
+        Catch ex As MELRADEXException
+            g_WPFThemes.DisplayAlert(MELRADEXException.MELRADEX_ExceptionMessage(ex), Me)
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
             IsEnabled = True
             Cursor = Cursors.Arrow
-            cSPI.SPIExit(Cookie)
+            cSPI.MELRADEXExit(Cookie)
         End Try
     End Sub
 End Class

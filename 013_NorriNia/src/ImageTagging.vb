@@ -5,7 +5,7 @@ Imports Google.Cloud.Vision.V1
 Imports System.Text
 
 Imports LandaRia
-Imports MELRADEXCommonSource
+Imports SPICommonSource
 
 ''' <summary>
 ''' Wraps one service client created at construction. Each query fills in the passed
@@ -19,26 +19,26 @@ Public Class ImageTagging
     Public Sub New(clsMELRADEX As MELRADEXBase,
             Optional ByVal AuthFilePath As String = Nothing)
 
-        cMELRADEX = clsMELRADEX
+        cSPI = clsMELRADEX
         Dim hMethod As Integer
         Try
-            hMethod = cMELRADEX.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name, MELRADEXBase.EnterExitTraceLevels.Normal)
-            cMELRADEX.TraceDLLVersion()
+            hMethod = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name, MELRADEXBase.EnterExitTraceLevels.Normal)
+            cSPI.TraceDLLVersion()
 
             ' Len treats Nothing and "" alike, so either falls back to the credential file beside
             ' this assembly.
-            If Len(AuthFilePath) = 0 Then AuthFilePath = cMELRADEX.MELRADEX_GetDirFromPath(Reflection.Assembly.GetExecutingAssembly.Location, True) & "VisionProject-000000000000.json"   'keep this name in sync with the actual credential JSON file
+            If Len(AuthFilePath) = 0 Then AuthFilePath = cSPI.MELRADEX_GetDirFromPath(Reflection.Assembly.GetExecutingAssembly.Location, True) & "VisionProject-000000000000.json"   'keep this name in sync with the actual credential JSON file
             ' This must be set before Create, which reads this variable for credentials. It is
             ' process-wide, so it also affects clients created later elsewhere.
             Environment.SetEnvironmentVariable("GOOGLE_APPLICATION_CREDENTIALS", AuthFilePath)
             m_GoogleImagingClient = ImageAnnotatorClient.Create
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex, "", "")
+            SPI_AssertErrAttach(ex, "", "")
             ' Construction failures propagate, unlike the query methods, which return their
             ' errors.
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(hMethod)
+            cSPI.MELRADEXExit(hMethod)
         End Try
     End Sub
     ''' <summary>
@@ -48,30 +48,30 @@ Public Class ImageTagging
     Public Function GetImageDataByUri(ByVal Request As ImageDataRequest, ByVal ImageUri As String) As MELRADEXException
         Dim hMethod As Integer
         Try
-            hMethod = cMELRADEX.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name, MELRADEXBase.EnterExitTraceLevels.Normal)
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Processing image from: " & ImageUri, True, True)
+            hMethod = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name, MELRADEXBase.EnterExitTraceLevels.Normal)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Processing image from: " & ImageUri, True, True)
             Dim Image As Image = Image.FromUri(ImageUri)
 
             QueryForGoogleImageData(Request, Image)
         Catch ex As Exception
-            GetImageDataByUri = New MELRADEXException(cMELRADEX, ex, 0, "Error from GetImageDataByUri. ", MELRADEXBase.EventSeverity.Err, MELRADEXBase.EventCategory.ImageTagging, "")
+            GetImageDataByUri = New MELRADEXException(cSPI, ex, 0, "Error from GetImageDataByUri. ", MELRADEXBase.EventSeverity.Err, MELRADEXBase.EventCategory.ImageTagging, "")
         Finally
-            cMELRADEX.MELRADEXExit(hMethod)
+            cSPI.MELRADEXExit(hMethod)
         End Try
     End Function
     Public Function GetImageDataByPath(ByVal Request As ImageDataRequest, ByVal ImagePath As String) As MELRADEXException
         Dim hMethod As Integer
         Try
-            hMethod = cMELRADEX.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name, MELRADEXBase.EnterExitTraceLevels.Normal)
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Processing image from: " & ImagePath, True, True)
+            hMethod = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name, MELRADEXBase.EnterExitTraceLevels.Normal)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Processing image from: " & ImagePath, True, True)
             ' Read or path errors are caught below and returned, like service errors.
             Dim Image As Image = Image.FromFile(ImagePath)
 
             QueryForGoogleImageData(Request, Image)
         Catch ex As Exception
-            GetImageDataByPath = New MELRADEXException(cMELRADEX, ex, 0, "Error from GetImageDataByPath. ", MELRADEXBase.EventSeverity.Err, MELRADEXBase.EventCategory.ImageTagging, "")
+            GetImageDataByPath = New MELRADEXException(cSPI, ex, 0, "Error from GetImageDataByPath. ", MELRADEXBase.EventSeverity.Err, MELRADEXBase.EventCategory.ImageTagging, "")
         Finally
-            cMELRADEX.MELRADEXExit(hMethod)
+            cSPI.MELRADEXExit(hMethod)
         End Try
     End Function
     ''' <summary>
@@ -147,8 +147,8 @@ Public Class ImageTagging
             End If
 
             ' Logged once at the end, so nothing is logged if a service call throws.
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(strResponse.ToString, True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(strResponse.ToString, True, True)
             End If
         End With
     End Sub

@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Data.SqlClient;
 using System.Linq;
 using LandaRia;
-using MELRADEXLicenseLib;
+using SPILicenseLib;
 
 namespace RenveRix
 {

@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Text;
 using LandaRia;
-using MELRADEXLicenseLib;
+using SPILicenseLib;
 using GalbeTec;
 using System.Windows;
 using Telerik.Windows.Controls;

@@ -8,9 +8,9 @@ using LandaRia;
 using GalbeTec;
 using ProductIds = LandaRia.MELRADEXBase.ProductIds;
 using ProductFlags = ElvaVo.MFTEnums.ProductFlags;
-using MELRADEX_LicenseSummary = MELRADEXLicenseLib.MELRADEXLicense.MELRADEX_LicenseSummary;
-using MELRADEX_ActiveMachine = MELRADEXLicenseLib.MELRADEXLicense.MELRADEX_ActiveMachine;
-using Activations_Flags = MELRADEXLicenseLib.MELRADEXLicense.Activations_Flags;
+using MELRADEX_LicenseSummary = SPILicenseLib.MELRADEXLicense.MELRADEX_LicenseSummary;
+using MELRADEX_ActiveMachine = SPILicenseLib.MELRADEXLicense.MELRADEX_ActiveMachine;
+using Activations_Flags = SPILicenseLib.MELRADEXLicense.Activations_Flags;
 
 namespace RenveRix
 {

@@ -16,12 +16,12 @@ using System.Threading.Tasks;
 using System.Windows;
 using System.Windows.Controls;
 using static RenveRix.Globals;
-using static LandaRia.SPIBase;
+using static LandaRia.MELRADEXBase;
 using static ElvaVo.MFTEnums;
 
 namespace RenveRix
 {
-    using static SPIBaseSource;
+    using static MELRADEXBaseSource;
 
     /// <summary>
     /// Interaction logic for MainWindow.xaml
@@ -40,23 +40,23 @@ namespace RenveRix
         private bool EventsSubscribed = false;
         public MainWindow()
         {
-            SPIBase.ProductIds ProgProductId = ProductIds.SPI_PRODUCT_ID_RENVERIX;
-            cSPI = new SPIBase("SureSync", ProgProductId, SPI_ProductVersion(), SPI_AssemblyFileVersion(), true);
-            cSPI.cSPILog.StartFileNameWithDate = false;
-            cSPI.cSPILog.LogFileNamePrefix = cSPI.ProductTracePrefix + "LicSummary";
-            cSPI.cSPILog.LogStart(bCheckForConfigValue: true, bOffOn: true, CircularLogSizeMB: 1000);
+            MELRADEXBase.ProductIds ProgProductId = ProductIds.SPI_PRODUCT_ID_RENVERIX;
+            cMELRADEX = new MELRADEXBase("SureSync", ProgProductId, MELRADEX_ProductVersion(), MELRADEX_AssemblyFileVersion(), true);
+            cMELRADEX.cMELRADEXLog.StartFileNameWithDate = false;
+            cMELRADEX.cMELRADEXLog.LogFileNamePrefix = cMELRADEX.ProductTracePrefix + "LicSummary";
+            cMELRADEX.cMELRADEXLog.LogStart(bCheckForConfigValue: true, bOffOn: true, CircularLogSizeMB: 1000);
             // In debug mode the log is restarted in a fixed folder with a circular size of 0 in
             // place of 1000 MB.
-            if (cSPI.DebugMode)
+            if (cMELRADEX.DebugMode)
             {
-                cSPI.cSPILog.LogFolder = @"c:\Traces";
-                cSPI.cSPILog.LogStart(bCheckForConfigValue: true, bOffOn: true, CircularLogSizeMB: 0);
+                cMELRADEX.cMELRADEXLog.LogFolder = @"c:\Traces";
+                cMELRADEX.cMELRADEXLog.LogStart(bCheckForConfigValue: true, bOffOn: true, CircularLogSizeMB: 0);
             }
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = cSPI.SPIEnter(ModuleName + "." + MethodInfo.GetCurrentMethod().Name);
-                g_WPFThemes = new GalbeTec.WPFTheme(cSPI, System.Windows.Application.Current);
+                RoutineIdx = cMELRADEX.MELRADEXEnter(ModuleName + "." + MethodInfo.GetCurrentMethod().Name);
+                g_WPFThemes = new GalbeTec.WPFTheme(cMELRADEX, System.Windows.Application.Current);
                 InitializeComponent();
                 // Set only after InitializeComponent succeeds, so g_MainWindow never points at a
                 // window whose controls failed to load.
@@ -64,12 +64,12 @@ namespace RenveRix
             }
             catch (Exception e)
             {
-                SPI_AssertErrAttach(e);
+                MELRADEX_AssertErrAttach(e);
                 throw;
             }
             finally
             {
-                cSPI.SPIExit(RoutineIdx);
+                cMELRADEX.MELRADEXExit(RoutineIdx);
             }
             // Handlers are wired here rather than in XAML. The EventsSubscribed flag keeps a
             // second call from attaching each handler twice.
@@ -102,7 +102,7 @@ namespace RenveRix
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = cSPI.SPIEnter(ModuleName + "." + MethodInfo.GetCurrentMethod().Name);
+                RoutineIdx = cMELRADEX.MELRADEXEnter(ModuleName + "." + MethodInfo.GetCurrentMethod().Name);
 
                 Close();
             }
@@ -112,7 +112,7 @@ namespace RenveRix
             }
             finally
             {
-                cSPI.SPIExit(RoutineIdx);
+                cMELRADEX.MELRADEXExit(RoutineIdx);
             }
         }
         private async void cmdAnalyze_Click(object sender, System.Windows.RoutedEventArgs e)
@@ -120,7 +120,7 @@ namespace RenveRix
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = cSPI.SPIEnter(ModuleName + "." + MethodInfo.GetCurrentMethod().Name);
+                RoutineIdx = cMELRADEX.MELRADEXEnter(ModuleName + "." + MethodInfo.GetCurrentMethod().Name);
                 // The Analyze button is enabled only after a database is added, but the list is
                 // checked here as well.
                 if (g_DatabaseList.Count == 0)
@@ -138,7 +138,7 @@ namespace RenveRix
             }
             finally
             {
-                cSPI.SPIExit(RoutineIdx);
+                cMELRADEX.MELRADEXExit(RoutineIdx);
             }
         }
         private async void cmdOpenDatabase_Click(object sender, System.Windows.RoutedEventArgs e)
@@ -146,7 +146,7 @@ namespace RenveRix
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = cSPI.SPIEnter(ModuleName + "." + MethodInfo.GetCurrentMethod().Name);
+                RoutineIdx = cMELRADEX.MELRADEXEnter(ModuleName + "." + MethodInfo.GetCurrentMethod().Name);
                 OpenDatabase objOpenDB = new OpenDatabase
                 {
                     Owner = this,
@@ -206,7 +206,7 @@ namespace RenveRix
             }
             finally
             {
-                cSPI.SPIExit(RoutineIdx);
+                cMELRADEX.MELRADEXExit(RoutineIdx);
             }
         }
         public string BusyTaskMessage
@@ -259,13 +259,13 @@ namespace RenveRix
             {
                 // Changes are ignored until the shared SPI infrastructure is initialized.
                 // Non-empty values are also written to the trace log when logging is active.
-                if (_BusyProgressMessage != value && SPIBaseSource.IsSPICommonInitialized)
+                if (_BusyProgressMessage != value && MELRADEXBaseSource.IsMELRADEXCommonInitialized)
                 {
-                    if (cSPI.cSPILog.LogIsActive)
+                    if (cMELRADEX.cMELRADEXLog.LogIsActive)
                     {
                         if ((value ?? String.Empty).Length > 0)
                         {
-                            cSPI.cSPILog.InsertMsg("BusyProgressMessage=" + value);
+                            cMELRADEX.cMELRADEXLog.InsertMsg("BusyProgressMessage=" + value);
                         }
                     }
                     _BusyProgressMessage = value;
@@ -293,7 +293,7 @@ namespace RenveRix
             int RoutineIdx = 0;
             try
             {
-                RoutineIdx = cSPI.SPIEnter(ModuleName + "." + nameof(ImportData));
+                RoutineIdx = cMELRADEX.MELRADEXEnter(ModuleName + "." + nameof(ImportData));
                 BusyTaskMessage = "Importing data...";
                 // If reading SPI_Control throws, the same three items are read from SPI_Controls
                 // instead. A failure there reaches the outer catch, and the import returns false.
@@ -630,7 +630,7 @@ namespace RenveRix
             }
             finally
             {
-                cSPI.SPIExit(RoutineIdx);
+                cMELRADEX.MELRADEXExit(RoutineIdx);
                 // Clearing the task message turns the busy indicator off, also after an early
                 // return or an exception.
                 BusyTaskMessage = "";
@@ -643,7 +643,7 @@ namespace RenveRix
             string LicMsgs = "";
             try
             {
-                RoutineIdx = cSPI.SPIEnter(ModuleName + "." + nameof(GetLicenses));
+                RoutineIdx = cMELRADEX.MELRADEXEnter(ModuleName + "." + nameof(GetLicenses));
                 foreach (DatabaseData DBItem in g_DatabaseList)
                 {
                     String NewLicMsgs = "";
@@ -656,9 +656,9 @@ namespace RenveRix
                         });
                     if ((NewLicMsgs ?? String.Empty).Length > 0)
                     {
-                        if (cSPI.cSPILog.LogIsActive)
+                        if (cMELRADEX.cMELRADEXLog.LogIsActive)
                         {
-                            cSPI.cSPILog.InsertMsg(String.Format("License messages for {0}: ", DBItem.DatabaseName) + System.Environment.NewLine + NewLicMsgs);
+                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("License messages for {0}: ", DBItem.DatabaseName) + System.Environment.NewLine + NewLicMsgs);
                         }
                         if ((LicMsgs ?? String.Empty).Length > 0)
                         {
@@ -697,7 +697,7 @@ namespace RenveRix
                             if (!DBItem.cSPILicense.LicenseSummaries.TryGetValue(LicItem.Key, out RenveRix))
                             {
                                 LicMsgs += System.Environment.NewLine + String.Format("{0} {1} is missing licenses for {2}",
-                                    DBItem.DatabaseInstance, DBItem.DatabaseName, cSPI.SPI_ProductNameAndVersionFromId(LicItem.Key));
+                                    DBItem.DatabaseInstance, DBItem.DatabaseName, cMELRADEX.MELRADEX_ProductNameAndVersionFromId(LicItem.Key));
                             }
                             else
                             {
@@ -720,17 +720,17 @@ namespace RenveRix
                                 if (RenveRix.Servers != LicItem.Value.Servers)
                                 {
                                     LicMsgs += System.Environment.NewLine + String.Format("{0} {1} licensed servers={2:n0} for {3} does not match latest server count={4:n0}",
-                                        DBItem.DatabaseInstance, DBItem.DatabaseName, RenveRix.Servers, cSPI.SPI_ProductNameAndVersionFromId(LicItem.Key), LicItem.Value.Servers);
+                                        DBItem.DatabaseInstance, DBItem.DatabaseName, RenveRix.Servers, cMELRADEX.MELRADEX_ProductNameAndVersionFromId(LicItem.Key), LicItem.Value.Servers);
                                 }
                                 else if (RenveRix.Workstations != LicItem.Value.Workstations)
                                 {
                                     LicMsgs += System.Environment.NewLine + String.Format("{0} {1} licensed workstations={2:n0} for {3} does not match latest workstations count={4:n0}",
-                                        DBItem.DatabaseInstance, DBItem.DatabaseName, RenveRix.Workstations, cSPI.SPI_ProductNameAndVersionFromId(LicItem.Key), LicItem.Value.Workstations);
+                                        DBItem.DatabaseInstance, DBItem.DatabaseName, RenveRix.Workstations, cMELRADEX.MELRADEX_ProductNameAndVersionFromId(LicItem.Key), LicItem.Value.Workstations);
                                 }
                                 else if (RenveRix.ActiveMachines.Count != LicItem.Value.ActiveMachines.Count)
                                 {
                                     LicMsgs += System.Environment.NewLine + String.Format("{0} {1} has {2:n0} activations for {3} does not match latest activation count of {4:n0}",
-                                        DBItem.DatabaseInstance, DBItem.DatabaseName, RenveRix.ActiveMachines.Count, cSPI.SPI_ProductNameAndVersionFromId(LicItem.Key), LicItem.Value.ActiveMachines.Count);
+                                        DBItem.DatabaseInstance, DBItem.DatabaseName, RenveRix.ActiveMachines.Count, cMELRADEX.MELRADEX_ProductNameAndVersionFromId(LicItem.Key), LicItem.Value.ActiveMachines.Count);
                                 }
                             }
                         }
@@ -744,7 +744,7 @@ namespace RenveRix
             }
             finally
             {
-                cSPI.SPIExit(RoutineIdx);
+                cMELRADEX.MELRADEXExit(RoutineIdx);
             }
             return LicMsgs;
         }

@@ -7,9 +7,9 @@ using System.Resources;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Threading;
-using static LandaRia.SPIBase;
+using static LandaRia.MELRADEXBase;
 using static RenveRix.Globals;
-using static RenveRix.SPIBaseSource;
+using static RenveRix.MELRADEXBaseSource;
 using static GalbeTec.WPFScreen;
 using Constants = LandaRia.SPIConstants;
 using Controls = Telerik.Windows.Controls;
@@ -42,7 +42,7 @@ namespace RenveRix
 
             try
             {
-                TraceIndex = cSPI.SPIEnter("OpenDatabase.cmdImport_Click");
+                TraceIndex = cMELRADEX.MELRADEXEnter("OpenDatabase.cmdImport_Click");
 
                 //=========================
                 // Do simple editing validation.
@@ -79,9 +79,9 @@ namespace RenveRix
                 // account logins. Any other SQL error is shown as raised.
                 if (txtAccount.Text.Trim().Length > 0 && f.Message.Contains("Login failed"))
                 {
-                    SPIException caught = new SPIException(cSPI, f, 0,
+                    MELRADEXException caught = new MELRADEXException(cMELRADEX, f, 0,
                         "Your SQL account login was rejected. Make sure your have enabled SQL account logins on your database server. ",
-                        SPIBase.EventSeverity.Error,
+                        MELRADEXBase.EventSeverity.Error,
                         EventCategory.Security,
                         "");
                     g_WPFThemes.DebugNotify(caught, this);
@@ -101,7 +101,7 @@ namespace RenveRix
             {
                 // TraceIndex stays 0 if SPIEnter throws, so SPIExit still runs with a defined
                 // value.
-                cSPI.SPIExit(TraceIndex);
+                cMELRADEX.MELRADEXExit(TraceIndex);
             }
         }
         #endregion 
@@ -123,7 +123,7 @@ namespace RenveRix
 
             try
             {
-                TraceIndex = cSPI.SPIEnter("OpenDatabase.OpenExistingDatabase");
+                TraceIndex = cMELRADEX.MELRADEXEnter("OpenDatabase.OpenExistingDatabase");
 
                 Title = "Select Database";
                 txtDbName.Text = "SureSync";
@@ -145,7 +145,7 @@ namespace RenveRix
 
             finally
             {
-                cSPI.SPIExit(TraceIndex);
+                cMELRADEX.MELRADEXExit(TraceIndex);
             }
 
             return Result;

@@ -23,7 +23,7 @@ using Telerik.Windows.Controls.GridView;
 using Telerik.Windows.Data;
 using static GalbeTec.WPFDataGrid;
 using static RenveRix.Globals;
-using static RenveRix.SPIBaseSource;
+using static RenveRix.MELRADEXBaseSource;
 using static GalbeTec.WPFScreen;
 using Constants = LandaRia.SPIConstants;
 using Controls = Telerik.Windows.Controls;
@@ -72,7 +72,7 @@ namespace RenveRix
             int TraceIndex = 0;
             try
             {
-                TraceIndex = cSPI.SPIEnter("RootAnalysisWindow.AnalysisWindow_Loaded");
+                TraceIndex = cMELRADEX.MELRADEXEnter("RootAnalysisWindow.AnalysisWindow_Loaded");
 
                 //======================
                 // Set color themes
@@ -97,7 +97,7 @@ namespace RenveRix
 
             finally
             {
-                cSPI.SPIExit(TraceIndex);
+                cMELRADEX.MELRADEXExit(TraceIndex);
             }
         }
         #endregion 
@@ -115,7 +115,7 @@ namespace RenveRix
             int TraceIndex = 0;
             try
             {
-                TraceIndex = cSPI.SPIEnter("RootAnalysisWindow.DisplayRoots");
+                TraceIndex = cMELRADEX.MELRADEXEnter("RootAnalysisWindow.DisplayRoots");
 
                 DataContext = this;
 
@@ -150,7 +150,7 @@ namespace RenveRix
 
             finally
             {
-                cSPI.SPIExit(TraceIndex);
+                cMELRADEX.MELRADEXExit(TraceIndex);
             }
         }
         #endregion 
@@ -168,7 +168,7 @@ namespace RenveRix
             int TraceIndex = 0;
             try
             {
-                TraceIndex = cSPI.SPIEnter("RootAnalysisWindow.LoadRootList");
+                TraceIndex = cMELRADEX.MELRADEXEnter("RootAnalysisWindow.LoadRootList");
 
                 string ReturnMsg = "";
 
@@ -198,9 +198,9 @@ namespace RenveRix
                         // recorded only when the log is active.
                         if (serverItem == null)
                         {
-                            if (cSPI.cSPILog.LogIsActive)
+                            if (cMELRADEX.cMELRADEXLog.LogIsActive)
                             {
-                                cSPI.cSPILog.InsertMsg(string.Format("ServerItem was not found for DatabaseNumber={0:n0}, ServerId={1:n0}", DBItem.DatabaseNumber, RootItem.ServerId));
+                                cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("ServerItem was not found for DatabaseNumber={0:n0}, ServerId={1:n0}", DBItem.DatabaseNumber, RootItem.ServerId));
                             }
                             continue;
                         }
@@ -238,7 +238,7 @@ namespace RenveRix
 
             finally
             {
-                cSPI.SPIExit(TraceIndex);
+                cMELRADEX.MELRADEXExit(TraceIndex);
             }
         }
         #endregion
@@ -258,7 +258,7 @@ namespace RenveRix
             int TraceIndex = 0;
             try
             {
-                TraceIndex = cSPI.SPIEnter("RootAnalysisWindow.btnExportExcel_Click");
+                TraceIndex = cMELRADEX.MELRADEXEnter("RootAnalysisWindow.btnExportExcel_Click");
 
                 string DefaultExtension = "xml";
                 SaveFileDialog dlg = new SaveFileDialog()
@@ -293,7 +293,7 @@ namespace RenveRix
 
             finally
             {
-                cSPI.SPIExit(TraceIndex);
+                cMELRADEX.MELRADEXExit(TraceIndex);
             }
         }
 
@@ -302,7 +302,7 @@ namespace RenveRix
             int TraceIndex = 0;
             try
             {
-                TraceIndex = cSPI.SPIEnter("RootAnalysisWindow.ServerGrid_ElementExporting");
+                TraceIndex = cMELRADEX.MELRADEXEnter("RootAnalysisWindow.ServerGrid_ElementExporting");
 
                 var value = e.Element;
             }
@@ -314,7 +314,7 @@ namespace RenveRix
 
             finally
             {
-                cSPI.SPIExit(TraceIndex);
+                cMELRADEX.MELRADEXExit(TraceIndex);
             }
         }
 
@@ -323,7 +323,7 @@ namespace RenveRix
             int TraceIndex = 0;
             try
             {
-                TraceIndex = cSPI.SPIEnter("RootAnalysisWindow." + System.Reflection.MethodBase.GetCurrentMethod().Name);
+                TraceIndex = cMELRADEX.MELRADEXEnter("RootAnalysisWindow." + System.Reflection.MethodBase.GetCurrentMethod().Name);
 
                 Close();
             }
@@ -335,7 +335,7 @@ namespace RenveRix
 
             finally
             {
-                cSPI.SPIExit(TraceIndex);
+                cMELRADEX.MELRADEXExit(TraceIndex);
             }
         }
         #endregion 

@@ -1,8 +1,8 @@
 using System;
 using System.ComponentModel;
 using static SPILicenseLib.SPILicense;
-using static LandaRia.SPIBase;
-using static RenveRix.SPIBaseSource;
+using static LandaRia.MELRADEXBase;
+using static RenveRix.MELRADEXBaseSource;
 
 namespace RenveRix
 {
@@ -70,8 +70,8 @@ namespace RenveRix
                 OnPropertyChanged("ProductFullName");
             }
         }
-        public string ProductFullName { get { return cSPI.SPI_ProductNameAndVersionFromId(m_ProductId); } }
-        public string ProductShortName { get { return cSPI.SPI_ProductNameFromId(m_ProductId); } }
+        public string ProductFullName { get { return cMELRADEX.MELRADEX_ProductNameAndVersionFromId(m_ProductId); } }
+        public string ProductShortName { get { return cMELRADEX.MELRADEX_ProductNameFromId(m_ProductId); } }
 
         public bool IsActivated
         {

@@ -31,7 +31,7 @@ Friend Class AppInitialize
 
     Try
 
-      iEnter = cSPI.SPIEnter("AppInitialize.AppInit", LandaRia.SPIBase.EnterExitTraceLevels.mDetail)
+      iEnter = cSPI.MELRADEXEnter("AppInitialize.AppInit", LandaRia.MELRADEXBase.EnterExitTraceLevels.mDetail)
 
       Dim comConfig As New ValriRiaLib.ValriRia(cSPI, Nothing)
       ' The database access object is created before the command line is parsed, because
@@ -48,9 +48,9 @@ Friend Class AppInitialize
       ' The /T SS or SSW choice can only be applied after parsing, which is what sets
       ' m_TraceStatusServices.
       ServiceSet.TraceStatusServices = m_TraceStatusServices
-      If m_TraceMemory Then ServiceSet.LogDetailLevel = ElvaVo.SPIEnums.LogDetailLevels.extra1
+      If m_TraceMemory Then ServiceSet.LogDetailLevel = ElvaVo.MELRADEXEnums.LogDetailLevels.extra1
 
-      ServerSet = New QuaroTo.SPIServerSet(cSPI, ServiceSet, cSyncDBAccess)
+      ServerSet = New QuaroTo.MELRADEXServerSet(cSPI, ServiceSet, cSyncDBAccess)
       ' This relies on the database validated during ProcessCommandLine.
       ServerSet.InitializeFromDatabase()
 
@@ -59,9 +59,9 @@ Friend Class AppInitialize
 
     Catch ex As System.Exception
       SPI_AssertErrAttach(ex, "", "")
-      cSPIW.SPI_LogEvent(cSPI.SPIErr_LastException.ToString, EventLogEntryType.Warning, 0)
+      cSPIW.SPI_LogEvent(cSPI.MELRADEXErr_LastException.ToString, EventLogEntryType.Warning, 0)
     Finally
-      cSPI.SPIExit(iEnter)
+      cSPI.MELRADEXExit(iEnter)
     End Try
 
     Return bRtn
@@ -91,28 +91,28 @@ Friend Class AppInitialize
 
     Try
 
-      iEnter = cSPI.SPIEnter("AppInitialize.ProcessCommandLine", LandaRia.SPIBase.EnterExitTraceLevels.mDetail)
+      iEnter = cSPI.MELRADEXEnter("AppInitialize.ProcessCommandLine", LandaRia.MELRADEXBase.EnterExitTraceLevels.mDetail)
 
       strWK = Microsoft.VisualBasic.Command()
       ' The loop ends only when strWK is empty, so each parse call must take its token out of
       ' strWK.
       While Len(strWK) <> 0
 
-        strParm = Trim(cSPI.SPI_ParseDelimitedString(strWK, " "))
+        strParm = Trim(cSPI.MELRADEX_ParseDelimitedString(strWK, " "))
         If Len(strParm) = 0 Then Continue While
 
         strVerb = UCase(Microsoft.VisualBasic.Left(strParm, 2))
         ' The verb is the first two characters, upper-cased, and the operand is the rest with no
         ' separator. For example "/TSSW" gives verb "/T" and operand "SSW", and "/xstart" gives
         ' "/X" and "start". The help's "/TW" is therefore /T with operand W.
-        strOperand = If(Len(strParm) > 2, Trim(cSPI.SPI_ParseDelimitedString(Mid(strParm, 3), " ")), "")
+        strOperand = If(Len(strParm) > 2, Trim(cSPI.MELRADEX_ParseDelimitedString(Mid(strParm, 3), " ")), "")
 
         Select Case strVerb
           ' Help is shown at once and parsing stops. Later switches are ignored, logging is not
           ' started and the result is False.
           Case "/?" ' Help
             cSPI.NoUserInterface = False
-            strHelpMsg.Append(String.Format(SPI_Msg(2810), cSPI.SPI_ProgramName))
+            strHelpMsg.Append(String.Format(SPI_Msg(2810), cSPI.MELRADEX_ProgramName))
             strHelpMsg.Append(vbNewLine)
             strHelpMsg.Append(SPI_Msg(2831))
             strHelpMsg.Append(SPI_Msg(2811))
@@ -261,7 +261,7 @@ Friend Class AppInitialize
               System.Threading.Thread.CurrentThread.CurrentUICulture = uiCulture
             Catch ex As Exception
               strHelpMsg.Append(String.Format(SPI_Msg(2865), strOperand))
-              strHelpMsg.Append(LandaRia.SPIException.SPI_ExceptionMessage(ex))
+              strHelpMsg.Append(LandaRia.MELRADEXException.MELRADEX_ExceptionMessage(ex))
             End Try
 
           Case "/T" ' Trace to Log
@@ -278,7 +278,7 @@ Friend Class AppInitialize
                 m_TraceStatusServices = ZendaTec.RequestTrace.RequestTypes.Web
               Case "M"
                 m_TraceMemory = True
-                cSPI.cSPILog.MemoryStatsStart()
+                cSPI.cMELRADEXLog.MemoryStatsStart()
               Case Else
                 strHelpMsg.Append(String.Format(SPI_Msg(2825), strVerb, strOperand) & vbNewLine)
             End Select
@@ -529,16 +529,16 @@ Friend Class AppInitialize
       If Len(strMonitorName) > 0 Then m_MonitorName = strMonitorName
 
       'set logging to file
-      cSPI.cSPILog.LogFolder = strLogFolder
+      cSPI.cMELRADEXLog.LogFolder = strLogFolder
       ' Logging starts only after the loop, so the /P folder applies wherever /P appears. Web
       ' tracing passes 1000 where sync tracing passes 0.
       If m_TraceJob = ZendaTec.RequestTrace.RequestTypes.Web Then
-        cSPI.cSPILog.LogStart(True, True, 1000)
+        cSPI.cMELRADEXLog.LogStart(True, True, 1000)
       ElseIf m_TraceJob = ZendaTec.RequestTrace.RequestTypes.Sync Then
-        cSPI.cSPILog.LogStart(True, True, 0)
+        cSPI.cMELRADEXLog.LogStart(True, True, 0)
       End If
       ' The command line is written to the log even when parsing found errors.
-      cSPI.cSPILog.InsertMsg("Command Line: " & Microsoft.VisualBasic.Command(), True, True)
+      cSPI.cMELRADEXLog.InsertMsg("Command Line: " & Microsoft.VisualBasic.Command(), True, True)
 
       ' Any message collected by the loop fails the run. The error page is shown and no wait,
       ' database check or action follows.
@@ -566,9 +566,9 @@ Friend Class AppInitialize
         End If
         ' A validation failure only goes to the event log, with no user interface, and the result
         ' is False.
-        Dim validationException As LandaRia.SPIException = cSyncDBAccess.ValidateDB(SyncSQLDBLib.SyncSQLDB.ValidateDB_Options.None, cSignInOptions, Nothing)
+        Dim validationException As LandaRia.MELRADEXException = cSyncDBAccess.ValidateDB(SyncSQLDBLib.SyncSQLDB.ValidateDB_Options.None, cSignInOptions, Nothing)
         If validationException IsNot Nothing Then
-          cSPIW.SPI_LogEvent(String.Format("Error opening the {0} database. ", cSPI.ProductName) & vbNewLine & LandaRia.SPIException.SPI_ExceptionMessage(validationException), EventLogEntryType.Warning, 0)
+          cSPIW.SPI_LogEvent(String.Format("Error opening the {0} database. ", cSPI.ProductName) & vbNewLine & LandaRia.MELRADEXException.MELRADEX_ExceptionMessage(validationException), EventLogEntryType.Warning, 0)
           Exit Try
         End If
 
@@ -577,9 +577,9 @@ Friend Class AppInitialize
       End If
     Catch ex As System.Exception
       SPI_AssertErrAttach(ex, "", "")
-      cSPIW.SPI_LogEvent(cSPI.SPIErr_LastException.ToString, EventLogEntryType.Warning, 0)
+      cSPIW.SPI_LogEvent(cSPI.MELRADEXErr_LastException.ToString, EventLogEntryType.Warning, 0)
     Finally
-      cSPI.SPIExit(iEnter)
+      cSPI.MELRADEXExit(iEnter)
     End Try
 
     Return bRtn

@@ -24,7 +24,7 @@ Module MSyncCmd
   Friend cSyncDBAccess As SyncSQLDB
 
   Friend WithEvents ServiceSet As ComServiceSet
-  Friend WithEvents ServerSet As SPIServerSet
+  Friend WithEvents ServerSet As MELRADEXServerSet
   Friend cSPIW As SPIBaseW
 
   Friend m_StartJob As Boolean = False
@@ -58,12 +58,12 @@ Module MSyncCmd
 
   Friend m_ExportPath As String = ""
 
-  Private m_FindData As SPIFindData
+  Private m_FindData As MELRADEXFindData
   Private m_FindMemberCount As Integer
   Private Class FileDataCollection
-    Inherits KeyedCollection(Of String, SPIFindDataMember)
+    Inherits KeyedCollection(Of String, MELRADEXFindDataMember)
 
-    Protected Overrides Function GetKeyForItem(ByVal item As SPIFindDataMember) As String
+    Protected Overrides Function GetKeyForItem(ByVal item As MELRADEXFindDataMember) As String
       Return item.FileName
     End Function
   End Class
@@ -80,10 +80,10 @@ Module MSyncCmd
     Dim cAppInit As New AppInitialize
 
     Try
-      cSPI = New SPIBase("SureSync", SPIBase.ProductIds.SureSync, SPI_ProductVersion, _
-        SPI_AssemblyFileVersion, False, SPIBase.SPIProgramIds.SureSync)
-      cSPI.cSPILog.StartFileNameWithDate = False
-      cSPI.cSPILog.LogFileNamePrefix = cSPI.ProductTracePrefix & "SyncCmd"
+      cSPI = New MELRADEXBase("SureSync", MELRADEXBase.ProductIds.SureSync, SPI_ProductVersion, _
+        SPI_AssemblyFileVersion, False, MELRADEXBase.MELRADEXProgramIds.SureSync)
+      cSPI.cMELRADEXLog.StartFileNameWithDate = False
+      cSPI.cMELRADEXLog.LogFileNamePrefix = cSPI.ProductTracePrefix & "SyncCmd"
       cSPIW = New SPIBaseW(cSPI)
 
       If cAppInit.AppInit() = False Then Exit Sub
@@ -160,7 +160,7 @@ Module MSyncCmd
     Catch ex As Exception
       SPI_AssertNotify(ex, "", "")
     Finally
-      cSPI.SPI_TerminateProgram = True
+      cSPI.MELRADEX_TerminateProgram = True
 
       If ServerSet IsNot Nothing Then
         Call ServerSet.Dispose()
@@ -192,7 +192,7 @@ Module MSyncCmd
     Dim iEntry As Integer
 
     Try
-      iEntry = cSPI.SPIEnter(ModuleName & ".WaitForJobToStop")
+      iEntry = cSPI.MELRADEXEnter(ModuleName & ".WaitForJobToStop")
 
       Using Dbcontext As SureSyncEntities = cSyncDBAccess.CreateDBContext(System.Data.IsolationLevel.ReadCommitted, Nothing, False)
 
@@ -224,7 +224,7 @@ Module MSyncCmd
       SPI_AssertErrAttach(ex)
       Throw
     Finally
-      Call cSPI.SPIExit(iEntry)
+      Call cSPI.MELRADEXExit(iEntry)
     End Try
 
   End Sub 'WaitForJobToStop
@@ -235,7 +235,7 @@ Module MSyncCmd
     Dim iCount As Integer
 
     Try
-      iEntry = cSPI.SPIEnter(ModuleName & ".StopAllJobs")
+      iEntry = cSPI.MELRADEXEnter(ModuleName & ".StopAllJobs")
 
       Using Dbcontext As SureSyncEntities = cSyncDBAccess.CreateDBContext(System.Data.IsolationLevel.ReadCommitted, Nothing, False)
         Dim mapvalues As New List(Of Integer)
@@ -298,8 +298,8 @@ Module MSyncCmd
     Catch ex As Exception
       SPI_AssertNotify(ex, "Unable to stop all jobs. ", "")
     Finally
-      cSPI.cSPILog.InsertMsg(String.Format("{0} jobs stopped. ", iCount), True, True)
-      Call cSPI.SPIExit(iEntry)
+      cSPI.cMELRADEXLog.InsertMsg(String.Format("{0} jobs stopped. ", iCount), True, True)
+      Call cSPI.MELRADEXExit(iEntry)
     End Try
 
   End Sub 'StopAllJobs  
@@ -310,7 +310,7 @@ Module MSyncCmd
     Dim iCount As Integer
 
     Try
-      iEntry = cSPI.SPIEnter(ModuleName & ".StartAllMonitors")
+      iEntry = cSPI.MELRADEXEnter(ModuleName & ".StartAllMonitors")
 
       If m_parmWaitSeconds > 0 Then
         Threading.Thread.Sleep(m_parmWaitSeconds * 1000)
@@ -341,7 +341,7 @@ Module MSyncCmd
             End If
 
             'Look through list of presumably running schedulers.
-            Dim srvItem As SPIServerItem = Nothing
+            Dim srvItem As MELRADEXServerItem = Nothing
             If Len(.SchedServer) > 0 Then
               For Each sysitem In ServerSet.Servers
                 If sysitem.ServerName.Equals(srcsched.SchedServer, StringComparison.InvariantCultureIgnoreCase) Then
@@ -386,8 +386,8 @@ Module MSyncCmd
       SPI_AssertNotify(ex, "Unable to start all Real-Time Monitors. ", "")
 
     Finally
-      cSPI.cSPILog.InsertMsg(String.Format("{0} jobs started. ", iCount), True, True)
-      Call cSPI.SPIExit(iEntry)
+      cSPI.cMELRADEXLog.InsertMsg(String.Format("{0} jobs started. ", iCount), True, True)
+      Call cSPI.MELRADEXExit(iEntry)
     End Try
 
   End Sub 'StartAllMonitors
@@ -400,7 +400,7 @@ Module MSyncCmd
     Dim iEntry As Integer
 
     Try
-      iEntry = cSPI.SPIEnter(ModuleName & ".DesignatedScheduler")
+      iEntry = cSPI.MELRADEXEnter(ModuleName & ".DesignatedScheduler")
 
       Using Dbcontext As SureSyncEntities = cSyncDBAccess.CreateDBContext(System.Data.IsolationLevel.ReadCommitted, Nothing, False)
         Dim SchedServer As String = ""
@@ -460,7 +460,7 @@ Module MSyncCmd
           hasReqServer = False
         End If
 
-        Dim srvItem As SPIServerItem = Nothing
+        Dim srvItem As MELRADEXServerItem = Nothing
         If Len(SchedServer) > 0 Then
 
           'Look through list of presumably running schedulers.
@@ -516,7 +516,7 @@ Module MSyncCmd
       SPI_AssertNotify(ex)
     Finally
       If Len(ErrMsg) > 0 Then cSPIW.SPI_LogEvent(ErrMsg, EventLogEntryType.Warning)
-      cSPI.SPIExit(iEntry)
+      cSPI.MELRADEXExit(iEntry)
     End Try
 
     Return hService
@@ -541,7 +541,7 @@ Module MSyncCmd
     JobKey = System.Guid.Empty
 
     Try
-      iEntry = cSPI.SPIEnter(ModuleName & ".FindRunningJob")
+      iEntry = cSPI.MELRADEXEnter(ModuleName & ".FindRunningJob")
 
       Using Dbcontext As SureSyncEntities = cSyncDBAccess.CreateDBContext(System.Data.IsolationLevel.ReadCommitted, Nothing, False)
 
@@ -567,7 +567,7 @@ Module MSyncCmd
               Return Nothing
             End If
 
-            Dim hAgent As SPIServerItem = ServerSet(.BusyAgentId)
+            Dim hAgent As MELRADEXServerItem = ServerSet(.BusyAgentId)
             hService = hAgent.ComService
 
             JobId = .BusyJobId
@@ -604,7 +604,7 @@ Module MSyncCmd
             If .Status <> SureSyncEnums.ScheduleStatus_Busy AndAlso .Status <> SureSyncEnums.ScheduleStatus_BetweenIntervals Then
               Return Nothing
             End If
-            Dim SchedItem As SPIServerItem = ServerSet.Item(.BusyAgentId)
+            Dim SchedItem As MELRADEXServerItem = ServerSet.Item(.BusyAgentId)
             hService = SchedItem.ComService
 
             JobId = .BusyJobId
@@ -620,7 +620,7 @@ Module MSyncCmd
       If JobId = Nothing AndAlso Not m_Rescan Then
         cSPIW.SPI_LogEvent(String.Format(SPI_Msg(5036), ErrMsg) & SPI_Msg(3364), EventLogEntryType.Warning)
       End If
-      cSPI.SPIExit(iEntry)
+      cSPI.MELRADEXExit(iEntry)
     End Try
 
     Return hService
@@ -633,7 +633,7 @@ Module MSyncCmd
     Dim ObjName As String = ""
     Dim iEntry As Integer
 
-    iEntry = cSPI.SPIEnter(ModuleName & ".LaunchJobViaSched")
+    iEntry = cSPI.MELRADEXEnter(ModuleName & ".LaunchJobViaSched")
 
     Try
       LaunchJobViaSched = False
@@ -697,7 +697,7 @@ Module MSyncCmd
       SPI_AssertNotify(ex, String.Format("Unable to start Job '{0}' on '{1}'. ", ObjName, StatusServer.DisplayName))
 
     Finally
-      Call cSPI.SPIExit(iEntry)
+      Call cSPI.MELRADEXExit(iEntry)
     End Try
 
   End Function 'LaunchJobViaSched()
@@ -713,7 +713,7 @@ Module MSyncCmd
     Dim JobName = ""
     Dim iEntry As Integer
 
-    iEntry = cSPI.SPIEnter(ModuleName & ".StopRunningJob")
+    iEntry = cSPI.MELRADEXEnter(ModuleName & ".StopRunningJob")
 
     Try
 
@@ -742,7 +742,7 @@ Module MSyncCmd
       request.FolderId = FolderId
       request.JobId = JobId
       request.PermissionsGranted = Nothing
-      request.ProgramType = cSPI.SPIProgramId
+      request.ProgramType = cSPI.MELRADEXProgramId
       request.RelationId = RelationId
       request.RequestorGroups = SecurityUserGroups
       request.ScheduleId = ScheduleId
@@ -766,7 +766,7 @@ Module MSyncCmd
       SPI_AssertNotify(ex, String.Format("Unable to stop Job Package '{0}' on '{1}'. ", JobName, StatusServer.DisplayName))
 
     Finally
-      Call cSPI.SPIExit(iEntry)
+      Call cSPI.MELRADEXExit(iEntry)
     End Try
 
   End Function 'StopJob
@@ -778,7 +778,7 @@ Module MSyncCmd
     Dim iEntry As Integer
 
     Try
-      iEntry = cSPI.SPIEnter(ModuleName & ".ClearSerialCounters")
+      iEntry = cSPI.MELRADEXEnter(ModuleName & ".ClearSerialCounters")
 
       Dim ui7 As Integer
       Dim AlertForm As New WPFTheme(cSPI, System.Windows.Application.Current)
@@ -848,7 +848,7 @@ Module MSyncCmd
     Catch ex As Exception
       SPI_AssertNotify(ex, "Unable to clear serial counters. ")
     Finally
-      Call cSPI.SPIExit(iEntry)
+      Call cSPI.MELRADEXExit(iEntry)
     End Try
 
   End Sub
@@ -862,7 +862,7 @@ Module MSyncCmd
     Dim dtwanted As Date = Today
 
     Try
-      iEntry = cSPI.SPIEnter(ModuleName & ".AddDefaultSecurity")
+      iEntry = cSPI.MELRADEXEnter(ModuleName & ".AddDefaultSecurity")
 
       Dim AlertForm As New WPFTheme(cSPI, System.Windows.Application.Current)
       If String.Equals(Key, "SPI", StringComparison.OrdinalIgnoreCase) OrElse Key.StartsWith("{") Then
@@ -951,7 +951,7 @@ Module MSyncCmd
       SPI_AssertNotify(ex, "Unable to add default security. ")
 
     Finally
-      Call cSPI.SPIExit(iEntry)
+      Call cSPI.MELRADEXExit(iEntry)
     End Try
 
   End Sub 'AddDefaultSecurity
@@ -962,7 +962,7 @@ Module MSyncCmd
     Dim iEntry As Integer
 
     Try
-      iEntry = cSPI.SPIEnter(ModuleName & ".UpdateAgentService")
+      iEntry = cSPI.MELRADEXEnter(ModuleName & ".UpdateAgentService")
 
       Dim AlertForm As New WPFTheme(cSPI, System.Windows.Application.Current)
       AlertForm.DisplayAlert("The agent update option is not available. ")
@@ -970,7 +970,7 @@ Module MSyncCmd
     Catch ex As Exception
       SPI_AssertNotify(ex)
     Finally
-      Call cSPI.SPIExit(iEntry)
+      Call cSPI.MELRADEXExit(iEntry)
     End Try
 
   End Sub
@@ -979,27 +979,27 @@ Module MSyncCmd
   ''' Event triggered when threre is an error or information message
   '''  from RulesetObj.
   ''' </summary>
-  Private Sub ServerSet_ServerSet_LogEvent(ByVal EventSeverity As SPIBase.EventSeverity, _
-      ByVal EventCategory As SPIBase.EventCategory, ByVal EventDesc As String, _
+  Private Sub ServerSet_ServerSet_LogEvent(ByVal EventSeverity As MELRADEXBase.EventSeverity, _
+      ByVal EventCategory As MELRADEXBase.EventCategory, ByVal EventDesc As String, _
       ByVal FileName As String, ByVal ForceEntry As Boolean, ByVal AgentName As String, _
-      ByVal SPIException As SPIException) Handles ServerSet.ServerSet_LogEvent
+      ByVal MELRADEXException As MELRADEXException) Handles ServerSet.ServerSet_LogEvent
 
-    If SPIException Is Nothing Then
-      SPIException = New SPIException(cSPI, SPIException, Nothing, EventDesc _
+    If MELRADEXException Is Nothing Then
+      MELRADEXException = New MELRADEXException(cSPI, MELRADEXException, Nothing, EventDesc _
           , EventSeverity, EventCategory)
     Else
-      If SPIException.EventSeverity < EventSeverity Then
-        SPIException.EventSeverity = EventSeverity
+      If MELRADEXException.EventSeverity < EventSeverity Then
+        MELRADEXException.EventSeverity = EventSeverity
       End If
-      If SPIException.EventCategory = Nothing Then
-        SPIException.EventCategory = EventCategory
+      If MELRADEXException.EventCategory = Nothing Then
+        MELRADEXException.EventCategory = EventCategory
       End If
       If Len(EventDesc) > 0 Then
-        SPIException.AddMessage(EventDesc)
+        MELRADEXException.AddMessage(EventDesc)
       End If
     End If
 
-    cSPIW.SPI_LogEvent(SPIException.Message, EventLogEntryType.Warning)
+    cSPIW.SPI_LogEvent(MELRADEXException.Message, EventLogEntryType.Warning)
   End Sub
 
   ''' <summary> Start services on the specified computer. </summary>
@@ -1009,7 +1009,7 @@ Module MSyncCmd
     Dim hSchedCtl As ServiceController = Nothing
 
     Try
-      iEntry = cSPI.SPIEnter(ModuleName & ".ServicesStart")
+      iEntry = cSPI.MELRADEXEnter(ModuleName & ".ServicesStart")
 
       hSchedCtl = New ServiceController
       hSchedCtl.MachineName = m_ServiceServer
@@ -1026,7 +1026,7 @@ Module MSyncCmd
         hSchedCtl = Nothing
       End If
 
-      Call cSPI.SPIExit(iEntry)
+      Call cSPI.MELRADEXExit(iEntry)
     End Try
 
   End Sub 'ServicesStart
@@ -1052,7 +1052,7 @@ Module MSyncCmd
 
           'Stop waiting once the service is running.
           If SchedCtl.Status = ServiceControllerStatus.Running Then
-            cSPI.cSPILog.InsertMsg(SchedCtl.ServiceName & " service successfully started. ", True, True)
+            cSPI.cMELRADEXLog.InsertMsg(SchedCtl.ServiceName & " service successfully started. ", True, True)
             Exit While
           End If
           If SchedCtl.Status = ServiceControllerStatus.StartPending Then
@@ -1068,7 +1068,7 @@ Module MSyncCmd
             cSPIW.SPI_LogEvent(String.Format(SPI_Msg(5045), SchedCtl.ServiceName), EventLogEntryType.Warning)
           End If
         Catch ex As Exception
-          If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Error stopping service {0} - {1}", ServiceName, ex.Message), True, True)
+          If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Error stopping service {0} - {1}", ServiceName, ex.Message), True, True)
           Exit Function
         End Try
 ContinuePending:
@@ -1081,9 +1081,9 @@ ContinuePending:
       Return True
 
     Catch ex As InvalidOperationException
-      cSPI.SPI_ErrAttach(0, "", False, -1, False, Nothing, Nothing, ex, "")
+      cSPI.MELRADEX_ErrAttach(0, "", False, -1, False, Nothing, Nothing, ex, "")
 
-      Dim ex1msg As String = SPIException.SPI_ExceptionMessage(ex)
+      Dim ex1msg As String = MELRADEXException.MELRADEX_ExceptionMessage(ex)
 
       If ex1msg.Contains("specified service does not exist") = False Then
 
@@ -1106,7 +1106,7 @@ ContinuePending:
     Dim hSchedCtl As ServiceController = Nothing
 
     Try
-      iEntry = cSPI.SPIEnter(ModuleName & ".ServicesStop")
+      iEntry = cSPI.MELRADEXEnter(ModuleName & ".ServicesStop")
 
       hSchedCtl = New ServiceController
       hSchedCtl.MachineName = m_ServiceServer
@@ -1125,7 +1125,7 @@ ContinuePending:
         hSchedCtl.Dispose()
         hSchedCtl = Nothing
       End If
-      Call cSPI.SPIExit(iEntry)
+      Call cSPI.MELRADEXExit(iEntry)
     End Try
 
   End Sub 'ServicesStop
@@ -1146,11 +1146,11 @@ ContinuePending:
 
         'Stop running services.
         If SchedCtl.CanStop = False Then
-          cSPI.cSPILog.InsertMsg(SchedCtl.ServiceName & " service cannot be stopped. ", True, True)
+          cSPI.cMELRADEXLog.InsertMsg(SchedCtl.ServiceName & " service cannot be stopped. ", True, True)
           Exit While
 
         ElseIf SchedCtl.Status = ServiceControllerStatus.Stopped Then
-          cSPI.cSPILog.InsertMsg(SchedCtl.ServiceName & " service successfully stopped. ", True, True)
+          cSPI.cMELRADEXLog.InsertMsg(SchedCtl.ServiceName & " service successfully stopped. ", True, True)
           Exit While
 
         Else
@@ -1160,7 +1160,7 @@ ContinuePending:
               Continue While
             End If
           Catch ex As Exception
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Error stopping service {0} - {1}", ServiceName, ex.Message), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Error stopping service {0} - {1}", ServiceName, ex.Message), True, True)
             Continue While
           End Try
           SchedCtl.Stop()
@@ -1172,9 +1172,9 @@ ContinuePending:
     Catch ex As InvalidOperationException
       'In W7 a service doesn't exist, this returns: InvalidOperationException The service '' has never been started. 
       ' though other OS's are different.
-      cSPI.SPI_ErrAttach(0, "", False, -1, False, Nothing, Nothing, ex, "")
+      cSPI.MELRADEX_ErrAttach(0, "", False, -1, False, Nothing, Nothing, ex, "")
 
-      Dim ex1msg As String = SPIException.SPI_ExceptionMessage(ex)
+      Dim ex1msg As String = MELRADEXException.MELRADEX_ExceptionMessage(ex)
 
       If ex1msg.Contains("specified service does not exist") = False Then
 
@@ -1221,7 +1221,7 @@ ContinuePending:
     Dim JobKey As Guid
 
     Try
-      iEntry = cSPI.SPIEnter(ModuleName & ".RescanFiles")
+      iEntry = cSPI.MELRADEXEnter(ModuleName & ".RescanFiles")
 
       If String.IsNullOrEmpty(m_RelationName) AndAlso String.IsNullOrEmpty(m_MonitorName) AndAlso _
           String.IsNullOrEmpty(m_ScheduleName) Then
@@ -1242,7 +1242,7 @@ ContinuePending:
         cmdRequest.FolderId = FolderId
         cmdRequest.JobId = JobId
         cmdRequest.PermissionsGranted = Nothing
-        cmdRequest.ProgramType = cSPI.SPIProgramId
+        cmdRequest.ProgramType = cSPI.MELRADEXProgramId
         cmdRequest.RelationId = RelationId
         cmdRequest.RequestorGroups = SecurityUserGroups
         cmdRequest.ScheduleId = ScheduleId
@@ -1251,7 +1251,7 @@ ContinuePending:
         hService.StatusSendCommand(cmdRequest)
 
         If cmdRequest.ExData IsNot Nothing Then
-          If cmdRequest.ExData.EventSeverity >= SPIBase.EventSeverity.ErrAlert Then
+          If cmdRequest.ExData.EventSeverity >= MELRADEXBase.EventSeverity.ErrAlert Then
             cSPIW.SPI_LogEvent(cmdRequest.ExData.Message, EventLogEntryType.Warning)
             Exit Sub
           End If
@@ -1310,7 +1310,7 @@ ContinuePending:
     Catch ex As Exception
       SPI_AssertNotify(ex)
     Finally
-      Call cSPI.SPIExit(iEntry)
+      Call cSPI.MELRADEXExit(iEntry)
     End Try
 
   End Sub
@@ -1322,7 +1322,7 @@ ContinuePending:
     Dim iRecords As Integer
 
     Try
-      iEntry = cSPI.SPIEnter(ModuleName & ".ResetOSType")
+      iEntry = cSPI.MELRADEXEnter(ModuleName & ".ResetOSType")
 
       Using DBContext As SureSyncEntities = cSyncDBAccess.CreateDBContext(System.Data.IsolationLevel.ReadCommitted, Nothing, False)
         Dim WhereName As String = m_QResetName.ToUpperInvariant
@@ -1335,19 +1335,19 @@ ContinuePending:
 
         For Each srccomp In srccheds
           srccomp.SV_Type = MFTEnums.ComServerTypes.Unknown
-          srccomp.Security2 = SPIServerSet.Servers_Security2_Calc(srccomp.ServerId, srccomp.NetType, srccomp.NetSubType, _
+          srccomp.Security2 = MELRADEXServerSet.Servers_Security2_Calc(srccomp.ServerId, srccomp.NetType, srccomp.NetSubType, _
               srccomp.DateChecked, srccomp.Flags, srccomp.VersionMajor, srccomp.VersionMinor, srccomp.SV_Type, srccomp.SV_Flags, _
               srccomp.LicensedUse, srccomp.ProductUse)
         Next srccomp
         iRecords = cSyncDBAccess.SaveChanges(DBContext)
 
-        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("{0:n0} server records reset to unknown operating system type", iRecords), True, True)
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("{0:n0} server records reset to unknown operating system type", iRecords), True, True)
       End Using
 
     Catch ex As Exception
       SPI_AssertNotify(ex)
     Finally
-      Call cSPI.SPIExit(iEntry)
+      Call cSPI.MELRADEXExit(iEntry)
     End Try
 
   End Sub
@@ -1356,14 +1356,14 @@ ContinuePending:
     Dim iEntry As Integer
 
     Try
-      iEntry = cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name)
+      iEntry = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name)
 
-      m_ExportPath = cSPI.SPI_BackslashAtEnd(m_ExportPath, "\")
+      m_ExportPath = cSPI.MELRADEX_BackslashAtEnd(m_ExportPath, "\")
 
       If IO.Directory.Exists(m_ExportPath) = False Then
         IO.Directory.CreateDirectory(m_ExportPath)
       End If
-      Using LogFile = New SPILog(cSPI, m_ExportPath, "Agent Tests", ".txt")
+      Using LogFile = New MELRADEXLog(cSPI, m_ExportPath, "Agent Tests", ".txt")
         LogFile.WriteLogForThread = True
 
         LogFile.LogStart()
@@ -1379,22 +1379,22 @@ ContinuePending:
     Catch ex As Exception
       SPI_AssertNotify(ex)
     Finally
-      Call cSPI.SPIExit(iEntry)
+      Call cSPI.MELRADEXExit(iEntry)
     End Try
 
   End Sub
 
-  Friend Sub TestEachConnection(ByVal SourceServer As SPIServerItem, ByVal DestServer As SPIServerItem _
-      , ByVal LogFile As SPILog, ByVal FailedCredentials As HashSet(Of String))
+  Friend Sub TestEachConnection(ByVal SourceServer As MELRADEXServerItem, ByVal DestServer As MELRADEXServerItem _
+      , ByVal LogFile As MELRADEXLog, ByVal FailedCredentials As HashSet(Of String))
     Dim iEntry As Integer
-    Dim Ex As SPIException
+    Dim Ex As MELRADEXException
     Dim LocalAliases As HashSet(Of String)
     Dim svrVersion As String
     Dim svrOS As String
     Dim connection As OutboundConnection
 
     Try
-      iEntry = cSPI.SPIEnter(ModuleName & ".TestEachConnection")
+      iEntry = cSPI.MELRADEXEnter(ModuleName & ".TestEachConnection")
       Console.WriteLine(String.Format("Testing connections to '{0}'...", DestServer.ServerName))
 
       'Establish a connection to the Servr I/O service that will be used by SureSync to host servers.
@@ -1403,7 +1403,7 @@ ContinuePending:
         LogFile.InsertMsg(DestServer.ServerName & _
             vbTab & "Fail" & vbTab & SourceServer.ComService.FileSvcDLLVersion & vbTab & SourceServer.ComService.OSVersionString & vbTab & _
             SourceServer.ComService.AccessName & vbTab & SourceServer.ComService.BindingType.ToString & vbTab & SourceServer.ComService.PortNumber & vbTab & _
-            ConnectionConfig.EncryptionShortName(SourceServer.ComService.EncryptionType) & vbTab & String.Format("Connection Failed to Source Machine, {0}. ", SourceServer.ServerName) & Replace(SPIException.SPI_ExceptionMessage(Ex), Environment.NewLine, "; ") _
+            ConnectionConfig.EncryptionShortName(SourceServer.ComService.EncryptionType) & vbTab & String.Format("Connection Failed to Source Machine, {0}. ", SourceServer.ServerName) & Replace(MELRADEXException.MELRADEX_ExceptionMessage(Ex), Environment.NewLine, "; ") _
             , True, True)
         Exit Sub
       End If
@@ -1421,13 +1421,13 @@ ContinuePending:
       Try
         SourceServer.ComService.StatusMergeConfig(CfgXml, "", 0)
       Catch mergeEx As Exception
-        Ex = New SPIException(cSPI, mergeEx, Nothing, "", SPIBase.EventSeverity.ErrAlert, SPIBase.EventCategory.Communications)
+        Ex = New MELRADEXException(cSPI, mergeEx, Nothing, "", MELRADEXBase.EventSeverity.ErrAlert, MELRADEXBase.EventCategory.Communications)
       End Try
 
       If Ex IsNot Nothing Then
         LogFile.InsertMsg(DestServer.ServerName & _
             vbTab & "Fail" & vbTab & vbTab & vbTab & SourceServer.ComService.AccessName & vbTab & SourceServer.ComService.BindingType.ToString & vbTab & SourceServer.ComService.PortNumber & vbTab & _
-            ConnectionConfig.EncryptionShortName(SourceServer.ComService.EncryptionType) & vbTab & String.Format("Failed while sending configuration to {0}. ", SourceServer.ServerName) & Replace(SPIException.SPI_ExceptionMessage(Ex), Environment.NewLine, "; ") _
+            ConnectionConfig.EncryptionShortName(SourceServer.ComService.EncryptionType) & vbTab & String.Format("Failed while sending configuration to {0}. ", SourceServer.ServerName) & Replace(MELRADEXException.MELRADEX_ExceptionMessage(Ex), Environment.NewLine, "; ") _
             , True, True)
         Exit Sub
       End If
@@ -1445,7 +1445,7 @@ ContinuePending:
       Else
         LogFile.InsertMsg(DestServer.ServerName & _
             vbTab & "Fail" & vbTab & vbTab & vbTab & DestServer.ComService.AccessName & vbTab & DestServer.ComService.BindingType.ToString & vbTab & DestServer.ComService.PortNumber & vbTab & _
-            ConnectionConfig.EncryptionShortName(DestServer.ComService.EncryptionType) & vbTab & "Failed to connect to File I/O Service. " & Replace(SPIException.SPI_ExceptionMessage(Ex), Environment.NewLine, "; ") _
+            ConnectionConfig.EncryptionShortName(DestServer.ComService.EncryptionType) & vbTab & "Failed to connect to File I/O Service. " & Replace(MELRADEXException.MELRADEX_ExceptionMessage(Ex), Environment.NewLine, "; ") _
             , True, True)
         Exit Sub
       End If
@@ -1459,7 +1459,7 @@ ContinuePending:
         Ex = SourceServer.ComService.FileIOTestOutboundConnection(DestServer.ServerName, Nothing, opt)
         Dim Msg As String = ""
         If Ex IsNot Nothing Then
-          Msg = Replace(SPIException.SPI_ExceptionMessage(Ex), Environment.NewLine, "; ")
+          Msg = Replace(MELRADEXException.MELRADEX_ExceptionMessage(Ex), Environment.NewLine, "; ")
         Else
           Msg = String.Format("No test response was received from {0}. ", SourceServer.ServerName)
         End If
@@ -1498,7 +1498,7 @@ ContinuePending:
 
         Dim Msg As String = ""
         If Ex IsNot Nothing Then
-          Msg = "Connection to Status Service failed. " & Replace(SPIException.SPI_ExceptionMessage(Ex), Environment.NewLine, "; ")
+          Msg = "Connection to Status Service failed. " & Replace(MELRADEXException.MELRADEX_ExceptionMessage(Ex), Environment.NewLine, "; ")
         Else
           Msg = "Successful connection to Status Service. "
         End If
@@ -1512,7 +1512,7 @@ ContinuePending:
 
           Msg = ""
           If Ex IsNot Nothing Then
-            Msg = "Connection to Journal Service failed. " & Replace(SPIException.SPI_ExceptionMessage(Ex), Environment.NewLine, "; ")
+            Msg = "Connection to Journal Service failed. " & Replace(MELRADEXException.MELRADEX_ExceptionMessage(Ex), Environment.NewLine, "; ")
           Else
             Msg = "Successful connection to Journal Service. "
           End If
@@ -1526,7 +1526,7 @@ ContinuePending:
 
             Msg = ""
             If Ex IsNot Nothing Then
-              Msg = "Connection to I/O Service failed. " & Replace(SPIException.SPI_ExceptionMessage(Ex), Environment.NewLine, "; ")
+              Msg = "Connection to I/O Service failed. " & Replace(MELRADEXException.MELRADEX_ExceptionMessage(Ex), Environment.NewLine, "; ")
             Else
               Msg = "Successful connection to I/O Service. "
             End If
@@ -1546,7 +1546,7 @@ ContinuePending:
 
                 Try
                   If FailedCredentials.Contains(DestServer.ComService.ComServerNameUpper & "|" & sUser) Then
-                    Throw New SPIException(cSPI, Nothing, Nothing, "Logon credentials failed previously. ", SPIBase.EventSeverity.ErrAlert, SPIBase.EventCategory.Communications)
+                    Throw New MELRADEXException(cSPI, Nothing, Nothing, "Logon credentials failed previously. ", MELRADEXBase.EventSeverity.ErrAlert, MELRADEXBase.EventCategory.Communications)
                   End If
 
                   If (DestServer.ComService.GetIOServiceStatus.SystemFeatureFlags And SureSyncEnums.MFTFeatureFlags.OutCloneAttr) = 0 Then
@@ -1561,8 +1561,8 @@ ContinuePending:
                   .NumPswdChanges = Nothing
                   sLogonFailedId = "Logon to agent was successful. "
                 Catch ex1 As Exception
-                  Ex = New SPIException(cSPI, ex1, Nothing, "", SPIBase.EventSeverity.ErrAlert, SPIBase.EventCategory.Communications)
-                  sLogonFailedId = "Logon to agent failed. " & Replace(SPIException.SPI_ExceptionMessage(Ex), Environment.NewLine, "; ")
+                  Ex = New MELRADEXException(cSPI, ex1, Nothing, "", MELRADEXBase.EventSeverity.ErrAlert, MELRADEXBase.EventCategory.Communications)
+                  sLogonFailedId = "Logon to agent failed. " & Replace(MELRADEXException.MELRADEX_ExceptionMessage(Ex), Environment.NewLine, "; ")
                   FailedCredentials.Add(DestServer.ComService.ComServerNameUpper & "|" & sUser)
                 End Try
 
@@ -1580,7 +1580,7 @@ ContinuePending:
     Catch exAll As Exception
       SPI_AssertNotify(exAll)
     Finally
-      Call cSPI.SPIExit(iEntry)
+      Call cSPI.MELRADEXExit(iEntry)
     End Try
 
   End Sub

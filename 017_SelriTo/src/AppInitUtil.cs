@@ -3,10 +3,10 @@ using System.Linq;
 using System.Text;
 using System.ServiceModel;
 using LandaRia;
-using MELRADEXStdBaseWLib;
+using SPIStdBaseWLib;
 using ElvaVo;
 using ValriRiaLib;
-using MELRADEXComServiceSetLib;
+using SPIComServiceSetLib;
 using GalbeTec;
 
 namespace SelriTo

@@ -14,7 +14,7 @@ namespace SelriTo
         private const string ModuleName = "ClientConfigGlobals";
 
         internal static GalbeTec.WPFTheme g_WPFThemes;
-        internal static MELRADEXComServiceSetLib.ComServiceSet ServiceSet;
+        internal static SPIComServiceSetLib.ComServiceSet ServiceSet;
         internal static MELRADEXClientConfig g_ClientConfig;
         internal static ServerEdit g_frmServerEdit;
         internal static ObservableCollection<SchedulerServiceItem> g_Servers;

@@ -13,9 +13,9 @@ using System.Windows;
 using System.Windows.Forms;
 using System.Windows.Input;
 using ValriRiaLib;
-using MELRADEXComServiceSetLib;
+using SPIComServiceSetLib;
 using LandaRia;
-using MELRADEXStdBaseWLib;
+using SPIStdBaseWLib;
 using ElvaVo;
 
 /// <summary>

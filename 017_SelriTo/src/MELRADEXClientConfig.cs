@@ -2,7 +2,7 @@
 #nullable restore annotations
 
 using ValriRiaLib;
-using MELRADEXComServiceSetLib;
+using SPIComServiceSetLib;
 using LandaRia;
 using ElvaVo;
 using GalbeTec;

@@ -19,7 +19,7 @@ namespace SelriTo
     {
         private bool _Licensed;
         private bool _ConfiguredOnServer;
-        private MELRADEXComServiceSetLib.ComServiceItem _ComService;
+        private SPIComServiceSetLib.ComServiceItem _ComService;
         private bool _IsSelected;
         private bool _JobStartsArePending;
 
@@ -88,7 +88,7 @@ namespace SelriTo
             }
         }
 
-        public MELRADEXComServiceSetLib.ComServiceItem ComService
+        public SPIComServiceSetLib.ComServiceItem ComService
         {
             get
             {
@@ -263,7 +263,7 @@ namespace SelriTo
         /// ComService must not be null, because DisplayName, StatusMessage, StatusIconFill and
         /// ToString all dereference it.
         /// </summary>
-        public SchedulerServiceItem(ValriRiaLib.ServiceConfig ServiceConfig, MELRADEXComServiceSetLib.ComServiceItem ComService)
+        public SchedulerServiceItem(ValriRiaLib.ServiceConfig ServiceConfig, SPIComServiceSetLib.ComServiceItem ComService)
         {
             _ServiceConfig = ServiceConfig;
             _ComService = ComService;

@@ -1,6 +1,6 @@
 using ValriRiaLib;
 using LandaRia;
-using MELRADEXStdBaseWLib;
+using SPIStdBaseWLib;
 using ElvaVo;
 using GalbeTec;
 using System;

@@ -7,13 +7,13 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Threading;
 using Telerik.Windows.Controls;
-using MELRADEXStdBaseWLib;
+using SPIStdBaseWLib;
 using LandaRia;
 using ElvaVo;
 using GalbeTec;
 using System.Collections.ObjectModel;
 using ValriRiaLib;
-using MELRADEXComServiceSetLib;
+using SPIComServiceSetLib;
 using ZendaTec;
 using static ElvaVo.MFTEnums;
 
@@ -123,7 +123,7 @@ namespace SelriTo
             {
                 // The getter can create that config as a side effect, which may change the
                 // configuration's pending-change state.
-                if (((ClientConfigGlobals.ServiceSet.clsValriRia.FindOrCreateServiceConfig(MELRADEXStdBaseWLib.MachineName.LocalMachine.ComputerName, "",
+                if (((ClientConfigGlobals.ServiceSet.clsValriRia.FindOrCreateServiceConfig(SPIStdBaseWLib.MachineName.LocalMachine.ComputerName, "",
                         AgentConfig_Flags.InitializedTestEntry,
                         BindingTypes.NetTcpBinding, EncryptionTypes.Required, 0, Server_ServiceConfigsFlags.RequireHTTPS) as ServiceConfig).ConfigFlags
                     & Server_ServiceConfigsFlags.AllowDiscovery) != 0)
@@ -133,7 +133,7 @@ namespace SelriTo
             }
             set
             {
-                ServiceConfig StationConfig = (ClientConfigGlobals.ServiceSet.clsValriRia.FindOrCreateServiceConfig(MELRADEXStdBaseWLib.MachineName.LocalMachine.ComputerName, "",
+                ServiceConfig StationConfig = (ClientConfigGlobals.ServiceSet.clsValriRia.FindOrCreateServiceConfig(SPIStdBaseWLib.MachineName.LocalMachine.ComputerName, "",
                         AgentConfig_Flags.InitializedTestEntry,
                         BindingTypes.NetTcpBinding, EncryptionTypes.Required, 0, Server_ServiceConfigsFlags.RequireHTTPS) as ServiceConfig);
                 if (value == true)
@@ -535,7 +535,7 @@ namespace SelriTo
                 // computer's name.
                 if (m_LastAgentConfig.AccessName == "." ||
                     String.Equals(m_LastAgentConfig.AccessName, "LOCALHOST", StringComparison.OrdinalIgnoreCase))
-                    m_LastAgentConfig.AccessName = MELRADEXStdBaseWLib.MachineName.LocalMachine.ComputerName;
+                    m_LastAgentConfig.AccessName = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName;
                 try
                 {
                     new System.Uri(String.Format("net.tcp://{0}:{1}", m_LastAgentConfig.AccessName, m_LastAgentConfig.Port));

@@ -1,6 +1,6 @@
 Imports System.Windows
 Imports Telerik.Windows.Controls
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 
 Partial Public Class CredentialsWindow
 
@@ -44,7 +44,7 @@ Partial Public Class CredentialsWindow
         ' the caller an empty account name.
         DBAccount = ""
         Try
-            Severity = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & ProcName)
+            Severity = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
 
             ' An empty Register1 leaves the account box blank for a new entry.
@@ -110,7 +110,7 @@ Partial Public Class CredentialsWindow
         Finally
             SPILicense.Dispose()
             SPILicense = Nothing
-            SPICommonSource.cSPI.SPIExit(Severity)
+            SPICommonSource.cSPI.MELRADEXExit(Severity)
         End Try
 
         GetCredentials = EncryptedPassword
@@ -122,7 +122,7 @@ Partial Public Class CredentialsWindow
         Dim Severity As Integer
 
         Try
-            Severity = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & ProcName)
+            Severity = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
             DialogResult = False
             Me.Close()
@@ -130,7 +130,7 @@ Partial Public Class CredentialsWindow
         Catch ex As Exception
             SyncSQLDB.g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            SPICommonSource.cSPI.SPIExit(Severity)
+            SPICommonSource.cSPI.MELRADEXExit(Severity)
         End Try
 
     End Sub
@@ -140,7 +140,7 @@ Partial Public Class CredentialsWindow
         Dim Severity As Integer
 
         Try
-            Severity = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & ProcName)
+            Severity = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
             ' The trimmed text is written back into the boxes. Leading or trailing spaces in a
             ' password are therefore never stored, and the repeat check compares the trimmed
@@ -184,7 +184,7 @@ Partial Public Class CredentialsWindow
         Catch ex As Exception
             SyncSQLDB.g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            SPICommonSource.cSPI.SPIExit(Severity)
+            SPICommonSource.cSPI.MELRADEXExit(Severity)
         End Try
 
     End Sub
@@ -195,7 +195,7 @@ Partial Public Class CredentialsWindow
         Dim Severity As Integer
 
         Try
-            Severity = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & ProcName)
+            Severity = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
             SyncSQLDB.g_WPFThemes.SetWindowToTheme(Me)
             txtAccountName.Focus()
@@ -203,7 +203,7 @@ Partial Public Class CredentialsWindow
         Catch ex As Exception
             SyncSQLDB.g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            SPICommonSource.cSPI.SPIExit(Severity)
+            SPICommonSource.cSPI.MELRADEXExit(Severity)
         End Try
 
     End Sub

@@ -125,7 +125,7 @@ Public Class DbMRUItem
     ''' <summary>
     ''' Starts at SPIBase.DBDateZero until assigned, never at DateTime's default.
     ''' </summary>
-    Private _LastAccess As DateTime = LandaRia.SPIBase.DBDateZero
+    Private _LastAccess As DateTime = LandaRia.MELRADEXBase.DBDateZero
     Public Property LastAccess As DateTime
         Get
             Return _LastAccess

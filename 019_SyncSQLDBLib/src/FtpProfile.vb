@@ -74,7 +74,7 @@ Public Class FtpProfile
         l_String.AppendFormat(", SSHFingerPrint={0}", SSHFingerPrint)
         ' Flags prints as SPIFtpProperties_Flags names. Flags2 on the next line prints as a plain
         ' integer.
-        l_String.AppendFormat(", Flags={0}", CType(Flags, ZendaTec.SPIFtpProperties.SPIFtpProperties_Flags))
+        l_String.AppendFormat(", Flags={0}", CType(Flags, ZendaTec.MELRADEXFtpProperties.MELRADEXFtpProperties_Flags))
 
         l_String.Append(Environment.NewLine)
         l_String.Append("    ")

@@ -7,10 +7,10 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Controls.Primitives
 Imports System.Windows.Threading
-Imports MELRADEXLicenseLib
-Imports MELRADEXStdBaseWLib
+Imports SPILicenseLib
+Imports SPIStdBaseWLib
 Imports LandaRia
-Imports MELRADEXCommonSource
+Imports SPICommonSource
 Imports System.Windows.Forms
 
 Partial Public Class OpenDatabase : Inherits Window : Implements INotifyPropertyChanged
@@ -53,8 +53,8 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
          ' only be set on the UI thread.
          If value = _BusyTaskMessage Then Exit Property
          _BusyTaskMessage = value
-         If cMELRADEX.cMELRADEXLog.LogIsActive Then
-            cMELRADEX.cMELRADEXLog.InsertMsg($"BusyTaskMessage={_BusyTaskMessage}", True, True)
+         If cSPI.cMELRADEXLog.LogIsActive Then
+            cSPI.cMELRADEXLog.InsertMsg($"BusyTaskMessage={_BusyTaskMessage}", True, True)
          End If
 
          'This new state will be busy if a busy message is specified.
@@ -88,7 +88,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
       End Get
       Set(value As String)
          If _BusyProgressMessage = value Then Exit Property
-         If cMELRADEX.cMELRADEXLog.LogIsActive AndAlso Len(value) > 0 Then cMELRADEX.cMELRADEXLog.InsertMsg($"BusyProgressMessage={value}", True, True)
+         If cSPI.cMELRADEXLog.LogIsActive AndAlso Len(value) > 0 Then cSPI.cMELRADEXLog.InsertMsg($"BusyProgressMessage={value}", True, True)
 
          _BusyProgressMessage = value
 
@@ -111,7 +111,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
       End Get
       Set(value As String)
          If _BusyProgressNoWrap = value Then Exit Property
-         If cMELRADEX.cMELRADEXLog.LogIsActive AndAlso Len(value) > 0 Then cMELRADEX.cMELRADEXLog.InsertMsg($"BusyProgressNoWrap={value}", True, True)
+         If cSPI.cMELRADEXLog.LogIsActive AndAlso Len(value) > 0 Then cSPI.cMELRADEXLog.InsertMsg($"BusyProgressNoWrap={value}", True, True)
 
          _BusyProgressNoWrap = value
 
@@ -177,7 +177,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
       Dim Whence As Integer
       OpenOrCreateDatabase = Nothing      'Preset to failure
       Try
-         Whence = cMELRADEX.MELRADEXEnter(ModuleName, MELRADEXBase.EnterExitTraceLevels.Normal)
+         Whence = cSPI.MELRADEXEnter(ModuleName, MELRADEXBase.EnterExitTraceLevels.Normal)
          m_SyncDb = SQLDB
          ' Bindings for DbMRUList and the Busy properties resolve against this window. DbMRUList
          ' reads m_SyncDb, so m_SyncDb must be set before this line.
@@ -191,7 +191,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
       Catch ex As Exception
          SyncSQLDB.g_WPFThemes.DebugNotify(ex, Me, "", "")
       Finally
-         cMELRADEX.MELRADEXExit(Whence)
+         cSPI.MELRADEXExit(Whence)
       End Try          'Catch excep
    End Function
 
@@ -225,7 +225,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
       Dim Whence As Integer
 
       Try
-         Whence = cMELRADEX.MELRADEXEnter(ModuleName, MELRADEXBase.EnterExitTraceLevels.Normal)
+         Whence = cSPI.MELRADEXEnter(ModuleName, MELRADEXBase.EnterExitTraceLevels.Normal)
          m_CreatingDB = True
          m_InitDb = False
          txtDbName.Text = ""
@@ -245,7 +245,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
       Catch ex As Exception
          SyncSQLDB.g_WPFThemes.DebugNotify(ex, Me, "", "")
       Finally
-         cMELRADEX.MELRADEXExit(Whence)
+         cSPI.MELRADEXExit(Whence)
       End Try
    End Sub
 
@@ -255,7 +255,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
       Dim Whence As Integer
 
       Try
-         Whence = cMELRADEX.MELRADEXEnter(ModuleName, MELRADEXBase.EnterExitTraceLevels.Normal)
+         Whence = cSPI.MELRADEXEnter(ModuleName, MELRADEXBase.EnterExitTraceLevels.Normal)
          m_CreatingDB = False
          m_InitDb = True
          txtDbName.Text = ""
@@ -271,7 +271,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
       Catch ex As Exception
          SyncSQLDB.g_WPFThemes.DebugNotify(ex, Me, "", "")
       Finally
-         cMELRADEX.MELRADEXExit(Whence)
+         cSPI.MELRADEXExit(Whence)
       End Try
    End Sub
 
@@ -281,7 +281,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
       Dim Whence As Integer
 
       Try
-         Whence = cMELRADEX.MELRADEXEnter(ModuleName, MELRADEXBase.EnterExitTraceLevels.Normal)
+         Whence = cSPI.MELRADEXEnter(ModuleName, MELRADEXBase.EnterExitTraceLevels.Normal)
          ' Clears any row chosen or preset earlier, so the caller always gets Nothing after a
          ' cancel.
          m_ConfigToReturn = Nothing
@@ -290,7 +290,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
       Catch ex As Exception
          SyncSQLDB.g_WPFThemes.DebugNotify(ex, Me, "", "")
       Finally
-         cMELRADEX.MELRADEXExit(Whence)
+         cSPI.MELRADEXExit(Whence)
       End Try
    End Sub
 
@@ -300,7 +300,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
       Dim Whence As Integer
 
       Try
-         Whence = cMELRADEX.MELRADEXEnter(ModuleName, MELRADEXBase.EnterExitTraceLevels.Normal)
+         Whence = cSPI.MELRADEXEnter(ModuleName, MELRADEXBase.EnterExitTraceLevels.Normal)
          m_Register1 = ""
          m_Register2 = ""
          panelSelectList.Visibility = Visibility.Visible
@@ -311,7 +311,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
       Catch ex As Exception
          SyncSQLDB.g_WPFThemes.DebugNotify(ex, Me, "", "")
       Finally
-         cMELRADEX.MELRADEXExit(Whence)
+         cSPI.MELRADEXExit(Whence)
       End Try
    End Sub
 
@@ -321,7 +321,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
       Dim Whence As Integer
 
       Try
-         Whence = cMELRADEX.MELRADEXEnter(ModuleName, MELRADEXBase.EnterExitTraceLevels.Normal)
+         Whence = cSPI.MELRADEXEnter(ModuleName, MELRADEXBase.EnterExitTraceLevels.Normal)
          SyncSQLDB.g_WPFThemes.SetWindowToTheme(Me)
          panelSelectList.Visibility = Visibility.Visible
          panelOpen.Visibility = Visibility.Collapsed
@@ -334,7 +334,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
       Catch ex As Exception
          SyncSQLDB.g_WPFThemes.DebugNotify(ex, Nothing, "", "")
       Finally
-         cMELRADEX.MELRADEXExit(Whence)
+         cSPI.MELRADEXExit(Whence)
       End Try
    End Sub
 
@@ -344,7 +344,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
       Dim Whence As Integer
 
       Try
-         Whence = cMELRADEX.MELRADEXEnter(ModuleName, MELRADEXBase.EnterExitTraceLevels.Normal)
+         Whence = cSPI.MELRADEXEnter(ModuleName, MELRADEXBase.EnterExitTraceLevels.Normal)
 
          ' SelectedIndex is -1 when the selection is cleared. Nothing is returned then.
          If comboDatabases.SelectedIndex = -1 Then Exit Sub
@@ -369,7 +369,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
       Catch ex As Exception
          SyncSQLDB.g_WPFThemes.DebugNotify(ex, Me, "", "")
       Finally
-         cMELRADEX.MELRADEXExit(Whence)
+         cSPI.MELRADEXExit(Whence)
       End Try          'Catch excep
    End Sub
 
@@ -379,7 +379,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
       Dim Whence As Integer
 
       Try
-         Whence = cMELRADEX.MELRADEXEnter(ModuleName, MELRADEXBase.EnterExitTraceLevels.Normal)
+         Whence = cSPI.MELRADEXEnter(ModuleName, MELRADEXBase.EnterExitTraceLevels.Normal)
          m_CreatingDB = False
          m_InitDb = False
          txtDbName.Text = ""
@@ -395,7 +395,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
       Catch ex As Exception
          SyncSQLDB.g_WPFThemes.DebugNotify(ex, Me, "", "")
       Finally
-         cMELRADEX.MELRADEXExit(Whence)
+         cSPI.MELRADEXExit(Whence)
       End Try
    End Sub
 
@@ -409,7 +409,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
       Dim Whence As Integer
 
       Try
-         Whence = cMELRADEX.MELRADEXEnter(ModuleName, MELRADEXBase.EnterExitTraceLevels.Normal)
+         Whence = cSPI.MELRADEXEnter(ModuleName, MELRADEXBase.EnterExitTraceLevels.Normal)
          ' Trimmed values are written back so the lookup below and later steps use the same text.
          txtServerName.Text = Trim(txtServerName.Text)
          If Len(txtServerName.Text) = 0 Then
@@ -459,7 +459,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
       Finally
          'We lose the state of credentials entry. So reload the screen for whatever.
          EnableControls()
-         cMELRADEX.MELRADEXExit(Whence)
+         cSPI.MELRADEXExit(Whence)
       End Try
    End Sub
 
@@ -482,13 +482,13 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
       Dim Whence As Integer
 
       Try
-         Whence = cMELRADEX.MELRADEXEnter(ModuleName, MELRADEXBase.EnterExitTraceLevels.Normal)
+         Whence = cSPI.MELRADEXEnter(ModuleName, MELRADEXBase.EnterExitTraceLevels.Normal)
 
          ' The flag is reset at the start of each run, so a failure from an earlier attempt does
          ' not block this one.
          m_BusyCancelRequested = False
          Dim DBPw1 As String         'Prevent license disposition
-         Using SafeMELRADEX As New MELRADEXLicense(cMELRADEX)
+         Using SafeMELRADEX As New MELRADEXLicense(cSPI)
             DBPw1 = MELRADEXCrypto.Symmetric.TranslateFrom(m_Register4, 2)
          End Using
          ' This runs off the UI thread. Anything it does to this window must go through
@@ -500,7 +500,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
          ' not rethrown.
          m_BusyCancelRequested = True
       Finally
-         cMELRADEX.MELRADEXExit(Whence)
+         cSPI.MELRADEXExit(Whence)
       End Try
    End Sub
 
@@ -510,7 +510,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
       Dim Whence As Integer
 
       Try
-         Whence = cMELRADEX.MELRADEXEnter(ModuleName, MELRADEXBase.EnterExitTraceLevels.Normal)
+         Whence = cSPI.MELRADEXEnter(ModuleName, MELRADEXBase.EnterExitTraceLevels.Normal)
 
          ' CreateDBWorker sets this flag when creation fails. No config record is written, and the
          ' dialog stays open so the user can correct the input.
@@ -592,7 +592,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
                .Register1 = ""
                .Register2 = ""
                .CertFindType = 2
-               Dim CertMachineName = "MELRADEXSureSync-" & MELRADEXStdBaseWLib.MachineName.LocalMachine.ComputerName
+               Dim CertMachineName = "MELRADEXSureSync-" & SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
                .CertMatchValue = $"CN={CertMachineName}, O=Example Corp"
                If Len(m_Register1) > 0 Then
                   .Register1 = m_Register1
@@ -608,7 +608,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
          End If
 
       Catch ex As Exception
-         MELRADEX_AssertErrAttach(ex, "", "")
+         SPI_AssertErrAttach(ex, "", "")
          ' The error is rethrown so cmdContinue_Click reports it. The Finally block still clears
          ' the busy state first.
          Throw
@@ -616,7 +616,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
          ' Clearing the task message turns the busy indicator off on every exit path. That
          ' includes the early exits after a failed creation or a declined confirmation.
          BusyTaskMessage = ""
-         cMELRADEX.MELRADEXExit(Whence)
+         cSPI.MELRADEXExit(Whence)
       End Try
    End Sub
 
@@ -633,7 +633,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
       Dim Whence As Integer
 
       Try
-         Whence = cMELRADEX.MELRADEXEnter(ModuleName, MELRADEXBase.EnterExitTraceLevels.Normal)
+         Whence = cSPI.MELRADEXEnter(ModuleName, MELRADEXBase.EnterExitTraceLevels.Normal)
          txtServerName.Text = Trim(txtServerName.Text)
          If Len(txtServerName.Text) = 0 Then
             SyncSQLDB.g_WPFThemes.DisplayAlert("You must specify a SQL Server Instance before you can set credentials. ", Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
@@ -669,7 +669,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
       Catch ex As Exception
          SyncSQLDB.g_WPFThemes.DebugNotify(ex, Me, "", "")
       Finally
-         cMELRADEX.MELRADEXExit(Whence)
+         cSPI.MELRADEXExit(Whence)
       End Try
    End Sub
 
@@ -679,7 +679,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
       Dim Whence As Integer
 
       Try
-         Whence = cMELRADEX.MELRADEXEnter(ModuleName, MELRADEXBase.EnterExitTraceLevels.Normal)
+         Whence = cSPI.MELRADEXEnter(ModuleName, MELRADEXBase.EnterExitTraceLevels.Normal)
 
          txtDbName.Text = Trim(txtDbName.Text)
          txtDBPath.Text = Trim(txtDBPath.Text)
@@ -747,7 +747,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
       Catch ex As Exception
          SyncSQLDB.g_WPFThemes.DebugNotify(ex, Me, "", "")
       Finally
-         cMELRADEX.MELRADEXExit(Whence)
+         cSPI.MELRADEXExit(Whence)
       End Try          'Catch excep
    End Sub
 End Class

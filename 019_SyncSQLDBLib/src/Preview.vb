@@ -93,7 +93,7 @@ Public Class Preview
         sb.AppendFormat(", DestFileSize={0:n0}", DestFileSize)
         sb.Append(Environment.NewLine)
         sb.Append("    ")
-        sb.AppendFormat("ArchiveType={0}", CType(Me.ArchiveType, ElvaVo.SPIEnums.ArchInternalTypes))
+        sb.AppendFormat("ArchiveType={0}", CType(Me.ArchiveType, ElvaVo.MELRADEXEnums.ArchInternalTypes))
         sb.AppendFormat(", ArchiveFileVerNum={0:n0}", Me.ArchiveFileVerNum)
         sb.AppendFormat(", ArchiveSelVerNum={0:n0}", ArchiveSelVerNum)
         sb.AppendFormat(", ArchiveVerPrior={0:n0}", ArchiveVerPrior)

@@ -14,7 +14,7 @@ Partial Public Class SyncSQLDB
     ''' ExecuteSQLScript calls it once for each batch.
     ''' </summary>
     Public Function ExecuteSqlCommand(ByVal EntitiesContext As SureSyncEntities, ByVal sql As String, ByVal ParamArray parameters() As Object) As Integer
-        Dim Source As String = SPIBase.StackFrame(True, 2)
+        Dim Source As String = MELRADEXBase.StackFrame(True, 2)
         ExecuteSqlCommand = EntityHelper.ExecuteSqlCommand(EntitiesContext, sql, DBProviderConnectionString, Source, parameters)
     End Function
     ''' <summary>
@@ -27,11 +27,11 @@ Partial Public Class SyncSQLDB
         Dim EntitiesContext As SureSyncEntities
         Dim _ItemName As String = ItemName
         ControlValueGet = DefaultValue
-        Try : SPILevel = cSPI.SPIEnter(ModuleName & ".ControlValueGet", SPIBase.EnterExitTraceLevels.traceMethod)
+        Try : SPILevel = cSPI.MELRADEXEnter(ModuleName & ".ControlValueGet", MELRADEXBase.EnterExitTraceLevels.traceMethod)
             EntitiesContext = CreateDBContext(System.Data.IsolationLevel.ReadCommitted, 0, False)
             Try
                 ControlValueGet = EntityHelper.ExecuteLinqQuery(Of String)(Function()
-                                                                               Return (From c In EntitiesContext.SPI_Controls
+                                                                               Return (From c In EntitiesContext.MELRADEX_Controls
                                                                                        Where c.ItemName = _ItemName
                                                                                        Select c.StringValue).FirstOrDefault
                                                                            End Function, "ControlValueGet")
@@ -44,22 +44,22 @@ Partial Public Class SyncSQLDB
         Finally
             ' Runs in Finally, so it also logs when the query failed; the value shown is then
             ' DefaultValue, assigned before the query.
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Item={0} returned as {1}", _ItemName, ControlValueGet), True, True)
-            cSPI.SPIExit(SPILevel)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Item={0} returned as {1}", _ItemName, ControlValueGet), True, True)
+            cSPI.MELRADEXExit(SPILevel)
         End Try
     End Function
     Public Sub ControlValueSet(ByVal ItemName As String, ByVal NewValue As String)
         Dim SPILevel As Integer
         Dim EntitiesContext As SureSyncEntities
         Dim _ItemName As String = ItemName
-        Try : SPILevel = cSPI.SPIEnter(ModuleName & ".ControlValueSet", SPIBase.EnterExitTraceLevels.traceMethod)
+        Try : SPILevel = cSPI.MELRADEXEnter(ModuleName & ".ControlValueSet", MELRADEXBase.EnterExitTraceLevels.traceMethod)
             ' Every call opens its own context and disposes it in the Finally below, so each get
             ' or set is a separate query and a separate save; several settings are not written
             ' together as one unit.
             EntitiesContext = CreateDBContext(System.Data.IsolationLevel.ReadCommitted, 0, False)
             Try
-                Dim ControlItem As SPI_Control = EntityHelper.ExecuteLinqQuery(Of SPI_Control)(Function()
-                                                                                                   Return (From c In EntitiesContext.SPI_Controls
+                Dim ControlItem As MELRADEX_Control = EntityHelper.ExecuteLinqQuery(Of MELRADEX_Control)(Function()
+                                                                                                   Return (From c In EntitiesContext.MELRADEX_Controls
                                                                                                Where c.ItemName = _ItemName).FirstOrDefault
                                                                                                End Function, "ControlItem")
                 If ControlItem Is Nothing Then
@@ -68,12 +68,12 @@ Partial Public Class SyncSQLDB
                     ' others as they were. A new row gets DBDateZero and empty strings so those
                     ' columns are filled before SaveChanges; the numeric columns keep the entity's
                     ' defaults.
-                    ControlItem = New SPI_Control With {.ItemName = _ItemName,
-                                                        .DateValue = SPIBase.DBDateZero,
+                    ControlItem = New MELRADEX_Control With {.ItemName = _ItemName,
+                                                        .DateValue = MELRADEXBase.DBDateZero,
                                                         .AlterUser = "",
                                                         .ItemDescription = "",
                                                         .StringValue = ""}
-                    EntitiesContext.SPI_Controls.Add(ControlItem)
+                    EntitiesContext.MELRADEX_Controls.Add(ControlItem)
                 End If
                 ' Concatenating with "" turns Nothing into an empty string, so Nothing is stored
                 ' as "".
@@ -85,11 +85,11 @@ Partial Public Class SyncSQLDB
                 If EntitiesContext IsNot Nothing Then EntitiesContext.Dispose()
             End Try
             ' Reached only after SaveChanges returned, so a failed save is never logged as saved.
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Item={0} saved in the database as {1}", _ItemName, NewValue & ""), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Item={0} saved in the database as {1}", _ItemName, NewValue & ""), True, True)
         Catch ex As Exception : SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPIExit(SPILevel)
+            cSPI.MELRADEXExit(SPILevel)
         End Try
     End Sub
     Public Function ControlValueGet(ByVal ItemName As String, ByVal DefaultValue As Integer) As Integer
@@ -97,11 +97,11 @@ Partial Public Class SyncSQLDB
         Dim EntitiesContext As SureSyncEntities
         Dim _ItemName As String = ItemName
         ControlValueGet = DefaultValue
-        Try : SPILevel = cSPI.SPIEnter(ModuleName & ".ControlValueGet", SPIBase.EnterExitTraceLevels.traceMethod)
+        Try : SPILevel = cSPI.MELRADEXEnter(ModuleName & ".ControlValueGet", MELRADEXBase.EnterExitTraceLevels.traceMethod)
             EntitiesContext = CreateDBContext(System.Data.IsolationLevel.ReadCommitted, 0, False)
             Try
-                Dim DBValue As SPI_Control = EntityHelper.ExecuteLinqQuery(Of SPI_Control)(Function()
-                                                                                               Return (From c In EntitiesContext.SPI_Controls
+                Dim DBValue As MELRADEX_Control = EntityHelper.ExecuteLinqQuery(Of MELRADEX_Control)(Function()
+                                                                                               Return (From c In EntitiesContext.MELRADEX_Controls
                                                                                                Where c.ItemName = _ItemName).FirstOrDefault
                                                                                            End Function, "DBValue")
                 ' Only a missing row returns DefaultValue. A row created by another typed setter
@@ -117,8 +117,8 @@ Partial Public Class SyncSQLDB
         Catch ex As Exception : SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Item={0} returned as {1:n0}", _ItemName, ControlValueGet), True, True)
-            cSPI.SPIExit(SPILevel)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Item={0} returned as {1:n0}", _ItemName, ControlValueGet), True, True)
+            cSPI.MELRADEXExit(SPILevel)
         End Try
     End Function
     Public Function ControlValueGet(ByVal ItemName As String, ByVal DefaultValue As Boolean) As Boolean
@@ -126,11 +126,11 @@ Partial Public Class SyncSQLDB
         Dim EntitiesContext As SureSyncEntities
         Dim _ItemName As String = ItemName
         ControlValueGet = DefaultValue
-        Try : SPILevel = cSPI.SPIEnter(ModuleName & ".ControlValueGet", SPIBase.EnterExitTraceLevels.traceMethod)
+        Try : SPILevel = cSPI.MELRADEXEnter(ModuleName & ".ControlValueGet", MELRADEXBase.EnterExitTraceLevels.traceMethod)
             EntitiesContext = CreateDBContext(System.Data.IsolationLevel.ReadCommitted, 0, False)
             Try
-                Dim DBValue As SPI_Control = EntityHelper.ExecuteLinqQuery(Of SPI_Control)(Function()
-                                                                                               Return (From c In EntitiesContext.SPI_Controls
+                Dim DBValue As MELRADEX_Control = EntityHelper.ExecuteLinqQuery(Of MELRADEX_Control)(Function()
+                                                                                               Return (From c In EntitiesContext.MELRADEX_Controls
                                                                                                Where c.ItemName = _ItemName).FirstOrDefault
                                                                                            End Function, "DBValue")
                 If DBValue Is Nothing Then
@@ -146,28 +146,28 @@ Partial Public Class SyncSQLDB
         Catch ex As Exception : SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Item={0} returned as {1}", _ItemName, ControlValueGet), True, True)
-            cSPI.SPIExit(SPILevel)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Item={0} returned as {1}", _ItemName, ControlValueGet), True, True)
+            cSPI.MELRADEXExit(SPILevel)
         End Try
     End Function
     Public Sub ControlValueSet(ByVal ItemName As String, ByVal NewValue As Integer)
         Dim SPILevel As Integer
         Dim EntitiesContext As SureSyncEntities
         Dim _ItemName As String = ItemName
-        Try : SPILevel = cSPI.SPIEnter(ModuleName & ".ControlValueSet", SPIBase.EnterExitTraceLevels.traceMethod)
+        Try : SPILevel = cSPI.MELRADEXEnter(ModuleName & ".ControlValueSet", MELRADEXBase.EnterExitTraceLevels.traceMethod)
             EntitiesContext = CreateDBContext(System.Data.IsolationLevel.ReadCommitted, 0, False)
             Try
-                Dim ControlItem As SPI_Control = EntityHelper.ExecuteLinqQuery(Of SPI_Control)(Function()
-                                                                                                   Return (From c In EntitiesContext.SPI_Controls
+                Dim ControlItem As MELRADEX_Control = EntityHelper.ExecuteLinqQuery(Of MELRADEX_Control)(Function()
+                                                                                                   Return (From c In EntitiesContext.MELRADEX_Controls
                                                                                                            Where c.ItemName = _ItemName).FirstOrDefault
                                                                                                End Function, "ControlItem")
                 If ControlItem Is Nothing Then
-                    ControlItem = New SPI_Control With {.ItemName = _ItemName,
-                                                        .DateValue = SPIBase.DBDateZero,
+                    ControlItem = New MELRADEX_Control With {.ItemName = _ItemName,
+                                                        .DateValue = MELRADEXBase.DBDateZero,
                                                         .AlterUser = "",
                                                         .ItemDescription = "",
                                                         .StringValue = ""}
-                    EntitiesContext.SPI_Controls.Add(ControlItem)
+                    EntitiesContext.MELRADEX_Controls.Add(ControlItem)
                 End If
                 ControlItem.BigIntValue = NewValue
                 ControlItem.AlterDate = DateTime.UtcNow
@@ -176,31 +176,31 @@ Partial Public Class SyncSQLDB
             Finally
                 If EntitiesContext IsNot Nothing Then EntitiesContext.Dispose()
             End Try
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Item={0} saved in the database as {1:n0}", _ItemName, NewValue), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Item={0} saved in the database as {1:n0}", _ItemName, NewValue), True, True)
         Catch ex As Exception : SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPIExit(SPILevel)
+            cSPI.MELRADEXExit(SPILevel)
         End Try
     End Sub
     Public Sub ControlValueSet(ByVal ItemName As String, ByVal NewValue As Boolean)
         Dim SPILevel As Integer
         Dim EntitiesContext As SureSyncEntities
         Dim _ItemName As String = ItemName
-        Try : SPILevel = cSPI.SPIEnter(ModuleName & ".ControlValueSet", SPIBase.EnterExitTraceLevels.traceMethod)
+        Try : SPILevel = cSPI.MELRADEXEnter(ModuleName & ".ControlValueSet", MELRADEXBase.EnterExitTraceLevels.traceMethod)
             EntitiesContext = CreateDBContext(System.Data.IsolationLevel.ReadCommitted, 0, False)
             Try
-                Dim ControlItem As SPI_Control = EntityHelper.ExecuteLinqQuery(Of SPI_Control)(Function()
-                                                                                                   Return (From c In EntitiesContext.SPI_Controls
+                Dim ControlItem As MELRADEX_Control = EntityHelper.ExecuteLinqQuery(Of MELRADEX_Control)(Function()
+                                                                                                   Return (From c In EntitiesContext.MELRADEX_Controls
                                                                                                Where c.ItemName = _ItemName).FirstOrDefault
                                                                                                End Function, "ControlItem")
                 If ControlItem Is Nothing Then
-                    ControlItem = New SPI_Control With {.ItemName = _ItemName,
-                                                        .DateValue = SPIBase.DBDateZero,
+                    ControlItem = New MELRADEX_Control With {.ItemName = _ItemName,
+                                                        .DateValue = MELRADEXBase.DBDateZero,
                                                         .AlterUser = "",
                                                         .ItemDescription = "",
                                                         .StringValue = ""}
-                    EntitiesContext.SPI_Controls.Add(ControlItem)
+                    EntitiesContext.MELRADEX_Controls.Add(ControlItem)
                 End If
                 ' Assigning a Boolean to a number in VB turns True into -1 and False into 0, so
                 ' the stored value is -1 or 0.
@@ -211,11 +211,11 @@ Partial Public Class SyncSQLDB
             Finally
                 If EntitiesContext IsNot Nothing Then EntitiesContext.Dispose()
             End Try
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Item={0} saved in the database as {1:n0}", _ItemName, NewValue), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Item={0} saved in the database as {1:n0}", _ItemName, NewValue), True, True)
         Catch ex As Exception : SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPIExit(SPILevel)
+            cSPI.MELRADEXExit(SPILevel)
         End Try
     End Sub
     Public Function ControlValueGet(ByVal ItemName As String, ByVal DefaultValue As Long) As Long
@@ -223,11 +223,11 @@ Partial Public Class SyncSQLDB
         Dim EntitiesContext As SureSyncEntities
         Dim _ItemName As String = ItemName
         ControlValueGet = DefaultValue
-        Try : SPILevel = cSPI.SPIEnter(ModuleName & ".ControlValueGet", SPIBase.EnterExitTraceLevels.traceMethod)
+        Try : SPILevel = cSPI.MELRADEXEnter(ModuleName & ".ControlValueGet", MELRADEXBase.EnterExitTraceLevels.traceMethod)
             EntitiesContext = CreateDBContext(System.Data.IsolationLevel.ReadCommitted, 0, False)
             Try
-                Dim DBValue As SPI_Control = EntityHelper.ExecuteLinqQuery(Of SPI_Control)(Function()
-                                                                                               Return (From c In EntitiesContext.SPI_Controls
+                Dim DBValue As MELRADEX_Control = EntityHelper.ExecuteLinqQuery(Of MELRADEX_Control)(Function()
+                                                                                               Return (From c In EntitiesContext.MELRADEX_Controls
                                                                                                Where c.ItemName = _ItemName).FirstOrDefault
                                                                                            End Function, "DBValue")
                 If DBValue Is Nothing Then
@@ -241,28 +241,28 @@ Partial Public Class SyncSQLDB
         Catch ex As Exception : SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Item={0} returned as {1:n0}", _ItemName, ControlValueGet), True, True)
-            cSPI.SPIExit(SPILevel)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Item={0} returned as {1:n0}", _ItemName, ControlValueGet), True, True)
+            cSPI.MELRADEXExit(SPILevel)
         End Try
     End Function
     Public Sub ControlValueSet(ByVal ItemName As String, ByVal NewValue As Long)
         Dim SPILevel As Integer
         Dim EntitiesContext As SureSyncEntities
         Dim _ItemName As String = ItemName
-        Try : SPILevel = cSPI.SPIEnter(ModuleName & ".ControlValueSet", SPIBase.EnterExitTraceLevels.traceMethod)
+        Try : SPILevel = cSPI.MELRADEXEnter(ModuleName & ".ControlValueSet", MELRADEXBase.EnterExitTraceLevels.traceMethod)
             EntitiesContext = CreateDBContext(System.Data.IsolationLevel.ReadCommitted, 0, False)
             Try
-                Dim ControlItem As SPI_Control = EntityHelper.ExecuteLinqQuery(Of SPI_Control)(Function()
-                                                                                               Return (From c In EntitiesContext.SPI_Controls
+                Dim ControlItem As MELRADEX_Control = EntityHelper.ExecuteLinqQuery(Of MELRADEX_Control)(Function()
+                                                                                               Return (From c In EntitiesContext.MELRADEX_Controls
                                                                                                Where c.ItemName = _ItemName).FirstOrDefault
                                                                                            End Function, "ControlItem")
                 If ControlItem Is Nothing Then
-                    ControlItem = New SPI_Control With {.ItemName = _ItemName,
-                                                        .DateValue = SPIBase.DBDateZero,
+                    ControlItem = New MELRADEX_Control With {.ItemName = _ItemName,
+                                                        .DateValue = MELRADEXBase.DBDateZero,
                                                         .AlterUser = "",
                                                         .ItemDescription = "",
                                                         .StringValue = ""}
-                    EntitiesContext.SPI_Controls.Add(ControlItem)
+                    EntitiesContext.MELRADEX_Controls.Add(ControlItem)
                 End If
                 ControlItem.BigIntValue = NewValue
                 ControlItem.AlterDate = DateTime.UtcNow
@@ -271,11 +271,11 @@ Partial Public Class SyncSQLDB
             Finally
                 If EntitiesContext IsNot Nothing Then EntitiesContext.Dispose()
             End Try
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Item={0} saved in the database as {1:n0}", _ItemName, NewValue), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Item={0} saved in the database as {1:n0}", _ItemName, NewValue), True, True)
         Catch ex As Exception : SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPIExit(SPILevel)
+            cSPI.MELRADEXExit(SPILevel)
         End Try
     End Sub
     Public Function ControlValueGet(ByVal ItemName As String, ByVal DefaultValue As Double) As Double
@@ -283,11 +283,11 @@ Partial Public Class SyncSQLDB
         Dim EntitiesContext As SureSyncEntities
         Dim _ItemName As String = ItemName
         ControlValueGet = DefaultValue
-        Try : SPILevel = cSPI.SPIEnter(ModuleName & ".ControlValueGet", SPIBase.EnterExitTraceLevels.traceMethod)
+        Try : SPILevel = cSPI.MELRADEXEnter(ModuleName & ".ControlValueGet", MELRADEXBase.EnterExitTraceLevels.traceMethod)
             EntitiesContext = CreateDBContext(System.Data.IsolationLevel.ReadCommitted, 0, False)
             Try
-                Dim DBValue As SPI_Control = EntityHelper.ExecuteLinqQuery(Of SPI_Control)(Function()
-                                                                                               Return (From c In EntitiesContext.SPI_Controls
+                Dim DBValue As MELRADEX_Control = EntityHelper.ExecuteLinqQuery(Of MELRADEX_Control)(Function()
+                                                                                               Return (From c In EntitiesContext.MELRADEX_Controls
                                                                                                Where c.ItemName = _ItemName).FirstOrDefault
                                                                                            End Function, "DBValue")
                 If DBValue Is Nothing Then
@@ -301,28 +301,28 @@ Partial Public Class SyncSQLDB
         Catch ex As Exception : SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Item={0} returned as {1}", _ItemName, ControlValueGet), True, True)
-            cSPI.SPIExit(SPILevel)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Item={0} returned as {1}", _ItemName, ControlValueGet), True, True)
+            cSPI.MELRADEXExit(SPILevel)
         End Try
     End Function
     Public Sub ControlValueSet(ByVal ItemName As String, ByVal NewValue As Double)
         Dim SPILevel As Integer
         Dim EntitiesContext As SureSyncEntities
         Dim _ItemName As String = ItemName
-        Try : SPILevel = cSPI.SPIEnter(ModuleName & ".ControlValueSet", SPIBase.EnterExitTraceLevels.traceMethod)
+        Try : SPILevel = cSPI.MELRADEXEnter(ModuleName & ".ControlValueSet", MELRADEXBase.EnterExitTraceLevels.traceMethod)
             EntitiesContext = CreateDBContext(System.Data.IsolationLevel.ReadCommitted, 0, False)
             Try
-                Dim ControlItem As SPI_Control = EntityHelper.ExecuteLinqQuery(Of SPI_Control)(Function()
-                                                                                               Return (From c In EntitiesContext.SPI_Controls
+                Dim ControlItem As MELRADEX_Control = EntityHelper.ExecuteLinqQuery(Of MELRADEX_Control)(Function()
+                                                                                               Return (From c In EntitiesContext.MELRADEX_Controls
                                                                                                Where c.ItemName = _ItemName).FirstOrDefault
                                                                                            End Function, "ControlItem")
                 If ControlItem Is Nothing Then
-                    ControlItem = New SPI_Control With {.ItemName = _ItemName,
-                                                        .DateValue = SPIBase.DBDateZero,
+                    ControlItem = New MELRADEX_Control With {.ItemName = _ItemName,
+                                                        .DateValue = MELRADEXBase.DBDateZero,
                                                         .AlterUser = "",
                                                         .ItemDescription = "",
                                                         .StringValue = ""}
-                    EntitiesContext.SPI_Controls.Add(ControlItem)
+                    EntitiesContext.MELRADEX_Controls.Add(ControlItem)
                 End If
                 ControlItem.FloatValue = NewValue
                 ControlItem.AlterDate = DateTime.UtcNow
@@ -331,11 +331,11 @@ Partial Public Class SyncSQLDB
             Finally
                 If EntitiesContext IsNot Nothing Then EntitiesContext.Dispose()
             End Try
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Item={0} saved in the database as {1}", _ItemName, NewValue), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Item={0} saved in the database as {1}", _ItemName, NewValue), True, True)
         Catch ex As Exception : SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPIExit(SPILevel)
+            cSPI.MELRADEXExit(SPILevel)
         End Try
     End Sub
     Public Function ControlValueGet(ByVal ItemName As String, ByVal DefaultValue As Date) As Date
@@ -343,11 +343,11 @@ Partial Public Class SyncSQLDB
         Dim EntitiesContext As SureSyncEntities
         Dim _ItemName As String = ItemName
         ControlValueGet = DefaultValue
-        Try : SPILevel = cSPI.SPIEnter(ModuleName & ".ControlValueGet", SPIBase.EnterExitTraceLevels.traceMethod)
+        Try : SPILevel = cSPI.MELRADEXEnter(ModuleName & ".ControlValueGet", MELRADEXBase.EnterExitTraceLevels.traceMethod)
             EntitiesContext = CreateDBContext(System.Data.IsolationLevel.ReadCommitted, 0, False)
             Try
-                Dim DBValue As SPI_Control = EntityHelper.ExecuteLinqQuery(Of SPI_Control)(Function()
-                                                                                               Return (From c In EntitiesContext.SPI_Controls
+                Dim DBValue As MELRADEX_Control = EntityHelper.ExecuteLinqQuery(Of MELRADEX_Control)(Function()
+                                                                                               Return (From c In EntitiesContext.MELRADEX_Controls
                                                                                                Where c.ItemName = _ItemName).FirstOrDefault
                                                                                            End Function, "DBValue")
                 If DBValue Is Nothing Then
@@ -361,8 +361,8 @@ Partial Public Class SyncSQLDB
         Catch ex As Exception : SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Item={0} returned as {1:yyyy-MM-dd HH:mm:ss}", _ItemName, ControlValueGet), True, True)
-            cSPI.SPIExit(SPILevel)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Item={0} returned as {1:yyyy-MM-dd HH:mm:ss}", _ItemName, ControlValueGet), True, True)
+            cSPI.MELRADEXExit(SPILevel)
         End Try
     End Function
     Public Function ControlValueGet(ByVal ItemName As String, ByVal DefaultValue As Guid) As Guid
@@ -370,11 +370,11 @@ Partial Public Class SyncSQLDB
         Dim EntitiesContext As SureSyncEntities
         Dim _ItemName As String = ItemName
         ControlValueGet = DefaultValue
-        Try : SPILevel = cSPI.SPIEnter(ModuleName & ".ControlValueGet", SPIBase.EnterExitTraceLevels.traceMethod)
+        Try : SPILevel = cSPI.MELRADEXEnter(ModuleName & ".ControlValueGet", MELRADEXBase.EnterExitTraceLevels.traceMethod)
             EntitiesContext = CreateDBContext(System.Data.IsolationLevel.ReadCommitted, 0, False)
             Try
                 Dim DBValue As String = EntityHelper.ExecuteLinqQuery(Of String)(Function()
-                                                                                               Return (From c In EntitiesContext.SPI_Controls
+                                                                                               Return (From c In EntitiesContext.MELRADEX_Controls
                                                                                                Where c.ItemName = _ItemName
                                                                                                Select c.StringValue).FirstOrDefault
                                                                                            End Function, "DBValue")
@@ -393,8 +393,8 @@ Partial Public Class SyncSQLDB
         Catch ex As Exception : SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Item={0} returned as {1}", _ItemName, ControlValueGet), True, True)
-            cSPI.SPIExit(SPILevel)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Item={0} returned as {1}", _ItemName, ControlValueGet), True, True)
+            cSPI.MELRADEXExit(SPILevel)
         End Try
     End Function
     ''' <summary>
@@ -407,27 +407,27 @@ Partial Public Class SyncSQLDB
         Dim SPILevel As Integer
         Dim EntitiesContext As SureSyncEntities
         Dim _ItemName As String = ItemName
-        Try : SPILevel = cSPI.SPIEnter(ModuleName & ".ControlValueSet", SPIBase.EnterExitTraceLevels.traceMethod)
+        Try : SPILevel = cSPI.MELRADEXEnter(ModuleName & ".ControlValueSet", MELRADEXBase.EnterExitTraceLevels.traceMethod)
             EntitiesContext = CreateDBContext(System.Data.IsolationLevel.ReadCommitted, 0, False)
             Try
-                Dim ControlItem As SPI_Control = EntityHelper.ExecuteLinqQuery(Of SPI_Control)(Function()
-                                                                                               Return (From c In EntitiesContext.SPI_Controls
+                Dim ControlItem As MELRADEX_Control = EntityHelper.ExecuteLinqQuery(Of MELRADEX_Control)(Function()
+                                                                                               Return (From c In EntitiesContext.MELRADEX_Controls
                                                                                                Where c.ItemName = _ItemName).FirstOrDefault
                                                                                            End Function, "ControlItem")
                 If ControlItem Is Nothing Then
-                    ControlItem = New SPI_Control With {.ItemName = _ItemName,
-                                                        .DateValue = SPIBase.DBDateZero,
+                    ControlItem = New MELRADEX_Control With {.ItemName = _ItemName,
+                                                        .DateValue = MELRADEXBase.DBDateZero,
                                                         .AlterUser = "",
                                                         .ItemDescription = "",
                                                         .StringValue = ""}
-                    EntitiesContext.SPI_Controls.Add(ControlItem)
+                    EntitiesContext.MELRADEX_Controls.Add(ControlItem)
                 ElseIf OriginalValue.HasValue Then
-                    If OriginalValue <> SPIBase.DBDateZero Then
+                    If OriginalValue <> MELRADEXBase.DBDateZero Then
                         ' A mismatch means the stored date differs from what the caller expected.
                         ' The sub returns without saving and without raising an error, so only the
                         ' log tells a skipped write from a saved one.
                         If ControlItem.DateValue <> OriginalValue Then
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Item={0} OriginalValue={1:yyyy-MM-dd HH:mm:ss} does not match current value of {2:yyyy-MM-dd HH:mm:ss}", _ItemName, OriginalValue, ControlItem.DateValue), True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Item={0} OriginalValue={1:yyyy-MM-dd HH:mm:ss} does not match current value of {2:yyyy-MM-dd HH:mm:ss}", _ItemName, OriginalValue, ControlItem.DateValue), True, True)
                             ' Exit Sub still runs both Finally blocks, so the context is disposed
                             ' and SPIExit is called, but the "saved" log line after the inner Try
                             ' is not reached.
@@ -436,7 +436,7 @@ Partial Public Class SyncSQLDB
                         ' An equal value is not written, so AlterDate and AlterUser keep the time
                         ' and user of the last real change.
                         If NewValue = ControlItem.DateValue Then
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Item={0} is unchanged as {1:yyyy-MM-dd HH:mm:ss}", _ItemName, NewValue), True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Item={0} is unchanged as {1:yyyy-MM-dd HH:mm:ss}", _ItemName, NewValue), True, True)
                             Exit Sub
                         End If
                     End If
@@ -448,31 +448,31 @@ Partial Public Class SyncSQLDB
             Finally
                 If EntitiesContext IsNot Nothing Then EntitiesContext.Dispose()
             End Try
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Item={0} saved in the database as {1:yyyy-MM-dd HH:mm:ss}", _ItemName, NewValue), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Item={0} saved in the database as {1:yyyy-MM-dd HH:mm:ss}", _ItemName, NewValue), True, True)
         Catch ex As Exception : SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPIExit(SPILevel)
+            cSPI.MELRADEXExit(SPILevel)
         End Try
     End Sub
     Public Sub ControlValueSet(ByVal ItemName As String, ByVal NewValue As Guid)
         Dim SPILevel As Integer
         Dim EntitiesContext As SureSyncEntities
         Dim _ItemName As String = ItemName
-        Try : SPILevel = cSPI.SPIEnter(ModuleName & ".ControlValueSet", SPIBase.EnterExitTraceLevels.traceMethod)
+        Try : SPILevel = cSPI.MELRADEXEnter(ModuleName & ".ControlValueSet", MELRADEXBase.EnterExitTraceLevels.traceMethod)
             EntitiesContext = CreateDBContext(System.Data.IsolationLevel.ReadCommitted, 0, False)
             Try
-                Dim ControlItem As SPI_Control = EntityHelper.ExecuteLinqQuery(Of SPI_Control)(Function()
-                                                                                               Return (From c In EntitiesContext.SPI_Controls
+                Dim ControlItem As MELRADEX_Control = EntityHelper.ExecuteLinqQuery(Of MELRADEX_Control)(Function()
+                                                                                               Return (From c In EntitiesContext.MELRADEX_Controls
                                                                                                Where c.ItemName = _ItemName).FirstOrDefault
                                                                                            End Function, "ControlItem")
                 If ControlItem Is Nothing Then
-                    ControlItem = New SPI_Control With {.ItemName = _ItemName,
-                                                        .DateValue = SPIBase.DBDateZero,
+                    ControlItem = New MELRADEX_Control With {.ItemName = _ItemName,
+                                                        .DateValue = MELRADEXBase.DBDateZero,
                                                         .AlterUser = "",
                                                         .ItemDescription = "",
                                                         .StringValue = ""}
-                    EntitiesContext.SPI_Controls.Add(ControlItem)
+                    EntitiesContext.MELRADEX_Controls.Add(ControlItem)
                 End If
                 ' Guid.ToString uses the "D" format, 32 hex digits with hyphens, which the Guid
                 ' constructor in the getter parses back.
@@ -483,11 +483,11 @@ Partial Public Class SyncSQLDB
             Finally
                 If EntitiesContext IsNot Nothing Then EntitiesContext.Dispose()
             End Try
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Item={0} saved in the database as {1}", _ItemName, NewValue), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Item={0} saved in the database as {1}", _ItemName, NewValue), True, True)
         Catch ex As Exception : SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPIExit(SPILevel)
+            cSPI.MELRADEXExit(SPILevel)
         End Try
     End Sub
     ''' <summary>
@@ -498,7 +498,7 @@ Partial Public Class SyncSQLDB
     ''' </summary>
     Private Sub ExecuteSQLScript(ByVal SQLScript As String, ByVal EntitiesContext As SureSyncEntities)
         Dim SPILevel As Integer
-        Try : SPILevel = cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name, SPIBase.EnterExitTraceLevels.traceMethod)
+        Try : SPILevel = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name, MELRADEXBase.EnterExitTraceLevels.traceMethod)
             ' Lines are split on Environment.NewLine only, so the script's line breaks must match
             ' it; text with other line endings arrives as one line and runs as a single batch.
             ' Blank lines are dropped here.
@@ -537,7 +537,7 @@ Partial Public Class SyncSQLDB
         Catch ex As Exception : SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPIExit(SPILevel)
+            cSPI.MELRADEXExit(SPILevel)
         End Try
     End Sub
 #End Region
@@ -552,7 +552,7 @@ Partial Public Class SyncSQLDB
     ''' </summary>
     Private Sub LoadSyncDbConfig()
         Dim SPILevel As Integer
-        Try : SPILevel = cSPI.SPIEnter(ModuleName & ".LoadSyncDbConfig", SPIBase.EnterExitTraceLevels.traceMethod)
+        Try : SPILevel = cSPI.MELRADEXEnter(ModuleName & ".LoadSyncDbConfig", MELRADEXBase.EnterExitTraceLevels.traceMethod)
             ' The folder exists after the first call whether or not a configuration file has been
             ' written yet.
             If Not IO.Directory.Exists(SyncDBConfigFolder) Then IO.Directory.CreateDirectory(SyncDBConfigFolder)
@@ -563,7 +563,7 @@ Partial Public Class SyncSQLDB
             If Not IO.File.Exists(DBfileName) Then
                 Exit Sub
             Else
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Loading database configuration from {0}", DBfileName), True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Loading database configuration from {0}", DBfileName), True, True)
                 ' Constraints are off while the table is cleared and refilled, so rows from the
                 ' file, including ones with a null Flags, can be loaded before they are corrected.
                 SyncDBConfig.EnforceConstraints = False
@@ -584,7 +584,7 @@ Partial Public Class SyncSQLDB
         Catch ex As Exception : SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPIExit(SPILevel)
+            cSPI.MELRADEXExit(SPILevel)
         End Try
     End Sub
 #End Region

@@ -1,4 +1,4 @@
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports LandaRia.Windows.Services
 Imports System.Data.SqlClient
 
@@ -40,7 +40,7 @@ Public Partial Class SyncSQLDB
     Private ReadOnly Property SyncDBConfigFolder As String
         Get
             If _SyncDBConfigFolder Is Nothing Then
-                If cSPI.SPI_GetFileFromPath(Process.GetCurrentProcess().MainModule.FileName).ToUpperInvariant() = "MFTUTIL.EXE" Then
+                If cSPI.MELRADEX_GetFileFromPath(Process.GetCurrentProcess().MainModule.FileName).ToUpperInvariant() = "MFTUTIL.EXE" Then
                     _SyncDBConfigFolder = cSPI.SharedDataFolder & "\BravaDor\SureSync9\"
                 Else
                     _SyncDBConfigFolder = cSPI.SharedDataFolderForProductVersion
@@ -59,7 +59,7 @@ Public Partial Class SyncSQLDB
         Dim ProcName As String = ModuleName & ".SaveSyncDbConfig"
         Dim CallEnter As Int32
         Try
-            CallEnter = cSPI.SPIEnter(ProcName, EnterExitTraceLevels.Minimum)
+            CallEnter = cSPI.MELRADEXEnter(ProcName, EnterExitTraceLevels.Minimum)
             Dim mydbl = DbMRUList
             Dim syncConfigFilePath As String = SyncDBConfigFolder & DBInfoFileName
             If Not Directory.Exists(SyncDBConfigFolder) Then
@@ -68,8 +68,8 @@ Public Partial Class SyncSQLDB
             ' When no file exists yet, the write always happens and no backup is made.
             If File.Exists(syncConfigFilePath) Then
                 If Not SyncDBConfig.HasChanges Then
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg("No changes are present in the configuration file. ", True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("No changes are present in the configuration file. ", True, True)
                     End If
                     Exit Sub
                 End If
@@ -106,8 +106,8 @@ Public Partial Class SyncSQLDB
                     If File.Exists(syncConfigFilePath & ".bak") Then
                         File.Delete(syncConfigFilePath & ".bak")
                     End If
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg($"Saving backup DB configuration to {syncConfigFilePath & ".bak"}", True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg($"Saving backup DB configuration to {syncConfigFilePath & ".bak"}", True, True)
                     End If
                     ' Between this move and WriteXml below, only the .bak file exists. A
                     ' failure in that window leaves no current file.
@@ -122,8 +122,8 @@ Public Partial Class SyncSQLDB
             SyncDBConfig.AcceptChanges()
             ForceAllUTCTimes(SyncDBConfig)
 
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg($"Saving updated DB configuration to {syncConfigFilePath}", True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg($"Saving updated DB configuration to {syncConfigFilePath}", True, True)
             End If
             ' Only data is written, with no inline schema.
             SyncDBConfig.WriteXml(syncConfigFilePath, XmlWriteMode.IgnoreSchema)
@@ -132,15 +132,15 @@ Public Partial Class SyncSQLDB
             SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPIExit(CallEnter)
+            cSPI.MELRADEXExit(CallEnter)
         End Try
     End Sub
 
     ''' <summary>
     ''' Validate and open if needed the DB.
     ''' </summary>
-    Public Function ValidateDB(Options As ValidateDB_Options, MRUItem As DbMRUItem, Optional ParentWindow As System.Windows.Window = Nothing) As SPIException
-        Dim AuditErr As SPIException = Nothing
+    Public Function ValidateDB(Options As ValidateDB_Options, MRUItem As DbMRUItem, Optional ParentWindow As System.Windows.Window = Nothing) As MELRADEXException
+        Dim AuditErr As MELRADEXException = Nothing
 
         Dim SaveDBProviderConnectionString As String = DBProviderConnectionString
 
@@ -151,7 +151,7 @@ Public Partial Class SyncSQLDB
         Try
             Dim ProcName As String = ModuleName & ".ValidateDB"
 
-            CallEnter = cSPI.SPIEnter(ProcName, EnterExitTraceLevels.Minimum)
+            CallEnter = cSPI.MELRADEXEnter(ProcName, EnterExitTraceLevels.Minimum)
 
             ' Force non-valid
             _DBGuid = Guid.Empty
@@ -232,7 +232,7 @@ Public Partial Class SyncSQLDB
 
             If DBInfo Is Nothing Then
                 If (Options And ValidateDB_Options.PromptOnError) = 0 Then
-                    Throw New SPIException(cSPI, Nothing, 0, "No database has been configured. ",
+                    Throw New MELRADEXException(cSPI, Nothing, 0, "No database has been configured. ",
                             EventSeverity.Error,
                             EventCategory.Configuration, "")
                 Else
@@ -264,8 +264,8 @@ SearchAgain:
             ' AuditErr is set and the connection test is skipped. DBProviderConnectionString
             ' was just cleared, so the check at NoAudit throws, and the outer handler replaces
             ' AuditErr with the general open failure.
-            If cSPI.SPI_TerminateProgram Then
-                AuditErr = New SPIException(cSPI, Nothing, 0, "Program is terminating.",
+            If cSPI.MELRADEX_TerminateProgram Then
+                AuditErr = New MELRADEXException(cSPI, Nothing, 0, "Program is terminating.",
                         EventSeverity.Information,
                         EventCategory.AppShutdown, "")
                 GoTo NoAudit
@@ -285,7 +285,7 @@ SearchAgain:
                 End If
                 DBInfo = dlg.OpenOrCreateDatabase(User, Pwd, Me)
                 If DBInfo Is Nothing Then
-                    Throw New SPIException(cSPI, Nothing, 0, "Database open dialog was canceled. ",
+                    Throw New MELRADEXException(cSPI, Nothing, 0, "Database open dialog was canceled. ",
                         EventSeverity.Information,
                         EventCategory.Configuration, "")
                 End If
@@ -329,12 +329,12 @@ SearchAgain:
                                 DBInfo = Nothing
                                 GoTo SearchAgain
                             Else
-                                Throw New SPIException(cSPI, Nothing, 0, "The required database certificate was not found. Create a new certificate by starting the Desktop as Administrator and re-opening your database explicitly or create a new database. You will need to provide new credentials for your database to trigger creating the certificate. ",
+                                Throw New MELRADEXException(cSPI, Nothing, 0, "The required database certificate was not found. Create a new certificate by starting the Desktop as Administrator and re-opening your database explicitly or create a new database. You will need to provide new credentials for your database to trigger creating the certificate. ",
                                     EventSeverity.Error,
                                     EventCategory.Configuration, "")
                             End If
                         Else
-                            Throw New SPIException(cSPI, Nothing, 0, "The required database certificate was not found. Create a new certificate by starting the Desktop as Administrator and re-opening your database explicitly or create a new database. You will need to provide new credentials for your database to trigger creating the certificate. ",
+                            Throw New MELRADEXException(cSPI, Nothing, 0, "The required database certificate was not found. Create a new certificate by starting the Desktop as Administrator and re-opening your database explicitly or create a new database. You will need to provide new credentials for your database to trigger creating the certificate. ",
                                 EventSeverity.Error,
                                 EventCategory.Configuration, "")
                         End If
@@ -385,8 +385,8 @@ SearchAgain:
             End With
 
             ' Test the connection validity
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(DisplayableConnectionString(DBProviderConnectionString), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(DisplayableConnectionString(DBProviderConnectionString), True, True)
             End If
 
             Dim ConnectSuccess As Boolean = False
@@ -406,7 +406,7 @@ SearchAgain:
                 DbVersion = ControlValueGet("DBVersion", 0)
 
             Catch exsql As SqlException
-                ConnectErr = New SPIException(cSPI, exsql, 0, "Unable to open database.",
+                ConnectErr = New MELRADEXException(cSPI, exsql, 0, "Unable to open database.",
                         EventSeverity.Error,
                         EventCategory.Configuration, "")
                 ' Only SqlException with severity class 20 or higher may retry. Other
@@ -415,14 +415,14 @@ SearchAgain:
                 MayRetry = exsql.Class >= 20 AndAlso ((Options And ValidateDB_Options.PromptOnError) <> 0 OrElse Date.UtcNow < FailoverStop)
             Catch ex As Exception
                 ConnectErr = ex
-                cSPI.SPI_ErrAttach(0, "", False, -1, False, EventSeverity.Warning, EventCategory.General, ex, "")
+                cSPI.MELRADEX_ErrAttach(0, "", False, -1, False, EventSeverity.Warning, EventCategory.General, ex, "")
             End Try
 
             If Not ConnectSuccess Then
 
                 If MayRetry Then
                     If (Options And ValidateDB_Options.PromptOnError) <> 0 Then
-                        MayRetry = g_WPFThemes.DisplayConfirm($"The database ({DBInfo.SQLInstanceName}, {DBInfo.DatabaseName}) does not exist or cannot be opened. " + "Do you want to retry opening the database? " + System.Environment.NewLine + System.Environment.NewLine + SPIException.SPI_ExceptionMessage(ConnectErr), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400, True)
+                        MayRetry = g_WPFThemes.DisplayConfirm($"The database ({DBInfo.SQLInstanceName}, {DBInfo.DatabaseName}) does not exist or cannot be opened. " + "Do you want to retry opening the database? " + System.Environment.NewLine + System.Environment.NewLine + MELRADEXException.MELRADEX_ExceptionMessage(ConnectErr), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400, True)
                     End If
                     If MayRetry Then
                         Thread.Sleep(10000)
@@ -433,12 +433,12 @@ SearchAgain:
                 If (Options And ValidateDB_Options.PromptOnError) <> 0 Then
                     'GUI interface 
                     g_WPFThemes.DisplayAlert($"The database ({DBInfo.SQLInstanceName}, {DBInfo.DatabaseName}) does not exist or cannot be opened. " +
-                        "You will be prompted to create a new database or open another existing database. " + System.Environment.NewLine + System.Environment.NewLine + SPIException.SPI_ExceptionMessage(ConnectErr), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
+                        "You will be prompted to create a new database or open another existing database. " + System.Environment.NewLine + System.Environment.NewLine + MELRADEXException.MELRADEX_ExceptionMessage(ConnectErr), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
                     Options = Options Or ValidateDB_Options.ForcePrompt
                     DBInfo = Nothing
                     GoTo SearchAgain
                 Else
-                    Throw New SPIException(cSPI, ConnectErr, 0, $"The database ({DBInfo.SQLInstanceName}, {DBInfo.DatabaseName}) does not exist or cannot be opened. ",
+                    Throw New MELRADEXException(cSPI, ConnectErr, 0, $"The database ({DBInfo.SQLInstanceName}, {DBInfo.DatabaseName}) does not exist or cannot be opened. ",
                         EventSeverity.Error,
                         EventCategory.Configuration, "")
                 End If
@@ -450,7 +450,7 @@ SearchAgain:
             If DbVersion = 0 Then
 
                 If (Options And ValidateDB_Options.PromptOnError) = 0 Then
-                    Throw New SPIException(cSPI, Nothing, 0, $"The database ({DBInfo.SQLInstanceName}, {DBInfo.DatabaseName}) does not appear to be a SureSync database. ",
+                    Throw New MELRADEXException(cSPI, Nothing, 0, $"The database ({DBInfo.SQLInstanceName}, {DBInfo.DatabaseName}) does not appear to be a SureSync database. ",
                         EventSeverity.Error,
                         EventCategory.Configuration, "")
                 Else
@@ -496,7 +496,7 @@ SearchAgain:
                 End If
                 If DbVersion <> CurrentDbVersion Then
                     If (Options And ValidateDB_Options.PromptOnError) = 0 Then
-                        Throw New SPIException(cSPI, Nothing, 0, $"The database ({DBInfo.SQLInstanceName}, {DBInfo.DatabaseName}) is not at a compatible version level. ",
+                        Throw New MELRADEXException(cSPI, Nothing, 0, $"The database ({DBInfo.SQLInstanceName}, {DBInfo.DatabaseName}) is not at a compatible version level. ",
                             EventSeverity.Error,
                             EventCategory.Configuration, "")
                     Else
@@ -554,12 +554,12 @@ NoAudit:
                     DbMRUList.Add(q(i - 1))
                 Next
             End If
-        Catch exs As SPIException
+        Catch exs As MELRADEXException
             AuditErr = exs
         Catch ex As Exception
             ' Non-SPI failures are wrapped with Alert severity so callers always receive an
             ' SPIException.
-            AuditErr = New SPIException(cSPI, True, ex, 0, "Unable to open the SureSync database. ",
+            AuditErr = New MELRADEXException(cSPI, True, ex, 0, "Unable to open the SureSync database. ",
                 EventSeverity.Alert,
                 EventCategory.License, "")
         Finally
@@ -571,7 +571,7 @@ NoAudit:
 
             Lic.Dispose()
             Lic = Nothing
-            cSPI.SPIExit(CallEnter)
+            cSPI.MELRADEXExit(CallEnter)
 
         End Try
 

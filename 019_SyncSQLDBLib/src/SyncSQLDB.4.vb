@@ -2,13 +2,13 @@ Imports WelreRix
 Imports WelreRix.EntityHelper
 Imports System.Data.Entity
 Imports System.Data
-Imports LandaRia.SPIException
+Imports LandaRia.MELRADEXException
 Imports LandaRia
 Imports ZendaTec
 Imports ValriRiaLib
 Imports ElvaVo
 Imports System.IO
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports System.Xml.Serialization
 Imports System.ComponentModel.DataAnnotations
 
@@ -25,24 +25,24 @@ Partial Public Class SyncSQLDB
     Private Sub DeleteObjectsWorker()
         Dim mh As Integer
         Try
-            mh = cSPI.SPIEnter(ModuleName & ".DeleteObjectsWorker")
+            mh = cSPI.MELRADEXEnter(ModuleName & ".DeleteObjectsWorker")
             While True
-                While Not cSPI.SPI_TerminateProgram
+                While Not cSPI.MELRADEX_TerminateProgram
 
                     Dim Request As DeleteJobRequest = Nothing
                     SyncLock m_DeleteQueue
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"{m_DeleteQueue.Count:n0} delete requests to process. ")
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"{m_DeleteQueue.Count:n0} delete requests to process. ")
                         ' Exit While leaves only the inner drain loop, so an empty queue moves on
                         ' to the orphan scan below rather than ending the thread.
                         If m_DeleteQueue.Count = 0 Then Exit While
                         Request = m_DeleteQueue(0)
                         m_DeleteQueue.RemoveAt(0)
                     End SyncLock
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(Request.ToString())
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(Request.ToString())
 
                     ' A failure here is queued for the owner to read and does not stop the
                     ' remaining requests.
-                    Dim Ex As SPIException = DeleteHistory(Request.RelationId, Request.RootPathId, Not Request.DeleteJob)
+                    Dim Ex As MELRADEXException = DeleteHistory(Request.RelationId, Request.RootPathId, Not Request.DeleteJob)
                     If Ex IsNot Nothing Then
                         SyncLock BackgroundExceptions
                             BackgroundExceptions.Enqueue(Ex)
@@ -70,7 +70,7 @@ Partial Public Class SyncSQLDB
                     End If
 
                 End While
-                If cSPI.SPI_TerminateProgram Then Exit While
+                If cSPI.MELRADEX_TerminateProgram Then Exit While
 
                 Using ctx As SureSyncEntities = CreateDBContext()
                     '
@@ -84,7 +84,7 @@ Partial Public Class SyncSQLDB
                                 Select j.RelationId).ToList
                     End Function, "JobsToDelete")
 
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"{JobsToDelete.Count:n0} RelationJob records selected for deletion. ")
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"{JobsToDelete.Count:n0} RelationJob records selected for deletion. ")
 
                     For Each JobId In JobsToDelete
                         '
@@ -100,7 +100,7 @@ Partial Public Class SyncSQLDB
                                                   Where r.RelationId = JobId AndAlso r.DeleteRootPath).
                                                 Select(Function(r) r).FirstOrDefault
                                 If KeyRequest Is Nothing Then Exit Do
-                                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"Discarding: " & KeyRequest.ToString)
+                                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Discarding: " & KeyRequest.ToString)
                                 m_DeleteQueue.Remove(KeyRequest)
                             End SyncLock
                         Loop
@@ -109,7 +109,7 @@ Partial Public Class SyncSQLDB
                         ' removes the whole job.
                         Dim Request As New DeleteJobRequest With {.DeleteJob = True,
                             .DeleteRootPath = True, .RelationId = JobId, .RootPathId = Guid.Empty}
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"Queuing: " & Request.ToString)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Queuing: " & Request.ToString)
                         SyncLock m_DeleteQueue
                             m_DeleteQueue.Add(Request)
                         End SyncLock
@@ -126,7 +126,7 @@ Partial Public Class SyncSQLDB
                                 Select r).ToList
                     End Function, "RootsToProcess")
 
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"{RootsToProcess.Count:n0} RootPath records selected for processing. ")
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"{RootsToProcess.Count:n0} RootPath records selected for processing. ")
 
                     For Each Root In RootsToProcess
                         '
@@ -142,7 +142,7 @@ Partial Public Class SyncSQLDB
                                 .DeleteRootPath = ((Root.Flags And 2048) <> 0), .RelationId = Root.RelationId}
                             Request.RootPathId = If(Request.DeleteRootPath, Root.RootPathId, Guid.Empty)
                             SyncLock m_DeleteQueue
-                                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"Queuing: " & Request.ToString)
+                                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Queuing: " & Request.ToString)
                                 m_DeleteQueue.Add(Request)
                             End SyncLock
                         End If
@@ -164,7 +164,7 @@ Partial Public Class SyncSQLDB
             ' The exception is reported, not rethrown, and the thread ends.
             SPI_AssertNotify(ex)
         Finally
-            cSPI.SPIExit(mh)
+            cSPI.MELRADEXExit(mh)
             m_DeleteWorkerThread = Nothing
         End Try
     End Sub
@@ -183,7 +183,7 @@ Partial Public Class SyncSQLDB
         Dim Success As Boolean = False
 
         Try
-            mh = cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name)
+            mh = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name)
 
             Using ctx As SureSyncEntities = CreateDBContext()
                 ' 600 seconds, for deletes that scan whole tables.
@@ -207,7 +207,7 @@ Partial Public Class SyncSQLDB
         Catch ex As Exception
             SPI_AssertErrAttach(ex)
         Finally
-            cSPI.SPIExit(mh)
+            cSPI.MELRADEXExit(mh)
         End Try
 
         Return Success
@@ -222,7 +222,7 @@ Partial Public Class SyncSQLDB
         Dim Success As Boolean = False
 
         Try
-            mh = cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name)
+            mh = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name)
 
             Using ctx As SureSyncEntities = CreateDBContext()
                 ctx.Database.CommandTimeout = 600
@@ -253,7 +253,7 @@ Partial Public Class SyncSQLDB
         Catch ex As Exception
             SPI_AssertErrAttach(ex)
         Finally
-            cSPI.SPIExit(mh)
+            cSPI.MELRADEXExit(mh)
         End Try
 
         Return Success
@@ -267,7 +267,7 @@ Partial Public Class SyncSQLDB
         Dim mh As Integer
 
         Try
-            mh = cSPI.SPIEnter(ModuleName & ".SetDefaultPriorities")
+            mh = cSPI.MELRADEXEnter(ModuleName & ".SetDefaultPriorities")
             Using ctx As SureSyncEntities = CreateDBContext()
                 ' Each row takes the next PriorityId from the counter, so the three ids are
                 ' consecutive in the order Low, Normal, High.
@@ -289,7 +289,7 @@ Partial Public Class SyncSQLDB
             ' Rethrown unchanged; the Finally still runs SPIExit.
             Throw
         Finally
-            cSPI.SPIExit(mh)
+            cSPI.MELRADEXExit(mh)
         End Try
     End Sub
 

@@ -25,7 +25,7 @@ Partial Public Class SyncSQLDB
         Try
             ' The id returned here is what SPIExit in the Finally block needs to close this trace
             ' entry.
-            SPIProcessId = cSPI.SPIEnter(ModuleName)
+            SPIProcessId = cSPI.MELRADEXEnter(ModuleName)
 
             Using DBContext = CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
                 If ExecuteLinqQuery(Of Boolean)(Function() IsNothing(( _
@@ -213,7 +213,7 @@ Partial Public Class SyncSQLDB
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            cSPI.SPIExit(SPIProcessId)
+            cSPI.MELRADEXExit(SPIProcessId)
         End Try
 
     End Sub
@@ -222,7 +222,7 @@ Partial Public Class SyncSQLDB
         Dim ModuleName = Me.ModuleName & ".CreateDesktopFoldersTable"
         Dim SPIProcessId As Integer
         Try
-            SPIProcessId = cSPI.SPIEnter(ModuleName)
+            SPIProcessId = cSPI.MELRADEXEnter(ModuleName)
 
             Using DBContext = CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
 
@@ -252,7 +252,7 @@ Partial Public Class SyncSQLDB
             Throw
         End Try
 
-        cSPI.SPIExit(SPIProcessId)
+        cSPI.MELRADEXExit(SPIProcessId)
     End Sub
 
 
@@ -265,7 +265,7 @@ Partial Public Class SyncSQLDB
         End Get
         Set(value As String)
             ' Stored with a trailing backslash so callers can append a file name directly.
-            _DBInfoFolder = cSPI.SPI_BackslashAtEnd(value, "\")
+            _DBInfoFolder = cSPI.MELRADEX_BackslashAtEnd(value, "\")
         End Set
     End Property
 
@@ -288,8 +288,8 @@ Partial Public Class SyncSQLDB
 
             ' Scheduler and SchedulerPRO share one info file name; every other program gets the
             ' standard one.
-            If cSPI.SPIProgramId = SPIBase.SPIProgramIds.Scheduler OrElse _
-                   cSPI.SPIProgramId = SPIBase.SPIProgramIds.SchedulerPRO Then
+            If cSPI.MELRADEXProgramId = MELRADEXBase.MELRADEXProgramIds.Scheduler OrElse _
+                   cSPI.MELRADEXProgramId = MELRADEXBase.MELRADEXProgramIds.SchedulerPRO Then
 
                 Return DBInfoFileNameScheduler
             Else
@@ -346,8 +346,8 @@ Partial Public Class SyncSQLDB
         ' Logging is skipped when the common library is not initialized, so this routine can run
         ' before it is.
         If IsSPICommonInitialized Then
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(String.Format("AdjustTimeValues altered {0} values for table={1}", ChangesMade, Table.TableName), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("AdjustTimeValues altered {0} values for table={1}", ChangesMade, Table.TableName), True, True)
             End If
         End If
 
@@ -357,15 +357,15 @@ Partial Public Class SyncSQLDB
     ''' Errors and program shutdown are returned as an SPIException instead of being thrown, so the
     ''' caller must check the result. Nothing means the whole run finished.
     ''' </summary>
-    Private Function DeleteHistory(ByVal RelationId As Integer, ByVal RootPathId As Guid, ByVal PreserveFolders As Boolean) As SPIException
+    Private Function DeleteHistory(ByVal RelationId As Integer, ByVal RootPathId As Guid, ByVal PreserveFolders As Boolean) As MELRADEXException
 
         Dim ModuleName = Me.ModuleName & ".DeleteHistory"
         Dim SPIProcessId As Integer
         Dim DeleteCount As Integer = 0
-        Dim Exception As SPIException = Nothing
+        Dim Exception As MELRADEXException = Nothing
 
         Try
-            SPIProcessId = cSPI.SPIEnter(ModuleName)
+            SPIProcessId = cSPI.MELRADEXEnter(ModuleName)
 
             'Mark all of our roots that are being deleted with the StatusFlag.DeleteRoot state
             'This will keep us from putting a place this relation into a sync queue
@@ -376,8 +376,8 @@ Partial Public Class SyncSQLDB
                 RelationName = ExecuteLinqQuery(Of String)(Function() _
                                     Nothing, "RelationName")
 
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg(String.Format("RelationId={0:n0}, RootPathId={1}, PreserveFolders={2}", RelationId, RootPathId, PreserveFolders) & System.Environment.NewLine & _
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("RelationId={0:n0}, RootPathId={1}, PreserveFolders={2}", RelationId, RootPathId, PreserveFolders) & System.Environment.NewLine & _
                                            String.Format("    Job={0}", RelationName), True, True)
                 End If
 
@@ -395,10 +395,10 @@ Partial Public Class SyncSQLDB
 
             ' DBDateZero lets the first pass run at once; after that a batch starts at most once
             ' every 5 seconds.
-            Dim AfterTime As DateTime = SPIBase.DBDateZero
+            Dim AfterTime As DateTime = MELRADEXBase.DBDateZero
 
             '' First, delete everything out of the FileHistories
-            While cSPI.SPI_TerminateProgram = False
+            While cSPI.MELRADEX_TerminateProgram = False
 
                 If System.DateTime.UtcNow >= AfterTime Then
                     AfterTime = System.DateTime.UtcNow.AddSeconds(5)
@@ -414,8 +414,8 @@ Partial Public Class SyncSQLDB
 
                         PendingDeleteCount = HistItemsToDelete + FileActionsToDelete
 
-                        If cSPI.cSPILog.LogIsActive Then
-                            cSPI.cSPILog.InsertMsg(String.Format("FileActionsToDelete={0:n0}, HistItemsToDelete={1:n0}, PendingDeleteCount={2:n0}", _
+                        If cSPI.cMELRADEXLog.LogIsActive Then
+                            cSPI.cMELRADEXLog.InsertMsg(String.Format("FileActionsToDelete={0:n0}, HistItemsToDelete={1:n0}, PendingDeleteCount={2:n0}", _
                                                                  FileActionsToDelete, HistItemsToDelete, PendingDeleteCount), True, True)
                         End If
 
@@ -453,8 +453,8 @@ Partial Public Class SyncSQLDB
             '' Next, delete everything out of the FileActions using the FileHistories parentfileid field
             ''        This will be a bit more complex. In order to minimize any other users being locked out, we are going to method  
             ''        at a time.
-            AfterTime = SPIBase.DBDateZero
-            While cSPI.SPI_TerminateProgram = False
+            AfterTime = MELRADEXBase.DBDateZero
+            While cSPI.MELRADEX_TerminateProgram = False
 
                 Dim FolderIds As List(Of Long)
                 Using DBContext = CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
@@ -470,8 +470,8 @@ Partial Public Class SyncSQLDB
                                 Nothing, "ParentFoldersForDeletes")
 
                     End If
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(String.Format("ParentFoldersForDeletes.Count={0:n0}, PreserveFolders={1}", _
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg(String.Format("ParentFoldersForDeletes.Count={0:n0}, PreserveFolders={1}", _
                                                              FolderIds.Count, PreserveFolders), True, True)
                     End If
                     ' Leaving here disposes the context and goes straight to the null-parent
@@ -482,8 +482,8 @@ Partial Public Class SyncSQLDB
                 Dim Count As Integer = 0
                 For Each FolderId In FolderIds
                     Count += 1
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(String.Format("Processing FolderId={0:n0}, {1:n0} of {2:n0} folders.", FolderId, Count, FolderIds.Count) & _
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg(String.Format("Processing FolderId={0:n0}, {1:n0} of {2:n0} folders.", FolderId, Count, FolderIds.Count) & _
                                                String.Format("    RelationId={0:n0}, RootPathId={1}, PreserveFolders={2}", RelationId, RootPathId, PreserveFolders) & _
                                                System.Environment.NewLine & _
                                                String.Format("    Job={0}", RelationName), True, True)
@@ -505,8 +505,8 @@ Partial Public Class SyncSQLDB
 
                             PendingDeleteCount = HistItemsToDelete + FileActionsToDelete
 
-                            If cSPI.cSPILog.LogIsActive Then
-                                cSPI.cSPILog.InsertMsg(String.Format("FileActionsToDelete={0:n0}, HistItemsToDelete={1:n0}, PendingDeleteCount={2:n0}", _
+                            If cSPI.cMELRADEXLog.LogIsActive Then
+                                cSPI.cMELRADEXLog.InsertMsg(String.Format("FileActionsToDelete={0:n0}, HistItemsToDelete={1:n0}, PendingDeleteCount={2:n0}", _
                                                                      FileActionsToDelete, HistItemsToDelete, PendingDeleteCount), True, True)
                             End If
                             ' Exit While leaves both the folder loop and the outer loop, going on
@@ -515,7 +515,7 @@ Partial Public Class SyncSQLDB
                         End Using
                     End If
 
-                    Do While cSPI.SPI_TerminateProgram = False
+                    Do While cSPI.MELRADEX_TerminateProgram = False
 
 
                         Using DBContext2 = CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
@@ -541,7 +541,7 @@ Partial Public Class SyncSQLDB
 
                     ''There are multiple ways to structure this section of code, this one deletes the folder AFTER
                     ''    any files within it. 
-                    If cSPI.SPI_TerminateProgram = True Then GoTo ProgramTerminating
+                    If cSPI.MELRADEX_TerminateProgram = True Then GoTo ProgramTerminating
 
                     ' The folder row itself is deleted after its contents, whether or not
                     ' PreserveFolders is set.
@@ -555,7 +555,7 @@ Partial Public Class SyncSQLDB
 
                 Next
 
-                If cSPI.SPI_TerminateProgram = True Then GoTo ProgramTerminating
+                If cSPI.MELRADEX_TerminateProgram = True Then GoTo ProgramTerminating
                 ' With PreserveFolders only one pass over the folder list is made. Otherwise the
                 ' list is fetched again until it comes back empty.
                 If PreserveFolders = True Then Exit While
@@ -563,12 +563,12 @@ Partial Public Class SyncSQLDB
             End While
 
             '' Now, delete all FileActions where RelationId matches but ParentFileId is null
-            If cSPI.SPI_TerminateProgram = True Then GoTo ProgramTerminating
+            If cSPI.MELRADEX_TerminateProgram = True Then GoTo ProgramTerminating
 
             ' This phase runs only when the last count still showed pending rows. It handles rows
             ' with a null ParentFileId, which the per-folder deletes never reach.
             If PendingDeleteCount > 0 Then
-                While cSPI.SPI_TerminateProgram = False
+                While cSPI.MELRADEX_TerminateProgram = False
                     Using DBContext = CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
 
                         Dim kount As Integer = _
@@ -592,7 +592,7 @@ Partial Public Class SyncSQLDB
             ' pending count left.
             PendingDeleteCount = 0
             'Update our Root Paths, turn off our DELETEROOT flag
-            If cSPI.SPI_TerminateProgram = True Then GoTo ProgramTerminating
+            If cSPI.MELRADEX_TerminateProgram = True Then GoTo ProgramTerminating
 
             Using DBContext = CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
                 ' Clears DeleteRoot either on the single root or on every root of the relation.
@@ -611,22 +611,22 @@ Partial Public Class SyncSQLDB
             SPICommonSource.SPI_AssertErrAttach(ex, "", "")
             ' The error is wrapped and returned, and the Finally block still logs the count and
             ' closes the trace entry.
-            Exception = New SPIException("DeleteHistory aborted. ", ex)
+            Exception = New MELRADEXException("DeleteHistory aborted. ", ex)
 
         Finally
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(String.Format("{0:n0} records deleted.", DeleteCount), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("{0:n0} records deleted.", DeleteCount), True, True)
             End If
             ' Reset on every exit path so a failed or interrupted run does not leave a stale
             ' count.
             PendingDeleteCount = 0
             ' Shutdown with no other error is still reported, so the caller can tell a partial
             ' delete from a finished one.
-            If Exception Is Nothing AndAlso cSPI.SPI_TerminateProgram = True Then
-                Exception = New SPIException(cSPI, Nothing, 0, "DeleteHistory interrupted due to program termination. ", SPIBase.EventSeverity.ResponseRequired, SPIBase.EventCategory.SystemError, "")
+            If Exception Is Nothing AndAlso cSPI.MELRADEX_TerminateProgram = True Then
+                Exception = New MELRADEXException(cSPI, Nothing, 0, "DeleteHistory interrupted due to program termination. ", MELRADEXBase.EventSeverity.ResponseRequired, MELRADEXBase.EventCategory.SystemError, "")
             End If
 
-            cSPI.SPIExit(SPIProcessId)
+            cSPI.MELRADEXExit(SPIProcessId)
         End Try
 
 ' The GoTo jumps from inside the Try land here after the Finally block has run, with Exception
@@ -641,10 +641,10 @@ ProgramTerminating:
         Dim ModuleName = Me.ModuleName & ".QueueDeleteJobRequest"
         Dim SPIProcessId As Integer
         Try
-            SPIProcessId = cSPI.SPIEnter(ModuleName)
+            SPIProcessId = cSPI.MELRADEXEnter(ModuleName)
 
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(DeleteRequest.ToString, True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(DeleteRequest.ToString, True, True)
             End If
 
             ' The flags are saved before the worker is started, so a restart after a crash still
@@ -689,7 +689,7 @@ ProgramTerminating:
             Throw
 
         Finally
-            cSPI.SPIExit(SPIProcessId)
+            cSPI.MELRADEXExit(SPIProcessId)
         End Try
 
     End Sub
@@ -702,7 +702,7 @@ ProgramTerminating:
         Dim ModuleName = Me.ModuleName & ".StartBackgroundDeletes"
         Dim SPIProcessId As Integer
         Try
-            SPIProcessId = cSPI.SPIEnter(ModuleName)
+            SPIProcessId = cSPI.MELRADEXEnter(ModuleName)
 
             ' SyncLock on Nothing throws, so m_DeleteQueue must be created before this is called.
             SyncLock m_DeleteQueue
@@ -721,7 +721,7 @@ ProgramTerminating:
             Throw
 
         Finally
-            cSPI.SPIExit(SPIProcessId)
+            cSPI.MELRADEXExit(SPIProcessId)
         End Try
     End Sub
 

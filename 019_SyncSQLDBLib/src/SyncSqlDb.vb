@@ -21,7 +21,7 @@ Partial Public Class SyncSQLDB
   Private Const CurrentDbVersion As Integer = 92
   Private m_DeleteQueue As New List(Of DeleteJobRequest)
   Private m_DeleteWorkerThread As Threading.Thread
-  Public BackgroundExceptions As New Queue(Of SPIException)
+  Public BackgroundExceptions As New Queue(Of MELRADEXException)
   Friend SyncDBConfig As SureSyncDBConfig
   Private _SyncDBConfigFolder As String
   Private _DBInfoFolder As String
@@ -87,7 +87,7 @@ Partial Public Class SyncSQLDB
   Public Sub DisplayHelpTopic(Optional HelpTopicId As String = "")
     Dim Accessor As Integer
     Try
-      Accessor = cSPI.SPIEnter(ModuleName + ".DisplayHelpTopic", SPIBase.EnterExitTraceLevels.Normal)
+      Accessor = cSPI.MELRADEXEnter(ModuleName + ".DisplayHelpTopic", MELRADEXBase.EnterExitTraceLevels.Normal)
       'if help topic Id is ommitted or empty, reference ID 1 in the help. 
       If String.IsNullOrEmpty(HelpTopicId) Then
         HelpTopicId = "1"
@@ -103,12 +103,12 @@ Partial Public Class SyncSQLDB
         ChmFileName = AppPath & cSPI.ProductName + ".chm"
       End If
       ' This changes the working directory for the whole process, not just for the help window.
-      System.Environment.CurrentDirectory = cSPI.SPI_GetDirFromPath(ChmFileName, False)
+      System.Environment.CurrentDirectory = cSPI.MELRADEX_GetDirFromPath(ChmFileName, False)
       System.Windows.Forms.Help.ShowHelp(New System.Windows.Forms.Form, ChmFileName, System.Windows.Forms.HelpNavigator.TopicId, HelpTopicId)
     Catch ex As Exception
       g_WPFThemes.DebugNotify(ex, Nothing, "", "")
     Finally
-      cSPI.SPIExit(Accessor)
+      cSPI.MELRADEXExit(Accessor)
     End Try
   End Sub
 
@@ -172,8 +172,8 @@ Partial Public Class SyncSQLDB
 
     Dim NewDBContext As SureSyncEntities
     NewDBContext = New SureSyncEntities(_EntityConnectionString)
-    If cSPI.cSPILog.LogIsActive AndAlso (cSPI.cSPILog.DetailLevel And cSPI.cSPILog.lvlEnum.lvl_SqlCommands) <> 0 Then
-      NewDBContext.Database.Log = AddressOf cSPI.cSPILog.mthActivityLogText
+    If cSPI.cMELRADEXLog.LogIsActive AndAlso (cSPI.cMELRADEXLog.DetailLevel And cSPI.cMELRADEXLog.lvlEnum.lvl_SqlCommands) <> 0 Then
+      NewDBContext.Database.Log = AddressOf cSPI.cMELRADEXLog.mthActivityLogText
     End If
     NewDBContext.Database.CommandTimeout = DefaultTimeout
     If DeadlockPriority <> 0 Then
@@ -185,9 +185,9 @@ Partial Public Class SyncSQLDB
     End If
     ' This is a shared setting, so it applies beyond this context, and the most recent
     ' CreateDBContext call decides it.
-    WelreRix.SPIEntityConfiguration.SuspendExecutionStrategy = SuspendExecutionStrategy
-    If cSPI.cSPILog.LogIsActive Then
-      cSPI.cSPILog.InsertMsg($"Created MFTEntitiesContext. {NameOf(DefaultTimeout)}={DefaultTimeout:n0}, {NameOf(DeadlockPriority)}={DeadlockPriority:n0}, {NameOf(SuspendExecutionStrategy)}={SuspendExecutionStrategy}, {NameOf(IsolationLevel)}={IsolationLevel}", True, True)
+    WelreRix.MELRADEXEntityConfiguration.SuspendExecutionStrategy = SuspendExecutionStrategy
+    If cSPI.cMELRADEXLog.LogIsActive Then
+      cSPI.cMELRADEXLog.InsertMsg($"Created MFTEntitiesContext. {NameOf(DefaultTimeout)}={DefaultTimeout:n0}, {NameOf(DeadlockPriority)}={DeadlockPriority:n0}, {NameOf(SuspendExecutionStrategy)}={SuspendExecutionStrategy}, {NameOf(IsolationLevel)}={IsolationLevel}", True, True)
     End If
 
     Return NewDBContext
@@ -211,7 +211,7 @@ Partial Public Class SyncSQLDB
       ' Levels such as Chaos or Unspecified are only logged, and the session level is left as it
       ' is.
       Case Else
-        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"{NameOf(IsolationLevel)}={IsolationLevel} is unsupported. ", True, True)
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"{NameOf(IsolationLevel)}={IsolationLevel} is unsupported. ", True, True)
     End Select
   End Sub
 #End Region
@@ -241,7 +241,7 @@ Partial Public Class SyncSQLDB
     Dim ReturnNum As Long = 0
     Try
       g_Mutex_ControlNumIncrement.WaitOne()
-      Accessor = cSPI.SPIEnter(ModuleName + ".ControlNumIncrement", SPIBase.EnterExitTraceLevels.Normal)
+      Accessor = cSPI.MELRADEXEnter(ModuleName + ".ControlNumIncrement", MELRADEXBase.EnterExitTraceLevels.Normal)
       ' When the caller passes back LastNumAllocated and EndOfRange from an earlier call, numbers
       ' are served from that block without touching the database until the next one would reach
       ' EndOfRange.
@@ -258,13 +258,13 @@ Partial Public Class SyncSQLDB
       Do
 
         Using EntitiesContext = CreateDBContext()
-          Dim ItemDB = ExecuteLinqQuery(Of SPI_Control)(Function() (From ControlItem In EntitiesContext.SPI_Controls Where ControlItem.ItemName = ItemName).FirstOrDefault, "ControlItem")
+          Dim ItemDB = ExecuteLinqQuery(Of MELRADEX_Control)(Function() (From ControlItem In EntitiesContext.MELRADEX_Controls Where ControlItem.ItemName = ItemName).FirstOrDefault, "ControlItem")
 
           If ItemDB Is Nothing Then
             ' The first allocation for an ItemName inserts the row starting from 0, so it returns
             ' 1, or 19 with Mod11.
-            ItemDB = New SPI_Control With {.ItemName = ItemName, .BigIntValue = 0, .AlterUser = "", .ItemDescription = "", .StringValue = ""}
-            EntitiesContext.SPI_Controls.Add(ItemDB)
+            ItemDB = New MELRADEX_Control With {.ItemName = ItemName, .BigIntValue = 0, .AlterUser = "", .ItemDescription = "", .StringValue = ""}
+            EntitiesContext.MELRADEX_Controls.Add(ItemDB)
             If ItemDB.BigIntValue >= Int32.MaxValue - Increment Then ItemDB.BigIntValue = 1
             If Mod11 Then
               ItemDB.BigIntValue = CheckDigitMod11Next(CInt(ItemDB.BigIntValue))
@@ -313,8 +313,8 @@ Partial Public Class SyncSQLDB
       ' Runs on every exit, so the caller's ByRef cache state always ends up equal to the number
       ' returned, or 0 if none was obtained.
       LastNumAllocated = ReturnNum
-      If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"Returning {NameOf(ItemName)}={ItemName}, NextNum={LastNumAllocated:n0}, {NameOf(EndOfRange)}={EndOfRange:n0}", True, True)
-      cSPI.SPIExit(Accessor)
+      If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Returning {NameOf(ItemName)}={ItemName}, NextNum={LastNumAllocated:n0}, {NameOf(EndOfRange)}={EndOfRange:n0}", True, True)
+      cSPI.MELRADEXExit(Accessor)
       g_Mutex_ControlNumIncrement.ReleaseMutex()
     End Try
     Return ReturnNum
@@ -358,19 +358,19 @@ Partial Public Class SyncSQLDB
   End Function
 
   Public Function SaveChanges(EntitiesContext As SureSyncEntities) As Integer
-    Dim CallerFrame As String = SPIBase.StackFrame(True, 2)
+    Dim CallerFrame As String = MELRADEXBase.StackFrame(True, 2)
     Return WelreRix.EntityHelper.SaveChanges(EntitiesContext, DBProviderConnectionString, CallerFrame)
   End Function
 #End Region
 
 #Region "Constructor"
-  Public Sub New(clsSPI As SPIBase, Optional clsWPFThemes As GalbeTec.WPFTheme = Nothing, Optional DBConnectionString As String = "")
+  Public Sub New(clsSPI As MELRADEXBase, Optional clsWPFThemes As GalbeTec.WPFTheme = Nothing, Optional DBConnectionString As String = "")
     cSPI = clsSPI
     Dim Accessor As Integer
     Try
-      Accessor = cSPI.SPIEnter(ModuleName + ".New", SPIBase.EnterExitTraceLevels.Normal)
+      Accessor = cSPI.MELRADEXEnter(ModuleName + ".New", MELRADEXBase.EnterExitTraceLevels.Normal)
       cSPI.TraceDLLVersion()
-      SetSPICommon(clsSPI)
+      SetMELRADEXCommon(clsSPI)
       g_WPFThemes = clsWPFThemes
       If g_WPFThemes Is Nothing Then
         g_WPFThemes = New GalbeTec.WPFTheme(clsSPI, Nothing, "")
@@ -385,7 +385,7 @@ Partial Public Class SyncSQLDB
       SPI_AssertErrAttach(ex, "", "")
       Throw
     Finally
-      cSPI.SPIExit(Accessor)
+      cSPI.MELRADEXExit(Accessor)
     End Try
   End Sub
 
@@ -424,7 +424,7 @@ Partial Public Class SyncSQLDB
   Friend Sub CreateNewDatabase(SQLInstanceName As String, DatabaseName As String, DatabasePath As String, Register1 As String, Register2 As String, FailoverServer As String, ParentWindow As Window)
     Dim Accessor As Integer
     Try
-      Accessor = cSPI.SPIEnter(ModuleName + ".CreateNewDatabase", SPIBase.EnterExitTraceLevels.Normal)
+      Accessor = cSPI.MELRADEXEnter(ModuleName + ".CreateNewDatabase", MELRADEXBase.EnterExitTraceLevels.Normal)
       ' Reset so that DBGuid reads the guid of the new database instead of a cached one.
       _DBGuid = Guid.Empty
       Dim DBConnectionBuilder As New SqlConnectionStringBuilder
@@ -487,18 +487,18 @@ Partial Public Class SyncSQLDB
             ' never mixed with the new schema.
             Using CheckUserTable As New SqlCommand("select count(*) from sys.Tables where type='U' and name not like 'sys%'", ExistingDb)
               If CInt(CheckUserTable.ExecuteScalar()) > 0 Then
-                Throw New SPIException(cSPI, Nothing, 0, String.Format("The database ({0}, {1}) contains user tables and cannot be used. ", SQLInstanceName, DatabaseName), SPIBase.EventSeverity.Error, SPIBase.EventCategory.Database, "")
+                Throw New MELRADEXException(cSPI, Nothing, 0, String.Format("The database ({0}, {1}) contains user tables and cannot be used. ", SQLInstanceName, DatabaseName), MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.Database, "")
               End If
             End Using
           End Using
         End If
 
-        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Creating tables and schema for connection: " & DisplayableConnectionString(DBProviderConnectionString), True, True)
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Creating tables and schema for connection: " & DisplayableConnectionString(DBProviderConnectionString), True, True)
         EntitiesContext.Database.Initialize(True)
         Using NewDBConnection As New SqlClient.SqlConnection(DBProviderConnectionString)
           Dim s As String = CType(EntitiesContext, System.Data.Entity.Infrastructure.IObjectContextAdapter).ObjectContext.CreateDatabaseScript
           NewDBConnection.Open()
-          If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Creating tables:" + Environment.NewLine + s, True, True)
+          If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Creating tables:" + Environment.NewLine + s, True, True)
           Using cmd As New SqlClient.SqlCommand(s, NewDBConnection)
             cmd.ExecuteNonQuery()
           End Using
@@ -531,7 +531,7 @@ Partial Public Class SyncSQLDB
       ' Cleared on success and on failure alike, so callers must set the connection string again
       ' before the next database access.
       DBProviderConnectionString = ""
-      cSPI.SPIExit(Accessor)
+      cSPI.MELRADEXExit(Accessor)
     End Try
   End Sub
 

@@ -5,9 +5,9 @@ using System.Text;
 
 using ZendaTec;
 using static ZendaTec.FileTaskRequest;
-using static LandaRia.SPIBase;
-using static LandaRia.SPIBaseSource;
-using static ElvaVo.SPIEnums;
+using static LandaRia.MELRADEXBase;
+using static LandaRia.MELRADEXBaseSource;
+using static ElvaVo.MELRADEXEnums;
 using LandaRia;
 
 namespace SyncQMgrLib
@@ -23,7 +23,7 @@ namespace SyncQMgrLib
 
             try
             {
-                PMId = cSPI.SPIEnter("SyncQMgr.QueueJrnlWork", EnterExitTraceLevels.Low);
+                PMId = cMELRADEX.MELRADEXEnter("SyncQMgr.QueueJrnlWork", EnterExitTraceLevels.Low);
                 LockJrnlQueues.WaitOne();
                 RenameMatched = false;
                 if (Request == null)
@@ -32,7 +32,7 @@ namespace SyncQMgrLib
                 }
                 if (Request.ActionPaths == null)
                 {
-                    cSPI.cSPILog.InsertMsg("FileTaskRequest ActionPaths is nothing. ", true, true);
+                    cMELRADEX.cMELRADEXLog.InsertMsg("FileTaskRequest ActionPaths is nothing. ", true, true);
                     return ReturnCode;
                 }
 
@@ -90,16 +90,16 @@ namespace SyncQMgrLib
                             if (matchedJrnlItem != null
                                 && (Request.TriggerPathIdx == matchedJrnlItem.TriggerPathIdx))
                             {
-                                cSPI.cSPILog.InsertMsg("Matched on FRN Key=" + PathFRNKey.ToString(), true, true);
+                                cMELRADEX.cMELRADEXLog.InsertMsg("Matched on FRN Key=" + PathFRNKey.ToString(), true, true);
                                 if ((Request.MonReason & USN_ReasonCodes.RENAME_NEW_NAME) == 0)
                                 {
                                     Request.ActionPaths[Request.TriggerPathIdx].FRN = new FRN();
                                     Request.MonReason = USN_ReasonCodes.BASIC_INFO_CHANGE;     // force code to not take FRN path
                                     PathFRNKey = null;
                                     matchedJrnlItem = null;
-                                    if (cSPI.cSPILog.LogIsActive)
+                                    if (cMELRADEX.cMELRADEXLog.LogIsActive)
                                     {
-                                        cSPI.cSPILog.InsertMsg("Preventing the merge of a new Rename Old into an existing rename. ", true, true);
+                                        cMELRADEX.cMELRADEXLog.InsertMsg("Preventing the merge of a new Rename Old into an existing rename. ", true, true);
                                     }
                                 }
                                 else if ((matchedJrnlItem.MonReason & USN_ReasonCodes.RENAME_NEW_NAME) != 0
@@ -111,9 +111,9 @@ namespace SyncQMgrLib
                                     Request.MonReason = USN_ReasonCodes.BASIC_INFO_CHANGE;     // force code to not take FRN path
                                     PathFRNKey = null;
                                     matchedJrnlItem = null;
-                                    if (cSPI.cSPILog.LogIsActive)
+                                    if (cMELRADEX.cMELRADEXLog.LogIsActive)
                                     {
-                                        cSPI.cSPILog.InsertMsg("Preventing the merge of a new Rename New into an existing rename. ", true, true);
+                                        cMELRADEX.cMELRADEXLog.InsertMsg("Preventing the merge of a new Rename New into an existing rename. ", true, true);
                                     }
                                 }
                                 else if (matchedJrnlItem.TriggerPathIdx >= 0)
@@ -123,15 +123,15 @@ namespace SyncQMgrLib
                                                                                     StringComparison.InvariantCultureIgnoreCase))
                                     {
                                         RenameMatched = true;
-                                        if (cSPI.cSPILog.LogIsActive)
+                                        if (cMELRADEX.cMELRADEXLog.LogIsActive)
                                         {
-                                            cSPI.cSPILog.InsertMsg(string.Format("Matched for full rename on JrnlItemNumber={0}. NewName={1}",
+                                            cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Matched for full rename on JrnlItemNumber={0}. NewName={1}",
                                                                                         matchedJrnlItem.JrnlItemNumber, Request.Subfolder + Request.PrimaryFileName), true, true);
                                         }
                                     }
-                                    else if (cSPI.cSPILog.LogIsActive)
+                                    else if (cMELRADEX.cMELRADEXLog.LogIsActive)
                                     {
-                                        cSPI.cSPILog.InsertMsg(string.Format("Matched for case change rename on JrnlItemNumber={0}. NewName={1}",
+                                        cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Matched for case change rename on JrnlItemNumber={0}. NewName={1}",
                                                                                     matchedJrnlItem.JrnlItemNumber, Request.Subfolder + Request.PrimaryFileName), true, true);
                                     }
 
@@ -160,9 +160,9 @@ namespace SyncQMgrLib
                                         }
                                         m_JrnlWorkQueue.Add(matchedJrnlItem.RequestKeyValue, matchedJrnlItem);
                                     }
-                                    if (cSPI.cSPILog.LogIsActive)
+                                    if (cMELRADEX.cMELRADEXLog.LogIsActive)
                                     {
-                                        cSPI.cSPILog.InsertMsg(string.Format("Merged result: WhenToProcess.ToLocalTime={0:yyyy-MM-dd HH:mm:ss.fff}, MonReason={1}, Flags={2}",
+                                        cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Merged result: WhenToProcess.ToLocalTime={0:yyyy-MM-dd HH:mm:ss.fff}, MonReason={1}, Flags={2}",
                                                                                     matchedJrnlItem.WhenToProcess.ToLocalTime(), matchedJrnlItem.MonReason, matchedJrnlItem.Flags),
                                                                 true, true);
                                     }
@@ -210,9 +210,9 @@ namespace SyncQMgrLib
                     if (m_JrnlWorkQueueIndexes.TryGetValue(FolderKey, out matchedJrnlItem))
                     {
                         // Matched on exact name - Remove any matching temporary FRN index
-                        if (cSPI.cSPILog.LogIsActive)
+                        if (cMELRADEX.cMELRADEXLog.LogIsActive)
                         {
-                            cSPI.cSPILog.InsertMsg(string.Format("Matched on path for JrnlItemNumber={0}, QID={1}",
+                            cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Matched on path for JrnlItemNumber={0}, QID={1}",
                                                                     matchedJrnlItem.JrnlItemNumber, matchedJrnlItem.QID.ToString()), true, true);
                         }
                         if (PathFRNKey != null)
@@ -242,9 +242,9 @@ namespace SyncQMgrLib
 
                 if (matchedJrnlItem != null)
                 {
-                    if (cSPI.cSPILog.LogIsActive)
+                    if (cMELRADEX.cMELRADEXLog.LogIsActive)
                     {
-                        cSPI.cSPILog.InsertMsg(
+                        cMELRADEX.cMELRADEXLog.InsertMsg(
                             string.Format("New jrnl WhenToProcess.ToLocalTime={0:yyyy-MM-dd HH:mm:ss.fff}, Flags={1}, MonReason={2}",
                                                 Request.WhenToProcess.ToLocalTime(), Request.Flags, Request.MonReason) + Environment.NewLine
                             + string.Format("    Existing jrnl WhenToProcess.ToLocalTime={0:yyyy-MM-dd HH:mm:ss.fff}, Flags={1}, MonReason={2}",
@@ -351,9 +351,9 @@ namespace SyncQMgrLib
                         }
                         matchedJrnlItem.ActionPaths[Request.TriggerPathIdx].FRN = Request.ActionPaths[Request.TriggerPathIdx].FRN;
                         m_JrnlWorkQueueIndexes.Add(PathFRNKey.ToString(), matchedJrnlItem);
-                        if (cSPI.cSPILog.LogIsActive)
+                        if (cMELRADEX.cMELRADEXLog.LogIsActive)
                         {
-                            cSPI.cSPILog.InsertMsg(string.Format("JrnlWorkQueueIndexes entry added for JrnlItemNumber={0}, Key={1}",
+                            cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("JrnlWorkQueueIndexes entry added for JrnlItemNumber={0}, Key={1}",
                                                                     matchedJrnlItem.JrnlItemNumber, PathFRNKey.ToString()), true, true);
                         }
                     }
@@ -361,9 +361,9 @@ namespace SyncQMgrLib
                 }
                 else if (m_JrnlWorkQueueIndexes.ContainsKey(FolderKey))
                 {
-                    if (cSPI.cSPILog.LogIsActive)
+                    if (cMELRADEX.cMELRADEXLog.LogIsActive)
                     {
-                        cSPI.cSPILog.InsertMsg(string.Format("Ignoring new event because FolderKey={0} already exists. ", FolderKey), true, true);
+                        cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Ignoring new event because FolderKey={0} already exists. ", FolderKey), true, true);
                     }
                     return ReturnCode;
                 }
@@ -378,17 +378,17 @@ namespace SyncQMgrLib
                 m_JrnlWorkQueue.Add(Request.RequestKeyValue, Request);
 
                 m_JrnlWorkQueueIndexes.Add(FolderKey, Request);
-                if (cSPI.cSPILog.LogIsActive)
+                if (cMELRADEX.cMELRADEXLog.LogIsActive)
                 {
-                    cSPI.cSPILog.InsertMsg(string.Format("JrnlWorkQueueIndexes entry added for JrnlItemNumber={0}, Key={1}",
+                    cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("JrnlWorkQueueIndexes entry added for JrnlItemNumber={0}, Key={1}",
                                                             Request.JrnlItemNumber, FolderKey), true, true);
                 }
                 if (PathFRNKey != null)
                 {
                     m_JrnlWorkQueueIndexes.Add(PathFRNKey.ToString(), Request);
-                    if (cSPI.cSPILog.LogIsActive)
+                    if (cMELRADEX.cMELRADEXLog.LogIsActive)
                     {
-                        cSPI.cSPILog.InsertMsg(string.Format("JrnlWorkQueueIndexes entry added for JrnlItemNumber={0}, Key={1}",
+                        cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("JrnlWorkQueueIndexes entry added for JrnlItemNumber={0}, Key={1}",
                                                                 Request.JrnlItemNumber, PathFRNKey.ToString()), true, true);
                     }
                 }
@@ -396,9 +396,9 @@ namespace SyncQMgrLib
 
                 ReturnCode = true;
 
-                if (cSPI.cSPILog.LogIsActive)
+                if (cMELRADEX.cMELRADEXLog.LogIsActive)
                 {
-                    cSPI.cSPILog.InsertMsg(string.Format("Queued JrnlItemNumber={0}, IdxRel={1}, QID={2}, WhenToProcess.ToLocalTime={3:yyyy-MM-dd HH:mm:ss.fff}" + "\r\n"
+                    cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Queued JrnlItemNumber={0}, IdxRel={1}, QID={2}, WhenToProcess.ToLocalTime={3:yyyy-MM-dd HH:mm:ss.fff}" + "\r\n"
                                                             + "Path={4}",
                                                 Request.JrnlItemNumber, Request.IdxRel, Request.QID.ToString(), Request.WhenToProcess.ToLocalTime(),
                                                 Request.NodeItemId + Request.PrimaryFileName), true, true);
@@ -406,23 +406,23 @@ namespace SyncQMgrLib
             }
             catch (Exception exc)
             {
-                SPIBaseSource.SPI_AssertErrAttach(exc, "", "");
+                MELRADEXBaseSource.MELRADEX_AssertErrAttach(exc, "", "");
                 if (Request != null)
                 {
-                    if (cSPI.cSPILog.LogIsActive)
+                    if (cMELRADEX.cMELRADEXLog.LogIsActive)
                     {
-                        cSPI.cSPILog.InsertMsg("Request to Queue: " + Request.ToString(), true, true);
+                        cMELRADEX.cMELRADEXLog.InsertMsg("Request to Queue: " + Request.ToString(), true, true);
                     }
                 }
                 if (matchedJrnlItem != null)
                 {
-                    cSPI.cSPILog.InsertMsg("ExistingQueueItem: " + matchedJrnlItem.ToString(), true, true);
+                    cMELRADEX.cMELRADEXLog.InsertMsg("ExistingQueueItem: " + matchedJrnlItem.ToString(), true, true);
                 }
                 throw;
             }
             finally
             {
-                cSPI.SPIExit(PMId);
+                cMELRADEX.MELRADEXExit(PMId);
                 LockJrnlQueues.ReleaseMutex();
             }
             return ReturnCode;
@@ -433,7 +433,7 @@ namespace SyncQMgrLib
             int PMId = 0;
             try
             {
-                PMId = cSPI.SPIEnter("SyncQMgr.ReQueueJrnlWork", EnterExitTraceLevels.Low);
+                PMId = cMELRADEX.MELRADEXEnter("SyncQMgr.ReQueueJrnlWork", EnterExitTraceLevels.Low);
                 LockJrnlQueues.WaitOne();
 
                 RequestKey OldKey = Request.RequestKeyValue;
@@ -447,9 +447,9 @@ namespace SyncQMgrLib
 
                 m_JrnlWorkQueued.Set();
 
-                if (cSPI.cSPILog.LogIsActive)
+                if (cMELRADEX.cMELRADEXLog.LogIsActive)
                 {
-                    cSPI.cSPILog.InsertMsg(string.Format("Re-Queued JrnlItemNumber={0}, IdxRel={1}, QID={2}, WhenToProcess.ToLocalTime={3:yyyy-MM-dd HH:mm:ss}" + "\r\n"
+                    cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Re-Queued JrnlItemNumber={0}, IdxRel={1}, QID={2}, WhenToProcess.ToLocalTime={3:yyyy-MM-dd HH:mm:ss}" + "\r\n"
                                                             + "Path={4}",
                                                 Request.JrnlItemNumber, Request.IdxRel, Request.QID.ToString(), Request.WhenToProcess.ToLocalTime(),
                                                 Request.NodeItemId + Request.PrimaryFileName), true, true);
@@ -457,12 +457,12 @@ namespace SyncQMgrLib
             }
             catch (Exception exc)
             {
-                SPIBaseSource.SPI_AssertErrAttach(exc, "", "");
+                MELRADEXBaseSource.MELRADEX_AssertErrAttach(exc, "", "");
                 throw;
             }
             finally
             {
-                cSPI.SPIExit(PMId);
+                cMELRADEX.MELRADEXExit(PMId);
                 LockJrnlQueues.ReleaseMutex();
             }
         }
@@ -474,7 +474,7 @@ namespace SyncQMgrLib
             ReturnCode = false;
             try
             {
-                PMId = cSPI.SPIEnter("SyncQMgr.ReQueueCompeletedJrnl", EnterExitTraceLevels.Low);
+                PMId = cMELRADEX.MELRADEXEnter("SyncQMgr.ReQueueCompeletedJrnl", EnterExitTraceLevels.Low);
                 LockJrnlQueues.WaitOne();
 
                 foreach (FileTaskRequest Request in m_CompletedJrnlWork)
@@ -500,9 +500,9 @@ namespace SyncQMgrLib
 
                         m_JrnlWorkQueued.Set();
 
-                        if (cSPI.cSPILog.LogIsActive)
+                        if (cMELRADEX.cMELRADEXLog.LogIsActive)
                         {
-                            cSPI.cSPILog.InsertMsg(string.Format("Re-Queued JrnlItemNumber={0}, IdxRel={1}, QID={2}, WhenToProcess.ToLocalTime={3:yyyy-MM-dd HH:mm:ss}" + "\r\n"
+                            cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Re-Queued JrnlItemNumber={0}, IdxRel={1}, QID={2}, WhenToProcess.ToLocalTime={3:yyyy-MM-dd HH:mm:ss}" + "\r\n"
                                                                     + "Path={4}",
                                                     Request.JrnlItemNumber, Request.IdxRel, Request.QID.ToString(), Request.WhenToProcess.ToLocalTime(),
                                                     Request.NodeItemId + Request.PrimaryFileName), true, true);
@@ -513,12 +513,12 @@ namespace SyncQMgrLib
             }
             catch (Exception exc)
             {
-                SPIBaseSource.SPI_AssertErrAttach(exc, "", "");
+                MELRADEXBaseSource.MELRADEX_AssertErrAttach(exc, "", "");
                 throw;
             }
             finally
             {
-                cSPI.SPIExit(PMId);
+                cMELRADEX.MELRADEXExit(PMId);
                 LockJrnlQueues.ReleaseMutex();
             }
             return ReturnCode;
@@ -533,7 +533,7 @@ namespace SyncQMgrLib
 
             try
             {
-                PMId = cSPI.SPIEnter("SyncQMgr.GetJrnlWork", EnterExitTraceLevels.Low);
+                PMId = cMELRADEX.MELRADEXEnter("SyncQMgr.GetJrnlWork", EnterExitTraceLevels.Low);
                 LockJrnlQueues.WaitOne();
 
                 NextAvailTime = DBDateZero;
@@ -575,10 +575,10 @@ namespace SyncQMgrLib
                 {
                     if (m_JrnlWorkQueueIndexes.Count != 0 && m_JrnlWorkQueue.Count == 0)
                     {
-                        cSPI.cSPILog.InsertMsg("JrnlWorkQueueIndexes exist when no Journal entries exist. ", true, true);
+                        cMELRADEX.cMELRADEXLog.InsertMsg("JrnlWorkQueueIndexes exist when no Journal entries exist. ", true, true);
                         foreach (KeyValuePair<string, FileTaskRequest> entry in m_JrnlWorkQueueIndexes)
                         {
-                            cSPI.cSPILog.InsertMsg(string.Format("Key={0}, JrnlItemNumber={1}", entry.Key, entry.Value.JrnlItemNumber), true, true);
+                            cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Key={0}, JrnlItemNumber={1}", entry.Key, entry.Value.JrnlItemNumber), true, true);
                         }
                     }
                     m_JrnlWorkQueued.Reset();
@@ -587,28 +587,28 @@ namespace SyncQMgrLib
             }
             catch (Exception exc)
             {
-                SPIBaseSource.SPI_AssertErrAttach(exc, "", "");
+                MELRADEXBaseSource.MELRADEX_AssertErrAttach(exc, "", "");
                 throw;
             }
             finally
             {
-                if (cSPI.cSPILog.LogIsActive)
+                if (cMELRADEX.cMELRADEXLog.LogIsActive)
                 {
                     if (ReturnValue != null)
                     {
-                        cSPI.cSPILog.InsertMsg("Returning JrnlItemNumber=" + ReturnValue.JrnlItemNumber.ToString(), true, true);
+                        cMELRADEX.cMELRADEXLog.InsertMsg("Returning JrnlItemNumber=" + ReturnValue.JrnlItemNumber.ToString(), true, true);
                     }
                     else if (NextAvailRequest != null)
                     {
-                        cSPI.cSPILog.InsertMsg(string.Format("NextAvailTime.ToLocalTime={0:yyyy-MM-dd HH:mm:ss}, QID={1}, QueuePriority={2:n0}",
+                        cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("NextAvailTime.ToLocalTime={0:yyyy-MM-dd HH:mm:ss}, QID={1}, QueuePriority={2:n0}",
                                                                 NextAvailTime.ToLocalTime(), NextAvailRequest.QID, NextAvailRequest.QueuePriority), true, true);
                     }
                     else
                     {
-                        cSPI.cSPILog.InsertMsg(string.Format("NextAvailTime.ToLocalTime={0:yyyy-MM-dd HH:mm:ss}", NextAvailTime.ToLocalTime()), true, true);
+                        cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("NextAvailTime.ToLocalTime={0:yyyy-MM-dd HH:mm:ss}", NextAvailTime.ToLocalTime()), true, true);
                     }
                 }
-                cSPI.SPIExit(PMId);
+                cMELRADEX.MELRADEXExit(PMId);
                 LockJrnlQueues.ReleaseMutex();
             }
             return ReturnValue;
@@ -642,7 +642,7 @@ namespace SyncQMgrLib
             int PMId = 0;
             try
             {
-                PMId = cSPI.SPIEnter("SyncQMgr.ReleaseJrnlWorkItem", EnterExitTraceLevels.Low);
+                PMId = cMELRADEX.MELRADEXEnter("SyncQMgr.ReleaseJrnlWorkItem", EnterExitTraceLevels.Low);
                 LockJrnlQueues.WaitOne();
 
                 if (JrnlWorkItem.ActionPaths != null)
@@ -654,7 +654,7 @@ namespace SyncQMgrLib
                 }
                 else
                 {
-                    cSPI.cSPILog.InsertMsg("JrnlWorkItem already disposed. " + "\r\n" + JrnlWorkItem.ToString(), true, true);
+                    cMELRADEX.cMELRADEXLog.InsertMsg("JrnlWorkItem already disposed. " + "\r\n" + JrnlWorkItem.ToString(), true, true);
                     return true;
                 }
 
@@ -680,9 +680,9 @@ namespace SyncQMgrLib
                     {
                         FolderJrnlWorkItem.Flags |= RequestFlags.FileLockHeld;
 
-                        if (cSPI.cSPILog.LogIsActive)
+                        if (cMELRADEX.cMELRADEXLog.LogIsActive)
                         {
-                            cSPI.cSPILog.InsertMsg(
+                            cMELRADEX.cMELRADEXLog.InsertMsg(
                                 string.Format("FileLockHeld flag moved from RequestId={0} to RequestId={1}",
                                                 JrnlWorkItem.RequestId, FolderJrnlWorkItem.RequestId), true, true);
                         }
@@ -697,12 +697,12 @@ namespace SyncQMgrLib
             }
             catch (Exception exc)
             {
-                SPIBaseSource.SPI_AssertErrAttach(exc, "", "");
+                MELRADEXBaseSource.MELRADEX_AssertErrAttach(exc, "", "");
                 throw;
             }
             finally
             {
-                cSPI.SPIExit(PMId);
+                cMELRADEX.MELRADEXExit(PMId);
                 LockJrnlQueues.ReleaseMutex();
             }
             return true;

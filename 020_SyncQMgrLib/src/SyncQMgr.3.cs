@@ -9,7 +9,7 @@ using SPIComServiceSetLib;
 
 namespace SyncQMgrLib
 {
-    using static SPIBaseSource;
+    using static MELRADEXBaseSource;
 
     public partial class SyncQMgr : IDisposable
     {
@@ -18,7 +18,7 @@ namespace SyncQMgrLib
 
         public string SureSyncTempFolder = "~~SureSync.tmp";
 
-        DateTime m_NextMaxThreadCalc = SPIBase.DBDateZero;
+        DateTime m_NextMaxThreadCalc = MELRADEXBase.DBDateZero;
 
         SortedList<FileTaskRequest.RequestKey, FileTaskRequest> m_JrnlWorkQueue =
             new SortedList<FileTaskRequest.RequestKey, FileTaskRequest>(60);
@@ -49,13 +49,13 @@ namespace SyncQMgrLib
 
         Dictionary<string, Guid> m_QueuedFolderDeletes = new Dictionary<string, Guid>(StringComparer.OrdinalIgnoreCase);
 
-        public SPIMutexTraced LockJrnlQueues = new SPIMutexTraced("LockJrnlQueues");
+        public MELRADEXMutexTraced LockJrnlQueues = new MELRADEXMutexTraced("LockJrnlQueues");
 
         Dictionary<long, SyncQMgr.SelfGenEventRoot> m_SelfGenEventRoots = new Dictionary<long, SyncQMgr.SelfGenEventRoot>();
 
         object m_SelfGenChangeEventsLock = new object();
 
-        DateTime RequeueDelayedRequests_NextDelayedDate = SPIBase.DBDateSafeMax;
+        DateTime RequeueDelayedRequests_NextDelayedDate = MELRADEXBase.DBDateSafeMax;
 
         DateTime _LatestJrnlEventQueueTime = DateTime.UtcNow;
 
@@ -69,14 +69,14 @@ namespace SyncQMgrLib
         /// <param name="clsSPI">The shared base object.</param>
         /// <param name="ComServiceSet">The set of services requests are sent to.</param>
         /// <param name="PrivateTracing">True if tracing is private to the creating client.</param>
-        public SyncQMgr(SPIBase clsSPI, ComServiceSet ComServiceSet, bool PrivateTracing = true)
+        public SyncQMgr(MELRADEXBase clsSPI, ComServiceSet ComServiceSet, bool PrivateTracing = true)
         {
-            cSPI = clsSPI;
+            cMELRADEX = clsSPI;
             int TraceEnterObjId = 0;
             try
             {
-                TraceEnterObjId = cSPI.SPIEnter("SyncQMgr.New");
-                cSPI.TraceDLLVersion();
+                TraceEnterObjId = cMELRADEX.MELRADEXEnter("SyncQMgr.New");
+                cMELRADEX.TraceDLLVersion();
                 _cTaskQueueManager = this;
                 MaxThreadPoolSize = 0;
                 m_PrivateTracing = PrivateTracing;
@@ -87,12 +87,12 @@ namespace SyncQMgrLib
             }
             catch (Exception ex)
             {
-                SPI_AssertErrAttach(ex, "", "");
+                MELRADEX_AssertErrAttach(ex, "", "");
                 throw;
             }
             finally
             {
-                cSPI.SPIExit(TraceEnterObjId);
+                cMELRADEX.MELRADEXExit(TraceEnterObjId);
             }
         }
 
@@ -121,21 +121,21 @@ namespace SyncQMgrLib
             int TraceEnterObjId = 0;
             try
             {
-                TraceEnterObjId = cSPI.SPIEnter("SyncQMgr.ReleaseJrnlWorkItem");
+                TraceEnterObjId = cMELRADEX.MELRADEXEnter("SyncQMgr.ReleaseJrnlWorkItem");
                 // A null ActionPaths marks an item that was already disposed. It is treated as
                 // released (true) so callers do not try to hold or remove it again.
                 if (JrnlWorkItem.ActionPaths == null)
                 {
-                    cSPI.cSPILog.InsertMsg("JrnlWorkItem already disposed. " + "\r\n" + JrnlWorkItem.ToString(), true, true);
+                    cMELRADEX.cMELRADEXLog.InsertMsg("JrnlWorkItem already disposed. " + "\r\n" + JrnlWorkItem.ToString(), true, true);
                     return true;
                 }
 
                 // Keep the item while a file request is still using it, unless terminating.
                 if (!m_TerminatingRelation && !m_Terminating && QIDInUse(JrnlWorkItem) == true)
                 {
-                    if (cSPI.cSPILog.LogIsActive)
+                    if (cMELRADEX.cMELRADEXLog.LogIsActive)
                     {
-                        cSPI.cSPILog.InsertMsg(string.Format("JrnlItemNumber={0}, QID={1}, RequestId={2}, not released. ", JrnlWorkItem.JrnlItemNumber, JrnlWorkItem.QID.ToString(), JrnlWorkItem.RequestId) + Environment.NewLine + "Placed in CompletedJrnlWork. ", true, true);
+                        cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("JrnlItemNumber={0}, QID={1}, RequestId={2}, not released. ", JrnlWorkItem.JrnlItemNumber, JrnlWorkItem.QID.ToString(), JrnlWorkItem.RequestId) + Environment.NewLine + "Placed in CompletedJrnlWork. ", true, true);
                     }
                     // Save to see when file request queue releases it.
                     m_CompletedJrnlWork.AddLast(JrnlWorkItem);
@@ -150,9 +150,9 @@ namespace SyncQMgrLib
                     ZendaTec.FileTaskRequest.RequestKey JrnlWorkItemKey = JrnlWorkItem.RequestKeyValue;
                     if (m_JrnlWorkQueue.ContainsKey(JrnlWorkItemKey))
                     {
-                        if (cSPI.cSPILog.LogIsActive)
+                        if (cMELRADEX.cMELRADEXLog.LogIsActive)
                         {
-                            cSPI.cSPILog.InsertMsg(string.Format("Releasing JrnlItemNumber={0}, QID={1}, RequestId={2}. ", JrnlWorkItem.JrnlItemNumber, JrnlWorkItem.QID.ToString(), JrnlWorkItem.RequestId), true, true);
+                            cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Releasing JrnlItemNumber={0}, QID={1}, RequestId={2}. ", JrnlWorkItem.JrnlItemNumber, JrnlWorkItem.QID.ToString(), JrnlWorkItem.RequestId), true, true);
                         }
                         // Remove any journal queue indexes created for this journal Work item.
                         ReleaseIndexesForJournalItem(JrnlWorkItem);
@@ -165,12 +165,12 @@ namespace SyncQMgrLib
             }
             catch (Exception ex)
             {
-                SPI_AssertErrAttach(ex, "", "");
+                MELRADEX_AssertErrAttach(ex, "", "");
                 throw;
             }
             finally
             {
-                cSPI.SPIExit(TraceEnterObjId);
+                cMELRADEX.MELRADEXExit(TraceEnterObjId);
             }
         }
 
@@ -188,7 +188,7 @@ namespace SyncQMgrLib
             bool HasOlderUSN = false;
             try
             {
-                TraceEnterObjId = cSPI.SPIEnter("SyncQMgr.JrnlWorkHasOlderUSN");
+                TraceEnterObjId = cMELRADEX.MELRADEXEnter("SyncQMgr.JrnlWorkHasOlderUSN");
 
                 LockJrnlQueues.WaitOne();
                 HasOlderUSN = false;
@@ -204,7 +204,7 @@ namespace SyncQMgrLib
                     {
                         if (Request.ActionPaths == null)
                         {
-                            cSPI.cSPILog.InsertMsg("Disposed request found in JrnlWorkQueue. " + "\r\n" + Request.ToString(), true, true);
+                            cMELRADEX.cMELRADEXLog.InsertMsg("Disposed request found in JrnlWorkQueue. " + "\r\n" + Request.ToString(), true, true);
                             throw new ApplicationException("Disposed request found in JrnlWorkQueue. ");
                         }
 
@@ -228,7 +228,7 @@ namespace SyncQMgrLib
                     {
                         if (Request.ActionPaths == null)
                         {
-                            cSPI.cSPILog.InsertMsg("Disposed request found in JrnlWorkQueue. " + "\r\n" + Request.ToString(), true, true);
+                            cMELRADEX.cMELRADEXLog.InsertMsg("Disposed request found in JrnlWorkQueue. " + "\r\n" + Request.ToString(), true, true);
                             throw new ApplicationException("Disposed request found in JrnlWorkQueue. ");
                         }
 
@@ -249,12 +249,12 @@ namespace SyncQMgrLib
             }
             catch (Exception ex)
             {
-                SPI_AssertErrAttach(ex, "", "");
+                MELRADEX_AssertErrAttach(ex, "", "");
                 throw;
             }
             finally
             {
-                cSPI.SPIExit(TraceEnterObjId);
+                cMELRADEX.MELRADEXExit(TraceEnterObjId);
                 LockJrnlQueues.ReleaseMutex();
             }
         }
@@ -276,7 +276,7 @@ namespace SyncQMgrLib
 
             // An empty queue reports DBDateSafeMax, so a caller that takes the minimum of dates
             // ignores this queue.
-            LowJrnlDate = SPIBase.DBDateSafeMax;
+            LowJrnlDate = MELRADEXBase.DBDateSafeMax;
             string addDiag = "";
             if (QueuedRequests > 0)
             {
@@ -290,9 +290,9 @@ namespace SyncQMgrLib
                     NextRequest.QueuePriority, NextRequest.QID);
             }
 
-            if (cSPI.cSPILog.LogIsActive)
+            if (cMELRADEX.cMELRADEXLog.LogIsActive)
             {
-                cSPI.cSPILog.InsertMsg(string.Format(
+                cMELRADEX.cMELRADEXLog.InsertMsg(string.Format(
                     "JrnlWorkQueue.Count={0:n0}, CompletedJrnlWork.Count={1:n0}, " +
                         "BusyFolderDeletesAndRenames.Count={2:n0}, BusyRequests={3:n0} ",
                     m_JrnlWorkQueue.Count, m_CompletedJrnlWork.Count, m_BusyFolderDeletesAndRenames.Count, m_BusyRequests.Count) + "\r\n" +
@@ -306,7 +306,7 @@ namespace SyncQMgrLib
                 // Trace m_BusyFolderDeletesAndRenames and NodeItemIds.
                 foreach (var explore in m_BusyFolderDeletesAndRenames)
                 {
-                    cSPI.cSPILog.InsertMsg(string.Format(
+                    cMELRADEX.cMELRADEXLog.InsertMsg(string.Format(
                         "Busy folder delete/rename active for RequestId={0}, NodeItemId={1}", explore.Value, explore.Key), true, true);
                 }
             }
@@ -329,14 +329,14 @@ namespace SyncQMgrLib
             int DeletedCount = 0;
             try
             {
-                TraceEnterObjId = cSPI.SPIEnter("SyncQMgr.JrnlPurgeForFolder");
+                TraceEnterObjId = cMELRADEX.MELRADEXEnter("SyncQMgr.JrnlPurgeForFolder");
                 DeletedCount = 0;
 
                 LockJrnlQueues.WaitOne();
                 if (ftRequest.PrimaryFileName.EndsWith("*"))
                 {
                     // Wild card - find any items to remove.
-                    string DeleteMask = cSPI.SPI_RemoveLikeCharacters(ftRequest.Subfolder).ToUpperInvariant() + "*";
+                    string DeleteMask = cMELRADEX.SPI_RemoveLikeCharacters(ftRequest.Subfolder).ToUpperInvariant() + "*";
 
                     // Iterate in reverse because the request is removed when found.
                     for (int JrnlCount = m_JrnlWorkQueue.Count - 1; JrnlCount >= 0; JrnlCount--)
@@ -344,7 +344,7 @@ namespace SyncQMgrLib
                         ZendaTec.FileTaskRequest JrnlWorkItem = m_JrnlWorkQueue.Values[JrnlCount];
                         if (JrnlWorkItem.IdxRel == ftRequest.IdxRel
                             && m_JrnlWorkQueue.Values[JrnlCount] != ftRequest
-                            && SPIBase.SPILike(JrnlWorkItem.Subfolder.ToUpperInvariant(), DeleteMask)
+                            && MELRADEXBase.SPILike(JrnlWorkItem.Subfolder.ToUpperInvariant(), DeleteMask)
                             && !(JrnlWorkItem.Flags.HasFlag(FileTaskRequest.RequestFlags.JrnlNoOptimization)))
                         {
                             ZendaTec.FileTaskRequest RemivedJrnlWorkItem = m_JrnlWorkQueue.Values[JrnlCount];
@@ -379,12 +379,12 @@ namespace SyncQMgrLib
             }
             catch (Exception ex)
             {
-                SPI_AssertErrAttach(ex, "", "");
+                MELRADEX_AssertErrAttach(ex, "", "");
                 throw;
             }
             finally
             {
-                cSPI.SPIExit(TraceEnterObjId);
+                cMELRADEX.MELRADEXExit(TraceEnterObjId);
                 LockJrnlQueues.ReleaseMutex();
             }
         }
@@ -401,7 +401,7 @@ namespace SyncQMgrLib
             int DeletedCount = 0;
             try
             {
-                TraceEnterObjId = cSPI.SPIEnter("SyncQMgr.JrnlPurgeSubfolders");
+                TraceEnterObjId = cMELRADEX.MELRADEXEnter("SyncQMgr.JrnlPurgeSubfolders");
                 DeletedCount = 0;
 
                 LockJrnlQueues.WaitOne();
@@ -410,7 +410,7 @@ namespace SyncQMgrLib
                 // "Data" gives "3|DATA\*". This matches only items below DATA\ and not a sibling
                 // such as "3|DATA2". The mask assumes NodeItemId starts with the relation index
                 // and "|".
-                string SubMask = IdxRel.ToString() + "|" + cSPI.SPI_RemoveLikeCharacters(cSPI.SPI_BackslashAtEnd(Subfolder, "\\")).ToUpperInvariant() + "*";
+                string SubMask = IdxRel.ToString() + "|" + cMELRADEX.SPI_RemoveLikeCharacters(cMELRADEX.MELRADEX_BackslashAtEnd(Subfolder, "\\")).ToUpperInvariant() + "*";
 
                 // Iterate in reverse because the request is removed when found.
                 for (int JrnlCount = m_JrnlWorkQueue.Count - 1; JrnlCount >= 0; JrnlCount--)
@@ -418,7 +418,7 @@ namespace SyncQMgrLib
                     ZendaTec.FileTaskRequest JrnlWorkItem = m_JrnlWorkQueue.Values[JrnlCount];
                     // The IdxRel test repeats what the mask prefix already encodes, and it avoids
                     // the Like comparison for other relations.
-                    if (JrnlWorkItem.IdxRel == IdxRel && SPIBase.SPILike(JrnlWorkItem.NodeItemId, SubMask))
+                    if (JrnlWorkItem.IdxRel == IdxRel && MELRADEXBase.SPILike(JrnlWorkItem.NodeItemId, SubMask))
                     {
                         ZendaTec.FileTaskRequest RemivedJrnlWorkItem = m_JrnlWorkQueue.Values[JrnlCount];
                         ReleaseIndexesForJournalItem(RemivedJrnlWorkItem);
@@ -432,12 +432,12 @@ namespace SyncQMgrLib
             }
             catch (Exception ex)
             {
-                SPI_AssertErrAttach(ex, "", "");
+                MELRADEX_AssertErrAttach(ex, "", "");
                 throw;
             }
             finally
             {
-                cSPI.SPIExit(TraceEnterObjId);
+                cMELRADEX.MELRADEXExit(TraceEnterObjId);
                 LockJrnlQueues.ReleaseMutex();
             }
 
@@ -454,7 +454,7 @@ namespace SyncQMgrLib
 
             // During termination, or once the lock object is gone, a completion is dropped without
             // being queued.
-            if (cSPI.SPI_TerminateProgram || LockJrnlQueues == null)
+            if (cMELRADEX.MELRADEX_TerminateProgram || LockJrnlQueues == null)
             {
                 // Nothing to do if already terminating.
                 return;
@@ -463,15 +463,15 @@ namespace SyncQMgrLib
             // Lock request queues and protect entry with try/finally.
             try
             {
-                TraceEnterObjId = cSPI.SPIEnter("SyncQMgr.FileTaskRequestComplete");
+                TraceEnterObjId = cMELRADEX.MELRADEXEnter("SyncQMgr.FileTaskRequestComplete");
 
                 // Take ownership of the request.
                 ZendaTec.FileTaskRequest localRequest = Request;
                 Request = null;
 
-                if (cSPI.cSPILog.LogIsActive)
+                if (cMELRADEX.cMELRADEXLog.LogIsActive)
                 {
-                    cSPI.cSPILog.InsertMsg(string.Format("Completed RequestId={0}", localRequest.RequestId), true, true);
+                    cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Completed RequestId={0}", localRequest.RequestId), true, true);
                 }
 
                 // Mark lost paths for loopback results.
@@ -495,9 +495,9 @@ namespace SyncQMgrLib
                     if (localRequest.FileAction == ZendaTec.FileTaskRequest.ActionRequests.Delete
                         || localRequest.FileAction == ZendaTec.FileTaskRequest.ActionRequests.Rename)
                     {
-                        if (cSPI.cSPILog.LogIsActive)
+                        if (cMELRADEX.cMELRADEXLog.LogIsActive)
                         {
-                            cSPI.cSPILog.InsertMsg(string.Format("Completed folder delete/rename with RequestId={0}, NodeItemId={1}, PrimaryFileName={2}",
+                            cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Completed folder delete/rename with RequestId={0}, NodeItemId={1}, PrimaryFileName={2}",
                                 localRequest.RequestId, localRequest.NodeItemId, localRequest.PrimaryFileName), true, true);
                         }
                         string busyFolderName = null;
@@ -534,12 +534,12 @@ namespace SyncQMgrLib
             }
             catch (Exception ex)
             {
-                SPI_AssertErrAttach(ex, "", "");
+                MELRADEX_AssertErrAttach(ex, "", "");
                 throw;
             }
             finally
             {
-                cSPI.SPIExit(TraceEnterObjId);
+                cMELRADEX.MELRADEXExit(TraceEnterObjId);
                 if (LockJrnlQueuesHeld)
                 {
                     LockJrnlQueues.ReleaseMutex();
@@ -552,19 +552,19 @@ namespace SyncQMgrLib
             int TraceEnterObjId = 0;
             try
             {
-                cSPI.cSPILog.BufferedLinesMax = 20;
-                TraceEnterObjId = cSPI.SPIEnter("SyncQMgr.PumpRequests");
+                cMELRADEX.cMELRADEXLog.BufferedLinesMax = 20;
+                TraceEnterObjId = cMELRADEX.MELRADEXEnter("SyncQMgr.PumpRequests");
 
-                DateTime NextAvailableRequest = LandaRia.SPIBase.DBDateZero;
+                DateTime NextAvailableRequest = LandaRia.MELRADEXBase.DBDateZero;
 
                 while (true)
                 {
                     // The limit is reapplied on every loop because the branch that queues to a
                     // worker sets it to 0.
-                    cSPI.cSPILog.BufferedLinesMax = 20;
+                    cMELRADEX.cMELRADEXLog.BufferedLinesMax = 20;
 
                     // Work queue ready?
-                    if (NextAvailableRequest != LandaRia.SPIBase.DBDateZero)
+                    if (NextAvailableRequest != LandaRia.MELRADEXBase.DBDateZero)
                     {
                         // Wait until the next delayed request is due.
                         TimeSpan ElapsedTime = NextAvailableRequest - DateTime.UtcNow;
@@ -612,14 +612,14 @@ namespace SyncQMgrLib
                             // The count is raised before the request is sent, so the limit check
                             // above already counts this request on the next pass.
                             Interlocked.Increment(ref this.m_SentToServiceCount);
-                            cSPI.cSPILog.InsertMsg(string.Format("Queuing to worker thread: FileAction=" +
+                            cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Queuing to worker thread: FileAction=" +
                                 "{0}, RequestId={1}, m_RequestQueue.Count={2:n0}" + Environment.NewLine +
                                 "m_DelayedRequestQueue.Count={3:n0}, m_BusyRequests.Count={4:n0}, m_SentToServiceCount={5:n0}",
                                 Request.FileAction.ToString(), Request.RequestId.ToString(),
                                 m_RequestQueue.Count, m_DelayedRequestQueue.Count, m_BusyRequests.Count, m_SentToServiceCount), true, true);
                             // A value of 0 sends the queuing message straight to the log instead
                             // of holding it in the buffered lines.
-                            cSPI.cSPILog.BufferedLinesMax = 0;  // Don't let queuing to worker thread go to buffered log lines
+                            cMELRADEX.cMELRADEXLog.BufferedLinesMax = 0;  // Don't let queuing to worker thread go to buffered log lines
 
                             this.SendRequestToService(Request);
 
@@ -636,19 +636,19 @@ namespace SyncQMgrLib
             }
             catch (Exception ex)
             {
-                SPI_AssertErrAttach(ex, "", "");
-                cSPI.cSPILog.DumpWrapTrace(false); // Warn.
+                MELRADEX_AssertErrAttach(ex, "", "");
+                cMELRADEX.cMELRADEXLog.DumpWrapTrace(false); // Warn.
                 // An exception ends the pump for good. Program termination is flagged because no
                 // further requests would ever be dispatched.
-                cSPI.SPI_TerminateProgram = true;
+                cMELRADEX.MELRADEX_TerminateProgram = true;
                 m_Terminating = true;
 
                 return;
             }
             finally
             {
-                cSPI.SPIExit(TraceEnterObjId);
-                cSPI.ThreadRelease();
+                cMELRADEX.MELRADEXExit(TraceEnterObjId);
+                cMELRADEX.ThreadRelease();
             }
 
         }
@@ -665,18 +665,18 @@ namespace SyncQMgrLib
 
             // DBDateZero tells the pump that no delayed time is pending, so it waits only on the
             // event.
-            NextAvailTime = SPIBase.DBDateZero;
+            NextAvailTime = MELRADEXBase.DBDateZero;
             try
             {
-                TraceEnterObjId = cSPI.SPIEnter("SyncQMgr.GetNextFileTaskRequest");
+                TraceEnterObjId = cMELRADEX.MELRADEXEnter("SyncQMgr.GetNextFileTaskRequest");
 
                 while (true)
                 {
                     if (this.m_Terminating || this.m_TerminatingRelation)
                     {
-                        if (cSPI.cSPILog.LogIsActive)
+                        if (cMELRADEX.cMELRADEXLog.LogIsActive)
                         {
-                            cSPI.cSPILog.InsertMsg(string.Format("m_Terminating={0}, m_TerminatingRelation={1}", m_Terminating, m_TerminatingRelation), true, true);
+                            cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("m_Terminating={0}, m_TerminatingRelation={1}", m_Terminating, m_TerminatingRelation), true, true);
                         }
                         this.m_RequestQueued.Reset();
                         ftRequest = null;
@@ -684,9 +684,9 @@ namespace SyncQMgrLib
                     }
                     if (this.m_RequestQueue.Count == 0)
                     {
-                        if (cSPI.cSPILog.LogIsActive)
+                        if (cMELRADEX.cMELRADEXLog.LogIsActive)
                         {
-                            cSPI.cSPILog.InsertMsg("RequestQueue is empty.", true, true);
+                            cMELRADEX.cMELRADEXLog.InsertMsg("RequestQueue is empty.", true, true);
                         }
                         this.m_RequestQueued.Reset();
                         ftRequest = null;
@@ -704,9 +704,9 @@ namespace SyncQMgrLib
                         NextAvailTime = ftRequest.WhenToProcess;
                         this.m_RequestQueued.Reset();
                         ftRequest = null;
-                        if (cSPI.cSPILog.LogIsActive)
+                        if (cMELRADEX.cMELRADEXLog.LogIsActive)
                         {
-                            cSPI.cSPILog.InsertMsg(
+                            cMELRADEX.cMELRADEXLog.InsertMsg(
                              string.Format("Next request scheduled to run at LocalTime={0:yyyy-MM-dd HH:mm:ss}, m_RequestQueue.Count={1:n0}, m_DelayedRequestQueue.Count={2:n0}",
                              NextAvailTime.ToLocalTime(), m_RequestQueue.Count, m_DelayedRequestQueue.Count), true, true);
                         }
@@ -728,9 +728,9 @@ namespace SyncQMgrLib
                             if (ptrAnyScanPending.Invoke(ftRequest))
                             {
                                 m_DelayedRequestQueue.AddLast(ftRequest);
-                                if (cSPI.cSPILog.LogIsActive)
+                                if (cMELRADEX.cMELRADEXLog.LogIsActive)
                                 {
-                                    cSPI.cSPILog.InsertMsg(string.Format("Scan pending for folder or subfolder. " + "QID={0} placed on DelayedRequestQueue, Count={1:n0}, RequestId={2}",
+                                    cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Scan pending for folder or subfolder. " + "QID={0} placed on DelayedRequestQueue, Count={1:n0}, RequestId={2}",
                                         ftRequest.QID, m_DelayedRequestQueue.Count, ftRequest.RequestId.ToString()), true, true);
                                 }
                                 ftRequest = null;
@@ -745,9 +745,9 @@ namespace SyncQMgrLib
                                 // Delay the event until the child item's event has completed.
                                 m_DelayedRequestQueue.AddLast(ftRequest);
                                 TestDelayedRequestQueue = true;
-                                if (cSPI.cSPILog.LogIsActive)
+                                if (cMELRADEX.cMELRADEXLog.LogIsActive)
                                 {
-                                    cSPI.cSPILog.InsertMsg(string.Format("Child item in use. RequestId={0} placed on DelayedRequestQueue, Count={1:n0}", ftRequest.RequestId.ToString(), m_DelayedRequestQueue.Count), true, true);
+                                    cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Child item in use. RequestId={0} placed on DelayedRequestQueue, Count={1:n0}", ftRequest.RequestId.ToString(), m_DelayedRequestQueue.Count), true, true);
                                 }
                                 ftRequest = null;
                                 continue;
@@ -765,9 +765,9 @@ namespace SyncQMgrLib
                                 // matching.
                                 if(aRequest.NodeItemId.StartsWith(ftRequest.NodeItemId + ftRequest.PrimaryFileName.ToUpperInvariant() + @"\"))
                                 {
-                                    if(cSPI.cSPILog.LogIsActive)
+                                    if(cMELRADEX.cMELRADEXLog.LogIsActive)
                                     {
-                                        cSPI.cSPILog.InsertMsg("Placed on DelayedRequestQueue because active task found in folder or subfolder for NodeItemId=" + ftRequest.NodeItemId, true, true);
+                                        cMELRADEX.cMELRADEXLog.InsertMsg("Placed on DelayedRequestQueue because active task found in folder or subfolder for NodeItemId=" + ftRequest.NodeItemId, true, true);
                                     }
                                     ActiveTaskFound = true;
                                     break;
@@ -798,9 +798,9 @@ namespace SyncQMgrLib
                             }
                             if (m_BusyFolderDeletesAndRenames.ContainsKey(busyFolderName))
                             {
-                                if (cSPI.cSPILog.LogIsActive)
+                                if (cMELRADEX.cMELRADEXLog.LogIsActive)
                                 {
-                                    cSPI.cSPILog.InsertMsg(string.Format("Moved to DelayedRequestQueue because folder delete/rename is already active blocking RequestId={0}, NodeItemId={1}, PrimaryFileName={2}",
+                                    cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Moved to DelayedRequestQueue because folder delete/rename is already active blocking RequestId={0}, NodeItemId={1}, PrimaryFileName={2}",
                                         ftRequest.RequestId, ftRequest.NodeItemId, ftRequest.PrimaryFileName), true, true);
                                 }
                                 m_DelayedRequestQueue.AddLast(ftRequest);
@@ -810,9 +810,9 @@ namespace SyncQMgrLib
                             }
                             else
                             {
-                                if (cSPI.cSPILog.LogIsActive)
+                                if (cMELRADEX.cMELRADEXLog.LogIsActive)
                                 {
-                                    cSPI.cSPILog.InsertMsg(string.Format("Selecting folder delete/rename with RequestId={0}, NodeItemId={1}, PrimaryFileName={2}",
+                                    cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Selecting folder delete/rename with RequestId={0}, NodeItemId={1}, PrimaryFileName={2}",
                                         ftRequest.RequestId, ftRequest.NodeItemId, ftRequest.PrimaryFileName), true, true);
                                 }
                                 // Add would throw on a duplicate key. The ContainsKey test just
@@ -829,9 +829,9 @@ namespace SyncQMgrLib
                     // is active.
                     if (IsBusyFolderDeleteOrRename(ftRequest, true))
                     {
-                        if (cSPI.cSPILog.LogIsActive)
+                        if (cMELRADEX.cMELRADEXLog.LogIsActive)
                         {
-                            cSPI.cSPILog.InsertMsg(string.Format("Moved to DelayedRequestQueue because IsBusyFolderDelete=True. "+
+                            cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Moved to DelayedRequestQueue because IsBusyFolderDelete=True. "+
                                 "RequestId={0}, NodeItemId={1}, PrimaryFileName={2}",
                                 ftRequest.RequestId, ftRequest.NodeItemId, ftRequest.PrimaryFileName), true, true);
                         }
@@ -863,9 +863,9 @@ namespace SyncQMgrLib
                             {
                                 if (m_ComServiceSet.FindServiceByComputerName(ap.ComServerNameUpper).DelayFileCopies)
                                 {
-                                    if (cSPI.cSPILog.LogIsActive)
+                                    if (cMELRADEX.cMELRADEXLog.LogIsActive)
                                     {
-                                        cSPI.cSPILog.InsertMsg(string.Format("Moved to DelayedRequestQueue because {3} set DelayFileCopies. RequestId={0}, NodeItemId={1}, "+
+                                        cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Moved to DelayedRequestQueue because {3} set DelayFileCopies. RequestId={0}, NodeItemId={1}, "+
                                             "PrimaryFileName={2}", ftRequest.RequestId, ftRequest.NodeItemId, ftRequest.PrimaryFileName, ap.ComServerName), true, true);
                                     }
                                     ServerIsBusy = true;
@@ -894,17 +894,17 @@ namespace SyncQMgrLib
             }
             catch (Exception ex)
             {
-                SPI_AssertErrAttach(ex, "", "");
-                cSPI.cSPILog.DumpWrapTrace(false); // Warn.
+                MELRADEX_AssertErrAttach(ex, "", "");
+                cMELRADEX.cMELRADEXLog.DumpWrapTrace(false); // Warn.
                 // A failure while selecting a request stops the whole program, and null tells the
                 // pump there is nothing to send.
-                cSPI.SPI_TerminateProgram = true;
+                cMELRADEX.MELRADEX_TerminateProgram = true;
                 m_Terminating = true;
                 return null;
             }
             finally
             {
-                cSPI.SPIExit(TraceEnterObjId);
+                cMELRADEX.MELRADEXExit(TraceEnterObjId);
             }
         }
 

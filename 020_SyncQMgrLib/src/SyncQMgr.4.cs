@@ -3,7 +3,7 @@ using LandaRia;
 using SPIComServiceSetLib;
 using ZendaTec;
 using System.Collections.Generic;
-using SPIBaseSource;
+using MELRADEXBaseSource;
 using ElvaVo;
 using SyncSQLDBLib;
 
@@ -47,15 +47,15 @@ namespace SyncQMgrLib
                         if (m_QueueIndexes[Request.NodeItemId] == 0)
                         {
                             m_QueueIndexes.Remove(Request.NodeItemId);
-                            if (cSPI.cSPILog.LogIsActive)
-                                cSPI.cSPILog.InsertMsg("Removing QueueIndex for NodeItemId=" + Request.NodeItemId);
+                            if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                                cMELRADEX.cMELRADEXLog.InsertMsg("Removing QueueIndex for NodeItemId=" + Request.NodeItemId);
                         }
                     }
                     else
                     {
                         // A request with no node count is dropped and the loop stops, leaving any
                         // later completed items for the next call.
-                        cSPI.cSPILog.InsertMsg("QueueIndex NodeItemId not found=" + Request.NodeItemId);
+                        cMELRADEX.cMELRADEXLog.InsertMsg("QueueIndex NodeItemId not found=" + Request.NodeItemId);
                         Request = null;
                         break;
                     }
@@ -69,15 +69,15 @@ namespace SyncQMgrLib
                         if (m_QueueIndexes[FKey] == 0)
                         {
                             m_QueueIndexes.Remove(FKey);
-                            if (cSPI.cSPILog.LogIsActive)
-                                cSPI.cSPILog.InsertMsg("Removing QueueIndex for FileKey=" + FKey);
+                            if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                                cMELRADEX.cMELRADEXLog.InsertMsg("Removing QueueIndex for FileKey=" + FKey);
                         }
                     }
                     else
                     {
                         // A missing file key drops this request, but the loop goes on to the next
                         // completed item.
-                        cSPI.cSPILog.InsertMsg("QueueIndex FileKey not found=" + FKey);
+                        cMELRADEX.cMELRADEXLog.InsertMsg("QueueIndex FileKey not found=" + FKey);
                         Request = null;
                     }
                 }
@@ -92,7 +92,7 @@ namespace SyncQMgrLib
             }
             catch (Exception e)
             {
-                cSPI.SPI_AssertErrAttach(e);
+                cMELRADEX.MELRADEX_AssertErrAttach(e);
             }
             finally
             {
@@ -115,18 +115,18 @@ namespace SyncQMgrLib
 
             try
             {
-                TraceLevel = cSPI.SPIEnter("SyncQMgr.ClearEventFilter", SPIBase.EnterExitTraceLevels.FlowDetail);
+                TraceLevel = cMELRADEX.MELRADEXEnter("SyncQMgr.ClearEventFilter", MELRADEXBase.EnterExitTraceLevels.FlowDetail);
                 lock(m_SelfGenChangeEventsLock)
                     m_SelfGenEventRoots.Clear();
             }
             catch (Exception e)
             {
-                cSPI.SPI_AssertErrAttach(e);
+                cMELRADEX.MELRADEX_AssertErrAttach(e);
                 throw;
             }
             finally
             {
-                cSPI.SPIExit(TraceLevel);
+                cMELRADEX.MELRADEXExit(TraceLevel);
             }
         }
 
@@ -138,14 +138,14 @@ namespace SyncQMgrLib
         /// <param name="Subpath"></param>
         /// <param name="EventTime">Must be DateTimeType.Utc</param>
         /// <param name="USN_ReasonCode"></param>
-        public bool SearchEventFilter(int RelIdx, int RootIndex, string Subpath, DateTime EventTime, SPIEnums.USN_ReasonCodes USN_ReasonCode)
+        public bool SearchEventFilter(int RelIdx, int RootIndex, string Subpath, DateTime EventTime, MELRADEXEnums.USN_ReasonCodes USN_ReasonCode)
         {
             bool Result = false;
             int TraceLevel = 0;
 
             try
             {
-                TraceLevel = cSPI.SPIEnter("SyncQMgr.SearchEventFilter", SPIBase.EnterExitTraceLevels.FlowDetail);
+                TraceLevel = cMELRADEX.MELRADEXEnter("SyncQMgr.SearchEventFilter", MELRADEXBase.EnterExitTraceLevels.FlowDetail);
                 // RelIdx fills the upper 32 bits and RootIndex the lower, so each pair maps to a
                 // single dictionary key. Example: RelIdx=2, RootIndex=5 gives 0x0000000200000005.
                 long RootKey = ((((long)RelIdx) << 32) | RootIndex);
@@ -156,7 +156,7 @@ namespace SyncQMgrLib
                     {
                         // Filter keys are stored upper-case with no trailing backslash, so the
                         // lookup path is normalised the same way.
-                        string Path = cSPI.SPI_NoBackslashAtEnd(Subpath, "").ToUpperInvariant();
+                        string Path = cMELRADEX.MELRADEX_NoBackslashAtEnd(Subpath, "").ToUpperInvariant();
                         SelfGenEventRoot.SelfGenEvent GenEventFilter = null;
                         if (SelfGenEventRoot.SelfGenChangeEvents.TryGetValue(Path, out GenEventFilter))
                         {
@@ -165,8 +165,8 @@ namespace SyncQMgrLib
                             // skip it.
                             if (EventTime > GenEventFilter.ExpireTime)
                             {
-                                if (cSPI.cSPILog.LogIsActive)
-                                    cSPI.cSPILog.InsertMsg($"Removing obsolete filter for RelIdx={RelIdx}, RootIndex={RootIndex}, SubPath={Path}, ExpireTime={GenEventFilter.ExpireTime.ToLocalTime():yyyy-MM-dd HH:mm:ss}, NewEventTime={EventTime.ToLocalTime():yyyy-MM-dd HH:mm:ss}, ");
+                                if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                                    cMELRADEX.cMELRADEXLog.InsertMsg($"Removing obsolete filter for RelIdx={RelIdx}, RootIndex={RootIndex}, SubPath={Path}, ExpireTime={GenEventFilter.ExpireTime.ToLocalTime():yyyy-MM-dd HH:mm:ss}, NewEventTime={EventTime.ToLocalTime():yyyy-MM-dd HH:mm:ss}, ");
                                 SelfGenEventRoot.SelfGenChangeEvents.Remove(Path);
                             }
                             else
@@ -183,7 +183,7 @@ namespace SyncQMgrLib
                         while (true)
                         {
                             // Searching from the longest path and then back to the root of the sync
-                            Path = cSPI.SPI_GetDirFromPath(Path, false);
+                            Path = cMELRADEX.MELRADEX_GetDirFromPath(Path, false);
                             // A parent shorter than two characters ends the walk with no match, so
                             // a null or empty parent returns false.
                             if ((Path ?? "").Length < 2)
@@ -193,8 +193,8 @@ namespace SyncQMgrLib
                             {
                                 if (EventTime > GenEventFilter.ExpireTime)
                                 {
-                                    if (cSPI.cSPILog.LogIsActive)
-                                        cSPI.cSPILog.InsertMsg($"Removing obsolete filter for RelIdx={RelIdx}, RootIndex={RootIndex}, SubPath={Path}, ExpireTime={GenEventFilter.ExpireTime.ToLocalTime():yyyy-MM-dd HH:mm:ss}, NewEventTime={EventTime.ToLocalTime():yyyy-MM-dd HH:mm:ss}, ");
+                                    if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                                        cMELRADEX.cMELRADEXLog.InsertMsg($"Removing obsolete filter for RelIdx={RelIdx}, RootIndex={RootIndex}, SubPath={Path}, ExpireTime={GenEventFilter.ExpireTime.ToLocalTime():yyyy-MM-dd HH:mm:ss}, NewEventTime={EventTime.ToLocalTime():yyyy-MM-dd HH:mm:ss}, ");
                                     SelfGenEventRoot.SelfGenChangeEvents.Remove(Path);
                                     // Path already holds this parent, so after an expired filter
                                     // is removed the walk continues with the next level up.
@@ -204,8 +204,8 @@ namespace SyncQMgrLib
                                 // The event counts as a pure security change only when
                                 // SecurityChange is set and no other reason bit besides Close is
                                 // set.
-                                bool FolderSecurity = ((USN_ReasonCode & SPIEnums.USN_ReasonCodes.SecurityChange) != 0 && 
-                                    (USN_ReasonCode & ~(SPIEnums.USN_ReasonCodes.SecurityChange | SPIEnums.USN_ReasonCodes.Close)) == 0 && GenEventFilter.IsFolderSecurityChange);
+                                bool FolderSecurity = ((USN_ReasonCode & MELRADEXEnums.USN_ReasonCodes.SecurityChange) != 0 && 
+                                    (USN_ReasonCode & ~(MELRADEXEnums.USN_ReasonCodes.SecurityChange | MELRADEXEnums.USN_ReasonCodes.Close)) == 0 && GenEventFilter.IsFolderSecurityChange);
 
                                 // A parent match without either flag does not suppress the event,
                                 // and the walk carries on upward.
@@ -220,12 +220,12 @@ namespace SyncQMgrLib
             }
             catch (Exception e)
             {
-                cSPI.SPI_AssertErrAttach(e);
+                cMELRADEX.MELRADEX_AssertErrAttach(e);
                 throw;
             }
         finally
             {
-                cSPI.SPIExit(TraceLevel);
+                cMELRADEX.MELRADEXExit(TraceLevel);
             }
 
             return Result;
@@ -242,7 +242,7 @@ namespace SyncQMgrLib
 
             try
             {
-                TraceLevel = cSPI.SPIEnter("SyncQMgr.SetEventFilter", SPIBase.EnterExitTraceLevels.FlowDetail);
+                TraceLevel = cMELRADEX.MELRADEXEnter("SyncQMgr.SetEventFilter", MELRADEXBase.EnterExitTraceLevels.FlowDetail);
                 // No filter for walk actions (only do file actions below)
                 switch (ftRequest.FileAction)
                 {
@@ -301,7 +301,7 @@ namespace SyncQMgrLib
                                     TimeNow = DateTime.UtcNow;
                                 else
                                     // Could allow second request, but this will be picked up at completion
-                                    TimeNow = SPIBase.DBDateSafeMax;
+                                    TimeNow = MELRADEXBase.DBDateSafeMax;
 
                                 // This must match the key built in SearchEventFilter and
                                 // DiscardObsoleteEventFilters, or the filter can never be found.
@@ -332,7 +332,7 @@ namespace SyncQMgrLib
                                     ftRequest.IsFolder && ftRequest.FileAction == FileTaskRequest.ActionRequests.Securefolder && CurActionPath.SuperOpenParams.SecurityDescriptor != null);
 
                                 // Filter first parent folder without triggering an IsFolderTrunc check at this level (last parameter = false) or triggering a securitity change event (second last parameter = false)
-                                Path = cSPI.SPI_NoBackslashAtEnd(ftRequest.Subfolder, "").ToUpperInvariant();
+                                Path = cMELRADEX.MELRADEX_NoBackslashAtEnd(ftRequest.Subfolder, "").ToUpperInvariant();
                                 // The parent folder is filtered as well, because writing the item
                                 // also raises events on its folder.
                                 UpdateFilterItem(SelfGenEventRoot, Path, TimeNow, AddOnly, false, false);
@@ -341,13 +341,13 @@ namespace SyncQMgrLib
                                 if ((CurActionPath.NewFileName ?? "").Length > 0)
                                 {
                                     // Filter new path relative to root, but without restriciting to IsFolderTrunc events (last paraameter = false) or triggering a securitity change event (second last parameter = false)
-                                    Path = cSPI.SPI_NoBackslashAtEnd(CurActionPath.NewFileName).ToUpperInvariant();
+                                    Path = cMELRADEX.MELRADEX_NoBackslashAtEnd(CurActionPath.NewFileName).ToUpperInvariant();
                                     // A rename also produces events on the new name and on its
                                     // parent, so both are filtered with the same expiry.
                                     UpdateFilterItem(SelfGenEventRoot, Path, TimeNow, AddOnly, false, false);
 
                                     // Now add the parent of the new path as well
-                                    Path = cSPI.SPI_GetDirFromPath(CurActionPath.NewFileName, false).ToUpperInvariant();
+                                    Path = cMELRADEX.MELRADEX_GetDirFromPath(CurActionPath.NewFileName, false).ToUpperInvariant();
                                     // Filter first parent folder without triggering an IsFolderTrunc check at this level (last parameter = false) or triggering a securitity change event
                                     UpdateFilterItem(SelfGenEventRoot, Path, TimeNow, AddOnly, false, false);
                                 }
@@ -356,19 +356,19 @@ namespace SyncQMgrLib
                     }
                     // The lock is still held here, so the logged count matches the filters just
                     // written.
-                    if (cSPI.cSPILog.LogIsActive)
-                        cSPI.cSPILog.InsertMsg($"Total active filters={SelfGenChangeEventsCount:n0}");
+                    if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                        cMELRADEX.cMELRADEXLog.InsertMsg($"Total active filters={SelfGenChangeEventsCount:n0}");
                 }
 
             }
             catch (Exception e)
             {
-                cSPI.SPI_AssertErrAttach(e);
+                cMELRADEX.MELRADEX_AssertErrAttach(e);
                 throw;
             }
             finally
             {
-                cSPI.SPIExit(TraceLevel);
+                cMELRADEX.MELRADEXExit(TraceLevel);
             }
         }
 
@@ -388,8 +388,8 @@ namespace SyncQMgrLib
                     // or security status until its filter is removed.
                     if (GenEventFilter.ExpireTime != EventTime)
                     {
-                        if (cSPI.cSPILog.LogIsActive)
-                            cSPI.cSPILog.InsertMsg($"UpdateFilterItem Updating RelIdx={SelfGenEventRoot.RelIdx}, RootIdx={SelfGenEventRoot.RootIdx}, Subpath={Subpath}, EventTime.ToLocalTime={EventTime.ToLocalTime():yyyy-MM-dd HH:mm:ss}, IsFolderTrunc={IsFolderTrunc}, IsFolderSecurityChange={IsFolderSecurityChange}");
+                        if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                            cMELRADEX.cMELRADEXLog.InsertMsg($"UpdateFilterItem Updating RelIdx={SelfGenEventRoot.RelIdx}, RootIdx={SelfGenEventRoot.RootIdx}, Subpath={Subpath}, EventTime.ToLocalTime={EventTime.ToLocalTime():yyyy-MM-dd HH:mm:ss}, IsFolderTrunc={IsFolderTrunc}, IsFolderSecurityChange={IsFolderSecurityChange}");
 
                         if (IsFolderTrunc)
                             SelfGenEventRoot.SelfGenChangeEvents[Subpath].IsFolderTrunc = true;
@@ -405,15 +405,15 @@ namespace SyncQMgrLib
                             SelfGenEventRoot.NextSelfChangeExpire = EventTime;
 
                         // Do not track "permanent" filters in this list
-                        if (EventTime < SPIBase.DBDateSafeMax)
+                        if (EventTime < MELRADEXBase.DBDateSafeMax)
                             SelfGenEventRoot.NextSelfGenExpires.Enqueue(Subpath);
                     }
                 }
                 // Remove the filter that is already there
                 else
                 {
-                    if (cSPI.cSPILog.LogIsActive)
-                        cSPI.cSPILog.InsertMsg($"UpdateFilterItem removing RelIdx={SelfGenEventRoot.RelIdx}, RootIdx={SelfGenEventRoot.RootIdx}, Subpath={Subpath}");
+                    if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                        cMELRADEX.cMELRADEXLog.InsertMsg($"UpdateFilterItem removing RelIdx={SelfGenEventRoot.RelIdx}, RootIdx={SelfGenEventRoot.RootIdx}, Subpath={Subpath}");
                     // A call that is not allowed to add removes any existing filter for the path.
                     // If there is none, nothing happens.
                     SelfGenEventRoot.SelfGenChangeEvents.Remove(Subpath);
@@ -422,8 +422,8 @@ namespace SyncQMgrLib
             // No filter with the required name currently exists, so create one if needed 
             else if (AllowAddFilter)
             {
-                if (cSPI.cSPILog.LogIsActive)
-                    cSPI.cSPILog.InsertMsg($"UpdateFilterItem Adding RelIdx={SelfGenEventRoot.RelIdx}, RootIdx={SelfGenEventRoot.RootIdx}, Subpath={Subpath}, EventTime.ToLocalTime={EventTime.ToLocalTime():yyyy-MM-dd HH:mm:ss}, IsFolderTrunc={IsFolderTrunc}, IsFolderSecurityChange={IsFolderSecurityChange}");
+                if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                    cMELRADEX.cMELRADEXLog.InsertMsg($"UpdateFilterItem Adding RelIdx={SelfGenEventRoot.RelIdx}, RootIdx={SelfGenEventRoot.RootIdx}, Subpath={Subpath}, EventTime.ToLocalTime={EventTime.ToLocalTime():yyyy-MM-dd HH:mm:ss}, IsFolderTrunc={IsFolderTrunc}, IsFolderSecurityChange={IsFolderSecurityChange}");
                 SelfGenEventRoot.SelfGenEvent NewGenEventFilter = new SelfGenEventRoot.SelfGenEvent
                 {
                     IsFolderTrunc = IsFolderTrunc,
@@ -437,7 +437,7 @@ namespace SyncQMgrLib
                     SelfGenEventRoot.NextSelfChangeExpire = EventTime;
 
                 // Do not track "permanaent" filters in this list
-                if (EventTime < SPIBase.DBDateSafeMax)
+                if (EventTime < MELRADEXBase.DBDateSafeMax)
                     SelfGenEventRoot.NextSelfGenExpires.Enqueue(Subpath);
             }
         }
@@ -464,8 +464,8 @@ namespace SyncQMgrLib
                 // root, unless ForceScan is set.
                 if (EventTime < SelfGenEventRoot.NextSelfChangeExpire && !ForceScan)
                 {
-                    if (cSPI.cSPILog.LogIsActive)
-                        cSPI.cSPILog.InsertMsg($"Filters for RelIdx={SelfGenEventRoot.RelIdx}, RootIndex={SelfGenEventRoot.RootIdx}. SelfGenChangeEvents.Count={SelfGenEventRoot.SelfGenChangeEvents.Count:n0}, NextSelfChangeExpire.ToLocalTime={SelfGenEventRoot.NextSelfChangeExpire.ToLocalTime():yyyy-MM-dd HH:mm:ss}, NextSelfGenExpires.Count={SelfGenEventRoot.NextSelfGenExpires.Count:n0}");
+                    if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                        cMELRADEX.cMELRADEXLog.InsertMsg($"Filters for RelIdx={SelfGenEventRoot.RelIdx}, RootIndex={SelfGenEventRoot.RootIdx}. SelfGenChangeEvents.Count={SelfGenEventRoot.SelfGenChangeEvents.Count:n0}, NextSelfChangeExpire.ToLocalTime={SelfGenEventRoot.NextSelfChangeExpire.ToLocalTime():yyyy-MM-dd HH:mm:ss}, NextSelfGenExpires.Count={SelfGenEventRoot.NextSelfGenExpires.Count:n0}");
                     return;
                 }
             }
@@ -473,9 +473,9 @@ namespace SyncQMgrLib
             int TotalRemoved = 0;
             try
             {
-                TraceLevel = cSPI.SPIEnter("SyncQMgr.DiscardObsoleteEventFilters", SPIBase.EnterExitTraceLevels.FlowDetail);
-                if (cSPI.cSPILog.LogIsActive)
-                    cSPI.cSPILog.InsertMsg($"ForceScan={ForceScan}, EventTime={EventTime.ToLocalTime():yyyy-MM-dd HH:mm:ss}, RelIdx={RelIdx}, RootIndex={RootIndex}, NextSelfGenExpires.Count={SelfGenEventRoot.NextSelfGenExpires.Count:n0}");
+                TraceLevel = cMELRADEX.MELRADEXEnter("SyncQMgr.DiscardObsoleteEventFilters", MELRADEXBase.EnterExitTraceLevels.FlowDetail);
+                if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                    cMELRADEX.cMELRADEXLog.InsertMsg($"ForceScan={ForceScan}, EventTime={EventTime.ToLocalTime():yyyy-MM-dd HH:mm:ss}, RelIdx={RelIdx}, RootIndex={RootIndex}, NextSelfGenExpires.Count={SelfGenEventRoot.NextSelfGenExpires.Count:n0}");
                 // The lock is released after the quick check and taken again here, so another
                 // thread may change this root's filters in between.
                 lock (m_SelfGenChangeEventsLock)
@@ -490,7 +490,7 @@ namespace SyncQMgrLib
                         if (SelfGenEventRoot.SelfGenChangeEvents.TryGetValue(Path, out GenEventFilter))
                         {
                             // Skip "permanent" filters that may have been stored in this list
-                            if (GenEventFilter.ExpireTime >= SPIBase.DBDateSafeMax)
+                            if (GenEventFilter.ExpireTime >= MELRADEXBase.DBDateSafeMax)
                             {
                                 // Entries whose filter became permanent after they were queued are
                                 // dropped without removing the filter.
@@ -501,16 +501,16 @@ namespace SyncQMgrLib
                             // Remove the event from the dictionary
                             if (GenEventFilter.ExpireTime > EventTime)
                             {
-                                if (cSPI.cSPILog.LogIsActive)
-                                    cSPI.cSPILog.InsertMsg($"Future expire time found for RelIdx={RelIdx}, RootIndex={RootIndex}, SubPath={Path}, ExpireTime.ToLocalTime={GenEventFilter.ExpireTime.ToLocalTime():yyyy-MM-dd HH:mm:ss}");
+                                if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                                    cMELRADEX.cMELRADEXLog.InsertMsg($"Future expire time found for RelIdx={RelIdx}, RootIndex={RootIndex}, SubPath={Path}, ExpireTime.ToLocalTime={GenEventFilter.ExpireTime.ToLocalTime():yyyy-MM-dd HH:mm:ss}");
                                 // Stops at the first future expiry and leaves that entry queued
                                 // for the next scan.
                                 return;
                             }
                             else
                             {
-                                if (cSPI.cSPILog.LogIsActive)
-                                    cSPI.cSPILog.InsertMsg($"Removing expired filter for RelIdx={RelIdx}, RootIndex={RootIndex}, SubPath={Path}, ExpireTime.ToLocalTime={GenEventFilter.ExpireTime.ToLocalTime():yyyy-MM-dd HH:mm:ss}");
+                                if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                                    cMELRADEX.cMELRADEXLog.InsertMsg($"Removing expired filter for RelIdx={RelIdx}, RootIndex={RootIndex}, SubPath={Path}, ExpireTime.ToLocalTime={GenEventFilter.ExpireTime.ToLocalTime():yyyy-MM-dd HH:mm:ss}");
                                 SelfGenEventRoot.SelfGenChangeEvents.Remove(Path);
                                 SelfGenEventRoot.NextSelfGenExpires.Dequeue();
                                 TotalRemoved++;
@@ -524,17 +524,17 @@ namespace SyncQMgrLib
             }
             catch (Exception e)
             {
-                cSPI.SPI_AssertErrAttach(e);
+                cMELRADEX.MELRADEX_AssertErrAttach(e);
                 throw;
             }
             finally
             {
                 // The lock is taken again only for logging, so the counts come from one consistent
                 // moment.
-                if (cSPI.cSPILog.LogIsActive)
+                if (cMELRADEX.cMELRADEXLog.LogIsActive)
                     lock (m_SelfGenChangeEventsLock)
-                        cSPI.cSPILog.InsertMsg($"Removed {TotalRemoved:n0} filters for RelIdx={SelfGenEventRoot.RelIdx}, RootIndex={SelfGenEventRoot.RootIdx}. SelfGenChangeEvents.Count={SelfGenEventRoot.SelfGenChangeEvents.Count:n0}, NextSelfChangeExpire.ToLocalTime={SelfGenEventRoot.NextSelfChangeExpire.ToLocalTime():yyyy-MM-dd HH:mm:ss}, NextSelfGenExpires.Count={SelfGenEventRoot.NextSelfGenExpires.Count:n0}");
-                cSPI.SPIExit(TraceLevel);
+                        cMELRADEX.cMELRADEXLog.InsertMsg($"Removed {TotalRemoved:n0} filters for RelIdx={SelfGenEventRoot.RelIdx}, RootIndex={SelfGenEventRoot.RootIdx}. SelfGenChangeEvents.Count={SelfGenEventRoot.SelfGenChangeEvents.Count:n0}, NextSelfChangeExpire.ToLocalTime={SelfGenEventRoot.NextSelfChangeExpire.ToLocalTime():yyyy-MM-dd HH:mm:ss}, NextSelfGenExpires.Count={SelfGenEventRoot.NextSelfGenExpires.Count:n0}");
+                cMELRADEX.MELRADEXExit(TraceLevel);
             }
         }
 
@@ -549,24 +549,24 @@ namespace SyncQMgrLib
 
             try
             {
-                TraceLevel = cSPI.SPIEnter("SyncQMgr.FileInUse", SPIBase.EnterExitTraceLevels.AllDetail);
+                TraceLevel = cMELRADEX.MELRADEXEnter("SyncQMgr.FileInUse", MELRADEXBase.EnterExitTraceLevels.AllDetail);
                 LockJrnlQueues.WaitOne();
 
                 // Matches the file key that GetCompletedFileTskReq decrements. FileName is
                 // upper-cased here but NodeItemId is not, so callers must pass it in the same case
                 // used when queuing.
                 Result = m_QueueIndexes.ContainsKey(NodeItemId + FileName.ToUpperInvariant());
-                if (Result && cSPI.cSPILog.LogIsActive)
-                    cSPI.cSPILog.InsertMsg("FileInUse = True in QueueIndexes for " + NodeItemId + FileName.ToUpperInvariant());
+                if (Result && cMELRADEX.cMELRADEXLog.LogIsActive)
+                    cMELRADEX.cMELRADEXLog.InsertMsg("FileInUse = True in QueueIndexes for " + NodeItemId + FileName.ToUpperInvariant());
             }
             catch (Exception e)
             {
-                cSPI.SPI_AssertErrAttach(e);
+                cMELRADEX.MELRADEX_AssertErrAttach(e);
                 throw;
             }
             finally
             {
-                cSPI.SPIExit(TraceLevel);
+                cMELRADEX.MELRADEXExit(TraceLevel);
                 LockJrnlQueues.ReleaseMutex();
             }
 
@@ -580,7 +580,7 @@ namespace SyncQMgrLib
 
             try
             {
-                TraceLevel = cSPI.SPIEnter("SyncQMgr.ChildItemInUse", SPIBase.EnterExitTraceLevels.FlowDetail);
+                TraceLevel = cMELRADEX.MELRADEXEnter("SyncQMgr.ChildItemInUse", MELRADEXBase.EnterExitTraceLevels.FlowDetail);
                 string CompareId = null;
                 // For a folder, a trailing backslash is added to the prefix, so "N\\ABC\\" matches
                 // the folder's children but not a sibling named "ABCD". Other requests, including
@@ -599,8 +599,8 @@ namespace SyncQMgrLib
                         if (EvalRequest.IsFolder && EvalRequest.PrimaryFileName == SureSyncTempFolder && EvalRequest.NodeItemId == CompareId)
                             continue;
 
-                        if (cSPI.cSPILog.LogIsActive)
-                            cSPI.cSPILog.InsertMsg($"Child request in queue: {EvalRequest.FileAction.ToString()}, RequestId={EvalRequest.RequestId.ToString()}, Path={EvalRequest.NodeItemId + EvalRequest.PrimaryFileName}\r\n" +
+                        if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                            cMELRADEX.cMELRADEXLog.InsertMsg($"Child request in queue: {EvalRequest.FileAction.ToString()}, RequestId={EvalRequest.RequestId.ToString()}, Path={EvalRequest.NodeItemId + EvalRequest.PrimaryFileName}\r\n" +
                                                    $"New request: {Request.FileAction.ToString()}, RequestId={Request.RequestId.ToString()}, Path={Request.NodeItemId + Request.PrimaryFileName}");
                         Result = true;
                         return Result;
@@ -620,8 +620,8 @@ namespace SyncQMgrLib
                             if (EvalRequest.IsFolder && EvalRequest.PrimaryFileName == SureSyncTempFolder && EvalRequest.NodeItemId == CompareId)
                                 continue;
 
-                            if (cSPI.cSPILog.LogIsActive)
-                                cSPI.cSPILog.InsertMsg($"DelayedRequestQueue item in use: {EvalRequest.FileAction.ToString()}, RequestId={EvalRequest.RequestId.ToString()}, Path={EvalRequest.NodeItemId + EvalRequest.PrimaryFileName}\r\n" +
+                            if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                                cMELRADEX.cMELRADEXLog.InsertMsg($"DelayedRequestQueue item in use: {EvalRequest.FileAction.ToString()}, RequestId={EvalRequest.RequestId.ToString()}, Path={EvalRequest.NodeItemId + EvalRequest.PrimaryFileName}\r\n" +
                                                        $"New request: {Request.FileAction.ToString()}, RequestId={Request.RequestId.ToString()}, Path={Request.NodeItemId + Request.PrimaryFileName}");
                             Result = true;
                             return Result;
@@ -639,8 +639,8 @@ namespace SyncQMgrLib
 
                         // A delayed move or rename logs its forwarded action, because that is the
                         // work actually in progress.
-                        if (cSPI.cSPILog.LogIsActive)
-                            cSPI.cSPILog.InsertMsg(
+                        if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                            cMELRADEX.cMELRADEXLog.InsertMsg(
                                 $"BusyRequest item in use: {(EvalRequest.FileAction == FileTaskRequest.ActionRequests.MoveRenameFileDelayed ? EvalRequest.ForwardedFileAction.ToString() : EvalRequest.FileAction.ToString())}, RequestId={EvalRequest.RequestId.ToString()}, Path={EvalRequest.NodeItemId + EvalRequest.PrimaryFileName}\r\n" +
                                 $"New request: {Request.FileAction.ToString()}, RequestId={Request.RequestId.ToString()}, Path={Request.NodeItemId + Request.PrimaryFileName}");
                         Result = true;
@@ -658,8 +658,8 @@ namespace SyncQMgrLib
                             if (EvalRequest.IsFolder && EvalRequest.PrimaryFileName == SureSyncTempFolder && EvalRequest.NodeItemId == CompareId)
                                 continue;
 
-                            if (cSPI.cSPILog.LogIsActive)
-                                cSPI.cSPILog.InsertMsg($"CompletedRequestQueue item in use: {EvalRequest.FileAction.ToString()}, RequestId={EvalRequest.RequestId.ToString()}, Path={EvalRequest.NodeItemId + EvalRequest.PrimaryFileName}\r\n" +
+                            if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                                cMELRADEX.cMELRADEXLog.InsertMsg($"CompletedRequestQueue item in use: {EvalRequest.FileAction.ToString()}, RequestId={EvalRequest.RequestId.ToString()}, Path={EvalRequest.NodeItemId + EvalRequest.PrimaryFileName}\r\n" +
                                                        $"New request: {Request.FileAction.ToString()}, RequestId={Request.RequestId.ToString()}, Path={Request.NodeItemId + Request.PrimaryFileName}");
                             Result = true;
                             return Result;
@@ -668,12 +668,12 @@ namespace SyncQMgrLib
             }
             catch (Exception e)
             {
-                cSPI.SPI_AssertErrAttach(e);
+                cMELRADEX.MELRADEX_AssertErrAttach(e);
                 throw;
             }
             finally
             {
-                cSPI.SPIExit(TraceLevel);
+                cMELRADEX.MELRADEXExit(TraceLevel);
             }
 
             return Result;
@@ -693,7 +693,7 @@ namespace SyncQMgrLib
 
             try
             {
-                TraceLevel = cSPI.SPIEnter("SyncQMgr.NodeInUse", SPIBase.EnterExitTraceLevels.FlowDetail);
+                TraceLevel = cMELRADEX.MELRADEXEnter("SyncQMgr.NodeInUse", MELRADEXBase.EnterExitTraceLevels.FlowDetail);
                 LockJrnlQueues.WaitOne();
 
                 // Test requests queue
@@ -712,8 +712,8 @@ namespace SyncQMgrLib
                         if (!CurRequest.NodeInUseConflicts.Contains(NodeItemId))
                             CurRequest.NodeInUseConflicts.Add(NodeItemId);
 
-                        if (cSPI.cSPILog.LogIsActive)
-                            cSPI.cSPILog.InsertMsg("RequestQueue item in use: " + CurRequest.NodeItemId + CurRequest.PrimaryFileName + "\r\nFor NodeItemId=" + NodeItemId);
+                        if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                            cMELRADEX.cMELRADEXLog.InsertMsg("RequestQueue item in use: " + CurRequest.NodeItemId + CurRequest.PrimaryFileName + "\r\nFor NodeItemId=" + NodeItemId);
                         Result = true;
                         return Result;
                     }
@@ -729,8 +729,8 @@ namespace SyncQMgrLib
                         if (!CurRequest.NodeInUseConflicts.Contains(NodeItemId))
                             CurRequest.NodeInUseConflicts.Add(NodeItemId);
 
-                        if (cSPI.cSPILog.LogIsActive)
-                            cSPI.cSPILog.InsertMsg("DelayedRequestQueue item in use: " + CurRequest.NodeItemId + CurRequest.PrimaryFileName + "\r\nFor NodeItemId=" + NodeItemId);
+                        if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                            cMELRADEX.cMELRADEXLog.InsertMsg("DelayedRequestQueue item in use: " + CurRequest.NodeItemId + CurRequest.PrimaryFileName + "\r\nFor NodeItemId=" + NodeItemId);
                         Result = true;
                         return Result;
                     }
@@ -746,8 +746,8 @@ namespace SyncQMgrLib
                         if (!CurRequest.NodeInUseConflicts.Contains(NodeItemId))
                             CurRequest.NodeInUseConflicts.Add(NodeItemId);
 
-                        if (cSPI.cSPILog.LogIsActive)
-                            cSPI.cSPILog.InsertMsg("BusyRequest item in use: " + CurRequest.NodeItemId + CurRequest.PrimaryFileName + "\r\nFor NodeItemId=" + NodeItemId);
+                        if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                            cMELRADEX.cMELRADEXLog.InsertMsg("BusyRequest item in use: " + CurRequest.NodeItemId + CurRequest.PrimaryFileName + "\r\nFor NodeItemId=" + NodeItemId);
                         Result = true;
                         return Result;
                     }
@@ -763,8 +763,8 @@ namespace SyncQMgrLib
                         if (!CurRequest.NodeInUseConflicts.Contains(NodeItemId))
                             CurRequest.NodeInUseConflicts.Add(NodeItemId);
 
-                        if (cSPI.cSPILog.LogIsActive)
-                            cSPI.cSPILog.InsertMsg("CompletedRequestQueue item in use: " + CurRequest.NodeItemId + CurRequest.PrimaryFileName + "\r\nFor NodeItemId=" + NodeItemId);
+                        if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                            cMELRADEX.cMELRADEXLog.InsertMsg("CompletedRequestQueue item in use: " + CurRequest.NodeItemId + CurRequest.PrimaryFileName + "\r\nFor NodeItemId=" + NodeItemId);
                         Result = true;
                         return Result;
                     }
@@ -772,12 +772,12 @@ namespace SyncQMgrLib
             }
             catch (Exception e)
             {
-                cSPI.SPI_AssertErrAttach(e);
+                cMELRADEX.MELRADEX_AssertErrAttach(e);
                 throw;
             }
             finally
             {
-                cSPI.SPIExit(TraceLevel);
+                cMELRADEX.MELRADEXExit(TraceLevel);
                 LockJrnlQueues.ReleaseMutex();
             }
 

@@ -11,7 +11,7 @@ using ElvaVo;
 using System.Security.Principal;
 using System.Runtime.InteropServices;
 using System.Threading;
-using static LandaRia.SPIBase;
+using static LandaRia.MELRADEXBase;
 
 namespace SyncQMgrLib
 {
@@ -27,7 +27,7 @@ namespace SyncQMgrLib
             int DelayedTick = 0;
             try
             {
-                DelayedTick = SPIBaseSource.cSPI.SPIEnter("SyncQMgr.RequeueDelayedRequests");
+                DelayedTick = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("SyncQMgr.RequeueDelayedRequests");
                 TestDelayedRequestQueue = false;
                 // Starts at DBDateSafeMax so that an empty queue leaves the next check at the far
                 // future, and any remaining item lowers it through the minimum taken below.
@@ -81,8 +81,8 @@ namespace SyncQMgrLib
                                                 var CSIEntry = m_ComServiceSet.FindServiceByComputerName(AP.ComServerNameUpper);
                                                 if (CSIEntry.DelayFileCopies)
                                                 {
-                                                    if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
-                                                        SPIBaseSource.cSPI.cSPILog.InsertMsg($"{CSIEntry.DisplayName()} is too busy to process a new copy action. ");
+                                                    if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
+                                                        MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg($"{CSIEntry.DisplayName()} is too busy to process a new copy action. ");
                                                     DelayCopy = true;
                                                     break;
                                                 }
@@ -138,8 +138,8 @@ namespace SyncQMgrLib
                                 m_RequestQueue.Add(DelayedRequest.WhenToProcess.ToString("o") + Suffix.ToString("0000000000"), DelayedRequest);
                                 // Wakes the pump loop that waits on m_RequestQueued.
                                 m_RequestQueued.Set();
-                                if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
-                                    SPIBaseSource.cSPI.cSPILog.InsertMsg($"Re-Queued to RequestQueue: FileAction={DelayedRequest.FileAction.ToString()}, WhenToProcess.ToLocalTime={DelayedRequest.WhenToProcess.ToLocalTime():yyyy-MM-dd HH:mm:ss}, Path={DelayedRequest.NodeItemId + DelayedRequest.PrimaryFileName}, RequestId={DelayedRequest.RequestId.ToString()}");
+                                if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
+                                    MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg($"Re-Queued to RequestQueue: FileAction={DelayedRequest.FileAction.ToString()}, WhenToProcess.ToLocalTime={DelayedRequest.WhenToProcess.ToLocalTime():yyyy-MM-dd HH:mm:ss}, Path={DelayedRequest.NodeItemId + DelayedRequest.PrimaryFileName}, RequestId={DelayedRequest.RequestId.ToString()}");
                             }
                         }
                     }
@@ -149,25 +149,25 @@ namespace SyncQMgrLib
             {
                 // Logs and rethrows; the finally block still logs queue state and closes the trace
                 // tick.
-                SPIBaseSource.SPI_AssertErrAttach(ex);
+                MELRADEXBaseSource.MELRADEX_AssertErrAttach(ex);
                 throw;
             }
             finally
             {
                 // The finally block runs even after an exception, so this report also covers
                 // failed passes.
-                if (SPIBaseSource.cSPI.cSPILog.LogIsActive && m_DelayedRequestQueue.Count > 0)
+                if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive && m_DelayedRequestQueue.Count > 0)
                 {
-                    SPIBaseSource.cSPI.cSPILog.InsertMsg($"{m_DelayedRequestQueue.Count:n0} items in DelayedRequestQueue. NextDelayedDate.ToLocalTime={RequeueDelayedRequests_NextDelayedDate.ToLocalTime():yyyy-MM-dd HH:mm:ss}, m_AllowDiskBusyThrottle={m_AllowDiskBusyThrottle}");
+                    MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg($"{m_DelayedRequestQueue.Count:n0} items in DelayedRequestQueue. NextDelayedDate.ToLocalTime={RequeueDelayedRequests_NextDelayedDate.ToLocalTime():yyyy-MM-dd HH:mm:ss}, m_AllowDiskBusyThrottle={m_AllowDiskBusyThrottle}");
                     // Lists each waiting item only when nothing is runnable and the next item is
                     // still in the future, which is the case where work looks stalled.
                     if (m_RequestQueue.Count == 0 && RequeueDelayedRequests_NextDelayedDate > DateTime.UtcNow)
                     {
                         foreach (var DelayedRequest in m_DelayedRequestQueue)
-                            SPIBaseSource.cSPI.cSPILog.InsertMsg($"DelayedRequest WhenToProcess.ToLocalTime={DelayedRequest.WhenToProcess.ToLocalTime():yyyy-MM-dd HH:mm:ss}, JrnlItemNumber={DelayedRequest.JrnlItemNumber}, Path={DelayedRequest.NodeItemId + DelayedRequest.PrimaryFileName}");
+                            MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg($"DelayedRequest WhenToProcess.ToLocalTime={DelayedRequest.WhenToProcess.ToLocalTime():yyyy-MM-dd HH:mm:ss}, JrnlItemNumber={DelayedRequest.JrnlItemNumber}, Path={DelayedRequest.NodeItemId + DelayedRequest.PrimaryFileName}");
                     }
                 }
-                SPIBaseSource.cSPI.SPIExit(DelayedTick);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(DelayedTick);
             }
         }
         /// <summary>
@@ -180,7 +180,7 @@ namespace SyncQMgrLib
             int DelayedTick = 0;
             try
             {
-                DelayedTick = SPIBaseSource.cSPI.SPIEnter("SyncQMgr.QueueAllDelayedRequests");
+                DelayedTick = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("SyncQMgr.QueueAllDelayedRequests");
                 // Taken inside the try, so the finally release assumes WaitOne succeeded; if
                 // SPIEnter throws first, ReleaseMutex is called on a mutex that is not held.
                 LockJrnlQueues.WaitOne();
@@ -194,20 +194,20 @@ namespace SyncQMgrLib
                     DelayedRequest.WhenToProcess = ReadyToProcess;
                     int Suffix = Interlocked.Increment(ref m_FileTaskRequestSuffix);
                     m_RequestQueue.Add(DelayedRequest.WhenToProcess.ToString("o") + Suffix.ToString("0000000000"), DelayedRequest);
-                    if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
-                        SPIBaseSource.cSPI.cSPILog.InsertMsg($"Re-Queued to RequestQueue: {DelayedRequest.FileAction.ToString()} {DelayedRequest.NodeItemId + DelayedRequest.PrimaryFileName}, RequestId={DelayedRequest.RequestId}");
+                    if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
+                        MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg($"Re-Queued to RequestQueue: {DelayedRequest.FileAction.ToString()} {DelayedRequest.NodeItemId + DelayedRequest.PrimaryFileName}, RequestId={DelayedRequest.RequestId}");
                 }
                 // Signalled once after the loop; an empty delayed queue still wakes the pump.
                 m_RequestQueued.Set();
             }
             catch (Exception ex)
             {
-                SPIBaseSource.SPI_AssertErrAttach(ex);
+                MELRADEXBaseSource.MELRADEX_AssertErrAttach(ex);
                 throw;
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(DelayedTick);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(DelayedTick);
                 LockJrnlQueues.ReleaseMutex();
             }
         }
@@ -221,9 +221,9 @@ namespace SyncQMgrLib
             int CancelTick = 0;
             try
             {
-                CancelTick = SPIBaseSource.cSPI.SPIEnter("SyncQMgr.CancelJob");
-                if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
-                    SPIBaseSource.cSPI.cSPILog.InsertMsg($"CancelRelationOnly={CancelRelationOnly}, CancelBusyTasks={CancelBusyTasks}");
+                CancelTick = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("SyncQMgr.CancelJob");
+                if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
+                    MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg($"CancelRelationOnly={CancelRelationOnly}, CancelBusyTasks={CancelBusyTasks}");
                 // Prevent new requests.
                 if (CancelRelationOnly)
                     m_TerminatingRelation = true;
@@ -274,7 +274,7 @@ namespace SyncQMgrLib
                                         }
                                         catch (Exception ex)
                                         {
-                                            SPIBaseSource.cSPI.SPI_ErrAttach(0, "", false, -1, false, default(SPIBase.EventSeverity), default(SPIBase.EventCategory), ex, "");
+                                            MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrAttach(0, "", false, -1, false, default(MELRADEXBase.EventSeverity), default(MELRADEXBase.EventCategory), ex, "");
                                             // If sending fails, the request is purged locally so
                                             // the wait loop below is not held up by work that will
                                             // never report back.
@@ -287,7 +287,7 @@ namespace SyncQMgrLib
                     }
                     catch (Exception exSps)
                     {
-                        SPIBaseSource.SPI_AssertErrAttach(exSps);
+                        MELRADEXBaseSource.MELRADEX_AssertErrAttach(exSps);
                         throw;
                     }
                     finally
@@ -301,7 +301,7 @@ namespace SyncQMgrLib
                 {
                     m_RequestQueued.Set();
                     if (m_PumpRequestTask != null && !m_PumpRequestTask.Wait(TimeSpan.FromSeconds(10)))
-                        SPIBaseSource.cSPI.cSPILog.InsertMsg("Failed to terminate PumpRequests thread. ");
+                        MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("Failed to terminate PumpRequests thread. ");
                 }
                 // Allow up to a few seconds for busy items to complete or abend - interleaving to check for thread termination check signals.
                 DateTime LoopTimeout = DateTime.UtcNow.AddSeconds(10);
@@ -317,7 +317,7 @@ namespace SyncQMgrLib
                     }
                     if (DateTime.UtcNow > LoopTimeout)
                     {
-                        if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
+                        if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
                         {
                             StringBuilder LogText = new StringBuilder(4096);
                             LogText.AppendFormat($"Aborting wait for task completion with m_BusyRequests.Count={m_BusyRequests.Count:n0}. ");
@@ -326,7 +326,7 @@ namespace SyncQMgrLib
                                 LogText.Append("\r\n");
                                 LogText.AppendLine(ftRequest.ToString());
                             }
-                            SPIBaseSource.cSPI.cSPILog.InsertMsg(LogText.ToString());
+                            MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(LogText.ToString());
                         }
                         LockJrnlQueues.ReleaseMutex();
                         break;
@@ -347,12 +347,12 @@ namespace SyncQMgrLib
             }
             catch (Exception ex)
             {
-                SPIBaseSource.SPI_AssertErrAttach(ex);
+                MELRADEXBaseSource.MELRADEX_AssertErrAttach(ex);
                 throw;
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(CancelTick);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(CancelTick);
             }
         }
         public void AgentDropped(Guid ServiceGuid)
@@ -360,19 +360,19 @@ namespace SyncQMgrLib
             int ADTick = 0;
             try
             {
-                ADTick = SPIBaseSource.cSPI.SPIEnter("SyncQMgr.AgentDropped");
+                ADTick = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("SyncQMgr.AgentDropped");
                 // Returns right away; the entry and exit trace calls are kept and ServiceGuid is
                 // not used.
                 return;
             }
             catch (Exception ex)
             {
-                SPIBaseSource.SPI_AssertErrAttach(ex);
+                MELRADEXBaseSource.MELRADEX_AssertErrAttach(ex);
                 throw;
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(ADTick);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(ADTick);
             }
         }
         /// <summary>
@@ -384,7 +384,7 @@ namespace SyncQMgrLib
             int CancelTick = 0;
             try
             {
-                CancelTick = SPIBaseSource.cSPI.SPIEnter("SyncQMgr.ClearQueues");
+                CancelTick = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("SyncQMgr.ClearQueues");
                 // A thread may take a Mutex it already owns again; each WaitOne here is matched by
                 // a ReleaseMutex in finally, so nested calls unwind correctly.
                 LockJrnlQueues.WaitOne();
@@ -408,12 +408,12 @@ namespace SyncQMgrLib
             }
             catch (Exception ex)
             {
-                SPIBaseSource.SPI_AssertErrAttach(ex);
+                MELRADEXBaseSource.MELRADEX_AssertErrAttach(ex);
                 throw;
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(CancelTick);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(CancelTick);
                 LockJrnlQueues.ReleaseMutex();
             }
         }
@@ -427,7 +427,7 @@ namespace SyncQMgrLib
             int CancelTick = 0;
             try
             {
-                CancelTick = SPIBaseSource.cSPI.SPIEnter("SyncQMgr.ClearJrnlQueue");
+                CancelTick = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("SyncQMgr.ClearJrnlQueue");
                 LockJrnlQueues.WaitOne();
                 foreach (var ftRequest in m_JrnlWorkQueue)
                 {
@@ -448,12 +448,12 @@ namespace SyncQMgrLib
             }
             catch (Exception ex)
             {
-                SPIBaseSource.SPI_AssertErrAttach(ex);
+                MELRADEXBaseSource.MELRADEX_AssertErrAttach(ex);
                 throw;
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(CancelTick);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(CancelTick);
                 LockJrnlQueues.ReleaseMutex();
             }
         }
@@ -466,7 +466,7 @@ namespace SyncQMgrLib
             int QIDOk = 0;
             try
             {
-                QIDOk = SPIBaseSource.cSPI.SPIEnter($"SyncQMgr.QIDInUse QID={ftRequest.QID}");
+                QIDOk = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter($"SyncQMgr.QIDInUse QID={ftRequest.QID}");
                 LockJrnlQueues.WaitOne();
                 // The lock is taken before this early return so the finally can always release it.
                 if (ftRequest.QID == Guid.Empty)
@@ -474,8 +474,8 @@ namespace SyncQMgrLib
                 // While terminating every QID counts as in use, so no new work starts on it.
                 if (m_Terminating)
                 {
-                    if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
-                        SPIBaseSource.cSPI.cSPILog.InsertMsg("Terminating, so QIDInUse forced True.");
+                    if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
+                        MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("Terminating, so QIDInUse forced True.");
                     return true;
                 }
 
@@ -483,8 +483,8 @@ namespace SyncQMgrLib
                 {
                     if (ftTemp.QID == ftRequest.QID && ftTemp != ftRequest)
                     {
-                        if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
-                            SPIBaseSource.cSPI.cSPILog.InsertMsg("QID in use in JrnlWorkQueue. ");
+                        if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
+                            MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("QID in use in JrnlWorkQueue. ");
                         return true;
                     }
                 }
@@ -497,8 +497,8 @@ namespace SyncQMgrLib
                         // request or delayed queues.
                         if (!ftTemp.IsFolder || ftTemp.FileAction != FileTaskRequest.ActionRequests.FileFolderRenamed || ftTemp.PrimaryFileName != SureSyncTempFolder)
                         {
-                            if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
-                                SPIBaseSource.cSPI.cSPILog.InsertMsg("QID in use in RequestQueue. ");
+                            if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
+                                MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("QID in use in RequestQueue. ");
                             return true;
                         }
                     }
@@ -510,8 +510,8 @@ namespace SyncQMgrLib
                     {
                         if(!ftTemp.IsFolder || ftTemp.FileAction != FileTaskRequest.ActionRequests.FileFolderRenamed || ftTemp.PrimaryFileName != SureSyncTempFolder)
                         { 
-                            if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
-                                SPIBaseSource.cSPI.cSPILog.InsertMsg("QID in use in DelayedRequestQueue. ");
+                            if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
+                                MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("QID in use in DelayedRequestQueue. ");
                             return true;
                         }
                     }
@@ -521,8 +521,8 @@ namespace SyncQMgrLib
                 {
                     if (ftTemp.QID == ftRequest.QID && ftTemp != ftRequest)
                     {
-                        if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
-                            SPIBaseSource.cSPI.cSPILog.InsertMsg("QID in use in CompletedRequestQueue. ");
+                        if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
+                            MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("QID in use in CompletedRequestQueue. ");
                         return true;
                     }
                 }
@@ -531,8 +531,8 @@ namespace SyncQMgrLib
                 {
                     if (ftTemp.QID == ftRequest.QID)
                     {
-                        if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
-                            SPIBaseSource.cSPI.cSPILog.InsertMsg("QID in use in BusyRequest. ");
+                        if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
+                            MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("QID in use in BusyRequest. ");
                         return true;
                     }
                 }
@@ -540,12 +540,12 @@ namespace SyncQMgrLib
             }
             catch (Exception ex)
             {
-                SPIBaseSource.SPI_AssertErrAttach(ex);
+                MELRADEXBaseSource.MELRADEX_AssertErrAttach(ex);
                 throw;
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(QIDOk);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(QIDOk);
                 LockJrnlQueues.ReleaseMutex();
             }
         }
@@ -564,8 +564,8 @@ namespace SyncQMgrLib
                     return false;
                 if (m_Terminating)
                 {
-                    if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
-                        SPIBaseSource.cSPI.cSPILog.InsertMsg("Terminating, so QIDInUseCounts forced True.");
+                    if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
+                        MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("Terminating, so QIDInUseCounts forced True.");
                     return true;
                 }
 
@@ -574,8 +574,8 @@ namespace SyncQMgrLib
                     if (ftTemp.QID == ftRequest.QID && ftTemp != ftRequest)
                     {
                         NumJrnlWorkQueue++;
-                        if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
-                            SPIBaseSource.cSPI.cSPILog.InsertMsg($"QIDInUseCounts QID={ftRequest.QID} in use in m_JrnlWorkQueue. ");
+                        if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
+                            MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg($"QIDInUseCounts QID={ftRequest.QID} in use in m_JrnlWorkQueue. ");
                         return true;
                     }
                 }
@@ -587,8 +587,8 @@ namespace SyncQMgrLib
                         if (!ftTemp.IsFolder || ftTemp.FileAction != FileTaskRequest.ActionRequests.FileFolderRenamed || ftTemp.PrimaryFileName != SureSyncTempFolder)
                         {
                             NumRequestQueue++;
-                            if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
-                                SPIBaseSource.cSPI.cSPILog.InsertMsg($"QIDInUseCounts QID={ftRequest.QID} in use in m_RequestQueue. ");
+                            if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
+                                MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg($"QIDInUseCounts QID={ftRequest.QID} in use in m_RequestQueue. ");
                             return true;
                         }
                     }
@@ -604,8 +604,8 @@ namespace SyncQMgrLib
                             // Exception:  Failed Folder Copies are retried with new QID.  While the other usages were to the same file, this is important for debugging.
                             if (ftRequest.Subfolder.ToUpperInvariant() != ftTemp.Subfolder.ToUpperInvariant() || ftRequest.PrimaryFileName?.ToUpperInvariant() != ftTemp.PrimaryFileName.ToUpperInvariant())
                             {
-                                if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
-                                    SPIBaseSource.cSPI.cSPILog.InsertMsg($"QIDInUseCounts QID={ftRequest.QID} in use in m_DelayedRequestQueue. ");
+                                if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
+                                    MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg($"QIDInUseCounts QID={ftRequest.QID} in use in m_DelayedRequestQueue. ");
                                 return true;
                             }
                         }
@@ -617,8 +617,8 @@ namespace SyncQMgrLib
                     if (ftTemp.QID == ftRequest.QID && ftTemp != ftRequest)
                     {
                         NumCompletedRequestQueue++;
-                        if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
-                            SPIBaseSource.cSPI.cSPILog.InsertMsg($"QIDInUseCounts QID={ftRequest.QID} in use in m_CompletedRequestQueue. ");
+                        if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
+                            MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg($"QIDInUseCounts QID={ftRequest.QID} in use in m_CompletedRequestQueue. ");
                         return true;
                     }
                 }
@@ -628,8 +628,8 @@ namespace SyncQMgrLib
                     if (ftTemp.QID == ftRequest.QID)
                     {
                         NumBusyRequest++;
-                        if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
-                            SPIBaseSource.cSPI.cSPILog.InsertMsg($"QIDInUseCounts QID={ftRequest.QID} in use in m_BusyRequests. ");
+                        if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
+                            MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg($"QIDInUseCounts QID={ftRequest.QID} in use in m_BusyRequests. ");
                         return true;
                     }
                 }
@@ -637,7 +637,7 @@ namespace SyncQMgrLib
             }
             catch (Exception ex)
             {
-                SPIBaseSource.SPI_AssertErrAttach(ex);
+                MELRADEXBaseSource.MELRADEX_AssertErrAttach(ex);
                 throw;
             }
             finally
@@ -654,14 +654,14 @@ namespace SyncQMgrLib
             int QIDOk = 0;
             try
             {
-                QIDOk = SPIBaseSource.cSPI.SPIEnter($"SyncQMgr.QIDInUse QID={QID.ToString()}");
+                QIDOk = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter($"SyncQMgr.QIDInUse QID={QID.ToString()}");
                 LockJrnlQueues.WaitOne();
                 if (QID == Guid.Empty)
                     return false;
                 if (m_Terminating)
                 {
-                    if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
-                        SPIBaseSource.cSPI.cSPILog.InsertMsg("Terminating, so QIDInUse forced True.");
+                    if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
+                        MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("Terminating, so QIDInUse forced True.");
                     return true;
                 }
 
@@ -669,8 +669,8 @@ namespace SyncQMgrLib
                 {
                     if (ftTemp.QID == QID)
                     {
-                        if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
-                            SPIBaseSource.cSPI.cSPILog.InsertMsg("QID in use in JrnlWorkQueue. ");
+                        if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
+                            MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("QID in use in JrnlWorkQueue. ");
                         return true;
                     }
                 }
@@ -679,8 +679,8 @@ namespace SyncQMgrLib
                 {
                     if (ftTemp.QID == QID)
                     {
-                        if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
-                            SPIBaseSource.cSPI.cSPILog.InsertMsg("QID in use in RequestQueue. ");
+                        if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
+                            MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("QID in use in RequestQueue. ");
                         return true;
                     }
                 }
@@ -689,8 +689,8 @@ namespace SyncQMgrLib
                 {
                     if (ftTemp.QID == QID)
                     {
-                        if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
-                            SPIBaseSource.cSPI.cSPILog.InsertMsg("QID in use in DelayedRequestQueue. ");
+                        if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
+                            MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("QID in use in DelayedRequestQueue. ");
                         return true;
                     }
                 }
@@ -699,8 +699,8 @@ namespace SyncQMgrLib
                 {
                     if (ftTemp.QID == QID)
                     {
-                        if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
-                            SPIBaseSource.cSPI.cSPILog.InsertMsg("QID in use in CompletedJrnlWork. ");
+                        if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
+                            MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("QID in use in CompletedJrnlWork. ");
                         return true;
                     }
                 }
@@ -709,8 +709,8 @@ namespace SyncQMgrLib
                 {
                     if (ftTemp.QID == QID)
                     {
-                        if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
-                            SPIBaseSource.cSPI.cSPILog.InsertMsg("QID in use in CompletedRequestQueue. ");
+                        if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
+                            MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("QID in use in CompletedRequestQueue. ");
                         return true;
                     }
                 }
@@ -719,8 +719,8 @@ namespace SyncQMgrLib
                 {
                     if (ftTemp.QID == QID)
                     {
-                        if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
-                            SPIBaseSource.cSPI.cSPILog.InsertMsg("QID in use in BusyRequest. ");
+                        if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
+                            MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("QID in use in BusyRequest. ");
                         return true;
                     }
                 }
@@ -728,12 +728,12 @@ namespace SyncQMgrLib
             }
             catch (Exception ex)
             {
-                SPIBaseSource.SPI_AssertErrAttach(ex);
+                MELRADEXBaseSource.MELRADEX_AssertErrAttach(ex);
                 throw;
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(QIDOk);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(QIDOk);
                 LockJrnlQueues.ReleaseMutex();
             }
         }
@@ -747,23 +747,23 @@ namespace SyncQMgrLib
             int CompleteTick = 0;
             try
             {
-                CompleteTick = SPIBaseSource.cSPI.SPIEnter("SyncQMgr.AllTaskRequestsComplete");
+                CompleteTick = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("SyncQMgr.AllTaskRequestsComplete");
                 LockJrnlQueues.WaitOne();
                 if (m_Terminating)
                 {
                     // Terminating clears all queues and reports complete, so callers can stop
                     // waiting.
                     ClearQueues(false);
-                    if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
-                        SPIBaseSource.cSPI.cSPILog.InsertMsg("Forcing AllTaskRequestsComplete=True because Terminating=True");
+                    if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
+                        MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("Forcing AllTaskRequestsComplete=True because Terminating=True");
                     return true;
                 }
 
                 if (m_QueueIndexes.Count > 0)
                 {
-                    if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
+                    if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
                     {
-                        SPIBaseSource.cSPI.cSPILog.InsertMsg($"QueueIndexes={m_QueueIndexes.Count:n0}, " +
+                        MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg($"QueueIndexes={m_QueueIndexes.Count:n0}, " +
                                             $"JrnlWorkQueueIndexes={m_JrnlWorkQueueIndexes.Count:n0}, " +
                                             $"JrnlWorkQueue={m_JrnlWorkQueue.Count:n0}, " +
                                             $"CompletedJrnlWork={m_CompletedJrnlWork.Count:n0}, " +
@@ -789,7 +789,7 @@ namespace SyncQMgrLib
                             }
                             // The length test keeps an empty message out of the log.
                             if (LogOut.Length > 0)
-                                SPIBaseSource.cSPI.cSPILog.InsertMsg(LogOut.ToString());
+                                MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(LogOut.ToString());
                             return true;
                         }
                     }
@@ -800,12 +800,12 @@ namespace SyncQMgrLib
             }
             catch (Exception ex)
             {
-                SPIBaseSource.SPI_AssertErrAttach(ex);
+                MELRADEXBaseSource.MELRADEX_AssertErrAttach(ex);
                 throw;
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(CompleteTick);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(CompleteTick);
                 LockJrnlQueues.ReleaseMutex();
             }
         }
@@ -819,31 +819,31 @@ namespace SyncQMgrLib
             int CompleteTick = 0;
             try
             {
-                CompleteTick = SPIBaseSource.cSPI.SPIEnter("SyncQMgr.AllJrnlRequestsComplete");
+                CompleteTick = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("SyncQMgr.AllJrnlRequestsComplete");
                 LockJrnlQueues.WaitOne();
                 if (m_Terminating)
                 {
                     ClearQueues(false);
-                    if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
-                        SPIBaseSource.cSPI.cSPILog.InsertMsg("Forcing AllJrnlRequestsComplete=True because Terminating=True");
+                    if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
+                        MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("Forcing AllJrnlRequestsComplete=True because Terminating=True");
                     return true;
                 }
                 if (m_JrnlWorkQueue.Count > 0)
                 {
-                    if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
-                        SPIBaseSource.cSPI.cSPILog.InsertMsg($"JrnlWorkQueue.Count={m_JrnlWorkQueue.Count:n0}, CompletedJrnlWork.Count={m_CompletedJrnlWork.Count:n0} ");
+                    if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
+                        MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg($"JrnlWorkQueue.Count={m_JrnlWorkQueue.Count:n0}, CompletedJrnlWork.Count={m_CompletedJrnlWork.Count:n0} ");
                     return false;
                 }
                 return true;
             }
             catch (Exception ex)
             {
-                SPIBaseSource.SPI_AssertErrAttach(ex);
+                MELRADEXBaseSource.MELRADEX_AssertErrAttach(ex);
                 throw;
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(CompleteTick);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(CompleteTick);
                 LockJrnlQueues.ReleaseMutex();
             }
         }
@@ -857,7 +857,7 @@ namespace SyncQMgrLib
             int FindTick = 0;
             try
             {
-                FindTick = SPIBaseSource.cSPI.SPIEnter("SyncQMgr.FindRequest");
+                FindTick = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("SyncQMgr.FindRequest");
                 // FileName must not be null, and each queued PrimaryFileName must not be null
                 // either, or ToUpperInvariant throws.
                 FileName = FileName.ToUpperInvariant();
@@ -883,12 +883,12 @@ namespace SyncQMgrLib
             }
             catch (Exception ex)
             {
-                SPIBaseSource.SPI_AssertErrAttach(ex);
+                MELRADEXBaseSource.MELRADEX_AssertErrAttach(ex);
                 throw;
             }
             finally
             {
-                SPIBaseSource.cSPI.SPIExit(FindTick);
+                MELRADEXBaseSource.cMELRADEX.MELRADEXExit(FindTick);
             }
         }
     }

@@ -10,7 +10,7 @@ using SyncSQLDBLib;
 
 namespace SyncQMgrLib
 {
-	using static SPIBaseSource;
+	using static MELRADEXBaseSource;
 
 	public partial class SyncQMgr : IDisposable
 	{
@@ -29,8 +29,8 @@ namespace SyncQMgrLib
 			int intTrace = 0;
 			try
 			{ // Procedure.Try
-				intTrace = cSPI.SPIEnter("SyncQMgr.MergeRequestActions",
-					LandaRia.SPIBase.EnterExitTraceLevels.PRIVATE);
+				intTrace = cMELRADEX.MELRADEXEnter("SyncQMgr.MergeRequestActions",
+					LandaRia.MELRADEXBase.EnterExitTraceLevels.PRIVATE);
 
 				// First, try and merge this request with Requests that are already queued to be processed.
 				// If they get merged, they don't need to be processed.
@@ -57,9 +57,9 @@ namespace SyncQMgrLib
 							if ((ftRequest.FileAction != BusyRequestActionType) ||
 							    (ftRequest.SourcePathIdx != busyRequest.SourcePathIdx))
 							{
-								if (cSPI.cSPILog.LogIsActive)
+								if (cMELRADEX.cMELRADEXLog.LogIsActive)
 								{
-									cSPI.cSPILog.InsertMsg(String.Format(
+									cMELRADEX.cMELRADEXLog.InsertMsg(String.Format(
 										"Matched busy request, but FileAction or Source is different. FileAction={0}, SourcePathIdx={1}. ",
 										ftRequest.FileAction, ftRequest.SourcePathIdx), true);
 								}
@@ -103,9 +103,9 @@ namespace SyncQMgrLib
 											 .NewAttributes)
 									)
 									{
-										if (cSPI.cSPILog.LogIsActive)
+										if (cMELRADEX.cMELRADEXLog.LogIsActive)
 										{
-											cSPI.cSPILog.InsertMsg(String.Format(
+											cMELRADEX.cMELRADEXLog.InsertMsg(String.Format(
 												"Busy request found, but path action is different. ActionResult={0}, IdxPath={1}. ",
 												thisActionPath.ActionResult, thisActionPath.IdxPath), true);
 										}
@@ -116,9 +116,9 @@ namespace SyncQMgrLib
 							}
 
 							// YES! If we reach this point, then all paths are equal, so we don't have to queue this request to do file management
-							if (cSPI.cSPILog.LogIsActive)
+							if (cMELRADEX.cMELRADEXLog.LogIsActive)
 							{
-								cSPI.cSPILog.InsertMsg(String.Format(
+								cMELRADEX.cMELRADEXLog.InsertMsg(String.Format(
 									"Request merged into Busy request. NodeItemId={0}, FileName={1}. ",
 									ftRequest.NodeItemId, ftRequest.PrimaryFileName), true);
 							}
@@ -140,9 +140,9 @@ namespace SyncQMgrLib
 							if ((ftRequest.FileAction != completedRequest.FileAction) ||
 							    (ftRequest.SourcePathIdx != completedRequest.SourcePathIdx))
 							{
-								if (cSPI.cSPILog.LogIsActive)
+								if (cMELRADEX.cMELRADEXLog.LogIsActive)
 								{
-									cSPI.cSPILog.InsertMsg(String.Format(
+									cMELRADEX.cMELRADEXLog.InsertMsg(String.Format(
 										"Completed request found, but FileAction or Source is different. FileAction={0}, SourcePathIdx={1}. ",
 										ftRequest.FileAction, ftRequest.SourcePathIdx), true);
 								}
@@ -177,9 +177,9 @@ namespace SyncQMgrLib
 											   .NewLastWriteTime))) // new timestamp for requested copy
 									)
 									{
-										if (cSPI.cSPILog.LogIsActive)
+										if (cMELRADEX.cMELRADEXLog.LogIsActive)
 										{
-											cSPI.cSPILog.InsertMsg(String.Format(
+											cMELRADEX.cMELRADEXLog.InsertMsg(String.Format(
 												"Completed request found, but path action is different. Completed ActionResult={0}. ",
 												completedRequest.ActionPaths[thisActionPath.IdxPath].ActionResult), true);
 										}
@@ -189,9 +189,9 @@ namespace SyncQMgrLib
 								}
 							}
 
-							if (cSPI.cSPILog.LogIsActive)
+							if (cMELRADEX.cMELRADEXLog.LogIsActive)
 							{
-								cSPI.cSPILog.InsertMsg(String.Format(
+								cMELRADEX.cMELRADEXLog.InsertMsg(String.Format(
 									"Request merged into Completed request. NodeItemId={0}, FileName={1}. ",
 									ftRequest.NodeItemId, ftRequest.PrimaryFileName), true);
 							}
@@ -247,9 +247,9 @@ namespace SyncQMgrLib
 
 					if (unableToMerge)
 					{
-						if (cSPI.cSPILog.LogIsActive)
+						if (cMELRADEX.cMELRADEXLog.LogIsActive)
 						{
-							cSPI.cSPILog.InsertMsg(String.Format(
+							cMELRADEX.cMELRADEXLog.InsertMsg(String.Format(
 								"Unable to merge Requests due to mix of Ftp and non-Ftp paths. NodeItemId={0}, FileName={1}. ",
 								ftRequest.NodeItemId, ftRequest.PrimaryFileName), true);
 						}
@@ -264,9 +264,9 @@ namespace SyncQMgrLib
 				    // We're going to queue this if the paths aren't precisely the same. E.g. Symbolic Links might send out events without reporting the source path.
 				    (ftRequest.ActionPaths.Count() != queuedRequest.ActionPaths.Count()))
 				{
-					if (cSPI.cSPILog.LogIsActive)
+					if (cMELRADEX.cMELRADEXLog.LogIsActive)
 					{
-						cSPI.cSPILog.InsertMsg(String.Format(
+						cMELRADEX.cMELRADEXLog.InsertMsg(String.Format(
 							"Unable to merge Requests due to different FileAction, source, or path count. FileAction={0}, SourcePathIdx={1}. ",
 							ftRequest.FileAction, ftRequest.SourcePathIdx), true);
 					}
@@ -298,9 +298,9 @@ namespace SyncQMgrLib
 							     0)) // Remaining destination flags are checked at a lower level so we can report more granularly
 							{
 								// Going to add this to the queue, they're not equal.
-								if (cSPI.cSPILog.LogIsActive)
+								if (cMELRADEX.cMELRADEXLog.LogIsActive)
 								{
-									cSPI.cSPILog.InsertMsg(String.Format(
+									cMELRADEX.cMELRADEXLog.InsertMsg(String.Format(
 										"Unable to merge Requests due to differing destination types. NodeItemId={0}, FileName={1}, DestinationTypeFlags={2}. ",
 										ftRequest.NodeItemId, ftRequest.PrimaryFileName,
 										thisActionPath.DestinationTypeFlag.ToString()), true);
@@ -316,9 +316,9 @@ namespace SyncQMgrLib
 				} // foreach(ftRequest.ActionPath)
 
 				// If we've made it here, the Request has been completed by the current operation.
-				if (cSPI.cSPILog.LogIsActive)
+				if (cMELRADEX.cMELRADEXLog.LogIsActive)
 				{
-					cSPI.cSPILog.InsertMsg(String.Format(
+					cMELRADEX.cMELRADEXLog.InsertMsg(String.Format(
 						"Request merged into queued request. NodeItemId={0}, FileName={1}. ", ftRequest.NodeItemId,
 						ftRequest.PrimaryFileName), true);
 				}
@@ -331,12 +331,12 @@ namespace SyncQMgrLib
 			}
 			catch (Exception e)
 			{
-				SPI_AssertErrAttach(e);
+				MELRADEX_AssertErrAttach(e);
 				throw;
 			} // procedure.catch
 			finally
 			{
-				cSPI.SPIExit(intTrace);
+				cMELRADEX.MELRADEXExit(intTrace);
 			} // procedure.try
 
 			NextExit:
@@ -374,7 +374,7 @@ namespace SyncQMgrLib
 				{
 					// Pushing the next recompute time to the maximum date stops this getter from
 					// starting more background tasks until m_NextMaxThreadCalc is set again.
-					m_NextMaxThreadCalc = SPIBase.DBDateSafeMax;
+					m_NextMaxThreadCalc = MELRADEXBase.DBDateSafeMax;
 
 					// Start an async task to compute the max thread count
 					Task.Factory.StartNew(() => { ComputeMaxThreads(); });
@@ -410,8 +410,8 @@ namespace SyncQMgrLib
 			int intTrace = 0;
 			try
 			{ // Procedure.Try
-				intTrace = cSPI.SPIEnter("SyncQMgr.GetActiveFileCopyStatus",
-					LandaRia.SPIBase.EnterExitTraceLevels.PRIVATE /* overrides method default of PRIVATE */);
+				intTrace = cMELRADEX.MELRADEXEnter("SyncQMgr.GetActiveFileCopyStatus",
+					LandaRia.MELRADEXBase.EnterExitTraceLevels.PRIVATE /* overrides method default of PRIVATE */);
 
 				// Host names are collected case-insensitively, so each remote host is asked for
 				// copy progress once per call.
@@ -512,7 +512,7 @@ namespace SyncQMgrLib
 				}
 				catch (Exception e)
 				{
-					SPI_AssertErrAttach(e);
+					MELRADEX_AssertErrAttach(e);
 					throw;
 				} // try / finally
 				finally
@@ -529,7 +529,7 @@ namespace SyncQMgrLib
 					// To guard against recoverable, but unexpected, problems (such as a host to strip out previously installed)
 					if (TargetService == null)
 					{
-						cSPI.cSPILog.InsertMsg(String.Format("Failed to find ComServiceItem Id={0}", trgHostNameUpper),
+						cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Failed to find ComServiceItem Id={0}", trgHostNameUpper),
 							true, true);
 						continue; // foreach()
 					}
@@ -565,15 +565,15 @@ namespace SyncQMgrLib
 						{
 							// A failure on one host is logged as a warning and the loop moves on
 							// to the next host, so one bad host does not stop the report.
-							cSPI.SPI_ErrAttach(0, "", false, -1, false, SPIBase.EventSeverity.spiErrSeverityWarning,
-								SPIBase.EventCategory.spiErrCategoryFileIO, e);
+							cMELRADEX.MELRADEX_ErrAttach(0, "", false, -1, false, MELRADEXBase.EventSeverity.spiErrSeverityWarning,
+								MELRADEXBase.EventCategory.spiErrCategoryFileIO, e);
 						} // catch
 					} // if(target.IsConnected)
 				} // foreach(targetHostError)
 			}
 			catch (Exception e)
 			{
-				SPI_AssertErrAttach(e);
+				MELRADEX_AssertErrAttach(e);
 				throw;
 			} // procedure.catch
 			finally
@@ -595,7 +595,7 @@ namespace SyncQMgrLib
 					GetActiveFileCopyStatus_PriorRequestReturnedRecords = true;
 				} // if(note reset condition)
 
-				cSPI.SPIExit(intTrace);
+				cMELRADEX.MELRADEXExit(intTrace);
 			} // procedure.try
 		}
 
@@ -608,8 +608,8 @@ namespace SyncQMgrLib
 			int intTrace = 0;
 			try
 			{ // Procedure.Try
-				intTrace = cSPI.SPIEnter("SyncQMgr.GetQueuedEventStatus",
-					LandaRia.SPIBase.EnterExitTraceLevels.PRIVATE /* overrides method default of PRIVATE */);
+				intTrace = cMELRADEX.MELRADEXEnter("SyncQMgr.GetQueuedEventStatus",
+					LandaRia.MELRADEXBase.EnterExitTraceLevels.PRIVATE /* overrides method default of PRIVATE */);
 
 				// Copied from SyncImportQMgrPane.GetQueueStatus()
 				LockJrnlQueues.WaitOne();
@@ -630,9 +630,9 @@ namespace SyncQMgrLib
 
 				// What to report on the way out...
 				int TotalQueued = m_RequestQueue.Count + m_DelayedRequestQueue.Count;
-				if (cSPI.cSPILog.LogIsActive)
+				if (cMELRADEX.cMELRADEXLog.LogIsActive)
 				{
-					cSPI.cSPILog.InsertMsg(
+					cMELRADEX.cMELRADEXLog.InsertMsg(
 						String.Format("TotalQueued={0:n0}, CountToReport={1:n0}, m_DelayedRequestQueue.Count={2:n0}",
 							TotalQueued, CountToReport, m_DelayedRequestQueue.Count), true);
 				}
@@ -794,12 +794,12 @@ namespace SyncQMgrLib
 			}
 			catch (Exception e)
 			{
-				SPI_AssertErrAttach(e);
+				MELRADEX_AssertErrAttach(e);
 				throw;
 			} // procedure.catch
 			finally
 			{
-				cSPI.SPIExit(intTrace);
+				cMELRADEX.MELRADEXExit(intTrace);
 				LockJrnlQueues.ReleaseMutex();
 			} // procedure.try
 		} // GetQueuedEventStatus()
@@ -814,8 +814,8 @@ namespace SyncQMgrLib
 			int intTrace = 0;
 			try
 			{ // Procedure.Try
-				intTrace = cSPI.SPIEnter("SyncQMgr.MarkLostPaths",
-					LandaRia.SPIBase.EnterExitTraceLevels.PRIVATE /* overrides method default of PRIVATE */);
+				intTrace = cMELRADEX.MELRADEXEnter("SyncQMgr.MarkLostPaths",
+					LandaRia.MELRADEXBase.EnterExitTraceLevels.PRIVATE /* overrides method default of PRIVATE */);
 
 				// Only mess with requests after taking the lock
 				LockJrnlQueues.WaitOne();
@@ -833,7 +833,7 @@ namespace SyncQMgrLib
 						// Simulate that these self-genned events expired without being consumed
 						selfGenRoot.SelfGenChangeEvents.Clear();
 						selfGenRoot.NextSelfGenExpires.Clear();
-						selfGenRoot.NextSelfChangeExpire = SPIBase.DBDateSafeMax;
+						selfGenRoot.NextSelfChangeExpire = MELRADEXBase.DBDateSafeMax;
 					} // if()
 				} // lock(m_SelfGenChangeEventsLock)
 
@@ -866,9 +866,9 @@ namespace SyncQMgrLib
 								{
 									// Change the status of this path so when the request returns, it will get purged
 									thisActionResult.ActionResult = ActionPath.ActionResults.OFFLINE;
-									if (cSPI.cSPILog.LogIsActive)
+									if (cMELRADEX.cMELRADEXLog.LogIsActive)
 									{
-										cSPI.cSPILog
+										cMELRADEX.cMELRADEXLog
 											.InsertMsg(String.Format(
 												"Offline path set for RequestId={0}, RootPath={1}",
 												queuedRequest.RequestId, thisActionResult.RootPath), true);
@@ -921,9 +921,9 @@ namespace SyncQMgrLib
 								{
 									// Change the status of this path so when the request returns, it will get purged
 									thisActionResult.ActionResult = ActionPath.ActionResults.OFFLINE;
-									if (cSPI.cSPILog.LogIsActive)
+									if (cMELRADEX.cMELRADEXLog.LogIsActive)
 									{
-										cSPI.cSPILog
+										cMELRADEX.cMELRADEXLog
 											.InsertMsg(String.Format(
 												"Offline path set for RequestId={0}, RootPath={1}",
 												delayedRequest.RequestId, thisActionResult.RootPath), true);
@@ -957,12 +957,12 @@ namespace SyncQMgrLib
 			}
 			catch (Exception e)
 			{
-				SPI_AssertErrAttach(e);
+				MELRADEX_AssertErrAttach(e);
 				throw;
 			} // procedure.catch
 			finally
 			{
-				cSPI.SPIExit(intTrace);
+				cMELRADEX.MELRADEXExit(intTrace);
 				LockJrnlQueues.ReleaseMutex();
 			} // procedure.try
 		} // MarkLostPaths()
@@ -984,8 +984,8 @@ namespace SyncQMgrLib
 
 			try
 			{ // Procedure.Try
-				intTrace = cSPI.SPIEnter("SyncQMgr.FindCompletedJrnlItem",
-					LandaRia.SPIBase.EnterExitTraceLevels.PRIVATE /* overrides method default of PRIVATE */);
+				intTrace = cMELRADEX.MELRADEXEnter("SyncQMgr.FindCompletedJrnlItem",
+					LandaRia.MELRADEXBase.EnterExitTraceLevels.PRIVATE /* overrides method default of PRIVATE */);
 
 				LockJrnlQueues.WaitOne();
 
@@ -1012,21 +1012,21 @@ namespace SyncQMgrLib
 			}
 			catch (Exception e)
 			{
-				SPI_AssertErrAttach(e);
+				MELRADEX_AssertErrAttach(e);
 				throw;
 			} // procedure.catch
 			finally
 			{
-				if (cSPI.cSPILog.LogIsActive)
+				if (cMELRADEX.cMELRADEXLog.LogIsActive)
 				{
-					cSPI.cSPILog.InsertMsg(string.Format(
+					cMELRADEX.cMELRADEXLog.InsertMsg(string.Format(
 						"QIDInUseCounts NumBusyRequest={0:n0}, NumCompletedRequestQueue={1:n0}, m_CompletedJrnlWork={2:n0}\r\n" +
 						"    NumDelayedRequestQueue={3:n0}, NumJrnlWorkQueue={4:n0}, NumRequestQueue={5:n0}",
 						intNumBusyRequest, intNumCompletedRequestQueue, m_CompletedJrnlWork.Count,
 						intNumDelayedRequestQueue, intNumJrnlWorkQueue, intNumRequestQueue), true);
 				}
 
-				cSPI.SPIExit(intTrace);
+				cMELRADEX.MELRADEXExit(intTrace);
 				LockJrnlQueues.ReleaseMutex();
 			} // procedure.try
 		} // FindCompletedJrnlItem()
@@ -1054,8 +1054,8 @@ namespace SyncQMgrLib
 			intNumScans = 0;
 			try
 			{ // Procedure.Try
-				intTrace = cSPI.SPIEnter("SyncQMgr.NumCompletedJrnlScans",
-					LandaRia.SPIBase.EnterExitTraceLevels
+				intTrace = cMELRADEX.MELRADEXEnter("SyncQMgr.NumCompletedJrnlScans",
+					LandaRia.MELRADEXBase.EnterExitTraceLevels
 						.PRIVATE /* overrides method default of PRIVATE */);
 
 				LockJrnlQueues.WaitOne();
@@ -1070,18 +1070,18 @@ namespace SyncQMgrLib
 			}
 			catch (Exception e)
 			{
-				SPI_AssertErrAttach(e);
+				MELRADEX_AssertErrAttach(e);
 				throw;
 			} // procedure.catch
 			finally
 			{
-				if (cSPI.cSPILog.LogIsActive)
+				if (cMELRADEX.cMELRADEXLog.LogIsActive)
 				{
-					cSPI.cSPILog.InsertMsg(String.Format("NumCompletedJrnlScans={0:n0} for IdxRel={1:n0}", intNumScans,
+					cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("NumCompletedJrnlScans={0:n0} for IdxRel={1:n0}", intNumScans,
 						IdxRel), true);
 				}
 
-				cSPI.SPIExit(intTrace);
+				cMELRADEX.MELRADEXExit(intTrace);
 				LockJrnlQueues.ReleaseMutex();
 			} // procedure.try
 

@@ -13,8 +13,8 @@ using SPIComServiceSetLib;
 
 namespace SyncQMgrLib
 {
-    using static SPIBaseSource;
-    using static LandaRia.SPIBase;
+    using static MELRADEXBaseSource;
+    using static LandaRia.MELRADEXBase;
 
     public partial class SyncQMgr : IDisposable
     {
@@ -145,7 +145,7 @@ namespace SyncQMgrLib
 
             try
             {
-                iTrace = cSPI.SPIEnter("SyncQMgr.QueueFileTaskRequest");
+                iTrace = cMELRADEX.MELRADEXEnter("SyncQMgr.QueueFileTaskRequest");
 
                 LockJrnlQueues.WaitOne();
 
@@ -158,7 +158,7 @@ namespace SyncQMgrLib
 
                 // This runs while LockJrnlQueues is held; the two count properties take the same
                 // mutex again, which works because a Mutex is re-entrant on its owning thread.
-                cSPI.cSPILog.InsertMsg(string.Format("RequestQueueCount={0:n0}, PendingLockCloses={1:n0}", RequestQueueCount, PendingLockCloses), true, true);
+                cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("RequestQueueCount={0:n0}, PendingLockCloses={1:n0}", RequestQueueCount, PendingLockCloses), true, true);
 
                 Boolean PlacedOnDelayedRequestQ = false;
                 Request.TaskQueueTime = DateTime.UtcNow;
@@ -191,26 +191,26 @@ namespace SyncQMgrLib
                 else
                 {
                     m_QueueIndexes.Add(FileKey, 1);
-                    if (cSPI.cSPILog.LogIsActive)
+                    if (cMELRADEX.cMELRADEXLog.LogIsActive)
                     {
-                        cSPI.cSPILog.InsertMsg(string.Format("QueueIndex created for FileKey={0}", FileKey), true, true);
+                        cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("QueueIndex created for FileKey={0}", FileKey), true, true);
                     }
                 }
                 // A request for a child path never gets merged with an existing request so always increase the index.
                 if (m_QueueIndexes.ContainsKey(Request.NodeItemId))
                 {
                     m_QueueIndexes[Request.NodeItemId] += 1;
-                    if (cSPI.cSPILog.LogIsActive)
+                    if (cMELRADEX.cMELRADEXLog.LogIsActive)
                     {
-                        cSPI.cSPILog.InsertMsg(string.Format("QueueIndex count incremented to {0:n0} for NodeItemId={1}", m_QueueIndexes[Request.NodeItemId], Request.NodeItemId), true, true);
+                        cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("QueueIndex count incremented to {0:n0} for NodeItemId={1}", m_QueueIndexes[Request.NodeItemId], Request.NodeItemId), true, true);
                     }
                 }
                 else
                 {
                     m_QueueIndexes.Add(Request.NodeItemId, 1);
-                    if (cSPI.cSPILog.LogIsActive)
+                    if (cMELRADEX.cMELRADEXLog.LogIsActive)
                     {
-                        cSPI.cSPILog.InsertMsg(string.Format("QueueIndex created for NodeItemId={0}", Request.NodeItemId), true, true);
+                        cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("QueueIndex created for NodeItemId={0}", Request.NodeItemId), true, true);
                     }
                 }
 
@@ -254,9 +254,9 @@ namespace SyncQMgrLib
                     // here until something requeues them.
                     m_DelayedRequestQueue.AddLast(Request);
                     TestDelayedRequestQueue = true;
-                    if (cSPI.cSPILog.LogIsActive)
+                    if (cMELRADEX.cMELRADEXLog.LogIsActive)
                     {
-                        cSPI.cSPILog.InsertMsg(string.Format("Request placed on DelayedRequestQueue. Count={0:n0}, RequestId={1}, QID={2}\r\n" + "FileAction={3} for {4}",
+                        cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Request placed on DelayedRequestQueue. Count={0:n0}, RequestId={1}, QID={2}\r\n" + "FileAction={3} for {4}",
                                                m_DelayedRequestQueue.Count, Request.RequestId.ToString(), Request.QID, Request.FileAction.ToString(), Request.NodeItemId + Request.PrimaryFileName), true, true);
                     }
                 }
@@ -270,9 +270,9 @@ namespace SyncQMgrLib
                     m_RequestQueue.Add(Request.WhenToProcess.ToString("o") + Suffix.ToString("0000000000"), Request);
                     m_RequestQueued.Set();
 
-                    if (cSPI.cSPILog.LogIsActive)
+                    if (cMELRADEX.cMELRADEXLog.LogIsActive)
                     {
-                        cSPI.cSPILog.InsertMsg(string.Format
+                        cMELRADEX.cMELRADEXLog.InsertMsg(string.Format
                             ("RequestQueue.Count={0:n0}, DelayedRequestQueue.Count={1:n0}, MaxThreadPoolSize={2:n0}, MaxNetLoad={3}\r\n" +
                                "FileAction={4} for {5}\r\n" +
                                "RequestId={6}, QID={7}, WhenToProcess={8}\r\n" +
@@ -285,12 +285,12 @@ namespace SyncQMgrLib
             }
             catch (Exception e)
             {
-                SPI_AssertErrAttach(e, "", "");
+                MELRADEX_AssertErrAttach(e, "", "");
                 throw;
             }
             finally
             {
-                cSPI.SPIExit(iTrace);
+                cMELRADEX.MELRADEXExit(iTrace);
                 // Release comes last so the mutex is freed on every path, including the early
                 // return after a merge.
                 LockJrnlQueues.ReleaseMutex();
@@ -303,7 +303,7 @@ namespace SyncQMgrLib
 
             try
             {
-                iTrace = cSPI.SPIEnter("SyncQMgr.PathRestored IdxRel=" + IdxRel.ToString());
+                iTrace = cMELRADEX.MELRADEXEnter("SyncQMgr.PathRestored IdxRel=" + IdxRel.ToString());
 
                 LockJrnlQueues.WaitOne();
 
@@ -329,7 +329,7 @@ namespace SyncQMgrLib
                     Request.WhenToProcess = DateTime.UtcNow;
                     int Suffix = Interlocked.Increment(ref m_FileTaskRequestSuffix);
                     m_RequestQueue.Add(Request.WhenToProcess.ToString("o") + Suffix.ToString("0000000000"), Request);
-                    cSPI.cSPILog.InsertMsg("Re-queued file action: " + Request.ToString(), true, true);
+                    cMELRADEX.cMELRADEXLog.InsertMsg("Re-queued file action: " + Request.ToString(), true, true);
                 }
                 if (lRequests.Count > 0)
                 {
@@ -351,7 +351,7 @@ namespace SyncQMgrLib
                     // Entries are keyed by RequestKeyValue, which is read after WhenToProcess
                     // changes, so the key is built from the new time.
                     m_JrnlWorkQueue.Add(Request.RequestKeyValue, Request);
-                    cSPI.cSPILog.InsertMsg("Re-queued journal request: " + Request.ToString(), true, true);
+                    cMELRADEX.cMELRADEXLog.InsertMsg("Re-queued journal request: " + Request.ToString(), true, true);
                 }
                 if (lRequests.Count > 0)
                 {
@@ -360,12 +360,12 @@ namespace SyncQMgrLib
             }
             catch (Exception e)
             {
-                SPI_AssertErrAttach(e, "", "");
+                MELRADEX_AssertErrAttach(e, "", "");
                 throw;
             }
             finally
             {
-                cSPI.SPIExit(iTrace);
+                cMELRADEX.MELRADEXExit(iTrace);
                 LockJrnlQueues.ReleaseMutex();
             }
         }
@@ -379,7 +379,7 @@ namespace SyncQMgrLib
             bool LockJrnlQHeld = true;
             try
             {
-                iTrace = cSPI.SPIEnter("SyncQMgr.SendRequestToService");
+                iTrace = cMELRADEX.MELRADEXEnter("SyncQMgr.SendRequestToService");
 
                 int I = 0;
                 foreach (ActionPath a in Request.ActionPaths)
@@ -398,8 +398,8 @@ namespace SyncQMgrLib
                     // disabled so neither file action is necessary.  On the next file scan It is possible that
                     // all related NodeInstances will not report changes.  This notification merge logic for file actions
                     // does not occur on all scans so this problem is rare or should be rare.
-                    cSPI.SPI_ErrClear();
-                    Request.ex = new SPIException(cSPI, null, 0, SPI_Msg(6455), EventSeverity.ErrorLogOnly, EventCategory.ConfigLogicIssue, "");
+                    cMELRADEX.MELRADEX_ErrClear();
+                    Request.ex = new MELRADEXException(cMELRADEX, null, 0, MELRADEX_Msg(6455), EventSeverity.ErrorLogOnly, EventCategory.ConfigLogicIssue, "");
                     TestDelayedRequestQueue = true;
                     FileTaskRequestComplete(ref Request);
                     // Every early exit must give back the send slot and wake the pump, or
@@ -419,11 +419,11 @@ namespace SyncQMgrLib
                         {
                             if (Request.ActionPaths[Request.SourcePathIdx].ResultEx == null)
                             {
-                                cSPI.SPI_ErrClear();
+                                cMELRADEX.MELRADEX_ErrClear();
                                 if (Request.ActionPaths[Request.SourcePathIdx].ActionResult == ActionPath.ActionResults.Deferred
                                     || Request.ActionPaths[Request.SourcePathIdx].ActionResult == ActionPath.ActionResults.PermanentlyDisabled)
                                 {
-                                    Request.ActionPaths[Request.SourcePathIdx].ResultEx = new SPIException(cSPI, null, 0, SPI_Msg(6456), EventSeverity.Info, EventCategory.QueueManager, "");
+                                    Request.ActionPaths[Request.SourcePathIdx].ResultEx = new MELRADEXException(cMELRADEX, null, 0, MELRADEX_Msg(6456), EventSeverity.Info, EventCategory.QueueManager, "");
                                 }
                             }
                             FileTaskRequestComplete(ref Request);
@@ -484,8 +484,8 @@ namespace SyncQMgrLib
                     // disabled so neither file action is necessary.  On the next file scan It is possible that
                     // all related NodeInstances will not report changes.  This notification merge logic for file actions
                     // does not occur on all scans so this problem is rare or should be rare.
-                    cSPI.SPI_ErrClear();
-                    Request.ex = new SPIException(cSPI, null, 0, SPI_Msg(6457), EventSeverity.Warning, EventCategory.QueueManager, "");
+                    cMELRADEX.MELRADEX_ErrClear();
+                    Request.ex = new MELRADEXException(cMELRADEX, null, 0, MELRADEX_Msg(6457), EventSeverity.Warning, EventCategory.QueueManager, "");
                     FileTaskRequestComplete(ref Request);
                     Interlocked.Decrement(ref m_SentToServiceCount);
                     m_RequestQueued.Set();
@@ -557,7 +557,7 @@ namespace SyncQMgrLib
             }
             catch (Exception e)
             {
-                SPI_AssertErrAttach(e, "", "");
+                MELRADEX_AssertErrAttach(e, "", "");
                 // If a send fails before the worker starts, the slot is given back here, because
                 // AsyncSendRequests will never run to do it.
                 Interlocked.Decrement(ref m_SentToServiceCount);
@@ -565,7 +565,7 @@ namespace SyncQMgrLib
             }
             finally
             {
-                cSPI.SPIExit(iTrace);
+                cMELRADEX.MELRADEXExit(iTrace);
                 if (LockJrnlQHeld)
                 {
                     LockJrnlQueues.ReleaseMutex();
@@ -582,8 +582,8 @@ namespace SyncQMgrLib
             int iTrace = 0;
             try
             {
-                cSPI.cSPILog.BufferedLinesMax = 30;
-                iTrace = cSPI.SPIEnter("SyncQMgr.AsyncSendRequests");
+                cMELRADEX.cMELRADEXLog.BufferedLinesMax = 30;
+                iTrace = cMELRADEX.MELRADEXEnter("SyncQMgr.AsyncSendRequests");
 
                 int Processed = 0;
                 while (Processed < RequestsToSend.Count)
@@ -608,7 +608,7 @@ namespace SyncQMgrLib
                                     if (ap.ActionResult == ActionPath.ActionResults.NoAction)
                                     {
                                         ap.ActionResult = ActionPath.ActionResults.ComServerMissing;
-                                        ap.ResultEx = new SPIException(cSPI, null, 3, string.Format(SPI_Msg(5483), RequestToProcess.ComServerName), EventSeverity.ErrorLogOnly, EventCategory.UnManagedException, "");
+                                        ap.ResultEx = new MELRADEXException(cMELRADEX, null, 3, string.Format(MELRADEX_Msg(5483), RequestToProcess.ComServerName), EventSeverity.ErrorLogOnly, EventCategory.UnManagedException, "");
                                     }
                                 }
                             }
@@ -674,12 +674,12 @@ namespace SyncQMgrLib
                                 }
                                 catch (Exception ex)
                                 {
-                                    SPI_AssertErrAttach(ex, "", "");
+                                    MELRADEX_AssertErrAttach(ex, "", "");
                                     // A failed task keeps the original request in the list, and
                                     // its first error is kept.
                                     if (RequestsToSend[RequestIndex].ex == null)
                                     {
-                                        RequestsToSend[RequestIndex].ex = new SPIException(cSPI, ex, 0, "", EventSeverity.ErrorLogOnly, EventCategory.COMRemotingException, "");
+                                        RequestsToSend[RequestIndex].ex = new MELRADEXException(cMELRADEX, ex, 0, "", EventSeverity.ErrorLogOnly, EventCategory.COMRemotingException, "");
                                     }
                                 }
                             }
@@ -687,7 +687,7 @@ namespace SyncQMgrLib
                     }
                     catch (Exception e)
                     {
-                        SPI_AssertErrAttach(e, "", "");
+                        MELRADEX_AssertErrAttach(e, "", "");
                         throw;
                     }
                     finally
@@ -729,7 +729,7 @@ namespace SyncQMgrLib
             }
             catch (Exception e)
             {
-                SPI_AssertErrAttach(e, "", "");
+                MELRADEX_AssertErrAttach(e, "", "");
             }
             finally
             {
@@ -755,16 +755,16 @@ namespace SyncQMgrLib
                 // This exception is likely if the destructor is being called.
                 catch (Exception e)
                 {
-                    SPI_AssertErrAttach(e, "", "");
+                    MELRADEX_AssertErrAttach(e, "", "");
                 }
                 finally
                 {
-                    cSPI.SPIExit(iTrace);
+                    cMELRADEX.MELRADEXExit(iTrace);
                     if (LockJrnlQueues != null)
                     {
                         LockJrnlQueues.ReleaseMutex();
                     }
-                    cSPI.cSPILog.FlushBufferedLines();
+                    cMELRADEX.cMELRADEXLog.FlushBufferedLines();
                 }
             }
         }

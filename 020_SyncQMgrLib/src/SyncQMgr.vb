@@ -53,22 +53,22 @@ Partial Public Class TaskQueueManager
         Dim Result As New List(Of FileTaskRequest)
         Dim EnterLevel As Integer
         Try
-            EnterLevel = cSPI.SPIEnter("TaskQueueManager.ActiveActions", SPIBase.EnterExitTraceLevels.Full)
+            EnterLevel = cSPI.MELRADEXEnter("TaskQueueManager.ActiveActions", MELRADEXBase.EnterExitTraceLevels.Full)
             LockJrnlQueues.WaitOne()
             For Each ftRequest As FileTaskRequest In m_RequestQueue.Values
                 ' StartsWith matches NodeItemId itself and every id that begins with it, which
                 ' covers items below it in the folder hierarchy.
                 If ftRequest.NodeItemId.StartsWith(NodeItemId) AndAlso ftRequest.PrimaryFileName <> SureSyncTempFolder Then
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg("RequestQueue item in use: " & ftRequest.NodeItemId & ftRequest.PrimaryFileName, True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("RequestQueue item in use: " & ftRequest.NodeItemId & ftRequest.PrimaryFileName, True, True)
                     End If
                     Result.Add(ftRequest)
                 End If
             Next
             For Each ftRequest As FileTaskRequest In m_DelayedRequestQueue
                 If ftRequest.NodeItemId.StartsWith(NodeItemId) AndAlso ftRequest.PrimaryFileName <> SureSyncTempFolder Then
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg("DelayedRequestQueue item in use: " & ftRequest.NodeItemId & ftRequest.PrimaryFileName, True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("DelayedRequestQueue item in use: " & ftRequest.NodeItemId & ftRequest.PrimaryFileName, True, True)
                     End If
                     Result.Add(ftRequest)
                 End If
@@ -76,8 +76,8 @@ Partial Public Class TaskQueueManager
             For Each ftRequest As FileTaskRequest In m_BusyRequests.Values
                 With ftRequest
                     If .NodeItemId.StartsWith(NodeItemId) AndAlso .PrimaryFileName <> SureSyncTempFolder Then
-                        If cSPI.cSPILog.LogIsActive Then
-                            cSPI.cSPILog.InsertMsg("BusyRequest item in use: " & .NodeItemId & .PrimaryFileName, True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then
+                            cSPI.cMELRADEXLog.InsertMsg("BusyRequest item in use: " & .NodeItemId & .PrimaryFileName, True, True)
                         End If
                         Result.Add(ftRequest)
                     End If
@@ -85,20 +85,20 @@ Partial Public Class TaskQueueManager
             Next
             For Each ftRequest As FileTaskRequest In m_CompletedRequestQueue
                 If ftRequest.NodeItemId.StartsWith(NodeItemId) AndAlso ftRequest.PrimaryFileName <> SureSyncTempFolder Then
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg("CompletedRequestQueue item in use: " & ftRequest.NodeItemId & ftRequest.PrimaryFileName, True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("CompletedRequestQueue item in use: " & ftRequest.NodeItemId & ftRequest.PrimaryFileName, True, True)
                     End If
                     Result.Add(ftRequest)
                 End If
             Next
-            If Result.Count > 0 AndAlso cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(String.Format("{0:n0} ActiveActions found for NodeItemId={1}", Result.Count, NodeItemId), True, True)
+            If Result.Count > 0 AndAlso cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("{0:n0} ActiveActions found for NodeItemId={1}", Result.Count, NodeItemId), True, True)
             End If
         Catch ex As Exception
             SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPIExit(EnterLevel)
+            cSPI.MELRADEXExit(EnterLevel)
             LockJrnlQueues.ReleaseMutex()
         End Try
 
@@ -114,7 +114,7 @@ Partial Public Class TaskQueueManager
     Private Sub ComputeMaxThreads()
         Dim EnterLevel As Integer
         Try
-            EnterLevel = cSPI.SPIEnter("TaskQueueManager." & System.Reflection.MethodBase.GetCurrentMethod.Name, SPIBase.EnterExitTraceLevels.Full)
+            EnterLevel = cSPI.MELRADEXEnter("TaskQueueManager." & System.Reflection.MethodBase.GetCurrentMethod.Name, MELRADEXBase.EnterExitTraceLevels.Full)
             If m_CPUCounter Is Nothing Then
                 ' The first NextValue on a new processor counter has no earlier sample to compare
                 ' with, so this call only primes it and leaves the limit and the next recompute
@@ -142,8 +142,8 @@ Partial Public Class TaskQueueManager
                 ElseIf MaxThreadCount > 16 Then
                     MaxThreadCount = 16
                 End If
-                If cSPI.cSPILog.LogIsActive AndAlso _MaxThreadPoolSize <> MaxThreadCount Then
-                    cSPI.cSPILog.InsertMsg(String.Format("MaxThreadPoolSize limited to {0:n0} due to CPU utilization of {1:n0}%", MaxThreadCount, Utilization), True, True)
+                If cSPI.cMELRADEXLog.LogIsActive AndAlso _MaxThreadPoolSize <> MaxThreadCount Then
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("MaxThreadPoolSize limited to {0:n0} due to CPU utilization of {1:n0}%", MaxThreadCount, Utilization), True, True)
                 End If
                 _MaxThreadPoolSize = MaxThreadCount
                 ' The counter needs a gap between samples to give a meaningful value, so the next
@@ -154,12 +154,12 @@ Partial Public Class TaskQueueManager
             ' The error is not rethrown, so _MaxThreadPoolSize keeps its previous value.
             SPI_AssertErrAttach(ex, "", "")
         Finally
-            cSPI.SPIExit(EnterLevel)
+            cSPI.MELRADEXExit(EnterLevel)
         End Try
     End Sub
 
     Public Function JournalActiveQIDs() As List(Of Guid)
-        Using LockWait As New SPIMutexWait(LockJrnlQueues)
+        Using LockWait As New MELRADEXMutexWait(LockJrnlQueues)
             ' The HashSet collapses duplicate QIDs, so each queue id appears once even when many
             ' requests share it or it is in both collections.
             Dim QIDs As New HashSet(Of Guid)
@@ -188,7 +188,7 @@ Partial Public Class TaskQueueManager
 
         Public Property RelIdx As Integer
         Public Property RootIdx As Integer
-        Public Property NextSelfChangeExpire As DateTime = SPIBase.DBDateSafeMax
+        Public Property NextSelfChangeExpire As DateTime = MELRADEXBase.DBDateSafeMax
         ''' <summary>
         ''' Keys compare ordinal and case-insensitive, so names that differ only in case share one
         ''' entry.
@@ -219,7 +219,7 @@ Friend Class WorkerThreadItem
     Private Shared m_ActiveWorkerThreads As New LinkedList(Of WorkerThreadItem)
     Private Shared m_IdleThreadPool As New LinkedList(Of WorkerThreadItem)
     Private Shared m_LockThreadPool As New Object
-    Private Shared m_NextIdleExpire As DateTime = SPIBase.DBDateSafeMax
+    Private Shared m_NextIdleExpire As DateTime = MELRADEXBase.DBDateSafeMax
 #End Region ' " Properties "
 
 #Region " Private Members "
@@ -253,8 +253,8 @@ Friend Class WorkerThreadItem
             If m_IdleThreadPool.Count > 0 Then
                 wtiThread = m_IdleThreadPool(0)
                 m_IdleThreadPool.RemoveFirst()
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg(String.Format("Idle thread re-used. ThreadId={0}, m_IdleThreadPool.Count={1:n0}", wtiThread.m_Thread.ManagedThreadId, m_IdleThreadPool.Count), True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("Idle thread re-used. ThreadId={0}, m_IdleThreadPool.Count={1:n0}", wtiThread.m_Thread.ManagedThreadId, m_IdleThreadPool.Count), True, True)
                 End If
             Else
                 wtiThread = New WorkerThreadItem
@@ -264,8 +264,8 @@ Friend Class WorkerThreadItem
                 wtiThread.m_Thread.IsBackground = True
                 wtiThread.m_Thread.Start()
 
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg(String.Format("New worker thread created. ThreadId={0}", wtiThread.m_Thread.ManagedThreadId), True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("New worker thread created. ThreadId={0}", wtiThread.m_Thread.ManagedThreadId), True, True)
                 End If
             End If
             m_ActiveWorkerThreads.AddLast(wtiThread)
@@ -273,9 +273,9 @@ Friend Class WorkerThreadItem
             wtiThread.TerminateThread = False
             wtiThread.m_RequestsToSend = RequestsToSend
             ' An active thread must not look expired to the idle scan.
-            wtiThread.m_IdleExpiration = SPIBase.DBDateSafeMax
+            wtiThread.m_IdleExpiration = MELRADEXBase.DBDateSafeMax
             If DateTime.UtcNow >= m_NextIdleExpire Then
-                m_NextIdleExpire = SPIBase.DBDateSafeMax
+                m_NextIdleExpire = MELRADEXBase.DBDateSafeMax
                 ' The loop walks backwards, so removing an entry does not shift the entries still
                 ' to be visited. Threads that stay idle keep the earliest remaining expiry in
                 ' m_NextIdleExpire.
@@ -284,8 +284,8 @@ Friend Class WorkerThreadItem
                     With wtiCheck
                         If DateTime.UtcNow >= .m_IdleExpiration Then
                             m_IdleThreadPool.Remove(wtiCheck)
-                            If cSPI.cSPILog.LogIsActive Then
-                                cSPI.cSPILog.InsertMsg(String.Format("Releasing idle ThreadId={0}, m_IdleThreadPool.Count={1:n0}", wtiCheck.m_Thread.ManagedThreadId, m_IdleThreadPool.Count), True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then
+                                cSPI.cMELRADEXLog.InsertMsg(String.Format("Releasing idle ThreadId={0}, m_IdleThreadPool.Count={1:n0}", wtiCheck.m_Thread.ManagedThreadId, m_IdleThreadPool.Count), True, True)
                             End If
                             ' The flag is set before the event, so the woken thread leaves its
                             ' loop instead of running old requests.
@@ -307,7 +307,7 @@ Friend Class WorkerThreadItem
     Friend Shared Sub TerminateAllThreads()
         Dim EnterLevel As Integer
         Try
-            EnterLevel = cSPI.SPIEnter(ModuleName & ".TerminateAllThreads", SPIBase.EnterExitTraceLevels.Full)
+            EnterLevel = cSPI.MELRADEXEnter(ModuleName & ".TerminateAllThreads", MELRADEXBase.EnterExitTraceLevels.Full)
             Dim wtiThreadList As New List(Of WorkerThreadItem)
             ' Threads are flagged and woken under the lock but joined outside it. An exiting
             ' thread takes m_LockThreadPool in ThreadWork, so joining while holding the lock would
@@ -339,7 +339,7 @@ Friend Class WorkerThreadItem
         Catch ex As Exception
             SPI_AssertNotify(ex, "", "")
         Finally
-            cSPI.SPIExit(EnterLevel)
+            cSPI.MELRADEXExit(EnterLevel)
         End Try
     End Sub ' TerminateAllThreads
 #End Region ' " Friend Methods "
@@ -351,7 +351,7 @@ Friend Class WorkerThreadItem
         End If
         Dim EnterLevel As Integer
         Try
-            EnterLevel = cSPI.SPIEnter(ModuleName & ".ThreadWork", SPIBase.EnterExitTraceLevels.Full)
+            EnterLevel = cSPI.MELRADEXEnter(ModuleName & ".ThreadWork", MELRADEXBase.EnterExitTraceLevels.Full)
 
             While Not TerminateThread
                 m_WaitForWork.WaitOne()
@@ -384,7 +384,7 @@ Friend Class WorkerThreadItem
         Catch ex As Exception
             SPI_AssertNotify(ex, "", "")
         Finally
-            cSPI.SPIExit(EnterLevel)
+            cSPI.MELRADEXExit(EnterLevel)
             ' The thread disposes its own item on every exit path, including after an exception.
             Me.Dispose()
             cSPI.ThreadRelease()
@@ -399,7 +399,7 @@ Friend Class WorkerThreadItem
         If Not Me.disposedValue Then
             If disposing Then
                 Try
-                    EnterLevel = cSPI.SPIEnter(ModuleName & ".Dispose", SPIBase.EnterExitTraceLevels.Full)
+                    EnterLevel = cSPI.MELRADEXEnter(ModuleName & ".Dispose", MELRADEXBase.EnterExitTraceLevels.Full)
                     SyncLock m_LockThreadPool
                         If m_RequestsToSend IsNot Nothing Then
                             ' m_RequestsToSend is the list passed to StartTask, so clearing it
@@ -415,7 +415,7 @@ Friend Class WorkerThreadItem
                 Catch ex As Exception
                     SPI_AssertNotify(ex, "", "")
                 Finally
-                    cSPI.SPIExit(EnterLevel)
+                    cSPI.MELRADEXExit(EnterLevel)
                 End Try
             End If
         End If

@@ -7,7 +7,7 @@ using System.Diagnostics;
 using LandaRia;
 using ZendaTec;
 using SyncSQLDBLib;
-using static SPIBaseSource;
+using static MELRADEXBaseSource;
 
 namespace SyncQMgrLib
 {
@@ -28,7 +28,7 @@ namespace SyncQMgrLib
                     int iEnter = 0;
                     try
                     {
-                        iEnter = cSPI.SPIEnter("SyncQMgr.Dispose", SPIBase.EnterExitTraceLevels.All);
+                        iEnter = cMELRADEX.MELRADEXEnter("SyncQMgr.Dispose", MELRADEXBase.EnterExitTraceLevels.All);
 
                         if (m_PumpRequestTask != null)
                         {
@@ -69,11 +69,11 @@ namespace SyncQMgrLib
                     }
                     catch (Exception ex)
                     {
-                        SPI_AssertErrAttach(ex, "");
+                        MELRADEX_AssertErrAttach(ex, "");
                     }
                     finally
                     {
-                        cSPI.SPIExit(iEnter);
+                        cMELRADEX.MELRADEXExit(iEnter);
                     }
                 }
             }
@@ -113,7 +113,7 @@ namespace SyncQMgrLib
             iRC = Guid.Empty;
             try
             {
-                iEnter = cSPI.SPIEnter("SyncQMgr.JrnlItemAlreadyQueued", SPIBase.EnterExitTraceLevels.All);
+                iEnter = cMELRADEX.MELRADEXEnter("SyncQMgr.JrnlItemAlreadyQueued", MELRADEXBase.EnterExitTraceLevels.All);
 
                 LockJrnlQueues.WaitOne();
 
@@ -129,8 +129,8 @@ namespace SyncQMgrLib
 
                         var RKey = JrnlItem.RequestKeyValue;
 
-                        if (cSPI.cSPILog.LogIsActive)
-                            cSPI.cSPILog.InsertMsg($"Altering JrnlWorkQueue JrnlItemNumber={JrnlItem.JrnlItemNumber} to JrnlItemNumber={m_JrnlItemNumber + 1}, WhenToProcess from {JrnlItem.WhenToProcess.ToLocalTime()} to {NewProcessTime.ToLocalTime()}");
+                        if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                            cMELRADEX.cMELRADEXLog.InsertMsg($"Altering JrnlWorkQueue JrnlItemNumber={JrnlItem.JrnlItemNumber} to JrnlItemNumber={m_JrnlItemNumber + 1}, WhenToProcess from {JrnlItem.WhenToProcess.ToLocalTime()} to {NewProcessTime.ToLocalTime()}");
 
                         // RequestKeyValue is built from WhenToProcess and JrnlItemNumber, so the
                         // entry must leave the SortedList under its old key before either value
@@ -153,7 +153,7 @@ namespace SyncQMgrLib
                         m_JrnlWorkQueued.Set(); //May have inserted sooner in queue than was already there
                     }
 
-                    cSPI.cSPILog.InsertMsg("Found queued Jrnl: " + 
+                    cMELRADEX.cMELRADEXLog.InsertMsg("Found queued Jrnl: " + 
                         $"QID={JrnlItem.QID.ToString()}, JrnlItemNumber={JrnlItem.JrnlItemNumber}, WhenToProcess.ToLocalTime={JrnlItem.WhenToProcess.ToLocalTime():yyyy-MM-dd HH:mm:ss}, Path={JrnlItem.Subfolder}{JrnlItem.PrimaryFileName}");
 
                     iRC = JrnlItem.QID;
@@ -174,19 +174,19 @@ namespace SyncQMgrLib
                 }
                 if (JrnlItem != null)
                 {
-                    cSPI.cSPILog.InsertMsg("Found completed Jrnl: " + $"QID={JrnlItem.QID.ToString()}, JrnlItemNumber={JrnlItem.JrnlItemNumber}, Path={JrnlItem.Subfolder}{JrnlItem.PrimaryFileName}");
+                    cMELRADEX.cMELRADEXLog.InsertMsg("Found completed Jrnl: " + $"QID={JrnlItem.QID.ToString()}, JrnlItemNumber={JrnlItem.JrnlItemNumber}, Path={JrnlItem.Subfolder}{JrnlItem.PrimaryFileName}");
 
                     iRC = JrnlItem.QID;
                 }
             }
             catch (Exception ex)
             {
-                SPI_AssertErrAttach(ex, "");
+                MELRADEX_AssertErrAttach(ex, "");
                 throw;
             }
             finally
             {
-                cSPI.SPIExit(iEnter);
+                cMELRADEX.MELRADEXExit(iEnter);
                 LockJrnlQueues.ReleaseMutex();
             }
 
@@ -200,7 +200,7 @@ namespace SyncQMgrLib
 
             try
             {
-                iEnter = cSPI.SPIEnter("SyncQMgr.RequestAlreadyExists", SPIBase.EnterExitTraceLevels.All);
+                iEnter = cMELRADEX.MELRADEXEnter("SyncQMgr.RequestAlreadyExists", MELRADEXBase.EnterExitTraceLevels.All);
 
                 LockJrnlQueues.WaitOne();
 
@@ -209,17 +209,17 @@ namespace SyncQMgrLib
                 var Key = Request.NodeItemId + Request.PrimaryFileName.ToUpperInvariant();
                 iRC = m_QueueIndexes.ContainsKey(Key);
                 if (iRC)
-                    if (cSPI.cSPILog.LogIsActive)
-                        cSPI.cSPILog.InsertMsg($"Request key={Key} is already in QueueIndexes");
+                    if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                        cMELRADEX.cMELRADEXLog.InsertMsg($"Request key={Key} is already in QueueIndexes");
             }
             catch (Exception ex)
             {
-                SPI_AssertErrAttach(ex, "");
+                MELRADEX_AssertErrAttach(ex, "");
                 throw;
             }
             finally
             {
-                cSPI.SPIExit(iEnter);
+                cMELRADEX.MELRADEXExit(iEnter);
                 LockJrnlQueues.ReleaseMutex();
             }
 
@@ -244,8 +244,8 @@ namespace SyncQMgrLib
                 if (Request.NodeItemId.StartsWith(Folder.Key))
                 {
                     if (Trace)
-                        if (cSPI.cSPILog.LogIsActive)
-                            cSPI.cSPILog.InsertMsg($"Delaying RequestId={Request.RequestId} because an active folder delete or rename was found for RequestId={Folder.Value.ToString()}, NodeItemId={Folder.Key}");
+                        if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                            cMELRADEX.cMELRADEXLog.InsertMsg($"Delaying RequestId={Request.RequestId} because an active folder delete or rename was found for RequestId={Folder.Value.ToString()}, NodeItemId={Folder.Key}");
 
                     return true; //Disallow all items dependent on a folder that includes file being deleted or renamed already Busy on request queue
                 }
@@ -276,8 +276,8 @@ namespace SyncQMgrLib
                         if (Request.NodeItemId.StartsWith(Folder.Key))
                         {
                             if (Trace)
-                                if (cSPI.cSPILog.LogIsActive)
-                                    cSPI.cSPILog.InsertMsg($"Delaying RequestId={Request.RequestId} because a folder delete is queued for RequestId={Folder.Value.ToString()}, NodeItemId={Folder.Key}");
+                                if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                                    cMELRADEX.cMELRADEXLog.InsertMsg($"Delaying RequestId={Request.RequestId} because a folder delete is queued for RequestId={Folder.Value.ToString()}, NodeItemId={Folder.Key}");
                             iRC = true;
                             break;
                         }
@@ -288,7 +288,7 @@ namespace SyncQMgrLib
             }
             catch (Exception ex)
             {
-                SPI_AssertErrAttach(ex, "");
+                MELRADEX_AssertErrAttach(ex, "");
                 throw;
             }
             finally
@@ -357,7 +357,7 @@ namespace SyncQMgrLib
 
             try
             {
-                iEnter = cSPI.SPIEnter("SyncQMgr.ActiveActions", SPIBase.EnterExitTraceLevels.All);
+                iEnter = cMELRADEX.MELRADEXEnter("SyncQMgr.ActiveActions", MELRADEXBase.EnterExitTraceLevels.All);
 
                 LockJrnlQueues.WaitOne();
 
@@ -369,8 +369,8 @@ namespace SyncQMgrLib
                     if (Request.NodeItemId.StartsWith(NodeItemId))
                         if (Request.PrimaryFileName != SureSyncTempFolder)
                         {
-                            if (cSPI.cSPILog.LogIsActive)
-                                cSPI.cSPILog.InsertMsg("RequestQueue item in use: " + Request.NodeItemId + Request.PrimaryFileName);
+                            if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                                cMELRADEX.cMELRADEXLog.InsertMsg("RequestQueue item in use: " + Request.NodeItemId + Request.PrimaryFileName);
 
                             iRC.Add(Request);
                         }
@@ -380,8 +380,8 @@ namespace SyncQMgrLib
                     if (Request.NodeItemId.StartsWith(NodeItemId))
                         if (Request.PrimaryFileName != SureSyncTempFolder)
                         {
-                            if (cSPI.cSPILog.LogIsActive)
-                                cSPI.cSPILog.InsertMsg("DelayedRequestQueue item in use: " + Request.NodeItemId + Request.PrimaryFileName);
+                            if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                                cMELRADEX.cMELRADEXLog.InsertMsg("DelayedRequestQueue item in use: " + Request.NodeItemId + Request.PrimaryFileName);
 
                             iRC.Add(Request);
                         }
@@ -391,8 +391,8 @@ namespace SyncQMgrLib
                     if (Request.NodeItemId.StartsWith(NodeItemId))
                         if (Request.PrimaryFileName != SureSyncTempFolder)
                         {
-                            if (cSPI.cSPILog.LogIsActive)
-                                cSPI.cSPILog.InsertMsg("BusyRequest item in use: " + Request.NodeItemId + Request.PrimaryFileName);
+                            if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                                cMELRADEX.cMELRADEXLog.InsertMsg("BusyRequest item in use: " + Request.NodeItemId + Request.PrimaryFileName);
 
                             iRC.Add(Request);
                         }
@@ -403,26 +403,26 @@ namespace SyncQMgrLib
                     if (Request.NodeItemId.StartsWith(NodeItemId))
                         if (Request.PrimaryFileName != SureSyncTempFolder)
                         {
-                            if (cSPI.cSPILog.LogIsActive)
-                                cSPI.cSPILog.InsertMsg("CompletedRequestQueue item in use: " + Request.NodeItemId + Request.PrimaryFileName);
+                            if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                                cMELRADEX.cMELRADEXLog.InsertMsg("CompletedRequestQueue item in use: " + Request.NodeItemId + Request.PrimaryFileName);
 
                             iRC.Add(Request);
                         }
                 }
 
                 if (iRC.Count > 0)
-                    if (cSPI.cSPILog.LogIsActive)
-                        cSPI.cSPILog.InsertMsg($"{iRC.Count:n0} ActiveActions found for NodeItemId={NodeItemId}");
+                    if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                        cMELRADEX.cMELRADEXLog.InsertMsg($"{iRC.Count:n0} ActiveActions found for NodeItemId={NodeItemId}");
 
             }
             catch (Exception ex)
             {
-                SPI_AssertErrAttach(ex, "");
+                MELRADEX_AssertErrAttach(ex, "");
                 throw;
             }
             finally
             {
-                cSPI.SPIExit(iEnter);
+                cMELRADEX.MELRADEXExit(iEnter);
                 LockJrnlQueues.ReleaseMutex();
             }
 
@@ -437,7 +437,7 @@ namespace SyncQMgrLib
             int iEnter = 0;
             try
             {
-                iEnter = cSPI.SPIEnter("SyncQMgr." + System.Reflection.MethodBase.GetCurrentMethod().Name, SPIBase.EnterExitTraceLevels.All);
+                iEnter = cMELRADEX.MELRADEXEnter("SyncQMgr." + System.Reflection.MethodBase.GetCurrentMethod().Name, MELRADEXBase.EnterExitTraceLevels.All);
 
                 float CPUUtil = 0;
 
@@ -470,9 +470,9 @@ namespace SyncQMgrLib
                 else if (MaxThreads > 16) //Limit parallel active files to 16 for now = too many file handles makes synccli unmanageable in memory
                     MaxThreads = 16;
 
-                if (cSPI.cSPILog.LogIsActive)
+                if (cMELRADEX.cMELRADEXLog.LogIsActive)
                     if (_MaxThreadPoolSize != MaxThreads)
-                        cSPI.cSPILog.InsertMsg($"MaxThreadPoolSize limited to {MaxThreads:n0} due to CPU utilization of {CPUUtil:n0}%");
+                        cMELRADEX.cMELRADEXLog.InsertMsg($"MaxThreadPoolSize limited to {MaxThreads:n0} due to CPU utilization of {CPUUtil:n0}%");
 
                 _MaxThreadPoolSize = MaxThreads;
 
@@ -482,11 +482,11 @@ namespace SyncQMgrLib
             }
             catch (Exception ex)
             {
-                SPI_AssertErrAttach(ex, "");
+                MELRADEX_AssertErrAttach(ex, "");
             }
             finally
             {
-                cSPI.SPIExit(iEnter);
+                cMELRADEX.MELRADEXExit(iEnter);
             }
         }
         #endregion
@@ -511,7 +511,7 @@ namespace SyncQMgrLib
             /// <summary>
             /// DBDateSafeMax means nothing is due to expire.
             /// </summary>
-            public DateTime NextSelfChangeExpire { get; set; } = SPIBase.DBDateSafeMax; //set to time of soonest m_NextExpire if all items greated than it have been removed
+            public DateTime NextSelfChangeExpire { get; set; } = MELRADEXBase.DBDateSafeMax; //set to time of soonest m_NextExpire if all items greated than it have been removed
 
         }
     
@@ -521,7 +521,7 @@ namespace SyncQMgrLib
         /// </summary>
         public List<Guid> JournalActiveQIDs()
         {
-            using (new SPIMutexWait(LockJrnlQueues)){ 
+            using (new MELRADEXMutexWait(LockJrnlQueues)){ 
 
                 // A HashSet, so a QID present in both the queued and completed collections is
                 // listed once.

@@ -1,5 +1,5 @@
 Imports LandaRia.SPIHelper
-Imports ElvaVo.SPIEnums
+Imports ElvaVo.MELRADEXEnums
 Imports SyncSQLDBLib
 Imports ZendaTec
 Imports LandaRia
@@ -15,9 +15,9 @@ Partial Public Class TaskQueueManager
 
         Dim methodReturn As Integer = 0
         Try
-            cSPI.cSPILog.BufferedLinesMax = 30
+            cSPI.cMELRADEXLog.BufferedLinesMax = 30
             Dim enterExitLevel As Integer = 1
-            methodReturn = cSPI.SPIEnter("TaskQueueManager.AsyncSendRequests", enterExitLevel)
+            methodReturn = cSPI.MELRADEXEnter("TaskQueueManager.AsyncSendRequests", enterExitLevel)
             Dim RequestCount As Integer
             Dim TotalRequestsHandled As Integer = 0
 
@@ -41,7 +41,7 @@ Partial Public Class TaskQueueManager
                             For Each ap As ZendaTec.ActionPath In req.ActionPaths
                                 If ap.ActionResult = ActionPath.ActionResults.Pending Then
                                     ap.ActionResult = ActionPath.ActionResults.ErrorComServiceNotFound
-                                    ap.ResultEx = New SPIException(cSPI, Nothing, 3, String.Format(SPI_Msg(5483), req.ComServerName), SPIBase.EventSeverity.Error, SPIBase.EventCategory.ComServerError)
+                                    ap.ResultEx = New MELRADEXException(cSPI, Nothing, 3, String.Format(SPI_Msg(5483), req.ComServerName), MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.ComServerError)
                                 End If
                             Next
                             ' A missing service gets a pre-signaled placeholder so waitHandles,
@@ -64,8 +64,8 @@ Partial Public Class TaskQueueManager
                                 svc = m_ComServiceSet.LocalServiceItem
                             End If
                             Dim del As ComServiceItem.FileIOFileTaskRequestDelegate = New ComServiceItem.FileIOFileTaskRequestDelegate(AddressOf svc.FileIOFileTaskRequest)
-                            If cSPI.cSPILog.LogIsActive Then
-                                cSPI.cSPILog.InsertMsg(String.Format("AsyncCall to FileIOFileTaskRequest for RequestId={0} on {1}", req.RequestId, req.ComServerName))
+                            If cSPI.cMELRADEXLog.LogIsActive Then
+                                cSPI.cMELRADEXLog.InsertMsg(String.Format("AsyncCall to FileIOFileTaskRequest for RequestId={0} on {1}", req.RequestId, req.ComServerName))
                             End If
                             Dim ar As IAsyncResult = del.BeginInvoke(req, True, Int32.MaxValue, Nothing, Nothing)
                             dels.Add(del)
@@ -108,7 +108,7 @@ Partial Public Class TaskQueueManager
                             For Each ap As ZendaTec.ActionPath In reqOrig.ActionPaths
                                 If ap.ActionResult = ActionPath.ActionResults.Pending Then
                                     ap.ActionResult = ActionPath.ActionResults.ErrorComServiceNotFound
-                                    ap.ResultEx = New SPIException(cSPI, Nothing, 0, String.Format(SPI_Msg(6214), reqOrig.ComServerName), SPIBase.EventSeverity.Error, SPIBase.EventCategory.ComServerError)
+                                    ap.ResultEx = New MELRADEXException(cSPI, Nothing, 0, String.Format(SPI_Msg(6214), reqOrig.ComServerName), MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.ComServerError)
                                 End If
                             Next
                             ' Requests that failed dont get sent to their target 
@@ -133,7 +133,7 @@ Partial Public Class TaskQueueManager
                                 RequestsToSend.Item(i) = reqComplt
                             Catch excInvk As Exception
                                 SPI_AssertErrAttach(excInvk)
-                                If RequestsToSend.Item(i).ex Is Nothing Then RequestsToSend.Item(i).ex = New SPIException(cSPI, excInvk)
+                                If RequestsToSend.Item(i).ex Is Nothing Then RequestsToSend.Item(i).ex = New MELRADEXException(cSPI, excInvk)
                             End Try
                         End If
                     Next
@@ -182,9 +182,9 @@ Partial Public Class TaskQueueManager
             Catch ex As Exception
                 SPI_AssertNotify(ex)
             Finally
-                cSPI.SPIExit(methodReturn)
+                cSPI.MELRADEXExit(methodReturn)
                 If LockJrnlQueues IsNot Nothing Then LockJrnlQueues.ReleaseMutex()
-                cSPI.cSPILog.FlushBufferedLines()
+                cSPI.cMELRADEXLog.FlushBufferedLines()
             End Try
         End Try
     End Sub
@@ -205,7 +205,7 @@ Partial Public Class TaskQueueManager
         Dim methodReturn As Integer
         Dim ExistingRequest As FileTaskRequest = Nothing
         Try
-            methodReturn = cSPI.SPIEnter("TaskQueueManager.QueueJrnlWork", 1)
+            methodReturn = cSPI.MELRADEXEnter("TaskQueueManager.QueueJrnlWork", 1)
             ' The mutex is held for the whole method and released in Finally, including on Exit
             ' Try and on the Nothing-request exception.
             Me.LockJrnlQueues.WaitOne()
@@ -213,7 +213,7 @@ Partial Public Class TaskQueueManager
             If Request Is Nothing Then Throw New ApplicationException("FileTaskRequest is nothing.")
             With Request
                 If .ActionPaths Is Nothing Then
-                    cSPI.cSPILog.InsertMsg("FileTaskRequest ActionPaths is nothing. ", True, True)
+                    cSPI.cMELRADEXLog.InsertMsg("FileTaskRequest ActionPaths is nothing. ", True, True)
                     Exit Try
                 End If
                 If Request.ActionPaths IsNot Nothing Then
@@ -257,7 +257,7 @@ Partial Public Class TaskQueueManager
                             m_JrnlWorkQueueIndexes.TryGetValue(RenameFRNKey.ToString, ExistingRequest)
 
                             If ExistingRequest IsNot Nothing AndAlso .TriggerPathIdx = ExistingRequest.TriggerPathIdx Then
-                                cSPI.cSPILog.InsertMsg("Matched on FRN Key=" & RenameFRNKey.ToString, True, True)
+                                cSPI.cMELRADEXLog.InsertMsg("Matched on FRN Key=" & RenameFRNKey.ToString, True, True)
                                 ' A Rename Old event, or (next branch) a Rename New whose name
                                 ' differs from the matched request's new name, becomes a basis
                                 ' change with no FRN and falls through to the path match.
@@ -269,8 +269,8 @@ Partial Public Class TaskQueueManager
                                     .MonReason = USN_ReasonCodes.BASIS_INFORMATION_CHANGE
                                     RenameFRNKey = Nothing
                                     ExistingRequest = Nothing
-                                    If cSPI.cSPILog.LogIsActive Then
-                                        cSPI.cSPILog.InsertMsg("Preventing the merge of a new Rename Old into an existing rename. ", True, True)
+                                    If cSPI.cMELRADEXLog.LogIsActive Then
+                                        cSPI.cMELRADEXLog.InsertMsg("Preventing the merge of a new Rename Old into an existing rename. ", True, True)
                                     End If
                                 ElseIf (ExistingRequest.MonReason And USN_ReasonCodes.RENAME_NEW_NAME) <> 0 AndAlso ExistingRequest.TriggerPathIdx >= 0 _
                                         AndAlso .Subfolder & .PrimaryFileName <> ExistingRequest.ActionPaths.Item(ExistingRequest.TriggerPathIdx).NewFileName Then
@@ -281,8 +281,8 @@ Partial Public Class TaskQueueManager
                                     .MonReason = USN_ReasonCodes.BASIS_INFORMATION_CHANGE
                                     RenameFRNKey = Nothing
                                     ExistingRequest = Nothing
-                                    If cSPI.cSPILog.LogIsActive Then
-                                        cSPI.cSPILog.InsertMsg("Preventing the merge of a new Rename New into an existing rename. ", True, True)
+                                    If cSPI.cMELRADEXLog.LogIsActive Then
+                                        cSPI.cMELRADEXLog.InsertMsg("Preventing the merge of a new Rename New into an existing rename. ", True, True)
                                     End If
                                 ElseIf ExistingRequest.TriggerPathIdx < 0 Then
                                     'This is a first/confirm event so just let the logic later in this sub handle merging
@@ -293,10 +293,10 @@ Partial Public Class TaskQueueManager
                                     If Not .Subfolder.Equals(ExistingRequest.Subfolder, StringComparison.InvariantCultureIgnoreCase) OrElse
                                                 Not .PrimaryFileName.Equals(ExistingRequest.ActionPaths.Item(ExistingRequest.TriggerPathIdx).NewFileName, StringComparison.InvariantCultureIgnoreCase) Then
                                         RenameMatched = True
-                                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Matched for full rename on JrnlItemNumber={0}. NewName={1}", ExistingRequest.JrnlItemNumber, .Subfolder & .PrimaryFileName), True, True)
+                                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Matched for full rename on JrnlItemNumber={0}. NewName={1}", ExistingRequest.JrnlItemNumber, .Subfolder & .PrimaryFileName), True, True)
                                     Else
 
-                                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Matched for case change rename on JrnlItemNumber={0}. NewName={1}", ExistingRequest.JrnlItemNumber, .Subfolder & .PrimaryFileName), True, True)
+                                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Matched for case change rename on JrnlItemNumber={0}. NewName={1}", ExistingRequest.JrnlItemNumber, .Subfolder & .PrimaryFileName), True, True)
                                     End If
                                     ExistingRequest.MonReason = ExistingRequest.MonReason Or .MonReason
                                     ' The bound comes from the new request, so the existing
@@ -340,8 +340,8 @@ Partial Public Class TaskQueueManager
                 ' The path lookup runs only when no FRN match was kept.
                 If ExistingRequest Is Nothing AndAlso Me.m_JrnlWorkQueueIndexes.TryGetValue(PathKey, ExistingRequest) Then
 
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(String.Format("Matched on path for JrnlItemNumber={0}, QID={1}", ExistingRequest.JrnlItemNumber, ExistingRequest.QID.ToString), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg(String.Format("Matched on path for JrnlItemNumber={0}, QID={1}", ExistingRequest.JrnlItemNumber, ExistingRequest.QID.ToString), True, True)
                     End If
 
                     'Remove any existing FRN entries in the JrnlWorkQueueIndexes
@@ -366,8 +366,8 @@ Partial Public Class TaskQueueManager
 #End Region
 
                 If ExistingRequest IsNot Nothing Then
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg(
                             String.Format("New jrnl WhenToProcess.ToLocalTime={0:yyyy-MM-dd HH:mm:ss}, Flags={1}, MonReason={2}", .WhenToProcess.ToLocalTime, .Flags, .MonReason) &
                             Environment.NewLine &
                             String.Format("Existing jrnl WhenToProcess.ToLocalTime={0:yyyy-MM-dd HH:mm:ss}, Flags={1}, MonReason={2}", ExistingRequest.WhenToProcess.ToLocalTime, ExistingRequest.Flags, ExistingRequest.MonReason),
@@ -389,7 +389,7 @@ Partial Public Class TaskQueueManager
                     ' non-Close event adopts its time, so the earliest-time rule below cannot pull
                     ' it forward.
                     If (.MonReason And USN_ReasonCodes.CLOSE) = 0 AndAlso _
-                            (ExistingRequest.RetryReason = SPIBase.EventCategory.JrnlEventForOfflineSPIObject OrElse ExistingRequest.RetryReason = SPIBase.EventCategory.VolumeIsNotMounted) Then
+                            (ExistingRequest.RetryReason = MELRADEXBase.EventCategory.JrnlEventForOfflineSPIObject OrElse ExistingRequest.RetryReason = MELRADEXBase.EventCategory.VolumeIsNotMounted) Then
                         .WhenToProcess = ExistingRequest.WhenToProcess
                     End If
 
@@ -443,8 +443,8 @@ Partial Public Class TaskQueueManager
                         End If
                         ExistingRequest.ActionPaths.Item(.TriggerPathIdx).FRN = Request.ActionPaths.Item(.TriggerPathIdx).FRN
                         Me.m_JrnlWorkQueueIndexes.Add(RenameFRNKey.ToString, ExistingRequest)
-                        If cSPI.cSPILog.LogIsActive Then
-                            cSPI.cSPILog.InsertMsg(String.Format("JrnlWorkQueueIndexes entry added for JrnlItemNumber={0}, Key={1}", ExistingRequest.JrnlItemNumber, RenameFRNKey.ToString), True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then
+                            cSPI.cMELRADEXLog.InsertMsg(String.Format("JrnlWorkQueueIndexes entry added for JrnlItemNumber={0}, Key={1}", ExistingRequest.JrnlItemNumber, RenameFRNKey.ToString), True, True)
                         End If
                     End If
                 Else
@@ -458,13 +458,13 @@ Partial Public Class TaskQueueManager
                     ' PathKey is absent here: reaching this branch means the path lookup above ran
                     ' and failed.
                     m_JrnlWorkQueueIndexes.Add(PathKey, Request)
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(String.Format("JrnlWorkQueueIndexes entry added for JrnlItemNumber={0}, Key={1}", Request.JrnlItemNumber, PathKey), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg(String.Format("JrnlWorkQueueIndexes entry added for JrnlItemNumber={0}, Key={1}", Request.JrnlItemNumber, PathKey), True, True)
                     End If
                     If RenameFRNKey IsNot Nothing Then
                         m_JrnlWorkQueueIndexes.Add(RenameFRNKey.ToString, Request)
-                        If cSPI.cSPILog.LogIsActive Then
-                            cSPI.cSPILog.InsertMsg(String.Format("JrnlWorkQueueIndexes entry added for JrnlItemNumber={0}, Key={1}", Request.JrnlItemNumber, RenameFRNKey.ToString), True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then
+                            cSPI.cMELRADEXLog.InsertMsg(String.Format("JrnlWorkQueueIndexes entry added for JrnlItemNumber={0}, Key={1}", Request.JrnlItemNumber, RenameFRNKey.ToString), True, True)
                         End If
                     End If
 
@@ -472,8 +472,8 @@ Partial Public Class TaskQueueManager
                     ' waiting.
                     m_JrnlWorkQueued.Set()
                     QueueJrnlWork = True
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(String.Format("Queued JrnlItemNumber={0}, IdxRel={1}, QID={2}, WhenToProcess.ToLocalTime={3:yyyy-MM-dd HH:mm:ss}" &
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg(String.Format("Queued JrnlItemNumber={0}, IdxRel={1}, QID={2}, WhenToProcess.ToLocalTime={3:yyyy-MM-dd HH:mm:ss}" &
                             vbCrLf & "Path={4}", .JrnlItemNumber, .IdxRel, .QID.ToString, .WhenToProcess.ToLocalTime, .NodeItemId & .PrimaryFileName),
                             True, True)
                     End If
@@ -483,12 +483,12 @@ Partial Public Class TaskQueueManager
         Catch ex As Exception
             SPI_AssertErrAttach(ex, "", "")
             If Request IsNot Nothing Then
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Request to Queue: " & Request.ToString, True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Request to Queue: " & Request.ToString, True, True)
             End If
-            If ExistingRequest IsNot Nothing Then cSPI.cSPILog.InsertMsg("ExistingQueueItem: " & ExistingRequest.ToString, True, True)
+            If ExistingRequest IsNot Nothing Then cSPI.cMELRADEXLog.InsertMsg("ExistingQueueItem: " & ExistingRequest.ToString, True, True)
             Throw
         Finally
-            cSPI.SPIExit(methodReturn)
+            cSPI.MELRADEXExit(methodReturn)
             Me.LockJrnlQueues.ReleaseMutex()
         End Try
 
@@ -504,7 +504,7 @@ Partial Public Class TaskQueueManager
         Dim methodReturn As Integer
 
         Try
-            methodReturn = cSPI.SPIEnter("TaskQueueManager.ReQueueJrnlWork", 1)
+            methodReturn = cSPI.MELRADEXEnter("TaskQueueManager.ReQueueJrnlWork", 1)
 
             Me.LockJrnlQueues.WaitOne()
 
@@ -514,8 +514,8 @@ Partial Public Class TaskQueueManager
                 .WhenToProcess = NewWhenToProcess
                 m_JrnlWorkQueue.Add(Request.RequestKeyValue, Request)
                 m_JrnlWorkQueued.Set()
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg(String.Format("Re-Queued JrnlItemNumber={0}, IdxRel={1}, QID={2}, WhenToProcess.ToLocalTime={3:yyyy-MM-dd HH:mm:ss}" &
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("Re-Queued JrnlItemNumber={0}, IdxRel={1}, QID={2}, WhenToProcess.ToLocalTime={3:yyyy-MM-dd HH:mm:ss}" &
                                 vbCrLf & "Path={4}", .JrnlItemNumber, .IdxRel, .QID.ToString, .WhenToProcess.ToLocalTime, .NodeItemId & .PrimaryFileName),
                                 True, True)
                 End If
@@ -525,7 +525,7 @@ Partial Public Class TaskQueueManager
             SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPIExit(methodReturn)
+            cSPI.MELRADEXExit(methodReturn)
             Me.LockJrnlQueues.ReleaseMutex()
         End Try
 

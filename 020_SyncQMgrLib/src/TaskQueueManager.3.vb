@@ -8,7 +8,7 @@ Partial Public Class TaskQueueManager
 	Private m_AllowDiskBusyThrottle As Boolean = True
 	Public SureSyncTempFolder As String = "~~SureSync.tmp"		' Temp folder used to stage files
 
-	Private m_NextMaxThreadCalc As Date = LandaRia.SPIBase.DBDateZero
+	Private m_NextMaxThreadCalc As Date = LandaRia.MELRADEXBase.DBDateZero
 	''' <summary>
 	''' List of pending file action (copy, create folder, ...) requests for a journal item.
 	''' Included in journal event period manager.
@@ -66,7 +66,7 @@ Partial Public Class TaskQueueManager
 	''' Used to synchronize access to work queues
 	''' </summary>
 	''' <remarks></remarks>
-	Private _LockJrnlQueues As New LandaRia.SPIMutexTraced("LockJrnlQueues")
+	Private _LockJrnlQueues As New LandaRia.MELRADEXMutexTraced("LockJrnlQueues")
 	Private m_Terminating As Boolean = False
 	Private m_TerminatingRelation As Boolean = False
 
@@ -97,7 +97,7 @@ Partial Public Class TaskQueueManager
 		Dim bReturnStatus As Boolean = False
 
 		Try
-			_Sts = cSPI.SPIEnter("TaskQueueManager.ReQueueCompeletedJrnl", LandaRia.SPIBase.EnterExitTraceLevels.Enter)
+			_Sts = cSPI.MELRADEXEnter("TaskQueueManager.ReQueueCompeletedJrnl", LandaRia.MELRADEXBase.EnterExitTraceLevels.Enter)
 
 			LockJrnlQueues.WaitOne()
 
@@ -122,8 +122,8 @@ Partial Public Class TaskQueueManager
 						' Set even when WhenToProcess is in the future. GetJrnlWork then resets
 						' the event and reports the wait in NextAvailTime.
 						m_JrnlWorkQueued.Set()
-						If cSPI.cSPILog.LogIsActive Then
-							cSPI.cSPILog.InsertMsg(String.Format("Re-Queued JrnlItemNumber={0}, IdxRel={1}, QID={2}, WhenToProcess.ToLocalTime={3:yyyy-MM-dd HH:mm:ss}" & vbNewLine _
+						If cSPI.cMELRADEXLog.LogIsActive Then
+							cSPI.cMELRADEXLog.InsertMsg(String.Format("Re-Queued JrnlItemNumber={0}, IdxRel={1}, QID={2}, WhenToProcess.ToLocalTime={3:yyyy-MM-dd HH:mm:ss}" & vbNewLine _
 																															& "Path={4}", _
 																															.JrnlItemNumber, .IdxRel, .QID.ToString, .WhenToProcess.ToLocalTime, _
 																															.NodeItemId & .PrimaryFileName), True, True)
@@ -137,7 +137,7 @@ Partial Public Class TaskQueueManager
 			SPI_AssertErrAttach(ex)
 			Throw
 		Finally
-			cSPI.SPIExit(_Sts)
+			cSPI.MELRADEXExit(_Sts)
 			LockJrnlQueues.ReleaseMutex()
 		End Try
 		Return bReturnStatus
@@ -158,13 +158,13 @@ Partial Public Class TaskQueueManager
 		Dim JrnlWorkItem As FileTaskRequest = Nothing
 
 		Try
-			_Sts = cSPI.SPIEnter("TaskQueueManager.GetJrnlWork", LandaRia.SPIBase.EnterExitTraceLevels.Enter)
+			_Sts = cSPI.MELRADEXEnter("TaskQueueManager.GetJrnlWork", LandaRia.MELRADEXBase.EnterExitTraceLevels.Enter)
 
 			LockJrnlQueues.WaitOne()
 
 			' DBDateZero means there is no wait time. It stays so when an item is returned or the
 			' queue is empty.
-			NextAvailTime = LandaRia.SPIBase.DBDateZero
+			NextAvailTime = LandaRia.MELRADEXBase.DBDateZero
 			If m_JrnlWorkQueue.Count > 0 Then
 				' Only the first entry in RequestKey order is tested. Later entries are not
 				' returned ahead of it, even if they are already due.
@@ -191,7 +191,7 @@ Partial Public Class TaskQueueManager
 				Else
 					' NextAvailTime was just set to DBDateZero, so this always takes the head
 					' entry's WhenToProcess.
-					If JrnlWorkItem.WhenToProcess < NextAvailTime OrElse NextAvailTime = LandaRia.SPIBase.DBDateZero Then
+					If JrnlWorkItem.WhenToProcess < NextAvailTime OrElse NextAvailTime = LandaRia.MELRADEXBase.DBDateZero Then
 						NextAvailTime = JrnlWorkItem.WhenToProcess
 					End If
 					m_JrnlWorkQueued.Reset()
@@ -202,9 +202,9 @@ Partial Public Class TaskQueueManager
 				' not removed, so they are logged again on every call with an empty queue.
 				If m_JrnlWorkQueueIndexes.Count <> 0 AndAlso m_JrnlWorkQueue.Count = 0 Then
 					' This is an error
-					cSPI.cSPILog.InsertMsg("JrnlWorkQueueIndexes exist when no Journal entries exist. ", True, True)
+					cSPI.cMELRADEXLog.InsertMsg("JrnlWorkQueueIndexes exist when no Journal entries exist. ", True, True)
 					For Each kvp As KeyValuePair(Of String, FileTaskRequest) In m_JrnlWorkQueueIndexes
-						cSPI.cSPILog.InsertMsg(String.Format("Key={0}, JrnlItemNumber={1}",
+						cSPI.cMELRADEXLog.InsertMsg(String.Format("Key={0}, JrnlItemNumber={1}",
 																								 kvp.Key, kvp.Value.JrnlItemNumber), True, True)
 					Next
 				End If
@@ -216,15 +216,15 @@ Partial Public Class TaskQueueManager
 			SPI_AssertErrAttach(ex)
 			Throw
 		Finally
-			If cSPI.cSPILog.LogIsActive Then
+			If cSPI.cMELRADEXLog.LogIsActive Then
 				If JrnlWorkItem IsNot Nothing Then
-					cSPI.cSPILog.InsertMsg("Returning JrnlItemNumber=" & JrnlWorkItem.JrnlItemNumber, True, True)
+					cSPI.cMELRADEXLog.InsertMsg("Returning JrnlItemNumber=" & JrnlWorkItem.JrnlItemNumber, True, True)
 				Else
-					cSPI.cSPILog.InsertMsg(String.Format("NextAvailTime.ToLocalTime={0:yyyy-MM-dd HH:mm:ss}", NextAvailTime.ToLocalTime), True, True)
+					cSPI.cMELRADEXLog.InsertMsg(String.Format("NextAvailTime.ToLocalTime={0:yyyy-MM-dd HH:mm:ss}", NextAvailTime.ToLocalTime), True, True)
 				End If
 			End If
 
-			cSPI.SPIExit(_Sts)
+			cSPI.MELRADEXExit(_Sts)
 
 			LockJrnlQueues.ReleaseMutex()
 		End Try
@@ -267,13 +267,13 @@ Partial Public Class TaskQueueManager
 		Dim _Sts As Integer
 
 		Try
-			_Sts = cSPI.SPIEnter("TaskQueueManager.ReleaseJrnlWorkItem", LandaRia.SPIBase.EnterExitTraceLevels.Enter)
+			_Sts = cSPI.MELRADEXEnter("TaskQueueManager.ReleaseJrnlWorkItem", LandaRia.MELRADEXBase.EnterExitTraceLevels.Enter)
 
 			LockJrnlQueues.WaitOne()
 
 			If JrnlWorkItem.ActionPaths Is Nothing Then
 				' In case JrnlWorkItem.Dispose() or JrnlWorkItem.ClearData() has been called, just return True
-				cSPI.cSPILog.InsertMsg("JrnlWorkItem already disposed. " & vbNewLine & JrnlWorkItem.ToString, True, True)
+				cSPI.cMELRADEXLog.InsertMsg("JrnlWorkItem already disposed. " & vbNewLine & JrnlWorkItem.ToString, True, True)
 				Return True
 			End If
 			If ReleaseJrnlWorkItem(JrnlWorkItem, True) Then
@@ -289,7 +289,7 @@ Partial Public Class TaskQueueManager
 					If JrnlWorkItem.TriggerPathIdx >= 0 Then
 						For Each ptrPath As ActionPath In JrnlWorkItem.ActionPaths
 							If ptrPath IsNot Nothing AndAlso Len(ptrPath.NewFileName) > 0 Then
-								Dim TriggerFolderPath As String = cSPI.SPI_GetFileFromPath(ptrPath.NewFileName).ToUpperInvariant
+								Dim TriggerFolderPath As String = cSPI.MELRADEX_GetFileFromPath(ptrPath.NewFileName).ToUpperInvariant
 								MoveToJrnlItem = (From rq In m_JrnlWorkQueue.Values
 																	Where rq.PrimaryFileName.ToUpperInvariant = TriggerFolderPath
 																	Select rq).FirstOrDefault
@@ -310,8 +310,8 @@ Partial Public Class TaskQueueManager
 						' The lock stays held for the receiving item, so ptrReleaseFileLock is not
 						' called and m_PendingLockCloses is unchanged.
 						MoveToJrnlItem.Flags = MoveToJrnlItem.Flags Or FileTaskRequest.RequestFlags.FileLockHeldFwkSvr
-						If cSPI.cSPILog.LogIsActive Then
-							cSPI.cSPILog.InsertMsg(String.Format("FileLockHeld flag moved from RequestId={0} to RequestId={1}", JrnlWorkItem.RequestId, MoveToJrnlItem.RequestId), True, True)
+						If cSPI.cMELRADEXLog.LogIsActive Then
+							cSPI.cMELRADEXLog.InsertMsg(String.Format("FileLockHeld flag moved from RequestId={0} to RequestId={1}", JrnlWorkItem.RequestId, MoveToJrnlItem.RequestId), True, True)
 						End If
 					Else
 						ptrReleaseFileLock(JrnlWorkItem)
@@ -324,7 +324,7 @@ Partial Public Class TaskQueueManager
 			SPI_AssertErrAttach(ex)
 			Throw
 		Finally
-			cSPI.SPIExit(_Sts)
+			cSPI.MELRADEXExit(_Sts)
 			LockJrnlQueues.ReleaseMutex()
 		End Try
 		Return False
@@ -337,9 +337,9 @@ Partial Public Class TaskQueueManager
 		Dim _Sts As Integer
 
 		Try
-			_Sts = cSPI.SPIEnter("TaskQueueManager.ReleaseJrnlWorkItem", LandaRia.SPIBase.EnterExitTraceLevels.Enter)
+			_Sts = cSPI.MELRADEXEnter("TaskQueueManager.ReleaseJrnlWorkItem", LandaRia.MELRADEXBase.EnterExitTraceLevels.Enter)
 			If JrnlWorkItem.ActionPaths Is Nothing Then
-				cSPI.cSPILog.InsertMsg("JrnlWorkItem already disposed. " & vbNewLine & JrnlWorkItem.ToString, True, True)
+				cSPI.cMELRADEXLog.InsertMsg("JrnlWorkItem already disposed. " & vbNewLine & JrnlWorkItem.ToString, True, True)
 				Return True
 			End If
 			' While terminating, the item is released whatever QIDInUse reports.
@@ -347,8 +347,8 @@ Partial Public Class TaskQueueManager
 				 Not m_Terminating AndAlso _
 				 QIDInUse(JrnlWorkItem) Then
 				' Don't release the CompleteJrnlItem unless rest of queued requests have been completed. 
-				If cSPI.cSPILog.LogIsActive Then
-					cSPI.cSPILog.InsertMsg(String.Format("JrnlItemNumber={0}, QID={1}, RequestId={2}, not released. ", _
+				If cSPI.cMELRADEXLog.LogIsActive Then
+					cSPI.cMELRADEXLog.InsertMsg(String.Format("JrnlItemNumber={0}, QID={1}, RequestId={2}, not released. ", _
 																							 JrnlWorkItem.JrnlItemNumber, JrnlWorkItem.QID.ToString, JrnlWorkItem.RequestId) & vbNewLine _
 																							& "Placed in CompletedJrnlWork. ", True, True)
 				End If
@@ -364,8 +364,8 @@ Partial Public Class TaskQueueManager
 				If RemoveFromJrnlQueue Then
 					Dim Key As RequestKey = JrnlWorkItem.RequestKeyValue
 					If m_JrnlWorkQueue.ContainsKey(Key) Then
-						If cSPI.cSPILog.LogIsActive Then
-							cSPI.cSPILog.InsertMsg(String.Format("Releasing JrnlItemNumber={0}, QID={1}, RequestId={2}. ", _
+						If cSPI.cMELRADEXLog.LogIsActive Then
+							cSPI.cMELRADEXLog.InsertMsg(String.Format("Releasing JrnlItemNumber={0}, QID={1}, RequestId={2}. ", _
 																									 JrnlWorkItem.JrnlItemNumber, JrnlWorkItem.QID.ToString, JrnlWorkItem.RequestId), True, True)
 						End If
 
@@ -379,7 +379,7 @@ Partial Public Class TaskQueueManager
 			SPI_AssertErrAttach(ex)
 			Throw
 		Finally
-			cSPI.SPIExit(_Sts)
+			cSPI.MELRADEXExit(_Sts)
 		End Try
 	End Function
 
@@ -396,7 +396,7 @@ Partial Public Class TaskQueueManager
 		Dim bReturnStatus As Boolean
 
 		Try
-			_Sts = cSPI.SPIEnter("TaskQueueManager.JrnlWorkHasOlderUSN", LandaRia.SPIBase.EnterExitTraceLevels.Enter)
+			_Sts = cSPI.MELRADEXEnter("TaskQueueManager.JrnlWorkHasOlderUSN", LandaRia.MELRADEXBase.EnterExitTraceLevels.Enter)
 			LockJrnlQueues.WaitOne()
 			bReturnStatus = False
 			VolumeKey = VolumeKey.ToUpperInvariant
@@ -406,7 +406,7 @@ Partial Public Class TaskQueueManager
 					' A request without ActionPaths was disposed while still queued. This is
 					' treated as an error and thrown rather than skipped.
 					If ftRequest.ActionPaths Is Nothing Then
-						cSPI.cSPILog.InsertMsg("Disposed request found in JrnlWorkQueue. " & vbNewLine & ftRequest.ToString, True, True)
+						cSPI.cMELRADEXLog.InsertMsg("Disposed request found in JrnlWorkQueue. " & vbNewLine & ftRequest.ToString, True, True)
 						Throw New ApplicationException("Disposed request found in JrnlWorkQueue. ")
 					End If
 					For Each TestPath As ActionPath In ftRequest.ActionPaths
@@ -419,7 +419,7 @@ Partial Public Class TaskQueueManager
 			For Each ptrTask In m_CompletedJrnlWork
 				If ptrTask.IdxRel = RelationIdx Then
 					If ptrTask.ActionPaths Is Nothing Then
-						cSPI.cSPILog.InsertMsg("Disposed request found in JrnlWorkQueue. " & vbNewLine & ptrTask.ToString, True, True)
+						cSPI.cMELRADEXLog.InsertMsg("Disposed request found in JrnlWorkQueue. " & vbNewLine & ptrTask.ToString, True, True)
 						Throw New ApplicationException("Disposed request found in JrnlWorkQueue. ")
 					End If
 					For Each TestPath As ActionPath In ptrTask.ActionPaths
@@ -433,7 +433,7 @@ Partial Public Class TaskQueueManager
 			SPI_AssertErrAttach(ex)
 			Throw
 		Finally
-			cSPI.SPIExit(_Sts)
+			cSPI.MELRADEXExit(_Sts)
 			LockJrnlQueues.ReleaseMutex()
 		End Try
 		Return bReturnStatus
@@ -446,20 +446,20 @@ Partial Public Class TaskQueueManager
 		RetVal = m_JrnlWorkQueue.Count
 		' LowJrnlDate is DBDateSafeMax for an empty queue. Otherwise it is the WhenToProcess of
 		' the first entry in RequestKey order.
-		LowJrnlDate = LandaRia.SPIBase.DBDateSafeMax
+		LowJrnlDate = LandaRia.MELRADEXBase.DBDateSafeMax
 		If RetVal > 0 Then
 			LowJrnlDate = m_JrnlWorkQueue.Values(0).WhenToProcess
 		End If
 
-		If cSPI.cSPILog.LogIsActive Then
-			cSPI.cSPILog.InsertMsg(String.Format("JrnlWorkQueue.Count={0:n0}, CompletedJrnlWork.Count={1:n0}, BusyFolderDeletesAndRenames.Count={2:n0}, BusyRequests={3:n0} ", _
+		If cSPI.cMELRADEXLog.LogIsActive Then
+			cSPI.cMELRADEXLog.InsertMsg(String.Format("JrnlWorkQueue.Count={0:n0}, CompletedJrnlWork.Count={1:n0}, BusyFolderDeletesAndRenames.Count={2:n0}, BusyRequests={3:n0} ", _
 																					 m_JrnlWorkQueue.Count, m_CompletedJrnlWork.Count, m_BusyFolderDeletesAndRenames.Count, m_BusyRequests.Count) & vbNewLine _
 																					 & String.Format("PendingLockCloses={0:n0}, RequestQueue.Count={1:n0}, DelayedRequestQueue.Count={2:n0}, CompletedRequestQueue.Count={3:n0}", _
 																					 m_PendingLockCloses, m_RequestQueue.Count, m_DelayedRequestQueue.Count, m_CompletedRequestQueue.Count) & vbNewLine _
 																					 & String.Format("LowJrnlDate.ToLocalTime={0:yyyy-MM-dd HH:mm:ss}, m_QueuedFolderDeletes={1:n0}", _
 																					 LowJrnlDate.ToLocalTime, m_QueuedFolderDeletes.Count), True, True)
 			For Each kvp As KeyValuePair(Of String, Guid) In m_BusyFolderDeletesAndRenames
-				cSPI.cSPILog.InsertMsg(String.Format("Busy folder delete/rename active for RequestId={0}, NodeItemId={1}", kvp.Value, kvp.Key), True, True)
+				cSPI.cMELRADEXLog.InsertMsg(String.Format("Busy folder delete/rename active for RequestId={0}, NodeItemId={1}", kvp.Value, kvp.Key), True, True)
 			Next
 		End If
 		LockJrnlQueues.ReleaseMutex()
@@ -482,7 +482,7 @@ Partial Public Class TaskQueueManager
 		Dim iCount As Integer = 0
 
 		Try
-			_Sts = cSPI.SPIEnter("TaskQueueManager.JrnlPurgeForFolder", LandaRia.SPIBase.EnterExitTraceLevels.Enter)
+			_Sts = cSPI.MELRADEXEnter("TaskQueueManager.JrnlPurgeForFolder", LandaRia.MELRADEXBase.EnterExitTraceLevels.Enter)
 
 			LockJrnlQueues.WaitOne()
 
@@ -530,7 +530,7 @@ Partial Public Class TaskQueueManager
 			SPI_AssertErrAttach(ex)
 			Throw
 		Finally
-			cSPI.SPIExit(_Sts)
+			cSPI.MELRADEXExit(_Sts)
 			LockJrnlQueues.ReleaseMutex()
 		End Try
 		Return iCount
@@ -554,14 +554,14 @@ Partial Public Class TaskQueueManager
 		Dim iCount As Integer = 0
 
 		Try
-			_Sts = cSPI.SPIEnter("TaskQueueManager.JrnlPurgeSubfolders", LandaRia.SPIBase.EnterExitTraceLevels.Enter)
+			_Sts = cSPI.MELRADEXEnter("TaskQueueManager.JrnlPurgeSubfolders", LandaRia.MELRADEXBase.EnterExitTraceLevels.Enter)
 
 			LockJrnlQueues.WaitOne()
 
 			' The pattern is IdxRel, "|", the subfolder after SPI_BackslashAtEnd and
 			' SPI_RemoveLikeCharacters, upper-cased, then "*". It matches NodeItemIds that start
 			' with that text.
-			Dim SearchString As String = IdxRel.ToString & "|" & cSPI.SPI_RemoveLikeCharacters(cSPI.SPI_BackslashAtEnd(Subfolder, "\")).ToUpperInvariant & "*"
+			Dim SearchString As String = IdxRel.ToString & "|" & cSPI.SPI_RemoveLikeCharacters(cSPI.MELRADEX_BackslashAtEnd(Subfolder, "\")).ToUpperInvariant & "*"
 			For IDX As Integer = m_JrnlWorkQueue.Count - 1 To 0 Step -1
 				With m_JrnlWorkQueue.Values(IDX)
 					If .IdxRel = IdxRel AndAlso .NodeItemId Like SearchString Then
@@ -581,7 +581,7 @@ Partial Public Class TaskQueueManager
 			SPI_AssertErrAttach(ex)
 			Throw
 		Finally
-			cSPI.SPIExit(_Sts)
+			cSPI.MELRADEXExit(_Sts)
 			LockJrnlQueues.ReleaseMutex()
 		End Try
 		Return iCount
@@ -591,13 +591,13 @@ Partial Public Class TaskQueueManager
 	''' <param name="ComServiceSet">Instance of ComServiceSet for CoService requests</param>
 	''' <param name="PrivateTracing">If true this taskq manager will maintain detailed trace configuration</param>
 	''' <remarks></remarks>
-	Public Sub New(clsSPI As LandaRia.SPIBase, ComServiceSet As SPIComServiceSetLib.ComServiceSet, Optional PrivateTracing As Boolean = True)
+	Public Sub New(clsSPI As LandaRia.MELRADEXBase, ComServiceSet As SPIComServiceSetLib.ComServiceSet, Optional PrivateTracing As Boolean = True)
 		Dim _Sts As Integer
 
 		' Assigned before the Try because SPIEnter and the Finally both use cSPI.
 		SPICommonSource.cSPI = clsSPI
 		Try
-			_Sts = cSPI.SPIEnter("TaskQueueManager.New", LandaRia.SPIBase.EnterExitTraceLevels.Enter)
+			_Sts = cSPI.MELRADEXEnter("TaskQueueManager.New", LandaRia.MELRADEXBase.EnterExitTraceLevels.Enter)
 			cSPI.TraceDLLVersion()
 
 			' Holds the most recently constructed manager.
@@ -618,7 +618,7 @@ Partial Public Class TaskQueueManager
 			SPI_AssertErrAttach(ex)
 			Throw
 		Finally
-			cSPI.SPIExit(_Sts)
+			cSPI.MELRADEXExit(_Sts)
 		End Try
 	End Sub
 

@@ -1,7 +1,7 @@
-Imports ElvaVo.SPIEnums
+Imports ElvaVo.MELRADEXEnums
 Imports System.Threading
 Imports SPIComServiceSetLib
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports ZendaTec
 Imports ZendaTec.ActionPath
 Imports ZendaTec.FileTaskRequest
@@ -19,17 +19,17 @@ Partial Public Class TaskQueueManager
         Dim EnterTraceIdx As Integer
         Dim RequestForDeletes As FileTaskRequest
         ' When the program is ending or the lock is gone, the task is not queued as completed.
-        If cSPI.SPI_TerminateProgram OrElse LockJrnlQueues Is Nothing Then
+        If cSPI.MELRADEX_TerminateProgram OrElse LockJrnlQueues Is Nothing Then
             Exit Sub
         End If
         Try
-            EnterTraceIdx = cSPI.SPIEnter("TaskQueueManager.FileTaskRequestComplete")
+            EnterTraceIdx = cSPI.MELRADEXEnter("TaskQueueManager.FileTaskRequestComplete")
 
             RequestForDeletes = Request
             ' The caller's variable is Nothing after this call.
             Request = Nothing
-            If cSPI.cSPILog.LogIsActive Then _
-                cSPI.cSPILog.InsertMsg("Completed RequestId=" & RequestForDeletes.RequestId.ToString, True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then _
+                cSPI.cMELRADEXLog.InsertMsg("Completed RequestId=" & RequestForDeletes.RequestId.ToString, True, True)
 
             ' Mark current path as lost
             For Each ActionPath In RequestForDeletes.ActionPaths
@@ -50,7 +50,7 @@ Partial Public Class TaskQueueManager
                     (RequestForDeletes.FileAction = FileTaskRequest.ActionRequests.frRename OrElse
                     RequestForDeletes.FileAction = FileTaskRequest.ActionRequests.frSourceDelete) Then
                 With RequestForDeletes
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Completed folder delete/rename with RequestId=" & .RequestId.ToString & ", NodeItemId=" & .NodeItemId & ", PrimaryFileName=" & .PrimaryFileName, True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Completed folder delete/rename with RequestId=" & .RequestId.ToString & ", NodeItemId=" & .NodeItemId & ", PrimaryFileName=" & .PrimaryFileName, True, True)
                     Dim FolderKey As String
                     If RequestForDeletes.PrimaryFileName = SureSyncTempFolder Then
                         FolderKey = RequestForDeletes.NodeItemId
@@ -75,7 +75,7 @@ Partial Public Class TaskQueueManager
             SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPIExit(EnterTraceIdx)
+            cSPI.MELRADEXExit(EnterTraceIdx)
             If LockTaken Then LockJrnlQueues.ReleaseMutex()
         End Try
     End Sub
@@ -87,13 +87,13 @@ Partial Public Class TaskQueueManager
 
         Try
             ' Allow for deep stack traces.
-            cSPI.cSPILog.BufferedLinesMax = 20
-            ExitTraceIdx = cSPI.SPIEnter("TaskQueueManager.PumpRequests")
+            cSPI.cMELRADEXLog.BufferedLinesMax = 20
+            ExitTraceIdx = cSPI.MELRADEXEnter("TaskQueueManager.PumpRequests")
 
             NextAvailableTime = DBDateZero
             Do ' Loop forever
                 ' Restored on each pass because it is set to 0 just before a request is sent.
-                cSPI.cSPILog.BufferedLinesMax = 20
+                cSPI.cMELRADEXLog.BufferedLinesMax = 20
                 If NextAvailableTime <> DBDateZero Then
                     SleepTime = NextAvailableTime - Date.UtcNow
                     ' Waits at least 500 ms even when the next request is overdue (negative
@@ -126,7 +126,7 @@ Partial Public Class TaskQueueManager
 
                 If Not FileTaskRequest Is Nothing Then
                     Interlocked.Increment(m_SentToServiceCount)
-                    cSPI.cSPILog.InsertMsg(
+                    cSPI.cMELRADEXLog.InsertMsg(
                         String.Format(
                             "Queuing to worker thread: FileAction={0}, RequestId={1}, m_RequestQueue.Count={2:n0}" &
                             Environment.NewLine &
@@ -137,7 +137,7 @@ Partial Public Class TaskQueueManager
                             m_DelayedRequestQueue.Count,
                             m_BusyRequests.Count,
                             m_SentToServiceCount), True, True)
-                    cSPI.cSPILog.BufferedLinesMax = 0
+                    cSPI.cMELRADEXLog.BufferedLinesMax = 0
                     ' On this path LockJrnlQueues is still held when the request is handed over.
                     ' Only the empty branch below releases it here.
                     SendRequestToService(FileTaskRequest)
@@ -149,12 +149,12 @@ Partial Public Class TaskQueueManager
         Catch ex As Exception
             ' Any failure in the pump ends the whole program, and this loop is not restarted.
             SPI_AssertNotify(ex, "", "")
-            cSPI.cSPILog.DumpWrapTrace()
-            cSPI.SPI_TerminateProgram = True
+            cSPI.cMELRADEXLog.DumpWrapTrace()
+            cSPI.MELRADEX_TerminateProgram = True
             m_Terminating = True
 
         Finally
-            cSPI.SPIExit(ExitTraceIdx)
+            cSPI.MELRADEXExit(ExitTraceIdx)
             cSPI.ThreadRelease()
         End Try
 
@@ -165,18 +165,18 @@ Partial Public Class TaskQueueManager
 
         NextAvailTime = DBDateZero
         Try
-            ExitTraceIdx = cSPI.SPIEnter("TaskQueueManager.GetNextFileTaskRequest")
+            ExitTraceIdx = cSPI.MELRADEXEnter("TaskQueueManager.GetNextFileTaskRequest")
             Do
                 If m_Terminating OrElse m_TerminatingRelation Then
-                    If cSPI.cSPILog.LogIsActive Then _
-                        cSPI.cSPILog.InsertMsg("m_Terminating=" & m_Terminating & ", m_TerminatingRelation=" & m_TerminatingRelation, True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then _
+                        cSPI.cMELRADEXLog.InsertMsg("m_Terminating=" & m_Terminating & ", m_TerminatingRelation=" & m_TerminatingRelation, True, True)
                     m_RequestQueued.Reset()
                     Exit Try
                 End If
 
                 If m_RequestQueue.Count = 0 Then
-                    If cSPI.cSPILog.LogIsActive Then _
-                        cSPI.cSPILog.InsertMsg("RequestQueue is empty.", True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then _
+                        cSPI.cMELRADEXLog.InsertMsg("RequestQueue is empty.", True, True)
                     m_RequestQueued.Reset()
                     Exit Try
                 End If
@@ -190,8 +190,8 @@ Partial Public Class TaskQueueManager
                     NextAvailTime = CandidateRequest.WhenToProcess
                     m_RequestQueued.Reset()
                     CandidateRequest = Nothing
-                    If cSPI.cSPILog.LogIsActive Then _
-                        cSPI.cSPILog.InsertMsg( _
+                    If cSPI.cMELRADEXLog.LogIsActive Then _
+                        cSPI.cMELRADEXLog.InsertMsg( _
                             String.Format(
                                 "Next request scheduled to run at LocalTime={0:yyyy-MM-dd HH:mm:ss}, m_RequestQueue.Count={1:n0}, m_DelayedRequestQueue.Count={2:n0}",
                                 NextAvailTime.ToLocalTime,
@@ -208,16 +208,16 @@ Partial Public Class TaskQueueManager
                             CandidateRequest.FileAction = FileTaskRequest.ActionRequests.frSourceDelete Then
                         If ptrAnyScanPending(CandidateRequest) Then
                             m_DelayedRequestQueue.AddLast(CandidateRequest)
-                            If cSPI.cSPILog.LogIsActive Then _
-                                cSPI.cSPILog.InsertMsg("Scan pending for folder or subfolder. QID=" & CandidateRequest.QID & " placed on DelayedRequestQueue, Count=" & m_DelayedRequestQueue.Count.ToString("n0") & ", RequestId=" & CandidateRequest.RequestId.ToString, True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then _
+                                cSPI.cMELRADEXLog.InsertMsg("Scan pending for folder or subfolder. QID=" & CandidateRequest.QID & " placed on DelayedRequestQueue, Count=" & m_DelayedRequestQueue.Count.ToString("n0") & ", RequestId=" & CandidateRequest.RequestId.ToString, True, True)
                             CandidateRequest = Nothing
                             Continue Do
 
                         ElseIf ChildItemInUse(CandidateRequest, False, True) Then
                             m_DelayedRequestQueue.AddLast(CandidateRequest)
                             TestDelayedRequestQueue = True
-                            If cSPI.cSPILog.LogIsActive Then _
-                            cSPI.cSPILog.InsertMsg("Child item in use. RequestId=" & CandidateRequest.RequestId.ToString & " placed on DelayedRequestQueue, Count=" & m_DelayedRequestQueue.Count.ToString("n0"), True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then _
+                            cSPI.cMELRADEXLog.InsertMsg("Child item in use. RequestId=" & CandidateRequest.RequestId.ToString & " placed on DelayedRequestQueue, Count=" & m_DelayedRequestQueue.Count.ToString("n0"), True, True)
                             CandidateRequest = Nothing
                             Continue Do
 
@@ -226,8 +226,8 @@ Partial Public Class TaskQueueManager
                             ' + upper-case name + "\") blocks the delete or rename.
                             For Each CheckRequest As FileTaskRequest In m_BusyRequests.Values
                                 If CheckRequest.NodeItemId.StartsWith(CandidateRequest.NodeItemId & CandidateRequest.PrimaryFileName.ToUpperInvariant & "\") Then
-                                    If cSPI.cSPILog.LogIsActive Then _
-                                    cSPI.cSPILog.InsertMsg("Placed on DelayedRequestQueue because active task found in folder or subfolder for NodeItemId=" & CandidateRequest.NodeItemId, True, True)
+                                    If cSPI.cMELRADEXLog.LogIsActive Then _
+                                    cSPI.cMELRADEXLog.InsertMsg("Placed on DelayedRequestQueue because active task found in folder or subfolder for NodeItemId=" & CandidateRequest.NodeItemId, True, True)
                                     m_DelayedRequestQueue.AddLast(CandidateRequest)
                                     TestDelayedRequestQueue = True
                                     CandidateRequest = Nothing
@@ -247,15 +247,15 @@ Partial Public Class TaskQueueManager
                                     FolderKey = CandidateRequest.NodeItemId & CandidateRequest.PrimaryFileName.ToUpperInvariant & "\"
                                 End If
                                 If m_BusyFolderDeletesAndRenames.ContainsKey(FolderKey) Then
-                                    If cSPI.cSPILog.LogIsActive Then _
-                                        cSPI.cSPILog.InsertMsg("Moved to DelayedRequestQueue because folder delete/rename is already active blocking RequestId=" & .RequestId.ToString & ", NodeItemId=" & .NodeItemId & ", PrimaryFileName=" & .PrimaryFileName, True, True)
+                                    If cSPI.cMELRADEXLog.LogIsActive Then _
+                                        cSPI.cMELRADEXLog.InsertMsg("Moved to DelayedRequestQueue because folder delete/rename is already active blocking RequestId=" & .RequestId.ToString & ", NodeItemId=" & .NodeItemId & ", PrimaryFileName=" & .PrimaryFileName, True, True)
                                     m_DelayedRequestQueue.AddLast(CandidateRequest)
                                     TestDelayedRequestQueue = True
                                     CandidateRequest = Nothing
                                     Continue Do
                                 Else
-                                    If cSPI.cSPILog.LogIsActive Then _
-                                        cSPI.cSPILog.InsertMsg("Selecting folder delete/rename with RequestId=" & .RequestId.ToString & ", NodeItemId=" & .NodeItemId & ", PrimaryFileName=" & .PrimaryFileName, True, True)
+                                    If cSPI.cMELRADEXLog.LogIsActive Then _
+                                        cSPI.cMELRADEXLog.InsertMsg("Selecting folder delete/rename with RequestId=" & .RequestId.ToString & ", NodeItemId=" & .NodeItemId & ", PrimaryFileName=" & .PrimaryFileName, True, True)
                                     ' Held from here until FileTaskRequestComplete removes it, so
                                     ' a second delete or rename with the same key waits on the
                                     ' delayed queue.
@@ -272,8 +272,8 @@ Partial Public Class TaskQueueManager
                 ' Requests for which IsBusyFolderDeleteOrRename reports a clash are held back like
                 ' the folder cases above.
                 If IsBusyFolderDeleteOrRename(CandidateRequest, True) Then
-                    If cSPI.cSPILog.LogIsActive Then _
-                        cSPI.cSPILog.InsertMsg("Moved to DelayedRequestQueue because IsBusyFolderDelete=True. RequestId=" & CandidateRequest.RequestId.ToString & ", NodeItemId=" & CandidateRequest.NodeItemId & ", PrimaryFileName=" & CandidateRequest.PrimaryFileName, True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then _
+                        cSPI.cMELRADEXLog.InsertMsg("Moved to DelayedRequestQueue because IsBusyFolderDelete=True. RequestId=" & CandidateRequest.RequestId.ToString & ", NodeItemId=" & CandidateRequest.NodeItemId & ", PrimaryFileName=" & CandidateRequest.PrimaryFileName, True, True)
                     m_DelayedRequestQueue.AddLast(CandidateRequest)
                     TestDelayedRequestQueue = True
                     CandidateRequest = Nothing
@@ -290,8 +290,8 @@ Partial Public Class TaskQueueManager
                         With ActionPath
                             If .ActionResult = ActionResults.frReadyForCopy Then
                                 If m_ComServiceSet.FindServiceByComputerName(.ComServerNameUpper).DelayFileCopies Then
-                                    If cSPI.cSPILog.LogIsActive Then _
-                                        cSPI.cSPILog.InsertMsg(
+                                    If cSPI.cMELRADEXLog.LogIsActive Then _
+                                        cSPI.cMELRADEXLog.InsertMsg(
                                             String.Format(
                                                 "Moved to DelayedRequestQueue because {3} set DelayFileCopies. RequestId={0}, NodeItemId={1}, PrimaryFileName={2}",
                                                 CandidateRequest.RequestId,
@@ -322,12 +322,12 @@ Partial Public Class TaskQueueManager
         Catch ex As Exception
             ' A failure here also ends the program, and m_Terminating makes PumpRequests exit.
             SPI_AssertNotify(ex, "", "")
-            cSPI.cSPILog.DumpWrapTrace()
-            cSPI.SPI_TerminateProgram = True
+            cSPI.cMELRADEXLog.DumpWrapTrace()
+            cSPI.MELRADEX_TerminateProgram = True
             m_Terminating = True
 
         Finally
-            cSPI.SPIExit(ExitTraceIdx)
+            cSPI.MELRADEXExit(ExitTraceIdx)
         End Try
         Return CandidateRequest
 
@@ -363,14 +363,14 @@ Partial Public Class TaskQueueManager
                         m_QueueIndexes(.NodeItemId) -= 1
                         If m_QueueIndexes(.NodeItemId) = 0 Then
                             m_QueueIndexes.Remove(.NodeItemId)
-                            If cSPI.cSPILog.LogIsActive Then _
-                                cSPI.cSPILog.InsertMsg("Removing QueueIndex for NodeItemId=" & .NodeItemId, True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then _
+                                cSPI.cMELRADEXLog.InsertMsg("Removing QueueIndex for NodeItemId=" & .NodeItemId, True, True)
                         End If
                     Else
                         ' A request whose NodeItemId count is missing is not returned, and the
                         ' loop moves on to the next completed request. Its file-name count is
                         ' still lowered.
-                        cSPI.cSPILog.InsertMsg("QueueIndex NodeItemId not found=" & .NodeItemId, True, True)
+                        cSPI.cMELRADEXLog.InsertMsg("QueueIndex NodeItemId not found=" & .NodeItemId, True, True)
                         CompletedTaskRequest = Nothing
                     End If
 
@@ -380,11 +380,11 @@ Partial Public Class TaskQueueManager
                         m_QueueIndexes(FileKey) -= 1
                         If m_QueueIndexes(FileKey) = 0 Then
                             m_QueueIndexes.Remove(FileKey)
-                            If cSPI.cSPILog.LogIsActive Then _
-                                cSPI.cSPILog.InsertMsg("Removing QueueIndex for FileKey=" & FileKey, True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then _
+                                cSPI.cMELRADEXLog.InsertMsg("Removing QueueIndex for FileKey=" & FileKey, True, True)
                         End If
                     Else
-                        cSPI.cSPILog.InsertMsg("QueueIndex FileKey not found=" & FileKey, True, True)
+                        cSPI.cMELRADEXLog.InsertMsg("QueueIndex FileKey not found=" & FileKey, True, True)
                         CompletedTaskRequest = Nothing
                     End If
 
@@ -410,7 +410,7 @@ Partial Public Class TaskQueueManager
         Dim EnterTraceIdx As Integer
 
         Try
-            EnterTraceIdx = cSPI.SPIEnter("TaskQueueManager.ClearEventFilter")
+            EnterTraceIdx = cSPI.MELRADEXEnter("TaskQueueManager.ClearEventFilter")
 
             SyncLock m_SelfGenChangeEventsLock
                 m_SelfGenEventRoots.Clear()
@@ -420,7 +420,7 @@ Partial Public Class TaskQueueManager
             SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPIExit(EnterTraceIdx)
+            cSPI.MELRADEXExit(EnterTraceIdx)
         End Try
     End Sub
     Public Function SearchEventFilter(RelIdx As Integer,
@@ -434,7 +434,7 @@ Partial Public Class TaskQueueManager
         Dim SelfGenEvent As SelfGenEventRoot.SelfGenEvent = Nothing
 
         Try
-            EnterTraceIdx = cSPI.SPIEnter("TaskQueueManager.SearchEventFilter")
+            EnterTraceIdx = cSPI.MELRADEXEnter("TaskQueueManager.SearchEventFilter")
 
             ' Packs both indexes into one Long key, with RelIdx in the upper 32 bits and RootIndex
             ' in the lower 32. For example, RelIdx=3 and RootIndex=5 give 3 * 2^32 + 5 =
@@ -444,7 +444,7 @@ Partial Public Class TaskQueueManager
                 If Not m_SelfGenEventRoots.TryGetValue(RelRoot, SelfGenEventRoot) Then Exit Try
                 ' Normalized to the form SetEventFilter stores: no trailing backslash, upper
                 ' invariant.
-                Subpath = Cspi.SPI_NoBackslashAtEnd(Subpath).ToUpperInvariant
+                Subpath = Cspi.MELRADEX_NoBackslashAtEnd(Subpath).ToUpperInvariant
 
                 If SelfGenEventRoot.SelfGenChangeEvents.TryGetValue(Subpath, SelfGenEvent) Then
                     ' An event stamped after the entry's expiry means the entry is stale, so it is
@@ -452,8 +452,8 @@ Partial Public Class TaskQueueManager
                     ' still filters. Entries stamped DBDateSafeMax while a task runs never expire
                     ' here.
                     If EventTime > SelfGenEvent.ExpireTime Then
-                        If cSPI.cSPILog.LogIsActive Then _
-                            cSPI.cSPILog.InsertMsg(
+                        If cSPI.cMELRADEXLog.LogIsActive Then _
+                            cSPI.cMELRADEXLog.InsertMsg(
                                 String.Format(
                                     "Removing obsolete filter for RelIdx={0}, RootIndex={1}, SubPath={2}, ExpireTime={3:yyyy-MM-dd HH:mm:ss}, NewEventTime={4:yyyy-MM-dd HH:mm:ss}, ",
                                     RelIdx,
@@ -472,14 +472,14 @@ Partial Public Class TaskQueueManager
                 ' folder security change. Other ancestor entries are passed over and the walk
                 ' continues, and expired ones are removed on the way.
                 Do
-                    Subpath = cSPI.SPI_GetDirFromPath(Subpath, False)
+                    Subpath = cSPI.MELRADEX_GetDirFromPath(Subpath, False)
                     ' The walk ends here with the default result False once no ancestor has
                     ' matched.
                     If Len(Subpath) < 2 Then Exit Try
                     If SelfGenEventRoot.SelfGenChangeEvents.TryGetValue(Subpath, SelfGenEvent) Then
                         If EventTime > SelfGenEvent.ExpireTime Then
-                            If cSPI.cSPILog.LogIsActive Then _
-                                cSPI.cSPILog.InsertMsg(
+                            If cSPI.cMELRADEXLog.LogIsActive Then _
+                                cSPI.cMELRADEXLog.InsertMsg(
                                     String.Format(
                                         "Removing obsolete filter for RelIdx={0}, RootIndex={1}, SubPath={2}, ExpireTime={3:yyyy-MM-dd HH:mm:ss}, NewEventTime={4:yyyy-MM-dd HH:mm:ss}, ",
                                         RelIdx,
@@ -512,7 +512,7 @@ Partial Public Class TaskQueueManager
             SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPIExit(EnterTraceIdx)
+            cSPI.MELRADEXExit(EnterTraceIdx)
         End Try
     End Function
     ''' <summary>
@@ -531,7 +531,7 @@ Partial Public Class TaskQueueManager
         Dim AllowAddFilter As Boolean
 
         Try
-            EnterTraceIdx = cSPI.SPIEnter("TaskQueueManager.SetEventFilter")
+            EnterTraceIdx = cSPI.MELRADEXEnter("TaskQueueManager.SetEventFilter")
 
             With ftRequest
                 ' Ignoring TempFileRemove, FolderTempRemove and TempBackupRemove, because the path is already gone.
@@ -608,23 +608,23 @@ Partial Public Class TaskQueueManager
                                                 .SuperOpenParams.SecurityDescriptor IsNot Nothing)
 
                                 ' Parent folder name
-                                Subpath = Cspi.SPI_NoBackslashAtEnd(ftRequest.Subfolder).ToUpperInvariant
+                                Subpath = Cspi.MELRADEX_NoBackslashAtEnd(ftRequest.Subfolder).ToUpperInvariant
                                 ' Parent and rename entries never carry the folder flags, so they
                                 ' filter only events on that exact path.
                                 UpdateFilterItem(SelfGenEventRoot, Subpath, EventTime, AllowAddFilter, False, False)
                                 If Len(ActionPath.NewFileName) > 0 Then
                                     ' This path rename 
-                                    Subpath = Cspi.SPI_NoBackslashAtEnd(ActionPath.NewFileName).ToUpperInvariant
+                                    Subpath = Cspi.MELRADEX_NoBackslashAtEnd(ActionPath.NewFileName).ToUpperInvariant
                                     UpdateFilterItem(SelfGenEventRoot, Subpath, EventTime, AllowAddFilter, False, False)
                                     ' Parent folder of path rename
-                                    Subpath = cSPI.SPI_GetDirFromPath(ActionPath.NewFileName, False).ToUpperInvariant
+                                    Subpath = cSPI.MELRADEX_GetDirFromPath(ActionPath.NewFileName, False).ToUpperInvariant
                                     UpdateFilterItem(SelfGenEventRoot, Subpath, EventTime, AllowAddFilter, False, False)
                                 End If
                             End If
                         End With
                     Next
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg("Total active filters=" & SelfGenChangeEventsCount.ToString("n0"), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("Total active filters=" & SelfGenChangeEventsCount.ToString("n0"), True, True)
                     End If
 
                 End SyncLock
@@ -633,7 +633,7 @@ Partial Public Class TaskQueueManager
             SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPIExit(EnterTraceIdx)
+            cSPI.MELRADEXExit(EnterTraceIdx)
         End Try
     End Sub
     ''' <summary>
@@ -654,8 +654,8 @@ Partial Public Class TaskQueueManager
         If SelfGenChangeEvents.SelfGenChangeEvents.TryGetValue(Subpath, SelfGenEvent) Then
             If AllowAddFilter Then
                 If SelfGenEvent.ExpireTime <> EventTime Then
-                    If cSPI.cSPILog.LogIsActive Then _
-                        cSPI.cSPILog.InsertMsg( _
+                    If cSPI.cMELRADEXLog.LogIsActive Then _
+                        cSPI.cMELRADEXLog.InsertMsg( _
                             String.Format(
                                 "UpdateFilterItem Updating RelIdx={0}, RootIdx={1}, Subpath={2}, EventTime.ToLocalTime={3:yyyy-MM-dd HH:mm:ss}, IsFolderTrunc={4}, IsFolderSecurityChange={5}",
                                 SelfGenEventRoot.RelIdx,
@@ -675,8 +675,8 @@ Partial Public Class TaskQueueManager
                     If EventTime < DBDateSafeMax Then SelfGenChangeEvents.NextSelfGenExpires.Enqueue(Subpath)
                 End If
             Else
-                If cSPI.cSPILog.LogIsActive Then _
-                    cSPI.cSPILog.InsertMsg(
+                If cSPI.cMELRADEXLog.LogIsActive Then _
+                    cSPI.cMELRADEXLog.InsertMsg(
                         String.Format(
                             "UpdateFilterItem removing RelIdx={0}, RootIdx={1}, Subpath={2}",
                             SelfGenEventRoot.RelIdx,
@@ -687,8 +687,8 @@ Partial Public Class TaskQueueManager
                 SelfGenChangeEvents.SelfGenChangeEvents.Remove(Subpath)
             End If
         ElseIf AllowAddFilter Then
-            If cSPI.cSPILog.LogIsActive Then _
-                cSPI.cSPILog.InsertMsg(
+            If cSPI.cMELRADEXLog.LogIsActive Then _
+                cSPI.cMELRADEXLog.InsertMsg(
                     String.Format(
                         "UpdateFilterItem Adding RelIdx={0}, RootIdx={1}, Subpath={2}, EventTime.ToLocalTime={3:yyyy-MM-dd HH:mm:ss}, IsFolderTrunc={4}, IsFolderSecurityChange={5}",
                         SelfGenEventRoot.RelIdx,

@@ -40,9 +40,9 @@ Partial Public Class TaskQueueManager
       ' set.
       If EventTime < SelfGenEventRoot.NextSelfChangeExpire AndAlso _
          Not ForceScan Then
-        If cSPI.cSPILog.LogIsActive Then
+        If cSPI.cMELRADEXLog.LogIsActive Then
           With SelfGenEventRoot
-            cSPI.cSPILog.InsertMsg( _
+            cSPI.cMELRADEXLog.InsertMsg( _
               String.Format("Filters for RelIdx={0}, RootIndex={1}. " & _
                             "SelfGenChangeEvents.Count={2:n0}, " & _
                             "NextSelfChangeExpire.ToLocalTime={3:yyyy-MM-dd HH:mm:ss}, " & _
@@ -56,10 +56,10 @@ Partial Public Class TaskQueueManager
     End SyncLock
 
     Try
-      nLogTrace = cSPI.SPIEnter("TaskQueueManager.DiscardObsoleteEventFilters", cDefTrace)
+      nLogTrace = cSPI.MELRADEXEnter("TaskQueueManager.DiscardObsoleteEventFilters", cDefTrace)
       With SelfGenEventRoot
-        If cSPI.cSPILog.LogIsActive Then
-          cSPI.cSPILog.InsertMsg( _
+        If cSPI.cMELRADEXLog.LogIsActive Then
+          cSPI.cMELRADEXLog.InsertMsg( _
             String.Format("ForceScan={0}, EventTime={1:yyyy-MM-dd HH:mm:ss}, RelIdx={2}, " & _
                           "RootIndex={3}, NextSelfGenExpires.Count={4:n0}", _
                           ForceScan, EventTime.ToLocalTime, RelIdx, RootIndex, .NextSelfGenExpires.Count), True, True)
@@ -75,11 +75,11 @@ Partial Public Class TaskQueueManager
             If .SelfGenChangeEvents.TryGetValue(SubPath, SelfGenEvent) Then
               ' A filter at or past DBDateSafeMax never expires. Its queue entry is dropped, but
               ' the filter stays in SelfGenChangeEvents.
-              If SelfGenEvent.ExpireTime >= SPIBase.DBDateSafeMax Then
+              If SelfGenEvent.ExpireTime >= MELRADEXBase.DBDateSafeMax Then
                 .NextSelfGenExpires.Dequeue()
               ElseIf SelfGenEvent.ExpireTime > EventTime Then
-                If cSPI.cSPILog.LogIsActive Then
-                  cSPI.cSPILog.InsertMsg( _
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                  cSPI.cMELRADEXLog.InsertMsg( _
                     String.Format("Future expire time found for RelIdx={0}, " & _
                                   "RootIndex={1}, SubPath={2}, " & _
                                   "ExpireTime.ToLocalTime={3:yyyy-MM-dd HH:mm:ss}", _
@@ -88,8 +88,8 @@ Partial Public Class TaskQueueManager
                 ' We have gone as far as we can - this is the next time to discard one.
                 Exit While
               Else
-                If cSPI.cSPILog.LogIsActive Then
-                  cSPI.cSPILog.InsertMsg( _
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                  cSPI.cMELRADEXLog.InsertMsg( _
                     String.Format("Removing expired filter for RelIdx={0}, " & _
                                   "RootIndex={1}, SubPath={2}, " & _
                                   "ExpireTime.ToLocalTime={3:yyyy-MM-dd HH:mm:ss}", _
@@ -113,10 +113,10 @@ Partial Public Class TaskQueueManager
     Finally
       ' The early Exit Subs sit outside the Try, so this Finally only runs once SelfGenEventRoot
       ' has been found.
-      If cSPI.cSPILog.LogIsActive Then
+      If cSPI.cMELRADEXLog.LogIsActive Then
         SyncLock m_SelfGenChangeEventsLock
           With SelfGenEventRoot
-            cSPI.cSPILog.InsertMsg( _
+            cSPI.cMELRADEXLog.InsertMsg( _
               String.Format("Removed {0:n0} filters for RelIdx={1}, " & _
                             "RootIndex={2}. SelfGenChangeEvents.Count={3:n0}, " & _
                             "NextSelfChangeExpire.ToLocalTime={4:yyyy-MM-dd HH:mm:ss}, " & _
@@ -127,7 +127,7 @@ Partial Public Class TaskQueueManager
           End With
         End SyncLock
       End If
-      cSPI.SPIExit(nLogTrace)
+      cSPI.MELRADEXExit(nLogTrace)
     End Try
 
   End Sub
@@ -139,15 +139,15 @@ Partial Public Class TaskQueueManager
     Const DefTrace As Int32 = 0
 
     Try
-      nLogTrace = cSPI.SPIEnter("TaskQueueManager.FileInUse", DefTrace)
+      nLogTrace = cSPI.MELRADEXEnter("TaskQueueManager.FileInUse", DefTrace)
 
       LockJrnlQueues.WaitOne()
 
       ' m_QueueIndexes keys must be built the same way: NodeItemId as given plus the upper-cased
       ' file name.
       FileInUse = m_QueueIndexes.ContainsKey(NodeItemId & FileName.ToUpperInvariant)
-      If FileInUse AndAlso cSPI.cSPILog.LogIsActive Then
-        cSPI.cSPILog.InsertMsg( _
+      If FileInUse AndAlso cSPI.cMELRADEXLog.LogIsActive Then
+        cSPI.cMELRADEXLog.InsertMsg( _
                   "FileInUse = True in QueueIndexes for " & NodeItemId & FileName.ToUpperInvariant, True, True)
       End If
 
@@ -155,7 +155,7 @@ Partial Public Class TaskQueueManager
       SPI_AssertErrAttach(ex, "", "")
       Throw
     Finally
-      cSPI.SPIExit(nLogTrace)
+      cSPI.MELRADEXExit(nLogTrace)
       ' The mutex is taken inside the Try, so it is released here on every path, after SPIExit.
       LockJrnlQueues.ReleaseMutex()
     End Try
@@ -175,7 +175,7 @@ Partial Public Class TaskQueueManager
     Dim RequestFolderId As String
 
     Try
-      nLogTrace = cSPI.SPIEnter("TaskQueueManager.ChildItemInUse", DefTrace)
+      nLogTrace = cSPI.MELRADEXEnter("TaskQueueManager.ChildItemInUse", DefTrace)
 
       ' For a folder other than the temp folder, the prefix ends in "\", so only items inside that
       ' folder match, not siblings whose names start the same. Otherwise any item under the
@@ -193,8 +193,8 @@ Partial Public Class TaskQueueManager
            (OtherRequest.IsFolder AndAlso OtherRequest.PrimaryFileName = SureSyncTempFolder AndAlso _
             OtherRequest.NodeItemId = RequestFolderId) Then
 
-          If cSPI.cSPILog.LogIsActive Then
-            cSPI.cSPILog.InsertMsg( _
+          If cSPI.cMELRADEXLog.LogIsActive Then
+            cSPI.cMELRADEXLog.InsertMsg( _
               String.Format("Child request in queue: {0}, RequestId={1}, Path={2}" & vbNewLine & _
                             "New request: {3}, RequestId={4}, Path={5}", _
                             OtherRequest.FileAction.ToString, OtherRequest.RequestId.ToString, OtherRequest.NodeItemId & OtherRequest.PrimaryFileName, _
@@ -214,8 +214,8 @@ Partial Public Class TaskQueueManager
              (OtherRequest.IsFolder AndAlso OtherRequest.PrimaryFileName = SureSyncTempFolder AndAlso _
             OtherRequest.NodeItemId = RequestFolderId) Then
 
-            If cSPI.cSPILog.LogIsActive Then
-              cSPI.cSPILog.InsertMsg( _
+            If cSPI.cMELRADEXLog.LogIsActive Then
+              cSPI.cMELRADEXLog.InsertMsg( _
                 String.Format("DelayedRequestQueue item in use: {0}, RequestId={1}, Path={2}" & vbNewLine & _
                               "New request: {3}, RequestId={4}, Path={5}", _
                               OtherRequest.FileAction.ToString, OtherRequest.RequestId.ToString, OtherRequest.NodeItemId & OtherRequest.PrimaryFileName, _
@@ -232,14 +232,14 @@ Partial Public Class TaskQueueManager
            (OtherRequest.IsFolder AndAlso OtherRequest.PrimaryFileName = SureSyncTempFolder AndAlso _
             OtherRequest.NodeItemId = RequestFolderId) Then
 
-          If cSPI.cSPILog.LogIsActive Then
+          If cSPI.cMELRADEXLog.LogIsActive Then
             ' For a forwarding request the log shows the forwarded action rather than
             ' ForwardingRequest.
             Dim FileAction As FileTaskRequest.ActionRequests = OtherRequest.FileAction
             If FileAction = FileTaskRequest.ActionRequests.ForwardingRequest Then
               FileAction = OtherRequest.ForwardedFileAction
             End If
-            cSPI.cSPILog.InsertMsg( _
+            cSPI.cMELRADEXLog.InsertMsg( _
               String.Format("BusyRequest item in use: {0}, RequestId={1}, Path={2}" & vbNewLine & _
                             "New request: {3}, RequestId={4}, Path={5}", _
                             FileAction.ToString, OtherRequest.RequestId.ToString, OtherRequest.NodeItemId & OtherRequest.PrimaryFileName, _
@@ -255,8 +255,8 @@ Partial Public Class TaskQueueManager
              (OtherRequest.IsFolder AndAlso OtherRequest.PrimaryFileName = SureSyncTempFolder AndAlso _
             OtherRequest.NodeItemId = RequestFolderId) Then
 
-            If cSPI.cSPILog.LogIsActive Then
-              cSPI.cSPILog.InsertMsg( _
+            If cSPI.cMELRADEXLog.LogIsActive Then
+              cSPI.cMELRADEXLog.InsertMsg( _
                 String.Format("CompletedRequestQueue item in use: {0}, RequestId={1}, Path={2}" & vbNewLine & _
                               "New request: {3}, RequestId={4}, Path={5}", _
                               OtherRequest.FileAction.ToString, OtherRequest.RequestId.ToString, OtherRequest.NodeItemId & OtherRequest.PrimaryFileName, _
@@ -271,7 +271,7 @@ Partial Public Class TaskQueueManager
       SPI_AssertErrAttach(ex, "", "")
       Throw
     Finally
-      cSPI.SPIExit(nLogTrace)
+      cSPI.MELRADEXExit(nLogTrace)
     End Try
 
   End Function
@@ -283,7 +283,7 @@ Partial Public Class TaskQueueManager
     Const DefTrace As Int32 = 1
 
     Try
-      nLogTrace = cSPI.SPIEnter("TaskQueueManager.NodeInUse", DefTrace)
+      nLogTrace = cSPI.MELRADEXEnter("TaskQueueManager.NodeInUse", DefTrace)
 
       LockJrnlQueues.WaitOne()
 
@@ -305,8 +305,8 @@ Partial Public Class TaskQueueManager
           If Not Request.NodeInUseConflicts.Contains(NodeItemId) Then
             Request.NodeInUseConflicts.Add(NodeItemId)
           End If
-          If cSPI.cSPILog.LogIsActive Then
-            cSPI.cSPILog.InsertMsg( _
+          If cSPI.cMELRADEXLog.LogIsActive Then
+            cSPI.cMELRADEXLog.InsertMsg( _
               "RequestQueue item in use: " & Request.NodeItemId & Request.PrimaryFileName & _
               vbNewLine & "For NodeItemId=" & NodeItemId, True, True)
           End If
@@ -330,8 +330,8 @@ Partial Public Class TaskQueueManager
           If Not Request.NodeInUseConflicts.Contains(NodeItemId) Then
             Request.NodeInUseConflicts.Add(NodeItemId)
           End If
-          If cSPI.cSPILog.LogIsActive Then
-            cSPI.cSPILog.InsertMsg( _
+          If cSPI.cMELRADEXLog.LogIsActive Then
+            cSPI.cMELRADEXLog.InsertMsg( _
               "DelayedRequestQueue item in use: " & Request.NodeItemId & Request.PrimaryFileName & _
               vbNewLine & "For NodeItemId=" & NodeItemId, True, True)
           End If
@@ -353,8 +353,8 @@ Partial Public Class TaskQueueManager
           If Not Request.NodeInUseConflicts.Contains(NodeItemId) Then
             Request.NodeInUseConflicts.Add(NodeItemId)
           End If
-          If cSPI.cSPILog.LogIsActive Then
-            cSPI.cSPILog.InsertMsg( _
+          If cSPI.cMELRADEXLog.LogIsActive Then
+            cSPI.cMELRADEXLog.InsertMsg( _
               "BusyRequest item in use: " & Request.NodeItemId & Request.PrimaryFileName & _
               vbNewLine & "For NodeItemId=" & NodeItemId, True, True)
           End If
@@ -375,8 +375,8 @@ Partial Public Class TaskQueueManager
           If Not Request.NodeInUseConflicts.Contains(NodeItemId) Then
             Request.NodeInUseConflicts.Add(NodeItemId)
           End If
-          If cSPI.cSPILog.LogIsActive Then
-            cSPI.cSPILog.InsertMsg( _
+          If cSPI.cMELRADEXLog.LogIsActive Then
+            cSPI.cMELRADEXLog.InsertMsg( _
               "CompletedRequestQueue item in use: " & Request.NodeItemId & Request.PrimaryFileName & _
               vbNewLine & "For NodeItemId=" & NodeItemId, True, True)
           End If
@@ -388,7 +388,7 @@ Partial Public Class TaskQueueManager
       SPI_AssertErrAttach(ex, "", "")
       Throw
     Finally
-      cSPI.SPIExit(nLogTrace)
+      cSPI.MELRADEXExit(nLogTrace)
       LockJrnlQueues.ReleaseMutex()
     End Try
 
@@ -399,7 +399,7 @@ Partial Public Class TaskQueueManager
     Dim nLogTrace As Int32
     Const DefTrace As Int32 = 1
 
-    Static NextDelayedDate As Date = SPIBase.DBDateSafeMax
+    Static NextDelayedDate As Date = MELRADEXBase.DBDateSafeMax
 
     ' Runs only when flagged or once the earliest delayed time has passed. The Static value
     ' persists between calls on this instance.
@@ -408,12 +408,12 @@ Partial Public Class TaskQueueManager
     End If
 
     Try
-      nLogTrace = cSPI.SPIEnter("TaskQueueManager.RequeueDelayedRequests", DefTrace)
+      nLogTrace = cSPI.MELRADEXEnter("TaskQueueManager.RequeueDelayedRequests", DefTrace)
       TestDelayedRequestQueue = False
-      NextDelayedDate = SPIBase.DBDateSafeMax
+      NextDelayedDate = MELRADEXBase.DBDateSafeMax
 
       ' This is a list of files that need a time delay before THEY OR SUBSEQUENT RPL FILES are deleted, moved, or renamed.
-      Dim NextCopyDate As Date = SPIBase.DBDateZero
+      Dim NextCopyDate As Date = MELRADEXBase.DBDateZero
       ' Walks from the end because matching items are removed inside the loop, so lower indexes
       ' stay valid. A LinkedList has no indexer, so each indexed read walks the list from its
       ' head.
@@ -452,8 +452,8 @@ Partial Public Class TaskQueueManager
                   If ActionPath.ActionResult = ActionPath.ActionResults.Copy Then
                     Dim Service As ComServiceItem = m_ComServiceSet.FindServiceByComputerName(ActionPath.ComServerNameUpper)
                     If Service.DelayFileCopies Then
-                      If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(String.Format("{0} is too busy to process a new copy action. ", Service.DisplayName(False)), True, True)
+                      If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg(String.Format("{0} is too busy to process a new copy action. ", Service.DisplayName(False)), True, True)
                       End If
                       DelayedByThrottle = True
                       Exit For
@@ -476,7 +476,7 @@ Partial Public Class TaskQueueManager
                 ' NextCopyDate is set only by the first copy carrying ProcessedSelfGen, which
                 ' keeps its own time. Every copy handled after it in this pass (a lower index) is
                 ' moved to that time, one second after now.
-                If NextCopyDate > SPIBase.DBDateZero Then
+                If NextCopyDate > MELRADEXBase.DBDateZero Then
                   ' Force all copies to occur after delete or rename completes
                   Request.WhenToProcess = NextCopyDate
                 ElseIf (Node.Flags And ActionPath.FileActionFlags.ProcessedSelfGen) Then
@@ -490,8 +490,8 @@ Partial Public Class TaskQueueManager
               m_RequestQueue.Add(Request.WhenToProcess.ToString("o") &
                                  FolderCount.ToString("0000000000"), Node)
               m_RequestQueued.Set()
-              If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg( _
+              If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg( _
                   String.Format( _
                     "Re-Queued to RequestQueue: FileAction={0}, " &
                     "WhenToProcess.ToLocalTime={1:yyyy-MM-dd HH:mm:ss}, " &
@@ -508,9 +508,9 @@ Partial Public Class TaskQueueManager
       SPI_AssertErrAttach(ex, "", "")
       Throw
     Finally
-      If cSPI.cSPILog.LogIsActive AndAlso _
+      If cSPI.cMELRADEXLog.LogIsActive AndAlso _
         m_DelayedRequestQueue.Count > 0 Then
-        cSPI.cSPILog.InsertMsg( _
+        cSPI.cMELRADEXLog.InsertMsg( _
           String.Format("{0:n0} items in DelayedRequestQueue. " & _
                         "NextDelayedDate.ToLocalTime={1:yyyy-MM-dd HH:mm:ss}, " & _
                         "m_AllowDiskBusyThrottle={2}", _
@@ -523,7 +523,7 @@ Partial Public Class TaskQueueManager
            NextDelayedDate > Date.UtcNow Then
           For Each DelayedRequest As FileTaskRequest In _
             m_DelayedRequestQueue
-            cSPI.cSPILog.InsertMsg( _
+            cSPI.cMELRADEXLog.InsertMsg( _
               String.Format( _
                 "DelayedRequest WhenToProcess.ToLocalTime={0:yyyy-MM-dd HH:mm:ss}, " & _
                 "JrnlItemNumber={1}, Path={2}", _
@@ -534,7 +534,7 @@ Partial Public Class TaskQueueManager
           Next
         End If
       End If
-      cSPI.SPIExit(nLogTrace)
+      cSPI.MELRADEXExit(nLogTrace)
     End Try
 
   End Sub
@@ -545,7 +545,7 @@ Partial Public Class TaskQueueManager
     Const DefTrace As Int32 = 1
 
     Try
-      nLogTrace = cSPI.SPIEnter("TaskQueueManager.QueueAllDelayedRequests", DefTrace)
+      nLogTrace = cSPI.MELRADEXEnter("TaskQueueManager.QueueAllDelayedRequests", DefTrace)
       ' Everything is requeued with one timestamp, ignoring scan, child and throttle checks.
       LockJrnlQueues.WaitOne()
 
@@ -560,8 +560,8 @@ Partial Public Class TaskQueueManager
         m_RequestQueue.Add(Request.WhenToProcess.ToString("o") & _
                            FolderCount.ToString("0000000000"),
                            Request)
-        If cSPI.cSPILog.LogIsActive Then
-          cSPI.cSPILog.InsertMsg( _
+        If cSPI.cMELRADEXLog.LogIsActive Then
+          cSPI.cMELRADEXLog.InsertMsg( _
             String.Format("Re-Queued to RequestQueue: {0} {1}, RequestId={2}",
                           Request.FileAction.ToString,
                           Request.NodeItemId & Request.PrimaryFileName,
@@ -574,7 +574,7 @@ Partial Public Class TaskQueueManager
       SPI_AssertErrAttach(ex, "", "")
       Throw
     Finally
-      cSPI.SPIExit(nLogTrace)
+      cSPI.MELRADEXExit(nLogTrace)
       LockJrnlQueues.ReleaseMutex()
     End Try
 

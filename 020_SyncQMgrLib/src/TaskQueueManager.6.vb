@@ -10,9 +10,9 @@ Partial Public Class TaskQueueManager
     Public Sub CancelJob(CancelRelationOnly As Boolean, Optional CancelBusyTasks As Boolean = True)
         Dim tmrstart As Integer
         Try
-            tmrstart = cSPI.SPIEnter("TaskQueueManager.CancelJob", LandaRia.SPIBase.EnterExitTraceLevels.spioMethod)
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg($"CancelRelationOnly={CancelRelationOnly}, CancelBusyTasks={CancelBusyTasks}", True, True)
+            tmrstart = cSPI.MELRADEXEnter("TaskQueueManager.CancelJob", LandaRia.MELRADEXBase.EnterExitTraceLevels.spioMethod)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg($"CancelRelationOnly={CancelRelationOnly}, CancelBusyTasks={CancelBusyTasks}", True, True)
             End If
 
             If CancelRelationOnly Then
@@ -59,7 +59,7 @@ Partial Public Class TaskQueueManager
                             Try
                                 srvr.FileIOFileTaskRequest(ftabort, False, 10000)
                             Catch ex As Exception
-                                cSPI.SPI_ErrAttach(0, "", False, -1, False, Nothing, Nothing, ex, "")
+                                cSPI.MELRADEX_ErrAttach(0, "", False, -1, False, Nothing, Nothing, ex, "")
                                 m_ComServiceSet.FileIORequestAborted(ftrequest.RequestId)
                             End Try
                         End If
@@ -82,7 +82,7 @@ SkipTS:
                     m_PumpReqThread.Join(TimeSpan.FromSeconds(10))
                     Dim Result As Boolean = m_PumpReqThread.Join(TimeSpan.FromSeconds(10))
                     If Not Result Then
-                        cSPI.cSPILog.InsertMsg("Failed to terminate PumpRequests thread. ", True, True)
+                        cSPI.cMELRADEXLog.InsertMsg("Failed to terminate PumpRequests thread. ", True, True)
                     End If
                 End If
             End If
@@ -108,14 +108,14 @@ SkipTS:
                     Thread.Sleep(msWait)
                     Continue Do
                 End If
-                If cSPI.cSPILog.LogIsActive Then
+                If cSPI.cMELRADEXLog.LogIsActive Then
                     Dim msg As New System.Text.StringBuilder(4096)
                     msg.AppendFormat("Aborting wait for task completion with m_BusyRequests.Count={0:n0}. ", m_BusyRequests.Count)
                     For Each ftrequest In m_BusyRequests.Values
                         msg.Append(vbCrLf)
                         msg.AppendLine(ftrequest.ToString)
                     Next
-                    cSPI.cSPILog.InsertMsg(msg.ToString(), True, True)
+                    cSPI.cMELRADEXLog.InsertMsg(msg.ToString(), True, True)
                 End If
 
                 ' Cancel this Wait loop.
@@ -132,7 +132,7 @@ SkipTS:
             SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPIExit(tmrstart)
+            cSPI.MELRADEXExit(tmrstart)
         End Try
     End Sub
 
@@ -140,19 +140,19 @@ SkipTS:
     Public Sub AgentDropped(ByVal ServiceGuid As Guid)
         Dim tmrstart As Integer
         Try
-            tmrstart = cSPI.SPIEnter("TaskQueueManager.AgentDropped", LandaRia.SPIBase.EnterExitTraceLevels.spioMethod)
+            tmrstart = cSPI.MELRADEXEnter("TaskQueueManager.AgentDropped", LandaRia.MELRADEXBase.EnterExitTraceLevels.spioMethod)
 
         Catch ex As Exception
             SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPIExit(tmrstart)
+            cSPI.MELRADEXExit(tmrstart)
         End Try
     End Sub
     Private Sub ClearQueues(CancelRelationOnly As Boolean)
         Dim tmrstart As Integer
         Try
-            tmrstart = cSPI.SPIEnter("TaskQueueManager.ClearQueues", LandaRia.SPIBase.EnterExitTraceLevels.spioMethod)
+            tmrstart = cSPI.MELRADEXEnter("TaskQueueManager.ClearQueues", LandaRia.MELRADEXBase.EnterExitTraceLevels.spioMethod)
             LockJrnlQueues.WaitOne()
 
             ClearJrnlQueue()
@@ -180,7 +180,7 @@ SkipTS:
             SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPIExit(tmrstart)
+            cSPI.MELRADEXExit(tmrstart)
             LockJrnlQueues.ReleaseMutex()
         End Try
     End Sub
@@ -188,7 +188,7 @@ SkipTS:
     Private Sub ClearJrnlQueue()
         Dim tmrstart As Integer
         Try
-            tmrstart = cSPI.SPIEnter("TaskQueueManager.ClearJrnlQueue", LandaRia.SPIBase.EnterExitTraceLevels.spioMethod)
+            tmrstart = cSPI.MELRADEXEnter("TaskQueueManager.ClearJrnlQueue", LandaRia.MELRADEXBase.EnterExitTraceLevels.spioMethod)
             LockJrnlQueues.WaitOne()
 
             For Each kvp As KeyValuePair(Of RequestKey, FileTaskRequest) In m_JrnlWorkQueue
@@ -213,14 +213,14 @@ SkipTS:
             SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPIExit(tmrstart)
+            cSPI.MELRADEXExit(tmrstart)
             LockJrnlQueues.ReleaseMutex()
         End Try
     End Sub
     Public Function QIDInUse(ftRequest As FileTaskRequest) As Boolean
         Dim tmrstart As Integer
         Try
-            tmrstart = cSPI.SPIEnter("TaskQueueManager.QIDInUse QID=" & ftRequest.QID.ToString(), LandaRia.SPIBase.EnterExitTraceLevels.spioMethod)
+            tmrstart = cSPI.MELRADEXEnter("TaskQueueManager.QIDInUse QID=" & ftRequest.QID.ToString(), LandaRia.MELRADEXBase.EnterExitTraceLevels.spioMethod)
             LockJrnlQueues.WaitOne()
             ' An empty QID is never in use. The check comes after WaitOne, so the Finally always
             ' releases a mutex this thread owns.
@@ -228,7 +228,7 @@ SkipTS:
             ' While terminating, every non-empty QID is reported in use, so callers hold off on
             ' new work for it.
             If m_Terminating Then
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"Terminating, so QIDInUse forced True.", True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Terminating, so QIDInUse forced True.", True, True)
                 Return True
             End If
 
@@ -236,7 +236,7 @@ SkipTS:
                 ' The request itself is skipped, so a request already sitting in a queue does not
                 ' block its own QID.
                 If ftr.QID = ftRequest.QID AndAlso ftr IsNot ftRequest Then
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"QID in use in JrnlWorkQueue. ", True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"QID in use in JrnlWorkQueue. ", True, True)
                     Return True
                 End If
             Next
@@ -244,7 +244,7 @@ SkipTS:
                 If ftr.QID = ftRequest.QID AndAlso ftr IsNot ftRequest Then
                     ' Folder creates can have multiple copies in the RequestQueue with the same CreationSerial.
                     If ftr.IsFolder AndAlso ftr.FileAction = ActionRequests.Create AndAlso ftr.PrimaryFileName = SureSyncTempFolder Then Continue For
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"QID in use in RequestQueue. ", True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"QID in use in RequestQueue. ", True, True)
                     Return True
                 End If
             Next
@@ -253,13 +253,13 @@ SkipTS:
                     ' The same exemption as in the RequestQueue applies to folder creates of
                     ' SureSyncTempFolder here.
                     If ftr.IsFolder AndAlso ftr.FileAction = ActionRequests.Create AndAlso ftr.PrimaryFileName = SureSyncTempFolder Then Continue For
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"QID in use in DelayedRequestQueue. ", True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"QID in use in DelayedRequestQueue. ", True, True)
                     Return True
                 End If
             Next
             For Each ftr In m_CompletedRequestQueue
                 If ftr.QID = ftRequest.QID AndAlso ftr IsNot ftRequest Then
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"QID in use in CompletedRequestQueue. ", True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"QID in use in CompletedRequestQueue. ", True, True)
                     Return True
                 End If
             Next
@@ -267,7 +267,7 @@ SkipTS:
             ' that is itself busy reports its QID as in use.
             For Each ftr In m_BusyRequests.Values
                 If ftr.QID = ftRequest.QID Then
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"QID in use in BusyRequest. ", True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"QID in use in BusyRequest. ", True, True)
                     Return True
                 End If
             Next
@@ -276,7 +276,7 @@ SkipTS:
             SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPIExit(tmrstart)
+            cSPI.MELRADEXExit(tmrstart)
             LockJrnlQueues.ReleaseMutex()
         End Try
         Return False
@@ -288,7 +288,7 @@ SkipTS:
             LockJrnlQueues.WaitOne()
             If ftRequest.QID = Guid.Empty Then Return False
             If m_Terminating Then
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"Terminating, so QIDInUseCounts forced True.", True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Terminating, so QIDInUseCounts forced True.", True, True)
                 Return True
             End If
 
@@ -298,7 +298,7 @@ SkipTS:
             For Each ftr In m_JrnlWorkQueue.Values
                 If ftr.QID = ftRequest.QID AndAlso ftr IsNot ftRequest Then
                     NumJrnlWorkQueue += 1
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"QIDInUseCounts QID in use in m_JrnlWorkQueue. ", True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"QIDInUseCounts QID in use in m_JrnlWorkQueue. ", True, True)
                     Return True
                 End If
             Next
@@ -307,7 +307,7 @@ SkipTS:
                     ' Folder creates can have multiple copies in the RequestQueue with the same CreationSerial.
                     If ftr.IsFolder AndAlso ftr.FileAction = ActionRequests.Create AndAlso ftr.PrimaryFileName = SureSyncTempFolder Then Continue For
                     NumRequestQueue += 1
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"QIDInUseCounts QID in use in m_RequestQueue. ", True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"QIDInUseCounts QID in use in m_RequestQueue. ", True, True)
                     Return True
                 End If
             Next
@@ -319,7 +319,7 @@ SkipTS:
                     ' is still counted but does not make the QID in use. The scan carries on past
                     ' it.
                     If ftRequest.Subfolder.ToUpperInvariant <> ftr.Subfolder.ToUpperInvariant OrElse If(ftRequest.PrimaryFileName, "").ToUpperInvariant <> ftr.PrimaryFileName.ToUpperInvariant Then
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"QIDInUseCounts QID in use in m_DelayedRequestQueue. ", True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"QIDInUseCounts QID in use in m_DelayedRequestQueue. ", True, True)
                         Return True
                     End If
                 End If
@@ -327,14 +327,14 @@ SkipTS:
             For Each ftr In m_CompletedRequestQueue
                 If ftr.QID = ftRequest.QID AndAlso ftr IsNot ftRequest Then
                     NumCompletedRequestQueue += 1
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"QIDInUseCounts QID in use in m_CompletedRequestQueue. ", True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"QIDInUseCounts QID in use in m_CompletedRequestQueue. ", True, True)
                     Return True
                 End If
             Next
             For Each ftr In m_BusyRequests.Values
                 If ftr.QID = ftRequest.QID Then
                     NumBusyRequest += 1
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"QIDInUseCounts QID in use in m_BusyRequests. ", True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"QIDInUseCounts QID in use in m_BusyRequests. ", True, True)
                     Return True
                 End If
             Next
@@ -350,29 +350,29 @@ SkipTS:
     Public Function QIDInUse(QID As Guid) As Boolean
         Dim tmrstart As Integer
         Try
-            tmrstart = cSPI.SPIEnter("TaskQueueManager.QIDInUse QID=" & QID.ToString(), LandaRia.SPIBase.EnterExitTraceLevels.spioMethod)
+            tmrstart = cSPI.MELRADEXEnter("TaskQueueManager.QIDInUse QID=" & QID.ToString(), LandaRia.MELRADEXBase.EnterExitTraceLevels.spioMethod)
             LockJrnlQueues.WaitOne()
             If QID = Guid.Empty Then Return False
             If m_Terminating Then
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"Terminating, so QIDInUse forced True.", True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Terminating, so QIDInUse forced True.", True, True)
                 Return True
             End If
 
             For Each ftr In m_JrnlWorkQueue.Values
                 If ftr.QID = QID Then
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"QID in use in JrnlWorkQueue. ", True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"QID in use in JrnlWorkQueue. ", True, True)
                     Return True
                 End If
             Next
             For Each ftr In m_RequestQueue.Values
                 If ftr.QID = QID Then
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"QID in use in RequestQueue. ", True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"QID in use in RequestQueue. ", True, True)
                     Return True
                 End If
             Next
             For Each ftr In m_DelayedRequestQueue
                 If ftr.QID = QID Then
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"QID in use in DelayedRequestQueue. ", True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"QID in use in DelayedRequestQueue. ", True, True)
                     Return True
                 End If
             Next
@@ -380,19 +380,19 @@ SkipTS:
             ' temp-folder creates nor any particular request instance.
             For Each ftr In m_CompletedJrnlWork
                 If ftr.QID = QID Then
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"QID in use in CompletedJrnlWork. ", True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"QID in use in CompletedJrnlWork. ", True, True)
                     Return True
                 End If
             Next
             For Each ftr In m_CompletedRequestQueue
                 If ftr.QID = QID Then
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"QID in use in CompletedRequestQueue. ", True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"QID in use in CompletedRequestQueue. ", True, True)
                     Return True
                 End If
             Next
             For Each ftr In m_BusyRequests.Values
                 If ftr.QID = QID Then
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"QID in use in BusyRequest. ", True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"QID in use in BusyRequest. ", True, True)
                     Return True
                 End If
             Next
@@ -401,7 +401,7 @@ SkipTS:
             SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPIExit(tmrstart)
+            cSPI.MELRADEXExit(tmrstart)
             LockJrnlQueues.ReleaseMutex()
         End Try
         Return False
@@ -411,7 +411,7 @@ SkipTS:
     Public Function AllTaskRequestsComplete() As Boolean
         Dim tmrstart As Integer
         Try
-            tmrstart = cSPI.SPIEnter("TaskQueueManager.AllTaskRequestsComplete", LandaRia.SPIBase.EnterExitTraceLevels.spioMethod)
+            tmrstart = cSPI.MELRADEXEnter("TaskQueueManager.AllTaskRequestsComplete", LandaRia.MELRADEXBase.EnterExitTraceLevels.spioMethod)
             LockJrnlQueues.WaitOne()
 
             ' When terminating, the queues are cleared and completion is forced, so waiters do not
@@ -421,15 +421,15 @@ SkipTS:
                 ' ClearJrnlQueue takes it a third time. A Mutex is re-entrant for its owner, and
                 ' each WaitOne is paired with its own ReleaseMutex.
                 ClearQueues(False)
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"Forcing AllTaskRequestsComplete=True because Terminating=True", True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Forcing AllTaskRequestsComplete=True because Terminating=True", True, True)
                 Return True
             End If
 
             ' Leftover entries in m_QueueIndexes are what mark task requests as unfinished, not
             ' the queue counts themselves.
             If m_QueueIndexes.Count > 0 Then
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg($"QueueIndexes={m_QueueIndexes.Count:n0}, " _
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg($"QueueIndexes={m_QueueIndexes.Count:n0}, " _
                                       & $"JrnlWorkQueueIndexes={m_JrnlWorkQueueIndexes.Count:n0}, JrnlWorkQueue={m_JrnlWorkQueue.Count:n0}, CompletedJrnlWork={m_CompletedJrnlWork.Count:n0}, BusyRequests={m_BusyRequests.Count:n0}" _
                                       & vbCrLf _
                                       & $"SentToService={m_SentToServiceCount:n0}, DelayedRequestQueue={m_DelayedRequestQueue.Count:n0}, RequestQueue={m_RequestQueue.Count:n0}, " _
@@ -450,7 +450,7 @@ SkipTS:
                                 .Append(vbCrLf)
                             Next
                         End With
-                        If msg.Length > 0 Then cSPI.cSPILog.InsertMsg(msg.ToString, True, True)
+                        If msg.Length > 0 Then cSPI.cMELRADEXLog.InsertMsg(msg.ToString, True, True)
                         Return True
                     End If
                 End If
@@ -473,7 +473,7 @@ SkipTS:
             SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPIExit(tmrstart)
+            cSPI.MELRADEXExit(tmrstart)
             LockJrnlQueues.ReleaseMutex()
         End Try
     End Function
@@ -481,18 +481,18 @@ SkipTS:
     Public Function AllJrnlRequestsComplete() As Boolean
         Dim tmrstart As Integer
         Try
-            tmrstart = cSPI.SPIEnter("TaskQueueManager.AllJrnlRequestsComplete", LandaRia.SPIBase.EnterExitTraceLevels.spioMethod)
+            tmrstart = cSPI.MELRADEXEnter("TaskQueueManager.AllJrnlRequestsComplete", LandaRia.MELRADEXBase.EnterExitTraceLevels.spioMethod)
             LockJrnlQueues.WaitOne()
 
             If m_Terminating Then
                 ClearQueues(False)
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"Forcing AllJrnlRequestsComplete=True because Terminating=True", True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Forcing AllJrnlRequestsComplete=True because Terminating=True", True, True)
                 Return True
             End If
 
             ' Only m_JrnlWorkQueue decides the result; CompletedJrnlWork is only logged.
             If m_JrnlWorkQueue.Count > 0 Then
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"JrnlWorkQueue.Count={m_JrnlWorkQueue.Count:n0}, " _
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"JrnlWorkQueue.Count={m_JrnlWorkQueue.Count:n0}, " _
                                           & $"CompletedJrnlWork.Count={m_CompletedJrnlWork.Count:n0} ", True, True)
                 Return False
             End If
@@ -503,7 +503,7 @@ SkipTS:
             SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPIExit(tmrstart)
+            cSPI.MELRADEXExit(tmrstart)
             LockJrnlQueues.ReleaseMutex()
         End Try
     End Function

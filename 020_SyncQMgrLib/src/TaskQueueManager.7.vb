@@ -2,11 +2,11 @@ Imports LandaRia.MELRADEXBase
 Imports ElvaVo.MELRADEXEnums
 Imports SyncSQLDBLib.SyncEnums
 Imports ZendaTec.FileTaskRequest
-Imports MELRADEXComServiceSetLib.ComServiceSet
+Imports SPIComServiceSetLib.ComServiceSet
 
 Imports LandaRia
 Imports ZendaTec
-Imports MELRADEXComServiceSetLib
+Imports SPIComServiceSetLib
 Imports SyncSQLDBLib
 Imports System.Threading
 Imports System.Threading.Tasks
@@ -30,7 +30,7 @@ Partial Public Class TaskQueueManager
         Dim MyTracer As Integer
 
         Try
-            MyTracer = cMELRADEX.MELRADEXEnter("TaskQueueManager.FindRequest", EnterExitTraceLevels.Normal)
+            MyTracer = cSPI.MELRADEXEnter("TaskQueueManager.FindRequest", EnterExitTraceLevels.Normal)
             FileName = FileName.ToUpperInvariant
             For Each MyRq As FileTaskRequest In m_RequestQueue.Values
                 If MyRq.NodeItemId = NodeItemId AndAlso MyRq.PrimaryFileName.ToUpperInvariant = FileName Then
@@ -54,10 +54,10 @@ Partial Public Class TaskQueueManager
             End If
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex, "", "")
+            SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(MyTracer)
+            cSPI.MELRADEXExit(MyTracer)
         End Try
 
         Return RetVal
@@ -77,7 +77,7 @@ Partial Public Class TaskQueueManager
         Dim MyTracer As Integer
 
         Try
-            MyTracer = cMELRADEX.MELRADEXEnter("TaskQueueManager.MergeRequestActions", EnterExitTraceLevels.Normal)
+            MyTracer = cSPI.MELRADEXEnter("TaskQueueManager.MergeRequestActions", EnterExitTraceLevels.Normal)
 
             'Look for queued request work to merge in to.
             Dim ftMatchedRq As FileTaskRequest
@@ -99,8 +99,8 @@ Partial Public Class TaskQueueManager
                                 MyAction = .ForwardedFileAction
                             End If
                             If ftRequest.FileAction <> MyAction OrElse ftRequest.SourcePathIdx <> busyRq.SourcePathIdx Then
-                                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                    cMELRADEX.cMELRADEXLog.InsertMsg($"Matched busy request, but FileAction or Source is different. FileAction={ftRequest.FileAction}, SourcePathIdx={ftRequest.SourcePathIdx}. ", True, True)
+                                If cSPI.cMELRADEXLog.LogIsActive Then
+                                    cSPI.cMELRADEXLog.InsertMsg($"Matched busy request, but FileAction or Source is different. FileAction={ftRequest.FileAction}, SourcePathIdx={ftRequest.SourcePathIdx}. ", True, True)
                                 End If
                                 Exit Try
                             End If
@@ -125,8 +125,8 @@ Partial Public Class TaskQueueManager
                                              .SuperOpenParams.NewAttributes = busyRq.ActionPaths(.IdxPath).SuperOpenParams.NewAttributes
                                         ) Then
                                             'Do not merge in a copy that will apply the same change that is already happening.
-                                            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                                cMELRADEX.cMELRADEXLog.InsertMsg($"Busy request found, but path action is different. ActionResult={ .ActionResult}, IdxPath={ .IdxPath}. ", True, True)
+                                            If cSPI.cMELRADEXLog.LogIsActive Then
+                                                cSPI.cMELRADEXLog.InsertMsg($"Busy request found, but path action is different. ActionResult={ .ActionResult}, IdxPath={ .IdxPath}. ", True, True)
                                             End If
                                             Exit Try
                                         End If
@@ -135,8 +135,8 @@ Partial Public Class TaskQueueManager
                             Next
 
                             'Happens if all paths are covered under a busy copy request.
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                cMELRADEX.cMELRADEXLog.InsertMsg($"Request merged into Busy request. NodeItemId={ftRequest.NodeItemId}, FileName={ftRequest.PrimaryFileName}. ", True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then
+                                cSPI.cMELRADEXLog.InsertMsg($"Request merged into Busy request. NodeItemId={ftRequest.NodeItemId}, FileName={ftRequest.PrimaryFileName}. ", True, True)
                             End If
                             Return True
                         End If
@@ -155,8 +155,8 @@ Partial Public Class TaskQueueManager
                             ' request.
                             MyAction = .FileAction
                             If ftRequest.FileAction <> MyAction OrElse ftRequest.SourcePathIdx <> compTask.SourcePathIdx Then
-                                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                    cMELRADEX.cMELRADEXLog.InsertMsg($"Completed request found, but FileAction or Source is different. FileAction={ftRequest.FileAction}, SourcePathIdx={ftRequest.SourcePathIdx}. ", True, True)
+                                If cSPI.cMELRADEXLog.LogIsActive Then
+                                    cSPI.cMELRADEXLog.InsertMsg($"Completed request found, but FileAction or Source is different. FileAction={ftRequest.FileAction}, SourcePathIdx={ftRequest.SourcePathIdx}. ", True, True)
                                 End If
                                 Exit Try
                             End If
@@ -176,8 +176,8 @@ Partial Public Class TaskQueueManager
                                                  .SuperOpenParams.NewLastWriteTime = compTask.ActionPaths(.IdxPath).SuperOpenParams.NewLastWriteTime))
                                         )) Then
                                             'Removed from completed tasks for this path.  Do not add.
-                                            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                                cMELRADEX.cMELRADEXLog.InsertMsg($"Completed request found, but path action is different. Completed ActionResult={ compTask.ActionPaths(.IdxPath).ActionResult}. ", True, True)
+                                            If cSPI.cMELRADEXLog.LogIsActive Then
+                                                cSPI.cMELRADEXLog.InsertMsg($"Completed request found, but path action is different. Completed ActionResult={ compTask.ActionPaths(.IdxPath).ActionResult}. ", True, True)
                                             End If
                                             Exit Try
                                         End If
@@ -186,8 +186,8 @@ Partial Public Class TaskQueueManager
                             Next
 
                             'Happens if all paths are covered under a completed request.
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                cMELRADEX.cMELRADEXLog.InsertMsg($"Request merged into Completed request. NodeItemId={ftRequest.NodeItemId}, FileName={ftRequest.PrimaryFileName}. ", True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then
+                                cSPI.cMELRADEXLog.InsertMsg($"Request merged into Completed request. NodeItemId={ftRequest.NodeItemId}, FileName={ftRequest.PrimaryFileName}. ", True, True)
                             End If
                             Return True
                         End If
@@ -222,8 +222,8 @@ Partial Public Class TaskQueueManager
                 End If
                 If bMix Then
                     'Mix of local and remote copies to different Ftp sites.  We will retry by itself.
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg($"Unable to merge Requests due to mix of Ftp and non-Ftp paths. NodeItemId={ftRequest.NodeItemId}, FileName={ftRequest.PrimaryFileName}. ", True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg($"Unable to merge Requests due to mix of Ftp and non-Ftp paths. NodeItemId={ftRequest.NodeItemId}, FileName={ftRequest.PrimaryFileName}. ", True, True)
                     End If
                     Exit Try
                 End If
@@ -232,8 +232,8 @@ Partial Public Class TaskQueueManager
 
             'OK... we have a matching request.  Make sure the action is the same.
             If ftRequest.FileAction <> ftMatchedRq.FileAction OrElse ftRequest.SourcePathIdx <> ftMatchedRq.SourcePathIdx OrElse ftRequest.ActionPaths.Count <> ftMatchedRq.ActionPaths.Count Then
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg($"Unable to merge Requests due to different FileAction, source, or path count. FileAction={ftRequest.FileAction}, SourcePathIdx={ftRequest.SourcePathIdx}. ", True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg($"Unable to merge Requests due to different FileAction, source, or path count. FileAction={ftRequest.FileAction}, SourcePathIdx={ftRequest.SourcePathIdx}. ", True, True)
                 End If
                 'Requests are in different Phases or SourceSide, can't merge them
                 Exit Try
@@ -254,8 +254,8 @@ Partial Public Class TaskQueueManager
                             If Not op.IsSourcePath AndAlso op.ActionResult = ActionPath.ActionResults.Comparison AndAlso
                                         ftRequest.FileAction <> ActionRequests.LegacyRefRecreate AndAlso                        'Don't need to trap DestinationType if splitting file to CSF in Phase 1.
                                         (.DestinationTypeFlag And op.DestinationTypeFlag) <> ActionPath.DestinationTypeFlags.NoType Then
-                                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                    cMELRADEX.cMELRADEXLog.InsertMsg($"Unable to merge Requests due to differing destination types. NodeItemId={ftRequest.NodeItemId}, FileName={ftRequest.PrimaryFileName}, DestinationTypeFlags={.DestinationTypeFlag.ToString}. ", True, True)
+                                If cSPI.cMELRADEXLog.LogIsActive Then
+                                    cSPI.cMELRADEXLog.InsertMsg($"Unable to merge Requests due to differing destination types. NodeItemId={ftRequest.NodeItemId}, FileName={ftRequest.PrimaryFileName}, DestinationTypeFlags={.DestinationTypeFlag.ToString}. ", True, True)
                                 End If
                                 Exit Try
                             End If
@@ -268,16 +268,16 @@ Partial Public Class TaskQueueManager
                 End With
             Next ppath
 
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg($"Request merged into queued request. NodeItemId={ftRequest.NodeItemId}, FileName={ftRequest.PrimaryFileName}. ", True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg($"Request merged into queued request. NodeItemId={ftRequest.NodeItemId}, FileName={ftRequest.PrimaryFileName}. ", True, True)
             End If
             Return True
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex, "", "")
+            SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(MyTracer)
+            cSPI.MELRADEXExit(MyTracer)
         End Try
 
     End Function
@@ -338,7 +338,7 @@ Partial Public Class TaskQueueManager
     Public Sub GetActiveFileCopyStatus(ByRef StatusList As List(Of FileActionStatus))
         Dim MyTracer As Integer
         Try
-            MyTracer = cMELRADEX.MELRADEXEnter("TaskQueueManager.GetActiveFileCopyStatus", EnterExitTraceLevels.Normal)
+            MyTracer = cSPI.MELRADEXEnter("TaskQueueManager.GetActiveFileCopyStatus", EnterExitTraceLevels.Normal)
             ' Ignoring case, each server name is added once, so GetCopyProgress is called once per
             ' server, however many busy copies use it.
             Dim ComServerSet As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
@@ -436,7 +436,7 @@ Partial Public Class TaskQueueManager
                 ' queried.
                 Dim ComSvc As ComServiceItem = m_ComServiceSet.FindServiceByComputerName(ServerName)
                 If ComSvc Is Nothing Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg($"Failed to find ComServiceItem Id={ServerName}", True, True)
+                    cSPI.cMELRADEXLog.InsertMsg($"Failed to find ComServiceItem Id={ServerName}", True, True)
                 Else
                     With ComSvc
                         ' Servers without a FileIO connection are skipped without logging.
@@ -459,7 +459,7 @@ Partial Public Class TaskQueueManager
                             Catch ex As Exception
                                 ' A failed query to one server is recorded and does not stop the
                                 ' remaining servers or discard entries already gathered.
-                                cMELRADEX.MELRADEX_ErrAttach(0, "", False, -1, False, EventSeverity.None, EventCategory.None, ex, "")
+                                cSPI.MELRADEX_ErrAttach(0, "", False, -1, False, EventSeverity.None, EventCategory.None, ex, "")
                             End Try
                         End If
                     End With
@@ -468,7 +468,7 @@ Partial Public Class TaskQueueManager
             Exit Try
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex, "", "")
+            SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
             ' The list is created here, empty, only on the call where entries were reported last
@@ -487,7 +487,7 @@ Partial Public Class TaskQueueManager
                     m_PreviousStatus = True
                 End If
             End If
-            cMELRADEX.MELRADEXExit(MyTracer)
+            cSPI.MELRADEXExit(MyTracer)
         End Try
     End Sub
 #End Region

@@ -1,4 +1,4 @@
-Imports MELRADEXComServiceSetLib
+Imports SPIComServiceSetLib
 Imports System.Runtime.InteropServices
 Imports System.Runtime.Remoting.Contexts
 Imports System.Threading
@@ -20,7 +20,7 @@ Partial Public Class TaskQueueManager
         Dim Level As Integer
 
         Try
-            Level = cMELRADEX.MELRADEXEnter("TaskQueueManager.GetQueuedEventStatus")
+            Level = cSPI.MELRADEXEnter("TaskQueueManager.GetQueuedEventStatus")
             LockJrnlQueues.WaitOne()
 
             ' Folder requests named SureSyncTempFolder are not counted. Non-folder requests with
@@ -36,8 +36,8 @@ Partial Public Class TaskQueueManager
             ' TotalQueued includes the temp folder requests and is only written to the log.
             Dim TotalQueued = m_RequestQueue.Count + m_DelayedRequestQueue.Count
 
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("TotalQueued={0:n0}, CountToReport={1:n0}, m_DelayedRequestQueue.Count={2:n0}",
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("TotalQueued={0:n0}, CountToReport={1:n0}, m_DelayedRequestQueue.Count={2:n0}",
                                                      TotalQueued, NumQueued, m_DelayedRequestQueue.Count))
             End If
             ' Rebuilds the status only when the count to report changed or a different request now
@@ -166,10 +166,10 @@ Partial Public Class TaskQueueManager
             End If
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(Level)
+            cSPI.MELRADEXExit(Level)
             LockJrnlQueues.ReleaseMutex()
         End Try
     End Sub
@@ -179,7 +179,7 @@ Partial Public Class TaskQueueManager
         Dim Level As Integer
 
         Try
-            Level = cMELRADEX.MELRADEXEnter("TaskQueueManager.MarkLostPaths")
+            Level = cSPI.MELRADEXEnter("TaskQueueManager.MarkLostPaths")
             LockJrnlQueues.WaitOne()
 
             'Remove self generated change events from this root from the Self Generated Change Event lists
@@ -215,8 +215,8 @@ Partial Public Class TaskQueueManager
                             If ActionPath.ActionResult = ZendaTec.ActionPath.ActionResults.Pending Then
                                 If ActionPath.RootIndex = IdxRoot Then
                                     ActionPath.ActionResult = ZendaTec.ActionPath.ActionResults.Lost
-                                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Offline path set for RequestId={0}, RootPath={1}",
+                                    If cSPI.cMELRADEXLog.LogIsActive Then
+                                        cSPI.cMELRADEXLog.InsertMsg(String.Format("Offline path set for RequestId={0}, RootPath={1}",
                                                                              RequestInfo.RequestId, ActionPath.RootPath))
                                     End If
                                 Else
@@ -253,8 +253,8 @@ Partial Public Class TaskQueueManager
                             If ActionPath.ActionResult = ZendaTec.ActionPath.ActionResults.Pending Then
                                 If ActionPath.RootIndex = IdxRoot Then
                                     ActionPath.ActionResult = ZendaTec.ActionPath.ActionResults.Lost
-                                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Offline path set for RequestId={0}, RootPath={1}",
+                                    If cSPI.cMELRADEXLog.LogIsActive Then
+                                        cSPI.cMELRADEXLog.InsertMsg(String.Format("Offline path set for RequestId={0}, RootPath={1}",
                                                                              RequestInfo.RequestId, ActionPath.RootPath))
                                     End If
                                 Else
@@ -278,10 +278,10 @@ Partial Public Class TaskQueueManager
             RequeueDelayedRequests()
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(Level)
+            cSPI.MELRADEXExit(Level)
             LockJrnlQueues.ReleaseMutex()
         End Try
     End Sub
@@ -291,7 +291,7 @@ Partial Public Class TaskQueueManager
         Dim RtnItem As FileTaskRequest = Nothing
 
         Try
-            Level = cMELRADEX.MELRADEXEnter("TaskQueueManager.FindCompletedJrnlItem")
+            Level = cSPI.MELRADEXEnter("TaskQueueManager.FindCompletedJrnlItem")
             LockJrnlQueues.WaitOne()
 
             ' With no request busy, TestDelayedRequestQueue is set before RequeueDelayedRequests
@@ -322,17 +322,17 @@ Partial Public Class TaskQueueManager
                     Exit Try
                 End If
             Next
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("QIDInUseCounts NumBusyRequest={0:n0}, NumCompletedRequestQueue={1:n0}" & vbCrLf &
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("QIDInUseCounts NumBusyRequest={0:n0}, NumCompletedRequestQueue={1:n0}" & vbCrLf &
                                                      "NumDelayedRequestQueue={2:n0}, NumJrnlWorkQueue={3:n0}, NumRequestQueue={4:n0}",
                 NumBusyRequest, NumCompletedRequestQueue, NumDelayedRequestQueue, NumJrnlWorkQueue, NumRequestQueue))
             End If
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(Level)
+            cSPI.MELRADEXExit(Level)
             LockJrnlQueues.ReleaseMutex()
         End Try
         ' Returns Nothing when m_CompletedJrnlWork is empty or every item is still in use.
@@ -350,7 +350,7 @@ Partial Public Class TaskQueueManager
         Dim Count As Integer = 0
 
         Try
-            Level = cMELRADEX.MELRADEXEnter("TaskQueueManager.NumCompletedJrnlScans")
+            Level = cSPI.MELRADEXEnter("TaskQueueManager.NumCompletedJrnlScans")
             LockJrnlQueues.WaitOne()
 
             For Each RequestInfo In m_CompletedJrnlWork
@@ -365,14 +365,14 @@ Partial Public Class TaskQueueManager
             Next
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
             ' Logged in Finally, so the count is written even when the loop throws.
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("NumCompletedJrnlScans={0:n0} for IdxRel={1:n0}", Count, IdxRel))
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("NumCompletedJrnlScans={0:n0} for IdxRel={1:n0}", Count, IdxRel))
             End If
-            cMELRADEX.MELRADEXExit(Level)
+            cSPI.MELRADEXExit(Level)
             LockJrnlQueues.ReleaseMutex()
         End Try
         Return Count
@@ -384,7 +384,7 @@ Partial Public Class TaskQueueManager
         Dim RtnGuid As Guid = Guid.Empty
 
         Try
-            Level = cMELRADEX.MELRADEXEnter("TaskQueueManager.JrnlItemAlreadyQueued")
+            Level = cSPI.MELRADEXEnter("TaskQueueManager.JrnlItemAlreadyQueued")
             LockJrnlQueues.WaitOne()
 
             ' The key is the relation index, "|", and the upper-cased path, so the lookup ignores
@@ -395,8 +395,8 @@ Partial Public Class TaskQueueManager
                 'OK, we found a queued Jrnl, then update the processing schedule if it would be earlier than what is currently set
                 If RequestInfo.WhenToProcess > NewProcessTime Then
                     Dim OldRequestInfo = RequestInfo
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Altering JrnlWorkQueue JrnlItemNumber={0} to JrnlItemNumber={1}, WhenToProcess from {2} to {3}",
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg(String.Format("Altering JrnlWorkQueue JrnlItemNumber={0} to JrnlItemNumber={1}, WhenToProcess from {2} to {3}",
                                                              OldRequestInfo.JrnlItemNumber, m_JrnlItemNumber + 1,
                                                              OldRequestInfo.WhenToProcess.ToLocalTime, NewProcessTime.ToLocalTime))
                     End If
@@ -414,7 +414,7 @@ Partial Public Class TaskQueueManager
                     m_JrnlWorkQueued.Set()
                 End If
 
-                cMELRADEX.cMELRADEXLog.InsertMsg("Found queued Jrnl: " &
+                cSPI.cMELRADEXLog.InsertMsg("Found queued Jrnl: " &
                             String.Format("QID={0}, JrnlItemNumber={1}, WhenToProcess.ToLocalTime={2:yyyy-MM-dd HH:mm:ss}, Path={3}{4}",
                                           RequestInfo.QID.ToString,
                                           RequestInfo.JrnlItemNumber,
@@ -441,7 +441,7 @@ Partial Public Class TaskQueueManager
                     Exit Try
                 Else
                     Dim JrnlInfo = RequestInfo
-                    cMELRADEX.cMELRADEXLog.InsertMsg("Found completed Jrnl: " &
+                    cSPI.cMELRADEXLog.InsertMsg("Found completed Jrnl: " &
                                 String.Format("QID={0}, JrnlItemNumber={1}, Path={2}{3}",
                                               JrnlInfo.QID.ToString,
                                               JrnlInfo.JrnlItemNumber,
@@ -452,10 +452,10 @@ Partial Public Class TaskQueueManager
             End If
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(Level)
+            cSPI.MELRADEXExit(Level)
             LockJrnlQueues.ReleaseMutex()
         End Try
         Return RtnGuid
@@ -465,21 +465,21 @@ Partial Public Class TaskQueueManager
         Dim RtnExists As Boolean
 
         Try
-            Level = cMELRADEX.MELRADEXEnter("TaskQueueManager.RequestAlreadyExists")
+            Level = cSPI.MELRADEXEnter("TaskQueueManager.RequestAlreadyExists")
             LockJrnlQueues.WaitOne()
 
             ' Only the file name is upper-cased, so NodeItemId is still compared with case.
             Dim IndexKey = Request.NodeItemId & Request.PrimaryFileName.ToUpperInvariant
             RtnExists = m_QueueIndexes.ContainsKey(IndexKey)
-            If RtnExists AndAlso cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Request key={0} is already in QueueIndexes", IndexKey))
+            If RtnExists AndAlso cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("Request key={0} is already in QueueIndexes", IndexKey))
             End If
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(Level)
+            cSPI.MELRADEXExit(Level)
             LockJrnlQueues.ReleaseMutex()
         End Try
         'Return False not found, True if found
@@ -491,7 +491,7 @@ Partial Public Class TaskQueueManager
         If Not Me.disposedValue Then
             If disposing Then
                 Try
-                    Level = cMELRADEX.MELRADEXEnter("TaskQueueManager.Dispose")
+                    Level = cSPI.MELRADEXEnter("TaskQueueManager.Dispose")
 
                     If Not (m_PumpReqThread Is Nothing) Then
                         ' Signals m_RequestQueued so a pump thread blocked on it wakes and can
@@ -528,9 +528,9 @@ Partial Public Class TaskQueueManager
 
                 Catch ex As Exception
                     ' Failures are reported and not rethrown, so Dispose itself does not throw.
-                    MELRADEX_AssertNotify(ex)
+                    SPI_AssertNotify(ex)
                 Finally
-                    cMELRADEX.MELRADEXExit(Level)
+                    cSPI.MELRADEXExit(Level)
                 End Try
             End If
         End If
@@ -564,8 +564,8 @@ Partial Public Class TaskQueueManager
             For Each kvp In m_BusyFolderDeletesAndRenames
                 If .NodeItemId.StartsWith(kvp.Key) Then
                     'Delay this GoRequest until the married previous delete is complete
-                    If Trace AndAlso cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Delaying RequestId={0} because an active folder delete or rename was found for RequestId={1}, NodeItemId={2}",
+                    If Trace AndAlso cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg(String.Format("Delaying RequestId={0} because an active folder delete or rename was found for RequestId={1}, NodeItemId={2}",
                                                                      .RequestId, kvp.Value.ToString, kvp.Key))
                     End If
                     Return True
@@ -590,8 +590,8 @@ Partial Public Class TaskQueueManager
                     ' folder deletes that are queued but not yet busy.
                     If .NodeItemId.StartsWith(kvp.Key) Then
                         'Delay this GoRequest until the married previous delete is complete
-                        If Trace AndAlso cMELRADEX.cMELRADEXLog.LogIsActive Then
-                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Delaying RequestId={0} because a folder delete is queued for RequestId={1}, NodeItemId={2}",
+                        If Trace AndAlso cSPI.cMELRADEXLog.LogIsActive Then
+                            cSPI.cMELRADEXLog.InsertMsg(String.Format("Delaying RequestId={0} because a folder delete is queued for RequestId={1}, NodeItemId={2}",
                                                                  .RequestId, kvp.Value.ToString, kvp.Key))
                         End If
                         Found = True

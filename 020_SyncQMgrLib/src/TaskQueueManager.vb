@@ -57,7 +57,7 @@ Namespace SyncQMgrLib
         ''' Exposed so callers can hold the lock across several queue operations. Every WaitOne must
         ''' be paired with exactly one ReleaseMutex on the same thread.
         ''' </summary>
-        Public ReadOnly Property LockJrnlQueues() As SPIMutexTraced
+        Public ReadOnly Property LockJrnlQueues() As MELRADEXMutexTraced
             Get
                 Return _LockJrnlQueues
             End Get
@@ -165,7 +165,7 @@ Namespace SyncQMgrLib
             Dim FileKey As String
             Dim IsFolderDelete As Boolean
             Try
-                EnterId = SPICommonSource.cSPI.SPIEnter("TaskQueueManager.QueueFileTaskRequest", SPIBase.EnterExitTraceLevels.Normal)
+                EnterId = SPICommonSource.cSPI.MELRADEXEnter("TaskQueueManager.QueueFileTaskRequest", MELRADEXBase.EnterExitTraceLevels.Normal)
                 LockJrnlQueues.WaitOne()
                 ' For a copy action, delayed requests are requeued under the lock before this
                 ' request is indexed.
@@ -174,7 +174,7 @@ Namespace SyncQMgrLib
                 End If
                 ' RequestQueueCount and PendingLockCloses take LockJrnlQueues again while it is
                 ' held here, so this relies on the lock letting the same thread enter again.
-                SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("RequestQueueCount={0:n0}, PendingLockCloses={1:n0}", RequestQueueCount, PendingLockCloses), True, True)
+                SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("RequestQueueCount={0:n0}, PendingLockCloses={1:n0}", RequestQueueCount, PendingLockCloses), True, True)
                 Delay = False
                 With Request
                     ' TaskQueueTime is stamped even when the request is then merged into an
@@ -193,21 +193,21 @@ Namespace SyncQMgrLib
                         m_QueueIndexes(FileKey) += 1
                     Else
                         m_QueueIndexes.Add(FileKey, 1)
-                        If SPICommonSource.cSPI.cSPILog.LogIsActive Then
-                            SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("QueueIndex created for FileKey={0}", FileKey), True, True)
+                        If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+                            SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("QueueIndex created for FileKey={0}", FileKey), True, True)
                         End If
                     End If
                     ' The same dictionary also counts all requests per NodeItemId, using the
                     ' NodeItemId alone as the key alongside the per-file keys.
                     If m_QueueIndexes.ContainsKey(.NodeItemId) Then
                         m_QueueIndexes(.NodeItemId) += 1
-                        If SPICommonSource.cSPI.cSPILog.LogIsActive Then
-                            SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("QueueIndex count incremented to {0:n0} for NodeItemId={1}", m_QueueIndexes(.NodeItemId), .NodeItemId), True, True)
+                        If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+                            SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("QueueIndex count incremented to {0:n0} for NodeItemId={1}", m_QueueIndexes(.NodeItemId), .NodeItemId), True, True)
                         End If
                     Else
                         m_QueueIndexes.Add(.NodeItemId, 1)
-                        If SPICommonSource.cSPI.cSPILog.LogIsActive Then
-                            SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("QueueIndex created for NodeItemId={0}", .NodeItemId), True, True)
+                        If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+                            SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("QueueIndex created for NodeItemId={0}", .NodeItemId), True, True)
                         End If
                     End If
                 End With
@@ -240,8 +240,8 @@ Namespace SyncQMgrLib
                 If Delay Then
                     m_DelayedRequestQueue.AddLast(Request)
                     TestDelayedRequestQueue = True
-                    If SPICommonSource.cSPI.cSPILog.LogIsActive Then
-                        SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("Request placed on DelayedRequestQueue. Count={0:n0}, RequestId={1}, QID={2}" & vbCrLf & "FileAction={3} for {4}", m_DelayedRequestQueue.Count, Request.RequestId.ToString(), Request.QID, Request.FileAction.ToString(), Request.NodeItemId & Request.PrimaryFileName), True, True)
+                    If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+                        SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("Request placed on DelayedRequestQueue. Count={0:n0}, RequestId={1}, QID={2}" & vbCrLf & "FileAction={3} for {4}", m_DelayedRequestQueue.Count, Request.RequestId.ToString(), Request.QID, Request.FileAction.ToString(), Request.NodeItemId & Request.PrimaryFileName), True, True)
                     End If
                 Else
                     ' The key is the round-trip ("o") form of WhenToProcess followed by a
@@ -251,15 +251,15 @@ Namespace SyncQMgrLib
                     Dim Suffix As Integer = Interlocked.Increment(m_FileTaskRequestSuffix)
                     m_RequestQueue.Add(Request.WhenToProcess.ToString("o") & Suffix.ToString("0000000000"), Request)
                     m_RequestQueued.Set()
-                    If SPICommonSource.cSPI.cSPILog.LogIsActive Then
-                        SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("RequestQueue.Count={0:n0}, DelayedRequestQueue.Count={1:n0}, MaxThreadPoolSize={2:n0}, MaxNetLoad={3}" & vbCrLf & "FileAction={4} for {5}" & vbCrLf & "RequestId={6}, QID={7}, WhenToProcess={8}", m_RequestQueue.Count, m_DelayedRequestQueue.Count, MaxThreadPoolSize, Request.MaxNetLoad, Request.FileAction.ToString(), Request.NodeItemId & Request.PrimaryFileName, Request.RequestId.ToString(), Request.QID.ToString(), Request.WhenToProcess.ToLocalTime()) & Environment.NewLine & String.Format("m_SentToServiceCount={0:n0}, MaxThreadPoolSize={1:n0}", m_SentToServiceCount, MaxThreadPoolSize), True, True)
+                    If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+                        SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("RequestQueue.Count={0:n0}, DelayedRequestQueue.Count={1:n0}, MaxThreadPoolSize={2:n0}, MaxNetLoad={3}" & vbCrLf & "FileAction={4} for {5}" & vbCrLf & "RequestId={6}, QID={7}, WhenToProcess={8}", m_RequestQueue.Count, m_DelayedRequestQueue.Count, MaxThreadPoolSize, Request.MaxNetLoad, Request.FileAction.ToString(), Request.NodeItemId & Request.PrimaryFileName, Request.RequestId.ToString(), Request.QID.ToString(), Request.WhenToProcess.ToLocalTime()) & Environment.NewLine & String.Format("m_SentToServiceCount={0:n0}, MaxThreadPoolSize={1:n0}", m_SentToServiceCount, MaxThreadPoolSize), True, True)
                     End If
                 End If
             Catch ex As Exception
                 SPICommonSource.SPI_AssertErrAttach(ex, "", "")
                 Throw
             Finally
-                SPICommonSource.cSPI.SPIExit(EnterId)
+                SPICommonSource.cSPI.MELRADEXExit(EnterId)
                 LockJrnlQueues.ReleaseMutex()
             End Try
         End Sub
@@ -276,14 +276,14 @@ Namespace SyncQMgrLib
             Dim Suffix As Integer
             Dim JIndex As Integer
             Try
-                EnterId = SPICommonSource.cSPI.SPIEnter("TaskQueueManager.PathRestored IdxRel=" & IdxRel, SPIBase.EnterExitTraceLevels.Normal)
+                EnterId = SPICommonSource.cSPI.MELRADEXEnter("TaskQueueManager.PathRestored IdxRel=" & IdxRel, MELRADEXBase.EnterExitTraceLevels.Normal)
                 LockJrnlQueues.WaitOne()
                 ReqList = New List(Of FileTaskRequest)
                 ' Requests parked with WhenToProcess at or beyond DBDateSafeMax for this IdxRel
                 ' are taken out. The loop runs backwards so each removal shifts only entries
                 ' already visited.
                 For Index = m_RequestQueue.Count - 1 To 0 Step -1
-                    If m_RequestQueue.Values.ElementAtOrDefault(Index).WhenToProcess >= SPIBase.DBDateSafeMax AndAlso m_RequestQueue.Values.ElementAtOrDefault(Index).IdxRel = IdxRel Then
+                    If m_RequestQueue.Values.ElementAtOrDefault(Index).WhenToProcess >= MELRADEXBase.DBDateSafeMax AndAlso m_RequestQueue.Values.ElementAtOrDefault(Index).IdxRel = IdxRel Then
                         ReqList.Add(m_RequestQueue.Values.ElementAtOrDefault(Index))
                         m_RequestQueue.Remove(m_RequestQueue.Keys.ElementAtOrDefault(Index))
                     End If
@@ -295,7 +295,7 @@ Namespace SyncQMgrLib
                     Req.WhenToProcess = DateTime.UtcNow
                     Suffix = Interlocked.Increment(m_FileTaskRequestSuffix)
                     m_RequestQueue.Add(Req.WhenToProcess.ToString("o") & Suffix.ToString("0000000000"), Req)
-                    SPICommonSource.cSPI.cSPILog.InsertMsg("Re-queued file action: " & Req.ToString(), True, True)
+                    SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Re-queued file action: " & Req.ToString(), True, True)
                 Next
                 ' The pump is signalled only when something was moved.
                 If ReqList.Count > 0 Then
@@ -305,7 +305,7 @@ Namespace SyncQMgrLib
                 ' The journal work queue is handled the same way. Entries are removed before
                 ' WhenToProcess changes and re-added under RequestKeyValue.
                 For JIndex = m_JrnlWorkQueue.Count - 1 To 0 Step -1
-                    If m_JrnlWorkQueue.Values(JIndex).WhenToProcess >= SPIBase.DBDateSafeMax AndAlso m_JrnlWorkQueue.Values(JIndex).IdxRel = IdxRel Then
+                    If m_JrnlWorkQueue.Values(JIndex).WhenToProcess >= MELRADEXBase.DBDateSafeMax AndAlso m_JrnlWorkQueue.Values(JIndex).IdxRel = IdxRel Then
                         ReqList.Add(m_JrnlWorkQueue.Values(JIndex))
                         m_JrnlWorkQueue.Remove(m_JrnlWorkQueue.Keys(JIndex))
                     End If
@@ -313,7 +313,7 @@ Namespace SyncQMgrLib
                 For Each JrnlReq As FileTaskRequest In ReqList
                     JrnlReq.WhenToProcess = DateTime.UtcNow
                     m_JrnlWorkQueue.Add(JrnlReq.RequestKeyValue, JrnlReq)
-                    SPICommonSource.cSPI.cSPILog.InsertMsg("Re-queued journal request: " & JrnlReq.ToString(), True, True)
+                    SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Re-queued journal request: " & JrnlReq.ToString(), True, True)
                 Next
                 If ReqList.Count > 0 Then
                     m_JrnlWorkQueued.Set()
@@ -322,7 +322,7 @@ Namespace SyncQMgrLib
                 SPICommonSource.SPI_AssertErrAttach(ex, "", "")
                 Throw
             Finally
-                SPICommonSource.cSPI.SPIExit(EnterId)
+                SPICommonSource.cSPI.MELRADEXExit(EnterId)
                 LockJrnlQueues.ReleaseMutex()
             End Try
         End Sub
@@ -341,7 +341,7 @@ Namespace SyncQMgrLib
             Dim Requests As List(Of FileTaskRequest)
             Dim TargetCount As Integer
             Try
-                EnterId = SPICommonSource.cSPI.SPIEnter("TaskQueueManager.SendRequestToService", SPIBase.EnterExitTraceLevels.Normal)
+                EnterId = SPICommonSource.cSPI.MELRADEXEnter("TaskQueueManager.SendRequestToService", MELRADEXBase.EnterExitTraceLevels.Normal)
                 With Request
                     For Each ActPath As ActionPath In .ActionPaths
                         With ActPath
@@ -353,8 +353,8 @@ Namespace SyncQMgrLib
                     ' No pending target remains, so the request completes with an error.
                     ' TestDelayedRequestQueue is set so delayed requests are checked again.
                     If TargetCount = 0 Then
-                        SPICommonSource.cSPI.SPI_ErrClear()
-                        Request.ex = New SPIException(SPICommonSource.cSPI, Nothing, 0, SPICommonSource.SPI_Msg(6455), SPIBase.EventSeverity.Error, SPIBase.EventCategory.FileAction, "")
+                        SPICommonSource.cSPI.MELRADEX_ErrClear()
+                        Request.ex = New MELRADEXException(SPICommonSource.cSPI, Nothing, 0, SPICommonSource.SPI_Msg(6455), MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.FileAction, "")
                         TestDelayedRequestQueue = True
                         FileTaskRequestComplete(Request)
                         Interlocked.Decrement(m_SentToServiceCount)
@@ -368,9 +368,9 @@ Namespace SyncQMgrLib
                     If .SourcePathIdx <> -1 AndAlso Not .IsFolder AndAlso .IsCopyAction Then
                         If .ActionPaths(.SourcePathIdx).ActionResult <> ActionPath.ActionResults.Pending Then
                             If .ActionPaths(.SourcePathIdx).ResultEx Is Nothing Then
-                                SPICommonSource.cSPI.SPI_ErrClear()
+                                SPICommonSource.cSPI.MELRADEX_ErrClear()
                                 If .ActionPaths(.SourcePathIdx).ActionResult = ActionPath.ActionResults.Offline OrElse .ActionPaths(.SourcePathIdx).ActionResult = ActionPath.ActionResults.Unreachable Then
-                                    .ActionPaths(.SourcePathIdx).ResultEx = New SPIException(SPICommonSource.cSPI, Nothing, 0, SPICommonSource.SPI_Msg(6456), SPIBase.EventSeverity.Information, SPIBase.EventCategory.ComService, "")
+                                    .ActionPaths(.SourcePathIdx).ResultEx = New MELRADEXException(SPICommonSource.cSPI, Nothing, 0, SPICommonSource.SPI_Msg(6456), MELRADEXBase.EventSeverity.Information, MELRADEXBase.EventCategory.ComService, "")
                                 End If
                             End If
                             FileTaskRequestComplete(Request)
@@ -413,8 +413,8 @@ Namespace SyncQMgrLib
                 End With
                 ' No path produced a service to send to, so the request completes with a warning.
                 If ServiceNames.Count = 0 Then
-                    SPICommonSource.cSPI.SPI_ErrClear()
-                    Request.ex = New SPIException(SPICommonSource.cSPI, Nothing, 0, SPICommonSource.SPI_Msg(6457), SPIBase.EventSeverity.Warning, SPIBase.EventCategory.ComService, "")
+                    SPICommonSource.cSPI.MELRADEX_ErrClear()
+                    Request.ex = New MELRADEXException(SPICommonSource.cSPI, Nothing, 0, SPICommonSource.SPI_Msg(6457), MELRADEXBase.EventSeverity.Warning, MELRADEXBase.EventCategory.ComService, "")
                     FileTaskRequestComplete(Request)
                     Interlocked.Decrement(m_SentToServiceCount)
                     m_RequestQueued.Set()
@@ -480,7 +480,7 @@ Namespace SyncQMgrLib
                 Interlocked.Decrement(m_SentToServiceCount)
                 m_RequestQueued.Set()
             Finally
-                SPICommonSource.cSPI.SPIExit(EnterId)
+                SPICommonSource.cSPI.MELRADEXExit(EnterId)
                 If ReleaseLock Then
                     LockJrnlQueues.ReleaseMutex()
                 End If

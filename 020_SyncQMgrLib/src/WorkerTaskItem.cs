@@ -5,7 +5,7 @@ using System.Threading;
 using System.Threading.Tasks;
 using LandaRia;
 using ZendaTec;
-using static SPIBaseSource;
+using static MELRADEXBaseSource;
 
 namespace SyncQMgrLib {
     internal class WorkerTaskItem : IDisposable {
@@ -16,7 +16,7 @@ namespace SyncQMgrLib {
         private static LinkedList<WorkerTaskItem> m_ActiveWorkerTasks = new LinkedList<WorkerTaskItem>();
         private static LinkedList<WorkerTaskItem> m_IdleTaskPool = new LinkedList<WorkerTaskItem>();
         private static object m_LockThreadPool = new object();
-        private static DateTime m_NextIdleExpire = SPIBase.DBDateSafeMax; //Time next idle worker thread expires, and none are suppoposed to be cleaned up
+        private static DateTime m_NextIdleExpire = MELRADEXBase.DBDateSafeMax; //Time next idle worker thread expires, and none are suppoposed to be cleaned up
 
 
         // Instance -- managed -- resorces
@@ -40,8 +40,8 @@ namespace SyncQMgrLib {
                     TaskToUse = m_IdleTaskPool.ElementAtOrDefault(0);
                     m_IdleTaskPool.RemoveFirst();
 
-                    if (cSPI.cSPILog.LogIsActive)
-                        cSPI.cSPILog.InsertMsg(string.Format("Idle Task re-used. TaskKey=T{0}, m_IdleTaskPool.Count={1:n0}", TaskToUse.m_WorkerTask.Id, m_IdleTaskPool.Count));
+                    if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                        cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Idle Task re-used. TaskKey=T{0}, m_IdleTaskPool.Count={1:n0}", TaskToUse.m_WorkerTask.Id, m_IdleTaskPool.Count));
                 }
                 else {
 
@@ -50,8 +50,8 @@ namespace SyncQMgrLib {
                     // it spends most of its life blocked on m_WaitForWork.
                     TaskToUse.m_WorkerTask = Task.Factory.StartNew((() => { TaskToUse.WorkerTask(); }), TaskCreationOptions.LongRunning);
 
-                    if (cSPI.cSPILog.LogIsActive)
-                        cSPI.cSPILog.InsertMsg(string.Format("New worker task created. TaskKey=T{0}", TaskToUse.m_WorkerTask.Id));
+                    if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                        cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("New worker task created. TaskKey=T{0}", TaskToUse.m_WorkerTask.Id));
 
                 }
 
@@ -59,13 +59,13 @@ namespace SyncQMgrLib {
 
                 TaskToUse.TerminateTask = false;
                 TaskToUse.m_RequestsToSend = RequestsToSend;
-                TaskToUse.m_IdleExpiration = SPIBase.DBDateSafeMax;
+                TaskToUse.m_IdleExpiration = MELRADEXBase.DBDateSafeMax;
 
                 // The idle sweep runs only once the soonest idle expiry has passed, and it
                 // recomputes that time from the tasks it keeps. The task just taken has already
                 // left the pool, so it is never expired here.
                 if (DateTime.UtcNow >= m_NextIdleExpire) {
-                    m_NextIdleExpire = SPIBase.DBDateSafeMax;
+                    m_NextIdleExpire = MELRADEXBase.DBDateSafeMax;
 
                     // Walking backwards keeps positions not yet visited unchanged when an expired
                     // task is removed.
@@ -76,8 +76,8 @@ namespace SyncQMgrLib {
 
                             m_IdleTaskPool.Remove(IdleTask);
 
-                            if (cSPI.cSPILog.LogIsActive)
-                                cSPI.cSPILog.InsertMsg(string.Format("Releasing idle TaskKey=T{0}, m_IdleThreadPool.Count={1:n0}", IdleTask.m_WorkerTask.Id, m_IdleTaskPool.Count));
+                            if (cMELRADEX.cMELRADEXLog.LogIsActive)
+                                cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Releasing idle TaskKey=T{0}, m_IdleThreadPool.Count={1:n0}", IdleTask.m_WorkerTask.Id, m_IdleTaskPool.Count));
 
                             IdleTask.TerminateTask = true;
                             IdleTask.m_WaitForWork.Set();
@@ -100,7 +100,7 @@ namespace SyncQMgrLib {
             int iEnter = 0;
 
             try {
-                iEnter = cSPI.SPIEnter(ModuleName + ".TerminateAllTasks", SPIBase.EnterExitTraceLevels.All);
+                iEnter = cMELRADEX.MELRADEXEnter(ModuleName + ".TerminateAllTasks", MELRADEXBase.EnterExitTraceLevels.All);
 
                 var Tasks = new List<WorkerTaskItem>();
 
@@ -131,10 +131,10 @@ namespace SyncQMgrLib {
                 }
             }
             catch (Exception ex) {
-                SPI_AssertErrAttach(ex);
+                MELRADEX_AssertErrAttach(ex);
             }
             finally {
-                cSPI.SPIExit(iEnter);
+                cMELRADEX.MELRADEXExit(iEnter);
             }
         } //TerminateAllTasks
 
@@ -146,7 +146,7 @@ namespace SyncQMgrLib {
                 Thread.CurrentThread.Name = "WorkerTask";
 
             try {
-                iEnter = cSPI.SPIEnter(ModuleName + ".WorkerTask", SPIBase.EnterExitTraceLevels.All);
+                iEnter = cMELRADEX.MELRADEXEnter(ModuleName + ".WorkerTask", MELRADEXBase.EnterExitTraceLevels.All);
 
                 while (!TerminateTask) {
 
@@ -195,14 +195,14 @@ namespace SyncQMgrLib {
 
             }
             catch (Exception ex) {
-                SPI_AssertErrAttach(ex);
+                MELRADEX_AssertErrAttach(ex);
             }
             finally {
-                cSPI.SPIExit(iEnter);
+                cMELRADEX.MELRADEXExit(iEnter);
                 // The task disposes itself on exit, including its wait event, after leaving both
                 // lists.
                 Dispose();
-                cSPI.ThreadRelease();
+                cMELRADEX.ThreadRelease();
             }
         } //WorkerTask
 
@@ -218,7 +218,7 @@ namespace SyncQMgrLib {
 
                     int iEnter = 0;
                     try {
-                        iEnter = cSPI.SPIEnter(ModuleName + ".Dispose", SPIBase.EnterExitTraceLevels.All);
+                        iEnter = cMELRADEX.MELRADEXEnter(ModuleName + ".Dispose", MELRADEXBase.EnterExitTraceLevels.All);
 
                         lock (m_LockThreadPool) {
                             if (m_RequestsToSend != null) {
@@ -234,10 +234,10 @@ namespace SyncQMgrLib {
                         } //lock
                     }
                     catch (Exception ex) {
-                        SPI_AssertErrAttach(ex);
+                        MELRADEX_AssertErrAttach(ex);
                     }
                     finally {
-                        cSPI.SPIExit(iEnter);
+                        cMELRADEX.MELRADEXExit(iEnter);
                     }
                 }
             }

@@ -3,7 +3,7 @@ Imports System.Collections.ObjectModel
 Imports System.Windows
 Imports LandaRia.MELRADEXBase
 Imports ElvaVo.MELRADEXEnums
-Imports MELRADEXCommonSource.cMELRADEX
+Imports SPICommonSource.cSPI
 
 ''' <summary>
 ''' Status row for one job, schedule or group. Setters skip equal values and announce the

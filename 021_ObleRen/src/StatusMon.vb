@@ -11,9 +11,9 @@ Imports System.Text
 Imports System.Threading
 Imports System.Timers
 Imports ValriRiaLib
-Imports MELRADEXComServiceSetLib
+Imports SPIComServiceSetLib
 Imports ZendaTec
-Imports MELRADEXLicenseLib
+Imports SPILicenseLib
 Imports LandaRia
 Imports ElvaVo
 Imports ElvaVo.MELRADEXEnums
@@ -116,8 +116,8 @@ Public Class StatusMon
             If value <> _StatusErrorMessages Then
                 _StatusErrorMessages = value
                 OnPropertyChanged("StatusErrorMessages")
-                If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("StatusErrorMessages={0}", _StatusErrorMessages))
+                If cSPI.cMELRADEXLog.LogIsActive = True Then
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("StatusErrorMessages={0}", _StatusErrorMessages))
                 End If
             End If
         End Set
@@ -165,21 +165,21 @@ Public Class StatusMon
     ''' <remarks></remarks>
     Public Sub New(clsMELRADEX As MELRADEXBase, ByVal LocalComputerName As String)
 
-        cMELRADEX = clsMELRADEX
+        cSPI = clsMELRADEX
 
         Dim EntryId As Integer
         Try
-            EntryId = cMELRADEX.MELRADEXEnter("StatusMon.New", MELRADEXBase.EnterExitTraceLevels.Detailed)
+            EntryId = cSPI.MELRADEXEnter("StatusMon.New", MELRADEXBase.EnterExitTraceLevels.Detailed)
 
-            cMELRADEX.TraceDLLVersion()
+            cSPI.TraceDLLVersion()
 
             m_LocalComputerName = LocalComputerName
 
             ' Non-Web products watch only their own product and return here, so they never
             ' load licences. LicensedOrgId then stays 0 and the expiry check in
             ' ProcessStatusPackages never fires.
-            If cMELRADEX.ProductCategory <> MELRADEXBase.ProductCategories.Web Then
-                AddServerSet(cMELRADEX.MELRADEX_ProductId)
+            If cSPI.ProductCategory <> MELRADEXBase.ProductCategories.Web Then
+                AddServerSet(cSPI.MELRADEX_ProductId)
                 Return
             End If
 
@@ -187,7 +187,7 @@ Public Class StatusMon
             ' The file names are appended with no separator, so this folder path must already
             ' end with one. When both config files exist, both service sets are added and the
             ' Hub set becomes the default.
-            configFolder = cMELRADEX.SharedDataFolderForProductVersion
+            configFolder = cSPI.SharedDataFolderForProductVersion
 
             ' if any Config files for either MFT Hub or Agent exists in this folder
             ' we will use those instead of making a default.
@@ -200,15 +200,15 @@ Public Class StatusMon
 
             ' Licence data is only loaded for the Web category. Every other category keeps
             ' LicensedOrgId at 0.
-            If cMELRADEX.ProductCategory = MELRADEXBase.ProductCategories.Web Then
+            If cSPI.ProductCategory = MELRADEXBase.ProductCategories.Web Then
                 LoadLicenses()
             End If
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(EntryId)
+            cSPI.MELRADEXExit(EntryId)
         End Try
 
     End Sub
@@ -220,29 +220,29 @@ Public Class StatusMon
     ''' <remarks></remarks>
     Public Sub New(clsMELRADEX As MELRADEXBase, clsValriRia As ValriRia, ByVal LocalComputerName As String)
 
-        cMELRADEX = clsMELRADEX
+        cSPI = clsMELRADEX
 
         Dim EntryId As Integer
         Try
-            EntryId = cMELRADEX.MELRADEXEnter("StatusMon.New", MELRADEXBase.EnterExitTraceLevels.Detailed)
+            EntryId = cSPI.MELRADEXEnter("StatusMon.New", MELRADEXBase.EnterExitTraceLevels.Detailed)
 
-            cMELRADEX.TraceDLLVersion()
+            cSPI.TraceDLLVersion()
 
             m_LocalComputerName = LocalComputerName
 
-            m_ServiceSet = New ComServiceSet(cMELRADEX, clsValriRia)
+            m_ServiceSet = New ComServiceSet(cSPI, clsValriRia)
 
             m_ServiceSets.Add(m_ServiceSet)
 
-            If cMELRADEX.ProductCategory = MELRADEXBase.ProductCategories.Web Then
+            If cSPI.ProductCategory = MELRADEXBase.ProductCategories.Web Then
                 LoadLicenses()
             End If
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(EntryId)
+            cSPI.MELRADEXExit(EntryId)
         End Try
 
     End Sub
@@ -254,13 +254,13 @@ Public Class StatusMon
     ''' <remarks></remarks>
     Public Sub New(clsMELRADEX As MELRADEXBase, ProductIds As List(Of MELRADEXBase.ProductIds), ByVal LocalComputerName As String)
 
-        cMELRADEX = clsMELRADEX
+        cSPI = clsMELRADEX
 
         Dim EntryId As Integer
         Try
-            EntryId = cMELRADEX.MELRADEXEnter("StatusMon.New", MELRADEXBase.EnterExitTraceLevels.Detailed)
+            EntryId = cSPI.MELRADEXEnter("StatusMon.New", MELRADEXBase.EnterExitTraceLevels.Detailed)
 
-            cMELRADEX.TraceDLLVersion()
+            cSPI.TraceDLLVersion()
 
             m_LocalComputerName = LocalComputerName
 
@@ -270,15 +270,15 @@ Public Class StatusMon
 
             Next
 
-            If cMELRADEX.ProductCategory = MELRADEXBase.ProductCategories.Web Then
+            If cSPI.ProductCategory = MELRADEXBase.ProductCategories.Web Then
                 LoadLicenses()
             End If
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(EntryId)
+            cSPI.MELRADEXExit(EntryId)
         End Try
 
     End Sub
@@ -289,18 +289,18 @@ Public Class StatusMon
         Dim NewServiceSet As ComServiceSet = Nothing
 
         Try
-            EntryId = cMELRADEX.MELRADEXEnter("StatusMon.AddServerSet", MELRADEXBase.EnterExitTraceLevels.Detailed)
+            EntryId = cSPI.MELRADEXEnter("StatusMon.AddServerSet", MELRADEXBase.EnterExitTraceLevels.Detailed)
 
-            Dim clsValriRia As New ValriRia(cMELRADEX, ProductId)
+            Dim clsValriRia As New ValriRia(cSPI, ProductId)
 
-            clsValriRia.ForLocalConfigUtility = (cMELRADEX.MELRADEXProgramId = MELRADEXBase.MELRADEXProgramIds.mftwmi OrElse
-                                   cMELRADEX.MELRADEXProgramId = MELRADEXBase.MELRADEXProgramIds.melradexSPMgr)
+            clsValriRia.ForLocalConfigUtility = (cSPI.MELRADEXProgramId = MELRADEXBase.MELRADEXProgramIds.mftwmi OrElse
+                                   cSPI.MELRADEXProgramId = MELRADEXBase.MELRADEXProgramIds.melradexSPMgr)
 
             ' RequireInitialConnect False lets the set be built while the service is
             ' unreachable. Connection is tried later in AskSchedulersForJobsStatus.
             clsValriRia.InitServiceConfig2(RequireInitialConnect:=False, RequireServiceConfig:=True)
 
-            NewServiceSet = New ComServiceSet(cMELRADEX, clsValriRia)
+            NewServiceSet = New ComServiceSet(cSPI, clsValriRia)
 
             ' The set is added to ServiceSets before its handlers are attached, so a status
             ' event raised at once can already find its service by ComServiceId.
@@ -320,10 +320,10 @@ Public Class StatusMon
             AddHandler NewServiceSet.StatusObjectChange, AddressOf m_ServiceSet_StatusObjectChange
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(EntryId)
+            cSPI.MELRADEXExit(EntryId)
         End Try
 
         Return NewServiceSet
@@ -334,9 +334,9 @@ Public Class StatusMon
 
         Dim EntryId As Integer
         Try
-            EntryId = cMELRADEX.MELRADEXEnter("StatusMon.ServiceSet_ConnectionLost", MELRADEXBase.EnterExitTraceLevels.Detailed)
+            EntryId = cSPI.MELRADEXEnter("StatusMon.ServiceSet_ConnectionLost", MELRADEXBase.EnterExitTraceLevels.Detailed)
 
-            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Lost connection to {0} on {1}. ", ServiceName, ServiceItem.DisplayName) & vbCrLf &
+            cSPI.cMELRADEXLog.InsertMsg(String.Format("Lost connection to {0} on {1}. ", ServiceName, ServiceItem.DisplayName) & vbCrLf &
                 If(exMELRADEX Is Nothing, "", MELRADEXException.MELRADEX_ExceptionMessage(exMELRADEX)))
 
             ' The offline update runs on a task so the event thread does not wait on
@@ -354,9 +354,9 @@ Public Class StatusMon
                 End Sub)
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
         Finally
-            cMELRADEX.MELRADEXExit(EntryId)
+            cSPI.MELRADEXExit(EntryId)
         End Try
 
     End Sub
@@ -365,9 +365,9 @@ Public Class StatusMon
 
         Dim EntryId As Integer
         Try
-            EntryId = cMELRADEX.MELRADEXEnter("StatusMon.ServiceSet_ConnectionRecovered", MELRADEXBase.EnterExitTraceLevels.Detailed)
+            EntryId = cSPI.MELRADEXEnter("StatusMon.ServiceSet_ConnectionRecovered", MELRADEXBase.EnterExitTraceLevels.Detailed)
 
-            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Recovering ServiceName={0} on {1}", ServiceName, ServiceItem.DisplayName))
+            cSPI.cMELRADEXLog.InsertMsg(String.Format("Recovering ServiceName={0} on {1}", ServiceName, ServiceItem.DisplayName))
 
             Task.Factory.StartNew(
                 Sub()
@@ -380,9 +380,9 @@ Public Class StatusMon
                 End Sub)
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
         Finally
-            cMELRADEX.MELRADEXExit(EntryId)
+            cSPI.MELRADEXExit(EntryId)
         End Try
 
     End Sub
@@ -398,11 +398,11 @@ Public Class StatusMon
 
         Dim EntryId As Integer
         Try
-            EntryId = cMELRADEX.MELRADEXEnter("StatusMon.ServiceSet_StatusObjectChange", MELRADEXBase.EnterExitTraceLevels.Detailed)
+            EntryId = cSPI.MELRADEXEnter("StatusMon.ServiceSet_StatusObjectChange", MELRADEXBase.EnterExitTraceLevels.Detailed)
 
             ' Object changes that arrive during shutdown are dropped, so no re-poll tasks are
             ' queued.
-            If cMELRADEX.MELRADEX_TerminateProgram = True Then
+            If cSPI.MELRADEX_TerminateProgram = True Then
                 Return
             End If
 
@@ -434,8 +434,8 @@ Public Class StatusMon
                 ' ignored here.
                 If (.ScheduleId <> 0 AndAlso .RelationId = 0) OrElse .RuleSetId <> Guid.Empty Then
 
-                    If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg(ServiceName & ": " & ObjChange.ToString)
+                    If cSPI.cMELRADEXLog.LogIsActive = True Then
+                        cSPI.cMELRADEXLog.InsertMsg(ServiceName & ": " & ObjChange.ToString)
                     End If
 
                     Dim ScheduleId As Integer = .ScheduleId
@@ -479,9 +479,9 @@ Public Class StatusMon
             End With
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
         Finally
-            cMELRADEX.MELRADEXExit(EntryId)
+            cSPI.MELRADEXExit(EntryId)
         End Try
 
     End Sub
@@ -490,7 +490,7 @@ Public Class StatusMon
 
         Dim EntryId As Integer
         Try
-            EntryId = cMELRADEX.MELRADEXEnter("StatusMon.m_ServiceSet_StatusPackages", MELRADEXBase.EnterExitTraceLevels.Detailed)
+            EntryId = cSPI.MELRADEXEnter("StatusMon.m_ServiceSet_StatusPackages", MELRADEXBase.EnterExitTraceLevels.Detailed)
 
             Dim ServiceItem As ComServiceItem = Nothing
             For Each ServiceSet As ComServiceSet In ServiceSets
@@ -502,10 +502,10 @@ Public Class StatusMon
             ' A package from a ComServiceId that no set knows is dropped. Its contents reach
             ' the log only when logging is active.
             If ServiceItem Is Nothing Then
-                If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Ignoring status package with unknown ComServiceId={0}", ComServiceId))
+                If cSPI.cMELRADEXLog.LogIsActive = True Then
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("Ignoring status package with unknown ComServiceId={0}", ComServiceId))
                     For Each Pkg As StatusPackage In StatusPackages
-                        cMELRADEX.cMELRADEXLog.InsertMsg(Pkg.ToString)
+                        cSPI.cMELRADEXLog.InsertMsg(Pkg.ToString)
                     Next
                 End If
                 Return
@@ -514,11 +514,11 @@ Public Class StatusMon
             ProcessStatusPackages(StatusPackages, ServiceItem)
 
         Catch ex As MELRADEXException
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
         Finally
-            cMELRADEX.MELRADEXExit(EntryId)
+            cSPI.MELRADEXExit(EntryId)
         End Try
 
     End Sub
@@ -533,7 +533,7 @@ Public Class StatusMon
 
         Dim EntryId As Integer = 0
         Try
-            EntryId = cMELRADEX.MELRADEXEnter("StatusMon.AskSchedulersForJobsStatus", MELRADEXBase.EnterExitTraceLevels.Detailed)
+            EntryId = cSPI.MELRADEXEnter("StatusMon.AskSchedulersForJobsStatus", MELRADEXBase.EnterExitTraceLevels.Detailed)
 
             ' Each poll holds this lock for its whole run, so polls from the timer, connection
             ' events and object changes run one at a time.
@@ -687,7 +687,7 @@ Public Class StatusMon
                                 ' A failure on one scheduler is logged and marks only that
                                 ' scheduler offline. The loop goes on to the remaining
                                 ' schedulers.
-                                cMELRADEX.MELRADEX_ErrAttach(ex:=ex)
+                                cSPI.MELRADEX_ErrAttach(ex:=ex)
                                 m_OfflineSchedulerList.Add(clsComServiceItem)
                             End Try
                         End If
@@ -705,15 +705,15 @@ Public Class StatusMon
             UpdateOfflineList()
 
         Catch ex As MELRADEXException
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
         Finally
             ' The timer is started in Finally, so polling resumes after every poll, including
             ' failed ones and ones not started by the timer. Until the first call of this
             ' method the timer never runs.
             m_Timer.Start()
-            cMELRADEX.MELRADEXExit(EntryId)
+            cSPI.MELRADEXExit(EntryId)
 
             ' This release pairs with the WaitOne above. Every path through the Try, including
             ' exceptions, must reach it, or all later polls and offline-list updates block.
@@ -732,7 +732,7 @@ Public Class StatusMon
 
         Dim EntryId As Integer
         Try
-            EntryId = cMELRADEX.MELRADEXEnter("StatusMon.CreateClientsFromConfig", MELRADEXBase.EnterExitTraceLevels.Detailed)
+            EntryId = cSPI.MELRADEXEnter("StatusMon.CreateClientsFromConfig", MELRADEXBase.EnterExitTraceLevels.Detailed)
 
             For Each clsComServiceSet As ComServiceSet In ServiceSets
                 For Each ServiceConfig As ServiceConfig In clsComServiceSet.clsValriRia.ServiceConfigList
@@ -743,10 +743,10 @@ Public Class StatusMon
             Next
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(EntryId)
+            cSPI.MELRADEXExit(EntryId)
         End Try
 
     End Sub
@@ -776,7 +776,7 @@ Public Class StatusMon
 
         Dim EntryId As Integer
         Try
-            EntryId = cMELRADEX.MELRADEXEnter("StatusMon.RemoveDisconnectedSchedulers", MELRADEXBase.EnterExitTraceLevels.Detailed)
+            EntryId = cSPI.MELRADEXEnter("StatusMon.RemoveDisconnectedSchedulers", MELRADEXBase.EnterExitTraceLevels.Detailed)
 
             ' Comparing thread ids has the same effect as Dispatcher.CheckAccess. BeginInvoke
             ' returns at once, so the cleanup has not happened yet when this call returns.
@@ -894,9 +894,9 @@ Public Class StatusMon
             End SyncLock
 
         Catch ex As Exception
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
         Finally
-            cMELRADEX.MELRADEXExit(EntryId)
+            cSPI.MELRADEXExit(EntryId)
         End Try
 
     End Sub
@@ -907,10 +907,10 @@ Public Class StatusMon
         Dim UserGroups As New StringBuilder(Capacity:=512)
         GetUserGroups = ""
         Try
-            EntryId = cMELRADEX.MELRADEXEnter("StatusMon.GetUserGroups", MELRADEXBase.EnterExitTraceLevels.Detailed)
+            EntryId = cSPI.MELRADEXEnter("StatusMon.GetUserGroups", MELRADEXBase.EnterExitTraceLevels.Detailed)
 
-            If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Retrieving groups for '{0}'", WinId.Name))
+            If cSPI.cMELRADEXLog.LogIsActive = True Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("Retrieving groups for '{0}'", WinId.Name))
             End If
 
             ' add current user so we check current user rights
@@ -926,8 +926,8 @@ Public Class StatusMon
                 ' domain or computer. A name without a backslash is used whole.
                 Dim WinIdId As String = WinId.Name.Split(New Char() {"\"c})(0).ToUpperInvariant
 
-                If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("{0:n0} Groups found", WinId.Groups.Count))
+                If cSPI.cMELRADEXLog.LogIsActive = True Then
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("{0:n0} Groups found", WinId.Groups.Count))
                 End If
 
                 For Each groupIdentity As IdentityReference In WinId.Groups
@@ -992,25 +992,25 @@ Public Class StatusMon
                             ' add the non-DOMAIN QUALIFIED NAME
                             If Not GroupSID.IsAccountSid Then
 
-                                If cMELRADEX.DebugMode Then
-                                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Well Known GroupName={0} is groupSecurityID={1}", GroupName, GroupSID.Value))
+                                If cSPI.DebugMode Then
+                                    cSPI.cMELRADEXLog.InsertMsg(String.Format("Well Known GroupName={0} is groupSecurityID={1}", GroupName, GroupSID.Value))
                                 End If
                             End If
                         End If
 
                     Catch Ex As Exception
-                        cMELRADEX.MELRADEX_ErrAttach(ex:=Ex, Desc:=String.Format("Unable to translate GroupIdentity from {0}.", groupIdentity.Value))
+                        cSPI.MELRADEX_ErrAttach(ex:=Ex, Desc:=String.Format("Unable to translate GroupIdentity from {0}.", groupIdentity.Value))
                     End Try
                 Next
             End If
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
         Finally
             ' The return value is set in Finally, so an exception part-way still returns the
             ' groups collected so far. An identity with an empty name returns an empty string.
             GetUserGroups = UserGroups.ToString.ToUpperInvariant
-            cMELRADEX.MELRADEXExit(EntryId)
+            cSPI.MELRADEXExit(EntryId)
         End Try
 
     End Function
@@ -1019,16 +1019,16 @@ Public Class StatusMon
 
         Dim EntryId As Integer
         Try
-            EntryId = cMELRADEX.MELRADEXEnter("StatusMon.LoadLicenses", MELRADEXBase.EnterExitTraceLevels.Detailed)
+            EntryId = cSPI.MELRADEXEnter("StatusMon.LoadLicenses", MELRADEXBase.EnterExitTraceLevels.Detailed)
 
             Dim PermFile As String = "SureSyncWebLicense.lic"
             Dim TempFile As String = "SureSyncWebTempLicense.lic"
             Dim TrialPermFile As String = "SureSyncWebTrialLicense.lic"
 
-            Using clsMELRADEXLicense As New MELRADEXLicense(cMELRADEX)
+            Using clsMELRADEXLicense As New MELRADEXLicense(cSPI)
                 ' The audit file name is the numeric product id plus ".adt". For example,
                 ' product id 12 gives "12.adt" inside AuditPath.
-                Dim AuditName As String = CStr(CInt(cMELRADEX.MELRADEX_ProductId)) & ".adt"
+                Dim AuditName As String = CStr(CInt(cSPI.MELRADEX_ProductId)) & ".adt"
                 clsMELRADEXLicense.LoadLicenses(PermFile, TempFile, TrialPermFile, AuditPath & AuditName)
                 clsMELRADEXLicense.UseLicense()
                 Dim changeCount As Integer
@@ -1040,13 +1040,13 @@ Public Class StatusMon
                 ' and the default date.
                 _LicensedOrgId = clsMELRADEXLicense.LicensedOrgId
                 _LicensedOrgName = clsMELRADEXLicense.LicensedOrgName
-                _LicenseExpirationDate = clsMELRADEXLicense.LicenseSummary(cMELRADEX.MELRADEX_ProductId).Expiration
+                _LicenseExpirationDate = clsMELRADEXLicense.LicenseSummary(cSPI.MELRADEX_ProductId).Expiration
             End Using
 
         Catch ex As Exception
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
         Finally
-            cMELRADEX.MELRADEXExit(EntryId)
+            cSPI.MELRADEXExit(EntryId)
         End Try
 
     End Sub
@@ -1054,7 +1054,7 @@ Public Class StatusMon
     Private ReadOnly Property AuditPath As String
         Get
             ' The path ends with a separator, so callers append a file name directly.
-            Dim AuditFolder As String = cMELRADEX.SharedDataFolder & "\{FA98661C-6BD7-443e-A77A-032E2DA14306}\"
+            Dim AuditFolder As String = cSPI.SharedDataFolder & "\{FA98661C-6BD7-443e-A77A-032E2DA14306}\"
 
             If Directory.Exists(AuditFolder) = False Then
                 Directory.CreateDirectory(AuditFolder)
@@ -1086,7 +1086,7 @@ Public Class StatusMon
 
         Dim EntryId As Integer
         Try
-            EntryId = cMELRADEX.MELRADEXEnter("StatusMon.LicenseCheck", MELRADEXBase.EnterExitTraceLevels.Detailed)
+            EntryId = cSPI.MELRADEXEnter("StatusMon.LicenseCheck", MELRADEXBase.EnterExitTraceLevels.Detailed)
 
             ' relod licenses
             LoadLicenses()
@@ -1107,7 +1107,7 @@ Public Class StatusMon
                     m_JobStatusByKey.Clear()
 
                     Dim Description As String = String.Format("The license for {0} expired on {1} for {2} [{3}]",
-                            cMELRADEX.MELRADEX_ProductNameAndVersionFromId(cMELRADEX.MELRADEX_ProductId), LicenseExpirationDate, LicensedOrgName, LicensedOrgId)
+                            cSPI.MELRADEX_ProductNameAndVersionFromId(cSPI.MELRADEX_ProductId), LicenseExpirationDate, LicensedOrgName, LicensedOrgId)
 
                     ' The licence message is shown as a single completed item. Its fresh
                     ' DBGuid comes from Guid.NewGuid on every check.
@@ -1118,7 +1118,7 @@ Public Class StatusMon
                         .ErrorMessage = Description
                         .ExecId = -1
                         .JobStatus = JobObjectStatus.Completed
-                        If cMELRADEX.IsMFT Then
+                        If cSPI.IsMFT Then
                             .JobType = MELRADEXEnums.SyncObjectTypes.melradexMFT
                             .IsMFT = True
                         Else
@@ -1150,9 +1150,9 @@ Public Class StatusMon
             End SyncLock
 
         Catch ex As Exception
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
         Finally
-            cMELRADEX.MELRADEXExit(EntryId)
+            cSPI.MELRADEXExit(EntryId)
         End Try
 
     End Sub
@@ -1186,16 +1186,16 @@ Public Class StatusMon
                 If NewItem.IsGroup Then
                     JobGroupItems.Add(NewItem)
 
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("JobGroupItems Added. JobGroupItems.Count={0:n0}, Key={1}", JobGroupItems.Count, Key) & Environment.NewLine &
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg(String.Format("JobGroupItems Added. JobGroupItems.Count={0:n0}, Key={1}", JobGroupItems.Count, Key) & Environment.NewLine &
                                                 NewItem.ShortDisplay)
                     End If
 
                 Else
                     JobStatusItems.Add(NewItem)
 
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("JobStatusItem Added. JobStatusItems.Count={0:n0}, Key={1}", JobStatusItems.Count, Key) & Environment.NewLine &
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg(String.Format("JobStatusItem Added. JobStatusItems.Count={0:n0}, Key={1}", JobStatusItems.Count, Key) & Environment.NewLine &
                                             NewItem.ShortDisplay)
                     End If
                 End If
@@ -1241,9 +1241,9 @@ Public Class StatusMon
 
         ' Items still waiting stay in the list until some later insert triggers another
         ' attempt.
-        If m_WaitingForParentGroups.Count > 0 AndAlso cMELRADEX.cMELRADEXLog.LogIsActive Then
+        If m_WaitingForParentGroups.Count > 0 AndAlso cSPI.cMELRADEXLog.LogIsActive Then
 
-            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("AddItemsToStatusTree m_WaitingForParentGroups.Count={0:n0}",
+            cSPI.cMELRADEXLog.InsertMsg(String.Format("AddItemsToStatusTree m_WaitingForParentGroups.Count={0:n0}",
                                              m_WaitingForParentGroups.Count))
         End If
 
@@ -1289,8 +1289,8 @@ Public Class StatusMon
 
         If TopJobGroup Is Nothing Then
             ' not found parent, trace prior to return
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("AddItemToStatusTree parent not yet found for ScheduleName='{0}'", NewItem.ScheduleName))
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("AddItemToStatusTree parent not yet found for ScheduleName='{0}'", NewItem.ScheduleName))
             End If
             Return False ' did not add yet.
         End If
@@ -1358,12 +1358,12 @@ FoundCollectionToAddTo:
         If NewItem.ParentNode IsNot Nothing Then
             NewItem.ParentNode.ChildrenListUpdated()
 
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("AddItemToStatusTree added ScheduleName='{0}' to '{1}'", NewItem.ScheduleName, NewItem.ParentNode.ScheduleName))
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("AddItemToStatusTree added ScheduleName='{0}' to '{1}'", NewItem.ScheduleName, NewItem.ParentNode.ScheduleName))
             End If
         Else
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("AddItemToStatusTree added ScheduleName='{0}' to root", NewItem.ScheduleName))
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("AddItemToStatusTree added ScheduleName='{0}' to root", NewItem.ScheduleName))
             End If
         End If
 
@@ -1396,8 +1396,8 @@ FoundCollectionToAddTo:
                     JobStatusItems.Remove(JobStatusToRemove)
                 End If
 
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("RemoveStatusItem removed Key={0}, JobStatusItems.Count={1:n0}, JobGroupItems.Count={2:n0}",
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("RemoveStatusItem removed Key={0}, JobStatusItems.Count={1:n0}, JobGroupItems.Count={2:n0}",
                                                     Key, JobStatusItems.Count, JobGroupItems.Count))
                 End If
 
@@ -1487,7 +1487,7 @@ FoundCollectionToAddTo:
 
         Dim EntryId As Integer
         Try
-            EntryId = cMELRADEX.MELRADEXEnter("StatusMon." & System.Reflection.MethodInfo.GetCurrentMethod.Name, MELRADEXBase.EnterExitTraceLevels.Detailed)
+            EntryId = cSPI.MELRADEXEnter("StatusMon." & System.Reflection.MethodInfo.GetCurrentMethod.Name, MELRADEXBase.EnterExitTraceLevels.Detailed)
 
             ' One UTC time serves the whole batch, both for the licence throttle and for
             ' elapsed times of running jobs.
@@ -1501,8 +1501,8 @@ FoundCollectionToAddTo:
                                               ServiceItem.ParentClass.clsValriRia.ProductCategory = MELRADEXBase.ProductCategories.Lite OrElse
                                               ServiceItem.ParentClass.clsValriRia.ProductCategory = MELRADEXBase.ProductCategories.Free)
 
-            If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("StatusPackages.Count={0:n0}, from agent={1}, IsMFTPkg={2}", StatusPackages.Count, ServiceItem.DisplayName, MFTIsWebProduct))
+            If cSPI.cMELRADEXLog.LogIsActive = True Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("StatusPackages.Count={0:n0}, from agent={1}, IsMFTPkg={2}", StatusPackages.Count, ServiceItem.DisplayName, MFTIsWebProduct))
             End If
 
             ' Make sure License is still vaild
@@ -1524,8 +1524,8 @@ FoundCollectionToAddTo:
                                           End Sub)
                 End If
 
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("License expired {0} for Org {1} {2}", LicenseExpirationDate, LicensedOrgId, LicensedOrgName))
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("License expired {0} for Org {1} {2}", LicenseExpirationDate, LicensedOrgId, LicensedOrgName))
                 End If
                 ' While the cached date shows the licence expired, every package in the batch
                 ' is dropped, including those that arrive between checks.
@@ -1537,15 +1537,15 @@ FoundCollectionToAddTo:
                 With StatusPackage
 
                     ' Shutdown stops processing between packages, not in the middle of one.
-                    If cMELRADEX.MELRADEX_TerminateProgram Then
+                    If cSPI.MELRADEX_TerminateProgram Then
                         Return
                     End If
 
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        If cMELRADEX.DebugMode Then
-                            cMELRADEX.cMELRADEXLog.InsertMsg(.ToString)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        If cSPI.DebugMode Then
+                            cSPI.cMELRADEXLog.InsertMsg(.ToString)
                         Else
-                            cMELRADEX.cMELRADEXLog.InsertMsg(.StatusPackageSummary)
+                            cSPI.cMELRADEXLog.InsertMsg(.StatusPackageSummary)
                         End If
                     End If
 
@@ -1577,8 +1577,8 @@ FoundCollectionToAddTo:
                     ' A package with neither a schedule nor a rule set cannot produce a key
                     ' and is skipped after its object changes are applied.
                     If .ScheduleId = 0 AndAlso .RuleSetId = Guid.Empty Then
-                        If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
-                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Skipping ScheduleId=0, RuleSetId=Guid.Empty for JobId={0}", .JobId.ToString))
+                        If cSPI.cMELRADEXLog.LogIsActive = True Then
+                            cSPI.cMELRADEXLog.InsertMsg(String.Format("Skipping ScheduleId=0, RuleSetId=Guid.Empty for JobId={0}", .JobId.ToString))
                         End If
                         Continue For
                     End If
@@ -1588,8 +1588,8 @@ FoundCollectionToAddTo:
                     If .ScheduleId < 0 AndAlso (ServiceItem.ComputerConfig.ServiceConfigsFlags And
                         ZendaTec.Agent_Flags.AglFlag_PollStandAloneJobs) = 0 Then
 
-                        If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
-                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Skipping stand-alone job for ScheduleId={0:n0}", .ScheduleId))
+                        If cSPI.cMELRADEXLog.LogIsActive = True Then
+                            cSPI.cMELRADEXLog.InsertMsg(String.Format("Skipping stand-alone job for ScheduleId={0:n0}", .ScheduleId))
                         End If
 
                         Continue For
@@ -1602,7 +1602,7 @@ FoundCollectionToAddTo:
                             If (StatusPackage.Flags And StatusPackage.StatusPackagesFlags.RunningNotCompleted) <> 0 Then
 
                                 ' do NOT translate to UTC.
-                                If cMELRADEX.ProductCategory <> MELRADEXBase.ProductCategories.WebUI Then
+                                If cSPI.ProductCategory <> MELRADEXBase.ProductCategories.WebUI Then
                                     ' For a run that never completed, the completed time is
                                     ' cleared, except for the WebUI category. The shift below
                                     ' then leaves it at DBDateZero.
@@ -1643,8 +1643,8 @@ FoundCollectionToAddTo:
                             ' if this is a new Job Item, and we have no name we can not add it.
                             ' total SUblock for readability only
                             If .JobStatus Is Nothing OrElse Len(.JobStatus.JobName) = 0 Then
-                                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Ignoring status missing JobName for Key={0}", Key))
+                                If cSPI.cMELRADEXLog.LogIsActive Then
+                                    cSPI.cMELRADEXLog.InsertMsg(String.Format("Ignoring status missing JobName for Key={0}", Key))
                                 End If
 
                                 ' skip to next status item, There are no updates for webUI yet.
@@ -1778,14 +1778,14 @@ FoundCollectionToAddTo:
 
                                         If JobStatusItem.HasChanges = True Then
 
-                                            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                                cMELRADEX.cMELRADEXLog.InsertMsg("Updated from Scheduler: " & JobStatusItem.ToString)
+                                            If cSPI.cMELRADEXLog.LogIsActive Then
+                                                cSPI.cMELRADEXLog.InsertMsg("Updated from Scheduler: " & JobStatusItem.ToString)
                                             End If
                                             JobStatusItem.HasChanges = False
                                             RaiseEvent StatusItemChanged(JobStatusItem)
                                         Else
-                                            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("No change to status for EntKey={0}", JobStatusItem.EntKey))
+                                            If cSPI.cMELRADEXLog.LogIsActive Then
+                                                cSPI.cMELRADEXLog.InsertMsg(String.Format("No change to status for EntKey={0}", JobStatusItem.EntKey))
                                             End If
                                         End If
                                     End If
@@ -2097,8 +2097,8 @@ FoundCollectionToAddTo:
                             InsertNewStatusRow(Key, JobStatusItem)
                         Else
                             If JobStatusItem.HasChanges = True Then
-                                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                    cMELRADEX.cMELRADEXLog.InsertMsg("Updated: " & JobStatusItem.ToString)
+                                If cSPI.cMELRADEXLog.LogIsActive Then
+                                    cSPI.cMELRADEXLog.InsertMsg("Updated: " & JobStatusItem.ToString)
                                 End If
                                 ' HasChanges is cleared before the event is raised, so changes
                                 ' made by handlers count toward the next package.
@@ -2106,8 +2106,8 @@ FoundCollectionToAddTo:
                                 RaiseEvent StatusItemChanged(JobStatusItem)
                             Else
 
-                                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("No change to status for EntKey={0}", JobStatusItem.EntKey))
+                                If cSPI.cMELRADEXLog.LogIsActive Then
+                                    cSPI.cMELRADEXLog.InsertMsg(String.Format("No change to status for EntKey={0}", JobStatusItem.EntKey))
                                 End If
                             End If
                         End If
@@ -2116,9 +2116,9 @@ FoundCollectionToAddTo:
             Next
 
         Catch ex As Exception
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
         Finally
-            cMELRADEX.MELRADEXExit(EntryId)
+            cSPI.MELRADEXExit(EntryId)
         End Try
 
     End Sub
@@ -2146,7 +2146,7 @@ FoundCollectionToAddTo:
 
         Dim EntryId As Integer
         Try
-            EntryId = cMELRADEX.MELRADEXEnter("StatusMon." & System.Reflection.MethodInfo.GetCurrentMethod.Name, MELRADEXBase.EnterExitTraceLevels.Detailed)
+            EntryId = cSPI.MELRADEXEnter("StatusMon." & System.Reflection.MethodInfo.GetCurrentMethod.Name, MELRADEXBase.EnterExitTraceLevels.Detailed)
 
             ' The function returns the result of the last group change processed, or True
             ' after any item delete.
@@ -2157,8 +2157,8 @@ FoundCollectionToAddTo:
 
             For Each ObjectChange As ObjectChange In ObjectChangeList
 
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg("Processing: " & ObjectChange.ToString)
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg("Processing: " & ObjectChange.ToString)
                 End If
 
                 ' Only deleted groups are recorded. Further changes for a deleted group in the
@@ -2234,10 +2234,10 @@ FoundCollectionToAddTo:
             Next
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(EntryId)
+            cSPI.MELRADEXExit(EntryId)
         End Try
 
     End Function
@@ -2248,10 +2248,10 @@ FoundCollectionToAddTo:
         ProcessGroupChange = False
 
         Try
-            EntryId = cMELRADEX.MELRADEXEnter("StatusMon." & System.Reflection.MethodInfo.GetCurrentMethod.Name, MELRADEXBase.EnterExitTraceLevels.Detailed)
+            EntryId = cSPI.MELRADEXEnter("StatusMon." & System.Reflection.MethodInfo.GetCurrentMethod.Name, MELRADEXBase.EnterExitTraceLevels.Detailed)
 
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(GroupStatus.ToString)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(GroupStatus.ToString)
             End If
 
             Dim JobStatusItem As JobStatusItem = Nothing
@@ -2323,8 +2323,8 @@ FoundCollectionToAddTo:
                 DeleteJobGroup(Key, JobStatusItem)
             End If
 
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg("Adding JobStatusItem Group for Tree: " & Environment.NewLine &
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg("Adding JobStatusItem Group for Tree: " & Environment.NewLine &
                                 JobStatusItem.ShortDisplay)
             End If
             ' A new group, or a moved one removed just above, is reinserted under the same key
@@ -2332,10 +2332,10 @@ FoundCollectionToAddTo:
             InsertNewStatusRow(Key, JobStatusItem)
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(EntryId)
+            cSPI.MELRADEXExit(EntryId)
         End Try
 
     End Function
@@ -2424,15 +2424,15 @@ FoundCollectionToAddTo:
         End With
 
         If IsNewItem Then
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg("Adding JobStatusItem SureSync Group for Tree: " & Environment.NewLine &
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg("Adding JobStatusItem SureSync Group for Tree: " & Environment.NewLine &
                                        JobStatusItem.ShortDisplay)
             End If
             InsertNewStatusRow(Key, JobStatusItem)
 
         Else
-            If DoTreeUpdate AndAlso cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg("Updated JobStatusItem SureSync Group for Tree: " & Environment.NewLine &
+            If DoTreeUpdate AndAlso cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg("Updated JobStatusItem SureSync Group for Tree: " & Environment.NewLine &
                                        JobStatusItem.ShortDisplay)
             End If
         End If
@@ -2490,7 +2490,7 @@ Done:
 
         Dim EntryId As Integer
         Try
-            EntryId = cMELRADEX.MELRADEXEnter("StatusMon." & System.Reflection.MethodInfo.GetCurrentMethod.Name, MELRADEXBase.EnterExitTraceLevels.Detailed)
+            EntryId = cSPI.MELRADEXEnter("StatusMon." & System.Reflection.MethodInfo.GetCurrentMethod.Name, MELRADEXBase.EnterExitTraceLevels.Detailed)
 
             ' remove Job Status Group from list of Job Status Items
             m_JobStatusByKey.Remove(GroupKey)
@@ -2505,10 +2505,10 @@ Done:
             JobGroupItems.Remove(JobStatusForGroup)
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(EntryId)
+            cSPI.MELRADEXExit(EntryId)
         End Try
 
     End Sub
@@ -2524,7 +2524,7 @@ Done:
         Dim worker As New StringBuilder
 
         Try
-            EntryId = cMELRADEX.MELRADEXEnter("StatusMon." & System.Reflection.MethodInfo.GetCurrentMethod.Name, MELRADEXBase.EnterExitTraceLevels.Detailed)
+            EntryId = cSPI.MELRADEXEnter("StatusMon." & System.Reflection.MethodInfo.GetCurrentMethod.Name, MELRADEXBase.EnterExitTraceLevels.Detailed)
 
             ' stops anothe thredas building this list
             m_LockAskSched.WaitOne()
@@ -2561,9 +2561,9 @@ Done:
             StatusErrorMessages = worker.ToString
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
         Finally
-            cMELRADEX.MELRADEXExit(EntryId)
+            cSPI.MELRADEXExit(EntryId)
             m_LockAskSched.ReleaseMutex()
         End Try
 
@@ -2591,7 +2591,7 @@ Done:
             If disposing Then
                 Dim EntryId As Integer
                 Try
-                    EntryId = cMELRADEX.MELRADEXEnter("StatusMon.Dispose", MELRADEXBase.EnterExitTraceLevels.Detailed)
+                    EntryId = cSPI.MELRADEXEnter("StatusMon.Dispose", MELRADEXBase.EnterExitTraceLevels.Detailed)
 
                     ' Each service set is disposed and the list cleared. The timer is not
                     ' stopped here.
@@ -2601,9 +2601,9 @@ Done:
                     ServiceSets.Clear()
 
                 Catch ex As Exception
-                    MELRADEX_AssertNotify(ex)
+                    SPI_AssertNotify(ex)
                 Finally
-                    cMELRADEX.MELRADEXExit(EntryId)
+                    cSPI.MELRADEXExit(EntryId)
                 End Try
 
             End If

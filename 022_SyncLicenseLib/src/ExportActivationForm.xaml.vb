@@ -23,7 +23,7 @@ Public Class ExportActivationForm
 
         Try
 
-            Context = cSPI.SPIEnter(ModuleName & "." & ThisMethod, LandaRia.SPIBase.EnterExitTraceLevels.Normal)
+            Context = cSPI.MELRADEXEnter(ModuleName & "." & ThisMethod, LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
 
             m_cSyncLicense = clsSyncLicense
 
@@ -37,7 +37,7 @@ Public Class ExportActivationForm
 
         Finally
 
-            cSPI.SPIExit(Context)
+            cSPI.MELRADEXExit(Context)
 
         End Try
 
@@ -56,7 +56,7 @@ Public Class ExportActivationForm
 
         Try
 
-            Context = cSPI.SPIEnter(ModuleName & "." & ThisMethod, LandaRia.SPIBase.EnterExitTraceLevels.Normal)
+            Context = cSPI.MELRADEXEnter(ModuleName & "." & ThisMethod, LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
 
             ' Every early return clears the indicator itself; otherwise RunWorkerCompleted clears
             ' it.
@@ -71,7 +71,7 @@ Public Class ExportActivationForm
             End If
             ' The trailing backslash lets DoWork append the file name directly: "C:\Out" becomes
             ' "C:\Out\SPIActivationRequest.lic".
-            txtPath.Text = cSPI.SPI_BackslashAtEnd(txtPath.Text, "\")
+            txtPath.Text = cSPI.MELRADEX_BackslashAtEnd(txtPath.Text, "\")
             If Not IO.Directory.Exists(txtPath.Text) Then
                 BusyIndicator.IsBusy = False
                 g_WPFThemes.DisplayAlert(SPI_Msg(4157), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
@@ -92,7 +92,7 @@ Public Class ExportActivationForm
 
         Finally
 
-            cSPI.SPIExit(Context)
+            cSPI.MELRADEXExit(Context)
 
         End Try
 

@@ -6,8 +6,8 @@ Imports System.Windows.Controls
 Imports System.Windows.Input
 Imports Microsoft.Win32
 Imports SPICommonServices.WPF
-Imports LandaRia.SPIException
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXException
+Imports LandaRia.MELRADEXBase
 Imports SyncCommonLib.SyncCommonServices
 Imports SyncCommonLib.SyncCommonServices.SyncCommon
 Imports SyncSQLDBLib
@@ -63,8 +63,8 @@ Public Class ImportLicenseForm : Inherits Window
             ' carry stray spaces.
             txtPath.Text = Trim(txtPath.Text)
             If Len(txtPath.Text) > 0 Then
-                dlgOpenFile.InitialDirectory = cSPI.SPI_GetDirFromPath(txtPath.Text, True)
-                dlgOpenFile.FileName = cSPI.SPI_GetFileFromPath(txtPath.Text)
+                dlgOpenFile.InitialDirectory = cSPI.MELRADEX_GetDirFromPath(txtPath.Text, True)
+                dlgOpenFile.FileName = cSPI.MELRADEX_GetFileFromPath(txtPath.Text)
             End If
             dlgOpenFile.DefaultExt = ".lic"
             dlgOpenFile.Filter = "License Files (*.lic)|*.lic|All Files (*.*)|*.*"
@@ -90,7 +90,7 @@ Public Class ImportLicenseForm : Inherits Window
         Dim PerfLogId As Integer
 
         Try
-            PerfLogId = cSPI.SPIEnter(ModuleName & ".ImportLicense_Click")
+            PerfLogId = cSPI.MELRADEXEnter(ModuleName & ".ImportLicense_Click")
 
             If Len(txtPath.Text) = 0 Then
                 g_WPFThemes.DisplayAlert(SPI_Msg(4162), Me)
@@ -115,7 +115,7 @@ Public Class ImportLicenseForm : Inherits Window
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(PerfLogId)
+            cSPI.MELRADEXExit(PerfLogId)
         End Try
     End Sub
 
@@ -129,7 +129,7 @@ Public Class ImportLicenseForm : Inherits Window
         Dim PerfLogId As Integer
 
         Try
-            PerfLogId = cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name)
+            PerfLogId = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name)
 
             ' Cleared so that text from an earlier failed attempt is neither shown again nor
             ' returned to the caller.
@@ -165,7 +165,7 @@ Public Class ImportLicenseForm : Inherits Window
 
                 ' Zero servers and zero workstations for the running product means the file grants
                 ' nothing for it directly. Any other count is accepted without further checks.
-                If cLicense.LicenseSummary(cSPI.SPI_ProductId).Servers = 0 AndAlso cLicense.LicenseSummary(cSPI.SPI_ProductId).Workstations = 0 Then
+                If cLicense.LicenseSummary(cSPI.MELRADEX_ProductId).Servers = 0 AndAlso cLicense.LicenseSummary(cSPI.MELRADEX_ProductId).Workstations = 0 Then
                     If cSPI.ProductCategory = ProductCategories.ProductCategoryFileSync OrElse
                             cSPI.ProductCategory = ProductCategories.ProductCategoryDirSync OrElse
                             cSPI.ProductCategory = ProductCategories.ProductCategoryDBSync OrElse
@@ -179,19 +179,19 @@ Public Class ImportLicenseForm : Inherits Window
                                     cLicense.LicenseSummary(ProductIds.ProFileSyncId).Workstations +
                                     cLicense.LicenseSummary(ProductIds.ProDBSyncId).Servers +
                                     cLicense.LicenseSummary(ProductIds.ProDBSyncId).Workstations = 0 Then
-                            m_LicMsgs = String.Format(SPI_Msg(6441), cSPI.SPI_ProductNameAndVersionFromId(cSPI.SPI_ProductId))
+                            m_LicMsgs = String.Format(SPI_Msg(6441), cSPI.MELRADEX_ProductNameAndVersionFromId(cSPI.MELRADEX_ProductId))
 
                             If cLicense.PrimaryProductId <> ProductIds.ProductBaseId Then
-                                m_LicMsgs &= String.Format(SPI_Msg(6442), cSPI.SPI_ProductNameAndVersionFromId(cLicense.PrimaryProductId))
+                                m_LicMsgs &= String.Format(SPI_Msg(6442), cSPI.MELRADEX_ProductNameAndVersionFromId(cLicense.PrimaryProductId))
                             End If
 
                             m_LicMsgs &= vbCrLf & vbCrLf & SPI_Msg(6443)
                         End If
                     Else
-                        m_LicMsgs = String.Format(SPI_Msg(6441), cSPI.SPI_ProductNameAndVersionFromId(cSPI.SPI_ProductId))
+                        m_LicMsgs = String.Format(SPI_Msg(6441), cSPI.MELRADEX_ProductNameAndVersionFromId(cSPI.MELRADEX_ProductId))
 
                         If cLicense.PrimaryProductId <> ProductIds.ProductBaseId Then
-                            m_LicMsgs &= String.Format(SPI_Msg(6442), cSPI.SPI_ProductNameAndVersionFromId(cLicense.PrimaryProductId))
+                            m_LicMsgs &= String.Format(SPI_Msg(6442), cSPI.MELRADEX_ProductNameAndVersionFromId(cLicense.PrimaryProductId))
                         End If
 
                         m_LicMsgs &= vbCrLf & vbCrLf & SPI_Msg(6443)
@@ -200,7 +200,7 @@ Public Class ImportLicenseForm : Inherits Window
             Catch ex As Exception
                 ' A file that fails to parse is turned into a message, so it is rejected by the
                 ' same check below rather than reaching the outer Catch.
-                m_LicMsgs = SPI_Msg(6444) & vbCrLf & SPI_ExceptionMessage(ex)
+                m_LicMsgs = SPI_Msg(6444) & vbCrLf & MELRADEX_ExceptionMessage(ex)
             End Try
 
             ' Any text in m_LicMsgs at this point means rejection, and nothing has yet been
@@ -282,7 +282,7 @@ Public Class ImportLicenseForm : Inherits Window
             ' Boolean when no error escapes.
             e.Result = False
         Finally
-            cSPI.SPIExit(PerfLogId)
+            cSPI.MELRADEXExit(PerfLogId)
         End Try
     End Sub
 

@@ -8,7 +8,7 @@ Imports Telerik.Windows.Controls
 Imports Telerik.Windows.Controls.GridView
 Imports SPICommonSource.SPITypeDefinitions
 Imports LandaRia
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports SPILicenseLib.SPILicense
 Imports System.Windows.Media.Imaging
 Imports System.Windows
@@ -44,7 +44,7 @@ Public Class LicenseForm
         Dim Lvl As Integer
 
         Try
-            Lvl = cSPI.SPIEnter(ModuleName & ".DisplayLicenses")
+            Lvl = cSPI.MELRADEXEnter(ModuleName & ".DisplayLicenses")
             m_cSyncLicense = clsSyncLicense
 
             ' The icon must be a resource in SyncLicenseLib; if loading fails the exception is
@@ -58,7 +58,7 @@ Public Class LicenseForm
             g_WPFThemes.DebugNotify(ex, Me)
         End Try
 
-        cSPI.SPIExit(Lvl)
+        cSPI.MELRADEXExit(Lvl)
 
     End Sub
 
@@ -71,7 +71,7 @@ Public Class LicenseForm
         Dim Lvl As Integer
 
         Try
-            Lvl = cSPI.SPIEnter(ModuleName & ".LoadLicenseDisplay")
+            Lvl = cSPI.MELRADEXEnter(ModuleName & ".LoadLicenseDisplay")
             Dim StringProductName As String = ""
 
             If RefreshLicenses Then
@@ -110,7 +110,7 @@ Public Class LicenseForm
 
             ' Go through all defined suites... summarize licenses for each 
             For Each kvpLicense As KeyValuePair(Of ProductIds, SPI_LicenseSummary) In m_cSyncLicense.cSPILicense.LicenseSummaries
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Product=" & kvpLicense.Key.ToString & " " & kvpLicense.Value.ToString, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Product=" & kvpLicense.Key.ToString & " " & kvpLicense.Value.ToString, True)
 
                 ThisLicense = Nothing
                 ' First Let's try to find out what they have
@@ -131,13 +131,13 @@ Public Class LicenseForm
 
                 ' Any other product with no licenses and no usage gets no row.
                 If fUseLicense OrElse clsLicense.UsedWrksta > 0 OrElse clsLicense.UsedServers > 0 OrElse clsLicense.UsedUndetermined > 0 OrElse clsLicense.Workstations > 0 OrElse clsLicense.Servers > 0 Then
-                    StringProductName = cSPI.SPI_ProductNameAndVersionFromId(ProdId)
+                    StringProductName = cSPI.MELRADEX_ProductNameAndVersionFromId(ProdId)
                     ThisLicense = New LicenseItem With {.ProductName = StringProductName, .ProductId = ProdId}
 
                     ' The Expires cell is filled only for a real date (not DateZero or DBDateZero,
                     ' and before DBDateSafeMax) on paid licenses; a trial-only row still gets the
                     ' alert below but an empty cell.
-                    If clsLicense.Expiration <> SPIBase.DateZero AndAlso clsLicense.Expiration <> SPIBase.DBDateZero AndAlso clsLicense.Expiration < SPIBase.DBDateSafeMax AndAlso clsLicense.Servers + clsLicense.Workstations > 0 Then
+                    If clsLicense.Expiration <> MELRADEXBase.DateZero AndAlso clsLicense.Expiration <> MELRADEXBase.DBDateZero AndAlso clsLicense.Expiration < MELRADEXBase.DBDateSafeMax AndAlso clsLicense.Servers + clsLicense.Workstations > 0 Then
                         ThisLicense.Expiration = clsLicense.Expiration.ToShortDateString
                     End If
 
@@ -167,7 +167,7 @@ Public Class LicenseForm
                         If clsLicense.Limit1TotalCurrent >= clsLicense.Limit1Total Then
                             ThisLicense.BytesLeft = SPI_Msg(4137)
                         Else
-                            ThisLicense.BytesLeft = cSPI.SPI_ByteCountToString(clsLicense.Limit1Total - clsLicense.Limit1TotalCurrent)
+                            ThisLicense.BytesLeft = cSPI.MELRADEX_ByteCountToString(clsLicense.Limit1Total - clsLicense.Limit1TotalCurrent)
                         End If
                     Else
                         ThisLicense.BytesLeft = ""
@@ -198,9 +198,9 @@ Public Class LicenseForm
 
                     ' Check for licenses that will expire soon
                     If clsLicense.Servers + clsLicense.Workstations > 0 AndAlso
-                        clsLicense.Expiration <> SPIBase.DateZero AndAlso
-                        clsLicense.Expiration <> SPIBase.DBDateZero AndAlso
-                        clsLicense.Expiration < SPIBase.DBDateSafeMax Then
+                        clsLicense.Expiration <> MELRADEXBase.DateZero AndAlso
+                        clsLicense.Expiration <> MELRADEXBase.DBDateZero AndAlso
+                        clsLicense.Expiration < MELRADEXBase.DBDateSafeMax Then
                         ' The column starts hidden in XAML and nothing here hides it again, so it
                         ' stays visible on later refreshes.
                         ExpireColumn.IsVisible = True
@@ -218,9 +218,9 @@ Public Class LicenseForm
 
                     ' Check for trial licenses that will expire soon
                     If clsLicense.TrialServers + clsLicense.TrialWrksta > 0 AndAlso
-                        clsLicense.Expiration <> SPIBase.DateZero AndAlso
-                        clsLicense.Expiration <> SPIBase.DBDateZero AndAlso
-                        clsLicense.Expiration < SPIBase.DBDateSafeMax Then
+                        clsLicense.Expiration <> MELRADEXBase.DateZero AndAlso
+                        clsLicense.Expiration <> MELRADEXBase.DBDateZero AndAlso
+                        clsLicense.Expiration < MELRADEXBase.DBDateSafeMax Then
                         ExpireColumn.IsVisible = True
                         ThisLicense.DisplayAlertIcon = True
                         Expire = DateDiff(DateInterval.Day, Today, clsLicense.Expiration)
@@ -295,7 +295,7 @@ Public Class LicenseForm
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(Lvl)
+            cSPI.MELRADEXExit(Lvl)
         End Try
 
     End Sub
@@ -322,7 +322,7 @@ Public Class LicenseForm
             sb.Append(m_cSyncLicense.MachineList(pid, True, True, True, True))
             ' An empty machine list is replaced by SPI_Msg(6181) naming the product, so the alert
             ' is never blank.
-            If sb.Length = 0 Then sb.AppendFormat(SPI_Msg(6181), cSPI.SPI_ProductNameAndVersionFromId(pid))
+            If sb.Length = 0 Then sb.AppendFormat(SPI_Msg(6181), cSPI.MELRADEX_ProductNameAndVersionFromId(pid))
             g_WPFThemes.DisplayAlert(sb.ToString, Me)
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
@@ -334,7 +334,7 @@ Public Class LicenseForm
         Dim Lvl As Integer
 
         Try
-            Lvl = cSPI.SPIEnter(ModuleName & ".ImportLicense_Click")
+            Lvl = cSPI.MELRADEXEnter(ModuleName & ".ImportLicense_Click")
             ' Input is blocked while the import dialog is open; Finally enables it again even
             ' after an exception.
             Me.IsEnabled = False
@@ -349,7 +349,7 @@ Public Class LicenseForm
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
             Me.IsEnabled = True
-            cSPI.SPIExit(Lvl)
+            cSPI.MELRADEXExit(Lvl)
         End Try
 
     End Sub
@@ -358,7 +358,7 @@ Public Class LicenseForm
         Dim Lvl As Integer
 
         Try
-            Lvl = cSPI.SPIEnter(ModuleName & ".Activations_Click")
+            Lvl = cSPI.MELRADEXEnter(ModuleName & ".Activations_Click")
             Me.IsEnabled = False
             Dim frmActivations As New ActivateServerForm()
             frmActivations.DisplayActivations(Me, m_cSyncLicense)
@@ -369,7 +369,7 @@ Public Class LicenseForm
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
             Me.IsEnabled = True
-            cSPI.SPIExit(Lvl)
+            cSPI.MELRADEXExit(Lvl)
         End Try
 
     End Sub

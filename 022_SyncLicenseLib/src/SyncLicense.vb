@@ -24,13 +24,13 @@ Public Class SyncLicense
 	Friend Shared cSyncDBAccess As SyncSQLDB
 	Friend Shared ServiceSet As ComServiceSet
 	Friend Shared g_cSPIW As SPIBaseW
-	Friend Shared ServerSet As SPIServerSet
+	Friend Shared ServerSet As MELRADEXServerSet
 	Friend Shared g_WPFThemes As WPFTheme
 	Private m_cSPILicense As SPILicense
 	''' <summary>
 	''' The lock is Shared, so license loading is serialized across every SyncLicense instance.
 	''' </summary>
-	Private Shared m_LockLicAccess As SPIMutexTraced = New SPIMutexTraced("m_LockLicAccess")
+	Private Shared m_LockLicAccess As MELRADEXMutexTraced = New MELRADEXMutexTraced("m_LockLicAccess")
 
 	Public Event GettingServerInfo(ServerName As String)
 
@@ -38,7 +38,7 @@ Public Class SyncLicense
 		Get
 			If m_cSPILicense Is Nothing Then
 				m_cSPILicense = New SPILicense(cSPI)
-				Dim lsum As SPILicense.SPI_LicenseSummary = m_cSPILicense.LicenseSummary(SPIBase.ProductIds.kSureSync)
+				Dim lsum As SPILicense.SPI_LicenseSummary = m_cSPILicense.LicenseSummary(MELRADEXBase.ProductIds.kSureSync)
 			End If
 			Return m_cSPILicense
 		End Get
@@ -52,7 +52,7 @@ Public Class SyncLicense
 		Dim LicenseUpdated As Boolean = False
 		Dim bMParentLock As Boolean = False
 		Try
-			ExitIndent = cSPI.SPIEnter("SyncLicense.GetLicenses")
+			ExitIndent = cSPI.MELRADEXEnter("SyncLicense.GetLicenses")
 			' bMParentLock records whether this call holds the lock, so the lock is released
 			' exactly once even after the early release before the dialog.
 			m_LockLicAccess.WaitOne()
@@ -159,16 +159,16 @@ Public Class SyncLicense
 					cSPILicense.LoadLicenseString(TempLicRow.License1, True)
 				End If
 
-				If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("--> LicensedOrgId={0}, LicensedOrgName={1}", cSPILicense.LicensedOrgId, cSPILicense.LicensedOrgName), True, True)
+				If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("--> LicensedOrgId={0}, LicensedOrgName={1}", cSPILicense.LicensedOrgId, cSPILicense.LicensedOrgName), True, True)
 
-				If cSPILicense.ProductsAllowingActivation.Contains(SPIBase.ProductIds.kSureSync) Then
+				If cSPILicense.ProductsAllowingActivation.Contains(MELRADEXBase.ProductIds.kSureSync) Then
 					' Adding zero leaves Servers unchanged; the statements exist only for the
 					' LicenseSummary access on each product.
-					cSPILicense.LicenseSummary(SPIBase.ProductIds.kArchiveSource).Servers += 0
-					cSPILicense.LicenseSummary(SPIBase.ProductIds.kComAgentLicDummy).Servers += 0
-					cSPILicense.LicenseSummary(SPIBase.ProductIds.kLocking).Servers += 0
-					cSPILicense.LicenseSummary(SPIBase.ProductIds.kMigratePro).Servers += 0
-					cSPILicense.LicenseSummary(SPIBase.ProductIds.kEndPoint).Servers += 0
+					cSPILicense.LicenseSummary(MELRADEXBase.ProductIds.kArchiveSource).Servers += 0
+					cSPILicense.LicenseSummary(MELRADEXBase.ProductIds.kComAgentLicDummy).Servers += 0
+					cSPILicense.LicenseSummary(MELRADEXBase.ProductIds.kLocking).Servers += 0
+					cSPILicense.LicenseSummary(MELRADEXBase.ProductIds.kMigratePro).Servers += 0
+					cSPILicense.LicenseSummary(MELRADEXBase.ProductIds.kEndPoint).Servers += 0
 				End If
 
 				' MigratePro is the only product whose usage comes from activations instead of the
@@ -179,7 +179,7 @@ Public Class SyncLicense
 					End If
 				Next
 
-				If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("UpdateServers={0}, ForceScan={1}, NeedDialog={2}, Displaying={3}, NoUserInterface={4}", UpdateServers, ForceScan, NeedDialog, Displaying, cSPI.NoUserInterface), True, True)
+				If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("UpdateServers={0}, ForceScan={1}, NeedDialog={2}, Displaying={3}, NoUserInterface={4}", UpdateServers, ForceScan, NeedDialog, Displaying, cSPI.NoUserInterface), True, True)
 
 				' A scan is forced when the caller asks, or when a dialog is shown or already open
 				' and there is a user interface.
@@ -220,9 +220,9 @@ Public Class SyncLicense
 		Catch ex As Exception
 			SPI_AssertErrAttach(ex)
 			' Errors are added to LicMsgs instead of being rethrown.
-			LicMsgs &= vbCrLf & SPIException.SPI_ExceptionMessage(ex)
+			LicMsgs &= vbCrLf & MELRADEXException.MELRADEX_ExceptionMessage(ex)
 		Finally
-			cSPI.SPIExit(ExitIndent)
+			cSPI.MELRADEXExit(ExitIndent)
 			If bMParentLock Then
 				m_LockLicAccess.ReleaseMutex()
 				bMParentLock = False
@@ -232,14 +232,14 @@ Public Class SyncLicense
 	End Sub
 
 
-	Public Sub New(clsSPI As SPIBase, clsSPIW As SPIBaseW, clsSyncCommon As SyncCommon, clsServiceSet As ComServiceSet, clsServerSet As SPIServerSet, ThemesClass As WPFTheme)
+	Public Sub New(clsSPI As MELRADEXBase, clsSPIW As SPIBaseW, clsSyncCommon As SyncCommon, clsServiceSet As ComServiceSet, clsServerSet As MELRADEXServerSet, ThemesClass As WPFTheme)
 		Dim nIndent As Integer
 		Try
 			' cSPI is needed by SPIEnter, so it is set first. These fields are Shared, so each new
 			' instance replaces them for every instance.
 			cSPI = clsSPI
 			g_cSPIW = clsSPIW
-			nIndent = cSPI.SPIEnter("SyncLicense.New")
+			nIndent = cSPI.MELRADEXEnter("SyncLicense.New")
 			cSPI.TraceDLLVersion()
 
 			SPI_MsgToken(15880182732301482560UL, True)
@@ -268,7 +268,7 @@ Public Class SyncLicense
 			SPI_AssertErrAttach(ex)
 			Throw
 		Finally
-			cSPI.SPIExit(nIndent)
+			cSPI.MELRADEXExit(nIndent)
 		End Try
 	End Sub
 
@@ -283,11 +283,11 @@ Public Class SyncLicense
 		Dim ServerMaxAlterDate As DateTime
 		Dim LicenseUpdated As Boolean
 
-		Dim NewServerSet As SPIServerSet = Nothing 'do not dispose, it is saved in g_ServerSet
+		Dim NewServerSet As MELRADEXServerSet = Nothing 'do not dispose, it is saved in g_ServerSet
 
 		Try
 
-			ExitIndent = cSPI.SPIEnter("SyncLicense.MarkServerRecords")
+			ExitIndent = cSPI.MELRADEXEnter("SyncLicense.MarkServerRecords")
 
 			Dim SureSyncEnt As SureSyncEntities = cSyncDBAccess.CreateDBContext(,,)
 
@@ -297,7 +297,7 @@ Public Class SyncLicense
 					' The scan is skipped unless a root path, server check, rule or schedule
 					' changed after the last completed scan. FirstOrDefault on an empty table
 					' gives DateTime.MinValue, which never exceeds LastMSR.
-					ServerMaxAlterDate = SPIBase.DBDateZero
+					ServerMaxAlterDate = MELRADEXBase.DBDateZero
 					ServerMaxAlterDate = cSyncDBAccess.ControlValueGet("LastMSR", ServerMaxAlterDate)
 					If EntityHelper.ExecuteLinqQuery(Of DateTime)(Function() (From rp As RootPath In SureSyncEnt.RootPaths Order By rp.AlterDate Descending Select rp.AlterDate).FirstOrDefault, "LatestRootAlterDate") > ServerMaxAlterDate Then ForceScan = True
 					If Not ForceScan AndAlso EntityHelper.ExecuteLinqQuery(Of DateTime)(Function() (From r As Server In SureSyncEnt.Servers Order By r.DateChecked Descending Select r.DateChecked).FirstOrDefault, "LatestServerDateChecked") > ServerMaxAlterDate Then ForceScan = True
@@ -310,7 +310,7 @@ Public Class SyncLicense
 				'We don't need service information for our scan, so just re-use the server set from Sync, initializing from the database if the server set is created here
 				NewServerSet = ServerSet
 				If NewServerSet Is Nothing Then
-					NewServerSet = New SPIServerSet(cSPI, ServiceSet, cSyncDBAccess)
+					NewServerSet = New MELRADEXServerSet(cSPI, ServiceSet, cSyncDBAccess)
 					NewServerSet.InitializeFromDatabase()
 				End If
 
@@ -319,7 +319,7 @@ Public Class SyncLicense
 
 				Dim SureSyncServerIds As List(Of Integer) = (From s In NewServerSet.Servers Where s.RunsScheduler Select s.ServerId).ToList
 
-				Dim ssproducts As List(Of SPIBase.ProductIds) = cSPILicense.ProductsAllowingActivation
+				Dim ssproducts As List(Of MELRADEXBase.ProductIds) = cSPILicense.ProductsAllowingActivation
 
 				Dim roots As List(Of RootPath) = EntityHelper.ExecuteLinqQuery(Of List(Of RootPath))(Function() (From rp In SureSyncEnt.RootPaths.AsNoTracking Select rp).ToList, "RootPathList")
 				Dim RootJobs As List(Of RelationJob) = EntityHelper.ExecuteLinqQuery(Of List(Of RelationJob))(Function() (From rp In SureSyncEnt.RelationJobs.AsNoTracking Select rp).ToList, "JobsList")
@@ -330,7 +330,7 @@ Public Class SyncLicense
 
 				For Each s In NewServerSet.Servers
 
-					Dim svr As SPIServerItem = s ' "anchor" for Let
+					Dim svr As MELRADEXServerItem = s ' "anchor" for Let
 
 					' For a server of unknown type, the service for its first root path fills in
 					' the server information. That is the agent's service, or the local service
@@ -342,7 +342,7 @@ Public Class SyncLicense
 
 								Dim root As RootPath = rp
 								Dim JProcess As ComServiceItem = Nothing
-								Dim AgentServer As SPIServerItem = NewServerSet(root.AgentId)
+								Dim AgentServer As MELRADEXServerItem = NewServerSet(root.AgentId)
 								If AgentServer Is Nothing Then
 									JProcess = ServiceSet.LocalServiceItem
 								Else
@@ -392,7 +392,7 @@ Public Class SyncLicense
 							For Each Act In lsum.ActiveMachines.Values
 								Dim activeMachine = Act
 								If activeMachine.FromTempLicense Then
-									Dim tmpServer As SPIServerItem = NewServerSet.FindServerByName(activeMachine.ComputerName)
+									Dim tmpServer As MELRADEXServerItem = NewServerSet.FindServerByName(activeMachine.ComputerName)
 									If tmpServer Is Nothing Then
 										activeMachine.ServerCount = 0
 										activeMachine.WorkstationCount = 0
@@ -436,7 +436,7 @@ Public Class SyncLicense
 
 							If activeMachine.FromPrimaryLicense AndAlso Not activeMachine.IsLicensed Then
 								'This record is associated with a primary license deactivation, so just skip it
-								If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Excluding deactivated machine={0} for {1}", activeMachine.ComputerName, p.Key.ToString), True, True)
+								If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Excluding deactivated machine={0} for {1}", activeMachine.ComputerName, p.Key.ToString), True, True)
 								Continue For
 							End If
 
@@ -447,7 +447,7 @@ Public Class SyncLicense
 							' kind becomes one seat of the right kind and goes into the temp
 							' license. SQLProtect and EndPoint are left alone because CountUsage
 							' fixes them as server and workstation.
-							If svrItem.ServerType <> WinAPIs.SV_101_TYPES.SV_TYPE_NONE AndAlso p.Key <> SPIBase.ProductIds.kSQLProtect AndAlso p.Key <> SPIBase.ProductIds.kEndPoint Then
+							If svrItem.ServerType <> WinAPIs.SV_101_TYPES.SV_TYPE_NONE AndAlso p.Key <> MELRADEXBase.ProductIds.kSQLProtect AndAlso p.Key <> MELRADEXBase.ProductIds.kEndPoint Then
 								If svrItem.IsServer Then
 									If activeMachine.WorkstationCount > 0 Then
 										activeMachine.ServerCount = 1
@@ -470,7 +470,7 @@ Public Class SyncLicense
 							' Workstation activations from the temp license count for SureSync
 							' only on the local machine. Every activation counts for the other
 							' products.
-							If activeMachine.FromPrimaryLicense OrElse p.Key <> SPIBase.ProductIds.kSureSync OrElse activeMachine.ComputerName.ToUpperInvariant = MachineName.LocalMachine.ComputerNameUpper Then
+							If activeMachine.FromPrimaryLicense OrElse p.Key <> MELRADEXBase.ProductIds.kSureSync OrElse activeMachine.ComputerName.ToUpperInvariant = MachineName.LocalMachine.ComputerNameUpper Then
 								lsum.UsedWrksta += activeMachine.WorkstationCount
 							End If
 
@@ -488,25 +488,25 @@ Public Class SyncLicense
 							' Once the used servers fit in the non-temporary seats, the product
 							' expiration is dropped. For example, Servers=5, TempServers=2 and
 							' UsedServers=3 clears it, while UsedServers=4 does not.
-							If lsum.UsedServers <= lsum.Servers - lsum.TempServers Then lsum.Expiration = SPIBase.DBDateZero
+							If lsum.UsedServers <= lsum.Servers - lsum.TempServers Then lsum.Expiration = MELRADEXBase.DBDateZero
 
-							If activeMachine.Expiration <= SPIBase.DBDateZero OrElse DateTime.UtcNow < activeMachine.Expiration Then
+							If activeMachine.Expiration <= MELRADEXBase.DBDateZero OrElse DateTime.UtcNow < activeMachine.Expiration Then
 								' Only primary-license activations grant LicensedUse here.
 								' ProductUse then includes every product the machine is licensed
 								' for.
 								If activeMachine.FromPrimaryLicense Then
 									Select Case p.Key
-										Case SPIBase.ProductIds.kArchiveSource
+										Case MELRADEXBase.ProductIds.kArchiveSource
 											svrItem.LicensedUse = svrItem.LicensedUse Or ProductFlags.kArchiveSrc
-										Case SPIBase.ProductIds.kComAgentLicDummy
+										Case MELRADEXBase.ProductIds.kComAgentLicDummy
 											svrItem.LicensedUse = svrItem.LicensedUse Or ProductFlags.kComAgent
-										Case SPIBase.ProductIds.kSureSync
+										Case MELRADEXBase.ProductIds.kSureSync
 											svrItem.LicensedUse = svrItem.LicensedUse Or ProductFlags.kSureSync
-										Case SPIBase.ProductIds.kLocking
+										Case MELRADEXBase.ProductIds.kLocking
 											svrItem.LicensedUse = svrItem.LicensedUse Or ProductFlags.kLocking
-										Case SPIBase.ProductIds.kSQLProtect
+										Case MELRADEXBase.ProductIds.kSQLProtect
 											svrItem.LicensedUse = svrItem.LicensedUse Or ProductFlags.kSQLProtect
-										Case SPIBase.ProductIds.kEndPoint
+										Case MELRADEXBase.ProductIds.kEndPoint
 											svrItem.LicensedUse = svrItem.LicensedUse Or ProductFlags.kSyncEndPoint
 									End Select
 
@@ -558,7 +558,7 @@ Public Class SyncLicense
 
 								'Skip roots that access the SureSync database
 								If r.SQLInstance.ToUpperInvariant = cSyncDBAccess.SQLServerName.ToUpperInvariant AndAlso r.SQLDatabase.ToUpperInvariant = cSyncDBAccess.SQLDatabaseName.ToUpperInvariant Then
-									If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("No SQL Protect license needed for {0}, {1}", cSyncDBAccess.SQLServerName, cSyncDBAccess.SQLDatabaseName), True, True)
+									If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("No SQL Protect license needed for {0}, {1}", cSyncDBAccess.SQLServerName, cSyncDBAccess.SQLDatabaseName), True, True)
 									Continue For
 								End If
 
@@ -638,7 +638,7 @@ Public Class SyncLicense
 															Join rr In RootJobs On rp.RelationId Equals rr.RelationId _
 															Where rp.RelationId = r.RelationId AndAlso (rr.Flags And RelationJob.JobFlags.ForceTestBusy) = 0 _
 															Select rp.AgentId Distinct).ToList
-						Dim AgentServers As List(Of SPIServerItem) = (From s In NewServerSet.Servers Where AgentIds.Contains(s.ServerId) Select s).ToList
+						Dim AgentServers As List(Of MELRADEXServerItem) = (From s In NewServerSet.Servers Where AgentIds.Contains(s.ServerId) Select s).ToList
 						Dim MultiServer As Boolean = False
 						If SureSyncServerIds.Count > 0 OrElse AgentIds.Count > 1 Then
 							MultiServer = (From s In AgentServers Where Not SureSyncServerIds.Contains(s.ServerId) Select True).FirstOrDefault
@@ -666,7 +666,7 @@ Public Class SyncLicense
 
 				'Now, flag each server record for use by each product
 				For Each s In NewServerSet.Servers
-					Dim CurSvr As SPIServerItem = s 'anchor "let"
+					Dim CurSvr As MELRADEXServerItem = s 'anchor "let"
 
 					If CurSvr.SvrInfo.SV_Type = WinAPIs.SV_101_TYPES.SV_TYPE_NONE Then
 						' The local machine of unknown type is bound to the local service when
@@ -695,9 +695,9 @@ Public Class SyncLicense
 
 					' The local machine counts as a SureSync workstation when the license has
 					' workstation seats, even without root paths.
-					If CurSvr.RootRefCount > 0 OrElse (cSPILicense.PrimaryProductId = SPIBase.ProductIds.kSureSync AndAlso Not CurSvr.IsServer AndAlso cSPILicense.LicenseSummary(cSPILicense.PrimaryProductId).Workstations > 0 AndAlso CurSvr.ServerName.Equals(MachineName.LocalMachine.ComputerName, StringComparison.InvariantCultureIgnoreCase)) Then
+					If CurSvr.RootRefCount > 0 OrElse (cSPILicense.PrimaryProductId = MELRADEXBase.ProductIds.kSureSync AndAlso Not CurSvr.IsServer AndAlso cSPILicense.LicenseSummary(cSPILicense.PrimaryProductId).Workstations > 0 AndAlso CurSvr.ServerName.Equals(MachineName.LocalMachine.ComputerName, StringComparison.InvariantCultureIgnoreCase)) Then
 
-						If cSPILicense.PrimaryProductId = SPIBase.ProductIds.kSureSync Then
+						If cSPILicense.PrimaryProductId = MELRADEXBase.ProductIds.kSureSync Then
 							' With no server seats, a machine uses SureSync only if it is the
 							' BusyMachine of a job or holds a root of an unclaimed job that has
 							' never run. Passing flag 0 records the machine without taking a seat.
@@ -707,7 +707,7 @@ Public Class SyncLicense
 									InUse = (From j In RootJobs
 											 Join rp In roots On j.RelationId Equals rp.RelationId
 											 Join s2 In NewServerSet.Servers On rp.ServerId Equals s2.ServerId
-											 Where j.BusyMachine = "" AndAlso s2.ServerName = CurSvr.ServerName AndAlso j.LastExecuted = SPIBase.DBDateZero
+											 Where j.BusyMachine = "" AndAlso s2.ServerName = CurSvr.ServerName AndAlso j.LastExecuted = MELRADEXBase.DBDateZero
 											 Select True).FirstOrDefault
 								End If
 								If InUse Then
@@ -723,13 +723,13 @@ Public Class SyncLicense
 
 					End If
 
-					If (CurSvr.ProductUse And ProductFlags.kLocking) <> 0 Then CountUsage(s, SPIBase.ProductIds.kLocking, ProductFlags.kLocking)
-					If (CurSvr.ProductUse And ProductFlags.kComAgentUse) <> 0 Then CountUsage(s, SPIBase.ProductIds.kComAgentLicDummy, ProductFlags.kComAgent)
-					If (CurSvr.ProductUse And ProductFlags.kArchiveSrc) <> 0 Then CountUsage(s, SPIBase.ProductIds.kArchiveSource, ProductFlags.kArchiveSrc)
-					If (CurSvr.ProductUse And ProductFlags.kSQLProtect) <> 0 Then CountUsage(s, SPIBase.ProductIds.kSQLProtect, ProductFlags.kSQLProtect)
-					If (CurSvr.ProductUse And ProductFlags.kSyncEndPoint) <> 0 Then CountUsage(s, SPIBase.ProductIds.kEndPoint, ProductFlags.kSyncEndPoint)
+					If (CurSvr.ProductUse And ProductFlags.kLocking) <> 0 Then CountUsage(s, MELRADEXBase.ProductIds.kLocking, ProductFlags.kLocking)
+					If (CurSvr.ProductUse And ProductFlags.kComAgentUse) <> 0 Then CountUsage(s, MELRADEXBase.ProductIds.kComAgentLicDummy, ProductFlags.kComAgent)
+					If (CurSvr.ProductUse And ProductFlags.kArchiveSrc) <> 0 Then CountUsage(s, MELRADEXBase.ProductIds.kArchiveSource, ProductFlags.kArchiveSrc)
+					If (CurSvr.ProductUse And ProductFlags.kSQLProtect) <> 0 Then CountUsage(s, MELRADEXBase.ProductIds.kSQLProtect, ProductFlags.kSQLProtect)
+					If (CurSvr.ProductUse And ProductFlags.kSyncEndPoint) <> 0 Then CountUsage(s, MELRADEXBase.ProductIds.kEndPoint, ProductFlags.kSyncEndPoint)
 
-					If cSPI.cSPILog.LogIsActive Then
+					If cSPI.cMELRADEXLog.LogIsActive Then
 						Dim sb As New System.Text.StringBuilder(4096)
 						sb.Append(CurSvr.ToString)
 						sb.Append(Environment.NewLine)
@@ -746,20 +746,20 @@ Public Class SyncLicense
 						If (CurSvr.LicensedUse And ProductFlags.kLocking) <> 0 Then sb.Append("Locking, ")
 						If (CurSvr.LicensedUse And ProductFlags.kSyncEndPoint) <> 0 Then sb.Append("SureSync Endpoint, ")
 						If (CurSvr.LicensedUse And ProductFlags.kSQLProtect) <> 0 Then sb.Append("SQL Protect, ")
-						cSPI.cSPILog.InsertMsg(sb.ToString.TrimEnd(" "c).TrimEnd(","c), True, True)
+						cSPI.cMELRADEXLog.InsertMsg(sb.ToString.TrimEnd(" "c).TrimEnd(","c), True, True)
 					End If
 
 				Next
 
 				' When the local machine is a server with SureSync server seats, workstation usage
 				' is reported as zero.
-				If ssproducts.Contains(SPIBase.ProductIds.kSureSync) AndAlso NewServerSet.LocalServer IsNot Nothing AndAlso NewServerSet.LocalServer.IsServer AndAlso cSPILicense.LicenseSummary(SPIBase.ProductIds.kSureSync).Servers > 0 Then
-					cSPILicense.LicenseSummary(SPIBase.ProductIds.kSureSync).UsedWrksta = 0
+				If ssproducts.Contains(MELRADEXBase.ProductIds.kSureSync) AndAlso NewServerSet.LocalServer IsNot Nothing AndAlso NewServerSet.LocalServer.IsServer AndAlso cSPILicense.LicenseSummary(MELRADEXBase.ProductIds.kSureSync).Servers > 0 Then
+					cSPILicense.LicenseSummary(MELRADEXBase.ProductIds.kSureSync).UsedWrksta = 0
 				End If
 
 				' kNull selects every product. Only unlicensed and expiring machines are added to
 				' the message.
-				Dim CantActivateMsg As String = MachineList(SPIBase.ProductIds.kNull, False, True, False, True)
+				Dim CantActivateMsg As String = MachineList(MELRADEXBase.ProductIds.kNull, False, True, False, True)
 				If Len(CantActivateMsg) > 0 Then
 					If Len(InvalidMsg) > 0 Then InvalidMsg &= vbCrLf
 					InvalidMsg &= CantActivateMsg
@@ -770,7 +770,7 @@ Public Class SyncLicense
 				' LastMSR is written only after UpdateDatabase has run. If an exception occurs
 				' earlier, the timestamp stays old and the next call scans again.
 				cSyncDBAccess.ControlValueSet("LastMSR", DateTime.UtcNow)
-				If cSPI.SPIProgramId = SPIBase.SPIProgramIds.kSQLSyncConsole Then
+				If cSPI.MELRADEXProgramId = MELRADEXBase.MELRADEXProgramIds.kSQLSyncConsole Then
 					cSyncDBAccess.ControlValueSet("LastLocal", MachineName.LocalMachine.ComputerName)
 				End If
 
@@ -798,7 +798,7 @@ Public Class SyncLicense
 				NewServerSet = Nothing
 			End If
 
-			cSPI.SPIExit(ExitIndent)
+			cSPI.MELRADEXExit(ExitIndent)
 		End Try
 	End Sub
 
@@ -806,7 +806,7 @@ Public Class SyncLicense
 	''' Counts one machine against a product's seats, creating its activation record when needed,
 	''' and sets IsLicensed and LicensedUse for it.
 	''' </summary>
-	Private Sub CountUsage(ServerItem As SPIServerItem, ProductId As SPIBase.ProductIds, ValidLicFlag As ProductFlags)
+	Private Sub CountUsage(ServerItem As MELRADEXServerItem, ProductId As MELRADEXBase.ProductIds, ValidLicFlag As ProductFlags)
 
 		Dim lsum As SPILicense.SPI_LicenseSummary = cSPILicense.LicenseSummary(ProductId)
 
@@ -814,9 +814,9 @@ Public Class SyncLicense
 
 		' SQL Protect always takes a server seat and EndPoint always takes a workstation seat,
 		' whatever the OS type.
-		If ProductId = SPIBase.ProductIds.kSQLProtect Then
+		If ProductId = MELRADEXBase.ProductIds.kSQLProtect Then
 			bIsServer = True
-		ElseIf ProductId = SPIBase.ProductIds.kEndPoint Then
+		ElseIf ProductId = MELRADEXBase.ProductIds.kEndPoint Then
 			bIsServer = False
 		End If
 
@@ -856,7 +856,7 @@ Public Class SyncLicense
 				ActiveMachine.Expiration = Today.AddDays(10)
 			End If
 
-			If lsum.Expiration <> SPIBase.DBDateZero AndAlso lsum.Expiration < ActiveMachine.Expiration Then ActiveMachine.Expiration = lsum.Expiration
+			If lsum.Expiration <> MELRADEXBase.DBDateZero AndAlso lsum.Expiration < ActiveMachine.Expiration Then ActiveMachine.Expiration = lsum.Expiration
 		End If
 
 		'If the machine was deactivated in the past and is appearing as a licensed machine again it is likely because the database was restored to a state preceding the deactivation, so the activation must now be taken from the temp license.
@@ -872,7 +872,7 @@ Public Class SyncLicense
 		' SureSync activation rules: with no server seats, servers cannot activate and only the
 		' local machine can activate as a workstation. With server seats, a workstation can
 		' activate only if it is the local machine and workstation seats also require activation.
-		If ProductId = SPIBase.ProductIds.kSureSync Then
+		If ProductId = MELRADEXBase.ProductIds.kSureSync Then
 			If lsum.Servers = 0 AndAlso bIsServer Then
 				CanActivate = False
 			ElseIf lsum.Servers = 0 AndAlso Not bIsServer AndAlso Not ServerItem.ServerName.Equals(MachineName.LocalMachine.ComputerName, StringComparison.InvariantCultureIgnoreCase) Then
@@ -902,7 +902,7 @@ Public Class SyncLicense
 					ActiveMachine.Flags = ActiveMachine.Flags Or SPILicense.Activations_Flags.kNeedLicense
 				ElseIf lsum.UsedServers <= lsum.Servers - lsum.TempServers Then
 					'Since we are licensed, we can clear the expiration if we can account for all servers now
-					lsum.Expiration = SPIBase.DBDateZero
+					lsum.Expiration = MELRADEXBase.DBDateZero
 				End If
 			Else
 				If ServerItem.ServerName.Equals(MachineName.LocalMachine.ComputerName, StringComparison.InvariantCultureIgnoreCase) Then
@@ -912,7 +912,7 @@ Public Class SyncLicense
 					ActiveMachine.Flags = ActiveMachine.Flags Or SPILicense.Activations_Flags.kNeedLicense
 				ElseIf lsum.UsedWrksta <= lsum.Workstations - lsum.TempWorkstations Then
 					'Since we are licensed, we can clear the expiration if we can account for all workstations now
-					lsum.Expiration = SPIBase.DBDateZero
+					lsum.Expiration = MELRADEXBase.DBDateZero
 				End If
 			End If
 		End If
@@ -936,7 +936,7 @@ Public Class SyncLicense
 		If CanActivate Then
 			If (lsum.LicOptions And SPILicense.LicenseOptions.kMachLicNoExpire) <> 0 AndAlso (ActiveMachine.Flags And SPILicense.Activations_Flags.kNeedActivation) = 0 Then
 			Else
-				If (lsum.TempActivationDays = 0 AndAlso Not ActiveMachine.FromPrimaryLicense) OrElse (ActiveMachine.Expiration <> SPIBase.DBDateZero AndAlso ActiveMachine.Expiration <= Today) Then
+				If (lsum.TempActivationDays = 0 AndAlso Not ActiveMachine.FromPrimaryLicense) OrElse (ActiveMachine.Expiration <> MELRADEXBase.DBDateZero AndAlso ActiveMachine.Expiration <= Today) Then
 					ServerItem.Flags = ServerItem.Flags Or ServersFlags.Expired
 					Exit Sub
 				End If
@@ -947,7 +947,7 @@ Public Class SyncLicense
 
 			If (ServerItem.LicensedUse And ValidLicFlag) = ValidLicFlag Then
 				ActiveMachine.IsLicensed = True
-			ElseIf ProductId = SPIBase.ProductIds.kSureSync Then
+			ElseIf ProductId = MELRADEXBase.ProductIds.kSureSync Then
 
 				If bIsServer Then
 					' A SureSync server is unlicensed when it exceeds the server count, when the
@@ -1006,23 +1006,23 @@ Public Class SyncLicense
 	''' Builds the license message text. kNull selects all products, and the flags choose which
 	''' machine lists are included.
 	''' </summary>
-	Friend Function MachineList(ProductId As SPIBase.ProductIds, ReturnLicensed As Boolean, ReturnUnlicensed As Boolean, ReturnDeactivated As Boolean, ReturnExpiring As Boolean) As String
+	Friend Function MachineList(ProductId As MELRADEXBase.ProductIds, ReturnLicensed As Boolean, ReturnUnlicensed As Boolean, ReturnDeactivated As Boolean, ReturnExpiring As Boolean) As String
 		Dim sb As New StringBuilder(512)
 		Dim Today As DateTime = DateAndTime.Today
 		' A license or activation counts as expiring when its date is before Today+5. For example,
 		' one expiring on Today+4 is listed and one on Today+5 is not.
 		Dim ExpireFrom As DateTime = Today.AddDays(5)
 		For Each Prod In cSPILicense.LicenseSummaries
-			If ProductId = SPIBase.ProductIds.kNull OrElse Prod.Key = ProductId Then
+			If ProductId = MELRADEXBase.ProductIds.kNull OrElse Prod.Key = ProductId Then
 				Dim lsum = Prod.Value
 
 				If ReturnExpiring Then
-					If lsum.Servers + lsum.Workstations > 0 AndAlso lsum.Expiration <> SPIBase.DBDateZero AndAlso lsum.Expiration < ExpireFrom Then
+					If lsum.Servers + lsum.Workstations > 0 AndAlso lsum.Expiration <> MELRADEXBase.DBDateZero AndAlso lsum.Expiration < ExpireFrom Then
 						If sb.Length > 0 Then
 							sb.Append(vbCrLf)
 							sb.Append(vbCrLf)
 						End If
-						sb.AppendFormat("You have licenses for {0} that will expire on {1:d}. ", cSPI.SPI_ProductNameAndVersionFromId(Prod.Key), lsum.Expiration.Date)
+						sb.AppendFormat("You have licenses for {0} that will expire on {1:d}. ", cSPI.MELRADEX_ProductNameAndVersionFromId(Prod.Key), lsum.Expiration.Date)
 					End If
 
 					If lsum.ActiveMachines IsNot Nothing Then
@@ -1030,7 +1030,7 @@ Public Class SyncLicense
 						For Each dict In lsum.ActiveMachines
 							Dim act = dict.Value
 							If act.ServerCount + act.WorkstationCount > 0 Then
-								If act.IsLicensed AndAlso act.Expiration <> SPIBase.DBDateZero AndAlso act.Expiration < ExpireFrom Then
+								If act.IsLicensed AndAlso act.Expiration <> MELRADEXBase.DBDateZero AndAlso act.Expiration < ExpireFrom Then
 									' Workstation activations are listed as expiring only when the
 									' product has no server seats.
 									If act.WorkstationCount = 0 OrElse Prod.Value.Servers = 0 Then
@@ -1045,10 +1045,10 @@ Public Class SyncLicense
 							sb.Append(vbCrLf)
 							sb.Append(vbCrLf)
 							If cSPILicense.AllProductsAllowingActivation.Contains(Prod.Key) Then
-								sb.AppendFormat("You have licenses expiring or activations required soon for {0} on the following machines. ", cSPI.SPI_ProductNameAndVersionFromId(Prod.Key))
+								sb.AppendFormat("You have licenses expiring or activations required soon for {0} on the following machines. ", cSPI.MELRADEX_ProductNameAndVersionFromId(Prod.Key))
 								sb.Append("To activate licenses, click on the Licenses button in the SureSync Desktop ribbon bar and click on the ""Activations…"" button. ")
 							Else
-								sb.AppendFormat("You have licenses expiring soon for {0} on the following machines: ", cSPI.SPI_ProductNameAndVersionFromId(Prod.Key))
+								sb.AppendFormat("You have licenses expiring soon for {0} on the following machines: ", cSPI.MELRADEX_ProductNameAndVersionFromId(Prod.Key))
 							End If
 							sb.Append(Environment.NewLine)
 							sb.Append(expMsg.ToString)
@@ -1082,15 +1082,15 @@ Public Class SyncLicense
 											sbLicensed.Append(vbCrLf)
 											sbLicensed.Append(vbCrLf)
 											If ServerPass Then
-												sbLicensed.Append(String.Format(SPI_Msg(4151), cSPI.SPI_ProductNameAndVersionFromId(Prod.Key)))
+												sbLicensed.Append(String.Format(SPI_Msg(4151), cSPI.MELRADEX_ProductNameAndVersionFromId(Prod.Key)))
 											Else
-												sbLicensed.Append(String.Format(SPI_Msg(4152), cSPI.SPI_ProductNameAndVersionFromId(Prod.Key)))
+												sbLicensed.Append(String.Format(SPI_Msg(4152), cSPI.MELRADEX_ProductNameAndVersionFromId(Prod.Key)))
 											End If
 											sbLicensed.Append(vbCrLf)
 										End If
 										sbLicensed.Append(.ComputerName)
 										If (.Flags And SPILicense.Activations_Flags.kNeedActivation) <> 0 AndAlso Not .FromPrimaryLicense Then
-											If (Prod.Key = SPIBase.ProductIds.kSureSync AndAlso Prod.Value.Workstations > 0 AndAlso Not ServerPass AndAlso Not (.ComputerName.Equals(MachineName.LocalMachine.ComputerName, StringComparison.InvariantCultureIgnoreCase))) Then
+											If (Prod.Key = MELRADEXBase.ProductIds.kSureSync AndAlso Prod.Value.Workstations > 0 AndAlso Not ServerPass AndAlso Not (.ComputerName.Equals(MachineName.LocalMachine.ComputerName, StringComparison.InvariantCultureIgnoreCase))) Then
 												sbLicensed.Append(SPI_Msg(5351))
 											Else
 												sbLicensed.Append(SPI_Msg(4175))
@@ -1098,7 +1098,7 @@ Public Class SyncLicense
 										End If
 
 									ElseIf ReturnUnlicensed AndAlso Not .IsLicensed AndAlso Not .FromPrimaryLicense Then
-										If ServerPass OrElse (Prod.Key <> SPIBase.ProductIds.kSureSync OrElse (Prod.Value.Servers = 0 AndAlso (.ComputerName.Equals(MachineName.LocalMachine.ComputerName, StringComparison.InvariantCultureIgnoreCase) AndAlso Prod.Value.UsedWrksta > 0))) Then
+										If ServerPass OrElse (Prod.Key <> MELRADEXBase.ProductIds.kSureSync OrElse (Prod.Value.Servers = 0 AndAlso (.ComputerName.Equals(MachineName.LocalMachine.ComputerName, StringComparison.InvariantCultureIgnoreCase) AndAlso Prod.Value.UsedWrksta > 0))) Then
 											If sbUnlicensed.Length > 0 Then
 												sbUnlicensed.Append(", ")
 											Else
@@ -1106,21 +1106,21 @@ Public Class SyncLicense
 												sbUnlicensed.Append(vbCrLf)
 												If ServerPass Then
 													If (.Flags And SPILicense.Activations_Flags.kNeedActivation) <> 0 Then
-														sbUnlicensed.Append(String.Format(SPI_Msg(4176), cSPI.SPI_ProductNameAndVersionFromId(Prod.Key)))
+														sbUnlicensed.Append(String.Format(SPI_Msg(4176), cSPI.MELRADEX_ProductNameAndVersionFromId(Prod.Key)))
 													Else
-														sbUnlicensed.Append(String.Format(SPI_Msg(4153), cSPI.SPI_ProductNameAndVersionFromId(Prod.Key)))
+														sbUnlicensed.Append(String.Format(SPI_Msg(4153), cSPI.MELRADEX_ProductNameAndVersionFromId(Prod.Key)))
 													End If
 												Else
 													If (.Flags And SPILicense.Activations_Flags.kNeedActivation) <> 0 Then
-														sbUnlicensed.Append(String.Format(SPI_Msg(5352), cSPI.SPI_ProductNameAndVersionFromId(Prod.Key)))
+														sbUnlicensed.Append(String.Format(SPI_Msg(5352), cSPI.MELRADEX_ProductNameAndVersionFromId(Prod.Key)))
 													Else
-														sbUnlicensed.Append(String.Format(SPI_Msg(4154), cSPI.SPI_ProductNameAndVersionFromId(Prod.Key)))
+														sbUnlicensed.Append(String.Format(SPI_Msg(4154), cSPI.MELRADEX_ProductNameAndVersionFromId(Prod.Key)))
 													End If
 												End If
 												sbUnlicensed.Append(vbCrLf)
 											End If
 											sbUnlicensed.Append(.ComputerName)
-											If Prod.Key = SPIBase.ProductIds.kSureSync AndAlso Prod.Value.Workstations > 0 AndAlso Not ServerPass Then
+											If Prod.Key = MELRADEXBase.ProductIds.kSureSync AndAlso Prod.Value.Workstations > 0 AndAlso Not ServerPass Then
 												sbUnlicensed.Append(SPI_Msg(5353))
 											End If
 										End If
@@ -1135,9 +1135,9 @@ Public Class SyncLicense
 											sbDeactivated.Append(vbCrLf)
 											sbDeactivated.Append(vbCrLf)
 											If ServerPass Then
-												sbDeactivated.AppendFormat(SPI_Msg(6182), cSPI.SPI_ProductNameAndVersionFromId(Prod.Key))
+												sbDeactivated.AppendFormat(SPI_Msg(6182), cSPI.MELRADEX_ProductNameAndVersionFromId(Prod.Key))
 											Else
-												sbDeactivated.AppendFormat(SPI_Msg(6183), cSPI.SPI_ProductNameAndVersionFromId(Prod.Key))
+												sbDeactivated.AppendFormat(SPI_Msg(6183), cSPI.MELRADEX_ProductNameAndVersionFromId(Prod.Key))
 											End If
 											sbDeactivated.Append(vbCrLf)
 										End If
@@ -1175,7 +1175,7 @@ Public Class SyncLicense
 
 		Try
 
-			ExitIndent = cSPI.SPIEnter("SyncLicense.SaveLicenseChanges")
+			ExitIndent = cSPI.MELRADEXEnter("SyncLicense.SaveLicenseChanges")
 
 			For Each lsum In cSPILicense.LicenseSummaries
 				If lsum.Value.UpdatePending Then
@@ -1246,7 +1246,7 @@ Public Class SyncLicense
 		Catch ex As Exception
 			g_WPFThemes.DebugNotify(ex)
 		Finally
-			cSPI.SPIExit(ExitIndent)
+			cSPI.MELRADEXExit(ExitIndent)
 		End Try
 
 		Return LicenseChanged
@@ -1285,7 +1285,7 @@ Public Class SyncLicense
 	Protected Overridable Sub Dispose(FromFinalize As Boolean)
 		Dim nIndent As Integer
 		Try
-			nIndent = cSPI.SPIEnter("SyncLicense.Dispose FromFinalize=" & FromFinalize)
+			nIndent = cSPI.MELRADEXEnter("SyncLicense.Dispose FromFinalize=" & FromFinalize)
 
 			'Dispose of our copy of non-shared reference objects
 			If m_cSPILicense IsNot Nothing Then
@@ -1297,11 +1297,11 @@ Public Class SyncLicense
 			SPI_AssertErrAttach(ex)
 			g_WPFThemes.DebugNotify(ex)
 		Finally
-			cSPI.SPIExit(nIndent)
+			cSPI.MELRADEXExit(nIndent)
 		End Try
 	End Sub
 
-	Friend Function NumActivated(ProdId As SPIBase.ProductIds, ByRef NumNeedActivation As Integer, ByRef NumDeactivated As Integer) As Integer
+	Friend Function NumActivated(ProdId As MELRADEXBase.ProductIds, ByRef NumNeedActivation As Integer, ByRef NumDeactivated As Integer) As Integer
 		Dim ExitIndent As Integer
 		Dim NumAct As Integer = 0
 
@@ -1309,7 +1309,7 @@ Public Class SyncLicense
 		NumDeactivated = 0
 
 		Try
-			ExitIndent = cSPI.SPIEnter("SyncLicense.NumActivated")
+			ExitIndent = cSPI.MELRADEXEnter("SyncLicense.NumActivated")
 
 			Dim lsum As SPILicense.SPI_LicenseSummary = cSPILicense.LicenseSummary(ProdId)
 			If lsum.ActiveMachines IsNot Nothing Then
@@ -1337,7 +1337,7 @@ Public Class SyncLicense
 			SPI_AssertErrAttach(ex)
 			Throw
 		Finally
-			cSPI.SPIExit(ExitIndent)
+			cSPI.MELRADEXExit(ExitIndent)
 		End Try
 
 		Return NumAct
@@ -1349,7 +1349,7 @@ Public Class SyncLicense
 	''' </summary>
 	Public ReadOnly Property ArchiveLicense As Boolean
 		Get
-			Dim lsum As SPILicense.SPI_LicenseSummary = cSPILicense.LicenseSummary(SPIBase.ProductIds.kArchiveSource)
+			Dim lsum As SPILicense.SPI_LicenseSummary = cSPILicense.LicenseSummary(MELRADEXBase.ProductIds.kArchiveSource)
 			Return (lsum.Servers > 0 OrElse lsum.Workstations > 0)
 		End Get
 	End Property
@@ -1382,7 +1382,7 @@ Public Class SyncLicense
 		Dim Valid As Boolean = False
 
 		Try
-			ExitIndent = cSPI.SPIEnter("SyncLicense.VerifyLicense")
+			ExitIndent = cSPI.MELRADEXEnter("SyncLicense.VerifyLicense")
 
 			Try
 				GetLicenses(ForceScan, False, UpdateServers, Nothing, "")
@@ -1395,7 +1395,7 @@ Public Class SyncLicense
 			Valid = cSPILicense.LicenseSummaries.Count > 0
 
 			If Not Valid Then
-				If cSPI.SPIProgramId = SPIBase.SPIProgramIds.kSQLSyncScheduler Then
+				If cSPI.MELRADEXProgramId = MELRADEXBase.MELRADEXProgramIds.kSQLSyncScheduler Then
 					UseProductName = True
 					licErrMsg = String.Format(SPI_Msg(6446), cSPI.ProductName) & vbCrLf & vbCrLf & SPI_Msg(6447) & SPI_Msg(6448)
 				Else
@@ -1412,12 +1412,12 @@ Public Class SyncLicense
 						regKey = Nothing
 					End If
 				Catch ex As Exception
-					cSPI.SPI_ErrAttach(0, "", False, -1, False, 0, 0, ex, "")
+					cSPI.MELRADEX_ErrAttach(0, "", False, -1, False, 0, 0, ex, "")
 				End Try
 				' A ProductType other than "WinNT" is a server OS, where SureSync requires server
 				' seats.
-				If UCase(osVer) <> "WINNT" AndAlso cSPI.SPI_ProductId = SPIBase.ProductIds.kSureSync Then
-					Valid = cSPILicense.LicenseSummary(cSPI.SPI_ProductId).Servers > 0
+				If UCase(osVer) <> "WINNT" AndAlso cSPI.MELRADEX_ProductId = MELRADEXBase.ProductIds.kSureSync Then
+					Valid = cSPILicense.LicenseSummary(cSPI.MELRADEX_ProductId).Servers > 0
 					If Not Valid Then
 						licErrMsg = String.Format(SPI_Msg(1962), cSPI.ProductName, cSPI.ProductName) & SPI_Msg(1963)
 						Valid = Not cSPI.NoUserInterface
@@ -1437,13 +1437,13 @@ Public Class SyncLicense
 
 				' The console logs to the sync event log with a severity that depends on validity.
 				' Other programs write a Windows event log warning and set the warning status.
-				If cSPI.SPIProgramId = SPIBase.SPIProgramIds.kSQLSyncConsole Then
+				If cSPI.MELRADEXProgramId = MELRADEXBase.MELRADEXProgramIds.kSQLSyncConsole Then
 
-					cSPI.SPI_ErrClear()
+					cSPI.MELRADEX_ErrClear()
 					If Valid Then
-						cSyncCommon.LogEvent(SPIBase.EventSeverity.kEvSevTypicalInfo, SPIBase.EventCategory.kEvCatLicensing, licErrMsg)
+						cSyncCommon.LogEvent(MELRADEXBase.EventSeverity.kEvSevTypicalInfo, MELRADEXBase.EventCategory.kEvCatLicensing, licErrMsg)
 					Else
-						cSyncCommon.LogEvent(SPIBase.EventSeverity.kEvSevCritical, SPIBase.EventCategory.kEvCatLicensing, licErrMsg)
+						cSyncCommon.LogEvent(MELRADEXBase.EventSeverity.kEvSevCritical, MELRADEXBase.EventCategory.kEvCatLicensing, licErrMsg)
 					End If
 
 				Else
@@ -1458,7 +1458,7 @@ Public Class SyncLicense
 		Catch ex As Exception
 			g_WPFThemes.DebugNotify(ex)
 		Finally
-			cSPI.SPIExit(ExitIndent)
+			cSPI.MELRADEXExit(ExitIndent)
 		End Try
 
 		Return Valid
@@ -1470,7 +1470,7 @@ Public Class SyncLicense
 		Dim Valid As Boolean = False
 
 		Try
-			ExitIndent = cSPI.SPIEnter("SyncLicense.GetSureSyncLicenses")
+			ExitIndent = cSPI.MELRADEXEnter("SyncLicense.GetSureSyncLicenses")
 
 			Try
 				GetLicenses(False, DisplayLicenses, True, ParentForm)
@@ -1482,7 +1482,7 @@ Public Class SyncLicense
 		Catch ex As Exception
 			g_WPFThemes.DebugNotify(ex)
 		Finally
-			cSPI.SPIExit(ExitIndent)
+			cSPI.MELRADEXExit(ExitIndent)
 		End Try
 
 		Return Valid
@@ -1493,14 +1493,14 @@ Public Class SyncLicense
 		Dim ExitIndent As Integer
 
 		Try
-			ExitIndent = cSPI.SPIEnter("SyncLicense.DisplayActive")
+			ExitIndent = cSPI.MELRADEXEnter("SyncLicense.DisplayActive")
 
 			' Removes the audit file and the TL and TL-1 rows. For the ComAgent product it also
 			' clears BusyMachine on every job.
 			If File.Exists(AuditPath & AuditFileName) Then File.Delete(AuditPath & AuditFileName)
 			Using SureSyncEnt As SureSyncEntities = cSyncDBAccess.CreateDBContext(,,)
 				cSyncDBAccess.ExecuteSqlCommand(SureSyncEnt, "delete Licenses where Serial='TL' or Serial='TL-1' ")
-				If cSPI.ProductCategory = SPIBase.ProductCategories.kComAgentProd Then
+				If cSPI.ProductCategory = MELRADEXBase.ProductCategories.kComAgentProd Then
 					'Erase the BusyMachine to mark the jobs as available
 					cSyncDBAccess.ExecuteSqlCommand(SureSyncEnt, "Update RelationJobs Set BusyMachine='', AlterDate=GETUTCDATE() ")
 				End If
@@ -1509,7 +1509,7 @@ Public Class SyncLicense
 			SPI_AssertErrAttach(ex)
 			Throw
 		Finally
-			cSPI.SPIExit(ExitIndent)
+			cSPI.MELRADEXExit(ExitIndent)
 		End Try
 	End Sub
 
@@ -1517,29 +1517,29 @@ Public Class SyncLicense
 		RaiseEvent GettingServerInfo(ServerName)
 	End Sub
 
-	Private Sub ServerSet_ServerSet_LogEvent(EventSeverity As SPIBase.EventSeverity, EventCategory As SPIBase.EventCategory, EventDesc As String, FileName As String, ForceEntry As Boolean, AgentName As String, SPIException As SPIException)
-		If SPIException Is Nothing Then
-			SPIException = New LandaRia.SPIException(cSPI, SPIException, 0, EventDesc, EventSeverity, EventCategory, "")
+	Private Sub ServerSet_ServerSet_LogEvent(EventSeverity As MELRADEXBase.EventSeverity, EventCategory As MELRADEXBase.EventCategory, EventDesc As String, FileName As String, ForceEntry As Boolean, AgentName As String, MELRADEXException As MELRADEXException)
+		If MELRADEXException Is Nothing Then
+			MELRADEXException = New LandaRia.MELRADEXException(cSPI, MELRADEXException, 0, EventDesc, EventSeverity, EventCategory, "")
 		Else
 			' The higher severity is kept, and the category is set only when none was given.
-			If SPIException.EventSeverity < EventSeverity Then SPIException.EventSeverity = EventSeverity
-			If SPIException.EventCategory = 0 Then SPIException.EventCategory = EventCategory
-			If Len(EventDesc) > 0 Then SPIException.AddMessage(EventDesc)
+			If MELRADEXException.EventSeverity < EventSeverity Then MELRADEXException.EventSeverity = EventSeverity
+			If MELRADEXException.EventCategory = 0 Then MELRADEXException.EventCategory = EventCategory
+			If Len(EventDesc) > 0 Then MELRADEXException.AddMessage(EventDesc)
 		End If
 
-		If cSPI.SPIProgramId = SPIBase.SPIProgramIds.kSQLSyncConsole Then
-			cSyncCommon.LogEvent(SPIException, AgentName, FileName, ForceEntry)
+		If cSPI.MELRADEXProgramId = MELRADEXBase.MELRADEXProgramIds.kSQLSyncConsole Then
+			cSyncCommon.LogEvent(MELRADEXException, AgentName, FileName, ForceEntry)
 		Else
-			g_cSPIW.SPI_LogEvent(SPIException.SPI_ExceptionMessage(SPIException), EventLogEntryType.Warning)
+			g_cSPIW.SPI_LogEvent(MELRADEXException.MELRADEX_ExceptionMessage(MELRADEXException), EventLogEntryType.Warning)
 		End If
 	End Sub
 
 	''' <summary>
 	''' Only MigratePro is counted from activations instead of the Servers table.
 	''' </summary>
-	Private Function UsesServersTable(ProductId As SPIBase.ProductIds) As Boolean
+	Private Function UsesServersTable(ProductId As MELRADEXBase.ProductIds) As Boolean
 		Select Case ProductId
-			Case SPIBase.ProductIds.kMigratePro
+			Case MELRADEXBase.ProductIds.kMigratePro
 				UsesServersTable = False
 			Case Else
 				UsesServersTable = True

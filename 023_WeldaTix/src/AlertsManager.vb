@@ -1,5 +1,5 @@
 Imports System.Collections.ObjectModel
-Imports MELRADEXComServiceSetLib
+Imports SPIComServiceSetLib
 Imports ZendaTec
 Imports LandaRia
 Imports ElvaVo
@@ -57,9 +57,9 @@ Public Class AlertsManager
 
     Public ReadOnly Property SeverityFiltersVisibility As Visibility
         Get
-            If MELRADEXCommonSource.cMELRADEX.ProductCategory = MELRADEXBase.ProductCategories.cOuromisAdvisor OrElse
-            MELRADEXCommonSource.cMELRADEX.ProductCategory = MELRADEXBase.ProductCategories.cSinag OrElse
-            MELRADEXCommonSource.cMELRADEX.ProductCategory = MELRADEXBase.ProductCategories.cOuromisAdvisorDirigo Then
+            If SPICommonSource.cSPI.ProductCategory = MELRADEXBase.ProductCategories.cOuromisAdvisor OrElse
+            SPICommonSource.cSPI.ProductCategory = MELRADEXBase.ProductCategories.cSinag OrElse
+            SPICommonSource.cSPI.ProductCategory = MELRADEXBase.ProductCategories.cOuromisAdvisorDirigo Then
                 Return Visibility.Visible
             End If
             Return Visibility.Collapsed
@@ -114,8 +114,8 @@ Public Class AlertsManager
                 _AlertFilterTypes.Add(aft)
 
 
-                If MELRADEXCommonSource.cMELRADEX.ProductCategory = MELRADEXBase.ProductCategories.cOuromisAdvisor OrElse
-                    MELRADEXCommonSource.cMELRADEX.ProductCategory = MELRADEXBase.ProductCategories.cOuromisAdvisorDirigo Then
+                If SPICommonSource.cSPI.ProductCategory = MELRADEXBase.ProductCategories.cOuromisAdvisor OrElse
+                    SPICommonSource.cSPI.ProductCategory = MELRADEXBase.ProductCategories.cOuromisAdvisorDirigo Then
                     ' Product-specific types are added with IsChecked left False, so they
                     ' start unchecked, unlike the common types above.
                     aft = New AlertFilterType With {.DisplayName = "Ad hoc Restore or Copy", .ID = MFTEnums.AlertFilter_FilterTypes.cAdHocCopyRestore}
@@ -199,21 +199,21 @@ Public Class AlertsManager
         Try
             ' The shared MELRADEX object is set first, because tracing and the
             ' product-category checks in other members read it.
-            MELRADEXCommonSource.cMELRADEX = clsMELRADEX
-            MELRADEXTraceLevel = MELRADEXCommonSource.cMELRADEX.MELRADEXEnter("AlertsManager.New", MELRADEXBase.EnterExitTraceLevels.j2Minimum)
-            MELRADEXCommonSource.cMELRADEX.TraceDLLVersion()
+            SPICommonSource.cSPI = clsMELRADEX
+            MELRADEXTraceLevel = SPICommonSource.cSPI.MELRADEXEnter("AlertsManager.New", MELRADEXBase.EnterExitTraceLevels.j2Minimum)
+            SPICommonSource.cSPI.TraceDLLVersion()
 
             m_ServiceSet = clsServiceSet
             m_SecurityUserGroups = SecurityUserGroups
             g_WPFThemes = clsWPFTheme
             Me.Watermark = Watermark
         Catch ex As Exception
-            MELRADEXCommonSource.MELRADEX_AssertErrAttach(ex, "", "")
+            SPICommonSource.SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
             ' Exit always pairs with the Enter call, even when the constructor throws. If
             ' Enter itself fails, the level passed is 0.
-            MELRADEXCommonSource.cMELRADEX.MELRADEXExit(MELRADEXTraceLevel)
+            SPICommonSource.cSPI.MELRADEXExit(MELRADEXTraceLevel)
         End Try
     End Sub
 
@@ -261,7 +261,7 @@ Public Class AlertsManager
     Public Sub RefreshGrid()
         Dim MELRADEXTraceLevel As Integer
         Try
-            MELRADEXTraceLevel = MELRADEXCommonSource.cMELRADEX.MELRADEXEnter("AlertsManager.RefreshGrid", MELRADEXBase.EnterExitTraceLevels.j2Minimum)
+            MELRADEXTraceLevel = SPICommonSource.cSPI.MELRADEXEnter("AlertsManager.RefreshGrid", MELRADEXBase.EnterExitTraceLevels.j2Minimum)
 
             ' The field is set directly and the change is raised by hand, so the actions
             ' button is hidden before any query starts.
@@ -375,14 +375,14 @@ Public Class AlertsManager
                 Next
             Next
         Catch ex As Exception
-            MELRADEXCommonSource.MELRADEX_AssertErrAttach(ex, "", "")
+            SPICommonSource.SPI_AssertErrAttach(ex, "", "")
             If Len(AlertErrorMessage) > 0 Then AlertErrorMessage += vbCrLf
             AlertErrorMessage += "The attempt to query alerts failed. " & vbCrLf & MELRADEXException.MELRADEX_ExceptionMessage(ex)
         Finally
             ' Clearing the task message hides the busy panel on every exit path, including the
             ' early Return.
             BusyTaskMessage = ""
-            MELRADEXCommonSource.cMELRADEX.MELRADEXExit(MELRADEXTraceLevel)
+            SPICommonSource.cSPI.MELRADEXExit(MELRADEXTraceLevel)
         End Try
     End Sub
 
@@ -396,7 +396,7 @@ Public Class AlertsManager
     Public Sub PerformActions(ByVal ItemsToRetry As List(Of AlertGridItem), ByVal ItemsToSatisfy As List(Of AlertGridItem))
         Dim MELRADEXTraceLevel As Integer
         Try
-            MELRADEXTraceLevel = MELRADEXCommonSource.cMELRADEX.MELRADEXEnter("AlertsManager.PerformActions", MELRADEXBase.EnterExitTraceLevels.j2Minimum)
+            MELRADEXTraceLevel = SPICommonSource.cSPI.MELRADEXEnter("AlertsManager.PerformActions", MELRADEXBase.EnterExitTraceLevels.j2Minimum)
             'Aggregate Retry Commands to Server. DO NOT CHANGE individual due to use in message
             Dim Req2 As New CommandRequest With {.CommandText = "",
            .CommandType = CommandRequest.CommandTypes.cRetryAlerts,
@@ -558,13 +558,13 @@ Public Class AlertsManager
         Catch ex As Exception
             ' Without a theme, the exception text replaces any messages gathered so far.
             If g_WPFThemes Is Nothing Then
-                MELRADEXCommonSource.MELRADEX_AssertErrAttach(ex, "", "")
+                SPICommonSource.SPI_AssertErrAttach(ex, "", "")
                 AlertErrorMessage = MELRADEXException.MELRADEX_ExceptionMessage(ex)
             Else
                 g_WPFThemes.DebugNotify(ex, Nothing, "", "")
             End If
         Finally
-            MELRADEXCommonSource.cMELRADEX.MELRADEXExit(MELRADEXTraceLevel)
+            SPICommonSource.cSPI.MELRADEXExit(MELRADEXTraceLevel)
         End Try
     End Sub
 

@@ -1,6 +1,6 @@
 Imports LandaRia
 Imports ElvaVo
-Imports MELRADEXCommonSource
+Imports SPICommonSource
 Imports ZendaTec
 Imports System.Threading.Tasks
 Imports Telerik.Windows.Controls
@@ -32,7 +32,7 @@ Public Class AlertsWindow
 
             ' The handle returned here goes to MELRADEXExit in Finally, so every enter is paired
             ' with an exit even when an exception is thrown.
-            nEnterExitTrace = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+            nEnterExitTrace = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
             InitializeComponent()
 
@@ -46,12 +46,12 @@ Public Class AlertsWindow
 
 
         Catch ex As Exception
-            MELRADEXCommonSource.MELRADEX_AssertErrAttach(ex)
+            SPICommonSource.SPI_AssertErrAttach(ex)
             ' A constructor failure is rethrown after being logged, so the caller never gets a
             ' half-built window.
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(nEnterExitTrace)
+            cSPI.MELRADEXExit(nEnterExitTrace)
         End Try
 
     End Sub
@@ -66,7 +66,7 @@ Public Class AlertsWindow
         Dim nEnterExitTrace As Integer
         Try
 
-            nEnterExitTrace = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+            nEnterExitTrace = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
             'Build up the schedule combobox
             m_AlertsManager.ScheduleList.Clear()
@@ -93,7 +93,7 @@ Public Class AlertsWindow
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cMELRADEX.MELRADEXExit(nEnterExitTrace)
+            cSPI.MELRADEXExit(nEnterExitTrace)
         End Try
 
     End Sub
@@ -116,22 +116,22 @@ Public Class AlertsWindow
 
         Try
 
-            nEnterExitTrace = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName, MELRADEXBase.EnterExitTraceLevels.Basic)
+            nEnterExitTrace = cSPI.MELRADEXEnter(ModuleName & "." & ProcName, MELRADEXBase.EnterExitTraceLevels.Basic)
 
             'Open the registry key
-            regKeyGlobalProps = Registry.CurrentUser.OpenSubKey(cMELRADEX.ProductRegBaseKeyWithVer & "\SyncStatusE", True)
+            regKeyGlobalProps = Registry.CurrentUser.OpenSubKey(cSPI.ProductRegBaseKeyWithVer & "\SyncStatusE", True)
             ' A missing key is created. If that fails, the raised error is caught below and only
             ' reported, so closing is never cancelled.
             If regKeyGlobalProps Is Nothing Then
-                regKeyGlobalProps = Registry.CurrentUser.CreateSubKey(cMELRADEX.ProductRegBaseKeyWithVer & "\SyncStatusE")
+                regKeyGlobalProps = Registry.CurrentUser.CreateSubKey(cSPI.ProductRegBaseKeyWithVer & "\SyncStatusE")
                 If regKeyGlobalProps Is Nothing Then
-                    Call cMELRADEX.MELRADEX_ErrAttach(1010, MELRADEXCommonSource.MELRADEX_Msg(2872) & cMELRADEX.ProductRegBaseKeyWithVer & "\SyncStatusE")
-                    cMELRADEX.MELRADEX_ErrRaise()
+                    Call cSPI.MELRADEX_ErrAttach(1010, SPICommonSource.SPI_Msg(2872) & cSPI.ProductRegBaseKeyWithVer & "\SyncStatusE")
+                    cSPI.MELRADEX_ErrRaise()
                 End If
             End If
 
             'Write the Height/Width of the Snapshot Dialog
-            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("AlertsHeight={0}, AlertsWidth={1}", Height, Width), True)
+            cSPI.cMELRADEXLog.InsertMsg(String.Format("AlertsHeight={0}, AlertsWidth={1}", Height, Width), True)
             regKeyGlobalProps.SetValue("AlertsHeight", CInt(Height))
             regKeyGlobalProps.SetValue("AlertsWidth", CInt(Width))
 
@@ -143,7 +143,7 @@ Public Class AlertsWindow
                 regKeyGlobalProps.Close()
                 regKeyGlobalProps = Nothing
             End If
-            cMELRADEX.MELRADEXExit(nEnterExitTrace)
+            cSPI.MELRADEXExit(nEnterExitTrace)
         End Try
 
     End Sub
@@ -159,7 +159,7 @@ Public Class AlertsWindow
 
         Try
 
-            nEnterExitTrace = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+            nEnterExitTrace = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
             g_WPFThemes.SetWindowToTheme(Me)
             g_WPFThemes.SetRadGridviewTheme(gridAlerts)
@@ -174,12 +174,12 @@ Public Class AlertsWindow
             dtFilterEndDate.SelectedValue = New Date?(MELRADEXBase.DBDateSafeMax)
 
             'Open the registry key
-            regKeyGlobalProps = Registry.CurrentUser.OpenSubKey(cMELRADEX.ProductRegBaseKeyWithVer & "\SyncStatusE", False)
+            regKeyGlobalProps = Registry.CurrentUser.OpenSubKey(cSPI.ProductRegBaseKeyWithVer & "\SyncStatusE", False)
             If regKeyGlobalProps Is Nothing Then
-                regKeyGlobalProps = Registry.CurrentUser.CreateSubKey(cMELRADEX.ProductRegBaseKeyWithVer & "\SyncStatusE")
+                regKeyGlobalProps = Registry.CurrentUser.CreateSubKey(cSPI.ProductRegBaseKeyWithVer & "\SyncStatusE")
                 If regKeyGlobalProps Is Nothing Then
-                    Call cMELRADEX.MELRADEX_ErrAttach(1010, MELRADEXCommonSource.MELRADEX_Msg(2872) & cMELRADEX.ProductRegBaseKeyWithVer & "\SyncStatusE")
-                    cMELRADEX.MELRADEX_ErrRaise()
+                    Call cSPI.MELRADEX_ErrAttach(1010, SPICommonSource.SPI_Msg(2872) & cSPI.ProductRegBaseKeyWithVer & "\SyncStatusE")
+                    cSPI.MELRADEX_ErrRaise()
                 End If
             End If
 
@@ -200,7 +200,7 @@ Public Class AlertsWindow
                 WPFScreen.FitOntoScreen(Me)
 
             Catch e1
-                MELRADEX_AssertErrAttach(e1)
+                SPI_AssertErrAttach(e1)
             End Try
 
             expanderFilters.IsExpanded = False
@@ -273,7 +273,7 @@ Public Class AlertsWindow
                 regKeyGlobalProps.Close()
                 regKeyGlobalProps = Nothing
             End If
-            cMELRADEX.MELRADEXExit(nEnterExitTrace)
+            cSPI.MELRADEXExit(nEnterExitTrace)
         End Try
 
     End Sub
@@ -295,7 +295,7 @@ Public Class AlertsWindow
 
         Try
 
-            nEnterExitTrace = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+            nEnterExitTrace = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
             ' Empty pickers are filled with the full-range bounds before comparing, so the
             ' comparison and the later .Value never see Nothing.
@@ -366,7 +366,7 @@ Public Class AlertsWindow
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cMELRADEX.MELRADEXExit(nEnterExitTrace)
+            cSPI.MELRADEXExit(nEnterExitTrace)
         End Try
 
     End Sub
@@ -412,7 +412,7 @@ Public Class AlertsWindow
 
         Try
 
-            nEnterExitTrace = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+            nEnterExitTrace = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
             Dim actionList As New List(Of AlertGridItem)
             Dim unResolveList As New List(Of AlertGridItem)
@@ -446,7 +446,7 @@ Public Class AlertsWindow
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cMELRADEX.MELRADEXExit(nEnterExitTrace)
+            cSPI.MELRADEXExit(nEnterExitTrace)
         End Try
 
     End Sub
@@ -458,7 +458,7 @@ Public Class AlertsWindow
 
         Try
 
-            nEnterExitTrace = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+            nEnterExitTrace = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
             Dim item As ScheduleListItem = comboSchedules.SelectedItem
             If item Is Nothing Then Exit Sub
@@ -475,7 +475,7 @@ Public Class AlertsWindow
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cMELRADEX.MELRADEXExit(nEnterExitTrace)
+            cSPI.MELRADEXExit(nEnterExitTrace)
         End Try
 
     End Sub
@@ -487,7 +487,7 @@ Public Class AlertsWindow
 
         Try
 
-            nEnterExitTrace = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+            nEnterExitTrace = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
             ' Retry All also marks each retried row resolved. Rows whose retry box is hidden are
             ' left as they are.
@@ -501,7 +501,7 @@ Public Class AlertsWindow
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cMELRADEX.MELRADEXExit(nEnterExitTrace)
+            cSPI.MELRADEXExit(nEnterExitTrace)
         End Try
 
     End Sub
@@ -513,7 +513,7 @@ Public Class AlertsWindow
 
         Try
 
-            nEnterExitTrace = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+            nEnterExitTrace = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
             ' Every row is set, including rows already resolved or not editable. btnActions_Click
             ' skips those through IsResolvedEnabled and IsResolvedOriginal.
@@ -524,7 +524,7 @@ Public Class AlertsWindow
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cMELRADEX.MELRADEXExit(nEnterExitTrace)
+            cSPI.MELRADEXExit(nEnterExitTrace)
         End Try
 
     End Sub

@@ -7,8 +7,8 @@ Imports WelreRix
 Imports ZendaTec
 Imports LandaRia
 Imports LandaRia.MELRADEXBase
-Imports MELRADEXStdBaseWLib
-Imports MELRADEXStdBaseWLib.MELRADEXBaseW
+Imports SPIStdBaseWLib
+Imports SPIStdBaseWLib.SPIBaseW
 Imports ElvaVo
 Imports ElvaVo.MFTEnums
 Imports SyncSQLDBLib
@@ -75,7 +75,7 @@ Public Class AlertMessage
       Dim lMELRADEXProvider As Integer
 
       Try
-         lMELRADEXProvider = cMELRADEX.MELRADEXEnter(ModuleName & ".WriteAlert", MELRADEXBase.EnterExitTraceLevels.Normal)
+         lMELRADEXProvider = cSPI.MELRADEXEnter(ModuleName & ".WriteAlert", MELRADEXBase.EnterExitTraceLevels.Normal)
          ' If LoadAlertFilters has not run, the filter list is empty and nothing matches.
          If m_AlertFilters Is Nothing Then m_AlertFilters = New List(Of AlertFilterItem)
 
@@ -98,8 +98,8 @@ Public Class AlertMessage
                                  Order By f.AlertDefnId, f.ScheduleId Descending, f.RelationId Descending
                                  Select f).ToList()
 
-         If cMELRADEX.cMELRADEXLog.LogIsActive Then
-            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("AlertType={0}, ScheduleId={1}, RelationId={2}, MatchingFilters.Count={3:n0}",
+         If cSPI.cMELRADEXLog.LogIsActive Then
+            cSPI.cMELRADEXLog.InsertMsg(String.Format("AlertType={0}, ScheduleId={1}, RelationId={2}, MatchingFilters.Count={3:n0}",
                              CType(NewAlert.AlertType, MFTEnums.AlertFilter_FilterTypes), lScheduleId, lRelationId, lMatchingFilters.Count), True, True)
          End If
 
@@ -147,7 +147,7 @@ Public Class AlertMessage
                .SaveChanges(cDBCtx)
             End Using
          End With
-         If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(NewAlert.ToString(), True, True)
+         If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(NewAlert.ToString(), True, True)
          ' True means the alert was stored. A failure while queueing it afterwards is caught below
          ' and still returns True.
          lResult = True
@@ -172,8 +172,8 @@ Public Class AlertMessage
                      ' FilterValue 0.
                      If lCurrentDefn.FilterValue = 0 OrElse AlertDefnIds IsNot Nothing Then
                         lAlertDestination.AlertsToSend.Add(lAlert)
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                           cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Ready to send AlertName={0}, AlertsToSend={1:n0}, DelayedAlerts={2:n0}",
+                        If cSPI.cMELRADEXLog.LogIsActive Then
+                           cSPI.cMELRADEXLog.InsertMsg(String.Format("Ready to send AlertName={0}, AlertsToSend={1:n0}, DelayedAlerts={2:n0}",
                                                           lAlertDefn.AlertName,
                                                           lAlertDestination.AlertsToSend.Count,
                                                           lAlertDestination.DelayedAlerts.Count), True, True)
@@ -206,8 +206,8 @@ Public Class AlertMessage
                   If lAlert.DelayExpireTime < m_NextAlertTimeToCheck Then
                      m_NextAlertTimeToCheck = lAlert.DelayExpireTime
                   End If
-                  If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                     cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Delaying AlertName={0}, AlertsToSend={1:n0}, DelayedAlerts={2:n0}, DelayExpireTime.ToLocalTime={3}",
+                  If cSPI.cMELRADEXLog.LogIsActive Then
+                     cSPI.cMELRADEXLog.InsertMsg(String.Format("Delaying AlertName={0}, AlertsToSend={1:n0}, DelayedAlerts={2:n0}, DelayExpireTime.ToLocalTime={3}",
                                                         lAlertDefn.AlertName,
                                                         lAlertDestination.AlertsToSend.Count,
                                                         lAlertDestination.DelayedAlerts.Count,
@@ -217,15 +217,15 @@ Public Class AlertMessage
             End If
          Next
 
-         If cMELRADEX.cMELRADEXLog.LogIsActive Then
-            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("NumCurrentAlerts={0:n0}, NumCurrentResolvedAlerts={1:n0}",
+         If cSPI.cMELRADEXLog.LogIsActive Then
+            cSPI.cMELRADEXLog.InsertMsg(String.Format("NumCurrentAlerts={0:n0}, NumCurrentResolvedAlerts={1:n0}",
                                             NumCurrentAlerts, NumCurrentResolvedAlerts), True, True)
          End If
 
       Catch ex As Exception
-         MELRADEX_AssertNotify(ex, "", "")
+         SPI_AssertNotify(ex, "", "")
       Finally
-         cMELRADEX.MELRADEXExit(lMELRADEXProvider)
+         cSPI.MELRADEXExit(lMELRADEXProvider)
       End Try
 
       Return lResult
@@ -239,7 +239,7 @@ Public Class AlertMessage
       Dim lMELRADEXProvider As Integer
 
       Try
-         lMELRADEXProvider = cMELRADEX.MELRADEXEnter(ModuleName & ".LoadAlertFilters", MELRADEXBase.EnterExitTraceLevels.Normal)
+         lMELRADEXProvider = cSPI.MELRADEXEnter(ModuleName & ".LoadAlertFilters", MELRADEXBase.EnterExitTraceLevels.Normal)
 
          ' create temporary DB context, so we don't have to worry about saving/refreshing anything
          With m_cSyncCommon.cSyncDBAccess
@@ -319,9 +319,9 @@ Public Class AlertMessage
 
       Catch ex As Exception
          ' Errors are reported and not rethrown, so m_AlertFilters keeps whatever it held before.
-         MELRADEX_AssertNotify(ex, "", "")
+         SPI_AssertNotify(ex, "", "")
       Finally
-         cMELRADEX.MELRADEXExit(lMELRADEXProvider)
+         cSPI.MELRADEXExit(lMELRADEXProvider)
       End Try
 
    End Sub
@@ -335,7 +335,7 @@ Public Class AlertMessage
          Dim lMELRADEXProvider As Integer
 
          Try
-            lMELRADEXProvider = cMELRADEX.MELRADEXEnter(ModuleName & ".QueueDelayedAlerts", MELRADEXBase.EnterExitTraceLevels.Normal)
+            lMELRADEXProvider = cSPI.MELRADEXEnter(ModuleName & ".QueueDelayedAlerts", MELRADEXBase.EnterExitTraceLevels.Normal)
             Dim lCurrentTime As DateTime = DateTime.UtcNow
             ' Reset to the maximum. The loop lowers it to the earliest expiry still waiting, and
             ' it stays DBDateSafeMax when no delayed alert remains.
@@ -348,8 +348,8 @@ Public Class AlertMessage
                   If QueueAll OrElse lCurrentTime >= lAlert.DelayExpireTime Then
                      lCurrentDest.AlertsToSend.Add(lAlert)
                      lCurrentDest.DelayedAlerts.RemoveAt(lIndex)
-                     If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Ready to send AlertName={0}, AlertType={1}",
+                     If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg(String.Format("Ready to send AlertName={0}, AlertType={1}",
                                                         lCurrentDest.AlertDefn.AlertName,
                                                         CType(lAlert.AlertType, MFTEnums.AlertFilter_FilterTypes)), True, True)
                      End If
@@ -361,10 +361,10 @@ Public Class AlertMessage
             Next
 
          Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex, "", "")
+            SPI_AssertErrAttach(ex, "", "")
             Throw
          Finally
-            cMELRADEX.MELRADEXExit(lMELRADEXProvider)
+            cSPI.MELRADEXExit(lMELRADEXProvider)
          End Try
       End If
 
@@ -393,11 +393,11 @@ Public Class AlertMessage
       Dim lMELRADEXProvider As Integer
 
       Try
-         lMELRADEXProvider = cMELRADEX.MELRADEXEnter(ModuleName & ".AlertSatisfied", MELRADEXBase.EnterExitTraceLevels.Normal)
+         lMELRADEXProvider = cSPI.MELRADEXEnter(ModuleName & ".AlertSatisfied", MELRADEXBase.EnterExitTraceLevels.Normal)
          ' Negative schedule ids are treated as 0, as in WriteAlert.
          If ScheduleId < 0 Then ScheduleId = 0
-         If cMELRADEX.cMELRADEXLog.LogIsActive Then
-            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("AlertType={0}, ScheduleId={1}, RelationId={2}, DestRootId={3}, FolderId={4:n0}", AlertType, ScheduleId, RelationId, DestRootId, FolderId) &
+         If cSPI.cMELRADEXLog.LogIsActive Then
+            cSPI.cMELRADEXLog.InsertMsg(String.Format("AlertType={0}, ScheduleId={1}, RelationId={2}, DestRootId={3}, FolderId={4:n0}", AlertType, ScheduleId, RelationId, DestRootId, FolderId) &
                               vbCrLf & "FileName=" & FileName, True, True)
          End If
 
@@ -487,10 +487,10 @@ Public Class AlertMessage
          End With
 
       Catch ex As Exception
-         MELRADEX_AssertErrAttach(ex, "", "")
+         SPI_AssertErrAttach(ex, "", "")
          Throw
       Finally
-         cMELRADEX.MELRADEXExit(lMELRADEXProvider)
+         cSPI.MELRADEXExit(lMELRADEXProvider)
       End Try
 
       Return lReturn
@@ -508,7 +508,7 @@ Public Class AlertMessage
       Dim lMELRADEXProvider As Integer
 
       Try
-         lMELRADEXProvider = cMELRADEX.MELRADEXEnter(ModuleName & ".SendPendingAlerts", MELRADEXBase.EnterExitTraceLevels.Normal)
+         lMELRADEXProvider = cSPI.MELRADEXEnter(ModuleName & ".SendPendingAlerts", MELRADEXBase.EnterExitTraceLevels.Normal)
 
          ' Due delayed alerts move to AlertsToSend first. SendDelayedAlso moves all of them
          ' regardless of expiry.
@@ -518,14 +518,14 @@ Public Class AlertMessage
             Using lDBCtx As SureSyncEntities = .CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
                Dim lSubject As String =
                   String.Format("{0} Alerts: '{1}' on {2}",
-                                cMELRADEX.ProductName,
+                                cSPI.ProductName,
                                 PackageName,
                                 MachineName.LocalMachine.ComputerName)
 
                For Each lAlertDest In m_AlertDestinations.Values
 
-                  If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                     cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("AlertDefnId={0}, AlertsToSend={1:n0}, DelayedAlerts={2:n0}",
+                  If cSPI.cMELRADEXLog.LogIsActive Then
+                     cSPI.cMELRADEXLog.InsertMsg(String.Format("AlertDefnId={0}, AlertsToSend={1:n0}, DelayedAlerts={2:n0}",
                                                      lAlertDest.AlertDefn.AlertDefnId,
                                                      lAlertDest.AlertsToSend.Count,
                                                      lAlertDest.DelayedAlerts.Count), True, True)
@@ -640,7 +640,7 @@ Public Class AlertMessage
                      ' The event-log entry is written per alert, independently of the e-mail
                      ' suppression flag below.
                      If (lAlertDest.AlertDefn.Flags And AlertDefnFlags.IsEventLogAlert) <> 0 Then
-                        SyncCommon.g_cSPIW.MELRADEX_LogEvent(lEventLogBody.ToString(), lSeverity, lAlert.AlertType)
+                        SyncCommon.g_cSPIW.SPI_LogEvent(lEventLogBody.ToString(), lSeverity, lAlert.AlertType)
                      End If
                      lBody.Append(ControlChars.Tab)
                      lBody.Append(vbCrLf)
@@ -648,18 +648,18 @@ Public Class AlertMessage
 
                   Next
 
-                  lBody.AppendFormat("See the {0} log for additional details. ", cMELRADEX.ProductName)
+                  lBody.AppendFormat("See the {0} log for additional details. ", cSPI.ProductName)
 
                   Try
                      Dim lAlertDefn = lAlertDest.AlertDefn
                      If (lAlertDefn.Flags And AlertDefnFlags.IsEMailAlertSuppressed) <> 0 Then
                         ' Don't send the email
-                        cMELRADEX.cMELRADEXLog.InsertMsg("Sending alert suppressed for: " & lAlertDefn.AlertAddresses &
+                        cSPI.cMELRADEXLog.InsertMsg("Sending alert suppressed for: " & lAlertDefn.AlertAddresses &
                                                 ", Subject=" & lSubject & vbCrLf & "Msg=" & lBody.ToString(), True, True)
 
                      Else
 
-                        cMELRADEX.cMELRADEXLog.InsertMsg("Sending alert to: " & lAlertDefn.AlertAddresses &
+                        cSPI.cMELRADEXLog.InsertMsg("Sending alert to: " & lAlertDefn.AlertAddresses &
                                                ", Subject=" & lSubject & vbCrLf & "Msg=" & lBody.ToString(), True, True)
                         Dim lSMTPRow = EntityHelper.ExecuteLinqQuery(Function()
 
@@ -673,14 +673,14 @@ Public Class AlertMessage
                         ' A missing SMTP profile raises here and is handled by the Catch below
                         ' like a failed send.
                         If lSMTPRow Is Nothing Then
-                           Throw New Exception(String.Format(MELRADEX_Msg(3723), lAlertDefn.SMTPProfileId))
+                           Throw New Exception(String.Format(SPI_Msg(3723), lAlertDefn.SMTPProfileId))
                         End If
 
                         ' Null register values are passed as empty strings.
                         Dim lSMTPRegister1 As String = If(lSMTPRow.SmtpRegister1 Is Nothing, "", lSMTPRow.SmtpRegister1)
                         Dim lSMTPRegister2 As String = If(lSMTPRow.SmtpRegister2 Is Nothing, "", lSMTPRow.SmtpRegister2)
 
-                        Using lSendEmail = New SendEMail(cMELRADEX)
+                        Using lSendEmail = New SendEMail(cSPI)
                            lSendEmail.CopyToSender = False
                            Dim lResult As String = ""
                            If (lSMTPRow.Flags And SmtpProfileFlags.IsSsl) <> 0 Then
@@ -700,14 +700,14 @@ Public Class AlertMessage
                                                        lSMTPRow.SmtpPort,
                                                        "",
                                                        0) Then
-                              Throw New ApplicationException(MELRADEX_Msg(3324) & lAlertDefn.AlertAddresses & vbCrLf & lResult)
+                              Throw New ApplicationException(SPI_Msg(3324) & lAlertDefn.AlertAddresses & vbCrLf & lResult)
                            End If
                         End Using
                      End If
 
                   Catch ex As Exception
                      ' if email fails, still want to adjust states of alerts to indicate noted
-                     MELRADEX_AssertNotify(ex, "Unable to send SureSync Alert message. ", "")
+                     SPI_AssertNotify(ex, "Unable to send SureSync Alert message. ", "")
                   Finally
                      ' This runs whether or not the mail went out, so the alerts are dropped
                      ' rather than retried. The exception is only reported, so the remaining
@@ -720,10 +720,10 @@ Public Class AlertMessage
          End With
 
       Catch ex As Exception
-         MELRADEX_AssertErrAttach(ex, "", "")
+         SPI_AssertErrAttach(ex, "", "")
          Throw
       Finally
-         cMELRADEX.MELRADEXExit(lMELRADEXProvider)
+         cSPI.MELRADEXExit(lMELRADEXProvider)
       End Try
    End Sub
 
@@ -736,7 +736,7 @@ Public Class AlertMessage
       Dim lAlertStatistics As AlertStatistics = New AlertStatistics()
 
       Try
-         lMELRADEXProvider = cMELRADEX.MELRADEXEnter(ModuleName & ".GetAlertStatistics", MELRADEXBase.EnterExitTraceLevels.Normal)
+         lMELRADEXProvider = cSPI.MELRADEXEnter(ModuleName & ".GetAlertStatistics", MELRADEXBase.EnterExitTraceLevels.Normal)
 
          ' Without a schedule, this returns all-zero statistics and leaves the running counters
          ' untouched.
@@ -797,8 +797,8 @@ Public Class AlertMessage
                   ' schedule, replacing the increments made by WriteAlert and AlertSatisfied.
                   _NumCurrentAlerts = .NumCurrentAlerts
                   _NumCurrentResolvedAlerts = .NumCurrentResolvedAlerts
-                  If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                     cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("NumCurrentAlerts={0:n0}, NumCurrentResolvedAlerts={1:n0}, PriorAlerts={2:n0}",
+                  If cSPI.cMELRADEXLog.LogIsActive Then
+                     cSPI.cMELRADEXLog.InsertMsg(String.Format("NumCurrentAlerts={0:n0}, NumCurrentResolvedAlerts={1:n0}, PriorAlerts={2:n0}",
                                                      .NumCurrentAlerts, .NumCurrentResolvedAlerts, .PriorAlerts), True, True)
                   End If
                End With
@@ -807,10 +807,10 @@ Public Class AlertMessage
          End With
 
       Catch ex As Exception
-         MELRADEX_AssertErrAttach(ex, "", "")
+         SPI_AssertErrAttach(ex, "", "")
          Throw
       Finally
-         cMELRADEX.MELRADEXExit(lMELRADEXProvider)
+         cSPI.MELRADEXExit(lMELRADEXProvider)
       End Try
 
       Return lAlertStatistics
@@ -825,7 +825,7 @@ Public Class AlertMessage
       Dim lMELRADEXProvider As Integer
 
       Try
-         lMELRADEXProvider = cMELRADEX.MELRADEXEnter(ModuleName & ".VerifiedRootOnline", MELRADEXBase.EnterExitTraceLevels.Normal)
+         lMELRADEXProvider = cSPI.MELRADEXEnter(ModuleName & ".VerifiedRootOnline", MELRADEXBase.EnterExitTraceLevels.Normal)
 
          With m_cSyncCommon.cSyncDBAccess
             Const REFRESH_FALSE As Boolean = False
@@ -871,10 +871,10 @@ Public Class AlertMessage
          End With
 
       Catch ex As Exception
-         MELRADEX_AssertErrAttach(ex, "", "")
+         SPI_AssertErrAttach(ex, "", "")
          Throw
       Finally
-         cMELRADEX.MELRADEXExit(lMELRADEXProvider)
+         cSPI.MELRADEXExit(lMELRADEXProvider)
       End Try
 
    End Sub

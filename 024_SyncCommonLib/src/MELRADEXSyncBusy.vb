@@ -4,7 +4,7 @@ Option Strict On
 Imports LandaRia.MELRADEXBase
 Imports ElvaVo.SureSyncEnums
 Imports ElvaVo.MFTEnums
-Imports MELRADEXStdBaseWLib
+Imports SPIStdBaseWLib
 Imports WelreRix.EntityHelper
 Imports WelreRix.MELRADEXConnectionInfoTools
 Imports SyncSQLDBLib
@@ -27,7 +27,7 @@ Public Class MELRADEXSyncBusy
 
     JobMakeBusy = False
     Try
-      MethodBase = cMELRADEX.MELRADEXEnter("MELRADEXSyncBusy.JobMakeBusy", EnterExitTraceLevels.TraceLevel3)
+      MethodBase = cSPI.MELRADEXEnter("MELRADEXSyncBusy.JobMakeBusy", EnterExitTraceLevels.TraceLevel3)
 
       Using tempDBContext = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
         Dim JobRecord = ExecuteLinqQuery(Function() (From s In tempDBContext.RelationJobs
@@ -42,19 +42,19 @@ Public Class MELRADEXSyncBusy
             If (From p In Process.GetProcessesByName("SyncFiles", JobRecord.BusyMachine)
                 Where p.Id = JobRecord.BusyProcessId
                 Select True).FirstOrDefault Then
-              If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"RelationId={RelationId:n0} is already busy on {JobRecord.BusyMachine}. ", True, True)
+              If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"RelationId={RelationId:n0} is already busy on {JobRecord.BusyMachine}. ", True, True)
               ' Leaves only the inner Try, so BusyProcessId stays nonzero and the check below ends
               ' the method with False.
               Exit Try
             End If
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Resetting previously busy status for RelationId={RelationId:n0} on {JobRecord.BusyMachine}. ", True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Resetting previously busy status for RelationId={RelationId:n0} on {JobRecord.BusyMachine}. ", True, True)
             JobRecord.BusyProcessId = 0
           Catch ex As InvalidOperationException
-            MELRADEX_AssertErrAttach(ex, "", "")
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Resetting previously busy status for RelationId={RelationId:n0} on {JobRecord.BusyMachine} because we lost our connection to the server. ", True, True)
+            SPI_AssertErrAttach(ex, "", "")
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Resetting previously busy status for RelationId={RelationId:n0} on {JobRecord.BusyMachine} because we lost our connection to the server. ", True, True)
             JobRecord.BusyProcessId = 0
           Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex, "", "")
+            SPI_AssertErrAttach(ex, "", "")
           End Try
           ' Leaves the outer Try, skipping the claim below, so a live or unverifiable owner keeps
           ' the job.
@@ -69,20 +69,20 @@ Public Class MELRADEXSyncBusy
           .BusyProcessId = Process.GetCurrentProcess.Id
           .BusyAgentId = ServerId
           .LastExecuted = Date.UtcNow
-          .UserId = MELRADEXBaseW.UserAndMachineNames
+          .UserId = SPIBaseW.UserAndMachineNames
           .BusyJobId = JobId
         End With
         cSyncDBAccess.SaveChanges(tempDBContext)
-        cMELRADEX.cMELRADEXLog.InsertMsg($"Job set to Busy status for ScheduleId={ScheduleId:n0}, RelationId={RelationId:n0}", True, True)
+        cSPI.cMELRADEXLog.InsertMsg($"Job set to Busy status for ScheduleId={ScheduleId:n0}, RelationId={RelationId:n0}", True, True)
 
         JobMakeBusy = True
       End Using
 
     Catch ex As Exception
-      MELRADEX_AssertErrAttach(ex, "", "")
+      SPI_AssertErrAttach(ex, "", "")
       Throw
     Finally
-      cMELRADEX.MELRADEXExit(MethodBase)
+      cSPI.MELRADEXExit(MethodBase)
     End Try
 
   End Function
@@ -92,20 +92,20 @@ Public Class MELRADEXSyncBusy
     Dim MethodBase As Integer
 
     Try
-      MethodBase = cMELRADEX.MELRADEXEnter("MELRADEXSyncBusy.JobMakeAvailable", EnterExitTraceLevels.TraceLevel3)
+      MethodBase = cSPI.MELRADEXEnter("MELRADEXSyncBusy.JobMakeAvailable", EnterExitTraceLevels.TraceLevel3)
 
       Using tempDBContext = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
         ' Clears the busy fields directly in the database without probing the owning process, so
         ' it releases the job even while that process still runs.
         cSyncDBAccess.ExecuteSqlCommand(tempDBContext, "Update RelationJobs Set BusyScheduleId = 0, BusyProcessId = 0 Where RelationId=@P0 ", RelationId)
-        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"RelationId={RelationId:n0} removed busy status. ", True, True)
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"RelationId={RelationId:n0} removed busy status. ", True, True)
       End Using
 
     Catch ex As Exception
-      MELRADEX_AssertErrAttach(ex, "", "")
+      SPI_AssertErrAttach(ex, "", "")
       Throw
     Finally
-      cMELRADEX.MELRADEXExit(MethodBase)
+      cSPI.MELRADEXExit(MethodBase)
     End Try
 
   End Sub
@@ -120,7 +120,7 @@ Public Class MELRADEXSyncBusy
 
     JobResetBusy = False
     Try
-      MethodBase = cMELRADEX.MELRADEXEnter(ModuleName & $".JobResetBusy RelationId={RelationId:n0}", EnterExitTraceLevels.TraceLevel3)
+      MethodBase = cSPI.MELRADEXEnter(ModuleName & $".JobResetBusy RelationId={RelationId:n0}", EnterExitTraceLevels.TraceLevel3)
 
       If tempDBContext Is Nothing Then tempDBContext = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
       Dim JobRecord = ExecuteLinqQuery(Function() (From s In tempDBContext.RelationJobs
@@ -134,34 +134,34 @@ Public Class MELRADEXSyncBusy
         If (From p In Process.GetProcessesByName("SyncFiles", JobRecord.BusyMachine)
             Where p.Id = JobRecord.BusyProcessId
             Select True).FirstOrDefault Then
-          If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"RelationId={RelationId:n0} is busy on {JobRecord.BusyMachine}. ", True, True)
+          If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"RelationId={RelationId:n0} is busy on {JobRecord.BusyMachine}. ", True, True)
           Exit Try
         End If
-        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Resetting previously busy status for RelationId={RelationId:n0} on {JobRecord.BusyMachine}. ", True, True)
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Resetting previously busy status for RelationId={RelationId:n0} on {JobRecord.BusyMachine}. ", True, True)
         JobRecord.BusyProcessId = 0
       Catch ex As InvalidOperationException
-        MELRADEX_AssertErrAttach(ex, "", "")
-        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Resetting previously busy status for RelationId={RelationId:n0} on {JobRecord.BusyMachine} because we lost our connection to the server. ", True, True)
+        SPI_AssertErrAttach(ex, "", "")
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Resetting previously busy status for RelationId={RelationId:n0} on {JobRecord.BusyMachine} because we lost our connection to the server. ", True, True)
         JobRecord.BusyProcessId = 0
       Catch ex As Exception
-        MELRADEX_AssertErrAttach(ex, "", "")
+        SPI_AssertErrAttach(ex, "", "")
       End Try
       If JobRecord.BusyProcessId <> 0 Then Exit Try
       JobRecord.BusyScheduleId = 0
       ' When PassedContext is given, SaveChanges runs on the caller's context.
       cSyncDBAccess.SaveChanges(tempDBContext)
       JobResetBusy = True
-      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Busy state reset for RelationId={RelationId:n0}", True, True)
+      If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Busy state reset for RelationId={RelationId:n0}", True, True)
 
     Catch ex As Exception
-      MELRADEX_AssertErrAttach(ex, "", "")
+      SPI_AssertErrAttach(ex, "", "")
       Throw
     Finally
       If PassedContext Is Nothing AndAlso tempDBContext IsNot Nothing Then
         tempDBContext.Dispose()
         tempDBContext = Nothing
       End If
-      cMELRADEX.MELRADEXExit(MethodBase)
+      cSPI.MELRADEXExit(MethodBase)
     End Try
 
   End Function
@@ -174,7 +174,7 @@ Public Class MELRADEXSyncBusy
 
     ScheduleMakeBusy = False
     Try
-      MethodBase = cMELRADEX.MELRADEXEnter("MELRADEXSyncBusy.ScheduleMakeBusy", EnterExitTraceLevels.TraceLevel3)
+      MethodBase = cSPI.MELRADEXEnter("MELRADEXSyncBusy.ScheduleMakeBusy", EnterExitTraceLevels.TraceLevel3)
 
       Using tempDBContext = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
         Dim ScheduleRecord = ExecuteLinqQuery(Function() (From s In tempDBContext.Schedules
@@ -186,17 +186,17 @@ Public Class MELRADEXSyncBusy
             If (From p In Process.GetProcessesByName("SyncFiles", ScheduleRecord.BusyMachine)
                 Where p.Id = ScheduleRecord.BusyProcessId
                 Select True).FirstOrDefault Then
-              If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"ScheduleId={ScheduleId:n0} is already busy on {ScheduleRecord.BusyMachine}. ", True, True)
+              If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"ScheduleId={ScheduleId:n0} is already busy on {ScheduleRecord.BusyMachine}. ", True, True)
               Exit Try
             End If
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Resetting previously busy status for ScheduleId={ScheduleId:n0} on {ScheduleRecord.BusyMachine}. ", True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Resetting previously busy status for ScheduleId={ScheduleId:n0} on {ScheduleRecord.BusyMachine}. ", True, True)
             ScheduleRecord.BusyProcessId = 0
           Catch ex As InvalidOperationException
-            MELRADEX_AssertErrAttach(ex, "", "")
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Resetting previously busy status for ScheduleId={ScheduleId:n0} on {ScheduleRecord.BusyMachine} because we lost our connection to the machine. ", True, True)
+            SPI_AssertErrAttach(ex, "", "")
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Resetting previously busy status for ScheduleId={ScheduleId:n0} on {ScheduleRecord.BusyMachine} because we lost our connection to the machine. ", True, True)
             ScheduleRecord.BusyProcessId = 0
           Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex, "", "")
+            SPI_AssertErrAttach(ex, "", "")
           End Try
           If ScheduleRecord.BusyProcessId <> 0 Then Exit Try
         End If
@@ -224,10 +224,10 @@ Public Class MELRADEXSyncBusy
           .BusyProcessId = Process.GetCurrentProcess.Id
           .BusyAgentId = ServerId
           .BusyJobId = JobId
-          .UserId = MELRADEXBaseW.UserAndMachineNames
+          .UserId = SPIBaseW.UserAndMachineNames
           ' Written whether or not LogIsActive, unlike the detailed record dump below.
-          cMELRADEX.cMELRADEXLog.InsertMsg($"Schedule Status set to {.Status} for {.ScheduleName}.", True, True)
-          If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(ScheduleRecord.ToString, True, True)
+          cSPI.cMELRADEXLog.InsertMsg($"Schedule Status set to {.Status} for {.ScheduleName}.", True, True)
+          If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(ScheduleRecord.ToString, True, True)
           ' Saved only after every busy field is set, so the status and ownership fields are
           ' written together.
           cSyncDBAccess.SaveChanges(tempDBContext)
@@ -236,10 +236,10 @@ Public Class MELRADEXSyncBusy
       End Using
 
     Catch ex As Exception
-      MELRADEX_AssertErrAttach(ex, "", "")
+      SPI_AssertErrAttach(ex, "", "")
       Throw
     Finally
-      cMELRADEX.MELRADEXExit(MethodBase)
+      cSPI.MELRADEXExit(MethodBase)
     End Try
 
   End Function
@@ -253,7 +253,7 @@ Public Class MELRADEXSyncBusy
 
     ScheduleMakeAvailable = False
     Try
-      MethodBase = cMELRADEX.MELRADEXEnter("MELRADEXSyncBusy.ScheduleMakeAvailable", EnterExitTraceLevels.TraceLevel3)
+      MethodBase = cSPI.MELRADEXEnter("MELRADEXSyncBusy.ScheduleMakeAvailable", EnterExitTraceLevels.TraceLevel3)
 
       Using tempDBContext = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
         Dim ScheduleRecord = ExecuteLinqQuery(Function() (From s In tempDBContext.Schedules
@@ -265,7 +265,7 @@ Public Class MELRADEXSyncBusy
           ' Runs inside the Using because Reschedule is given tempDBContext, which is disposed
           ' when the block ends.
           cSyncCommon.Reschedule(Severity, Category, Msg, ScheduleRecord, tempDBContext, True, False)
-          cMELRADEX.cMELRADEXLog.InsertMsg($"Schedule Status set to {.Status} for {.ScheduleName}.", True, True)
+          cSPI.cMELRADEXLog.InsertMsg($"Schedule Status set to {.Status} for {.ScheduleName}.", True, True)
         End With
       End Using
 
@@ -273,21 +273,21 @@ Public Class MELRADEXSyncBusy
       If Severity <> 0 Then
         ' The agent clears the current error state and logs through LogEvent; any other program
         ' writes Msg to the event log as Information.
-        If cMELRADEX.MELRADEXProgramId = MELRADEXProgramIds.SureSyncAgent Then
-          cMELRADEX.MELRADEX_ErrClear()
+        If cSPI.MELRADEXProgramId = MELRADEXProgramIds.SureSyncAgent Then
+          cSPI.MELRADEX_ErrClear()
           cSyncCommon.LogEvent(Severity, Category, Msg, Nothing, "", False, "", False, 0, 0, -1, False, True, Nothing, Nothing, 0, "", CType(0, AlertFilter_FilterTypes))
         Else
-          SyncCommon.g_cSPIW.MELRADEX_LogEvent(Msg, EventLogEntryType.Information, 0)
+          SyncCommon.g_cSPIW.SPI_LogEvent(Msg, EventLogEntryType.Information, 0)
         End If
       End If
 
       ScheduleMakeAvailable = True
 
     Catch ex As Exception
-      MELRADEX_AssertErrAttach(ex, "", "")
+      SPI_AssertErrAttach(ex, "", "")
       Throw
     Finally
-      cMELRADEX.MELRADEXExit(MethodBase)
+      cSPI.MELRADEXExit(MethodBase)
     End Try
 
   End Function
@@ -300,9 +300,9 @@ Public Class MELRADEXSyncBusy
 
     ScheduleResetBusy = False
     Try
-      MethodBase = cMELRADEX.MELRADEXEnter("MELRADEXSyncBusy.ScheduleResetBusy", EnterExitTraceLevels.TraceLevel3)
+      MethodBase = cSPI.MELRADEXEnter("MELRADEXSyncBusy.ScheduleResetBusy", EnterExitTraceLevels.TraceLevel3)
 
-      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"ScheduleId={ScheduleId:n0}, SkipProcessTest={SkipProcessTest}", True, True)
+      If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"ScheduleId={ScheduleId:n0}, SkipProcessTest={SkipProcessTest}", True, True)
       Using tempDBContext = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
         Dim ScheduleRecord = ExecuteLinqQuery(Function() (From s In tempDBContext.Schedules
                                                           Where s.ScheduleId = ScheduleId
@@ -312,7 +312,7 @@ Public Class MELRADEXSyncBusy
         ' Only Busy or BetweenIntervals schedules need a reset. SkipProcessTest skips this gate
         ' and the process probe, but the status is still restored only from those two states.
         If SkipProcessTest = False AndAlso ScheduleRecord.Status <> ScheduleStatus_Busy AndAlso ScheduleRecord.Status <> ScheduleStatus_BetweenIntervals Then
-          If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"No action needed. PriorStatus={PriorStatus}", True, True)
+          If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"No action needed. PriorStatus={PriorStatus}", True, True)
           Exit Try
         End If
         If SkipProcessTest = False AndAlso ScheduleRecord.BusyProcessId <> 0 Then
@@ -320,17 +320,17 @@ Public Class MELRADEXSyncBusy
             If (From p In Process.GetProcessesByName("SyncFiles", ScheduleRecord.BusyMachine)
                 Where p.Id = ScheduleRecord.BusyProcessId
                 Select True).FirstOrDefault Then
-              If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"ScheduleId={ScheduleId:n0} is busy on {ScheduleRecord.BusyMachine}. ", True, True)
+              If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"ScheduleId={ScheduleId:n0} is busy on {ScheduleRecord.BusyMachine}. ", True, True)
               Exit Try
             End If
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Resetting previously busy status for ScheduleId={ScheduleId:n0} on {ScheduleRecord.BusyMachine}. ", True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Resetting previously busy status for ScheduleId={ScheduleId:n0} on {ScheduleRecord.BusyMachine}. ", True, True)
             ScheduleRecord.BusyProcessId = 0
           Catch ex As InvalidOperationException
-            MELRADEX_AssertErrAttach(ex, "", "")
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Resetting previously busy status for ScheduleId={ScheduleId:n0} on {ScheduleRecord.BusyMachine} because we lost our connection to the machine. ", True, True)
+            SPI_AssertErrAttach(ex, "", "")
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Resetting previously busy status for ScheduleId={ScheduleId:n0} on {ScheduleRecord.BusyMachine} because we lost our connection to the machine. ", True, True)
             ScheduleRecord.BusyProcessId = 0
           Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex, "", "")
+            SPI_AssertErrAttach(ex, "", "")
           End Try
           ' A live or unverifiable owner leaves the schedule untouched and returns False.
           If ScheduleRecord.BusyProcessId <> 0 Then Exit Try
@@ -346,29 +346,29 @@ Public Class MELRADEXSyncBusy
             If (.Flags And 1) <> 0 Then
               .Flags = .Flags And Not &H1
               .Status = ScheduleStatus_Hold
-              cMELRADEX.cMELRADEXLog.InsertMsg($"Schedule Status set from {PriorStatus} to {.Status} for {.ScheduleName}.", True, True)
+              cSPI.cMELRADEXLog.InsertMsg($"Schedule Status set from {PriorStatus} to {.Status} for {.ScheduleName}.", True, True)
             ElseIf (.Flags And 2) <> 0 Then
               .Flags = .Flags And Not &H2
               .Status = ScheduleStatus_Done
-              cMELRADEX.cMELRADEXLog.InsertMsg($"Schedule Status set from {PriorStatus} to {.Status} for {.ScheduleName}.", True, True)
+              cSPI.cMELRADEXLog.InsertMsg($"Schedule Status set from {PriorStatus} to {.Status} for {.ScheduleName}.", True, True)
             Else
               ' With neither bit set, the schedule was not held or done before it started, so it
               ' returns to Waiting.
               .Status = ScheduleStatus_Waiting
-              cMELRADEX.cMELRADEXLog.InsertMsg($"Schedule Status set from {PriorStatus} to {.Status} for {.ScheduleName}.", True, True)
+              cSPI.cMELRADEXLog.InsertMsg($"Schedule Status set from {PriorStatus} to {.Status} for {.ScheduleName}.", True, True)
             End If
           End If
-          If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(ScheduleRecord.ToString, True, True)
+          If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(ScheduleRecord.ToString, True, True)
           cSyncDBAccess.SaveChanges(tempDBContext)
           ScheduleResetBusy = True
         End With
       End Using
 
     Catch ex As Exception
-      MELRADEX_AssertErrAttach(ex, "", "")
+      SPI_AssertErrAttach(ex, "", "")
       Throw
     Finally
-      cMELRADEX.MELRADEXExit(MethodBase)
+      cSPI.MELRADEXExit(MethodBase)
     End Try
 
   End Function
@@ -378,16 +378,16 @@ Public Class MELRADEXSyncBusy
     Dim MethodBase As Integer
 
     Try
-      MethodBase = cMELRADEX.MELRADEXEnter("MELRADEXSyncBusy.New", EnterExitTraceLevels.TraceLevel3)
+      MethodBase = cSPI.MELRADEXEnter("MELRADEXSyncBusy.New", EnterExitTraceLevels.TraceLevel3)
       cSyncCommon = clsSyncCommon
       ' All database work in this class goes through the SyncCommon instance's database access
       ' object.
       cSyncDBAccess = clsSyncCommon.cSyncDBAccess
     Catch ex As Exception
-      MELRADEX_AssertErrAttach(ex, "", "")
+      SPI_AssertErrAttach(ex, "", "")
       Throw
     Finally
-      cMELRADEX.MELRADEXExit(MethodBase)
+      cSPI.MELRADEXExit(MethodBase)
     End Try
 
   End Sub

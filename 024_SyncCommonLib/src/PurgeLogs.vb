@@ -23,13 +23,13 @@ Public Class PurgeLogs
     Private Shared Sub PurgeObsoleteLogs(cSyncDBAccess As SyncSQLDB)
         Dim iEnterLevel As Integer
         Try
-            iEnterLevel = cSPI.SPIEnter(ModuleName & ".PurgeObsoleteLogs", SPIBase.EnterExitTraceLevels.PublicMethods)
-            Dim dtNextPurge As Date = cSyncDBAccess.ControlValueGet("NextLogCleanup", SPIBase.DBDateZero)
+            iEnterLevel = cSPI.MELRADEXEnter(ModuleName & ".PurgeObsoleteLogs", MELRADEXBase.EnterExitTraceLevels.PublicMethods)
+            Dim dtNextPurge As Date = cSyncDBAccess.ControlValueGet("NextLogCleanup", MELRADEXBase.DBDateZero)
             ' Allow a longer time limit on desktop product
             Dim dtEndTime As Date = Date.UtcNow.AddHours(1)
             ' Only the desktop program checks the due time. The others purge on every call and
             ' stop after 1 hour.
-            If cSPI.SPIProgramId = SPIBase.SPIProgramIds.Desktop Then
+            If cSPI.MELRADEXProgramId = MELRADEXBase.MELRADEXProgramIds.Desktop Then
                 If dtNextPurge > Date.UtcNow Then
                     Return
                 End If
@@ -59,8 +59,8 @@ Public Class PurgeLogs
                 ' own.
                 iExecIdsToPurge = EntityHelper.ExecuteLinqQuery(Function() (From s In dbEntities.JobLogs Where s.EventTime < dtPurgeBefore Select s.ExecId).Distinct.ToList, "ExecIdsToPurge")
             End Using
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg($"Selected {iExecIdsToPurge.Count:n0} jobs to purge", True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg($"Selected {iExecIdsToPurge.Count:n0} jobs to purge", True, True)
             End If
 
             Dim iCount As Int32
@@ -99,12 +99,12 @@ Public Class PurgeLogs
                         ' This check follows the delete but comes before the totals, so a
                         ' stopped run drops that batch from the log. Returning here also skips
                         ' the shrink and the reschedule.
-                        If cSPI.SPI_TerminateProgram OrElse Date.UtcNow >= dtEndTime Then
+                        If cSPI.MELRADEX_TerminateProgram OrElse Date.UtcNow >= dtEndTime Then
                             Return
                         End If
                         iArchiveCount += iRecCount
-                        If cSPI.cSPILog.LogIsActive Then
-                            cSPI.cSPILog.InsertMsg($"Deleted {iRecCount:n0} JobLog Rows, Jobs Processed={iCount:n0} of {iExecIdsToPurge.Count:n0}, TotalRecsDeleted={iArchiveCount:n0}", True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then
+                            cSPI.cMELRADEXLog.InsertMsg($"Deleted {iRecCount:n0} JobLog Rows, Jobs Processed={iCount:n0} of {iExecIdsToPurge.Count:n0}, TotalRecsDeleted={iArchiveCount:n0}", True, True)
                         End If
                         ' Slow down the log purge on the log file server so we do not lock up the server and the application 
                         If iRecCount >= 1000 Then
@@ -139,7 +139,7 @@ Public Class PurgeLogs
                     iRecCount = cSyncDBAccess.ExecuteSqlCommand(dbEntities, "Delete j from JobLogs as j inner join (select top 1000 EventTime, EventNum, ExecId from JobLogs " &
                         "WHERE JobLogs.EventTime < @P0 And ExecId=0 ) as Obs on Obs.EventTime = j.EventTime " &
                         "And obs.EventNum = j.EventNum And obs.ExecId = j.ExecId ", dtPurgeBefore)
-                    If cSPI.SPI_TerminateProgram OrElse Date.UtcNow >= dtEndTime Then
+                    If cSPI.MELRADEX_TerminateProgram OrElse Date.UtcNow >= dtEndTime Then
                         Return
                     End If
                     iArchiveCount += iRecCount
@@ -156,8 +156,8 @@ Public Class PurgeLogs
                 iArchiveCount += cSyncDBAccess.ExecuteSqlCommand(dbEntities, "DELETE j FROM JobLogs as j LEFT JOIN Schedules ON j.ScheduleId = Schedules.ScheduleId WHERE j.EventTime < @P0 " &
                     "And j.EventSeverity = 20 And j.EventCategory = 1 " &
                     "And (Schedules.Status Is Null Or Not (Schedules.Status In('B','M') AND j.ExecId = Schedules.ExecId)) ", dtPurgeBefore)
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg($"{iArchiveCount:n0} Total JobLog Rows deleted", True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg($"{iArchiveCount:n0} Total JobLog Rows deleted", True, True)
                 End If
 
                 ' Purge JobStatistics records
@@ -171,7 +171,7 @@ Public Class PurgeLogs
                          "(select top 1000 EventNum, ExecId from JobStatistics as JS WHERE JS.CompletionTime < @P0 ) as Obs on obs.EventNum = JobStatistics.EventNum " &
                          "And obs.ExecId = JobStatistics.ExecId ", dtPurgeBefore)
                     iCount += iRecCount
-                    If cSPI.SPI_TerminateProgram OrElse Date.UtcNow >= dtEndTime Then
+                    If cSPI.MELRADEX_TerminateProgram OrElse Date.UtcNow >= dtEndTime Then
                         Return
                     End If
                     ' Leaves as soon as a batch comes back short, so the last partial batch
@@ -185,8 +185,8 @@ Public Class PurgeLogs
                         Thread.Sleep(500)
                     End If
                 Loop
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg($"{iCount:n0} Total Statistics Rows deleted", True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg($"{iCount:n0} Total Statistics Rows deleted", True, True)
                 End If
 
                 ' Purge Alert records
@@ -201,7 +201,7 @@ Public Class PurgeLogs
                          "(select top 1000 AlertId from Alerts as a WHERE a.EventTime < @P0 Or (a.IsResolved=1 And a.EventTime < @P1) ) as Obs on obs.AlertId = Alerts.AlertId ",
                          dtPurgeBefore, dtResolvedPurgeDate)
                     iCount += iRecCount
-                    If cSPI.SPI_TerminateProgram OrElse Date.UtcNow >= dtEndTime Then
+                    If cSPI.MELRADEX_TerminateProgram OrElse Date.UtcNow >= dtEndTime Then
                         Return
                     End If
                     If iRecCount < 1000 Then Exit Do
@@ -213,8 +213,8 @@ Public Class PurgeLogs
                         Thread.Sleep(500)
                     End If
                 Loop
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg($"{iCount:n0} Total Alerts Rows deleted", True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg($"{iCount:n0} Total Alerts Rows deleted", True, True)
                 End If
             End Using
 
@@ -263,7 +263,7 @@ Public Class PurgeLogs
                 SPI_AssertErrAttach(ex, "", "")
             End Try
 
-            If cSPI.SPIProgramId = SPIBase.SPIProgramIds.Desktop Then
+            If cSPI.MELRADEXProgramId = MELRADEXBase.MELRADEXProgramIds.Desktop Then
                 ' Set Next Purge time
                 Dim dtNextNextPurge As Date = Today.ToUniversalTime.AddDays(1)
                 cSyncDBAccess.ControlValueSet("NextLogCleanup", dtNextNextPurge, dtNextPurge)
@@ -274,8 +274,8 @@ Public Class PurgeLogs
             ' the trace level and flushes buffered log lines.
             SPI_AssertNotify(ex, "", "")
         Finally
-            cSPI.SPIExit(iEnterLevel)
-            cSPI.cSPILog.FlushBufferedLines()
+            cSPI.MELRADEXExit(iEnterLevel)
+            cSPI.cMELRADEXLog.FlushBufferedLines()
         End Try
     End Sub
 

@@ -23,15 +23,15 @@ Partial Public Class SyncCommon
         Dim currentProcId As Integer
         Try
             If FromFinalize Then
-                cSPI.cSPILog.InsertMsg("SyncCommon.Finalize called", True)
+                cSPI.cMELRADEXLog.InsertMsg("SyncCommon.Finalize called", True)
                 Exit Sub
             End If
-            currentProcId = cSPI.SPIEnter("SyncCommon.Dispose")
+            currentProcId = cSPI.MELRADEXEnter("SyncCommon.Dispose")
             Me.ServerLogAgent = Nothing
-            cSPI.SPIExit(currentProcId)
+            cSPI.MELRADEXExit(currentProcId)
         Catch ex As Exception
             SPI_AssertErrAttach(ex)
-            Dim ThemeObject = New GalbeTec.WPFTheme(CType(cSPI, SPIBase),
+            Dim ThemeObject = New GalbeTec.WPFTheme(CType(cSPI, MELRADEXBase),
                                                      System.Windows.Application.Current)
             ThemeObject.DebugNotify(ex)
         End Try

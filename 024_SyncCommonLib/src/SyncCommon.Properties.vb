@@ -33,9 +33,9 @@ Partial Public Class SyncCommon
             Loop
 
             ' Logs only actual changes.
-            If cSPI.cSPILog.LogIsActive Then
+            If cSPI.cMELRADEXLog.LogIsActive Then
                 If Not m_SyncStatus = OldSyncStatus Then
-                    cSPI.cSPILog.InsertMsg("New SyncStatus=" & CType(m_SyncStatus, SyncStsTypes).ToString, True)
+                    cSPI.cMELRADEXLog.InsertMsg("New SyncStatus=" & CType(m_SyncStatus, SyncStsTypes).ToString, True)
                 End If
             End If
         End Set
@@ -63,63 +63,63 @@ Partial Public Class SyncCommon
     ''' All program id fields are filled together by SetProgIds on the first read of any that is
     ''' still SPI_Unknown.
     ''' </summary>
-    Public ReadOnly Property ProgIdDesktop() As SPIBase.SPIProgramIds
+    Public ReadOnly Property ProgIdDesktop() As MELRADEXBase.MELRADEXProgramIds
         Get
-            If m_ProgIdDesktop = SPIBase.SPIProgramIds.SPI_Unknown Then
+            If m_ProgIdDesktop = MELRADEXBase.MELRADEXProgramIds.SPI_Unknown Then
                 SetProgIds()
             End If
             Return m_ProgIdDesktop
         End Get
     End Property
 
-    Public ReadOnly Property ProgIdSyncFiles() As SPIBase.SPIProgramIds
+    Public ReadOnly Property ProgIdSyncFiles() As MELRADEXBase.MELRADEXProgramIds
         Get
-            If m_ProgIdSyncFiles = SPIBase.SPIProgramIds.SPI_Unknown Then
+            If m_ProgIdSyncFiles = MELRADEXBase.MELRADEXProgramIds.SPI_Unknown Then
                 SetProgIds()
             End If
             Return m_ProgIdSyncFiles
         End Get
     End Property
 
-    Public ReadOnly Property ProgIdPreview() As SPIBase.SPIProgramIds
+    Public ReadOnly Property ProgIdPreview() As MELRADEXBase.MELRADEXProgramIds
         Get
-            If m_ProgIdPreview = SPIBase.SPIProgramIds.SPI_Unknown Then
+            If m_ProgIdPreview = MELRADEXBase.MELRADEXProgramIds.SPI_Unknown Then
                 SetProgIds()
             End If
             Return m_ProgIdPreview
         End Get
     End Property
 
-    Public ReadOnly Property ProgIdScheduler() As SPIBase.SPIProgramIds
+    Public ReadOnly Property ProgIdScheduler() As MELRADEXBase.MELRADEXProgramIds
         Get
-            If m_ProgIdScheduler = SPIBase.SPIProgramIds.SPI_Unknown Then
+            If m_ProgIdScheduler = MELRADEXBase.MELRADEXProgramIds.SPI_Unknown Then
                 SetProgIds()
             End If
             Return m_ProgIdScheduler
         End Get
     End Property
 
-    Public ReadOnly Property ProgIdStatus() As SPIBase.SPIProgramIds
+    Public ReadOnly Property ProgIdStatus() As MELRADEXBase.MELRADEXProgramIds
         Get
-            If m_ProgIdStatus = SPIBase.SPIProgramIds.SPI_Unknown Then
+            If m_ProgIdStatus = MELRADEXBase.MELRADEXProgramIds.SPI_Unknown Then
                 SetProgIds()
             End If
             Return m_ProgIdStatus
         End Get
     End Property
 
-    Public ReadOnly Property ProgIdStatusD() As LandaRia.SPIBase.SPIProgramIds
+    Public ReadOnly Property ProgIdStatusD() As LandaRia.MELRADEXBase.MELRADEXProgramIds
         Get
-            If m_ProgIdStatusD = SPIBase.SPIProgramIds.SPI_Unknown Then
+            If m_ProgIdStatusD = MELRADEXBase.MELRADEXProgramIds.SPI_Unknown Then
                 SetProgIds()
             End If
             Return m_ProgIdStatusD
         End Get
     End Property
 
-    Public ReadOnly Property ProgIdCmd() As LandaRia.SPIBase.SPIProgramIds
+    Public ReadOnly Property ProgIdCmd() As LandaRia.MELRADEXBase.MELRADEXProgramIds
         Get
-            If m_ProgIdCmd = SPIBase.SPIProgramIds.SPI_Unknown Then
+            If m_ProgIdCmd = MELRADEXBase.MELRADEXProgramIds.SPI_Unknown Then
                 SetProgIds()
             End If
             Return m_ProgIdCmd
@@ -127,13 +127,13 @@ Partial Public Class SyncCommon
     End Property
 
     Private Sub SetProgIds()
-        m_ProgIdDesktop = SPIBase.SPIProgramIds.SPI_Desktop
-        m_ProgIdSyncFiles = SPIBase.SPIProgramIds.SPI_SyncFiles
-        m_ProgIdPreview = SPIBase.SPIProgramIds.SPI_Preview
-        m_ProgIdScheduler = SPIBase.SPIProgramIds.SPI_Scheduler
-        m_ProgIdStatus = SPIBase.SPIProgramIds.SPI_Status
-        m_ProgIdStatusD = SPIBase.SPIProgramIds.SPI_StatusD
-        m_ProgIdCmd = SPIBase.SPIProgramIds.SPI_ComRemote
+        m_ProgIdDesktop = MELRADEXBase.MELRADEXProgramIds.SPI_Desktop
+        m_ProgIdSyncFiles = MELRADEXBase.MELRADEXProgramIds.SPI_SyncFiles
+        m_ProgIdPreview = MELRADEXBase.MELRADEXProgramIds.SPI_Preview
+        m_ProgIdScheduler = MELRADEXBase.MELRADEXProgramIds.SPI_Scheduler
+        m_ProgIdStatus = MELRADEXBase.MELRADEXProgramIds.SPI_Status
+        m_ProgIdStatusD = MELRADEXBase.MELRADEXProgramIds.SPI_StatusD
+        m_ProgIdCmd = MELRADEXBase.MELRADEXProgramIds.SPI_ComRemote
     End Sub
 
     ''' <summary>
@@ -151,7 +151,7 @@ Partial Public Class SyncCommon
         End Get
         Set(ByVal Value As String)
             If Not m_OptUITraceFolder = Value Then
-                cSPI.cSPILog.InsertMsg(String.Format("OptUITraceFolder changing from '{0}' to '{1}'. ", m_OptUITraceFolder, Value), True)
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("OptUITraceFolder changing from '{0}' to '{1}'. ", m_OptUITraceFolder, Value), True)
                 Me.m_OptUITraceFolder = Value
             End If
         End Set

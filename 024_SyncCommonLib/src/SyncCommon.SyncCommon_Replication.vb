@@ -25,11 +25,11 @@ Partial Public Class SyncCommon
     ''' </summary>
     Private _cAlertMessage As AlertMessage
 
-    Private m_ProgIdDesktop As SPIBase.SPIProgramIds
-    Private m_ProgIdSyncFiles As SPIBase.SPIProgramIds
-    Private m_ProgIdPreview As SPIBase.SPIProgramIds
-    Private m_ProgIdScheduler As SPIBase.SPIProgramIds
-    Private m_ProgIdStatus As SPIBase.SPIProgramIds
-    Private m_ProgIdStatusD As SPIBase.SPIProgramIds
-    Private m_ProgIdCmd As SPIBase.SPIProgramIds
+    Private m_ProgIdDesktop As MELRADEXBase.MELRADEXProgramIds
+    Private m_ProgIdSyncFiles As MELRADEXBase.MELRADEXProgramIds
+    Private m_ProgIdPreview As MELRADEXBase.MELRADEXProgramIds
+    Private m_ProgIdScheduler As MELRADEXBase.MELRADEXProgramIds
+    Private m_ProgIdStatus As MELRADEXBase.MELRADEXProgramIds
+    Private m_ProgIdStatusD As MELRADEXBase.MELRADEXProgramIds
+    Private m_ProgIdCmd As MELRADEXBase.MELRADEXProgramIds
 End Class

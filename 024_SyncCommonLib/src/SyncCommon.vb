@@ -53,8 +53,8 @@ Implements IDisposable
     ''' built supplies the object used for Windows event log entries.
     ''' </summary>
     Friend Shared g_cSPIW As SPIBaseW
-    Public Event JobFailed(ByVal Sender As SyncCommon, ByVal Severity As SPIBase.EventSeverity)
-    Public Event EventLogged(ByVal EventSeverity As SPIBase.EventSeverity, ByVal EventCategory As SPIBase.EventCategory, ByVal CallingProgram As String)
+    Public Event JobFailed(ByVal Sender As SyncCommon, ByVal Severity As MELRADEXBase.EventSeverity)
+    Public Event EventLogged(ByVal EventSeverity As MELRADEXBase.EventSeverity, ByVal EventCategory As MELRADEXBase.EventCategory, ByVal CallingProgram As String)
     Public Property LocalSchedulerIsActive As Boolean
     Public Property LocalAgent As ComServiceItem
     Public Property ServerLogAgent As ComServiceItem
@@ -62,19 +62,19 @@ Implements IDisposable
     Public Property MustConnectToServerLogAgent As Boolean = True
     Public Property JobStatistics As JobStatistics
 
-    Private _ServerLogEventSeverity As SPIBase.EventSeverity = SPIBase.EventSeverity.Severity_None
+    Private _ServerLogEventSeverity As MELRADEXBase.EventSeverity = MELRADEXBase.EventSeverity.Severity_None
     ''' <summary>
     ''' Until it is set, this follows LogEventFilter. The first read copies the filter value in, and
     ''' later changes to the filter are not picked up.
     ''' </summary>
-    Public Property ServerLogEventSeverity As SPIBase.EventSeverity
+    Public Property ServerLogEventSeverity As MELRADEXBase.EventSeverity
         Get
-            If _ServerLogEventSeverity = SPIBase.EventSeverity.Severity_None Then
-                Me._ServerLogEventSeverity = CType(LogEventFilter, SPIBase.EventSeverity)
+            If _ServerLogEventSeverity = MELRADEXBase.EventSeverity.Severity_None Then
+                Me._ServerLogEventSeverity = CType(LogEventFilter, MELRADEXBase.EventSeverity)
             End If
             Return _ServerLogEventSeverity
         End Get
-        Set(value As SPIBase.EventSeverity)
+        Set(value As MELRADEXBase.EventSeverity)
             Me._ServerLogEventSeverity = value
         End Set
     End Property
@@ -91,20 +91,20 @@ Implements IDisposable
     ''' Events at or above this severity are copied to the Windows event log. Severity_None turns
     ''' the copy off.
     ''' </summary>
-    Public NTLogLevel As SPIBase.EventSeverity = SPIBase.EventSeverity.Severity_Error
+    Public NTLogLevel As MELRADEXBase.EventSeverity = MELRADEXBase.EventSeverity.Severity_Error
     ''' <summary>
     ''' Holds the highest severity seen so far. LogEvent only ever raises these two values and never
     ''' lowers them.
     ''' </summary>
-    Public MaxAlertErrorLevel As SPIBase.EventSeverity
-    Public MaxScriptErrorLevel As SPIBase.EventSeverity
+    Public MaxAlertErrorLevel As MELRADEXBase.EventSeverity
+    Public MaxScriptErrorLevel As MELRADEXBase.EventSeverity
     Public HideFrameworkVersionDialog As Boolean
     ''' <summary>
     ''' Guards the job log, the database GUID cache and the schedule tables. It is taken again by
     ''' the thread that already holds it: LogEvent calls itself, and RescheduleSQL calls Reschedule,
     ''' while holding it. It must therefore let the owning thread enter again.
     ''' </summary>
-    Public LockTables As SPIMutexTraced = New SPIMutexTraced("LockTables")
+    Public LockTables As MELRADEXMutexTraced = New MELRADEXMutexTraced("LockTables")
     Public optUNCPaths As Boolean = True
     Public optConfirmDelete As Boolean = True
     Public optConfirmCancel As Boolean = True
@@ -129,7 +129,7 @@ Implements IDisposable
         Dim TraceProcId As Integer
         Try
 
-            TraceProcId = cSPI.SPIEnter("SyncCommon.GetDatabaseGUID")
+            TraceProcId = cSPI.MELRADEXEnter("SyncCommon.GetDatabaseGUID")
             LockTables.WaitOne()
             If DiffDB Then
                 s_DatabaseGUID = ""
@@ -156,8 +156,8 @@ Implements IDisposable
         Finally
             ' Runs on both success and failure, so a failed read still logs the cached value,
             ' which may be empty.
-            cSPI.cSPILog.InsertMsg("DatabaseGUID=" & s_DatabaseGUID, True)
-            cSPI.SPIExit(TraceProcId)
+            cSPI.cMELRADEXLog.InsertMsg("DatabaseGUID=" & s_DatabaseGUID, True)
+            cSPI.MELRADEXExit(TraceProcId)
             LockTables.ReleaseMutex()
         End Try
         Return s_DatabaseGUID
@@ -167,7 +167,7 @@ Implements IDisposable
     ''' Logs an SPIException. The exception is attached as the current error first, so the main
     ''' overload picks up its description, number and source.
     ''' </summary>
-    Public Sub LogEvent(ByVal SPIex As SPIException, _
+    Public Sub LogEvent(ByVal SPIex As MELRADEXException, _
                         Optional ByVal AgentName As String = "", _
                         Optional ByVal FileName As String = "", Optional ByVal ForceEntry As Boolean = False, _
                         Optional ByVal BytesCopied As Long = 0, Optional ByVal Duration As Double = 0, _
@@ -177,7 +177,7 @@ Implements IDisposable
                         Optional ByVal AlertType As MFTEnums.AlertFilter_FilterTypes = Nothing)
         With SPIex
 
-            cSPI.SPI_ErrAttach(0, , False, -1, False, , , SPIex)
+            cSPI.MELRADEX_ErrAttach(0, , False, -1, False, , , SPIex)
 
             ' Severity and category come from the exception. The description is left empty, so the
             ' main overload takes it from the attached error.
@@ -192,8 +192,8 @@ Implements IDisposable
     ''' events and writes the Windows event log. With OnlyFlushLog it only pushes queued scheduler
     ''' records and saves queued job log rows.
     ''' </summary>
-    Public Sub LogEvent(Optional ByVal EventSeverity As SPIBase.EventSeverity = Nothing, _
-                        Optional EventCategory As SPIBase.EventCategory = Nothing, _
+    Public Sub LogEvent(Optional ByVal EventSeverity As MELRADEXBase.EventSeverity = Nothing, _
+                        Optional EventCategory As MELRADEXBase.EventCategory = Nothing, _
                         Optional ByVal EventDesc As String = "", Optional EventTime As DateTime? = Nothing, _
                         Optional ByVal FileName As String = "", Optional ByVal ForceEntry As Boolean = False, _
                         Optional ByVal AgentName As String = "", _
@@ -219,7 +219,7 @@ Implements IDisposable
         Dim ErrNumber As Integer
 
         ' An omitted time becomes DBDateZero here and is replaced by UtcNow further down.
-        If Not EventTime.HasValue Then EventTime = SPIBase.DBDateZero
+        If Not EventTime.HasValue Then EventTime = MELRADEXBase.DBDateZero
         If Not SourceRootId.HasValue Then SourceRootId = System.Guid.Empty
         If Not DestRootId.HasValue Then DestRootId = System.Guid.Empty
 
@@ -260,14 +260,14 @@ Implements IDisposable
             ' scheduler carries 10000 and its job log row carries 10001, because the counter is
             ' bumped between the two.
             If NextLogEventNumber < 0 Then
-                Select Case cSPI.SPIProgramId
-                    Case SPIBase.SPIProgramIds.SPI_Desktop
+                Select Case cSPI.MELRADEXProgramId
+                    Case MELRADEXBase.MELRADEXProgramIds.SPI_Desktop
                         NextLogEventNumber = 10000
-                    Case SPIBase.SPIProgramIds.SPI_Scheduler
+                    Case MELRADEXBase.MELRADEXProgramIds.SPI_Scheduler
                         NextLogEventNumber = 20000
-                    Case SPIBase.SPIProgramIds.SPI_ComRemote
+                    Case MELRADEXBase.MELRADEXProgramIds.SPI_ComRemote
                         NextLogEventNumber = 30000
-                    Case SPIBase.SPIProgramIds.SPI_Preview
+                    Case MELRADEXBase.MELRADEXProgramIds.SPI_Preview
                         NextLogEventNumber = 40000
                     Case Else
                         NextLogEventNumber = 0
@@ -288,7 +288,7 @@ Implements IDisposable
             If EventCategory = Nothing Then
                 EventCategory = cSPI.SPIErr_EventCategory
             End If
-            NTLogEntry = (EventSeverity >= Me.NTLogLevel AndAlso Me.NTLogLevel <> SPIBase.EventSeverity.Severity_None)
+            NTLogEntry = (EventSeverity >= Me.NTLogLevel AndAlso Me.NTLogLevel <> MELRADEXBase.EventSeverity.Severity_None)
             If EventSeverity > Me.MaxAlertErrorLevel Then
                 Me.MaxAlertErrorLevel = EventSeverity
             End If
@@ -297,25 +297,25 @@ Implements IDisposable
             End If
 
             ' This also covers a time the caller passed as DBDateZero or earlier.
-            If EventTime <= SPIBase.DBDateZero Then
+            If EventTime <= MELRADEXBase.DBDateZero Then
                 EventTime = DateTime.UtcNow
             End If
 
             ' The same zero-means-omitted rule applies: the alert type falls back to AppValue1 of
             ' the last recorded exception.
             If AlertType = Nothing Then
-                AlertType = CType(cSPI.SPIErr_LastException.AppValue1, MFTEnums.AlertFilter_FilterTypes)
+                AlertType = CType(cSPI.MELRADEXErr_LastException.AppValue1, MFTEnums.AlertFilter_FilterTypes)
             End If
             ErrMsg = EventDesc
             ' An empty description uses the current error text. Otherwise the error text is
             ' appended on a new line, but only when it is not already in the description and the
             ' event is above Information or ForceErrUse is set.
             If Len(ErrMsg) = 0 Then
-                ErrMsg = cSPI.SPIErr_Description
-            ElseIf Len(cSPI.SPIErr_Description) <> 0 Then
-                If InStr(ErrMsg, cSPI.SPIErr_Description) = 0 Then
-                    If ForceErrUse OrElse EventSeverity > SPIBase.EventSeverity.Severity_Information Then
-                        ErrMsg &= vbCrLf & cSPI.SPIErr_Description
+                ErrMsg = cSPI.MELRADEXErr_Description
+            ElseIf Len(cSPI.MELRADEXErr_Description) <> 0 Then
+                If InStr(ErrMsg, cSPI.MELRADEXErr_Description) = 0 Then
+                    If ForceErrUse OrElse EventSeverity > MELRADEXBase.EventSeverity.Severity_Information Then
+                        ErrMsg &= vbCrLf & cSPI.MELRADEXErr_Description
                     End If
                 End If
             End If
@@ -340,8 +340,8 @@ Implements IDisposable
             ' This must run before ErrNumber and EventSource are read. Informational events clear
             ' the pending error, so they carry no error number or source and do not pass a stale
             ' error on to later events.
-            If EventSeverity <= SPIBase.EventSeverity.Severity_Information AndAlso Not ForceErrUse Then
-                cSPI.SPI_ErrClear()
+            If EventSeverity <= MELRADEXBase.EventSeverity.Severity_Information AndAlso Not ForceErrUse Then
+                cSPI.MELRADEX_ErrClear()
             End If
 
             ErrNumber = cSPI.SPIErr_Number
@@ -350,14 +350,14 @@ Implements IDisposable
             ' Outside a job run (ExecId 0), the message is prefixed with the program name unless
             ' it already starts with it.
             If Me.ExecId <> 0 Then
-            ElseIf Left(ErrMsg, Len(cSPI.SPI_ProgramName)) <> cSPI.SPI_ProgramName Then
-                ErrMsg = cSPI.SPI_ProgramName & ": " & ErrMsg
+            ElseIf Left(ErrMsg, Len(cSPI.MELRADEX_ProgramName)) <> cSPI.MELRADEX_ProgramName Then
+                ErrMsg = cSPI.MELRADEX_ProgramName & ": " & ErrMsg
             End If
 
             ' Raised for Warning and above before any filter applies, so listeners also see events
             ' that are never stored.
-            If EventSeverity >= SPIBase.EventSeverity.Severity_Warning AndAlso RaiseEventLogged Then
-                RaiseEvent EventLogged(EventSeverity, EventCategory, SPIBase.StackTrace(cSPI.DebugMode, 2))
+            If EventSeverity >= MELRADEXBase.EventSeverity.Severity_Warning AndAlso RaiseEventLogged Then
+                RaiseEvent EventLogged(EventSeverity, EventCategory, MELRADEXBase.StackTrace(cSPI.DebugMode, 2))
             End If
 
             ' Forwarding to the scheduler uses its own threshold and happens before the
@@ -394,14 +394,14 @@ Implements IDisposable
             ' Error and above keeps a full stack trace, Warning keeps a single frame, and lower
             ' severities keep none. A source already recorded with the error is preferred over
             ' capturing a new one.
-            If EventSeverity >= SPIBase.EventSeverity.Severity_Error Then
+            If EventSeverity >= MELRADEXBase.EventSeverity.Severity_Error Then
                 If Len(EventSource) = 0 Then
-                    EventSource = SPIBase.StackTrace(cSPI.DebugMode, 2)
+                    EventSource = MELRADEXBase.StackTrace(cSPI.DebugMode, 2)
                 End If
                 StackTrace = EventSource
-            ElseIf EventSeverity = SPIBase.EventSeverity.Severity_Warning Then
+            ElseIf EventSeverity = MELRADEXBase.EventSeverity.Severity_Warning Then
                 If Len(EventSource) = 0 Then
-                    EventSource = SPIBase.StackFrame(cSPI.DebugMode, 2)
+                    EventSource = MELRADEXBase.StackFrame(cSPI.DebugMode, 2)
                 End If
                 StackTrace = EventSource
             Else
@@ -445,7 +445,7 @@ Implements IDisposable
                     ' Flushes now in three cases: every event must be flushed, 50 rows are
                     ' waiting, or the event is Warning or above. Otherwise rows wait for a later
                     ' event or an explicit flush.
-                    FlushLog = Me.m_FlushEachLogEvent OrElse JobLogQueue.Count >= 50 OrElse Not JobLogEvent.EventSeverity < SPIBase.EventSeverity.Severity_Warning
+                    FlushLog = Me.m_FlushEachLogEvent OrElse JobLogQueue.Count >= 50 OrElse Not JobLogEvent.EventSeverity < MELRADEXBase.EventSeverity.Severity_Warning
                 End SyncLock
                 If FlushLog Then
                     ' This is a recursive flush under the same LockTables hold.
@@ -460,7 +460,7 @@ Implements IDisposable
             ' A failure while logging is always written to the Windows event log. The exception
             ' text is wrapped around the original message and trace.
             NTLogEntry = True
-            ErrMsg = SPI_Msg(4521) & SPIException.SPI_ExceptionMessage(ex) &
+            ErrMsg = SPI_Msg(4521) & MELRADEXException.MELRADEX_ExceptionMessage(ex) &
                             vbCrLf & SPI_Msg(4522) & vbCrLf & ErrMsg & vbCrLf & SPI_Msg(4523) & StackTrace
         End Try
 
@@ -487,7 +487,7 @@ Implements IDisposable
                 End If
             End If
 
-            If cSPI.cSPILog.LogIsActive Then
+            If cSPI.cMELRADEXLog.LogIsActive Then
                 Dim iMsg As String = String.Format("LogEvent EventSeverity={0}, EventCategory={1}, AlertType={2}", EventSeverity, EventCategory, AlertType) & vbCrLf
                 iMsg &= String.Format("RelationId={0}, SourceRootId={1}, DestRootId={2}, FolderId={3:n0}", RelationId, SourceRootId, DestRootId, FolderId) & vbCrLf
                 iMsg &= AlertMsg
@@ -496,7 +496,7 @@ Implements IDisposable
                         iMsg &= vbCrLf & "DisplayPath=" & DisplayPath
                     End If
                 End If
-                cSPI.cSPILog.InsertMsg(iMsg, True)
+                cSPI.cMELRADEXLog.InsertMsg(iMsg, True)
             End If
 
             ' AlertSatisfied fills this with the users who resolved the matching alert, and it is
@@ -505,22 +505,22 @@ Implements IDisposable
             Select Case EventCategory
                 ' A resolve event marks the matching file alert as satisfied. The type returned
                 ' decides whether a resolved alert is written below.
-                Case SPIBase.EventCategory.Category_SureSyncResolve
+                Case MELRADEXBase.EventCategory.Category_SureSyncResolve
                     AlertType = cAlertMessage.AlertSatisfied(MFTEnums.AlertFilter_FilterTypes.File, _
                                                              ScheduleId, RelationId, SourceRootId.Value, DestRootId.Value, FolderId, _
-                                                             Left(cSPI.SPI_GetFileFromPath(FileName), 255), _
+                                                             Left(cSPI.MELRADEX_GetFileFromPath(FileName), 255), _
                                                              UsersWhoResolvedProblem)
                 Case Else
                     ' These error categories always raise a File alert, overriding any type passed
                     ' in or taken from the last exception.
-                    If EventSeverity = SPIBase.EventSeverity.Severity_Error Then
+                    If EventSeverity = MELRADEXBase.EventSeverity.Severity_Error Then
                         Select Case EventCategory
-                            Case SPIBase.EventCategory.Category_ComServices,
-                                SPIBase.EventCategory.Category_DatabaseFull,
-                                SPIBase.EventCategory.Category_FullLogLock,
-                                SPIBase.EventCategory.Category_DatabaseError,
-                                SPIBase.EventCategory.Category_SyncDataOutOfDate,
-                                SPIBase.EventCategory.Category_ReadOnly
+                            Case MELRADEXBase.EventCategory.Category_ComServices,
+                                MELRADEXBase.EventCategory.Category_DatabaseFull,
+                                MELRADEXBase.EventCategory.Category_FullLogLock,
+                                MELRADEXBase.EventCategory.Category_DatabaseError,
+                                MELRADEXBase.EventCategory.Category_SyncDataOutOfDate,
+                                MELRADEXBase.EventCategory.Category_ReadOnly
                                 AlertType = MFTEnums.AlertFilter_FilterTypes.File
                         End Select
                     End If
@@ -528,36 +528,36 @@ Implements IDisposable
                     ' Information events in unlisted categories get no alert. In the fallback,
                     ' severities above Error map to Backup, Error maps to Performance, and Warning
                     ' maps to SureSync.
-                    If AlertType = Nothing AndAlso EventSeverity >= SPIBase.EventSeverity.Severity_Information Then
+                    If AlertType = Nothing AndAlso EventSeverity >= MELRADEXBase.EventSeverity.Severity_Information Then
                         Select Case EventCategory
 
-                            Case SPIBase.EventCategory.Category_FullLogLock, SPIBase.EventCategory.Category_ComServices
+                            Case MELRADEXBase.EventCategory.Category_FullLogLock, MELRADEXBase.EventCategory.Category_ComServices
                                 AlertType = MFTEnums.AlertFilter_FilterTypes.File
-                            Case SPIBase.EventCategory.Category_OperationCanceled
+                            Case MELRADEXBase.EventCategory.Category_OperationCanceled
                                 AlertType = MFTEnums.AlertFilter_FilterTypes.Performance
-                            Case SPIBase.EventCategory.Category_SyncAllreadyUnderway
+                            Case MELRADEXBase.EventCategory.Category_SyncAllreadyUnderway
                                 AlertType = MFTEnums.AlertFilter_FilterTypes.Rules
-                            Case SPIBase.EventCategory.Category_DestinationInvalid
+                            Case MELRADEXBase.EventCategory.Category_DestinationInvalid
                                 AlertType = MFTEnums.AlertFilter_FilterTypes.Performance
-                            Case SPIBase.EventCategory.Category_Schedule, SPIBase.EventCategory.Category_EmailSendFailed,
-                                SPIBase.EventCategory.Category_ScheduleExpired, SPIBase.EventCategory.Category_DBMaintFailed
+                            Case MELRADEXBase.EventCategory.Category_Schedule, MELRADEXBase.EventCategory.Category_EmailSendFailed,
+                                MELRADEXBase.EventCategory.Category_ScheduleExpired, MELRADEXBase.EventCategory.Category_DBMaintFailed
                                 AlertType = MFTEnums.AlertFilter_FilterTypes.Service
-                            Case SPIBase.EventCategory.Category_NoFileAccessRules, SPIBase.EventCategory.Category_EmailQuotaExceeded
+                            Case MELRADEXBase.EventCategory.Category_NoFileAccessRules, MELRADEXBase.EventCategory.Category_EmailQuotaExceeded
                                 AlertType = MFTEnums.AlertFilter_FilterTypes.System
-                            Case SPIBase.EventCategory.Category_SourceDeviceEmpty
+                            Case MELRADEXBase.EventCategory.Category_SourceDeviceEmpty
                                 AlertType = MFTEnums.AlertFilter_FilterTypes.Storage
-                            Case SPIBase.EventCategory.Category_ExternalEvent
+                            Case MELRADEXBase.EventCategory.Category_ExternalEvent
                                 AlertType = MFTEnums.AlertFilter_FilterTypes.Operational
-                            Case SPIBase.EventCategory.Category_BUSchedulerRunning
-                                If EventSeverity > SPIBase.EventSeverity.Severity_Warning Then
+                            Case MELRADEXBase.EventCategory.Category_BUSchedulerRunning
+                                If EventSeverity > MELRADEXBase.EventSeverity.Severity_Warning Then
                                     AlertType = MFTEnums.AlertFilter_FilterTypes.Backup
                                 End If
                             Case Else
-                                If EventSeverity > SPIBase.EventSeverity.Severity_Error Then
+                                If EventSeverity > MELRADEXBase.EventSeverity.Severity_Error Then
                                     AlertType = MFTEnums.AlertFilter_FilterTypes.Backup
-                                ElseIf EventSeverity = SPIBase.EventSeverity.Severity_Error Then
+                                ElseIf EventSeverity = MELRADEXBase.EventSeverity.Severity_Error Then
                                     AlertType = MFTEnums.AlertFilter_FilterTypes.Performance
-                                ElseIf EventSeverity = SPIBase.EventSeverity.Severity_Warning Then
+                                ElseIf EventSeverity = MELRADEXBase.EventSeverity.Severity_Warning Then
                                     AlertType = MFTEnums.AlertFilter_FilterTypes.SureSync
                                 End If
                         End Select
@@ -581,17 +581,17 @@ Implements IDisposable
                         .FileName = ""
                     Else
                         ' Alerts store only the file name part, cut to 255 characters.
-                        .FileName = Left(cSPI.SPI_GetFileFromPath(FileName), 255)
+                        .FileName = Left(cSPI.MELRADEX_GetFileFromPath(FileName), 255)
                     End If
 
                     .Flags = 0
-                    .IsResolved = EventCategory = SPIBase.EventCategory.Category_SureSyncResolve
+                    .IsResolved = EventCategory = MELRADEXBase.EventCategory.Category_SureSyncResolve
                     .LastError = ErrNumber
                     .Message = ErrMsg
                     .FolderId = FolderId
                     .RelationId = RelationId
 
-                    .ReportTime = SPIBase.DBDateZero
+                    .ReportTime = MELRADEXBase.DBDateZero
                     .ResolvedByUser = ""
                     .ScheduleId = Me.ScheduleId
                     .SourceRootId = SourceRootId.Value
@@ -612,15 +612,15 @@ Implements IDisposable
 
             ' Failed and above counts toward the severe cap, and reaching the cap asks the program
             ' to terminate. The status is only ever raised to SyncFailed, never lowered.
-            If EventSeverity >= SPIBase.EventSeverity.Severity_Failed Then
+            If EventSeverity >= MELRADEXBase.EventSeverity.Severity_Failed Then
                 If Threading.Interlocked.Increment(SevereErrors) >= m_MaxSevereErrors Then
-                    cSPI.SPI_TerminateProgram = True
+                    cSPI.MELRADEX_TerminateProgram = True
                     ErrMsg = SPI_Msg(2042, ErrMsg)
                 End If
                 If Me.SyncStatus < SyncStsTypes.SyncFailed Then
                     Me.SyncStatus = SyncStsTypes.SyncFailed
                 End If
-            ElseIf EventSeverity = SPIBase.EventSeverity.Severity_Error AndAlso
+            ElseIf EventSeverity = MELRADEXBase.EventSeverity.Severity_Error AndAlso
                                 AlertType <> MFTEnums.AlertFilter_FilterTypes.File AndAlso
                                 AlertType <> Nothing Then
 
@@ -634,7 +634,7 @@ Implements IDisposable
             End If
 
             ' Raised after the status update, so handlers already see SyncFailed.
-            If EventSeverity >= SPIBase.EventSeverity.Severity_Failed Then
+            If EventSeverity >= MELRADEXBase.EventSeverity.Severity_Failed Then
                 RaiseEvent JobFailed(Me, EventSeverity)
             End If
 
@@ -642,9 +642,9 @@ Implements IDisposable
             ' Error becomes Warning, and the rest become Information.
             If NTLogEntry Then
                 Select Case EventSeverity
-                    Case Is >= SPIBase.EventSeverity.Severity_Failed
+                    Case Is >= MELRADEXBase.EventSeverity.Severity_Failed
                         LogEntryType = EventLogEntryType.Error
-                    Case Is >= SPIBase.EventSeverity.Severity_Error
+                    Case Is >= MELRADEXBase.EventSeverity.Severity_Error
                         LogEntryType = EventLogEntryType.Warning
                     Case Else
                         LogEntryType = EventLogEntryType.Information
@@ -666,14 +666,14 @@ Implements IDisposable
             ' Checked on every non-flush call, including events cut short by the cap above. It
             ' terminates the program and resets the severe count to zero.
             If Me.SevereErrors >= m_MaxSevereErrors Then
-                cSPI.SPI_TerminateProgram = True
+                cSPI.MELRADEX_TerminateProgram = True
                 Me.SyncStatus = SyncStsTypes.SyncTerminated
                 Me.SevereErrors = 0
             End If
         Catch ex As Exception
             SPI_AssertErrAttach(ex)
         Finally
-            cSPI.SPI_ErrClear()
+            cSPI.MELRADEX_ErrClear()
             ' Released before the follow-up LogEvent below, which takes it again.
             LockTables.ReleaseMutex()
             ' A failed scheduler send logs one Failed ComServices event. SendLogToScheduler only
@@ -681,15 +681,15 @@ Implements IDisposable
             ' send again and does not recurse further.
             If SendToSchedulerFailed AndAlso MustConnectToServerLogAgent AndAlso
                 Not Me.SyncStatus >= SyncStsTypes.SyncFailed Then
-                cSPI.SPI_ErrClear()
-                Me.LogEvent(SPIBase.EventSeverity.Severity_Failed,
-                            SPIBase.EventCategory.Category_ComServices,
+                cSPI.MELRADEX_ErrClear()
+                Me.LogEvent(MELRADEXBase.EventSeverity.Severity_Failed,
+                            MELRADEXBase.EventCategory.Category_ComServices,
                             SPI_Msg(6312) & SPI_Msg(6313))
             End If
             ' Dumps the wrap trace for errors, even when the event was filtered out above.
-            If EventSeverity >= SPIBase.EventSeverity.Severity_Error AndAlso
-                    EventCategory <> SPIBase.EventCategory.Category_SureSyncResolve Then
-                cSPI.cSPILog.DumpWrapTrace(False)
+            If EventSeverity >= MELRADEXBase.EventSeverity.Severity_Error AndAlso
+                    EventCategory <> MELRADEXBase.EventCategory.Category_SureSyncResolve Then
+                cSPI.cMELRADEXLog.DumpWrapTrace(False)
             End If
         End Try
     End Sub
@@ -700,7 +700,7 @@ Implements IDisposable
     Public Sub SyncOptionsGet()
         Dim TraceProcId As Integer
         Try
-            TraceProcId = cSPI.SPIEnter("SyncCommon.SyncOptionsGet")
+            TraceProcId = cSPI.MELRADEXEnter("SyncCommon.SyncOptionsGet")
 
             Try
                 Dim regIniKey As Microsoft.Win32.RegistryKey
@@ -710,8 +710,8 @@ Implements IDisposable
                     ' and the XML file is still read.
                     regIniKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(cSPI.ProductRegBaseKeyWithVer & "\Options")
                     If regIniKey Is Nothing Then
-                        cSPI.SPI_ErrAttach(1010, SPI_Msg(2872) & cSPI.ProductRegBaseKeyWithVer & "\Options")
-                        cSPI.SPI_ErrRaise()
+                        cSPI.MELRADEX_ErrAttach(1010, SPI_Msg(2872) & cSPI.ProductRegBaseKeyWithVer & "\Options")
+                        cSPI.MELRADEX_ErrRaise()
                     End If
                 End If
                 ' Each value is read with the current field as its default, so an absent value
@@ -730,13 +730,13 @@ Implements IDisposable
                 ' Any non-zero TraceMemory value starts memory statistics; an absent value means
                 ' off.
                 If CBool(regIniKey.GetValue("TraceMemory", 0)) Then
-                    cSPI.cSPILog.MemoryStatsStart()
+                    cSPI.cMELRADEXLog.MemoryStatsStart()
                 End If
 
                 regIniKey.Close()
                 regIniKey = Nothing
             Catch ex As Exception
-                cSPI.SPI_ErrAttach(0, , , , , , , ex)
+                cSPI.MELRADEX_ErrAttach(0, , , , , , , ex)
             End Try
 
             Dim OptionsXmlFilePath As String = cSPI.SharedDataFolderForProductVersion & "Options.xml"
@@ -758,8 +758,8 @@ Implements IDisposable
                     .PrimaryKey = New DataColumn() {.Columns("ProductId")}
                     .ReadXml(OptionsXmlFilePath)
                     .AcceptChanges()
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg("Options.xml database:" & vbCrLf &
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("Options.xml database:" & vbCrLf &
                                                WelreRix. _
                                                EntityHelper.DisplayTableRows(tSrc, True), True)
                     End If
@@ -772,7 +772,7 @@ Implements IDisposable
                         If Not IsDBNull(FrameRow("MaxSevereErrors")) Then
                             Me.m_MaxSevereErrors = CInt(FrameRow("MaxSevereErrors"))
                         End If
-                        Me.OptUITraceFolder = cSPI.SPI_StringFromObj(FrameRow("UITraceFolder"))
+                        Me.OptUITraceFolder = cSPI.MELRADEX_StringFromObj(FrameRow("UITraceFolder"))
                         If Not IsDBNull(FrameRow("TraceUserInterface")) Then
                             Me.OptTraceUserInterface = CBool(FrameRow("TraceUserInterface"))
                         End If
@@ -785,13 +785,13 @@ Implements IDisposable
                 tSrc.Dispose()
                 tSrc = Nothing
             Else
-                cSPI.cSPILog.InsertMsg("Options.xml file does not exist. Path=" & OptionsXmlFilePath, True)
+                cSPI.cMELRADEXLog.InsertMsg("Options.xml file does not exist. Path=" & OptionsXmlFilePath, True)
             End If
 
         Catch ex As Exception
             DebugNotify(ex)
         Finally
-            cSPI.SPIExit(TraceProcId)
+            cSPI.MELRADEXExit(TraceProcId)
         End Try
     End Sub
     ''' <summary>
@@ -802,7 +802,7 @@ Implements IDisposable
         Dim TraceProcId As Integer
 
         Try
-            TraceProcId = cSPI.SPIEnter("SyncCommon.SyncOptionsSet")
+            TraceProcId = cSPI.MELRADEXEnter("SyncCommon.SyncOptionsSet")
             ' Write SureSync option to registry for compatibility
             Dim regIniKey As Microsoft.Win32.RegistryKey
 
@@ -823,13 +823,13 @@ Implements IDisposable
                 If File.Exists(OptionsXmlFilePath) Then
                     .ReadXml(OptionsXmlFilePath)
                     .AcceptChanges()
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg("Options.xml database before update:" & vbCrLf &
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("Options.xml database before update:" & vbCrLf &
                                                WelreRix. _
                                                EntityHelper.DisplayTableRows(tSrc, True), True)
                     End If
                 Else
-                    cSPI.cSPILog.InsertMsg("Options.xml file does not exist. Path=" & OptionsXmlFilePath, True)
+                    cSPI.cMELRADEXLog.InsertMsg("Options.xml file does not exist. Path=" & OptionsXmlFilePath, True)
                     ' The folder is created so the temp file write below can succeed.
                     If Not Directory.Exists(cSPI.SharedDataFolderForProductVersion) Then
                         Directory.CreateDirectory(cSPI.SharedDataFolderForProductVersion)
@@ -838,7 +838,7 @@ Implements IDisposable
 
                 Dim FrameRow As DataRow = .Rows.Find(0)
                 If FrameRow Is Nothing Then
-                    cSPI.cSPILog.InsertMsg("Options.xml primary row does not exist. ", True)
+                    cSPI.cMELRADEXLog.InsertMsg("Options.xml primary row does not exist. ", True)
                     ' A new row takes the current values and counts as changed, so the file is
                     ' always written on the first save.
                     FrameRow = .NewRow
@@ -857,7 +857,7 @@ Implements IDisposable
                         IsDBNull(FrameRow("MaxWarnErrors")) OrElse
                         CInt(FrameRow("MaxWarnErrors")) <> Me.m_MaxWarnErrors OrElse
                         CInt(FrameRow("MaxSevereErrors")) <> Me.m_MaxSevereErrors OrElse
-                        cSPI.SPI_StringFromObj(FrameRow("UITraceFolder")) <> Me.OptUITraceFolder OrElse
+                        cSPI.MELRADEX_StringFromObj(FrameRow("UITraceFolder")) <> Me.OptUITraceFolder OrElse
                         CBool(FrameRow("TraceUserInterface")) <> Me.OptTraceUserInterface OrElse
                         IsDBNull(FrameRow("HideFrameworkDialog")) OrElse
                         CBool(FrameRow("HideFrameworkDialog")) <> Me.HideFrameworkVersionDialog Then
@@ -891,13 +891,13 @@ Implements IDisposable
                                 File.Delete(OptionsXmlFilePath)
                             End If
                             File.Move(tmpFileName, OptionsXmlFilePath)
-                            If cSPI.cSPILog.LogIsActive Then
-                                cSPI.cSPILog.InsertMsg("Options.xml database after update:" & vbCrLf &
+                            If cSPI.cMELRADEXLog.LogIsActive Then
+                                cSPI.cMELRADEXLog.InsertMsg("Options.xml database after update:" & vbCrLf &
                                                        WelreRix. _
                                                        EntityHelper.DisplayTableRows(tSrc, True), True)
                             End If
                         Catch ex As Exception
-                            cSPI.SPI_ErrAttach(0, , , , , , , ex)
+                            cSPI.MELRADEX_ErrAttach(0, , , , , , , ex)
                             If DateTime.UtcNow < FailedMustTimeout Then
                                 FailedOpenError = True
                                 System.Threading.Thread.Sleep(1000)
@@ -913,8 +913,8 @@ Implements IDisposable
             If regIniKey Is Nothing Then
                 regIniKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(cSPI.ProductRegBaseKeyWithVer & "\Options")
                 If regIniKey Is Nothing Then
-                    cSPI.SPI_ErrAttach(1010, SPI_Msg(2872) & cSPI.ProductRegBaseKeyWithVer & "\Options")
-                    cSPI.SPI_ErrRaise()
+                    cSPI.MELRADEX_ErrAttach(1010, SPI_Msg(2872) & cSPI.ProductRegBaseKeyWithVer & "\Options")
+                    cSPI.MELRADEX_ErrRaise()
                 End If
             End If
             ' CInt(True) is -1 in VB, so booleans are stored as -1 and 0.
@@ -935,7 +935,7 @@ Implements IDisposable
         Catch ex As Exception
             DebugNotify(ex)
         Finally
-            cSPI.SPIExit(TraceProcId)
+            cSPI.MELRADEXExit(TraceProcId)
         End Try
     End Function
     ''' <summary>
@@ -947,7 +947,7 @@ Implements IDisposable
         Dim TraceProcId As Integer
 
         Try
-            TraceProcId = cSPI.SPIEnter("SyncCommon.ShowJobLog")
+            TraceProcId = cSPI.MELRADEXEnter("SyncCommon.ShowJobLog")
             SyncLogPath = AppPath & "SyncLog.exe"
 
             ' Each value is quoted, so names containing spaces pass as one argument.
@@ -957,12 +957,12 @@ Implements IDisposable
                                         cSyncDBAccess.Register1,
                                         cSyncDBAccess.Register2,
                                         cSyncDBAccess.SQLFailoverPartner)
-            Parameters &= String.Format(" /B{0} ", CInt(cSPI.SPI_ProductId))
+            Parameters &= String.Format(" /B{0} ", CInt(cSPI.MELRADEX_ProductId))
             AsyncShell(SyncLogPath & " " & Parameters)
         Catch ex As Exception
             DebugNotify(ex, , MsgBoxStyle.Exclamation)
         Finally
-            cSPI.SPIExit(TraceProcId)
+            cSPI.MELRADEXExit(TraceProcId)
         End Try
     End Sub
     ''' <summary>
@@ -971,7 +971,7 @@ Implements IDisposable
     ''' </summary>
     Public Sub AsyncShell(ByVal CmdText As String)
         Try
-            cSPI.cSPILog.InsertMsg("AsyncShell is queuing " & CmdText, True)
+            cSPI.cMELRADEXLog.InsertMsg("AsyncShell is queuing " & CmdText, True)
             Task.Factory.StartNew(Sub() Shell(CmdText, AppWinStyle.NormalFocus, False, -1))
         Catch ex As Exception
             DebugNotify(ex, , MsgBoxStyle.Exclamation)
@@ -999,33 +999,33 @@ Implements IDisposable
                 SPI_AssertErrAttach(Exception, OptMsg)
                 OptMsg = ""
             ElseIf Len(OptMsg) > 0 Then
-                cSPI.SPIErr_Description = OptMsg & vbCrLf & cSPI.SPIErr_Description
+                cSPI.MELRADEXErr_Description = OptMsg & vbCrLf & cSPI.MELRADEXErr_Description
             End If
-            If cSPI.SPIErr_LastException Is Nothing Then
-                cSPI.SPI_ErrAttach(0, OptMsg, , , False, , , Exception)
-                If Len(cSPI.SPIErr_Description) = 0 Then
-                    cSPI.SPIErr_Description = "Unknown error"
+            If cSPI.MELRADEXErr_LastException Is Nothing Then
+                cSPI.MELRADEX_ErrAttach(0, OptMsg, , , False, , , Exception)
+                If Len(cSPI.MELRADEXErr_Description) = 0 Then
+                    cSPI.MELRADEXErr_Description = "Unknown error"
                 End If
             End If
-            Dim SPIException As SPIException = cSPI.SPIErr_LastException
+            Dim MELRADEXException As MELRADEXException = cSPI.MELRADEXErr_LastException
 
             ' An unset severity defaults to Error and an unset category to InternalError. These
             ' defaults also reach the logged event below.
-            If SPIException.EventSeverity = SPIBase.EventSeverity.Severity_None Then
-                SPIException.EventSeverity = SPIBase.EventSeverity.Severity_Error
+            If MELRADEXException.EventSeverity = MELRADEXBase.EventSeverity.Severity_None Then
+                MELRADEXException.EventSeverity = MELRADEXBase.EventSeverity.Severity_Error
             End If
-            If SPIException.EventCategory = SPIBase.EventCategory.Category_None Then
-                SPIException.EventCategory = SPIBase.EventCategory.Category_InternalError
+            If MELRADEXException.EventCategory = MELRADEXBase.EventCategory.Category_None Then
+                MELRADEXException.EventCategory = MELRADEXBase.EventCategory.Category_InternalError
             End If
 
             ' OptIcon 0 is MsgBoxStyle.OkOnly, the default, and means the icon is chosen from
             ' severity. The exception overload passes Critical, so that path always keeps
             ' Critical.
             If OptIcon = 0 Then
-                Select Case SPIException.EventSeverity
-                    Case SPIBase.EventSeverity.Severity_Error
+                Select Case MELRADEXException.EventSeverity
+                    Case MELRADEXBase.EventSeverity.Severity_Error
                         OptIcon = MsgBoxStyle.Exclamation
-                    Case SPIBase.EventSeverity.Severity_Failed, SPIBase.EventSeverity.Severity_Fatal
+                    Case MELRADEXBase.EventSeverity.Severity_Failed, MELRADEXBase.EventSeverity.Severity_Fatal
                         OptIcon = MsgBoxStyle.Critical
                     Case Else
                         OptIcon = MsgBoxStyle.Information
@@ -1034,19 +1034,19 @@ Implements IDisposable
 
             ' The notice is shown in every program except SyncFiles running without a user
             ' interface.
-            If Not cSPI.NoUserInterface OrElse Not cSPI.SPIProgramId = SPIBase.SPIProgramIds.SPI_SyncFiles Then
-                Dim ThemeObject = New GalbeTec.WPFTheme(CType(cSPI, SPIBase),
+            If Not cSPI.NoUserInterface OrElse Not cSPI.MELRADEXProgramId = MELRADEXBase.MELRADEXProgramIds.SPI_SyncFiles Then
+                Dim ThemeObject = New GalbeTec.WPFTheme(CType(cSPI, MELRADEXBase),
                                                          System.Windows.Application.Current)
-                ThemeObject.DebugNotify(cSPI.SPIErr_LastException)
+                ThemeObject.DebugNotify(cSPI.MELRADEXErr_LastException)
             End If
 
             ' Only SyncFiles writes these notices to the job log.
-            If cSPI.SPIProgramId = SPIBase.SPIProgramIds.SPI_SyncFiles Then
-                LogEvent(SPIException.EventSeverity, SPIException.EventCategory,
+            If cSPI.MELRADEXProgramId = MELRADEXBase.MELRADEXProgramIds.SPI_SyncFiles Then
+                LogEvent(MELRADEXException.EventSeverity, MELRADEXException.EventCategory,
                          AgentName:=AgentName, FileName:=FileName)
             End If
 
-            SPIException = Nothing
+            MELRADEXException = Nothing
 
         Catch ex As Exception
             SPI_AssertErrAttach(ex)
@@ -1126,7 +1126,7 @@ Implements IDisposable
     Public Function NumPathsMonitoredByRelation(ByVal RelationId As Integer) As Integer
         Dim TraceProcId As Integer
         Try
-            TraceProcId = cSPI.SPIEnter("SyncCommon.NumPathsMonitoredByRelation")
+            TraceProcId = cSPI.MELRADEXEnter("SyncCommon.NumPathsMonitoredByRelation")
             Using cn As SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted)
                 Return EntityHelper.ExecuteLinqQuery(Of Integer)(
                     Function()
@@ -1141,7 +1141,7 @@ Implements IDisposable
             SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPIExit(TraceProcId)
+            cSPI.MELRADEXExit(TraceProcId)
         End Try
     End Function
     ''' <summary>
@@ -1165,7 +1165,7 @@ Implements IDisposable
             Return Convert.ToInt32(MsgNum + CType(13, Decimal) + (MsgNum Mod CType(17, Decimal)))
         Catch ex As Exception
             SPI_AssertErrAttach(ex)
-            Dim ThemeObject = New GalbeTec.WPFTheme(CType(cSPI, SPIBase),
+            Dim ThemeObject = New GalbeTec.WPFTheme(CType(cSPI, MELRADEXBase),
                                                      System.Windows.Application.Current)
             ThemeObject.DebugNotify(ex)
         End Try
@@ -1175,7 +1175,7 @@ Implements IDisposable
     ''' True, which saves each job log row as soon as it is logged. Without a database object, no
     ''' rows are queued at all.
     ''' </summary>
-    Public Sub New(ByVal clsSPI As SPIBase, ByVal clsSPIW As SPIBaseW, Optional ByVal FlushEachLogEvent As Boolean = True,
+    Public Sub New(ByVal clsSPI As MELRADEXBase, ByVal clsSPIW As SPIBaseW, Optional ByVal FlushEachLogEvent As Boolean = True,
                    Optional ByVal clsSyncDBAccess As SyncSQLDB = Nothing)
         Dim TraceProcId As Integer
 
@@ -1183,7 +1183,7 @@ Implements IDisposable
             cSPI = clsSPI
             g_cSPIW = clsSPIW
 
-            TraceProcId = cSPI.SPIEnter("SyncCommon.New")
+            TraceProcId = cSPI.MELRADEXEnter("SyncCommon.New")
             cSPI.TraceDLLVersion()
 
             Me.m_cSyncDBAccess = clsSyncDBAccess
@@ -1192,7 +1192,7 @@ Implements IDisposable
             SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPIExit(TraceProcId)
+            cSPI.MELRADEXExit(TraceProcId)
         End Try
     End Sub
 
@@ -1200,7 +1200,7 @@ Implements IDisposable
     ''' Sets the schedule's next run and saves through EntitiesContext. Only schedule types 0 and 1
     ''' are handled; Exit Sub still runs Finally, so LockTables is released.
     ''' </summary>
-    Public Sub Reschedule(ByVal LogEventSeverity As SPIBase.EventSeverity, ByVal LogEventCategory As SPIBase.EventCategory,
+    Public Sub Reschedule(ByVal LogEventSeverity As MELRADEXBase.EventSeverity, ByVal LogEventCategory As MELRADEXBase.EventCategory,
                           ByVal LogEventDesc As String, ByVal ScheduleItem As SyncSQLDBLib.Schedule,
                           ByVal EntitiesContext As SyncSQLDBLib.SureSyncEntities,
                           Optional ByVal MissedSchedule As Boolean = False, Optional ByVal SQLPartial As Boolean = False)
@@ -1208,7 +1208,7 @@ Implements IDisposable
         Dim Schedule As TSchedList
         Schedule.Initialize()
         Try
-            TraceProcId = cSPI.SPIEnter("SyncCommon.Reschedule")
+            TraceProcId = cSPI.MELRADEXEnter("SyncCommon.Reschedule")
             LockTables.WaitOne()
             If ScheduleItem.ScheduleType <> 0 AndAlso ScheduleItem.ScheduleType <> 1 Then
                 Exit Sub
@@ -1218,13 +1218,13 @@ Implements IDisposable
             If ScheduleItem.Repeat = 0 AndAlso ScheduleItem.SchedInterval = 0 Then
                 If ScheduleItem.ScheduleType = 0 Then
                     ScheduleItem.Status = SureSyncEnums.ScheduleStatus_Hold
-                    LogEventSeverity = SPIBase.EventSeverity.Severity_Failed
-                    LogEventCategory = SPIBase.EventCategory.Category_Schedule
+                    LogEventSeverity = MELRADEXBase.EventSeverity.Severity_Failed
+                    LogEventCategory = MELRADEXBase.EventCategory.Category_Schedule
                     LogEventDesc = SPI_Msg(2317, ScheduleItem.ScheduleName)
-                    cSPI.cSPILog.InsertMsg(String.Format("Schedule Status set to {0} for {1}.", ScheduleItem.Status, ScheduleItem.ScheduleName), True)
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("Schedule Status set to {0} for {1}.", ScheduleItem.Status, ScheduleItem.ScheduleName), True)
                 ElseIf ScheduleItem.Status <> SureSyncEnums.ScheduleStatus_Hold Then
                     ScheduleItem.Status = SureSyncEnums.ScheduleStatus_Waiting
-                    cSPI.cSPILog.InsertMsg(String.Format("Schedule Status set to {0} for {1}.", ScheduleItem.Status, ScheduleItem.ScheduleName), True)
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("Schedule Status set to {0} for {1}.", ScheduleItem.Status, ScheduleItem.ScheduleName), True)
                 End If
             Else
                 LoadTSchedList(ScheduleItem, Schedule)
@@ -1269,15 +1269,15 @@ Implements IDisposable
                 ' Any status other than hold becomes waiting.
                 If ScheduleItem.Status <> SureSyncEnums.ScheduleStatus_Hold Then
                     ScheduleItem.Status = SureSyncEnums.ScheduleStatus_Waiting
-                    cSPI.cSPILog.InsertMsg(String.Format("Schedule Status set to {0} for {1}.", ScheduleItem.Status, ScheduleItem.ScheduleName), True)
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("Schedule Status set to {0} for {1}.", ScheduleItem.Status, ScheduleItem.ScheduleName), True)
                 End If
                 If ScheduleItem.Status = SureSyncEnums.ScheduleStatus_Waiting Then
-                    LogEventSeverity = SPIBase.EventSeverity.Severity_Information
-                    LogEventCategory = SPIBase.EventCategory.Category_ScheduleInfo
+                    LogEventSeverity = MELRADEXBase.EventSeverity.Severity_Information
+                    LogEventCategory = MELRADEXBase.EventCategory.Category_ScheduleInfo
                     LogEventDesc = String.Format(SPI_Msg(5052), ScheduleItem.ScheduleName, ScheduleItem.NextExecution.ToString)
                 ElseIf ScheduleItem.Status = SureSyncEnums.ScheduleStatus_Hold Then
-                    LogEventSeverity = SPIBase.EventSeverity.Severity_Information
-                    LogEventCategory = SPIBase.EventCategory.Category_ScheduleInfo
+                    LogEventSeverity = MELRADEXBase.EventSeverity.Severity_Information
+                    LogEventCategory = MELRADEXBase.EventCategory.Category_ScheduleInfo
                     LogEventDesc = String.Format(SPI_Msg(2867), ScheduleItem.ScheduleName)
                 End If
             End If
@@ -1286,7 +1286,7 @@ Implements IDisposable
         Catch ex As Exception
             DebugNotify(ex)
         Finally
-            cSPI.SPIExit(TraceProcId)
+            cSPI.MELRADEXExit(TraceProcId)
             LockTables.ReleaseMutex()
         End Try
     End Sub
@@ -1297,25 +1297,25 @@ Implements IDisposable
     ''' and &amp;H400000 as a differential; neither flag means a full backup. Changes made after the
     ''' last Reschedule call are not saved here, so the caller must save EntitiesContext.
     ''' </summary>
-    Public Sub RescheduleSQL(ByVal LogEventSeverity As SPIBase.EventSeverity, ByVal LogEventCategory As SPIBase.EventCategory,
+    Public Sub RescheduleSQL(ByVal LogEventSeverity As MELRADEXBase.EventSeverity, ByVal LogEventCategory As MELRADEXBase.EventCategory,
                              ByVal LogEventDesc As String, ByVal ScheduleItem As SyncSQLDBLib.Schedule,
                              ByVal DiffScheduleItem As SyncSQLDBLib.Schedule, ByVal LogScheduleItem As SyncSQLDBLib.Schedule,
                              ByVal EntitiesContext As SyncSQLDBLib.SureSyncEntities, Optional ByVal MissedSchedule As Boolean = False)
         Dim TraceProcId As Integer
         Try
-            TraceProcId = cSPI.SPIEnter("SyncCommon.RescheduleSQL")
+            TraceProcId = cSPI.MELRADEXEnter("SyncCommon.RescheduleSQL")
             LockTables.WaitOne()
             ' A schedule counts as present when any of its day, weekday, week or month patterns
             ' contains a "1".
             Dim HasLogSchedule As Boolean = LogScheduleItem.Days.Contains("1") OrElse LogScheduleItem.Weekdays.Contains("1") OrElse
                                             LogScheduleItem.Weeks.Contains("1") OrElse LogScheduleItem.Months.Contains("1")
-            Dim LogSeverity As SPIBase.EventSeverity = SPIBase.EventSeverity.Severity_None
-            Dim LogCategory As SPIBase.EventCategory = SPIBase.EventCategory.Category_None
+            Dim LogSeverity As MELRADEXBase.EventSeverity = MELRADEXBase.EventSeverity.Severity_None
+            Dim LogCategory As MELRADEXBase.EventCategory = MELRADEXBase.EventCategory.Category_None
             Dim LogDesc As String = ""
             Dim HasDiffSchedule As Boolean = DiffScheduleItem.Days.Contains("1") OrElse DiffScheduleItem.Weekdays.Contains("1") OrElse
                                              DiffScheduleItem.Weeks.Contains("1") OrElse DiffScheduleItem.Months.Contains("1")
-            Dim DiffSeverity As SPIBase.EventSeverity = SPIBase.EventSeverity.Severity_None
-            Dim DiffCategory As SPIBase.EventCategory = SPIBase.EventCategory.Category_None
+            Dim DiffSeverity As MELRADEXBase.EventSeverity = MELRADEXBase.EventSeverity.Severity_None
+            Dim DiffCategory As MELRADEXBase.EventCategory = MELRADEXBase.EventCategory.Category_None
             Dim DiffDesc As String = ""
             If HasLogSchedule Then
                 ' Reschedule takes LockTables again on the same thread.
@@ -1328,7 +1328,7 @@ Implements IDisposable
             End If
             Reschedule(LogEventSeverity, LogEventCategory, LogEventDesc, ScheduleItem, EntitiesContext, MissedSchedule, False)
             LogEventDesc &= " This if for a Full backup. "
-            Dim BackupType As SPIEnums.SQL_BackupTypes = SPIEnums.SQL_BackupTypes.Full
+            Dim BackupType As MELRADEXEnums.SQL_BackupTypes = MELRADEXEnums.SQL_BackupTypes.Full
             ' Clears both backup type bits before choosing.
             ScheduleItem.Flags = ScheduleItem.Flags And Not &HC00000
             ' The log run wins only if it is earlier than both the full and the differential run.
@@ -1341,31 +1341,31 @@ Implements IDisposable
                 LogEventCategory = LogCategory
                 LogEventDesc = LogDesc
                 LogSeverity = LogSeverity
-                BackupType = SPIEnums.SQL_BackupTypes.Log
+                BackupType = MELRADEXEnums.SQL_BackupTypes.Log
             End If
-            If BackupType = SPIEnums.SQL_BackupTypes.Full Then
+            If BackupType = MELRADEXEnums.SQL_BackupTypes.Full Then
                 If HasDiffSchedule AndAlso DiffScheduleItem.NextExecution < ScheduleItem.NextExecution Then
                     ScheduleItem.NextExecution = DiffScheduleItem.NextExecution
                     ScheduleItem.Flags = ScheduleItem.Flags Or &H400000
                     LogEventCategory = DiffCategory
                     LogEventDesc = DiffDesc
                     LogSeverity = DiffSeverity
-                    BackupType = SPIEnums.SQL_BackupTypes.Differential
+                    BackupType = MELRADEXEnums.SQL_BackupTypes.Differential
                 End If
             End If
             If ScheduleItem.Status = SureSyncEnums.ScheduleStatus_Waiting Then
-                LogEventSeverity = SPIBase.EventSeverity.Severity_Information
-                LogEventCategory = SPIBase.EventCategory.Category_ScheduleInfo
+                LogEventSeverity = MELRADEXBase.EventSeverity.Severity_Information
+                LogEventCategory = MELRADEXBase.EventCategory.Category_ScheduleInfo
                 LogEventDesc = String.Format(SPI_Msg(4805), ScheduleItem.ScheduleName, ScheduleItem.NextExecution.ToString)
             ElseIf ScheduleItem.Status = SureSyncEnums.ScheduleStatus_Hold Then
-                LogEventSeverity = SPIBase.EventSeverity.Severity_Information
-                LogEventCategory = SPIBase.EventCategory.Category_ScheduleInfo
+                LogEventSeverity = MELRADEXBase.EventSeverity.Severity_Information
+                LogEventCategory = MELRADEXBase.EventCategory.Category_ScheduleInfo
                 LogEventDesc = String.Format(SPI_Msg(2867), ScheduleItem.ScheduleName)
             End If
         Catch ex As Exception
             DebugNotify(ex)
         Finally
-            cSPI.SPIExit(TraceProcId)
+            cSPI.MELRADEXExit(TraceProcId)
             LockTables.ReleaseMutex()
         End Try
     End Sub
@@ -1381,7 +1381,7 @@ Implements IDisposable
         Dim WeekdayIndex, IntervalIndex As Integer
         Dim IntervalList As New List(Of TInterval)
         Try
-            TraceProcId = cSPI.SPIEnter("SyncCommon.LoadMonitorIntervals")
+            TraceProcId = cSPI.MELRADEXEnter("SyncCommon.LoadMonitorIntervals")
             LockTables.WaitOne()
             Using cn As SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted)
                 IntervalList = EntityHelper.ExecuteLinqQuery(Of List(Of TInterval))(
@@ -1420,7 +1420,7 @@ Implements IDisposable
         Catch ex As Exception
             Throw
         Finally
-            cSPI.SPIExit(TraceProcId)
+            cSPI.MELRADEXExit(TraceProcId)
             LockTables.ReleaseMutex()
         End Try
         Return IntervalList
@@ -1434,7 +1434,7 @@ Implements IDisposable
     Public Sub GetNextExecutionDateAndTime(ByRef Schedule As TSchedList)
         Dim TraceProcId As Integer
         Try
-            TraceProcId = cSPI.SPIEnter("SyncCommon.GetNextExecutionDateAndTime")
+            TraceProcId = cSPI.MELRADEXEnter("SyncCommon.GetNextExecutionDateAndTime")
             ' A base date in the past restarts from today at RunTime.
             If Schedule.BaseDate < Today Then
                 Schedule.BaseDate = Today
@@ -1482,16 +1482,16 @@ Implements IDisposable
                 ' The schedule expires when three things hold: Terminate is later than one day
                 ' after DBDateZero, flag bit 32 is clear, and the base date has reached Terminate.
                 ' It then goes on hold with repeat and interval cleared.
-                If Schedule.SchedulesRow.Terminate > SPIBase.DBDateZero.AddDays(1) AndAlso
+                If Schedule.SchedulesRow.Terminate > MELRADEXBase.DBDateZero.AddDays(1) AndAlso
                         (Schedule.SchedulesRow.Flags And 32) = 0 AndAlso
                         Schedule.SchedulesRow.Terminate <= Schedule.BaseDate Then
                     Schedule.SchedulesRow.Repeat = 0
                     Schedule.SchedulesRow.SchedInterval = 0
                     Schedule.SchedulesRow.Status = SureSyncEnums.ScheduleStatus_Hold
-                    Schedule.SchedulesRow.Terminate = SPIBase.DBDateZero
-                    cSPI.cSPILog.InsertMsg(String.Format("Schedule Status set to {0} for {1}.", Schedule.SchedulesRow.Status, Schedule.SchedulesRow.ScheduleName), True)
-                    If cSPI.SPIProgramId = SPIBase.SPIProgramIds.SPI_SyncFiles Then
-                        LogEvent(SPIBase.EventSeverity.Severity_Information, SPIBase.EventCategory.Category_ScheduleExpired,
+                    Schedule.SchedulesRow.Terminate = MELRADEXBase.DBDateZero
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("Schedule Status set to {0} for {1}.", Schedule.SchedulesRow.Status, Schedule.SchedulesRow.ScheduleName), True)
+                    If cSPI.MELRADEXProgramId = MELRADEXBase.MELRADEXProgramIds.SPI_SyncFiles Then
+                        LogEvent(MELRADEXBase.EventSeverity.Severity_Information, MELRADEXBase.EventCategory.Category_ScheduleExpired,
                                  SPI_Msg(2318, Schedule.SchedulesRow.ScheduleName))
                     End If
                     Exit Do
@@ -1539,7 +1539,7 @@ Implements IDisposable
             SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPIExit(TraceProcId)
+            cSPI.MELRADEXExit(TraceProcId)
         End Try
     End Sub
 
@@ -1551,7 +1551,7 @@ Implements IDisposable
     Public Function GetNextExecutionDate(ByRef Schedule As TSchedList) As DateTime
         Dim CheckDate As DateTime
         Dim WeekNumber As Integer
-        Dim TraceProcId As Integer = cSPI.SPIEnter("SyncCommon.GetNextExecutionDate")
+        Dim TraceProcId As Integer = cSPI.MELRADEXEnter("SyncCommon.GetNextExecutionDate")
         CheckDate = Schedule.BaseDate.Date
         Do
             If Not Schedule.SchedByWeekday OrElse Schedule.Weekdays(Weekday(CheckDate, FirstDayOfWeek.Sunday)) <> 0 Then
@@ -1572,7 +1572,7 @@ Implements IDisposable
             CheckDate = CheckDate.AddDays(1)
         Loop
         GetNextExecutionDate = CheckDate
-        cSPI.SPIExit(TraceProcId)
+        cSPI.MELRADEXExit(TraceProcId)
     End Function
 
     ''' <summary>
@@ -1590,7 +1590,7 @@ Implements IDisposable
             With ScheduleItem
                 Dim StartDate As DateTime = .NextExecution
                 ' An unset next run starts from today at midnight.
-                If .NextExecution.Date <= SPIBase.DBDateZero Then
+                If .NextExecution.Date <= MELRADEXBase.DBDateZero Then
                     StartDate = DateTime.Today
                 End If
                 Schedule.BaseDate = StartDate.Date
@@ -1652,7 +1652,7 @@ Implements IDisposable
             SendLogToScheduler = True
         Else
             Try
-                TraceProcId = cSPI.SPIEnter("SyncCommon.SendLogToScheduler")
+                TraceProcId = cSPI.MELRADEXEnter("SyncCommon.SendLogToScheduler")
                 ' A disconnected agent is dropped, and when the connection is required the job is
                 ' terminated.
                 If Not Me.ServerLogAgent.StatusConnected Then
@@ -1675,7 +1675,7 @@ Implements IDisposable
                 ' record or a flush.
                 If (LogRecord Is Nothing AndAlso LogRecordQueue.Count > 0) OrElse LogRecordQueue.Count > 30 OrElse
                         DateTime.UtcNow > NextSendTime OrElse
-                        (LogRecord IsNot Nothing AndAlso LogRecord.EventSeverity >= SPIBase.EventSeverity.Severity_Error) Then
+                        (LogRecord IsNot Nothing AndAlso LogRecord.EventSeverity >= MELRADEXBase.EventSeverity.Severity_Error) Then
                     Dim LogCommand As CommandRequest = m_ServerLogEventCommand
                     LogCommand.CommandType = CommandRequest.CommandTypes.LogEvent
                     LogCommand.ExData = Nothing
@@ -1703,8 +1703,8 @@ Implements IDisposable
                                 End Function,
                                 "ScheduleInfo")
                             If ScheduleInfo Is Nothing Then
-                                If cSPI.cSPILog.LogIsActive Then
-                                    cSPI.cSPILog.InsertMsg(String.Format("Failed to find Schedule record for ScheduleId={0:n0}", LogCommand.ScheduleId), True)
+                                If cSPI.cMELRADEXLog.LogIsActive Then
+                                    cSPI.cMELRADEXLog.InsertMsg(String.Format("Failed to find Schedule record for ScheduleId={0:n0}", LogCommand.ScheduleId), True)
                                 End If
                             Else
                                 LogCommand.FileName = String.Format("{0} ({1})", ScheduleInfo.ScheduleName, MachineName.LocalMachine.ComputerName)
@@ -1719,7 +1719,7 @@ Implements IDisposable
                     ' ExData was cleared before the send, so a value here means the agent reported
                     ' an error. The agent is then dropped, although the call still returns True.
                     If m_ServerLogEventCommand.ExData IsNot Nothing Then
-                        SPI_AssertNotify(m_ServerLogEventCommand.ExData.CreateSPIException(cSPI), SPI_Msg(6314) & SPI_Msg(6315))
+                        SPI_AssertNotify(m_ServerLogEventCommand.ExData.CreateMELRADEXException(cSPI), SPI_Msg(6314) & SPI_Msg(6315))
                         If MustConnectToServerLogAgent Then
                             Me.SyncStatus = SyncStsTypes.SyncTerminated
                         End If
@@ -1736,7 +1736,7 @@ Implements IDisposable
                 End If
                 Me.ServerLogAgent = Nothing
             Finally
-                cSPI.SPIExit(TraceProcId)
+                cSPI.MELRADEXExit(TraceProcId)
             End Try
         End If
     End Function
@@ -1749,7 +1749,7 @@ Implements IDisposable
     Public Sub DisplayHelpTopic(Optional ByVal HelpTopicId As String = "")
         Dim TraceProcId As Integer
         Try
-            TraceProcId = cSPI.SPIEnter("SyncCommon.DisplayHelpTopic")
+            TraceProcId = cSPI.MELRADEXEnter("SyncCommon.DisplayHelpTopic")
             If String.IsNullOrEmpty(HelpTopicId) Then
                 HelpTopicId = "1"
             End If
@@ -1760,12 +1760,12 @@ Implements IDisposable
             End If
             ' Changes the working directory of the whole process, which affects relative paths
             ' everywhere in it.
-            Environment.CurrentDirectory = cSPI.SPI_GetDirFromPath(HelpFilePath, False)
+            Environment.CurrentDirectory = cSPI.MELRADEX_GetDirFromPath(HelpFilePath, False)
             System.Windows.Forms.Help.ShowHelp(New System.Windows.Forms.Form, HelpFilePath, System.Windows.Forms.HelpNavigator.TopicId, HelpTopicId)
         Catch ex As Exception
             DebugNotify(ex)
         Finally
-            cSPI.SPIExit(TraceProcId)
+            cSPI.MELRADEXExit(TraceProcId)
         End Try
     End Sub
 

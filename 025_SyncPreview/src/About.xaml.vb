@@ -94,7 +94,7 @@ Public Class About
         End If
     End Sub
 
-    Public Sub New(ByVal clsspi As SPIBase)
+    Public Sub New(ByVal clsspi As MELRADEXBase)
         InitializeComponent()
 
 

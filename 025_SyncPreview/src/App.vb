@@ -366,7 +366,7 @@ Public Class FileDetailsForPath : Implements INotifyPropertyChanged
     ''' <summary>
     ''' DBDateZero is the "no date" value, and ModDateStr shows it as blank.
     ''' </summary>
-    Private m_ModDate As Date = LandaRia.SPIBase.DBDateZero
+    Private m_ModDate As Date = LandaRia.MELRADEXBase.DBDateZero
     Public Property ModDate As Date
         Get
             Return m_ModDate
@@ -382,13 +382,13 @@ Public Class FileDetailsForPath : Implements INotifyPropertyChanged
     Public ReadOnly Property ModDateStr As String
         Get
             ' Any date at or before DBDateZero shows as empty, not only an exact match.
-            If (m_ModDate <= LandaRia.SPIBase.DBDateZero) Then
+            If (m_ModDate <= LandaRia.MELRADEXBase.DBDateZero) Then
                 Return String.Empty
             End If
             Return m_ModDate.ToString()
         End Get
     End Property
-    Private m_CreateDate As Date = LandaRia.SPIBase.DBDateZero
+    Private m_CreateDate As Date = LandaRia.MELRADEXBase.DBDateZero
     Public Property CreateDate As Date
         Get
             Return m_CreateDate
@@ -403,7 +403,7 @@ Public Class FileDetailsForPath : Implements INotifyPropertyChanged
     End Property
     Public ReadOnly Property CreateDateStr As String
         Get
-            If (m_CreateDate <= LandaRia.SPIBase.DBDateZero) Then
+            If (m_CreateDate <= LandaRia.MELRADEXBase.DBDateZero) Then
                 Return String.Empty
             End If
             Return m_CreateDate.ToString()
@@ -441,7 +441,7 @@ Public Class FileDetailsForPath : Implements INotifyPropertyChanged
     ''' </summary>
     Public ReadOnly Property FileSizeStr As String
         Get
-            Dim Str = SPICommonSource.CurrentSpi.SPI_FormatByteCount(m_FileSize, False, False, False)
+            Dim Str = SPICommonSource.CurrentSpi.MELRADEX_FormatByteCount(m_FileSize, False, False, False)
             Return Str
         End Get
     End Property
@@ -663,7 +663,7 @@ Public Class FileDetailsForPath : Implements INotifyPropertyChanged
             ' failure.
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            SPICommonSource.CurrentSpi.SPIExit(Idx_1)
+            SPICommonSource.CurrentSpi.MELRADEXExit(Idx_1)
         End Try
     End Sub
 End Class

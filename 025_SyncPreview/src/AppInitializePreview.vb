@@ -22,7 +22,7 @@ Class AppInitializePreview
 		Dim LevelStat As Integer
 
 		Try
-			LevelStat = CurrentSpi.SPIEnter(ModuleName & ".AppInit", LandaRia.SPIBase.EnterExitTraceLevels.Routines)
+			LevelStat = CurrentSpi.MELRADEXEnter(ModuleName & ".AppInit", LandaRia.MELRADEXBase.EnterExitTraceLevels.Routines)
 
 			' Reset first so the status view has defined values even when the command line is
 			' rejected.
@@ -31,9 +31,9 @@ Class AppInitializePreview
 				.ScanSubFolder = ""
 				.JobStatus = New JobStatus
 				With GlobalsPreview.g_CurrentStatus.JobStatus
-					.JobCompletedTime = SPIBase.DBDateZero
-					.JobStartTime = SPIBase.DBDateZero
-					.RelationStartTime = SPIBase.DBDateZero
+					.JobCompletedTime = MELRADEXBase.DBDateZero
+					.JobStartTime = MELRADEXBase.DBDateZero
+					.RelationStartTime = MELRADEXBase.DBDateZero
 					.ServerName = ""
 				End With
 				.JobStatistics = New JobStatistics
@@ -81,7 +81,7 @@ Class AppInitializePreview
 						.DBGuid = New Guid(cSyncCommon.GetDatabaseGUID(False))
 						.FolderId = 0
 						.JobId = g_JobIdForJob
-						.PermissionsGranted = ElvaVo.SPIEnums.PermissionGrantedFlags.None
+						.PermissionsGranted = ElvaVo.MELRADEXEnums.PermissionGrantedFlags.None
 						.RelationId = 0
 						.RequestorGroups = SecurityUserGroups
 					End With
@@ -90,7 +90,7 @@ Class AppInitializePreview
 					' ignored and the run returns True.
 					If cSPIStatusGeneralRequest.ExData IsNot Nothing Then
 						With cSPIStatusGeneralRequest.ExData
-							If .EventSeverity >= SPIBase.EventSeverities.Alert Then
+							If .EventSeverity >= MELRADEXBase.EventSeverities.Alert Then
 								g_WPFThemes.DisplayAlert(
 									SPI_Msg(5409) & vbNewLine & .Message, Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
 								' Leaving the Try through GoTo still runs the Finally, so SPIExit
@@ -108,7 +108,7 @@ Class AppInitializePreview
 						.WindowStyle = ProcessWindowStyle.Normal
 						.WorkingDirectory = AppPath
 					End With
-					CurrentSpi.cSPILog.InsertMsg("Starting Process: " & strPath & " " & m_OutputCmd.ToString, True, True)
+					CurrentSpi.cMELRADEXLog.InsertMsg("Starting Process: " & strPath & " " & m_OutputCmd.ToString, True, True)
 					' Process.Start does not wait for the engine. A missing executable throws and
 					' ends in the Catch with False.
 					Process.Start(SPIProcessInfo)
@@ -125,7 +125,7 @@ Class AppInitializePreview
 			g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 
 		Finally
-			CurrentSpi.SPIExit(LevelStat)
+			CurrentSpi.MELRADEXExit(LevelStat)
 
 		End Try
 
@@ -170,14 +170,14 @@ AppInitExit:
 			' The loop ends only when cmdLine becomes empty. Nothing here shortens it except the
 			' SPI_ParseDelimitedString call, so that call must consume the token it returns.
 			Do While Len(cmdLine) <> 0
-				operand = Trim(CurrentSpi.SPI_ParseDelimitedString(cmdLine, " "))
+				operand = Trim(CurrentSpi.MELRADEX_ParseDelimitedString(cmdLine, " "))
 				If Len(operand) <> 0 Then
 					' Switches are matched on their first two characters, case-insensitively. The
 					' rest of the token is the value, so "/5port" gives "/5" with "port", and
 					' "/djobs" gives "/D" with "jobs". A lone "/" falls to Case Else.
 					toneop = UCase(Left(operand, 2))
 					If Len(operand) > 2 Then
-						paramValue = Trim(CurrentSpi.SPI_ParseDelimitedString(CStr(Mid(operand, 3)), " "))
+						paramValue = Trim(CurrentSpi.MELRADEX_ParseDelimitedString(CStr(Mid(operand, 3)), " "))
 					Else
 						paramValue = ""
 					End If
@@ -187,7 +187,7 @@ AppInitExit:
 						' earlier errors in sb are shown along with the help text.
 						Case "/?"
 							With sb
-								.Append(String.Format(SPI_Msg(2810), CurrentSpi.SPI_ProgramName))
+								.Append(String.Format(SPI_Msg(2810), CurrentSpi.MELRADEX_ProgramName))
 								.Append(vbNewLine)
 								.Append(SPI_Msg(2831))
 								.Append(SPI_Msg(2811))
@@ -419,7 +419,7 @@ AppInitExit:
 							Catch ex As Exception
 								' Check to see if value passed is a .Net Culture Info or an LCID (Like 1033 for US English)
 								sb.Append(String.Format(SPI_Msg(2865), paramValue))
-								sb.Append(SPIException.SPI_ExceptionMessage(ex))
+								sb.Append(MELRADEXException.MELRADEX_ExceptionMessage(ex))
 							End Try
 
 						Case "/$"		'The parameter being passed is for the User Name.  It is encrypted in the database and to be compared as encrypted.
@@ -459,20 +459,20 @@ AppInitExit:
 
 			' Must precede LogStart below so that the trace file opens in the /P folder.
 			If Len(strLogFolder) > 0 Then
-				CurrentSpi.cSPILog.LogFolder = CurrentSpi.SPI_BackslashAtEnd(strLogFolder, "\")
+				CurrentSpi.cMELRADEXLog.LogFolder = CurrentSpi.MELRADEX_BackslashAtEnd(strLogFolder, "\")
 			End If
 
 			' Moved here 4/29/2010.  Need parameters processed first, including validating and getting language set.
 			If paramTrace Then
-				CurrentSpi.cSPILog.LogStart(True, True, 0)
+				CurrentSpi.cMELRADEXLog.LogStart(True, True, 0)
 				' Masks the values of /$ and /# before the command line reaches the trace log,
 				' whether quoted or not. For example, /$"a b" /#xyz is logged as /$*** /#***. Only
 				' the plain-trace branch logs operands, so wrap tracing never writes them.
-				CurrentSpi.cSPILog.InsertMsg("CmdOperands=" & System.Text.RegularExpressions.Regex.Replace(Command(), "(/[$#])(""[^""]*""|\S*)", "$1***"), True, True)
+				CurrentSpi.cMELRADEXLog.InsertMsg("CmdOperands=" & System.Text.RegularExpressions.Regex.Replace(Command(), "(/[$#])(""[^""]*""|\S*)", "$1***"), True, True)
 			ElseIf paramTraceWrap Then
-				CurrentSpi.cSPILog.LogStart(True, True, 1000)
+				CurrentSpi.cMELRADEXLog.LogStart(True, True, 1000)
 			Else
-				CurrentSpi.cSPILog.LogStop()
+				CurrentSpi.cMELRADEXLog.LogStop()
 			End If
 
 			If Len(RelationName) = 0 AndAlso Len(ScheduleName) = 0 Then
@@ -508,9 +508,9 @@ AppInitExit:
 					.SQLInstanceName = sSQLServer
 				}
 			End If
-			Dim err As LandaRia.SPIException = cSyncDBAccess.ValidateDB(SyncSQLDB.ValidateDB_Options.MessagingDB, mruItem, Nothing)
+			Dim err As LandaRia.MELRADEXException = cSyncDBAccess.ValidateDB(SyncSQLDB.ValidateDB_Options.MessagingDB, mruItem, Nothing)
 			If err IsNot Nothing Then
-				g_WPFThemes.DisplayAlert("Unable to open database. " & Environment.NewLine & LandaRia.SPIException.SPI_ExceptionMessage(err), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
+				g_WPFThemes.DisplayAlert("Unable to open database. " & Environment.NewLine & LandaRia.MELRADEXException.MELRADEX_ExceptionMessage(err), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
 				GoTo Preview_Exit
 			End If
 
@@ -564,10 +564,10 @@ AppInitExit:
 				End If
 			End Using
 
-			Dim ComConfig As New ValriRiaLib.ValriRia(CurrentSpi, SPIBase.ProductIds.Client)
+			Dim ComConfig As New ValriRiaLib.ValriRia(CurrentSpi, MELRADEXBase.ProductIds.Client)
 			ServiceSet = New SPIComServiceSetLib.ComServiceSet(CurrentSpi, ComConfig)
 			ServiceSet.JobDisplayId = CurrentSpi.ProductTracePrefix & "Preview"
-			Dim SPIMyServerSet As New QuaroTo.SPIServerSet(CurrentSpi, ServiceSet, cSyncDBAccess)
+			Dim SPIMyServerSet As New QuaroTo.MELRADEXServerSet(CurrentSpi, ServiceSet, cSyncDBAccess)
 			SPIMyServerSet.InitializeFromDatabase()
 			' m_OutputCmd is only appended to, never cleared. Embedded quotes are doubled inside
 			' quoted values, so a name like A"B becomes /R"A""B".
@@ -650,7 +650,7 @@ AppInitExit:
 				StatusServer = ServiceSet.FindOrCreateServiceItem(g_paramStatusComputer, "", ElvaVo.MFTEnums.AgentConfig_Flags.RequireAgent)
 			End If
 
-			Dim statusErr As LandaRia.SPIException = Nothing
+			Dim statusErr As LandaRia.MELRADEXException = Nothing
 			' AppInit subscribes and sends commands through StatusServer, so it must be connected
 			' before this returns True.
 			If Not (StatusServer.StatusConnectToService(statusErr)) Then

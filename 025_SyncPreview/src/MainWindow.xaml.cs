@@ -180,22 +180,22 @@ namespace SyncPreview
     {
       CommandBinding SPIHelpCommandBinding;
 
-      SPIBase.ProductIds SPIProductId = SPIBase.ProductIds.SSProductCategory;
+      MELRADEXBase.ProductIds SPIProductId = MELRADEXBase.ProductIds.SSProductCategory;
 
       // Logging is started before InitializeComponent because every handler, including those
       // raised while loading XAML, calls SPIEnter.
-      SPIBaseSource.cSPI = new SPIBase("SureSync", SPIProductId, SPIBaseSource.SPI_ProductVersion(),
-                                       SPIBaseSource.SPI_AssemblyFileVersion(), true,
-                                       SPIBase.SPIProgramIds.SyncRam);
-      SPIBaseSource.cSPI.cSPILog.StartFileNameWithDate = false;
-      SPIBaseSource.cSPI.cSPILog.LogFileNamePrefix = SPIBaseSource.cSPI.ProductTracePrefix + "SyncPreview";
-      SPIBaseSource.cSPI.cSPILog.LogStart(true, true, 1000);
+      MELRADEXBaseSource.cMELRADEX = new MELRADEXBase("SureSync", SPIProductId, MELRADEXBaseSource.MELRADEX_ProductVersion(),
+                                       MELRADEXBaseSource.MELRADEX_AssemblyFileVersion(), true,
+                                       MELRADEXBase.MELRADEXProgramIds.SyncRam);
+      MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.StartFileNameWithDate = false;
+      MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogFileNamePrefix = MELRADEXBaseSource.cMELRADEX.ProductTracePrefix + "SyncPreview";
+      MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogStart(true, true, 1000);
 
-      GlobalsPreview.cSPIW = new SPIBaseW(SPIBaseSource.cSPI);
+      GlobalsPreview.cSPIW = new SPIBaseW(MELRADEXBaseSource.cMELRADEX);
 
-      IOHelper.SetSPIBase(SPIBaseSource.cSPI, GlobalsPreview.cSPIW);
+      IOHelper.SetMELRADEXBase(MELRADEXBaseSource.cMELRADEX, GlobalsPreview.cSPIW);
 
-      GlobalsPreview.g_WPFThemes = new WPFTheme(SPIBaseSource.cSPI, Application.Current);
+      GlobalsPreview.g_WPFThemes = new WPFTheme(MELRADEXBaseSource.cMELRADEX, Application.Current);
 
 
       InitializeComponent();
@@ -267,7 +267,7 @@ namespace SyncPreview
       int RoutineIdx = 0;
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.SyncPreview_Closed", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.SyncPreview_Closed", MELRADEXBase.EnterExitTraceLevels.Methods);
         // m_Unloading is set before the cancel so SendCancelJob neither closes the window again
         // nor uses it as an alert owner.
         m_Unloading = true;
@@ -277,7 +277,7 @@ namespace SyncPreview
           await SendCancelJob();
         }
         // Exit Loop
-        SPIBaseSource.cSPI.SPI_TerminateProgram = true;
+        MELRADEXBaseSource.cMELRADEX.MELRADEX_TerminateProgram = true;
         if (GlobalsPreview.ServiceSet != null)
         {
           GlobalsPreview.ServiceSet.Dispose();
@@ -292,13 +292,13 @@ namespace SyncPreview
       }
       catch (Exception ex)
       {
-        SPIBaseSource.SPI_AssertErrAttach(ex);
+        MELRADEXBaseSource.MELRADEX_AssertErrAttach(ex);
       }
       finally
       {
         // LogStop runs last, after any awaited cancel has finished, so its trace is logged.
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
-        SPIBaseSource.cSPI.cSPILog.LogStop();
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogStop();
       }
     }
 
@@ -310,7 +310,7 @@ namespace SyncPreview
       int RoutineIdx = 0;
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.SyncPreview_Loaded", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.SyncPreview_Loaded", MELRADEXBase.EnterExitTraceLevels.Methods);
         // The global is set before AppInit because _SetBusyIndicator reaches the window through
         // it.
         GlobalsPreview.cSyncPreview = this;
@@ -323,9 +323,9 @@ namespace SyncPreview
         }
 
         cStatusBarMsg = new StatusBarMsg();
-        cStatusBarMsg.StatusMsg = SPIBaseSource.SPI_Msg(6213);
+        cStatusBarMsg.StatusMsg = MELRADEXBaseSource.MELRADEX_Msg(6213);
         cStatusBarMsg.FileListStatusMsg = "";
-        cStatusBarMsg.BusyIndicatorMessage = SPIBaseSource.SPI_Msg(6211) + SPIBaseSource.SPI_Msg(6212);
+        cStatusBarMsg.BusyIndicatorMessage = MELRADEXBaseSource.MELRADEX_Msg(6211) + MELRADEXBaseSource.MELRADEX_Msg(6212);
         StatusBar.DataContext = cStatusBarMsg;
         BusyIndicator.DataContext = cStatusBarMsg;
 
@@ -338,7 +338,7 @@ namespace SyncPreview
 
         lock (GlobalsPreview.g_LockCurrentStatus)
         {
-          GlobalsPreview.g_CurrentStatus.Messages = SPIBaseSource.SPI_Msg(4386);
+          GlobalsPreview.g_CurrentStatus.Messages = MELRADEXBaseSource.MELRADEX_Msg(4386);
         }
 
         // The saved window size and position are applied before FitOntoScreen below, so a saved
@@ -350,11 +350,11 @@ namespace SyncPreview
         // relation name is shown.
         if ((GlobalsPreview.ScheduleName ?? string.Empty).Length > 0)
         {
-          Title = SPIBaseSource.cSPI.ProductName + " - " + GlobalsPreview.ScheduleName;
+          Title = MELRADEXBaseSource.cMELRADEX.ProductName + " - " + GlobalsPreview.ScheduleName;
         }
         else
         {
-          Title = SPIBaseSource.cSPI.ProductName + " - " + GlobalsPreview.RelationName;
+          Title = MELRADEXBaseSource.cMELRADEX.ProductName + " - " + GlobalsPreview.RelationName;
         }
 
         WPFScreen.FitOntoScreen(this);
@@ -364,11 +364,11 @@ namespace SyncPreview
       }
       catch (Exception ex)
       {
-        SPIBaseSource.SPI_AssertErrAttach(ex);
+        MELRADEXBaseSource.MELRADEX_AssertErrAttach(ex);
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -384,7 +384,7 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.menuExit_Click", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.menuExit_Click", MELRADEXBase.EnterExitTraceLevels.Methods);
         Close();
       }
       catch (Exception ex)
@@ -393,7 +393,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -405,7 +405,7 @@ namespace SyncPreview
       int RoutineIdx = 0;
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.btnHelp_Click", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.btnHelp_Click", MELRADEXBase.EnterExitTraceLevels.Methods);
         GlobalsPreview.cSyncCommon.DisplayHelpTopic("1");
       }
       catch (Exception ex)
@@ -414,7 +414,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -429,27 +429,27 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.About_Click", SPIBase.EnterExitTraceLevels.Methods);
-        if (SPIBaseSource.cSPI.ProductCategory == SPIBase.ProductCategories.SureSyncVSPro)
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.About_Click", MELRADEXBase.EnterExitTraceLevels.Methods);
+        if (MELRADEXBaseSource.cMELRADEX.ProductCategory == MELRADEXBase.ProductCategories.SureSyncVSPro)
         {
-          ModuleDesc = SPIBaseSource.SPI_Msg(3994);
+          ModuleDesc = MELRADEXBaseSource.MELRADEX_Msg(3994);
         }
         else
         {
-          ModuleDesc = SPIBaseSource.SPI_Msg(3415);
+          ModuleDesc = MELRADEXBaseSource.MELRADEX_Msg(3415);
         }
 
-        aboutForm = new About(SPIBaseSource.cSPI);
+        aboutForm = new About(MELRADEXBaseSource.cMELRADEX);
         aboutForm.Owner = this;
         // The build number shown is the FileBuildPart of this assembly's file version.
-        aboutForm.DisplayAbout(SPIBaseSource.cSPI.ProductName, ModuleDesc, "1997-" + System.DateTime.Now.Year.ToString(), SPIBaseSource.SPI_ProductVersion() + " (" + FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly().Location).FileBuildPart.ToString() + ")", "", "", "");
+        aboutForm.DisplayAbout(MELRADEXBaseSource.cMELRADEX.ProductName, ModuleDesc, "1997-" + System.DateTime.Now.Year.ToString(), MELRADEXBaseSource.MELRADEX_ProductVersion() + " (" + FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly().Location).FileBuildPart.ToString() + ")", "", "", "");
       }
       catch (Exception ex)
       {
         GlobalsPreview.PreviewAssertNotify(ex);
       }
       // SPIExit runs after the catch rather than in a finally.
-      SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+      MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
     }
 
     //------------------------------------------------------------------------
@@ -461,9 +461,9 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.btnWebSite_Click", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.btnWebSite_Click", MELRADEXBase.EnterExitTraceLevels.Methods);
         // The site host is built from the product name, and the default browser opens it.
-        Process.Start("http://" + SPIBaseSource.cSPI.ProductName + ".com");
+        Process.Start("http://" + MELRADEXBaseSource.cMELRADEX.ProductName + ".com");
       }
       catch (Exception ex)
       {
@@ -471,7 +471,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -485,7 +485,7 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.NodesTree_LoadOnDemand", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.NodesTree_LoadOnDemand", MELRADEXBase.EnterExitTraceLevels.Methods);
         RadTreeViewItem FolderItem = (RadTreeViewItem)e.OriginalSource;
         if (((TreeNodeItem)FolderItem.Item).Children.Count == 0)
         {
@@ -499,7 +499,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -516,7 +516,7 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.NodesTree_SelectionChanged", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.NodesTree_SelectionChanged", MELRADEXBase.EnterExitTraceLevels.Methods);
         if (NodesTree.SelectedItem != null)
         {
           // The selected node is kept in SelectedFolder so the Filter Items drop-down can rebuild
@@ -549,7 +549,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -562,7 +562,7 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.btnFilterItemsClearAll_Click", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.btnFilterItemsClearAll_Click", MELRADEXBase.EnterExitTraceLevels.Methods);
         // Each change raises chkFilterItems_Checked, which marks the filter as changed. Closing
         // the drop-down then rebuilds the list.
         chkDisplayAdds.IsChecked = false;
@@ -579,7 +579,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -592,7 +592,7 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.btnFilterItemsSetAll_Click", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.btnFilterItemsSetAll_Click", MELRADEXBase.EnterExitTraceLevels.Methods);
         chkDisplayAdds.IsChecked = true;
         chkDisplayReplaces.IsChecked = true;
         chkDisplayDeletes.IsChecked = true;
@@ -607,7 +607,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -627,7 +627,7 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.Help_CanExecute", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.Help_CanExecute", MELRADEXBase.EnterExitTraceLevels.Methods);
         e.CanExecute = true;
       }
       catch (Exception ex)
@@ -636,7 +636,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -650,7 +650,7 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.Help_Executed", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.Help_Executed", MELRADEXBase.EnterExitTraceLevels.Methods);
         GlobalsPreview.cSyncCommon.DisplayHelpTopic(m_HelpTopicId);
         e.Handled = true;
       }
@@ -660,7 +660,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -670,7 +670,7 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.Actions_GotFocus", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.Actions_GotFocus", MELRADEXBase.EnterExitTraceLevels.Methods);
         // F1 and the Help command open whichever topic id was set last by the area in use.
         m_HelpTopicId = "82";
       }
@@ -680,7 +680,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -697,7 +697,7 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.BuildTreeView", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.BuildTreeView", MELRADEXBase.EnterExitTraceLevels.Methods);
         // The tree view sets its own help topic id.
         m_HelpTopicId = "81";
 
@@ -735,7 +735,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -748,15 +748,15 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.BuildFileList", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.BuildFileList", MELRADEXBase.EnterExitTraceLevels.Methods);
         SetBusyIndicator(true, false);
-        cStatusBarMsg.StatusMsg = SPIBaseSource.SPI_Msg(5463);
+        cStatusBarMsg.StatusMsg = MELRADEXBaseSource.MELRADEX_Msg(5463);
         cStatusBarMsg.FileListStatusMsg = "";
-        cStatusBarMsg.BusyIndicatorMessage = SPIBaseSource.SPI_Msg(5464);
+        cStatusBarMsg.BusyIndicatorMessage = MELRADEXBaseSource.MELRADEX_Msg(5464);
 
-        if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
+        if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
         {
-          SPIBaseSource.cSPI.cSPILog.InsertMsg("BuildFileList called for RelationId=" + RelationId.ToString() + ", FolderId=" + FolderId.ToString(), true, true);
+          MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("BuildFileList called for RelationId=" + RelationId.ToString() + ", FolderId=" + FolderId.ToString(), true, true);
         }
 
         List<Preview> PreviewRows;
@@ -783,7 +783,7 @@ namespace SyncPreview
               // Progress shows every 100 rows, for example "200 of 1234".
               if (Counter % 100 == 0)
               {
-                cStatusBarMsg.BusyIndicatorMessage = SPIBaseSource.SPI_Msg(5464) + "\r\n" + String.Format(SPIBaseSource.SPI_Msg(5465), Counter, PreviewRows.Count);
+                cStatusBarMsg.BusyIndicatorMessage = MELRADEXBaseSource.MELRADEX_Msg(5464) + "\r\n" + String.Format(MELRADEXBaseSource.MELRADEX_Msg(5465), Counter, PreviewRows.Count);
               }
               // Bit 16 is the directory attribute. Folder rows are dropped unless Folders was
               // ticked when AddPreviewFilter ran.
@@ -809,9 +809,9 @@ namespace SyncPreview
                   }
                   if (!Process)
                   {
-                    if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
+                    if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
                     {
-                      SPIBaseSource.cSPI.cSPILog.InsertMsg("'" + PreviewRow.FileName + "' skipped due to path filter", true, true);
+                      MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("'" + PreviewRow.FileName + "' skipped due to path filter", true, true);
                     }
                     continue;
                   }
@@ -859,10 +859,10 @@ namespace SyncPreview
       finally
       {
         // The busy indicator is cleared even when the query failed.
-        cStatusBarMsg.StatusMsg = SPIBaseSource.SPI_Msg(5442);
+        cStatusBarMsg.StatusMsg = MELRADEXBaseSource.MELRADEX_Msg(5442);
         cStatusBarMsg.FileListStatusMsg = "";
         SetBusyIndicator(false, false);
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -878,11 +878,11 @@ namespace SyncPreview
       FileDetails = null;
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.BuildFilePreviewItem", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.BuildFilePreviewItem", MELRADEXBase.EnterExitTraceLevels.Methods);
         Guid RootPathKey;
-        if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
+        if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
         {
-          SPIBaseSource.cSPI.cSPILog.InsertMsg("BuildFilePreviewItem called for '" + PreviewRow.FileName + "'", true, true);
+          MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("BuildFilePreviewItem called for '" + PreviewRow.FileName + "'", true, true);
         }
 
         // Only the first row of a file builds the item and its header fields. Later rows of the
@@ -936,52 +936,52 @@ namespace SyncPreview
           switch ((SureSyncEnums.RuleMethods)GlobalsPreview.g_RulesList.Where(r => r.RelationId == PreviewRow.RelationId && r.RuleNumber == PreviewRow.RuleNum).Select(r => r.Method).FirstOrDefault())
           {
             case SureSyncEnums.RuleMethods.DoNothing:
-              FileDetails.Method = SPIBaseSource.SPI_Msg(1961);
+              FileDetails.Method = MELRADEXBaseSource.MELRADEX_Msg(1961);
               break;
             case SureSyncEnums.RuleMethods.Mirror:
-              FileDetails.Method = SPIBaseSource.SPI_Msg(728);
+              FileDetails.Method = MELRADEXBaseSource.MELRADEX_Msg(728);
               break;
             case SureSyncEnums.RuleMethods.UpdatePlusDelete:
-              FileDetails.Method = SPIBaseSource.SPI_Msg(2071);
+              FileDetails.Method = MELRADEXBaseSource.MELRADEX_Msg(2071);
               break;
             case SureSyncEnums.RuleMethods.Update:
-              FileDetails.Method = SPIBaseSource.SPI_Msg(2069);
+              FileDetails.Method = MELRADEXBaseSource.MELRADEX_Msg(2069);
               break;
             case SureSyncEnums.RuleMethods.UpdatePlusDeleteBothDirections:
-              FileDetails.Method = SPIBaseSource.SPI_Msg(2072);
+              FileDetails.Method = MELRADEXBaseSource.MELRADEX_Msg(2072);
               break;
             case SureSyncEnums.RuleMethods.ArchivePlusReorgPlusDelete:
-              FileDetails.Method = SPIBaseSource.SPI_Msg(5469);
+              FileDetails.Method = MELRADEXBaseSource.MELRADEX_Msg(5469);
               break;
             case SureSyncEnums.RuleMethods.ArchiveOnly:
-              FileDetails.Method = SPIBaseSource.SPI_Msg(4070);
+              FileDetails.Method = MELRADEXBaseSource.MELRADEX_Msg(4070);
               break;
             case SureSyncEnums.RuleMethods.MirrorDestMirrorMultipleSources:
-              FileDetails.Method = SPIBaseSource.SPI_Msg(2067);
+              FileDetails.Method = MELRADEXBaseSource.MELRADEX_Msg(2067);
               break;
             case SureSyncEnums.RuleMethods.ReplicateDestReplicaMultipleSources:
-              FileDetails.Method = SPIBaseSource.SPI_Msg(1763);
+              FileDetails.Method = MELRADEXBaseSource.MELRADEX_Msg(1763);
               break;
             case SureSyncEnums.RuleMethods.MultiMirror:
               FileDetails.Method = "Multi-Mirror";
               break;
             case SureSyncEnums.RuleMethods.UpdateMultiSources:
-              FileDetails.Method = SPIBaseSource.SPI_Msg(2070);
+              FileDetails.Method = MELRADEXBaseSource.MELRADEX_Msg(2070);
               break;
             case SureSyncEnums.RuleMethods.RestoreBackedUp:
-              FileDetails.Method = SPIBaseSource.SPI_Msg(6451);
+              FileDetails.Method = MELRADEXBaseSource.MELRADEX_Msg(6451);
               break;
             case SureSyncEnums.RuleMethods.RestoreSelectedVersion:
-              FileDetails.Method = SPIBaseSource.SPI_Msg(6452);
+              FileDetails.Method = MELRADEXBaseSource.MELRADEX_Msg(6452);
               break;
             case SureSyncEnums.RuleMethods.PositionalMergeMaster:
-              FileDetails.Method = SPIBaseSource.SPI_Msg(6453);
+              FileDetails.Method = MELRADEXBaseSource.MELRADEX_Msg(6453);
               break;
             case SureSyncEnums.RuleMethods.ArchiveAddSubFolder:
-              FileDetails.Method = SPIBaseSource.SPI_Msg(1767);
+              FileDetails.Method = MELRADEXBaseSource.MELRADEX_Msg(1767);
               break;
             default:
-              FileDetails.Method = SPIBaseSource.SPI_Msg(1851);
+              FileDetails.Method = MELRADEXBaseSource.MELRADEX_Msg(1851);
               break;
           }
         }
@@ -1058,7 +1058,7 @@ namespace SyncPreview
           // because no file exists there yet.
           if (Action == FileTaskRequest.ActionRequests.Replace || Action == FileTaskRequest.ActionRequests.ReplaceWithChild)
           {
-            if (FileData.ModDate <= SPIBase.DBDateZero)
+            if (FileData.ModDate <= MELRADEXBase.DBDateZero)
             {
               Action = FileTaskRequest.ActionRequests.Add;
             }
@@ -1074,9 +1074,9 @@ namespace SyncPreview
           }
         }
 
-        if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
+        if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
         {
-          SPIBaseSource.cSPI.cSPILog.InsertMsg("FilePreviewItem built for " + FileDetails.FileName, true, true);
+          MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("FilePreviewItem built for " + FileDetails.FileName, true, true);
         }
       }
       catch (Exception ex)
@@ -1085,7 +1085,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
       return FileDetails;
     }
@@ -1100,7 +1100,7 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.BuildFilterPathsColl", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.BuildFilterPathsColl", MELRADEXBase.EnterExitTraceLevels.Methods);
         // GlobalsPreview.RelationId is also read by the override code to choose all-path
         // destinations.
         GlobalsPreview.RelationId = CurRelationId;
@@ -1138,7 +1138,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -1163,7 +1163,7 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.SendCancelJob", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.SendCancelJob", MELRADEXBase.EnterExitTraceLevels.Methods);
         // This also guards against sending twice. The Cancel command and the Closed handler both
         // reach this method, and the second call finds g_CancellingPreview set or the job id
         // cleared.
@@ -1180,7 +1180,7 @@ namespace SyncPreview
         Command.DBGuid = new Guid(GlobalsPreview.cSyncCommon.GetDatabaseGUID(false));
         Command.FolderId = 0;
         Command.JobId = GlobalsPreview.g_JobIdForJob;
-        Command.PermissionsGranted = SPIEnums.PermissionGrantedFlags.NoPermission;
+        Command.PermissionsGranted = MELRADEXEnums.PermissionGrantedFlags.NoPermission;
         Command.RelationId = 0;
         Command.RequestorGroups = GlobalsPreview.SecurityUserGroups;
 
@@ -1188,14 +1188,14 @@ namespace SyncPreview
 
         if (Command.ExData != null)
         {
-          SPIExceptionData ExData = Command.ExData;
+          MELRADEXExceptionData ExData = Command.ExData;
           ContentControl Owner = this;
           // During unload the window is going away, so the alert is shown without an owner.
           if (m_Unloading)
           {
             Owner = null;
           }
-          GlobalsPreview.g_WPFThemes.DisplayAlert(SPIBaseSource.SPI_Msg(4388) + "\r\n" + ExData.Message, Owner);
+          GlobalsPreview.g_WPFThemes.DisplayAlert(MELRADEXBaseSource.MELRADEX_Msg(4388) + "\r\n" + ExData.Message, Owner);
         }
         // Clearing the job id makes later cancel or run requests from this window do nothing.
         GlobalsPreview.g_JobIdForJob = Guid.Empty; 
@@ -1214,7 +1214,7 @@ namespace SyncPreview
           Close();
         }
         SetBusyIndicator(false, false);
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -1227,7 +1227,7 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.SendRunFromPreview", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.SendRunFromPreview", MELRADEXBase.EnterExitTraceLevels.Methods);
         if (GlobalsPreview.g_JobIdForJob == Guid.Empty || GlobalsPreview.StatusServer == null)
         {
           return;
@@ -1239,7 +1239,7 @@ namespace SyncPreview
         Command.DBGuid = new Guid(GlobalsPreview.cSyncCommon.GetDatabaseGUID(false));
         Command.FolderId = 0;
         Command.JobId = GlobalsPreview.g_JobIdForJob;
-        Command.PermissionsGranted = SPIEnums.PermissionGrantedFlags.NoPermission;
+        Command.PermissionsGranted = MELRADEXEnums.PermissionGrantedFlags.NoPermission;
         Command.RelationId = 0;
         Command.RequestorGroups = GlobalsPreview.SecurityUserGroups;
 
@@ -1249,7 +1249,7 @@ namespace SyncPreview
         // cancel.
         if (Command.ExData != null)
         {
-          GlobalsPreview.g_WPFThemes.DisplayAlert(SPIBaseSource.SPI_Msg(5476) + "\r\n" + Command.ExData.Message, this);
+          GlobalsPreview.g_WPFThemes.DisplayAlert(MELRADEXBaseSource.MELRADEX_Msg(5476) + "\r\n" + Command.ExData.Message, this);
           return;
         }
 
@@ -1283,10 +1283,10 @@ namespace SyncPreview
         {
           Args.Append(" /T");
         }
-        if (SPIBaseSource.cSPI.cSPILog.LogFolder.Length > 0)
+        if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogFolder.Length > 0)
         {
           Args.Append(" /P\"");
-          Args.Append(SPIBaseSource.cSPI.cSPILog.LogFolder);
+          Args.Append(MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogFolder);
           Args.Append("\"");
         }
 
@@ -1319,7 +1319,7 @@ namespace SyncPreview
 
         Process Proc;
         Proc = new Process();
-        Proc.StartInfo.WorkingDirectory = SPIBaseSource.AppPath;
+        Proc.StartInfo.WorkingDirectory = MELRADEXBaseSource.AppPath;
         Proc.StartInfo.FileName = "SyncStatusD.exe";
         Proc.StartInfo.Arguments = Args.ToString();
         Proc.StartInfo.ErrorDialog = false;
@@ -1329,7 +1329,7 @@ namespace SyncPreview
         Proc.StartInfo.Verb = "Open";
         Proc.Start();
 
-        SPIBaseSource.cSPI.cSPILog.InsertMsg("FileSyncArgs=" + Args.ToString() + "\r\nWorkingDirectory=" + Proc.StartInfo.WorkingDirectory, true, true);
+        MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("FileSyncArgs=" + Args.ToString() + "\r\nWorkingDirectory=" + Proc.StartInfo.WorkingDirectory, true, true);
         this.Close();
       }
       catch (Exception ex)
@@ -1338,7 +1338,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -1352,7 +1352,7 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.StartJobLog", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.StartJobLog", MELRADEXBase.EnterExitTraceLevels.Methods);
 
         // The connection details are copied under the status lock because another thread updates
         // g_CurrentStatus.
@@ -1373,7 +1373,7 @@ namespace SyncPreview
         // An ExecId of zero means there is no run to show a log for yet.
         if (JobExecId == 0 || GlobalsPreview.g_CurrentStatus.DBConnectInfo == null)
         {
-          GlobalsPreview.g_WPFThemes.DisplayAlert(SPIBaseSource.SPI_Msg(5477), this);
+          GlobalsPreview.g_WPFThemes.DisplayAlert(MELRADEXBaseSource.MELRADEX_Msg(5477), this);
           return;
         }
 
@@ -1383,7 +1383,7 @@ namespace SyncPreview
         Command.DBGuid = GlobalsPreview.g_DBGuid;
         Command.FolderId = 0;
         Command.JobId = GlobalsPreview.g_JobIdForJob;
-        Command.PermissionsGranted = SPIEnums.PermissionGrantedFlags.NoPermission;
+        Command.PermissionsGranted = MELRADEXEnums.PermissionGrantedFlags.NoPermission;
         Command.RelationId = 0;
         Command.RequestorGroups = GlobalsPreview.SecurityUserGroups;
 
@@ -1395,34 +1395,34 @@ namespace SyncPreview
           // the argument is " /X42".
           if (Command.ExData != null)
           {
-            Command.PermissionsGranted = SPIEnums.PermissionGrantedFlags.LocalNeedToUse;
+            Command.PermissionsGranted = MELRADEXEnums.PermissionGrantedFlags.LocalNeedToUse;
           }
         }
         catch (Exception)
         {
-          Command.PermissionsGranted = SPIEnums.PermissionGrantedFlags.LocalNeedToUse;
+          Command.PermissionsGranted = MELRADEXEnums.PermissionGrantedFlags.LocalNeedToUse;
         }
 
-        if ((Command.PermissionsGranted & SPIEnums.PermissionGrantedFlags.LocalNeedToUse) != 0)
+        if ((Command.PermissionsGranted & MELRADEXEnums.PermissionGrantedFlags.LocalNeedToUse) != 0)
         {
           GlobalsPreview.cSyncCommon.ShowJobLog(" /X" + JobExecId.ToString());
           return;
         }
 
         // The server answered without asking for a local view, so only a message is shown here.
-        GlobalsPreview.g_WPFThemes.DisplayAlert(SPIBaseSource.SPI_Msg(5478), this);
+        GlobalsPreview.g_WPFThemes.DisplayAlert(MELRADEXBaseSource.MELRADEX_Msg(5478), this);
       }
-      catch (SPIException exSPI)
+      catch (MELRADEXException exSPI)
       {
-        GlobalsPreview.g_WPFThemes.DisplayAlert(SPIBaseSource.SPI_Msg(5479) + SPIException.SPI_ExceptionMessage(exSPI), this);
+        GlobalsPreview.g_WPFThemes.DisplayAlert(MELRADEXBaseSource.MELRADEX_Msg(5479) + MELRADEXException.MELRADEX_ExceptionMessage(exSPI), this);
       }
       catch (Exception ex)
       {
-        GlobalsPreview.PreviewAssertNotify(ex, SPIBaseSource.SPI_Msg(5479));
+        GlobalsPreview.PreviewAssertNotify(ex, MELRADEXBaseSource.MELRADEX_Msg(5479));
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
 
     }
@@ -1446,18 +1446,18 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.RegistryValuesGet", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.RegistryValuesGet", MELRADEXBase.EnterExitTraceLevels.Methods);
 
         // The key is opened read-only and created when missing, so the first run reads only
         // defaults.
-        RegKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(SPIBaseSource.cSPI.ProductRegBaseKeyWithVer + "\\Preview", false);
+        RegKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(MELRADEXBaseSource.cMELRADEX.ProductRegBaseKeyWithVer + "\\Preview", false);
         if (RegKey == null)
         {
-          RegKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(SPIBaseSource.cSPI.ProductRegBaseKeyWithVer + "\\Preview");
+          RegKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(MELRADEXBaseSource.cMELRADEX.ProductRegBaseKeyWithVer + "\\Preview");
           if (RegKey == null)
           {
-            SPIBaseSource.cSPI.SPI_ErrAttach(1010, "Unable to open registry key: " + SPIBaseSource.cSPI.ProductRegBaseKeyWithVer + "\\Preview");
-            SPIBaseSource.cSPI.SPI_ErrRaise();
+            MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrAttach(1010, "Unable to open registry key: " + MELRADEXBaseSource.cMELRADEX.ProductRegBaseKeyWithVer + "\\Preview");
+            MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrRaise();
           }
         }
 
@@ -1540,7 +1540,7 @@ namespace SyncPreview
           RegKey.Close();
           RegKey = null;
         }
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -1553,16 +1553,16 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.RegistryValuesSet", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.RegistryValuesSet", MELRADEXBase.EnterExitTraceLevels.Methods);
 
-        RegKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(SPIBaseSource.cSPI.ProductRegBaseKeyWithVer + "\\Preview", true);
+        RegKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(MELRADEXBaseSource.cMELRADEX.ProductRegBaseKeyWithVer + "\\Preview", true);
         if (RegKey == null)
         {
-          RegKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(SPIBaseSource.cSPI.ProductRegBaseKeyWithVer + "\\Preview");
+          RegKey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(MELRADEXBaseSource.cMELRADEX.ProductRegBaseKeyWithVer + "\\Preview");
           if (RegKey == null)
           {
-            SPIBaseSource.cSPI.SPI_ErrAttach(1010, "Unable to open registry key: " + SPIBaseSource.cSPI.ProductRegBaseKeyWithVer + "\\Preview");
-            SPIBaseSource.cSPI.SPI_ErrRaise();
+            MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrAttach(1010, "Unable to open registry key: " + MELRADEXBaseSource.cMELRADEX.ProductRegBaseKeyWithVer + "\\Preview");
+            MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrRaise();
           }
         }
 
@@ -1595,7 +1595,7 @@ namespace SyncPreview
           RegKey.Close();
           RegKey = null;
         }
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -1615,11 +1615,11 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.ProcessOverrideRequest", SPIBase.EnterExitTraceLevels.Methods);
-        cStatusBarMsg.StatusMsg = SPIBaseSource.SPI_Msg(3570);
-        if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.ProcessOverrideRequest", MELRADEXBase.EnterExitTraceLevels.Methods);
+        cStatusBarMsg.StatusMsg = MELRADEXBaseSource.MELRADEX_Msg(3570);
+        if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
         {
-          SPIBaseSource.cSPI.cSPILog.InsertMsg("Action=" + Action.ToString() + ", AlterAllPaths=" + AlterAllPaths.ToString() + ", AskForPaths=" + AskForPaths.ToString(), true, true);
+          MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("Action=" + Action.ToString() + ", AlterAllPaths=" + AlterAllPaths.ToString() + ", AskForPaths=" + AskForPaths.ToString(), true, true);
         }
 
         SelectedFile = null;
@@ -1646,7 +1646,7 @@ namespace SyncPreview
         }
         else
         {
-          GlobalsPreview.g_WPFThemes.DisplayAlert(SPIBaseSource.SPI_Msg(3571) + SPIBaseSource.SPI_Msg(3572), this);
+          GlobalsPreview.g_WPFThemes.DisplayAlert(MELRADEXBaseSource.MELRADEX_Msg(3571) + MELRADEXBaseSource.MELRADEX_Msg(3572), this);
           return;
         }
 
@@ -1769,8 +1769,8 @@ namespace SyncPreview
       }
       finally
       {
-        cStatusBarMsg.StatusMsg = SPIBaseSource.SPI_Msg(5442);
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        cStatusBarMsg.StatusMsg = MELRADEXBaseSource.MELRADEX_Msg(5442);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -1784,11 +1784,11 @@ namespace SyncPreview
       
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.OverrideFolder", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.OverrideFolder", MELRADEXBase.EnterExitTraceLevels.Methods);
 
-        if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
+        if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
         {
-          SPIBaseSource.cSPI.cSPILog.InsertMsg("Overriding '" + SelectedFolder.DisplayName + "' with Action=" + Action.ToString(), true, true);
+          MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("Overriding '" + SelectedFolder.DisplayName + "' with Action=" + Action.ToString(), true, true);
         }
 
         string FullFolderName = SelectedFolder.FullPath;
@@ -1835,22 +1835,22 @@ namespace SyncPreview
           {
             case GlobalsPreview.OverrideMethods.Skip:
               {
-                YesNoCancel = MessageBox.Show(SPIBaseSource.SPI_Msg(1714, FullFolderName), SPIBaseSource.SPI_Msg(1715), MessageBoxButton.YesNoCancel, MessageBoxImage.Question);
+                YesNoCancel = MessageBox.Show(MELRADEXBaseSource.MELRADEX_Msg(1714, FullFolderName), MELRADEXBaseSource.MELRADEX_Msg(1715), MessageBoxButton.YesNoCancel, MessageBoxImage.Question);
                 break;
               }
             case GlobalsPreview.OverrideMethods.UndoOverride:
               {
-                YesNoCancel = MessageBox.Show(SPIBaseSource.SPI_Msg(1716, FullFolderName), SPIBaseSource.SPI_Msg(1715), MessageBoxButton.YesNoCancel, MessageBoxImage.Question);
+                YesNoCancel = MessageBox.Show(MELRADEXBaseSource.MELRADEX_Msg(1716, FullFolderName), MELRADEXBaseSource.MELRADEX_Msg(1715), MessageBoxButton.YesNoCancel, MessageBoxImage.Question);
                 break;
               }
             case GlobalsPreview.OverrideMethods.Compare:
               {
-                YesNoCancel = MessageBox.Show(SPIBaseSource.SPI_Msg(2194) + "\r\n" + FullFolderName, SPIBaseSource.SPI_Msg(1715), MessageBoxButton.YesNoCancel, MessageBoxImage.Question);
+                YesNoCancel = MessageBox.Show(MELRADEXBaseSource.MELRADEX_Msg(2194) + "\r\n" + FullFolderName, MELRADEXBaseSource.MELRADEX_Msg(1715), MessageBoxButton.YesNoCancel, MessageBoxImage.Question);
                 break;
               }
             default:
               {
-                YesNoCancel = MessageBox.Show(SPIBaseSource.SPI_Msg(1717, FullFolderName), SPIBaseSource.SPI_Msg(1715), MessageBoxButton.YesNoCancel, MessageBoxImage.Question);
+                YesNoCancel = MessageBox.Show(MELRADEXBaseSource.MELRADEX_Msg(1717, FullFolderName), MELRADEXBaseSource.MELRADEX_Msg(1715), MessageBoxButton.YesNoCancel, MessageBoxImage.Question);
                 break;
               }
           }
@@ -1948,12 +1948,12 @@ namespace SyncPreview
                 TargetFilePreviewRow.ArchiveType = ExistingPreviewRows[0].ArchiveType;
                 TargetFilePreviewRow.NumVersions = ExistingPreviewRows[0].NumVersions;
                 TargetFilePreviewRow.ArchiveSelVerNum = ExistingPreviewRows[0].ArchiveSelVerNum;
-                TargetFilePreviewRow.SourceModDate = SPIBase.DBDateZero;
-                TargetFilePreviewRow.SourceCreateDate = SPIBase.DBDateZero;
+                TargetFilePreviewRow.SourceModDate = MELRADEXBase.DBDateZero;
+                TargetFilePreviewRow.SourceCreateDate = MELRADEXBase.DBDateZero;
                 TargetFilePreviewRow.SourceFileSize = 0;
                 TargetFilePreviewRow.SourceAttr = 0;
-                TargetFilePreviewRow.DestModDate = SPIBase.DBDateZero;
-                TargetFilePreviewRow.DestCreateDate = SPIBase.DBDateZero;
+                TargetFilePreviewRow.DestModDate = MELRADEXBase.DBDateZero;
+                TargetFilePreviewRow.DestCreateDate = MELRADEXBase.DBDateZero;
                 TargetFilePreviewRow.DestFileSize = 0;
                 TargetFilePreviewRow.DestAttr = 0;
                 TargetFilePreviewRow.Flags = (int)ActionStateCodes.AttrUserAction;
@@ -2027,7 +2027,7 @@ namespace SyncPreview
 
                   if (VersionList != null && VersionList.Count > 0)
                   {
-                    SelectVersionForm VersionSelect = new SelectVersionForm(SPIBaseSource.cSPI.SPI_BackslashAtEnd(SelectedFolder.FullPath, @"\") + PreviewRow.FileName, VersionList);
+                    SelectVersionForm VersionSelect = new SelectVersionForm(MELRADEXBaseSource.cMELRADEX.MELRADEX_BackslashAtEnd(SelectedFolder.FullPath, @"\") + PreviewRow.FileName, VersionList);
                     VersionSelect.Owner = this;
                     // Cancelling or skipping in the version dialog leaves SelectedVersion null,
                     // and the file is still overridden without a version.
@@ -2081,7 +2081,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
 
       return RetVal;
@@ -2097,20 +2097,20 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.OverrideFile", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.OverrideFile", MELRADEXBase.EnterExitTraceLevels.Methods);
 
-        if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
+        if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
         {
-          SPIBaseSource.cSPI.cSPILog.InsertMsg("Overriding '" + SelectedFile.FileName + "' with Action=" + Action.ToString(), true, true);
+          MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("Overriding '" + SelectedFile.FileName + "' with Action=" + Action.ToString(), true, true);
         }
 
         // The first per-path entry decides whether this item is a folder. A folder returns false,
         // and ProcessOverrideRequest then stops processing the remaining selected files.
         if (SelectedFile.FileDetailsForPaths.Values.ElementAtOrDefault(0).Attr.HasFlag(FileAttributes.Directory))
         {
-          if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
+          if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
           {
-            SPIBaseSource.cSPI.cSPILog.InsertMsg("'" + SelectedFile.FileName + "' is a folder, override skipped", true, true);
+            MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("'" + SelectedFile.FileName + "' is a folder, override skipped", true, true);
           }
           return RetVal;
         }
@@ -2208,8 +2208,8 @@ namespace SyncPreview
             TargetFilePreviewRow.ArchiveType = (byte)SelectedFile.ArchiveType;
             TargetFilePreviewRow.NumVersions = (short)SelectedFile.NumVersions;
             TargetFilePreviewRow.ArchiveSelVerNum = SelectedFile.ArchiveSelVerNum;
-            TargetFilePreviewRow.DestModDate = SPIBase.DBDateZero;
-            TargetFilePreviewRow.DestCreateDate = SPIBase.DBDateZero;
+            TargetFilePreviewRow.DestModDate = MELRADEXBase.DBDateZero;
+            TargetFilePreviewRow.DestCreateDate = MELRADEXBase.DBDateZero;
             TargetFilePreviewRow.DestFileSize = 0;
             TargetFilePreviewRow.DestAttr = 0;
             TargetFilePreviewRow.Flags = (int)ActionStateCodes.AttrUserAction;
@@ -2245,8 +2245,8 @@ namespace SyncPreview
             }
             else
             {
-              TargetFilePreviewRow.SourceModDate = SPIBase.DBDateZero;
-              TargetFilePreviewRow.SourceCreateDate = SPIBase.DBDateZero;
+              TargetFilePreviewRow.SourceModDate = MELRADEXBase.DBDateZero;
+              TargetFilePreviewRow.SourceCreateDate = MELRADEXBase.DBDateZero;
               TargetFilePreviewRow.SourceFileSize = 0;
               TargetFilePreviewRow.SourceAttr = 0;
             }
@@ -2310,7 +2310,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
 
       return RetVal;
@@ -2361,7 +2361,7 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.GetFileActionIconString", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.GetFileActionIconString", MELRADEXBase.EnterExitTraceLevels.Methods);
         FileAction = (FileTaskRequest.ActionRequests)InpFileAction;
         switch (FileAction)
         {
@@ -2544,7 +2544,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
       return IconStyle;
     }
@@ -2604,7 +2604,7 @@ namespace SyncPreview
         IncludeReplace = Convert.ToBoolean(chkDisplayReplaces.IsChecked);
         IncludeAdds = Convert.ToBoolean(chkDisplayAdds.IsChecked);
         // DBDateZero is copied into a local so the query compares against a plain value.
-        DateZero = SPIBase.DBDateZero;
+        DateZero = MELRADEXBase.DBDateZero;
         // An empty ActionsList means no filter at all, whatever the Source box says. After Clear
         // All every row is shown.
         FinalQuery = FinalQuery.Where(r => ActionsList.Contains(r.FileAction)
@@ -2625,7 +2625,7 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.RunJobNowCommand_Executed", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.RunJobNowCommand_Executed", MELRADEXBase.EnterExitTraceLevels.Methods);
         await SendRunFromPreview();
       }
       catch (Exception ex)
@@ -2634,7 +2634,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -2653,8 +2653,8 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.CancelJobCommand_Executed", SPIBase.EnterExitTraceLevels.Methods);
-        cStatusBarMsg.BusyIndicatorMessage = SPIBaseSource.SPI_Msg(6454);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.CancelJobCommand_Executed", MELRADEXBase.EnterExitTraceLevels.Methods);
+        cStatusBarMsg.BusyIndicatorMessage = MELRADEXBaseSource.MELRADEX_Msg(6454);
         SetBusyIndicator(true, false);
         await SendCancelJob();
       }
@@ -2664,7 +2664,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -2683,7 +2683,7 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.OverrideCommand_Executed", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.OverrideCommand_Executed", MELRADEXBase.EnterExitTraceLevels.Methods);
         m_HelpTopicId = "84";
       }
       catch (Exception ex)
@@ -2692,7 +2692,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -2727,7 +2727,7 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.FilterItemsCommand_Executed", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.FilterItemsCommand_Executed", MELRADEXBase.EnterExitTraceLevels.Methods);
         // When the drop-down is closed, the change flag is reset. Only check-box changes made
         // after that trigger a rebuild on close.
         if (btnFilterItemsDropDown.IsOpen)
@@ -2745,7 +2745,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -2768,7 +2768,7 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.FilterPathsCommand_Executed", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.FilterPathsCommand_Executed", MELRADEXBase.EnterExitTraceLevels.Methods);
         if (btnFilterPathsDropDown.IsOpen)
         {
           m_HelpTopicId = "83";
@@ -2780,7 +2780,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -2802,7 +2802,7 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.JobLogCommand_Executed", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.JobLogCommand_Executed", MELRADEXBase.EnterExitTraceLevels.Methods);
         await StartJobLog();
       }
       catch (Exception ex)
@@ -2811,7 +2811,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -2829,7 +2829,7 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.OverrideCopyCommand_Executed", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.OverrideCopyCommand_Executed", MELRADEXBase.EnterExitTraceLevels.Methods);
         // KeepOpen is cleared so the override drop-down closes before the path dialog appears.
         btnOverrideDropDown.KeepOpen = false;
         // ProcessOverrideRequest is async void and is not awaited. This handler returns while the
@@ -2842,7 +2842,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -2872,7 +2872,7 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.OverrideMoveCommand_Executed", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.OverrideMoveCommand_Executed", MELRADEXBase.EnterExitTraceLevels.Methods);
         ProcessOverrideRequest(GlobalsPreview.OverrideMethods.Move, false, true);
       }
       catch (Exception ex)
@@ -2881,7 +2881,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -2911,7 +2911,7 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.btnOverrideSkipAll_Click", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.btnOverrideSkipAll_Click", MELRADEXBase.EnterExitTraceLevels.Methods);
         // Skip on all paths needs no dialog because every root of the relation is targeted.
         ProcessOverrideRequest(GlobalsPreview.OverrideMethods.Skip, true, false);
       }
@@ -2921,7 +2921,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -2951,7 +2951,7 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.OverrideSkipSomeCommand_Executed", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.OverrideSkipSomeCommand_Executed", MELRADEXBase.EnterExitTraceLevels.Methods);
         ProcessOverrideRequest(GlobalsPreview.OverrideMethods.Skip, false, true);
       }
       catch (Exception ex)
@@ -2960,7 +2960,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -2990,7 +2990,7 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.OverrideDeleteAllCommand_Executed", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.OverrideDeleteAllCommand_Executed", MELRADEXBase.EnterExitTraceLevels.Methods);
         ProcessOverrideRequest(GlobalsPreview.OverrideMethods.Delete, true, false);
       }
       catch (Exception ex)
@@ -2999,7 +2999,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -3029,7 +3029,7 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.OverrideDeleteSomeCommand_Executed", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.OverrideDeleteSomeCommand_Executed", MELRADEXBase.EnterExitTraceLevels.Methods);
         ProcessOverrideRequest(GlobalsPreview.OverrideMethods.Delete, false, true);
       }
       catch (Exception ex)
@@ -3038,7 +3038,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -3068,7 +3068,7 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.OverrideUndoCommand_Executed", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.OverrideUndoCommand_Executed", MELRADEXBase.EnterExitTraceLevels.Methods);
         // Undo needs no path choice because OverrideFile targets every root itself.
         ProcessOverrideRequest(GlobalsPreview.OverrideMethods.UndoOverride, false, false);
       }
@@ -3078,7 +3078,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -3108,12 +3108,12 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.SendBrowseCommand", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.SendBrowseCommand", MELRADEXBase.EnterExitTraceLevels.Methods);
 
         CommandRequest BrowseRequest = new CommandRequest();
         BrowseRequest.CommandType = CommandRequest.CommandTypes.Browse;
-        BrowseRequest.ProgramType = SPIBase.SPIProgramIds.SyncRam;
-        BrowseRequest.PermissionsGranted = SPIEnums.PermissionGrantedFlags.NoPermission;
+        BrowseRequest.ProgramType = MELRADEXBase.MELRADEXProgramIds.SyncRam;
+        BrowseRequest.PermissionsGranted = MELRADEXEnums.PermissionGrantedFlags.NoPermission;
         BrowseRequest.RequestorGroups = GlobalsPreview.SecurityUserGroups;
         BrowseRequest.DBGuid = new Guid(GlobalsPreview.cSyncCommon.GetDatabaseGUID(false));
         BrowseRequest.JobId = GlobalsPreview.g_JobIdForJob;
@@ -3130,10 +3130,10 @@ namespace SyncPreview
           // An error ends browsing after it is logged and shown. Chunks merged before it are kept.
           if (BrowseRequest.ExData != null)
           {
-            SPIException SPIExceptionObj = BrowseRequest.ExData.CreateSPIException(SPIBaseSource.cSPI);
-            SPIExceptionObj.AddMessagePrefix(SPIBaseSource.SPI_Msg(5480));
-            GlobalsPreview.cSPIW.SPI_LogEvent(SPIException.SPI_ExceptionMessage(SPIExceptionObj), EventLogEntryType.Warning, 0);
-            GlobalsPreview.g_WPFThemes.DisplayAlert(String.Format(SPIBaseSource.SPI_Msg(5481) + "{0}", SPIExceptionObj.ToString()), null);
+            MELRADEXException SPIExceptionObj = BrowseRequest.ExData.CreateMELRADEXException(MELRADEXBaseSource.cMELRADEX);
+            SPIExceptionObj.AddMessagePrefix(MELRADEXBaseSource.MELRADEX_Msg(5480));
+            GlobalsPreview.cSPIW.SPI_LogEvent(MELRADEXException.MELRADEX_ExceptionMessage(SPIExceptionObj), EventLogEntryType.Warning, 0);
+            GlobalsPreview.g_WPFThemes.DisplayAlert(String.Format(MELRADEXBaseSource.MELRADEX_Msg(5481) + "{0}", SPIExceptionObj.ToString()), null);
             break;
           }
           if (Thread.CurrentThread == Dispatcher.Thread)
@@ -3156,7 +3156,7 @@ namespace SyncPreview
         // The busy indicator is always cleared here, including when OverrideFolder called this
         // without setting it.
         SetBusyIndicator(false, false);
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -3172,12 +3172,12 @@ namespace SyncPreview
       ObservableCollection<ZendaTec.FileVersion> VersionListToReturn = new ObservableCollection<ZendaTec.FileVersion>();
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.GetFileVersions", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.GetFileVersions", MELRADEXBase.EnterExitTraceLevels.Methods);
 
         CommandRequest SelectedVersionsRequest = new CommandRequest();
         SelectedVersionsRequest.CommandType = CommandRequest.CommandTypes.GetFileVersions;
-        SelectedVersionsRequest.ProgramType = SPIBase.SPIProgramIds.SyncRam;
-        SelectedVersionsRequest.PermissionsGranted = SPIEnums.PermissionGrantedFlags.Read;
+        SelectedVersionsRequest.ProgramType = MELRADEXBase.MELRADEXProgramIds.SyncRam;
+        SelectedVersionsRequest.PermissionsGranted = MELRADEXEnums.PermissionGrantedFlags.Read;
         SelectedVersionsRequest.RequestorGroups = GlobalsPreview.SecurityUserGroups;
         SelectedVersionsRequest.DBGuid = new Guid(GlobalsPreview.cSyncCommon.GetDatabaseGUID(false));
         SelectedVersionsRequest.JobId = GlobalsPreview.g_JobIdForJob;
@@ -3191,10 +3191,10 @@ namespace SyncPreview
           await GlobalsPreview.ServiceSet.LocalServiceItem.StatusSendCommandAsync(SelectedVersionsRequest);
           if (SelectedVersionsRequest.ExData != null)
           {
-            SPIException SPIExceptionObj = SelectedVersionsRequest.ExData.CreateSPIException(SPIBaseSource.cSPI);
-            SPIExceptionObj.AddMessagePrefix(SPIBaseSource.SPI_Msg(5480));
-            GlobalsPreview.cSPIW.SPI_LogEvent(SPIException.SPI_ExceptionMessage(SPIExceptionObj), EventLogEntryType.Warning, 0);
-            GlobalsPreview.g_WPFThemes.DisplayAlert(String.Format(SPIBaseSource.SPI_Msg(5482) + "{0}", SPIExceptionObj.ToString()), null);
+            MELRADEXException SPIExceptionObj = SelectedVersionsRequest.ExData.CreateMELRADEXException(MELRADEXBaseSource.cMELRADEX);
+            SPIExceptionObj.AddMessagePrefix(MELRADEXBaseSource.MELRADEX_Msg(5480));
+            GlobalsPreview.cSPIW.SPI_LogEvent(MELRADEXException.MELRADEX_ExceptionMessage(SPIExceptionObj), EventLogEntryType.Warning, 0);
+            GlobalsPreview.g_WPFThemes.DisplayAlert(String.Format(MELRADEXBaseSource.MELRADEX_Msg(5482) + "{0}", SPIExceptionObj.ToString()), null);
             break;
           }
           if (SelectedVersionsRequest.FileVerisons != null)
@@ -3213,7 +3213,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
       return VersionListToReturn;
     }
@@ -3274,7 +3274,7 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.ProcessReturnedBrowseInfo", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.ProcessReturnedBrowseInfo", MELRADEXBase.EnterExitTraceLevels.Methods);
         if (BrowseRequest.FileVerisons == null || BrowseRequest.FileVerisons.Count() == 0)
         {
           return;
@@ -3428,7 +3428,7 @@ namespace SyncPreview
         {
           FileGrid.Rebind();
         }
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -3443,7 +3443,7 @@ namespace SyncPreview
       int RoutineIdx = 0;
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.SelectArchiveVersionCommand_Executed", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.SelectArchiveVersionCommand_Executed", MELRADEXBase.EnterExitTraceLevels.Methods);
         ProcessOverrideRequest(GlobalsPreview.OverrideMethods.ArchiveVersion, false, false);
       }
       catch (Exception ex)
@@ -3452,7 +3452,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -3491,7 +3491,7 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.btnFilterItemsDropDown_Closed", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.btnFilterItemsDropDown_Closed", MELRADEXBase.EnterExitTraceLevels.Methods);
         // The list is rebuilt on close only if a folder is shown and a filter box changed.
         if (SelectedFolder != null && m_FilterItemsChanged)
         {
@@ -3506,7 +3506,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 
@@ -3522,7 +3522,7 @@ namespace SyncPreview
 
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm.gridPathDetails_SelectionChanged", SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.gridPathDetails_SelectionChanged", MELRADEXBase.EnterExitTraceLevels.Methods);
         // Selecting a path row in the detail grid selects its owning file row alone, so override
         // commands act on that file.
         GridViewRow ParentRow = ((RadGridView)((RoutedEventArgs)e).Source).ParentRow;
@@ -3535,7 +3535,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }      
     }
 
@@ -3600,7 +3600,7 @@ namespace SyncPreview
       int RoutineIdx = 0;
       try
       {
-        RoutineIdx = SPIBaseSource.cSPI.SPIEnter("PreviewForm." + System.Reflection.MethodBase.GetCurrentMethod().Name, SPIBase.EnterExitTraceLevels.Methods);
+        RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm." + System.Reflection.MethodBase.GetCurrentMethod().Name, MELRADEXBase.EnterExitTraceLevels.Methods);
         GlobalsPreview.cSyncCommon.DisplayHelpTopic("1");
       }
       catch (Exception ex)
@@ -3609,7 +3609,7 @@ namespace SyncPreview
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(RoutineIdx);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RoutineIdx);
       }
     }
 

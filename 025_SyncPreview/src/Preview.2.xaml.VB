@@ -3,8 +3,8 @@ Imports System.Threading
 Imports System.Windows
 Imports System.Windows.Input
 
-Imports LandaRia.SPIBase
-Imports ElvaVo.SPIEnums
+Imports LandaRia.MELRADEXBase
+Imports ElvaVo.MELRADEXEnums
 Imports ZendaTec
 
 Imports SyncSQLDBLib.CSyncSQLDB
@@ -31,11 +31,11 @@ Partial Public Class SyncPreview
         Dim enter As Integer
 
         Try
-            enter = CurrentSpi.SPIEnter("PreviewForm.SendBrowseCommand")
+            enter = CurrentSpi.MELRADEXEnter("PreviewForm.SendBrowseCommand")
             Dim CommandRequest As New CommandRequest
             Dim cmdInfo = CommandRequest
             cmdInfo.CommandType = CommandRequest.CommandTypes.BrowseRequest
-            cmdInfo.ProgramType = SPIProgramIds.Preview
+            cmdInfo.ProgramType = MELRADEXProgramIds.Preview
             cmdInfo.PermissionsGranted = PermissionGrantedFlags.None
             cmdInfo.RequestorGroups = SecurityUserGroups
             cmdInfo.DBGuid = New Guid(cSyncCommon.GetDatabaseGUID(False))
@@ -49,9 +49,9 @@ Partial Public Class SyncPreview
                 Await ServiceSet.LocalServiceItem.StatusSendCommandAsync(CommandRequest)
 
                 If CommandRequest.ExData IsNot Nothing Then
-                    Dim spix As LandaRia.SPIException = CommandRequest.ExData.CreateSPIException(CurrentSpi)
+                    Dim spix As LandaRia.MELRADEXException = CommandRequest.ExData.CreateMELRADEXException(CurrentSpi)
                     spix.AddMessagePrefix(SPI_Msg(5480))
-                    cSPIW.SPI_LogEvent(LandaRia.SPIException.SPI_ExceptionMessage(spix), EventLogEntryType.Warning, 0)
+                    cSPIW.SPI_LogEvent(LandaRia.MELRADEXException.MELRADEX_ExceptionMessage(spix), EventLogEntryType.Warning, 0)
                     g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(5481) & "{0}", spix.ToString), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
                     Exit Do
                 Else
@@ -74,7 +74,7 @@ Partial Public Class SyncPreview
             PreviewAssertNotify(ex, "", "", MsgBoxStyle.Critical)
         Finally
             SetBusyIndicator(False, False)
-            CurrentSpi.SPIExit(enter)
+            CurrentSpi.MELRADEXExit(enter)
         End Try
 
     End Function
@@ -104,12 +104,12 @@ Partial Public Class SyncPreview
         Dim enter As Integer
 
         Try
-            enter = CurrentSpi.SPIEnter("PreviewForm.GetFileVersions")
+            enter = CurrentSpi.MELRADEXEnter("PreviewForm.GetFileVersions")
 
             Dim CommandRequest As New CommandRequest
             With CommandRequest
                 .CommandType = CommandRequest.CommandTypes.ReadFileVersions
-                .ProgramType = SPIProgramIds.Preview
+                .ProgramType = MELRADEXProgramIds.Preview
                 .PermissionsGranted = PermissionGrantedFlags.ActionWrite
                 .RequestorGroups = SecurityUserGroups
                 .DBGuid = New Guid(cSyncCommon.GetDatabaseGUID(False))
@@ -124,9 +124,9 @@ Partial Public Class SyncPreview
 
                 If CommandRequest.ExData IsNot Nothing Then
                     ' the current exception
-                    Dim spix As LandaRia.SPIException = CommandRequest.ExData.CreateSPIException(CurrentSpi)
+                    Dim spix As LandaRia.MELRADEXException = CommandRequest.ExData.CreateMELRADEXException(CurrentSpi)
                     spix.AddMessagePrefix(SPI_Msg(5480))
-                    cSPIW.SPI_LogEvent(LandaRia.SPIException.SPI_ExceptionMessage(spix), EventLogEntryType.Warning, 0)
+                    cSPIW.SPI_LogEvent(LandaRia.MELRADEXException.MELRADEX_ExceptionMessage(spix), EventLogEntryType.Warning, 0)
                     g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(5482) & "{0}", spix.ToString), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
                     Exit Do
                 End If
@@ -147,7 +147,7 @@ Partial Public Class SyncPreview
         Catch ex As System.Exception
             PreviewAssertNotify(ex, "", "", MsgBoxStyle.Critical)
         Finally
-            CurrentSpi.SPIExit(enter)
+            CurrentSpi.MELRADEXExit(enter)
         End Try
 
         Return Results

@@ -7,7 +7,7 @@ Imports ZendaTec
 Imports WelreRix.EntityHelper
 Imports System.Runtime.Remoting.Messaging
 
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports SyncSQLDBLib
 Imports SyncCommonLib
 Imports SyncPreview.SPICommonSource
@@ -21,7 +21,7 @@ Partial Public Class SyncPreview
     Private Async Sub btnFilterItemsDropDown_Closed(Sender As Object, Args As RoutedEventArgs)
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.SPIEnter("PreviewForm.btnFilterItemsDropDown_Closed")
+            TraceId = CurrentSpi.MELRADEXEnter("PreviewForm.btnFilterItemsDropDown_Closed")
 
             If SelectedFolder IsNot Nothing AndAlso m_FilterItemsChanged Then
                 Dim RelationId As Integer = SelectedFolder.RelationId
@@ -33,14 +33,14 @@ Partial Public Class SyncPreview
             g_WPFThemes.DebugNotify(ex, Me)
 
         Finally
-            Call CurrentSpi.SPIExit(TraceId)
+            Call CurrentSpi.MELRADEXExit(TraceId)
         End Try
     End Sub
 
     Private Async Sub SyncPreview_Closed(Sender As Object, Args As EventArgs) Handles Me.Closed
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.SPIEnter("PreviewForm.SyncPreview_Closed")
+            TraceId = CurrentSpi.MELRADEXEnter("PreviewForm.SyncPreview_Closed")
 
             ' Set before the cancel so SendCancelJob's Finally does not call Close on a window
             ' that is already closing, and so its alert gets no owner.
@@ -51,7 +51,7 @@ Partial Public Class SyncPreview
             End If
 
             'Let any SPI function, loops, or other process abort
-            CurrentSpi.SPI_TerminateProgram = True
+            CurrentSpi.MELRADEX_TerminateProgram = True
 
             'destroy the SPIServerSet object
             If ServiceSet IsNot Nothing Then
@@ -72,16 +72,16 @@ Partial Public Class SyncPreview
             SPI_AssertNotify(ex)
 
         Finally
-            CurrentSpi.SPIExit(TraceId)
+            CurrentSpi.MELRADEXExit(TraceId)
             ' Logging stops last, after SPIExit, even when cleanup throws.
-            CurrentSpi.cSPILog.LogStop()
+            CurrentSpi.cMELRADEXLog.LogStop()
         End Try
     End Sub
 
     Private Async Sub NodesTree_SelectionChanged(ByVal Sender As Object, ByVal Args As System.Windows.Controls.SelectionChangedEventArgs)
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.SPIEnter("PreviewForm.NodesTree_SelectionChanged")
+            TraceId = CurrentSpi.MELRADEXEnter("PreviewForm.NodesTree_SelectionChanged")
 
             Dim RelationId As Integer
             Dim FolderId As Long
@@ -106,7 +106,7 @@ Partial Public Class SyncPreview
             g_WPFThemes.DebugNotify(ex, Me)
 
         Finally
-            Call CurrentSpi.SPIExit(TraceId)
+            Call CurrentSpi.MELRADEXExit(TraceId)
         End Try
     End Sub
 #End Region
@@ -117,7 +117,7 @@ Partial Public Class SyncPreview
         Dim SequenceTag As Long = FolderId
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.SPIEnter("PreviewForm.BuildFileList")
+            TraceId = CurrentSpi.MELRADEXEnter("PreviewForm.BuildFileList")
 
             'Don't attempt to show files until reading has finished
             SetBusyIndicator(True)
@@ -125,8 +125,8 @@ Partial Public Class SyncPreview
             cStatusBarMsg.FileListStatusMsg = ""
             cStatusBarMsg.BusyIndicatorMessage = SPI_Msg(5464)
 
-            If CurrentSpi.cSPILog.LogIsActive Then
-                CurrentSpi.cSPILog.InsertMsg("BuildFileList called for RelationId=" & SequenceNumber & ", FolderId=" & SequenceTag, True)
+            If CurrentSpi.cMELRADEXLog.LogIsActive Then
+                CurrentSpi.cMELRADEXLog.InsertMsg("BuildFileList called for RelationId=" & SequenceNumber & ", FolderId=" & SequenceTag, True)
             End If
 
             Dim NewItem As FilePreviewItem
@@ -176,8 +176,8 @@ Partial Public Class SyncPreview
                                 End If
                             Next
                             If Not foundit Then
-                                If CurrentSpi.cSPILog.LogIsActive Then
-                                    CurrentSpi.cSPILog.InsertMsg("'" & Preview.FileName & "' skipped due to path filter", True)
+                                If CurrentSpi.cMELRADEXLog.LogIsActive Then
+                                    CurrentSpi.cMELRADEXLog.InsertMsg("'" & Preview.FileName & "' skipped due to path filter", True)
                                 End If
                                 Continue For
                             End If
@@ -222,14 +222,14 @@ Partial Public Class SyncPreview
             cStatusBarMsg.FileListStatusMsg = ""
             SetBusyIndicator(False)
 
-            Call CurrentSpi.SPIExit(TraceId)
+            Call CurrentSpi.MELRADEXExit(TraceId)
         End Try
     End Function
 
     Private Async Function SendCancelJob() As Task
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.SPIEnter("PreviewForm.SendCancelJob")
+            TraceId = CurrentSpi.MELRADEXEnter("PreviewForm.SendCancelJob")
 
             ' This flag is set before the await and never cleared here, so a second call, such as
             ' the Closed handler firing after Close below, exits at this guard instead of sending
@@ -246,14 +246,14 @@ Partial Public Class SyncPreview
                 .DBGuid = New Guid(cSyncCommon.GetDatabaseGUID(False))
                 .FolderId = 0
                 .JobId = g_JobIdForJob
-                .PermissionsGranted = ElvaVo.SPIEnums.PermissionGrantedFlags.None
+                .PermissionsGranted = ElvaVo.MELRADEXEnums.PermissionGrantedFlags.None
                 .RelationId = 0
                 .RequestorGroups = SecurityUserGroups
             End With
             Await StatusServer.StatusSendCommandAsync(Request)
 
             If Request.ExData IsNot Nothing Then
-                Dim ExceptionData As SPIExceptionData = Request.ExData
+                Dim ExceptionData As MELRADEXExceptionData = Request.ExData
                 Dim AlertOwner As System.Windows.Controls.ContentControl = Me
                 ' While unloading, the window is closing and cannot own the alert, so it is shown
                 ' without an owner.
@@ -276,7 +276,7 @@ Partial Public Class SyncPreview
                 Me.Close()
             End If
             SetBusyIndicator(False)
-            Call CurrentSpi.SPIExit(TraceId)
+            Call CurrentSpi.MELRADEXExit(TraceId)
         End Try
     End Function
 #End Region

@@ -43,7 +43,7 @@ Partial Class SyncPreview
     Private Async Function SendRunFromPreview() As Task
 
         Const cFnName As String = "PreviewForm.SendRunFromPreview"
-        Dim hSPI As Integer = CurrentSpi.SPIEnter(cFnName)
+        Dim hSPI As Integer = CurrentSpi.MELRADEXEnter(cFnName)
 
         Try
 
@@ -60,7 +60,7 @@ Partial Class SyncPreview
                 .DBGuid = New Guid(cSyncCommon.GetDatabaseGUID()),
                 .FolderId = 0,
                 .JobId = g_JobIdForJob,
-                .PermissionsGranted = ElvaVo.SPIEnums.PermissionGrantedFlags.None,
+                .PermissionsGranted = ElvaVo.MELRADEXEnums.PermissionGrantedFlags.None,
                 .RelationId = 0,
                 .RequestorGroups = SecurityUserGroups
             }
@@ -102,9 +102,9 @@ Partial Class SyncPreview
                 ElseIf paramTrace Then
                     .Append(" /T")
                 End If
-                If Len(CurrentSpi.cSPILog.LogFolder) > 0 Then
+                If Len(CurrentSpi.cMELRADEXLog.LogFolder) > 0 Then
                     .Append(" /P""")
-                    .Append(CurrentSpi.cSPILog.LogFolder)
+                    .Append(CurrentSpi.cMELRADEXLog.LogFolder)
                     .Append("""")
                 End If
                 .Append(" /C""")
@@ -140,7 +140,7 @@ Partial Class SyncPreview
             proc.Start()
             ' Logged only after a successful start. If Start throws, the catch reports it and
             ' nothing is logged.
-            CurrentSpi.cSPILog.InsertMsg("FileSyncArgs=" + args.ToString() + vbCrLf + "WorkingDirectory=" + proc.StartInfo.WorkingDirectory, True, True)
+            CurrentSpi.cMELRADEXLog.InsertMsg("FileSyncArgs=" + args.ToString() + vbCrLf + "WorkingDirectory=" + proc.StartInfo.WorkingDirectory, True, True)
 
             ' The form closes only after the command was accepted and the process started. Any
             ' failure above leaves it open.
@@ -151,7 +151,7 @@ Partial Class SyncPreview
         Finally
             ' SPIExit runs on every path, pairing with SPIEnter, including the early Exit Try
             ' cases.
-            CurrentSpi.SPIExit(hSPI)
+            CurrentSpi.MELRADEXExit(hSPI)
         End Try
     End Function
 
@@ -160,12 +160,12 @@ Partial Class SyncPreview
 
     Private Async Sub ProcessOverrideRequest(ByVal Action As OverrideMethods, ByVal AlterAllPaths As Boolean, ByVal AskForPaths As Boolean)
         Const cFnName As String = "PreviewForm.ProcessOverrideRequest"
-        Dim hSPI As Integer = CurrentSpi.SPIEnter(cFnName)
+        Dim hSPI As Integer = CurrentSpi.MELRADEXEnter(cFnName)
 
         Try
             cStatusBarMsg.StatusMsg = SPI_Msg(3570)
-            If CurrentSpi.cSPILog.LogIsActive Then
-                CurrentSpi.cSPILog.InsertMsg("Action=" & Action.ToString & ", AlterAllPaths=" & AlterAllPaths.ToString &
+            If CurrentSpi.cMELRADEXLog.LogIsActive Then
+                CurrentSpi.cMELRADEXLog.InsertMsg("Action=" & Action.ToString & ", AlterAllPaths=" & AlterAllPaths.ToString &
                ", AskForPaths=" & AskForPaths.ToString, True, True)
             End If
 
@@ -308,13 +308,13 @@ Partial Class SyncPreview
             ' The status text set at the start is reset here on every exit path, including errors
             ' and cancellation.
             cStatusBarMsg.StatusMsg = SPI_Msg(5442)
-            CurrentSpi.SPIExit(hSPI)
+            CurrentSpi.MELRADEXExit(hSPI)
         End Try
     End Sub
 
     Private Async Function StartJobLog() As Task
         Const cFnName As String = "PreviewForm.StartJobLog"
-        Dim hSPI As Integer = CurrentSpi.SPIEnter(cFnName)
+        Dim hSPI As Integer = CurrentSpi.MELRADEXEnter(cFnName)
 
         Dim args As CommandRequest
         Dim cmdEntryId As Integer
@@ -351,7 +351,7 @@ Partial Class SyncPreview
                 .DBGuid = g_DBGuid,
                 .FolderId = 0,
                 .JobId = g_JobIdForJob,
-                .PermissionsGranted = ElvaVo.SPIEnums.PermissionGrantedFlags.None,
+                .PermissionsGranted = ElvaVo.MELRADEXEnums.PermissionGrantedFlags.None,
                 .RelationId = 0,
                 .RequestorGroups = SecurityUserGroups
             }
@@ -361,17 +361,17 @@ Partial Class SyncPreview
                 Await StatusServer.StatusSendCommandAsync(args)
 
                 If args.ExData IsNot Nothing Then
-                    args.PermissionsGranted = ElvaVo.SPIEnums.PermissionGrantedFlags.None
+                    args.PermissionsGranted = ElvaVo.MELRADEXEnums.PermissionGrantedFlags.None
                 End If
             Catch ex As Exception
-                args.PermissionsGranted = ElvaVo.SPIEnums.PermissionGrantedFlags.None
+                args.PermissionsGranted = ElvaVo.MELRADEXEnums.PermissionGrantedFlags.None
             End Try
             'SO and TO looked for a running job/open status file, pop it up for read only log viewing, seeing
             'the SyncOutputForm and OpenTracingForm Wait for the Sync Instance to close thru SYNC_NAME
             'SO and TO look for File Length 0 to detect starting a new file.  So, do we need to wipe the existing files clear first?
             'What is SO and TO test for a Length of 0?  We can grab the last Semaphore status and get the instance and grab the status. 
 
-            If (args.PermissionsGranted And ElvaVo.SPIEnums.PermissionGrantedFlags.AdminView) Then
+            If (args.PermissionsGranted And ElvaVo.MELRADEXEnums.PermissionGrantedFlags.AdminView) Then
                 ' The exec id is appended directly to the switch, e.g. ExecId 1234 gives "
                 ' /X1234".
                 cSyncCommon.ShowJobLog(" /X" & cmdEntryId)
@@ -379,14 +379,14 @@ Partial Class SyncPreview
                 g_WPFThemes.DisplayAlert(SPI_Msg(5478), Me)
             End If
 
-        Catch exS As LandaRia.SPIException
+        Catch exS As LandaRia.MELRADEXException
             ' SPI exceptions show their own message text. Any other exception goes to the generic
             ' notifier with the same prefix.
-            g_WPFThemes.DisplayAlert(SPI_Msg(5479) + LandaRia.SPIException.SPI_ExceptionMessage(exS), Me)
+            g_WPFThemes.DisplayAlert(SPI_Msg(5479) + LandaRia.MELRADEXException.MELRADEX_ExceptionMessage(exS), Me)
         Catch ex As Exception
             PreviewAssertNotify(ex, SPI_Msg(5479))
         Finally
-            CurrentSpi.SPIExit(hSPI)
+            CurrentSpi.MELRADEXExit(hSPI)
         End Try
 
     End Function

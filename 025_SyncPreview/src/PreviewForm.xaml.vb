@@ -217,7 +217,7 @@ Partial Public Class SyncPreview
         Try
             ' The level returned by SPIEnter is handed to SPIExit in Finally, so the exit trace is
             ' written even when the override request throws.
-            TraceLevel = CurrentSpi.SPIEnter("PreviewForm.SelectArchiveVersionCommand_Executed", LandaRia.SPIBase.EnterExitTraceLevels.Normal)
+            TraceLevel = CurrentSpi.MELRADEXEnter("PreviewForm.SelectArchiveVersionCommand_Executed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
 
             ProcessOverrideRequest(GlobalsPreview.OverrideMethods.ArchiveVersion, False, False)
         Catch ex As Exception
@@ -225,7 +225,7 @@ Partial Public Class SyncPreview
             ' preview window.
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            CurrentSpi.SPIExit(TraceLevel)
+            CurrentSpi.MELRADEXExit(TraceLevel)
         End Try
     End Sub
 
@@ -263,7 +263,7 @@ Partial Public Class SyncPreview
     Private Sub gridPathDetails_SelectionChanged(sender As Object, e As SelectionChangeEventArgs)
         Dim TraceLevel As Integer
         Try
-            TraceLevel = CurrentSpi.SPIEnter("PreviewForm.gridPathDetails_SelectionChanged", LandaRia.SPIBase.EnterExitTraceLevels.Normal)
+            TraceLevel = CurrentSpi.MELRADEXEnter("PreviewForm.gridPathDetails_SelectionChanged", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
 
             ' The event comes from a nested details grid. Clearing the outer grid's selection and
             ' then selecting the parent row leaves that row as the only selected outer row, so
@@ -275,7 +275,7 @@ Partial Public Class SyncPreview
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            CurrentSpi.SPIExit(TraceLevel)
+            CurrentSpi.MELRADEXExit(TraceLevel)
         End Try
     End Sub
 

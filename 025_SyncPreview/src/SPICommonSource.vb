@@ -8,24 +8,24 @@ Namespace SyncPreview
 Module SPICommonSource
    'Variables and helpers shared by applications that include SPICommonSource code.
 
-   Private _cSPI As SPIBase = Nothing
+   Private _cSPI As MELRADEXBase = Nothing
 
 
    ''' <summary>
    ''' Class instance always available. Initialized on first use if not yet initialized.
    ''' </summary>
-   Friend Property cSPI() As SPIBase
+   Friend Property cSPI() As MELRADEXBase
       Get
          'Instance always available.
          If _cSPI Is Nothing Then
             ' The constructor arguments call SPI_ProductVersion and SPI_AssemblyFileVersion. Their
             ' error paths read _cSPI rather than cSPI, so building the instance cannot re-enter
             ' this getter.
-            _cSPI = New SPIBase("SPI", SPIBase.ProductIds.Undefined, SPI_ProductVersion, SPI_AssemblyFileVersion, False, SPIBase.SPIProgramIds.Undefined)
+            _cSPI = New MELRADEXBase("SPI", MELRADEXBase.ProductIds.Undefined, SPI_ProductVersion, SPI_AssemblyFileVersion, False, MELRADEXBase.MELRADEXProgramIds.Undefined)
          End If
          Return _cSPI
       End Get
-      Set(Value As SPIBase)
+      Set(Value As MELRADEXBase)
          ' Nothing is always accepted and clears the instance, and the first assignment is always
          ' accepted. Replacing a live instance with a different one is refused and logged, and
          ' assigning the same instance does nothing.
@@ -33,7 +33,7 @@ Module SPICommonSource
             _cSPI = Value
          Else
             If Value IsNot _cSPI Then
-               _cSPI.cSPILog.InsertMsg(String.Format("Attempt to change instance of SPIBase from Instance={0} to {1} ignored. ", _cSPI.InstanceId.ToString, Value.InstanceId.ToString) + Environment.NewLine + SPIBase.StackTrace(True, 1), True, True)
+               _cSPI.cMELRADEXLog.InsertMsg(String.Format("Attempt to change instance of SPIBase from Instance={0} to {1} ignored. ", _cSPI.InstanceId.ToString, Value.InstanceId.ToString) + Environment.NewLine + MELRADEXBase.StackTrace(True, 1), True, True)
             End If
          End If
       End Set
@@ -137,11 +137,11 @@ Module SPICommonSource
                'English is the base language: nothing to compare.
             Else
                'Use the field so that no SPIBase instance is created while looking up messages.
-               If _cSPI IsNot Nothing AndAlso _cSPI.cSPILog.LogIsActive Then
+               If _cSPI IsNot Nothing AndAlso _cSPI.cMELRADEXLog.LogIsActive Then
                   Dim EnglishMsg As String = TextResourceMgr.GetString(Key, m_EnglishCultureInfo)
                   If EnglishMsg <> SPI_Msg Then
                      'Log the English text of a translated message.
-                     _cSPI.cSPILog.InsertMsg("SPI_Msg " & Key & "=" & EnglishMsg, True, True)
+                     _cSPI.cMELRADEXLog.InsertMsg("SPI_Msg " & Key & "=" & EnglishMsg, True, True)
                   End If
                End If
             End If
@@ -173,11 +173,11 @@ Module SPICommonSource
                'English is the base language: nothing to compare.
             Else
                'Use the field so that no SPIBase instance is created while looking up messages.
-               If _cSPI IsNot Nothing AndAlso _cSPI.cSPILog.LogIsActive Then
+               If _cSPI IsNot Nothing AndAlso _cSPI.cMELRADEXLog.LogIsActive Then
                   Dim EnglishMsg As String = TextResourceMgr.GetString(Key, m_EnglishCultureInfo)
                   If EnglishMsg <> SPI_Msg Then
                      'Log the English text of a translated message.
-                     _cSPI.cSPILog.InsertMsg("SPI_Msg " & Key & "=" & EnglishMsg, True, True)
+                     _cSPI.cMELRADEXLog.InsertMsg("SPI_Msg " & Key & "=" & EnglishMsg, True, True)
                   End If
                End If
             End If
@@ -210,11 +210,11 @@ Module SPICommonSource
                'English is the base language: nothing to compare.
             Else
                'Use the field so that no SPIBase instance is created while looking up messages.
-               If _cSPI IsNot Nothing AndAlso _cSPI.cSPILog.LogIsActive Then
+               If _cSPI IsNot Nothing AndAlso _cSPI.cMELRADEXLog.LogIsActive Then
                   English = TextResourceMgr.GetString(MsgNumber.ToString, m_EnglishCultureInfo)
                   If English <> SPI_Msg Then
                      'Log the English text of a translated message.
-                     _cSPI.cSPILog.InsertMsg("SPI_Msg " & MsgNumber.ToString & "=" & English, True, True)
+                     _cSPI.cMELRADEXLog.InsertMsg("SPI_Msg " & MsgNumber.ToString & "=" & English, True, True)
                   End If
                End If
             End If
@@ -270,8 +270,8 @@ Module SPICommonSource
       Finally
          ' English is only filled for a non-English UI with an active log. In that case the
          ' formatted English text is logged after the raw one, even when a catch block ran.
-         If Len(English) > 0 AndAlso _cSPI IsNot Nothing AndAlso _cSPI.cSPILog.LogIsActive Then
-            _cSPI.cSPILog.InsertMsg(English, True, True)
+         If Len(English) > 0 AndAlso _cSPI IsNot Nothing AndAlso _cSPI.cMELRADEXLog.LogIsActive Then
+            _cSPI.cMELRADEXLog.InsertMsg(English, True, True)
          End If
       End Try
 
@@ -344,7 +344,7 @@ Module SPICommonSource
 
       Catch ex As Exception
          ' Uses the field because this runs while cSPI is being constructed.
-         If _cSPI IsNot Nothing Then _cSPI.SPI_ErrAttach(0, "", False, -1, False, SPIBase.EventSeverity.Undefined, SPIBase.EventCategory.Undefined, ex, "")
+         If _cSPI IsNot Nothing Then _cSPI.MELRADEX_ErrAttach(0, "", False, -1, False, MELRADEXBase.EventSeverity.Undefined, MELRADEXBase.EventCategory.Undefined, ex, "")
          Return SPI_Msg(112)
       End Try
    End Function
@@ -356,7 +356,7 @@ Module SPICommonSource
       Try
          SPI_AssemblyFileVersion = System.Diagnostics.FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly.Location).FileVersion
       Catch ex As Exception
-         If _cSPI IsNot Nothing Then _cSPI.SPI_ErrAttach(0, "", False, -1, False, SPIBase.EventSeverity.Undefined, SPIBase.EventCategory.Undefined, ex, "")
+         If _cSPI IsNot Nothing Then _cSPI.MELRADEX_ErrAttach(0, "", False, -1, False, MELRADEXBase.EventSeverity.Undefined, MELRADEXBase.EventCategory.Undefined, ex, "")
          Return ""
       End Try
    End Function
@@ -365,13 +365,13 @@ Module SPICommonSource
    ''' SPI_AssertErrAttach At the point of assignment to SPIException
    ''' </summary>
    ''' <remarks>Allows a central location to solve exceptions.</remarks>
-   Friend Function SPI_AssertErrAttach(ByVal Exception As Exception, Optional ByVal Desc As String = "", Optional ByVal Suffix As String = "") As SPIException
-      cSPI.SPI_ErrAttach(0, Desc, False, -1, False, SPIBase.EventSeverity.Undefined, SPIBase.EventCategory.Undefined, Exception, Suffix)
-      SPI_AssertErrAttach = cSPI.SPI_ThreadException
+   Friend Function SPI_AssertErrAttach(ByVal Exception As Exception, Optional ByVal Desc As String = "", Optional ByVal Suffix As String = "") As MELRADEXException
+      cSPI.MELRADEX_ErrAttach(0, Desc, False, -1, False, MELRADEXBase.EventSeverity.Undefined, MELRADEXBase.EventCategory.Undefined, Exception, Suffix)
+      SPI_AssertErrAttach = cSPI.MELRADEX_ThreadException
       ' Buffered lines are flushed only at Error_Severity or above.
-      If SPI_AssertErrAttach.EventSeverity >= SPIBase.EventSeverity.Error_Severity Then
+      If SPI_AssertErrAttach.EventSeverity >= MELRADEXBase.EventSeverity.Error_Severity Then
          'Write last events to log when thrown for diagnostics
-         cSPI.cSPILog.FlushBufferedLinesAllThreads()
+         cSPI.cMELRADEXLog.FlushBufferedLinesAllThreads()
       End If
    End Function
 
@@ -380,7 +380,7 @@ Module SPICommonSource
    ''' SPI_AssertNotify At the point of catching exception
    ''' </summary>
    ''' <remarks>Allows a central location to solve exceptions.</remarks>
-   Friend Function SPI_AssertNotify(ByVal Exception As Exception, Optional ByVal Desc As String = "", Optional ByVal Suffix As String = "") As SPIException
+   Friend Function SPI_AssertNotify(ByVal Exception As Exception, Optional ByVal Desc As String = "", Optional ByVal Suffix As String = "") As MELRADEXException
       Return SPI_AssertErrAttach(Exception, Desc, Suffix)
    End Function
 
@@ -409,32 +409,32 @@ Module SPICommonSource
          Return AppPath(cSPI)
       End Get
    End Property
-   Public ReadOnly Property AppPath(clsSPI As SPIBase) As String
+   Public ReadOnly Property AppPath(clsSPI As MELRADEXBase) As String
       Get
          'One instance for entire program. Reset only by restarting program.
          Static SPI_PathApp As String
          ' The path is taken from the first SPIBase passed. Later calls return the cached value
          ' whatever instance they pass.
          If Len(SPI_PathApp) = 0 Then
-            SPI_PathApp = clsSPI.SPI_GetAppPath
+            SPI_PathApp = clsSPI.MELRADEX_GetAppPath
             If clsSPI.DebugMode Then
                ' In debug mode SPIServerManager and SPIReports keep the real path. Unrecognised
                ' products keep it too and are logged.
-               Select Case clsSPI.SPI_ProductId
-                  Case SPIBase.ProductIds.SPIServerManager
+               Select Case clsSPI.MELRADEX_ProductId
+                  Case MELRADEXBase.ProductIds.SPIServerManager
                      Exit Select
-                  Case SPIBase.ProductIds.SPIReports
+                  Case MELRADEXBase.ProductIds.MELRADEXReports
                      Exit Select
-                  Case SPIBase.ProductIds.SPIMFT
+                  Case MELRADEXBase.ProductIds.SPIMFT
                      SPI_PathApp = "c:\Vault2\MFT\Release\"
-                  Case SPIBase.ProductIds.SPIBOT, SPIBase.ProductIds.SPIComSvcSet, SPIBase.ProductIds.SPIComSvc, SPIBase.ProductIds.SPIComSvcMon, SPIBase.ProductIds.SPIService
+                  Case MELRADEXBase.ProductIds.SPIBOT, MELRADEXBase.ProductIds.SPIComSvcSet, MELRADEXBase.ProductIds.SPIComSvc, MELRADEXBase.ProductIds.SPIComSvcMon, MELRADEXBase.ProductIds.MELRADEXService
                      SPI_PathApp = "c:\Vault2\SureSync 9\Release\"
-                  Case SPIBase.ProductIds.SPISvcCEmbed
+                  Case MELRADEXBase.ProductIds.SPISvcCEmbed
                      SPI_PathApp = "c:\Vault2\SureSync 9\Release\"
-                  Case SPIBase.ProductIds.SPIWeb
+                  Case MELRADEXBase.ProductIds.SPIWeb
                      SPI_PathApp = "c:\Vault2\Web\Release\"
                   Case Else
-                     clsSPI.cSPILog.InsertMsg(String.Format("AppPath for Debug SPI_ProductId={0} was not recognized. ", clsSPI.SPI_ProductId), True, True)
+                     clsSPI.cMELRADEXLog.InsertMsg(String.Format("AppPath for Debug SPI_ProductId={0} was not recognized. ", clsSPI.MELRADEX_ProductId), True, True)
                End Select
             End If
          End If
@@ -444,86 +444,5 @@ Module SPICommonSource
 
 End Module 'SPICommonSource
 
-
-Partial Public Class SelectVersionForm
-
-   Private _SkipFile As Boolean
-
-   ''' <summary>
-   ''' Creates a new instance of this dialog box
-   ''' </summary>
-   ''' <param name="FileName">Name of the file</param>
-   ''' <param name="Versions">List of versions available</param>
-   Public Sub New(FileName As String, Versions As ObservableCollection(Of ZendaTec.FileVersion))
-      InitializeComponent()
-      ' Message 5459 is expected to contain {0} for the file name.
-      txtFileName.Text = String.Format(SPI_Msg(5459), FileName)
-      VersionGrid.ItemsSource = Versions
-      ' SkipFile is reset here so that it is True only after Skip is clicked.
-      SkipFile = False
-   End Sub
-
-   ''' <summary>
-   ''' Returns the version that is selected
-   ''' </summary>
-   ''' <returns>Version that is selected</returns>
-   Public ReadOnly Property SelectedVersion() As ZendaTec.FileVersion
-      Get
-         SelectedVersion = Nothing
-         If VersionGrid.SelectedItem IsNot Nothing Then
-            ' The grid is bound only to FileVersion items, so this cast matches the ItemsSource
-            ' set in the constructor.
-            SelectedVersion = CType(VersionGrid.SelectedItem, ZendaTec.FileVersion)
-         End If
-      End Get
-   End Property
-
-   Public Property SkipFile() As Boolean
-      Get
-         Return _SkipFile
-      End Get
-      Set(value As Boolean)
-         _SkipFile = value
-      End Set
-   End Property
-
-   '
-   'User cancelled
-   '
-   Private Sub Cancel_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
-      Me.DialogResult = False
-   End Sub
-
-   '
-   'User selected a version
-   '
-   Private Sub Select_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
-      ' Can close with no row selected, in which case SelectedVersion returns Nothing.
-      Me.DialogResult = True
-   End Sub
-
-   '
-   'User wants to skip this file
-   '
-   Private Sub Skip_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
-      SkipFile = True
-      ' Skip also returns True, so callers must check SkipFile before using SelectedVersion.
-      Me.DialogResult = True
-   End Sub
-
-
-   Private Sub Help_Executed(ByVal sender As System.Object, ByVal e As System.Windows.Input.ExecutedRoutedEventArgs)
-      GlobalsPreview.cSyncCommon.DisplayHelpTopic("1")
-   End Sub
-
-   '
-   'Apply the theme to the window and grid and fit the window onto the screen
-   '
-   Private Sub SelectVersionForm_Loaded(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
-      GlobalsPreview.g_WPFThemes.SetWindowToTheme(Me)
-      GlobalsPreview.g_WPFThemes.SetRadGridviewTheme(VersionGrid)
-      WPFScreen.FitOntoScreen(Me)
-   End Sub
-End Class
 
 End Namespace

@@ -113,7 +113,7 @@ Partial Public Class SyncPreview
     Public Sub New()
         ' CurrentSpi must be assigned first because SPIBaseW and WPFTheme on the next lines both
         ' take it.
-        SPICommonSource.CurrentSpi = New SPIBase("SureSync", SPIBase.ProductIds.SureSync, SPI_ProductVersion(), SPI_AssemblyFileVersion(), True, SPIBase.SPIProgramIds.SyncPreview)
+        SPICommonSource.CurrentSpi = New MELRADEXBase("SureSync", MELRADEXBase.ProductIds.SureSync, SPI_ProductVersion(), SPI_AssemblyFileVersion(), True, MELRADEXBase.MELRADEXProgramIds.SyncPreview)
         cSPIW = New SPIBaseW(CurrentSpi)
         '***   Create the Wpf Theme
         g_WPFThemes = New WPFTheme(CurrentSpi, System.Windows.Application.Current, "")
@@ -186,17 +186,17 @@ Partial Public Class SyncPreview
 
             ' Logging is configured before SPIEnter so that the entry trace is written with this
             ' prefix and naming.
-            CurrentSpi.cSPILog.StartFileNameWithDate = False
-            CurrentSpi.cSPILog.LogFileNamePrefix = (CurrentSpi.ProductTracePrefix + "SyncPreview")
-            CurrentSpi.cSPILog.LogStart(True, True, 1000)
-            TraceId = CurrentSpi.SPIEnter(ModuleName & ".SyncPreview_Initialized", SPILogIds.EnterExit1)
+            CurrentSpi.cMELRADEXLog.StartFileNameWithDate = False
+            CurrentSpi.cMELRADEXLog.LogFileNamePrefix = (CurrentSpi.ProductTracePrefix + "SyncPreview")
+            CurrentSpi.cMELRADEXLog.LogStart(True, True, 1000)
+            TraceId = CurrentSpi.MELRADEXEnter(ModuleName & ".SyncPreview_Initialized", SPILogIds.EnterExit1)
         Catch excep As Exception
             SPI_AssertNotify(excep, "", "")
         Finally
             ' TraceId stays 0 if the Try fails before SPIEnter. SPIExit is only attempted when the
             ' common library reports it is initialized.
             If IsSPICommonInitialized Then
-                CurrentSpi.SPIExit(TraceId)
+                CurrentSpi.MELRADEXExit(TraceId)
             End If
         End Try
     End Sub
@@ -205,7 +205,7 @@ Partial Public Class SyncPreview
         Dim TraceId As Integer
 
         Try
-            TraceId = CurrentSpi.SPIEnter(ModuleName & ".SyncPreview_Loaded", SPILogIds.EnterExit1)
+            TraceId = CurrentSpi.MELRADEXEnter(ModuleName & ".SyncPreview_Loaded", SPILogIds.EnterExit1)
 
             Dim InitializeApp As AppInitializePreview
             ' This is assigned before AppInit so that anything reaching the window through
@@ -259,43 +259,43 @@ Partial Public Class SyncPreview
         Catch excep As Exception
             SPI_AssertNotify(excep, "", "")
         Finally
-            CurrentSpi.SPIExit(TraceId)
+            CurrentSpi.MELRADEXExit(TraceId)
         End Try
     End Sub
 
     Private Sub menuExit_Click(sender As Object, e As RoutedEventArgs)
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.SPIEnter(ModuleName & ".menuExit_Click", SPILogIds.EnterExit1)
+            TraceId = CurrentSpi.MELRADEXEnter(ModuleName & ".menuExit_Click", SPILogIds.EnterExit1)
 
             Me.Close()
         Catch excep As Exception
             g_WPFThemes.DebugNotify(excep, Me, "", "")
         Finally
-            CurrentSpi.SPIExit(TraceId)
+            CurrentSpi.MELRADEXExit(TraceId)
         End Try
     End Sub
 
     Private Sub btnHelp_Click(sender As Object, e As RoutedEventArgs)
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.SPIEnter(ModuleName & ".btnHelp_Click", SPILogIds.EnterExit1)
+            TraceId = CurrentSpi.MELRADEXEnter(ModuleName & ".btnHelp_Click", SPILogIds.EnterExit1)
             ' The ribbon Help button always opens topic "1". F1 uses m_HelpTopicId, which follows
             ' focus.
             cSyncCommon.DisplayHelpTopic("1")
         Catch excep As Exception
             g_WPFThemes.DebugNotify(excep, Me, "", "")
         Finally
-            CurrentSpi.SPIExit(TraceId)
+            CurrentSpi.MELRADEXExit(TraceId)
         End Try
     End Sub
 
     Private Sub btnAbout_Click(sender As Object, e As RoutedEventArgs)
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.SPIEnter(ModuleName & ".About_Click", SPILogIds.EnterExit1)
+            TraceId = CurrentSpi.MELRADEXEnter(ModuleName & ".About_Click", SPILogIds.EnterExit1)
             Dim sz As String
-            If CurrentSpi.ProductCategory = SPIBase.ProductCategories.MigratePro Then
+            If CurrentSpi.ProductCategory = MELRADEXBase.ProductCategories.MigratePro Then
                 sz = SPI_Msg(SPIMessages.MPAboutDesc)
             Else
                 sz = SPI_Msg(SPIMessages.About)
@@ -308,26 +308,26 @@ Partial Public Class SyncPreview
             PreviewAssertNotify(excep, "", "", MsgBoxStyle.Critical)
         End Try
         ' SPIExit sits outside the Try, so it runs after the Catch as well as on success.
-        CurrentSpi.SPIExit(TraceId)
+        CurrentSpi.MELRADEXExit(TraceId)
     End Sub
 
     Private Sub btnWebSite_Click(sender As Object, e As RoutedEventArgs)
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.SPIEnter(ModuleName & ".btnWebSite_Click", SPILogIds.EnterExit1)
+            TraceId = CurrentSpi.MELRADEXEnter(ModuleName & ".btnWebSite_Click", SPILogIds.EnterExit1)
             ' The site address is built from the product name, so it differs between products.
             System.Diagnostics.Process.Start("http://" + CurrentSpi.ProductName + ".com")
         Catch excep As Exception
             g_WPFThemes.DebugNotify(excep, Me, "", "")
         Finally
-            CurrentSpi.SPIExit(TraceId)
+            CurrentSpi.MELRADEXExit(TraceId)
         End Try
     End Sub
 
     Private Sub NodesTree_LoadOnDemand(sender As Object, e As Telerik.Windows.RadRoutedEventArgs)
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.SPIEnter(ModuleName & ".NodesTree_LoadOnDemand", SPILogIds.EnterExit1)
+            TraceId = CurrentSpi.MELRADEXEnter(ModuleName & ".NodesTree_LoadOnDemand", SPILogIds.EnterExit1)
 
             Dim node As TreeNodeItem
             Dim treeItem As RadTreeViewItem
@@ -345,14 +345,14 @@ Partial Public Class SyncPreview
         Catch excep As Exception
             PreviewAssertNotify(excep, "", "", MsgBoxStyle.Critical)
         Finally
-            CurrentSpi.SPIExit(TraceId)
+            CurrentSpi.MELRADEXExit(TraceId)
         End Try
     End Sub
 
     Private Sub btnFilterItemsClearAll_Click(sender As Object, e As RoutedEventArgs)
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.SPIEnter(ModuleName & ".btnFilterItemsClearAll_Click", SPILogIds.EnterExit1)
+            TraceId = CurrentSpi.MELRADEXEnter(ModuleName & ".btnFilterItemsClearAll_Click", SPILogIds.EnterExit1)
 
             ' Clearing every check box hides all action types and folders.
             chkDisplayAdds.IsChecked = False
@@ -365,14 +365,14 @@ Partial Public Class SyncPreview
         Catch excep As Exception
             g_WPFThemes.DebugNotify(excep, Me, "", "")
         Finally
-            CurrentSpi.SPIExit(TraceId)
+            CurrentSpi.MELRADEXExit(TraceId)
         End Try
     End Sub
 
     Private Sub btnFilterItemsSetAll_Click(sender As Object, e As RoutedEventArgs)
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.SPIEnter(ModuleName & ".btnFilterItemsSetAll_Click", SPILogIds.EnterExit1)
+            TraceId = CurrentSpi.MELRADEXEnter(ModuleName & ".btnFilterItemsSetAll_Click", SPILogIds.EnterExit1)
 
             chkDisplayAdds.IsChecked = True
             chkDisplayReplaces.IsChecked = True
@@ -384,27 +384,27 @@ Partial Public Class SyncPreview
         Catch excep As Exception
             g_WPFThemes.DebugNotify(excep, Me, "", "")
         Finally
-            CurrentSpi.SPIExit(TraceId)
+            CurrentSpi.MELRADEXExit(TraceId)
         End Try
     End Sub
 
     Private Sub Help_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.SPIEnter(ModuleName & ".Help_CanExecute", SPILogIds.EnterExit1)
+            TraceId = CurrentSpi.MELRADEXEnter(ModuleName & ".Help_CanExecute", SPILogIds.EnterExit1)
             ' Always true, so F1 is available whenever this window has focus.
             e.CanExecute = True
         Catch excep As Exception
             g_WPFThemes.DebugNotify(excep, Me, "", "")
         Finally
-            CurrentSpi.SPIExit(TraceId)
+            CurrentSpi.MELRADEXExit(TraceId)
         End Try
     End Sub
 
     Private Sub Help_Executed(sender As Object, e As ExecutedRoutedEventArgs)
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.SPIEnter(ModuleName & ".Help_Executed", SPILogIds.EnterExit1)
+            TraceId = CurrentSpi.MELRADEXEnter(ModuleName & ".Help_Executed", SPILogIds.EnterExit1)
 
             ' The topic depends on the last focused area, for example "82" after Actions got
             ' focus. It starts as "0".
@@ -414,21 +414,21 @@ Partial Public Class SyncPreview
         Catch excep As Exception
             g_WPFThemes.DebugNotify(excep, Me, "", "")
         Finally
-            CurrentSpi.SPIExit(TraceId)
+            CurrentSpi.MELRADEXExit(TraceId)
         End Try
     End Sub
 
     Private Sub Actions_GotFocus(sender As Object, e As RoutedEventArgs)
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.SPIEnter(ModuleName & ".Actions_GotFocus", SPILogIds.EnterExit1)
+            TraceId = CurrentSpi.MELRADEXEnter(ModuleName & ".Actions_GotFocus", SPILogIds.EnterExit1)
             ' Nothing shown resets this when focus leaves Actions, so F1 keeps opening this topic
             ' until another handler changes m_HelpTopicId.
             m_HelpTopicId = "82"                'preview syncs actions
         Catch excep As Exception
             g_WPFThemes.DebugNotify(excep, Me, "", "")
         Finally
-            CurrentSpi.SPIExit(TraceId)
+            CurrentSpi.MELRADEXExit(TraceId)
         End Try
     End Sub
 

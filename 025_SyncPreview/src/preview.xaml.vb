@@ -2,7 +2,7 @@ Imports System.Collections.ObjectModel
 Imports System.Windows
 Imports System.Windows.Controls
 Imports SyncSql = SyncSQLDBLib
-Imports SPIFileIO = ZendaTec
+Imports MELRADEXFileIO = ZendaTec
 Imports System.Data.SqlClient
 Imports System.IO
 Imports SPIEnum = ElvaVo
@@ -17,7 +17,7 @@ Imports System.Data
 Imports Telerik.Windows.Controls.GridView
 Imports SPI_BaseW = SPIStdBaseWLib
 Imports System.Windows.Documents
-Imports SPIBase = LandaRia
+Imports MELRADEXBase = LandaRia
 Imports GalbeTec
 
 Namespace SyncPreview
@@ -38,7 +38,7 @@ Partial Public Class SyncPreview
         ' on every exit path, including errors.
         Const ProcName As String = "PreviewForm.BuildTreeView"    ' This procedure's name for tracing and error handling
 
-        Dim rv As Integer = CurrentSpi.SPIEnter(ProcName)
+        Dim rv As Integer = CurrentSpi.MELRADEXEnter(ProcName)
 
         Try
 
@@ -91,7 +91,7 @@ Partial Public Class SyncPreview
 
         Finally
 
-            CurrentSpi.SPIExit(rv)
+            CurrentSpi.MELRADEXExit(rv)
 
         End Try
     End Sub
@@ -104,14 +104,14 @@ Partial Public Class SyncPreview
         ' Called once per preview row of a file: pass Nothing for the file's first row, then pass
         ' back the returned item for each later row so the path details accumulate on one item.
         Const ProcName As String = "PreviewForm.BuildFilePreviewItem"
-        Dim rv As Integer = CurrentSpi.SPIEnter(ProcName)
+        Dim rv As Integer = CurrentSpi.MELRADEXEnter(ProcName)
         ' This stays Nothing if an exception is raised before it is assigned, and Nothing is then
         ' returned.
         Dim ThisFilePreviewItem As FilePreviewItem = Nothing
 
         Try
-            If CurrentSpi.cSPILog.LogIsActive Then
-                CurrentSpi.cSPILog.InsertMsg("BuildFilePreviewItem called for '" & PreviewRow.FileName & "'")
+            If CurrentSpi.cMELRADEXLog.LogIsActive Then
+                CurrentSpi.cMELRADEXLog.InsertMsg("BuildFilePreviewItem called for '" & PreviewRow.FileName & "'")
             End If
 
             If CurrPreviewItem Is Nothing Then        ' Is this the first file action for this file?
@@ -256,7 +256,7 @@ Partial Public Class SyncPreview
                         ' The source dates, size and attributes are still copied; only the action
                         ' and IsSourcePath change.
                         If PreviewRow.SourceRootId = Guid.Empty Then            ' The source root id being blank indicates no action for the source path
-                            .FileAction = SPIFileIO.FileTaskRequest.ActionRequests.NoAction
+                            .FileAction = MELRADEXFileIO.FileTaskRequest.ActionRequests.NoAction
                             .IsSourcePath = False
                         End If
                         .RootPath = RootPathDisplay(CurrRootPath)
@@ -288,14 +288,14 @@ Partial Public Class SyncPreview
                     .FileAction = PreviewRow.FileAction
                     ' Only the displayed icon uses this adjusted value; FileAction above keeps the
                     ' row's own action.
-                    Dim GridViewFileAction As SPIFileIO.FileTaskRequest.ActionRequests = CType(PreviewRow.FileAction, SPIFileIO.FileTaskRequest.ActionRequests)
+                    Dim GridViewFileAction As MELRADEXFileIO.FileTaskRequest.ActionRequests = CType(PreviewRow.FileAction, MELRADEXFileIO.FileTaskRequest.ActionRequests)
                     ' Actions 1 and 2 both map to the replace icon; when the destination has no
                     ' modification date later than DBDateZero they are shown with action 10's add
                     ' icon instead.
-                    If GridViewFileAction = CType(1, SPIFileIO.FileTaskRequest.ActionRequests) Or
-                            GridViewFileAction = CType(2, SPIFileIO.FileTaskRequest.ActionRequests) Then
-                        If .ModDate <= SPIBase.SPIBase.DBDateZero Then
-                            GridViewFileAction = CType(10, SPIFileIO.FileTaskRequest.ActionRequests)
+                    If GridViewFileAction = CType(1, MELRADEXFileIO.FileTaskRequest.ActionRequests) Or
+                            GridViewFileAction = CType(2, MELRADEXFileIO.FileTaskRequest.ActionRequests) Then
+                        If .ModDate <= MELRADEXBase.MELRADEXBase.DBDateZero Then
+                            GridViewFileAction = CType(10, MELRADEXFileIO.FileTaskRequest.ActionRequests)
                         End If
                     End If
                     .IsSourcePath = False
@@ -303,7 +303,7 @@ Partial Public Class SyncPreview
                     .Flags = PreviewRow.Flags
 
                     ' If there's an action other than No-Action on the Dest path, mark the source path as some action so the 'Only those with action' works
-                    If GridViewFileAction <> SPIFileIO.FileTaskRequest.ActionRequests.NoAction Then
+                    If GridViewFileAction <> MELRADEXFileIO.FileTaskRequest.ActionRequests.NoAction Then
                         ' This is only ever set, never cleared, so one destination action on any
                         ' row marks the whole file.
                         ThisFilePreviewItem.Style = "StyleSomeActionIcon"
@@ -311,7 +311,7 @@ Partial Public Class SyncPreview
                 End With
             End If
 
-            If CurrentSpi.cSPILog.LogIsActive Then CurrentSpi.cSPILog.InsertMsg("FilePreviewItem built for " & ThisFilePreviewItem.FileName)
+            If CurrentSpi.cMELRADEXLog.LogIsActive Then CurrentSpi.cMELRADEXLog.InsertMsg("FilePreviewItem built for " & ThisFilePreviewItem.FileName)
 
         Catch ex As System.Exception
 
@@ -319,7 +319,7 @@ Partial Public Class SyncPreview
 
         Finally
 
-            CurrentSpi.SPIExit(rv)
+            CurrentSpi.MELRADEXExit(rv)
 
         End Try
 
@@ -332,7 +332,7 @@ Partial Public Class SyncPreview
 
         Const ProcName As String = "PreviewForm.BuildFilterPathsColl"    ' This procedure's name for tracing and error handling
 
-        Dim rv As Integer = CurrentSpi.SPIEnter(ProcName)
+        Dim rv As Integer = CurrentSpi.MELRADEXEnter(ProcName)
         Dim FilterItem As RootPathItem = Nothing
         Try
             RelationId = CurRelationId
@@ -369,7 +369,7 @@ Partial Public Class SyncPreview
 
         Finally
 
-            CurrentSpi.SPIExit(rv)
+            CurrentSpi.MELRADEXExit(rv)
 
         End Try
 
@@ -389,7 +389,7 @@ Partial Public Class SyncPreview
 
         Const ProcName As String = "PreviewForm.RegistryValuesGet"
 
-        Dim rv As Integer = CurrentSpi.SPIEnter(ProcName)
+        Dim rv As Integer = CurrentSpi.MELRADEXEnter(ProcName)
 
         Try
 
@@ -399,9 +399,9 @@ Partial Public Class SyncPreview
             If rgBase Is Nothing Then
                 rgBase = Registry.CurrentUser.CreateSubKey(CurrentSpi.ProductRegBaseKeyWithVer + "\Preview")
                 If rgBase Is Nothing Then
-                    CurrentSpi.SPI_ErrAttach(1010,
+                    CurrentSpi.MELRADEX_ErrAttach(1010,
                                               "Unable to open registry key: " & CurrentSpi.ProductRegBaseKeyWithVer + "\Preview")
-                    CurrentSpi.SPI_ErrRaise()
+                    CurrentSpi.MELRADEX_ErrRaise()
                 End If
             End If
 
@@ -456,7 +456,7 @@ Partial Public Class SyncPreview
                 rgBase = Nothing
             End If
 
-            CurrentSpi.SPIExit(rv)
+            CurrentSpi.MELRADEXExit(rv)
 
         End Try
 
@@ -468,7 +468,7 @@ Partial Public Class SyncPreview
 
         Const ProcName As String = "PreviewForm.RegistryValuesSet"
 
-        Dim rv As Integer = CurrentSpi.SPIEnter(ProcName)
+        Dim rv As Integer = CurrentSpi.MELRADEXEnter(ProcName)
 
         Try
 
@@ -476,8 +476,8 @@ Partial Public Class SyncPreview
             If rgBase Is Nothing Then
                 rgBase = Registry.CurrentUser.CreateSubKey(CurrentSpi.ProductRegBaseKeyWithVer + "\Preview")
                 If rgBase Is Nothing Then
-                    CurrentSpi.SPI_ErrAttach(1010, "Unable to open registry key: " & CurrentSpi.ProductRegBaseKeyWithVer + "\Preview")
-                    CurrentSpi.SPI_ErrRaise()
+                    CurrentSpi.MELRADEX_ErrAttach(1010, "Unable to open registry key: " & CurrentSpi.ProductRegBaseKeyWithVer + "\Preview")
+                    CurrentSpi.MELRADEX_ErrRaise()
                 End If
             End If
 
@@ -508,25 +508,25 @@ Partial Public Class SyncPreview
                 rgBase = Nothing
             End If
 
-            CurrentSpi.SPIExit(rv)
+            CurrentSpi.MELRADEXExit(rv)
 
         End Try
 
     End Sub
 
-    Private Function GetOverriderFileAction(ByVal OverrideAction As OverrideMethods) As SPIFileIO.FileTaskRequest.ActionRequests
+    Private Function GetOverriderFileAction(ByVal OverrideAction As OverrideMethods) As MELRADEXFileIO.FileTaskRequest.ActionRequests
 
         ' UndoOverride, IgnoreOverride, ArchiveVersion and any unlisted method return NoAction.
-        Dim Result As SPIFileIO.FileTaskRequest.ActionRequests = SPIFileIO.FileTaskRequest.ActionRequests.NoAction
+        Dim Result As MELRADEXFileIO.FileTaskRequest.ActionRequests = MELRADEXFileIO.FileTaskRequest.ActionRequests.NoAction
         Select Case OverrideAction
             Case OverrideMethods.Compare
-                Result = CType(9, SPIFileIO.FileTaskRequest.ActionRequests)
+                Result = CType(9, MELRADEXFileIO.FileTaskRequest.ActionRequests)
             Case OverrideMethods.Copy
-                Result = CType(1, SPIFileIO.FileTaskRequest.ActionRequests)
+                Result = CType(1, MELRADEXFileIO.FileTaskRequest.ActionRequests)
             Case OverrideMethods.Delete
-                Result = CType(3, SPIFileIO.FileTaskRequest.ActionRequests)
+                Result = CType(3, MELRADEXFileIO.FileTaskRequest.ActionRequests)
             Case OverrideMethods.Move
-                Result = CType(2, SPIFileIO.FileTaskRequest.ActionRequests)
+                Result = CType(2, MELRADEXFileIO.FileTaskRequest.ActionRequests)
             Case OverrideMethods.UndoOverride
             Case OverrideMethods.IgnoreOverride
             Case OverrideMethods.ArchiveVersion               ' Archive a current version of a file (as obtained from the preview version)
@@ -541,7 +541,7 @@ Partial Public Class SyncPreview
 
         Const ProcName As String = "PreviewForm.GetFileActionIconString"    ' This procedure's name for tracing and error handling
 
-        Dim rv As Integer = CurrentSpi.SPIEnter(ProcName)
+        Dim rv As Integer = CurrentSpi.MELRADEXEnter(ProcName)
 
         Dim Result As String = ""
         Try
@@ -624,7 +624,7 @@ Partial Public Class SyncPreview
 
         Finally
 
-            CurrentSpi.SPIExit(rv)
+            CurrentSpi.MELRADEXExit(rv)
 
         End Try
 

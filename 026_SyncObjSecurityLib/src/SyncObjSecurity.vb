@@ -11,10 +11,10 @@ Imports System.Threading
 Imports WelreRix
 Imports SPILicenseLib
 Imports LandaRia
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports SPIStdBaseWLib
 Imports ElvaVo
-Imports ElvaVo.SPIEnums
+Imports ElvaVo.MELRADEXEnums
 Imports ElvaVo.SureSyncEnums
 Imports ElvaVo.WinAPIs
 Imports SyncCommonLib
@@ -24,7 +24,7 @@ Imports SyncSQLDBLib.SyncEnums
 Public Class SyncObjSecurity : Implements IDisposable
 
     Private Const ModuleName As String = "SyncObjSecurity"
-    Private m_LockSecurity As LandaRia.SPIMutexTraced = New SPIMutexTraced("m_LockSecurity")
+    Private m_LockSecurity As LandaRia.MELRADEXMutexTraced = New MELRADEXMutexTraced("m_LockSecurity")
     Private cSyncCommon As SyncCommon
     Private cSyncDBAccess As SyncSQLDB
     Private cSPIW As SPIBaseW
@@ -51,7 +51,7 @@ Public Class SyncObjSecurity : Implements IDisposable
         Dim calleth As Integer
 
         Try
-            calleth = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & NameOf(EffectiveRights))
+            calleth = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & NameOf(EffectiveRights))
             Dim WinSecGroups As String
             Dim GroupName As String = ""
             Dim GroupSID As String = ""
@@ -185,11 +185,11 @@ Public Class SyncObjSecurity : Implements IDisposable
             Throw
         Finally
             NewRights = RetVal
-            If SPICommonSource.cSPI.cSPILog.LogIsActive Then
-                SPICommonSource.cSPI.cSPILog.InsertMsg($"EffectiveRights={RetVal.ToString()}, FolderId={FolderId}, ScheduleId={ScheduleId}, RelationId={RelationId}")
+            If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+                SPICommonSource.cSPI.cMELRADEXLog.InsertMsg($"EffectiveRights={RetVal.ToString()}, FolderId={FolderId}, ScheduleId={ScheduleId}, RelationId={RelationId}")
             End If
             m_LockSecurity.ReleaseMutex()
-            SPICommonSource.cSPI.SPIExit(calleth)
+            SPICommonSource.cSPI.MELRADEXExit(calleth)
         End Try
 
         Return RetVal
@@ -211,7 +211,7 @@ Public Class SyncObjSecurity : Implements IDisposable
         Dim GroupSID As String = ""
 
         Try
-            calleth = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & NameOf(JobPermissions))
+            calleth = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & NameOf(JobPermissions))
 
             If ScheduleId < 0 Then
                 'This is a non-existed secondary relationship
@@ -291,7 +291,7 @@ Public Class SyncObjSecurity : Implements IDisposable
             Throw
         Finally
             m_LockSecurity.ReleaseMutex()
-            SPICommonSource.cSPI.SPIExit(calleth)
+            SPICommonSource.cSPI.MELRADEXExit(calleth)
         End Try
 
     End Sub
@@ -300,7 +300,7 @@ Public Class SyncObjSecurity : Implements IDisposable
 
         ' Creates default permissions for custom filters
 
-        Dim calleth As Integer = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & NameOf(BuildDefaultSecurity))
+        Dim calleth As Integer = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & NameOf(BuildDefaultSecurity))
         Try
 
             Dim folderItem As DesktopFolder
@@ -350,7 +350,7 @@ Public Class SyncObjSecurity : Implements IDisposable
         Catch ex As Exception
             cSyncCommon.DebugNotify(ex, "", MsgBoxStyle.Critical)
         Finally
-            SPICommonSource.cSPI.SPIExit(calleth)
+            SPICommonSource.cSPI.MELRADEXExit(calleth)
         End Try
 
     End Sub
@@ -362,7 +362,7 @@ Public Class SyncObjSecurity : Implements IDisposable
 
         Try
 
-            calleth = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & MethodBase.GetCurrentMethod.Name)
+            calleth = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & MethodBase.GetCurrentMethod.Name)
             Dim wkDomainName, wkComputerName, wkUserName As String
 
             wkDomainName = Environment.UserDomainName
@@ -376,7 +376,7 @@ Public Class SyncObjSecurity : Implements IDisposable
                 ComputerOnDomain = True
             End If
 
-            SPICommonSource.cSPI.cSPILog.InsertMsg($"DomainName = {wkDomainName},ComputerName = {wkComputerName}, OnDomain = {ComputerOnDomain}")
+            SPICommonSource.cSPI.cMELRADEXLog.InsertMsg($"DomainName = {wkDomainName},ComputerName = {wkComputerName}, OnDomain = {ComputerOnDomain}")
 
             wkUserName = wkDomainName + "/" + Environment.UserName
 
@@ -388,7 +388,7 @@ Public Class SyncObjSecurity : Implements IDisposable
                 AdministratorsSid = wkComputerName + "/" + dWkWellKnownSidInfo.UserName
             Catch ex As Exception
                 AdministratorsSid = ""
-                SPICommonSource.cSPI.cSPILog.InsertMsg("Exception adding AdministratorsSid. ex - " + SPIException.SPI_ExceptionMessage(ex))
+                SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Exception adding AdministratorsSid. ex - " + MELRADEXException.MELRADEX_ExceptionMessage(ex))
             End Try
 
             Dim DomainAdminSid As String = ""
@@ -399,7 +399,7 @@ Public Class SyncObjSecurity : Implements IDisposable
                     DomainAdminSid = wkDomainName + "/" + dWkWellKnownSidInfo.UserName
                 Catch ex As Exception
                     DomainAdminSid = ""
-                    SPICommonSource.cSPI.cSPILog.InsertMsg("Exception adding DomainAdminSid. ex - " + SPIException.SPI_ExceptionMessage(ex))
+                    SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Exception adding DomainAdminSid. ex - " + MELRADEXException.MELRADEX_ExceptionMessage(ex))
                 End Try
             End If
 
@@ -415,7 +415,7 @@ Public Class SyncObjSecurity : Implements IDisposable
                     AddOrUpdateSecurityRecord(FolderItem.DesktopFolderId, 0, 0, DomainAdminSid, PermissionGrantedFlags.User, cSyncDBContext)
                 End If
 
-                If SPICommonSource.cSPI.SPIProgramId = SPIProgramIds.CmdLine Then
+                If SPICommonSource.cSPI.MELRADEXProgramId = MELRADEXProgramIds.CmdLine Then
                     Dim EveryoneSid = "Everyone"
                     AddOrUpdateSecurityRecord(FolderItem.DesktopFolderId, 0, 0, EveryoneSid, PermissionGrantedFlags.User, cSyncDBContext)
                 End If
@@ -425,7 +425,7 @@ Public Class SyncObjSecurity : Implements IDisposable
         Catch ex As Exception
             SPI_AssertNotify(ex)
         Finally
-            SPICommonSource.cSPI.SPIExit(calleth)
+            SPICommonSource.cSPI.MELRADEXExit(calleth)
         End Try
 
     End Sub
@@ -514,7 +514,7 @@ Public Class SyncObjSecurity : Implements IDisposable
 
         Try
 
-            calleth = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & NameOf(AddDefaultSecurity))
+            calleth = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & NameOf(AddDefaultSecurity))
 
             wkDomainName = Environment.UserDomainName
             wkComputerName = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
@@ -527,7 +527,7 @@ Public Class SyncObjSecurity : Implements IDisposable
                 ComputerOnDomain = True
             End If
 
-            SPICommonSource.cSPI.cSPILog.InsertMsg($"DomainName = {wkDomainName},ComputerName = {wkComputerName}, OnDomain = {ComputerOnDomain}")
+            SPICommonSource.cSPI.cMELRADEXLog.InsertMsg($"DomainName = {wkDomainName},ComputerName = {wkComputerName}, OnDomain = {ComputerOnDomain}")
 
             wkDomainUserName = wkDomainName + "/" + Environment.UserName
 
@@ -583,7 +583,7 @@ Public Class SyncObjSecurity : Implements IDisposable
         Catch ex As Exception
             cSyncCommon.DebugNotify(ex, "", MsgBoxStyle.Critical)
         Finally
-            SPICommonSource.cSPI.SPIExit(calleth)
+            SPICommonSource.cSPI.MELRADEXExit(calleth)
         End Try
 
     End Sub
@@ -608,7 +608,7 @@ Public Class SyncObjSecurity : Implements IDisposable
 
         Try
 
-            calleth = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & NameOf(NextSecurityId))
+            calleth = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & NameOf(NextSecurityId))
 
             Using cSyncDBContext = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted)
                 Dim FolderRecord As DesktopFolder = EntityHelper.ExecuteLinqQuery(Of DesktopFolder)(
@@ -624,7 +624,7 @@ Public Class SyncObjSecurity : Implements IDisposable
             SPI_AssertErrAttach(ex)
             Throw
         Finally
-            SPICommonSource.cSPI.SPIExit(calleth)
+            SPICommonSource.cSPI.MELRADEXExit(calleth)
         End Try
 
         Return SecId
@@ -636,7 +636,7 @@ Public Class SyncObjSecurity : Implements IDisposable
         Dim entry As DirectoryEntry = Nothing
         Dim calleth As Integer
 
-        calleth = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & NameOf(GetAccountSIDFromDE))
+        calleth = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & NameOf(GetAccountSIDFromDE))
         Try
             entry = New DirectoryEntry("WinNT://" + AccountName)
             Return New SecurityIdentifier(CType(entry.Properties("objectSid").Value, Byte()), 0).Value
@@ -646,7 +646,7 @@ Public Class SyncObjSecurity : Implements IDisposable
             Return ""
         Finally
             If entry IsNot Nothing Then entry.Dispose()
-            SPICommonSource.cSPI.SPIExit(calleth)
+            SPICommonSource.cSPI.MELRADEXExit(calleth)
         End Try
 
     End Function
@@ -666,7 +666,7 @@ Public Class SyncObjSecurity : Implements IDisposable
 
         Try
 
-            calleth = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & NameOf(GetAccountBySIDType))
+            calleth = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & NameOf(GetAccountBySIDType))
 
             If DomainName.Length Then
                 ' Get PDC for DomainName.
@@ -714,7 +714,7 @@ Public Class SyncObjSecurity : Implements IDisposable
                     LocalFree(PtrSIDS)
                     PtrSIDS = IntPtr.Zero
                 Else
-                    SPICommonSource.cSPI.SPI_ErrAttach(0, "", False, Err.LastDllError)
+                    SPICommonSource.cSPI.MELRADEX_ErrAttach(0, "", False, Err.LastDllError)
                     Info.SIDString = ""
                 End If
                 Info.UserName = Builder.ToString()
@@ -739,7 +739,7 @@ Public Class SyncObjSecurity : Implements IDisposable
                 cSPIW.SPI_MemoryFree(PtrSid)
                 PtrSid = IntPtr.Zero
             End If
-            SPICommonSource.cSPI.SPIExit(calleth)
+            SPICommonSource.cSPI.MELRADEXExit(calleth)
         End Try
 
     End Function
@@ -757,11 +757,11 @@ Public Class SyncObjSecurity : Implements IDisposable
 
         Try
 
-            calleth = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & NameOf(GetUserGroups))
+            calleth = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & NameOf(GetUserGroups))
 
             Dim NewId As WindowsIdentity = WindowsIdentity.GetCurrent
-            If SPICommonSource.cSPI.cSPILog.LogIsActive Then
-                SPICommonSource.cSPI.cSPILog.InsertMsg($"Retrieving groups for '{NewId.Name}'")
+            If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+                SPICommonSource.cSPI.cMELRADEXLog.InsertMsg($"Retrieving groups for '{NewId.Name}'")
             End If
 
             If NewId.Name = LastUserIdName AndAlso Len(LastGroupSecurityGroupNames) > 0 Then
@@ -786,14 +786,14 @@ Public Class SyncObjSecurity : Implements IDisposable
                         WinPrincipal = Nothing
                         PID = UserPrincipal.Current.UserPrincipalName  ' Use the username if a domain environment.
                         If Len(PID) > 0 Then
-                            If SPICommonSource.cSPI.cSPILog.LogIsActive Then
-                                SPICommonSource.cSPI.cSPILog.InsertMsg($"Creating NewId with UserPrincipalName={PID}")
+                            If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+                                SPICommonSource.cSPI.cMELRADEXLog.InsertMsg($"Creating NewId with UserPrincipalName={PID}")
                             End If
                             Dim NewId1 As WindowsIdentity = New WindowsIdentity(PID)
                             If NewId1 IsNot Nothing Then NewId = NewId1
                         End If
                     Catch ex As Exception
-                        If SPICommonSource.cSPI.cSPILog.LogIsActive Then SPICommonSource.cSPI.cSPILog.InsertMsg($"Unable to use new identity of '{PID}' to get security groups. " & Environment.NewLine & ex.Message)
+                        If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg($"Unable to use new identity of '{PID}' to get security groups. " & Environment.NewLine & ex.Message)
                     End Try
                 End If
             End If
@@ -829,11 +829,11 @@ Public Class SyncObjSecurity : Implements IDisposable
                             GroupSecurityGroups.Append(PItem.SamAccountName)
                             'See if we can use groups in SIDNames!!
                             If Not PItem.Sid.IsAccountSid() Then
-                                SPICommonSource.cSPI.cSPILog.InsertMsg($"Well Known GroupName='{PItem.Name}' is groupSecurityID={PItem.Sid.Value}")
+                                SPICommonSource.cSPI.cMELRADEXLog.InsertMsg($"Well Known GroupName='{PItem.Name}' is groupSecurityID={PItem.Sid.Value}")
                             End If
                         End If
                     Catch ex As Exception
-                        SPICommonSource.cSPI.SPI_ErrAttach(0, "", False, -1, False, 0, 0, ex, "")
+                        SPICommonSource.cSPI.MELRADEX_ErrAttach(0, "", False, -1, False, 0, 0, ex, "")
                     End Try
 
                 Next
@@ -866,11 +866,11 @@ Public Class SyncObjSecurity : Implements IDisposable
                             GroupSecurityGroups.Append(CurrentName)
                             'See if we can use groups in SIDNames!!
                             If Not Sid.IsAccountSid Then
-                                SPICommonSource.cSPI.cSPILog.InsertMsg($"Well Known GroupName='{CurrentName}' is groupSecurityID={Sid.Value}")
+                                SPICommonSource.cSPI.cMELRADEXLog.InsertMsg($"Well Known GroupName='{CurrentName}' is groupSecurityID={Sid.Value}")
                             End If
                         End If
                     Catch ex As Exception
-                        SPICommonSource.cSPI.SPI_ErrAttach(0, $"Unable to translate GroupIdentity from {MyIdentityReference.Value}.", False, -1, False, 0, 0, ex, "")
+                        SPICommonSource.cSPI.MELRADEX_ErrAttach(0, $"Unable to translate GroupIdentity from {MyIdentityReference.Value}.", False, -1, False, 0, 0, ex, "")
                     End Try
                 Next
             End If
@@ -883,11 +883,11 @@ Public Class SyncObjSecurity : Implements IDisposable
             SPI_AssertErrAttach(ex)
         Finally
             If SPICommonSource.cSPI.DebugMode Then
-                SPICommonSource.cSPI.cSPILog.InsertMsg("UserId and Groups=" & GroupSecurityGroupNames)
+                SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("UserId and Groups=" & GroupSecurityGroupNames)
             Else
-                SPICommonSource.cSPI.cSPILog.InsertMsg($"UserId and Groups length={Len(GroupSecurityGroupNames):n0}")
+                SPICommonSource.cSPI.cMELRADEXLog.InsertMsg($"UserId and Groups length={Len(GroupSecurityGroupNames):n0}")
             End If
-            SPICommonSource.cSPI.SPIExit(calleth)
+            SPICommonSource.cSPI.MELRADEXExit(calleth)
         End Try
 
         Return GroupSecurityGroupNames
@@ -902,7 +902,7 @@ Public Class SyncObjSecurity : Implements IDisposable
 
         Try
 
-            calleth = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & NameOf(VerifySecurityRecords))
+            calleth = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & NameOf(VerifySecurityRecords))
 
             Using cSyncDBContext = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted)
                 Dim WinSecurityIdentifier As String = ""
@@ -916,8 +916,8 @@ Public Class SyncObjSecurity : Implements IDisposable
                 For Each SecurityRow In SecurityList
                     If Not DecryptSID(WinSecurityIdentifier, SecurityRow) Then
 
-                        SPICommonSource.cSPI.cSPILog.LogStart(True)
-                        If SPICommonSource.cSPI.cSPILog.LogIsActive Then SPICommonSource.cSPI.cSPILog.InsertMsg($"Invalid SecurityRow.SID={SecurityRow.SID}, GroupName={SecurityRow.GroupName}")
+                        SPICommonSource.cSPI.cMELRADEXLog.LogStart(True)
+                        If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg($"Invalid SecurityRow.SID={SecurityRow.SID}, GroupName={SecurityRow.GroupName}")
 
                         cSPIW.SPI_LogEvent(SPICommonSource.SPI_Msg(3887) & "Group=" & SecurityRow.GroupName, EventLogEntryType.Warning) ' Logging of invalid security record. 
 
@@ -935,7 +935,7 @@ Public Class SyncObjSecurity : Implements IDisposable
         Catch ex As Exception
             cSyncCommon.DebugNotify(ex, "", MsgBoxStyle.Critical)
         Finally
-            SPICommonSource.cSPI.SPIExit(calleth)
+            SPICommonSource.cSPI.MELRADEXExit(calleth)
         End Try
 
     End Sub
@@ -952,7 +952,7 @@ Public Class SyncObjSecurity : Implements IDisposable
                 Dim SID As String = GroupName.Substring(Index + 2)
                 If Index > 2 Then Path = GroupName.Substring(2, Index - 2)
                 If Not ConvertStringSidToSid(SID, sidPtr) Then
-                    SPICommonSource.cSPI.SPI_ErrAttach(0, "", False, Err.LastDllError)
+                    SPICommonSource.cSPI.MELRADEX_ErrAttach(0, "", False, Err.LastDllError)
                     GroupNameDisplayFromSID = Replace(GroupName, "/", "\")
                 End If
 
@@ -974,7 +974,7 @@ Public Class SyncObjSecurity : Implements IDisposable
                         Return NameCapacity.ToString
                     End If
                 Else
-                    SPICommonSource.cSPI.SPI_ErrAttach(0, "", False, Err.LastDllError)
+                    SPICommonSource.cSPI.MELRADEX_ErrAttach(0, "", False, Err.LastDllError)
                     Return Replace(GroupName, "/", "\")
                 End If
             Else
@@ -993,7 +993,7 @@ Public Class SyncObjSecurity : Implements IDisposable
 
     End Function
 
-    Public Sub New(clsSPI As SPIBase, clsSPIW As SPIBaseW, clsSyncCommon As SyncCommon)
+    Public Sub New(clsSPI As MELRADEXBase, clsSPIW As SPIBaseW, clsSyncCommon As SyncCommon)
 
         Dim calleth As Integer
 
@@ -1001,7 +1001,7 @@ Public Class SyncObjSecurity : Implements IDisposable
 
             SPICommonSource.cSPI = clsSPI
             cSPIW = clsSPIW
-            calleth = SPICommonSource.cSPI.SPIEnter(ModuleName & ".New")
+            calleth = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & ".New")
             SPICommonSource.cSPI.TraceDLLVersion()
 
             cSyncCommon = clsSyncCommon
@@ -1016,7 +1016,7 @@ Public Class SyncObjSecurity : Implements IDisposable
             SPI_AssertErrAttach(ex)
             Throw
         Finally
-            SPICommonSource.cSPI.SPIExit(calleth)
+            SPICommonSource.cSPI.MELRADEXExit(calleth)
         End Try
 
     End Sub
@@ -1030,7 +1030,7 @@ Public Class SyncObjSecurity : Implements IDisposable
         If Not Me.disposedValue Then
             If disposing Then
                 Try
-                    calleth = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & NameOf(Dispose))
+                    calleth = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & NameOf(Dispose))
                     If m_LockSecurity IsNot Nothing Then
                         m_LockSecurity.Dispose()
                         m_LockSecurity = Nothing
@@ -1038,7 +1038,7 @@ Public Class SyncObjSecurity : Implements IDisposable
                 Catch ex As Exception
                     SPI_AssertNotify(ex)
                 Finally
-                    SPICommonSource.cSPI.SPIExit(calleth)
+                    SPICommonSource.cSPI.MELRADEXExit(calleth)
                 End Try
             End If
 

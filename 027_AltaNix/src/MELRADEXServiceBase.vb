@@ -7,13 +7,13 @@ Imports System.ServiceModel
 Imports System.ServiceModel.Channels
 Imports System.ServiceModel.Description
 Imports System.ServiceModel.Security
-Imports MELRADEXCommonSource
+Imports SPICommonSource
 Imports ValriRiaLib
 Imports ElvaVo
 Imports ElvaVo.MFTEnums
 Imports JalviLia
-Imports MELRADEXLicenseLib
-Imports MELRADEXStdBaseWLib
+Imports SPILicenseLib
+Imports SPIStdBaseWLib
 Imports System.ServiceModel.Discovery
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Threading
@@ -277,9 +277,9 @@ Public MustInherit Class MELRADEXServiceBase
             m_ServiceHost.Open()
             Return m_ServiceHost
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex, "Unexpected Exception" & ControlChars.NewLine & ex.ToString)
-            Using oSPIW = New MELRADEXBaseW(m_clsMELRADEX)
-                oSPIW.MELRADEX_LogEvent(m_clsMELRADEX.MELRADEXErr_LastException.Message, EventLogEntryType.Error)
+            SPI_AssertErrAttach(ex, "Unexpected Exception" & ControlChars.NewLine & ex.ToString)
+            Using oSPIW = New SPIBaseW(m_clsMELRADEX)
+                oSPIW.SPI_LogEvent(m_clsMELRADEX.MELRADEXErr_LastException.Message, EventLogEntryType.Error)
             End Using
             Throw
         Finally
@@ -296,9 +296,9 @@ Public MustInherit Class MELRADEXServiceBase
             Dim ServiceModelSectionGroup = System.ServiceModel.Configuration.ServiceModelSectionGroup.GetSectionGroup(config)
             ServiceModelSectionGroup.Diagnostic.PerformanceCounters = System.ServiceModel.Diagnostics.PerformanceCounterScope.All
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex, "Performance Counters may be corrupted. " & ControlChars.NewLine & ex.ToString)
-            Using oSPIW = New MELRADEXBaseW(m_clsMELRADEX)
-                oSPIW.MELRADEX_LogEvent(m_clsMELRADEX.MELRADEXErr_LastException.Message,
+            SPI_AssertErrAttach(ex, "Performance Counters may be corrupted. " & ControlChars.NewLine & ex.ToString)
+            Using oSPIW = New SPIBaseW(m_clsMELRADEX)
+                oSPIW.SPI_LogEvent(m_clsMELRADEX.MELRADEXErr_LastException.Message,
                                    EventLogEntryType.Information)
             End Using
         Finally
@@ -317,8 +317,8 @@ Public MustInherit Class MELRADEXServiceBase
     Private Sub m_ServiceHost_Faulted(sender As Object, e As EventArgs) Handles m_ServiceHost.Faulted
         m_clsMELRADEX.LogTaskId = ServiceName
         Dim ex = New MELRADEXException(m_clsMELRADEX, True, Nothing, 0, $"m_ServiceHost_Faulted ServiceName={ServiceName}", MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.Service, "")
-        Using oSPIW = New MELRADEXBaseW(m_clsMELRADEX)
-            oSPIW.MELRADEX_LogEvent(ex.Message, EventLogEntryType.Error)
+        Using oSPIW = New SPIBaseW(m_clsMELRADEX)
+            oSPIW.SPI_LogEvent(ex.Message, EventLogEntryType.Error)
         End Using
     End Sub
     Private Sub m_ServiceHost_Opened(sender As Object, e As EventArgs) Handles m_ServiceHost.Opened
@@ -396,7 +396,7 @@ Public MustInherit Class MELRADEXServiceBase
                     RetEx = Nothing
                     Exit For
                 Catch ex As Exception 'In case of problem certificate
-                    MELRADEX_AssertErrAttach(ex)
+                    SPI_AssertErrAttach(ex)
                     ServerCertPrivateKey = ""
                     If ii > 2 Then
                         RetEx = New MELRADEXException(clsMELRADEX, ex,
@@ -416,7 +416,7 @@ Public MustInherit Class MELRADEXServiceBase
                                 store.Open(OpenFlags.ReadWrite Or OpenFlags.OpenExistingOnly)
                                 store.Remove(problemCert)
                             Catch ex As Exception
-                                MELRADEX_AssertErrAttach(ex, $"Unable to delete problem certificate. ")
+                                SPI_AssertErrAttach(ex, $"Unable to delete problem certificate. ")
                             End Try
                         End If
                     End If

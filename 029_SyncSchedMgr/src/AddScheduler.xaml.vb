@@ -26,7 +26,7 @@ Public Class AddSchedulerForm
     Private Sub Cancel_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         Dim nEntryTraceLevel As Integer
         Try
-            nEntryTraceLevel = cSPI.SPIEnter(ModuleName & ".Cancel_Click")
+            nEntryTraceLevel = cSPI.MELRADEXEnter(ModuleName & ".Cancel_Click")
             ' Setting DialogResult closes the window, and ShowDialog returns False.
             DialogResult = False        'simply return false if escape key is presed
             Return
@@ -34,7 +34,7 @@ Public Class AddSchedulerForm
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(nEntryTraceLevel)
+            cSPI.MELRADEXExit(nEntryTraceLevel)
         End Try
     End Sub
 
@@ -42,9 +42,9 @@ Public Class AddSchedulerForm
 
     Private Sub Add_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         Dim nEntryTraceLevel As Integer
-        Dim ServerItem As SPIServerItem
+        Dim ServerItem As MELRADEXServerItem
         Try
-            nEntryTraceLevel = cSPI.SPIEnter(ModuleName & ".btnAdd_Click")
+            nEntryTraceLevel = cSPI.MELRADEXEnter(ModuleName & ".btnAdd_Click")
 
             ' btnAdd starts enabled in the XAML, so this check, not the SelectionChanged handler,
             ' is what stops Add with nothing selected.
@@ -68,7 +68,7 @@ Public Class AddSchedulerForm
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(nEntryTraceLevel)
+            cSPI.MELRADEXExit(nEntryTraceLevel)
         End Try
     End Sub
 
@@ -77,7 +77,7 @@ Public Class AddSchedulerForm
     Private Sub ServerList_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs)
         Dim nEntryTraceLevel As Integer
         Try
-            nEntryTraceLevel = cSPI.SPIEnter(ModuleName & ".lstServers_SelectedIndexChanged")
+            nEntryTraceLevel = cSPI.MELRADEXEnter(ModuleName & ".lstServers_SelectedIndexChanged")
 
             ' SelectedIndex is -1 when nothing is selected.
             btnAdd.IsEnabled = ServerList.SelectedIndex <> -1
@@ -85,7 +85,7 @@ Public Class AddSchedulerForm
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(nEntryTraceLevel)
+            cSPI.MELRADEXExit(nEntryTraceLevel)
         End Try
     End Sub
 
@@ -93,7 +93,7 @@ Public Class AddSchedulerForm
         Dim nEntryTraceLevel As Integer
 
         Try
-            nEntryTraceLevel = cSPI.SPIEnter(ModuleName & ".AddScheduler_Load")
+            nEntryTraceLevel = cSPI.MELRADEXEnter(ModuleName & ".AddScheduler_Load")
 
             g_WPFThemes.SetWindowToTheme(Me)
             g_WPFThemes.SetPanelToTheme(panelPage, Nothing, Nothing, Nothing, True, True, False)
@@ -124,7 +124,7 @@ Public Class AddSchedulerForm
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(nEntryTraceLevel)
+            cSPI.MELRADEXExit(nEntryTraceLevel)
         End Try
     End Sub
 

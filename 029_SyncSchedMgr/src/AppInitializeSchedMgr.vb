@@ -35,12 +35,12 @@ Friend Class AppInitializeSchedMgr
         Dim SchedDBConfigBeforeDatabase As String
         Dim SchedDBConfigInstance As String
         Dim SchedDBConfigDatabase As String
-        Dim spiex As LandaRia.SPIException
+        Dim spiex As LandaRia.MELRADEXException
         Dim bSuccess As Boolean = False
 
         Try
-            nEntryTraceLocal = cSPI.SPIEnter(ModuleName & ".AppInit",
-                                             SPIBase.EnterExitTraceLevels.AllExceptBlockIfs)
+            nEntryTraceLocal = cSPI.MELRADEXEnter(ModuleName & ".AppInit",
+                                             MELRADEXBase.EnterExitTraceLevels.AllExceptBlockIfs)
             ' The base name is the assembly name plus ".SchedMgrResources", so renaming either the
             ' assembly or the resource breaks every lookup.
             ResourceMgr = New Resources.ResourceManager(
@@ -54,7 +54,7 @@ Friend Class AppInitializeSchedMgr
             ' This runs before the config work, so /P and /T logging applies to the rest of
             ' startup.
             If Not ProcessCommandLine() Then
-                cSPI.cSPILog.InsertMsg("Command line not valid", True)
+                cSPI.cMELRADEXLog.InsertMsg("Command line not valid", True)
                 Exit Try
             End If
 
@@ -120,8 +120,8 @@ Friend Class AppInitializeSchedMgr
                     ' -2147217842 = Unable to log in with MSDE
                     g_WPFThemes.DisplayAlert(SPI_Msg(4692) & vbCrLf &
                             SPI_Msg(1871) & cSPI.SPIErr_Number & vbCrLf &
-                            cSPI.SPIErr_Description)
-                    g_WPFThemes.DisplayAlert("Unable to open database. " & SPIException.SPI_ExceptionMessage(spiex))
+                            cSPI.MELRADEXErr_Description)
+                    g_WPFThemes.DisplayAlert("Unable to open database. " & MELRADEXException.MELRADEX_ExceptionMessage(spiex))
                 End If
                 Exit Try
             End If
@@ -131,7 +131,7 @@ Friend Class AppInitializeSchedMgr
             SPI_AssertErrAttach(ex)
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(nEntryTraceLocal)
+            cSPI.MELRADEXExit(nEntryTraceLocal)
             ' Assigned in Finally so every path returns bSuccess, including Exit Try and
             ' exceptions.
             AppInit = bSuccess
@@ -156,14 +156,14 @@ Friend Class AppInitializeSchedMgr
         Dim sbErrMsg As New System.Text.StringBuilder(512)
         Try
             bResult = False
-            nEntryTraceLocal = cSPI.SPIEnter(ModuleName & ".ProcessCommandLine", SPIBase.EnterExitTraceLevels.AllExceptBlockIfs)
+            nEntryTraceLocal = cSPI.MELRADEXEnter(ModuleName & ".ProcessCommandLine", MELRADEXBase.EnterExitTraceLevels.AllExceptBlockIfs)
             LogTrace = False
 
             ' Command() holds only the arguments, not the program path.
             Operands = Command()
             Dim OriginalOperands As String = Operands
 
-            cSPI.cSPILog.InsertMsg("CmdOperands = " & Operands, True)
+            cSPI.cMELRADEXLog.InsertMsg("CmdOperands = " & Operands, True)
             If Len(Trim$(Operands)) = 0 Then
                 bResult = True
                 Exit Try
@@ -171,13 +171,13 @@ Friend Class AppInitializeSchedMgr
             ' Valid option prefixes
 
             Do Until Len(Operands) = 0
-                Operand = Trim$(cSPI.SPI_ParseDelimitedString(Operands))
+                Operand = Trim$(cSPI.MELRADEX_ParseDelimitedString(Operands))
                 If Len(Operand) Then
                     ' The first two characters pick the option and the rest is its value. For
                     ' example, "/Pc:\logs" gives "/P" and a value parsed from "c:\logs".
                     SubOperandUpper = UCase$(Left(Operand, 2))
                     If Len(Operand) > 2 Then
-                        SubOperand = Trim$(cSPI.SPI_ParseDelimitedString(Mid$(Operand, 3)))
+                        SubOperand = Trim$(cSPI.MELRADEX_ParseDelimitedString(Mid$(Operand, 3)))
                     Else
                         SubOperand = ""
                     End If
@@ -185,7 +185,7 @@ Friend Class AppInitializeSchedMgr
                         ' Usage is shown and False is returned, so AppInit stops startup.
                         Case "/?"           'Help, show usage
                             With sbErrMsg
-                                .Append(String.Format(SPI_Msg(2810), cSPI.SPI_ProgramName))
+                                .Append(String.Format(SPI_Msg(2810), cSPI.MELRADEX_ProgramName))
                                 .Append(vbNewLine)
                                 .Append(SPI_Msg(2831))
                                 .Append(SPI_Msg(2811))
@@ -243,15 +243,15 @@ Friend Class AppInitializeSchedMgr
 
             If Len(LogSearchFolder) Then
                 ' The folder is set before LogStart so the trace is written there.
-                cSPI.cSPILog.LogFolder = cSPI.SPI_BackslashAtEnd(LogSearchFolder)
+                cSPI.cMELRADEXLog.LogFolder = cSPI.MELRADEX_BackslashAtEnd(LogSearchFolder)
             End If
             ' /T takes precedence over /TW. The operands are logged again because the earlier
             ' CmdOperands line was written before LogStart ran.
             If LogTrace Then
-                cSPI.cSPILog.LogStart(True, True, 0)
-                cSPI.cSPILog.InsertMsg("CmdOperands = " & OriginalOperands, True)
+                cSPI.cMELRADEXLog.LogStart(True, True, 0)
+                cSPI.cMELRADEXLog.InsertMsg("CmdOperands = " & OriginalOperands, True)
             ElseIf WrapTracingOn Then
-                cSPI.cSPILog.LogStart(True, True, 1000)
+                cSPI.cMELRADEXLog.LogStart(True, True, 1000)
             End If
 
             bResult = True
@@ -260,7 +260,7 @@ Friend Class AppInitializeSchedMgr
             SPI_AssertErrAttach(ex)
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(nEntryTraceLocal)
+            cSPI.MELRADEXExit(nEntryTraceLocal)
             ProcessCommandLine = bResult
         End Try
     End Function

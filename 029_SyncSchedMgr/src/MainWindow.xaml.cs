@@ -45,15 +45,15 @@ namespace SyncSchedMgr
     public MainWindow()
     {
       const string PRODUCT_NAME = "SureSync";
-      SPIBase.ProductIds wProductId = SPIBase.ProductIds.Scheduler;
-      string AssemblyFileVersion = SPIBaseSource.SPI_AssemblyFileVersion();
+      MELRADEXBase.ProductIds wProductId = MELRADEXBase.ProductIds.Scheduler;
+      string AssemblyFileVersion = MELRADEXBaseSource.MELRADEX_AssemblyFileVersion();
 
-      SPIBaseSource.cSPI = new SPIBase(PRODUCT_NAME, wProductId, SPIBaseSource.SPI_ProductVersion(), AssemblyFileVersion,
-            Telerik: true, programId: SPIBase.SPIProgramIds.SyncSchedMgr);
-      SchedMgrGlobals.cSPIW = new SPIStdBaseWLib.SPIBaseW(SPIBaseSource.cSPI);
+      MELRADEXBaseSource.cMELRADEX = new MELRADEXBase(PRODUCT_NAME, wProductId, MELRADEXBaseSource.MELRADEX_ProductVersion(), AssemblyFileVersion,
+            Telerik: true, programId: MELRADEXBase.MELRADEXProgramIds.SyncSchedMgr);
+      SchedMgrGlobals.cSPIW = new SPIStdBaseWLib.SPIBaseW(MELRADEXBaseSource.cMELRADEX);
       // Every service controller lookup in this window uses this name.
-      SchedMgrGlobals.g_ServiceName = SPIBaseSource.cSPI.ProductName + "Scheduler9";
-      SchedMgrGlobals.g_WPFThemes = new GalbeTec.WPFTheme(SPIBaseSource.cSPI, Application.Current);
+      SchedMgrGlobals.g_ServiceName = MELRADEXBaseSource.cMELRADEX.ProductName + "Scheduler9";
+      SchedMgrGlobals.g_WPFThemes = new GalbeTec.WPFTheme(MELRADEXBaseSource.cMELRADEX, Application.Current);
       // Closing, Loaded and SizeChanged are wired in code, so this must follow
       // InitializeComponent.
       InitializeComponent();
@@ -96,7 +96,7 @@ namespace SyncSchedMgr
 
       try
       {
-        tlEntry = SPIBaseSource.cSPI.SPIEnter("MainWindow.InstallScheduler_Click", LandaRia.SPIBase.EnterExitTraceLevels.Methods);
+        tlEntry = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.InstallScheduler_Click", LandaRia.MELRADEXBase.EnterExitTraceLevels.Methods);
 
 
         // A scheduler can only be installed where a running agent exists, so the logon dialog is
@@ -115,7 +115,7 @@ namespace SyncSchedMgr
 
 
         SchedLogonForm logon = new SchedLogonForm(ref user, ref pass, false, true);
-        logon.Title = SPIBaseSource.SPI_Msg(SPIStdBaseWLib.SPIBaseW.HostMessages.H_RunOptionsP);
+        logon.Title = MELRADEXBaseSource.MELRADEX_Msg(SPIStdBaseWLib.SPIBaseW.HostMessages.H_RunOptionsP);
 
         if (logon.ShowDialog() == true)
         {
@@ -129,7 +129,7 @@ namespace SyncSchedMgr
           {
             return;
           }
-          BusyMessage = SPIBaseSource.SPI_Msg(SPIBaseSource.HostMessages.H_InstallingScheduler);
+          BusyMessage = MELRADEXBaseSource.MELRADEX_Msg(MELRADEXBaseSource.HostMessages.H_InstallingScheduler);
           BusyIndicator.IsBusy = true;
           // These switches become the installer's CommandLine. The empty /LogFile= value is passed
           // as given.
@@ -137,7 +137,7 @@ namespace SyncSchedMgr
         }
         else
         {
-          DispatchAlertMsg(SPIBaseSource.SPI_Msg(SPIBaseSource.HostMessages.H_NotInstalled));
+          DispatchAlertMsg(MELRADEXBaseSource.MELRADEX_Msg(MELRADEXBaseSource.HostMessages.H_NotInstalled));
         }
         // This copy runs whether or not the logon was accepted. It also runs without waiting for
         // the background install to finish.
@@ -146,11 +146,11 @@ namespace SyncSchedMgr
         // use the same database information for the scheduler as the desktop
         // since this information is user defined
 
-        string FileName = SPIBaseSource.cSPI.SharedDataFolderForProductVersion + SchedMgrGlobals.cSyncDBAccess.DBInfoFileNameStandard;
+        string FileName = MELRADEXBaseSource.cMELRADEX.SharedDataFolderForProductVersion + SchedMgrGlobals.cSyncDBAccess.DBInfoFileNameStandard;
 
         if (System.IO.File.Exists(FileName))
         {
-          string ScheduleFileName = SPIBaseSource.cSPI.SharedDataFolderForProductVersion + SchedMgrGlobals.cSyncDBAccess.DBInfoFileNameScheduler;
+          string ScheduleFileName = MELRADEXBaseSource.cMELRADEX.SharedDataFolderForProductVersion + SchedMgrGlobals.cSyncDBAccess.DBInfoFileNameScheduler;
           // Overwrites the scheduler's file with the desktop's, so both point at the same
           // database.
           System.IO.File.Copy(FileName, ScheduleFileName, true);
@@ -168,7 +168,7 @@ namespace SyncSchedMgr
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(tlEntry);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(tlEntry);
       }
     }
 
@@ -177,7 +177,7 @@ namespace SyncSchedMgr
       Int32 tlEntry = 0;
       try
       {
-        tlEntry = SPIBaseSource.cSPI.SPIEnter("MainWindow.UninstallScheduler_Click", LandaRia.SPIBase.EnterExitTraceLevels.Methods);
+        tlEntry = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.UninstallScheduler_Click", LandaRia.MELRADEXBase.EnterExitTraceLevels.Methods);
 
         if (m_BackgroundUninstallScheduler == null)
         {
@@ -187,7 +187,7 @@ namespace SyncSchedMgr
         {
           return;
         }
-        BusyIndicator.BusyContent = SPIBaseSource.SPI_Msg(SPIBaseSource.HostMessages.H_UninstallingScheduler);
+        BusyIndicator.BusyContent = MELRADEXBaseSource.MELRADEX_Msg(MELRADEXBaseSource.HostMessages.H_UninstallingScheduler);
         BusyIndicator.IsBusy = true;
         m_BackgroundUninstallScheduler.RunWorkerAsync();
 
@@ -203,7 +203,7 @@ namespace SyncSchedMgr
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(tlEntry);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(tlEntry);
       }
     }
 
@@ -215,7 +215,7 @@ namespace SyncSchedMgr
       {
 
 
-        tlEntry = SPIBaseSource.cSPI.SPIEnter("MainWindow.RefreshServerList", LandaRia.SPIBase.EnterExitTraceLevels.Methods);
+        tlEntry = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.RefreshServerList", LandaRia.MELRADEXBase.EnterExitTraceLevels.Methods);
         // Only one refresh runs at a time. A request made while one is running is dropped, not
         // queued; the running refresh's completion clears the busy indicator.
         if (m_BackgroundRefreshList == null)
@@ -226,7 +226,7 @@ namespace SyncSchedMgr
         {
           return;
         }
-        BusyMessage = SPIBaseSource.SPI_Msg(SPIBaseSource.HostMessages.RefreshingList);
+        BusyMessage = MELRADEXBaseSource.MELRADEX_Msg(MELRADEXBaseSource.HostMessages.RefreshingList);
 
         BusyIndicator.IsBusy = true;
         m_BackgroundRefreshList.RunWorkerAsync();
@@ -239,7 +239,7 @@ namespace SyncSchedMgr
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(tlEntry);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(tlEntry);
       }
     }
     /// <summary>
@@ -268,7 +268,7 @@ namespace SyncSchedMgr
       // ASP.NET WPF : Handled Closing event instead of Closed to avoid issues with closing the cSPI class 
       try
       {
-        tlEntry = SPIBaseSource.cSPI.SPIEnter("MainWindow.FSPISchedMgr_FormClosing", LandaRia.SPIBase.EnterExitTraceLevels.Methods);
+        tlEntry = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.FSPISchedMgr_FormClosing", LandaRia.MELRADEXBase.EnterExitTraceLevels.Methods);
 
 
 
@@ -289,7 +289,7 @@ namespace SyncSchedMgr
           SchedCtl = null;
         }
 
-        SPIBaseSource.cSPI.cSPILog.LogStop();
+        MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogStop();
 
 
 
@@ -297,11 +297,11 @@ namespace SyncSchedMgr
       }
       catch (Exception ex)
       {
-        SPIBaseSource.SPI_AssertErrAttach(ex);
+        MELRADEXBaseSource.MELRADEX_AssertErrAttach(ex);
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(tlEntry);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(tlEntry);
       }
     }
 
@@ -385,7 +385,7 @@ namespace SyncSchedMgr
       ret = false;
       try
       {
-        tlEntry = SPIBaseSource.cSPI.SPIEnter("MainWindow.SchedulerPause", LandaRia.SPIBase.EnterExitTraceLevels.Methods);
+        tlEntry = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.SchedulerPause", LandaRia.MELRADEXBase.EnterExitTraceLevels.Methods);
 
         if (SchedCtl == null)
         {
@@ -403,7 +403,7 @@ namespace SyncSchedMgr
         }
         else
         {
-          DispatchAlertMsg(String.Format(SPIBaseSource.SPI_Msg(SPIBaseSource.HostMessages.H_CANNOTPAUSESERVICE), MachineName));
+          DispatchAlertMsg(String.Format(MELRADEXBaseSource.MELRADEX_Msg(MELRADEXBaseSource.HostMessages.H_CANNOTPAUSESERVICE), MachineName));
 
 
 
@@ -411,11 +411,11 @@ namespace SyncSchedMgr
       }
       catch (Exception ex)
       {
-        SchedMgrGlobals.cSyncCommon.DebugNotify(ex, String.Format(SPIBaseSource.SPI_Msg(SPIBaseSource.HostMessages.H_ProbRestartScheduler), MachineName));
+        SchedMgrGlobals.cSyncCommon.DebugNotify(ex, String.Format(MELRADEXBaseSource.MELRADEX_Msg(MELRADEXBaseSource.HostMessages.H_ProbRestartScheduler), MachineName));
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(tlEntry);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(tlEntry);
       }
 
       return ret;
@@ -425,11 +425,11 @@ namespace SyncSchedMgr
       int tlEntry = 0;
       try
       {
-        tlEntry = SPIBaseSource.cSPI.SPIEnter("MainWindow.cmdPause_Click", SPIBase.EnterExitTraceLevels.Methods);
+        tlEntry = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.cmdPause_Click", MELRADEXBase.EnterExitTraceLevels.Methods);
 
         if (listServers.SelectedItem == null)
         {
-          DispatchAlertMsg(SPIBaseSource.SPI_Msg(SPIBaseSource.HostMessages.H_PAUSE_NO_SERVICE_SELECTED));
+          DispatchAlertMsg(MELRADEXBaseSource.MELRADEX_Msg(MELRADEXBaseSource.HostMessages.H_PAUSE_NO_SERVICE_SELECTED));
 
         }
         else
@@ -449,7 +449,7 @@ namespace SyncSchedMgr
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(tlEntry);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(tlEntry);
       }
 
     }
@@ -465,11 +465,11 @@ namespace SyncSchedMgr
       int tlEntry = 0;
       try
       {
-        tlEntry = SPIBaseSource.cSPI.SPIEnter("MainWindow.cmdStop_Click", SPIBase.EnterExitTraceLevels.Methods);
+        tlEntry = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.cmdStop_Click", MELRADEXBase.EnterExitTraceLevels.Methods);
 
         if (listServers.SelectedItem == null)
         {
-          DispatchAlertMsg(SPIBaseSource.SPI_Msg(SPIBaseSource.HostMessages.H_RESTART_NO_SERVICE_SELECTED));
+          DispatchAlertMsg(MELRADEXBaseSource.MELRADEX_Msg(MELRADEXBaseSource.HostMessages.H_RESTART_NO_SERVICE_SELECTED));
 
         }
         else
@@ -488,7 +488,7 @@ namespace SyncSchedMgr
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(tlEntry);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(tlEntry);
       }
 
     }
@@ -498,13 +498,13 @@ namespace SyncSchedMgr
       int tlEntry = 0;
       try
       {
-        tlEntry = SPIBaseSource.cSPI.SPIEnter("MainWindow.cmdStart_Click", SPIBase.EnterExitTraceLevels.Methods);
+        tlEntry = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.cmdStart_Click", MELRADEXBase.EnterExitTraceLevels.Methods);
 
         if (listServers.SelectedItem == null)
         {
 
 
-          DispatchAlertMsg(SPIBaseSource.SPI_Msg(SPIBaseSource.HostMessages.H_START_NO_SERVICE_SELECTED));
+          DispatchAlertMsg(MELRADEXBaseSource.MELRADEX_Msg(MELRADEXBaseSource.HostMessages.H_START_NO_SERVICE_SELECTED));
 
         }
         else
@@ -523,7 +523,7 @@ namespace SyncSchedMgr
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(tlEntry);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(tlEntry);
       }
 
     }
@@ -533,16 +533,16 @@ namespace SyncSchedMgr
       int tlEntry = 0;
       try
       {
-        tlEntry = SPIBaseSource.cSPI.SPIEnter("MainWindow.cmdRemove_Click", SPIBase.EnterExitTraceLevels.Methods);
+        tlEntry = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.cmdRemove_Click", MELRADEXBase.EnterExitTraceLevels.Methods);
 
         if (listServers.SelectedItem == null)
         {
-          DispatchAlertMsg(SPIBaseSource.SPI_Msg(SPIBaseSource.HostMessages.H_STOP_NO_SERVICE_SELECTED));
+          DispatchAlertMsg(MELRADEXBaseSource.MELRADEX_Msg(MELRADEXBaseSource.HostMessages.H_STOP_NO_SERVICE_SELECTED));
 
         }
         else
         {
-          QuaroTo.SPIServerItem ServerSelect;
+          QuaroTo.MELRADEXServerItem ServerSelect;
           ServerSelect = ((ServerListItem)listServers.SelectedItem).Server;
           // Only the database record changes here. No service is stopped or removed on that
           // machine.
@@ -561,7 +561,7 @@ namespace SyncSchedMgr
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(tlEntry);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(tlEntry);
       }
     }
 
@@ -570,7 +570,7 @@ namespace SyncSchedMgr
       Int32 tlEntry = 0;
       try
       {
-        tlEntry = SPIBaseSource.cSPI.SPIEnter("MainWindow.cmdAdd_Click", SPIBase.EnterExitTraceLevels.Methods);
+        tlEntry = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.cmdAdd_Click", MELRADEXBase.EnterExitTraceLevels.Methods);
 
         AddSchedulerForm AddSchedFrm = new AddSchedulerForm();
         if (AddSchedFrm.ShowDialog() == true)
@@ -589,7 +589,7 @@ namespace SyncSchedMgr
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(tlEntry);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(tlEntry);
       }
 
     }
@@ -751,10 +751,10 @@ namespace SyncSchedMgr
       e.Result = false;
       try
       {
-        tlEntry = SPIBaseSource.cSPI.SPIEnter("MainWindow.BackgroundRefreshList_DoWork", SPIBase.EnterExitTraceLevels.Methods);
+        tlEntry = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.BackgroundRefreshList_DoWork", MELRADEXBase.EnterExitTraceLevels.Methods);
 
 
-        ProgressMessage = SPIBaseSource.SPI_Msg(SPIBaseSource.HostMessages.ReadingSchedulerDatabase);
+        ProgressMessage = MELRADEXBaseSource.MELRADEX_Msg(MELRADEXBaseSource.HostMessages.ReadingSchedulerDatabase);
         SchedMgrGlobals.ServerSet.InitializeFromDatabase();
 
 
@@ -762,9 +762,9 @@ namespace SyncSchedMgr
 
 
 
-        foreach (QuaroTo.SPIServerItem Server in SchedMgrGlobals.ServerSet.Servers)
+        foreach (QuaroTo.MELRADEXServerItem Server in SchedMgrGlobals.ServerSet.Servers)
         {
-          ProgressMessage = string.Format(SPIBaseSource.SPI_Msg(SPIBaseSource.HostMessages.FindingSchedulerstatusOnX), Server.ServerName);
+          ProgressMessage = string.Format(MELRADEXBaseSource.MELRADEX_Msg(MELRADEXBaseSource.HostMessages.FindingSchedulerstatusOnX), Server.ServerName);
           // Servers without a scheduler are skipped and do not appear in the list.
           if (!Server.HasScheduler)
           {
@@ -807,7 +807,7 @@ namespace SyncSchedMgr
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(tlEntry);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(tlEntry);
       }
     }
 
@@ -823,7 +823,7 @@ namespace SyncSchedMgr
         {
           try
           {
-            ProgressMessage = SPIBaseSource.SPI_Msg(SPIBaseSource.HostMessages.CheckingAdmmininstrator);
+            ProgressMessage = MELRADEXBaseSource.MELRADEX_Msg(MELRADEXBaseSource.HostMessages.CheckingAdmmininstrator);
             if (SchedCtl == null)
             {
               SchedCtl = new ServiceController();
@@ -878,7 +878,7 @@ namespace SyncSchedMgr
 
       try
       {
-        tlEntry = SPIBaseSource.cSPI.SPIEnter("MainWindow.BackgroundUninstallScheduler_DoWork", SPIBase.EnterExitTraceLevels.Methods);
+        tlEntry = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.BackgroundUninstallScheduler_DoWork", MELRADEXBase.EnterExitTraceLevels.Methods);
 
 
         // Uninstall uses an empty saved-state table and an explicit fresh InstallContext instead
@@ -887,7 +887,7 @@ namespace SyncSchedMgr
 
         Hashtable MyHashTable = new Hashtable();
 
-        MyInstaller.Path = SPIBaseSource.AppPath + "SyncScheduler.exe";
+        MyInstaller.Path = MELRADEXBaseSource.AppPath + "SyncScheduler.exe";
         MyInstaller.UseNewContext = false;
 
 
@@ -908,12 +908,12 @@ namespace SyncSchedMgr
 
           ServiceControllerStatus SchedStatus = SchedCtl.Status;
 
-          DispatchAlertMsg(SPIBaseSource.SPI_Msg(SPIBaseSource.HostMessages.H_REMOVE_FAILED_SERVICE_IN_USE));
+          DispatchAlertMsg(MELRADEXBaseSource.MELRADEX_Msg(MELRADEXBaseSource.HostMessages.H_REMOVE_FAILED_SERVICE_IN_USE));
         }
         catch (Exception)
         {
-          DispatchAlertMsg(string.Format(SPIBaseSource.SPI_Msg(SPIBaseSource.HostMessages.H_REMOVE_FAILED_SHOW_MSG), SPIStdBaseWLib.MachineName.LocalMachine.ComputerName));
-          QuaroTo.SPIServerItem ServerSelect;
+          DispatchAlertMsg(string.Format(MELRADEXBaseSource.MELRADEX_Msg(MELRADEXBaseSource.HostMessages.H_REMOVE_FAILED_SHOW_MSG), SPIStdBaseWLib.MachineName.LocalMachine.ComputerName));
+          QuaroTo.MELRADEXServerItem ServerSelect;
           ServerSelect = SchedMgrGlobals.ServerSet.FindServerByName(SPIStdBaseWLib.MachineName.LocalMachine.ComputerNameUpper);
           if (ServerSelect == null)
           {
@@ -935,7 +935,7 @@ namespace SyncSchedMgr
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(tlEntry);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(tlEntry);
       }
     }
 
@@ -944,7 +944,7 @@ namespace SyncSchedMgr
       Int32 tlEntry = 0;
       try
       {
-        tlEntry = SPIBaseSource.cSPI.SPIEnter("MainWindow.BackgroundUninstallScheduler_RunWorkerCompleted", LandaRia.SPIBase.EnterExitTraceLevels.Methods);
+        tlEntry = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.BackgroundUninstallScheduler_RunWorkerCompleted", LandaRia.MELRADEXBase.EnterExitTraceLevels.Methods);
 
         // On success the follow-up refresh takes over the busy indicator. Otherwise it is cleared
         // here.
@@ -968,7 +968,7 @@ namespace SyncSchedMgr
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(tlEntry);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(tlEntry);
       }
     }
     private void BackgroundInstallScheduler_DoWork(object sender, DoWorkEventArgs e)
@@ -978,14 +978,14 @@ namespace SyncSchedMgr
       e.Result = false;
       try
       {
-        tlEntry = SPIBaseSource.cSPI.SPIEnter("MainWindow.cmdInstall_Click", LandaRia.SPIBase.EnterExitTraceLevels.Methods);
+        tlEntry = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.cmdInstall_Click", LandaRia.MELRADEXBase.EnterExitTraceLevels.Methods);
 
 
         AssemblyInstaller MyInstaller = new AssemblyInstaller();
 
         Hashtable MyHashTable = new Hashtable();
 
-        MyInstaller.Path = SPIBaseSource.AppPath + "SyncScheduler.exe";
+        MyInstaller.Path = MELRADEXBaseSource.AppPath + "SyncScheduler.exe";
         // With UseNewContext true, the installer builds its context from these command-line
         // switches.
         MyInstaller.CommandLine = (string[])e.Argument;
@@ -1007,7 +1007,7 @@ namespace SyncSchedMgr
         if (SchedMgrGlobals.SchedulerStatus(SPIStdBaseWLib.MachineName.LocalMachine.ComputerNameUpper, ref SchedCtl) == ServiceControllerStatus.Stopped)
         {
 
-          QuaroTo.SPIServerItem ServerSelect;
+          QuaroTo.MELRADEXServerItem ServerSelect;
 
           ServerSelect = SchedMgrGlobals.ServerSet.FindServerByName(SPIStdBaseWLib.MachineName.LocalMachine.ComputerNameUpper);
           if (ServerSelect == null)
@@ -1019,14 +1019,14 @@ namespace SyncSchedMgr
 
 
 
-          DispatchAlertMsg(string.Format(SPIBaseSource.SPI_Msg(SPIBaseSource.HostMessages.H_SCHED_INSTALLED), SPIStdBaseWLib.MachineName.LocalMachine.ComputerName));
+          DispatchAlertMsg(string.Format(MELRADEXBaseSource.MELRADEX_Msg(MELRADEXBaseSource.HostMessages.H_SCHED_INSTALLED), SPIStdBaseWLib.MachineName.LocalMachine.ComputerName));
           e.Result = true;
         }
         else
         {
-          DispatchAlertMsg(SPIBaseSource.SPI_Msg(SPIBaseSource.HostMessages.H_SCHED_NOT_INSTALLED) + SPIBaseSource.SPI_Msg(SPIBaseSource.HostMessages.H_INSTALLED_BUT_NOT_RUNNING)
-            + SPIBaseSource.SPI_Msg(SPIBaseSource.HostMessages.H_PLEASE_CONTACT_SIS) + SPIBaseSource.SPI_Msg(SPIBaseSource.HostMessages.H_UNCERTAIN_PROBLEM) + Environment.NewLine
-                + Environment.NewLine + SPIBaseSource.cSPI.SPIErr_Description);
+          DispatchAlertMsg(MELRADEXBaseSource.MELRADEX_Msg(MELRADEXBaseSource.HostMessages.H_SCHED_NOT_INSTALLED) + MELRADEXBaseSource.MELRADEX_Msg(MELRADEXBaseSource.HostMessages.H_INSTALLED_BUT_NOT_RUNNING)
+            + MELRADEXBaseSource.MELRADEX_Msg(MELRADEXBaseSource.HostMessages.H_PLEASE_CONTACT_SIS) + MELRADEXBaseSource.MELRADEX_Msg(MELRADEXBaseSource.HostMessages.H_UNCERTAIN_PROBLEM) + Environment.NewLine
+                + Environment.NewLine + MELRADEXBaseSource.cMELRADEX.MELRADEXErr_Description);
         }
 
 
@@ -1035,9 +1035,9 @@ namespace SyncSchedMgr
       }
       catch (System.ComponentModel.Win32Exception)
       {
-        DispatchAlertMsg(SPIBaseSource.SPI_Msg(SPIBaseSource.HostMessages.H_SCHED_NOT_INSTALLED) + SPIBaseSource.SPI_Msg(SPIBaseSource.HostMessages.INSTALLATION_ABORTED)
-            + SPIBaseSource.SPI_Msg(SPIBaseSource.HostMessages.H_PLEASE_CONTACT_SIS) + SPIBaseSource.SPI_Msg(SPIBaseSource.HostMessages.H_UNCERTAIN_PROBLEM) + Environment.NewLine
-                + Environment.NewLine + SPIBaseSource.cSPI.SPIErr_Description);
+        DispatchAlertMsg(MELRADEXBaseSource.MELRADEX_Msg(MELRADEXBaseSource.HostMessages.H_SCHED_NOT_INSTALLED) + MELRADEXBaseSource.MELRADEX_Msg(MELRADEXBaseSource.HostMessages.INSTALLATION_ABORTED)
+            + MELRADEXBaseSource.MELRADEX_Msg(MELRADEXBaseSource.HostMessages.H_PLEASE_CONTACT_SIS) + MELRADEXBaseSource.MELRADEX_Msg(MELRADEXBaseSource.HostMessages.H_UNCERTAIN_PROBLEM) + Environment.NewLine
+                + Environment.NewLine + MELRADEXBaseSource.cMELRADEX.MELRADEXErr_Description);
         throw;
       }
       catch (Exception ex)
@@ -1046,7 +1046,7 @@ namespace SyncSchedMgr
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(tlEntry);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(tlEntry);
       }
     }
 
@@ -1055,7 +1055,7 @@ namespace SyncSchedMgr
       Int32 tlEntry = 0;
       try
       {
-        tlEntry = SPIBaseSource.cSPI.SPIEnter("MainWindow.BackgroundInstallScheduler_RunWorkerCompleted", LandaRia.SPIBase.EnterExitTraceLevels.Methods);
+        tlEntry = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.BackgroundInstallScheduler_RunWorkerCompleted", LandaRia.MELRADEXBase.EnterExitTraceLevels.Methods);
 
         if (e.Error == null && Convert.ToBoolean(e.Result))
         {
@@ -1092,7 +1092,7 @@ namespace SyncSchedMgr
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(tlEntry);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(tlEntry);
       }
     }
     /// <summary>
@@ -1179,11 +1179,11 @@ namespace SyncSchedMgr
       {
 
         // The log is started before SPIEnter so the entry trace is written to the file.
-        SPIBaseSource.cSPI.cSPILog.StartFileNameWithDate = false;
-        SPIBaseSource.cSPI.cSPILog.LogFileNamePrefix = SPIBaseSource.cSPI.ProductTracePrefix + "SyncSchedMgr";
-        SPIBaseSource.cSPI.cSPILog.LogStart();
+        MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.StartFileNameWithDate = false;
+        MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogFileNamePrefix = MELRADEXBaseSource.cMELRADEX.ProductTracePrefix + "SyncSchedMgr";
+        MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogStart();
 
-        tlEntry = SPIBaseSource.cSPI.SPIEnter("MainWindow.Form_Load", SPIBase.EnterExitTraceLevels.Methods);
+        tlEntry = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.Form_Load", MELRADEXBase.EnterExitTraceLevels.Methods);
 
         SchedMgrGlobals.g_WPFThemes.SetWindowToTheme(this);
 
@@ -1192,7 +1192,7 @@ namespace SyncSchedMgr
 
         // The busy content binds to BusyMessage and ProgressMessage on this window.
         BusyIndicator.DataContext = this;
-        ValriRiaLib.ValriRia mValriRia = new ValriRiaLib.ValriRia(SPIBaseSource.cSPI);
+        ValriRiaLib.ValriRia mValriRia = new ValriRiaLib.ValriRia(MELRADEXBaseSource.cMELRADEX);
 
         Boolean InitResult = tAppInit.AppInit();
         tAppInit = null;
@@ -1209,8 +1209,8 @@ namespace SyncSchedMgr
 
           BusyIndicator.IsBusy = true;
           // Raised before the synchronous database load so the indicator covers it.
-          ServiceSet = new SPIComServiceSetLib.ComServiceSet(SPIBaseSource.cSPI, mValriRia);
-          SchedMgrGlobals.ServerSet = new QuaroTo.SPIServerSet(SPIBaseSource.cSPI, ServiceSet, cSyncStaticDataApp: SchedMgrGlobals.cSyncDBAccess);
+          ServiceSet = new SPIComServiceSetLib.ComServiceSet(MELRADEXBaseSource.cMELRADEX, mValriRia);
+          SchedMgrGlobals.ServerSet = new QuaroTo.MELRADEXServerSet(MELRADEXBaseSource.cMELRADEX, ServiceSet, cSyncStaticDataApp: SchedMgrGlobals.cSyncDBAccess);
           SchedMgrGlobals.ServerSet.InitializeFromDatabase();
           StatusServer = ServiceSet.LocalServiceItem;
 
@@ -1241,7 +1241,7 @@ namespace SyncSchedMgr
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(tlEntry);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(tlEntry);
       }
 
     }
@@ -1262,13 +1262,13 @@ namespace SyncSchedMgr
       Int32 tlEntry = 0;
       try
       {
-        tlEntry = SPIBaseSource.cSPI.SPIEnter("MainWindow.CheckSchedulerDBChange", LandaRia.SPIBase.EnterExitTraceLevels.Methods);
+        tlEntry = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("MainWindow.CheckSchedulerDBChange", LandaRia.MELRADEXBase.EnterExitTraceLevels.Methods);
 
 
         SchedMgrGlobals.ServerSet.InitializeFromDatabase();
 
         Boolean UpdateSchedFile = false;
-        string ScheduleFileName = SPIBaseSource.cSPI.SharedDataFolderForProductVersion + SchedMgrGlobals.cSyncDBAccess.DBInfoFileNameScheduler;
+        string ScheduleFileName = MELRADEXBaseSource.cMELRADEX.SharedDataFolderForProductVersion + SchedMgrGlobals.cSyncDBAccess.DBInfoFileNameScheduler;
 
         if (SchedMgrGlobals.ServerSet.LocalServer != null && SchedMgrGlobals.ServerSet.LocalServer.HasScheduler)
         {
@@ -1325,19 +1325,19 @@ namespace SyncSchedMgr
         if (UpdateSchedFile)
         {
 
-          System.IO.File.Copy(SPIBaseSource.cSPI.SharedDataFolderForProductVersion + SchedMgrGlobals.cSyncDBAccess.DBInfoFileNameStandard, ScheduleFileName, true);
+          System.IO.File.Copy(MELRADEXBaseSource.cMELRADEX.SharedDataFolderForProductVersion + SchedMgrGlobals.cSyncDBAccess.DBInfoFileNameStandard, ScheduleFileName, true);
 
         }
       }
       catch (Exception ex)
       {
-        SPIBaseSource.SPI_AssertErrAttach(ex);
+        MELRADEXBaseSource.MELRADEX_AssertErrAttach(ex);
         // Rethrown after logging so the caller's handler reports it.
         throw;
       }
       finally
       {
-        SPIBaseSource.cSPI.SPIExit(tlEntry);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(tlEntry);
       }
 
     }

@@ -121,7 +121,7 @@ Class SPIBrowse
         Try
 
             'enter procedure
-            SPIContext = cSPI.SPIEnter(ModuleName + "." + ProcName, LandaRia.SPIBase.EnterExitTraceLevels.Wrapper)
+            SPIContext = cSPI.MELRADEXEnter(ModuleName + "." + ProcName, LandaRia.MELRADEXBase.EnterExitTraceLevels.Wrapper)
 
 
             I.pidlRoot = IntPtr.Zero
@@ -167,7 +167,7 @@ Class SPIBrowse
         End Try
 
         'exit procedure
-        cSPI.SPIExit(SPIContext)
+        cSPI.MELRADEXExit(SPIContext)
 
         ' Stays "" when the dialog is cancelled or an exception was caught.
         Return Path

@@ -34,7 +34,7 @@ Public Class SchedLogonForm
         Try
 
             'enter procedure
-            SPIContext = cSPI.SPIEnter("SchedLogonForm.New", LandaRia.SPIBase.EnterExitTraceLevels.Wrapper)
+            SPIContext = cSPI.MELRADEXEnter("SchedLogonForm.New", LandaRia.MELRADEXBase.EnterExitTraceLevels.Wrapper)
 
             Me.Icon = CType(Application.Current.Resources("SureSyncIcon"), System.Windows.Media.Imaging.BitmapImage)
 
@@ -60,7 +60,7 @@ Public Class SchedLogonForm
         Finally
 
             'exit procedure
-            cSPI.SPIExit(SPIContext)
+            cSPI.MELRADEXExit(SPIContext)
 
         End Try
 
@@ -78,7 +78,7 @@ Public Class SchedLogonForm
         Try
 
             'enter procedure
-            SPIContext = cSPI.SPIEnter("SchedLogonForm.Clear_Click", LandaRia.SPIBase.EnterExitTraceLevels.Wrapper)
+            SPIContext = cSPI.MELRADEXEnter("SchedLogonForm.Clear_Click", LandaRia.MELRADEXBase.EnterExitTraceLevels.Wrapper)
 
             txtUserId.Text = ""
             txtPassword.Password = ""
@@ -94,7 +94,7 @@ Public Class SchedLogonForm
         Finally
 
             'exit procedure
-            cSPI.SPIExit(SPIContext)
+            cSPI.MELRADEXExit(SPIContext)
 
         End Try
 
@@ -109,7 +109,7 @@ Public Class SchedLogonForm
         Try
 
             'enter procedure
-            SPIContext = cSPI.SPIEnter(ModuleName + "." + ProcName, LandaRia.SPIBase.EnterExitTraceLevels.Wrapper)
+            SPIContext = cSPI.MELRADEXEnter(ModuleName + "." + ProcName, LandaRia.MELRADEXBase.EnterExitTraceLevels.Wrapper)
 
             ' Setting DialogResult closes the dialog. IsCancel routes Escape here as well.
             Me.DialogResult = False
@@ -121,7 +121,7 @@ Public Class SchedLogonForm
         Finally
 
             'exit procedure
-            cSPI.SPIExit(SPIContext)
+            cSPI.MELRADEXExit(SPIContext)
 
         End Try
 
@@ -140,7 +140,7 @@ Public Class SchedLogonForm
         Try
 
             'enter proc
-            SPIContext = cSPI.SPIEnter(ModuleName & "." & ProcName, LandaRia.SPIBase.EnterExitTraceLevels.Wrapper)
+            SPIContext = cSPI.MELRADEXEnter(ModuleName & "." & ProcName, LandaRia.MELRADEXBase.EnterExitTraceLevels.Wrapper)
 
             'must match
             If (StrComp(txtPassword.Password, txtConfirmPassword.Password, CompareMethod.Binary) <> 0) Then
@@ -180,7 +180,7 @@ Public Class SchedLogonForm
         Finally
 
             'turn off the error trap, exit proc
-            cSPI.SPIExit(SPIContext)
+            cSPI.MELRADEXExit(SPIContext)
 
         End Try
 

@@ -19,7 +19,7 @@ Module SchedMgrGlobals
     Friend cSyncDBAccess As SyncSQLDBLib.SyncSQLDB
     Friend cSyncCommon As SyncCommonLib.SyncCommon
     Public ResourceMgr As System.Resources.ResourceManager
-    Friend ServerSet As QuaroTo.SPIServerSet
+    Friend ServerSet As QuaroTo.MELRADEXServerSet
     Public SchedulerConfigDiffers As Boolean = False
     Friend g_ServiceName As String
     Friend g_WPFThemes As GalbeTec.WPFTheme        'shared via common file .\SPICommonSource.vb
@@ -38,7 +38,7 @@ Module SchedMgrGlobals
         Try
 
             'enter procedure, turn on error trapping, don't exit
-            SPIContext = cSPI.SPIEnter(ModuleName & "." & ProcName, LandaRia.SPIBase.EnterExitTraceLevels.Wrapper)
+            SPIContext = cSPI.MELRADEXEnter(ModuleName & "." & ProcName, LandaRia.MELRADEXBase.EnterExitTraceLevels.Wrapper)
 
             ' SchedCtl is ByRef: a new controller is created when none is passed and handed back
             ' to the caller for reuse.
@@ -78,12 +78,12 @@ Module SchedMgrGlobals
 
         Catch ex As Exception
 
-            g_WPFThemes.DisplayAlert(LandaRia.SPIException.SPI_ExceptionMessage(ex))
+            g_WPFThemes.DisplayAlert(LandaRia.MELRADEXException.MELRADEX_ExceptionMessage(ex))
 
         Finally
 
             'exit procedure
-            cSPI.SPIExit(SPIContext)
+            cSPI.MELRADEXExit(SPIContext)
 
         End Try
 
@@ -101,7 +101,7 @@ Module SchedMgrGlobals
         Try
 
             'enter procedure, turn on error trapping, don't exit
-            SPIContext = cSPI.SPIEnter(ModuleName & "." & ProcName, LandaRia.SPIBase.EnterExitTraceLevels.Wrapper)
+            SPIContext = cSPI.MELRADEXEnter(ModuleName & "." & ProcName, LandaRia.MELRADEXBase.EnterExitTraceLevels.Wrapper)
 
             If SchedCtl Is Nothing Then
                 SchedCtl = New ServiceController
@@ -134,12 +134,12 @@ Module SchedMgrGlobals
 
         Catch ex As Exception
 
-            g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(2850), MachineName) + LandaRia.SPIException.SPI_ExceptionMessage(ex))
+            g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(2850), MachineName) + LandaRia.MELRADEXException.MELRADEX_ExceptionMessage(ex))
 
         Finally
 
             'exit procedure
-            cSPI.SPIExit(SPIContext)
+            cSPI.MELRADEXExit(SPIContext)
 
         End Try
 
@@ -159,7 +159,7 @@ Module SchedMgrGlobals
         Try
 
             'enter procedure, turn on error trapping, don't exit
-            SPIContext = cSPI.SPIEnter(ModuleName & "." & ProcName, LandaRia.SPIBase.EnterExitTraceLevels.Wrapper)
+            SPIContext = cSPI.MELRADEXEnter(ModuleName & "." & ProcName, LandaRia.MELRADEXBase.EnterExitTraceLevels.Wrapper)
 
             'get the status of the scheduler service
             If SchedCtl Is Nothing Then
@@ -201,8 +201,8 @@ Module SchedMgrGlobals
             ' and the message attached, with no assert.
             StatusDesc = SPI_Msg(1851)
             SchedulerStatus = CType(-1, ServiceControllerStatus)
-            cSPI.SPI_ErrClear()
-            cSPI.SPI_ErrAttach(0, LandaRia.SPIException.SPI_ExceptionMessage(ex))
+            cSPI.MELRADEX_ErrClear()
+            cSPI.MELRADEX_ErrAttach(0, LandaRia.MELRADEXException.MELRADEX_ExceptionMessage(ex))
 
         Catch ex As Exception
 
@@ -214,7 +214,7 @@ Module SchedMgrGlobals
         Finally
 
             'exit procedure
-            cSPI.SPIExit(SPIContext)
+            cSPI.MELRADEXExit(SPIContext)
 
         End Try
 

@@ -41,7 +41,7 @@ Public Class ServerListItem
         End Set
     End Property
 
-    Public Property Server As SPIServerItem
+    Public Property Server As MELRADEXServerItem
 
 #End Region
 

@@ -13,10 +13,10 @@ Imports System.Data.Common
 Imports System.Configuration.Install
 
 Imports ValriRiaLib
-Imports MELRADEXComServiceSetLib
+Imports SPIComServiceSetLib
 Imports QuaroTo
 Imports LandaRia
-Imports MELRADEXStdBaseWLib
+Imports SPIStdBaseWLib
 Imports GalbeTec
 
 Imports SyncSQLDBLib
@@ -65,19 +65,19 @@ Partial Public Class SyncSchedMgr
 
     Public Sub New()
 
-        MELRADEXCommonSource.cMELRADEX = New MELRADEXBase( _
+        SPICommonSource.cSPI = New MELRADEXBase( _
                                                "SureSync", _
                                                MELRADEXBase.ProductIds.pidSingular, _
-                                               MELRADEXCommonSource.MELRADEX_ProductVersion(), _
-                                               MELRADEXCommonSource.MELRADEX_AssemblyFileVersion(), _
+                                               SPICommonSource.SPI_ProductVersion(), _
+                                               SPICommonSource.SPI_AssemblyFileVersion(), _
                                                True, _
                                                MELRADEXBase.MELRADEXProgramIds.SyncSchedMgr)
 
-        SchedMgrGlobals.cSPIW = New MELRADEXBaseW(MELRADEXCommonSource.cMELRADEX)
+        SchedMgrGlobals.cSPIW = New SPIBaseW(SPICommonSource.cSPI)
         ' Every status, start, stop, pause and uninstall check addresses the service by this name.
-        SchedMgrGlobals.g_ServiceName = MELRADEXCommonSource.cMELRADEX.ProductName & "Scheduler9"
+        SchedMgrGlobals.g_ServiceName = SPICommonSource.cSPI.ProductName & "Scheduler9"
 
-        SchedMgrGlobals.g_WPFThemes = New WPFTheme(MELRADEXCommonSource.cMELRADEX, Application.Current, "")
+        SchedMgrGlobals.g_WPFThemes = New WPFTheme(SPICommonSource.cSPI, Application.Current, "")
 
         InitializeComponent()
 
@@ -126,7 +126,7 @@ Partial Public Class SyncSchedMgr
         Dim TraceLevel As Integer
 
         Try
-            TraceLevel = MELRADEXCommonSource.cMELRADEX.MELRADEXEnter("SyncSchedMgr.InstallScheduler_Click", MELRADEXBase.EnterExitTraceLevels.fcnTL)
+            TraceLevel = SPICommonSource.cSPI.MELRADEXEnter("SyncSchedMgr.InstallScheduler_Click", MELRADEXBase.EnterExitTraceLevels.fcnTL)
 
             If ServerSet.LocalServer Is Nothing OrElse Not ServerSet.LocalServer.AgentRunning Then
                 SchedMgrGlobals.g_WPFThemes.DisplayAlert("The current machine is not configured to use a SureSync Agent. You can only install a Scheduler on a machine with an agent. Jobs will run on the machine that runs the Scheduler. ")
@@ -139,7 +139,7 @@ Partial Public Class SyncSchedMgr
             Dim txtPassword As String = ""
 
             Dim LogonForm As New SchedLogonForm(txtUsername, txtPassword, False, True)
-            LogonForm.Title = MELRADEXCommonSource.MELRADEX_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_ScheduleLogonTitle)
+            LogonForm.Title = SPICommonSource.SPI_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_ScheduleLogonTitle)
 
             If LogonForm.ShowDialog Then
                 ' Install in background 
@@ -153,7 +153,7 @@ Partial Public Class SyncSchedMgr
                 End If
 
 
-                Me.BusyMessage = MELRADEXCommonSource.MELRADEX_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrInstall)
+                Me.BusyMessage = SPICommonSource.SPI_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrInstall)
                 Me.BusyIndicator.IsBusy = True
 
                 ' The arguments use the /name=value form that the installer context parses. The
@@ -165,7 +165,7 @@ Partial Public Class SyncSchedMgr
                 ' The array arrives in DoWork as e.Argument and is cast back to String() there.
                 m_BackgroundInstallScheduler.RunWorkerAsync(CommandLineOptions)
             Else
-                Me.DispatchAlertMsg(MELRADEXCommonSource.MELRADEX_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrUserCancelled))
+                Me.DispatchAlertMsg(SPICommonSource.SPI_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrUserCancelled))
             End If
 
             LogonForm = Nothing
@@ -174,7 +174,7 @@ Partial Public Class SyncSchedMgr
             SchedMgrGlobals.g_WPFThemes.DebugNotify(ex, Me)
             BusyIndicator.IsBusy = False
         Finally
-            MELRADEXCommonSource.cMELRADEX.MELRADEXExit(TraceLevel)
+            SPICommonSource.cSPI.MELRADEXExit(TraceLevel)
         End Try
     End Sub
 
@@ -183,7 +183,7 @@ Partial Public Class SyncSchedMgr
         Dim TraceLevel As Integer
 
         Try
-            TraceLevel = MELRADEXCommonSource.cMELRADEX.MELRADEXEnter("SyncSchedMgr.UninstallScheduler_Click", MELRADEXBase.EnterExitTraceLevels.fcnTL)
+            TraceLevel = SPICommonSource.cSPI.MELRADEXEnter("SyncSchedMgr.UninstallScheduler_Click", MELRADEXBase.EnterExitTraceLevels.fcnTL)
 
             If m_BackgroundUninstallScheduler Is Nothing Then
                 m_BackgroundUninstallScheduler = New BackgroundWorker
@@ -193,7 +193,7 @@ Partial Public Class SyncSchedMgr
                 Return
             End If
 
-            Me.BusyIndicator.BusyContent = MELRADEXCommonSource.MELRADEX_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrUninstall)
+            Me.BusyIndicator.BusyContent = SPICommonSource.SPI_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrUninstall)
             Me.BusyIndicator.IsBusy = True
 
             m_BackgroundUninstallScheduler.RunWorkerAsync()
@@ -201,7 +201,7 @@ Partial Public Class SyncSchedMgr
         Catch ex As Exception
             SchedMgrGlobals.g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            MELRADEXCommonSource.cMELRADEX.MELRADEXExit(TraceLevel)
+            SPICommonSource.cSPI.MELRADEXExit(TraceLevel)
         End Try
     End Sub
 
@@ -214,7 +214,7 @@ Partial Public Class SyncSchedMgr
         Dim TraceLevel As Integer
 
         Try
-            TraceLevel = MELRADEXCommonSource.cMELRADEX.MELRADEXEnter("SyncSchedMgr.RefreshServerList", MELRADEXBase.EnterExitTraceLevels.fcnTL)
+            TraceLevel = SPICommonSource.cSPI.MELRADEXEnter("SyncSchedMgr.RefreshServerList", MELRADEXBase.EnterExitTraceLevels.fcnTL)
 
             If m_BackgroundRefreshList Is Nothing Then
                 m_BackgroundRefreshList = New BackgroundWorker()
@@ -223,14 +223,14 @@ Partial Public Class SyncSchedMgr
                 Return
             End If
 
-            Me.BusyMessage = MELRADEXCommonSource.MELRADEX_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrInitialized)
+            Me.BusyMessage = SPICommonSource.SPI_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrInitialized)
             Me.BusyIndicator.IsBusy = True
             m_BackgroundRefreshList.RunWorkerAsync()
 
         Catch ex As Exception
             SchedMgrGlobals.g_WPFThemes.DebugNotify(ex)
         Finally
-            MELRADEXCommonSource.cMELRADEX.MELRADEXExit(TraceLevel)
+            SPICommonSource.cSPI.MELRADEXExit(TraceLevel)
         End Try
     End Sub
 
@@ -264,7 +264,7 @@ Partial Public Class SyncSchedMgr
         Dim TraceLevel As Integer
 
         Try
-            TraceLevel = MELRADEXCommonSource.cMELRADEX.MELRADEXEnter("SyncSchedMgr.FSPISchedMgr_FormClosing", MELRADEXBase.EnterExitTraceLevels.fcnTL)
+            TraceLevel = SPICommonSource.cSPI.MELRADEXEnter("SyncSchedMgr.FSPISchedMgr_FormClosing", MELRADEXBase.EnterExitTraceLevels.fcnTL)
 
             If ServiceSet IsNot Nothing Then
                 Me.Hide()
@@ -278,12 +278,12 @@ Partial Public Class SyncSchedMgr
                 SchedCtl = Nothing
             End If
 
-            MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogStop()
+            SPICommonSource.cSPI.cMELRADEXLog.LogStop()
 
         Catch ex As Exception
-            MELRADEXCommonSource.MELRADEX_AssertNotify(ex)
+            SPICommonSource.SPI_AssertNotify(ex)
         Finally
-            MELRADEXCommonSource.cMELRADEX.MELRADEXExit(TraceLevel)
+            SPICommonSource.cSPI.MELRADEXExit(TraceLevel)
         End Try
     End Sub
 
@@ -354,7 +354,7 @@ Partial Public Class SyncSchedMgr
         Dim SchedPaused As Boolean = False
 
         Try
-            TraceLevel = MELRADEXCommonSource.cMELRADEX.MELRADEXEnter("SyncSchedMgr.SchedulerPause", MELRADEXBase.EnterExitTraceLevels.fcnTL)
+            TraceLevel = SPICommonSource.cSPI.MELRADEXEnter("SyncSchedMgr.SchedulerPause", MELRADEXBase.EnterExitTraceLevels.fcnTL)
 
             If SchedCtl Is Nothing Then
                 SchedCtl = New ServiceController
@@ -366,13 +366,13 @@ Partial Public Class SyncSchedMgr
                 SchedCtl.Pause()
                 SchedPaused = True
             Else
-                Me.DispatchAlertMsg(String.Format(MELRADEXCommonSource.MELRADEX_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrNotPausible), MachineName))
+                Me.DispatchAlertMsg(String.Format(SPICommonSource.SPI_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrNotPausible), MachineName))
             End If
 
         Catch ex As Exception
-            SchedMgrGlobals.cSyncCommon.DebugNotify(ex, String.Format(MELRADEXCommonSource.MELRADEX_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrCouldNotStopScheduler), MachineName), MsgBoxStyle.Critical)
+            SchedMgrGlobals.cSyncCommon.DebugNotify(ex, String.Format(SPICommonSource.SPI_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrCouldNotStopScheduler), MachineName), MsgBoxStyle.Critical)
         Finally
-            MELRADEXCommonSource.cMELRADEX.MELRADEXExit(TraceLevel)
+            SPICommonSource.cSPI.MELRADEXExit(TraceLevel)
         End Try
 
         Return SchedPaused
@@ -383,10 +383,10 @@ Partial Public Class SyncSchedMgr
         Dim TraceLevel As Integer
 
         Try
-            TraceLevel = MELRADEXCommonSource.cMELRADEX.MELRADEXEnter("SyncSchedMgr.cmdPause_Click", MELRADEXBase.EnterExitTraceLevels.fcnTL)
+            TraceLevel = SPICommonSource.cSPI.MELRADEXEnter("SyncSchedMgr.cmdPause_Click", MELRADEXBase.EnterExitTraceLevels.fcnTL)
 
             If Me.listServers.SelectedItem Is Nothing Then
-                Me.DispatchAlertMsg(MELRADEXCommonSource.MELRADEX_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrSelectServer))
+                Me.DispatchAlertMsg(SPICommonSource.SPI_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrSelectServer))
                 Return
             End If
 
@@ -399,7 +399,7 @@ Partial Public Class SyncSchedMgr
         Catch ex As Exception
             SchedMgrGlobals.g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            MELRADEXCommonSource.cMELRADEX.MELRADEXExit(TraceLevel)
+            SPICommonSource.cSPI.MELRADEXExit(TraceLevel)
         End Try
     End Sub
 
@@ -413,10 +413,10 @@ Partial Public Class SyncSchedMgr
         Dim TraceLevel As Integer
 
         Try
-            TraceLevel = MELRADEXCommonSource.cMELRADEX.MELRADEXEnter("SyncSchedMgr.cmdStop_Click", MELRADEXBase.EnterExitTraceLevels.fcnTL)
+            TraceLevel = SPICommonSource.cSPI.MELRADEXEnter("SyncSchedMgr.cmdStop_Click", MELRADEXBase.EnterExitTraceLevels.fcnTL)
 
             If Me.listServers.SelectedItem Is Nothing Then
-                Me.DispatchAlertMsg(MELRADEXCommonSource.MELRADEX_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrSelectServerToStop))
+                Me.DispatchAlertMsg(SPICommonSource.SPI_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrSelectServerToStop))
                 Return
             End If
 
@@ -427,7 +427,7 @@ Partial Public Class SyncSchedMgr
         Catch ex As Exception
             SchedMgrGlobals.g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            MELRADEXCommonSource.cMELRADEX.MELRADEXExit(TraceLevel)
+            SPICommonSource.cSPI.MELRADEXExit(TraceLevel)
         End Try
     End Sub
 
@@ -436,10 +436,10 @@ Partial Public Class SyncSchedMgr
         Dim TraceLevel As Integer
 
         Try
-            TraceLevel = MELRADEXCommonSource.cMELRADEX.MELRADEXEnter("SyncSchedMgr.cmdStart_Click", MELRADEXBase.EnterExitTraceLevels.fcnTL)
+            TraceLevel = SPICommonSource.cSPI.MELRADEXEnter("SyncSchedMgr.cmdStart_Click", MELRADEXBase.EnterExitTraceLevels.fcnTL)
 
             If Me.listServers.SelectedItem Is Nothing Then
-                Me.DispatchAlertMsg(MELRADEXCommonSource.MELRADEX_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrSelectServerToStart))
+                Me.DispatchAlertMsg(SPICommonSource.SPI_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrSelectServerToStart))
                 Return
             End If
 
@@ -450,7 +450,7 @@ Partial Public Class SyncSchedMgr
         Catch ex As Exception
             SchedMgrGlobals.g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            MELRADEXCommonSource.cMELRADEX.MELRADEXExit(TraceLevel)
+            SPICommonSource.cSPI.MELRADEXExit(TraceLevel)
         End Try
     End Sub
 
@@ -460,9 +460,9 @@ Partial Public Class SyncSchedMgr
         Dim ServerItem As MELRADEXServerItem
 
         Try
-            TraceLevel = MELRADEXCommonSource.cMELRADEX.MELRADEXEnter("SyncSchedMgr.cmdRemove_Click", MELRADEXBase.EnterExitTraceLevels.fcnTL)
+            TraceLevel = SPICommonSource.cSPI.MELRADEXEnter("SyncSchedMgr.cmdRemove_Click", MELRADEXBase.EnterExitTraceLevels.fcnTL)
             If Me.listServers.SelectedItem Is Nothing Then
-                Me.DispatchAlertMsg(MELRADEXCommonSource.MELRADEX_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrSelectServerToRemove))
+                Me.DispatchAlertMsg(SPICommonSource.SPI_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrSelectServerToRemove))
                 Return
             End If
 
@@ -478,7 +478,7 @@ Partial Public Class SyncSchedMgr
         Catch ex As Exception
             SchedMgrGlobals.g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            MELRADEXCommonSource.cMELRADEX.MELRADEXExit(TraceLevel)
+            SPICommonSource.cSPI.MELRADEXExit(TraceLevel)
         End Try
     End Sub
 
@@ -488,7 +488,7 @@ Partial Public Class SyncSchedMgr
         Dim AddScheduler As AddSchedulerForm
 
         Try
-            TraceLevel = MELRADEXCommonSource.cMELRADEX.MELRADEXEnter("SyncSchedMgr.cmdAdd_Click", MELRADEXBase.EnterExitTraceLevels.fcnTL)
+            TraceLevel = SPICommonSource.cSPI.MELRADEXEnter("SyncSchedMgr.cmdAdd_Click", MELRADEXBase.EnterExitTraceLevels.fcnTL)
 
             ' CheckSchedulerDBChange rethrows its errors, and they end up in the catch below.
             AddScheduler = New AddSchedulerForm
@@ -501,7 +501,7 @@ Partial Public Class SyncSchedMgr
         Catch ex As Exception
             SchedMgrGlobals.g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            MELRADEXCommonSource.cMELRADEX.MELRADEXExit(TraceLevel)
+            SPICommonSource.cSPI.MELRADEXExit(TraceLevel)
         End Try
     End Sub
 
@@ -541,9 +541,9 @@ Partial Public Class SyncSchedMgr
         e.Result = False
 
         Try
-            TraceLevel = MELRADEXCommonSource.cMELRADEX.MELRADEXEnter("SyncSchedMgr.BackgroundRefreshList_DoWork", MELRADEXBase.EnterExitTraceLevels.fcnTL)
+            TraceLevel = SPICommonSource.cSPI.MELRADEXEnter("SyncSchedMgr.BackgroundRefreshList_DoWork", MELRADEXBase.EnterExitTraceLevels.fcnTL)
 
-            Me.ProgressMessage = MELRADEXCommonSource.MELRADEX_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrProgressCheck)
+            Me.ProgressMessage = SPICommonSource.SPI_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrProgressCheck)
 
             ServerSet.InitializeFromDatabase()
 
@@ -552,7 +552,7 @@ Partial Public Class SyncSchedMgr
             For Each srvr As MELRADEXServerItem In ServerSet.Servers
 
                 With srvr
-                    Me.ProgressMessage = String.Format(MELRADEXCommonSource.MELRADEX_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrCheckStatus), .ServerName)
+                    Me.ProgressMessage = String.Format(SPICommonSource.SPI_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrCheckStatus), .ServerName)
                     ' Only servers flagged HasScheduler are listed. Each status is queried from
                     ' the service on that server, so one slow machine delays the whole refresh.
                     If .HasScheduler Then
@@ -590,7 +590,7 @@ Partial Public Class SyncSchedMgr
         Catch ex As Exception
             SchedMgrGlobals.g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            MELRADEXCommonSource.cMELRADEX.MELRADEXExit(TraceLevel)
+            SPICommonSource.cSPI.MELRADEXExit(TraceLevel)
         End Try
     End Sub
 
@@ -608,7 +608,7 @@ Partial Public Class SyncSchedMgr
             End If
 
             Try
-                Me.ProgressMessage = MELRADEXCommonSource.MELRADEX_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrScheduleFound)
+                Me.ProgressMessage = SPICommonSource.SPI_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrScheduleFound)
 
                 If SchedCtl Is Nothing Then
                     SchedCtl = New ServiceController
@@ -655,12 +655,12 @@ Partial Public Class SyncSchedMgr
         e.Result = False
 
         Try
-            TraceLevel = MELRADEXCommonSource.cMELRADEX.MELRADEXEnter("SyncSchedMgr.BackgroundUninstallScheduler_DoWork", MELRADEXBase.EnterExitTraceLevels.fcnTL)
+            TraceLevel = SPICommonSource.cSPI.MELRADEXEnter("SyncSchedMgr.BackgroundUninstallScheduler_DoWork", MELRADEXBase.EnterExitTraceLevels.fcnTL)
             Dim ValueBuilder As New StringBuilder(256)
             Dim InstExec As New System.Configuration.Install.AssemblyInstaller
             Dim SavedState As New Hashtable
 
-            InstExec.Path = MELRADEXCommonSource.AppPath & "SyncScheduler.exe"
+            InstExec.Path = SPICommonSource.AppPath & "SyncScheduler.exe"
             InstExec.UseNewContext = False
             InstExec.Context = New System.Configuration.Install.InstallContext
 
@@ -676,10 +676,10 @@ Partial Public Class SyncSchedMgr
                 SchedCtl.MachineName = MachineName.LocalMachine.ComputerNameUpper
                 SchedCtl.ServiceName = SchedMgrGlobals.g_ServiceName
                 Dim Status1 As ServiceControllerStatus = SchedCtl.Status
-                Me.DispatchAlertMsg(MELRADEXCommonSource.MELRADEX_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrCheckAfterUninstall))
+                Me.DispatchAlertMsg(SPICommonSource.SPI_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrCheckAfterUninstall))
             Catch ex As Exception
 
-                Me.DispatchAlertMsg(String.Format(MELRADEXCommonSource.MELRADEX_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrServiceNoLongerInstalled), MachineName.LocalMachine.ComputerName))
+                Me.DispatchAlertMsg(String.Format(SPICommonSource.SPI_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrServiceNoLongerInstalled), MachineName.LocalMachine.ComputerName))
 
                 ' Update the database ' 
 
@@ -699,7 +699,7 @@ Partial Public Class SyncSchedMgr
         Catch ex As Exception
             SchedMgrGlobals.g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            MELRADEXCommonSource.cMELRADEX.MELRADEXExit(TraceLevel)
+            SPICommonSource.cSPI.MELRADEXExit(TraceLevel)
         End Try
     End Sub
 
@@ -709,7 +709,7 @@ Partial Public Class SyncSchedMgr
         Dim TraceLevel As Integer
 
         Try
-            TraceLevel = MELRADEXCommonSource.cMELRADEX.MELRADEXEnter("SyncSchedMgr.BackgroundUninstallScheduler_RunWorkerCompleted", MELRADEXBase.EnterExitTraceLevels.fcnTL)
+            TraceLevel = SPICommonSource.cSPI.MELRADEXEnter("SyncSchedMgr.BackgroundUninstallScheduler_RunWorkerCompleted", MELRADEXBase.EnterExitTraceLevels.fcnTL)
 
             ' On success the refresh takes over the busy indicator. Otherwise it is cleared here,
             ' because nothing else will clear it.
@@ -725,7 +725,7 @@ Partial Public Class SyncSchedMgr
             SchedMgrGlobals.g_WPFThemes.DebugNotify(ex, , , )
             BusyIndicator.IsBusy = False
         Finally
-            MELRADEXCommonSource.cMELRADEX.MELRADEXExit(TraceLevel)
+            SPICommonSource.cSPI.MELRADEXExit(TraceLevel)
         End Try
     End Sub
 
@@ -742,12 +742,12 @@ Partial Public Class SyncSchedMgr
         Dim TraceLevel As Integer
 
         Try
-            TraceLevel = MELRADEXCommonSource.cMELRADEX.MELRADEXEnter("SyncSchedMgr.cmdInstall_Click", MELRADEXBase.EnterExitTraceLevels.fcnTL)
+            TraceLevel = SPICommonSource.cSPI.MELRADEXEnter("SyncSchedMgr.cmdInstall_Click", MELRADEXBase.EnterExitTraceLevels.fcnTL)
             Dim ValueBuilder As New StringBuilder(256)
             Dim InstExec As New System.Configuration.Install.AssemblyInstaller
             Dim SavedState As New Hashtable
 
-            InstExec.Path = MELRADEXCommonSource.AppPath & "SyncScheduler.exe"
+            InstExec.Path = SPICommonSource.AppPath & "SyncScheduler.exe"
             InstExec.CommandLine = DirectCast(e.Argument, String())
             InstExec.UseNewContext = True
 
@@ -767,19 +767,19 @@ Partial Public Class SyncSchedMgr
 
                 ServerRecord.HasScheduler = True
                 ServerSet.UpdateDatabase()
-                Me.DispatchAlertMsg(String.Format(MELRADEXCommonSource.MELRADEX_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrInstalled), MachineName.LocalMachine.ComputerName))
+                Me.DispatchAlertMsg(String.Format(SPICommonSource.SPI_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrInstalled), MachineName.LocalMachine.ComputerName))
                 e.Result = True
             Else
-                Me.DispatchAlertMsg(MELRADEXCommonSource.MELRADEX_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrInstFailed) & MELRADEXCommonSource.MELRADEX_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrInstFailed1) & MELRADEXCommonSource.MELRADEX_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrInstFailed2) & MELRADEXCommonSource.MELRADEX_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrInstFailed3) & vbCrLf & vbCrLf & MELRADEXCommonSource.cMELRADEX.MELRADEXErr_Description)
+                Me.DispatchAlertMsg(SPICommonSource.SPI_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrInstFailed) & SPICommonSource.SPI_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrInstFailed1) & SPICommonSource.SPI_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrInstFailed2) & SPICommonSource.SPI_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrInstFailed3) & vbCrLf & vbCrLf & SPICommonSource.cSPI.MELRADEXErr_Description)
             End If
 
         Catch ex As System.ComponentModel.Win32Exception
-            Me.DispatchAlertMsg(MELRADEXCommonSource.MELRADEX_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrInstFailed) & MELRADEXCommonSource.MELRADEX_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrInstFailedLogon) & MELRADEXCommonSource.MELRADEX_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrInstFailed2) & MELRADEXCommonSource.MELRADEX_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrInstFailed3) & vbCrLf & vbCrLf & MELRADEXCommonSource.cMELRADEX.MELRADEXErr_Description)
+            Me.DispatchAlertMsg(SPICommonSource.SPI_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrInstFailed) & SPICommonSource.SPI_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrInstFailedLogon) & SPICommonSource.SPI_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrInstFailed2) & SPICommonSource.SPI_Msg(MELRADEXBase.MELRADEXMessageCode.MSG_SchedMgrInstFailed3) & vbCrLf & vbCrLf & SPICommonSource.cSPI.MELRADEXErr_Description)
             Throw
         Catch ex As Exception
             SchedMgrGlobals.g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            MELRADEXCommonSource.cMELRADEX.MELRADEXExit(TraceLevel)
+            SPICommonSource.cSPI.MELRADEXExit(TraceLevel)
         End Try
     End Sub
 
@@ -794,7 +794,7 @@ Partial Public Class SyncSchedMgr
         Dim TraceLevel As Integer
 
         Try
-            TraceLevel = MELRADEXCommonSource.cMELRADEX.MELRADEXEnter("SyncSchedMgr.BackgroundInstallScheduler_RunWorkerCompleted", MELRADEXBase.EnterExitTraceLevels.fcnTL)
+            TraceLevel = SPICommonSource.cSPI.MELRADEXEnter("SyncSchedMgr.BackgroundInstallScheduler_RunWorkerCompleted", MELRADEXBase.EnterExitTraceLevels.fcnTL)
 
             If e.Error Is Nothing AndAlso CBool(e.Result) Then
                 cmdInstall.IsEnabled = False
@@ -805,7 +805,7 @@ Partial Public Class SyncSchedMgr
                     If File.Exists(StandardDBInfoPath) Then
                         File.Copy(StandardDBInfoPath, SchedMgrGlobals.cSyncDBAccess.DBInfoFolder & SchedMgrGlobals.cSyncDBAccess.DBInfoFileName)
                     Else
-                        SchedMgrGlobals.cSPIW.MELRADEX_LogEvent("No database definition was found for the Scheduler. ", EventLogEntryType.Error)
+                        SchedMgrGlobals.cSPIW.SPI_LogEvent("No database definition was found for the Scheduler. ", EventLogEntryType.Error)
                     End If
                 End If
 
@@ -819,7 +819,7 @@ Partial Public Class SyncSchedMgr
             BusyIndicator.IsBusy = False
 
         Finally
-            MELRADEXCommonSource.cMELRADEX.MELRADEXExit(TraceLevel)
+            SPICommonSource.cSPI.MELRADEXExit(TraceLevel)
         End Try
     End Sub
 
@@ -884,10 +884,10 @@ Partial Public Class SyncSchedMgr
         Dim TraceLevel As Integer
 
         Try
-            MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.StartFileNameWithDate = False
-            MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogFileNamePrefix = MELRADEXCommonSource.cMELRADEX.ProductTracePrefix & ModuleName
-            MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogStart(True, True, 1000)
-            TraceLevel = MELRADEXCommonSource.cMELRADEX.MELRADEXEnter("SyncSchedMgr.Form_Load", MELRADEXBase.EnterExitTraceLevels.fcnTL)
+            SPICommonSource.cSPI.cMELRADEXLog.StartFileNameWithDate = False
+            SPICommonSource.cSPI.cMELRADEXLog.LogFileNamePrefix = SPICommonSource.cSPI.ProductTracePrefix & ModuleName
+            SPICommonSource.cSPI.cMELRADEXLog.LogStart(True, True, 1000)
+            TraceLevel = SPICommonSource.cSPI.MELRADEXEnter("SyncSchedMgr.Form_Load", MELRADEXBase.EnterExitTraceLevels.fcnTL)
 
             SchedMgrGlobals.g_WPFThemes.SetWindowToTheme(Me)
             SchedMgrGlobals.g_WPFThemes.SetPanelToTheme(panelPage)
@@ -895,7 +895,7 @@ Partial Public Class SyncSchedMgr
             ' The busy content binds to BusyMessage and ProgressMessage on this window.
             Me.BusyIndicator.DataContext = Me
 
-            Dim ComConfig As New ValriRia(MELRADEXCommonSource.cMELRADEX)
+            Dim ComConfig As New ValriRia(SPICommonSource.cSPI)
             Dim InitCheck As Boolean = AppInit.AppInit
             AppInit = Nothing
             Me.Icon = DirectCast(Application.Current.Resources("SureSyncIcon"), System.Windows.Media.Imaging.BitmapImage)
@@ -909,8 +909,8 @@ Partial Public Class SyncSchedMgr
                 ' Start as busy. After that, RefreshServerList will control whether it's busy. ' 
                 BusyIndicator.IsBusy = True
 
-                ServiceSet = New ComServiceSet(MELRADEXCommonSource.cMELRADEX, ComConfig)
-                ServerSet = New MELRADEXServerSet(MELRADEXCommonSource.cMELRADEX, ServiceSet, SchedMgrGlobals.cSyncDBAccess)
+                ServiceSet = New ComServiceSet(SPICommonSource.cSPI, ComConfig)
+                ServerSet = New MELRADEXServerSet(SPICommonSource.cSPI, ServiceSet, SchedMgrGlobals.cSyncDBAccess)
                 ServerSet.InitializeFromDatabase()
 
                 ' Taken from ServiceSet, so it is released in the closing handler before
@@ -936,7 +936,7 @@ Partial Public Class SyncSchedMgr
         Catch ex As Exception
             SchedMgrGlobals.g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            MELRADEXCommonSource.cMELRADEX.MELRADEXExit(TraceLevel)
+            SPICommonSource.cSPI.MELRADEXExit(TraceLevel)
         End Try
     End Sub
 
@@ -967,7 +967,7 @@ Partial Public Class SyncSchedMgr
         Dim DBConfigSet As SureSyncDBConfig
 
         Try
-            TraceLevel = cMELRADEX.MELRADEXEnter("SyncSchedMgr.CheckSchedulerDBChange", MELRADEXBase.EnterExitTraceLevels.fcnTL)
+            TraceLevel = cSPI.MELRADEXEnter("SyncSchedMgr.CheckSchedulerDBChange", MELRADEXBase.EnterExitTraceLevels.fcnTL)
 
             ' Refresh the server set to get the latest information. ' 
             ServerSet.InitializeFromDatabase()
@@ -975,7 +975,7 @@ Partial Public Class SyncSchedMgr
             DBInfoDoesNotMatch = False
 
             ' Check if the scheduler database is different from the Desktop program databaes. ' 
-            SchedulerDBInfoPath = MELRADEXCommonSource.cMELRADEX.SharedDataFolderForProductVersion & SchedMgrGlobals.cSyncDBAccess.DBInfoFileNameScheduler
+            SchedulerDBInfoPath = SPICommonSource.cSPI.SharedDataFolderForProductVersion & SchedMgrGlobals.cSyncDBAccess.DBInfoFileNameScheduler
 
             If ServerSet.LocalServer IsNot Nothing AndAlso ServerSet.LocalServer.HasScheduler Then
                 SQLInstanceName = ""
@@ -1038,16 +1038,16 @@ Partial Public Class SyncSchedMgr
 
                 ' The overwrite is needed because the Scheduler file may already exist with the
                 ' old connection.
-                File.Copy(MELRADEXCommonSource.cMELRADEX.SharedDataFolderForProductVersion & SchedMgrGlobals.cSyncDBAccess.DBInfoFileNameStandard, SchedulerDBInfoPath, True)
+                File.Copy(SPICommonSource.cSPI.SharedDataFolderForProductVersion & SchedMgrGlobals.cSyncDBAccess.DBInfoFileNameStandard, SchedulerDBInfoPath, True)
 
             End If
 
 
         Catch ex As Exception
-            MELRADEXCommonSource.MELRADEX_AssertErrAttach(ex)
+            SPICommonSource.SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(TraceLevel)
+            cSPI.MELRADEXExit(TraceLevel)
         End Try
     End Sub
 

@@ -13,7 +13,7 @@ Partial Public Class SyncDBAccess
         ' exception ends the method, so the log can show a partial count.
         Dim lRows As Integer = 0
         Try
-            lMethEnter = cMELRADEX.MELRADEXEnter("SyncDBAccess.DeleteHistory", MELRADEXBase.EnterExitTraceLevels.enhance)
+            lMethEnter = cSPI.MELRADEXEnter("SyncDBAccess.DeleteHistory", MELRADEXBase.EnterExitTraceLevels.enhance)
             cADONet.LockAdoNet.WaitOne()
 
             ' 656 - check row count - if big do special processing
@@ -72,14 +72,14 @@ Partial Public Class SyncDBAccess
                 End If
             End If
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("{0:n0} records deleted.", lRows))
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("{0:n0} records deleted.", lRows))
             End If
 
-            cMELRADEX.MELRADEXExit(lMethEnter)
+            cSPI.MELRADEXExit(lMethEnter)
             cADONet.LockAdoNet.ReleaseMutex()
         End Try
         Return lRows  ' Number of rows deleted

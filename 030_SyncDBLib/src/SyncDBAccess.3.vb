@@ -34,23 +34,23 @@ Partial Public Class SyncDBAccess
         Dim lMethEnter As Integer
         Dim RetVal As String
         Try
-            lMethEnter = cMELRADEX.MELRADEXEnter("SyncDBAccess.ControlValueGet", MELRADEXBase.EnterExitTraceLevels.enhance)
+            lMethEnter = cSPI.MELRADEXEnter("SyncDBAccess.ControlValueGet", MELRADEXBase.EnterExitTraceLevels.enhance)
             cADONet.LockAdoNet.WaitOne()
             Dim oValue As Object = Nothing
             cADONet.ExecuteCmd(m_SQLGetString, CommandType.Text, 600, New Object() {ItemName}, New String() {"@ItemName"}, oValue, True)
             If oValue Is Nothing OrElse IsDBNull(oValue) Then
                 RetVal = DefaultValue
             Else
-                RetVal = cMELRADEX.MELRADEX_StringFromObj(oValue)
+                RetVal = cSPI.MELRADEX_StringFromObj(oValue)
             End If
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg("Returning value=" & RetVal, True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg("Returning value=" & RetVal, True, True)
             End If
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(lMethEnter)
+            cSPI.MELRADEXExit(lMethEnter)
             cADONet.LockAdoNet.ReleaseMutex()
         End Try
         Return RetVal
@@ -60,7 +60,7 @@ Partial Public Class SyncDBAccess
         Dim lMethEnter As Integer
         Dim RetVal As Integer
         Try
-            lMethEnter = cMELRADEX.MELRADEXEnter("SyncDBAccess.ControlValueGet", MELRADEXBase.EnterExitTraceLevels.enhance)
+            lMethEnter = cSPI.MELRADEXEnter("SyncDBAccess.ControlValueGet", MELRADEXBase.EnterExitTraceLevels.enhance)
             cADONet.LockAdoNet.WaitOne()
             Dim oValue As Object = Nothing
             cADONet.ExecuteCmd(m_SQLGetInt, CommandType.Text, 600, New Object() {ItemName}, New String() {"@ItemName"}, oValue, True)
@@ -69,14 +69,14 @@ Partial Public Class SyncDBAccess
             Else
                 RetVal = CInt(oValue)
             End If
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg("Returning value=" & RetVal, True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg("Returning value=" & RetVal, True, True)
             End If
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(lMethEnter)
+            cSPI.MELRADEXExit(lMethEnter)
             cADONet.LockAdoNet.ReleaseMutex()
         End Try
         Return RetVal
@@ -90,7 +90,7 @@ Partial Public Class SyncDBAccess
         Dim lMethEnter As Integer
         Dim RetVal As Boolean
         Try
-            lMethEnter = cMELRADEX.MELRADEXEnter("SyncDBAccess.ControlValueGet", MELRADEXBase.EnterExitTraceLevels.enhance)
+            lMethEnter = cSPI.MELRADEXEnter("SyncDBAccess.ControlValueGet", MELRADEXBase.EnterExitTraceLevels.enhance)
             cADONet.LockAdoNet.WaitOne()
             Dim oValue As Object = Nothing
             cADONet.ExecuteCmd(m_SQLGetInt, CommandType.Text, 600, New Object() {ItemName}, New String() {"@ItemName"}, oValue, True)
@@ -99,14 +99,14 @@ Partial Public Class SyncDBAccess
             Else
                 RetVal = CBool(oValue)
             End If
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg("Returning value=" & RetVal, True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg("Returning value=" & RetVal, True, True)
             End If
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(lMethEnter)
+            cSPI.MELRADEXExit(lMethEnter)
             cADONet.LockAdoNet.ReleaseMutex()
         End Try
         Return RetVal
@@ -116,7 +116,7 @@ Partial Public Class SyncDBAccess
         Dim lMethEnter As Integer
         Dim RetVal As Date
         Try
-            lMethEnter = cMELRADEX.MELRADEXEnter("SyncDBAccess.ControlValueGet", MELRADEXBase.EnterExitTraceLevels.enhance)
+            lMethEnter = cSPI.MELRADEXEnter("SyncDBAccess.ControlValueGet", MELRADEXBase.EnterExitTraceLevels.enhance)
             cADONet.LockAdoNet.WaitOne()
             Dim oValue As Object = Nothing
             cADONet.ExecuteCmd(m_SQLGetDate, CommandType.Text, 600, New Object() {ItemName}, New String() {"@ItemName"}, oValue, True)
@@ -125,14 +125,14 @@ Partial Public Class SyncDBAccess
             Else
                 RetVal = CDate(oValue)
             End If
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg("Returning value=" & RetVal, True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg("Returning value=" & RetVal, True, True)
             End If
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(lMethEnter)
+            cSPI.MELRADEXExit(lMethEnter)
             cADONet.LockAdoNet.ReleaseMutex()
         End Try
         Return RetVal
@@ -142,7 +142,7 @@ Partial Public Class SyncDBAccess
         Dim lMethEnter As Integer
         Dim RetVal As Double
         Try
-            lMethEnter = cMELRADEX.MELRADEXEnter("SyncDBAccess.ControlValueGet", MELRADEXBase.EnterExitTraceLevels.enhance)
+            lMethEnter = cSPI.MELRADEXEnter("SyncDBAccess.ControlValueGet", MELRADEXBase.EnterExitTraceLevels.enhance)
             cADONet.LockAdoNet.WaitOne()
             Dim oValue As Object = Nothing
             cADONet.ExecuteCmd(m_SQLGetFloat, CommandType.Text, 600, New Object() {ItemName}, New String() {"@ItemName"}, oValue, True)
@@ -151,14 +151,14 @@ Partial Public Class SyncDBAccess
             Else
                 RetVal = CDbl(oValue)
             End If
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg("Returning value=" & RetVal, True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg("Returning value=" & RetVal, True, True)
             End If
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(lMethEnter)
+            cSPI.MELRADEXExit(lMethEnter)
             cADONet.LockAdoNet.ReleaseMutex()
         End Try
         Return RetVal
@@ -168,7 +168,7 @@ Partial Public Class SyncDBAccess
         Dim lMethEnter As Integer
         Dim RetVal As Decimal
         Try
-            lMethEnter = cMELRADEX.MELRADEXEnter("SyncDBAccess.ControlValueGet", MELRADEXBase.EnterExitTraceLevels.enhance)
+            lMethEnter = cSPI.MELRADEXEnter("SyncDBAccess.ControlValueGet", MELRADEXBase.EnterExitTraceLevels.enhance)
             cADONet.LockAdoNet.WaitOne()
             Dim oValue As Object = Nothing
             cADONet.ExecuteCmd(m_SQLGetDec, CommandType.Text, 600, New Object() {ItemName}, New String() {"@ItemName"}, oValue, True)
@@ -177,14 +177,14 @@ Partial Public Class SyncDBAccess
             Else
                 RetVal = CDec(oValue)
             End If
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg("Returning value=" & RetVal, True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg("Returning value=" & RetVal, True, True)
             End If
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(lMethEnter)
+            cSPI.MELRADEXExit(lMethEnter)
             cADONet.LockAdoNet.ReleaseMutex()
         End Try
         Return RetVal
@@ -203,7 +203,7 @@ Partial Public Class SyncDBAccess
         If Not AlterDate.HasValue Then AlterDate = MELRADEXBase.DBDateZero
         If Not DateValue.HasValue Then DateValue = MELRADEXBase.DBDateZero
         Try
-            lMethEnter = cMELRADEX.MELRADEXEnter("SyncDBAccess.ControlValueGet", MELRADEXBase.EnterExitTraceLevels.enhance)
+            lMethEnter = cSPI.MELRADEXEnter("SyncDBAccess.ControlValueGet", MELRADEXBase.EnterExitTraceLevels.enhance)
             cADONet.LockAdoNet.WaitOne()
             cADONet.FillDataTable("SELECT CurrencyValue, IntegerValue, DateValue, AlterDate FROM MELRADEX_Control WHERE ItemName=@ItemName", Nothing, CommandType.Text, 600, New Object() {ItemName}, New String() {"@ItemName"}, False, dt, 0, Nothing, Nothing, False)
             With dt
@@ -219,18 +219,18 @@ Partial Public Class SyncDBAccess
                     AlterDate = MELRADEXBase.DBDateZero
                 End If
             End With
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg("Returning value=" & RetVal, True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg("Returning value=" & RetVal, True, True)
             End If
         Catch ex As Exception
-            cMELRADEX.MELRADEX_ErrAttach(0, "SQL=" & SQL, False, -1, False, , , ex, "")
+            cSPI.MELRADEX_ErrAttach(0, "SQL=" & SQL, False, -1, False, , , ex, "")
             Throw
         Finally
             If dt IsNot Nothing Then
                 dt.Dispose()
                 dt = Nothing
             End If
-            cMELRADEX.MELRADEXExit(lMethEnter)
+            cSPI.MELRADEXExit(lMethEnter)
             cADONet.LockAdoNet.ReleaseMutex()
         End Try
         Return RetVal
@@ -245,13 +245,13 @@ Partial Public Class SyncDBAccess
         Dim RetVal As Boolean
         Dim lRows, lMethEnter As Integer
         Try
-            lMethEnter = cMELRADEX.MELRADEXEnter("SyncDBAccess.ControlValueSet", MELRADEXBase.EnterExitTraceLevels.enhance)
+            lMethEnter = cSPI.MELRADEXEnter("SyncDBAccess.ControlValueSet", MELRADEXBase.EnterExitTraceLevels.enhance)
             cADONet.LockAdoNet.WaitOne()
-            If Len(NetUserId) = 0 Then NetUserId = cMELRADEX.MELRADEX_GetLogonId()
+            If Len(NetUserId) = 0 Then NetUserId = cSPI.MELRADEX_GetLogonId()
             If NewValue Is Nothing Then NewValue = ""
             ' Values longer than 255 characters are cut to 255, and a log message is written.
             If Len(NewValue) > 255 Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("String is too long ({0} bytes) and is being truncated to {1} bytes. ", Len(NewValue), 255), True, True)
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("String is too long ({0} bytes) and is being truncated to {1} bytes. ", Len(NewValue), 255), True, True)
                 NewValue = Left(NewValue, 255)
             End If
             ' Retries until one row is written. A 0-row update means another writer changed
@@ -263,30 +263,30 @@ Partial Public Class SyncDBAccess
                 ' NULL value; only the first case inserts.
                 If oValue Is Nothing Then
                     lRows = cADONet.ExecuteCmd(m_SQLInsertCtl, CommandType.Text, 600,
-                        New Object() {0D, MELRADEXBase.DBDateZero, 0.0, 0, 0, "", ItemName, Date.UtcNow, cMELRADEX.MELRADEX_GetLogonId(), NewValue},
+                        New Object() {0D, MELRADEXBase.DBDateZero, 0.0, 0, 0, "", ItemName, Date.UtcNow, cSPI.MELRADEX_GetLogonId(), NewValue},
                         New String() {"@CurrencyValue", "@DateValue", "@FloatValue", "@IntegerValue", "@Integer2Value", "@ItemDescription", "@ItemName", "@AlterDate", "@AlterUser", "@StringValue"}, Nothing, False)
                     ' The insert count is not checked. lRows is forced to 1, so the loop ends
                     ' after one insert attempt.
                     lRows = 1
                 Else
                     If IsDBNull(oValue) Then oValue = ""
-                    If Len(OriginalValue) > 0 AndAlso cMELRADEX.MELRADEX_StringFromObj(oValue) <> OriginalValue Then
-                        OriginalValue = cMELRADEX.MELRADEX_StringFromObj(oValue)
+                    If Len(OriginalValue) > 0 AndAlso cSPI.MELRADEX_StringFromObj(oValue) <> OriginalValue Then
+                        OriginalValue = cSPI.MELRADEX_StringFromObj(oValue)
                         ' Exit Try skips RetVal = True, so the method returns False. The Finally
                         ' block still releases the mutex.
                         Exit Try
                     End If
                     lRows = cADONet.ExecuteCmd("UPDATE MELRADEX_Control SET StringValue = @StringValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and StringValue = @Original_StringValue", CommandType.Text, 600,
-                        New Object() {NewValue, Date.UtcNow, cMELRADEX.MELRADEX_GetLogonId(), ItemName, cMELRADEX.MELRADEX_StringFromObj(oValue)},
+                        New Object() {NewValue, Date.UtcNow, cSPI.MELRADEX_GetLogonId(), ItemName, cSPI.MELRADEX_StringFromObj(oValue)},
                         New String() {"@StringValue", "@AlterDate", "@AlterUser", "@ItemName", "@Original_StringValue"}, Nothing, False)
                 End If
             Loop
             RetVal = True
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(lMethEnter)
+            cSPI.MELRADEXExit(lMethEnter)
             cADONet.LockAdoNet.ReleaseMutex()
         End Try
         Return RetVal
@@ -299,15 +299,15 @@ Partial Public Class SyncDBAccess
         Dim RetVal As Boolean
         Dim lRows, lMethEnter As Integer
         Try
-            lMethEnter = cMELRADEX.MELRADEXEnter("SyncDBAccess.ControlValueSet", MELRADEXBase.EnterExitTraceLevels.enhance)
+            lMethEnter = cSPI.MELRADEXEnter("SyncDBAccess.ControlValueSet", MELRADEXBase.EnterExitTraceLevels.enhance)
             cADONet.LockAdoNet.WaitOne()
-            If Len(NetUserId) = 0 Then NetUserId = cMELRADEX.MELRADEX_GetLogonId()
+            If Len(NetUserId) = 0 Then NetUserId = cSPI.MELRADEX_GetLogonId()
             Do While lRows <> 1
                 Dim oValue As Object = Nothing
                 cADONet.ExecuteCmd(m_SQLGetInt, CommandType.Text, 600, New Object() {ItemName}, New String() {"@ItemName"}, oValue, True)
                 If oValue Is Nothing Then
                     lRows = cADONet.ExecuteCmd(m_SQLInsertCtl, CommandType.Text, 600,
-                        New Object() {0D, MELRADEXBase.DBDateZero, 0.0, NewValue, 0, "", ItemName, Date.UtcNow, cMELRADEX.MELRADEX_GetLogonId(), ""},
+                        New Object() {0D, MELRADEXBase.DBDateZero, 0.0, NewValue, 0, "", ItemName, Date.UtcNow, cSPI.MELRADEX_GetLogonId(), ""},
                         New String() {"@CurrencyValue", "@DateValue", "@FloatValue", "@IntegerValue", "@Integer2Value", "@ItemDescription", "@ItemName", "@AlterDate", "@AlterUser", "@StringValue"}, Nothing, False)
                     lRows = 1
                 Else
@@ -319,21 +319,21 @@ Partial Public Class SyncDBAccess
                     ' An unchanged value counts as success without an update, so AlterDate and
                     ' AlterUser keep their old values.
                     If CInt(oValue) = NewValue Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg("No change in value. NewValue=" & NewValue, True, True)
+                        cSPI.cMELRADEXLog.InsertMsg("No change in value. NewValue=" & NewValue, True, True)
                         lRows = 1
                     Else
                         lRows = cADONet.ExecuteCmd(m_SQLIncrCtl, CommandType.Text, 600,
-                            New Object() {NewValue, Date.UtcNow, cMELRADEX.MELRADEX_GetLogonId(), ItemName, CInt(oValue)},
+                            New Object() {NewValue, Date.UtcNow, cSPI.MELRADEX_GetLogonId(), ItemName, CInt(oValue)},
                             New String() {"@IntegerValue", "@AlterDate", "@AlterUser", "@ItemName", "@Original_IntegerValue"}, Nothing, False)
                     End If
                 End If
             Loop
             RetVal = True
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(lMethEnter)
+            cSPI.MELRADEXExit(lMethEnter)
             cADONet.LockAdoNet.ReleaseMutex()
         End Try
         Return RetVal
@@ -346,9 +346,9 @@ Partial Public Class SyncDBAccess
         Dim RetVal As Boolean
         Dim lRows, lMethEnter As Integer
         Try
-            lMethEnter = cMELRADEX.MELRADEXEnter("SyncDBAccess.ControlValueSet", MELRADEXBase.EnterExitTraceLevels.enhance)
+            lMethEnter = cSPI.MELRADEXEnter("SyncDBAccess.ControlValueSet", MELRADEXBase.EnterExitTraceLevels.enhance)
             cADONet.LockAdoNet.WaitOne()
-            If Len(NetUserId) = 0 Then NetUserId = cMELRADEX.MELRADEX_GetLogonId()
+            If Len(NetUserId) = 0 Then NetUserId = cSPI.MELRADEX_GetLogonId()
             Do While lRows <> 1
                 Dim oValue As Object = Nothing
                 cADONet.ExecuteCmd(m_SQLGetInt, CommandType.Text, 600, New Object() {ItemName}, New String() {"@ItemName"}, oValue, True)
@@ -356,7 +356,7 @@ Partial Public Class SyncDBAccess
                     ' CInt(True) is -1 in Visual Basic, so Math.Abs stores True as 1 and False as
                     ' 0.
                     lRows = cADONet.ExecuteCmd(m_SQLInsertCtl, CommandType.Text, 600,
-                        New Object() {0D, MELRADEXBase.DBDateZero, 0.0, Math.Abs(CInt(NewValue)), 0, "", ItemName, Date.UtcNow, cMELRADEX.MELRADEX_GetLogonId(), ""},
+                        New Object() {0D, MELRADEXBase.DBDateZero, 0.0, Math.Abs(CInt(NewValue)), 0, "", ItemName, Date.UtcNow, cSPI.MELRADEX_GetLogonId(), ""},
                         New String() {"@CurrencyValue", "@DateValue", "@FloatValue", "@IntegerValue", "@Integer2Value", "@ItemDescription", "@ItemName", "@AlterDate", "@AlterUser", "@StringValue"}, Nothing, False)
                     lRows = 1
                 Else
@@ -366,23 +366,23 @@ Partial Public Class SyncDBAccess
                         Exit Try
                     End If
                     If CBool(oValue) = NewValue Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg("No change in value. NewValue=" & NewValue, True, True)
+                        cSPI.cMELRADEXLog.InsertMsg("No change in value. NewValue=" & NewValue, True, True)
                         lRows = 1
                     Else
                         ' Original_IntegerValue is the raw stored integer, so the update matches
                         ' whatever non-zero value was there, not only 1.
                         lRows = cADONet.ExecuteCmd(m_SQLIncrCtl, CommandType.Text, 600,
-                            New Object() {Math.Abs(CInt(NewValue)), Date.UtcNow, cMELRADEX.MELRADEX_GetLogonId(), ItemName, CInt(oValue)},
+                            New Object() {Math.Abs(CInt(NewValue)), Date.UtcNow, cSPI.MELRADEX_GetLogonId(), ItemName, CInt(oValue)},
                             New String() {"@IntegerValue", "@AlterDate", "@AlterUser", "@ItemName", "@Original_IntegerValue"}, Nothing, False)
                     End If
                 End If
             Loop
             RetVal = True
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(lMethEnter)
+            cSPI.MELRADEXExit(lMethEnter)
             cADONet.LockAdoNet.ReleaseMutex()
         End Try
         Return RetVal
@@ -396,15 +396,15 @@ Partial Public Class SyncDBAccess
         Dim RetVal As Boolean
         Dim lRows, lMethEnter As Integer
         Try
-            lMethEnter = cMELRADEX.MELRADEXEnter("SyncDBAccess.ControlValueSet", MELRADEXBase.EnterExitTraceLevels.enhance)
+            lMethEnter = cSPI.MELRADEXEnter("SyncDBAccess.ControlValueSet", MELRADEXBase.EnterExitTraceLevels.enhance)
             cADONet.LockAdoNet.WaitOne()
-            If Len(NetUserId) = 0 Then NetUserId = cMELRADEX.MELRADEX_GetLogonId()
+            If Len(NetUserId) = 0 Then NetUserId = cSPI.MELRADEX_GetLogonId()
             Do While lRows <> 1
                 Dim oValue As Object = Nothing
                 cADONet.ExecuteCmd(m_SQLGetDate, CommandType.Text, 600, New Object() {ItemName}, New String() {"@ItemName"}, oValue, True)
                 If oValue Is Nothing Then
                     lRows = cADONet.ExecuteCmd(m_SQLInsertCtl, CommandType.Text, 600,
-                        New Object() {0D, NewValue, 0.0, 0, 0, "", ItemName, Date.UtcNow, cMELRADEX.MELRADEX_GetLogonId(), ""},
+                        New Object() {0D, NewValue, 0.0, 0, 0, "", ItemName, Date.UtcNow, cSPI.MELRADEX_GetLogonId(), ""},
                         New String() {"@CurrencyValue", "@DateValue", "@FloatValue", "@IntegerValue", "@Integer2Value", "@ItemDescription", "@ItemName", "@AlterDate", "@AlterUser", "@StringValue"}, Nothing, False)
                     lRows = 1
                 Else
@@ -414,21 +414,21 @@ Partial Public Class SyncDBAccess
                         Exit Try
                     End If
                     If CDate(oValue) = NewValue Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg("No change in value. NewValue=" & NewValue, True, True)
+                        cSPI.cMELRADEXLog.InsertMsg("No change in value. NewValue=" & NewValue, True, True)
                         lRows = 1
                     Else
                         lRows = cADONet.ExecuteCmd("UPDATE MELRADEX_Control SET DateValue = @DateValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and DateValue = @Original_DateValue", CommandType.Text, 600,
-                            New Object() {NewValue, Date.UtcNow, cMELRADEX.MELRADEX_GetLogonId(), ItemName, CDate(oValue)},
+                            New Object() {NewValue, Date.UtcNow, cSPI.MELRADEX_GetLogonId(), ItemName, CDate(oValue)},
                             New String() {"@DateValue", "@AlterDate", "@AlterUser", "@ItemName", "@Original_DateValue"}, Nothing, False)
                     End If
                 End If
             Loop
             RetVal = True
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(lMethEnter)
+            cSPI.MELRADEXExit(lMethEnter)
             cADONet.LockAdoNet.ReleaseMutex()
         End Try
         Return RetVal
@@ -442,15 +442,15 @@ Partial Public Class SyncDBAccess
         Dim RetVal As Boolean
         Dim lRows, lMethEnter As Integer
         Try
-            lMethEnter = cMELRADEX.MELRADEXEnter("SyncDBAccess.ControlValueSet", MELRADEXBase.EnterExitTraceLevels.enhance)
+            lMethEnter = cSPI.MELRADEXEnter("SyncDBAccess.ControlValueSet", MELRADEXBase.EnterExitTraceLevels.enhance)
             cADONet.LockAdoNet.WaitOne()
-            If Len(NetUserId) = 0 Then NetUserId = cMELRADEX.MELRADEX_GetLogonId()
+            If Len(NetUserId) = 0 Then NetUserId = cSPI.MELRADEX_GetLogonId()
             Do While lRows <> 1
                 Dim oValue As Object = Nothing
                 cADONet.ExecuteCmd(m_SQLGetFloat, CommandType.Text, 600, New Object() {ItemName}, New String() {"@ItemName"}, oValue, True)
                 If oValue Is Nothing Then
                     lRows = cADONet.ExecuteCmd(m_SQLInsertCtl, CommandType.Text, 600,
-                        New Object() {0D, MELRADEXBase.DBDateZero, NewValue, 0, 0, "", ItemName, Date.UtcNow, cMELRADEX.MELRADEX_GetLogonId(), ""},
+                        New Object() {0D, MELRADEXBase.DBDateZero, NewValue, 0, 0, "", ItemName, Date.UtcNow, cSPI.MELRADEX_GetLogonId(), ""},
                         New String() {"@CurrencyValue", "@DateValue", "@FloatValue", "@IntegerValue", "@Integer2Value", "@ItemDescription", "@ItemName", "@AlterDate", "@AlterUser", "@StringValue"}, Nothing, False)
                     lRows = 1
                 Else
@@ -460,21 +460,21 @@ Partial Public Class SyncDBAccess
                         Exit Try
                     End If
                     If CDbl(oValue) = NewValue Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg("No change in value. NewValue=" & NewValue, True, True)
+                        cSPI.cMELRADEXLog.InsertMsg("No change in value. NewValue=" & NewValue, True, True)
                         lRows = 1
                     Else
                         lRows = cADONet.ExecuteCmd("UPDATE MELRADEX_Control SET FloatValue = @FloatValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and FloatValue = @Original_FloatValue", CommandType.Text, 600,
-                            New Object() {NewValue, Date.UtcNow, cMELRADEX.MELRADEX_GetLogonId(), ItemName, CDbl(oValue)},
+                            New Object() {NewValue, Date.UtcNow, cSPI.MELRADEX_GetLogonId(), ItemName, CDbl(oValue)},
                             New String() {"@FloatValue", "@AlterDate", "@AlterUser", "@ItemName", "@Original_FloatValue"}, Nothing, False)
                     End If
                 End If
             Loop
             RetVal = True
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(lMethEnter)
+            cSPI.MELRADEXExit(lMethEnter)
             cADONet.LockAdoNet.ReleaseMutex()
         End Try
         Return RetVal
@@ -487,15 +487,15 @@ Partial Public Class SyncDBAccess
         Dim RetVal As Boolean
         Dim lRows, lMethEnter As Integer
         Try
-            lMethEnter = cMELRADEX.MELRADEXEnter("SyncDBAccess.ControlValueSet", MELRADEXBase.EnterExitTraceLevels.enhance)
+            lMethEnter = cSPI.MELRADEXEnter("SyncDBAccess.ControlValueSet", MELRADEXBase.EnterExitTraceLevels.enhance)
             cADONet.LockAdoNet.WaitOne()
-            If Len(NetUserId) = 0 Then NetUserId = cMELRADEX.MELRADEX_GetLogonId()
+            If Len(NetUserId) = 0 Then NetUserId = cSPI.MELRADEX_GetLogonId()
             Do While lRows <> 1
                 Dim oValue As Object = Nothing
                 cADONet.ExecuteCmd(m_SQLGetDec, CommandType.Text, 600, New Object() {ItemName}, New String() {"@ItemName"}, oValue, True)
                 If oValue Is Nothing Then
                     lRows = cADONet.ExecuteCmd(m_SQLInsertCtl, CommandType.Text, 600,
-                        New Object() {NewValue, MELRADEXBase.DBDateZero, 0.0, 0, 0, "", ItemName, Date.UtcNow, cMELRADEX.MELRADEX_GetLogonId(), ""},
+                        New Object() {NewValue, MELRADEXBase.DBDateZero, 0.0, 0, 0, "", ItemName, Date.UtcNow, cSPI.MELRADEX_GetLogonId(), ""},
                         New String() {"@CurrencyValue", "@DateValue", "@FloatValue", "@IntegerValue", "@Integer2Value", "@ItemDescription", "@ItemName", "@AlterDate", "@AlterUser", "@StringValue"}, Nothing, False)
                     lRows = 1
                 Else
@@ -505,21 +505,21 @@ Partial Public Class SyncDBAccess
                         Exit Try
                     End If
                     If CDec(oValue) = NewValue Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg("No change in value. NewValue=" & NewValue, True, True)
+                        cSPI.cMELRADEXLog.InsertMsg("No change in value. NewValue=" & NewValue, True, True)
                         lRows = 1
                     Else
                         lRows = cADONet.ExecuteCmd(m_SQLIncrDecCtl, CommandType.Text, 600,
-                            New Object() {NewValue, Date.UtcNow, cMELRADEX.MELRADEX_GetLogonId(), ItemName, CDec(oValue)},
+                            New Object() {NewValue, Date.UtcNow, cSPI.MELRADEX_GetLogonId(), ItemName, CDec(oValue)},
                             New String() {"@CurrencyValue", "@AlterDate", "@AlterUser", "@ItemName", "@Original_CurrencyValue"}, Nothing, False)
                     End If
                 End If
             Loop
             RetVal = True
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(lMethEnter)
+            cSPI.MELRADEXExit(lMethEnter)
             cADONet.LockAdoNet.ReleaseMutex()
         End Try
         Return RetVal
@@ -536,9 +536,9 @@ Partial Public Class SyncDBAccess
         Dim dt As New DataTable
         If Not DateValue.HasValue Then DateValue = MELRADEXBase.DBDateZero
         Try
-            lMethEnter = cMELRADEX.MELRADEXEnter("SyncDBAccess.ControlValueSet", MELRADEXBase.EnterExitTraceLevels.enhance)
+            lMethEnter = cSPI.MELRADEXEnter("SyncDBAccess.ControlValueSet", MELRADEXBase.EnterExitTraceLevels.enhance)
             cADONet.LockAdoNet.WaitOne()
-            If Len(NetUserId) = 0 Then NetUserId = cMELRADEX.MELRADEX_GetLogonId()
+            If Len(NetUserId) = 0 Then NetUserId = cSPI.MELRADEX_GetLogonId()
             Dim SQL As String
             ' A DateValue that is not given, or is on or before DBDateZero, is replaced by the
             ' current UTC time.
@@ -551,7 +551,7 @@ Partial Public Class SyncDBAccess
                 With dt
                     If .Rows.Count = 0 Then
                         lRows = cADONet.ExecuteCmd(m_SQLInsertCtl, CommandType.Text, 600,
-                            New Object() {CurValue, DateValue, 0.0, IntValue, 0, "", ItemName, Date.UtcNow, cMELRADEX.MELRADEX_GetLogonId(), ""},
+                            New Object() {CurValue, DateValue, 0.0, IntValue, 0, "", ItemName, Date.UtcNow, cSPI.MELRADEX_GetLogonId(), ""},
                             New String() {"@CurrencyValue", "@DateValue", "@FloatValue", "@IntegerValue", "@Integer2Value", "@ItemDescription", "@ItemName", "@AlterDate", "@AlterUser", "@StringValue"}, Nothing, False)
                         lRows = 1
                     Else
@@ -561,14 +561,14 @@ Partial Public Class SyncDBAccess
                             Exit Try
                         End If
                         If CurrentValue = NewValue Then
-                            cMELRADEX.cMELRADEXLog.InsertMsg("No change in value. NewValue=" & NewValue, True, True)
+                            cSPI.cMELRADEXLog.InsertMsg("No change in value. NewValue=" & NewValue, True, True)
                             lRows = 1
                         Else
                             ' Both halves must still match the values read. A change to either by
                             ' another writer makes the update affect 0 rows, and the loop
                             ' re-reads.
                             lRows = cADONet.ExecuteCmd("UPDATE MELRADEX_Control SET IntegerValue = @IntegerValue, CurrencyValue = @CurrencyValue, DateValue = @DateValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and IntegerValue = @Original_IntegerValue and CurrencyValue = @Original_CurrencyValue", CommandType.Text, 600,
-                                New Object() {IntValue, CDec(CurValue), DateValue, Date.UtcNow, cMELRADEX.MELRADEX_GetLogonId(), ItemName, CInt(.Rows(0)("IntegerValue")), CDec(.Rows(0)("CurrencyValue"))},
+                                New Object() {IntValue, CDec(CurValue), DateValue, Date.UtcNow, cSPI.MELRADEX_GetLogonId(), ItemName, CInt(.Rows(0)("IntegerValue")), CDec(.Rows(0)("CurrencyValue"))},
                                 New String() {"@IntegerValue", "@CurrencyValue", "@DateValue", "@AlterDate", "@AlterUser", "@ItemName", "@Original_IntegerValue", "@Original_CurrencyValue"}, Nothing, False)
                         End If
                     End If
@@ -576,14 +576,14 @@ Partial Public Class SyncDBAccess
             End While
             RetVal = True
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
             If dt IsNot Nothing Then
                 dt.Dispose()
                 dt = Nothing
             End If
-            cMELRADEX.MELRADEXExit(lMethEnter)
+            cSPI.MELRADEXExit(lMethEnter)
             cADONet.LockAdoNet.ReleaseMutex()
         End Try
         Return RetVal
@@ -598,7 +598,7 @@ Partial Public Class SyncDBAccess
         Dim lMethEnter, lRows As Integer
         Dim RetVal As Integer = 0
         Try
-            lMethEnter = cMELRADEX.MELRADEXEnter("SyncDBAccess.ControlNumIncrement", MELRADEXBase.EnterExitTraceLevels.enhance)
+            lMethEnter = cSPI.MELRADEXEnter("SyncDBAccess.ControlNumIncrement", MELRADEXBase.EnterExitTraceLevels.enhance)
             cADONet.LockAdoNet.WaitOne()
             ' For example, with a block from 101 to 110 and NextNum 105, this returns 106.
             If NextNum <> 0 AndAlso EndOfRange <> 0 Then
@@ -624,7 +624,7 @@ Partial Public Class SyncDBAccess
                     EndOfRange = RetVal + Increment - 1
                     If EndOfRange < RetVal Then EndOfRange = RetVal
                     lRows = cADONet.ExecuteCmd(m_SQLInsertCtl, CommandType.Text, 600,
-                        New Object() {0D, MELRADEXBase.DBDateZero, 0.0, EndOfRange, 0, "", ItemName, Date.UtcNow, cMELRADEX.MELRADEX_GetLogonId(), ""},
+                        New Object() {0D, MELRADEXBase.DBDateZero, 0.0, EndOfRange, 0, "", ItemName, Date.UtcNow, cSPI.MELRADEX_GetLogonId(), ""},
                         New String() {"@CurrencyValue", "@DateValue", "@FloatValue", "@IntegerValue", "@Integer2Value", "@ItemDescription", "@ItemName", "@AlterDate", "@AlterUser", "@StringValue"}, Nothing, False)
                     lRows = 1
                 Else
@@ -645,21 +645,21 @@ Partial Public Class SyncDBAccess
                     EndOfRange = RetVal + Increment - 1
                     If EndOfRange < RetVal Then EndOfRange = RetVal
                     lRows = cADONet.ExecuteCmd(m_SQLIncrCtl, CommandType.Text, 600,
-                        New Object() {EndOfRange, Date.UtcNow, cMELRADEX.MELRADEX_GetLogonId(), ItemName, CInt(oValue)},
+                        New Object() {EndOfRange, Date.UtcNow, cSPI.MELRADEX_GetLogonId(), ItemName, CInt(oValue)},
                         New String() {"@IntegerValue", "@AlterDate", "@AlterUser", "@ItemName", "@Original_IntegerValue"}, Nothing, False)
                 End If
             Loop
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
             ' This runs in Finally, so NextNum is set even when an exception ends the call. On the
             ' early Exit Try, it holds the number taken from the caller's block.
             NextNum = RetVal
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg("Returning NextNum=" & NextNum & ", EndOfRange=" & EndOfRange, True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg("Returning NextNum=" & NextNum & ", EndOfRange=" & EndOfRange, True, True)
             End If
-            cMELRADEX.MELRADEXExit(lMethEnter)
+            cSPI.MELRADEXExit(lMethEnter)
             cADONet.LockAdoNet.ReleaseMutex()
         End Try
         Return RetVal
@@ -674,7 +674,7 @@ Partial Public Class SyncDBAccess
         Dim lMethEnter, lRows As Integer
         Dim RetVal As Decimal = 0D
         Try
-            lMethEnter = cMELRADEX.MELRADEXEnter("SyncDBAccess.ControlNumIncrementDec", MELRADEXBase.EnterExitTraceLevels.enhance)
+            lMethEnter = cSPI.MELRADEXEnter("SyncDBAccess.ControlNumIncrementDec", MELRADEXBase.EnterExitTraceLevels.enhance)
             cADONet.LockAdoNet.WaitOne()
             ' Retries while the conditional update affects 0 rows because another writer changed
             ' CurrencyValue.
@@ -684,7 +684,7 @@ Partial Public Class SyncDBAccess
                 If oValue Is Nothing Then
                     RetVal = 1D
                     lRows = cADONet.ExecuteCmd(m_SQLInsertCtl, CommandType.Text, 600,
-                        New Object() {RetVal + Increment - 1D, MELRADEXBase.DBDateZero, 0.0, 0, 0, "", ItemName, Date.UtcNow, cMELRADEX.MELRADEX_GetLogonId(), ""},
+                        New Object() {RetVal + Increment - 1D, MELRADEXBase.DBDateZero, 0.0, 0, 0, "", ItemName, Date.UtcNow, cSPI.MELRADEX_GetLogonId(), ""},
                         New String() {"@CurrencyValue", "@DateValue", "@FloatValue", "@IntegerValue", "@Integer2Value", "@ItemDescription", "@ItemName", "@AlterDate", "@AlterUser", "@StringValue"}, Nothing, False)
                     lRows = 1
                 Else
@@ -695,18 +695,18 @@ Partial Public Class SyncDBAccess
                     ' 99999999999995 triggers the restart, and 5 is stored.
                     If RetVal >= 99999999999999D - Increment Then RetVal = 1D
                     lRows = cADONet.ExecuteCmd(m_SQLIncrDecCtl, CommandType.Text, 600,
-                        New Object() {RetVal + Increment - 1D, Date.UtcNow, cMELRADEX.MELRADEX_GetLogonId(), ItemName, CDec(oValue)},
+                        New Object() {RetVal + Increment - 1D, Date.UtcNow, cSPI.MELRADEX_GetLogonId(), ItemName, CDec(oValue)},
                         New String() {"@CurrencyValue", "@AlterDate", "@AlterUser", "@ItemName", "@Original_CurrencyValue"}, Nothing, False)
                 End If
             End While
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg("Returning value=" & RetVal, True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg("Returning value=" & RetVal, True, True)
             End If
-            cMELRADEX.MELRADEXExit(lMethEnter)
+            cSPI.MELRADEXExit(lMethEnter)
             cADONet.LockAdoNet.ReleaseMutex()
         End Try
         Return RetVal

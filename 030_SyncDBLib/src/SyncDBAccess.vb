@@ -111,7 +111,7 @@ Partial Public Class SyncDBAccess
     Public Sub DataAdapterFreeAll()
         Dim lMethEnter As Integer
         Try
-            lMethEnter = cMELRADEX.MELRADEXEnter("SyncDBAccess.DataAdapterFreeAll", MELRADEXBase.EnterExitTraceLevels.enhance)
+            lMethEnter = cSPI.MELRADEXEnter("SyncDBAccess.DataAdapterFreeAll", MELRADEXBase.EnterExitTraceLevels.enhance)
             ' LockAdoNet is released with ReleaseMutex, so the owning thread may wait on it again.
             ' DataAdapterFree does so for each table while this hold is active, and every wait is
             ' matched by one release.
@@ -155,9 +155,9 @@ Partial Public Class SyncDBAccess
         Catch ex As Exception
             ' Failures are reported but not rethrown, so Dispose goes on to release the local
             ' ADO.NET object.
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
         Finally
-            cMELRADEX.MELRADEXExit(lMethEnter)
+            cSPI.MELRADEXExit(lMethEnter)
             cADONet.LockAdoNet.ReleaseMutex()
         End Try
     End Sub
@@ -268,7 +268,7 @@ Partial Public Class SyncDBAccess
             Case Else
                 ' Any table type without a case here throws, so every typed table used with these
                 ' methods needs a case here and in DataAdapterSet.
-                Throw New ApplicationException(MELRADEX_Msg(2843) & TableName)
+                Throw New ApplicationException(SPI_Msg(2843) & TableName)
         End Select
     End Sub
 
@@ -373,7 +373,7 @@ Partial Public Class SyncDBAccess
                 daSQLSPI_Control = daSQL
                 daOleMELRADEX_Control = daOle
             Case Else
-                Throw New ApplicationException(MELRADEX_Msg(2844) & TableName)
+                Throw New ApplicationException(SPI_Msg(2844) & TableName)
         End Select
     End Sub
 
@@ -391,17 +391,17 @@ Partial Public Class SyncDBAccess
             cADONet.LockAdoNet.WaitOne()
             DataAdapterGet(Tbl, TableName, daSQL, daOle)
             ' Tracing starts after the lookup so the trace entry can carry the table name.
-            lMethEnter = cMELRADEX.MELRADEXEnter("SyncDBAccess.DataAdapterInit " & TableName, MELRADEXBase.EnterExitTraceLevels.enhance)
+            lMethEnter = cSPI.MELRADEXEnter("SyncDBAccess.DataAdapterInit " & TableName, MELRADEXBase.EnterExitTraceLevels.enhance)
             cADONet.DataAdapterInit(Tbl, BuildCmds, daSQL, daOle, LoadSchema, SelectStmt)
             DataAdapterSet(Tbl, daSQL, daOle)
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             ' One failed adapter marks the whole instance as not usable for the database before
             ' the exception is passed on.
             AllowDBUse = False
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(lMethEnter)
+            cSPI.MELRADEXExit(lMethEnter)
             cADONet.LockAdoNet.ReleaseMutex()
         End Try
     End Sub
@@ -415,14 +415,14 @@ Partial Public Class SyncDBAccess
         Try
             cADONet.LockAdoNet.WaitOne()
             DataAdapterGet(Tbl, TableName, daSQL, daOle)
-            lMethEnter = cMELRADEX.MELRADEXEnter("SyncDBAccess.DataAdapterFill " & TableName, MELRADEXBase.EnterExitTraceLevels.enhance)
+            lMethEnter = cSPI.MELRADEXEnter("SyncDBAccess.DataAdapterFill " & TableName, MELRADEXBase.EnterExitTraceLevels.enhance)
             ' Append and RecordsLoaded are passed through unchanged to cADONet.DataAdapterFill.
             cADONet.DataAdapterFill(Tbl, Tables, daSQL, daOle, Append, RecordsLoaded)
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(lMethEnter)
+            cSPI.MELRADEXExit(lMethEnter)
             cADONet.LockAdoNet.ReleaseMutex()
         End Try
     End Sub
@@ -436,15 +436,15 @@ Partial Public Class SyncDBAccess
         Try
             cADONet.LockAdoNet.WaitOne()
             DataAdapterGet(Tbl, TableName, daSQL, daOle)
-            lMethEnter = cMELRADEX.MELRADEXEnter("SyncDBAccess.DataAdapterUpdate " & TableName, MELRADEXBase.EnterExitTraceLevels.enhance)
+            lMethEnter = cSPI.MELRADEXEnter("SyncDBAccess.DataAdapterUpdate " & TableName, MELRADEXBase.EnterExitTraceLevels.enhance)
             ' The Return inside Try still runs the Finally block, so the trace exit and mutex
             ' release also happen on success.
             Return cADONet.DataAdapterUpdate(Tbl, daSQL, daOle)
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(lMethEnter)
+            cSPI.MELRADEXExit(lMethEnter)
             cADONet.LockAdoNet.ReleaseMutex()
         End Try
     End Function
@@ -462,7 +462,7 @@ Partial Public Class SyncDBAccess
         If daSQL Is Nothing AndAlso daOle Is Nothing Then Exit Sub
         Dim lMethEnter As Integer
         Try
-            lMethEnter = cMELRADEX.MELRADEXEnter("SyncDBAccess.DataAdapterFree " & TableName, MELRADEXBase.EnterExitTraceLevels.enhance)
+            lMethEnter = cSPI.MELRADEXEnter("SyncDBAccess.DataAdapterFree " & TableName, MELRADEXBase.EnterExitTraceLevels.enhance)
             cADONet.LockAdoNet.WaitOne()
             If daSQL IsNot Nothing Then
                 daSQL.Dispose()
@@ -477,7 +477,7 @@ Partial Public Class SyncDBAccess
         Catch ex As Exception
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(lMethEnter)
+            cSPI.MELRADEXExit(lMethEnter)
             cADONet.LockAdoNet.ReleaseMutex()
         End Try
     End Sub
@@ -493,7 +493,7 @@ Partial Public Class SyncDBAccess
         Dim TableName As String = ""
         Try
             DataAdapterGet(Tbl, TableName, daSQL, daOle)
-            lMethEnter = cMELRADEX.MELRADEXEnter("SyncDBAccess.SetSelectCommandText " & TableName, MELRADEXBase.EnterExitTraceLevels.enhance)
+            lMethEnter = cSPI.MELRADEXEnter("SyncDBAccess.SetSelectCommandText " & TableName, MELRADEXBase.EnterExitTraceLevels.enhance)
             If cADONet.IsSqlServer Then
                 daSQL.SelectCommand.CommandText = CommandText
             Else
@@ -502,7 +502,7 @@ Partial Public Class SyncDBAccess
         Catch ex As Exception
             Throw
         End Try
-        cMELRADEX.MELRADEXExit(lMethEnter)
+        cSPI.MELRADEXExit(lMethEnter)
     End Sub
     Public Sub New(clsMELRADEX As LandaRia.MELRADEXBase, Optional ByVal clsAdo As MELRADEXAdoNet = Nothing)
         ' Initialize will set all common flags and structures
@@ -510,17 +510,17 @@ Partial Public Class SyncDBAccess
         Try
             ' The base object is stored in MELRADEXCommonSource rather than in this instance. It
             ' must be set before the first cMELRADEX call below.
-            MELRADEXCommonSource.cMELRADEX = clsMELRADEX
-            lMethEnter = cMELRADEX.MELRADEXEnter("SyncDBAccess.New", MELRADEXBase.EnterExitTraceLevels.enhance)
-            cMELRADEX.TraceDLLVersion()
+            SPICommonSource.cSPI = clsMELRADEX
+            lMethEnter = cSPI.MELRADEXEnter("SyncDBAccess.New", MELRADEXBase.EnterExitTraceLevels.enhance)
+            cSPI.TraceDLLVersion()
             ' Passing Nothing here makes cADONet create and own a local instance on first use.
             m_cADONet = clsAdo
 
-            If cMELRADEX.MELRADEX_IsVista Then
-                Dim SharedDataFldr As String = cMELRADEX.SharedDataFolderForProductVersion  ' All users
+            If cSPI.SPI_IsVista Then
+                Dim SharedDataFldr As String = cSPI.SharedDataFolderForProductVersion  ' All users
                 If Not IO.Directory.Exists(SharedDataFldr) Then
                     IO.Directory.CreateDirectory(SharedDataFldr)
-                    Dim SharedFldr As String = System.Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & cMELRADEX.BaseFolderForProduct
+                    Dim SharedFldr As String = System.Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & cSPI.BaseFolderForProduct
                     ' Files are copied only under three conditions: the per-version shared folder
                     ' did not exist yet, the product folder under CommonApplicationData exists,
                     ' and the new folder holds no .xml files.
@@ -530,16 +530,16 @@ Partial Public Class SyncDBAccess
                             My.Computer.FileSystem.CopyDirectory(SharedFldr, SharedDataFldr)
                         Catch ex As Exception
                             ' A failed copy is recorded but does not stop construction.
-                            MELRADEX_AssertErrAttach(ex)
+                            SPI_AssertErrAttach(ex)
                         End Try
                     End If
                 End If
             End If
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(lMethEnter)
+            cSPI.MELRADEXExit(lMethEnter)
         End Try
     End Sub
 
@@ -551,7 +551,7 @@ Partial Public Class SyncDBAccess
         Get
             If m_cADONet Is Nothing Then
                 m_LocalAdoNetClass = True
-                m_cADONet = New MELRADEXAdoNet(cMELRADEX)
+                m_cADONet = New MELRADEXAdoNet(cSPI)
                 m_cADONet.SaveConnectionInfo("", "", "")
             End If
             Return m_cADONet
@@ -565,7 +565,7 @@ Partial Public Class SyncDBAccess
     Public Sub SetAdoNet(ByVal clsAdoNet As MELRADEXAdoNet)
         Dim lMethEnter As Integer
         Try
-            lMethEnter = cMELRADEX.MELRADEXEnter("SyncDBAccess.SetAdoNet", MELRADEXBase.EnterExitTraceLevels.enhance)
+            lMethEnter = cSPI.MELRADEXEnter("SyncDBAccess.SetAdoNet", MELRADEXBase.EnterExitTraceLevels.enhance)
             If m_cADONet IsNot Nothing AndAlso m_LocalAdoNetClass Then
                 m_cADONet.Dispose()
                 m_cADONet = Nothing
@@ -573,10 +573,10 @@ Partial Public Class SyncDBAccess
             m_LocalAdoNetClass = False
             m_cADONet = clsAdoNet
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(lMethEnter)
+            cSPI.MELRADEXExit(lMethEnter)
         End Try
     End Sub
 
@@ -591,9 +591,9 @@ Partial Public Class SyncDBAccess
             ' On the finalizer path only a log line is written; adapters and the ADO.NET object
             ' are left untouched.
             If FromFinalize Then
-                cMELRADEX.cMELRADEXLog.InsertMsg("SyncDBAccess.Finalize called", True, True)
+                cSPI.cMELRADEXLog.InsertMsg("SyncDBAccess.Finalize called", True, True)
             Else
-                Dim lMethEnter As Integer = cMELRADEX.MELRADEXEnter("SyncDBAccess.Dispose", MELRADEXBase.EnterExitTraceLevels.enhance)
+                Dim lMethEnter As Integer = cSPI.MELRADEXEnter("SyncDBAccess.Dispose", MELRADEXBase.EnterExitTraceLevels.enhance)
                 ' Adapters are freed before the local ADO.NET object is disposed, because
                 ' DataAdapterFreeAll waits on cADONet.LockAdoNet. In the other order, cADONet
                 ' would create a new local instance here.
@@ -603,14 +603,14 @@ Partial Public Class SyncDBAccess
                     m_cADONet.Dispose()
                     m_cADONet = Nothing
                 End If
-                cMELRADEX.MELRADEXExit(lMethEnter)
+                cSPI.MELRADEXExit(lMethEnter)
             End If
         Catch ex As Exception
             ' Errors during Dispose are not rethrown. The last exception is also written to the
             ' Windows event log.
-            MELRADEX_AssertErrAttach(ex)
-            Using cSPIW As New MELRADEXStdBaseWLib.MELRADEXBaseW(cMELRADEX)
-                cSPIW.MELRADEX_LogEvent(cMELRADEX.MELRADEXErr_LastException.ToString(), EventLogEntryType.Error, 0)
+            SPI_AssertErrAttach(ex)
+            Using cSPIW As New SPIStdBaseWLib.SPIBaseW(cSPI)
+                cSPIW.SPI_LogEvent(cSPI.MELRADEXErr_LastException.ToString(), EventLogEntryType.Error, 0)
             End Using
         End Try
     End Sub

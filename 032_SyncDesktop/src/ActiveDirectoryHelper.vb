@@ -207,7 +207,7 @@ Public Class ActiveDirectoryHelper
         ' closes the trace entry.
         Dim aphStackMark As Integer
         Try
-            aphStackMark = cSPI.SPIEnter(ModuleName & ".LoadOnDemandDirectoryEntries", SPIBase.EnterExitTraceLevels.Normal)
+            aphStackMark = cSPI.MELRADEXEnter(ModuleName & ".LoadOnDemandDirectoryEntries", MELRADEXBase.EnterExitTraceLevels.Normal)
             ' Only the "Domains" placeholder has children to load. Any other node has
             ' load-on-demand switched off so it stops offering to expand.
             If Not ParentDirectoryEntryInfo.SchemaType = DirectoryEntryInfo.DeschemaType.dummy Then
@@ -229,7 +229,7 @@ Public Class ActiveDirectoryHelper
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 
         Finally
-            cSPI.SPIExit(aphStackMark)
+            cSPI.MELRADEXExit(aphStackMark)
 
         End Try
     End Sub
@@ -238,14 +238,14 @@ Public Class ActiveDirectoryHelper
         Dim aphStackMark As Integer
         Try
 
-            aphStackMark = cSPI.SPIEnter(ModuleName & ".LoadDomains", SPIBase.EnterExitTraceLevels.Normal)
+            aphStackMark = cSPI.MELRADEXEnter(ModuleName & ".LoadDomains", MELRADEXBase.EnterExitTraceLevels.Normal)
 
             ' first try and load domains from the forest
             If LoadDomainsFromForest(ParentDEI) = False Then LoadDomainsWithNTProvider(ParentDEI)
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            cSPI.SPIExit(aphStackMark)
+            cSPI.MELRADEXExit(aphStackMark)
 
         End Try
 
@@ -257,7 +257,7 @@ Public Class ActiveDirectoryHelper
         Dim Result As Boolean = False
         Dim aphStackMark As Integer
         Try
-            aphStackMark = cSPI.SPIEnter(ModuleName & ".LoadDomainsFromForest", SPIBase.EnterExitTraceLevels.Normal)
+            aphStackMark = cSPI.MELRADEXEnter(ModuleName & ".LoadDomainsFromForest", MELRADEXBase.EnterExitTraceLevels.Normal)
 
             Dim f As DirectoryServices.ActiveDirectory.Forest = ActiveDirectory.Forest.GetCurrentForest
             If f IsNot Nothing Then
@@ -299,7 +299,7 @@ Public Class ActiveDirectoryHelper
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            cSPI.SPIExit(aphStackMark)
+            cSPI.MELRADEXExit(aphStackMark)
         End Try
         Return Result
     End Function
@@ -308,7 +308,7 @@ Public Class ActiveDirectoryHelper
         Try
 
 
-            aphStackMark = cSPI.SPIEnter(ModuleName & ".LoadDomainsWithNTProvider", SPIBase.EnterExitTraceLevels.Normal)
+            aphStackMark = cSPI.MELRADEXEnter(ModuleName & ".LoadDomainsWithNTProvider", MELRADEXBase.EnterExitTraceLevels.Normal)
 
             Dim deParent As New DirectoryEntry("WinNT:")
 
@@ -343,7 +343,7 @@ Public Class ActiveDirectoryHelper
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 
         Finally
-            cSPI.SPIExit(aphStackMark)
+            cSPI.MELRADEXExit(aphStackMark)
         End Try
     End Sub
 
@@ -374,7 +374,7 @@ Public Class ActiveDirectoryHelper
         Try
 
 
-            aphStartmark = cSPI.SPIEnter(ModuleName & ".GetGrousAndUsers", SPIBase.EnterExitTraceLevels.Normal)
+            aphStartmark = cSPI.MELRADEXEnter(ModuleName & ".GetGrousAndUsers", MELRADEXBase.EnterExitTraceLevels.Normal)
             ' AddEntry does not search. It checks the typed name and adds that single account.
             If SelectedFilterType = DEFilterTypes.AddEntry Then
                 AddGroupToList()
@@ -383,7 +383,7 @@ Public Class ActiveDirectoryHelper
             If m_SelectedDirectoryEntryInfo Is Nothing Then Exit Sub
             Dim searchString As String = ""
 
-            cSPI.cSPILog.InsertMsg(String.Format("Search text is {0}", m_FilterText), True, True)
+            cSPI.cMELRADEXLog.InsertMsg(String.Format("Search text is {0}", m_FilterText), True, True)
 
 
             If Thread.CurrentThread Is Application.Current.Dispatcher.Thread Then
@@ -523,7 +523,7 @@ Public Class ActiveDirectoryHelper
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 
         Finally
-            cSPI.SPIExit(aphStartmark)
+            cSPI.MELRADEXExit(aphStartmark)
         End Try
 
 
@@ -551,7 +551,7 @@ Public Class ActiveDirectoryHelper
     Private Sub AddGroupToList()
         Dim aphStackmark As Integer
         Try
-            aphStackmark = cSPI.SPIEnter(ModuleName & ".AddGroupToList", SPIBase.EnterExitTraceLevels.Normal)
+            aphStackmark = cSPI.MELRADEXEnter(ModuleName & ".AddGroupToList", MELRADEXBase.EnterExitTraceLevels.Normal)
             BusyMessage = SPI_Msg(6517)
             ' Empty text only shows an alert. The Finally still clears BusyMessage and closes the
             ' trace mark.
@@ -620,12 +620,12 @@ Public Class ActiveDirectoryHelper
 
         Finally
             BusyMessage = ""
-            cSPI.SPIExit(aphStackmark)
+            cSPI.MELRADEXExit(aphStackmark)
         End Try
     End Sub
 
     Private Sub AddWellKnownGroups()
-        Dim aphStackMark As Integer = cSPI.SPIEnter(ModuleName & ".AddWellKnownGroups", SPIBase.EnterExitTraceLevels.Normal)
+        Dim aphStackMark As Integer = cSPI.MELRADEXEnter(ModuleName & ".AddWellKnownGroups", MELRADEXBase.EnterExitTraceLevels.Normal)
         Try
 
             Dim sDomain As String = m_SelectedDirectoryEntryInfo.Name
@@ -642,7 +642,7 @@ Public Class ActiveDirectoryHelper
             SPI_AssertErrAttach(ex, "", "")
 
         Finally
-            cSPI.SPIExit(aphStackMark)
+            cSPI.MELRADEXExit(aphStackMark)
         End Try
 
     End Sub

@@ -29,13 +29,13 @@ Public Class AlertDefnItem
 #End Region
 
 #Region "New"
-    Public Sub New(AlertDefn As AlertDefn, JobId As Integer, ScheduleId As Integer, Permissions As SPIEnums.PermissionGrantedFlags, ParentFolder As TreeObjectItem)
+    Public Sub New(AlertDefn As AlertDefn, JobId As Integer, ScheduleId As Integer, Permissions As MELRADEXEnums.PermissionGrantedFlags, ParentFolder As TreeObjectItem)
         Dim TraceLvl As Integer
         Try
-            TraceLvl = cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name, LandaRia.SPIBase.EnterExitTraceLevels.ProgramFunctionTracing)
+            TraceLvl = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name, LandaRia.MELRADEXBase.EnterExitTraceLevels.ProgramFunctionTracing)
 
             m_AlertDefn = AlertDefn
-            If Not m_AlertDefn Is Nothing Then If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(m_AlertDefn.ToString)
+            If Not m_AlertDefn Is Nothing Then If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(m_AlertDefn.ToString)
 
             m_JobId = JobId
             m_ScheduleId = ScheduleId
@@ -48,7 +48,7 @@ Public Class AlertDefnItem
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(TraceLvl)
+            cSPI.MELRADEXExit(TraceLvl)
         End Try
     End Sub
 #End Region
@@ -91,11 +91,11 @@ Public Class AlertDefnItem
             ' m_AlertFilters is not reloaded for the new definition.
             If value IsNot m_AlertDefn Then
                 m_AlertDefn = value
-                If cSPI.cSPILog.LogIsActive Then
+                If cSPI.cMELRADEXLog.LogIsActive Then
                     If m_AlertDefn Is Nothing Then
-                        cSPI.cSPILog.InsertMsg("SelectedAlertDefn: Nothing")
+                        cSPI.cMELRADEXLog.InsertMsg("SelectedAlertDefn: Nothing")
                     Else
-                        cSPI.cSPILog.InsertMsg("SelectedAlertDefn: " & m_AlertDefn.ToString)
+                        cSPI.cMELRADEXLog.InsertMsg("SelectedAlertDefn: " & m_AlertDefn.ToString)
                     End If
                 End If
 
@@ -182,7 +182,7 @@ Public Class AlertDefnItem
         Dim TraceLvl As Integer
         Dim dbLocal As SureSyncEntities = PassedContext
         Try
-            TraceLvl = cSPI.SPIEnter(ModuleName & ".ApplyUpdates")
+            TraceLvl = cSPI.MELRADEXEnter(ModuleName & ".ApplyUpdates")
 
             ' If record was deleted then just exit
             If IsDeleted Then Return
@@ -209,8 +209,8 @@ Public Class AlertDefnItem
                 m_AlertDefn.AlterDate = Date.UtcNow
                 m_AlertDefn.AlterUser = cSPI.UserAndMachineNames
                 DidChanges = True
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg("Updating: " & m_AlertDefn.ToString)
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg("Updating: " & m_AlertDefn.ToString)
                 End If
             End If
 
@@ -229,7 +229,7 @@ Public Class AlertDefnItem
             If PassedContext Is Nothing Then
                 If dbLocal IsNot Nothing Then dbLocal.Dispose()
             End If
-            cSPI.SPIExit(TraceLvl)
+            cSPI.MELRADEXExit(TraceLvl)
         End Try
     End Sub
 #End Region
@@ -258,7 +258,7 @@ Public Class AlertDefnItem
     Public Overrides Sub CancelUpdates()
         Dim TraceLvl As Integer
         Try
-            TraceLvl = cSPI.SPIEnter(ModuleName & ".CancelUpdates")
+            TraceLvl = cSPI.MELRADEXEnter(ModuleName & ".CancelUpdates")
 
             MyBase.CancelUpdates()
 
@@ -275,7 +275,7 @@ Public Class AlertDefnItem
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(TraceLvl)
+            cSPI.MELRADEXExit(TraceLvl)
         End Try
     End Sub
 #End Region
@@ -285,7 +285,7 @@ Public Class AlertDefnItem
         Dim RetVal As Boolean = False
         Dim TraceLvl As Integer
         Try
-            TraceLvl = cSPI.SPIEnter(ModuleName & ".DeleteItem")
+            TraceLvl = cSPI.MELRADEXEnter(ModuleName & ".DeleteItem")
 
             ' The prompt is shown even when ForceDelete is set. Declining returns False with
             ' nothing changed.
@@ -302,7 +302,7 @@ Public Class AlertDefnItem
 
                 PassedContext.AlertDefns.Attach(m_AlertDefn)
                 PassedContext.AlertDefns.Remove(m_AlertDefn)
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Deleting: " & m_AlertDefn.ToString)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Deleting: " & m_AlertDefn.ToString)
             Else
                 ' We always need a context for all these deletes to work
                 Using dbLocal As SureSyncEntities = cSyncDBAccess.CreateDBContext
@@ -314,7 +314,7 @@ Public Class AlertDefnItem
                     ' Delete the AlertDefn
                     dbLocal.AlertDefns.Attach(m_AlertDefn)
                     dbLocal.AlertDefns.Remove(m_AlertDefn)
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Deleting: " & m_AlertDefn.ToString)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Deleting: " & m_AlertDefn.ToString)
                     cSyncDBAccess.SaveChanges(dbLocal)
                 End Using
             End If
@@ -324,7 +324,7 @@ Public Class AlertDefnItem
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(TraceLvl)
+            cSPI.MELRADEXExit(TraceLvl)
         End Try
         Return RetVal
     End Function
@@ -336,7 +336,7 @@ Public Class AlertDefnItem
         Dim WizView As Object = Nothing
 
         Try
-            TraceLvl = cSPI.SPIEnter(ModuleName & ".RunWizard", LandaRia.SPIBase.EnterExitTraceLevels.ProgramFunctionTracing)
+            TraceLvl = cSPI.MELRADEXEnter(ModuleName & ".RunWizard", LandaRia.MELRADEXBase.EnterExitTraceLevels.ProgramFunctionTracing)
             WizNav.HasErrors = False
 
             Select Case WizNav.NextOperation
@@ -419,7 +419,7 @@ Public Class AlertDefnItem
             ' Rethrown after being reported so navigation errors reach the wizard window.
             Throw
         Finally
-            cSPI.SPIExit(TraceLvl)
+            cSPI.MELRADEXExit(TraceLvl)
         End Try
 
         Return WizView
@@ -450,7 +450,7 @@ Public Class AlertDefnItem
     Private Sub LoadAlertFilters()
         Dim TraceLvl As Integer
         Try
-            TraceLvl = cSPI.SPIEnter(ModuleName & ".LoadAlertFilters")
+            TraceLvl = cSPI.MELRADEXEnter(ModuleName & ".LoadAlertFilters")
 
             ' Cleared first so a reload after saving replaces the items instead of duplicating
             ' them.
@@ -521,7 +521,7 @@ Public Class AlertDefnItem
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(TraceLvl)
+            cSPI.MELRADEXExit(TraceLvl)
         End Try
     End Sub
 
@@ -540,7 +540,7 @@ Public Class AlertDefnItem
         Dim RetVal As Boolean = False
         Dim TraceLvl As Integer
         Try
-            TraceLvl = cSPI.SPIEnter(ModuleName & ".CreateWithWizard")
+            TraceLvl = cSPI.MELRADEXEnter(ModuleName & ".CreateWithWizard")
             Me.m_AsWizard = True
             ' Rebuilt after setting m_AsWizard, because the constructor built the tabs before
             ' wizard mode was on.
@@ -571,7 +571,7 @@ Public Class AlertDefnItem
         Finally
             If AsWizard = False Then m_AsWizard = False
             m_WizardWindow = Nothing
-            cSPI.SPIExit(TraceLvl)
+            cSPI.MELRADEXExit(TraceLvl)
         End Try
         Return RetVal
     End Function
@@ -579,7 +579,7 @@ Public Class AlertDefnItem
     Public Sub SendTestMsg()
         Dim TraceLvl As Integer
         Try
-            TraceLvl = cSPI.SPIEnter(ModuleName & ".SendTestMsg")
+            TraceLvl = cSPI.MELRADEXEnter(ModuleName & ".SendTestMsg")
 
             ' Without a definition there is no address list or profile, so nothing is sent and no
             ' message is shown.
@@ -621,7 +621,7 @@ Public Class AlertDefnItem
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(TraceLvl)
+            cSPI.MELRADEXExit(TraceLvl)
         End Try
     End Sub
 #End Region

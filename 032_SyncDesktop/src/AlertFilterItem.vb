@@ -104,7 +104,7 @@ Namespace SyncDesktop
 
             Dim CBT As Integer
             Try
-                CBT = cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name)
+                CBT = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name)
 
                 FolderType = TreeObjectType.AlertFilter
                 Me.ParentDesktopFolder = ParentDesktopFolder
@@ -133,7 +133,7 @@ Namespace SyncDesktop
                 Throw
 
             Finally
-                cSPI.SPIExit(CBT)
+                cSPI.MELRADEXExit(CBT)
 
             End Try
         End Sub
@@ -149,13 +149,13 @@ Namespace SyncDesktop
 
             Dim CBT As Integer
             Try
-                CBT = cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name)
+                CBT = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name)
 
                 FolderType = TreeObjectType.AlertFilter
                 Me.ParentDesktopFolder = ParentDesktopFolder
                 Me.ParentFolder = ParentFolder
                 m_AlertFilter = AlertFilter
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(m_AlertFilter.ToString)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(m_AlertFilter.ToString)
 
                 m_ParentJobId = AlertFilter.RelationId
                 m_ParentScheduleId = AlertFilter.ScheduleId
@@ -173,7 +173,7 @@ Namespace SyncDesktop
                 Throw
 
             Finally
-                cSPI.SPIExit(CBT)
+                cSPI.MELRADEXExit(CBT)
 
             End Try
         End Sub
@@ -188,7 +188,7 @@ Namespace SyncDesktop
             Dim MyContext As SureSyncEntities = PassedContext
 
             Try
-                CBT = cSPI.SPIEnter(ModuleName & ".ApplyUpdates")
+                CBT = cSPI.MELRADEXEnter(ModuleName & ".ApplyUpdates")
 
                 ' Deleted items and items with errors are never written.
                 If IsDeleted Then Exit Sub
@@ -214,7 +214,7 @@ Namespace SyncDesktop
                     MyContext.AlertFilters.Attach(m_AlertFilter)
                     MyContext.AlertFilters.Remove(m_AlertFilter)
 
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Deleting: " & m_AlertFilter.ToString)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Deleting: " & m_AlertFilter.ToString)
 
                     ' The item becomes unsaved again, with a new AlertFilterId, the current
                     ' definition, type, job and schedule, and Flags 0. If Alert or Block is picked
@@ -255,7 +255,7 @@ Namespace SyncDesktop
                         m_AlertFilter.AlterUser = UserAndMachineNames
                         m_IsNewObj = False
 
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Adding: " & m_AlertFilter.ToString)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Adding: " & m_AlertFilter.ToString)
 
                     ElseIf HasChanges Then
                         MyContext.AlertFilters.Attach(m_AlertFilter)
@@ -266,7 +266,7 @@ Namespace SyncDesktop
                         m_AlertFilter.AlterDate = Date.UtcNow
                         m_AlertFilter.AlterUser = UserAndMachineNames
 
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Updating: " & m_AlertFilter.ToString)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Updating: " & m_AlertFilter.ToString)
 
                     End If
 
@@ -291,7 +291,7 @@ Namespace SyncDesktop
                 ' This runs on every exit, including the early ones, so HasChanges listeners are
                 ' refreshed even when nothing was written.
                 RaiseHasChanges()
-                cSPI.SPIExit(CBT)
+                cSPI.MELRADEXExit(CBT)
 
             End Try
         End Sub
@@ -310,7 +310,7 @@ Namespace SyncDesktop
         Protected Overrides Sub SetOriginalValues(Optional IsNewItem As Boolean = False, Optional RaiseChangeEvents As Boolean = False)
             Dim CBT As Integer
             Try
-                CBT = cSPI.SPIEnter(ModuleName & ".SetOriginalValues")
+                CBT = cSPI.MELRADEXEnter(ModuleName & ".SetOriginalValues")
 
                 m_ChangedHash.Clear()
                 m_OriginalHash.Clear()
@@ -350,7 +350,7 @@ Namespace SyncDesktop
                 Throw
 
             Finally
-                cSPI.SPIExit(CBT)
+                cSPI.MELRADEXExit(CBT)
 
             End Try
         End Sub
@@ -387,7 +387,7 @@ Namespace SyncDesktop
 
             Dim CBT As Integer
             Try
-                CBT = cSPI.SPIEnter(ModuleName & ".DeleteItem")
+                CBT = cSPI.MELRADEXEnter(ModuleName & ".DeleteItem")
                 If m_IsNewObj Then Exit Try
                 ' No confirmation is asked when forced or when the caller passes a context,
                 ' because the caller then owns the operation and the save.
@@ -399,14 +399,14 @@ Namespace SyncDesktop
                     PassedContext.AlertFilters.Attach(m_AlertFilter)            'Attach because we just selected it
                     PassedContext.AlertFilters.Remove(m_AlertFilter)
 
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Deleting: " & m_AlertFilter.ToString)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Deleting: " & m_AlertFilter.ToString)
 
                 Else
                     Using MyContext As SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted)
                         MyContext.AlertFilters.Attach(m_AlertFilter)            'Attach because we just selected it
                         MyContext.AlertFilters.Remove(m_AlertFilter)
 
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Deleting: " & m_AlertFilter.ToString)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Deleting: " & m_AlertFilter.ToString)
 
                         cSyncDBAccess.SaveChanges(MyContext)
                     End Using
@@ -419,7 +419,7 @@ Namespace SyncDesktop
                 g_WPFThemes.DebugNotify(ex)
 
             Finally
-                cSPI.SPIExit(CBT)
+                cSPI.MELRADEXExit(CBT)
 
             End Try
 
@@ -435,7 +435,7 @@ Namespace SyncDesktop
             Dim RetVal As Object = Nothing
 
             Try
-                CBT = cSPI.SPIEnter(ModuleName & ".RunWizard")
+                CBT = cSPI.MELRADEXEnter(ModuleName & ".RunWizard")
                 WizNav.HasErrors = False
 
                 Select Case WizNav.NextOperation
@@ -510,7 +510,7 @@ Namespace SyncDesktop
                 Throw
 
             Finally
-                cSPI.SPIExit(CBT)
+                cSPI.MELRADEXExit(CBT)
 
             End Try
 
@@ -878,7 +878,7 @@ Namespace SyncDesktop
 
             If AlertDefnId <> m_DefaultAlertDfnId Then
                 Try
-                    CBT = cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name)
+                    CBT = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name)
                     m_SystemAlertFilters.Clear()
                     ' This is set before the query, so a failed load is not retried for the same
                     ' definition until a different one is requested.
@@ -917,7 +917,7 @@ Namespace SyncDesktop
                     g_WPFThemes.DebugNotify(ex)
 
                 Finally
-                    cSPI.SPIExit(CBT)
+                    cSPI.MELRADEXExit(CBT)
                 End Try
 
             End If

@@ -16,13 +16,13 @@ Public Class AlertItem
     ' the default 0.
     Dim hEntryHandle As Integer
     Try
-      hEntryHandle = cSPI.SPIEnter(ModuleName & ".ApplyUpdates")
+      hEntryHandle = cSPI.MELRADEXEnter(ModuleName & ".ApplyUpdates")
 
     Catch ex As Exception
       ' The error is shown and swallowed, so callers never see an exception.
       Globals.g_WPFThemes.DebugNotify(ex)
     Finally
-      cSPI.SPIExit(hEntryHandle)
+      cSPI.MELRADEXExit(hEntryHandle)
     End Try
   End Sub
 
@@ -34,12 +34,12 @@ Public Class AlertItem
     Dim blnSuccess As Boolean = False
 
     Try
-      hEntryHandle = cSPI.SPIEnter(ModuleName & ".DeleteItem")
+      hEntryHandle = cSPI.MELRADEXEnter(ModuleName & ".DeleteItem")
 
     Catch ex As Exception
       Globals.g_WPFThemes.DebugNotify(ex)
     Finally
-      cSPI.SPIExit(hEntryHandle)
+      cSPI.MELRADEXExit(hEntryHandle)
     End Try
     ' Nothing sets blnSuccess, so callers always get False.
     Return blnSuccess
@@ -53,12 +53,12 @@ Public Class AlertItem
   Protected Overrides Sub SetOriginalValues(Optional ByVal IsNewItem As Boolean = False, Optional ByVal RaiseChangeEvents As Boolean = False)
     Dim hEntryHandle As Integer
     Try
-      hEntryHandle = cSPI.SPIEnter(ModuleName & ".SetOriginalValues")
+      hEntryHandle = cSPI.MELRADEXEnter(ModuleName & ".SetOriginalValues")
 
     Catch ex As Exception
       Globals.g_WPFThemes.DebugNotify(ex)
     Finally
-      cSPI.SPIExit(hEntryHandle)
+      cSPI.MELRADEXExit(hEntryHandle)
     End Try
   End Sub
 

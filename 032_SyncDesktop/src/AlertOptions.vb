@@ -32,15 +32,15 @@ Public Class AlertOptions
         Dim Trace As Integer
 
         Try
-            Trace = cSPI.SPIEnter(MethodName)
+            Trace = cSPI.MELRADEXEnter(MethodName)
 
             ' Load the AlertDefn's and SmtpProfile's
             LoadAlertDefinitions()
             LoadSMTPProfiles()
 
-            Permissions = SPIEnums.PermissionGrantedFlags.SignedIntoLinkedAcct + SPIEnums.PermissionGrantedFlags.LinkedAcctAdminRO _
-                    + SPIEnums.PermissionGrantedFlags.LinkedAcctAdminRW + SPIEnums.PermissionGrantedFlags.OS_Admin _
-                    + SPIEnums.PermissionGrantedFlags.Purchased_Sync_Recover
+            Permissions = MELRADEXEnums.PermissionGrantedFlags.SignedIntoLinkedAcct + MELRADEXEnums.PermissionGrantedFlags.LinkedAcctAdminRO _
+                    + MELRADEXEnums.PermissionGrantedFlags.LinkedAcctAdminRW + MELRADEXEnums.PermissionGrantedFlags.OS_Admin _
+                    + MELRADEXEnums.PermissionGrantedFlags.Purchased_Sync_Recover
             ' Runs with no profile or definition selected, so it clears the edit fields and starts
             ' change tracking from empty values.
             SetOriginalValues()
@@ -49,7 +49,7 @@ Public Class AlertOptions
             SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPIExit(Trace)
+            cSPI.MELRADEXExit(Trace)
         End Try
 
     End Sub
@@ -452,7 +452,7 @@ Public Class AlertOptions
         Dim Context As SureSyncEntities = PassedContext
 
         Try
-            Trace = cSPI.SPIEnter(ModuleName)
+            Trace = cSPI.MELRADEXEnter(ModuleName)
 
             'Perform validation of the individual properties.
             If m_SMTPProfile IsNot Nothing Then
@@ -572,8 +572,8 @@ Public Class AlertOptions
                     m_AlertDefn.AlterDate = DateTime.UtcNow
                     m_AlertDefn.AlterUser = SPIBaseW.UserAndMachineNames
 
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg("Adding: " & m_AlertDefn.ToString(), True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("Adding: " & m_AlertDefn.ToString(), True)
                     End If
                 Else
                     ' The definition list is loaded with AsNoTracking, so an existing entity is
@@ -585,8 +585,8 @@ Public Class AlertOptions
                     m_AlertDefn.AlterDate = DateTime.UtcNow
                     m_AlertDefn.AlterUser = SPIBaseW.UserAndMachineNames
 
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg("Updating: " & m_AlertDefn.ToString(), True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("Updating: " & m_AlertDefn.ToString(), True)
                     End If
                 End If
             End If
@@ -598,8 +598,8 @@ Public Class AlertOptions
                     m_SMTPProfile.AlterUser = SPIBaseW.UserAndMachineNames
                     NewSmtpId = True
 
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg("Adding: " & m_SMTPProfile.ToString(), True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("Adding: " & m_SMTPProfile.ToString(), True)
                     End If
                 Else
                     ' The profile list is loaded with AsNoTracking, so an existing profile is
@@ -609,8 +609,8 @@ Public Class AlertOptions
                     m_SMTPProfile.AlterDate = DateTime.UtcNow
                     m_SMTPProfile.AlterUser = SPIBaseW.UserAndMachineNames
 
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg("Updating: " & m_SMTPProfile.ToString(), True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("Updating: " & m_SMTPProfile.ToString(), True)
                     End If
                 End If
             End If
@@ -685,7 +685,7 @@ Public Class AlertOptions
             m_SMTPProfileIsNew = False
             m_AlertDfnIsNew = False
 
-            cSPI.SPIExit(Trace)
+            cSPI.MELRADEXExit(Trace)
         End Try
     End Sub
 
@@ -700,12 +700,12 @@ Public Class AlertOptions
         ' Always returns False; this page has no item of its own to delete.
         DeleteItem = False
         Try
-            Trace = cSPI.SPIEnter(ModuleName)
+            Trace = cSPI.MELRADEXEnter(ModuleName)
             ' Nothing to delete for now.
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(Trace)
+            cSPI.MELRADEXExit(Trace)
         End Try
     End Function
 
@@ -725,7 +725,7 @@ Public Class AlertOptions
         Dim Trace As Integer
 
         Try
-            Trace = cSPI.SPIEnter(MethodName)
+            Trace = cSPI.MELRADEXEnter(MethodName)
             ' Clearing both hashes makes the values loaded below the new baseline, so HasChanges
             ' reports only later edits.
             m_OriginalHash.Clear()
@@ -800,7 +800,7 @@ Public Class AlertOptions
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(Trace)
+            cSPI.MELRADEXExit(Trace)
         End Try
     End Sub
 
@@ -823,7 +823,7 @@ Public Class AlertOptions
         Dim Trace As Integer
 
         Try
-            Trace = cSPI.SPIEnter(MethodName)
+            Trace = cSPI.MELRADEXEnter(MethodName)
 
             ' The list is cleared before the empty-id check, so an empty default leaves no
             ' filters. Unsaved edits to the previous items are discarded.
@@ -878,7 +878,7 @@ Public Class AlertOptions
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(Trace)
+            cSPI.MELRADEXExit(Trace)
         End Try
 
     End Sub
@@ -891,7 +891,7 @@ Public Class AlertOptions
         Dim Trace As Integer
 
         Try
-            Trace = cSPI.SPIEnter(MethodName)
+            Trace = cSPI.MELRADEXEnter(MethodName)
 
             ValidateProfileName()
             ValidateSMTPAddress()
@@ -904,7 +904,7 @@ Public Class AlertOptions
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(Trace)
+            cSPI.MELRADEXExit(Trace)
         End Try
 
     End Sub
@@ -1022,7 +1022,7 @@ Public Class AlertOptions
         Dim Trace As Integer
 
         Try
-            Trace = cSPI.SPIEnter(MethodName)
+            Trace = cSPI.MELRADEXEnter(MethodName)
 
             ValidateAlertName()
             ValidateAlertAddress()
@@ -1032,7 +1032,7 @@ Public Class AlertOptions
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(Trace)
+            cSPI.MELRADEXExit(Trace)
         End Try
 
     End Sub
@@ -1127,7 +1127,7 @@ Public Class AlertOptions
         Dim Trace As Integer
 
         Try
-            Trace = cSPI.SPIEnter(MethodName)
+            Trace = cSPI.MELRADEXEnter(MethodName)
             ' Wizard mode is set first so EnableSMTPDetailGrid stays True while
             ' SelectedSMTPProfileId is cleared below.
             m_AsWizard = True
@@ -1163,7 +1163,7 @@ Public Class AlertOptions
             Throw
         Finally
             OnPropertyChanged(NameOf(EnableSMTPDetailGrid), True)
-            cSPI.SPIExit(Trace)
+            cSPI.MELRADEXExit(Trace)
         End Try
     End Sub
 
@@ -1175,7 +1175,7 @@ Public Class AlertOptions
         Dim DeleteSMTPId As Guid = Guid.Empty
 
         Try
-            cSPI.SPIEnter(ModuleName & "." & NameOf(AlertOptions.DeleteSMTPProfile))
+            cSPI.MELRADEXEnter(ModuleName & "." & NameOf(AlertOptions.DeleteSMTPProfile))
 
             If m_SMTPProfile IsNot Nothing AndAlso g_WPFThemes.DisplayConfirm(String.Format(SPI_Msg(6552), m_SMTPProfile.ProfileName)) Then
                 DeleteSMTPId = m_SMTPProfile.SMTPProfileId
@@ -1191,8 +1191,8 @@ Public Class AlertOptions
                     db.SmtpProfiles.Attach(m_SMTPProfile)
                     db.SmtpProfiles.Remove(m_SMTPProfile)
 
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg("Deleting: " & m_SMTPProfile.ToString(), True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("Deleting: " & m_SMTPProfile.ToString(), True)
                     End If
 
                     cSyncDBAccess.SaveChanges(db)
@@ -1224,7 +1224,7 @@ Public Class AlertOptions
         Dim Trace As Integer
 
         Try
-            Trace = cSPI.SPIEnter(MethodName)
+            Trace = cSPI.MELRADEXEnter(MethodName)
 
             m_AsWizard = True
             m_AlertDfnIsNew = True
@@ -1252,14 +1252,14 @@ Public Class AlertOptions
             Throw
         Finally
             OnPropertyChanged(NameOf(EnableAlertDefnDetailGrid), True)
-            cSPI.SPIExit(Trace)
+            cSPI.MELRADEXExit(Trace)
         End Try
 
     End Sub
 
     Public Sub DeleteAlertDefn()
         Try
-            cSPI.SPIEnter(ModuleName & "." & NameOf(AlertOptions.DeleteAlertDefn))
+            cSPI.MELRADEXEnter(ModuleName & "." & NameOf(AlertOptions.DeleteAlertDefn))
 
             If m_AlertDefn IsNot Nothing AndAlso g_WPFThemes.DisplayConfirm(String.Format(SPI_Msg(6553), m_AlertDefn.AlertName)) Then
                 ' The stored default is reset when the definition being deleted is the default
@@ -1362,7 +1362,7 @@ Public Class AlertOptions
         Dim Trace As Integer
 
         Try
-            Trace = cSPI.SPIEnter(MethodName)
+            Trace = cSPI.MELRADEXEnter(MethodName)
 
             Using db = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted)
                 ' This query tracks its results, so RemoveRange below needs no Attach.
@@ -1383,7 +1383,7 @@ Public Class AlertOptions
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(Trace)
+            cSPI.MELRADEXExit(Trace)
         End Try
 
     End Sub

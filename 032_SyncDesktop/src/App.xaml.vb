@@ -17,7 +17,7 @@ Partial Public Class Application
     Protected Overrides Sub OnSessionEnding(e As SessionEndingCancelEventArgs)
         ' The reason is logged before the main window is closed, so the entry exists even if
         ' closing fails.
-        SPICommonSource.cSPI.cSPILog.InsertMsg($"OnSessionEnding Reason={e.ReasonSessionEnding.ToString}", True, True)
+        SPICommonSource.cSPI.cMELRADEXLog.InsertMsg($"OnSessionEnding Reason={e.ReasonSessionEnding.ToString}", True, True)
         If g_MainWindow IsNot Nothing Then
             ' Only a visible main window is closed here. A hidden one is left as it is.
             If g_MainWindow.Visibility = Visibility.Visible Then

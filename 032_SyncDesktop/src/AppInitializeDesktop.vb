@@ -35,7 +35,7 @@ Class AppInitializeDesktop
         Dim success = False
 
         Try
-            methodTraceLevel = cSPI.SPIEnter(ModuleName & ".AppInit", SPIBase.EnterExitTraceLevels.Normal)
+            methodTraceLevel = cSPI.MELRADEXEnter(ModuleName & ".AppInit", MELRADEXBase.EnterExitTraceLevels.Normal)
 
             ' Created first because cSyncCommon, ServerSet and InitializeDatabase all use this
             ' object.
@@ -57,7 +57,7 @@ Class AppInitializeDesktop
             Globals.cSyncCommon.GetDatabaseGUID(False)
 
             '  Get Desktop specific options now that DB is initialized
-            Globals.LoadDesktopOptions(cSPI.cSPILog.LogIsActive AndAlso Not cSPI.cSPILog.LogIsOpen() AndAlso Not m_paramTraceWrap)
+            Globals.LoadDesktopOptions(cSPI.cMELRADEXLog.LogIsActive AndAlso Not cSPI.cMELRADEXLog.LogIsOpen() AndAlso Not m_paramTraceWrap)
 
             ' Pumps both the Windows Forms and WPF message queues so the splash screen repaints
             ' during the slow steps that follow.
@@ -71,7 +71,7 @@ Class AppInitializeDesktop
 
             ' The service set's trace job is set only when logging is active. /TW selects Trace,
             ' and any other trace switch selects FTrace.
-            If cSPI.cSPILog.LogIsActive Then
+            If cSPI.cMELRADEXLog.LogIsActive Then
                 If m_paramTraceWrap Then
                     Globals.ServiceSet.TraceIOJob = ZendaTec.RequestTrace.RequestTypes.Trace
                 Else
@@ -80,7 +80,7 @@ Class AppInitializeDesktop
             End If
 
             '  Initialize Server Set object - handles communications with the Windows Services.
-            Globals.ServerSet = New SPIServerSet(cSPI, Globals.ServiceSet, Globals.cSyncDBAccess)
+            Globals.ServerSet = New MELRADEXServerSet(cSPI, Globals.ServiceSet, Globals.cSyncDBAccess)
             Globals.ServerSet.InitializeFromDatabase()
 
             '  Initialize Objects sets licensing information and you need to wait
@@ -99,13 +99,13 @@ Class AppInitializeDesktop
             '  Check and see whether the SureSync base license has been purchased
             If Not Globals.g_IsLicensedForSuresync Then
                 If Globals.g_IsLicensedForSyncEndpoint Then
-                    cSPI.SPI_ProductId = SPIBase.ProductIds.SPI_SE
+                    cSPI.MELRADEX_ProductId = MELRADEXBase.ProductIds.SPI_SE
                 ElseIf Globals.g_IsLicensedForSQL Then
-                    cSPI.SPI_ProductId = SPIBase.ProductIds.SPI_SQ
+                    cSPI.MELRADEX_ProductId = MELRADEXBase.ProductIds.SPI_SQ
                 End If
             End If
 
-            Globals.ServiceSet.clsValriRia.ProductId = cSPI.SPI_ProductId
+            Globals.ServiceSet.clsValriRia.ProductId = cSPI.MELRADEX_ProductId
 
             Globals.cSyncLicense.VerifyLicense(False, False)
 
@@ -137,7 +137,7 @@ Class AppInitializeDesktop
                 Globals.g_SplashWindow.Close()
                 Globals.g_SplashWindow = Nothing
             End If
-            cSPI.SPIExit(methodTraceLevel)
+            cSPI.MELRADEXExit(methodTraceLevel)
         End Try
         Return success
     End Function
@@ -159,7 +159,7 @@ Class AppInitializeDesktop
         Dim startupError As New System.Text.StringBuilder(512)
 
         Try
-            methodTraceLevel = cSPI.SPIEnter(ModuleName & ".ProcessCommandLine", SPIBase.EnterExitTraceLevels.Normal)
+            methodTraceLevel = cSPI.MELRADEXEnter(ModuleName & ".ProcessCommandLine", MELRADEXBase.EnterExitTraceLevels.Normal)
 
             cmdLine = Command()
 
@@ -169,7 +169,7 @@ Class AppInitializeDesktop
 
                 ' The loop ends only when cmdLine is empty, so this call must shorten cmdLine on
                 ' every pass.
-                cmdLineWork = cSPI.SPI_ParseDelimitedString(cmdLine, " ").Trim
+                cmdLineWork = cSPI.MELRADEX_ParseDelimitedString(cmdLine, " ").Trim
 
                 If Len(cmdLineWork) <> 0 Then
                     ' The switch name is always the first two characters, upper-cased, and the
@@ -178,7 +178,7 @@ Class AppInitializeDesktop
                     cmdLineParm = UCase(Microsoft.VisualBasic.Left(cmdLineWork, 2))  ' Command Line Parameter Name
 
                     If Len(cmdLineWork) > 2 Then
-                        cmdLineArg = cSPI.SPI_ParseDelimitedString(Mid(cmdLineWork, 3), " ").Trim
+                        cmdLineArg = cSPI.MELRADEX_ParseDelimitedString(Mid(cmdLineWork, 3), " ").Trim
                     Else
                         cmdLineArg = ""
                     End If
@@ -188,7 +188,7 @@ Class AppInitializeDesktop
                         '  Display the command line help
                         Case "/?"
                             With startupError
-                                .Append(String.Format(SPI_Msg(2810), cSPI.SPI_ProgramName))
+                                .Append(String.Format(SPI_Msg(2810), cSPI.MELRADEX_ProgramName))
                                 .Append(ControlChars.CrLf)
                                 .Append(SPI_Msg(2831))
                                 .Append(SPI_Msg(2811))
@@ -272,7 +272,7 @@ Class AppInitializeDesktop
                                 System.Threading.Thread.CurrentThread.CurrentUICulture = paramCulture
                             Catch ex As System.Exception
                                 startupError.Append(String.Format(SPI_Msg(2865), cmdLineArg))
-                                startupError.Append(SPIException.SPI_ExceptionMessage(ex))
+                                startupError.Append(MELRADEXException.MELRADEX_ExceptionMessage(ex))
                             End Try
 
                             '  See if caller wants agent or data set trace enabled
@@ -286,11 +286,11 @@ Class AppInitializeDesktop
                                 m_TraceAgent = True
                                 paramTraceOn = True
                             ElseIf UCase(cmdLineArg) = "M" Then
-                                cSPI.cSPILog.MemoryStatsStart()
+                                cSPI.cMELRADEXLog.MemoryStatsStart()
                             ElseIf UCase(cmdLineArg) = "TB" Then
-                                cSPI.cSPILog.DetailLevel = SPIBase.EnterExitTraceLevels.Brief + SPIBase.EnterExitTraceLevels.Inputs
+                                cSPI.cMELRADEXLog.DetailLevel = MELRADEXBase.EnterExitTraceLevels.Brief + MELRADEXBase.EnterExitTraceLevels.Inputs
                             ElseIf UCase(cmdLineArg) = "TH" Then
-                                cSPI.cSPILog.DetailLevel = SPIBase.EnterExitTraceLevels.Brief
+                                cSPI.cMELRADEXLog.DetailLevel = MELRADEXBase.EnterExitTraceLevels.Brief
                             ElseIf Len(cmdLineArg) = 0 Then
                                 paramTraceOn = True
                             Else
@@ -389,13 +389,13 @@ Class AppInitializeDesktop
 
             ' The folder must be set before LogStart so the log opens there. Without /P it is an
             ' empty string.
-            cSPI.cSPILog.LogFolder = paramTracePrefix
+            cSPI.cMELRADEXLog.LogFolder = paramTracePrefix
 
             ' /TW takes precedence over /T and /TA when both are given.
             If m_paramTraceWrap Then
-                cSPI.cSPILog.LogStart(True, True, 1000)
+                cSPI.cMELRADEXLog.LogStart(True, True, 1000)
             ElseIf paramTraceOn Then
-                cSPI.cSPILog.LogStart(True, True, 0)
+                cSPI.cMELRADEXLog.LogStart(True, True, 0)
             End If
 
             ' Errors from all switches are gathered so the user sees them in one message. Any
@@ -412,7 +412,7 @@ Class AppInitializeDesktop
             Globals.g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 
         Finally
-            cSPI.SPIExit(methodTraceLevel)
+            cSPI.MELRADEXExit(methodTraceLevel)
         End Try
         Return success
 
@@ -429,7 +429,7 @@ Class AppInitializeDesktop
         Dim success = False
 
         Try
-            methodTraceLevel = cSPI.SPIEnter(ModuleName & ".InitializeDatabase", SPIBase.EnterExitTraceLevels.Normal)
+            methodTraceLevel = cSPI.MELRADEXEnter(ModuleName & ".InitializeDatabase", MELRADEXBase.EnterExitTraceLevels.Normal)
 
             Dim customDbConfig As SyncSQLDBLib.DbMRUItem = Nothing
 
@@ -450,7 +450,7 @@ Class AppInitializeDesktop
             Dim ex = Globals.cSyncDBAccess.ValidateDB(SyncSQLDBLib.SyncSQLDB.ValidateDB_Options.ValidateFromParams, customDbConfig, Nothing)
 
             If ex IsNot Nothing Then
-                Globals.g_WPFThemes.DisplayAlert($"Error opening the {cSPI.ProductName} database. " & Environment.NewLine & SPIException.SPI_ExceptionMessage(ex), Nothing, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400)
+                Globals.g_WPFThemes.DisplayAlert($"Error opening the {cSPI.ProductName} database. " & Environment.NewLine & MELRADEXException.MELRADEX_ExceptionMessage(ex), Nothing, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400)
             Else
                 success = True
             End If
@@ -461,7 +461,7 @@ Class AppInitializeDesktop
             Throw
 
         Finally
-            cSPI.SPIExit(methodTraceLevel)
+            cSPI.MELRADEXExit(methodTraceLevel)
         End Try
         Return success
 

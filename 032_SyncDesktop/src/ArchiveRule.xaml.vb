@@ -17,7 +17,7 @@ Public Class ArchiveRuleForm
   Private Sub ArchiveRule_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing
     Dim member As Integer
     Try
-      member = cMELRADEX.MELRADEXEnter("ArchiveRuleForm.ArchiveRule_Closing")
+      member = cSPI.MELRADEXEnter("ArchiveRuleForm.ArchiveRule_Closing")
       Dim ARItem As ArchiveRuleItem = DirectCast(rcbRuleName.SelectedItem, ArchiveRuleItem)
       Dim ARIItem As ArchiveRuleInterval
       Dim closeResult As Boolean?
@@ -30,7 +30,7 @@ Public Class ArchiveRuleForm
       closeResult = If(DialogResult.HasValue, DialogResult, True)
       If closeResult Is Nothing OrElse closeResult = True Then
         If ARItem.ClassChanged AndAlso closeResult IsNot Nothing Then
-          iressult = MsgBox(MELRADEX_Msg(2514), MsgBoxStyle.YesNoCancel)
+          iressult = MsgBox(SPI_Msg(2514), MsgBoxStyle.YesNoCancel)
           If iressult = MsgBoxResult.Yes Then
             ARItem.WriteArchiveRule()
           ElseIf iressult = MsgBoxResult.No Then
@@ -46,7 +46,7 @@ Public Class ArchiveRuleForm
       ' This interval prompt runs even after CmdCancel has set DialogResult to False.
       ARIItem = DirectCast(lvIntervals.SelectedItem, ArchiveRuleInterval)
       If ARIItem IsNot Nothing AndAlso ARIItem.ClassChanged Then
-        iressult = MsgBox(MELRADEX_Msg(4580), MsgBoxStyle.YesNoCancel)
+        iressult = MsgBox(SPI_Msg(4580), MsgBoxStyle.YesNoCancel)
         If iressult = MsgBoxResult.Yes Then
           ARIItem.WriteArchiveRulesInterval()
         ElseIf iressult = MsgBoxResult.No Then
@@ -59,7 +59,7 @@ Public Class ArchiveRuleForm
       ' A rule with no intervals: Yes keeps the dialog open so intervals can be added, and No
       ' deletes the rule on close.
       If lvIntervals.Items.Count = 0 Then
-        iressult = MsgBox(MELRADEX_Msg(6319) + MELRADEX_Msg(6320) + MELRADEX_Msg(6321), MsgBoxStyle.YesNo)
+        iressult = MsgBox(SPI_Msg(6319) + SPI_Msg(6320) + SPI_Msg(6321), MsgBoxStyle.YesNo)
         If iressult = MsgBoxResult.Yes Then
           e.Cancel = True
         ElseIf iressult = MsgBoxResult.No Then
@@ -69,14 +69,14 @@ Public Class ArchiveRuleForm
     Catch ex As Exception
       g_WPFThemes.DebugNotify(ex, Me)
     Finally
-      cMELRADEX.MELRADEXExit(member)
+      cSPI.MELRADEXExit(member)
     End Try
   End Sub
 
   Private Sub ArchiveRule_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
     Dim member As Integer
     Try
-      member = cMELRADEX.MELRADEXEnter("ArchiveRuleForm.ArchiveRule_Loaded")
+      member = cSPI.MELRADEXEnter("ArchiveRuleForm.ArchiveRule_Loaded")
 
       Icon = g_MainIcon
       g_WPFThemes.SetWindowToTheme(Me)
@@ -96,7 +96,7 @@ Public Class ArchiveRuleForm
     Catch ex As Exception
       g_WPFThemes.DebugNotify(ex, Me)
     Finally
-      cMELRADEX.MELRADEXExit(member)
+      cSPI.MELRADEXExit(member)
     End Try
   End Sub
 
@@ -113,7 +113,7 @@ Public Class ArchiveRuleForm
         Dim ausItem As ArchiveRuleItem = DirectCast(rcbRuleName.SelectedItem, ArchiveRuleItem)
 
         If ausItem.ClassChanged Then
-          If g_WPFThemes.DisplayConfirm(MELRADEX_Msg(2486), Me) Then
+          If g_WPFThemes.DisplayConfirm(SPI_Msg(2486), Me) Then
             ausItem.CancelChanges()
             ' Setting DialogResult closes the window. Declining the confirmation leaves the dialog
             ' open with its edits kept.
@@ -134,14 +134,14 @@ Public Class ArchiveRuleForm
   Private Sub RuleName_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
     Dim member As Integer
     Try
-      member = cMELRADEX.MELRADEXEnter("ArchiveRuleForm.RuleName_SelectionChanged")
+      member = cSPI.MELRADEXEnter("ArchiveRuleForm.RuleName_SelectionChanged")
       Dim ARItem As ArchiveRuleItem
       ' RemovedItems(0) is the rule being left. This prompt has no Cancel, so the switch always
       ' goes ahead, and unsaved edits are either written or discarded.
       If e.RemovedItems IsNot Nothing AndAlso e.RemovedItems.Count <> 0 Then
         ARItem = DirectCast(e.RemovedItems(0), ArchiveRuleItem)
         If ARItem.ClassChanged Then
-          If g_WPFThemes.DisplayConfirm(MELRADEX_Msg(2514), Me) Then
+          If g_WPFThemes.DisplayConfirm(SPI_Msg(2514), Me) Then
             ARItem.WriteArchiveRule()
           Else
             ARItem.CancelChanges()
@@ -178,7 +178,7 @@ Public Class ArchiveRuleForm
     Catch ex As Exception
       g_WPFThemes.DebugNotify(ex, Me)
     Finally
-      cMELRADEX.MELRADEXExit(member)
+      cSPI.MELRADEXExit(member)
     End Try
 
   End Sub
@@ -186,12 +186,12 @@ Public Class ArchiveRuleForm
   Private Sub Interval_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
     Dim member As Integer
     Try
-      member = cMELRADEX.MELRADEXEnter("ArchiveRuleForm.Interval_SelectionChanged")
+      member = cSPI.MELRADEXEnter("ArchiveRuleForm.Interval_SelectionChanged")
       Dim ARIItem As ArchiveRuleInterval
       If e.RemovedItems IsNot Nothing AndAlso e.RemovedItems.Count <> 0 Then
         ARIItem = DirectCast(e.RemovedItems(0), ArchiveRuleInterval)
         If ARIItem.ClassChanged Then
-          If g_WPFThemes.DisplayConfirm(MELRADEX_Msg(4580), Me) Then
+          If g_WPFThemes.DisplayConfirm(SPI_Msg(4580), Me) Then
             ARIItem.WriteArchiveRulesInterval()
           Else
             ARIItem.CancelChanges()
@@ -210,14 +210,14 @@ Public Class ArchiveRuleForm
     Catch ex As Exception
       g_WPFThemes.DebugNotify(ex, Me)
     Finally
-      cMELRADEX.MELRADEXExit(member)
+      cSPI.MELRADEXExit(member)
     End Try
   End Sub
 
   Private Sub btnSaveRule_Click(sender As Object, e As RoutedEventArgs) Handles btnSaveRule.Click
     Dim member As Integer
     Try
-      member = cMELRADEX.MELRADEXEnter("ArchiveRuleForm.btnSaveRule_Click")
+      member = cSPI.MELRADEXEnter("ArchiveRuleForm.btnSaveRule_Click")
 
       If rcbRuleName.SelectedItem IsNot Nothing Then
         DirectCast(rcbRuleName.SelectedItem, ArchiveRuleItem).WriteArchiveRule()
@@ -229,17 +229,17 @@ Public Class ArchiveRuleForm
     Catch ex As Exception
       g_WPFThemes.DebugNotify(ex, Me)
     Finally
-      cMELRADEX.MELRADEXExit(member)
+      cSPI.MELRADEXExit(member)
     End Try
   End Sub
 
   Private Sub btnDeleteInterval_Click(sender As Object, e As RoutedEventArgs) Handles btnDeleteInterval.Click
     Dim member As Integer
     Try
-      member = cMELRADEX.MELRADEXEnter("ArchiveRuleForm.btnDeleteInterval_Click")
+      member = cSPI.MELRADEXEnter("ArchiveRuleForm.btnDeleteInterval_Click")
 
       If lvIntervals.SelectedItem Is Nothing Then
-        g_WPFThemes.DisplayAlert(MELRADEX_Msg(1052), Me)
+        g_WPFThemes.DisplayAlert(SPI_Msg(1052), Me)
         Exit Sub
       End If
 
@@ -249,17 +249,17 @@ Public Class ArchiveRuleForm
     Catch ex As Exception
       ' Unlike the other handlers, this one rethrows after attaching the error, so the exception
       ' leaves the dialog.
-      MELRADEX_AssertErrAttach(ex)
+      SPI_AssertErrAttach(ex)
       Throw
     Finally
-      cMELRADEX.MELRADEXExit(member)
+      cSPI.MELRADEXExit(member)
     End Try
   End Sub
 
   Private Sub btnNewInterval_Click(sender As Object, e As RoutedEventArgs) Handles btnNewInterval.Click
     Dim member As Integer
     Try
-      member = cMELRADEX.MELRADEXEnter("ArchiveRuleForm.btnNewInterval_Click")
+      member = cSPI.MELRADEXEnter("ArchiveRuleForm.btnNewInterval_Click")
       Dim ARIItem As ArchiveRuleInterval
 
       ARIItem = DirectCast(rcbRuleName.SelectedItem, ArchiveRuleItem).NewRuleInterval
@@ -274,14 +274,14 @@ Public Class ArchiveRuleForm
     Catch ex As Exception
       g_WPFThemes.DebugNotify(ex, Me)
     Finally
-      cMELRADEX.MELRADEXExit(member)
+      cSPI.MELRADEXExit(member)
     End Try
   End Sub
 
   Private Sub btnNewRule_Click(sender As Object, e As RoutedEventArgs) Handles btnNewRule.Click
     Dim member As Integer
     Try
-      member = cMELRADEX.MELRADEXEnter("ArchiveRuleForm.btnNewRule_Click")
+      member = cSPI.MELRADEXEnter("ArchiveRuleForm.btnNewRule_Click")
       Dim ARItem As ArchiveRuleItem
 
       ARItem = m_RuleSet.NewRule
@@ -298,17 +298,17 @@ Public Class ArchiveRuleForm
     Catch ex As Exception
       g_WPFThemes.DebugNotify(ex, Me)
     Finally
-      cMELRADEX.MELRADEXExit(member)
+      cSPI.MELRADEXExit(member)
     End Try
   End Sub
 
   Private Sub btnDeleteRule_Click(sender As Object, e As RoutedEventArgs) Handles btnDeleteRule.Click
     Dim member As Integer
     Try
-      member = cMELRADEX.MELRADEXEnter("ArchiveRuleForm.btnDeleteRule_Click")
+      member = cSPI.MELRADEXEnter("ArchiveRuleForm.btnDeleteRule_Click")
 
       If rcbRuleName.SelectedItem Is Nothing Then
-        g_WPFThemes.DisplayAlert(MELRADEX_Msg(4582), Me)
+        g_WPFThemes.DisplayAlert(SPI_Msg(4582), Me)
         Exit Sub
       End If
 
@@ -321,7 +321,7 @@ Public Class ArchiveRuleForm
     Catch ex As Exception
       g_WPFThemes.DebugNotify(ex, Me)
     Finally
-      cMELRADEX.MELRADEXExit(member)
+      cSPI.MELRADEXExit(member)
     End Try
   End Sub
 
@@ -355,7 +355,7 @@ Public Class ArchiveRuleForm
   Private Sub btnSaveInterval_Click(sender As Object, e As RoutedEventArgs) Handles btnSaveInterval.Click
     Dim member As Integer
     Try
-      member = cMELRADEX.MELRADEXEnter("ArchiveRuleForm.btnSaveInterval_Click")
+      member = cSPI.MELRADEXEnter("ArchiveRuleForm.btnSaveInterval_Click")
       If lvIntervals.SelectedItem IsNot Nothing Then
         DirectCast(lvIntervals.SelectedItem, ArchiveRuleInterval).WriteArchiveRulesInterval()
       End If
@@ -363,7 +363,7 @@ Public Class ArchiveRuleForm
     Catch ex As Exception
       g_WPFThemes.DebugNotify(ex, Me)
     Finally
-      cMELRADEX.MELRADEXExit(member)
+      cSPI.MELRADEXExit(member)
     End Try
 
   End Sub
@@ -371,7 +371,7 @@ Public Class ArchiveRuleForm
   Private Sub btnCancelInterval_Click(sender As Object, e As RoutedEventArgs) Handles btnCancelInterval.Click
     Dim member As Integer
     Try
-      member = cMELRADEX.MELRADEXEnter("ArchiveRuleForm.btnCancelInterval_Click")
+      member = cSPI.MELRADEXEnter("ArchiveRuleForm.btnCancelInterval_Click")
       If lvIntervals.SelectedItem IsNot Nothing Then
         DirectCast(lvIntervals.SelectedItem, ArchiveRuleInterval).CancelChanges()
       End If
@@ -379,7 +379,7 @@ Public Class ArchiveRuleForm
     Catch ex As Exception
       g_WPFThemes.DebugNotify(ex, Me)
     Finally
-      cMELRADEX.MELRADEXExit(member)
+      cSPI.MELRADEXExit(member)
     End Try
   End Sub
 

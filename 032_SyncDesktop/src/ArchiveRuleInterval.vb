@@ -1,7 +1,7 @@
 Imports System.Collections.Generic
 Imports System.Text
 Imports SyncObjSecurityLib
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports ElvaVo.MFTEnums
 Imports SPIEmailLib
 Imports SPIStdBaseWLib
@@ -54,13 +54,13 @@ Public Class ArchiveRuleInterval
 	Friend Sub New(RuleIntervalRow As SyncSQLDBLib.ArchiveRuleInterval, IsNewInterval As Boolean)
 		Dim tEnter As Integer
 		Try
-			tEnter = cSPI.SPIEnter("ArchiveRuleInterval.New", EnterExitTraceLevels.Trace)
+			tEnter = cSPI.MELRADEXEnter("ArchiveRuleInterval.New", EnterExitTraceLevels.Trace)
 			' The shared table mutex is held while the row is taken over and normalised. It is
 			' released in Finally.
 			cSyncCommon.LockTables.WaitOne()
 			m_RuleIntervalRow = RuleIntervalRow
-			If (cSPI.cSPILog.LogIsActive) Then
-				cSPI.cSPILog.InsertMsg(m_RuleIntervalRow.ToString, True, True)
+			If (cSPI.cMELRADEXLog.LogIsActive) Then
+				cSPI.cMELRADEXLog.InsertMsg(m_RuleIntervalRow.ToString, True, True)
 			End If
 			m_IsNewRuleInterval = IsNewInterval
 			Me.ClassChanged = IsNewInterval
@@ -71,7 +71,7 @@ Public Class ArchiveRuleInterval
 		Catch ex As Exception
 			g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 		Finally
-			cSPI.SPIExit(tEnter)
+			cSPI.MELRADEXExit(tEnter)
 			cSyncCommon.LockTables.ReleaseMutex()
 		End Try
 	End Sub
@@ -235,7 +235,7 @@ Public Class ArchiveRuleInterval
 	Friend Sub CancelChanges()
 		Dim tEnter As Integer
 		Try
-			tEnter = cSPI.SPIEnter("ArchiveRuleInterval.CancelChanges")
+			tEnter = cSPI.MELRADEXEnter("ArchiveRuleInterval.CancelChanges")
 			' A new interval has no row in the database to reload. Edits and ClassChanged are left
 			' as they are.
 			If (m_IsNewRuleInterval) Then
@@ -252,22 +252,22 @@ Public Class ArchiveRuleInterval
 		Catch ex As Exception
 			SPI_AssertErrAttach(ex)
 		Finally
-			cSPI.SPIExit(tEnter)
+			cSPI.MELRADEXExit(tEnter)
 		End Try
 	End Sub
 
 	Friend Sub DeleteInterval()
 		Dim tEnter As Integer
 		Try
-			tEnter = cSPI.SPIEnter("ArchiveRuleInterval.DeleteInterval")
+			tEnter = cSPI.MELRADEXEnter("ArchiveRuleInterval.DeleteInterval")
 			cSyncCommon.LockTables.WaitOne()
 			' Exit Sub still runs the Finally block, so the mutex is released.
 			If (m_RuleIntervalRow Is Nothing) Then
 				Exit Sub
 			End If
 			Using SureSyncEntities = cSyncDBAccess.CreateDBContext(System.Data.IsolationLevel.ReadCommitted)
-				If (cSPI.cSPILog.LogIsActive) Then
-					cSPI.cSPILog.InsertMsg("Deleting: " + m_RuleIntervalRow.ToString, True, True)
+				If (cSPI.cMELRADEXLog.LogIsActive) Then
+					cSPI.cMELRADEXLog.InsertMsg("Deleting: " + m_RuleIntervalRow.ToString, True, True)
 				End If
 				' The row belongs to no context here, so it must be attached before Remove can
 				' delete it.
@@ -282,7 +282,7 @@ Public Class ArchiveRuleInterval
 			' Unlike a failed write, a failed delete is rethrown to the caller.
 			Throw
 		Finally
-			cSPI.SPIExit(tEnter)
+			cSPI.MELRADEXExit(tEnter)
 			cSyncCommon.LockTables.ReleaseMutex()
 		End Try
 	End Sub
@@ -296,7 +296,7 @@ Public Class ArchiveRuleInterval
 		Dim tEnter As Integer
 		Dim tItemAdded As Boolean = False
 		Try
-			tEnter = cSPI.SPIEnter("ArchiveRuleInterval.WriteArchiveRulesInterval")
+			tEnter = cSPI.MELRADEXEnter("ArchiveRuleInterval.WriteArchiveRulesInterval")
 			cSyncCommon.LockTables.WaitOne()
 			' Nothing to save counts as success. Exit Try still runs the Finally block.
 			If (Me.ClassChanged = False) Then
@@ -326,7 +326,7 @@ Public Class ArchiveRuleInterval
 		Catch ex As Exception
 			g_WPFThemes.DebugNotify(ex)
 		Finally
-			cSPI.SPIExit(tEnter)
+			cSPI.MELRADEXExit(tEnter)
 			cSyncCommon.LockTables.ReleaseMutex()
 		End Try
 		Return tItemAdded
@@ -387,7 +387,7 @@ Public Class ArchiveRuleInterval
 
 	Protected Overridable Sub Dispose(FromFinalize As Boolean)
 		If FromFinalize AndAlso IsSPICommonInitialized Then
-			cSPI.cSPILog.InsertMsg("ArchiveRuleInterval.Finalize called")
+			cSPI.cMELRADEXLog.InsertMsg("ArchiveRuleInterval.Finalize called")
 		End If
 	End Sub
 

@@ -64,12 +64,12 @@ Public Class ArchiveRuleItem : Implements IDisposable : Implements INotifyProper
     ' Load errors are reported but not rethrown, so the item may hold only the intervals read
     ' before the failure.
     Try
-      EnterLevel = cSPI.SPIEnter("ArchiveRuleItem.LoadRule")
+      EnterLevel = cSPI.MELRADEXEnter("ArchiveRuleItem.LoadRule")
 
       m_ArchiveRuleRow = RuleRow
 
-      If cSPI.cSPILog.LogIsActive Then
-        cSPI.cSPILog.InsertMsg(m_ArchiveRuleRow.ToString)
+      If cSPI.cMELRADEXLog.LogIsActive Then
+        cSPI.cMELRADEXLog.InsertMsg(m_ArchiveRuleRow.ToString)
       End If
 
       Using db = Globals.cSyncDBAccess.CreateDBContext(System.Data.IsolationLevel.ReadCommitted)
@@ -92,14 +92,14 @@ Public Class ArchiveRuleItem : Implements IDisposable : Implements INotifyProper
           m_Intervals.Add(NewInterval)
         Next
 
-        If cSPI.cSPILog.LogIsActive Then
-          cSPI.cSPILog.InsertMsg(ToString)
+        If cSPI.cMELRADEXLog.LogIsActive Then
+          cSPI.cMELRADEXLog.InsertMsg(ToString)
         End If
       End Using
     Catch ex As Exception
       Globals.g_WPFThemes.DebugNotify(ex)
     Finally
-      cSPI.SPIExit(EnterLevel)
+      cSPI.MELRADEXExit(EnterLevel)
     End Try
 
   End Sub
@@ -165,7 +165,7 @@ Public Class ArchiveRuleItem : Implements IDisposable : Implements INotifyProper
     Dim EnterLevel As Integer
 
     Try
-      EnterLevel = cSPI.SPIEnter("ArchiveRuleItem." & System.Reflection.MethodBase.GetCurrentMethod.Name)
+      EnterLevel = cSPI.MELRADEXEnter("ArchiveRuleItem." & System.Reflection.MethodBase.GetCurrentMethod.Name)
 
       m_ArchiveRuleRow = New ArchiveRule
 
@@ -185,7 +185,7 @@ Public Class ArchiveRuleItem : Implements IDisposable : Implements INotifyProper
       SPI_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPIExit(EnterLevel)
+      cSPI.MELRADEXExit(EnterLevel)
     End Try
 
   End Sub
@@ -198,7 +198,7 @@ Public Class ArchiveRuleItem : Implements IDisposable : Implements INotifyProper
     Dim NewInterval As ArchiveRuleInterval = Nothing
 
     Try
-      EnterLevel = cSPI.SPIEnter("ArchiveRuleItem." & System.Reflection.MethodBase.GetCurrentMethod.Name)
+      EnterLevel = cSPI.MELRADEXEnter("ArchiveRuleItem." & System.Reflection.MethodBase.GetCurrentMethod.Name)
 
       ' With no intervals, the first new interval is one month, so it ends at 2592000.
       IntervalEnd = 0 : IntervalNumberType = ArchiveRuleInterval_Flags.IntervalFlag_Months
@@ -260,7 +260,7 @@ Public Class ArchiveRuleItem : Implements IDisposable : Implements INotifyProper
     Catch ex As Exception
       Globals.g_WPFThemes.DebugNotify(ex)
     Finally
-      cSPI.SPIExit(EnterLevel)
+      cSPI.MELRADEXExit(EnterLevel)
     End Try
 
     Return NewInterval
@@ -283,7 +283,7 @@ Public Class ArchiveRuleItem : Implements IDisposable : Implements INotifyProper
     If FromFinalize Then
 
       If IsSPICommonInitialized Then
-        cSPI.cSPILog.InsertMsg("ArchiveRuleItem.Finalize called")
+        cSPI.cMELRADEXLog.InsertMsg("ArchiveRuleItem.Finalize called")
       End If
     Else
 
@@ -412,7 +412,7 @@ Public Class ArchiveRuleItem : Implements IDisposable : Implements INotifyProper
     Dim EnterLevel As Integer
 
     Try
-      EnterLevel = cSPI.SPIEnter("ArchiveRuleItem.CancelChanges")
+      EnterLevel = cSPI.MELRADEXEnter("ArchiveRuleItem.CancelChanges")
 
       ' Reload from the database
       Using db = Globals.cSyncDBAccess.CreateDBContext(System.Data.IsolationLevel.ReadCommitted)
@@ -438,7 +438,7 @@ Public Class ArchiveRuleItem : Implements IDisposable : Implements INotifyProper
     Catch ex As Exception
       SPI_AssertErrAttach(ex)
     Finally
-      cSPI.SPIExit(EnterLevel)
+      cSPI.MELRADEXExit(EnterLevel)
     End Try
 
   End Sub
@@ -456,7 +456,7 @@ Public Class ArchiveRuleItem : Implements IDisposable : Implements INotifyProper
     Dim EnterLevel As Integer
 
     Try
-      EnterLevel = cSPI.SPIEnter("ArchiveRuleItem.DeleteRule")
+      EnterLevel = cSPI.MELRADEXEnter("ArchiveRuleItem.DeleteRule")
 
       ' The LockTables mutex is held across all interval deletes and the rule delete. It is
       ' released in Finally on every path.
@@ -484,8 +484,8 @@ Public Class ArchiveRuleItem : Implements IDisposable : Implements INotifyProper
         db.ArchiveRules.Attach(Me.m_ArchiveRuleRow)
         db.ArchiveRules.Remove(Me.m_ArchiveRuleRow)
 
-        If cSPI.cSPILog.LogIsActive Then
-          cSPI.cSPILog.InsertMsg("Deleting: " & m_ArchiveRuleRow.ToString)
+        If cSPI.cMELRADEXLog.LogIsActive Then
+          cSPI.cMELRADEXLog.InsertMsg("Deleting: " & m_ArchiveRuleRow.ToString)
         End If
 
         Globals.cSyncDBAccess.SaveChanges(db)
@@ -500,7 +500,7 @@ Public Class ArchiveRuleItem : Implements IDisposable : Implements INotifyProper
       SPI_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPIExit(EnterLevel)
+      cSPI.MELRADEXExit(EnterLevel)
       ' Release Locked Tables
       Globals.cSyncCommon.LockTables.ReleaseMutex()
     End Try
@@ -513,7 +513,7 @@ Public Class ArchiveRuleItem : Implements IDisposable : Implements INotifyProper
     Dim EnterLevel As Integer
 
     Try
-      EnterLevel = cSPI.SPIEnter("ArchiveRuleItem.DeleteInterval")
+      EnterLevel = cSPI.MELRADEXEnter("ArchiveRuleItem.DeleteInterval")
 
       Dim RuleInterval As ArchiveRuleInterval = GetIntervalByKey(Key)
 
@@ -531,7 +531,7 @@ Public Class ArchiveRuleItem : Implements IDisposable : Implements INotifyProper
     Catch ex As Exception
       Globals.g_WPFThemes.DebugNotify(ex)
     Finally
-      cSPI.SPIExit(EnterLevel)
+      cSPI.MELRADEXExit(EnterLevel)
     End Try
 
   End Sub
@@ -561,7 +561,7 @@ Public Class ArchiveRuleItem : Implements IDisposable : Implements INotifyProper
     Dim Index As Integer
 
     Try
-      EnterLevel = cSPI.SPIEnter("ArchiveRuleItem.WriteArchiveRule")
+      EnterLevel = cSPI.MELRADEXEnter("ArchiveRuleItem.WriteArchiveRule")
 
       ' Lock Tables
       Globals.cSyncCommon.LockTables.WaitOne()
@@ -573,15 +573,15 @@ Public Class ArchiveRuleItem : Implements IDisposable : Implements INotifyProper
         If m_IsNewArchiveRule Then
           db.Entry(Me.m_ArchiveRuleRow).State = Entity.EntityState.Added
 
-          If cSPI.cSPILog.LogIsActive Then
-            cSPI.cSPILog.InsertMsg("Adding: " & m_ArchiveRuleRow.ToString)
+          If cSPI.cMELRADEXLog.LogIsActive Then
+            cSPI.cMELRADEXLog.InsertMsg("Adding: " & m_ArchiveRuleRow.ToString)
           End If
 
         Else
           db.Entry(Me.m_ArchiveRuleRow).State = Entity.EntityState.Modified
 
-          If cSPI.cSPILog.LogIsActive Then
-            cSPI.cSPILog.InsertMsg("Updating: " & m_ArchiveRuleRow.ToString)
+          If cSPI.cMELRADEXLog.LogIsActive Then
+            cSPI.cMELRADEXLog.InsertMsg("Updating: " & m_ArchiveRuleRow.ToString)
           End If
         End If
 
@@ -602,7 +602,7 @@ Public Class ArchiveRuleItem : Implements IDisposable : Implements INotifyProper
       Globals.cSyncCommon.DebugNotify(ex, SPI_Msg(2315, ArchiveRuleName, Index.ToString), MsgBoxStyle.Exclamation)
     Finally
       WriteArchiveRule = True
-      cSPI.SPIExit(EnterLevel)
+      cSPI.MELRADEXExit(EnterLevel)
       ' Release Locked Tables
       Globals.cSyncCommon.LockTables.ReleaseMutex()
     End Try

@@ -4,7 +4,7 @@ Imports System.ComponentModel
 Imports System.Data
 Imports System.Reflection
 Imports WelreRix
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports SyncSQLDBLib
 Imports SyncObjSecurityLib
 Imports QuaroTo
@@ -33,7 +33,7 @@ Public Class ArchiveRuleSet
         Dim ProcName As String = "LoadRules"
 
         Dim EnterExitTraceLevel As Integer
-        EnterExitTraceLevel = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & ProcName, EnterExitTraceLevelConstants.lEnterExitTraceLevelFunction)
+        EnterExitTraceLevel = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & ProcName, EnterExitTraceLevelConstants.lEnterExitTraceLevelFunction)
 
         Try
             ' Released in the Finally block, so it is freed even when loading fails.
@@ -81,7 +81,7 @@ Public Class ArchiveRuleSet
             ' loaded list.
             Call Globals.g_WPFThemes.DebugNotify(ex)
         Finally
-            Call SPICommonSource.cSPI.SPIExit(EnterExitTraceLevel)
+            Call SPICommonSource.cSPI.MELRADEXExit(EnterExitTraceLevel)
             Globals.cSyncCommon.LockTables.ReleaseMutex()
         End Try
     End Sub
@@ -95,7 +95,7 @@ Public Class ArchiveRuleSet
         Dim ProcName As String = "DeleteArchiveRule"
 
         Dim EnterExitTraceLevel As Integer
-        EnterExitTraceLevel = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & ProcName, EnterExitTraceLevelConstants.lEnterExitTraceLevelFunction)
+        EnterExitTraceLevel = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & ProcName, EnterExitTraceLevelConstants.lEnterExitTraceLevelFunction)
 
         Try
             ' Remove the entry in the database
@@ -111,7 +111,7 @@ Public Class ArchiveRuleSet
         Catch ex As Exception
             Call Globals.g_WPFThemes.DebugNotify(ex)
         Finally
-            Call SPICommonSource.cSPI.SPIExit(EnterExitTraceLevel)
+            Call SPICommonSource.cSPI.MELRADEXExit(EnterExitTraceLevel)
         End Try
     End Sub
 
@@ -136,7 +136,7 @@ Public Class ArchiveRuleSet
         Dim ProcName As String = "NewRule"
 
         Dim EnterExitTraceLevel As Integer
-        EnterExitTraceLevel = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & ProcName, EnterExitTraceLevelConstants.lEnterExitTraceLevelFunction)
+        EnterExitTraceLevel = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & ProcName, EnterExitTraceLevelConstants.lEnterExitTraceLevelFunction)
 
         Try
             Globals.cSyncCommon.LockTables.WaitOne()
@@ -169,7 +169,7 @@ SearchList:
             ' Unlike the other routines, a failure here reaches the caller.
             Throw
         Finally
-            Call SPICommonSource.cSPI.SPIExit(EnterExitTraceLevel)
+            Call SPICommonSource.cSPI.MELRADEXExit(EnterExitTraceLevel)
             Globals.cSyncCommon.LockTables.ReleaseMutex()
         End Try
 
@@ -183,7 +183,7 @@ SearchList:
         Dim EnterExitTraceLevel As Integer
 
         Try
-            EnterExitTraceLevel = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & ProcName, EnterExitTraceLevelConstants.lEnterExitTraceLevelFunction)
+            EnterExitTraceLevel = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & ProcName, EnterExitTraceLevelConstants.lEnterExitTraceLevelFunction)
             Globals.cSyncCommon.LockTables.WaitOne()
 
             UpdateDatabase = True
@@ -198,7 +198,7 @@ SearchList:
             UpdateDatabase = False
             Call Globals.g_WPFThemes.DebugNotify(ex)
         Finally
-            Call SPICommonSource.cSPI.SPIExit(EnterExitTraceLevel)
+            Call SPICommonSource.cSPI.MELRADEXExit(EnterExitTraceLevel)
             Globals.cSyncCommon.LockTables.ReleaseMutex()
         End Try
 
@@ -221,10 +221,10 @@ SearchList:
         ' once logging is set up.
         If FromFinalize Then
             If SPICommonSource.IsSPICommonInitialized Then
-                SPICommonSource.cSPI.cSPILog.InsertMsg("ArchiveRuleSet.Finalize called", True, True)
+                SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("ArchiveRuleSet.Finalize called", True, True)
             End If
         Else
-            EnterExitTraceLevel = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & ProcName, EnterExitTraceLevelConstants.lEnterExitTraceLevelFunction)
+            EnterExitTraceLevel = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & ProcName, EnterExitTraceLevelConstants.lEnterExitTraceLevelFunction)
             Try
                 ' Destruction code here
                 For Each Rule As ArchiveRuleItem In Me.m_Rules
@@ -236,7 +236,7 @@ SearchList:
             Catch ex As Exception
                 Call Globals.g_WPFThemes.DebugNotify(ex)
             Finally
-                Call SPICommonSource.cSPI.SPIExit(EnterExitTraceLevel)
+                Call SPICommonSource.cSPI.MELRADEXExit(EnterExitTraceLevel)
             End Try
         End If
     End Sub
@@ -247,13 +247,13 @@ SearchList:
         Dim EnterExitTraceLevel As Integer
 
         Try
-            EnterExitTraceLevel = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & ProcName, EnterExitTraceLevelConstants.lEnterExitTraceLevelFunction)
+            EnterExitTraceLevel = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & ProcName, EnterExitTraceLevelConstants.lEnterExitTraceLevelFunction)
             Me.LoadRules()
         Catch ex As System.Exception
             SPICommonSource.SPI_AssertErrAttach(ex)
             Throw
         Finally
-            Call SPICommonSource.cSPI.SPIExit(EnterExitTraceLevel)
+            Call SPICommonSource.cSPI.MELRADEXExit(EnterExitTraceLevel)
         End Try
     End Sub
 

@@ -41,7 +41,7 @@ Namespace SyncDesktop
       Public Property ShellObj As ShellObject
       Public Property TreeItem As RadTreeViewItem
       Public Property ObjectCollection As ObservableCollection(Of Object)
-      Public Property ServerItem As SPIServerItem
+      Public Property ServerItem As MELRADEXServerItem
     End Class
 
     Private m_AgentEncryptUser As String = ""
@@ -156,13 +156,13 @@ Namespace SyncDesktop
     ''' only when the user presses OK.
     ''' </summary>
     Public Function GetSqlServer(ByRef AgentUserId As String, ByRef AgentPassword As String, _
-             ByRef AuthType As SPIEnums.SQL_DBAuthenticationCodes, ByRef DbUserId As String, _
+             ByRef AuthType As MELRADEXEnums.SQL_DBAuthenticationCodes, ByRef DbUserId As String, _
              ByRef DbPassword As String, ByRef SqlInstance As String, ByRef AgentId As Integer, _
              ByRef ServerId As Integer, Optional ByVal LockAgentCombo As Boolean = False) As Boolean
       Dim TraceId As Integer
 
       Try
-        TraceId = cSPI.SPIEnter(ModuleName & ".GetSqlServer", SPIBase.EnterExitTraceLevels.Normal)
+        TraceId = cSPI.MELRADEXEnter(ModuleName & ".GetSqlServer", MELRADEXBase.EnterExitTraceLevels.Normal)
 
         Me.Icon = Globals.g_MainIcon
         m_AgentId = AgentId
@@ -189,8 +189,8 @@ Namespace SyncDesktop
         If LockAgentCombo Then rcbAgents.IsEnabled = False
         comboSourceAuthOption.ItemsSource = DBAuthTypes
         ' NotApplicable is shown as SQL authentication, so the combo always has a valid choice.
-        If AuthType = SPIEnums.SQL_DBAuthenticationCodes.NotApplicable Then
-          AuthType = SPIEnums.SQL_DBAuthenticationCodes.SQLAuthentication
+        If AuthType = MELRADEXEnums.SQL_DBAuthenticationCodes.NotApplicable Then
+          AuthType = MELRADEXEnums.SQL_DBAuthenticationCodes.SQLAuthentication
         End If
         comboSourceAuthOption.SelectedValue = AuthType
 
@@ -214,7 +214,7 @@ Namespace SyncDesktop
         Throw
       Finally
 
-        cSPI.SPIExit(TraceId)
+        cSPI.MELRADEXExit(TraceId)
       End Try
     End Function
     ''' <summary>
@@ -226,7 +226,7 @@ Namespace SyncDesktop
       Dim TraceId As Integer
 
       Try
-        TraceId = cSPI.SPIEnter(ModuleName & ".GetFolder", SPIBase.EnterExitTraceLevels.Normal)
+        TraceId = cSPI.MELRADEXEnter(ModuleName & ".GetFolder", MELRADEXBase.EnterExitTraceLevels.Normal)
 
         Me.Icon = Globals.g_MainIcon
         m_ReturnFiles = ReturnFiles
@@ -255,7 +255,7 @@ Namespace SyncDesktop
         g_WPFThemes.DebugNotify(ex, Nothing, "", "")
       Finally
 
-        cSPI.SPIExit(TraceId)
+        cSPI.MELRADEXExit(TraceId)
       End Try
     End Function
 
@@ -266,7 +266,7 @@ Namespace SyncDesktop
       Dim TraceId As Integer
 
       Try
-        TraceId = cSPI.SPIEnter(ModuleName & ".GetFolder", SPIBase.EnterExitTraceLevels.Normal)
+        TraceId = cSPI.MELRADEXEnter(ModuleName & ".GetFolder", MELRADEXBase.EnterExitTraceLevels.Normal)
 
         Me.Icon = Globals.g_MainIcon
         m_ReturnFiles = ReturnFiles
@@ -324,7 +324,7 @@ Namespace SyncDesktop
         g_WPFThemes.DebugNotify(ex, Nothing, "", "")
       Finally
 
-        cSPI.SPIExit(TraceId)
+        cSPI.MELRADEXExit(TraceId)
       End Try
     End Function
 
@@ -370,7 +370,7 @@ Namespace SyncDesktop
         lblPath.Content = AccessText '"Roots (separate multiple roots with a semicolon)"
         ' Root paths are limited to 260 characters in the box. Ok_Click rejects anything over 255.
         txtPath.MaxLength = 260
-        If Len(RootPath.ObjectName) Then txtPath.Text = cSPI.SPI_NoBackslashAtEnd(RootPath.ObjectName, "")    'WAS NOT INITALIZING TEXTBOX PROPERLY TO PROPERLY DISPLAY FOLDER IN JOBS GRID BROWSE
+        If Len(RootPath.ObjectName) Then txtPath.Text = cSPI.MELRADEX_NoBackslashAtEnd(RootPath.ObjectName, "")    'WAS NOT INITALIZING TEXTBOX PROPERLY TO PROPERLY DISPLAY FOLDER IN JOBS GRID BROWSE
         chkCreateFolder.IsChecked = RootPath.CreateRoot
         If Not cSyncLicense.ArchiveLicense Then
           chkArchive.Visibility = Visibility.Hidden '7/13/11 Enhancement 
@@ -415,8 +415,8 @@ Namespace SyncDesktop
         End If
 
         If g_SelectedRibbonTab = MainWindow.SelectedTabType.SureSync AndAlso
-           (cSPILicense.LicenseSummary(SPIBase.ProductIds.SureSync).Servers > 0 OrElse
-            cSPILicense.LicenseSummary(SPIBase.ProductIds.SureSync).Workstations > 0) Then
+           (cSPILicense.LicenseSummary(MELRADEXBase.ProductIds.SureSync).Servers > 0 OrElse
+            cSPILicense.LicenseSummary(MELRADEXBase.ProductIds.SureSync).Workstations > 0) Then
           LoadFtpProfiles()
         Else
           ftpGrid.Visibility = Visibility.Hidden
@@ -440,7 +440,7 @@ Namespace SyncDesktop
       Dim TraceId As Integer
 
       Try
-        TraceId = cSPI.SPIEnter(ModuleName & ".GetFolder", SPIBase.EnterExitTraceLevels.Normal)
+        TraceId = cSPI.MELRADEXEnter(ModuleName & ".GetFolder", MELRADEXBase.EnterExitTraceLevels.Normal)
 
         Me.Icon = Globals.g_MainIcon
 
@@ -494,7 +494,7 @@ Namespace SyncDesktop
         AccessText.Text = SPI_Msg(5891)
         lblPath.Content = AccessText '"Roots (separate multiple roots with a semicolon)"
         txtPath.MaxLength = 260
-        If Len(RootInfo.Path) Then txtPath.Text = cSPI.SPI_NoBackslashAtEnd(RootInfo.Path, "")    'WAS NOT INITALIZING TEXTBOX PROPERLY TO PROPERLY DISPLAY FOLDER IN JOBS GRID BROWSE
+        If Len(RootInfo.Path) Then txtPath.Text = cSPI.MELRADEX_NoBackslashAtEnd(RootInfo.Path, "")    'WAS NOT INITALIZING TEXTBOX PROPERLY TO PROPERLY DISPLAY FOLDER IN JOBS GRID BROWSE
 
         ' Must run after txtPath is filled, since the archive and monitor rules test whether the
         ' path is FTP.
@@ -521,9 +521,9 @@ Namespace SyncDesktop
           'VERSION 8.3 to put entities into state of UPDATED when changes were made in Browse window - BUG FIX
           RootInfo.AlterDate = Date.UtcNow
           RootInfo.AlterUser = SPIBaseW.UserAndMachineNames
-          If cSPI.cSPILog.LogIsActive Then
+          If cSPI.cMELRADEXLog.LogIsActive Then
             With RootInfo
-              cSPI.cSPILog.InsertMsg($"RootPath={ .Path}, AgentId={ .AgentId }, ServerId={ .ServerId }", True, True)
+              cSPI.cMELRADEXLog.InsertMsg($"RootPath={ .Path}, AgentId={ .AgentId }, ServerId={ .ServerId }", True, True)
             End With
           End If
 
@@ -533,7 +533,7 @@ Namespace SyncDesktop
         g_WPFThemes.DebugNotify(ex, Nothing, "", "")
       Finally
 
-        cSPI.SPIExit(TraceId)
+        cSPI.MELRADEXExit(TraceId)
       End Try
     End Function
 
@@ -549,7 +549,7 @@ Namespace SyncDesktop
       Dim TraceId As Integer
 
       Try
-        TraceId = cSPI.SPIEnter(ModuleName & ".GetSubFolders", SPIBase.EnterExitTraceLevels.Normal)
+        TraceId = cSPI.MELRADEXEnter(ModuleName & ".GetSubFolders", MELRADEXBase.EnterExitTraceLevels.Normal)
 
         Me.Icon = Globals.g_MainIcon
 
@@ -594,7 +594,7 @@ Namespace SyncDesktop
       Catch ex As Exception
         g_WPFThemes.DebugNotify(ex, Nothing, "", "")
       Finally
-        cSPI.SPIExit(TraceId)
+        cSPI.MELRADEXExit(TraceId)
       End Try
     End Function
 
@@ -604,7 +604,7 @@ Namespace SyncDesktop
       Dim TraceId As Integer
 
       Try
-        TraceId = cSPI.SPIEnter(ModuleName & ".GetSubFolders", SPIBase.EnterExitTraceLevels.Normal)
+        TraceId = cSPI.MELRADEXEnter(ModuleName & ".GetSubFolders", MELRADEXBase.EnterExitTraceLevels.Normal)
 
         Me.Icon = Globals.g_MainIcon
 
@@ -641,7 +641,7 @@ Namespace SyncDesktop
       Catch ex As Exception
         g_WPFThemes.DebugNotify(ex, Nothing, "", "")
       Finally
-        cSPI.SPIExit(TraceId)
+        cSPI.MELRADEXExit(TraceId)
       End Try
     End Function
 
@@ -655,9 +655,9 @@ Namespace SyncDesktop
       Dim TraceId As Integer = 0
       Try
         'VERSION 8.5 FUNCTION
-        TraceId = cSPI.SPIEnter(ModuleName & ".LoadRootsForTree", SPIBase.EnterExitTraceLevels.Normal)
+        TraceId = cSPI.MELRADEXEnter(ModuleName & ".LoadRootsForTree", MELRADEXBase.EnterExitTraceLevels.Normal)
 
-        Dim clsPathInfo As SPIPathInfo
+        Dim clsPathInfo As MELRADEXPathInfo
         Dim clsComService As ComServiceItem
         Dim Msg As String
 
@@ -675,7 +675,7 @@ Namespace SyncDesktop
                 '"Unable to connect to FileIO access point for {0}. Host server may not be enabled as a source agent. "
                 DisplayAlert(String.Format(SPI_Msg(4529), Msg), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
               Else
-                Dim Ex As SPIException = Nothing
+                Dim Ex As MELRADEXException = Nothing
                 If Not clsComService.FileIOConnectToService(Ex) Then
                   Msg = .DisplayName
                   If String.IsNullOrEmpty(Msg) Then Msg = .ServerName
@@ -699,7 +699,7 @@ Namespace SyncDesktop
         Dim imgFolder = DirectCast(Application.Current.Resources("RelationsIcon"), Viewbox)
 
         'Now put the root folders in the treeview
-        clsPathInfo = New SPIPathInfo
+        clsPathInfo = New MELRADEXPathInfo
         Dim sRoot As String, sFtpUserId As String, sFtpUserPw As String
         For Each RootPath In RootPaths
           sRoot = "\"
@@ -714,7 +714,7 @@ Namespace SyncDesktop
             If Not m_BrowseServices.TryGetValue(.ServerName.ToUpperInvariant, bServiceAvail) Then
               'No service => no browse
             Else
-              Dim ex As SPIException = Nothing
+              Dim ex As MELRADEXException = Nothing
               ' The connection is checked again before each root, since it may have dropped after
               ' the first pass.
               If Not bServiceAvail.FileIOConnectToService(ex) Then
@@ -723,10 +723,10 @@ Namespace SyncDesktop
               End If
 
               With ServerSet(RootPath.ServerId)
-                Dim ex2 As SPIException = Nothing
+                Dim ex2 As MELRADEXException = Nothing
                 ' The root is resolved with a trailing backslash. For example, "D:\Data" is sent
                 ' as "D:\Data\".
-                clsPathInfo = bServiceAvail.GetFilePathInfo(cSPI.SPI_BackslashAtEnd(sRoot, "\"), False, True, False, 0,
+                clsPathInfo = bServiceAvail.GetFilePathInfo(cSPI.MELRADEX_BackslashAtEnd(sRoot, "\"), False, True, False, 0,
                                                             .NetType, .ServerName, .PrivilegesNeeded, .AgentReg1, .AgentReg2, ex2)
                 If ex2 Is Nothing Then
                   ' One-path TestRootPath request carrying the root's FTP credentials. It confirms
@@ -749,7 +749,7 @@ Namespace SyncDesktop
                     .PathUserId = sFtpUserId
                     .PathPassword = sFtpUserPw
                   End With
-                  Dim ex3 As SPIException = Nothing
+                  Dim ex3 As MELRADEXException = Nothing
                   If Not bServiceAvail.FileIOConnectToService(ex3) Then
                     DisplayAlert(SPI_Msg(4531) & ex3.Message, Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
                     Exit Function
@@ -788,7 +788,7 @@ Namespace SyncDesktop
         g_WPFThemes.DebugNotify(ex, Nothing, "", "")
       Finally
 
-        cSPI.SPIExit(TraceId)
+        cSPI.MELRADEXExit(TraceId)
       End Try
 #End Region
     End Function
@@ -799,12 +799,12 @@ Namespace SyncDesktop
     ''' </summary>
     Public Function LoadRootsForRule(ByRef RootFolders() As SyncSQLDBLib.RootPath, ByRef RootAgents() As Integer) As Boolean
       Dim TraceId As Integer
-      Dim pi As SPIPathInfo
+      Dim pi As MELRADEXPathInfo
       Dim bService As ComServiceItem
       Dim Msg As String
 
       Try
-        TraceId = cSPI.SPIEnter(ModuleName & ".LoadRootsForRule", SPIBase.EnterExitTraceLevels.Normal)
+        TraceId = cSPI.MELRADEXEnter(ModuleName & ".LoadRootsForRule", MELRADEXBase.EnterExitTraceLevels.Normal)
 
         ' Either array being Nothing returns False without loading anything.
         If RootFolders Is Nothing OrElse RootAgents Is Nothing Then Exit Function
@@ -821,7 +821,7 @@ Namespace SyncDesktop
                 '"Unable to connect to FileIO access point for {0}. Host server may not be enabled as a source agent. "
                 DisplayAlert(String.Format(SPI_Msg(4529), Msg), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
               Else
-                Dim Ex As SPIException = Nothing
+                Dim Ex As MELRADEXException = Nothing
                 If Not bService.FileIOConnectToService(Ex) Then
                   Msg = .DisplayName
                   If String.IsNullOrEmpty(Msg) Then Msg = .ServerName
@@ -843,7 +843,7 @@ Namespace SyncDesktop
         Dim imgFolder = DirectCast(Application.Current.Resources("RelationsIcon"), Viewbox)
 
         'Now put the root folders in the treeview
-        pi = New SPIPathInfo
+        pi = New MELRADEXPathInfo
         Dim sRoot As String, sFtpUserId As String, sFtpUserPw As String
         ' Walks RootFolders and indexes RootAgents by the same index, so RootAgents needs at least
         ' as many entries as RootFolders.
@@ -863,15 +863,15 @@ Namespace SyncDesktop
             If Not m_BrowseServices.TryGetValue(.ServerName.ToUpperInvariant, bServiceAvail) Then
               'No service => no browse
             Else
-              Dim ex As SPIException = Nothing
+              Dim ex As MELRADEXException = Nothing
               If Not bServiceAvail.FileIOConnectToService(ex) Then
                 DisplayAlert(SPI_Msg(4531) & ex.Message, Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
                 Exit Function
               End If
 
               With ServerSet(RootAgents(i))
-                Dim ex2 As SPIException = Nothing
-                pi = bServiceAvail.GetFilePathInfo(cSPI.SPI_BackslashAtEnd(sRoot, "\"), False, True, False, 0,
+                Dim ex2 As MELRADEXException = Nothing
+                pi = bServiceAvail.GetFilePathInfo(cSPI.MELRADEX_BackslashAtEnd(sRoot, "\"), False, True, False, 0,
                                                       .NetType, .ServerName, .PrivilegesNeeded, .AgentReg1, .AgentReg2, ex2)
                 If ex2 Is Nothing Then
                   Dim Req As New FileTaskRequest(1)
@@ -892,7 +892,7 @@ Namespace SyncDesktop
                     .PathUserId = sFtpUserId
                     .PathPassword = sFtpUserPw
                   End With
-                  Dim ex3 As SPIException = Nothing
+                  Dim ex3 As MELRADEXException = Nothing
                   If Not bServiceAvail.FileIOConnectToService(ex3) Then
                     DisplayAlert(SPI_Msg(4531) & ex3.Message, Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
                     Exit Function
@@ -925,7 +925,7 @@ Namespace SyncDesktop
         g_WPFThemes.DebugNotify(ex, Nothing, "", "")
       Finally
 
-        cSPI.SPIExit(TraceId)
+        cSPI.MELRADEXExit(TraceId)
       End Try
     End Function
 
@@ -935,7 +935,7 @@ Namespace SyncDesktop
       Dim TraceId As Integer
 
       Try
-        TraceId = cSPI.SPIEnter(ModuleName & ".BrowseFolderForm_Closed", SPIBase.EnterExitTraceLevels.Normal)
+        TraceId = cSPI.MELRADEXEnter(ModuleName & ".BrowseFolderForm_Closed", MELRADEXBase.EnterExitTraceLevels.Normal)
 
         ' Tells the agent to end an open server browse as the window closes.
         If m_BrowseRequest IsNot Nothing AndAlso m_BrowseRequest.BrowseClassId <> Guid.Empty Then
@@ -952,7 +952,7 @@ Namespace SyncDesktop
         g_WPFThemes.DebugNotify(ex, Me, "", "")
       Finally
 
-        cSPI.SPIExit(TraceId)
+        cSPI.MELRADEXExit(TraceId)
       End Try
     End Sub
 
@@ -960,7 +960,7 @@ Namespace SyncDesktop
       Dim TraceId As Integer
       Try
         m_SkipEvents = True
-        TraceId = cSPI.SPIEnter(ModuleName & ".MainWindow_Loaded", SPIBase.EnterExitTraceLevels.Normal)
+        TraceId = cSPI.MELRADEXEnter(ModuleName & ".MainWindow_Loaded", MELRADEXBase.EnterExitTraceLevels.Normal)
 
         'Theme-ize the form
         g_WPFThemes.SetWindowToTheme(Me)
@@ -987,7 +987,7 @@ Namespace SyncDesktop
       Catch ex As Exception
         SPI_AssertNotify(ex, "", "")
       Finally
-        cSPI.SPIExit(TraceId)
+        cSPI.MELRADEXExit(TraceId)
         m_SkipEvents = False
       End Try
     End Sub
@@ -1000,20 +1000,20 @@ Namespace SyncDesktop
       Dim TraceId As Integer
 
       Try
-        TraceId = cSPI.SPIEnter(ModuleName & ".LoadAgentList", SPIBase.EnterExitTraceLevels.Normal)
+        TraceId = cSPI.MELRADEXEnter(ModuleName & ".LoadAgentList", MELRADEXBase.EnterExitTraceLevels.Normal)
         ' DataContext is cleared before the list is rebuilt, so Agents_SelectionChanged ignores
         ' the selection changes the reload causes.
         rcbAgents.DataContext = Nothing
         m_ServerWithServicesCollection.Clear()
 
-        Dim sortedServers As List(Of SPIServerItem) = ServerSet.Servers.Where(Function(s) s.AgentRunning).Select(Function(s) s).ToList
+        Dim sortedServers As List(Of MELRADEXServerItem) = ServerSet.Servers.Where(Function(s) s.AgentRunning).Select(Function(s) s).ToList
 
-        For Each bServer As SPIServerItem In sortedServers
+        For Each bServer As MELRADEXServerItem In sortedServers
           If bServer.ComService Is Nothing OrElse bServer.ComService.ClientCreatesConnection Then
             'Do nothing
           Else
             Dim serverSvc As New ServerWithService With {.ServerId = bServer.ServerId, .DisplayName = bServer.DisplayName}
-            cSPI.cSPILog.InsertMsg($"Adding Server {bServer.DisplayName}/ID={bServer.ServerId}", True, True)
+            cSPI.cMELRADEXLog.InsertMsg($"Adding Server {bServer.DisplayName}/ID={bServer.ServerId}", True, True)
             m_ServerWithServicesCollection.Add(serverSvc)
             ' With no preferred id, the local machine's server becomes the default. SelectedItem
             ' is ByRef, so the caller's variable receives that id.
@@ -1028,7 +1028,7 @@ Namespace SyncDesktop
       Catch ex As Exception
         g_WPFThemes.DebugNotify(ex, Nothing, "", "")
       Finally
-        cSPI.SPIExit(TraceId)
+        cSPI.MELRADEXExit(TraceId)
       End Try
 
     End Sub
@@ -1036,7 +1036,7 @@ Namespace SyncDesktop
     Private Sub LoadFtpProfiles()
       Dim TraceId As Integer
       Try
-        TraceId = cSPI.SPIEnter(ModuleName & ".LoadFtpProfiles", SPIBase.EnterExitTraceLevels.Normal)
+        TraceId = cSPI.MELRADEXEnter(ModuleName & ".LoadFtpProfiles", MELRADEXBase.EnterExitTraceLevels.Normal)
         'Load the FTP Profiles to populate the combobox
         'VERSION 7.4.1 Enhancement
         Using ctx = cSyncDBAccess.CreateDBContext(System.Data.IsolationLevel.ReadCommitted, 0, False)
@@ -1060,7 +1060,7 @@ Namespace SyncDesktop
         g_WPFThemes.DebugNotify(ex, Nothing, "", "")
       Finally
 
-        cSPI.SPIExit(TraceId)
+        cSPI.MELRADEXExit(TraceId)
       End Try
     End Sub
 
@@ -1129,7 +1129,7 @@ Namespace SyncDesktop
       Dim TraceId As Integer
       Try
 
-        TraceId = cSPI.SPIEnter(ModuleName & ".Agents_SelectionChanged", SPIBase.EnterExitTraceLevels.Normal)
+        TraceId = cSPI.MELRADEXEnter(ModuleName & ".Agents_SelectionChanged", MELRADEXBase.EnterExitTraceLevels.Normal)
         ' LoadAgentList clears DataContext before clearing the list. A selection change raised
         ' during that reload exits here without the "no agent" alert.
         If rcbAgents.SelectedItem Is Nothing Then
@@ -1141,7 +1141,7 @@ Namespace SyncDesktop
           Dim bAgentItem As ServerWithService = Nothing
           bAgentItem = DirectCast(rcbAgents.SelectedItem, ServerWithService)
 
-          Dim bAgent As SPIServerItem = Nothing
+          Dim bAgent As MELRADEXServerItem = Nothing
           bAgent = ServerSet.Item(bAgentItem.ServerId)
 
           m_ServerId = bAgent.ServerId
@@ -1167,7 +1167,7 @@ Namespace SyncDesktop
         g_WPFThemes.DebugNotify(ex, Me, "", "")
       Finally
 
-        cSPI.SPIExit(TraceId)
+        cSPI.MELRADEXExit(TraceId)
       End Try
     End Sub
 
@@ -1179,7 +1179,7 @@ Namespace SyncDesktop
     Private Sub EnumerateShellInBackground(ByVal eargs As EnumerateArgs)
       Dim TraceId As Integer
       Try
-        TraceId = cSPI.SPIEnter(ModuleName & ".EnumerateShellInBackground", SPIBase.EnterExitTraceLevels.Normal)
+        TraceId = cSPI.MELRADEXEnter(ModuleName & ".EnumerateShellInBackground", MELRADEXBase.EnterExitTraceLevels.Normal)
 
         ' With no service for the selected agent nothing can be browsed, so the user is told which
         ' agent lacks one and nothing starts.
@@ -1194,7 +1194,7 @@ Namespace SyncDesktop
           Exit Sub
         ElseIf Not m_ComService.OnLocalMachine AndAlso Not m_ComService.FileIOConnected Then
           BusyMessage = String.Format(SPI_Msg(4464), m_ComService.AccessName)
-          Dim Ex As SPIException = Nothing
+          Dim Ex As MELRADEXException = Nothing
           If Not m_ComService.FileIOConnectToService(Ex) Then
             If Ex Is Nothing Then
               DisplayAlert(SPI_Msg(4593), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
@@ -1215,15 +1215,15 @@ Namespace SyncDesktop
       Catch ex As Exception
         g_WPFThemes.DebugNotify(ex, Nothing, "", "")
       Finally
-        cSPI.SPIExit(TraceId)
+        cSPI.MELRADEXExit(TraceId)
       End Try
     End Sub
 
-    Private Sub EnumerateSqlServers(Server As SPIServerItem)
+    Private Sub EnumerateSqlServers(Server As MELRADEXServerItem)
       Dim TraceId As Integer
       Dim Br As BrowseRequest
       Try
-        TraceId = cSPI.SPIEnter(ModuleName & ".EnumerateSqlServers", SPIBase.EnterExitTraceLevels.Normal)
+        TraceId = cSPI.MELRADEXEnter(ModuleName & ".EnumerateSqlServers", MELRADEXBase.EnterExitTraceLevels.Normal)
 
         Br = New BrowseRequest
         With Br
@@ -1276,11 +1276,11 @@ Namespace SyncDesktop
         g_WPFThemes.DebugNotify(ex, Nothing, "", "")
       Finally
 
-        cSPI.SPIExit(TraceId)
+        cSPI.MELRADEXExit(TraceId)
       End Try
     End Sub
 
-    Private Sub EnumerateShellObject(ByVal Server As SPIServerItem, ByVal PathToEnumerate As String,
+    Private Sub EnumerateShellObject(ByVal Server As MELRADEXServerItem, ByVal PathToEnumerate As String,
                                      ByVal PidlFromDesktop As Byte(),
                                      ByVal ObjectCollection As ObservableCollection(Of Object),
                                      ByVal MustDeleagteObjCollectionAdds As Boolean,
@@ -1292,10 +1292,10 @@ Namespace SyncDesktop
       Static FuncsRunning As Integer = 0
 
       Try
-        TraceId = cSPI.SPIEnter(ModuleName & ".EnumerateShellObject", SPIBase.EnterExitTraceLevels.Normal)
+        TraceId = cSPI.MELRADEXEnter(ModuleName & ".EnumerateShellObject", MELRADEXBase.EnterExitTraceLevels.Normal)
 
         FuncsRunning += 1
-        cSPI.cSPILog.InsertMsg($"running {FuncsRunning}", True, True)
+        cSPI.cMELRADEXLog.InsertMsg($"running {FuncsRunning}", True, True)
         ' A bare drive such as "D:" becomes "D:\", so the agent browses the drive root and not the
         ' current folder of that drive.
         If PathToEnumerate.EndsWith(":") Then PathToEnumerate &= "\"
@@ -1325,7 +1325,7 @@ Namespace SyncDesktop
         Dim FirstSet As Boolean = (Br.PidlFromDesktop Is Nothing)
 
         Do
-          cSPI.cSPILog.InsertMsg($"ComServiceName={m_ComService.ComServerName}, LocalMachineName={MachineName.LocalMachine.ComputerName}, OnLocalMachine={m_ComService.OnLocalMachine}", True, True)
+          cSPI.cMELRADEXLog.InsertMsg($"ComServiceName={m_ComService.ComServerName}, LocalMachineName={MachineName.LocalMachine.ComputerName}, OnLocalMachine={m_ComService.OnLocalMachine}", True, True)
           m_ComService.FileIOBrowse(Br)
 
           If Br.ExceptionData IsNot Nothing Then
@@ -1377,7 +1377,7 @@ Namespace SyncDesktop
         g_WPFThemes.DebugNotify(ex, Nothing, "", "")
       Finally
 
-        cSPI.SPIExit(TraceId)
+        cSPI.MELRADEXExit(TraceId)
         FuncsRunning -= 1
       End Try
     End Sub
@@ -1434,7 +1434,7 @@ Namespace SyncDesktop
       Dim TraceId As Integer
       Try
 
-        TraceId = cSPI.SPIEnter(ModuleName & ".DisplayPathOptions", SPIBase.EnterExitTraceLevels.Normal)
+        TraceId = cSPI.MELRADEXEnter(ModuleName & ".DisplayPathOptions", MELRADEXBase.EnterExitTraceLevels.Normal)
 
         ' Each check box shows one RootPathFlags bit. SetRootPathFlags(Nothing) writes them back.
         chkCreateFolder.IsChecked = ((m_FolderFlags And SureSyncEnums.RootPathFlags.CreateRoot) <> 0)
@@ -1485,8 +1485,8 @@ Namespace SyncDesktop
         ' FTP profiles load only on the SureSync tab with a SureSync server or workstation
         ' license. Otherwise the FTP section is hidden.
         If g_SelectedRibbonTab = MainWindow.SelectedTabType.SureSync AndAlso
-           (cSPILicense.LicenseSummary(SPIBase.ProductIds.SureSync).Servers > 0 OrElse
-            cSPILicense.LicenseSummary(SPIBase.ProductIds.SureSync).Workstations > 0) Then
+           (cSPILicense.LicenseSummary(MELRADEXBase.ProductIds.SureSync).Servers > 0 OrElse
+            cSPILicense.LicenseSummary(MELRADEXBase.ProductIds.SureSync).Workstations > 0) Then
           LoadFtpProfiles()
         Else
           ftpGrid.Visibility = Visibility.Hidden
@@ -1495,7 +1495,7 @@ Namespace SyncDesktop
       Catch ex As Exception
         g_WPFThemes.DebugNotify(ex, Me, "", "")
       Finally
-        cSPI.SPIExit(TraceId)
+        cSPI.MELRADEXExit(TraceId)
       End Try
 
     End Sub
@@ -1557,7 +1557,7 @@ Namespace SyncDesktop
     Private Sub rtvFolders_ItemSelected(ByVal sender As Object, ByVal e As Telerik.Windows.RadRoutedEventArgs)
       Dim TraceId As Integer
       Try
-        TraceId = cSPI.SPIEnter(ModuleName & ".rtvFolders_ItemSelected", SPIBase.EnterExitTraceLevels.Normal)
+        TraceId = cSPI.MELRADEXEnter(ModuleName & ".rtvFolders_ItemSelected", MELRADEXBase.EnterExitTraceLevels.Normal)
 
         If m_ProcessingGetSqlServer Then
           Dim sqlShellItem As SPISQLServer = CType(rtvFolders.SelectedItem, SPISQLServer)
@@ -1578,18 +1578,18 @@ Namespace SyncDesktop
         g_WPFThemes.DebugNotify(ex, Me, "", "")
       Finally
 
-        cSPI.SPIExit(TraceId)
+        cSPI.MELRADEXExit(TraceId)
       End Try
     End Sub
 
     Private Function UpdateFolderPath(Optional ByVal ConvertUNC As Boolean = False) As Boolean
       Dim TraceId As Integer
-      Dim bPathInfo As SPIPathInfo = Nothing
-      Dim bSrvr As SPIServerItem
+      Dim bPathInfo As MELRADEXPathInfo = Nothing
+      Dim bSrvr As MELRADEXServerItem
 
       UpdateFolderPath = False
       Try
-        TraceId = cSPI.SPIEnter(ModuleName & ".UpdateFolderPath", SPIBase.EnterExitTraceLevels.Normal)
+        TraceId = cSPI.MELRADEXEnter(ModuleName & ".UpdateFolderPath", MELRADEXBase.EnterExitTraceLevels.Normal)
 
         ' The trimmed text is kept even when the agent check below is skipped.
         m_FolderPath = txtPath.Text.Trim 'Save this as an unencoded path
@@ -1602,7 +1602,7 @@ Namespace SyncDesktop
         ' Rule masks are kept exactly as typed. Trailing-backslash trimming and UNC conversion
         ' apply only to real paths.
         If Not m_SelectRuleSubdirs Then
-          txtPath.Text = cSPI.SPI_NoBackslashAtEnd(txtPath.Text, "")
+          txtPath.Text = cSPI.MELRADEX_NoBackslashAtEnd(txtPath.Text, "")
           'update the server list if necessary (mainly to handle UNC paths rather than drive letters)
           If ConvertUNC Then
             Dim ServerId As Integer = CInt(rcbAgents.SelectedValue)
@@ -1611,20 +1611,20 @@ Namespace SyncDesktop
             ' A local service parses the path in-process. A remote one is asked over the agent
             ' connection using the selected server's credentials.
             If m_ComService.OnLocalMachine Then
-              bPathInfo = New SPIPathInfo(sRoot, False, False, 0, True, bSrvr.NetType, bSrvr.ServerName) 'VERSION 8.1 always resolve UNC paths based on the requesting server name
+              bPathInfo = New MELRADEXPathInfo(sRoot, False, False, 0, True, bSrvr.NetType, bSrvr.ServerName) 'VERSION 8.1 always resolve UNC paths based on the requesting server name
             Else
-              Dim Ex As SPIException = Nothing
+              Dim Ex As MELRADEXException = Nothing
               bPathInfo = m_ComService.GetFilePathInfo(sRoot, False, False, True, 0, bSrvr.NetType, bSrvr.ServerName,
                                                         bSrvr.PrivilegesNeeded, bSrvr.AgentReg1, bSrvr.AgentReg2, Ex)
               If Ex IsNot Nothing Then
-                g_WPFThemes.DisplayAlert("Unable to connect to the agent to parse the path. " & System.Environment.NewLine & SPIException.SPI_ExceptionMessage(Ex),
+                g_WPFThemes.DisplayAlert("Unable to connect to the agent to parse the path. " & System.Environment.NewLine & MELRADEXException.MELRADEX_ExceptionMessage(Ex),
                                          Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
                 Exit Function
               End If
             End If
             If bPathInfo IsNot Nothing Then
               ' The text box is replaced with the UNC form returned, trailing backslash removed.
-              sRoot = cSPI.SPI_NoBackslashAtEnd(bPathInfo.UNCPath, "")
+              sRoot = cSPI.MELRADEX_NoBackslashAtEnd(bPathInfo.UNCPath, "")
               txtPath.Text = sRoot
             End If
           End If
@@ -1635,7 +1635,7 @@ Namespace SyncDesktop
         SPI_AssertNotify(ex, "Unable to connect to the agent to parse the path. ", "")
       Finally
 
-        cSPI.SPIExit(TraceId)
+        cSPI.MELRADEXExit(TraceId)
       End Try
     End Function
     Private Sub CmdHelp_Executed(ByVal sender As Object, ByVal e As ExecutedRoutedEventArgs)
@@ -1694,12 +1694,12 @@ Namespace SyncDesktop
     End Sub
     Private Sub Ok_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
       Dim TraceId As Integer
-      Dim bPathInfo As SPIPathInfo = Nothing
-      Dim bSrvr As SPIServerItem
+      Dim bPathInfo As MELRADEXPathInfo = Nothing
+      Dim bSrvr As MELRADEXServerItem
       Dim ServerName As String
 
       Try
-        TraceId = cSPI.SPIEnter(ModuleName & ".cmdOK_Click", SPIBase.EnterExitTraceLevels.Normal)
+        TraceId = cSPI.MELRADEXEnter(ModuleName & ".cmdOK_Click", MELRADEXBase.EnterExitTraceLevels.Normal)
 
         ' Backup paths are saved as typed, with none of the checks below.
         If m_RootPath IsNot Nothing AndAlso m_RootPath.IsBackupPath Then 'Don't do any validation for saving our config.xml settings.
@@ -1814,7 +1814,7 @@ Namespace SyncDesktop
         Me.IsEnabled = True
         Me.Cursor = Cursors.Arrow
         BusyMessage = ""
-        cSPI.SPIExit(TraceId)
+        cSPI.MELRADEXExit(TraceId)
       End Try
     End Sub
 
@@ -1923,12 +1923,12 @@ Namespace SyncDesktop
     Private Sub Expand_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) 'VERSION 8.3 Initial Enhancement
       Dim TraceId As Integer
       Try
-        TraceId = cSPI.SPIEnter(ModuleName & ".Expand_Click", SPIBase.EnterExitTraceLevels.Normal)
+        TraceId = cSPI.MELRADEXEnter(ModuleName & ".Expand_Click", MELRADEXBase.EnterExitTraceLevels.Normal)
 
         If m_ProcessingGetSqlServer Then Exit Sub
 
         Dim DesiredPath As String = txtPath.Text
-        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"Will attempt to expand to {DesiredPath}", True, True)
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Will attempt to expand to {DesiredPath}", True, True)
         If String.IsNullOrEmpty(DesiredPath) Then Exit Sub
         ' "|" and "%" mark paths that contain wildcards or environment variables. Such paths
         ' cannot be matched against real tree nodes.
@@ -1967,7 +1967,7 @@ Namespace SyncDesktop
         g_WPFThemes.DebugNotify(ex, Me, "", "")
       Finally
         BusyMessage = ""
-        cSPI.SPIExit(TraceId)
+        cSPI.MELRADEXExit(TraceId)
       End Try
     End Sub
     Private Function FindShellObj(ByVal DesiredPath As String, ByVal StartingRoot As ShellObject) As ShellObject
@@ -2097,7 +2097,7 @@ Namespace SyncDesktop
     Private Sub ShellObj_PropertyChanged(ByVal sender As Object, ByVal e As PropertyChangedEventArgs)
       Dim TraceId As Integer
       Try
-        TraceId = cSPI.SPIEnter(ModuleName & ".ShellObj_PropertyChanged", SPIBase.EnterExitTraceLevels.Normal)
+        TraceId = cSPI.MELRADEXEnter(ModuleName & ".ShellObj_PropertyChanged", MELRADEXBase.EnterExitTraceLevels.Normal)
         If e.PropertyName.ToLower <> "ischecked" Then Exit Sub
 
         Dim CheckObj As ShellObject = DirectCast(sender, ShellObject)
@@ -2177,7 +2177,7 @@ Namespace SyncDesktop
         g_WPFThemes.DebugNotify(ex, Me, "", "")
       Finally
         m_InternallyUpdatingCheckState = False
-        cSPI.SPIExit(TraceId)
+        cSPI.MELRADEXExit(TraceId)
       End Try
 
     End Sub
@@ -2247,7 +2247,7 @@ Namespace SyncDesktop
       Try
         If comboSourceAuthOption.SelectedItem IsNot Nothing Then
           ' SQL authentication disables the change-logon button. Any other type enables it.
-          If DirectCast(comboSourceAuthOption.SelectedItem, DBAuthItem).TypeCode = SPIEnums.SQL_DBAuthenticationCodes.SQLAuthentication Then
+          If DirectCast(comboSourceAuthOption.SelectedItem, DBAuthItem).TypeCode = MELRADEXEnums.SQL_DBAuthenticationCodes.SQLAuthentication Then
             cmdChangeLogon.IsEnabled = False
           Else
             cmdChangeLogon.IsEnabled = True

@@ -5,9 +5,9 @@ Imports System.Windows.Controls
 Imports System.Windows.Media.Animation
 Imports ZendaTec
 Imports SPILicenseLib.SPILicense
-Imports QuaroTo.SPIServerSet
+Imports QuaroTo.MELRADEXServerSet
 Imports LandaRia
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports ElvaVo
 Imports ElvaVo.FilePath
 Imports ElvaVo.WinAPIs
@@ -24,7 +24,7 @@ Imports SyncObjSecurityLib.SyncObjSecurity.SyncObjectSecurityOptions
 Imports ValriRiaLib
 Imports ValriRiaLib.ValriRia
 Imports SPIComServiceSetLib
-Imports SPIComServiceSetLib.SPIComServiceSet
+Imports SPIComServiceSetLib.MELRADEXComServiceSet
 
 Namespace SyncDesktop
 ''' <summary>
@@ -334,7 +334,7 @@ Public Class DesktopRuleWrapper
         Dim lTrace As Integer
         Try
             ' SPIExit in Finally always pairs with this enter, even when the constructor throws.
-            lTrace = cSPI.SPIEnter(ModuleName & "." & MethodBase.GetCurrentMethod.Name)
+            lTrace = cSPI.MELRADEXEnter(ModuleName & "." & MethodBase.GetCurrentMethod.Name)
 
             m_RuleItem = RuleItem
             FolderType = TreeObjectType.RuleWrapper
@@ -353,7 +353,7 @@ Public Class DesktopRuleWrapper
             SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cSPI.SPIExit(lTrace)
+            cSPI.MELRADEXExit(lTrace)
         End Try
     End Sub
     Public ReadOnly Property RuleItem As DesktopRuleItem

@@ -1,6 +1,6 @@
 Imports System.ComponentModel
 Imports LandaRia
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports ElvaVo
 Imports QuaroTo
 Imports ZendaTec
@@ -46,7 +46,7 @@ Public Class ConnectionItem
     Public Sub New(Connection As QuaroTo.ConnectionItem, ParentDesktopFolder As DesktopFolder, ParentFolder As TreeObjectItem, ParentServer As ServerItem)
         Dim lLevel As Int32
         Try
-            lLevel = cSPI.SPIEnter(ModuleName + "." + System.Reflection.MethodBase.GetCurrentMethod().Name, SPIBase.EnterExitTraceLevels.Function)
+            lLevel = cSPI.MELRADEXEnter(ModuleName + "." + System.Reflection.MethodBase.GetCurrentMethod().Name, MELRADEXBase.EnterExitTraceLevels.Function)
             FolderType = TreeObjectType.Connection
             AgentConnection = Connection
             Me.ParentDesktopFolder = ParentDesktopFolder
@@ -57,7 +57,7 @@ Public Class ConnectionItem
             IsSqlProtectionObject = ParentDesktopFolder.IsSqlProtectionObject
             IsSyncEndpointObject = ParentDesktopFolder.IsSyncEndpointObject
             Permissions = ParentDesktopFolder.Permissions
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(AgentConnection.ToString, True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(AgentConnection.ToString, True, True)
             SetUIProperties()
             ' Tree path is "C" plus the connection id, e.g. id 12 gives "C12".
             PathName = "C" & Connection.AgentConnectionsRow.ConnectionId.ToString
@@ -68,14 +68,14 @@ Public Class ConnectionItem
             SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPIExit(lLevel)
+            cSPI.MELRADEXExit(lLevel)
         End Try
     End Sub
 
     Public Sub New(ParentDesktopFolder As DesktopFolder, ParentFolder As TreeObjectItem, ParentServer As ServerItem)
         Dim lLevel As Int32
         Try
-            lLevel = cSPI.SPIEnter(ModuleName + "." + System.Reflection.MethodBase.GetCurrentMethod().Name, SPIBase.EnterExitTraceLevels.Function)
+            lLevel = cSPI.MELRADEXEnter(ModuleName + "." + System.Reflection.MethodBase.GetCurrentMethod().Name, MELRADEXBase.EnterExitTraceLevels.Function)
             FolderType = TreeObjectType.Connection
             ' Wizard items start with no connection; RunWizard creates one on its first call.
             AgentConnection = Nothing
@@ -92,7 +92,7 @@ Public Class ConnectionItem
             SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPIExit(lLevel)
+            cSPI.MELRADEXExit(lLevel)
         End Try
     End Sub
 
@@ -271,11 +271,11 @@ Public Class ConnectionItem
         End Get
     End Property
 
-    Public ReadOnly Property AvailableServers As List(Of SPIServerItem)
+    Public ReadOnly Property AvailableServers As List(Of MELRADEXServerItem)
         Get
             ' The source agent itself, agents not running, and agents with no configs cannot be
             ' destinations.
-            Return (From s As SPIServerItem In Globals.ServerSet.Servers Where s.ServerId <> SourceAgentId AndAlso s.AgentRunning AndAlso s.AgentConfigs.Count > 0 _
+            Return (From s As MELRADEXServerItem In Globals.ServerSet.Servers Where s.ServerId <> SourceAgentId AndAlso s.AgentRunning AndAlso s.AgentConfigs.Count > 0 _
                     Order By s.ServerName Select s).ToList
         End Get
     End Property
@@ -302,7 +302,7 @@ Public Class ConnectionItem
     Public Overrides Sub ApplyUpdates(Optional ByVal PassedContext As SureSyncEntities = Nothing)
         Dim lLevel As Int32
         Try
-            lLevel = cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name, SPIBase.EnterExitTraceLevels.Function)
+            lLevel = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name, MELRADEXBase.EnterExitTraceLevels.Function)
             ' None validates every page, not just one tab.
             ValidateInput(UIPropertyTabs.None)
             If HasErrors Then
@@ -322,8 +322,8 @@ Public Class ConnectionItem
                     .Flags = 0
                     If m_AsWizard Then .Flags = ObjectChange.ObjChangeFlags.WizardCreated
                     .FolderId = ParentDesktopFolder.DesktopFolderId
-                    .NextExecution = SPIBase.DBDateZero
-                    .PropertyType = SPIEnums.PropertyPageTypes.Connection
+                    .NextExecution = MELRADEXBase.DBDateZero
+                    .PropertyType = MELRADEXEnums.PropertyPageTypes.Connection
                     .RelationId = 0
                     .RuleNumber = 0
                     .ScheduleId = 0
@@ -348,7 +348,7 @@ Public Class ConnectionItem
             ' save.
             Globals.g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(lLevel)
+            cSPI.MELRADEXExit(lLevel)
         End Try
     End Sub
 
@@ -379,7 +379,7 @@ Public Class ConnectionItem
         Dim lLevel As Int32
         Dim lStatus As Boolean = False
         Try
-            lLevel = cSPI.SPIEnter(ModuleName & ".DeleteItem", SPIBase.EnterExitTraceLevels.Function)
+            lLevel = cSPI.MELRADEXEnter(ModuleName & ".DeleteItem", MELRADEXBase.EnterExitTraceLevels.Function)
             If ForceDelete OrElse Globals.g_WPFThemes.DisplayConfirm("Are you sure you want to delete this connection? " & _
                     " The change will be immediately saved in the database. ") Then
                 ' Order matters: the connection is removed from the parent's list and deleted
@@ -399,8 +399,8 @@ Public Class ConnectionItem
                     .Flags = 0
                     .Flags = ObjectChange.ObjChangeFlags.Deleted
                     .FolderId = DesktopFolderId
-                    .NextExecution = SPIBase.DBDateZero
-                    .PropertyType = SPIEnums.PropertyPageTypes.Schedule
+                    .NextExecution = MELRADEXBase.DBDateZero
+                    .PropertyType = MELRADEXEnums.PropertyPageTypes.Schedule
                     .RelationId = 0
                     .RuleNumber = 0
                     .ScheduleId = 0
@@ -412,7 +412,7 @@ Public Class ConnectionItem
         Catch ex As Exception
             Globals.g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(lLevel)
+            cSPI.MELRADEXExit(lLevel)
         End Try
         Return lStatus
     End Function
@@ -422,7 +422,7 @@ Public Class ConnectionItem
         Dim lReturn As Object = Nothing
         Dim lDone As Boolean
         Try
-            lLevel = cSPI.SPIEnter(ModuleName & ".RunWizard", SPIBase.EnterExitTraceLevels.Function)
+            lLevel = cSPI.MELRADEXEnter(ModuleName & ".RunWizard", MELRADEXBase.EnterExitTraceLevels.Function)
             WizNav.HasErrors = False
             lDone = False
             ' Created on the first call, with the parent server as source and an empty config id.
@@ -549,7 +549,7 @@ Public Class ConnectionItem
             Globals.g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(lLevel)
+            cSPI.MELRADEXExit(lLevel)
         End Try
         Return lReturn
     End Function
@@ -557,7 +557,7 @@ Public Class ConnectionItem
     Protected Overrides Sub SetOriginalValues(Optional ByVal IsNewItem As Boolean = False, Optional RaiseChangeEvents As Boolean = False)
         Dim lLevel As Int32
         Try
-            lLevel = cSPI.SPIEnter(ModuleName & ".SetOriginalValues", SPIBase.EnterExitTraceLevels.Function)
+            lLevel = cSPI.MELRADEXEnter(ModuleName & ".SetOriginalValues", MELRADEXBase.EnterExitTraceLevels.Function)
             ' Nothing else is snapshotted, per the note below; HasChanges comes from the
             ' connection object.
             m_OriginalHash.Clear()
@@ -572,7 +572,7 @@ Public Class ConnectionItem
             Globals.g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(lLevel)
+            cSPI.MELRADEXExit(lLevel)
         End Try
     End Sub
 
@@ -683,7 +683,7 @@ Public Class ConnectionItem
     Public Sub TestThisConnection()
         Dim lLevel As Int32
         Try
-            lLevel = cSPI.SPIEnter(ModuleName & ".TestConnection", SPIBase.EnterExitTraceLevels.Function)
+            lLevel = cSPI.MELRADEXEnter(ModuleName & ".TestConnection", MELRADEXBase.EnterExitTraceLevels.Function)
             ' Only the servers page is checked; the throttling settings are not needed for the
             ' test.
             ValidateInput(UIPropertyTabs.ConnectionServers)
@@ -722,7 +722,7 @@ Public Class ConnectionItem
         Catch ex As Exception
             Globals.g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(lLevel)
+            cSPI.MELRADEXExit(lLevel)
         End Try
     End Sub
 End Class

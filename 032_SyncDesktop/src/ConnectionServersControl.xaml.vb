@@ -34,7 +34,7 @@ Public Class ConnectionServersControl
     Private Sub btnTestConnection_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles btnTestConnection.Click
         Dim traceId As Integer
         Try
-            traceId = MELRADEXCommonSource.cMELRADEX.MELRADEXEnter(ModuleName & ".btnTestConnection_Click", LandaRia.MELRADEXBase.EnterExitTraceLevels.Level1)
+            traceId = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & ".btnTestConnection_Click", LandaRia.MELRADEXBase.EnterExitTraceLevels.Level1)
             ' DataContext must be a ConnectionItem. Any other type, or Nothing, throws here, and
             ' the Catch below reports it instead of letting it escape the click handler.
             CType(DataContext,ConnectionItem).TestThisConnection()
@@ -44,7 +44,7 @@ Public Class ConnectionServersControl
         Finally
             ' Exit runs in Finally so every traced Enter gets its matching Exit, even when the
             ' connection test throws.
-            MELRADEXCommonSource.cMELRADEX.MELRADEXExit(traceId)
+            SPICommonSource.cSPI.MELRADEXExit(traceId)
         End Try
 
     End Sub

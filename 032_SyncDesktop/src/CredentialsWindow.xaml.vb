@@ -75,7 +75,7 @@ Partial Public Class CredentialsWindow
         GetCredentials = ""
         Register1 = ""
         Try
-            hEvent = cSPI.SPIEnter(ModuleName & ".GetCredentials", SPIBase.EnterExitTraceLevels.Detailed)
+            hEvent = cSPI.MELRADEXEnter(ModuleName & ".GetCredentials", MELRADEXBase.EnterExitTraceLevels.Detailed)
             If ObjectType = TreeObjectItem.TreeObjectType.Server Then
                 ServerPanel.Visibility = Windows.Visibility.Visible
                 CertFindTypes.Add(New CertFindType With {.FindTypeName = SPI_Msg(6559), .FindDescription = SPI_Msg(6560), .FindType = X509Security.X509FindType.FindByThumbprint})
@@ -122,7 +122,7 @@ Partial Public Class CredentialsWindow
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(hEvent)
+            cSPI.MELRADEXExit(hEvent)
         End Try
     End Function
 
@@ -131,19 +131,19 @@ Partial Public Class CredentialsWindow
         Dim hEvent As Integer
 
         Try
-            hEvent = cSPI.SPIEnter(ModuleName & ".cmdCancel_Click", SPIBase.EnterExitTraceLevels.Detailed)
+            hEvent = cSPI.MELRADEXEnter(ModuleName & ".cmdCancel_Click", MELRADEXBase.EnterExitTraceLevels.Detailed)
             DialogResult = False
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(hEvent)
+            cSPI.MELRADEXExit(hEvent)
         End Try
     End Sub
     Private Sub cmdSave_Click(sender As Object, e As RoutedEventArgs) Handles cmdSave.Click
         Dim hEvent As Integer
 
         Try
-            hEvent = cSPI.SPIEnter(ModuleName & ".cmdSave_Click", SPIBase.EnterExitTraceLevels.Detailed)
+            hEvent = cSPI.MELRADEXEnter(ModuleName & ".cmdSave_Click", MELRADEXBase.EnterExitTraceLevels.Detailed)
 
             ' The trimmed values are written back, so the comparison and the encryption both use
             ' them. Leading or trailing spaces in a password are never kept.
@@ -163,13 +163,13 @@ Partial Public Class CredentialsWindow
                 g_WPFThemes.DisplayAlert(SPI_Msg(6576) & SPI_Msg(6577), Me)
                 Exit Sub
             End If
-            m_EncryptedUserName = SPICrypto.Symmetric.TranslateTo(txtUserName.Text, SPIEnums.eSPICryptoInterfaceAssets.EncryptEncryptOK)
-            m_EncryptedPassword = SPICrypto.Symmetric.TranslateTo(txtPassword.Password, SPIEnums.eSPICryptoInterfaceAssets.EncryptDecryptOK)
+            m_EncryptedUserName = SPICrypto.Symmetric.TranslateTo(txtUserName.Text, MELRADEXEnums.eSPICryptoInterfaceAssets.EncryptEncryptOK)
+            m_EncryptedPassword = SPICrypto.Symmetric.TranslateTo(txtPassword.Password, MELRADEXEnums.eSPICryptoInterfaceAssets.EncryptDecryptOK)
             DialogResult = True
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(hEvent)
+            cSPI.MELRADEXExit(hEvent)
         End Try
     End Sub
 
@@ -180,7 +180,7 @@ Partial Public Class CredentialsWindow
         Dim hEvent As Integer
 
         Try
-            hEvent = cSPI.SPIEnter(ModuleName & ".comboCertFindType_SelectionChanged", SPIBase.EnterExitTraceLevels.Detailed)
+            hEvent = cSPI.MELRADEXEnter(ModuleName & ".comboCertFindType_SelectionChanged", MELRADEXBase.EnterExitTraceLevels.Detailed)
 
             If comboCertFindType.SelectedValue IsNot Nothing AndAlso CInt(comboCertFindType.SelectedValue) = X509Security.X509FindType.FindByTimeNotYetValid Then
                 panelMatchValue.Visibility = Windows.Visibility.Hidden
@@ -191,7 +191,7 @@ Partial Public Class CredentialsWindow
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(hEvent)
+            cSPI.MELRADEXExit(hEvent)
         End Try
     End Sub
 
@@ -199,7 +199,7 @@ Partial Public Class CredentialsWindow
         Dim hEvent As Integer
 
         Try
-            hEvent = cSPI.SPIEnter(ModuleName & ".CredentialsWindow_Loaded", SPIBase.EnterExitTraceLevels.Detailed)
+            hEvent = cSPI.MELRADEXEnter(ModuleName & ".CredentialsWindow_Loaded", MELRADEXBase.EnterExitTraceLevels.Detailed)
             g_WPFThemes.SetWindowToTheme(Me)
             g_WPFThemes.SetPanelToTheme(panelPage)
             g_WPFThemes.SetPanelToTheme(panelServerInfo)
@@ -216,7 +216,7 @@ Partial Public Class CredentialsWindow
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(hEvent)
+            cSPI.MELRADEXExit(hEvent)
         End Try
     End Sub
 

@@ -1,8 +1,8 @@
 Imports System.Windows
 Imports System.Data.Entity
 Imports SyncObjSecurityLib
-Imports LandaRia.SPI_Common
-Imports ElvaVo.SPIEnums
+Imports LandaRia.MELRADEX_Common
+Imports ElvaVo.MELRADEXEnums
 Imports SPIStdBaseWLib
 Imports SPIStdBaseWLib.SPIBaseW
 Imports GalbeTec.ctlPropertiesWPF
@@ -75,7 +75,7 @@ Public Class DesktopFolder
                 FolderName = "Computers"
             End If
             ModuleName = String.Format("DesktopFolder[{0}]", FolderName)
-            EnterLevel = cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name)
+            EnterLevel = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name)
             m_AsWizard = AsWizard
             Me.ParentDesktopFoldersSet = ParentFolderSet
             If IsComputerRoot Then
@@ -90,8 +90,8 @@ Public Class DesktopFolder
                 End If
                 'Add in default security to this folder.
                 If SecurityItems.Count = 0 Then
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg("Adding default security. ", True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("Adding default security. ", True)
                     End If
                     cObjSecurity.CreateDefaultSecurityForFolder(m_DesktopFoldersRow)
                     LoadSecurity(False, 0, 0)
@@ -112,7 +112,7 @@ Public Class DesktopFolder
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(EnterLevel)
+            cSPI.MELRADEXExit(EnterLevel)
         End Try
 
     End Sub
@@ -129,12 +129,12 @@ Public Class DesktopFolder
         Try
 
             ModuleName = String.Format("DesktopFolder[{0}]", row.FolderName)
-            EnterLevel = cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name)
+            EnterLevel = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name)
             Me.ParentDesktopFoldersSet = ParentFolderSet
             'Set the Row that this object contains, so it can be used for many operations. 
             m_DesktopFoldersRow = row
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(m_DesktopFoldersRow.ToString, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(m_DesktopFoldersRow.ToString, True)
             End If
             'There are no Properties to display for this object. 
             FolderType = TreeObjectType.Root
@@ -173,7 +173,7 @@ Public Class DesktopFolder
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(EnterLevel)
+            cSPI.MELRADEXExit(EnterLevel)
         End Try
 
     End Sub
@@ -305,7 +305,7 @@ Public Class DesktopFolder
         Dim EnterLevel As Integer
         Dim AllJobsSchedule As DesktopScheduleItem = Nothing
         Try
-            EnterLevel = cSPI.SPIEnter(ModuleName & ".GetScheduleItem")
+            EnterLevel = cSPI.MELRADEXEnter(ModuleName & ".GetScheduleItem")
             'Look in the Monitors and Schedules folders. 
             If Me.SchedulesSystemFolder IsNot Nothing Then
                 ' The Schedules folder is searched before Monitors, so the first match there wins.
@@ -330,7 +330,7 @@ Public Class DesktopFolder
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(EnterLevel)
+            cSPI.MELRADEXExit(EnterLevel)
         End Try
         Return AllJobsSchedule
 
@@ -340,9 +340,9 @@ Public Class DesktopFolder
         Dim EnterLevel As Integer
         Dim FoundRelationItem As DesktopJobItem = Nothing
         Try
-            EnterLevel = cSPI.SPIEnter(ModuleName & ".GetRelationItem")
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(String.Format("Searching for JobId={0} in Folder {1}", _
+            EnterLevel = cSPI.MELRADEXEnter(ModuleName & ".GetRelationItem")
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("Searching for JobId={0} in Folder {1}", _
                                                       RelId, Me.ObjectName), True)
             End If
 
@@ -370,7 +370,7 @@ Public Class DesktopFolder
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(EnterLevel)
+            cSPI.MELRADEXExit(EnterLevel)
         End Try
         Return FoundRelationItem
 
@@ -390,9 +390,9 @@ Public Class DesktopFolder
         Dim EnterLevel As Integer
         Dim ChangeReturn As TreeObjectItem = Nothing
         Try
-            EnterLevel = cSPI.SPIEnter(ModuleName & ".UpdateFolderItem")
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(String.Format("DesktopFolderId={0}, FolderName={1}", Me.DesktopFolderId, Me.ObjectName) & Environment.NewLine & ObjectChange.ToString, True)
+            EnterLevel = cSPI.MELRADEXEnter(ModuleName & ".UpdateFolderItem")
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("DesktopFolderId={0}, FolderName={1}", Me.DesktopFolderId, Me.ObjectName) & Environment.NewLine & ObjectChange.ToString, True)
             End If
             If ObjectChange.PropertyType = PropertyPageTypes.AttributesGeneral Then
                 ' The row is re-read only when the change names a folder id above 0. Otherwise the
@@ -453,8 +453,8 @@ Public Class DesktopFolder
                                                                     Where r.ScheduleId = ObjectChange.ScheduleId _
                                                                     Select r).FirstOrDefault, "NewSchedRow")
                             If NewSchedRow Is Nothing Then
-                                If cSPI.cSPILog.LogIsActive Then
-                                    cSPI.cSPILog.InsertMsg(String.Format("Unable to locate ScheduleRow for SchedId={0}, after creation.", ObjectChange.ScheduleId), True)
+                                If cSPI.cMELRADEXLog.LogIsActive Then
+                                    cSPI.cMELRADEXLog.InsertMsg(String.Format("Unable to locate ScheduleRow for SchedId={0}, after creation.", ObjectChange.ScheduleId), True)
                                 End If
                                 Return ChangeReturn
                             End If
@@ -582,7 +582,7 @@ Public Class DesktopFolder
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(EnterLevel)
+            cSPI.MELRADEXExit(EnterLevel)
         End Try
         Return ChangeReturn
     End Function
@@ -597,7 +597,7 @@ Public Class DesktopFolder
         Dim EnterLevel As Integer
         Dim Content As Object = Nothing
         Try
-            EnterLevel = cSPI.SPIEnter(ModuleName & ".RunWizard")
+            EnterLevel = cSPI.MELRADEXEnter(ModuleName & ".RunWizard")
             WizNav.HasErrors = False
             'The user running the wizard gets full permissions.
             Permissions = CType(20543, PermissionGrantedFlags)
@@ -687,7 +687,7 @@ Public Class DesktopFolder
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(EnterLevel)
+            cSPI.MELRADEXExit(EnterLevel)
         End Try
 
         Return Content
@@ -697,7 +697,7 @@ Public Class DesktopFolder
     Private Sub CreateComputerRootFolder()
         Dim EnterLevel As Integer
         Try
-            EnterLevel = cSPI.SPIEnter(ModuleName & ".CreateComputerRootFolder")
+            EnterLevel = cSPI.MELRADEXEnter(ModuleName & ".CreateComputerRootFolder")
             'This gets the ComputerFolder Id value, and returns it, if it exists.
             g_ComputersFolderId = cSyncDBAccess.ControlValueGet("ComputerFolderId", 0)
             If g_ComputersFolderId = 0 Then
@@ -752,7 +752,7 @@ Public Class DesktopFolder
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(EnterLevel)
+            cSPI.MELRADEXExit(EnterLevel)
         End Try
     End Sub
     ''' <summary>
@@ -766,7 +766,7 @@ Public Class DesktopFolder
         Dim FolderName As String
         Dim Success As Boolean = False
         Try
-            EnterLevel = cSPI.SPIEnter(ModuleName & ".CreateDesktopFolder")
+            EnterLevel = cSPI.MELRADEXEnter(ModuleName & ".CreateDesktopFolder")
             'Get the next Desktop Folder Id. 
             'This function increments the FolderId by 1. 
             DesktopFolderId = CInt(cSyncDBAccess.ControlNumIncrement("FolderId", 1))
@@ -846,7 +846,7 @@ Public Class DesktopFolder
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(EnterLevel)
+            cSPI.MELRADEXExit(EnterLevel)
         End Try
         Return Success
     End Function
@@ -885,7 +885,7 @@ Public Class DesktopFolder
         Try
             m_ObjectName = m_DesktopFoldersRow.FolderName
             ModuleName = String.Format("DesktopScheduleItem[{0}]", m_ObjectName)
-            EnterLevel = cSPI.SPIEnter(ModuleName & ".SetOriginalValues")
+            EnterLevel = cSPI.MELRADEXEnter(ModuleName & ".SetOriginalValues")
             ' Clearing both hashes drops any pending user edits. Each value is cached only after
             ' its field has been set from the row.
             m_OriginalHash.Clear()
@@ -908,7 +908,7 @@ Public Class DesktopFolder
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(EnterLevel)
+            cSPI.MELRADEXExit(EnterLevel)
         End Try
     End Sub
 
@@ -937,7 +937,7 @@ Public Class DesktopFolder
         Dim UpdateNeeded As Boolean
         Dim EntityContext As SyncSQLDBLib.SureSyncEntities = PassedContext
         Try
-            EnterLevel = cSPI.SPIEnter(ModuleName & ".ApplyUpdates")
+            EnterLevel = cSPI.MELRADEXEnter(ModuleName & ".ApplyUpdates")
             ' A deleted folder is never written again.
             If IsDeleted Then Exit Sub
             'First validate any changes to the current property.
@@ -992,8 +992,8 @@ Public Class DesktopFolder
                     m_DesktopFoldersRow.AlterDate = DateTime.UtcNow
                     m_DesktopFoldersRow.AlterUser = UserAndMachineNames
                     UpdateNeeded = True
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg("Adding: " & m_DesktopFoldersRow.ToString, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("Adding: " & m_DesktopFoldersRow.ToString, True)
                     End If
                     'The attach only occurs when the user makes changes. 
                 ElseIf Me.HasChanges Then
@@ -1003,8 +1003,8 @@ Public Class DesktopFolder
                     m_DesktopFoldersRow.AlterDate = DateTime.UtcNow
                     m_DesktopFoldersRow.AlterUser = UserAndMachineNames
                     UpdateNeeded = True
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg("Updating: " & m_DesktopFoldersRow.ToString, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("Updating: " & m_DesktopFoldersRow.ToString, True)
                     End If
                 End If
             End If
@@ -1053,7 +1053,7 @@ Public Class DesktopFolder
                 EntityContext.Dispose()
             End If
             RaiseHasChanges()
-            cSPI.SPIExit(EnterLevel)
+            cSPI.MELRADEXExit(EnterLevel)
         End Try
     End Sub
 
@@ -1120,7 +1120,7 @@ Public Class DesktopFolder
     Public Overrides Sub CancelUpdates()
         Dim EnterLevel As Integer
         Try
-            EnterLevel = cSPI.SPIEnter(ModuleName & ".CancelUpdates")
+            EnterLevel = cSPI.MELRADEXEnter(ModuleName & ".CancelUpdates")
             MyBase.CancelUpdates()
             ' If there is no row, there is nothing to reload. Otherwise the row is read again from
             ' the database, and it becomes Nothing if the folder no longer exists there.
@@ -1137,7 +1137,7 @@ Public Class DesktopFolder
             g_WPFThemes.DebugNotify(ex)
         Finally
             RaiseHasChanges()
-            cSPI.SPIExit(EnterLevel)
+            cSPI.MELRADEXExit(EnterLevel)
         End Try
     End Sub
 
@@ -1146,7 +1146,7 @@ Public Class DesktopFolder
         Dim EnterLevel As Integer
         Dim Success As Boolean = False
         Try
-            EnterLevel = cSPI.SPIEnter(ModuleName & ".DeleteItem")
+            EnterLevel = cSPI.MELRADEXEnter(ModuleName & ".DeleteItem")
 
             'Check to make sure we are not deleting the Root group folder. 
             If (Me.IsSqlProtectionObject AndAlso Me.DesktopFolderId = g_SQLRootFolderId) OrElse _
@@ -1369,8 +1369,8 @@ DeleteFolder:
                 'Now delete the Desktop folder object. 
                 EntityContext.DesktopFolders.Attach(m_DesktopFoldersRow)
                 EntityContext.DesktopFolders.Remove(m_DesktopFoldersRow)
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg("Deleting: " & m_DesktopFoldersRow.ToString, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg("Deleting: " & m_DesktopFoldersRow.ToString, True)
                 End If
                 cSyncDBAccess.SaveChanges(EntityContext)
                 Me.IsDeleted = True
@@ -1421,7 +1421,7 @@ DeleteFolder:
                 End If
             End If
             RaiseHasChanges()
-            cSPI.SPIExit(EnterLevel)
+            cSPI.MELRADEXExit(EnterLevel)
         End Try
 
         Return Success
@@ -1435,7 +1435,7 @@ DeleteFolder:
         Dim EnterLevel As Integer
         Dim NextSecurityId As Integer = 0
         Try
-            EnterLevel = cSPI.SPIEnter(ModuleName & ".NextSecurityId")
+            EnterLevel = cSPI.MELRADEXEnter(ModuleName & ".NextSecurityId")
             Using EntityContext As SyncSQLDBLib.SureSyncEntities = cSyncDBAccess.CreateDBContext(System.Data.IsolationLevel.ReadCommitted)
                 Dim HighestSecurityId As Integer = EntityHelper.ExecuteLinqQuery(Of Integer) _
                         (Function() (From r In EntityContext.SecurityDefns.AsNoTracking _
@@ -1457,7 +1457,7 @@ DeleteFolder:
             SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPIExit(EnterLevel)
+            cSPI.MELRADEXExit(EnterLevel)
         End Try
         Return NextSecurityId
     End Function
@@ -1515,7 +1515,7 @@ DeleteFolder:
     Private Sub LoadMonitorsForEndpoint()
         Dim EnterLevel As Integer
         Try
-            EnterLevel = cSPI.SPIEnter(ModuleName & ".LoadMonitorsForEndpoint")
+            EnterLevel = cSPI.MELRADEXEnter(ModuleName & ".LoadMonitorsForEndpoint")
 
             Using EntityContext As SyncSQLDBLib.SureSyncEntities = cSyncDBAccess.CreateDBContext(System.Data.IsolationLevel.ReadCommitted)
                 ' Every schedule whose DesktopFolderId is this folder becomes a child. No rows
@@ -1533,7 +1533,7 @@ DeleteFolder:
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(EnterLevel)
+            cSPI.MELRADEXExit(EnterLevel)
         End Try
     End Sub
 
@@ -1541,7 +1541,7 @@ DeleteFolder:
     Private Sub LoadSchedulesForSQL()
         Dim EnterLevel As Integer
         Try
-            EnterLevel = cSPI.SPIEnter(ModuleName & ".LoadSchedulesForSQL")
+            EnterLevel = cSPI.MELRADEXEnter(ModuleName & ".LoadSchedulesForSQL")
             Using EntityContext As SyncSQLDBLib.SureSyncEntities = cSyncDBAccess.CreateDBContext(System.Data.IsolationLevel.ReadCommitted)
                 Dim SchedRows As List(Of SyncSQLDBLib.Schedule) = EntityHelper.ExecuteLinqQuery(Of List(Of SyncSQLDBLib.Schedule)) _
                                             (Function() (From r In EntityContext.Schedules.AsNoTracking _
@@ -1556,14 +1556,14 @@ DeleteFolder:
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(EnterLevel)
+            cSPI.MELRADEXExit(EnterLevel)
         End Try
     End Sub
 
     Private Sub LoadLogReceivers()
         Dim EnterLevel As Integer
         Try
-            EnterLevel = cSPI.SPIEnter(ModuleName & ".LoadLogReceivers")
+            EnterLevel = cSPI.MELRADEXEnter(ModuleName & ".LoadLogReceivers")
             Using EntityContext As SyncSQLDBLib.SureSyncEntities = cSyncDBAccess.CreateDBContext(System.Data.IsolationLevel.ReadCommitted)
                 Dim SchedRows As List(Of SyncSQLDBLib.Schedule) = EntityHelper.ExecuteLinqQuery(Of List(Of SyncSQLDBLib.Schedule)) _
                                             (Function() (From r In EntityContext.Schedules.AsNoTracking _
@@ -1578,7 +1578,7 @@ DeleteFolder:
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(EnterLevel)
+            cSPI.MELRADEXExit(EnterLevel)
         End Try
     End Sub
     ''' <summary>
@@ -1589,8 +1589,8 @@ DeleteFolder:
     Public Sub UpdateServers(ByVal ObjectChange As ZendaTec.ObjectChange)
         Dim EnterLevel As Integer
         Try
-            EnterLevel = cSPI.SPIEnter(ModuleName & ".UpdateServers")
-            Dim UpdateObject As QuaroTo.SPIServerItem = (From s As QuaroTo.SPIServerItem In ServerSet.Servers _
+            EnterLevel = cSPI.MELRADEXEnter(ModuleName & ".UpdateServers")
+            Dim UpdateObject As QuaroTo.MELRADEXServerItem = (From s As QuaroTo.MELRADEXServerItem In ServerSet.Servers _
                                                     Where s.ServerId = ObjectChange.ServerId _
                                                     Select s).FirstOrDefault
             ' A server that is already known is treated as an update even if the record asks for
@@ -1642,7 +1642,7 @@ DeleteFolder:
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(EnterLevel)
+            cSPI.MELRADEXExit(EnterLevel)
         End Try
     End Sub
 
@@ -1654,7 +1654,7 @@ DeleteFolder:
     Public Sub UpdateLogReceivers(ByVal ObjChange As ZendaTec.ObjectChange)
         Dim EnterLevel As Integer
         Try
-            EnterLevel = cSPI.SPIEnter(ModuleName & ".UpdateLogReceivers")
+            EnterLevel = cSPI.MELRADEXEnter(ModuleName & ".UpdateLogReceivers")
             Dim LogSchedItem As LogReceiverItem = (From FolderItem As LogReceiverItem In FolderObjects _
                                                             Where FolderItem.ScheduleId = ObjChange.ScheduleId).FirstOrDefault
             ' An existing log receiver handles the change itself. Otherwise its schedule row is
@@ -1674,8 +1674,8 @@ DeleteFolder:
                 ' If the schedule row is missing, the change is ignored, and a message is logged
                 ' only when logging is active.
                 If LogSchedRow Is Nothing Then
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(String.Format("Log receiver with schedule id {0} not found.  Update ignored.", ObjChange.ScheduleId), True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg(String.Format("Log receiver with schedule id {0} not found.  Update ignored.", ObjChange.ScheduleId), True)
                     End If
                     Exit Sub
                 End If
@@ -1687,14 +1687,14 @@ DeleteFolder:
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(EnterLevel)
+            cSPI.MELRADEXExit(EnterLevel)
         End Try
     End Sub
 
     Private Sub ReloadSecurityForAllChildren()
         Dim EnterLevel As Integer
         Try
-            EnterLevel = cSPI.SPIEnter(ModuleName & ".ReloadSecurityForAllChildren")
+            EnterLevel = cSPI.MELRADEXEnter(ModuleName & ".ReloadSecurityForAllChildren")
             If Me.IsSqlProtectionObject Then
                 For Each DOb As DesktopScheduleItem In FolderObjects
                     'We need to do this, so checks marks are correct, when displayed to the user. 
@@ -1747,7 +1747,7 @@ DeleteFolder:
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(EnterLevel)
+            cSPI.MELRADEXExit(EnterLevel)
         End Try
     End Sub
 #End Region

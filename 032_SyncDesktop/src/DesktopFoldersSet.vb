@@ -2,10 +2,10 @@ Imports WelreRix
 Imports ZendaTec
 Imports ZendaTec.ObjectChange
 Imports LandaRia
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports SPIStdBaseWLib
 Imports ElvaVo
-Imports ElvaVo.SPIEnums
+Imports ElvaVo.MELRADEXEnums
 Imports ElvaVo.SureSyncEnums
 Imports System.Collections.ObjectModel
 Imports System.Linq
@@ -109,7 +109,7 @@ Public Class DesktopFoldersSet
         '   Use the change record to determine what type of object has changed
         Dim EnterToken As Integer
         Try
-            EnterToken = cSPI.SPIEnter("DesktopFoldersSet.UpdateDesktopItem")
+            EnterToken = cSPI.MELRADEXEnter("DesktopFoldersSet.UpdateDesktopItem")
             ' An insert notice for a root folder that is already in the tree is turned into an
             ' update by clearing ocInsert. It then falls through to the normal handling below
             ' instead of adding a duplicate.
@@ -179,7 +179,7 @@ Public Class DesktopFoldersSet
 
                 Next
                 If DesktopFolder Is Nothing Then
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("No top folder found.")
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("No top folder found.")
                     Exit Sub
                 End If
 
@@ -245,7 +245,7 @@ Public Class DesktopFoldersSet
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(EnterToken)
+            cSPI.MELRADEXExit(EnterToken)
         End Try
     End Sub
 
@@ -266,7 +266,7 @@ Public Class DesktopFoldersSet
     Public Sub CreateNewDesktopFolder(ByVal IsSqlObject As Boolean, ByVal IsRootFolder As Boolean, ByVal IsEndpointObject As Boolean)
         Dim EnterToken As Integer
         Try
-            EnterToken = cSPI.SPIEnter("DesktopFoldersSet.CreateNewDesktopFolder")
+            EnterToken = cSPI.MELRADEXEnter("DesktopFoldersSet.CreateNewDesktopFolder")
             Dim NewDesktopFolder As New DesktopFolder(IsSqlObject, IsRootFolder, Me, True, IsEndpointObject, False)
             ' The wizard is modal. A cancelled wizard adds nothing to the tree.
             Dim Result = New WizardForm(NewDesktopFolder, False) With {.Owner = System.Windows.Application.Current.MainWindow}.ShowDialog()
@@ -277,7 +277,7 @@ Public Class DesktopFoldersSet
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(EnterToken)
+            cSPI.MELRADEXExit(EnterToken)
         End Try
     End Sub
     ''' <summary>
@@ -361,7 +361,7 @@ Public Class DesktopFoldersSet
         Dim theJob As DesktopJobItem = Nothing
         Dim EnterToken As Integer
         Try
-            EnterToken = cSPI.SPIEnter("DesktopFoldersSet.GetJobItem")
+            EnterToken = cSPI.MELRADEXEnter("DesktopFoldersSet.GetJobItem")
             Dim RelationItem As DesktopJobItem = Nothing
 
             For Each DesktopFolder As DesktopFolder In m_DesktopFoldersCollection
@@ -379,15 +379,15 @@ Public Class DesktopFoldersSet
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(EnterToken)
+            cSPI.MELRADEXExit(EnterToken)
         End Try
         Return theJob
     End Function
     Public Sub LoadDesktopFolders(ByVal SelectedTabType As MainWindow.SelectedTabType)
         Dim EnterToken As Integer
         Try
-            EnterToken = cSPI.SPIEnter("DesktopFoldersSet.LoadDesktopFolders")
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"SelectedTabType={SelectedTabType}")
+            EnterToken = cSPI.MELRADEXEnter("DesktopFoldersSet.LoadDesktopFolders")
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"SelectedTabType={SelectedTabType}")
             ' The whole tree is rebuilt on every call. Nodes held from a previous load are no
             ' longer in the collection.
             m_DesktopFoldersCollection.Clear()
@@ -499,7 +499,7 @@ Public Class DesktopFoldersSet
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(EnterToken)
+            cSPI.MELRADEXExit(EnterToken)
 
         End Try
 
@@ -517,7 +517,7 @@ Public Class DesktopFoldersSet
         Dim NewJobName As String
         Dim PastedWithSchedule As Boolean = False
         Try
-            EnterToken = cSPI.SPIEnter("DesktopFoldersSet.PasteJobItem")
+            EnterToken = cSPI.MELRADEXEnter("DesktopFoldersSet.PasteJobItem")
 
             Dim FromAction As String
             Dim FromJetPath As String
@@ -526,12 +526,12 @@ Public Class DesktopFoldersSet
             ' CopyParams is consumed one comma field per call in a fixed order: action, Jet path,
             ' source database name, source server. Whatever remains after the fourth field is the
             ' node tag key, and it supplies JobId.
-            FromAction = Trim(cSPI.SPI_ParseDelimitedString(CopyParams, ","))
-            FromJetPath = Trim(cSPI.SPI_ParseDelimitedString(CopyParams, ","))
-            FromSQLDBName = Trim(cSPI.SPI_ParseDelimitedString(CopyParams, ","))
-            FromSQLServer = Trim(cSPI.SPI_ParseDelimitedString(CopyParams, ","))
+            FromAction = Trim(cSPI.MELRADEX_ParseDelimitedString(CopyParams, ","))
+            FromJetPath = Trim(cSPI.MELRADEX_ParseDelimitedString(CopyParams, ","))
+            FromSQLDBName = Trim(cSPI.MELRADEX_ParseDelimitedString(CopyParams, ","))
+            FromSQLServer = Trim(cSPI.MELRADEX_ParseDelimitedString(CopyParams, ","))
             FromNodeTag.Key = CopyParams
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(
                 $"Action={FromAction}, FromJetPath='{FromJetPath}', FromSQLDBName={FromSQLDBName}, FromSQLServer={FromSQLServer}" & Environment.NewLine &
                 $"FromNodeTag.Key={FromNodeTag.Key}")
 
@@ -559,11 +559,11 @@ Public Class DesktopFoldersSet
                 .SQLFailoverPartner = "",
                 .SQLInstanceName = FromSQLServer
             }
-            Dim ex As SPIException
+            Dim ex As MELRADEXException
 
             ex = SourceSyncSQLDB.ValidateDB(SyncSQLDBLib.SyncSQLDB.ValidateDB_Options.vdoNormal, DbMRUItem, g_MainWindow)
             If ex IsNot Nothing Then
-                g_WPFThemes.DisplayAlert("The source database is invalid or cannot be accessed. " & Environment.NewLine & SPIException.SPI_ExceptionMessage(ex))
+                g_WPFThemes.DisplayAlert("The source database is invalid or cannot be accessed. " & Environment.NewLine & MELRADEXException.MELRADEX_ExceptionMessage(ex))
                 GoTo Exit_PasteJobItem
             End If
             ' Server and database names are compared case-insensitively. Only when the source is
@@ -675,7 +675,7 @@ Public Class DesktopFoldersSet
                         ' server itself, the resolved server id is reused for the agent.
                         Dim OutServerId As Integer = FindOrCreateServerRow(inRootPath.ServerId, SyncDBContext, SourceDBContext)
                         If OutServerId = 0 Then
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"Server not found for ServerId={inRootPath.ServerId:n0}")
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Server not found for ServerId={inRootPath.ServerId:n0}")
                             Continue For
                         End If
 
@@ -683,7 +683,7 @@ Public Class DesktopFoldersSet
                         If inRootPath.AgentId <> inRootPath.ServerId Then
                             OutAgentId = FindOrCreateServerRow(inRootPath.AgentId, SyncDBContext, SourceDBContext)
                             If OutAgentId = 0 Then
-                                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"Server not found for AgentId={inRootPath.AgentId:n0}")
+                                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Server not found for AgentId={inRootPath.AgentId:n0}")
                                 Continue For
                             End If
                         End If
@@ -904,7 +904,7 @@ Public Class DesktopFoldersSet
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Nothing, SPI_Msg(5283))
         Finally
-            cSPI.SPIExit(EnterToken)
+            cSPI.MELRADEXExit(EnterToken)
         End Try
 Exit_PasteJobItem:
         Return bReturn
@@ -916,17 +916,17 @@ Exit_PasteJobItem:
         Dim NewScheduleName As String
 
         Try
-            EnterToken = cSPI.SPIEnter("DesktopFoldersSet.CopyScheduleNode")
+            EnterToken = cSPI.MELRADEXEnter("DesktopFoldersSet.CopyScheduleNode")
 
             Dim FromAction As String
             Dim FromJetPath As String
             Dim FromSQLDBName As String
             Dim FromSQLServer As String
 
-            FromAction = Trim(cSPI.SPI_ParseDelimitedString(CopyParams, ","))
-            FromJetPath = Trim(cSPI.SPI_ParseDelimitedString(CopyParams, ","))
-            FromSQLDBName = Trim(cSPI.SPI_ParseDelimitedString(CopyParams, ","))
-            FromSQLServer = Trim(cSPI.SPI_ParseDelimitedString(CopyParams, ","))
+            FromAction = Trim(cSPI.MELRADEX_ParseDelimitedString(CopyParams, ","))
+            FromJetPath = Trim(cSPI.MELRADEX_ParseDelimitedString(CopyParams, ","))
+            FromSQLDBName = Trim(cSPI.MELRADEX_ParseDelimitedString(CopyParams, ","))
+            FromSQLServer = Trim(cSPI.MELRADEX_ParseDelimitedString(CopyParams, ","))
 
             FromNodeTag.Key = CopyParams
 
@@ -951,10 +951,10 @@ Exit_PasteJobItem:
                 .SQLFailoverPartner = "",
                 .SQLInstanceName = FromSQLServer
             }
-            Dim ex As SPIException
+            Dim ex As MELRADEXException
             ex = SourceSyncSQLDB.ValidateDB(SyncSQLDBLib.SyncSQLDB.ValidateDB_Options.vdoNormal, DbMRUItem, g_MainWindow)
             If ex IsNot Nothing Then
-                g_WPFThemes.DisplayAlert("The source database is invalid or cannot be accessed. " & Environment.NewLine & SPIException.SPI_ExceptionMessage(ex))
+                g_WPFThemes.DisplayAlert("The source database is invalid or cannot be accessed. " & Environment.NewLine & MELRADEXException.MELRADEX_ExceptionMessage(ex))
                 GoTo Exit_PasteScheduleItem
             End If
 
@@ -1367,7 +1367,7 @@ Exit_PasteJobItem:
             g_WPFThemes.DebugNotify(ex, Nothing, SPI_Msg(2962))
 
         Finally
-            cSPI.SPIExit(EnterToken)
+            cSPI.MELRADEXExit(EnterToken)
         End Try
 Exit_PasteScheduleItem:
         Return bReturn
@@ -1379,20 +1379,20 @@ Exit_PasteScheduleItem:
         Dim fromMaster As Boolean = False
         Dim UpdateDifferential As Boolean = False
         Try
-            EnterToken = cSPI.SPIEnter("DesktopFoldersSet.CopyRuleNode")
+            EnterToken = cSPI.MELRADEXEnter("DesktopFoldersSet.CopyRuleNode")
 
             Dim FromAction As String
             Dim FromJetPath As String
             Dim FromSQLDBName As String
             Dim FromSQLServer As String
 
-            FromAction = cSPI.SPI_ParseDelimitedString(CopyParams, ",").Trim
+            FromAction = cSPI.MELRADEX_ParseDelimitedString(CopyParams, ",").Trim
             ' Only the "Copy" action is accepted for a rule paste. Anything else beeps and returns
             ' False, though the change record in Finally is still sent.
             If FromAction <> "Copy" Then Beep() : GoTo Exit_PasteRuleItem
-            FromJetPath = Trim(cSPI.SPI_ParseDelimitedString(CopyParams, ","))
-            FromSQLDBName = Trim(cSPI.SPI_ParseDelimitedString(CopyParams, ","))
-            FromSQLServer = Trim(cSPI.SPI_ParseDelimitedString(CopyParams, ","))
+            FromJetPath = Trim(cSPI.MELRADEX_ParseDelimitedString(CopyParams, ","))
+            FromSQLDBName = Trim(cSPI.MELRADEX_ParseDelimitedString(CopyParams, ","))
+            FromSQLServer = Trim(cSPI.MELRADEX_ParseDelimitedString(CopyParams, ","))
 
             FromNodeTag.Key = CopyParams
             Dim LogRegister1 As String = ""
@@ -1418,10 +1418,10 @@ Exit_PasteScheduleItem:
                 .SQLFailoverPartner = "",
                 .SQLInstanceName = FromSQLServer
             }
-            Dim ex As SPIException
+            Dim ex As MELRADEXException
             ex = SourceSyncSQLDB.ValidateDB(SyncSQLDBLib.SyncSQLDB.ValidateDB_Options.vdoNormal, DbMRUItem, g_MainWindow)
             If ex IsNot Nothing Then
-                g_WPFThemes.DisplayAlert("The source database is invalid or cannot be accessed. " & Environment.NewLine & SPIException.SPI_ExceptionMessage(ex))
+                g_WPFThemes.DisplayAlert("The source database is invalid or cannot be accessed. " & Environment.NewLine & MELRADEXException.MELRADEX_ExceptionMessage(ex))
                 GoTo Exit_PasteRuleItem
             End If
 
@@ -1491,7 +1491,7 @@ Exit_PasteScheduleItem:
                 .ScheduleId = 0
             End With
             SendChangeRec(newObjectChange)
-            cSPI.SPIExit(EnterToken)
+            cSPI.MELRADEXExit(EnterToken)
         End Try
 Exit_PasteRuleItem:
         Return bReturn
@@ -1499,7 +1499,7 @@ Exit_PasteRuleItem:
     Public Sub ArchiveRulesUpdate()
         Dim EnterToken As Integer
         Try
-            EnterToken = cSPI.SPIEnter("DesktopFoldersSet.ArchiveRulesUpdate")
+            EnterToken = cSPI.MELRADEXEnter("DesktopFoldersSet.ArchiveRulesUpdate")
             For Each DesktopFolder As DesktopFolder In m_DesktopFoldersCollection
                 ' The loop stops completely at the first folder that is not IsSureSyncObject.
                 ' Folders after it are not visited.
@@ -1515,14 +1515,14 @@ Exit_PasteRuleItem:
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(EnterToken)
+            cSPI.MELRADEXExit(EnterToken)
         End Try
 
     End Sub
     Public Sub RemoveConnectionObjectsForServer(ByVal ServerId As Integer)
         Dim EnterToken As Integer
         Try
-            EnterToken = cSPI.SPIEnter("DesktopFoldersSet.RemoveConnectionObjectsForServer")
+            EnterToken = cSPI.MELRADEXEnter("DesktopFoldersSet.RemoveConnectionObjectsForServer")
             For Each Folder As DesktopFolder In m_DesktopFoldersCollection
 
                 If Folder.ServersSystemFolder IsNot Nothing Then
@@ -1563,7 +1563,7 @@ Exit_PasteRuleItem:
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(EnterToken)
+            cSPI.MELRADEXExit(EnterToken)
         End Try
 
     End Sub
@@ -1571,7 +1571,7 @@ Exit_PasteRuleItem:
     Public Sub VerifyServerExistsInTree(ByVal ServerId As Integer)
         Dim EnterToken As Integer
         Try
-            EnterToken = cSPI.SPIEnter("DesktopFoldersSet.VerifyServerExistsInTree")
+            EnterToken = cSPI.MELRADEXEnter("DesktopFoldersSet.VerifyServerExistsInTree")
             Dim bFound As Boolean = False
             Dim ComputersDesktopFolder As DesktopFolder = Nothing
             ' ComputersDesktopFolder is also the loop variable, so after the loop it still refers
@@ -1594,7 +1594,7 @@ Exit_PasteRuleItem:
             If bFound = False Then
                 Dim RepositoryServer = ServerSet.ServersById(ServerId)
                 If RepositoryServer Is Nothing Then
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"Server not found. ID={ServerId}")
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Server not found. ID={ServerId}")
                     Exit Sub
                 End If
                 Dim SysFolder As DesktopSystemFolder = ComputersDesktopFolder.WorkstationSystemsFolder
@@ -1610,7 +1610,7 @@ Exit_PasteRuleItem:
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(EnterToken)
+            cSPI.MELRADEXExit(EnterToken)
         End Try
 
     End Sub
@@ -1621,7 +1621,7 @@ Exit_PasteRuleItem:
         Try
 
 
-            EnterToken = cSPI.SPIEnter("DesktopFoldersSet.LoadLogReceivers")
+            EnterToken = cSPI.MELRADEXEnter("DesktopFoldersSet.LoadLogReceivers")
             Using SyncDBContext As SyncSQLDBLib.SureSyncEntities = cSyncDBAccess.CreateDBContext
 
                 Dim LogReceiverFolder As SyncSQLDBLib.DesktopFolder =
@@ -1647,7 +1647,7 @@ Exit_PasteRuleItem:
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(EnterToken)
+            cSPI.MELRADEXExit(EnterToken)
         End Try
     End Sub
 

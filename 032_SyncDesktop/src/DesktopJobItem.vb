@@ -7,11 +7,11 @@ Imports System.Windows
 Imports Telerik.Windows.Controls
 Imports ZendaTec
 Imports ZendaTec.ObjectChange
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports SPIStdBaseWLib
 Imports ElvaVo
 Imports ElvaVo.MFTEnums
-Imports ElvaVo.SPIEnums
+Imports ElvaVo.MELRADEXEnums
 Imports SyncCommonLib
 Imports SyncSQLDBLib
 Imports WelreRix.EntityHelper
@@ -85,7 +85,7 @@ Public Class DesktopJobItem
     ''' </summary>
     Public Sub New(ParentDesktopFolder As DesktopFolder, ParentFolder As TreeObjectItem, IsRestore As Boolean,
                    IsSqlObject As Boolean, IsSyncEndpointJob As Boolean, AsWizard As Boolean)
-        Dim AELogId As Integer = cSPI.SPIEnter(ModuleName & ".New (Create Job)")
+        Dim AELogId As Integer = cSPI.MELRADEXEnter(ModuleName & ".New (Create Job)")
         Try
             m_AsWizard = AsWizard
             Me.FolderType = TreeObjectItem.TreeObjectType.Job
@@ -119,7 +119,7 @@ Public Class DesktopJobItem
         Finally
             ' CanUpdate is raised in Finally, so the UI refreshes even when construction fails.
             OnPropertyChanged("CanUpdate", True)
-            cSPI.SPIExit(AELogId)
+            cSPI.MELRADEXExit(AELogId)
         End Try
     End Sub
     ''' <summary>
@@ -128,7 +128,7 @@ Public Class DesktopJobItem
     ''' </summary>
     Public Sub New(ByRef row As SyncSQLDBLib.RelationJob, ParentDesktopFolder As DesktopFolder, ParentFolder As TreeObjectItem)
         If row IsNot Nothing Then ModuleName = String.Format("DesktopJobItem[{0}({1})]", row.RelationName, row.RelationId)
-        Dim AELogId As Integer = cSPI.SPIEnter(ModuleName & ".New (Existing Job)")
+        Dim AELogId As Integer = cSPI.MELRADEXEnter(ModuleName & ".New (Existing Job)")
         Try
             Me.FolderType = TreeObjectItem.TreeObjectType.Job
             Me.ParentDesktopFolder = ParentDesktopFolder
@@ -140,7 +140,7 @@ Public Class DesktopJobItem
             End If
             m_DesktopFolderId = ParentDesktopFolder.DesktopFolderId
             m_RelationJobRow = row
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(m_RelationJobRow.ToString, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(m_RelationJobRow.ToString, True)
             ' Flag 16384 is the same bit CreateNewJob sets for SQL protection jobs.
             Me.IsSqlProtectionObject = (row.Flags And 16384) <> 0
             Me.IsSyncEndpointObject = row.IsEndpointJob
@@ -167,7 +167,7 @@ Public Class DesktopJobItem
             g_WPFThemes.DebugNotify(ex)
         Finally
             OnPropertyChanged("CanUpdate", True)
-            cSPI.SPIExit(AELogId)
+            cSPI.MELRADEXExit(AELogId)
         End Try
     End Sub
     Public ReadOnly Property AvailableRootsForMove As ObservableCollection(Of TreeObjectItem)
@@ -320,7 +320,7 @@ Public Class DesktopJobItem
     End Property
     Public ReadOnly Property LastBytesCopiedFormatted As String
         Get
-            Return cSPI.SPI_FormatByteCount(m_LastBytesCopied)
+            Return cSPI.MELRADEX_FormatByteCount(m_LastBytesCopied)
         End Get
     End Property
 
@@ -353,7 +353,7 @@ Public Class DesktopJobItem
     End Property
     Public ReadOnly Property LocalDeltaBytesFormatted As String
         Get
-            Return cSPI.SPI_FormatByteCount(m_LocalDeltaBytes)
+            Return cSPI.MELRADEX_FormatByteCount(m_LocalDeltaBytes)
         End Get
     End Property
     Public ReadOnly Property CompletionTime As Date
@@ -565,7 +565,7 @@ Public Class DesktopJobItem
     Public ReadOnly Property TemporaryFileMaskList As String
         Get
             ' The joined mask list is built once per instance.
-            If _TemporaryFileMaskList Is Nothing Then _TemporaryFileMaskList = String.Join(", ", SPIEnums.TemporaryFileMasks)
+            If _TemporaryFileMaskList Is Nothing Then _TemporaryFileMaskList = String.Join(", ", MELRADEXEnums.TemporaryFileMasks)
             Return _TemporaryFileMaskList
         End Get
     End Property
@@ -631,8 +631,8 @@ Public Class DesktopJobItem
 
         Dim AENum As Integer, CurItem As TreeObjectItem = Nothing
         Try
-            AENum = cSPI.SPIEnter(ModuleName & ".UpdateFolderItem")
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(ObjectChange.ToString, True)
+            AENum = cSPI.MELRADEXEnter(ModuleName & ".UpdateFolderItem")
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(ObjectChange.ToString, True)
             If ObjectChange.PropertyType = PropertyPageTypes.JobRule Then
                 Dim JobRule As DesktopRuleItem = Nothing, RuleObj As DesktopRuleItem = Nothing
                 If m_RuleSet IsNot Nothing AndAlso m_RuleSet.Rules IsNot Nothing Then
@@ -657,8 +657,8 @@ Public Class DesktopJobItem
                 Else
                     If JobRule IsNot Nothing Then
                         CurItem = JobRule.UpdateFolderItem(ObjectChange)
-                    ElseIf cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(String.Format("Rule not found. FolderObjects.Count={0:n0}", FolderObjects.Count), True)
+                    ElseIf cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg(String.Format("Rule not found. FolderObjects.Count={0:n0}", FolderObjects.Count), True)
                     End If
                 End If
                 ' A rule change never reloads the job row. Exit Try skips straight to Finally and
@@ -681,7 +681,7 @@ Public Class DesktopJobItem
                     If JobRow Is Nothing Then Exit Try
                     m_RelationJobRow = JobRow
                 End Using
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Updated m_RelationJobRow", True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Updated m_RelationJobRow", True)
                 ' Compute this before SetOriginalValues below, which overwrites m_ObjectName with
                 ' the reloaded name. The comparison ignores case, so a rename that only changes
                 ' case does not move the node.
@@ -716,7 +716,7 @@ Public Class DesktopJobItem
 
         Finally
             OnPropertyChanged("CanUpdate", True)
-            cSPI.SPIExit(AENum)
+            cSPI.MELRADEXExit(AENum)
         End Try
         Return CurItem
     End Function
@@ -727,7 +727,7 @@ Public Class DesktopJobItem
     Public Sub UpdateInheritedPermissions(ExternalUpdate As Boolean)
         Dim AENum As Integer
         Try
-            AENum = cSPI.SPIEnter(ModuleName & ".UpdateInheritedPermissions")
+            AENum = cSPI.MELRADEXEnter(ModuleName & ".UpdateInheritedPermissions")
             If (m_RelationJobRow.Flags And 2048) > 0 Then
                 Dim NewPermissions = cObjSecurity.EffectiveRights(DesktopFolderId, 0, _
                      m_RelationJobRow.RelationId, (m_RelationJobRow.Flags And 2048) > 0, CurUserSecurityGroups)
@@ -741,7 +741,7 @@ Public Class DesktopJobItem
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(AENum)
+            cSPI.MELRADEXExit(AENum)
         End Try
     End Sub
     ''' <summary>
@@ -753,7 +753,7 @@ Public Class DesktopJobItem
         Dim AENum As Integer
         Dim cContext As SureSyncEntities = PassedContext
         Try
-            AENum = cSPI.SPIEnter(ModuleName & ".ApplyUpdates")
+            AENum = cSPI.MELRADEXEnter(ModuleName & ".ApplyUpdates")
             If IsDeleted Then Exit Try
             ValidateInput(UIPropertyTabs.None)
             If m_PropertiesWithErrors.Count <> 0 Then
@@ -884,14 +884,14 @@ Public Class DesktopJobItem
                 m_RelationJobRow.AlterDate = Date.UtcNow
                 m_RelationJobRow.AlterUser = UserAndMachineNames
                 ChangesMade = True
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Adding: " & m_RelationJobRow.ToString, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Adding: " & m_RelationJobRow.ToString, True)
             ElseIf HasChanges Then
                 cContext.RelationJobs.Attach(m_RelationJobRow)
                 cContext.Entry(m_RelationJobRow).State = EntityState.Modified
                 m_RelationJobRow.AlterDate = Date.UtcNow
                 m_RelationJobRow.AlterUser = UserAndMachineNames
                 ChangesMade = True
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Updating: " & m_RelationJobRow.ToString, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Updating: " & m_RelationJobRow.ToString, True)
             End If
             ' These are copied even when nothing changed, so they always mirror the row's current
             ' stamp.
@@ -963,7 +963,7 @@ Public Class DesktopJobItem
             ' Only a context created here is disposed. The caller owns and disposes a passed
             ' context.
             If PassedContext Is Nothing AndAlso cContext IsNot Nothing Then cContext.Dispose()
-            cSPI.SPIExit(AENum)
+            cSPI.MELRADEXExit(AENum)
         End Try
     End Sub
     ''' <summary>
@@ -992,7 +992,7 @@ Public Class DesktopJobItem
                         Dim SchedRow = ExecuteLinqQuery(Of Schedule)(Function() ( _
                             From r In IxDB.Schedules Where _
                              r.ScheduleId = IxParentJobDef.ScheduleId Select r).FirstOrDefault, "SchedulesRow")
-                        If SchedRow IsNot Nothing AndAlso SchedRow.ScheduleType = SPIEnums.ScheduleType.Monitor _
+                        If SchedRow IsNot Nothing AndAlso SchedRow.ScheduleType = MELRADEXEnums.ScheduleType.Monitor _
                             AndAlso (SchedRow.Flags And 8192) <> 0 _
                             AndAlso Me.m_RootSet.HasChanges _
                             AndAlso (SchedRow.Flags And 8192) = 0 Then
@@ -1082,7 +1082,7 @@ Public Class DesktopJobItem
 
         Dim AELogId As Integer
         Try
-            AELogId = cSPI.SPIEnter(ModuleName & ".DeleteItem")
+            AELogId = cSPI.MELRADEXEnter(ModuleName & ".DeleteItem")
             If IsDeleted OrElse (m_RelationJobRow.Flags And 524288) <> 0 Then
                 g_WPFThemes.DisplayAlert("The job was already deleted. ")
                 Exit Try
@@ -1141,7 +1141,7 @@ Public Class DesktopJobItem
             g_WPFThemes.DebugNotify(ex)
         Finally
             RaiseHasChanges()
-            cSPI.SPIExit(AELogId)
+            cSPI.MELRADEXExit(AELogId)
         End Try
         Return Result
     End Function
@@ -1154,7 +1154,7 @@ Public Class DesktopJobItem
     Protected Overrides Sub SetOriginalValues(Optional ByVal IsNewItem As Boolean = False, Optional ByVal RaiseChangeEvents As Boolean = False)
         Dim AELogId As Integer
         Try
-            AELogId = cSPI.SPIEnter(ModuleName & ".SetOriginalValues")
+            AELogId = cSPI.MELRADEXEnter(ModuleName & ".SetOriginalValues")
             m_OriginalHash.Clear()
             m_ChangedHash.Clear()
             If IsNewItem Then
@@ -1223,7 +1223,7 @@ Public Class DesktopJobItem
             Throw
         Finally
             OnPropertyChanged("CanUpdate", True)
-            cSPI.SPIExit(AELogId)
+            cSPI.MELRADEXExit(AELogId)
         End Try
     End Sub
     ''' <summary>
@@ -1301,14 +1301,14 @@ Public Class DesktopJobItem
     Private Sub LoadRoots()
         Dim AENum As Integer
         Try
-            AENum = cSPI.SPIEnter(ModuleName & ".LoadRoots")
+            AENum = cSPI.MELRADEXEnter(ModuleName & ".LoadRoots")
             m_RootSet = New RootPathSet(ParentDesktopFolder, Me, JobId, Me.IsSyncEndpointObject, Me.IsSqlProtectionObject)
             OnPropertyChanged("RootSet", True)
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(AENum)
+            cSPI.MELRADEXExit(AENum)
         End Try
     End Sub
 
@@ -1390,7 +1390,7 @@ Public Class DesktopJobItem
         ' fails.
         Dim ExpandedStatus As Boolean = IsExpanded
         Try
-            AELogId = cSPI.SPIEnter(ModuleName & ".LoadRules")
+            AELogId = cSPI.MELRADEXEnter(ModuleName & ".LoadRules")
             If m_RuleSet Is Nothing Then
                 m_RuleSet = New RuleSet(Me)
             Else
@@ -1401,13 +1401,13 @@ Public Class DesktopJobItem
             Throw
         Finally
             IsExpanded = ExpandedStatus
-            cSPI.SPIExit(AELogId)
+            cSPI.MELRADEXExit(AELogId)
         End Try
     End Sub
     Public Sub LoadAlertFilters()
         Dim AELogId As Integer
         Try
-            AELogId = cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name)
+            AELogId = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name)
             ' The list is cleared before the query, so a failed load leaves it empty rather than
             ' stale.
             m_AlertDefns.Clear()
@@ -1430,7 +1430,7 @@ Public Class DesktopJobItem
             g_WPFThemes.DebugNotify(ex)
 
         Finally
-            cSPI.SPIExit(AELogId)
+            cSPI.MELRADEXExit(AELogId)
         End Try
     End Sub
 
@@ -1498,7 +1498,7 @@ Public Class DesktopJobItem
         Dim AELogId As Integer
         RunWizard = Nothing
         Try
-            AELogId = cSPI.SPIEnter(ModuleName & ".RunWizard")
+            AELogId = cSPI.MELRADEXEnter(ModuleName & ".RunWizard")
             WizNav.HasErrors = False
             Dim JumpThroughWizard As Boolean = False
             Do
@@ -1797,7 +1797,7 @@ Public Class DesktopJobItem
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(AELogId)
+            cSPI.MELRADEXExit(AELogId)
         End Try
     End Function
     ''' <summary>
@@ -1809,7 +1809,7 @@ Public Class DesktopJobItem
 
 
         Try
-            AELogId = cSPI.SPIEnter(ModuleName & ".ValidateInput")
+            AELogId = cSPI.MELRADEXEnter(ModuleName & ".ValidateInput")
             If UITabType = UIPropertyTabs.None OrElse UITabType = UIPropertyTabs.General Then
                 If String.IsNullOrEmpty(m_ObjectName) Then UpdatePropertyError(SPI_Msg(5934), SPI_Msg(5245))
             End If
@@ -1867,7 +1867,7 @@ Public Class DesktopJobItem
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(AELogId)
+            cSPI.MELRADEXExit(AELogId)
         End Try
     End Sub
     Protected Overrides Sub ValidateProperty(ByVal PropName As String)
@@ -1956,7 +1956,7 @@ Public Class DesktopJobItem
 
 
         Try
-            AELogId = cSPI.SPIEnter(ModuleName & ".MoveToRoot")
+            AELogId = cSPI.MELRADEXEnter(ModuleName & ".MoveToRoot")
             If Not IsSyncEndpointObject Then Exit Try
             m_AvailableRootsForMove = New ObservableCollection(Of TreeObjectItem)
             For Each CurDesktopFolder As DesktopFolder In ParentDesktopFoldersSet.DesktopFoldersCollection
@@ -1993,7 +1993,7 @@ Public Class DesktopJobItem
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(AELogId)
+            cSPI.MELRADEXExit(AELogId)
         End Try
     End Sub
     ''' <summary>
@@ -2005,7 +2005,7 @@ Public Class DesktopJobItem
 
 
         Try
-            AELogId = cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name)
+            AELogId = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name)
             Dim NewAlertDef = New AlertDefnItem(Nothing, m_JobId, 0, Me.Permissions, Me)
             For Each AlertDef As AlertDefnItem In m_AlertDefns
                 Dim PossibleAlert As Integer = -1
@@ -2025,7 +2025,7 @@ Public Class DesktopJobItem
             g_WPFThemes.DebugNotify(ex)
 
         Finally
-            cSPI.SPIExit(AELogId)
+            cSPI.MELRADEXExit(AELogId)
         End Try
     End Sub
     Public Sub DeleteAlertFilters(ByVal AlertDef As AlertDefnItem)
@@ -2033,7 +2033,7 @@ Public Class DesktopJobItem
 
 
         Try
-            AELogId = cSPI.SPIEnter(ModuleName & ".DeleteAlertFilters")
+            AELogId = cSPI.MELRADEXEnter(ModuleName & ".DeleteAlertFilters")
             If Not g_WPFThemes.DisplayConfirm(String.Format("Are you sure you want to delete all the Alert Filters for the selected Alert Profile Name for this job?")) Then
                 Exit Try
             End If
@@ -2046,7 +2046,7 @@ Public Class DesktopJobItem
             g_WPFThemes.DebugNotify(ex)
 
         Finally
-            cSPI.SPIExit(AELogId)
+            cSPI.MELRADEXExit(AELogId)
         End Try
     End Sub
     ''' <summary>

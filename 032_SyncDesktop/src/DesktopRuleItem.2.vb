@@ -1,6 +1,6 @@
 Imports System.Collections.ObjectModel
 Imports System.Windows
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports ElvaVo.SureSyncEnums
 Imports SyncCommonLib.SyncCommon
 
@@ -627,11 +627,11 @@ Partial Public Class DesktopRuleItem
         Set(value As RootPathItem)
             If value Is m_SelectedSourceRoot Then Return
             m_SelectedSourceRoot = value
-            If cSPI.cSPILog.LogIsActive Then
+            If cSPI.cMELRADEXLog.LogIsActive Then
                 If m_SelectedSourceRoot Is Nothing Then
-                    cSPI.cSPILog.InsertMsg(String.Format("{0}.SelectedSourceRoot=Nothing", ModuleName), True, True)
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("{0}.SelectedSourceRoot=Nothing", ModuleName), True, True)
                 Else
-                    cSPI.cSPILog.InsertMsg(String.Format("{0}.SelectedSourceRoot={1}", ModuleName, m_SelectedSourceRoot.ObjectName), True, True)
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("{0}.SelectedSourceRoot={1}", ModuleName, m_SelectedSourceRoot.ObjectName), True, True)
                 End If
             End If
             ValidateProperty("SelectedSourceRoot")

@@ -33,8 +33,8 @@ Namespace SyncDesktop
         Public Overrides Function UpdateFolderItem(ObjectChange As ZendaTec.ObjectChange) As TreeObjectItem
             Dim EnterId As Integer
             Try
-                EnterId = cSPI.SPIEnter(ModuleName & ".UpdateFolderItem", CType(1, LandaRia.SPIBase.EnterExitTraceLevels))
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(ObjectChange.ToString(), True, True)
+                EnterId = cSPI.MELRADEXEnter(ModuleName & ".UpdateFolderItem", CType(1, LandaRia.MELRADEXBase.EnterExitTraceLevels))
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(ObjectChange.ToString(), True, True)
 
                 Using DBContext As SureSyncEntities = Globals.cSyncDBAccess.CreateDBContext(System.Data.IsolationLevel.ReadCommitted, 0, False)
                     ' If no rule has that id, FirstOrDefault leaves m_RelationRulesRow as Nothing.
@@ -44,7 +44,7 @@ Namespace SyncDesktop
                                     Where JobRule.IdRule = ObjectChange.ObjectId).FirstOrDefault,
                         "RelationJobsRow")
                 End Using
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Updated m_RelationRulesRow", True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Updated m_RelationRulesRow", True, True)
                 ' Original values are captured before the dependent lists are reloaded.
                 SetOriginalValues(False, True)
                 ' Multi-way sources are loaded only when m_RuleMethod is 2. The paths and
@@ -61,7 +61,7 @@ Namespace SyncDesktop
                 ' fails.
                 OnPropertyChanged("RuleName", True, False) ' Force a refresh.
                 OnPropertyChanged("CanUpdate", True, False)
-                cSPI.SPIExit(EnterId)
+                cSPI.MELRADEXExit(EnterId)
             End Try
             Return Me
         End Function
@@ -77,7 +77,7 @@ Namespace SyncDesktop
             Dim UserControl As Object = Nothing
 
             Try
-                EnterId = cSPI.SPIEnter(ModuleName & ".RunWizard", CType(1, LandaRia.SPIBase.EnterExitTraceLevels))
+                EnterId = cSPI.MELRADEXEnter(ModuleName & ".RunWizard", CType(1, LandaRia.MELRADEXBase.EnterExitTraceLevels))
                 ' Reset on every call, so a failure from an earlier step does not stick.
                 WizNav.HasErrors = False
                 Dim GoBack As Boolean = False
@@ -326,7 +326,7 @@ Namespace SyncDesktop
                 ' caller can abandon navigation.
                 Throw
             Finally
-                cSPI.SPIExit(EnterId)
+                cSPI.MELRADEXExit(EnterId)
             End Try
 
             Return UserControl

@@ -25,7 +25,7 @@ Partial Public Class DesktopRuleItem
         Dim ctx As SureSyncEntities = PassedContext
 
         Try
-            lMethodPntr = cSPI.SPIEnter(ModuleName & "." & ProcName, LandaRia.SPIBase.EnterExitTraceLevels.Normal)
+            lMethodPntr = cSPI.MELRADEXEnter(ModuleName & "." & ProcName, LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
 
             ' Exiting inside the Try still runs the Finally block, so the RuleName and HasChanges
             ' notifications and SPIExit happen on every early return.
@@ -84,7 +84,7 @@ Partial Public Class DesktopRuleItem
                             ' 2 days and a time of 06:00 gives DBDateZero plus 2 days 6 hours. Any
                             ' of the three keys recomputes the whole value.
                             m_RelationRulesRow.DateHigh =
-                            LandaRia.SPIBase.DBDateZero.AddTicks(m_RelativeToTime.Ticks).AddDays(m_RelativeToDays)
+                            LandaRia.MELRADEXBase.DBDateZero.AddTicks(m_RelativeToTime.Ticks).AddDays(m_RelativeToDays)
                         Else
                             m_RelationRulesRow.DateHigh = m_DateHigh
                         End If
@@ -92,7 +92,7 @@ Partial Public Class DesktopRuleItem
                     Case "DateLow", "RelativeFromDays", "RelativeFromTime"
                         If DateRelative Then
                             m_RelationRulesRow.DateLow =
-                            LandaRia.SPIBase.DBDateZero.AddTicks(m_RelativeFromTime.Ticks).AddDays(m_RelativeFromDays)
+                            LandaRia.MELRADEXBase.DBDateZero.AddTicks(m_RelativeFromTime.Ticks).AddDays(m_RelativeFromDays)
                         Else
                             m_RelationRulesRow.DateLow = m_DateLow
                         End If
@@ -302,7 +302,7 @@ Partial Public Class DesktopRuleItem
                         If m_RestoreMostRecent Then
                             ' DBDateZero is the stored marker for "most recent"; any other restore
                             ' date is saved in UTC.
-                            m_RelationRulesRow.RestoreDate = LandaRia.SPIBase.DBDateZero
+                            m_RelationRulesRow.RestoreDate = LandaRia.MELRADEXBase.DBDateZero
                         Else
                             m_RelationRulesRow.RestoreDate = m_RestoreDate.ToUniversalTime
                         End If
@@ -366,7 +366,7 @@ Partial Public Class DesktopRuleItem
                 m_RelationRulesRow.AlterDate = DateTime.UtcNow
                 m_RelationRulesRow.AlterUser = SPIBaseW.UserAndMachineNames
                 madeChanges = True
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Adding: " & m_RelationRulesRow.ToString, True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Adding: " & m_RelationRulesRow.ToString, True, True)
             ElseIf HasChanges Then
                 ' Attaching and marking the row Modified makes Entity Framework write all columns,
                 ' not only the ones changed above. Attach fails if ctx already tracks another
@@ -376,7 +376,7 @@ Partial Public Class DesktopRuleItem
                 m_RelationRulesRow.AlterDate = DateTime.UtcNow
                 m_RelationRulesRow.AlterUser = SPIBaseW.UserAndMachineNames
                 madeChanges = True
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Updating: " & m_RelationRulesRow.ToString, True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Updating: " & m_RelationRulesRow.ToString, True, True)
             End If
 
             ' Builds the path items before the loops below read m_RulePaths.
@@ -424,7 +424,7 @@ Partial Public Class DesktopRuleItem
             ' exceptions.
             OnPropertyChanged("RuleName", True, False)
             OnPropertyChanged("HasChanges", True, False)
-            cSPI.SPIExit(lMethodPntr)
+            cSPI.MELRADEXExit(lMethodPntr)
         End Try
     End Sub
 

@@ -1,6 +1,6 @@
 Imports LandaRia
 Imports ElvaVo
-Imports MELRADEXStdBaseWLib
+Imports SPIStdBaseWLib
 Imports SyncSQLDBLib
 Imports GalbeTec
 Imports LandaRia.MELRADEXBase
@@ -23,7 +23,7 @@ Partial Public Class DesktopRuleItem
   Public Overrides Sub DbUpdateCompleted(UpdatePerformed As TreeObjectItem.UpdateType, Optional SkipObjectChanges As Boolean = False)
     Dim Ent As Integer
     Try
-      Ent = cMELRADEX.MELRADEXEnter(ModuleName & ".DbUpdateCompleted")
+      Ent = cSPI.MELRADEXEnter(ModuleName & ".DbUpdateCompleted")
       ' The purge request is queued once and the flag cleared, so a later save does not queue it
       ' again. It targets only this job's history: both the job and the root path are kept.
       If m_NeedHistoryPurge Then
@@ -160,7 +160,7 @@ Partial Public Class DesktopRuleItem
       ' into the next save.
       m_AskForPreview = False
       RowCloned = False
-      cMELRADEX.MELRADEXExit(Ent)
+      cSPI.MELRADEXExit(Ent)
     End Try
   End Sub
 
@@ -217,7 +217,7 @@ Partial Public Class DesktopRuleItem
     DeleteItem = False
     Dim Ent As Integer
     Try
-      Ent = cMELRADEX.MELRADEXEnter(ModuleName & ".DeleteItem")
+      Ent = cSPI.MELRADEXEnter(ModuleName & ".DeleteItem")
       ' Here the row is only marked for removal. The delete happens when the caller saves the
       ' context.
       If PassedContext IsNot Nothing Then ' Passed context means the delete is being committed.
@@ -229,8 +229,8 @@ Partial Public Class DesktopRuleItem
         PassedContext.RelationRules.Attach(m_RelationRulesRow)
         PassedContext.RelationRules.Remove(m_RelationRulesRow)
 
-        If cMELRADEX.cMELRADEXLog.LogIsActive Then
-          cMELRADEX.cMELRADEXLog.InsertMsg("Deleting: " & m_RelationRulesRow.ToString, True, True)
+        If cSPI.cMELRADEXLog.LogIsActive Then
+          cSPI.cMELRADEXLog.InsertMsg("Deleting: " & m_RelationRulesRow.ToString, True, True)
         End If
       Else
         For Each RulePath In m_RulePaths
@@ -249,21 +249,21 @@ Partial Public Class DesktopRuleItem
       ' unchanged.
       g_WPFThemes.DebugNotify(ex, Nothing, "", "")
     Finally
-      cMELRADEX.MELRADEXExit(Ent)
+      cSPI.MELRADEXExit(Ent)
     End Try
   End Function
 
   Public Sub CloneAndDeleteItem()
     Dim Ent As Integer
     Try
-      Ent = cMELRADEX.MELRADEXEnter(ModuleName & ".CloneAndDeleteItem")
+      Ent = cSPI.MELRADEXEnter(ModuleName & ".CloneAndDeleteItem")
 
       Using DB As SureSyncEntities = Globals.cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
         ' This builds a detached copy of every stored column with the same RelationId and
         ' RuleNumber. Only AlterDate and AlterUser are new.
         Dim RR As New RelationRule
         RR.AlterDate = Date.UtcNow
-        RR.AlterUser = MELRADEXBaseW.UserAndMachineNames
+        RR.AlterUser = SPIBaseW.UserAndMachineNames
         RR.ArchiveRuleId = m_RelationRulesRow.ArchiveRuleId
         RR.DateHigh = m_RelationRulesRow.DateHigh
         RR.DateLow = m_RelationRulesRow.DateLow
@@ -308,14 +308,14 @@ Partial Public Class DesktopRuleItem
     Catch ex As Exception
       g_WPFThemes.DebugNotify(ex, Nothing, "", "")
     Finally
-      cMELRADEX.MELRADEXExit(Ent)
+      cSPI.MELRADEXExit(Ent)
     End Try
   End Sub
 
   Protected Overrides Sub SetOriginalValues(Optional IsNewItem As Boolean = False, Optional RaiseChangeEvents As Boolean = False)
     Dim Ent As Integer
     Try
-      Ent = cMELRADEX.MELRADEXEnter(ModuleName & ".SetOriginalValues")
+      Ent = cSPI.MELRADEXEnter(ModuleName & ".SetOriginalValues")
       ' Both hashes are emptied first, so the cached originals reflect only the current row.
       m_OriginalHash.Clear()
       m_ChangedHash.Clear()
@@ -516,7 +516,7 @@ Partial Public Class DesktopRuleItem
       ' This is derived from the size already divided by 1024. A stored size under 1024 gives
       ' False.
       m_DeleteDestFile = m_DeleteFileSize <> 0
-      m_RuleName = MELRADEX_Msg(736, {m_RuleNumber.ToString}) & cSyncCommon.MethodName(CShort(m_RuleMethod), m_HasArchivePaths) & ", " & m_SubDirs & m_FileMasks
+      m_RuleName = SPI_Msg(736, {m_RuleNumber.ToString}) & cSyncCommon.MethodName(CShort(m_RuleMethod), m_HasArchivePaths) & ", " & m_SubDirs & m_FileMasks
       m_RuleMethodString = cSyncCommon.MethodName(CShort(m_RuleMethod), m_HasArchivePaths)
       m_ObjectName = m_RuleMethodString
       ' ModuleName is rebuilt from the method name, so later Enter and Exit traces carry it.
@@ -532,7 +532,7 @@ Partial Public Class DesktopRuleItem
       g_WPFThemes.DebugNotify(ex, Nothing, "", "")
       Throw
     Finally
-      cMELRADEX.MELRADEXExit(Ent)
+      cSPI.MELRADEXExit(Ent)
     End Try
   End Sub
 

@@ -4,7 +4,7 @@ Imports System.IO
 Imports System.Windows
 Imports System.Windows.Controls
 Imports LandaRia
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports SPIStdBaseWLib.SPIBaseW
 Imports ElvaVo.SureSyncEnums
 Imports WelreRix
@@ -16,7 +16,7 @@ Imports ZendaTec.FileIOShared
 Imports QuaroTo
 Imports QuaroTo.SPIServers
 Imports SPIComServiceSetLib
-Imports SPIComServiceSetLib.SPIComServiceSet
+Imports SPIComServiceSetLib.MELRADEXComServiceSet
 Imports ValriRiaLib.SPIOS
 Imports Telerik.Windows.Controls.RibbonView
 Imports Telerik.Windows.Controls
@@ -33,9 +33,9 @@ Partial Public Class DesktopRuleItem
     ''' </summary>
     Private Function CreateNewRule(RuleNumber As Integer, IsRestore As Boolean) As Boolean
         Dim RetVal As Boolean = False
-        Dim SPITrace As Integer
+        Dim MELRADEXTrace As Integer
         Try
-            SPITrace = cSPI.SPIEnter(ModuleName & ".CreateNewRule", EnterExitTraceLevels.Normal)
+            MELRADEXTrace = cSPI.MELRADEXEnter(ModuleName & ".CreateNewRule", EnterExitTraceLevels.Normal)
             m_RelationRulesRow = New RelationRule
             With m_RelationRulesRow
                 .ArchiveRuleId = Guid.Empty
@@ -103,7 +103,7 @@ Partial Public Class DesktopRuleItem
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
             Throw
         Finally
-            cSPI.SPIExit(SPITrace)
+            cSPI.MELRADEXExit(MELRADEXTrace)
         End Try
         Return RetVal
     End Function
@@ -113,9 +113,9 @@ Partial Public Class DesktopRuleItem
     ''' relation from this item's job, and the alter date and user are set fresh.
     ''' </summary>
     Public Sub CloneRuleRow(InRulesRow As RelationRule, RuleNumber As Integer, IsRestore As Boolean)
-        Dim SPITrace As Integer
+        Dim MELRADEXTrace As Integer
         Try
-            SPITrace = cSPI.SPIEnter(ModuleName & ".CloneRuleRow", EnterExitTraceLevels.Normal)
+            MELRADEXTrace = cSPI.MELRADEXEnter(ModuleName & ".CloneRuleRow", EnterExitTraceLevels.Normal)
             m_RelationRulesRow = New RelationRule
             With m_RelationRulesRow
                 .ArchiveRuleId = InRulesRow.ArchiveRuleId
@@ -157,15 +157,15 @@ Partial Public Class DesktopRuleItem
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
             Throw
         Finally
-            cSPI.SPIExit(SPITrace)
+            cSPI.MELRADEXExit(MELRADEXTrace)
         End Try
     End Sub
 #End Region
 
     Friend Sub CreateRulePaths()
-        Dim SPITrace As Integer
+        Dim MELRADEXTrace As Integer
         Try
-            SPITrace = cSPI.SPIEnter(ModuleName & ".CreateRulePaths", EnterExitTraceLevels.Normal)
+            MELRADEXTrace = cSPI.MELRADEXEnter(ModuleName & ".CreateRulePaths", EnterExitTraceLevels.Normal)
             For Each v As RootPathItem In ParentJobItem.RootSet.RootPaths
                 ' The query yields True only when a row already exists for that root id, and
                 ' FirstOrDefault gives False otherwise. Existing rows are kept, so calling this
@@ -187,7 +187,7 @@ Partial Public Class DesktopRuleItem
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
             Throw
         Finally
-            cSPI.SPIExit(SPITrace)
+            cSPI.MELRADEXExit(MELRADEXTrace)
         End Try
     End Sub
     Protected Overrides Sub ValidateProperty(PropName As String)
@@ -336,10 +336,10 @@ Partial Public Class DesktopRuleItem
     ''' checks.
     ''' </summary>
     Public Overrides Sub ValidateInput(UITabType As UIPropertyTabs)
-        Dim SPITrace As Integer
+        Dim MELRADEXTrace As Integer
         Try
-            SPITrace = cSPI.SPIEnter(ModuleName & ".ValidateInput", EnterExitTraceLevels.Normal)
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"UITabType={UITabType}", True, True)
+            MELRADEXTrace = cSPI.MELRADEXEnter(ModuleName & ".ValidateInput", EnterExitTraceLevels.Normal)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"UITabType={UITabType}", True, True)
             If UITabType = UIPropertyTabs.None OrElse
                 UITabType = UIPropertyTabs.RuleGeneral Then
                 ' The error is cleared first, so a fixed method does not keep a stale message.
@@ -443,21 +443,21 @@ Partial Public Class DesktopRuleItem
                     m_CopyPermissions Then
                             Dim HasError As Boolean = False
 
-                            Dim UNCTest As SPIPathInfo = Nothing
+                            Dim UNCTest As MELRADEXPathInfo = Nothing
                             'Destination can be a local or UNC path, source can be mapped drive if local goes to UNC
                             For Each RootPathRow As RulePathItem In m_RulePaths
                                 If RootPathRow.IsDestination Then
-                                    Dim ServerLocal As SPIServerItem = ServerSet.LocalServer
+                                    Dim ServerLocal As MELRADEXServerItem = ServerSet.LocalServer
                                     If ServerLocal IsNot Nothing Then
                                         Dim LocalService As ComServiceItem = ServiceSet.LocalServiceItem
-                                        Dim SPIMsg As SPIException = Nothing
+                                        Dim SPIMsg As MELRADEXException = Nothing
                                         If LocalService IsNot Nothing Then LocalService.FileIOConnectToService(SPIMsg)
                                         If LocalService IsNot Nothing AndAlso LocalService.FileIOConnected Then
                                             Dim RootItem As RootPathItem = ParentJobItem.RootSet.GetRootByRootId(RootPathRow.RootPathId)
                                             UNCTest = LocalService.GetFilePathInfo(RootItem.Path, False, True, False, 0, ServerLocal.NetType, ServerLocal.ServerName,
                                                        ServerLocal.PrivilegesNeeded, ServerLocal.AgentReg1, ServerLocal.AgentReg2, SPIMsg)
                                             If SPIMsg IsNot Nothing Then
-                                                g_WPFThemes.DisplayAlert(SPI_Msg(6347) & SPIException.SPI_ExceptionMessage(SPIMsg), Nothing, Nothing,
+                                                g_WPFThemes.DisplayAlert(SPI_Msg(6347) & MELRADEXException.MELRADEX_ExceptionMessage(SPIMsg), Nothing, Nothing,
                                                                          WindowStartupLocation.CenterOwner, Nothing, 400)
                                                 Exit Sub
                                             ElseIf UNCTest.LastError Then
@@ -490,7 +490,7 @@ Partial Public Class DesktopRuleItem
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
             Throw
         Finally
-            cSPI.SPIExit(SPITrace)
+            cSPI.MELRADEXExit(MELRADEXTrace)
         End Try
     End Sub
 
@@ -498,9 +498,9 @@ Partial Public Class DesktopRuleItem
     ''' The tab list is rebuilt from scratch each time. General and file masks are always shown.
     ''' </summary>
     Private Sub SetUIProperties()
-        Dim SPITrace As Integer
+        Dim MELRADEXTrace As Integer
         Try
-            SPITrace = cSPI.SPIEnter(ModuleName & "." & MethodInfo.GetCurrentMethod.Name, EnterExitTraceLevels.Normal)
+            MELRADEXTrace = cSPI.MELRADEXEnter(ModuleName & "." & MethodInfo.GetCurrentMethod.Name, EnterExitTraceLevels.Normal)
             UIPropertyControls.Clear()
             UIPropertyControls.Add(UIPropertyTabs.RuleGeneral)
             ' The roots tab is never shown in the wizard or for endpoint and SQL protection
@@ -549,7 +549,7 @@ Partial Public Class DesktopRuleItem
             ' Exceptions are reported and not rethrown, so the tab list may be left partly built.
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            cSPI.SPIExit(SPITrace)
+            cSPI.MELRADEXExit(MELRADEXTrace)
         End Try
     End Sub
 

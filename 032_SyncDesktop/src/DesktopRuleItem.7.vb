@@ -28,7 +28,7 @@ Partial Public Class DesktopRuleItem
         Dim MyNestLevel As Integer
 
         Try
-            MyNestLevel = cSPI.SPIEnter(ModuleName & ".ValidateRuleMethod", SPIBase.ETERDetailedTrace)
+            MyNestLevel = cSPI.MELRADEXEnter(ModuleName & ".ValidateRuleMethod", MELRADEXBase.ETERDetailedTrace)
 
             UpdatePropertyError("RuleMethod", "")
 
@@ -131,7 +131,7 @@ Partial Public Class DesktopRuleItem
             ' Reported and then rethrown, so callers see the failure.
             Throw
         Finally
-            cSPI.SPIExit(MyNestLevel)
+            cSPI.MELRADEXExit(MyNestLevel)
         End Try
 
     End Sub
@@ -141,7 +141,7 @@ Partial Public Class DesktopRuleItem
         Dim MyNestLevel As Integer
 
         Try
-            MyNestLevel = cSPI.SPIEnter(ModuleName & ".ValidateSubDirs", SPIBase.ETERDetailedTrace)
+            MyNestLevel = cSPI.MELRADEXEnter(ModuleName & ".ValidateSubDirs", MELRADEXBase.ETERDetailedTrace)
 
             UpdatePropertyError("SubDirs", "")
             ' A leading "-" is rejected before the masks are parsed.
@@ -163,7 +163,7 @@ Partial Public Class DesktopRuleItem
             ' Exceptions are only reported here and not rethrown.
             Globals.g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(MyNestLevel)
+            cSPI.MELRADEXExit(MyNestLevel)
         End Try
 
     End Sub
@@ -173,7 +173,7 @@ Partial Public Class DesktopRuleItem
         Dim MyNestLevel As Integer
 
         Try
-            MyNestLevel = cSPI.SPIEnter(ModuleName & ".ValidateFileMasks", SPIBase.ETERDetailedTrace)
+            MyNestLevel = cSPI.MELRADEXEnter(ModuleName & ".ValidateFileMasks", MELRADEXBase.ETERDetailedTrace)
 
             UpdatePropertyError("FileMasks", "")
             If m_FileMasks.StartsWith("-") Then
@@ -209,7 +209,7 @@ Partial Public Class DesktopRuleItem
         Catch ex As Exception
             Globals.g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(MyNestLevel)
+            cSPI.MELRADEXExit(MyNestLevel)
         End Try
 
     End Sub
@@ -219,7 +219,7 @@ Partial Public Class DesktopRuleItem
         Dim MyNestLevel As Integer
 
         Try
-            MyNestLevel = cSPI.SPIEnter(ModuleName & ".BrowseForSubdirsNew", SPIBase.ETERDetailedTrace)
+            MyNestLevel = cSPI.MELRADEXEnter(ModuleName & ".BrowseForSubdirsNew", MELRADEXBase.ETERDetailedTrace)
 
             Dim RootList As New List(Of RootPathItem)
             ' Endpoint objects pass an empty root list to the form.
@@ -256,7 +256,7 @@ Partial Public Class DesktopRuleItem
             Globals.g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(MyNestLevel)
+            cSPI.MELRADEXExit(MyNestLevel)
         End Try
 
     End Sub
@@ -268,7 +268,7 @@ Partial Public Class DesktopRuleItem
         Dim MyNestLevel As Integer
 
         Try
-            MyNestLevel = cSPI.SPIEnter(ModuleName & ".GetSubFolders", SPIBase.ETERDetailedTrace)
+            MyNestLevel = cSPI.MELRADEXEnter(ModuleName & ".GetSubFolders", MELRADEXBase.ETERDetailedTrace)
 
             Dim NewBrowseFolders As New BrowseFolderForm
             NewBrowseFolders.Owner = Application.Current.MainWindow
@@ -282,7 +282,7 @@ Partial Public Class DesktopRuleItem
         Catch ex As Exception
             Globals.g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(MyNestLevel)
+            cSPI.MELRADEXExit(MyNestLevel)
         End Try
         Return GetSubFoldersRet
 
@@ -293,7 +293,7 @@ Partial Public Class DesktopRuleItem
         Dim MyNestLevel As Integer
 
         Try
-            MyNestLevel = cSPI.SPIEnter(ModuleName & ".UpdateArchiveRules", SPIBase.ETERDetailedTrace)
+            MyNestLevel = cSPI.MELRADEXEnter(ModuleName & ".UpdateArchiveRules", MELRADEXBase.ETERDetailedTrace)
 
             Dim newBFF As New ArchiveRuleForm
             newBFF.Owner = Application.Current.MainWindow
@@ -310,7 +310,7 @@ Partial Public Class DesktopRuleItem
         Catch ex As Exception
             Globals.g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(MyNestLevel)
+            cSPI.MELRADEXExit(MyNestLevel)
         End Try
 
     End Sub
@@ -329,7 +329,7 @@ Partial Public Class DesktopRuleItem
         Dim MyNestLevel As Integer
 
         Try
-            MyNestLevel = cSPI.SPIEnter(ModuleName & ".LoadRulePaths", SPIBase.ETERDetailedTrace)
+            MyNestLevel = cSPI.MELRADEXEnter(ModuleName & ".LoadRulePaths", MELRADEXBase.ETERDetailedTrace)
 
             ' Lists and the source are cleared first, so a failed load leaves them empty rather
             ' than stale.
@@ -392,7 +392,7 @@ Partial Public Class DesktopRuleItem
             ' Raised even when loading failed, so bindings show the cleared state.
             OnPropertyChanged("SelectedSourceRoot")
             OnPropertyChanged("HasChanges")
-            cSPI.SPIExit(MyNestLevel)
+            cSPI.MELRADEXExit(MyNestLevel)
         End Try
     End Sub
 
@@ -431,7 +431,7 @@ Partial Public Class DesktopRuleItem
         Dim MyNestLevel As Integer
 
         Try
-            MyNestLevel = cSPI.SPIEnter(ModuleName & "." & MethodBase.GetCurrentMethod.Name, SPIBase.ETERDetailedTrace)
+            MyNestLevel = cSPI.MELRADEXEnter(ModuleName & "." & MethodBase.GetCurrentMethod.Name, MELRADEXBase.ETERDetailedTrace)
 
 
 
@@ -456,7 +456,7 @@ Partial Public Class DesktopRuleItem
         Catch ex As Exception
             Globals.g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(MyNestLevel)
+            cSPI.MELRADEXExit(MyNestLevel)
         End Try
 
     End Sub
@@ -465,7 +465,7 @@ Partial Public Class DesktopRuleItem
     Public Sub LoadPossibleDests()
         Dim myNestLevel As Integer
         Try
-            myNestLevel = cSPI.SPIEnter(ModuleName & ".LoadPossibleDests", SPIBase.ETERDetailedTrace)
+            myNestLevel = cSPI.MELRADEXEnter(ModuleName & ".LoadPossibleDests", MELRADEXBase.ETERDetailedTrace)
             m_PossibleDests.Clear()
             ' The entry built with Nothing stands for no destination and always comes first.
             Dim EmptyPD As New PossibleDest(Me, Nothing)
@@ -483,7 +483,7 @@ Partial Public Class DesktopRuleItem
             Globals.g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(myNestLevel)
+            cSPI.MELRADEXExit(myNestLevel)
         End Try
     End Sub
 
@@ -492,7 +492,7 @@ Partial Public Class DesktopRuleItem
         Dim myNestLevel As Integer
 
         Try
-            myNestLevel = cSPI.SPIEnter(ModuleName & ".AddNewRulePath", SPIBase.ETERDetailedTrace)
+            myNestLevel = cSPI.MELRADEXEnter(ModuleName & ".AddNewRulePath", MELRADEXBase.ETERDetailedTrace)
 
             Dim CopyToAction As SureSyncEnums.SyncActions = SureSyncEnums.SyncActions.SkipAll
             Dim AutoOpen As Boolean = False
@@ -543,7 +543,7 @@ Partial Public Class DesktopRuleItem
             Globals.g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(myNestLevel)
+            cSPI.MELRADEXExit(myNestLevel)
         End Try
 
     End Sub
@@ -553,7 +553,7 @@ Partial Public Class DesktopRuleItem
         Dim myNestLevel As Integer
 
         Try
-            myNestLevel = cSPI.SPIEnter(ModuleName & ".DeleteRulePath", SPIBase.ETERDetailedTrace)
+            myNestLevel = cSPI.MELRADEXEnter(ModuleName & ".DeleteRulePath", MELRADEXBase.ETERDetailedTrace)
 
             ' Only the first path with this RootPathId is marked deleted.
             For Each rp As RulePathItem In m_RulePaths
@@ -578,7 +578,7 @@ Partial Public Class DesktopRuleItem
             Globals.g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(myNestLevel)
+            cSPI.MELRADEXExit(myNestLevel)
         End Try
 
     End Sub
@@ -596,7 +596,7 @@ Partial Public Class DesktopRuleItem
         ResetSourceAndDests = False
 
         Try
-            cSPI.SPIEnter(ModuleName & "." & MethodBase.GetCurrentMethod.Name, SPIBase.ETERDetailedTrace)
+            cSPI.MELRADEXEnter(ModuleName & "." & MethodBase.GetCurrentMethod.Name, MELRADEXBase.ETERDetailedTrace)
 
             If IsSqlProtectionObject Then
                 Exit Function

@@ -111,8 +111,8 @@ Partial Public Class DesktopRuleItem
 
             Dim Tracer As Integer
             Try
-                Tracer = cSPI.SPIEnter(ModuleName & "." & _
-                           System.Reflection.MethodBase.GetCurrentMethod().Name, CType(1, LandaRia.SPIBase.EnterExitTraceLevels))
+                Tracer = cSPI.MELRADEXEnter(ModuleName & "." & _
+                           System.Reflection.MethodBase.GetCurrentMethod().Name, CType(1, LandaRia.MELRADEXBase.EnterExitTraceLevels))
 
                 ' Only tabs whose Uid starts with one of these three prefixes depend on the copy
                 ' method. Every other tab is always made visible.
@@ -137,22 +137,22 @@ Partial Public Class DesktopRuleItem
 
                 ' SelectedSourceRoot is logged here and again in the queued callback, so the log
                 ' shows its value at both times.
-                If cSPI.cSPILog.LogIsActive Then
+                If cSPI.cMELRADEXLog.LogIsActive Then
                     If SelectedSourceRoot Is Nothing Then
-                        cSPI.cSPILog.InsertMsg(String.Format("{0}.SetTabVisibility SelectedSourceRoot=Nothing", ModuleName), True, True)
+                        cSPI.cMELRADEXLog.InsertMsg(String.Format("{0}.SetTabVisibility SelectedSourceRoot=Nothing", ModuleName), True, True)
                     Else
-                        cSPI.cSPILog.InsertMsg(String.Format("{0}.SetTabVisibility SelectedSourceRoot={1}", ModuleName, SelectedSourceRoot.ObjectName), True, True)
+                        cSPI.cMELRADEXLog.InsertMsg(String.Format("{0}.SetTabVisibility SelectedSourceRoot={1}", ModuleName, SelectedSourceRoot.ObjectName), True, True)
                     End If
                 End If
 
                 ' BeginInvoke queues these notifications rather than raising them now, so bindings
                 ' refresh only after this method and the tab loop have finished.
                 g_MainWindow.Dispatcher.BeginInvoke(Sub()
-                                                        If cSPI.cSPILog.LogIsActive Then
+                                                        If cSPI.cMELRADEXLog.LogIsActive Then
                                                             If SelectedSourceRoot Is Nothing Then
-                                                                cSPI.cSPILog.InsertMsg(String.Format("{0}.Dispatcher SelectedSourceRoot=Nothing", ModuleName), True, True)
+                                                                cSPI.cMELRADEXLog.InsertMsg(String.Format("{0}.Dispatcher SelectedSourceRoot=Nothing", ModuleName), True, True)
                                                             Else
-                                                                cSPI.cSPILog.InsertMsg(String.Format("{0}.Dispatcher SelectedSourceRoot={1}", ModuleName, SelectedSourceRoot.ObjectName), True, True)
+                                                                cSPI.cMELRADEXLog.InsertMsg(String.Format("{0}.Dispatcher SelectedSourceRoot={1}", ModuleName, SelectedSourceRoot.ObjectName), True, True)
                                                             End If
                                                         End If
 
@@ -163,7 +163,7 @@ Partial Public Class DesktopRuleItem
                 g_WPFThemes.DebugNotify(ex, Nothing, "", "")
             Finally
                 ' This pairs with SPIEnter. Tracer stays 0 if SPIEnter itself threw.
-                cSPI.SPIExit(Tracer)
+                cSPI.MELRADEXExit(Tracer)
             End Try
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")

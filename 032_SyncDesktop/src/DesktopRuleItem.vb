@@ -1,6 +1,6 @@
 Imports System.Collections.ObjectModel
 
-Imports ElvaVo.SPIEnums
+Imports ElvaVo.MELRADEXEnums
 Imports SyncSQLDBLib
 Imports ElvaVo.SureSyncEnums
 Imports SyncDesktop
@@ -8,7 +8,7 @@ Imports System.Collections.Generic
 Imports System.Reflection
 Imports System.ServiceProcess
 Imports GalbeTec
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports Telerik.Windows.Controls.GridViewDataControl
 Imports SyncCommonLib
 
@@ -125,10 +125,10 @@ Partial Public Class DesktopRuleItem
 
 #End Region
 
-    Public Sub New(ParentDesktopFolder As DesktopFolder, ParentFolder As TreeObjectItem, HasArchivePaths As Boolean, ParentPermissions As ElvaVo.SPIEnums.PermissionGrantedFlags, RuleNumber As Short, RelationId As Integer, IsRestore As Boolean, AsWizard As Boolean)
+    Public Sub New(ParentDesktopFolder As DesktopFolder, ParentFolder As TreeObjectItem, HasArchivePaths As Boolean, ParentPermissions As ElvaVo.MELRADEXEnums.PermissionGrantedFlags, RuleNumber As Short, RelationId As Integer, IsRestore As Boolean, AsWizard As Boolean)
         Dim TraceId As Integer
         Try
-            TraceId = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & MethodBase.GetCurrentMethod().Name, EnterExitTraceLevels.Level1)
+            TraceId = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & MethodBase.GetCurrentMethod().Name, EnterExitTraceLevels.Level1)
             FolderType = TreeObjectItem.TreeObjectType.Rule
             Me.ParentDesktopFolder = ParentDesktopFolder
             Me.ParentFolder = ParentFolder
@@ -165,14 +165,14 @@ Partial Public Class DesktopRuleItem
             SPICommonSource.SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            SPICommonSource.cSPI.SPIExit(TraceId)
+            SPICommonSource.cSPI.MELRADEXExit(TraceId)
         End Try
     End Sub
 
-    Public Sub New(ByRef row As RelationRule, ParentDesktopFolder As DesktopFolder, ParentFolder As TreeObjectItem, HasArchivePaths As Boolean, ParentPermissions As ElvaVo.SPIEnums.PermissionGrantedFlags)
+    Public Sub New(ByRef row As RelationRule, ParentDesktopFolder As DesktopFolder, ParentFolder As TreeObjectItem, HasArchivePaths As Boolean, ParentPermissions As ElvaVo.MELRADEXEnums.PermissionGrantedFlags)
         Dim TraceId As Integer
         Try
-            TraceId = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & MethodBase.GetCurrentMethod().Name & " (Existing)", EnterExitTraceLevels.Level1)
+            TraceId = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & MethodBase.GetCurrentMethod().Name & " (Existing)", EnterExitTraceLevels.Level1)
             IsSqlProtectionObject = ParentFolder.IsSqlProtectionObject
             IsSyncEndpointObject = ParentFolder.IsSyncEndpointObject
             FolderType = TreeObjectItem.TreeObjectType.Rule
@@ -183,8 +183,8 @@ Partial Public Class DesktopRuleItem
             ' constructor read m_RelationRulesRow.
             m_RelationRulesRow = row
             m_JobId = row.RelationId
-            If SPICommonSource.cSPI.cSPILog.LogIsActive Then
-                SPICommonSource.cSPI.cSPILog.InsertMsg(m_RelationRulesRow.ToString(), True, True)
+            If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+                SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(m_RelationRulesRow.ToString(), True, True)
             End If
             If ParentFolder.FolderType = TreeObjectItem.TreeObjectType.RuleSet Then
                 m_RuleSet = DirectCast(ParentFolder, RuleSet)
@@ -208,7 +208,7 @@ Partial Public Class DesktopRuleItem
             SPICommonSource.SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            SPICommonSource.cSPI.SPIExit(TraceId)
+            SPICommonSource.cSPI.MELRADEXExit(TraceId)
         End Try
     End Sub
 
@@ -222,11 +222,11 @@ Partial Public Class DesktopRuleItem
         For Each RulePath As RulePathItem In SortedPaths
             m_RulePaths.Add(RulePath)
         Next
-        If SPICommonSource.cSPI.cSPILog.LogIsActive Then
+        If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
             If SelectedSourceRoot Is Nothing Then
-                SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("{0}.SortRootPaths SelectedSourceRoot=Nothing", ModuleName), True, True)
+                SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("{0}.SortRootPaths SelectedSourceRoot=Nothing", ModuleName), True, True)
             Else
-                SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("{0}.SortRootPaths SelectedSourceRoot={1}", ModuleName, SelectedSourceRoot.ObjectName), True, True)
+                SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("{0}.SortRootPaths SelectedSourceRoot={1}", ModuleName, SelectedSourceRoot.ObjectName), True, True)
             End If
         End If
         ' Queued on the main window's dispatcher instead of raised inline, so bindings re-read
@@ -235,10 +235,10 @@ Partial Public Class DesktopRuleItem
         Globals.g_MainWindow.Dispatcher.BeginInvoke(Sub() OnPropertyChanged("SelectedSourceRoot", True, False))
     End Sub
 
-    Public Sub New(InRulesRow As RelationRule, ParentDesktopFolder As DesktopFolder, ParentFolder As TreeObjectItem, HasArchivePaths As Boolean, ParentPermissions As ElvaVo.SPIEnums.PermissionGrantedFlags, RuleNumber As Short, JobId As Integer, IsRestore As Boolean)
+    Public Sub New(InRulesRow As RelationRule, ParentDesktopFolder As DesktopFolder, ParentFolder As TreeObjectItem, HasArchivePaths As Boolean, ParentPermissions As ElvaVo.MELRADEXEnums.PermissionGrantedFlags, RuleNumber As Short, JobId As Integer, IsRestore As Boolean)
         Dim TraceId As Integer
         Try
-            TraceId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".New (Clone)", EnterExitTraceLevels.Level1)
+            TraceId = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & ".New (Clone)", EnterExitTraceLevels.Level1)
             FolderType = TreeObjectItem.TreeObjectType.Rule
             Me.ParentDesktopFolder = ParentDesktopFolder
             Me.ParentFolder = ParentFolder
@@ -255,8 +255,8 @@ Partial Public Class DesktopRuleItem
             m_HasArchivePaths = HasArchivePaths
             MustRaiseParentHasChanges = True
             Permissions = ParentPermissions
-            If SPICommonSource.cSPI.cSPILog.LogIsActive Then
-                SPICommonSource.cSPI.cSPILog.InsertMsg("InRulesRow: " & InRulesRow.ToString(), True, True)
+            If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+                SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("InRulesRow: " & InRulesRow.ToString(), True, True)
             End If
             ' Copies the source row under the new rule number before SetOriginalValues runs on the
             ' result.
@@ -276,7 +276,7 @@ Partial Public Class DesktopRuleItem
             Globals.g_WPFThemes.DebugNotify(ex, Nothing, "", "")
             Throw
         Finally
-            SPICommonSource.cSPI.SPIExit(TraceId)
+            SPICommonSource.cSPI.MELRADEXExit(TraceId)
         End Try
     End Sub
 

@@ -18,8 +18,8 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 	Private ModuleName As String = "DesktopSystemFolder"
 
 	Private m_RuleItems As New ObservableCollection(Of DesktopRuleItem) 'This is ok for Rules, Users, and UnAuthClients
-	Public Sub New(ByVal ftype As SPIEnums.PropertyPageTypes,
-				   ByVal ParentDesktopFolder As DesktopFolder, ByVal EffectiveRights As SPIEnums.PermissionGrantedFlags, Optional ByVal ParentFolder As TreeObjectItem = Nothing)
+	Public Sub New(ByVal ftype As MELRADEXEnums.PropertyPageTypes,
+				   ByVal ParentDesktopFolder As DesktopFolder, ByVal EffectiveRights As MELRADEXEnums.PermissionGrantedFlags, Optional ByVal ParentFolder As TreeObjectItem = Nothing)
 
 		Dim Indent As Int32 = 0
 		Try
@@ -29,28 +29,28 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 			IsSqlProtectionObject = ParentDesktopFolder.IsSqlProtectionObject
 			IsSyncEndpointObject = ParentDesktopFolder.IsSyncEndpointObject
 			Select Case SystemFolderType
-				Case SPIEnums.PropertyPageTypes.RealTimeMonitorsPage
+				Case MELRADEXEnums.PropertyPageTypes.RealTimeMonitorsPage
 					m_ObjectName = "Real-Time Monitors"
 					m_ObjectDescription = Trim(SPI_Msg(6003))
-				Case SPIEnums.PropertyPageTypes.JobsPage
+				Case MELRADEXEnums.PropertyPageTypes.JobsPage
 					m_ObjectName = "Jobs"
 					m_ObjectDescription = Trim(SPI_Msg(5227))
-				Case SPIEnums.PropertyPageTypes.RestoreJobsPage
+				Case MELRADEXEnums.PropertyPageTypes.RestoreJobsPage
 					m_ObjectName = "Restore Jobs"
 					m_ObjectDescription = Trim(SPI_Msg(5228))
-				Case SPIEnums.PropertyPageTypes.SchedulesPage
+				Case MELRADEXEnums.PropertyPageTypes.SchedulesPage
 					m_ObjectName = "Schedules"
 					m_ObjectDescription = Trim(SPI_Msg(3007))
-				Case SPIEnums.PropertyPageTypes.ServersPage
+				Case MELRADEXEnums.PropertyPageTypes.ServersPage
 					m_ObjectName = "Servers"
 					m_ObjectDescription = Trim(SPI_Msg(6580))
-				Case SPIEnums.PropertyPageTypes.WorkstationsPage
+				Case MELRADEXEnums.PropertyPageTypes.WorkstationsPage
 					m_ObjectName = "Workstations"
 					m_ObjectDescription = Trim(SPI_Msg(6581))
-				Case SPIEnums.PropertyPageTypes.ListenConfigPage
+				Case MELRADEXEnums.PropertyPageTypes.ListenConfigPage
 					m_ObjectName = "Listen Configurations"
 					m_ObjectDescription = SPI_Msg(6582) + vbNewLine + vbNewLine + SPI_Msg(6583) + SPI_Msg(6584) + SPI_Msg(6585) + SPI_Msg(6586) + SPI_Msg(6587)
-				Case SPIEnums.PropertyPageTypes.Connections
+				Case MELRADEXEnums.PropertyPageTypes.Connections
 					m_ObjectName = "Outbound Connections"
 					m_ObjectDescription = "This group lists all outbound connections defined for this machine for connecting to other machines. " + vbNewLine + vbNewLine +
 					 "Outbound connections are used to define direct agent to agent connections without having to relay messages through the Scheduler's agent. " +
@@ -66,7 +66,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 			' failure leaves Indent at 0 for SPIExit.
 			ModuleName = $"DesktopSystemFolder[{m_ObjectName}]"
 			Dim MethodName As String = System.Reflection.MethodInfo.GetCurrentMethod().Name
-			Indent = SPIEnter(ModuleName & "." & MethodName, LandaRia.SPIBase.EnterExitTraceLevels.Normal)
+			Indent = MELRADEXEnter(ModuleName & "." & MethodName, LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
 
 			'-------------------------------------------------------------------------------------------------The default for the Base property is Nothing which needed to be re-set.
 			'---------------------NOTE: Many System Folders have no properties defined for them!
@@ -84,21 +84,21 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 			m_DesktopFolderId = ParentDesktopFolder.DesktopFolderId
 			Permissions = EffectiveRights
 			Select Case ftype
-				Case SPIEnums.PropertyPageTypes.RealTimeMonitorsPage
+				Case MELRADEXEnums.PropertyPageTypes.RealTimeMonitorsPage
 					PathName = "Monitors"
-				Case SPIEnums.PropertyPageTypes.JobsPage
+				Case MELRADEXEnums.PropertyPageTypes.JobsPage
 					PathName = "Jobs"
-				Case SPIEnums.PropertyPageTypes.RestoreJobsPage
+				Case MELRADEXEnums.PropertyPageTypes.RestoreJobsPage
 					PathName = "Restores"
-				Case SPIEnums.PropertyPageTypes.SchedulesPage
+				Case MELRADEXEnums.PropertyPageTypes.SchedulesPage
 					PathName = "Schedules"
-				Case SPIEnums.PropertyPageTypes.ServersPage
+				Case MELRADEXEnums.PropertyPageTypes.ServersPage
 					PathName = "Servers"
-				Case SPIEnums.PropertyPageTypes.WorkstationsPage
+				Case MELRADEXEnums.PropertyPageTypes.WorkstationsPage
 					PathName = "Workstations"
-				Case SPIEnums.PropertyPageTypes.ListenConfigPage
+				Case MELRADEXEnums.PropertyPageTypes.ListenConfigPage
 					PathName = "Listen Configuration"
-				Case SPIEnums.PropertyPageTypes.Connections
+				Case MELRADEXEnums.PropertyPageTypes.Connections
 					PathName = "Connections"
 				Case Else
 					' This exception is caught below and not rethrown, so the object is still
@@ -109,7 +109,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 		Catch ex As Exception
 			g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 		Finally
-			SPIExit(Indent)
+			MELRADEXExit(Indent)
 		End Try
 	End Sub
 	Public Sub LoadJobItems()
@@ -120,7 +120,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 		Dim Indent As Int32 = 0
 		Try
 
-			Indent = SPIEnter(ModuleName & ".LoadJobItems", LandaRia.SPIBase.EnterExitTraceLevels.Normal)
+			Indent = MELRADEXEnter(ModuleName & ".LoadJobItems", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
 
 			' Rows are read without tracking because they only seed tree items and the context is
 			' disposed at the end of the Using.
@@ -128,35 +128,35 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 				' Jobs are rows with neither the MonitorOnly nor the RestoreJob bit set. Restore
 				' jobs need RestoreJob set and MonitorOnly clear, so monitor-only relations appear
 				' in neither folder.
-				If SystemFolderType = SPIEnums.PropertyPageTypes.JobsPage Then
+				If SystemFolderType = MELRADEXEnums.PropertyPageTypes.JobsPage Then
 					'---------------------As in LoadTreeObjects, the UI thread will call this function and ensure that object data is loaded only when the DesktopJobFolder is expanded.
 					Dim JobsList As List(Of RelationJob) = EntityHelper.ExecuteLinqQuery(Function() (From r In SyncDB.RelationJobs.AsNoTracking
 																									Where r.DesktopFolderId = ParentDesktopFolder.DesktopFolderId AndAlso
-																								  		   (r.Flags And (CInt(SPIEnums.SureSyncRelationFlags.MonitorOnly) Or CInt(SPIEnums.SureSyncRelationFlags.RestoreJob))) = 0
+																								  		   (r.Flags And (CInt(MELRADEXEnums.SureSyncRelationFlags.MonitorOnly) Or CInt(MELRADEXEnums.SureSyncRelationFlags.RestoreJob))) = 0
 																									Order By r.RelationName
 																									Select r).ToList, "JobsList")
 					For Each RelRow As RelationJob In JobsList
 						Dim jobitem As New DesktopJobItem(RelRow, ParentDesktopFolder, Me)
 						'---------------------------------------- Note each item is responsible for loading its grandchildren if it is expanded in the treeview
-						If (jobitem.Permissions And SPIEnums.PermissionGrantedFlags.Read) Then
-							If cSPILog.LogIsActive Then cSPILog.InsertMsg($"Adding '{jobitem.ObjectName}' to '{ObjectName}'.", True, True)
+						If (jobitem.Permissions And MELRADEXEnums.PermissionGrantedFlags.Read) Then
+							If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"Adding '{jobitem.ObjectName}' to '{ObjectName}'.", True, True)
 							FolderObjects.Add(jobitem) 'DON't NEED A LOCK HERE - assume that treeview will not expand with nothing in it and only check for existence of lock if there are children
 						End If
 					Next
 
-				ElseIf SystemFolderType = SPIEnums.PropertyPageTypes.RestoreJobsPage Then
+				ElseIf SystemFolderType = MELRADEXEnums.PropertyPageTypes.RestoreJobsPage Then
 					'---------------------As in LoadTreeObjects, the UI thread will call this function and ensure that object data is loaded only when the DesktopJobFolder is expanded.
 					Dim JobsList As List(Of RelationJob) = EntityHelper.ExecuteLinqQuery(Function() (From r In SyncDB.RelationJobs.AsNoTracking
 																									  Where r.DesktopFolderId = ParentDesktopFolder.DesktopFolderId AndAlso
-																									  (r.Flags And CInt(SPIEnums.SureSyncRelationFlags.RestoreJob)) <> 0 AndAlso
-																									  (r.Flags And CInt(SPIEnums.SureSyncRelationFlags.MonitorOnly)) = 0
+																									  (r.Flags And CInt(MELRADEXEnums.SureSyncRelationFlags.RestoreJob)) <> 0 AndAlso
+																									  (r.Flags And CInt(MELRADEXEnums.SureSyncRelationFlags.MonitorOnly)) = 0
 																									Order By r.RelationName
 																									Select r).ToList, "JobsList")
 					For Each RelRow As RelationJob In JobsList
 						Dim jobitem As New DesktopJobItem(RelRow, ParentDesktopFolder, Me)
 						'---------------------------------------- Note each item is responsible for loading its grandchildren if it is expanded in the treeview
-						If (jobitem.Permissions And SPIEnums.PermissionGrantedFlags.Read) Then
-							If cSPILog.LogIsActive Then cSPILog.InsertMsg($"Adding '{jobitem.ObjectName}' to '{ObjectName}'.", True, True)
+						If (jobitem.Permissions And MELRADEXEnums.PermissionGrantedFlags.Read) Then
+							If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"Adding '{jobitem.ObjectName}' to '{ObjectName}'.", True, True)
 							FolderObjects.Add(jobitem) 'DON't NEED A LOCK HERE - assume that treeview will not expand with nothing in it and only check for existence of lock if there are children
 						End If
 					Next
@@ -169,7 +169,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 			' reported.
 			Throw
 		Finally
-			SPIExit(Indent)
+			MELRADEXExit(Indent)
 		End Try
 	End Sub
 	''' <summary>
@@ -181,36 +181,36 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 		Dim Indent As Int32 = 0
 		Try
 			Dim MethodName As String = System.Reflection.MethodInfo.GetCurrentMethod().Name
-			Indent = SPIEnter(ModuleName & "." & MethodName, LandaRia.SPIBase.EnterExitTraceLevels.Normal)
+			Indent = MELRADEXEnter(ModuleName & "." & MethodName, LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
 
 			Using SyncDB As SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
-				If SystemFolderType = SPIEnums.PropertyPageTypes.SchedulesPage Then
+				If SystemFolderType = MELRADEXEnums.PropertyPageTypes.SchedulesPage Then
 					'---------------------As in LoadTreeObjects, the UI thread will call this function and ensure that object data is loaded only when the DesktopJobFolder is expanded.
 					Dim ScheduleList As List(Of Schedule) = EntityHelper.ExecuteLinqQuery(Function() (From r In SyncDB.Schedules.AsNoTracking
 																									   Where r.DesktopFolderId = ParentDesktopFolder.DesktopFolderId AndAlso
-																											 r.ScheduleType = CByte(SPIEnums.ScheduleTypes.Job)
+																											 r.ScheduleType = CByte(MELRADEXEnums.ScheduleTypes.Job)
 																									   Order By r.ScheduleName
 																									   Select r).ToList, "ScheduleList")
 
 					For Each SchedRow As Schedule In ScheduleList
 						Dim SchedItem As New DesktopScheduleItem(SchedRow, ParentDesktopFolder, Me, False)
-						If (SchedItem.Permissions And SPIEnums.PermissionGrantedFlags.Read) Then
-							If cSPILog.LogIsActive Then cSPILog.InsertMsg($"Adding '{SchedItem.ObjectName}' to '{ObjectName}'.", True, True)
+						If (SchedItem.Permissions And MELRADEXEnums.PermissionGrantedFlags.Read) Then
+							If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"Adding '{SchedItem.ObjectName}' to '{ObjectName}'.", True, True)
 							FolderObjects.Add(SchedItem) 'DON't NEED A LOCK HERE - assume that treeview will not expand with nothing in it and only check for existence of lock if there are children
 						End If
 					Next
-				ElseIf SystemFolderType = SPIEnums.PropertyPageTypes.RealTimeMonitorsPage Then
+				ElseIf SystemFolderType = MELRADEXEnums.PropertyPageTypes.RealTimeMonitorsPage Then
 
 					Dim ScheduleList As List(Of Schedule) = EntityHelper.ExecuteLinqQuery(Function() (From r In SyncDB.Schedules.AsNoTracking
 																									   Where r.DesktopFolderId = ParentDesktopFolder.DesktopFolderId AndAlso
-																									   r.ScheduleType = CByte(SPIEnums.ScheduleTypes.RealTimeMonitor)
+																									   r.ScheduleType = CByte(MELRADEXEnums.ScheduleTypes.RealTimeMonitor)
 																									   Order By r.ScheduleName
 																									   Select r).ToList, "ScheduleList")
 
 					For Each SchedRow As Schedule In ScheduleList
 						Dim SchedItem As New DesktopScheduleItem(SchedRow, ParentDesktopFolder, Me, False)
-						If (SchedItem.Permissions And SPIEnums.PermissionGrantedFlags.Read) Then
-							If cSPILog.LogIsActive Then cSPILog.InsertMsg($"Adding '{SchedItem.ObjectName}' to '{ObjectName}'.", True, True)
+						If (SchedItem.Permissions And MELRADEXEnums.PermissionGrantedFlags.Read) Then
+							If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"Adding '{SchedItem.ObjectName}' to '{ObjectName}'.", True, True)
 							FolderObjects.Add(SchedItem) 'DON't NEED A LOCK HERE - assume that treeview will not expand with nothing in it and only check for existence of lock if there are children
 						End If
 					Next
@@ -222,7 +222,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 			' left partly filled.
 			g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 		Finally
-			SPIExit(Indent)
+			MELRADEXExit(Indent)
 		End Try
 	End Sub
 	''' <summary>
@@ -233,16 +233,16 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 	Public Sub LoadServersAndWorkStations(Optional ByVal SelectServerId As Integer = 0)
 		Try
 			FolderObjects.Clear()
-			If cSPILog.LogIsActive Then cSPILog.InsertMsg($"Cleared FolderObjects in '{ObjectName}'", True, True)
+			If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"Cleared FolderObjects in '{ObjectName}'", True, True)
 			' The expanded state is restored after the list is refilled, so rebuilding leaves the
 			' node open or closed as it was.
 			Dim OrgExpand As Boolean = IsExpanded
-			If SystemFolderType = SPIEnums.PropertyPageTypes.ServersPage Then
-				For Each ServItem As SPIServerItem In Globals.ServerSet.Servers.OrderBy(Function(fn) fn.ServerName)
+			If SystemFolderType = MELRADEXEnums.PropertyPageTypes.ServersPage Then
+				For Each ServItem As MELRADEXServerItem In Globals.ServerSet.Servers.OrderBy(Function(fn) fn.ServerName)
 					If ServItem.IsServer Then
 						Dim si As New ServerItem(ServItem, ParentDesktopFolder, Me)
 						si.IsSelected = (si.ServerId = SelectServerId)
-						If cSPILog.LogIsActive Then cSPILog.InsertMsg($"Adding '{si.ObjectName}' to '{ObjectName}'.", True, True)
+						If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"Adding '{si.ObjectName}' to '{ObjectName}'.", True, True)
 						FolderObjects.Add(si)
 					End If
 				Next
@@ -250,10 +250,10 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 			Else
 				' Every folder type other than Servers takes this branch and lists entries with
 				' IsServer False.
-				For Each ServItem As SPIServerItem In Globals.ServerSet.Servers.Where(Function(fn) fn.IsServer = False).OrderBy(Function(fn) fn.ServerName)
+				For Each ServItem As MELRADEXServerItem In Globals.ServerSet.Servers.Where(Function(fn) fn.IsServer = False).OrderBy(Function(fn) fn.ServerName)
 					Dim si As New ServerItem(ServItem, ParentDesktopFolder, Me)
 					si.IsSelected = (si.ServerId = SelectServerId)
-					If cSPILog.LogIsActive Then cSPILog.InsertMsg($"Adding '{si.ObjectName}' to '{ObjectName}'.", True, True)
+					If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"Adding '{si.ObjectName}' to '{ObjectName}'.", True, True)
 					FolderObjects.Add(si)
 				Next
 			End If
@@ -265,7 +265,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 
 #Region "Base Class Abstract Props "
 
-	Public Property SystemFolderType As SPIEnums.PropertyPageTypes
+	Public Property SystemFolderType As MELRADEXEnums.PropertyPageTypes
 
 	''' <summary>
 	''' For servers, workstations, listen configurations and connections, this text comes from the
@@ -274,21 +274,21 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 	Public ReadOnly Property FolderName As String
 		Get
 			Select Case SystemFolderType
-				Case SPIEnums.PropertyPageTypes.RealTimeMonitorsPage
+				Case MELRADEXEnums.PropertyPageTypes.RealTimeMonitorsPage
 					Return "Real-Time Monitors"
-				Case SPIEnums.PropertyPageTypes.JobsPage
+				Case MELRADEXEnums.PropertyPageTypes.JobsPage
 					Return "Jobs"
-				Case SPIEnums.PropertyPageTypes.RestoreJobsPage
+				Case MELRADEXEnums.PropertyPageTypes.RestoreJobsPage
 					Return "Restore Jobs"
-				Case SPIEnums.PropertyPageTypes.SchedulesPage
+				Case MELRADEXEnums.PropertyPageTypes.SchedulesPage
 					Return "Schedules"
-				Case SPIEnums.PropertyPageTypes.ServersPage
+				Case MELRADEXEnums.PropertyPageTypes.ServersPage
 					Return SPI_Msg(5364) '"SureSync Servers"
-				Case SPIEnums.PropertyPageTypes.WorkstationsPage
+				Case MELRADEXEnums.PropertyPageTypes.WorkstationsPage
 					Return SPI_Msg(6592) '"SureSync Workstations"
-				Case SPIEnums.PropertyPageTypes.ListenConfigPage
+				Case MELRADEXEnums.PropertyPageTypes.ListenConfigPage
 					Return SPI_Msg(6595) '"Listen Configurations"
-				Case SPIEnums.PropertyPageTypes.Connections
+				Case MELRADEXEnums.PropertyPageTypes.Connections
 					Return SPI_Msg(6596) '"Outbound Connections"
 				Case Else
 					Return ""
@@ -313,13 +313,13 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 		Dim Indent As Int32 = 0
 		Try
 
-			Indent = SPIEnter(ModuleName & ".UpdateFolderItem", LandaRia.SPIBase.EnterExitTraceLevels.Normal)
+			Indent = MELRADEXEnter(ModuleName & ".UpdateFolderItem", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
 
 
-			If cSPILog.LogIsActive Then cSPILog.InsertMsg($"System DesktopFolderId={DesktopFolderId}, FolderName={ObjectName}{Environment.NewLine}{ObjectChange.ToString}", True, True)
+			If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"System DesktopFolderId={DesktopFolderId}, FolderName={ObjectName}{Environment.NewLine}{ObjectChange.ToString}", True, True)
 			Select Case SystemFolderType
 
-				Case SPIEnums.PropertyPageTypes.SchedulesPage, SPIEnums.PropertyPageTypes.RealTimeMonitorsPage
+				Case MELRADEXEnums.PropertyPageTypes.SchedulesPage, MELRADEXEnums.PropertyPageTypes.RealTimeMonitorsPage
 					'NOTE: this is being called repeately per monitor - i assume to update the SyncScheduleUmbrellaId in the sub-monitor
 					'Extra people in real-time monitors are causing the extra calls WHY
 					'Probably the same things is happening in the rules!
@@ -347,7 +347,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 																									Select r).FirstOrDefault, "NewSchedRow")
 							If NewSchedRow Is Nothing Then
 								'No need for special code to handle this condition, just log it.
-								If cSPILog.LogIsActive Then cSPILog.InsertMsg($"Unable to locate ScheduleRow for SchedId={ObjectChange.ScheduleId}, after creation.", True, True)
+								If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"Unable to locate ScheduleRow for SchedId={ObjectChange.ScheduleId}, after creation.", True, True)
 							Else
 								'Since we have the update, see if the schedule is in the RT Monitors Folder Already (because the other if statement called an update for the folder? 
 								Dim RTMonitor As DesktopScheduleItem = ParentDesktopFolder.GetScheduleItem(ObjectChange.ScheduleId)
@@ -363,7 +363,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 
 					ElseIf Not SchedItem Is Nothing Then
 						If ObjectChange.Flags And ObjectChange.ObjChangeFlags.Delete Then
-							If cSPILog.LogIsActive Then cSPILog.InsertMsg($"Removing '{SchedItem.ObjectName}' from '{ObjectName}'.", True, True)
+							If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"Removing '{SchedItem.ObjectName}' from '{ObjectName}'.", True, True)
 							FolderObjects.Remove(SchedItem)
 							ItemToBeChanged = Me
 						Else
@@ -371,14 +371,14 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 							' The update can change the item's permissions. An item that has lost
 							' Read is dropped from the list, though its update result is still
 							' returned.
-							If (SchedItem.Permissions And SPIEnums.PermissionGrantedFlags.Read) = 0 Then
-								If cSPILog.LogIsActive Then cSPILog.InsertMsg($"Removing '{SchedItem.ObjectName}' from '{ObjectName}'.", True, True)
+							If (SchedItem.Permissions And MELRADEXEnums.PermissionGrantedFlags.Read) = 0 Then
+								If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"Removing '{SchedItem.ObjectName}' from '{ObjectName}'.", True, True)
 								FolderObjects.Remove(SchedItem)
 							End If
 						End If
 					End If
 
-				Case SPIEnums.PropertyPageTypes.JobsPage, SPIEnums.PropertyPageTypes.RestoreJobsPage
+				Case MELRADEXEnums.PropertyPageTypes.JobsPage, MELRADEXEnums.PropertyPageTypes.RestoreJobsPage
 					'This was not done for the SchedulesPage and the RtMonitor page because we wanted monitors to be removed from the system folder if they were expanded
 
 					Dim JobItem As DesktopJobItem = Nothing
@@ -395,16 +395,16 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 					' In VB, And and AndAlso have the same precedence and bind left to right, so
 					' this is (Flags And Create) AndAlso (PropertyType <> ScheduleBasicsPage). A
 					' change from the schedule basics page never adds a job here.
-					If ObjectChange.Flags And ObjectChange.ObjChangeFlags.Create AndAlso ObjectChange.PropertyType <> SPIEnums.PropertyPageTypes.ScheduleBasicsPage Then
+					If ObjectChange.Flags And ObjectChange.ObjChangeFlags.Create AndAlso ObjectChange.PropertyType <> MELRADEXEnums.PropertyPageTypes.ScheduleBasicsPage Then
 						'Simulate Tree Construction by loading each child as follows:
 						Using SyncDB As SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
 							Dim NewRelationalDataRow As RelationJob = EntityHelper.ExecuteLinqQuery(Function() (From r In SyncDB.RelationJobs.AsNoTracking
 																												Where r.RelationId = ObjectChange.RelationId AndAlso
-																																  (r.Flags And CInt(SPIEnums.SureSyncRelationFlags.MonitorOnly)) = CInt(0)
+																																  (r.Flags And CInt(MELRADEXEnums.SureSyncRelationFlags.MonitorOnly)) = CInt(0)
 																												Select r).FirstOrDefault, "RelationJobsRow")
 							If NewRelationalDataRow Is Nothing Then
 								'No need for special code to handle this condition, just log it.
-								If cSPILog.LogIsActive Then cSPILog.InsertMsg($"Unable to locate RelationJobsRow for RelationId={ObjectChange.RelationId}, after creation.", True, True)
+								If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"Unable to locate RelationJobsRow for RelationId={ObjectChange.RelationId}, after creation.", True, True)
 							Else
 								' The lookup covers the whole desktop folder. If the job already
 								' exists, nothing is added and Nothing is returned.
@@ -413,7 +413,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 									'it already exists for some reason.
 								Else
 									NewJobItem = New DesktopJobItem(NewRelationalDataRow, ParentDesktopFolder, Me)
-									If (NewJobItem.Permissions And SPIEnums.PermissionGrantedFlags.Read) Then
+									If (NewJobItem.Permissions And MELRADEXEnums.PermissionGrantedFlags.Read) Then
 										InsertFolderObject(NewJobItem)
 										' Once the job is in the tree, every schedule and monitor
 										' item already loaded receives the same change. A folder
@@ -436,8 +436,8 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 						End Using
 
 					ElseIf Not JobItem Is Nothing Then
-						If ObjectChange.Flags And ObjectChange.ObjChangeFlags.Delete AndAlso ObjectChange.PropertyType <> SPIEnums.PropertyPageTypes.ScheduleBasicsPage Then
-							If cSPILog.LogIsActive Then cSPILog.InsertMsg($"Removing '{JobItem.ObjectName}' from '{ObjectName}'.", True, True)
+						If ObjectChange.Flags And ObjectChange.ObjChangeFlags.Delete AndAlso ObjectChange.PropertyType <> MELRADEXEnums.PropertyPageTypes.ScheduleBasicsPage Then
+							If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"Removing '{JobItem.ObjectName}' from '{ObjectName}'.", True, True)
 							FolderObjects.Remove(JobItem)
 							' Removing a job counts as a change to its folder, which is Me when
 							' the item was built here. Loaded schedule and monitor items then get
@@ -455,8 +455,8 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 							End If
 						Else
 							ItemToBeChanged = JobItem.UpdateFolderItem(ObjectChange)
-							If (JobItem.Permissions And SPIEnums.PermissionGrantedFlags.Read) = 0 Then
-								If cSPILog.LogIsActive Then cSPILog.InsertMsg($"Removing '{JobItem.ObjectName}' from '{ObjectName}'.", True, True)
+							If (JobItem.Permissions And MELRADEXEnums.PermissionGrantedFlags.Read) = 0 Then
+								If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"Removing '{JobItem.ObjectName}' from '{ObjectName}'.", True, True)
 								FolderObjects.Remove(JobItem)
 							End If
 						End If
@@ -464,8 +464,8 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 
 				' Only the Jobs folder passes job progress on, and every job gets the same record
 				' because only the latest event is sent.
-				Case SPIEnums.PropertyPageTypes.JobProgressementPage
-					If SystemFolderType = SPIEnums.PropertyPageTypes.JobsPage Then
+				Case MELRADEXEnums.PropertyPageTypes.JobProgressementPage
+					If SystemFolderType = MELRADEXEnums.PropertyPageTypes.JobsPage Then
 						'Update ALL jobs in the Job List based on new though the ObjectChange record as only the last event is sent
 						For Each JobItm As DesktopJobItem In (From e As DesktopJobItem In FolderObjects)
 							JobItm.UpdateFolderItem(ObjectChange)
@@ -473,8 +473,8 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 					End If
 
 				' Only the Schedules folder passes schedule progress on to its items.
-				Case SPIEnums.PropertyPageTypes.SchedProgressionPage
-					If SystemFolderType = SPIEnums.PropertyPageTypes.SchedulesPage Then
+				Case MELRADEXEnums.PropertyPageTypes.SchedProgressionPage
+					If SystemFolderType = MELRADEXEnums.PropertyPageTypes.SchedulesPage Then
 						'Update ALL jobs in the Job List based on new though the ObjectChange record as only the last event is sent
 						For Each SchedItm As DesktopScheduleItem In (From e As DesktopScheduleItem In FolderObjects)
 							SchedItm.UpdateFolderItem(ObjectChange)
@@ -490,7 +490,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 		Catch ex As Exception
 			g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 		Finally
-			SPIExit(Indent)
+			MELRADEXExit(Indent)
 		End Try
 
 OutaHere:
@@ -500,11 +500,11 @@ OutaHere:
 	''' <summary>
 	''' Inserts the specified server into this folder's list in name order, unless it is already listed
 	''' </summary>
-	Public Sub AddServer(ByVal SrvrItem As SPIServerItem)
+	Public Sub AddServer(ByVal SrvrItem As MELRADEXServerItem)
 		Dim Indent As Int32 = 0
 		Try
 			Dim MethodName As String = System.Reflection.MethodInfo.GetCurrentMethod().Name
-			Indent = SPIEnter(ModuleName & "." & MethodName, LandaRia.SPIBase.EnterExitTraceLevels.Normal)
+			Indent = MELRADEXEnter(ModuleName & "." & MethodName, LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
 
 			' Server names are matched without regard to case, so "Alpha" is not added when
 			' "ALPHA" is already listed. Select(True).FirstOrDefault yields False when nothing
@@ -530,7 +530,7 @@ OutaHere:
 			' IsServer is not checked here, so the caller must pick the Servers or the
 			' Workstations folder.
 			Dim si As New ServerItem(SrvrItem, ParentDesktopFolder, Me)
-			If cSPILog.LogIsActive Then cSPILog.InsertMsg($"Inserting '{si.ObjectName}' into '{ObjectName}'.", True, True)
+			If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"Inserting '{si.ObjectName}' into '{ObjectName}'.", True, True)
 			FolderObjects.Insert(i, si)
 
 			' The new node is scrolled into view in the main tree.
@@ -539,7 +539,7 @@ OutaHere:
 		Catch ex As Exception
 			g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 		Finally
-			SPIExit(Indent)
+			MELRADEXExit(Indent)
 		End Try
 	End Sub
 	''' <summary>
@@ -550,19 +550,19 @@ OutaHere:
 		Dim Indent As Int32 = 0
 		Try
 
-			Indent = SPIEnter(ModuleName & ".UpdateINheritedPermissions", LandaRia.SPIBase.EnterExitTraceLevels.Normal)
+			Indent = MELRADEXEnter(ModuleName & ".UpdateINheritedPermissions", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
 
 
 			If Not FolderObjects Is Nothing Then
 				'' Whenever the Permission group is updated, each shared object will apply the new permission name to any child object with "Inherited" set to true.
 				'' Also any change in permission is applied to children unless an explicit permission group change occurred.
 				Select Case SystemFolderType
-					Case SPIEnums.PropertyPageTypes.RealTimeMonitorsPage, SPIEnums.PropertyPageTypes.SchedulesPage
+					Case MELRADEXEnums.PropertyPageTypes.RealTimeMonitorsPage, MELRADEXEnums.PropertyPageTypes.SchedulesPage
 						For Each schedItem As DesktopScheduleItem In FolderObjects.Cast(Of DesktopScheduleItem)()
 							schedItem.UpdateInheritedPermissions(ExternalUpdate)
 						Next
 
-					Case SPIEnums.PropertyPageTypes.JobsPage, SPIEnums.PropertyPageTypes.RestoreJobsPage
+					Case MELRADEXEnums.PropertyPageTypes.JobsPage, MELRADEXEnums.PropertyPageTypes.RestoreJobsPage
 						For Each jobItem As DesktopJobItem In FolderObjects.Cast(Of DesktopJobItem)()
 							jobItem.UpdateInheritedPermissions(ExternalUpdate)
 						Next
@@ -572,7 +572,7 @@ OutaHere:
 			g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 			Throw
 		Finally
-			SPIExit(Indent)
+			MELRADEXExit(Indent)
 		End Try
 	End Sub
 

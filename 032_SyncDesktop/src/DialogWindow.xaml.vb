@@ -4,7 +4,7 @@ Namespace SyncDesktop
 Public Class DialogWindow
     Public Sub New()
         ' Must be assigned before Loaded runs, since that handler applies the theme again.
-        g_WPFThemes = New GalbeTec.WPFTheme(MELRADEXCommonSource.cMELRADEX, Application.Current, "")
+        g_WPFThemes = New GalbeTec.WPFTheme(SPICommonSource.cSPI, Application.Current, "")
 
         InitializeComponent()
 

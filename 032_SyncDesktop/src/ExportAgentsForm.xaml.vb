@@ -75,7 +75,7 @@ Partial Public Class ExportAgentsForm
   Private Sub btnBrowse_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnBrowse.Click
     Dim Indent As Integer
     Try
-      Indent = cSPI.SPIEnter(ModuleName & ".cmdBrowse_Click", SPIBase.EnterExitTraceLevels.Form)
+      Indent = cSPI.MELRADEXEnter(ModuleName & ".cmdBrowse_Click", MELRADEXBase.EnterExitTraceLevels.Form)
 
       Using folderDlg As New System.Windows.Forms.FolderBrowserDialog
         With folderDlg
@@ -97,7 +97,7 @@ Partial Public Class ExportAgentsForm
       ' Unexpected error. Let the user know.
       g_WPFThemes.DebugNotify(ex, Me, "", "")
     Finally
-      cSPI.SPIExit(Indent)
+      cSPI.MELRADEXExit(Indent)
     End Try
   End Sub
 
@@ -108,7 +108,7 @@ Partial Public Class ExportAgentsForm
   Private Sub ExportAgentsForm_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
     Dim Indent As Integer
     Try
-      Indent = cSPI.SPIEnter(ModuleName & ".ExportAgentsForm_Loaded", SPIBase.EnterExitTraceLevels.Form)
+      Indent = cSPI.MELRADEXEnter(ModuleName & ".ExportAgentsForm_Loaded", MELRADEXBase.EnterExitTraceLevels.Form)
 
       Me.Icon = g_MainIcon
 
@@ -126,7 +126,7 @@ Partial Public Class ExportAgentsForm
       ' Unexpected error. Let the user know.
       g_WPFThemes.DebugNotify(ex, Me, "", "")
     Finally
-      cSPI.SPIExit(Indent)
+      cSPI.MELRADEXExit(Indent)
     End Try
   End Sub
 
@@ -145,14 +145,14 @@ Partial Public Class ExportAgentsForm
     Try
       ' The Indent from SPIEnter is passed to SPIExit in Finally, so the trace is closed on every
       ' path, including the early Returns below.
-      Indent = cSPI.SPIEnter(ModuleName & ".btnExport_Click", SPIBase.EnterExitTraceLevels.Form)
+      Indent = cSPI.MELRADEXEnter(ModuleName & ".btnExport_Click", MELRADEXBase.EnterExitTraceLevels.Form)
       btnExport.Focus()
 
       Dim ExportFolder As String
 
 
       ' The file names are appended straight onto this path, so it must end with a separator.
-      ExportFolder = cSPI.SPI_BackslashAtEnd(Trim(txtExportFolder.Text), "\")
+      ExportFolder = cSPI.MELRADEX_BackslashAtEnd(Trim(txtExportFolder.Text), "\")
 
       ' Three characters is the length of a drive root such as C:\, which is the shortest folder
       ' accepted here.
@@ -204,7 +204,7 @@ Partial Public Class ExportAgentsForm
       ' Unexpected error. Let the user know.
       g_WPFThemes.DebugNotify(ex, Me, "", "")
     Finally
-      cSPI.SPIExit(Indent)
+      cSPI.MELRADEXExit(Indent)
     End Try
   End Sub
 
@@ -213,7 +213,7 @@ Partial Public Class ExportAgentsForm
     Dim TotalRowCount As Integer = 0
 
     Try
-      Indent = cSPI.SPIEnter(ModuleName & ".ExportAgentComputers", SPIBase.EnterExitTraceLevels.Form)
+      Indent = cSPI.MELRADEXEnter(ModuleName & ".ExportAgentComputers", MELRADEXBase.EnterExitTraceLevels.Form)
       ExportAgentComputers = ""
       Dim OutFilename As String
 
@@ -317,7 +317,7 @@ Partial Public Class ExportAgentsForm
           Details.Append(vbTab)
 
 
-          If (CurrentServer.Flags And QuaroTo.SPIServerItem.ServerInfoFlags.Compress) <> 0 Then Details.Append((CurrentServer.Flags And QuaroTo.SPIServerItem.ServerInfoFlags.Compress) <> 0)
+          If (CurrentServer.Flags And QuaroTo.MELRADEXServerItem.ServerInfoFlags.Compress) <> 0 Then Details.Append((CurrentServer.Flags And QuaroTo.MELRADEXServerItem.ServerInfoFlags.Compress) <> 0)
           Details.Append(vbTab)
 
           ' Unlike the other switches, ValidateIP is always written, so it shows False as well as
@@ -381,7 +381,7 @@ Partial Public Class ExportAgentsForm
       ' The error is rethrown so that btnExport_Click reports it and skips closing the form.
       Throw
     Finally
-      cSPI.SPIExit(Indent)
+      cSPI.MELRADEXExit(Indent)
     End Try
   End Function
 
@@ -390,7 +390,7 @@ Partial Public Class ExportAgentsForm
     Dim FoundCount As Integer = 0
 
     Try
-      Indent = cSPI.SPIEnter(ModuleName & ".ExportAgentListening", SPIBase.EnterExitTraceLevels.Form)
+      Indent = cSPI.MELRADEXEnter(ModuleName & ".ExportAgentListening", MELRADEXBase.EnterExitTraceLevels.Form)
       ExportAgentListening = ""
       Dim OutFilename As String
 
@@ -463,7 +463,7 @@ Partial Public Class ExportAgentsForm
       SPI_AssertErrAttach(ex, "", "")
       Throw
     Finally
-      cSPI.SPIExit(Indent)
+      cSPI.MELRADEXExit(Indent)
     End Try
   End Function
 
@@ -472,7 +472,7 @@ Partial Public Class ExportAgentsForm
     Dim FoundCount As Integer = 0
 
     Try
-      Indent = cSPI.SPIEnter(ModuleName & ".ExportAgentOutbound", SPIBase.EnterExitTraceLevels.Form)
+      Indent = cSPI.MELRADEXEnter(ModuleName & ".ExportAgentOutbound", MELRADEXBase.EnterExitTraceLevels.Form)
       ExportAgentOutbound = ""
       Dim OutFilename As String
 
@@ -508,7 +508,7 @@ Partial Public Class ExportAgentsForm
 
           For Each CurrentConn In CurrentServer.ConnectionsFromAgent
 
-            Dim DestinationAgent As QuaroTo.SPIServerItem
+            Dim DestinationAgent As QuaroTo.MELRADEXServerItem
             ' A connection is skipped, and not counted, when its destination agent or its matching
             ' listener is Nothing. So this file can hold fewer rows than there are connections.
             DestinationAgent = SyncDesktop.ServerSet.ServersByID(CurrentConn.DestAgentId)
@@ -582,7 +582,7 @@ Partial Public Class ExportAgentsForm
       SPI_AssertErrAttach(ex, "", "")
       Throw
     Finally
-      cSPI.SPIExit(Indent)
+      cSPI.MELRADEXExit(Indent)
     End Try
   End Function
 

@@ -24,7 +24,7 @@ Namespace SyncDesktop
         ''' Combo item; Type holds the enum value that is stored on the profile.
         ''' </summary>
         Public Class FtpConnectionType
-            Public Property Type As SPIFtpProperties.ConnectionType
+            Public Property Type As MELRADEXFtpProperties.ConnectionType
             Public Property DisplayName As String
         End Class
 
@@ -78,17 +78,17 @@ Namespace SyncDesktop
                 End If
             End Set
         End Property
-        Public Property ConnectionType() As SPIFtpProperties.ConnectionType
+        Public Property ConnectionType() As MELRADEXFtpProperties.ConnectionType
             Get
                 Return m_ConnectionType
             End Get
-            Set(ByVal value As SPIFtpProperties.ConnectionType)
+            Set(ByVal value As MELRADEXFtpProperties.ConnectionType)
                 If value = m_ConnectionType Then Exit Property
                 m_ConnectionType = value
                 ' Every change of connection type resets the port to that protocol's default, 22
                 ' for SFTP and 21 otherwise, which overwrites a custom port. The assignment goes
                 ' through PortNumber so the port change is raised as well.
-                If value = SPIFtpProperties.ConnectionType.ctSFTP Then
+                If value = MELRADEXFtpProperties.ConnectionType.ctSFTP Then
                     PortNumber = 22
                 Else
                     PortNumber = 21
@@ -347,7 +347,7 @@ Namespace SyncDesktop
             End Get
         End Property
 
-        Private m_ConnectionType As SPIFtpProperties.ConnectionType
+        Private m_ConnectionType As MELRADEXFtpProperties.ConnectionType
         Private m_PortNumber As Integer
         Private m_FtpSecurity As Integer
         Private m_UseTLS10 As Boolean
@@ -396,12 +396,12 @@ Namespace SyncDesktop
                 If m_ConnectionTypes.Count = 0 Then
                     Dim newConnType As New FtpConnectionType
                     newConnType.DisplayName = "FTP"
-                    newConnType.Type = SPIFtpProperties.ConnectionType.ctFTP
+                    newConnType.Type = MELRADEXFtpProperties.ConnectionType.ctFTP
                     m_ConnectionTypes.Add(newConnType)
 
                     newConnType = New FtpConnectionType
                     newConnType.DisplayName = "SFTP"
-                    newConnType.Type = SPIFtpProperties.ConnectionType.ctSFTP
+                    newConnType.Type = MELRADEXFtpProperties.ConnectionType.ctSFTP
                     m_ConnectionTypes.Add(newConnType)
                 End If
                 Return m_ConnectionTypes
@@ -413,15 +413,15 @@ Namespace SyncDesktop
                 If m_SecurityTypesCollection.Count = 0 Then
                     Dim newSecType As New FtpSecurityType
                     newSecType.TypeName = "Unsecure"
-                    newSecType.Type = SPIFtpProperties.DataSecurity.dsDataUnsecure
+                    newSecType.Type = MELRADEXFtpProperties.DataSecurity.dsDataUnsecure
                     m_SecurityTypesCollection.Add(newSecType)
                     newSecType = New FtpSecurityType
                     newSecType.TypeName = "Implicit"
-                    newSecType.Type = SPIFtpProperties.DataSecurity.dsDataSecImplicit
+                    newSecType.Type = MELRADEXFtpProperties.DataSecurity.dsDataSecImplicit
                     m_SecurityTypesCollection.Add(newSecType)
                     newSecType = New FtpSecurityType
                     newSecType.TypeName = "Explicit"
-                    newSecType.Type = SPIFtpProperties.DataSecurity.dsDataSecExplicit
+                    newSecType.Type = MELRADEXFtpProperties.DataSecurity.dsDataSecExplicit
                     m_SecurityTypesCollection.Add(newSecType)
                 End If
                 Return m_SecurityTypesCollection
@@ -431,12 +431,12 @@ Namespace SyncDesktop
             Get
                 If m_CipherSuitesCollection.Count = 0 Then
                     Dim newCipherSuite As New CipherSuiteItem
-                    newCipherSuite.Type = SPIFtpProperties.TlsCipherSuite.tcAllSuites
+                    newCipherSuite.Type = MELRADEXFtpProperties.TlsCipherSuite.tcAllSuites
                     newCipherSuite.TypeName = "All suites"
 
                     m_CipherSuitesCollection.Add(newCipherSuite)
                     newCipherSuite = New CipherSuiteItem
-                    newCipherSuite.Type = SPIFtpProperties.TlsCipherSuite.tcSecureSuitesOnly
+                    newCipherSuite.Type = MELRADEXFtpProperties.TlsCipherSuite.tcSecureSuitesOnly
                     newCipherSuite.TypeName = "Secure suites only"
                     m_CipherSuitesCollection.Add(newCipherSuite)
                 End If
@@ -448,27 +448,27 @@ Namespace SyncDesktop
                 If m_FtpProxyTypeCollection.Count = 0 Then
                     Dim newProxyType As New ProxyTypeItem
                     newProxyType.TypeName = "None"
-                    newProxyType.Type = SPIFtpProperties.ProxyType.pxNone
+                    newProxyType.Type = MELRADEXFtpProperties.ProxyType.pxNone
                     m_FtpProxyTypeCollection.Add(newProxyType)
 
                     newProxyType = New ProxyTypeItem
                     newProxyType.TypeName = "Socks4"
-                    newProxyType.Type = SPIFtpProperties.ProxyType.pxSocks4
+                    newProxyType.Type = MELRADEXFtpProperties.ProxyType.pxSocks4
                     m_FtpProxyTypeCollection.Add(newProxyType)
 
                     newProxyType = New ProxyTypeItem
                     newProxyType.TypeName = "Socks4a"
-                    newProxyType.Type = SPIFtpProperties.ProxyType.pxSocks4a
+                    newProxyType.Type = MELRADEXFtpProperties.ProxyType.pxSocks4a
                     m_FtpProxyTypeCollection.Add(newProxyType)
 
                     newProxyType = New ProxyTypeItem
                     newProxyType.TypeName = "Socks5"
-                    newProxyType.Type = SPIFtpProperties.ProxyType.pxSocks5
+                    newProxyType.Type = MELRADEXFtpProperties.ProxyType.pxSocks5
                     m_FtpProxyTypeCollection.Add(newProxyType)
 
                     newProxyType = New ProxyTypeItem
                     newProxyType.TypeName = "Http Connect"
-                    newProxyType.Type = SPIFtpProperties.ProxyType.pxHttpCon
+                    newProxyType.Type = MELRADEXFtpProperties.ProxyType.pxHttpCon
                     m_FtpProxyTypeCollection.Add(newProxyType)
 
                 End If
@@ -531,7 +531,7 @@ Namespace SyncDesktop
             Dim iAL As Integer
             Dim RetVal As Boolean = False
             Try
-                iAL = cSPI.SPIEnter(ModuleName & ".CreateWithWizard", CType(1, SPIBase.EnterExitTraceLevels))
+                iAL = cSPI.MELRADEXEnter(ModuleName & ".CreateWithWizard", CType(1, MELRADEXBase.EnterExitTraceLevels))
                 ' The current selection is remembered before it is zeroed, so CancelUpdates can
                 ' restore it if the wizard is abandoned.
                 m_SavedFtpProfileId = m_SelectedFtpProfileId
@@ -554,7 +554,7 @@ Namespace SyncDesktop
             Finally
                 OnPropertyChanged("SelectedFtpProfile", True, False)
                 OnPropertyChanged("EnableDetailGrid", True, False)
-                cSPI.SPIExit(iAL)
+                cSPI.MELRADEXExit(iAL)
             End Try
 
             Return RetVal
@@ -565,7 +565,7 @@ Namespace SyncDesktop
             Dim ctxSureSync As SureSyncEntities = PassedContext
 
             Try
-                iAL = cSPI.SPIEnter(ModuleName & ".ApplyUpdates", CType(1, SPIBase.EnterExitTraceLevels))
+                iAL = cSPI.MELRADEXEnter(ModuleName & ".ApplyUpdates", CType(1, MELRADEXBase.EnterExitTraceLevels))
                 ' A profile already marked deleted is never written back.
                 If Me.IsDeleted Then Exit Sub
                 Me.ValidateProfile()
@@ -618,7 +618,7 @@ Namespace SyncDesktop
                             ' stale SecureCipherSuitesOnly bit is harmless because
                             ' SetOriginalValues checks AllCipherSuites first.
                             m_FtpProfile.Flags = m_FtpProfile.Flags And Not FtpProfileFlags2.AllCipherSuites
-                            If m_TlsCipherSuites = SPIFtpProperties.TlsCipherSuite.tcSecureSuitesOnly Then
+                            If m_TlsCipherSuites = MELRADEXFtpProperties.TlsCipherSuite.tcSecureSuitesOnly Then
                                 m_FtpProfile.Flags = m_FtpProfile.Flags Or FtpProfileFlags2.SecureCipherSuitesOnly
                             Else
                                 m_FtpProfile.Flags = m_FtpProfile.Flags Or FtpProfileFlags2.AllCipherSuites
@@ -679,13 +679,13 @@ Namespace SyncDesktop
                     ctxSureSync.FtpProfiles.Add(m_FtpProfile)
                     m_FtpProfile.AlterDate = Date.UtcNow
                     m_FtpProfile.AlterUser = SPIBaseW.UserAndMachineNames
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Adding: " & m_FtpProfile.ToString, True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Adding: " & m_FtpProfile.ToString, True, True)
                 ElseIf HasChanges Then
                     ctxSureSync.FtpProfiles.Attach(m_FtpProfile)
                     ctxSureSync.Entry(m_FtpProfile).State = EntityState.Modified
                     m_FtpProfile.AlterDate = Date.UtcNow
                     m_FtpProfile.AlterUser = SPIBaseW.UserAndMachineNames
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Adding: " & m_FtpProfile.ToString, True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Adding: " & m_FtpProfile.ToString, True, True)
                 End If
                 ' SaveChanges runs even when nothing was added or attached. The change sets are
                 ' cleared only after a successful save, so a failed save keeps the edits pending.
@@ -711,7 +711,7 @@ Namespace SyncDesktop
                     ctxSureSync.Dispose()
                 End If
                 OnPropertyChanged("HasChanges", True, False)
-                cSPI.SPIExit(iAL)
+                cSPI.MELRADEXExit(iAL)
             End Try
 
         End Sub
@@ -722,7 +722,7 @@ Namespace SyncDesktop
             Dim iAL As Integer
 
             Try
-                iAL = cSPI.SPIEnter(ModuleName & ".DeleteItem", CType(1, SPIBase.EnterExitTraceLevels))
+                iAL = cSPI.MELRADEXEnter(ModuleName & ".DeleteItem", CType(1, MELRADEXBase.EnterExitTraceLevels))
                 If m_FtpProfile IsNot Nothing Then
                     'Verify the user intends to delete this profile
                     If g_WPFThemes.DisplayConfirm(String.Format(SPI_Msg(6597), m_FtpProfile.ProfileName), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400, True) Then
@@ -743,7 +743,7 @@ Namespace SyncDesktop
                 g_WPFThemes.DebugNotify(ex, Nothing, "", "")
                 Throw
             Finally
-                cSPI.SPIExit(iAL)
+                cSPI.MELRADEXExit(iAL)
             End Try
 
             Return RetVal
@@ -759,7 +759,7 @@ Namespace SyncDesktop
             Dim iAL As Integer
 
             Try
-                iAL = cSPI.SPIEnter(ModuleName & ".SetOriginalValues", CType(1, SPIBase.EnterExitTraceLevels))
+                iAL = cSPI.MELRADEXEnter(ModuleName & ".SetOriginalValues", CType(1, MELRADEXBase.EnterExitTraceLevels))
                 ' Both hashes are cleared first, so loading a profile or resetting the fields
                 ' discards all pending edits and their original values.
                 m_OriginalHash.Clear()
@@ -807,7 +807,7 @@ Namespace SyncDesktop
                     m_IgnoreCertErrors = False
                     Me.OnPropertyChanged("IgnoreCertErrors", True, False)
 
-                    m_ProxyType = SPIFtpProperties.ProxyType.pxNone
+                    m_ProxyType = MELRADEXFtpProperties.ProxyType.pxNone
                     Me.OnPropertyChanged("ProxyType", True, False)
 
                     m_ProxyName = ""
@@ -871,8 +871,8 @@ Namespace SyncDesktop
                     ' SecureCipherSuitesOnly bit left behind by ApplyUpdates does not change what
                     ' is loaded.
                     If m_FtpProfile.Flags And FtpProfileFlags2.SecureCipherSuitesOnly OrElse m_FtpProfile.Flags And FtpProfileFlags2.AllCipherSuites Then
-                        m_TlsCipherSuites = SPIFtpProperties.TlsCipherSuite.tcSecureSuitesOnly
-                        If m_FtpProfile.Flags And FtpProfileFlags2.AllCipherSuites Then m_TlsCipherSuites = SPIFtpProperties.TlsCipherSuite.tcAllSuites
+                        m_TlsCipherSuites = MELRADEXFtpProperties.TlsCipherSuite.tcSecureSuitesOnly
+                        If m_FtpProfile.Flags And FtpProfileFlags2.AllCipherSuites Then m_TlsCipherSuites = MELRADEXFtpProperties.TlsCipherSuite.tcAllSuites
                         Me.CacheOriginalPropertyValue("TlsCipherSuites", RaiseChangeEvents)
                     Else
                         ' This is the fallback used only when neither cipher flag bit is set. Here
@@ -880,9 +880,9 @@ Namespace SyncDesktop
                         ' and any other value, including the 0 that ApplyUpdates writes, reads as
                         ' secure only.
                         If m_FtpProfile.TlsCipherSuites = Int32.MaxValue Then
-                            m_TlsCipherSuites = SPIFtpProperties.TlsCipherSuite.tcAllSuites
+                            m_TlsCipherSuites = MELRADEXFtpProperties.TlsCipherSuite.tcAllSuites
                         Else
-                            m_TlsCipherSuites = SPIFtpProperties.TlsCipherSuite.tcSecureSuitesOnly
+                            m_TlsCipherSuites = MELRADEXFtpProperties.TlsCipherSuite.tcSecureSuitesOnly
                         End If
                     End If
 
@@ -931,7 +931,7 @@ Namespace SyncDesktop
                 g_WPFThemes.DebugNotify(ex, Nothing, "", "")
             Finally
                 Me.OnPropertyChanged("SecureControlsVisibility", True, False)
-                cSPI.SPIExit(iAL)
+                cSPI.MELRADEXExit(iAL)
             End Try
         End Sub
         Public Overrides Function UpdateFolderItem(ArgClass As ZendaTec.ObjectChange) As TreeObjectItem
@@ -956,7 +956,7 @@ Namespace SyncDesktop
                     .FtpProfileID = CInt(cSyncDBAccess.ControlNumIncrement("FTPProfileId", 1, False, 0, 0))
                     .ProfileName = SPI_Msg(1684) & .FtpProfileID.ToString
 
-                    .ConnectionType = ZendaTec.SPIFtpProperties.ConnectionType.ctFTP
+                    .ConnectionType = ZendaTec.MELRADEXFtpProperties.ConnectionType.ctFTP
                     .HostName = "127.0.0.1"
                     .Port = 21
                     .CertificateHash = ""
@@ -1014,13 +1014,13 @@ Namespace SyncDesktop
             Dim iAL As Integer
 
             Try
-                iAL = cSPI.SPIEnter(ModuleName & ".ValidateProfile", CType(1, SPIBase.EnterExitTraceLevels))
+                iAL = cSPI.MELRADEXEnter(ModuleName & ".ValidateProfile", CType(1, MELRADEXBase.EnterExitTraceLevels))
                 Me.ValidateProfileName()
             Catch ex As Exception
                 g_WPFThemes.DebugNotify(ex, Nothing, "", "")
                 Throw
             Finally
-                cSPI.SPIExit(iAL)
+                cSPI.MELRADEXExit(iAL)
             End Try
         End Sub
 

@@ -100,7 +100,7 @@ Namespace SyncDesktop
             Dim entEnter As Integer
             Dim SyncOptionsChanged As Boolean = False
             Try
-                entEnter = cSPI.SPIEnter(thisMethod)
+                entEnter = cSPI.MELRADEXEnter(thisMethod)
 
                 'Validate the input information
                 ValidateInput(UIPropertyTabs.None)
@@ -137,7 +137,7 @@ Namespace SyncDesktop
                             cSyncDBAccess.ControlValueSet("1HrDifferential", m_OneHourDifferentialEqual)
                         Case "TrialRunFolder"
                             'Trial run folder should end in "\" appended by the user
-                            m_TrialRunFolder = cSPI.SPI_BackslashAtEnd(Trim(TrialRunFolder), "\")
+                            m_TrialRunFolder = cSPI.MELRADEX_BackslashAtEnd(Trim(TrialRunFolder), "\")
                             'If they gave us "\" then make it empty
                             If TrialRunFolder = "\" Then m_TrialRunFolder = ""
                             ' m_TrialRunFolder is assigned directly, so no change event is raised
@@ -163,7 +163,7 @@ Namespace SyncDesktop
                 SetOriginalValues()
                 'Raise the Has changes event.
                 RaiseHasChanges()
-                cSPI.SPIExit(entEnter)
+                cSPI.MELRADEXExit(entEnter)
             End Try
         End Sub
 
@@ -196,7 +196,7 @@ Namespace SyncDesktop
             Const thisMethod As String = "GeneralOptions.SetOriginalValues"
             Dim entEnter As Integer
             Try
-                entEnter = cSPI.SPIEnter(thisMethod)
+                entEnter = cSPI.MELRADEXEnter(thisMethod)
                 m_OriginalHash.Clear()
                 m_ChangedHash.Clear()
                 ' A default theme is held as "" so it compares equal in ApplyUpdates.
@@ -219,7 +219,7 @@ Namespace SyncDesktop
                 Globals.g_WPFThemes.DebugNotify(ex)
                 Throw
             Finally
-                cSPI.SPIExit(entEnter)
+                cSPI.MELRADEXExit(entEnter)
             End Try
         End Sub
 
@@ -261,7 +261,7 @@ Namespace SyncDesktop
                         ' such as "C:\a:b", and the Catch turns that into the property error.
                         Dim vFile As String = System.IO.Path.GetFullPath(TrialRunFolder)
                     Catch ex As Exception
-                        MyBase.UpdatePropertyError(PropName, "Your trial run folder path is invalid. " & vbCrLf & SPIException.SPI_ExceptionMessage(ex))
+                        MyBase.UpdatePropertyError(PropName, "Your trial run folder path is invalid. " & vbCrLf & MELRADEXException.MELRADEX_ExceptionMessage(ex))
                     End Try
                 End If
             End If

@@ -32,7 +32,7 @@ Public Class GenericLogonForm
 
         Try
 
-            nReturn = cSPI.SPIEnter(ModuleName & ".New", SPIBase.EnterExitTraceLevels.Normal)
+            nReturn = cSPI.MELRADEXEnter(ModuleName & ".New", MELRADEXBase.EnterExitTraceLevels.Normal)
 
             Me.Icon = g_MainIcon
 
@@ -66,7 +66,7 @@ Public Class GenericLogonForm
 
         Finally
 
-            cSPI.SPIExit(nReturn)
+            cSPI.MELRADEXExit(nReturn)
 
         End Try
 
@@ -78,7 +78,7 @@ Public Class GenericLogonForm
 
         Try
 
-            nReturn = cSPI.SPIEnter(ModuleName & ".Clear_Click", SPIBase.EnterExitTraceLevels.Normal)
+            nReturn = cSPI.MELRADEXEnter(ModuleName & ".Clear_Click", MELRADEXBase.EnterExitTraceLevels.Normal)
 
             Me.txtUserId.Text = ""
             Me.txtPassword.Password = ""
@@ -92,7 +92,7 @@ Public Class GenericLogonForm
 
         Finally
 
-            cSPI.SPIExit(nReturn)
+            cSPI.MELRADEXExit(nReturn)
 
         End Try
 
@@ -104,7 +104,7 @@ Public Class GenericLogonForm
 
         Try
 
-            nReturn = cSPI.SPIEnter(ModuleName & ".cmdCancel_Click", SPIBase.EnterExitTraceLevels.Normal)
+            nReturn = cSPI.MELRADEXEnter(ModuleName & ".cmdCancel_Click", MELRADEXBase.EnterExitTraceLevels.Normal)
 
             Me.DialogResult = False
 
@@ -114,7 +114,7 @@ Public Class GenericLogonForm
 
         Finally
 
-            cSPI.SPIExit(nReturn)
+            cSPI.MELRADEXExit(nReturn)
 
         End Try
 
@@ -128,7 +128,7 @@ Public Class GenericLogonForm
 
         Try
 
-            nReturn = cSPI.SPIEnter(ModuleName & ".cmdOK_Click", SPIBase.EnterExitTraceLevels.Normal)
+            nReturn = cSPI.MELRADEXEnter(ModuleName & ".cmdOK_Click", MELRADEXBase.EnterExitTraceLevels.Normal)
 
             ' Compares the untrimmed, case-sensitive text, so "abc " and "abc" count as different
             ' here.
@@ -170,7 +170,7 @@ Public Class GenericLogonForm
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(nReturn)
+            cSPI.MELRADEXExit(nReturn)
         End Try
 
     End Sub

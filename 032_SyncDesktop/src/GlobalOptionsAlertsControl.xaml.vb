@@ -45,7 +45,7 @@ Partial Public Class GlobalOptionsAlertsControl
             Dim removedTab = CType(e.RemovedItems(0), PropTabItem)
             If removedTab.MFTObject IsNot Nothing Then
                 If CType(removedTab.MFTObject, AlertOptions).HasChanges Then
-                    g_WPFThemes.DisplayAlert(MELRADEX_Msg(6600), Nothing, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400)
+                    g_WPFThemes.DisplayAlert(SPI_Msg(6600), Nothing, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400)
                     ' Handling the preview event cancels the switch, so the user stays on this tab
                     ' until its changes are applied or cancelled.
                     e.Handled = True

@@ -18,7 +18,7 @@ Imports SPISqlLib
 Imports LandaRia
 Imports SPIStdBaseWLib
 Imports ElvaVo
-Imports ElvaVo.SPIEnums
+Imports ElvaVo.MELRADEXEnums
 Imports QuaroTo
 Imports GalbeTec
 Imports GalbeTec.WPFTheme
@@ -36,7 +36,7 @@ Public Module Globals
     Friend WithEvents cSyncDBAccess As SyncSQLDB
     Friend cObjSecurity As SyncObjSecurity
     Friend WithEvents ServiceSet As ComServiceSet
-    Friend WithEvents ServerSet As SPIServerSet
+    Friend WithEvents ServerSet As MELRADEXServerSet
     Friend cSyncLicense As SyncLicense
     Friend cSPILicense As SPILicense
     Friend StatusServices As New List(Of ComServiceItem)
@@ -93,7 +93,7 @@ Public Module Globals
         Dim Status As Boolean = False
 
         Try
-            TraceEvent = cSPI.SPIEnter("Globals.SchedulerStart")
+            TraceEvent = cSPI.MELRADEXEnter("Globals.SchedulerStart")
             If SchedCtl Is Nothing Then SchedCtl = New ServiceController
             SchedCtl.MachineName = MachineName
             SchedCtl.ServiceName = g_SchedulerServiceName
@@ -113,9 +113,9 @@ Public Module Globals
             End Select
 
         Catch ex As Exception
-            g_WPFThemes.DisplayAlert(SPIException.SPI_ExceptionMessage(ex))
+            g_WPFThemes.DisplayAlert(MELRADEXException.MELRADEX_ExceptionMessage(ex))
         Finally
-            cSPI.SPIExit(TraceEvent)
+            cSPI.MELRADEXExit(TraceEvent)
         End Try
 
         Return Status
@@ -126,7 +126,7 @@ Public Module Globals
         Dim Status As Boolean = False
 
         Try
-            TraceEvent = cSPI.SPIEnter("Globals.SchedulerStop")
+            TraceEvent = cSPI.MELRADEXEnter("Globals.SchedulerStop")
             If SchedCtl Is Nothing Then SchedCtl = New ServiceController
             SchedCtl.MachineName = MachineName
             SchedCtl.ServiceName = g_SchedulerServiceName
@@ -153,9 +153,9 @@ Public Module Globals
             End If
 
         Catch ex As Exception
-            g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(5688), MachineName) & SPIException.SPI_ExceptionMessage(ex))
+            g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(5688), MachineName) & MELRADEXException.MELRADEX_ExceptionMessage(ex))
         Finally
-            cSPI.SPIExit(TraceEvent)
+            cSPI.MELRADEXExit(TraceEvent)
         End Try
 
         Return Status
@@ -171,7 +171,7 @@ Public Module Globals
         Dim TraceEvent As Integer
 
         Try
-            TraceEvent = cSPI.SPIEnter("Globals.SchedulerStatus")
+            TraceEvent = cSPI.MELRADEXEnter("Globals.SchedulerStatus")
             If SchedCtl Is Nothing Then SchedCtl = New ServiceController
             SchedCtl.MachineName = MachineName
             SchedCtl.ServiceName = g_SchedulerServiceName
@@ -198,19 +198,19 @@ Public Module Globals
         Catch ioe As InvalidOperationException
             StatusDesc = SPI_Msg(1851)
             SchedulerStatus = -1
-            cSPI.SPI_ErrClear()
+            cSPI.MELRADEX_ErrClear()
             'This service is not installed on this computer. 
-            cSPI.SPI_ErrAttach(0, SPIException.SPI_ExceptionMessage(ioe))
+            cSPI.MELRADEX_ErrAttach(0, MELRADEXException.MELRADEX_ExceptionMessage(ioe))
         Catch ex As Exception
             StatusDesc = SPI_Msg(1851)
             SchedulerStatus = -1
             'Unable to connect to the Scheduler service at '{0}'. 
-            cSPI.SPI_ErrAttach(0, String.Format(SPI_Msg(2858), MachineName), False, -1, False, Nothing, Nothing, ex)
+            cSPI.MELRADEX_ErrAttach(0, String.Format(SPI_Msg(2858), MachineName), False, -1, False, Nothing, Nothing, ex)
         Finally
             ' Runs on success and failure, so every status query is logged when the trace log is
             ' active.
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Status={0} for {1}", StatusDesc, MachineName))
-            cSPI.SPIExit(TraceEvent)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Status={0} for {1}", StatusDesc, MachineName))
+            cSPI.MELRADEXExit(TraceEvent)
         End Try
     End Function
 
@@ -218,28 +218,28 @@ Public Module Globals
         Dim TraceEvent As Integer
 
         Try
-            TraceEvent = cSPI.SPIEnter("Globals.LoadDesktopOptions")
+            TraceEvent = cSPI.MELRADEXEnter("Globals.LoadDesktopOptions")
             cSyncCommon.SyncOptionsGet()
             OptTraceWrap = cSyncDBAccess.ControlValueGet("TraceWrap", False)
             'Start or stop the trace log
-            If Not cSPI.cSPILog.LogIsOpen Then cSPI.cSPILog.LogFolder = cSyncCommon.OptUITraceFolder
+            If Not cSPI.cMELRADEXLog.LogIsOpen Then cSPI.cMELRADEXLog.LogFolder = cSyncCommon.OptUITraceFolder
             If cSyncCommon.OptTraceUserInterface Then
                 ' Wrapping passes 1000 to LogStart instead of 0.
                 If OptTraceWrap Then
-                    cSPI.cSPILog.LogStart(True, True, 1000)
+                    cSPI.cMELRADEXLog.LogStart(True, True, 1000)
                 Else
-                    cSPI.cSPILog.LogStart(True, True, 0)
+                    cSPI.cMELRADEXLog.LogStart(True, True, 0)
                 End If
             Else
                 ' The log is stopped only when the caller says tracing was active at startup.
                 If StartupTraceActive Then
-                    cSPI.cSPILog.LogStop()
+                    cSPI.cMELRADEXLog.LogStop()
                 End If
             End If
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(TraceEvent)
+            cSPI.MELRADEXExit(TraceEvent)
         End Try
     End Sub
 
@@ -247,7 +247,7 @@ Public Module Globals
         Dim TraceEvent As Integer
         Dim NewJCT As PublisherInfo
         Try
-            TraceEvent = cSPI.SPIEnter("Globals.SendChangeRec")
+            TraceEvent = cSPI.MELRADEXEnter("Globals.SendChangeRec")
 
             'Send an object change record so the UI manager will update the screen
             ObjChanges.DBGuid = New System.Guid(cSyncCommon.GetDatabaseGUID())
@@ -257,9 +257,9 @@ Public Module Globals
             NewJCT.DBGuid = New System.Guid(cSyncCommon.GetDatabaseGUID())
             NewJCT.JobId = ServiceSet.JobId
             NewJCT.ObjectChange = ObjChanges
-            NewJCT.PublisherType = cSPI.SPIProgramId
+            NewJCT.PublisherType = cSPI.MELRADEXProgramId
             NewJCT.StatusChange = PublisherInfo.StatusChangeFlags.ObjChanged
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(NewJCT.ToString)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(NewJCT.ToString)
 
             ' Enumerates a copy of StatusServices, so services added or removed during publishing
             ' do not break the loop.
@@ -284,12 +284,12 @@ Public Module Globals
                     End Try
                 End If
             Next
-        Catch ex As SPIException
-            g_WPFThemes.DisplayAlert(SPIException.SPI_ExceptionMessage(ex))
+        Catch ex As MELRADEXException
+            g_WPFThemes.DisplayAlert(MELRADEXException.MELRADEX_ExceptionMessage(ex))
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(TraceEvent)
+            cSPI.MELRADEXExit(TraceEvent)
         End Try
     End Sub
 
@@ -298,7 +298,7 @@ Public Module Globals
         ' Does nothing at all when ServerSet has not been created.
         If ServerSet IsNot Nothing Then
             Try
-                TraceEvent = cSPI.SPIEnter("Globals.VerifyAgents")
+                TraceEvent = cSPI.MELRADEXEnter("Globals.VerifyAgents")
                 Dim Msg As New StringBuilder(1024)
                 Dim msLen As Integer
                 Using ctx As SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted)
@@ -353,14 +353,14 @@ Public Module Globals
                         ' The flag is set before closing, so the splash Closed handler exits
                         ' early. BeginInvoke makes the window close only after this call has
                         ' returned.
-                        cSPI.SPI_TerminateProgram = True
+                        cSPI.MELRADEX_TerminateProgram = True
                         g_MainWindow.Dispatcher.BeginInvoke(Sub() g_MainWindow.Close())
                     End If
                 End If
             Catch ex As Exception
                 g_WPFThemes.DebugNotify(ex)
             Finally
-                cSPI.SPIExit(TraceEvent)
+                cSPI.MELRADEXExit(TraceEvent)
             End Try
         End If
     End Sub
@@ -393,13 +393,13 @@ Public Module Globals
     Friend Sub SetLicensedTabs()
         Try
             Dim LicenseSummary As SPILicense.SPI_LicenseSummary = Nothing
-            If cSPILicense.LicenseSummaries.TryGetValue(SPIBase.ProductIds.SQLSure, LicenseSummary) _
+            If cSPILicense.LicenseSummaries.TryGetValue(MELRADEXBase.ProductIds.SQLSure, LicenseSummary) _
                     AndAlso LicenseSummary.Servers <> 0 Then g_IsLicensedForSQL = True
-            If cSPILicense.LicenseSummaries.TryGetValue(SPIBase.ProductIds.SureSyncEndpoint, LicenseSummary) _
+            If cSPILicense.LicenseSummaries.TryGetValue(MELRADEXBase.ProductIds.SureSyncEndpoint, LicenseSummary) _
                     AndAlso LicenseSummary.Workstations <> 0 _
                     Then g_IsLicensedForSyncEndpoint = True
 
-            If cSPILicense.LicenseSummaries.TryGetValue(SPIBase.ProductIds.SureSyncBusiness, LicenseSummary) Then
+            If cSPILicense.LicenseSummaries.TryGetValue(MELRADEXBase.ProductIds.SureSyncBusiness, LicenseSummary) Then
                 'If user is licensed for workstations, servers or trial servers then they will have all the Tabs. 
                 If (LicenseSummary.Workstations <> 0 OrElse LicenseSummary.Servers <> 0 _
                         OrElse LicenseSummary.TrialServers <> 0) Then
@@ -414,11 +414,11 @@ Public Module Globals
 
     Private Sub g_SplashWindow_Closed(ByVal sender As Object, ByVal e As System.EventArgs) Handles g_SplashWindow.Closed
         'Tell the user when no jobs are defined and show the help topic.
-        If cSPI.SPI_TerminateProgram Then Exit Sub
+        If cSPI.MELRADEX_TerminateProgram Then Exit Sub
         If cSyncDBAccess Is Nothing OrElse Len(cSyncDBAccess.SQLDatabaseName) = 0 Then Exit Sub
         Dim TraceEvent As Integer
         Try
-            TraceEvent = cSPI.SPIEnter(ModuleName & "." & MethodInfo.GetCurrentMethod.Name)
+            TraceEvent = cSPI.MELRADEXEnter(ModuleName & "." & MethodInfo.GetCurrentMethod.Name)
             Using ctx As SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted)
                 Dim NeedToDoSomething As Boolean = ExecuteLinqQuery(Of Boolean)(
                     Function()
@@ -440,14 +440,14 @@ Public Module Globals
         Catch ex As Exception
             SPI_AssertErrAttach(ex)
         Finally
-            cSPI.SPIExit(TraceEvent)
+            cSPI.MELRADEXExit(TraceEvent)
         End Try
     End Sub
 
     Private Sub ServiceSet_StatusPackages(ByVal StatusPackages() As StatusPackage, ByVal ComServiceId As Guid) Handles ServiceSet.StatusPackages
         Dim TraceEvent As Integer
         Try
-            TraceEvent = cSPI.SPIEnter(ModuleName & "." & MethodInfo.GetCurrentMethod.Name)
+            TraceEvent = cSPI.MELRADEXEnter(ModuleName & "." & MethodInfo.GetCurrentMethod.Name)
             For Each NewStatusItem As StatusPackage In StatusPackages
                 ' Packages without object changes are skipped, so only non-empty lists are queued
                 ' to the UI.
@@ -458,7 +458,7 @@ Public Module Globals
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, g_MainWindow)
         Finally
-            cSPI.SPIExit(TraceEvent)
+            cSPI.MELRADEXExit(TraceEvent)
         End Try
     End Sub
 

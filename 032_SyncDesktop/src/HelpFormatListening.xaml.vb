@@ -16,7 +16,7 @@ Public Class HelpFormatListening
         Const thisMethod As String = "HelpFormatListening.btnPrint_Click"
         Dim entEnter As Integer
         Try
-            entEnter = cSPI.SPIEnter(thisMethod)
+            entEnter = cSPI.MELRADEXEnter(thisMethod)
             ' Create the print dialog object and set options
             Dim pDialog As New System.Windows.Controls.PrintDialog
 
@@ -34,7 +34,7 @@ Public Class HelpFormatListening
             ' Errors are reported and not rethrown, so a failed print leaves the window open.
             Globals.g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(entEnter)
+            cSPI.MELRADEXExit(entEnter)
         End Try
     End Sub
 

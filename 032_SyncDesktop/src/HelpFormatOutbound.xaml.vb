@@ -12,7 +12,7 @@ Public Class HelpFormatOutbound
         Const thisMethod As String = "HelpFormatOutbound.btnPrint_Click"
         Dim entEnter As Integer
         Try
-            entEnter = cSPI.SPIEnter(thisMethod)
+            entEnter = cSPI.MELRADEXEnter(thisMethod)
             ' Create the print dialog object and set options
             Dim pDialog As New System.Windows.Controls.PrintDialog
 
@@ -32,7 +32,7 @@ Public Class HelpFormatOutbound
             ' Reported, not rethrown, so the help window stays open after a print error.
             Globals.g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(entEnter)
+            cSPI.MELRADEXExit(entEnter)
         End Try
     End Sub
 

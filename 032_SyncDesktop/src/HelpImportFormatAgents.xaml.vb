@@ -9,7 +9,7 @@ Namespace SyncDesktop
         Private Sub btnPrint_Click(sender As Object, e As RoutedEventArgs) Handles btnPrint.Click
             Dim intRetVal As Integer
             Try
-                intRetVal = cSPI.SPIEnter(ModuleName & ".btnPrint_Click", Globals.eSPIStdBase.cenetcTraceLvlTightLoop)
+                intRetVal = cSPI.MELRADEXEnter(ModuleName & ".btnPrint_Click", Globals.eSPIStdBase.cenetcTraceLvlTightLoop)
                 '' Prepare the dialog box object
                 Dim dialog As New System.Windows.Controls.PrintDialog()
 
@@ -32,7 +32,7 @@ Namespace SyncDesktop
             Catch ex As Exception
                 g_WPFThemes.DebugNotify(ex, Me)
             Finally
-                cSPI.SPIExit(intRetVal)
+                cSPI.MELRADEXExit(intRetVal)
             End Try
         End Sub
 

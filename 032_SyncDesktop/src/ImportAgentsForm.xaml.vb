@@ -80,7 +80,7 @@ Namespace SyncDesktop
         Private Sub btnBrowse_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles btnBrowse.Click
             Dim ndx As Integer
             Try
-                ndx = cSPI.SPIEnter("ImportAgentsForm.cmdBrowse_Click")
+                ndx = cSPI.MELRADEXEnter("ImportAgentsForm.cmdBrowse_Click")
                 Using fbd As New Forms.FolderBrowserDialog()
                     With fbd
                         .RootFolder = Environment.SpecialFolder.Desktop
@@ -97,7 +97,7 @@ Namespace SyncDesktop
             Catch ex As System.Exception
                 g_WPFThemes.DebugNotify(ex, Me)
             Finally
-                cSPI.SPIExit(ndx)
+                cSPI.MELRADEXExit(ndx)
             End Try
         End Sub
 
@@ -112,12 +112,12 @@ Namespace SyncDesktop
             Dim ndx As Integer
             Dim SuccessfulComputers As Boolean
             Try
-                ndx = cSPI.SPIEnter("ImportAgentsForm.ImportAgents")
+                ndx = cSPI.MELRADEXEnter("ImportAgentsForm.ImportAgents")
                 btnImport.Focus()
                 ' A trailing backslash is added so the file names below can be appended directly.
                 ' The length check then rejects empty or near-empty input. "C:\" has length 3 and
                 ' passes.
-                Dim ImportFolder As String = cSPI.SPI_BackslashAtEnd(Trim(txtImportFolder.Text), "\")
+                Dim ImportFolder As String = cSPI.MELRADEX_BackslashAtEnd(Trim(txtImportFolder.Text), "\")
                 If Len(ImportFolder) < 3 Then
                     g_WPFThemes.DisplayAlert("Please specify your folder with your import files. ")
                     btnImport.Focus()
@@ -209,7 +209,7 @@ Namespace SyncDesktop
                 VerifyAgents()
                 BusyIndicator.IsBusy = False
                 Forms.Cursor.Current = Forms.Cursors.Default
-                cSPI.SPIExit(ndx)
+                cSPI.MELRADEXExit(ndx)
             End Try
         End Function
 
@@ -220,19 +220,19 @@ Namespace SyncDesktop
         Private Sub btnImport_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles btnImport.Click
             Dim ndx As Integer
             Try
-                ndx = cSPI.SPIEnter("ImportAgentsForm.btnImport_Click")
+                ndx = cSPI.MELRADEXEnter("ImportAgentsForm.btnImport_Click")
                 If ImportAgents() Then Me.Close()
             Catch ex As System.Exception
                 g_WPFThemes.DebugNotify(ex, Me)
             Finally
-                cSPI.SPIExit(ndx)
+                cSPI.MELRADEXExit(ndx)
             End Try
         End Sub
 
         Private Sub ImportAgentsForm_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles Me.Loaded
             Dim ndx As Integer
             Try
-                ndx = cSPI.SPIEnter("ImportAgentsForm.ImportAgentsForm_Loaded")
+                ndx = cSPI.MELRADEXEnter("ImportAgentsForm.ImportAgentsForm_Loaded")
                 Icon = g_MainIcon
                 g_WPFThemes.SetWindowToTheme(Me)
                 Call g_WPFThemes.SetPanelToTheme(panelPage, , , , True)
@@ -241,7 +241,7 @@ Namespace SyncDesktop
             Catch ex As System.Exception
                 g_WPFThemes.DebugNotify(ex)
             Finally
-                cSPI.SPIExit(ndx)
+                cSPI.MELRADEXExit(ndx)
             End Try
         End Sub
 
@@ -250,7 +250,7 @@ Namespace SyncDesktop
         ''' SvrInfo, ServerVoid, the disabled flag and ServiceVersion on ServerItem and returns
         ''' True. On failure it returns False, with any explanation in MessageText.
         ''' </summary>
-        Private Function TestAgentConnection(ByVal ServerItem As SPIServerItem, ByVal MessageText As System.Text.StringBuilder) As Boolean
+        Private Function TestAgentConnection(ByVal ServerItem As MELRADEXServerItem, ByVal MessageText As System.Text.StringBuilder) As Boolean
             Dim ndx As Integer
             Dim returnedServInfo As ServerInfo = Nothing
             Dim AccessService As ComServiceItem = Nothing
@@ -259,10 +259,10 @@ Namespace SyncDesktop
             ' every computer. Afterwards it holds only this computer's text.
             MessageText.Clear()
             Try
-                ndx = cSPI.SPIEnter("ImportAgentsForm.TestAgentConnection")
+                ndx = cSPI.MELRADEXEnter("ImportAgentsForm.TestAgentConnection")
                 With ServerItem
                     AccessService = ServiceSet.FindOrCreateServiceItem(.ServerName, "", AgentConfig_Flags.FileIOService)
-                    Dim Exc As SPIException = Nothing
+                    Dim Exc As MELRADEXException = Nothing
                     If (AccessService IsNot Nothing) Then
                         AccessService.FileIOConnectToService(Exc)
                     End If
@@ -276,14 +276,14 @@ Namespace SyncDesktop
                         End If
                         Exit Function
                     End If
-                    Dim GSIexc As SPIException = Nothing
+                    Dim GSIexc As MELRADEXException = Nothing
                     returnedServInfo = AccessService.GetServerInfo(ServerItem.ServerName, "", "", ServerItem.PrivilegesNeeded, GSIexc)
                     ' A nonzero ErrorCode is ignored when the reply still carries a server type
                     ' and a major version above 0. The reply is then handled as a successful one,
                     ' and the code is logged in both decimal and hex.
                     If returnedServInfo.ErrorCode <> 0 AndAlso returnedServInfo.SV_Type <> 0 AndAlso returnedServInfo.VersionMajor > 0 Then
-                        If cSPI.cSPILog.LogIsActive Then
-                            cSPI.cSPILog.InsertMsg(String.Format("Ignoring error={0} 0x{0:x} from GetServerInfo", returnedServInfo.ErrorCode), True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then
+                            cSPI.cMELRADEXLog.InsertMsg(String.Format("Ignoring error={0} 0x{0:x} from GetServerInfo", returnedServInfo.ErrorCode), True)
                         End If
                         returnedServInfo.ErrorCode = 0
                     End If
@@ -308,11 +308,11 @@ Namespace SyncDesktop
                             ' When GetServerInfo raised nothing, an exception is built from the
                             ' negated ErrorCode, so the message below always has exception text to
                             ' show.
-                            GSIexc = New SPIException(cSPI, Nothing, -(returnedServInfo.ErrorCode), "", SPIBase.EventSeverity.Err, SPIBase.EventCategory.CategoryApplication Or SPIBase.EventCategory.CategoryConfig)
+                            GSIexc = New MELRADEXException(cSPI, Nothing, -(returnedServInfo.ErrorCode), "", MELRADEXBase.EventSeverity.Err, MELRADEXBase.EventCategory.CategoryApplication Or MELRADEXBase.EventCategory.CategoryConfig)
                         End If
                         MessageText.Append(String.Format(SPI_Msg(4664), .ServerName) & SPI_Msg(4665))
                         MessageText.Append(vbCrLf)
-                        MessageText.Append(SPIException.SPI_ExceptionMessage(GSIexc))
+                        MessageText.Append(MELRADEXException.MELRADEX_ExceptionMessage(GSIexc))
                         MessageText.Append(vbCrLf)
                         MessageText.Append(vbCrLf)
                     End If
@@ -321,11 +321,11 @@ Namespace SyncDesktop
                 SPI_AssertErrAttach(ex)
                 MessageText.Append(String.Format(SPI_Msg(4664), ServerItem.ServerName) & SPI_Msg(4665))
                 MessageText.Append(vbCrLf)
-                MessageText.Append(SPIException.SPI_ExceptionMessage(ex))
+                MessageText.Append(MELRADEXException.MELRADEX_ExceptionMessage(ex))
                 MessageText.Append(vbCrLf)
                 MessageText.Append(vbCrLf)
             Finally
-                cSPI.SPIExit(ndx)
+                cSPI.MELRADEXExit(ndx)
             End Try
         End Function
 
@@ -352,7 +352,7 @@ Namespace SyncDesktop
             Dim LineIn As String
             Dim HeaderNames() As String
             Dim ndx As Integer
-            Dim LocalSelectedServer As SPIServerItem
+            Dim LocalSelectedServer As MELRADEXServerItem
             Dim FoundSuccess As Boolean
             Dim ComputerNameColumn As Integer = -1
             Dim LoginColumn As Integer = -1
@@ -384,7 +384,7 @@ Namespace SyncDesktop
 
             Dim ndxRtn As Integer
             Try
-                ndxRtn = cSPI.SPIEnter("ImportAgentsForm.ImportAgentComputers")
+                ndxRtn = cSPI.MELRADEXEnter("ImportAgentsForm.ImportAgentComputers")
 
                 Using ImportFile As New StreamReader(ImportFolder & "AgentComputers.txt")
 
@@ -408,8 +408,8 @@ Namespace SyncDesktop
                     End While
                     HeaderNames = LineIn.Split(vbTab)
                     Dim HeaderNamesCount = HeaderNames.Length
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg("Header: " & String.Join(", ", HeaderNames), True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("Header: " & String.Join(", ", HeaderNames), True)
                     End If
                     ' Headers are compared without regard to case, after trimming and removing
                     ' enclosing double or single quotes. When a name appears twice, the later
@@ -520,12 +520,12 @@ Namespace SyncDesktop
                                 End If
                             End If
                         Next
-                        If cSPI.cSPILog.LogIsActive Then
+                        If cSPI.cMELRADEXLog.LogIsActive Then
                             Dim LogParts() As String = CType(HeaderNames.Clone(), String())
                             ' The password is masked in a copy of the row, so only the log line
                             ' changes. Rows that leave the password empty are logged as they are.
                             If Len(LogParts(PasswordColumn)) > 0 Then LogParts(PasswordColumn) = "********"
-                            cSPI.cSPILog.InsertMsg(String.Format("Row={0:n0}: ", rowNumber) & String.Join(", ", LogParts), True)
+                            cSPI.cMELRADEXLog.InsertMsg(String.Format("Row={0:n0}: ", rowNumber) & String.Join(", ", LogParts), True)
                         End If
                         ' A row whose name, login and password cells are all empty is skipped
                         ' without a message.
@@ -792,7 +792,7 @@ Namespace SyncDesktop
             Catch ex As System.Exception
                 ' rowNumber identifies the line that was being processed when the exception was
                 ' raised.
-                errorMsgs.Append(String.Format(SPI_Msg(4252), rowNumber) & SPIException.SPI_ExceptionMessage(ex) & vbCrLf & SPI_Msg(4253))
+                errorMsgs.Append(String.Format(SPI_Msg(4252), rowNumber) & MELRADEXException.MELRADEX_ExceptionMessage(ex) & vbCrLf & SPI_Msg(4253))
                 ' Restore the database
                 ServerSet.InitializeFromDatabase()
             Finally
@@ -805,7 +805,7 @@ Namespace SyncDesktop
                     errorMsgs.Append(SPI_Msg(4235))
                     g_WPFThemes.DisplayAlert(errorMsgs.ToString(), Me)
                 End If
-                cSPI.SPIExit(ndxRtn)
+                cSPI.MELRADEXExit(ndxRtn)
             End Try
         End Function
 
@@ -822,7 +822,7 @@ Namespace SyncDesktop
             Dim LineIn As String
             Dim HeaderNames() As String
             Dim ndx As Integer
-            Dim LocalSelectedServer As SPIServerItem = Nothing
+            Dim LocalSelectedServer As MELRADEXServerItem = Nothing
             Dim ComputerNameColumn As Integer = -1
             Dim PortColumn As Integer = -1
             Dim EncryptionColumn As Integer = -1
@@ -838,7 +838,7 @@ Namespace SyncDesktop
 
             Dim ndxRtn As Integer
             Try
-                ndxRtn = cSPI.SPIEnter("ImportAgentsForm.ImportAgentListening")
+                ndxRtn = cSPI.MELRADEXEnter("ImportAgentsForm.ImportAgentListening")
 
                 Using ImportFile As New StreamReader(ImportFolder & "AgentListening.txt")
 
@@ -860,8 +860,8 @@ Namespace SyncDesktop
                     End While
                     HeaderNames = LineIn.Split(vbTab)
                     Dim HeaderNamesCount = HeaderNames.Length
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg("Header: " & String.Join(", ", HeaderNames), True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("Header: " & String.Join(", ", HeaderNames), True)
                     End If
                     For ndx = 0 To HeaderNames.Length - 1
                         Dim headerTxt As String = HeaderNames(ndx).Trim().ToLower()
@@ -924,8 +924,8 @@ Namespace SyncDesktop
                                 End If
                             End If
                         Next
-                        If cSPI.cSPILog.LogIsActive Then
-                            cSPI.cSPILog.InsertMsg(String.Format("Row={0:n0}: ", rowNumber) & String.Join(", ", HeaderNames), True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then
+                            cSPI.cMELRADEXLog.InsertMsg(String.Format("Row={0:n0}: ", rowNumber) & String.Join(", ", HeaderNames), True)
                         End If
                         ' All required columns exist at this point, so these indexes are valid.
                         If Len(HeaderNames(ComputerNameColumn)) = 0 AndAlso Len(HeaderNames(PortColumn)) = 0 AndAlso Len(HeaderNames(EncryptionColumn)) = 0 Then
@@ -945,7 +945,7 @@ Namespace SyncDesktop
                         End If
 
                         ProgressMessage = String.Format(SPI_Msg(4241), rowNumber, HeaderNames(ComputerNameColumn))
-                        Dim LocalComputerRow As SPIServerItem = ServerSet.FindServerByName(HeaderNames(ComputerNameColumn))
+                        Dim LocalComputerRow As MELRADEXServerItem = ServerSet.FindServerByName(HeaderNames(ComputerNameColumn))
                         If LocalComputerRow Is Nothing Then
                             errorMsgs.Append(String.Format("Row number {0:n0} specified the Computer Name '{1}' that does not exist. ", rowNumber, HeaderNames(ComputerNameColumn)) & "This row has been ignored. " & vbCrLf)
                             Continue Do
@@ -1059,7 +1059,7 @@ Namespace SyncDesktop
                 ImportSuccess = True
                 Exit Try
             Catch ex As System.Exception
-                errorMsgs.Append(String.Format(SPI_Msg(4252), rowNumber) & SPIException.SPI_ExceptionMessage(ex) & vbCrLf & SPI_Msg(4253))
+                errorMsgs.Append(String.Format(SPI_Msg(4252), rowNumber) & MELRADEXException.MELRADEX_ExceptionMessage(ex) & vbCrLf & SPI_Msg(4253))
                 ' Restore the database
                 ServerSet.InitializeFromDatabase()
             Finally
@@ -1069,7 +1069,7 @@ Namespace SyncDesktop
                     errorMsgs.Append(SPI_Msg(4235))
                     g_WPFThemes.DisplayAlert(errorMsgs.ToString(), Me)
                 End If
-                cSPI.SPIExit(ndxRtn)
+                cSPI.MELRADEXExit(ndxRtn)
             End Try
         End Function
 
@@ -1086,9 +1086,9 @@ Namespace SyncDesktop
             Dim LineIn As String
             Dim HeaderNames() As String
             Dim ndx As Integer
-            Dim MainServer As SPIServerItem
-            Dim DestinationServer As SPIServerItem = Nothing
-            Dim LocalSelectedServer As SPIServerItem = Nothing
+            Dim MainServer As MELRADEXServerItem
+            Dim DestinationServer As MELRADEXServerItem = Nothing
+            Dim LocalSelectedServer As MELRADEXServerItem = Nothing
             Dim ComputerNameColumn As Integer = -1
             Dim DestinationComputerNameColumn As Integer = -1
             Dim PortColumn As Integer = -1
@@ -1108,7 +1108,7 @@ Namespace SyncDesktop
 
             Dim ndxRtn As Integer
             Try
-                ndxRtn = cSPI.SPIEnter("ImportAgentsForm.ImportAgentOutbound")
+                ndxRtn = cSPI.MELRADEXEnter("ImportAgentsForm.ImportAgentOutbound")
 
                 Using ImportFile As New StreamReader(ImportFolder & "AgentOutbound.txt")
 
@@ -1129,8 +1129,8 @@ Namespace SyncDesktop
                     End While
                     HeaderNames = LineIn.Split(vbTab)
                     Dim HeaderNamesCount = HeaderNames.Length
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg("Header: " & String.Join(", ", HeaderNames), True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("Header: " & String.Join(", ", HeaderNames), True)
                     End If
                     For ndx = 0 To HeaderNames.Length - 1
                         Dim headerTxt As String = HeaderNames(ndx).Trim().ToLower()
@@ -1202,8 +1202,8 @@ Namespace SyncDesktop
                                 End If
                             End If
                         Next
-                        If cSPI.cSPILog.LogIsActive Then
-                            cSPI.cSPILog.InsertMsg(String.Format("Row={0:n0}: ", rowNumber) & String.Join(", ", HeaderNames), True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then
+                            cSPI.cMELRADEXLog.InsertMsg(String.Format("Row={0:n0}: ", rowNumber) & String.Join(", ", HeaderNames), True)
                         End If
                         If Len(HeaderNames(ComputerNameColumn)) = 0 AndAlso Len(HeaderNames(DestinationComputerNameColumn)) = 0 AndAlso Len(HeaderNames(PortColumn)) = 0 AndAlso Len(HeaderNames(EncryptionColumn)) = 0 Then
                             Continue Do
@@ -1376,7 +1376,7 @@ Namespace SyncDesktop
                 ImportSuccess = True
                 Exit Try
             Catch ex As System.Exception
-                errorMsgs.Append(String.Format(SPI_Msg(4252), rowNumber) & SPIException.SPI_ExceptionMessage(ex) & vbCrLf & SPI_Msg(4253))
+                errorMsgs.Append(String.Format(SPI_Msg(4252), rowNumber) & MELRADEXException.MELRADEX_ExceptionMessage(ex) & vbCrLf & SPI_Msg(4253))
                 ' Restore the database
                 ServerSet.InitializeFromDatabase()
             Finally
@@ -1386,7 +1386,7 @@ Namespace SyncDesktop
                     errorMsgs.Append(SPI_Msg(4235))
                     g_WPFThemes.DisplayAlert(errorMsgs.ToString(), Me)
                 End If
-                cSPI.SPIExit(ndxRtn)
+                cSPI.MELRADEXExit(ndxRtn)
             End Try
         End Function
 
@@ -1402,7 +1402,7 @@ Namespace SyncDesktop
 
             Dim ndx As Integer
             Try
-                ndx = cSPI.SPIEnter("ImportAgentsForm.VerifyComputers")
+                ndx = cSPI.MELRADEXEnter("ImportAgentsForm.VerifyComputers")
 
                 ' Pending changes are saved before the tests start.
                 ServerSet.UpdateDatabase()
@@ -1411,7 +1411,7 @@ Namespace SyncDesktop
                 Dim SuccessCount As Integer = 0
 
                 For Each ImportName As String In ComputersToVerify
-                    Dim ImportComputer As SPIServerItem = ServerSet.FindServerByName(ImportName)
+                    Dim ImportComputer As MELRADEXServerItem = ServerSet.FindServerByName(ImportName)
                     If ImportComputer Is Nothing Then
                         Continue For
                     End If
@@ -1430,7 +1430,7 @@ Namespace SyncDesktop
             Catch ex As System.Exception
                 g_WPFThemes.DebugNotify(ex, Me)
             Finally
-                cSPI.SPIExit(ndx)
+                cSPI.MELRADEXExit(ndx)
             End Try
             Return ""
         End Function
@@ -1438,42 +1438,42 @@ Namespace SyncDesktop
         Private Sub btnHelpComputers_Click(sender As Object, e As RoutedEventArgs) Handles btnHelpComputers.Click
             Dim ndx As Integer
             Try
-                ndx = cSPI.SPIEnter("ImportAgentsForm.btnHelpComputers_Click")
+                ndx = cSPI.MELRADEXEnter("ImportAgentsForm.btnHelpComputers_Click")
                 Dim pImport As New HelpImportFormatAgents()
                 pImport.Owner = Me
                 pImport.ShowDialog()
             Catch ex As System.Exception
                 g_WPFThemes.DebugNotify(ex, Me)
             Finally
-                cSPI.SPIExit(ndx)
+                cSPI.MELRADEXExit(ndx)
             End Try
         End Sub
 
         Private Sub btnHelpListening_Click(sender As Object, e As RoutedEventArgs) Handles btnHelpListening.Click
             Dim ndx As Integer
             Try
-                ndx = cSPI.SPIEnter("ImportAgentsForm.btnHelpListening_Click")
+                ndx = cSPI.MELRADEXEnter("ImportAgentsForm.btnHelpListening_Click")
                 Dim pImport As New HelpFormatListening()
                 pImport.Owner = Me
                 pImport.ShowDialog()
             Catch ex As System.Exception
                 g_WPFThemes.DebugNotify(ex, Me)
             Finally
-                cSPI.SPIExit(ndx)
+                cSPI.MELRADEXExit(ndx)
             End Try
         End Sub
 
         Private Sub btnHelpOutbound_Click(sender As Object, e As RoutedEventArgs) Handles btnHelpOutbound.Click
             Dim ndx As Integer
             Try
-                ndx = cSPI.SPIEnter("ImportAgentsForm.btnHelpOutbound_Click")
+                ndx = cSPI.MELRADEXEnter("ImportAgentsForm.btnHelpOutbound_Click")
                 Dim pImport As New HelpFormatOutbound()
                 pImport.Owner = Me
                 pImport.ShowDialog()
             Catch ex As System.Exception
                 g_WPFThemes.DebugNotify(ex, Me)
             Finally
-                cSPI.SPIExit(ndx)
+                cSPI.MELRADEXExit(ndx)
             End Try
         End Sub
 

@@ -200,9 +200,9 @@ Public Partial Class ImportRelationsForm
         '*    process this "Job"
         '*
         Try
-            TraceId = cSPI.SPIEnter(ModuleName & "." & FuncName)
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(String.Format("ImportPath={0}", ImportPath), True, True)
+            TraceId = cSPI.MELRADEXEnter(ModuleName & "." & FuncName)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("ImportPath={0}", ImportPath), True, True)
             End If
             BusyMessage = SPI_Msg(5136)
             BusyIndicator.IsBusy = True
@@ -553,7 +553,7 @@ Public Partial Class ImportRelationsForm
         Catch Biggy As Exception
             ' Any exception ends the whole import. The message names the line being read, and
             ' Success stays False.
-            NumErrors.Append(String.Format(SPI_Msg(4252), CurLineNumber) & SPIException.SPI_ExceptionMessage(Biggy) & vbCrLf & SPI_Msg(4253))
+            NumErrors.Append(String.Format(SPI_Msg(4252), CurLineNumber) & MELRADEXException.MELRADEX_ExceptionMessage(Biggy) & vbCrLf & SPI_Msg(4253))
 
         Finally
             If sr IsNot Nothing Then
@@ -570,7 +570,7 @@ Public Partial Class ImportRelationsForm
             End If
 
             BusyIndicator.IsBusy = False
-            cSPI.SPIExit(TraceId)
+            cSPI.MELRADEXExit(TraceId)
         End Try
 ' A GoTo out of the Try block runs Finally first, so the summary is shown and Success stays False.
 ExitProc:
@@ -582,7 +582,7 @@ ExitProc:
         Const FuncName = "cmdBrowse_Click"
         Dim TraceId As Integer
         Try
-            TraceId = cSPI.SPIEnter(ModuleName & "." & FuncName)
+            TraceId = cSPI.MELRADEXEnter(ModuleName & "." & FuncName)
 
             Dim fDlg As New OpenFileDialog()
             fDlg.CheckFileExists = True
@@ -592,7 +592,7 @@ ExitProc:
             fDlg.FilterIndex = 0
 
             If Len(txtImportPath.CurrentText) > 0 Then
-                fDlg.InitialDirectory = cSPI.SPI_GetDirFromPath(txtImportPath.CurrentText, False)
+                fDlg.InitialDirectory = cSPI.MELRADEX_GetDirFromPath(txtImportPath.CurrentText, False)
             End If
 
             fDlg.Multiselect = False
@@ -610,7 +610,7 @@ ExitProc:
         Catch biggy As Exception
             g_WPFThemes.DebugNotify(biggy, Me, "", "")
         Finally
-            cSPI.SPIExit(TraceId)
+            cSPI.MELRADEXExit(TraceId)
         End Try
     End Sub
 
@@ -623,7 +623,7 @@ ExitProc:
         Dim TraceId As Integer
 
         Try
-            cSPI.SPIEnter(ModuleName & "." & FuncName)
+            cSPI.MELRADEXEnter(ModuleName & "." & FuncName)
             Dim ImportPath As String = ""
 
             If Not String.IsNullOrEmpty(txtImportPath.CurrentText) Then
@@ -648,7 +648,7 @@ ExitProc:
         Catch Biggy As Exception
             g_WPFThemes.DebugNotify(Biggy, Me, "", "")
         Finally
-            cSPI.SPIExit(TraceId)
+            cSPI.MELRADEXExit(TraceId)
         End Try
     End Sub
 
@@ -667,10 +667,10 @@ ExitProc:
         Dim NumErrors As StringBuilder = New StringBuilder(256)
 
         Try
-            TraceId = cSPI.SPIEnter(ModuleName & "." & FuncName)
+            TraceId = cSPI.MELRADEXEnter(ModuleName & "." & FuncName)
 
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(String.Format("RelationName={0}, TemplateName={1}, SourceRoot={2}, FolderName={3}, JobName={4}", RelationName, TemplateName, If(SourceRoot Is Nothing, "", SourceRoot.RootPath), FolderName, JobName), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("RelationName={0}, TemplateName={1}, SourceRoot={2}, FolderName={3}, JobName={4}", RelationName, TemplateName, If(SourceRoot Is Nothing, "", SourceRoot.RootPath), FolderName, JobName), True, True)
             End If
             BusyMessage = String.Format(SPI_Msg(5141), RelationName)
 
@@ -763,7 +763,7 @@ ExitProc:
                 End If
             End If
 
-            cSPI.SPIExit(TraceId)
+            cSPI.MELRADEXExit(TraceId)
         End Try
     End Sub
 
@@ -783,18 +783,18 @@ ExitProc:
 
         Dim ServerId As Integer
         Dim AgentId As Integer
-        Dim AgentServer As SPIServerItem
+        Dim AgentServer As MELRADEXServerItem
         Dim ToRoot As RootPath
-        Dim PathInfo As SPIPathInfo = Nothing
+        Dim PathInfo As MELRADEXPathInfo = Nothing
         Dim FtpProfileId As Integer
         Dim NewRootFlags As Integer
         Dim ToRelId As Integer
 
         Try
-            TraceId = cSPI.SPIEnter(ModuleName & "." & FuncName)
+            TraceId = cSPI.MELRADEXEnter(ModuleName & "." & FuncName)
 
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(String.Format("ToRelationName={0}, TemplateRelId={1}, NumRootPaths={2:n0}, IdxSourceRoot={3}, ToFolderId={4}, ScheduleName={5}", ToRelationName, TemplateRelId, WantedRootPaths.Count, If(SourceRoot Is Nothing, "", SourceRoot.RootPath), ToFolderId, ScheduleName), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("ToRelationName={0}, TemplateRelId={1}, NumRootPaths={2:n0}, IdxSourceRoot={3}, ToFolderId={4}, ScheduleName={5}", ToRelationName, TemplateRelId, WantedRootPaths.Count, If(SourceRoot Is Nothing, "", SourceRoot.RootPath), ToFolderId, ScheduleName), True, True)
             End If
 
             Using DBContext As SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
@@ -822,9 +822,9 @@ ExitProc:
                 NewRelationJobsRow.AlterDate = Date.UtcNow
                 NewRelationJobsRow.AlterUser = SPIBaseW.UserAndMachineNames
                 NewRelationJobsRow.LastBytesPerSecond = 0
-                NewRelationJobsRow.LastCompleted = SPIBase.DBDateZero
-                NewRelationJobsRow.LastExecuted = SPIBase.DBDateZero
-                NewRelationJobsRow.LastFullScanDate = SPIBase.DBDateZero
+                NewRelationJobsRow.LastCompleted = MELRADEXBase.DBDateZero
+                NewRelationJobsRow.LastExecuted = MELRADEXBase.DBDateZero
+                NewRelationJobsRow.LastFullScanDate = MELRADEXBase.DBDateZero
                 NewRelationJobsRow.LastFullScanDuration = 0
                 NewRelationJobsRow.LastFullScanFiles = 0
                 NewRelationJobsRow.LastDuration = 0
@@ -833,7 +833,7 @@ ExitProc:
                 NewRelationJobsRow.LastNumScanned = 0
                 NewRelationJobsRow.LastScheduleId = 0
                 NewRelationJobsRow.NextSecurityId = 1
-                NewRelationJobsRow.ScanSecurDate = SPIBase.DBDateZero
+                NewRelationJobsRow.ScanSecurDate = MELRADEXBase.DBDateZero
                 NewRelationJobsRow.SchedulerUsed = ""
                 NewRelationJobsRow.UserId = ""
                 NewRelationJobsRow.Flags = _
@@ -871,7 +871,7 @@ ExitProc:
                     '**************************************************
                     '* Lookup ServerId for the root Path server name
                     '*
-                    Dim NewRootServer As SPIServerItem = ServerSet.FindServerByName(PathInfo.ServerName(False))
+                    Dim NewRootServer As MELRADEXServerItem = ServerSet.FindServerByName(PathInfo.ServerName(False))
                     If NewRootServer Is Nothing Then
                         Dim NewRootServerRow As Server = ServerSet.CreateNewServersRow(PathInfo.ServerName(False))
                         NewRootServer = ServerSet.CreateServerItem(NewRootServerRow, False)
@@ -914,7 +914,7 @@ ExitProc:
                         .BackupRootPathId = Guid.Empty
                         .SQLDatabase = ""
                         .SQLInstance = ""
-                        .DateChecked = SPIBase.DBDateZero
+                        .DateChecked = MELRADEXBase.DBDateZero
                         .EnableMonitoring = True
                         .Flags =
                             (NewRootFlags Or 256)
@@ -935,7 +935,7 @@ ExitProc:
                         ' Compared by reference, so at most one root path is the source. If no
                         ' line said "yes", none is.
                         .IsSource = (WantedRootPaths(IdxRootPath) Is SourceRoot)
-                        .LastBackupPurgeDate = SPIBase.DBDateZero
+                        .LastBackupPurgeDate = MELRADEXBase.DBDateZero
                         .LastVolumeName = ""
                         .LastVolumeSerial = 0
                         .PriorityAdjust = 0
@@ -1084,7 +1084,7 @@ ExitProc:
             SPI_AssertNotify(Biggy, SPI_Msg(5152), "")
 
         Finally
-            cSPI.SPIExit(TraceId)
+            cSPI.MELRADEXExit(TraceId)
         End Try
         Return FuncResp
     End Function
@@ -1137,10 +1137,10 @@ ExitProc:
         Dim RelationId As Integer
 
         Try
-            TraceId = cSPI.SPIEnter(ModuleName & "." & FuncName)
+            TraceId = cSPI.MELRADEXEnter(ModuleName & "." & FuncName)
 
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(String.Format("ToRelationName={0}, NumRootPaths={1:n0}, SourceRoot={2}", ToRelationName, WantedRootPaths.Count, If(SourceRoot Is Nothing, "", SourceRoot.RootPath)), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("ToRelationName={0}, NumRootPaths={1:n0}, SourceRoot={2}", ToRelationName, WantedRootPaths.Count, If(SourceRoot Is Nothing, "", SourceRoot.RootPath)), True, True)
             End If
             Dim UpperRelationName As String = ToRelationName.ToUpper
 
@@ -1206,8 +1206,8 @@ ExitProc:
                 Do While (RowsAvailable.Count > 0)
                     Dim cpRootPathsRow = RowsAvailable.Dequeue
                     With cpRootPathsRow
-                        If cSPI.cSPILog.LogIsActive Then
-                            cSPI.cSPILog.InsertMsg(String.Format("Deleting old root path={0}, RootPathId={1}, AgentId={2}", .Path, .RootPathId, .AgentId), True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then
+                            cSPI.cMELRADEXLog.InsertMsg(String.Format("Deleting old root path={0}, RootPathId={1}, AgentId={2}", .Path, .RootPathId, .AgentId), True, True)
                         End If
 
                         ' Set the deleted flag
@@ -1243,7 +1243,7 @@ ExitProc:
             SPI_AssertNotify(Biggy, SPI_Msg(5152), "")
 
         Finally
-            cSPI.SPIExit(TraceId)
+            cSPI.MELRADEXExit(TraceId)
         End Try
 ExitProc:
         Return FuncResp
@@ -1258,10 +1258,10 @@ ExitProc:
         Const FuncName = "UpdateRootPath"
         Dim TraceId As Integer
         Try
-            TraceId = cSPI.SPIEnter(ModuleName & "." & FuncName)
+            TraceId = cSPI.MELRADEXEnter(ModuleName & "." & FuncName)
 
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(String.Format("{0} root path={1}, RootPathId={2}", If(IsNewRoot, "Adding", "Updating"), NewRootInfo.RootPath, RootPathsRow.RootPathId), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("{0} root path={1}, RootPathId={2}", If(IsNewRoot, "Adding", "Updating"), NewRootInfo.RootPath, RootPathsRow.RootPathId), True, True)
             End If
 
             ' NewRootInfo.Comservice must be set. Import gives every wanted entry a service item
@@ -1272,7 +1272,7 @@ ExitProc:
             '* Get the path server from the path
             '*     This may be a different volume even though using the same agent
             '*
-            Dim PathInfo As SPIPathInfo = Nothing
+            Dim PathInfo As MELRADEXPathInfo = Nothing
             ServerSet.ParsePath(NewRootInfo.RootPath, PathInfo, NewRootInfo.Comservice, True, True, False, False)
             If (Not PathInfo.IsUNC) AndAlso (Not PathInfo.IsFTP) Then
                 If NewRootInfo.Comservice IsNot Nothing Then
@@ -1280,7 +1280,7 @@ ExitProc:
                 End If
             End If
 
-            Dim PathServer As SPIServerItem = ServerSet.FindServerByName(PathInfo.ServerName(False))
+            Dim PathServer As MELRADEXServerItem = ServerSet.FindServerByName(PathInfo.ServerName(False))
             If PathServer Is Nothing Then
                 Dim ServerRow As Server = ServerSet.CreateNewServersRow(PathInfo.ServerName(False))
                 PathServer = ServerSet.CreateServerItem(ServerRow, False)
@@ -1300,11 +1300,11 @@ ExitProc:
                     .BackupRootPathId = Guid.Empty
                     .SQLDatabase = ""
                     .SQLInstance = ""
-                    .DateChecked = SPIBase.DBDateZero
+                    .DateChecked = MELRADEXBase.DBDateZero
                     .EnableMonitoring = True
                     .Flags = 0
                     .IsBackupRoot = False
-                    .LastBackupPurgeDate = SPIBase.DBDateZero
+                    .LastBackupPurgeDate = MELRADEXBase.DBDateZero
                     .LastVolumeName = ""
                     .LastVolumeSerial = 0
                     .PriorityAdjust = 0
@@ -1373,7 +1373,7 @@ ExitProc:
             g_WPFThemes.DebugNotify(Biggy, Me, "", "")
 
         Finally
-            cSPI.SPIExit(TraceId)
+            cSPI.MELRADEXExit(TraceId)
         End Try
     End Sub
 
@@ -1386,7 +1386,7 @@ ExitProc:
         Dim TraceId As Integer
 
         Try
-            TraceId = cSPI.SPIEnter(ModuleName & "." & FuncName)
+            TraceId = cSPI.MELRADEXEnter(ModuleName & "." & FuncName)
 
             '*****************************************************************
             '* Read the rules, rule paths and root paths for this relation
@@ -1455,7 +1455,7 @@ ExitProc:
             Throw
 
         Finally
-            cSPI.SPIExit(TraceId)
+            cSPI.MELRADEXExit(TraceId)
         End Try
     End Sub
 

@@ -93,8 +93,8 @@ Public Class ImportSyncEndpointClientRoots
     Dim sp As Integer = 0
 
     Try
-      sp = cSPI.SPIEnter(ModuleName & "." & SUB_NAME,
-                LandaRia.SPIBase.EnterExitTraceLevels.etl1MethodsExternal)
+      sp = cSPI.MELRADEXEnter(ModuleName & "." & SUB_NAME,
+                LandaRia.MELRADEXBase.EnterExitTraceLevels.etl1MethodsExternal)
 
       Dim sImportPath As String = ""
       ' CurrentText may be empty or Nothing, so it is trimmed only when present.
@@ -127,7 +127,7 @@ Public Class ImportSyncEndpointClientRoots
       ' Errors are reported here rather than propagated, so the dialog stays open.
       g_WPFThemes.DebugNotify(ex, Nothing, "", "")
     Finally
-      cSPI.SPIExit(sp)
+      cSPI.MELRADEXExit(sp)
     End Try
 
   End Sub	 'Import_Click
@@ -167,8 +167,8 @@ Public Class ImportSyncEndpointClientRoots
     Dim bRet As Boolean = False
 
     Try
-      sp = cSPI.SPIEnter(ModuleName & "." & SUB_NAME,
-                LandaRia.SPIBase.EnterExitTraceLevels.etl1MethodsExternal)
+      sp = cSPI.MELRADEXEnter(ModuleName & "." & SUB_NAME,
+                LandaRia.MELRADEXBase.EnterExitTraceLevels.etl1MethodsExternal)
 
       'Set our busy icon to true.
       Me.BusyMessage = SPI_Msg(5136)
@@ -261,7 +261,7 @@ Public Class ImportSyncEndpointClientRoots
         GoTo Exit_Import
       End If
 
-      Dim svrItm As QuaroTo.SPIServerItem = Nothing
+      Dim svrItm As QuaroTo.MELRADEXServerItem = Nothing
       'Get all other lines
       While Not sr.EndOfStream
         ' The length is checked before each line is read, so the message can exceed 1000
@@ -436,7 +436,7 @@ Public Class ImportSyncEndpointClientRoots
             .BackupRootPathId = Guid.Empty
             .SQLDatabase = ""
             .SQLInstance = ""
-            .DateChecked = LandaRia.SPIBase.DBDateZero
+            .DateChecked = LandaRia.MELRADEXBase.DBDateZero
             .EnableMonitoring = True
             ' Base value for every imported root. It already includes the 268435456 bit and leaves
             ' the 524288 bit clear, which is the pattern the duplicate query matches. With every
@@ -455,7 +455,7 @@ Public Class ImportSyncEndpointClientRoots
             .FtpRegister2 = ""
             .IsBackupRoot = False
             .IsSource = False
-            .LastBackupPurgeDate = LandaRia.SPIBase.DBDateZero
+            .LastBackupPurgeDate = LandaRia.MELRADEXBase.DBDateZero
             .LastVolumeName = ""
             .LastVolumeSerial = 0
             .PriorityAdjust = 0
@@ -486,7 +486,7 @@ Next_Line:
       bRet = True
 
     Catch ex As Exception
-      sb.Append(String.Format(SPI_Msg(4252), lineIdx) & LandaRia.SPIException.SPI_ExceptionMessage(ex) & vbCrLf & SPI_Msg(4253))
+      sb.Append(String.Format(SPI_Msg(4252), lineIdx) & LandaRia.MELRADEXException.MELRADEX_ExceptionMessage(ex) & vbCrLf & SPI_Msg(4253))
     Finally
       ' The reader is closed here on every exit path, including the GoTo jumps and exceptions.
       If sr IsNot Nothing Then
@@ -504,7 +504,7 @@ Next_Line:
 
       ' The busy indicator is cleared on every path, because this runs in the Finally block.
       Me.BusyIndicator.IsBusy = False
-      cSPI.SPIExit(sp)
+      cSPI.MELRADEXExit(sp)
     End Try
 
 Exit_Import:
@@ -610,8 +610,8 @@ Exit_Import:
     Dim sp As Integer = 0
 
     Try
-      sp = cSPI.SPIEnter(ModuleName & "." & SUB_NAME,
-                LandaRia.SPIBase.EnterExitTraceLevels.etl1MethodsExternal)
+      sp = cSPI.MELRADEXEnter(ModuleName & "." & SUB_NAME,
+                LandaRia.MELRADEXBase.EnterExitTraceLevels.etl1MethodsExternal)
 
       'Get the import path
       Dim [OF] As New Microsoft.Win32.OpenFileDialog
@@ -623,7 +623,7 @@ Exit_Import:
       [OF].FilterIndex = 0
       ' When a path is already entered, the dialog opens in that path's folder.
       If Len(txtImportPath.CurrentText) > 0 Then
-        [OF].InitialDirectory = cSPI.SPI_GetDirFromPath(txtImportPath.CurrentText, False)
+        [OF].InitialDirectory = cSPI.MELRADEX_GetDirFromPath(txtImportPath.CurrentText, False)
       End If
       [OF].Multiselect = False
       [OF].ReadOnlyChecked = True
@@ -638,7 +638,7 @@ Exit_Import:
     Catch ex As Exception
       g_WPFThemes.DebugNotify(ex, Me, "", "")
     Finally
-      cSPI.SPIExit(sp)
+      cSPI.MELRADEXExit(sp)
     End Try
 
   End Sub	 'cmdBrowse_Click

@@ -49,7 +49,7 @@ Public Class JobDefinitionItem
         Dim ProcName As String = ModuleName & ".New (With JobItem)"
         Dim ProcEnterSw As Integer
         Try
-            ProcEnterSw = cSPI.SPIEnter(ProcName)
+            ProcEnterSw = cSPI.MELRADEXEnter(ProcName)
 
             IsSqlProtectionObject = JobItem.IsSqlProtectionObject
             FolderType = TreeObjectType.JobDefinitions
@@ -82,7 +82,7 @@ Public Class JobDefinitionItem
             SPI_AssertNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(ProcEnterSw)
+            cSPI.MELRADEXExit(ProcEnterSw)
 
         End Try
     End Sub
@@ -95,7 +95,7 @@ Public Class JobDefinitionItem
         Dim ProcName As String = ModuleName & ".New (Create)"
         Dim ProcEnterSw As Integer
         Try
-            ProcEnterSw = cSPI.SPIEnter(ProcName)
+            ProcEnterSw = cSPI.MELRADEXEnter(ProcName)
 
             IsSqlProtectionObject = IsSqlProtectionObject
             FolderType = TreeObjectType.JobDefinitions
@@ -126,7 +126,7 @@ Public Class JobDefinitionItem
             SPI_AssertNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(ProcEnterSw)
+            cSPI.MELRADEXExit(ProcEnterSw)
 
         End Try
     End Sub
@@ -139,12 +139,12 @@ Public Class JobDefinitionItem
         Dim ProcName As String = ModuleName & ".New (Existing)"
         Dim ProcEnterSw As Integer
         Try
-            ProcEnterSw = cSPI.SPIEnter(ProcName)
+            ProcEnterSw = cSPI.MELRADEXEnter(ProcName)
 
             m_JobDefinitionsRow = JobDefinitionRow
 
-            If cSPILog.LogIsActive Then
-                cSPILog.InsertMsg(m_JobDefinitionsRow.ToString)
+            If cMELRADEXLog.LogIsActive Then
+                cMELRADEXLog.InsertMsg(m_JobDefinitionsRow.ToString)
             End If
 
             'copy db permissions in
@@ -172,7 +172,7 @@ Public Class JobDefinitionItem
             SPI_AssertNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(ProcEnterSw)
+            cSPI.MELRADEXExit(ProcEnterSw)
 
         End Try
     End Sub
@@ -262,7 +262,7 @@ Public Class JobDefinitionItem
         Dim NeedSave As Boolean
 
         Try
-            ProcEnterSw = cSPI.SPIEnter(ProcName)
+            ProcEnterSw = cSPI.MELRADEXEnter(ProcName)
 
             If IsDeleted Then
                 'this object has already been deleted...we should not be here 
@@ -322,8 +322,8 @@ Public Class JobDefinitionItem
                 m_JobDefinitionsRow.AlterDate = Date.UtcNow
                 m_JobDefinitionsRow.AlterUser = UserAndMachineNames
 
-                If cSPILog.LogIsActive Then
-                    cSPILog.InsertMsg("Adding: " & m_JobDefinitionsRow.ToString)
+                If cMELRADEXLog.LogIsActive Then
+                    cMELRADEXLog.InsertMsg("Adding: " & m_JobDefinitionsRow.ToString)
                 End If
 
                 NeedSave = True
@@ -336,8 +336,8 @@ Public Class JobDefinitionItem
                 m_JobDefinitionsRow.AlterDate = Date.UtcNow
                 m_JobDefinitionsRow.AlterUser = UserAndMachineNames
 
-                If cSPILog.LogIsActive Then
-                    cSPILog.InsertMsg("Updating: " & m_JobDefinitionsRow.ToString)
+                If cMELRADEXLog.LogIsActive Then
+                    cMELRADEXLog.InsertMsg("Updating: " & m_JobDefinitionsRow.ToString)
                 End If
 
                 NeedSave = True
@@ -362,7 +362,7 @@ Public Class JobDefinitionItem
         Finally
             ' Only a context created here is disposed. A passed context stays open for the caller.
             If PassedContext Is Nothing AndAlso TheContext IsNot Nothing Then TheContext.Dispose()
-            cSPI.SPIExit(ProcEnterSw)
+            cSPI.MELRADEXExit(ProcEnterSw)
 
         End Try
 
@@ -407,7 +407,7 @@ Public Class JobDefinitionItem
         Dim ProcName As String = ModuleName & ".ReleaseForReassignment"
         Dim ProcEnterSw As Integer
         Try
-            ProcEnterSw = cSPI.SPIEnter(ProcName)
+            ProcEnterSw = cSPI.MELRADEXEnter(ProcName)
 
             'Step 2: release the row from the context
             If m_JobDefinitionsRow IsNot Nothing Then
@@ -429,7 +429,7 @@ Public Class JobDefinitionItem
             Throw
 
         Finally
-            cSPI.SPIExit(ProcEnterSw)
+            cSPI.MELRADEXExit(ProcEnterSw)
 
         End Try
 
@@ -447,7 +447,7 @@ Public Class JobDefinitionItem
         DeleteItem = False
 
         Try
-            ProcEnterSw = cSPI.SPIEnter(ProcName)
+            ProcEnterSw = cSPI.MELRADEXEnter(ProcName)
 
             If m_JobDefinitionsRow IsNot Nothing Then
                 ' ForceDelete always takes the direct SQL path, even when a context is passed.
@@ -458,8 +458,8 @@ Public Class JobDefinitionItem
                     '  Delete
                     PassedContext.JobDefinitions.Remove(m_JobDefinitionsRow)
 
-                    If cSPILog.LogIsActive Then
-                        cSPILog.InsertMsg("Deleting: " & m_JobDefinitionsRow.ToString)
+                    If cMELRADEXLog.LogIsActive Then
+                        cMELRADEXLog.InsertMsg("Deleting: " & m_JobDefinitionsRow.ToString)
                     End If
 
                 Else
@@ -503,7 +503,7 @@ Public Class JobDefinitionItem
             g_WPFThemes.DebugNotify(ex)
 
         Finally
-            cSPI.SPIExit(ProcEnterSw)
+            cSPI.MELRADEXExit(ProcEnterSw)
 
         End Try
 
@@ -545,7 +545,7 @@ Public Class JobDefinitionItem
         Dim ProcName As String = ModuleName & ".SetOriginalValues"
         Dim ProcEnterSw As Integer
         Try
-            ProcEnterSw = cSPI.SPIEnter(ProcName)
+            ProcEnterSw = cSPI.MELRADEXEnter(ProcName)
 
             'Reset the original column may change after refresh
             m_OriginalHash.Clear()
@@ -578,7 +578,7 @@ Public Class JobDefinitionItem
         Finally
             ' Raised in Finally, so bound controls refresh CanUpdate even when the reset throws.
             OnPropertyChanged("CanUpdate", True)
-            cSPI.SPIExit(ProcEnterSw)
+            cSPI.MELRADEXExit(ProcEnterSw)
 
         End Try
 
@@ -589,10 +589,10 @@ Public Class JobDefinitionItem
         Dim ProcEnterSw As Integer
         UpdateFolderItem = Nothing
         Try
-            ProcEnterSw = cSPI.SPIEnter(ProcName)
+            ProcEnterSw = cSPI.MELRADEXEnter(ProcName)
 
-            If cSPILog.LogIsActive AndAlso JobItem IsNot Nothing Then
-                cSPILog.InsertMsg(String.Format("RelationId={0}, for JobName={1}", JobId, JobItem.ObjectName) & Environment.NewLine &
+            If cMELRADEXLog.LogIsActive AndAlso JobItem IsNot Nothing Then
+                cMELRADEXLog.InsertMsg(String.Format("RelationId={0}, for JobName={1}", JobId, JobItem.ObjectName) & Environment.NewLine &
                                   ObjectChange.ToString)
             End If
 
@@ -612,8 +612,8 @@ Public Class JobDefinitionItem
 
             End Using
 
-            If cSPILog.LogIsActive Then
-                cSPILog.InsertMsg("Updated m_JobDefinitionsRow")
+            If cMELRADEXLog.LogIsActive Then
+                cMELRADEXLog.InsertMsg("Updated m_JobDefinitionsRow")
             End If
 
             'and then look for our child
@@ -631,7 +631,7 @@ Public Class JobDefinitionItem
             Throw
         Finally
             OnPropertyChanged("CanUpdate", True)
-            cSPI.SPIExit(ProcEnterSw)
+            cSPI.MELRADEXExit(ProcEnterSw)
 
         End Try
 
@@ -667,7 +667,7 @@ Public Class JobDefinitionItem
         Dim ProcName As String = ModuleName & ".LoadJobItem"
         Dim ProcEnterSw As Integer
         Try
-            ProcEnterSw = cSPI.SPIEnter(ProcName)
+            ProcEnterSw = cSPI.MELRADEXEnter(ProcName)
 
             ' SureSync objects share the job item held by ParentDesktopFoldersSet, looked up by
             ' m_JobId. Other objects build their own DesktopJobItem from the database.
@@ -710,7 +710,7 @@ Public Class JobDefinitionItem
             Throw
 
         Finally
-            cSPI.SPIExit(ProcEnterSw)
+            cSPI.MELRADEXExit(ProcEnterSw)
 
         End Try
 
@@ -736,7 +736,7 @@ Public Class JobDefinitionItem
         Dim wasExpanded As Boolean = IsExpanded
 
         Try
-            ProcEntersw = cSPI.SPIEnter(ProcName)
+            ProcEntersw = cSPI.MELRADEXEnter(ProcName)
 
             If m_DesktopJobItem Is Nothing Then
                 'there is no job item...there is nothing to show here
@@ -776,7 +776,7 @@ Public Class JobDefinitionItem
             IsExpanded = wasExpanded
 
             OnPropertyChanged("CanUpdate", True)
-            cSPI.SPIExit(ProcEntersw)
+            cSPI.MELRADEXExit(ProcEntersw)
 
         End Try
 

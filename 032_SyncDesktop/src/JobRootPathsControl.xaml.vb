@@ -3,7 +3,7 @@ Imports QuaroTo
 Imports SPISqlLib
 Imports LandaRia
 Imports ElvaVo
-Imports ElvaVo.SPIEnums
+Imports ElvaVo.MELRADEXEnums
 Imports SPIStdInterfaces
 Imports System.IO
 Imports System.Windows
@@ -118,7 +118,7 @@ Public Class JobRootPathsControl
             sSource = ModuleName & ".rgvRootPaths_MouseDoubleClick"
             ' The token from SPIEnter goes to SPIExit in Finally, so every entry is paired even on
             ' an early Exit Sub.
-            JEB = cSPI.SPIEnter(sSource)
+            JEB = cSPI.MELRADEXEnter(sSource)
             Dim FE As FrameworkElement = e.OriginalSource
             If (FE IsNot Nothing)
                 ' OriginalSource is whatever inner element was clicked, so the code walks up to
@@ -139,7 +139,7 @@ Public Class JobRootPathsControl
         Catch ex As Exception
             Globals.g_WPFThemes.DebugNotify(ex,Me)
         Finally
-            cSPI.SPIExit(JEB)
+            cSPI.MELRADEXExit(JEB)
         End Try
     End Sub
 #End Region
@@ -150,7 +150,7 @@ Public Class JobRootPathsControl
         Dim JEB As Integer
         Try
             sSource = ModuleName & ".btnTestConnection_Click"
-            JEB = cSPI.SPIEnter(sSource)
+            JEB = cSPI.MELRADEXEnter(sSource)
 
             Dim CellPanel As Telerik.Windows.Controls.GridView.GridViewCell = CType(e.OriginalSource, RadButton).Parent
             Dim RootItem As RootPathItem = CellPanel.DataContext
@@ -169,7 +169,7 @@ Public Class JobRootPathsControl
         Catch ex As Exception
             Globals.g_WPFThemes.DebugNotify(ex,Me)
         Finally
-            cSPI.SPIExit(JEB)
+            cSPI.MELRADEXExit(JEB)
         End Try
     End Sub
 #End Region
@@ -190,20 +190,20 @@ Public Class JobRootPathsControl
 
             sSource = ModuleName & ".TestRootPath"
 
-            JEB = cSPI.SPIEnter(sSource)
+            JEB = cSPI.MELRADEXEnter(sSource)
 
 
             g_MainWindow.DesktopBusyStart(SPI_Msg(6393))
-            Dim SPIEx As SPIException = Nothing
+            Dim SPIEx As MELRADEXException = Nothing
 
             ' The alert names the agent server, taken from AgentId. The OS and machine-type
             ' details come from the server taken from ServerId.
-            Dim ComSvr As SPIServerItem = Globals.ServerSet(RootPathItem.AgentId)
-            Dim RunningSvr As SPIServerItem = Globals.ServerSet(RootPathItem.ServerId)
+            Dim ComSvr As MELRADEXServerItem = Globals.ServerSet(RootPathItem.AgentId)
+            Dim RunningSvr As MELRADEXServerItem = Globals.ServerSet(RootPathItem.ServerId)
             If Not RootSet.ValidatePath(RootPathItem, SPIEx) Then
                 ' When validation fails without an exception, the method returns with no message.
                 If SPIEx IsNot Nothing Then
-                    Dim ErrorText As String = String.Format(SPI_Msg(6394), ComSvr.ComService.DisplayName(), RootPathItem.ObjectName) & vbCrLf & vbCrLf & SPIException.SPI_ExceptionMessage(SPIEx)
+                    Dim ErrorText As String = String.Format(SPI_Msg(6394), ComSvr.ComService.DisplayName(), RootPathItem.ObjectName) & vbCrLf & vbCrLf & MELRADEXException.MELRADEX_ExceptionMessage(SPIEx)
                     Globals.DisplayAlert(ErrorText, Me,minwidth:=400)
                 End If
                 Exit Sub
@@ -221,7 +221,7 @@ Public Class JobRootPathsControl
             g_WPFThemes.DebugNotify(ex,Me)
         Finally
             g_MainWindow.DesktopBusyEnd()
-            cSPI.SPIExit(JEB)
+            cSPI.MELRADEXExit(JEB)
             cSPI.ThreadRelease()
         End Try
 
@@ -236,7 +236,7 @@ Public Class JobRootPathsControl
         Dim JEB As Integer
         Try
             sSource = ModuleName & ".btnEditBackupRoot_Click"
-            JEB = cSPI.SPIEnter(sSource)
+            JEB = cSPI.MELRADEXEnter(sSource)
 
             ' The backup buttons sit inside a DockPanel in the cell template, so the item comes
             ' from the enclosing row rather than from the button's Parent.
@@ -247,7 +247,7 @@ Public Class JobRootPathsControl
         Catch ex As Exception
             Globals.g_WPFThemes.DebugNotify(ex,Me)
         Finally
-            cSPI.SPIExit(JEB)
+            cSPI.MELRADEXExit(JEB)
         End Try
     End Sub
 
@@ -261,7 +261,7 @@ Public Class JobRootPathsControl
         Try
 
             sSource = ModuleName & ".btnRemoveBackupRoot_Click"
-            JEB = cSPI.SPIEnter(sSource)
+            JEB = cSPI.MELRADEXEnter(sSource)
             Dim CellPanel As Telerik.Windows.Controls.GridView.GridViewRow = ParentOfTypeExtensions.ParentOfType(Of GridViewRow)(CType(e.OriginalSource, RadButton))
             Dim RootItem As RootPathItem = CellPanel.DataContext
             ' If the user cancels, the item keeps its backup root.
@@ -273,7 +273,7 @@ Public Class JobRootPathsControl
         Catch ex As Exception
             SPI_AssertNotify(ex)
         Finally
-            cSPI.SPIExit(JEB)
+            cSPI.MELRADEXExit(JEB)
         End Try
     End Sub
 #End Region

@@ -5,10 +5,10 @@ Imports System.Windows.Ink
 Imports System.Windows.Interop
 Imports System.Windows.Markup
 Imports ValriRiaLib
-Imports MELRADEXComServiceSetLib
+Imports SPIComServiceSetLib
 Imports WelreRix
 Imports ZendaTec
-Imports MELRADEXLicenseLib
+Imports SPILicenseLib
 Imports SPISQLLib
 Imports LandaRia
 Imports ElvaVo

@@ -5,10 +5,10 @@ Imports System.Windows.Ink
 Imports System.Windows.Interop
 Imports System.Windows.Markup
 Imports ValriRiaLib
-Imports MELRADEXComServiceSetLib
+Imports SPIComServiceSetLib
 Imports WelreRix
 Imports ZendaTec
-Imports MELRADEXLicenseLib
+Imports SPILicenseLib
 Imports SPISQLLib
 Imports LandaRia
 Imports ElvaVo
@@ -45,7 +45,7 @@ Partial Public Class ListenGeneralControl
         Try
             ' The value returned here is passed to MELRADEXExit in Finally, so the exit trace runs
             ' even when the test throws.
-            iResult = cMELRADEX.MELRADEXEnter(ModuleName & ".btnTestConnection_Click", MELRADEXBase.EnterExitTraceLevels.InfoTrace)
+            iResult = cSPI.MELRADEXEnter(ModuleName & ".btnTestConnection_Click", MELRADEXBase.EnterExitTraceLevels.InfoTrace)
 
             ' DataContext must be a ListenItem. Otherwise the cast or the call throws, and the
             ' exception is reported below.
@@ -55,7 +55,7 @@ Partial Public Class ListenGeneralControl
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cMELRADEX.MELRADEXExit(iResult)
+            cSPI.MELRADEXExit(iResult)
         End Try
     End Sub
 

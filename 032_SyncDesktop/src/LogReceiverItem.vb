@@ -1,9 +1,9 @@
 #Region "Imports"
 
 Imports System.Data
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports ElvaVo
-Imports ElvaVo.SPIEnums
+Imports ElvaVo.MELRADEXEnums
 Imports ZendaTec
 Imports SyncSQLDBLib
 Imports WelreRix.EntityHelper
@@ -37,7 +37,7 @@ Public Class LogReceiverItem
         Dim saveTrace As Integer
 
         Try
-            saveTrace = cSPI.SPIEnter("LogReceiverItem.New (Existing Schedule)", EnterExitTraceLevels.Entry_Exit)
+            saveTrace = cSPI.MELRADEXEnter("LogReceiverItem.New (Existing Schedule)", EnterExitTraceLevels.Entry_Exit)
             Me.FolderType = TreeObjectItem.TreeObjectType.LogReceiver
             Me.ParentDesktopFolder = ParentDesktopFolder
             Me.ParentFolder = ParentFolder
@@ -48,7 +48,7 @@ Public Class LogReceiverItem
             Me.IsSyncEndpointObject = (row.Flags And SObjectFlags.SyncEndpoint) <> 0
             Me.m_SchedulesRow = row
 
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(Me.m_SchedulesRow.ToString)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(Me.m_SchedulesRow.ToString)
 
             ' The path is "S" followed by the schedule id, so ScheduleId 42 gives "S42".
             Me.PathName = "S" & Me.m_SchedulesRow.ScheduleId.ToString
@@ -67,7 +67,7 @@ Public Class LogReceiverItem
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(saveTrace) 'Always runs even when exception thrown in try block
+            cSPI.MELRADEXExit(saveTrace) 'Always runs even when exception thrown in try block
         End Try
 
     End Sub
@@ -150,7 +150,7 @@ Public Class LogReceiverItem
         Dim saveTrace As Integer
 
         Try
-            saveTrace = cSPI.SPIEnter("LogReceiverItem.SetOriginalValues", EnterExitTraceLevels.Entry_Exit)
+            saveTrace = cSPI.MELRADEXEnter("LogReceiverItem.SetOriginalValues", EnterExitTraceLevels.Entry_Exit)
 
             Me.m_OriginalHash.Clear()
             Me.m_ChangedHash.Clear()
@@ -171,7 +171,7 @@ Public Class LogReceiverItem
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(saveTrace) 'Always runs even when exception thrown in try block
+            cSPI.MELRADEXExit(saveTrace) 'Always runs even when exception thrown in try block
         End Try
     End Sub
 
@@ -186,9 +186,9 @@ Public Class LogReceiverItem
         Dim retVal As TreeObjectItem = Nothing
 
         Try
-            saveTrace = cSPI.SPIEnter("LogReceiverItem.UpdateFolderItem", EnterExitTraceLevels.Entry_Exit)
+            saveTrace = cSPI.MELRADEXEnter("LogReceiverItem.UpdateFolderItem", EnterExitTraceLevels.Entry_Exit)
 
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(ArgClass.ToString)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(ArgClass.ToString)
 
             'Read the latest schedule from the database
             Using DbCtx As SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted)
@@ -207,7 +207,7 @@ Public Class LogReceiverItem
             Me.OnPropertyChanged("StatusOfSchedule")
             Me.OnPropertyChanged("PropTypeImage")
             Me.OnPropertyChanged("CanUpdate")
-            cSPI.SPIExit(saveTrace)
+            cSPI.MELRADEXExit(saveTrace)
         End Try
 
         ' This returns Nothing in every case, because the item is refreshed in place.
@@ -225,7 +225,7 @@ Public Class LogReceiverItem
         Dim DelRet As Boolean = False
 
         Try
-            saveTrace = cSPI.SPIEnter("LogReceiverItem.DeleteItem", EnterExitTraceLevels.Entry_Exit)
+            saveTrace = cSPI.MELRADEXEnter("LogReceiverItem.DeleteItem", EnterExitTraceLevels.Entry_Exit)
 
             ' A busy schedule is refused before the user is asked to confirm.
             If Status = JobObjectStatus.Busy Then
@@ -270,7 +270,7 @@ Public Class LogReceiverItem
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(saveTrace)
+            cSPI.MELRADEXExit(saveTrace)
         End Try
 
         Return DelRet

@@ -47,9 +47,9 @@ Public Class LoggingControl
             ' The tooltip is chosen only on first load, so a later change to LicensedOrgId is not
             ' reflected until a new control is created.
             If cSyncLicense.LicensedOrgId <> "1" Then
-                txtTraceOptionCodes.ToolTip = MELRADEX_Msg(6123)
+                txtTraceOptionCodes.ToolTip = SPI_Msg(6123)
             Else
-                txtTraceOptionCodes.ToolTip = MELRADEX_Msg(6399) + vbCrLf + MELRADEX_Msg(6400)
+                txtTraceOptionCodes.ToolTip = SPI_Msg(6399) + vbCrLf + SPI_Msg(6400)
             End If
         End If
 

@@ -1,5 +1,5 @@
-Imports LandaRia.SPIBase
-Imports LandaRia.SPIException
+Imports LandaRia.MELRADEXBase
+Imports LandaRia.MELRADEXException
 Imports SyncSQLDBLib
 Imports System.Collections.ObjectModel
 Imports GalbeTec
@@ -49,7 +49,7 @@ Public Class LoggingOptions : Inherits TreeObjectItem
 		Dim nEnterTraceLevel As Integer
 		Try
 			Dim sProcName As String = "LoggingOptions." & System.Reflection.MethodBase.GetCurrentMethod.Name
-			nEnterTraceLevel = cSPI.SPIEnter(sProcName, EnterExitTraceLevels.AllRoutines)
+			nEnterTraceLevel = cSPI.MELRADEXEnter(sProcName, EnterExitTraceLevels.AllRoutines)
 
 			' Values are loaded without raising change events, so a new page starts with no
 			' pending changes.
@@ -59,7 +59,7 @@ Public Class LoggingOptions : Inherits TreeObjectItem
 			Call SPI_AssertErrAttach(ex)
 			Throw
 		Finally
-			Call cSPI.SPIExit(nEnterTraceLevel)
+			Call cSPI.MELRADEXExit(nEnterTraceLevel)
 		End Try
 
 	End Sub
@@ -163,7 +163,7 @@ Public Class LoggingOptions : Inherits TreeObjectItem
 				Return
 			End If
 			'
-			m_UITraceFolder = cSPI.SPI_BackslashAtEnd(Trim(sTemp), "\")
+			m_UITraceFolder = cSPI.MELRADEX_BackslashAtEnd(Trim(sTemp), "\")
 			' A result of just "\" is stored as empty so the optional folder stays blank and skips
 			' validation.
 			If m_UITraceFolder = "\" Then m_UITraceFolder = ""
@@ -219,7 +219,7 @@ Public Class LoggingOptions : Inherits TreeObjectItem
 				Return
 			End If
 			'
-			m_TraceFolder = cSPI.SPI_BackslashAtEnd(Trim(sTemp), "\")
+			m_TraceFolder = cSPI.MELRADEX_BackslashAtEnd(Trim(sTemp), "\")
 			' Kept empty for the same reason as UITraceFolder, so an unset job trace folder is not
 			' validated.
 			If m_TraceFolder = "\" Then m_TraceFolder = ""
@@ -315,7 +315,7 @@ Public Class LoggingOptions : Inherits TreeObjectItem
 		Dim nEnterTraceLevel As Integer
 		Try
 			Const sProcName As String = "LoggingOptions.ApplyUpdates"
-			nEnterTraceLevel = cSPI.SPIEnter(sProcName, EnterExitTraceLevels.AllRoutines)
+			nEnterTraceLevel = cSPI.MELRADEXEnter(sProcName, EnterExitTraceLevels.AllRoutines)
 			' Validation runs before anything is saved. On error the alert shows and nothing is
 			' written.
 			ValidateInput(UIPropertyTabs.None)
@@ -385,7 +385,7 @@ Public Class LoggingOptions : Inherits TreeObjectItem
 			m_TracingReset = False
 			Call SetOriginalValues(False, False)
 			Call RaiseHasChanges()
-			Call cSPI.SPIExit(nEnterTraceLevel)
+			Call cSPI.MELRADEXExit(nEnterTraceLevel)
 		End Try
 	End Sub
 
@@ -408,7 +408,7 @@ Public Class LoggingOptions : Inherits TreeObjectItem
 		Dim nEnterTraceLevel As Integer
 		Try
 			Const sProcName As String = "LoggingOptions.SetOriginalValues"
-			nEnterTraceLevel = cSPI.SPIEnter(sProcName, EnterExitTraceLevels.AllRoutines)
+			nEnterTraceLevel = cSPI.MELRADEXEnter(sProcName, EnterExitTraceLevels.AllRoutines)
 			'
 			'----------------------------------------------------
 			' Initialize the INotifyChanged values for this class
@@ -458,7 +458,7 @@ Public Class LoggingOptions : Inherits TreeObjectItem
 			' complete with whatever values were loaded before the failure.
 			Call Globals.g_WPFThemes.DebugNotify(ex)
 		Finally
-			Call cSPI.SPIExit(nEnterTraceLevel)
+			Call cSPI.MELRADEXExit(nEnterTraceLevel)
 		End Try
 
 	End Sub
@@ -505,7 +505,7 @@ Public Class LoggingOptions : Inherits TreeObjectItem
 						Dim sTemp As String = IO.Path.GetFullPath(UITraceFolder)
 					End If
 				Catch ex As Exception
-					UpdatePropertyError(PropName, "Your user interface trace path is invalid. " & vbCrLf & SPI_ExceptionMessage(ex))
+					UpdatePropertyError(PropName, "Your user interface trace path is invalid. " & vbCrLf & MELRADEX_ExceptionMessage(ex))
 				End Try
 			Case "TraceFolder"
 				UpdatePropertyError(PropName, "")
@@ -520,7 +520,7 @@ Public Class LoggingOptions : Inherits TreeObjectItem
 						Dim sTemp As String = IO.Path.GetFullPath(TraceFolder)
 					End If
 				Catch ex As Exception
-					UpdatePropertyError(PropName, "Your job trace path is invalid. " & vbCrLf & SPI_ExceptionMessage(ex))
+					UpdatePropertyError(PropName, "Your job trace path is invalid. " & vbCrLf & MELRADEX_ExceptionMessage(ex))
 				End Try
 		End Select
 	End Sub
@@ -529,7 +529,7 @@ Public Class LoggingOptions : Inherits TreeObjectItem
 		Dim nEnterTraceLevel As Integer
 		Try
 			Const sProcName As String = "LoggingOptions.BrowseUI_Click"
-			nEnterTraceLevel = cSPI.SPIEnter(sProcName, EnterExitTraceLevels.AllRoutines)
+			nEnterTraceLevel = cSPI.MELRADEXEnter(sProcName, EnterExitTraceLevels.AllRoutines)
 			Dim objBrowse As New System.Windows.Forms.FolderBrowserDialog
 
 			objBrowse.RootFolder = Environment.SpecialFolder.MyComputer
@@ -540,14 +540,14 @@ Public Class LoggingOptions : Inherits TreeObjectItem
 			' The dialog result is not read. Only a non-empty selected path is applied, through
 			' the setter so it is normalised.
 			If Len(Trim(objBrowse.SelectedPath)) > 0 Then
-				UITraceFolder = cSPI.SPI_BackslashAtEnd(Trim(objBrowse.SelectedPath), "\")
+				UITraceFolder = cSPI.MELRADEX_BackslashAtEnd(Trim(objBrowse.SelectedPath), "\")
 			End If
 			objBrowse.Dispose()
 			objBrowse = Nothing
 		Catch ex As Exception
 			Call Globals.g_WPFThemes.DebugNotify(ex)
 		Finally
-			Call cSPI.SPIExit(nEnterTraceLevel)
+			Call cSPI.MELRADEXExit(nEnterTraceLevel)
 		End Try
 	End Sub
 
@@ -555,7 +555,7 @@ Public Class LoggingOptions : Inherits TreeObjectItem
 		Dim nEnterTraceLevel As Integer
 		Try
 			Const sProcName As String = "LoggingOptions.Reset_Click"
-			nEnterTraceLevel = cSPI.SPIEnter(sProcName, EnterExitTraceLevels.AllRoutines)
+			nEnterTraceLevel = cSPI.MELRADEXEnter(sProcName, EnterExitTraceLevels.AllRoutines)
 			'
 			Dim objdb As cSyncDBAccess = Globals.cSyncCommon.cSyncDBAccess
 
@@ -570,7 +570,7 @@ Public Class LoggingOptions : Inherits TreeObjectItem
 		Catch ex As Exception
 			Call Globals.g_WPFThemes.DebugNotify(ex)
 		Finally
-			Call cSPI.SPIExit(nEnterTraceLevel)
+			Call cSPI.MELRADEXExit(nEnterTraceLevel)
 		End Try
 	End Sub
 

@@ -34,7 +34,7 @@ Partial Public Class MainWindow
     Private Sub MainWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         Dim aHndl As Integer
         Try
-            aHndl = cSPI.SPIEnter("MainWindow.MainWindow_Loaded")
+            aHndl = cSPI.MELRADEXEnter("MainWindow.MainWindow_Loaded")
 
             g_WPFThemes.SetControlToTheme(Me) 'set overall theme
             g_WPFThemes.SetControlToTheme(panelStatus, , , , True) 'gainsboro on status bar that we created so we can show the right color
@@ -78,15 +78,15 @@ Partial Public Class MainWindow
 
             PurgeLogs.StartPurgeTask(cSyncDBAccess)
 
-        Catch ex As LandaRia.SPIException
-            g_WPFThemes.DisplayAlert(SPIException.SPI_ExceptionMessage(ex), Nothing, Nothing, System.Windows.WindowStartupLocation.CenterOwner)
+        Catch ex As LandaRia.MELRADEXException
+            g_WPFThemes.DisplayAlert(MELRADEXException.MELRADEX_ExceptionMessage(ex), Nothing, Nothing, System.Windows.WindowStartupLocation.CenterOwner)
         Catch ex As System.Exception
             SPI_AssertNotify(ex)
         Finally
             ' This always runs, so tabs, backstage and the scheduler button are re-enabled even
             ' when loading threw.
             DesktopBusyEnd()
-            cSPI.SPIExit(aHndl)
+            cSPI.MELRADEXExit(aHndl)
         End Try
     End Sub 'MainWindow_Loaded
 
@@ -99,7 +99,7 @@ Partial Public Class MainWindow
         If Not Me.Dispatcher.CheckAccess() Then
             Me.Dispatcher.BeginInvoke(New NoArgReturnsNothingDelegate(Sub() DesktopBusyStart(Msg)))
         Else
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("DesktopBusyStart: " & Msg)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("DesktopBusyStart: " & Msg)
             BusyTaskMessage = Msg
             Cursor = System.Windows.Input.Cursors.Wait
             If ribbonBar.IsBackstageOpen Then
@@ -119,7 +119,7 @@ Partial Public Class MainWindow
         If Not Me.Dispatcher.CheckAccess() Then
             Me.Dispatcher.BeginInvoke(New NoArgReturnsNothingDelegate(Sub() DesktopBusyEnd(AlertMsg)))
         Else
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("DesktopBusyEnd: " & AlertMsg)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("DesktopBusyEnd: " & AlertMsg)
             ' Len of Nothing is 0, so both Nothing and an empty string show no alert.
             If Len(AlertMsg) > 0 Then
                 g_WPFThemes.DisplayAlert(AlertMsg, Nothing, Nothing, System.Windows.WindowStartupLocation.CenterOwner)
@@ -147,15 +147,15 @@ Partial Public Class MainWindow
         Dim rHndl As Integer
 
         Try
-            rHndl = cSPI.SPIEnter("MainWindow.RegistryValuesGet")
+            rHndl = cSPI.MELRADEXEnter("MainWindow.RegistryValuesGet")
 
             'get reg values for DB, existing and size/position from per machine area for this user
             aReg = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(cSPI.ProductRegBaseKeyWithVer & "\Desktop", False)
             If aReg Is Nothing Then
                 aReg = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(cSPI.ProductRegBaseKeyWithVer & "\Desktop")
                 If aReg Is Nothing Then
-                    cSPI.SPI_ErrAttach(1010, SPI_Msg(2872) & cSPI.ProductRegBaseKeyWithVer & "\Desktop", False)
-                    cSPI.SPI_ErrRaise()
+                    cSPI.MELRADEX_ErrAttach(1010, SPI_Msg(2872) & cSPI.ProductRegBaseKeyWithVer & "\Desktop", False)
+                    cSPI.MELRADEX_ErrRaise()
                 End If
             End If
             ' Set Normal before assigning the bounds, so Left, Top, Width and Height describe the
@@ -206,7 +206,7 @@ Partial Public Class MainWindow
                 aReg = Nothing
             End If
 
-            cSPI.SPIExit(rHndl)
+            cSPI.MELRADEXExit(rHndl)
         End Try
     End Sub ' RegistryValuesGet()
 
@@ -220,15 +220,15 @@ Partial Public Class MainWindow
         Dim rHndl As Integer
 
         Try
-            rHndl = cSPI.SPIEnter("MainWindow.RegistryValuesSet")
+            rHndl = cSPI.MELRADEXEnter("MainWindow.RegistryValuesSet")
             'restore reg values for DB, existing and size/position from per machine area for this user
             aReg = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(cSPI.ProductRegBaseKeyWithVer & "\Desktop", True)
             If aReg Is Nothing Then
                 aReg = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(cSPI.ProductRegBaseKeyWithVer & "\Desktop")
                 If aReg Is Nothing Then
                     ' If reg key empty due to user move machine clean or upgrade, just create again
-                    cSPI.SPI_ErrAttach(1010, SPI_Msg(2872) & cSPI.ProductRegBaseKeyWithVer & "\Desktop", False)
-                    cSPI.SPI_ErrRaise()
+                    cSPI.MELRADEX_ErrAttach(1010, SPI_Msg(2872) & cSPI.ProductRegBaseKeyWithVer & "\Desktop", False)
+                    cSPI.MELRADEX_ErrRaise()
                 End If
             End If
 
@@ -255,7 +255,7 @@ Partial Public Class MainWindow
                 aReg.Close()
                 aReg = Nothing
             End If
-            cSPI.SPIExit(rHndl)
+            cSPI.MELRADEXExit(rHndl)
         End Try
     End Sub ' RegistryValuesSet()
 
@@ -286,7 +286,7 @@ Partial Public Class MainWindow
         Dim aHndl As Integer
         Dim NextJobAvailable As Boolean
         Try
-            aHndl = cSPI.SPIEnter("MainWindow.BuildStatusBar")
+            aHndl = cSPI.MELRADEXEnter("MainWindow.BuildStatusBar")
 
             lblLicensedUser.Text = String.Format(SPI_Msg(6401), cSyncLicense.LicensedCompany)
             lblDatabase.Text = ""
@@ -333,7 +333,7 @@ Partial Public Class MainWindow
                     For Each aSchedule In aSchedList
                         'If designated server for this schedule is no longer defined as a scheduler, fix it
                         If Len(aSchedule.SchedServer) > 0 Then
-                            Dim aServer As SPIServerItem = ServerSet.FindServerByName(aSchedule.SchedServer)
+                            Dim aServer As MELRADEXServerItem = ServerSet.FindServerByName(aSchedule.SchedServer)
                             If (aServer IsNot Nothing AndAlso aServer.HasScheduler) Then
                                 'OK
                             Else
@@ -408,7 +408,7 @@ Partial Public Class MainWindow
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(aHndl)
+            cSPI.MELRADEXExit(aHndl)
         End Try
     End Sub 'BuildStatusBar
 
@@ -418,7 +418,7 @@ Partial Public Class MainWindow
     Public Sub UpdateStatusPanels()
         Dim aHndl As Integer
         Try
-            aHndl = cSPI.SPIEnter("MainWindow.UpdateStatusPanels")
+            aHndl = cSPI.MELRADEXEnter("MainWindow.UpdateStatusPanels")
 
             lblDatabase.Text = cSyncDBAccess.SQLDatabaseName
             lblDatabase.ToolTip = "[" & cSyncDBAccess.SQLServerName & "] " & cSyncDBAccess.SQLDatabaseName
@@ -426,7 +426,7 @@ Partial Public Class MainWindow
             SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPIExit(aHndl)
+            cSPI.MELRADEXExit(aHndl)
         End Try
     End Sub 'UpdateStatusPanels
 
@@ -454,7 +454,7 @@ Partial Public Class MainWindow
         Dim ShellOperands As String = " "
 
         Try
-            aHndl = cSPI.SPIEnter("MainWindow.ConfigureSchedulers")
+            aHndl = cSPI.MELRADEXEnter("MainWindow.ConfigureSchedulers")
 
             IsEnabled = False
             BusyTaskMessage = "Connecting to agent..."
@@ -471,7 +471,7 @@ Partial Public Class MainWindow
 
             ' ShellOperands starts as one space, so the arguments begin with spaces, e.g. "  /P"
             ' followed by the quoted log folder, then " /T".
-            If Len(cSPI.cSPILog.LogFolder) > 0 Then ShellOperands = ShellOperands & " /P" & ControlChars.Quote & cSPI.cSPILog.LogFolder & ControlChars.Quote
+            If Len(cSPI.cMELRADEXLog.LogFolder) > 0 Then ShellOperands = ShellOperands & " /P" & ControlChars.Quote & cSPI.cMELRADEXLog.LogFolder & ControlChars.Quote
             If cSyncCommon.OptTraceUserInterface Then
                 If OptTraceWrap Then
                     ShellOperands &= " /TW"
@@ -480,7 +480,7 @@ Partial Public Class MainWindow
                 End If
             End If
 
-            cSPI.cSPILog.InsertMsg("FilePath = " & FilePath & ";  ShellOperands = " & ShellOperands)
+            cSPI.cMELRADEXLog.InsertMsg("FilePath = " & FilePath & ";  ShellOperands = " & ShellOperands)
 
             '<= Start this process in the folder where the current application is running.
             Dim startInfo As New ProcessStartInfo() With {.Arguments = ShellOperands,
@@ -492,14 +492,14 @@ Partial Public Class MainWindow
             ' Process.Start raises Win32Exception when the executable is missing or cannot be
             ' started.
             g_WPFThemes.DisplayAlert(SPI_Msg(6007), , , , , 400)
-        Catch ex As LandaRia.SPIException
-            g_WPFThemes.DisplayAlert(SPIException.SPI_ExceptionMessage(ex), Nothing, Nothing, System.Windows.WindowStartupLocation.CenterOwner)
+        Catch ex As LandaRia.MELRADEXException
+            g_WPFThemes.DisplayAlert(MELRADEXException.MELRADEX_ExceptionMessage(ex), Nothing, Nothing, System.Windows.WindowStartupLocation.CenterOwner)
         Catch ex As Exception
             AssertDebugNotify(ex)
         Finally
             IsEnabled = True
             BusyTaskMessage = ""
-            cSPI.SPIExit(aHndl)
+            cSPI.MELRADEXExit(aHndl)
         End Try
     End Sub 'ConfigureSchedulers
 
@@ -509,7 +509,7 @@ Partial Public Class MainWindow
         Dim aActivateScheduler As Boolean = False
 
         Try
-            aHndl = cSPI.SPIEnter("MainWindow.ActivateScheduler")
+            aHndl = cSPI.MELRADEXEnter("MainWindow.ActivateScheduler")
 
             If Len(ServerName) > 0 Then
                 Dim aSchedCtl As ServiceController = New ServiceController
@@ -558,12 +558,12 @@ Partial Public Class MainWindow
                     End If
                 End If
             End If
-        Catch ex As LandaRia.SPIException
-            g_WPFThemes.DisplayAlert(SPIException.SPI_ExceptionMessage(ex), Nothing, Nothing, System.Windows.WindowStartupLocation.CenterOwner)
+        Catch ex As LandaRia.MELRADEXException
+            g_WPFThemes.DisplayAlert(MELRADEXException.MELRADEX_ExceptionMessage(ex), Nothing, Nothing, System.Windows.WindowStartupLocation.CenterOwner)
         Catch ex As Exception
             AssertDebugNotify(ex)
         Finally
-            cSPI.SPIExit(aHndl)
+            cSPI.MELRADEXExit(aHndl)
         End Try
 
         Return aActivateScheduler
@@ -573,9 +573,9 @@ Partial Public Class MainWindow
     ''' Returns the first server with a scheduler in ServerSet.Servers order, or Nothing when there
     ''' is none.
     ''' </summary>
-    Private ReadOnly Property FirstSchedulerDefined As SPIServerItem
+    Private ReadOnly Property FirstSchedulerDefined As MELRADEXServerItem
         Get
-            Dim FirstScheduler As SPIServerItem = Nothing
+            Dim FirstScheduler As MELRADEXServerItem = Nothing
             For Each aServer In ServerSet.Servers
                 If aServer.HasScheduler Then
                     FirstScheduler = aServer
@@ -591,7 +591,7 @@ Partial Public Class MainWindow
     Private Sub SchedulersCommand_Executed(ByVal sender As Object, ByVal e As System.Windows.Input.ExecutedRoutedEventArgs)
         Dim aHndl As Integer
         Try
-            aHndl = cSPI.SPIEnter("MainWindow.SchedulersCommand_Executed")
+            aHndl = cSPI.MELRADEXEnter("MainWindow.SchedulersCommand_Executed")
 
             ConfigureSchedulers()
             '   'Prevents this event from being raised by parent object
@@ -599,7 +599,7 @@ Partial Public Class MainWindow
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(aHndl)
+            cSPI.MELRADEXExit(aHndl)
         End Try
     End Sub 'SchedulersCommand_Executed
 

@@ -11,7 +11,7 @@ Imports GalbeTec
 Imports QuaroTo
 Imports SyncCommonLib
 Imports ZendaTec
-Imports ElvaVo.SPIEnums
+Imports ElvaVo.MELRADEXEnums
 Imports SPIStdBaseWLib
 Imports LandaRia
 Imports System.Windows.Input
@@ -31,7 +31,7 @@ Partial Public Class MainWindow
         Dim bOrigUITraceWrap As Boolean
 
         Try
-            idx = cSPI.SPIEnter("MainWindow.Options_Click")
+            idx = cSPI.MELRADEXEnter("MainWindow.Options_Click")
 
             DesktopBusyStart(SPI_Msg(5177))
 
@@ -60,14 +60,14 @@ Partial Public Class MainWindow
                 OrElse Not OptTraceWrap = bOrigUITraceWrap Then
                 ' The log is always stopped first. If tracing is now off, it stays stopped;
                 ' otherwise it restarts in the new folder.
-                cSPI.cSPILog.LogStop()
+                cSPI.cMELRADEXLog.LogStop()
 
-                cSPI.cSPILog.LogFolder = Globals.cSyncCommon.OptUITraceFolder
+                cSPI.cMELRADEXLog.LogFolder = Globals.cSyncCommon.OptUITraceFolder
                 If Globals.cSyncCommon.OptTraceUserInterface Then
                     If OptTraceWrap = True Then
-                        cSPI.cSPILog.LogStart(True, True, 1000)
+                        cSPI.cMELRADEXLog.LogStart(True, True, 1000)
                     Else
-                        cSPI.cSPILog.LogStart(True, True, 0)
+                        cSPI.cMELRADEXLog.LogStart(True, True, 0)
                     End If
                 End If
             End If
@@ -104,7 +104,7 @@ Partial Public Class MainWindow
         Finally
             ' Busy state and the trace scope are closed even when the dialog or the reload throws.
             DesktopBusyEnd()
-            cSPI.SPIExit(idx)
+            cSPI.MELRADEXExit(idx)
         End Try
     End Sub
 
@@ -116,7 +116,7 @@ Partial Public Class MainWindow
             End If
 
             ' The last argument is true only on the SQL protection tab.
-            Me.ctlSureSyncUI.BuildObjectWithWPFWizard(ElvaVo.SPIEnums.PropertyPageTypes.PPT_Schedules, , False, g_SelectedRibbonTab = SelectedTabType.SQLProtection)
+            Me.ctlSureSyncUI.BuildObjectWithWPFWizard(ElvaVo.MELRADEXEnums.PropertyPageTypes.PPT_Schedules, , False, g_SelectedRibbonTab = SelectedTabType.SQLProtection)
 
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
@@ -139,7 +139,7 @@ Partial Public Class MainWindow
         Try
             ' The two trailing flags tell the wizard which tab is active. At most one of them is
             ' true.
-            Me.ctlSureSyncUI.BuildObjectWithWPFWizard(ElvaVo.SPIEnums.PropertyPageTypes.PPT_Group, , False, g_SelectedRibbonTab = SelectedTabType.SQLProtection, g_SelectedRibbonTab = SelectedTabType.SyncEndpoint)
+            Me.ctlSureSyncUI.BuildObjectWithWPFWizard(ElvaVo.MELRADEXEnums.PropertyPageTypes.PPT_Group, , False, g_SelectedRibbonTab = SelectedTabType.SQLProtection, g_SelectedRibbonTab = SelectedTabType.SyncEndpoint)
 
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
@@ -162,7 +162,7 @@ Partial Public Class MainWindow
         Dim idx As Integer
 
         Try
-            idx = cSPI.SPIEnter("MainWindow." & System.Reflection.MethodBase.GetCurrentMethod().Name)
+            idx = cSPI.MELRADEXEnter("MainWindow." & System.Reflection.MethodBase.GetCurrentMethod().Name)
 
             ' On the SQL protection tab the wizard only gathers data. Cancelling it returns before
             ' the restore window opens.
@@ -181,13 +181,13 @@ Partial Public Class MainWindow
                 wnd.Show()
 
             ElseIf g_SelectedRibbonTab = SelectedTabType.SureSync Then
-                Me.ctlSureSyncUI.BuildObjectWithWPFWizard(ElvaVo.SPIEnums.PropertyPageTypes.PPT_Restores)
+                Me.ctlSureSyncUI.BuildObjectWithWPFWizard(ElvaVo.MELRADEXEnums.PropertyPageTypes.PPT_Restores)
             End If
 
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            cSPI.SPIExit(idx)
+            cSPI.MELRADEXExit(idx)
 
         End Try
     End Sub
@@ -241,7 +241,7 @@ Partial Public Class MainWindow
             ' Monitors are built only on the SureSync and endpoint tabs, matching CanExecute,
             ' which excludes SQL protection.
             If g_SelectedRibbonTab = SelectedTabType.SureSync OrElse g_SelectedRibbonTab = SelectedTabType.SyncEndpoint Then
-                Me.ctlSureSyncUI.BuildObjectWithWPFWizard(ElvaVo.SPIEnums.PropertyPageTypes.PPT_Monitors, , , , g_SelectedRibbonTab = SelectedTabType.SyncEndpoint)
+                Me.ctlSureSyncUI.BuildObjectWithWPFWizard(ElvaVo.MELRADEXEnums.PropertyPageTypes.PPT_Monitors, , , , g_SelectedRibbonTab = SelectedTabType.SyncEndpoint)
             End If
 
         Catch ex As Exception
@@ -270,14 +270,14 @@ Partial Public Class MainWindow
     Private Sub NewFolderCommand_Executed(ByVal sender As Object, ByVal e As ExecutedRoutedEventArgs)
         Try
             If g_SelectedRibbonTab = SelectedTabType.SureSync Then
-                Me.ctlSureSyncUI.BuildObjectWithWPFWizard(ElvaVo.SPIEnums.PropertyPageTypes.PPT_Folders)
+                Me.ctlSureSyncUI.BuildObjectWithWPFWizard(ElvaVo.MELRADEXEnums.PropertyPageTypes.PPT_Folders)
 
             ElseIf g_SelectedRibbonTab = SelectedTabType.SyncEndpoint Then
-                Me.ctlSureSyncUI.BuildObjectWithWPFWizard(ElvaVo.SPIEnums.PropertyPageTypes.PPT_Folders,
+                Me.ctlSureSyncUI.BuildObjectWithWPFWizard(ElvaVo.MELRADEXEnums.PropertyPageTypes.PPT_Folders,
                                                           , , , True)
 
             Else
-                Me.ctlSureSyncUI.BuildObjectWithWPFWizard(ElvaVo.SPIEnums.PropertyPageTypes.PPT_Folders,
+                Me.ctlSureSyncUI.BuildObjectWithWPFWizard(ElvaVo.MELRADEXEnums.PropertyPageTypes.PPT_Folders,
                                                           , , True)
             End If
 
@@ -323,12 +323,12 @@ Partial Public Class MainWindow
 
             ' The backup type stays 0 unless a SQL protection object is run with the "runsqldiff"
             ' or "runsqllog" parameter. Any other parameter keeps 0.
-            Dim backupType As ElvaVo.SPIEnums.SQL_BackupTypes = 0
+            Dim backupType As ElvaVo.MELRADEXEnums.SQL_BackupTypes = 0
             If oItem.IsSqlProtectionObject Then
                 If CStr(e.Parameter) = "runsqldiff" Then
-                    backupType = ElvaVo.SPIEnums.SQL_BackupTypes.SQL_BackupTypes_Diff
+                    backupType = ElvaVo.MELRADEXEnums.SQL_BackupTypes.SQL_BackupTypes_Diff
                 ElseIf CStr(e.Parameter) = "runsqllog" Then
-                    backupType = ElvaVo.SPIEnums.SQL_BackupTypes.SQL_BackupTypes_Log
+                    backupType = ElvaVo.MELRADEXEnums.SQL_BackupTypes.SQL_BackupTypes_Log
                 End If
             End If
 
@@ -414,8 +414,8 @@ Partial Public Class MainWindow
 
             sCmdLine = ""
             sExePath = AppPath & "SyncEntStatus.exe"
-            If Len(cSPI.cSPILog.LogFolder) > 0 Then
-                sCmdLine = sCmdLine & " /P" & """" & cSPI.cSPILog.LogFolder & """"
+            If Len(cSPI.cMELRADEXLog.LogFolder) > 0 Then
+                sCmdLine = sCmdLine & " /P" & """" & cSPI.cMELRADEXLog.LogFolder & """"
             End If
 
             If Globals.cSyncCommon.OptTraceUserInterface Then
@@ -427,9 +427,9 @@ Partial Public Class MainWindow
 
                 ' When both detail bits are set, /TTB wins over /TTH. Detail flags are passed only
                 ' while UI tracing is on.
-                If (cSPI.cSPILog.DetailLevel And ZendaTec.clsSPILog.LogDetailLevels.LogDetail_TTB) Then
+                If (cSPI.cMELRADEXLog.DetailLevel And ZendaTec.clsSPILog.LogDetailLevels.LogDetail_TTB) Then
                     sCmdLine = sCmdLine & " /TTB"
-                ElseIf (cSPI.cSPILog.DetailLevel And ZendaTec.clsSPILog.LogDetailLevels.LogDetail_TTH) Then
+                ElseIf (cSPI.cMELRADEXLog.DetailLevel And ZendaTec.clsSPILog.LogDetailLevels.LogDetail_TTH) Then
                     sCmdLine = sCmdLine & " /TTH"
                 End If
             End If
@@ -437,8 +437,8 @@ Partial Public Class MainWindow
             ' The exe path is quoted so a path with spaces stays one token.
             recursionObject.cmdline = """" & sExePath & """ " & sCmdLine
 
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg("Shell: " & recursionObject.cmdline)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg("Shell: " & recursionObject.cmdline)
             End If
 
             ' The viewer is launched on a task, so the UI thread does not wait on the process.
@@ -498,8 +498,8 @@ Partial Public Class MainWindow
             sCmdLine = sCmdLine & " /C""" & Replace(MachineName.LocalMachine.ComputerName, """", """""") & """"
             sCmdLine = sCmdLine & " /U""" & Replace(Environment.UserDomainName & "\" & Environment.UserName, """", """""") & """"
 
-            If Len(cSPI.cSPILog.LogFolder) > 0 Then
-                sCmdLine = sCmdLine & " /P""" & cSPI.cSPILog.LogFolder & """"
+            If Len(cSPI.cMELRADEXLog.LogFolder) > 0 Then
+                sCmdLine = sCmdLine & " /P""" & cSPI.cMELRADEXLog.LogFolder & """"
             End If
 
             If Globals.cSyncCommon.OptTraceUserInterface Then
@@ -510,9 +510,9 @@ Partial Public Class MainWindow
                     sCmdLine = sCmdLine & " /T"
                 End If
 
-                If (cSPI.cSPILog.DetailLevel And ZendaTec.clsSPILog.LogDetailLevels.LogDetail_TTB) Then
+                If (cSPI.cMELRADEXLog.DetailLevel And ZendaTec.clsSPILog.LogDetailLevels.LogDetail_TTB) Then
                     sCmdLine = sCmdLine & " /TTB"
-                ElseIf (cSPI.cSPILog.DetailLevel And ZendaTec.clsSPILog.LogDetailLevels.LogDetail_TTH) Then
+                ElseIf (cSPI.cMELRADEXLog.DetailLevel And ZendaTec.clsSPILog.LogDetailLevels.LogDetail_TTH) Then
                     sCmdLine = sCmdLine & " /TTH"
                 End If
             End If
@@ -566,7 +566,7 @@ Partial Public Class MainWindow
 
             sCmdLine = sCmdLine & " /7" & cSyncCommon.GetDatabaseGUID
 
-            Dim objServer As SPIServerItem = ServerSet(serverId)
+            Dim objServer As MELRADEXServerItem = ServerSet(serverId)
             Dim objComService As ComServiceItem = ServiceSet.FindOrCreateServiceItem(objServer.ServerName, "", AgentConfig_Flags.Agent_IsStatusServer)
 
             Dim objConn As ConnectionConfig
@@ -597,9 +597,9 @@ Partial Public Class MainWindow
 
             recursionObject.cmdline = """" & sExePath & """ " & sCmdLine
 
-            If cSPI.cSPILog.LogIsActive Then
+            If cSPI.cMELRADEXLog.LogIsActive Then
                 ' The full command line is written to the trace only while the log is active.
-                cSPI.cSPILog.InsertMsg("Shell: " & recursionObject.cmdline)
+                cSPI.cMELRADEXLog.InsertMsg("Shell: " & recursionObject.cmdline)
             End If
 
             Task.Factory.StartNew(Sub() recursionObject.RunProcessD())

@@ -3,7 +3,7 @@ Imports SPIComServiceSetLib.ComServiceItem
 Imports SPIExceptionHandler
 Imports SPIExceptionHandlerShared
 Imports ZendaTec
-Imports ZendaTec.SPIExceptionData
+Imports ZendaTec.MELRADEXExceptionData
 Imports QuaroTo
 Imports LandaRia
 Imports ElvaVo
@@ -43,7 +43,7 @@ Partial Public Class MainWindow
             Dim ThisTreeItem As TreeObjectItem
             Dim BusyMachine As String
 
-            _spiTrace = SPICommonSource.cSPI.SPIEnter("MainWindow.CancelJob", SPIBase.EnterExitTraceLevels.Normal)
+            _spiTrace = SPICommonSource.cSPI.MELRADEXEnter("MainWindow.CancelJob", MELRADEXBase.EnterExitTraceLevels.Normal)
 
             Dim _busyExecId As Integer
             Dim _busyAgentId As Integer
@@ -68,7 +68,7 @@ Partial Public Class MainWindow
             End If
 
             'properly disable if no permissions on thisTreeItem
-            If (ThisTreeItem.Permissions And SPIEnums.PermissionGrantedFlags.Action) = 0 Then
+            If (ThisTreeItem.Permissions And MELRADEXEnums.PermissionGrantedFlags.Action) = 0 Then
                 Globals.DisplayAlert(String.Format(SPICommonSource.SPI_Msg(5179), ThisTreeItem.PropTypeName), Nothing, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400)
                 Return
             End If
@@ -145,7 +145,7 @@ Partial Public Class MainWindow
         Catch ex As Exception
             Globals.g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            SPICommonSource.cSPI.SPIExit(_spiTrace)
+            SPICommonSource.cSPI.MELRADEXExit(_spiTrace)
         End Try
     End Sub
 
@@ -158,7 +158,7 @@ Partial Public Class MainWindow
                 JobKey As Guid)
         Dim _spiTrace As Integer
         Try
-            _spiTrace = SPICommonSource.cSPI.SPIEnter("MainWindow.SendCancelToStatusService", SPIBase.EnterExitTraceLevels.Normal)
+            _spiTrace = SPICommonSource.cSPI.MELRADEXEnter("MainWindow.SendCancelToStatusService", MELRADEXBase.EnterExitTraceLevels.Normal)
             Dim _ComService As SPIComServiceSetLib.ComServiceItem = Nothing
             ' A zero agent id means no agent is busy with this job, so there is nothing to send.
             If BusyAgentId = 0 Then Return
@@ -177,8 +177,8 @@ Partial Public Class MainWindow
                 .DBGuid = New Guid(cSyncCommon.GetDatabaseGUID(False)),
                 .FolderId = DesktopFolderId,
                 .JobId = BusyJobId,
-                .PermissionsGranted = SPIEnums.PermissionGrantedFlags.None,
-                .ProgramType = SPICommonSource.cSPI.SPIProgramId,
+                .PermissionsGranted = MELRADEXEnums.PermissionGrantedFlags.None,
+                .ProgramType = SPICommonSource.cSPI.MELRADEXProgramId,
                 .RelationId = JobId,
                 .RequestorGroups = CurUserSecurityGroups,
                 .ScheduleId = SchedId,
@@ -189,7 +189,7 @@ Partial Public Class MainWindow
                 With _Request.ExData
                     ' Only severities of Error or higher are shown to the user. Lower severities
                     ' in ExData are ignored.
-                    If Not .EventSeverity < SPIBase.EventSeverities.Error Then           'command has not been sent because of whatever
+                    If Not .EventSeverity < MELRADEXBase.EventSeverities.Error Then           'command has not been sent because of whatever
                         Globals.DisplayAlert(
                           String.Format(SPICommonSource.SPI_Msg(5181), PropTypeName) _
                           & vbNewLine & .Message, Nothing, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400)
@@ -201,7 +201,7 @@ Partial Public Class MainWindow
         Catch ex As Exception
             Globals.g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            SPICommonSource.cSPI.SPIExit(_spiTrace)
+            SPICommonSource.cSPI.MELRADEXExit(_spiTrace)
         End Try
     End Sub
 
@@ -212,7 +212,7 @@ Partial Public Class MainWindow
     Private Sub CancelJobCommand_Executed(ByVal sender As System.Object, ByVal e As System.Windows.Input.ExecutedRoutedEventArgs)
         Dim _spiTrace As Integer
         Try
-            _spiTrace = SPICommonSource.cSPI.SPIEnter("MainWindow.CancelJobCommand_Executed", SPIBase.EnterExitTraceLevels.Normal)
+            _spiTrace = SPICommonSource.cSPI.MELRADEXEnter("MainWindow.CancelJobCommand_Executed", MELRADEXBase.EnterExitTraceLevels.Normal)
             If ctlSureSyncUI.treeObjects.SelectedItem Is Nothing Then Exit Sub
 
             Dim _treeItem As TreeObjectItem = ctlSureSyncUI.treeObjects.SelectedItem
@@ -243,7 +243,7 @@ Partial Public Class MainWindow
             ' Runs on every exit, including the early ones, and ends the busy state that CancelJob
             ' starts.
             DesktopBusyEnd("")
-            SPICommonSource.cSPI.SPIExit(_spiTrace)
+            SPICommonSource.cSPI.MELRADEXExit(_spiTrace)
         End Try
     End Sub
 
@@ -275,7 +275,7 @@ Partial Public Class MainWindow
     Private Sub JobLogCommand_Executed(ByVal sender As System.Object, ByVal e As System.Windows.Input.ExecutedRoutedEventArgs)
         Dim _spiTrace As Integer
         Try
-            _spiTrace = SPICommonSource.cSPI.SPIEnter("MainWindow.JobLogCommand_Executed", SPIBase.EnterExitTraceLevels.Normal)
+            _spiTrace = SPICommonSource.cSPI.MELRADEXEnter("MainWindow.JobLogCommand_Executed", MELRADEXBase.EnterExitTraceLevels.Normal)
             Dim _treeItem As TreeObjectItem
             Dim ObjectTypeParm As String = "/X0"
             If ctlSureSyncUI.SelectedItemCanDisplayLog Then                                 'if available, we can always see a log of any size
@@ -319,7 +319,7 @@ Partial Public Class MainWindow
         Catch ex As Exception
             Globals.g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            SPICommonSource.cSPI.SPIExit(_spiTrace)
+            SPICommonSource.cSPI.MELRADEXExit(_spiTrace)
         End Try
     End Sub
 
@@ -327,7 +327,7 @@ Partial Public Class MainWindow
     Private Sub RescanCommand_Executed(ByVal sender As System.Object, ByVal e As System.Windows.Input.ExecutedRoutedEventArgs)
         Dim _spiTrace As Integer
         Try
-            _spiTrace = SPICommonSource.cSPI.SPIEnter("MainWindow.RescanCommand_Executed", SPIBase.EnterExitTraceLevels.Normal)
+            _spiTrace = SPICommonSource.cSPI.MELRADEXEnter("MainWindow.RescanCommand_Executed", MELRADEXBase.EnterExitTraceLevels.Normal)
             If ctlSureSyncUI IsNot Nothing Then
                 'funnel rescan actions back to control t be done on the selected tab
                 ctlSureSyncUI.RescanFiles()
@@ -335,7 +335,7 @@ Partial Public Class MainWindow
         Catch ex As Exception
             Globals.g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            SPICommonSource.cSPI.SPIExit(_spiTrace)
+            SPICommonSource.cSPI.MELRADEXExit(_spiTrace)
         End Try
     End Sub
 
@@ -353,7 +353,7 @@ Partial Public Class MainWindow
     Private Sub ScanBackupCommand_Executed(ByVal sender As System.Object, ByVal e As System.Windows.Input.ExecutedRoutedEventArgs)
         Dim _spiTrace As Integer
         Try
-            _spiTrace = SPICommonSource.cSPI.SPIEnter("MainWindow.ScanBackupCommand_Executed", SPIBase.EnterExitTraceLevels.Normal)
+            _spiTrace = SPICommonSource.cSPI.MELRADEXEnter("MainWindow.ScanBackupCommand_Executed", MELRADEXBase.EnterExitTraceLevels.Normal)
             If ctlSureSyncUI IsNot Nothing Then
                 'funnel scan actions back to control t be done on the selected tab
                 ctlSureSyncUI.ScanBackupFolders()
@@ -361,7 +361,7 @@ Partial Public Class MainWindow
         Catch ex As Exception
             Globals.g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            SPICommonSource.cSPI.SPIExit(_spiTrace)
+            SPICommonSource.cSPI.MELRADEXExit(_spiTrace)
         End Try
     End Sub
 
@@ -379,7 +379,7 @@ Partial Public Class MainWindow
     Private Sub DeleteFileHistoryCommand_Executed(ByVal sender As Object, ByVal e As System.Windows.Input.ExecutedRoutedEventArgs)
         Dim _spiTrace As Integer
         Try
-            _spiTrace = SPICommonSource.cSPI.SPIEnter("MainWindow.DeleteFileHistoryCommand_Executed", SPIBase.EnterExitTraceLevels.Normal)
+            _spiTrace = SPICommonSource.cSPI.MELRADEXEnter("MainWindow.DeleteFileHistoryCommand_Executed", MELRADEXBase.EnterExitTraceLevels.Normal)
 
             If ctlSureSyncUI IsNot Nothing Then
                 ctlSureSyncUI.DeleteFileHistory()
@@ -387,7 +387,7 @@ Partial Public Class MainWindow
         Catch ex As Exception
             Globals.g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            SPICommonSource.cSPI.SPIExit(_spiTrace)
+            SPICommonSource.cSPI.MELRADEXExit(_spiTrace)
         End Try
     End Sub
 
@@ -398,7 +398,7 @@ Partial Public Class MainWindow
     Private Sub RefreshCommand_Executed(ByVal sender As System.Object, ByVal e As System.Windows.Input.ExecutedRoutedEventArgs)
         Dim _spiTrace As Integer
         Try
-            _spiTrace = SPICommonSource.cSPI.SPIEnter("MainWindow.RefreshCommand_Executed", SPIBase.EnterExitTraceLevels.Normal)
+            _spiTrace = SPICommonSource.cSPI.MELRADEXEnter("MainWindow.RefreshCommand_Executed", MELRADEXBase.EnterExitTraceLevels.Normal)
             If ctlSureSyncUI IsNot Nothing Then
                 If ctlSureSyncUI.treeObjects.SelectedItem IsNot Nothing Then
                     Dim _selTreeItem As TreeObjectItem = ctlSureSyncUI.treeObjects.SelectedItem
@@ -412,7 +412,7 @@ Partial Public Class MainWindow
         Catch ex As Exception
             Globals.g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            SPICommonSource.cSPI.SPIExit(_spiTrace)
+            SPICommonSource.cSPI.MELRADEXExit(_spiTrace)
         End Try
     End Sub
 
@@ -428,7 +428,7 @@ Partial Public Class MainWindow
     Private Sub SwitchDatabaseCommand_Executed(ByVal sender As System.Object, ByVal e As System.Windows.Input.ExecutedRoutedEventArgs)
         Dim _spiTrace As Integer
         Try
-            _spiTrace = SPICommonSource.cSPI.SPIEnter("MainWindow.SwitchDatabaseCommand_Executed", SPIBase.EnterExitTraceLevels.Normal)
+            _spiTrace = SPICommonSource.cSPI.MELRADEXEnter("MainWindow.SwitchDatabaseCommand_Executed", MELRADEXBase.EnterExitTraceLevels.Normal)
             SyncLock ctlSureSyncUI.TestingSchedulerNames
                 If ctlSureSyncUI.TestingSchedulerNames.Count > 0 Then
                     Globals.g_WPFThemes.DisplayAlert("You cannot switch databases while there is an active query for a Scheduler's status. ", Nothing, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400)
@@ -482,7 +482,7 @@ Partial Public Class MainWindow
             ' saved tree selection.
             ribbonBar.IsBackstageOpen = False
             ctlSureSyncUI.SelectSavedTreeNode()
-            SPICommonSource.cSPI.SPIExit(_spiTrace)
+            SPICommonSource.cSPI.MELRADEXExit(_spiTrace)
         End Try
     End Sub
 #End Region
@@ -498,7 +498,7 @@ Partial Public Class MainWindow
     Private Sub RefreshTree_Click(sender As Object, e As RoutedEventArgs)
         Dim _spiTrace As Integer
         Try
-            _spiTrace = SPICommonSource.cSPI.SPIEnter("MainWindow." & MethodBase.GetCurrentMethod().Name, SPIBase.EnterExitTraceLevels.Normal)
+            _spiTrace = SPICommonSource.cSPI.MELRADEXEnter("MainWindow." & MethodBase.GetCurrentMethod().Name, MELRADEXBase.EnterExitTraceLevels.Normal)
             If ctlSureSyncUI IsNot Nothing Then
                 Dim that As MainWindow = Me
                 ' The selection is read on the UI thread before the task starts. A Nothing
@@ -527,14 +527,14 @@ Partial Public Class MainWindow
         Catch ex As Exception
             Globals.g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            SPICommonSource.cSPI.SPIExit(_spiTrace)
+            SPICommonSource.cSPI.MELRADEXExit(_spiTrace)
         End Try
     End Sub
 
     Private Sub Licenses_Click(sender As Object, e As RoutedEventArgs)
         Dim _spiTrace As Integer
         Try
-            _spiTrace = SPICommonSource.cSPI.SPIEnter("MainWindow.Licenses_Click", SPIBase.EnterExitTraceLevels.Normal)
+            _spiTrace = SPICommonSource.cSPI.MELRADEXEnter("MainWindow.Licenses_Click", MELRADEXBase.EnterExitTraceLevels.Normal)
 
             DesktopBusyStart(SPICommonSource.SPI_Msg(706))
             ' If license retrieval fails, the window is closed. The statements after this still
@@ -549,7 +549,7 @@ Partial Public Class MainWindow
             g_IsLicensedForSuresync = False
             SetLicensedTabs()
             'now get an update of the status of everything
-            For Each _server As QuaroTo.SPIServerItem In ServerSet.Servers
+            For Each _server As QuaroTo.MELRADEXServerItem In ServerSet.Servers
                 ' Only servers that have a scheduler, a non-zero scheduler busy process id and a
                 ' connected status service are asked for status.
                 If _server.HasScheduler AndAlso _server.SchedBusyProcessId <> 0 AndAlso _server.ComService.StatusConnected Then
@@ -564,7 +564,7 @@ Partial Public Class MainWindow
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
             DesktopBusyEnd("")
-            SPICommonSource.cSPI.SPIExit(_spiTrace)
+            SPICommonSource.cSPI.MELRADEXExit(_spiTrace)
         End Try
     End Sub
 
@@ -624,7 +624,7 @@ Partial Public Class MainWindow
         Try
             Dim _DesktopFolder As DesktopFolderItem
             Dim _ParentServerId As Integer
-            _spiTrace = SPICommonSource.cSPI.SPIEnter("MainWindow.ImportAgentsCommand_Executed", SPIBase.EnterExitTraceLevels.Normal)
+            _spiTrace = SPICommonSource.cSPI.MELRADEXEnter("MainWindow.ImportAgentsCommand_Executed", MELRADEXBase.EnterExitTraceLevels.Normal)
 
             Dim ImpForm As New ImportAgentsForm
             ImpForm.Owner = Me
@@ -664,7 +664,7 @@ Partial Public Class MainWindow
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            SPICommonSource.cSPI.SPIExit(_spiTrace)
+            SPICommonSource.cSPI.MELRADEXExit(_spiTrace)
         End Try
     End Sub
 
@@ -675,7 +675,7 @@ Partial Public Class MainWindow
     Private Sub ExportAgentsCommand_Executed(ByVal sender As Object, ByVal e As ExecutedRoutedEventArgs)
         Dim _spiTrace As Integer
         Try
-            _spiTrace = SPICommonSource.cSPI.SPIEnter("MainWindow.ExportAgentsCommand_Executed", SPIBase.EnterExitTraceLevels.Normal)
+            _spiTrace = SPICommonSource.cSPI.MELRADEXEnter("MainWindow.ExportAgentsCommand_Executed", MELRADEXBase.EnterExitTraceLevels.Normal)
             Dim ImpForm As New ExportAgentsForm
 
             ImpForm.Owner = Me
@@ -684,7 +684,7 @@ Partial Public Class MainWindow
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            SPICommonSource.cSPI.SPIExit(_spiTrace)
+            SPICommonSource.cSPI.MELRADEXExit(_spiTrace)
         End Try
     End Sub
 
@@ -705,7 +705,7 @@ Partial Public Class MainWindow
     Private Sub ReplaceMachineReferences_Executed(sender As Object, e As ExecutedRoutedEventArgs)
         Dim _spiTrace As Integer
         Try
-            _spiTrace = SPICommonSource.cSPI.SPIEnter("MainWindow.ReplaceMachineReferences_Executed", SPIBase.EnterExitTraceLevels.Normal)
+            _spiTrace = SPICommonSource.cSPI.MELRADEXEnter("MainWindow.ReplaceMachineReferences_Executed", MELRADEXBase.EnterExitTraceLevels.Normal)
             Dim RefForm As New ReplaceServerForm
 
             RefForm.Owner = Me
@@ -718,7 +718,7 @@ Partial Public Class MainWindow
         Catch ex As Exception
             Globals.g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            SPICommonSource.cSPI.SPIExit(_spiTrace)
+            SPICommonSource.cSPI.MELRADEXExit(_spiTrace)
         End Try
     End Sub
 

@@ -1,9 +1,9 @@
 Imports System.Windows.Input
 
 Imports Microsoft.VisualBasic.ApplicationServices
-Imports SPIEnumsLib = ElvaVo.SPIEnums
-Imports SPIExceptions = LandaRia.SPIException
-Imports SPIEnums = LandaRia.SPIBase.EnterExitTraceLevels
+Imports SPIEnumsLib = ElvaVo.MELRADEXEnums
+Imports SPIExceptions = LandaRia.MELRADEXException
+Imports MELRADEXEnums = LandaRia.MELRADEXBase.EnterExitTraceLevels
 
 Imports System.ServiceProcess
 
@@ -40,7 +40,7 @@ Namespace SyncDesktop
             Dim iReturn As Integer
 
             Try
-                iReturn = cSPI.SPIEnter(ThisMethod, SPIEnums.Normal)
+                iReturn = cSPI.MELRADEXEnter(ThisMethod, MELRADEXEnums.Normal)
 
                 If ctlSureSyncUI IsNot Nothing Then
                     ctlSureSyncUI.DeleteSyncObject()
@@ -50,7 +50,7 @@ Namespace SyncDesktop
                 g_WPFThemes.DebugNotify(ex, Me, "", "")
 
             Finally
-                cSPI.SPIExit(iReturn)
+                cSPI.MELRADEXExit(iReturn)
             End Try
 
         End Sub
@@ -300,8 +300,8 @@ Namespace SyncDesktop
                         Sub()
                             _BusyTaskMessage = value
 
-                            If cSPI.cSPILog.LogIsActive Then
-                                cSPI.cSPILog.InsertMsg($"BusyTaskMessage: {_BusyTaskMessage}", True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then
+                                cSPI.cMELRADEXLog.InsertMsg($"BusyTaskMessage: {_BusyTaskMessage}", True)
                             End If
 
                             BusyIndicator.IsBusy = Len(_BusyTaskMessage) > 0
@@ -322,8 +322,8 @@ Namespace SyncDesktop
 
                 _BusyTaskMessage = value
 
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg($"BusyTaskMessage: {_BusyTaskMessage}", True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg($"BusyTaskMessage: {_BusyTaskMessage}", True, True)
                 End If
 
                 ' Any non-empty message shows the busy indicator and disables the whole window.
@@ -359,8 +359,8 @@ Namespace SyncDesktop
 
                 _HistoryPurgeMessage = value
 
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg($"HistoryPurgeMessage={_HistoryPurgeMessage}", True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg($"HistoryPurgeMessage={_HistoryPurgeMessage}", True, True)
                 End If
 
                 WindowPropertyChanged("HistoryPurgeMessage")
@@ -378,8 +378,8 @@ Namespace SyncDesktop
                 ' and raises a change notification, even when repeated.
                 _BusyProgressMessage = value
 
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg($"BusyProgressMessage: {_BusyProgressMessage}", True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg($"BusyProgressMessage: {_BusyProgressMessage}", True, True)
                 End If
 
                 WindowPropertyChanged("BusyProgressMessage")
@@ -407,7 +407,7 @@ Namespace SyncDesktop
             Dim iReturn As Integer
 
             Try
-                iReturn = cSPI.SPIEnter(ThisMethod, SPIEnums.Normal)
+                iReturn = cSPI.MELRADEXEnter(ThisMethod, MELRADEXEnums.Normal)
 
                 If lbMRUList.SelectedItem Is Nothing Then Exit Sub
 
@@ -423,7 +423,7 @@ Namespace SyncDesktop
                 g_WPFThemes.DebugNotify(ex, Me, "", "")
 
             Finally
-                cSPI.SPIExit(iReturn)
+                cSPI.MELRADEXExit(iReturn)
             End Try
 
         End Sub
@@ -543,7 +543,7 @@ Namespace SyncDesktop
             Dim iReturn As Integer
 
             Try
-                iReturn = cSPI.SPIEnter(ThisMethod, SPIEnums.Normal)
+                iReturn = cSPI.MELRADEXEnter(ThisMethod, MELRADEXEnums.Normal)
 
                 Process.Start("https://EdCenter.BravaDor.com/SureSync")
 
@@ -551,7 +551,7 @@ Namespace SyncDesktop
                 g_WPFThemes.DebugNotify(ex, Me, "", "")
 
             Finally
-                cSPI.SPIExit(iReturn)
+                cSPI.MELRADEXExit(iReturn)
             End Try
 
         End Sub
@@ -572,7 +572,7 @@ Namespace SyncDesktop
             Dim iReturn As Integer
 
             Try
-                iReturn = cSPI.SPIEnter(thisMethod, SPIEnums.Normal)
+                iReturn = cSPI.MELRADEXEnter(thisMethod, MELRADEXEnums.Normal)
 
                 If My.Computer.Network.IsAvailable = False Then
                     g_WPFThemes.DisplayAlert($"You are not currently connected to a network. ", Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
@@ -589,9 +589,9 @@ Namespace SyncDesktop
             Catch ex As Exception
                 SPI_AssertErrAttach(ex, "", "")
                 g_WPFThemes.DisplayAlert($"Unable to connect to the BravaDor servers to determine the latest product versions. {Environment.NewLine}" &
-                    SPIExceptions.SPI_ExceptionMessage(ex), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
+                    SPIExceptions.MELRADEX_ExceptionMessage(ex), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
             Finally
-                cSPI.SPIExit(iReturn)
+                cSPI.MELRADEXExit(iReturn)
             End Try
         End Sub
 
@@ -602,13 +602,13 @@ Namespace SyncDesktop
             Dim pendingUpdate As Boolean
 
             Try
-                iReturn = cSPI.SPIEnter(thisMethod, SPIEnums.Normal)
+                iReturn = cSPI.MELRADEXEnter(thisMethod, MELRADEXEnums.Normal)
                 resultMessage = cSPILicense.ReportOnLatestVersion(pendingUpdate, SPI_ProductVersion(), False)
 
             Catch ex As Exception
                 SPI_AssertErrAttach(ex, "", "")
                 resultMessage = $"Unable to connect to the BravaDor servers to determine the latest product versions. {Environment.NewLine}" &
-                    SPIExceptions.SPI_ExceptionMessage(ex)
+                    SPIExceptions.MELRADEX_ExceptionMessage(ex)
 
             Finally
                 ' Runs on the background thread whether or not the check succeeded, so the user
@@ -616,7 +616,7 @@ Namespace SyncDesktop
                 ' BusyTaskMessage here goes through the dispatcher path of its setter.
                 g_WPFThemes.DisplayAlert(resultMessage, Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
                 BusyTaskMessage = ""
-                cSPI.SPIExit(iReturn)
+                cSPI.MELRADEXExit(iReturn)
             End Try
         End Sub
 

@@ -54,7 +54,7 @@ Partial Public Class MainWindow
 
         ' The base object is created before InitializeComponent and before anything else, because
         ' the theme, the log settings and the application initialization below all use cSPI.
-        cSPI = New SPIBase("SureSync", SPIBase.ProductIds.eSureSync, SPI_ProductVersion(), SPI_AssemblyFileVersion(), True, SPIBase.SPIProgramIds.eDesktop)
+        cSPI = New MELRADEXBase("SureSync", MELRADEXBase.ProductIds.eSureSync, SPI_ProductVersion(), SPI_AssemblyFileVersion(), True, MELRADEXBase.MELRADEXProgramIds.eDesktop)
 
         cSPIW = New SPIBaseW(cSPI)
 
@@ -69,9 +69,9 @@ Partial Public Class MainWindow
         ' This call is required by the designer.
         InitializeComponent()
 
-        cSPI.cSPILog.StartFileNameWithDate = False
-        cSPI.cSPILog.LogFileNamePrefix = cSPI.ProductTracePrefix & "Desktop"     'Prefix for log file so that it won't conflict with the service log file
-        cSPI.cSPILog.LogStart(True, True, 1000)
+        cSPI.cMELRADEXLog.StartFileNameWithDate = False
+        cSPI.cMELRADEXLog.LogFileNamePrefix = cSPI.ProductTracePrefix & "Desktop"     'Prefix for log file so that it won't conflict with the service log file
+        cSPI.cMELRADEXLog.LogStart(True, True, 1000)
 
         ' The global reference is set before AppInit runs, and before the window is known to have
         ' initialized.
@@ -136,7 +136,7 @@ Partial Public Class MainWindow
 
             ' Only the standard category gets the standard description. Every other category gets
             ' the advanced text.
-            If cSPI.ProductCategory = SPIBase.ProductCategories.pcStandard Then
+            If cSPI.ProductCategory = MELRADEXBase.ProductCategories.pcStandard Then
                 ProdDesc = SPI_Msg(FormStrings.MessageValues.eT3Std, New String() {})
             Else
                 ProdDesc = SPI_Msg(FormStrings.MessageValues.eT3Adv, New String() {})
@@ -195,7 +195,7 @@ Partial Public Class MainWindow
 
             ' The expiration line is added only when a real date is set. A blank line separates it
             ' from the organization line.
-            If cSPILicense.LicenseSummaries(cSPILicense.PrimaryProductId).Expiration <> SPIBase.DBDateZero Then
+            If cSPILicense.LicenseSummaries(cSPILicense.PrimaryProductId).Expiration <> MELRADEXBase.DBDateZero Then
                 sRc &= vbNewLine & vbNewLine & String.Format(SPI_Msg(FormStrings.MessageValues.eLicensedTo4, New String() {}), cSPILicense.LicenseSummaries(cSPILicense.PrimaryProductId).Expiration)
             End If
 
@@ -226,7 +226,7 @@ Partial Public Class MainWindow
         Try
             ' TraceId is matched by SPIExit in the Finally block, so the exit trace is written
             ' even when shutdown throws.
-            TraceId = cSPI.SPIEnter(ModuleName & ".MainWindow_Closed", SPIBase.EnterExitTraceLevels.eNormal)
+            TraceId = cSPI.MELRADEXEnter(ModuleName & ".MainWindow_Closed", MELRADEXBase.EnterExitTraceLevels.eNormal)
 
             bInClosed = True
 
@@ -238,7 +238,7 @@ Partial Public Class MainWindow
             End If
 
             ' The terminate flag is raised before the service and server sets are disposed.
-            cSPI.SPI_TerminateProgram = True
+            cSPI.MELRADEX_TerminateProgram = True
 
             If ServiceSet IsNot Nothing Then
                 ServiceSet.Dispose()
@@ -259,8 +259,8 @@ Partial Public Class MainWindow
             SPI_AssertNotify(ex, "", "")
         Finally
             ' SPIExit runs before LogStop so that the exit entry still reaches the log file.
-            cSPI.SPIExit(TraceId)
-            cSPI.cSPILog.LogStop()
+            cSPI.MELRADEXExit(TraceId)
+            cSPI.cMELRADEXLog.LogStop()
         End Try
 
     End Sub

@@ -5,7 +5,7 @@ Imports System.Text
 Imports System.Windows
 Imports Telerik.Windows.Controls
 Imports WelreRix
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports SPIStdBaseWLib.SPIBaseW
 Imports ElvaVo
 Imports System.Windows.Visibility
@@ -51,7 +51,7 @@ Public Class MonitorInterval
         'New Interval
         Dim TraceIndex As Integer
         Try
-            TraceIndex = cSPI.SPIEnter("MonitorInterval.New (Existing Interval)")
+            TraceIndex = cSPI.MELRADEXEnter("MonitorInterval.New (Existing Interval)")
 
             FolderType = TreeObjectType.MonitorInterval
 
@@ -75,7 +75,7 @@ Public Class MonitorInterval
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(TraceIndex)
+            cSPI.MELRADEXExit(TraceIndex)
         End Try
     End Sub
 
@@ -83,7 +83,7 @@ Public Class MonitorInterval
         'Existing Interval
         Dim TraceIndex As Integer
         Try
-            TraceIndex = cSPI.SPIEnter("MonitorInterval.New (Existing Interval)")
+            TraceIndex = cSPI.MELRADEXEnter("MonitorInterval.New (Existing Interval)")
 
             FolderType = TreeObjectType.MonitorInterval
 
@@ -99,13 +99,13 @@ Public Class MonitorInterval
             ' The row must already hold all seven weekday characters, since SetOriginalValues
             ' reads them by index.
             m_MonitorIntervalsRow = IntervalRow
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(m_MonitorIntervalsRow.ToString)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(m_MonitorIntervalsRow.ToString)
             SetOriginalValues(False)
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(TraceIndex)
+            cSPI.MELRADEXExit(TraceIndex)
         End Try
     End Sub
 #End Region 'New
@@ -392,7 +392,7 @@ Public Class MonitorInterval
     Private Sub CreateMonitorInterval()
         Dim TraceIndex As Integer
         Try
-            TraceIndex = cSPI.SPIEnter("MonitorInterval.CreateMonitorInterval")
+            TraceIndex = cSPI.MELRADEXEnter("MonitorInterval.CreateMonitorInterval")
 
             m_MonitorIntervalsRow = New SyncSQLDBLib.MonitorInterval
             With m_MonitorIntervalsRow
@@ -415,7 +415,7 @@ Public Class MonitorInterval
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(TraceIndex)
+            cSPI.MELRADEXExit(TraceIndex)
         End Try
     End Sub
 
@@ -468,7 +468,7 @@ Public Class MonitorInterval
         Dim TraceIndex As Integer
         Dim cContext As SureSyncEntities = PassedContext
         Try
-            TraceIndex = cSPI.SPIEnter("MonitorInterval.ApplyUpdates")
+            TraceIndex = cSPI.MELRADEXEnter("MonitorInterval.ApplyUpdates")
 
             'Don't do anything if item is already deleted
             If IsDeleted Then Exit Sub
@@ -547,7 +547,7 @@ Public Class MonitorInterval
                 m_MonitorIntervalsRow.AlterDate = DateTime.UtcNow
                 m_MonitorIntervalsRow.AlterUser = UserAndMachineNames
                 UpdatePerformed = True
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Adding: " & m_MonitorIntervalsRow.ToString)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Adding: " & m_MonitorIntervalsRow.ToString)
             ElseIf HasChanges Then
                 'This is an existing entity - mark as modified
                 cContext.MonitorIntervals.Attach(m_MonitorIntervalsRow)
@@ -555,7 +555,7 @@ Public Class MonitorInterval
                 m_MonitorIntervalsRow.AlterDate = DateTime.UtcNow
                 m_MonitorIntervalsRow.AlterUser = UserAndMachineNames
                 UpdatePerformed = True
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Updating: " & m_MonitorIntervalsRow.ToString)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Updating: " & m_MonitorIntervalsRow.ToString)
             End If
 
             ' With a passed context the caller owns SaveChanges, disposal and the call to
@@ -570,7 +570,7 @@ Public Class MonitorInterval
             Throw
         Finally
             If PassedContext Is Nothing AndAlso cContext IsNot Nothing Then cContext.Dispose()
-            cSPI.SPIExit(TraceIndex)
+            cSPI.MELRADEXExit(TraceIndex)
         End Try
     End Sub
 
@@ -595,14 +595,14 @@ Public Class MonitorInterval
         Dim DeleteOK As Boolean = False
 
         Try
-            TraceIndex = cSPI.SPIEnter("MonitorInterval." & System.Reflection.MethodBase.GetCurrentMethod().Name)
+            TraceIndex = cSPI.MELRADEXEnter("MonitorInterval." & System.Reflection.MethodBase.GetCurrentMethod().Name)
 
             If PassedContext IsNot Nothing Then
                 ' The row is only queued for removal here; it is deleted when the owner of the
                 ' context saves.
                 PassedContext.MonitorIntervals.Attach(m_MonitorIntervalsRow)
                 PassedContext.MonitorIntervals.Remove(m_MonitorIntervalsRow)
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Deleting: " & m_MonitorIntervalsRow.ToString)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Deleting: " & m_MonitorIntervalsRow.ToString)
 
             Else
                 Using cSyncCtx As SureSyncEntities = cSyncDBAccess.CreateDBContext()
@@ -623,7 +623,7 @@ Public Class MonitorInterval
             g_WPFThemes.DebugNotify(ex)
 
         Finally
-            cSPI.SPIExit(TraceIndex)
+            cSPI.MELRADEXExit(TraceIndex)
         End Try
 
         Return DeleteOK
@@ -636,7 +636,7 @@ Public Class MonitorInterval
     Protected Overrides Sub SetOriginalValues(Optional IsNewItem As Boolean = False, Optional RaiseChangeEvents As Boolean = False)
         Dim TraceIndex As Integer
         Try
-            TraceIndex = cSPI.SPIEnter("MonitorInterval.SetOriginalValues")
+            TraceIndex = cSPI.MELRADEXEnter("MonitorInterval.SetOriginalValues")
 
             'This method fills the Original/Changed values in the PropHash Objects
             m_OriginalHash.Clear()
@@ -708,7 +708,7 @@ Public Class MonitorInterval
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cSPI.SPIExit(TraceIndex)
+            cSPI.MELRADEXExit(TraceIndex)
         End Try
     End Sub
 

@@ -77,7 +77,7 @@ Partial Public Class MonitorIntervalsControl
         Try
             ' nEntryID stays 0 if SPIEnter throws; SPIExit in Finally still runs on every path,
             ' including the early Return.
-            nEntryID = cSPI.SPIEnter(ModuleName & ".rgvIntervals_RowActivated", SPIBase.EnterExitTraceLevels.VerboseIO)
+            nEntryID = cSPI.MELRADEXEnter(ModuleName & ".rgvIntervals_RowActivated", MELRADEXBase.EnterExitTraceLevels.VerboseIO)
             ' Rows whose item is not a MonitorInterval are skipped and the event stays unhandled.
             If Me.DataContext Is Nothing OrElse e.Row.DataContext Is Nothing _
                     OrElse Not TypeOf e.Row.DataContext Is MonitorInterval Then Return
@@ -86,7 +86,7 @@ Partial Public Class MonitorIntervalsControl
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            cSPI.SPIExit(nEntryID)
+            cSPI.MELRADEXExit(nEntryID)
         End Try
     End Sub
 

@@ -1,7 +1,7 @@
 #Region "Imports"
 
 Imports System.ComponentModel
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports GalbeTec.WPFScreen
 
 #End Region
@@ -50,7 +50,7 @@ Public Class OptionsWindow
         Dim saveTrace As Integer
 
         Try
-            saveTrace = cSPI.SPIEnter("OptionsWindow.OptionsWindow_Loaded", EnterExitTraceLevels.Entry_Exit)
+            saveTrace = cSPI.MELRADEXEnter("OptionsWindow.OptionsWindow_Loaded", EnterExitTraceLevels.Entry_Exit)
             Icon = g_MainWindow.Icon
             g_WPFThemes.SetWindowToTheme(Me)
             ' The control edits the main window's shared options object and not a copy made here.
@@ -60,7 +60,7 @@ Public Class OptionsWindow
         Catch ex As Exception
             SPI_AssertNotify(ex)
         Finally
-            cSPI.SPIExit(saveTrace) 'Always runs even when exception thrown in try block
+            cSPI.MELRADEXExit(saveTrace) 'Always runs even when exception thrown in try block
         End Try
 
     End Sub
@@ -74,7 +74,7 @@ Public Class OptionsWindow
         Dim saveTrace As Integer
 
         Try
-            saveTrace = cSPI.SPIEnter("OptionsWindow.OptionsWindow_Closing", EnterExitTraceLevels.Entry_Exit)
+            saveTrace = cSPI.MELRADEXEnter("OptionsWindow.OptionsWindow_Closing", EnterExitTraceLevels.Entry_Exit)
 
             ' The Apply button's DataContext is the item being edited. When it is Nothing there is
             ' nothing to check and the close goes ahead.
@@ -96,7 +96,7 @@ Public Class OptionsWindow
             ' before the error.
             SPI_AssertNotify(ex)
         Finally
-            cSPI.SPIExit(saveTrace) 'Always runs even when exception thrown in try block
+            cSPI.MELRADEXExit(saveTrace) 'Always runs even when exception thrown in try block
         End Try
 
     End Sub

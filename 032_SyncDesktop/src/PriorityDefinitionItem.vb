@@ -1,5 +1,5 @@
 Imports ZendaTec
-Imports MELRADEXStdBaseWLib
+Imports SPIStdBaseWLib
 Imports System.Text
 Imports WelreRix
 Imports SyncSQLDBLib
@@ -25,14 +25,14 @@ Public Class PriorityDefinitionItem
         Dim lRetVal As Integer
 
         Try
-            lRetVal = cMELRADEX.MELRADEXEnter("PriorityDefinitionItem." & System.Reflection.MethodBase.GetCurrentMethod.Name, LandaRia.MELRADEXBase.EnterExitTraceLevels.FunctionEnter)
+            lRetVal = cSPI.MELRADEXEnter("PriorityDefinitionItem." & System.Reflection.MethodBase.GetCurrentMethod.Name, LandaRia.MELRADEXBase.EnterExitTraceLevels.FunctionEnter)
             '
             '   Init object from DB
             '
             m_PriorityDefintion = PriorityDef
             '
-            If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(m_PriorityDefintion.ToString(), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive = True Then
+                cSPI.cMELRADEXLog.InsertMsg(m_PriorityDefintion.ToString(), True, True)
             End If
             '
             ParentFolder = ParentObj
@@ -44,7 +44,7 @@ Public Class PriorityDefinitionItem
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            cMELRADEX.MELRADEXExit(lRetVal)
+            cSPI.MELRADEXExit(lRetVal)
         End Try
 
     End Sub
@@ -58,7 +58,7 @@ Public Class PriorityDefinitionItem
         Dim lRetVal As Integer
 
         Try
-            lRetVal = cMELRADEX.MELRADEXEnter("PriorityDefinitionItem." & System.Reflection.MethodBase.GetCurrentMethod.Name, LandaRia.MELRADEXBase.EnterExitTraceLevels.FunctionEnter)
+            lRetVal = cSPI.MELRADEXEnter("PriorityDefinitionItem." & System.Reflection.MethodBase.GetCurrentMethod.Name, LandaRia.MELRADEXBase.EnterExitTraceLevels.FunctionEnter)
 
             ParentFolder = ParentObj
             '
@@ -69,7 +69,7 @@ Public Class PriorityDefinitionItem
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            cMELRADEX.MELRADEXExit(lRetVal)
+            cSPI.MELRADEXExit(lRetVal)
         End Try
 
     End Sub
@@ -236,14 +236,14 @@ Public Class PriorityDefinitionItem
         Dim SSEcntx As SureSyncEntities = PassedContext
 
         Try
-            lRetVal = cMELRADEX.MELRADEXEnter("PriorityDefinitionItem.ApplyUpdates", LandaRia.MELRADEXBase.EnterExitTraceLevels.FunctionEnter)
+            lRetVal = cSPI.MELRADEXEnter("PriorityDefinitionItem.ApplyUpdates", LandaRia.MELRADEXBase.EnterExitTraceLevels.FunctionEnter)
             ' A deleted item is never saved.
             If IsDeleted = True Then Exit Sub
             '
             ValidateInput(UIPropertyTabs.None)
             '
             If HasErrors = True Then
-                Dim HasErrMsg As New Text.StringBuilder(MELRADEX_Msg(5919) & vbCrLf, 1024)
+                Dim HasErrMsg As New Text.StringBuilder(SPI_Msg(5919) & vbCrLf, 1024)
                 HasErrMsg.AppendFormat("{0}" & vbCrLf, [Error])
                 g_WPFThemes.DisplayAlert(HasErrMsg.ToString(), Nothing, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400)
                 '
@@ -293,20 +293,20 @@ Public Class PriorityDefinitionItem
             If AsWizard = True Then
                 SSEcntx.PriorityDefinitions.Add(m_PriorityDefintion)
                 m_PriorityDefintion.AlterDate = Date.UtcNow
-                m_PriorityDefintion.AlterUser = MELRADEXBaseW.UserAndMachineNames
+                m_PriorityDefintion.AlterUser = SPIBaseW.UserAndMachineNames
                 bDoSaveChanges = True
-                If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg("Adding: " & m_PriorityDefintion.ToString(), True, True)
+                If cSPI.cMELRADEXLog.LogIsActive = True Then
+                    cSPI.cMELRADEXLog.InsertMsg("Adding: " & m_PriorityDefintion.ToString(), True, True)
                 End If
             ElseIf HasChanges Then
                 SSEcntx.PriorityDefinitions.Attach(m_PriorityDefintion)
                 Dim ntry = SSEcntx.Entry(m_PriorityDefintion)
                 ntry.State = EntityState.Modified
                 m_PriorityDefintion.AlterDate = Date.UtcNow
-                m_PriorityDefintion.AlterUser = MELRADEXBaseW.UserAndMachineNames
+                m_PriorityDefintion.AlterUser = SPIBaseW.UserAndMachineNames
                 bDoSaveChanges = True
-                If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg("Updating: " & m_PriorityDefintion.ToString(), True, True)
+                If cSPI.cMELRADEXLog.LogIsActive = True Then
+                    cSPI.cMELRADEXLog.InsertMsg("Updating: " & m_PriorityDefintion.ToString(), True, True)
                 End If
             End If
 
@@ -329,7 +329,7 @@ Public Class PriorityDefinitionItem
             If PassedContext Is Nothing AndAlso SSEcntx IsNot Nothing Then
                 SSEcntx.Dispose()
             End If
-            cMELRADEX.MELRADEXExit(lRetVal)
+            cSPI.MELRADEXExit(lRetVal)
         End Try
 
     End Sub
@@ -353,19 +353,19 @@ Public Class PriorityDefinitionItem
         Dim lRetVal As Integer
 
         Try
-            lRetVal = cMELRADEX.MELRADEXEnter("PriorityDefinitionItem.DeleteItem", LandaRia.MELRADEXBase.EnterExitTraceLevels.FunctionEnter)
+            lRetVal = cSPI.MELRADEXEnter("PriorityDefinitionItem.DeleteItem", LandaRia.MELRADEXBase.EnterExitTraceLevels.FunctionEnter)
             '
             ' Ask them to confirm
             '
-            If g_WPFThemes.DisplayConfirm(String.Format(MELRADEX_Msg(6632)), Nothing, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400, True) = True Then
+            If g_WPFThemes.DisplayConfirm(String.Format(SPI_Msg(6632)), Nothing, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400, True) = True Then
                 ' With a caller's context, the delete is only queued and takes effect when the
                 ' caller saves. Without one, the row is deleted at once by SQL.
                 If PassedContext IsNot Nothing Then
                     PassedContext.PriorityDefinitions.Attach(m_PriorityDefintion)
                     PassedContext.PriorityDefinitions.Remove(m_PriorityDefintion)
 
-                    If cMELRADEX.cMELRADEXLog.LogIsActive = True Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg("Deleting: " & m_PriorityDefintion.ToString(), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive = True Then
+                        cSPI.cMELRADEXLog.InsertMsg("Deleting: " & m_PriorityDefintion.ToString(), True, True)
                     End If
                 Else
                     Using locCtxt As SyncSQLDBLib.SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
@@ -390,7 +390,7 @@ Public Class PriorityDefinitionItem
             ' Any failure is swallowed, and the method then returns False.
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            cMELRADEX.MELRADEXExit(lRetVal)
+            cSPI.MELRADEXExit(lRetVal)
         End Try
 
         Return DeleteSucceeded
@@ -404,7 +404,7 @@ Public Class PriorityDefinitionItem
         Dim lRetVal As Integer
 
         Try
-            lRetVal = cMELRADEX.MELRADEXEnter("PriorityDefinitionItem.CancelUpdates", LandaRia.MELRADEXBase.EnterExitTraceLevels.FunctionEnter)
+            lRetVal = cSPI.MELRADEXEnter("PriorityDefinitionItem.CancelUpdates", LandaRia.MELRADEXBase.EnterExitTraceLevels.FunctionEnter)
             MyBase.CancelUpdates()
             '
             ' Refresh the object's values
@@ -426,7 +426,7 @@ Public Class PriorityDefinitionItem
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            cMELRADEX.MELRADEXExit(lRetVal)
+            cSPI.MELRADEXExit(lRetVal)
         End Try
 
     End Sub
@@ -442,7 +442,7 @@ Public Class PriorityDefinitionItem
         Dim lRetVal As Integer
 
         Try
-            lRetVal = cMELRADEX.MELRADEXEnter("PriorityDefinitionItem.SetOriginalValues", LandaRia.MELRADEXBase.EnterExitTraceLevels.FunctionEnter)
+            lRetVal = cSPI.MELRADEXEnter("PriorityDefinitionItem.SetOriginalValues", LandaRia.MELRADEXBase.EnterExitTraceLevels.FunctionEnter)
             '
             m_OriginalHash.Clear()
             m_ChangedHash.Clear()
@@ -474,7 +474,7 @@ Public Class PriorityDefinitionItem
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            cMELRADEX.MELRADEXExit(lRetVal)
+            cSPI.MELRADEXExit(lRetVal)
         End Try
 
     End Sub
@@ -499,7 +499,7 @@ Public Class PriorityDefinitionItem
         Dim lRetVal As Integer
 
         Try
-            lRetVal = cMELRADEX.MELRADEXEnter("PriorityDefinitionItem." & System.Reflection.MethodBase.GetCurrentMethod().Name, LandaRia.MELRADEXBase.EnterExitTraceLevels.FunctionEnter)
+            lRetVal = cSPI.MELRADEXEnter("PriorityDefinitionItem." & System.Reflection.MethodBase.GetCurrentMethod().Name, LandaRia.MELRADEXBase.EnterExitTraceLevels.FunctionEnter)
             '
             m_PriorityDefintion = New PriorityDefinition()
             With m_PriorityDefintion
@@ -507,12 +507,12 @@ Public Class PriorityDefinitionItem
                 ' its PriorityId for the default-name suffix and the UseAsDefault comparison
                 ' before it is saved.
                 .PriorityId = CInt(cSyncDBAccess.ControlNumIncrement("PriorityId", 1, False, 0L, 0L))
-                .PriorityName = MELRADEX_Msg(1677) & .PriorityId.ToString
+                .PriorityName = SPI_Msg(1677) & .PriorityId.ToString
                 ' This shows as 00:00:05 in the editor.
                 .EventDelay = 5
                 .Flags = 0
                 .AlterDate = Date.UtcNow
-                .AlterUser = MELRADEXBaseW.UserAndMachineNames
+                .AlterUser = SPIBaseW.UserAndMachineNames
                 .MaxNetLoad = 100
                 .NumThreads = 0
                 .TaskPriority = PRIORITY_CLASS.REALTIME_PRIORITY_CLASS 'When setting this must change the map control on the dialog box
@@ -522,7 +522,7 @@ Public Class PriorityDefinitionItem
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            cMELRADEX.MELRADEXExit(lRetVal)
+            cSPI.MELRADEXExit(lRetVal)
         End Try
 
     End Sub

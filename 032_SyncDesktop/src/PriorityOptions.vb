@@ -23,7 +23,7 @@ Public Class PriorityOptions
         MyBase.New()
         Dim EnterExitTraceMsg As Integer
         Try
-            EnterExitTraceMsg = cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name)
+            EnterExitTraceMsg = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name)
             ' This must run before LoadPriorityDefinitions, because the load matches each record
             ' against m_DefaultPriorityID to choose the selected definition.
             SetOriginalValues()
@@ -35,7 +35,7 @@ Public Class PriorityOptions
             ' construction.
             Throw
         Finally
-            cSPI.SPIExit(EnterExitTraceMsg)
+            cSPI.MELRADEXExit(EnterExitTraceMsg)
         End Try
     End Sub
 
@@ -135,7 +135,7 @@ Public Class PriorityOptions
         Dim UpdatesMade As Boolean
 
         Try
-            EnterExitTraceMsg = cSPI.SPIEnter(ModuleName & ".ApplyUpdates")
+            EnterExitTraceMsg = cSPI.MELRADEXEnter(ModuleName & ".ApplyUpdates")
             ' Validation runs before anything is written. When there are errors, nothing is saved:
             ' the alert is shown and the changed properties raise their error notifications.
             ValidateInput(TreeObjectItem.UIPropertyTabs.None)
@@ -190,7 +190,7 @@ Public Class PriorityOptions
                DbContextPass IsNot Nothing Then
                 DbContextPass.Dispose()
             End If
-            cSPI.SPIExit(EnterExitTraceMsg)
+            cSPI.MELRADEXExit(EnterExitTraceMsg)
         End Try
 
     End Sub
@@ -230,7 +230,7 @@ Public Class PriorityOptions
         Dim EnterExitTraceMsg As Integer
 
         Try
-            EnterExitTraceMsg = cSPI.SPIEnter(ModuleName & ".SetOriginalValues")
+            EnterExitTraceMsg = cSPI.MELRADEXEnter(ModuleName & ".SetOriginalValues")
 
             ' Both hashes are cleared first, so any change recorded earlier is dropped and the
             ' value re-read below becomes the new baseline.
@@ -245,7 +245,7 @@ Public Class PriorityOptions
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(EnterExitTraceMsg)
+            cSPI.MELRADEXExit(EnterExitTraceMsg)
         End Try
 
     End Sub
@@ -310,7 +310,7 @@ Public Class PriorityOptions
         Dim DefaultPriorityDef As PriorityDefinitionItem = Nothing
 
         Try
-            EnterExitTraceMsg = cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name)
+            EnterExitTraceMsg = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name)
 
             'clean existing list of priorities and reload from DB
             m_PriorityDefinitions.Clear()
@@ -349,7 +349,7 @@ Public Class PriorityOptions
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(EnterExitTraceMsg)
+            cSPI.MELRADEXExit(EnterExitTraceMsg)
         End Try
 
     End Sub
@@ -359,7 +359,7 @@ Public Class PriorityOptions
         Dim EnterExitTraceMsg As Integer
 
         Try
-            EnterExitTraceMsg = cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name)
+            EnterExitTraceMsg = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name)
 
             Dim NextPriorityDefinition As PriorityDefinitionItem
 
@@ -373,7 +373,7 @@ Public Class PriorityOptions
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(EnterExitTraceMsg)
+            cSPI.MELRADEXExit(EnterExitTraceMsg)
             ' This runs in Finally, so the change notification is raised even when adding the item
             ' fails.
             OnPropertyChanged("HasChanges", True)

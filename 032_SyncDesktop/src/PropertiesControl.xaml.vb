@@ -32,7 +32,7 @@ Partial Public Class PropertiesControl
     Private Sub btnCancel_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles btnCancel.Click
         Dim RC As Integer
         Try
-            RC = cSPI.SPIEnter(ModuleName & ".btnCancel_Click")
+            RC = cSPI.MELRADEXEnter(ModuleName & ".btnCancel_Click")
             'set selected index back to 0 so actions resets back to general tab (so prompted if dirty param later changed)
             If Me.DataContext Is Nothing Then
                 Exit Sub
@@ -47,7 +47,7 @@ Partial Public Class PropertiesControl
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(RC)
+            cSPI.MELRADEXExit(RC)
         End Try
     End Sub
 
@@ -120,7 +120,7 @@ Partial Public Class PropertiesControl
         Try
             ' Every exit path, including Exit Sub inside the Try, goes through Finally, so SPIExit
             ' always receives the RC returned here.
-            RC = cSPI.SPIEnter(ModuleName & ".TabControl_SelectionChanged")
+            RC = cSPI.MELRADEXEnter(ModuleName & ".TabControl_SelectionChanged")
             ' AddedItems is empty when the selection is cleared. The previous property type is
             ' then kept, so the next preview check still validates that tab.
             If e.AddedItems.Count = 0 Then
@@ -133,8 +133,8 @@ Partial Public Class PropertiesControl
             ' TabID(1) after the property type has already been set.
             Dim TabID() As String = TabItem.Uid.Split("|"c)
             m_CurTabPropertyType = CType([Enum].Parse(GetType(TreeObjectItem.UIPropertyTabs), TabID(0)), TreeObjectItem.UIPropertyTabs)
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(String.Format("Selected m_CurTabPropertyType={0}", m_CurTabPropertyType), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("Selected m_CurTabPropertyType={0}", m_CurTabPropertyType), True, True)
             End If
 
             ' This branch assumes the DataContext is a DesktopRuleItem and the tab content is a
@@ -147,8 +147,8 @@ Partial Public Class PropertiesControl
                 ' different object than the item's SelectedSourceRoot, or when the root has no
                 ' RootPathRow.
                 If DRI.SelectedSourceRoot Is Nothing OrElse RCSC.comboSourceRoots.SelectedItem IsNot DRI.SelectedSourceRoot OrElse DRI.SelectedSourceRoot.RootPathRow Is Nothing Then
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg("Forcing Selection of SelectedSourceRoot", True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("Forcing Selection of SelectedSourceRoot", True, True)
                     End If
                     DRI.RefreshRulePaths()
                 End If
@@ -436,7 +436,7 @@ Partial Public Class PropertiesControl
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(RC)
+            cSPI.MELRADEXExit(RC)
         End Try
     End Sub
 
@@ -447,7 +447,7 @@ Partial Public Class PropertiesControl
     Private Async Sub btnApply_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles btnApply.Click
         Dim RC As Integer
         Try
-            RC = cSPI.SPIEnter(ModuleName & ".btnApply_Click")
+            RC = cSPI.MELRADEXEnter(ModuleName & ".btnApply_Click")
 
             'set focus so if dirty the lost focus event is fired
             Me.btnApply.Focus()
@@ -476,7 +476,7 @@ Partial Public Class PropertiesControl
         Finally
             ' The busy indicator is ended on every path, including the early exits above.
             g_MainWindow.DesktopBusyEnd()
-            cSPI.SPIExit(RC)
+            cSPI.MELRADEXExit(RC)
         End Try
 
     End Sub

@@ -79,14 +79,14 @@ Namespace SyncDesktop
         Implements ICloneable, IComparable
 #Region "Members"
 
-        Public Property PropPageType As SPIEnums.PropertyPageTypes
-        Public Property SysPropPageType As SPIEnums.PropertyPageTypes
+        Public Property PropPageType As MELRADEXEnums.PropertyPageTypes
+        Public Property SysPropPageType As MELRADEXEnums.PropertyPageTypes
         Public Property DesktopFolderId As Integer
         Public Property JobId As Integer
         Public Property ScheduleId As Integer
         Public Property StepNumber As Integer
         Public Property RuleNumber As Integer
-        Public Property Permissions As SPIEnums.PermissionGrantedFlags
+        Public Property Permissions As MELRADEXEnums.PermissionGrantedFlags
         Public Property Name As String
         Public Property PropTab As String
         Public Property PropFlags As ZendaTec.ObjectChange.ObjChangeFlags
@@ -145,12 +145,12 @@ Namespace SyncDesktop
         ''' </summary>
         Public Property Key As String
             Get
-                If (PropPageType = SPIEnums.PropertyPageTypes.Rule) Then
+                If (PropPageType = MELRADEXEnums.PropertyPageTypes.Rule) Then
                     ' The name slot holds "Rule #" & RuleNumber, not Name, so reading this key
                     ' back sets Name to that text.
                     Return String.Format("{0:00},{1:00},{2:00000},{3:00000},""{4}"",{5},{6},{7},""{8}""", CInt(PropPageType), CInt(SysPropPageType), StepNumber, RuleNumber,
                                          "Rule #" & RuleNumber, DesktopFolderId, ScheduleId, JobId, PropTab)
-                ElseIf (SysPropPageType = SPIEnums.PropertyPageTypes.RuleConnection AndAlso (PropPageType = SPIEnums.PropertyPageTypes.Directory OrElse PropPageType = SPIEnums.PropertyPageTypes.DirectoryPermissions)) Then
+                ElseIf (SysPropPageType = MELRADEXEnums.PropertyPageTypes.RuleConnection AndAlso (PropPageType = MELRADEXEnums.PropertyPageTypes.Directory OrElse PropPageType = MELRADEXEnums.PropertyPageTypes.DirectoryPermissions)) Then
                     Return String.Format("{0:00},{1:00},{2:00000},{3:00000},""{4}"",{5},{6},{7},""{8}""", CInt(PropPageType), CInt(SysPropPageType), StepNumber, RuleNumber,
                                          Replace(Name, Chr(34), Chr(34) & Chr(34)), DesktopFolderId, ScheduleId, JobId, PropTab)
                 Else
@@ -164,61 +164,61 @@ Namespace SyncDesktop
                 Dim strTemp2 As String
                 strTemp = value
                 'get the property page type
-                strTemp2 = Trim(cSPI.SPI_ParseDelimitedString(strTemp, ","))
+                strTemp2 = Trim(cSPI.MELRADEX_ParseDelimitedString(strTemp, ","))
                 If Not IsNumeric(strTemp2) Then
                     Throw New ArgumentException(SPI_Msg(SPIMSG.Msg2935))
                 Else
-                    PropPageType = CType(CInt(strTemp2), SPIEnums.PropertyPageTypes)
+                    PropPageType = CType(CInt(strTemp2), MELRADEXEnums.PropertyPageTypes)
                 End If
 
                 'get the system property page type
-                strTemp2 = Trim(cSPI.SPI_ParseDelimitedString(strTemp, ","))
+                strTemp2 = Trim(cSPI.MELRADEX_ParseDelimitedString(strTemp, ","))
                 If Not IsNumeric(strTemp2) Then
                     Throw New ArgumentException(SPI_Msg(SPIMSG.Msg2935))
                 Else
-                    SysPropPageType = CType(CInt(strTemp2), SPIEnums.PropertyPageTypes)
+                    SysPropPageType = CType(CInt(strTemp2), MELRADEXEnums.PropertyPageTypes)
                 End If
 
                 ' This must stay the exact complement of the condition below and match the
                 ' getter's branches, or the name slot is read at the wrong position.
-                If (PropPageType <> SPIEnums.PropertyPageTypes.Rule AndAlso
-                    (SysPropPageType <> SPIEnums.PropertyPageTypes.RuleConnection OrElse (PropPageType <> SPIEnums.PropertyPageTypes.Directory AndAlso Not PropPageType = SPIEnums.PropertyPageTypes.DirectoryPermissions))) Then
-                    Name = Trim(cSPI.SPI_ParseDelimitedString(strTemp, ","))
+                If (PropPageType <> MELRADEXEnums.PropertyPageTypes.Rule AndAlso
+                    (SysPropPageType <> MELRADEXEnums.PropertyPageTypes.RuleConnection OrElse (PropPageType <> MELRADEXEnums.PropertyPageTypes.Directory AndAlso Not PropPageType = MELRADEXEnums.PropertyPageTypes.DirectoryPermissions))) Then
+                    Name = Trim(cSPI.MELRADEX_ParseDelimitedString(strTemp, ","))
                 End If
 
-                strTemp2 = Trim(cSPI.SPI_ParseDelimitedString(strTemp, ","))
+                strTemp2 = Trim(cSPI.MELRADEX_ParseDelimitedString(strTemp, ","))
                 If Not IsNumeric(strTemp2) Then
                     Throw New ArgumentException(SPI_Msg(SPIMSG.Msg2935))
                 Else
                     StepNumber = CInt(strTemp2)
                 End If
 
-                strTemp2 = Trim(cSPI.SPI_ParseDelimitedString(strTemp, ","))
+                strTemp2 = Trim(cSPI.MELRADEX_ParseDelimitedString(strTemp, ","))
                 If Not IsNumeric(strTemp2) Then
                     Throw New ArgumentException(SPI_Msg(SPIMSG.Msg2935))
                 Else
                     RuleNumber = CInt(strTemp2)
                 End If
 
-                If (PropPageType = SPIEnums.PropertyPageTypes.Rule OrElse (SysPropPageType = SPIEnums.PropertyPageTypes.RuleConnection AndAlso (PropPageType = SPIEnums.PropertyPageTypes.Directory OrElse PropPageType = SPIEnums.PropertyPageTypes.DirectoryPermissions))) Then
-                    Name = Trim(cSPI.SPI_ParseDelimitedString(strTemp, ","))
+                If (PropPageType = MELRADEXEnums.PropertyPageTypes.Rule OrElse (SysPropPageType = MELRADEXEnums.PropertyPageTypes.RuleConnection AndAlso (PropPageType = MELRADEXEnums.PropertyPageTypes.Directory OrElse PropPageType = MELRADEXEnums.PropertyPageTypes.DirectoryPermissions))) Then
+                    Name = Trim(cSPI.MELRADEX_ParseDelimitedString(strTemp, ","))
                 End If
 
-                strTemp2 = Trim(cSPI.SPI_ParseDelimitedString(strTemp, ","))
+                strTemp2 = Trim(cSPI.MELRADEX_ParseDelimitedString(strTemp, ","))
                 If Not IsNumeric(strTemp2) Then
                     Throw New ArgumentException(SPI_Msg(SPIMSG.Msg2935))
                 Else
                     DesktopFolderId = CInt(strTemp2)
                 End If
 
-                strTemp2 = Trim(cSPI.SPI_ParseDelimitedString(strTemp, ","))
+                strTemp2 = Trim(cSPI.MELRADEX_ParseDelimitedString(strTemp, ","))
                 If Not IsNumeric(strTemp2) Then
                     Throw New ArgumentException(SPI_Msg(SPIMSG.Msg2935))
                 Else
                     ScheduleId = CInt(strTemp2)
                 End If
 
-                strTemp2 = Trim(cSPI.SPI_ParseDelimitedString(strTemp, ","))
+                strTemp2 = Trim(cSPI.MELRADEX_ParseDelimitedString(strTemp, ","))
                 If Not IsNumeric(strTemp2) Then
                     Throw New ArgumentException(SPI_Msg(SPIMSG.Msg2935))
                 Else
@@ -226,7 +226,7 @@ Namespace SyncDesktop
                 End If
 
                 ' PropTab is whatever remains after the job id.
-                PropTab = Trim(cSPI.SPI_ParseDelimitedString(strTemp, ","))
+                PropTab = Trim(cSPI.MELRADEX_ParseDelimitedString(strTemp, ","))
             End Set
         End Property
 

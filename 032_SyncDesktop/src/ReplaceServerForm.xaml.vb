@@ -19,7 +19,7 @@ Namespace SyncDesktop
 Partial Public Class ReplaceServerForm
 	Private Const ModuleName As String = "ReplaceServer"
 
-	Public ReadOnly Property Servers() As System.Collections.ObjectModel.ObservableCollection(Of SPIServerItem)
+	Public ReadOnly Property Servers() As System.Collections.ObjectModel.ObservableCollection(Of MELRADEXServerItem)
 		Get
 			Return Globals.ServerSet.Servers
 		End Get
@@ -36,7 +36,7 @@ Partial Public Class ReplaceServerForm
 		Dim Severity As Integer
 		Const RoutineName As String = ModuleName & ".MainWindow_Loaded"
 		Try
-			Severity = cSPI.SPIEnter(RoutineName)
+			Severity = cSPI.MELRADEXEnter(RoutineName)
 
 			'Utility icon
 			Me.Icon = Globals.g_MainIcon
@@ -58,7 +58,7 @@ Partial Public Class ReplaceServerForm
 		Catch excp As System.Exception
 			SPI_AssertNotify(excp)
 		Finally
-			cSPI.SPIExit(Severity)
+			cSPI.MELRADEXExit(Severity)
 		End Try
 	End Sub
 
@@ -84,7 +84,7 @@ Partial Public Class ReplaceServerForm
 		Const RoutineName As String = ModuleName & ".btnSave_Click"
 
 		Try
-			Severity = cSPI.SPIEnter(RoutineName)
+			Severity = cSPI.MELRADEXEnter(RoutineName)
 			'Validate fields before we save the changes.
 			If Me.comboMachineName.SelectedIndex = -1 Then
 				g_WPFThemes.DisplayAlert(SPI_Msg(5182), Me, , WindowStartupLocation.CenterOwner, , 400)
@@ -96,8 +96,8 @@ Partial Public Class ReplaceServerForm
 				Me.comboNewMachineName.Focus()
 				Exit Sub
 			End If
-			Dim CurrentServer As SPIServerItem = CType(Me.comboMachineName.SelectedItem, SPIServerItem)
-			Dim NewServer As SPIServerItem = CType(Me.comboNewMachineName.SelectedItem, SPIServerItem)
+			Dim CurrentServer As MELRADEXServerItem = CType(Me.comboMachineName.SelectedItem, MELRADEXServerItem)
+			Dim NewServer As MELRADEXServerItem = CType(Me.comboNewMachineName.SelectedItem, MELRADEXServerItem)
 			' Both combos bind the same Servers collection, so picking the same server in each
 			' yields the same object.
 			If CurrentServer Is NewServer Then
@@ -178,7 +178,7 @@ Partial Public Class ReplaceServerForm
 			' edits are dropped with the context.
 			g_WPFThemes.DebugNotify(excp, Me)
 		Finally
-			cSPI.SPIExit(Severity)
+			cSPI.MELRADEXExit(Severity)
 		End Try
 	End Sub
 

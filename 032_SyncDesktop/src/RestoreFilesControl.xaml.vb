@@ -58,7 +58,7 @@ Public Class RestoreFilesControl
 			' AgentId and ServerId are read by reflection, so any DataContext exposing these Int32
 			' properties can drive the picker.
 			Dim iServer As Integer = CType(Me.DataContext.GetType.GetProperty("ServerId").GetValue(Me.DataContext, Nothing), System.Int32)
-			Dim oServer As SPIServerItem = Nothing
+			Dim oServer As MELRADEXServerItem = Nothing
 
 			oServer = ServerSet.Item(iServer)
 

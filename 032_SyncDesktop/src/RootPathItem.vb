@@ -43,15 +43,15 @@ Public Class RootPathItem
   Private Property ModuleName As String = "RootPathItem"
   Private Property m_ServerId As Integer
   Private m_RootPathsRow As RootPath = Nothing, m_RootPathId As Guid
-  Private m_ServerItem As SPIServerItem = Nothing
+  Private m_ServerItem As MELRADEXServerItem = Nothing
   Private m_AgentId As Integer = 0
   Private m_JobId As Integer = 0
   Private m_SqlServerName As String = "", m_SqlDbName As String = ""
   Private m_SqlUserName As String = "", m_SqlPassword As String = ""
-  Private m_SqlAuthorizationType As SPIEnums.SQL_DBAuthenticationCodes = 0
-  Private m_SqlDataBaseNames As ObservableCollection(Of SPISqlDatabase) = New ObservableCollection(Of SPISqlDatabase)
+  Private m_SqlAuthorizationType As MELRADEXEnums.SQL_DBAuthenticationCodes = 0
+  Private m_SqlDataBaseNames As ObservableCollection(Of MELRADEXSqlDatabase) = New ObservableCollection(Of MELRADEXSqlDatabase)
   Private m_VerifySqlBackupBeforeRestore As Boolean = False
-  Private m_SqlRestoreRecoveryState As SPIEnums.SQL_RecoveryStates = SPIEnums.SQL_RecoveryStates.RestoreToSourceState
+  Private m_SqlRestoreRecoveryState As MELRADEXEnums.SQL_RecoveryStates = MELRADEXEnums.SQL_RecoveryStates.RestoreToSourceState
   Private m_DoNotRelocateFiles As Boolean
   Private m_RelocateToPassedPaths As Boolean
   Private m_RelocateAllPaths As Boolean
@@ -65,7 +65,7 @@ Public Class RootPathItem
   Private m_IsSqlDatabaseFile As Boolean = False
   Private m_IsSqlDbFileForDest As Boolean
   Private m_IsSqlDbLogFile As Boolean
-  Private m_SelectedDatabase As SPISqlDatabase = Nothing
+  Private m_SelectedDatabase As MELRADEXSqlDatabase = Nothing
   Private m_SqlDbFileLogicalName As String = ""
   Private m_SyncEndpointMachineName As String = ""
   Private m_IsEnabled As Boolean = False
@@ -89,7 +89,7 @@ Public Class RootPathItem
   Private m_AgentReg2 As String = ""
   Private m_ParentRootSet As RootPathSet = Nothing
 
-  Private m_LastSQLDbRefresh As DateTime = SPIBase.DBDateZero
+  Private m_LastSQLDbRefresh As DateTime = MELRADEXBase.DBDateZero
   Private m_FirstUse As Boolean = False
   Private m_NoDates As Boolean = False
   Private m_SuprsVolCheck As Boolean = False
@@ -126,13 +126,13 @@ Public Class RootPathItem
                  ByVal SqlDbName As String,
                  ByVal SqlUserName As String,
                  ByVal SqlPasswd As String,
-                 ByVal SqlAuthType As SPIEnums.SQL_DBAuthenticationCodes,
+                 ByVal SqlAuthType As MELRADEXEnums.SQL_DBAuthenticationCodes,
                  ByVal JobId As Integer,
                  ByVal RootPathId As Guid,
                  ByVal IsSyncEndpointClientPath As Boolean)
     Dim EnterId As Integer = 0
     Try
-      EnterId = cSPI.SPIEnter(ModuleName & ".New(Create)")
+      EnterId = cSPI.MELRADEXEnter(ModuleName & ".New(Create)")
       m_AsWizard = ParentFolder.AsWizard
       FolderType = TreeObjectType.RootPath
       IsSqlProtectionObject = ParentFolder.IsSqlProtectionObject
@@ -155,7 +155,7 @@ Public Class RootPathItem
       g_WPFThemes.DebugNotify(ex)
       Throw
     Finally
-      cSPI.SPIExit(EnterId)
+      cSPI.MELRADEXExit(EnterId)
     End Try
   End Sub
 #End Region
@@ -172,10 +172,10 @@ Public Class RootPathItem
                  ByVal IsSourcePath As Boolean)
     Dim EnterId As Integer = 0
     Try
-      EnterId = cSPI.SPIEnter(ModuleName & ".New(Existing)")
-      If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(RootPath.ToString, , True)
+      EnterId = cSPI.MELRADEXEnter(ModuleName & ".New(Existing)")
+      If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(RootPath.ToString, , True)
       m_RootPathsRow = RootPath
-      If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(m_RootPathsRow.ToString, , True)
+      If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(m_RootPathsRow.ToString, , True)
       FolderType = TreeObjectType.RootPath
       IsSqlProtectionObject = IsSqlObject
       IsSyncEndpointObject = ParentFolder.IsSyncEndpointObject
@@ -202,7 +202,7 @@ Public Class RootPathItem
       g_WPFThemes.DebugNotify(ex)
       Throw
     Finally
-      cSPI.SPIExit(EnterId)
+      cSPI.MELRADEXExit(EnterId)
     End Try
   End Sub
 #End Region
@@ -224,7 +224,7 @@ Public Class RootPathItem
     'This is used to add a child file item under a SQL Restore agent...
     Dim EnterId As Integer = 0
     Try
-      EnterId = cSPI.SPIEnter(ModuleName & ".New (RestoreFile)")
+      EnterId = cSPI.MELRADEXEnter(ModuleName & ".New (RestoreFile)")
       m_JobId = RelationId
       Me.ParentFolder = ParentFolder
       IsSqlProtectionObject = True
@@ -251,7 +251,7 @@ Public Class RootPathItem
       g_WPFThemes.DebugNotify(ex)
       Throw
     Finally
-      cSPI.SPIExit(EnterId)
+      cSPI.MELRADEXExit(EnterId)
     End Try
   End Sub
 #End Region
@@ -262,7 +262,7 @@ Public Class RootPathItem
   Public Sub New(ByVal ServerId As Integer, ByVal RootPathId As Guid, ByVal IsBackupRoot As Boolean, ByVal JobId As Integer)
     Dim EnterId As Integer = 0
     Try
-      EnterId = cSPI.SPIEnter(ModuleName & ".New (BackupPath)")
+      EnterId = cSPI.MELRADEXEnter(ModuleName & ".New (BackupPath)")
       m_JobId = JobId
       m_ServerId = ServerId
       CreateNewRoot(ServerId, "", RootPathId, "", "", "", "", 0, False, IsBackupRoot)
@@ -272,7 +272,7 @@ Public Class RootPathItem
       g_WPFThemes.DebugNotify(ex)
       Throw
     Finally
-      cSPI.SPIExit(EnterId)
+      cSPI.MELRADEXExit(EnterId)
     End Try
   End Sub
 
@@ -503,11 +503,11 @@ Public Class RootPathItem
   ''' Only SQL and Windows authentication pass validation. The choice is stored as one of two flag
   ''' bits.
   ''' </summary>
-  Public Property SqlAuthorizationType As SPIEnums.SQL_DBAuthenticationCodes
+  Public Property SqlAuthorizationType As MELRADEXEnums.SQL_DBAuthenticationCodes
     Get
       Return m_SqlAuthorizationType
     End Get
-    Set(ByVal value As SPIEnums.SQL_DBAuthenticationCodes)
+    Set(ByVal value As MELRADEXEnums.SQL_DBAuthenticationCodes)
       If m_SqlAuthorizationType <> value Then
         m_SqlAuthorizationType = value
         ValidateProperty("SqlAuthorizationType")
@@ -546,11 +546,11 @@ Public Class RootPathItem
       End If
     End Set
   End Property
-  Public Property SqlRestoreRecoveryState As SPIEnums.SQL_RecoveryStates
+  Public Property SqlRestoreRecoveryState As MELRADEXEnums.SQL_RecoveryStates
     Get
       Return m_SqlRestoreRecoveryState
     End Get
-    Set(ByVal value As SPIEnums.SQL_RecoveryStates)
+    Set(ByVal value As MELRADEXEnums.SQL_RecoveryStates)
       If m_SqlRestoreRecoveryState <> value Then
         m_SqlRestoreRecoveryState = value
         OnPropertyChanged("SqlRestoreRecoveryState")
@@ -680,7 +680,7 @@ Public Class RootPathItem
     Get
       Dim Enabled As Boolean = True
       If Not m_ServerId = 0 Then
-        Dim ServerItem As SPIServerItem = ServerSet(m_ServerId)
+        Dim ServerItem As MELRADEXServerItem = ServerSet(m_ServerId)
         If ServerItem IsNot Nothing Then
           Enabled = ServerItem.IsSyncEndpointClientEnabled
         End If
@@ -689,7 +689,7 @@ Public Class RootPathItem
       Return Enabled
     End Get
     Set(ByVal value As Boolean)
-      Dim ServerItem As SPIServerItem = ServerSet(m_ServerId)
+      Dim ServerItem As MELRADEXServerItem = ServerSet(m_ServerId)
       If ServerItem IsNot Nothing Then ServerItem.IsSyncEndpointClientEnabled = value
       m_IsSyncEndpointEnabled = value
       OnPropertyChanged("IsSyncEndpointEnabled")
@@ -999,11 +999,11 @@ Public Class RootPathItem
   ''' <summary>
   ''' Set by ValidateSqlDatabase. No change notification is raised.
   ''' </summary>
-  Public Property SelectedDatabase As SPISqlDatabase
+  Public Property SelectedDatabase As MELRADEXSqlDatabase
     Get
       Return m_SelectedDatabase
     End Get
-    Set(ByVal value As SPISqlDatabase)
+    Set(ByVal value As MELRADEXSqlDatabase)
       If m_SelectedDatabase IsNot value Then
         m_SelectedDatabase = value
       End If
@@ -1070,7 +1070,7 @@ Public Class RootPathItem
 
   Public ReadOnly Property AuthNameEnabled() As Boolean
     Get
-      Return (SqlAuthorizationType = SPIEnums.SQL_DBAuthenticationCodes.UseSQLAuthentication)
+      Return (SqlAuthorizationType = MELRADEXEnums.SQL_DBAuthenticationCodes.UseSQLAuthentication)
     End Get
   End Property
 
@@ -1120,7 +1120,7 @@ Public Class RootPathItem
   End Property
 #End Region
 #Region "Public SureSync Classes"
-  Public ReadOnly Property SqlServerDbs() As ObservableCollection(Of SPISqlDatabase)
+  Public ReadOnly Property SqlServerDbs() As ObservableCollection(Of MELRADEXSqlDatabase)
     Get
       Return m_SqlDataBaseNames
     End Get
@@ -1165,7 +1165,7 @@ Public Class RootPathItem
     Dim EnterId As Integer = 0
     Dim DBContext As SureSyncEntities = PassedContext
     Try
-      EnterId = cSPI.SPIEnter(ModuleName & ".ApplyUpdates")
+      EnterId = cSPI.MELRADEXEnter(ModuleName & ".ApplyUpdates")
       If Me.IsDeleted Then Exit Sub
       ValidateInput(UIPropertyTabs.None)
       If HasErrors Then
@@ -1197,9 +1197,9 @@ Public Class RootPathItem
             ' Both authentication bits are cleared before one is set, so at most one is ever
             ' stored. An authentication type other than SQL or Windows leaves both bits clear.
             m_RootPathsRow.Flags = m_RootPathsRow.Flags And Not (RootPathFlagValues.SqlUseAuthAgentContext Or RootPathFlagValues.SqlUseAuthTaskContext)
-            If SqlAuthorizationType = SPIEnums.SQL_DBAuthenticationCodes.UseSQLAuthentication Then
+            If SqlAuthorizationType = MELRADEXEnums.SQL_DBAuthenticationCodes.UseSQLAuthentication Then
               m_RootPathsRow.Flags = m_RootPathsRow.Flags Or RootPathFlagValues.SqlUseAuthTaskContext
-            ElseIf SqlAuthorizationType = SPIEnums.SQL_DBAuthenticationCodes.UseWindowsAuthentication Then
+            ElseIf SqlAuthorizationType = MELRADEXEnums.SQL_DBAuthenticationCodes.UseWindowsAuthentication Then
               m_RootPathsRow.Flags = m_RootPathsRow.Flags Or RootPathFlagValues.SqlUseAuthAgentContext
             End If
           Case "VerifySqlBackupBeforeRestore"
@@ -1219,9 +1219,9 @@ Public Class RootPathItem
             ' SqlRestoreRecoveryLeaveDbReadOnly for NoRecoveryRestoringMore, and neither bit for
             ' RestoreToSourceState. SetOriginalValues reads the bits back the same way.
             m_RootPathsRow.Flags = m_RootPathsRow.Flags And Not (RootPathFlagValues.SqlRestoreRecoveryLeaveDb Or RootPathFlagValues.SqlRestoreRecoveryLeaveDbReadOnly)
-            If SqlRestoreRecoveryState = SPIEnums.SQL_RecoveryStates.RecoverDatabaseAfterRestore Then
+            If SqlRestoreRecoveryState = MELRADEXEnums.SQL_RecoveryStates.RecoverDatabaseAfterRestore Then
               m_RootPathsRow.Flags = m_RootPathsRow.Flags Or RootPathFlagValues.SqlRestoreRecoveryLeaveDb
-            ElseIf m_SqlRestoreRecoveryState = SPIEnums.SQL_RecoveryStates.NoRecoveryRestoringMore Then
+            ElseIf m_SqlRestoreRecoveryState = MELRADEXEnums.SQL_RecoveryStates.NoRecoveryRestoringMore Then
               m_RootPathsRow.Flags = m_RootPathsRow.Flags Or RootPathFlagValues.SqlRestoreRecoveryLeaveDbReadOnly
             End If
           ' Each switch of relocation mode deletes every loaded file root. DeleteItem is called
@@ -1316,7 +1316,7 @@ Public Class RootPathItem
               End If
             End If
           Case "SyncEndpointMachineName"
-            Dim epServer As SPIServerItem = Nothing
+            Dim epServer As MELRADEXServerItem = Nothing
             epServer = ServerSet.FindServerByName(SyncEndpointMachineName)
             ' The row is moved to the endpoint server only when the name resolves and the server
             ' is not already both the agent and the server of this path. An unknown name leaves
@@ -1462,7 +1462,7 @@ Public Class RootPathItem
         ' Security is computed after every flag case has run, so it sees the final Flags, ServerId
         ' and AgentId.
         m_RootPathsRow.Security = cSyncCommon.RootPaths_Security_Calc(m_JobId, 0, m_RootPathsRow.ServerId, m_RootPathsRow.AgentId, m_RootPathsRow.Flags)
-        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Adding: " & m_RootPathsRow.ToString, , True)
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Adding: " & m_RootPathsRow.ToString, , True)
         _IsNewItem = False
         DetectedChanges = True
       ElseIf Me.HasChanges Then
@@ -1471,7 +1471,7 @@ Public Class RootPathItem
         m_RootPathsRow.AlterDate = DateTime.UtcNow
         m_RootPathsRow.AlterUser = SPIBaseW.UserAndMachineNames
         m_RootPathsRow.Security = cSyncCommon.RootPaths_Security_Calc(m_JobId, 0, m_RootPathsRow.ServerId, m_RootPathsRow.AgentId, m_RootPathsRow.Flags)
-        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Updating: " & m_RootPathsRow.ToString, , True)
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Updating: " & m_RootPathsRow.ToString, , True)
         DetectedChanges = True
       End If
       ' The save happens only when this method created the context. A caller that passes a context
@@ -1488,7 +1488,7 @@ Public Class RootPathItem
       Throw
     Finally
       If PassedContext Is Nothing AndAlso DBContext IsNot Nothing Then DBContext.Dispose()
-      cSPI.SPIExit(EnterId)
+      cSPI.MELRADEXExit(EnterId)
     End Try
   End Sub
 
@@ -1535,7 +1535,7 @@ Public Class RootPathItem
   Public Sub DeleteBackupRoot()
     Dim EnterId As Integer = 0
     Try
-      EnterId = cSPI.SPIEnter(ModuleName & "." & Reflection.MethodBase.GetCurrentMethod.Name)
+      EnterId = cSPI.MELRADEXEnter(ModuleName & "." & Reflection.MethodBase.GetCurrentMethod.Name)
       BackupRootPath.DeleteItem()
       m_ParentRootSet.BackupRootPaths.Remove(BackupRootPath.RootPathId)
       m_RootPathsRow.BackupRootPathId = Guid.Empty
@@ -1545,7 +1545,7 @@ Public Class RootPathItem
       SPI_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPIExit(EnterId)
+      cSPI.MELRADEXExit(EnterId)
     End Try
   End Sub
 
@@ -1570,7 +1570,7 @@ Public Class RootPathItem
     ' Without one, a direct SQL update sets only that bit and no other pending edit.
     Dim EnterId As Integer = 0
     Try
-      EnterId = cSPI.SPIEnter(ModuleName & "." & Reflection.MethodBase.GetCurrentMethod.Name)
+      EnterId = cSPI.MELRADEXEnter(ModuleName & "." & Reflection.MethodBase.GetCurrentMethod.Name)
       If Not (IsNewItem) Then
         ' The backup root is deleted first and in the same context, then unlinked from the row and
         ' from the parent set.
@@ -1584,7 +1584,7 @@ Public Class RootPathItem
           PassedContext.RootPaths.Attach(m_RootPathsRow)
           PassedContext.Entry(Of RootPath)(m_RootPathsRow).State = EntityState.Modified
           m_RootPathsRow.Flags = m_RootPathsRow.Flags Or RootPathFlagValues.ForceDeleting
-          If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Delete Flagged: " & m_RootPathsRow.ToString, , True)
+          If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Delete Flagged: " & m_RootPathsRow.ToString, , True)
         Else 'Saving the instant delete bit along with all of the delete flagged jobdefinitions in the database.
           Using DBContext As SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted) 'This new dbcontext is only used to flag this job delete.
             ' The bitwise OR keeps every other flag bit of the stored row.
@@ -1600,7 +1600,7 @@ Public Class RootPathItem
       SPI_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPIExit(EnterId)
+      cSPI.MELRADEXExit(EnterId)
     End Try
   End Function
 
@@ -1615,7 +1615,7 @@ Public Class RootPathItem
   Protected Overrides Sub SetOriginalValues(Optional ByVal IsNewItem As Boolean = False, Optional ByVal RaiseChangeEvents As Boolean = False)
     Dim EnterId As Integer = 0
     Try
-      EnterId = cSPI.SPIEnter(ModuleName & ".SetOriginalValues")
+      EnterId = cSPI.MELRADEXEnter(ModuleName & ".SetOriginalValues")
       'm_OriginalHash will be set by CacheOriginalPropertyValue()
       m_OriginalHash.Clear()
       m_ChangedHash.Clear()
@@ -1638,10 +1638,10 @@ Public Class RootPathItem
       ' When the row has neither authentication bit, m_SqlAuthorizationType keeps its previous
       ' value and is not cached as an original.
       If (m_RootPathsRow.Flags And RootPathFlagValues.SqlUseAuthTaskContext) <> 0 Then
-        m_SqlAuthorizationType = SPIEnums.SQL_DBAuthenticationCodes.UseSQLAuthentication
+        m_SqlAuthorizationType = MELRADEXEnums.SQL_DBAuthenticationCodes.UseSQLAuthentication
         CacheOriginalPropertyValue("SqlAuthorizationType", RaiseChangeEvents)
       ElseIf (m_RootPathsRow.Flags And RootPathFlagValues.SqlUseAuthAgentContext) <> 0 Then
-        m_SqlAuthorizationType = SPIEnums.SQL_DBAuthenticationCodes.UseWindowsAuthentication
+        m_SqlAuthorizationType = MELRADEXEnums.SQL_DBAuthenticationCodes.UseWindowsAuthentication
         CacheOriginalPropertyValue("SqlAuthorizationType", RaiseChangeEvents)
       End If
       m_VerifySqlBackupBeforeRestore = (m_RootPathsRow.Flags And RootPathFlagValues.VerifySqlBackupBeforeRestore) <> 0
@@ -1649,11 +1649,11 @@ Public Class RootPathItem
       m_SQLCloseExistingConnections = (m_RootPathsRow.Flags And RootPathFlagValues.SQLCloseExistingConnections) <> 0
       CacheOriginalPropertyValue("SQLCloseExistingConnections", RaiseChangeEvents)
       If (m_RootPathsRow.Flags And RootPathFlagValues.SqlRestoreRecoveryLeaveDb) <> 0 Then
-        m_SqlRestoreRecoveryState = SPIEnums.SQL_RecoveryStates.RecoverDatabaseAfterRestore
+        m_SqlRestoreRecoveryState = MELRADEXEnums.SQL_RecoveryStates.RecoverDatabaseAfterRestore
       ElseIf (m_RootPathsRow.Flags And RootPathFlagValues.SqlRestoreRecoveryLeaveDbReadOnly) <> 0 Then
-        m_SqlRestoreRecoveryState = SPIEnums.SQL_RecoveryStates.NoRecoveryRestoringMore
+        m_SqlRestoreRecoveryState = MELRADEXEnums.SQL_RecoveryStates.NoRecoveryRestoringMore
       Else
-        m_SqlRestoreRecoveryState = SPIEnums.SQL_RecoveryStates.RestoreToSourceState
+        m_SqlRestoreRecoveryState = MELRADEXEnums.SQL_RecoveryStates.RestoreToSourceState
       End If
       CacheOriginalPropertyValue("SqlRestoreRecoveryState", RaiseChangeEvents)
       ' The three relocation modes are loaded as exactly one True. SqlRelocateAllPaths wins over
@@ -1717,7 +1717,7 @@ Public Class RootPathItem
             ' of failing the load.
             m_SyncEndpointMachineName = ServerSet(m_AgentId).ServerName
           Catch ex As Exception
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Error setting server name for serverid={0}", m_AgentId))
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Error setting server name for serverid={0}", m_AgentId))
           End Try
         End If
         CacheOriginalPropertyValue("SyncEndpointMachineName", RaiseChangeEvents)
@@ -1761,7 +1761,7 @@ Public Class RootPathItem
       If IsSyncEndpointRoot Then
         m_IsSyncEndpointEnabled = True
         If Not m_ServerId = 0 Then
-          Dim ServerItem As SPIServerItem = ServerSet(m_ServerId)
+          Dim ServerItem As MELRADEXServerItem = ServerSet(m_ServerId)
           m_IsSyncEndpointEnabled = ServerItem.IsSyncEndpointClientEnabled
         End If
         CacheOriginalPropertyValue("IsSyncEndpointEnabled", RaiseChangeEvents)
@@ -1779,7 +1779,7 @@ Public Class RootPathItem
     Finally
       ' CanUpdate is raised even when loading failed.
       OnPropertyChanged("CanUpdate", True)
-      cSPI.SPIExit(EnterId)
+      cSPI.MELRADEXExit(EnterId)
     End Try
   End Sub
 
@@ -1805,12 +1805,12 @@ Public Class RootPathItem
                          ByVal RootPathId As Guid,
                          ByVal SqlServerName As String, ByVal SqlDbName As String,
                          ByVal SqlUserName As String, ByVal SqlPasswd As String,
-                         ByVal SqlAuthType As SPIEnums.SQL_DBAuthenticationCodes,
+                         ByVal SqlAuthType As MELRADEXEnums.SQL_DBAuthenticationCodes,
                          ByVal IsSyncEndpointPath As Boolean,
                          ByVal IsBackupRoot As Boolean)
     Dim EnterId As Integer = 0
     Try
-      EnterId = cSPI.SPIEnter(ModuleName & ".CreateNewRoot")
+      EnterId = cSPI.MELRADEXEnter(ModuleName & ".CreateNewRoot")
       m_RootPathsRow = New RootPath
       _IsNewItem = True
       With m_RootPathsRow
@@ -1822,7 +1822,7 @@ Public Class RootPathItem
         .AltRootPath = ""
         .BackupRetention = 0
         .BackupRootPathId = Guid.Empty
-        .DateChecked = SPIBase.DBDateZero
+        .DateChecked = MELRADEXBase.DBDateZero
         ' Monitoring starts off for SQL paths and backup paths.
         .EnableMonitoring = Not (IsSqlProtectionObject OrElse IsBackupPath)
         .Flags = 304
@@ -1837,9 +1837,9 @@ Public Class RootPathItem
         End If
         If IsSqlProtectionObject Then
           .Flags = .Flags Or RootPathFlagValues.IsSqlProtect
-          If SqlAuthType = SPIEnums.SQL_DBAuthenticationCodes.UseSQLAuthentication Then
+          If SqlAuthType = MELRADEXEnums.SQL_DBAuthenticationCodes.UseSQLAuthentication Then
             .Flags = .Flags Or RootPathFlagValues.SqlUseAuthTaskContext
-          ElseIf SqlAuthType = SPIEnums.SQL_DBAuthenticationCodes.UseWindowsAuthentication Then
+          ElseIf SqlAuthType = MELRADEXEnums.SQL_DBAuthenticationCodes.UseWindowsAuthentication Then
             .Flags = .Flags Or RootPathFlagValues.SqlUseAuthAgentContext
           End If
           If IsSqlDatabaseFile Then
@@ -1864,7 +1864,7 @@ Public Class RootPathItem
         If Not (SqlPasswd Is Nothing) Then .FtpRegister2 = SqlPasswd
         .IsBackupRoot = IsBackupRoot
         .IsSource = False   ' this needs to be set to the proper value
-        .LastBackupPurgeDate = SPIBase.DBDateZero
+        .LastBackupPurgeDate = MELRADEXBase.DBDateZero
         .LastVolumeName = ""
         .LastVolumeSerial = 0
         .PriorityAdjust = 0
@@ -1887,7 +1887,7 @@ Public Class RootPathItem
       g_WPFThemes.DebugNotify(ex)
       Throw
     Finally
-      cSPI.SPIExit(EnterId)
+      cSPI.MELRADEXExit(EnterId)
     End Try
   End Sub
 #End Region
@@ -1904,7 +1904,7 @@ Public Class RootPathItem
 
     Dim EnterId As Integer = 0
     Try
-      EnterId = cSPI.SPIEnter(String.Concat(ModuleName, ".EnumerateSQLServerDbs"))
+      EnterId = cSPI.MELRADEXEnter(String.Concat(ModuleName, ".EnumerateSQLServerDbs"))
       ' m_SqlDataBaseNames is bound to the UI, so it is only changed on the dispatcher thread;
       ' from a pool thread each change is marshalled with a synchronous Invoke.
       If Thread.CurrentThread Is Application.Current.Dispatcher.Thread Then
@@ -1918,12 +1918,12 @@ Public Class RootPathItem
         SqlDbName = ""
         Exit Sub
       End If
-      Dim AgentItem As SPIServerItem = ServerSet(ServerId)
+      Dim AgentItem As MELRADEXServerItem = ServerSet(ServerId)
       ' Results are paged 20 at a time. The first request opens the browse, later ones continue it
       ' until EndOfDirectory is returned, and a final Close request ends it.
       Dim BrowseRequest As BrowseRequest = New BrowseRequest With {.AgentReg1 = AgentItem.AgentReg1, .AgentReg2 = AgentItem.AgentReg2,
                                                                    .NumberToReturn = 20, .Flags = 0}
-      If m_SqlAuthorizationType = SPIEnums.SQL_DBAuthenticationCodes.UseSQLAuthentication Then
+      If m_SqlAuthorizationType = MELRADEXEnums.SQL_DBAuthenticationCodes.UseSQLAuthentication Then
         BrowseRequest.Flags = BrowseRequest.BrowseFlags.UseSQLAuth
         BrowseRequest.SQLReg1 = SqlUserName
         BrowseRequest.SQLReg2 = SqlPassword
@@ -1943,7 +1943,7 @@ Public Class RootPathItem
           End If
           Sql.EnumerateServerDbs(BrowseRequest)
         Else 'Already setup to enumerate from a remote service...
-          Dim SPIEx As SPIException = Nothing
+          Dim SPIEx As MELRADEXException = Nothing
           ' When the remote service cannot be reached, an alert is shown and nothing is listed.
           If Not (CS.FileIOConnectToService(SPIEx)) Then
             g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(6018) & vbCrLf & "{1}", CS.AccessName, SPIEx))
@@ -1959,7 +1959,7 @@ Public Class RootPathItem
         Else
           ParentFolder.BusyProgressMessage = String.Format(SPI_Msg(6019), ResultsCount)
           ResultsCount += 1
-          For Each SqlDatabase As SPISqlDatabase In CType(BrowseRequest.EnumeratedObjects, Object()).Cast(Of SPISqlDatabase)()
+          For Each SqlDatabase As MELRADEXSqlDatabase In CType(BrowseRequest.EnumeratedObjects, Object()).Cast(Of MELRADEXSqlDatabase)()
             If Thread.CurrentThread Is Application.Current.Dispatcher.Thread Then
               m_SqlDataBaseNames.Add(SqlDatabase)
             Else
@@ -1996,7 +1996,7 @@ Public Class RootPathItem
       m_LastSQLDbRefresh = DateTime.UtcNow
       ParentFolder.BusyTaskMessage = ""
       ParentFolder.BusyProgressMessage = ""
-      cSPI.SPIExit(EnterId)
+      cSPI.MELRADEXExit(EnterId)
       m_SQLEnumBusy = False
     End Try
   End Sub
@@ -2009,15 +2009,15 @@ Public Class RootPathItem
   Public Sub ValidateSqlDatabase(ByVal ArgClass As ValidateDbArgs)
     Dim EnterId As Integer = 0
     Try
-      EnterId = cSPI.SPIEnter(String.Concat(ModuleName, ".ValidateSqlDatabase"))
+      EnterId = cSPI.MELRADEXEnter(String.Concat(ModuleName, ".ValidateSqlDatabase"))
       If ArgClass Is Nothing Then Exit Sub ' something is wrong, abort check, validate should happen on the next scan if necessary
       Dim DbName As String = ArgClass.DbName
 
       Dim CalledByDestination As Boolean = ArgClass.CalledByDestination
-      Dim AgentItem As SPIServerItem = ServerSet(ServerId)
+      Dim AgentItem As MELRADEXServerItem = ServerSet(ServerId)
       Dim BrowseRequest As BrowseRequest = New BrowseRequest With {.AgentReg1 = AgentItem.AgentReg1, .AgentReg2 = AgentItem.AgentReg2,
                                                                      .NumberToReturn = 20, .Flags = 0}
-      If m_SqlAuthorizationType = SPIEnums.SQL_DBAuthenticationCodes.UseSQLAuthentication Then
+      If m_SqlAuthorizationType = MELRADEXEnums.SQL_DBAuthenticationCodes.UseSQLAuthentication Then
         BrowseRequest.Flags = BrowseRequest.BrowseFlags.UseSQLAuth
         BrowseRequest.SQLReg1 = SqlUserName
         BrowseRequest.SQLReg2 = SqlPassword
@@ -2034,7 +2034,7 @@ Public Class RootPathItem
         End If
         Sql.EnumerateServerDbs(BrowseRequest)
       Else
-        Dim SPIEx As SPIException = Nothing
+        Dim SPIEx As MELRADEXException = Nothing
         If Not (ComService.FileIOConnectToService(SPIEx)) Then
           g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(6018) & vbCrLf & "{1}", ComService.AccessName, SPIEx))
           Exit Sub
@@ -2069,7 +2069,7 @@ Public Class RootPathItem
       ParentFolder.BusyTaskMessage = ""
       ParentFolder.BusyProgressMessage = ""
       OnPropertyChanged("SqlDbName", True)
-      cSPI.SPIExit(EnterId)
+      cSPI.MELRADEXExit(EnterId)
     End Try
   End Sub
 
@@ -2080,7 +2080,7 @@ Public Class RootPathItem
   Public Overrides Sub ValidateInput(ByVal TabType As UIPropertyTabs)
     Dim EnterId As Integer = 0
     Try
-      EnterId = cSPI.SPIEnter(String.Concat(ModuleName, ".ValidateInput"))
+      EnterId = cSPI.MELRADEXEnter(String.Concat(ModuleName, ".ValidateInput"))
       If CancelingUpdates Then Exit Sub
       Me.ValidateProperty("ObjectName")
       If String.IsNullOrEmpty(ObjectName) Then
@@ -2135,7 +2135,7 @@ Public Class RootPathItem
       g_WPFThemes.DebugNotify(ex)
     Finally
       RaiseHasErrors()
-      cSPI.SPIExit(EnterId)
+      cSPI.MELRADEXExit(EnterId)
     End Try
   End Sub
 
@@ -2171,7 +2171,7 @@ Public Class RootPathItem
             Else
               'check if the name is on list of enumerated/validated sql databases for the SqlServerName
               Dim SqlDbExists As Boolean = False
-              For Each SqlDb As SPISqlDatabase In m_SqlDataBaseNames
+              For Each SqlDb As MELRADEXSqlDatabase In m_SqlDataBaseNames
                 If String.Compare(SqlDb.DBName, m_SqlDbName, True) = 0 Then
                   SqlDbExists = True
                   Exit For
@@ -2204,7 +2204,7 @@ Public Class RootPathItem
             End If
           End If
         Case "SqlUserName"
-          If SqlAuthorizationType = SPIEnums.SQL_DBAuthenticationCodes.UseSQLAuthentication Then
+          If SqlAuthorizationType = MELRADEXEnums.SQL_DBAuthenticationCodes.UseSQLAuthentication Then
             ' Validation expects the stored name and its TranslateFrom result to both be
             ' non-empty.
             If String.IsNullOrEmpty(SqlUserName) OrElse String.IsNullOrEmpty(TranslateFrom(SqlUserName)) Then
@@ -2214,7 +2214,7 @@ Public Class RootPathItem
             UpdatePropertyError(PropName, "")
           End If
         Case "SqlPassword"
-          If SqlAuthorizationType = SPIEnums.SQL_DBAuthenticationCodes.UseSQLAuthentication Then
+          If SqlAuthorizationType = MELRADEXEnums.SQL_DBAuthenticationCodes.UseSQLAuthentication Then
             If String.IsNullOrEmpty(SqlPassword) OrElse String.IsNullOrEmpty(TranslateFrom(SqlPassword, 2)) Then
               UpdatePropertyError(PropName, SPI_Msg(6027))
             End If
@@ -2222,8 +2222,8 @@ Public Class RootPathItem
             UpdatePropertyError(PropName, "")
           End If
         Case "SqlAuthorizationType"
-          If Not ((SqlAuthorizationType = SPIEnums.SQL_DBAuthenticationCodes.UseSQLAuthentication) OrElse
-                  (SqlAuthorizationType = SPIEnums.SQL_DBAuthenticationCodes.UseWindowsAuthentication)
+          If Not ((SqlAuthorizationType = MELRADEXEnums.SQL_DBAuthenticationCodes.UseSQLAuthentication) OrElse
+                  (SqlAuthorizationType = MELRADEXEnums.SQL_DBAuthenticationCodes.UseWindowsAuthentication)
                  ) Then
             UpdatePropertyError(PropName, SPI_Msg(6028))
           Else
@@ -2231,7 +2231,7 @@ Public Class RootPathItem
           End If
           ' Switching to Windows authentication clears any user-name or password error left from
           ' SQL authentication, since those fields no longer apply.
-          If SqlAuthorizationType = SPIEnums.SQL_DBAuthenticationCodes.UseWindowsAuthentication Then
+          If SqlAuthorizationType = MELRADEXEnums.SQL_DBAuthenticationCodes.UseWindowsAuthentication Then
             If m_PropertiesWithErrors.ContainsKey("SqlUserName") Then
               UpdatePropertyError("SqlUserName", "")
               OnPropertyChanged("SqlUserName", True)
@@ -2308,7 +2308,7 @@ Public Class RootPathItem
   ''' </summary>
   Public Overrides Sub CancelUpdates()
     Try
-      cSPI.SPIEnter(ModuleName & "." & Reflection.MethodBase.GetCurrentMethod.Name)
+      cSPI.MELRADEXEnter(ModuleName & "." & Reflection.MethodBase.GetCurrentMethod.Name)
       CancelingUpdates = True
       PropertiesWithErrors.Clear()
       MyBase.CancelUpdates()
@@ -2361,7 +2361,7 @@ Public Class RootPathItem
   Private Sub LoadSqlDbFiles(Optional SkipBuildingFileMap As Boolean = False)
     Dim EnterId As Integer = 0
     Try
-      EnterId = cSPI.SPIEnter(ModuleName & ".LoadSqlDbFiles")
+      EnterId = cSPI.MELRADEXEnter(ModuleName & ".LoadSqlDbFiles")
       If Not IsSqlProtectionObject Then
         'called by this classes .ctor after cSyncDBAccess is declared and m_RootPathsRow is inherited...
         Exit Sub
@@ -2399,7 +2399,7 @@ Public Class RootPathItem
       g_WPFThemes.DebugNotify(ex)
       Throw
     Finally
-      cSPI.SPIExit(EnterId)
+      cSPI.MELRADEXExit(EnterId)
     End Try
   End Sub
 
@@ -2408,10 +2408,10 @@ Public Class RootPathItem
   ''' root with a fresh id, written back into the SqlFileItem. A changed physical name renames the
   ''' root. Names no longer listed are deleted. Nothing is done for a null database.
   ''' </summary>
-  Public Sub UpdateDbFileRoots(ForSource As Boolean, UpdatedDatabase As SPISqlDatabase)
+  Public Sub UpdateDbFileRoots(ForSource As Boolean, UpdatedDatabase As MELRADEXSqlDatabase)
     Dim EnterId As Integer = 0
     Try
-      EnterId = cSPI.SPIEnter(ModuleName & ".UpdateDbFileRoots")
+      EnterId = cSPI.MELRADEXEnter(ModuleName & ".UpdateDbFileRoots")
       Dim FileNames As List(Of String) = New List(Of String)
       If UpdatedDatabase Is Nothing Then Exit Sub
 
@@ -2472,7 +2472,7 @@ Public Class RootPathItem
     Catch ex As Exception
       g_WPFThemes.DebugNotify(ex)
     Finally
-      cSPI.SPIExit(EnterId)
+      cSPI.MELRADEXExit(EnterId)
     End Try
   End Sub
 
@@ -2512,7 +2512,7 @@ Public Class RootPathItem
   Private Sub BuildFileMap(ByVal SourceDbUpdated As Boolean, ByVal BuildingFromProperty As Boolean)
     Dim EnterId As Integer = 0
     Try
-      EnterId = cSPI.SPIEnter(ModuleName & ".BuildFileMap")
+      EnterId = cSPI.MELRADEXEnter(ModuleName & ".BuildFileMap")
       If Not RelocateToPassedPaths OrElse IsSourcePath Then Exit Sub
       Dim FileMap As New Dictionary(Of String, SQLRestoreFileMap)(256, StringComparer.OrdinalIgnoreCase)
       ' ParentFolder must be a RootPathSet whose parent is the DesktopJobItem; any other shape
@@ -2579,7 +2579,7 @@ Public Class RootPathItem
       g_WPFThemes.DebugNotify(ex)
     Finally
       ParentFolder.BusyTaskMessage = ""
-      cSPI.SPIExit(EnterId)
+      cSPI.MELRADEXExit(EnterId)
     End Try
   End Sub
 
@@ -2590,7 +2590,7 @@ Public Class RootPathItem
   Public Sub EditRootOptions()
     Dim EnterId As Integer = 0
     Try
-      EnterId = cSPI.SPIEnter(ModuleName & ".EditRootOptions")
+      EnterId = cSPI.MELRADEXEnter(ModuleName & ".EditRootOptions")
       Dim EditPathOptionsForm As New SyncEndpointRootOptionsWindow With {.Owner = Application.Current.MainWindow,
                                                      .DataContext = Me}
       EditPathOptionsForm.RootPathOptions.CurrentPath = ObjectName.Trim
@@ -2599,7 +2599,7 @@ Public Class RootPathItem
     Catch ex As Exception
       g_WPFThemes.DebugNotify(ex)
     Finally
-      cSPI.SPIExit(EnterId)
+      cSPI.MELRADEXExit(EnterId)
     End Try
   End Sub
 
@@ -2615,7 +2615,7 @@ Public Class RootPathItem
   Public Sub AddOrEditBackupRoot()
     Dim EnterId As Integer = 0
     Try
-      EnterId = cSPI.SPIEnter(ModuleName & ".AddOrEditBackupRoot")
+      EnterId = cSPI.MELRADEXEnter(ModuleName & ".AddOrEditBackupRoot")
       Dim RPI As RootPathItem = BackupRootPath
       If RPI Is Nothing Then
         RPI = New RootPathItem(m_AgentId, Guid.NewGuid, True, m_JobId)
@@ -2644,7 +2644,7 @@ Public Class RootPathItem
     Catch ex As Exception
       g_WPFThemes.DebugNotify(ex)
     Finally
-      cSPI.SPIExit(EnterId)
+      cSPI.MELRADEXExit(EnterId)
     End Try
   End Sub
 
@@ -2658,8 +2658,8 @@ Public Class RootPathItem
       If BackupRootPath Is Nothing OrElse BackupRootPath.IsDeleted OrElse String.IsNullOrEmpty(BackupRootPath.ObjectName) OrElse BackupRootPath.HasChanges = False Then
         Exit Sub
       End If
-      Dim BackupPath As ZendaTec.SPIPathInfo = New ZendaTec.SPIPathInfo(BackupRootPath.ObjectName)
-      Dim SourcePath As ZendaTec.SPIPathInfo = New ZendaTec.SPIPathInfo(m_ObjectName)
+      Dim BackupPath As ZendaTec.MELRADEXPathInfo = New ZendaTec.MELRADEXPathInfo(BackupRootPath.ObjectName)
+      Dim SourcePath As ZendaTec.MELRADEXPathInfo = New ZendaTec.MELRADEXPathInfo(m_ObjectName)
       ' Backup and source must be on the same drive or share.
       If Not String.Compare(BackupPath.DriveOrShare(), SourcePath.DriveOrShare(), StringComparison.CurrentCultureIgnoreCase) = 0 Then
         UpdatePropertyError("BackupPath", SPI_Msg(6639))
@@ -2667,7 +2667,7 @@ Public Class RootPathItem
       End If
       ' Both paths get a trailing backslash before the prefix test. With source "D:\Data",
       ' "D:\Data\Bak" is rejected as inside it, while "D:\DataBak" is allowed.
-      If cSPI.SPI_BackslashAtEnd(BackupRootPath.ObjectName, "\").StartsWith(cSPI.SPI_BackslashAtEnd(m_ObjectName, "\"), StringComparison.CurrentCultureIgnoreCase) Then
+      If cSPI.MELRADEX_BackslashAtEnd(BackupRootPath.ObjectName, "\").StartsWith(cSPI.MELRADEX_BackslashAtEnd(m_ObjectName, "\"), StringComparison.CurrentCultureIgnoreCase) Then
         UpdatePropertyError("BackupPath", String.Format(SPI_Msg(6640), SourcePath.FullPath))
         Exit Sub
       End If
@@ -2702,12 +2702,12 @@ Public Class RootPathItem
   Private Sub UpdateBackupThinDates()
     Dim EnterId As Integer = 0
     Try
-      EnterId = cSPI.SPIEnter(ModuleName & ".UpdateBackupThinDates")
+      EnterId = cSPI.MELRADEXEnter(ModuleName & ".UpdateBackupThinDates")
       Using DBContext As SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted)
         If m_BackupRetention = 0 Then
           ' A retention of 0 pushes NextBackupThin for every folder action of the job to
           ' DBDateSafeMax. Moving from 0 to 30 sets it to now + 30 days.
-          cSyncDBAccess.ExecuteSqlCommand(DBContext, "Update FileActions Set NextBackupThin=@P0 Where RelationId=@P1 and NextBackupThin <> @P0 and IsFolder=1 ", SPIBase.DBDateSafeMax, m_RootPathsRow.RelationId)
+          cSyncDBAccess.ExecuteSqlCommand(DBContext, "Update FileActions Set NextBackupThin=@P0 Where RelationId=@P1 and NextBackupThin <> @P0 and IsFolder=1 ", MELRADEXBase.DBDateSafeMax, m_RootPathsRow.RelationId)
         ElseIf m_RootPathsRow.BackupRetention = 0 Then
           cSyncDBAccess.ExecuteSqlCommand(DBContext, "Update FileActions Set NextBackupThin=DateAdd(Day,@P0,GETUTCDATE()) Where RelationId=@P1 and IsFolder=1 ", BackupRetention, m_RootPathsRow.RelationId)
         Else
@@ -2721,7 +2721,7 @@ Public Class RootPathItem
       SPI_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPIExit(EnterId)
+      cSPI.MELRADEXExit(EnterId)
     End Try
   End Sub
 
@@ -2735,14 +2735,14 @@ Public Class RootPathItem
   Private Sub ProcessSqlServerNameChange()
     Dim EnterId As Integer = 0
     Try
-      EnterId = cSPI.SPIEnter(ModuleName & "." & Reflection.MethodBase.GetCurrentMethod.Name)
+      EnterId = cSPI.MELRADEXEnter(ModuleName & "." & Reflection.MethodBase.GetCurrentMethod.Name)
       If CancelingUpdates Then Exit Sub
       Dim ServerName As String = m_SqlServerName
       Dim SlashPosn As Integer = ServerName.IndexOf("\"c)
       If Not (SlashPosn = -1) Then
         ServerName = ServerName.Substring(0, SlashPosn)
       End If
-      Dim NewServerItem As SPIServerItem = ServerSet.FindServerByName(ServerName.ToUpperInvariant)
+      Dim NewServerItem As MELRADEXServerItem = ServerSet.FindServerByName(ServerName.ToUpperInvariant)
       If NewServerItem Is Nothing Then
         Dim DBServersRow As Server = ServerSet.CreateNewServersRow(ServerName, SureSyncEnums.ServersFlags.NoFlagsSet)
         NewServerItem = ServerSet.CreateServerItem(DBServersRow)
@@ -2765,7 +2765,7 @@ Public Class RootPathItem
     Catch ex As Exception
       SPI_AssertErrAttach(ex)
     Finally
-      cSPI.SPIExit(EnterId)
+      cSPI.MELRADEXExit(EnterId)
     End Try
   End Sub
 

@@ -5,8 +5,8 @@ Imports System.Windows
 Imports WelreRix
 Imports ZendaTec
 Imports SPILicenseLib
-Imports ElvaVo.SPIEnums
-Imports LandaRia.SPIBase
+Imports ElvaVo.MELRADEXEnums
+Imports LandaRia.MELRADEXBase
 Imports LandaRia
 Imports SPIStdBaseWLib
 Imports ElvaVo
@@ -54,7 +54,7 @@ Public Class RootPathSet
 		End Get
 	End Property
 
-	Public ReadOnly Property JobStatus As SPIEnums.JobObjectStatus
+	Public ReadOnly Property JobStatus As MELRADEXEnums.JobObjectStatus
 		Get
 			Return m_ParentJob.Status
 		End Get
@@ -87,7 +87,7 @@ Public Class RootPathSet
 		Dim EnterExitTraceLev As Integer
 
 		Try
-			EnterExitTraceLev = cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name)
+			EnterExitTraceLev = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name)
 			'
 			m_AsWizard = ParentFolder.AsWizard
 			'
@@ -113,7 +113,7 @@ Public Class RootPathSet
 			SPI_AssertErrAttach(ex, "", "")
 			Throw
 		Finally
-			cSPI.SPIExit(EnterExitTraceLev)
+			cSPI.MELRADEXExit(EnterExitTraceLev)
 		End Try
 
 	End Sub
@@ -254,7 +254,7 @@ Public Class RootPathSet
 		Dim ErrMsg As StringBuilder
 
 		Try
-			EnterExitTraceLev = cSPI.SPIEnter(ModuleName & ".ApplyUpdates")
+			EnterExitTraceLev = cSPI.MELRADEXEnter(ModuleName & ".ApplyUpdates")
 			' Set the Incoming Context
 			PassedDBContext = DirectCast(PassedContext, SureSyncEntities)
 			'
@@ -427,7 +427,7 @@ Public Class RootPathSet
 				Call PassedDBContext.Dispose()
 				PassedDBContext = Nothing
 			End If
-			cSPI.SPIExit(EnterExitTraceLev)
+			cSPI.MELRADEXExit(EnterExitTraceLev)
 		End Try
 
 	End Sub
@@ -488,7 +488,7 @@ Public Class RootPathSet
 		Dim CkOK As Boolean = False
 
 		Try
-			EnterExitTraceLev = cSPI.SPIEnter(ModuleName & ".DeleteItem")
+			EnterExitTraceLev = cSPI.MELRADEXEnter(ModuleName & ".DeleteItem")
 			'
 			If Not IsSureSyncObject Then
 				' Root Paths
@@ -506,7 +506,7 @@ Public Class RootPathSet
 			Call g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 			Throw
 		Finally
-			cSPI.SPIExit(EnterExitTraceLev)
+			cSPI.MELRADEXExit(EnterExitTraceLev)
 		End Try
 		'
 		Return CkOK
@@ -642,7 +642,7 @@ Public Class RootPathSet
 		Dim EnterExitTraceLev As Integer
 		'
 		Try
-			EnterExitTraceLev = cSPI.SPIEnter(ModuleName & ".SetOriginalValues")
+			EnterExitTraceLev = cSPI.MELRADEXEnter(ModuleName & ".SetOriginalValues")
 			'
 			' ****************************
 			' Add new Item Settings - Only occurs when the Object is Added for the 1st time
@@ -653,7 +653,7 @@ Public Class RootPathSet
 			g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 			Throw
 		Finally
-			cSPI.SPIExit(EnterExitTraceLev)
+			cSPI.MELRADEXExit(EnterExitTraceLev)
 		End Try
 	End Sub
 	'
@@ -680,7 +680,7 @@ Public Class RootPathSet
 		Dim EnterExitTraceLev As Integer
 		'
 		Try
-			EnterExitTraceLev = cSPI.SPIEnter(ModuleName & ".ValidateInput")
+			EnterExitTraceLev = cSPI.MELRADEXEnter(ModuleName & ".ValidateInput")
 			'
 			If UITabType = UIPropertyTabs.None OrElse
 			   UITabType = UIPropertyTabs.JobRootPaths Then
@@ -729,7 +729,7 @@ Public Class RootPathSet
 			g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 			Throw
 		Finally
-			cSPI.SPIExit(EnterExitTraceLev)
+			cSPI.MELRADEXExit(EnterExitTraceLev)
 		End Try
 	End Sub
 
@@ -738,7 +738,7 @@ Public Class RootPathSet
 		Dim OverRoots As String = ""
 		'
 		Try
-			EnterExitTraceLev = cSPI.SPIEnter(ModuleName & ".ValidateRootPaths")
+			EnterExitTraceLev = cSPI.MELRADEXEnter(ModuleName & ".ValidateRootPaths")
 			'
 			Call UpdatePropertyError("RootPaths", "")
 			'
@@ -759,7 +759,7 @@ Public Class RootPathSet
 		Catch ex As Exception
 			g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 		Finally
-			cSPI.SPIExit(EnterExitTraceLev)
+			cSPI.MELRADEXExit(EnterExitTraceLev)
 		End Try
 	End Sub
 
@@ -779,7 +779,7 @@ Public Class RootPathSet
 		Dim RootDB As List(Of RootPath) = Nothing
 
 		Try
-			EnterExitTraceLev = cSPI.SPIEnter(ModuleName & ".LoadRoots")
+			EnterExitTraceLev = cSPI.MELRADEXEnter(ModuleName & ".LoadRoots")
 			'
 			m_RootPaths.Clear()
 			m_SyncEndpointRootPaths.Clear()
@@ -825,7 +825,7 @@ Public Class RootPathSet
 			' RootPaths change is raised even when the load fails, so bindings show the cleared
 			' lists.
 			Call OnPropertyChanged("RootPaths", True, False)
-			cSPI.SPIExit(EnterExitTraceLev)
+			cSPI.MELRADEXExit(EnterExitTraceLev)
 		End Try
 	End Sub
 	'
@@ -860,7 +860,7 @@ Public Class RootPathSet
 
 		'
 		Try
-			EnterExitTraceLev = cSPI.SPIEnter(ModuleName & ".CreateDefaultSQLRoots")
+			EnterExitTraceLev = cSPI.MELRADEXEnter(ModuleName & ".CreateDefaultSQLRoots")
 			' Both default SQL roots are bound to the local server, so a missing local server
 			' stops creation.
 			If ServerSet.LocalServer Is Nothing Then
@@ -885,7 +885,7 @@ Public Class RootPathSet
 			g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 			Throw
 		Finally
-			cSPI.SPIExit(EnterExitTraceLev)
+			cSPI.MELRADEXExit(EnterExitTraceLev)
 		End Try
 
 	End Sub
@@ -957,13 +957,13 @@ Public Class RootPathSet
 		Dim EnterExitTraceLev As Integer
 		Dim CurErrors As Integer
 		Dim BrowseForm As BrowseFolderForm
-		Dim Server As SPIServerItem
+		Dim Server As MELRADEXServerItem
 		Dim agentReg1 As String
 		Dim agentReg2 As String
 
 		'
 		Try
-			EnterExitTraceLev = cSPI.SPIEnter(ModuleName & ".AddNewRoot")
+			EnterExitTraceLev = cSPI.MELRADEXEnter(ModuleName & ".AddNewRoot")
 
 			If m_AsWizard Then
 				Me.BusyTaskMessage = "Adding Root Path..."
@@ -981,7 +981,7 @@ Public Class RootPathSet
 			Server = ServerSet.LocalServer()
 			' We may be working in the Client Version of the SyncExplorer
 			If Server Is Nothing Then
-				For Each sp As SPIServerItem In ServerSet.Servers
+				For Each sp As MELRADEXServerItem In ServerSet.Servers
 					If Not sp Is Nothing Then
 						Server = ServerSet.Servers.First
 						Exit For
@@ -1052,7 +1052,7 @@ Public Class RootPathSet
 			Else
 				g_MainWindow.BusyTaskMessage = ""
 			End If
-			cSPI.SPIExit(EnterExitTraceLev)
+			cSPI.MELRADEXExit(EnterExitTraceLev)
 		End Try
 	End Sub
 #End Region
@@ -1064,7 +1064,7 @@ Public Class RootPathSet
 
 		'
 		Try
-			EnterExitTraceLev = cSPI.SPIEnter(ModuleName & ".EditRootPath")
+			EnterExitTraceLev = cSPI.MELRADEXEnter(ModuleName & ".EditRootPath")
 
 			If m_AsWizard Then
 				Me.BusyTaskMessage = "Updating Root Path..."
@@ -1113,7 +1113,7 @@ Public Class RootPathSet
 			Else
 				g_MainWindow.BusyTaskMessage = ""
 			End If
-			cSPI.SPIExit(EnterExitTraceLev)
+			cSPI.MELRADEXExit(EnterExitTraceLev)
 		End Try
 	End Sub
 #End Region
@@ -1122,7 +1122,7 @@ Public Class RootPathSet
 		Dim EnterExitTraceLev As Integer
 
 		Try
-			EnterExitTraceLev = cSPI.SPIEnter(ModuleName & ".DeleteRootPaths")
+			EnterExitTraceLev = cSPI.MELRADEXEnter(ModuleName & ".DeleteRootPaths")
 			'
 			For Each RootPath As RootPathItem In Paths.Cast(Of RootPathItem)()
 				Call DeleteRootPath(RootPath)
@@ -1131,7 +1131,7 @@ Public Class RootPathSet
 		Catch ex As Exception
 			g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 		Finally
-			cSPI.SPIExit(EnterExitTraceLev)
+			cSPI.MELRADEXExit(EnterExitTraceLev)
 		End Try
 	End Sub
 #End Region
@@ -1141,7 +1141,7 @@ Public Class RootPathSet
 		Dim EnterExitTraceLev As Integer
 
 		Try
-			EnterExitTraceLev = cSPI.SPIEnter(ModuleName & ".DeleteRootPath")
+			EnterExitTraceLev = cSPI.MELRADEXEnter(ModuleName & ".DeleteRootPath")
 			'
 			Call UpdatePropertyError("RootPaths", "")
 			Call OnPropertyChanged("RootPaths", True, False)
@@ -1172,7 +1172,7 @@ Public Class RootPathSet
 		Catch ex As Exception
 			g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 		Finally
-			cSPI.SPIExit(EnterExitTraceLev)
+			cSPI.MELRADEXExit(EnterExitTraceLev)
 		End Try
 	End Sub
 #End Region
@@ -1186,7 +1186,7 @@ Public Class RootPathSet
 		Dim Ret As RootPathItem = Nothing
 
 		Try
-			EnterExitTraceLev = cSPI.SPIEnter(ModuleName & ".GetNewSyncEndpointPath")
+			EnterExitTraceLev = cSPI.MELRADEXEnter(ModuleName & ".GetNewSyncEndpointPath")
 			'
 			Ret = New RootPathItem(ParentDesktopFolder, Me, 0, "", "", "", "",
 			   "", 0, JobId, Guid.NewGuid, True)
@@ -1194,7 +1194,7 @@ Public Class RootPathSet
 		Catch ex As Exception
 			g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 		Finally
-			cSPI.SPIExit(EnterExitTraceLev)
+			cSPI.MELRADEXExit(EnterExitTraceLev)
 		End Try
 		'
 		' Return the Object to the Caller
@@ -1227,7 +1227,7 @@ Public Class RootPathSet
 		Dim ret As RootPathItem = Nothing
 
 		Try
-			EnterExitTraceLev = cSPI.SPIEnter(ModuleName & ".GetRootByRootId")
+			EnterExitTraceLev = cSPI.MELRADEXEnter(ModuleName & ".GetRootByRootId")
 			'
 			' An Empty Guid on a Sync Endpoint Job is the Endpoint Clients Source
 			If IsSyncEndpointObject AndAlso RootPathId = Guid.Empty Then
@@ -1246,7 +1246,7 @@ Public Class RootPathSet
 			g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 			Throw
 		Finally
-			cSPI.SPIExit(EnterExitTraceLev)
+			cSPI.MELRADEXExit(EnterExitTraceLev)
 		End Try
 		Return ret
 	End Function
@@ -1261,25 +1261,25 @@ Public Class RootPathSet
 		Dim RetStr As String = ""
 		Dim i As Integer
 		Dim j As Integer
-		Dim tPathParts As SPIPathInfo = Nothing
-		Dim tPathParts2 As SPIPathInfo = Nothing
+		Dim tPathParts As MELRADEXPathInfo = Nothing
+		Dim tPathParts2 As MELRADEXPathInfo = Nothing
 		Dim s1 As String
 		Dim s2 As String
 
 		'
 		Try
-			EnterExitTraceLev = cSPI.SPIEnter(ModuleName & ".OverlappingRoots")
+			EnterExitTraceLev = cSPI.MELRADEXEnter(ModuleName & ".OverlappingRoots")
 			'
 			' Loop for Local Paths
 			For i = 0 To m_RootPaths.Count - 1
 				s1 = m_RootPaths(i).ObjectName
-				tPathParts = New SPIPathInfo(s1, True, False, 0, m_RootPaths(i).AgentId = 0, 0, "")
-				s1 = cSPI.SPI_BackslashAtEnd(tPathParts.UNCPath.ToUpperInvariant, "\")
+				tPathParts = New MELRADEXPathInfo(s1, True, False, 0, m_RootPaths(i).AgentId = 0, 0, "")
+				s1 = cSPI.MELRADEX_BackslashAtEnd(tPathParts.UNCPath.ToUpperInvariant, "\")
 				For j = i + 1 To m_RootPaths.Count - 1
 					s2 = m_RootPaths(j).ObjectName
-					tPathParts2 = New SPIPathInfo(s2, True, False, 0, m_RootPaths(j).AgentId = 0, 0, "")
+					tPathParts2 = New MELRADEXPathInfo(s2, True, False, 0, m_RootPaths(j).AgentId = 0, 0, "")
 					' Check Overlapping Existance
-					s2 = cSPI.SPI_BackslashAtEnd(tPathParts2.UNCPath.ToUpperInvariant, "\")
+					s2 = cSPI.MELRADEX_BackslashAtEnd(tPathParts2.UNCPath.ToUpperInvariant, "\")
 					' Both sides are uppercased UNC forms ending in a backslash, so a path
 					' overlaps only when it is the other path or lies under it. For example,
 					' "C:\DATA\" does not match "C:\DATA2\*", but "C:\DATA\SUB\" matches
@@ -1326,14 +1326,14 @@ Public Class RootPathSet
 					.Where(Function(r) r.Flags = RootPathFlags.DestinationPath) _
 				  .Select(Function(r) r).ToList, "OtherRoots")
 				For Each rp As RootPath In OtherRoots
-					s1 = cSPI.SPI_BackslashAtEnd(rp.Path.ToUpperInvariant, "\")
-					tPathParts = New SPIPathInfo(s1, True, False, 0, True, 0, "")
-					s1 = cSPI.SPI_BackslashAtEnd(tPathParts.UNCPath.ToUpperInvariant, "\")
+					s1 = cSPI.MELRADEX_BackslashAtEnd(rp.Path.ToUpperInvariant, "\")
+					tPathParts = New MELRADEXPathInfo(s1, True, False, 0, True, 0, "")
+					s1 = cSPI.MELRADEX_BackslashAtEnd(tPathParts.UNCPath.ToUpperInvariant, "\")
 					For Each fn As RootPathItem In Me.RootPaths
 						If fn.IsDestination Then
-							s2 = cSPI.SPI_BackslashAtEnd(fn.ObjectName.ToUpperInvariant, "\")
-							tPathParts2 = New SPIPathInfo(s2, True, False, 0, fn.AgentId = 0, 0, "")
-							s2 = cSPI.SPI_BackslashAtEnd(tPathParts2.UNCPath.ToUpperInvariant, "\")
+							s2 = cSPI.MELRADEX_BackslashAtEnd(fn.ObjectName.ToUpperInvariant, "\")
+							tPathParts2 = New MELRADEXPathInfo(s2, True, False, 0, fn.AgentId = 0, 0, "")
+							s2 = cSPI.MELRADEX_BackslashAtEnd(tPathParts2.UNCPath.ToUpperInvariant, "\")
 							' Check Overlapping Existance
 							Dim JobId As Integer = 0
 							If (s1 Like s2 & "*") OrElse (s2 Like s1 & "*") Then
@@ -1361,7 +1361,7 @@ Public Class RootPathSet
 		Catch ex As Exception
 			g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 		Finally
-			cSPI.SPIExit(EnterExitTraceLev)
+			cSPI.MELRADEXExit(EnterExitTraceLev)
 		End Try
 		Return RetStr
 	End Function
@@ -1374,10 +1374,10 @@ Public Class RootPathSet
 	''' </summary>
 	''' <param name="RootPath">The Root Path to Validate</param>
 	''' <returns>True if the Path is Accessible</returns>
-	Friend Function ValidatePath(ByVal RootPath As RootPathItem, Optional ByRef SPIEx As SPIException = Nothing) As Boolean
+	Friend Function ValidatePath(ByVal RootPath As RootPathItem, Optional ByRef SPIEx As MELRADEXException = Nothing) As Boolean
 		Dim Ret As Boolean = False
 		Dim tService As ComServiceItem = Nothing
-		Dim tPathParts As SPIPathInfo = Nothing
+		Dim tPathParts As MELRADEXPathInfo = Nothing
 		SPIEx = Nothing
 
 		Try
@@ -1388,20 +1388,20 @@ Public Class RootPathSet
 			       GivenPathU.StartsWith("FTPS://") Then
 				Return True
 			End If
-			Dim Server As SPIServerItem = ServerSet(RootPath.AgentId)
+			Dim Server As MELRADEXServerItem = ServerSet(RootPath.AgentId)
 			tService = Server.ComService
-			Dim tEX As SPIException = Nothing
+			Dim tEX As MELRADEXException = Nothing
 			' Failing to reach the file service shows an alert and returns False, with SPIEx left
 			' Nothing.
 			If Not tService.FileIOConnectToService(tEX) Then
 				Globals.g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(6412), tService.DisplayName(False)) & vbNewLine &
-												vbNewLine & SPIException.SPI_ExceptionMessage(tEX),
+												vbNewLine & MELRADEXException.MELRADEX_ExceptionMessage(tEX),
 												Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
 				Exit Try
 			End If
 			' Expand the Passed Path Name
 			tEX = Nothing
-			tPathParts = tService.GetFilePathInfo(cSPI.SPI_BackslashAtEnd(RootPath.ObjectName, "\"),
+			tPathParts = tService.GetFilePathInfo(cSPI.MELRADEX_BackslashAtEnd(RootPath.ObjectName, "\"),
 			  False, True, False, 0, Server.NetType,
 			  Server.ServerName,
 			  Server.PrivilegesNeeded,
@@ -1409,13 +1409,13 @@ Public Class RootPathSet
 			  tEX)
 			If tEX IsNot Nothing Then
 				Call g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(6413), tService.DisplayName(False), RootPath) &
-											  vbNewLine & vbNewLine & SPIException.SPI_ExceptionMessage(tEX),
+											  vbNewLine & vbNewLine & MELRADEXException.MELRADEX_ExceptionMessage(tEX),
 											  Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
 				Exit Try
 			End If
 			'
 			If tPathParts Is Nothing Then
-				cSPI.cSPILog.InsertMsg("PathInfo failed to return PathParts and no error set for " & cSPI.SPI_BackslashAtEnd(RootPath.ObjectName, "\"), True, True)
+				cSPI.cMELRADEXLog.InsertMsg("PathInfo failed to return PathParts and no error set for " & cSPI.MELRADEX_BackslashAtEnd(RootPath.ObjectName, "\"), True, True)
 			Else
 				If tPathParts.LastError Then
 					Call g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(6413), tService.DisplayName(False), RootPath.ObjectName) & vbNewLine &
@@ -1446,7 +1446,7 @@ Public Class RootPathSet
 				If tActionRequest.ActionPaths(0).ActionResult = ActionPath.ActionResults.Does_Not_Exist Then
 					SPIEx = tActionRequest.ActionPaths(0).ResultEx
 					If SPIEx Is Nothing Then
-						SPIEx = New SPIException(cSPI, String.Format("The root path {0} does not exist.", RootPath.ObjectName), 0)
+						SPIEx = New MELRADEXException(cSPI, String.Format("The root path {0} does not exist.", RootPath.ObjectName), 0)
 					End If
 				End If
 				' Only Success counts as accessible.
@@ -1472,7 +1472,7 @@ Public Class RootPathSet
 		Dim DialogResults As Boolean?
 		'
 		Try
-			EnterExitTraceLev = cSPI.SPIEnter(ModuleName & ".ImportSyncEndpointRoots")
+			EnterExitTraceLev = cSPI.MELRADEXEnter(ModuleName & ".ImportSyncEndpointRoots")
 			'
 			EndPointRoots = New ImportSyncEndpointClientRoots(m_JobId)
 			EndPointRoots.Owner = System.Windows.Application.Current.MainWindow
@@ -1492,7 +1492,7 @@ Public Class RootPathSet
 		Finally
 			' Set that the Root Set has Changes
 			Call OnPropertyChanged("HasChanges", True, False)
-			cSPI.SPIExit(EnterExitTraceLev)
+			cSPI.MELRADEXExit(EnterExitTraceLev)
 		End Try
 	End Sub
 #End Region

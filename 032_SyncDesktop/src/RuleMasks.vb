@@ -97,7 +97,7 @@ Public Class RuleMasks
         ' Any exception is passed to DebugNotify and not rethrown, so the caller gets whatever
         ' state was reached before the failure.
         Try
-            el = cSPI.SPIEnter("RuleMasks.Initialize", LandaRia.SPIBase.EnterExitTraceLevels.spiTraceInfo)
+            el = cSPI.MELRADEXEnter("RuleMasks.Initialize", LandaRia.MELRADEXBase.EnterExitTraceLevels.spiTraceInfo)
             ProcessSubDirs = DoSubs
             If Expand Then
                 ' Expansion is attempted only when a "%" is present.
@@ -118,7 +118,7 @@ Public Class RuleMasks
                 If NumMasks > UBound(pFileMasks) Then
                     ReDim Preserve pFileMasks(0 To (NumMasks + MaskChunks))
                 End If
-                pFileMasks(NumMasks).mask = cSPI.SPI_ParseDelimitedString(MaskList, "|").Trim()
+                pFileMasks(NumMasks).mask = cSPI.MELRADEX_ParseDelimitedString(MaskList, "|").Trim()
                 pFileMasks(NumMasks).Exclude = False
                 If Left(pFileMasks(NumMasks).mask, 1) = "-" Then
                     pFileMasks(NumMasks).Exclude = True
@@ -173,7 +173,7 @@ Public Class RuleMasks
                     ReDim Preserve pDirMasks(0 To (NumDirMasks + DirChunks))
                 End If
 
-                pDirMasks(NumDirMasks).SubDirMask = cSPI.SPI_ParseDelimitedString(DirList, "|").Trim()
+                pDirMasks(NumDirMasks).SubDirMask = cSPI.MELRADEX_ParseDelimitedString(DirList, "|").Trim()
                 pDirMasks(NumDirMasks).Exclude = False
                 If Left(pDirMasks(NumDirMasks).SubDirMask, 1) = "-" Then
                     pDirMasks(NumDirMasks).Exclude = True
@@ -212,7 +212,7 @@ Public Class RuleMasks
                         If StartChar <> "\" And StartChar <> "*" And StartChar <> "?" Then
                             pDirMasks(NumDirMasks).SubDirMask = "\" & pDirMasks(NumDirMasks).SubDirMask
                         End If
-                        pDirMasks(NumDirMasks).SubDirMask = cSPI.SPI_BackslashAtEnd(pDirMasks(NumDirMasks).SubDirMask, "\")
+                        pDirMasks(NumDirMasks).SubDirMask = cSPI.MELRADEX_BackslashAtEnd(pDirMasks(NumDirMasks).SubDirMask, "\")
                         ' DirPath keeps the entered case for listing and for the parent-prefix
                         ' test. SubDirMask is the lowercase pattern used with Like.
                         pDirMasks(NumDirMasks).DirPath = pDirMasks(NumDirMasks).SubDirMask
@@ -249,7 +249,7 @@ Public Class RuleMasks
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            cSPI.SPIExit(el)
+            cSPI.MELRADEXExit(el)
         End Try
     End Sub
 
@@ -376,7 +376,7 @@ Public Class RuleMasks
     Public Function MaskIncludesSubfolder(ByVal SubfolderToTest As String) As Boolean
         Dim Count As Integer
         MaskIncludesSubfolder = False
-        SubfolderToTest = cSPI.SPI_BackslashAtEnd(SubfolderToTest, "\")
+        SubfolderToTest = cSPI.MELRADEX_BackslashAtEnd(SubfolderToTest, "\")
         For Count = 1 To NumDirMasks
             ' The last matching directory mask decides, as with file masks. With no match, or with
             ' no directory masks at all, the folder is not included.
@@ -402,7 +402,7 @@ Public Class RuleMasks
 
         ' Entry Diagnostics
         Dim el As Integer
-        el = cSPI.SPIEnter("RuleMasks.RemoveChildFolders", LandaRia.SPIBase.EnterExitTraceLevels.spiTraceInfo)
+        el = cSPI.MELRADEXEnter("RuleMasks.RemoveChildFolders", LandaRia.MELRADEXBase.EnterExitTraceLevels.spiTraceInfo)
         ' The parent is turned into a lowercase pattern with "*" appended, so any stored path
         ' beginning with it matches. For example, "\Docs\" removes "\docs\" and "\docs\old\".
         ParentFolder = cSPI.SPI_RemoveLikeCharacters(ParentFolder.ToLower) & "*"
@@ -438,7 +438,7 @@ Public Class RuleMasks
             Next
         Loop While FoundChild
 
-        cSPI.SPIExit(el)
+        cSPI.MELRADEXExit(el)
     End Sub
 
     Public Sub RemoveFolder(ByVal SubFolder As String)
@@ -464,7 +464,7 @@ Public Class RuleMasks
         Dim Found As Boolean
 
 
-        el = cSPI.SPIEnter("RuleMasks.RemoveFolder", LandaRia.SPIBase.EnterExitTraceLevels.spiTraceInfo)
+        el = cSPI.MELRADEXEnter("RuleMasks.RemoveFolder", LandaRia.MELRADEXBase.EnterExitTraceLevels.spiTraceInfo)
         SubFolder = SubFolder.ToLower
         ' Process the directory masks
         ' testing to see if any are identical to the current subdirectory
@@ -486,7 +486,7 @@ Public Class RuleMasks
             Next
         Loop While Found
 
-        cSPI.SPIExit(el)
+        cSPI.MELRADEXExit(el)
 
     End Sub
 
@@ -513,7 +513,7 @@ Public Class RuleMasks
         Dim el As Integer
 
 
-        el = cSPI.SPIEnter("RuleMasks.AddFolder", LandaRia.SPIBase.EnterExitTraceLevels.spiTraceInfo)
+        el = cSPI.MELRADEXEnter("RuleMasks.AddFolder", LandaRia.MELRADEXBase.EnterExitTraceLevels.spiTraceInfo)
         NumDirMasks += 1
         If NumDirMasks > UBound(pDirMasks) Then
             ' The new mask is placed last, so under the last-match rule it overrides any earlier
@@ -529,7 +529,7 @@ Public Class RuleMasks
             If ProcessSubDirs Then .SubDirMask &= "*"
             .Exclude = Exclude
         End With
-        cSPI.SPIExit(el)
+        cSPI.MELRADEXExit(el)
 
     End Sub
 

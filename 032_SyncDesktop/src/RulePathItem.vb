@@ -1,13 +1,13 @@
 Imports System.ComponentModel
 Imports ValriRiaLib
-Imports MELRADEXComServiceSetLib
+Imports SPIComServiceSetLib
 Imports SPIEMailLib
 Imports WelreRix
 Imports ZendaTec
 Imports QuaroTo
-Imports MELRADEXSqlLib
+Imports SPISqlLib
 Imports LandaRia
-Imports MELRADEXStdBaseWLib
+Imports SPIStdBaseWLib
 Imports ElvaVo
 Imports SyncCommonLib
 Imports SyncLicenseLib
@@ -46,7 +46,7 @@ Public Class RulePathItem : Inherits TreeObjectItem
                    ByVal RootPath As RootPathItem)
         Dim Buff As Integer
         Try
-            Buff = cMELRADEX.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name)
+            Buff = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name)
 
             FolderType = TreeObjectItem.TreeObjectType.RulePath
             Me.ParentDesktopFolder = ParentDesktopFolder
@@ -65,10 +65,10 @@ Public Class RulePathItem : Inherits TreeObjectItem
             SetOriginalValues(IsNewItem:=True, RaiseChangeEvents:=False)
 
         Catch ex As System.Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(Buff)
+            cSPI.MELRADEXExit(Buff)
         End Try
     End Sub
 #End Region
@@ -90,7 +90,7 @@ Public Class RulePathItem : Inherits TreeObjectItem
             m_RulePathsRow = RulePathRow
             m_RootPath = RootPath
             ' Unlike the other constructor, this one makes no MELRADEXEnter/MELRADEXExit call.
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(m_RulePathsRow.ToString, True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(m_RulePathsRow.ToString, True, True)
             Call SetOriginalValues(False, False)
 
         Catch ex As System.Exception
@@ -163,9 +163,9 @@ Public Class RulePathItem : Inherits TreeObjectItem
         Get
             ' An empty RootPathId gets one message. A set id without a RootPathItem gets another,
             ' and otherwise the item's name is used.
-            RootPathName = MELRADEX_Msg(6415)
+            RootPathName = SPI_Msg(6415)
             If RootPathId <> System.Guid.Empty Then
-                RootPathName = MELRADEX_Msg(1851)
+                RootPathName = SPI_Msg(1851)
                 If m_RootPath IsNot Nothing Then RootPathName = m_RootPath.ObjectName
             End If
         End Get
@@ -193,7 +193,7 @@ Public Class RulePathItem : Inherits TreeObjectItem
         Dim Context As SureSyncEntities = PassedContext
         Dim NeedSave As Boolean = False
         Try
-            Buff = cMELRADEX.MELRADEXEnter(ModuleName & ".ApplyUpdates")
+            Buff = cSPI.MELRADEXEnter(ModuleName & ".ApplyUpdates")
             ' A deleted item writes nothing and never saves.
             If IsDeleted Then Exit Try
 
@@ -227,16 +227,16 @@ Public Class RulePathItem : Inherits TreeObjectItem
             If IsNewItem AndAlso IsDeleted = False Then
                 Context.RelationRulePaths.Add(m_RulePathsRow)
                 m_RulePathsRow.AlterDate = Date.UtcNow
-                m_RulePathsRow.AlterUser = MELRADEXBaseW.UserAndMachineNames
+                m_RulePathsRow.AlterUser = SPIBaseW.UserAndMachineNames
                 NeedSave = True
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Adding: " & m_RulePathsRow.ToString, True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Adding: " & m_RulePathsRow.ToString, True, True)
             Else
                 ' For a sync endpoint, an existing rule set to Ignore is removed instead of
                 ' updated. Attach comes first because Remove needs an entity the context tracks.
                 If IsSyncEndpointObject AndAlso m_Action = SureSyncEnums.SyncActions.Ignore Then
                     Context.RelationRulePaths.Attach(m_RulePathsRow)
                     Context.RelationRulePaths.Remove(m_RulePathsRow)
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Deleting: " & m_RulePathsRow.ToString, True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Deleting: " & m_RulePathsRow.ToString, True, True)
                     IsDeleted = True
                 ElseIf HasChanges OrElse NeedSave Then
                     ' The row is attached and then marked Modified, so the whole row is written
@@ -244,9 +244,9 @@ Public Class RulePathItem : Inherits TreeObjectItem
                     Context.RelationRulePaths.Attach(m_RulePathsRow)
                     Context.Entry(m_RulePathsRow).State = EntityState.Modified
                     m_RulePathsRow.AlterDate = Date.UtcNow
-                    m_RulePathsRow.AlterUser = MELRADEXBaseW.UserAndMachineNames
+                    m_RulePathsRow.AlterUser = SPIBaseW.UserAndMachineNames
                     NeedSave = True
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Updating: " & m_RulePathsRow.ToString, True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Updating: " & m_RulePathsRow.ToString, True, True)
                 End If
             End If
 
@@ -264,7 +264,7 @@ Public Class RulePathItem : Inherits TreeObjectItem
             If PassedContext Is Nothing AndAlso Context IsNot Nothing Then
                 Context.Dispose() : Context = Nothing
             End If
-            cMELRADEX.MELRADEXExit(Buff)
+            cSPI.MELRADEXExit(Buff)
         End Try
     End Sub
 
@@ -313,7 +313,7 @@ Public Class RulePathItem : Inherits TreeObjectItem
         Dim Buff As Integer
 
         Try
-            Buff = cMELRADEX.MELRADEXEnter(ModuleName & ".DeleteItem")
+            Buff = cSPI.MELRADEXEnter(ModuleName & ".DeleteItem")
             ' A new item has no row yet, and a deleted one is already gone. Both are only marked
             ' deleted.
             If IsNewItem OrElse IsDeleted Then
@@ -337,7 +337,7 @@ Public Class RulePathItem : Inherits TreeObjectItem
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(Buff)
+            cSPI.MELRADEXExit(Buff)
         End Try
 
         ' FuncRet is never set, so the result is always False.
@@ -348,7 +348,7 @@ Public Class RulePathItem : Inherits TreeObjectItem
         Dim Buff As Integer
         Try
 
-            Buff = cMELRADEX.MELRADEXEnter(ModuleName & ".CloneAndDeleteItem")
+            Buff = cSPI.MELRADEXEnter(ModuleName & ".CloneAndDeleteItem")
 
             ' The clone is taken before the row is deleted. Marking it new makes the next
             ' ApplyUpdates insert it, so a key field such as RuleNumber can take a new value. If
@@ -362,7 +362,7 @@ Public Class RulePathItem : Inherits TreeObjectItem
         Catch ex As System.Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cMELRADEX.MELRADEXExit(Buff)
+            cSPI.MELRADEXExit(Buff)
         End Try
     End Sub
 
@@ -373,7 +373,7 @@ Public Class RulePathItem : Inherits TreeObjectItem
     Protected Overrides Sub SetOriginalValues(Optional ByVal IsNewItem As Boolean = False, Optional ByVal RaiseChangeEvents As Boolean = False)
         Dim Buff As Integer
         Try
-            Buff = cMELRADEX.MELRADEXEnter(ModuleName & ".SetOriginalValues")
+            Buff = cSPI.MELRADEXEnter(ModuleName & ".SetOriginalValues")
 
             'Clear out the item
             m_OriginalHash.Clear()
@@ -393,7 +393,7 @@ Public Class RulePathItem : Inherits TreeObjectItem
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(Buff)
+            cSPI.MELRADEXExit(Buff)
         End Try
     End Sub
 
@@ -409,7 +409,7 @@ Public Class RulePathItem : Inherits TreeObjectItem
                                   ByVal IsDestination As Boolean)
         Dim Buff As Integer
         Try
-            Buff = cMELRADEX.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name)
+            Buff = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name)
 
             Me._IsNewItem = True
             m_RulePathsRow = New RelationRulePath
@@ -419,7 +419,7 @@ Public Class RulePathItem : Inherits TreeObjectItem
                 .Flags = 0
                 If IsDestination Then .Flags = .Flags Or 1
                 .AlterDate = Date.UtcNow
-                .AlterUser = MELRADEXBaseW.UserAndMachineNames
+                .AlterUser = SPIBaseW.UserAndMachineNames
                 .RelationId = RelationId
                 .RootPathId = RootPathId
                 .RuleNumber = RuleNumber
@@ -429,7 +429,7 @@ Public Class RulePathItem : Inherits TreeObjectItem
             g_WPFThemes.DebugNotify(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(Buff)
+            cSPI.MELRADEXExit(Buff)
         End Try
     End Sub
 #End Region

@@ -1,5 +1,5 @@
 Imports System.Collections.ObjectModel
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports ZendaTec
 Imports SyncSQLDBLib
 Imports WelreRix
@@ -33,7 +33,7 @@ Public Class RuleSet
 
   Try
    ' m_ParentJob is not set yet at this point, so this timer label is always the plain "RuleSet".
-   TimerKey = cSPI.SPIEnter($"{ModuleName}.New (Create)")
+   TimerKey = cSPI.MELRADEXEnter($"{ModuleName}.New (Create)")
 
    FolderType = TreeObjectType.RuleSet
    ParentFolder = ParentJob
@@ -53,7 +53,7 @@ Public Class RuleSet
   Catch ex As Exception
    g_WPFThemes.DebugNotify(ex)
   Finally
-   cSPI.SPIExit(TimerKey)
+   cSPI.MELRADEXExit(TimerKey)
   End Try
 
  End Sub
@@ -83,7 +83,7 @@ Public Class RuleSet
   Dim RulesLoadedCount As Integer
 
   Try
-   TimerKey = cSPI.SPIEnter($"{ModuleName}.LoadRules")
+   TimerKey = cSPI.MELRADEXEnter($"{ModuleName}.LoadRules")
 
    RulesCount = m_Rules.Count
    RulesLoadedCount = 0
@@ -141,7 +141,7 @@ Public Class RuleSet
    g_WPFThemes.DebugNotify(ex)
    Throw
   Finally
-   cSPI.SPIExit(TimerKey)
+   cSPI.MELRADEXExit(TimerKey)
   End Try
 
  End Sub
@@ -181,7 +181,7 @@ Public Class RuleSet
   Dim DeletedRules As List(Of DesktopRuleItem)
 
   Try
-   TimerKey = cSPI.SPIEnter($"{ModuleName}.ApplyUpdates")
+   TimerKey = cSPI.MELRADEXEnter($"{ModuleName}.ApplyUpdates")
 
    ' With a caller's context, DbUpdateCompleted is not run here, so the caller must call it after
    ' its own commit.
@@ -224,7 +224,7 @@ Public Class RuleSet
    g_WPFThemes.DebugNotify(ex)
    Throw
   Finally
-   cSPI.SPIExit(TimerKey)
+   cSPI.MELRADEXExit(TimerKey)
   End Try
 
  End Sub
@@ -266,7 +266,7 @@ Public Class RuleSet
   Dim TimerKey As Integer
 
   Try
-   TimerKey = cSPI.SPIEnter($"{ModuleName}.AddRootPath")
+   TimerKey = cSPI.MELRADEXEnter($"{ModuleName}.AddRootPath")
    For Each RuleItem As DesktopRuleItem In m_Rules
     RuleItem.AddNewRulePath(RootPath)
    Next
@@ -274,7 +274,7 @@ Public Class RuleSet
    g_WPFThemes.DebugNotify(ex)
    Throw
   Finally
-   cSPI.SPIExit(TimerKey)
+   cSPI.MELRADEXExit(TimerKey)
   End Try
 
  End Sub
@@ -283,7 +283,7 @@ Public Class RuleSet
   Dim TimerKey As Integer
 
   Try
-   TimerKey = cSPI.SPIEnter($"{ModuleName}.DeleteRootPath")
+   TimerKey = cSPI.MELRADEXEnter($"{ModuleName}.DeleteRootPath")
    For Each RuleItem As DesktopRuleItem In m_Rules
     RuleItem.DeleteRulePath(RootPath)
    Next
@@ -291,7 +291,7 @@ Public Class RuleSet
    g_WPFThemes.DebugNotify(ex)
    Throw
   Finally
-   cSPI.SPIExit(TimerKey)
+   cSPI.MELRADEXExit(TimerKey)
   End Try
 
  End Sub
@@ -301,7 +301,7 @@ Public Class RuleSet
   Dim NewRule As DesktopRuleItem
 
   Try
-   TimerKey = cSPI.SPIEnter($"{ModuleName}.CreateDefaultSQLRule")
+   TimerKey = cSPI.MELRADEXEnter($"{ModuleName}.CreateDefaultSQLRule")
 
    ' The default SQL rule is always rule 1 with no archive paths, holding the source root path and
    ' then the destination root path.
@@ -314,7 +314,7 @@ Public Class RuleSet
    g_WPFThemes.DebugNotify(ex)
    Throw
   Finally
-   cSPI.SPIExit(TimerKey)
+   cSPI.MELRADEXExit(TimerKey)
   End Try
 
  End Sub
@@ -345,7 +345,7 @@ Public Class RuleSet
   Dim NewRule As DesktopRuleItem = Nothing
 
   Try
-   TimerKey = cSPI.SPIEnter($"{ModuleName}.GetNewRuleItem")
+   TimerKey = cSPI.MELRADEXEnter($"{ModuleName}.GetNewRuleItem")
 
    With CType(ParentFolder, DesktopJobItem)
     If CopyFromRow Is Nothing Then
@@ -358,7 +358,7 @@ Public Class RuleSet
    ' On failure this returns Nothing, and callers must check for it.
    g_WPFThemes.DebugNotify(ex)
   Finally
-   cSPI.SPIExit(TimerKey)
+   cSPI.MELRADEXExit(TimerKey)
   End Try
 
   Return NewRule
@@ -370,7 +370,7 @@ Public Class RuleSet
   Dim WizResult As Boolean?
 
   Try
-   TimerKey = cSPI.SPIEnter($"{ModuleName}.CreateNewRule")
+   TimerKey = cSPI.MELRADEXEnter($"{ModuleName}.CreateNewRule")
    Dim ParentJob As DesktopJobItem = CType(ParentFolder, DesktopJobItem)
 
    NewRuleItem = GetNewRuleItem(NewRuleNum, True)
@@ -385,7 +385,7 @@ Public Class RuleSet
   Catch ex As Exception
    g_WPFThemes.DebugNotify(ex)
   Finally
-   cSPI.SPIExit(TimerKey)
+   cSPI.MELRADEXExit(TimerKey)
   End Try
 
  End Sub
@@ -394,7 +394,7 @@ Public Class RuleSet
   Dim TimerKey As Integer
 
   Try
-   TimerKey = cSPI.SPIEnter($"{ModuleName}.AddRuleItem")
+   TimerKey = cSPI.MELRADEXEnter($"{ModuleName}.AddRuleItem")
 
    ' A rule number of 0 means append: it becomes the last rule number plus 1, or 1 for an empty
    ' list.
@@ -445,7 +445,7 @@ Public Class RuleSet
    g_WPFThemes.DebugNotify(ex)
    Throw
   Finally
-   cSPI.SPIExit(TimerKey)
+   cSPI.MELRADEXExit(TimerKey)
   End Try
 
  End Sub
@@ -455,7 +455,7 @@ Public Class RuleSet
   Dim NewRuleNum As Integer
 
   Try
-   TimerKey = cSPI.SPIEnter($"{ModuleName}.DeleteRuleItem")
+   TimerKey = cSPI.MELRADEXEnter($"{ModuleName}.DeleteRuleItem")
    If Not g_WPFThemes.DisplayConfirm(String.Format(SPI_Msg(6039), RuleItemToDelete.RuleName)) Then Exit Sub
 
    m_Rules.Remove(RuleItemToDelete)
@@ -478,7 +478,7 @@ Public Class RuleSet
    g_WPFThemes.DebugNotify(ex)
    Throw
   Finally
-   cSPI.SPIExit(TimerKey)
+   cSPI.MELRADEXExit(TimerKey)
   End Try
 
  End Sub

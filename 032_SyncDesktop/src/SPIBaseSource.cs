@@ -11,48 +11,48 @@ using GalbeTec;
 using SyncCommonLib;
 using System.Linq;
 
-internal static class SPIBaseSource
+internal static class MELRADEXBaseSource
 {
   private static readonly object m_LockTextResourceMgr = new object();
 
 
-  private static LandaRia.SPIBase _cSPI = null;
-  internal static LandaRia.SPIBase cSPI
+  private static LandaRia.MELRADEXBase _cMELRADEX = null;
+  internal static LandaRia.MELRADEXBase cMELRADEX
   {
     get {
-      if (_cSPI == null) {
+      if (_cMELRADEX == null) {
         try {
           // Built on first access. A product id of Undefined is passed here, so product-specific
           // behaviour depends on what later code sets.
-          _cSPI = new LandaRia.SPIBase("SPI", SPIBase.ProductIds.Undefined, SPI_ProductVersion(), SPI_AssemblyFileVersion(), false, SPIBase.SPIProgramIds.Undefined);
+          _cMELRADEX = new LandaRia.MELRADEXBase("SPI", MELRADEXBase.ProductIds.Undefined, MELRADEX_ProductVersion(), MELRADEX_AssemblyFileVersion(), false, MELRADEXBase.MELRADEXProgramIds.Undefined);
         }
         catch {
           throw;
         }
       }
 
-      return _cSPI;
+      return _cMELRADEX;
     }
 
     set {
       // A null value resets the holder, and the first non-null value is accepted. After that, any
       // different instance is logged and ignored, so the first instance always wins.
-      if (value == null || _cSPI == null) {
-        _cSPI = value;
-      } else if (value != _cSPI) {
-        _cSPI.cSPILog.InsertMsg($"Attempt to change instance of {nameof(SPIBase)} from Instance={_cSPI.InstanceId.ToString()} to {value.InstanceId.ToString()} ignored. "
-          + Environment.NewLine + SPIBase.StackTrace(), true, true);
+      if (value == null || _cMELRADEX == null) {
+        _cMELRADEX = value;
+      } else if (value != _cMELRADEX) {
+        _cMELRADEX.cMELRADEXLog.InsertMsg($"Attempt to change instance of {nameof(SPIBase)} from Instance={_cSPI.InstanceId.ToString()} to {value.InstanceId.ToString()} ignored. "
+          + Environment.NewLine + MELRADEXBase.StackTrace(), true, true);
       }
     }
   }
 
-  internal static bool IsSPICommonInitialized {
+  internal static bool IsMELRADEXCommonInitialized {
     get {
-      return (_cSPI != null);
+      return (_cMELRADEX != null);
     }
   }
 
-  private static bool m_SPI_MsgEnabled = true;
+  private static bool m_MELRADEX_MsgEnabled = true;
   private static readonly System.Globalization.CultureInfo m_EnglishCultureInfo = new System.Globalization.CultureInfo("en-US");
 
   private static string _AppPath;
@@ -60,21 +60,21 @@ internal static class SPIBaseSource
     get {
       // Cached only once non-blank. A blank result is looked up again on the next read.
       if (string.IsNullOrWhiteSpace(_AppPath)) {
-        _AppPath = cSPI.SPI_GetAppPath();
+        _AppPath = cMELRADEX.MELRADEX_GetAppPath();
         // In debug mode the path is replaced by a fixed install folder for the listed product ids.
         // Other ids keep the SPI_GetAppPath value.
-        if (cSPI.DebugMode) {  //getting meta paths to get text files for debugging
-          switch (cSPI.SPI_ProductId) {
-            case SPIBase.ProductIds.SyncDesktop:
-            case SPIBase.ProductIds.SyncComputerMFT:
-            case SPIBase.ProductIds.SyncServerMFT:
+        if (cMELRADEX.DebugMode) {  //getting meta paths to get text files for debugging
+          switch (cMELRADEX.MELRADEX_ProductId) {
+            case MELRADEXBase.ProductIds.SyncDesktop:
+            case MELRADEXBase.ProductIds.SyncComputerMFT:
+            case MELRADEXBase.ProductIds.SyncServerMFT:
               _AppPath = @"C:\Program Files (x86)\BravaDor\SureSync MFT\"; //ok if missing
               break;
-            case SPIBase.ProductIds.SyncServer:
-            case SPIBase.ProductIds.SyncRegistry:
-            case SPIBase.ProductIds.SyncServiceX:
-            case SPIBase.ProductIds.IISService:
-            case SPIBase.ProductIds.SyncServer_LicenseUploadTool:
+            case MELRADEXBase.ProductIds.SyncServer:
+            case MELRADEXBase.ProductIds.SyncRegistry:
+            case MELRADEXBase.ProductIds.SyncServiceX:
+            case MELRADEXBase.ProductIds.IISService:
+            case MELRADEXBase.ProductIds.SyncServer_LicenseUploadTool:
               _AppPath = @"C:\Program Files (x86)\BravaDor\SureSync 9\";
               break;
           }
@@ -87,23 +87,23 @@ internal static class SPIBaseSource
 
 
 
-  internal static bool SPI_MsgEnabled {
+  internal static bool MELRADEX_MsgEnabled {
     get {
       // Reading this can switch messages off for good when no resource manager was found. A later
       // set to true is overridden on the next read.
       if (TextResourceMgr(false) == null) { 
-        m_SPI_MsgEnabled = false;
+        m_MELRADEX_MsgEnabled = false;
       }
 
-      return m_SPI_MsgEnabled;
+      return m_MELRADEX_MsgEnabled;
     }
 
     set {
-      m_SPI_MsgEnabled = value;
+      m_MELRADEX_MsgEnabled = value;
     }
   }
 
-  internal static string SPI_Msg(string Key)
+  internal static string MELRADEX_Msg(string Key)
   {
     string result = null;
     try {
@@ -120,27 +120,27 @@ internal static class SPIBaseSource
         // Only non-English UI cultures compare against the en-US text. Any difference is logged so
         // missing translations show up.
         if (!System.Globalization.CultureInfo.CurrentUICulture.Name.StartsWith("en-")) {
-          if (IsSPICommonInitialized && cSPI.cSPILog.LogIsActive) {
+          if (IsMELRADEXCommonInitialized && cMELRADEX.cMELRADEXLog.LogIsActive) {
             var EnglishResult = localTextResourceMgr.GetString(Key, m_EnglishCultureInfo);
             if (EnglishResult != result) {  //log any misses for debugging
-              _cSPI.cSPILog.InsertMsg("SPI_Msg " + Key + "=" + EnglishResult.ToString(), true, true);
+              _cMELRADEX.cMELRADEXLog.InsertMsg("SPI_Msg " + Key + "=" + EnglishResult.ToString(), true, true);
             }
           }
         }
       }
     }
     catch (MissingManifestResourceException Exception) {
-      if (IsSPICommonInitialized) {
-        SPI_AssertErrAttach(Exception);
+      if (IsMELRADEXCommonInitialized) {
+        MELRADEX_AssertErrAttach(Exception);
       }
 
       // A missing resource set turns messages off for the rest of the run.
-      SPI_MsgEnabled = false;
+      MELRADEX_MsgEnabled = false;
       result = "Undefined Msg: " + Key;
     }
     catch (Exception Exception) {
-      if (IsSPICommonInitialized) {
-        SPI_AssertErrAttach(Exception);
+      if (IsMELRADEXCommonInitialized) {
+        MELRADEX_AssertErrAttach(Exception);
       }
 
       result = "Undefined Msg: " + Key;
@@ -150,7 +150,7 @@ internal static class SPIBaseSource
 
   }
 
-  internal static string SPI_Msg(string Key, System.Globalization.CultureInfo CultureInfo)
+  internal static string MELRADEX_Msg(string Key, System.Globalization.CultureInfo CultureInfo)
   {
     string result = null;
     try {
@@ -163,26 +163,26 @@ internal static class SPIBaseSource
         result = "Undefined Msg: " + Key;
       } else {
         if (!System.Globalization.CultureInfo.CurrentUICulture.Name.StartsWith("en-")) {
-          if (IsSPICommonInitialized && cSPI.cSPILog.LogIsActive) {
+          if (IsMELRADEXCommonInitialized && cMELRADEX.cMELRADEXLog.LogIsActive) {
             var EnglishResult = localTextResourceMgr.GetString(Key, m_EnglishCultureInfo);
             if (EnglishResult != result) {  //log any misses for debugging
-              _cSPI.cSPILog.InsertMsg("SPI_Msg " + Key + "=" + EnglishResult.ToString(), true, true);
+              _cMELRADEX.cMELRADEXLog.InsertMsg("SPI_Msg " + Key + "=" + EnglishResult.ToString(), true, true);
             }
           }
         }
       }
     }
     catch (MissingManifestResourceException Exception) {
-      if (IsSPICommonInitialized) {
-        SPI_AssertErrAttach(Exception);
+      if (IsMELRADEXCommonInitialized) {
+        MELRADEX_AssertErrAttach(Exception);
       }
 
-      SPI_MsgEnabled = false;
+      MELRADEX_MsgEnabled = false;
       result = "Undefined Msg: " + Key;
     }
     catch (Exception Exception) {
-      if (IsSPICommonInitialized) {
-        SPI_AssertErrAttach(Exception);
+      if (IsMELRADEXCommonInitialized) {
+        MELRADEX_AssertErrAttach(Exception);
       }
 
       result = "Undefined Msg: " + Key;
@@ -193,7 +193,7 @@ internal static class SPIBaseSource
   }
 
   //used from older programs, changing to the newer Key version
-  internal static string SPI_Msg(int MsgNumber, params string[] Inserts)
+  internal static string MELRADEX_Msg(int MsgNumber, params string[] Inserts)
   {
     string LogMsg = "";
     string result = "";
@@ -207,7 +207,7 @@ internal static class SPIBaseSource
         result = "Undefined Msg: " + MsgNumber.ToString();
       } else {
         if (!System.Globalization.CultureInfo.CurrentUICulture.Name.StartsWith("en-")) {
-          if (IsSPICommonInitialized && cSPI.cSPILog.LogIsActive) {
+          if (IsMELRADEXCommonInitialized && cMELRADEX.cMELRADEXLog.LogIsActive) {
             LogMsg = localTextResourceMgr.GetString(MsgNumber.ToString(), m_EnglishCultureInfo);
           }
         }
@@ -259,16 +259,16 @@ internal static class SPIBaseSource
       }
     }
     catch (MissingManifestResourceException Exception) {
-      if (IsSPICommonInitialized) {
-        SPI_AssertErrAttach(Exception);
+      if (IsMELRADEXCommonInitialized) {
+        MELRADEX_AssertErrAttach(Exception);
       }
 
-      SPI_MsgEnabled = false;
+      MELRADEX_MsgEnabled = false;
       result = "Undefined Msg: " + MsgNumber.ToString();
     }
     catch (Exception Exception) {
-      if (IsSPICommonInitialized) {
-        SPI_AssertErrAttach(Exception);
+      if (IsMELRADEXCommonInitialized) {
+        MELRADEX_AssertErrAttach(Exception);
       }
 
       result = "Undefined Msg: " + MsgNumber.ToString();
@@ -276,8 +276,8 @@ internal static class SPIBaseSource
     finally {
       // The English copy is logged after both the normal and the FormatException path.
       if (!string.IsNullOrWhiteSpace(LogMsg)) {
-        if (IsSPICommonInitialized && cSPI.cSPILog.LogIsActive) {
-          _cSPI.cSPILog.InsertMsg(LogMsg, true, true);
+        if (IsMELRADEXCommonInitialized && cMELRADEX.cMELRADEXLog.LogIsActive) {
+          _cMELRADEX.cMELRADEXLog.InsertMsg(LogMsg, true, true);
         }
       }
     }
@@ -316,17 +316,17 @@ internal static class SPIBaseSource
     }
 
     if (m_TextResourceMgr == null) {
-      SPI_MsgEnabled = false;
+      MELRADEX_MsgEnabled = false;
     } else {
       // m_MsgInit is already true here, so the nested TextResourceMgr call returns the cached
       // manager instead of searching again.
-      SPI_Msg("xlxll");  //first message will break, lets just let it go
+      MELRADEX_Msg("xlxll");  //first message will break, lets just let it go
     }
 
     return m_TextResourceMgr;
   }
 
-  internal static bool SPI_MsgToken(ulong Token, bool RaiseError=true)
+  internal static bool MELRADEX_MsgToken(ulong Token, bool RaiseError=true)
   {
     byte[] PublicKeyToken = Assembly.GetExecutingAssembly().GetName().GetPublicKeyToken();
     ulong Value = 0;
@@ -347,7 +347,7 @@ internal static class SPIBaseSource
     }
   }
 
-  internal static string SPI_ProductVersion()
+  internal static string MELRADEX_ProductVersion()
   {
     try {
       string version = System.Diagnostics.FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetCallingAssembly().Location).ProductVersion;
@@ -360,33 +360,33 @@ internal static class SPIBaseSource
       return version;
     }
     catch (Exception Exception) {
-      _cSPI?.SPI_ErrAttach(0, "", false, -1, false,SPIBase.EventSeverity.Undefined, SPIBase.EventCategory.Undefined, Exception);
+      _cMELRADEX?.MELRADEX_ErrAttach(0, "", false, -1, false,MELRADEXBase.EventSeverity.Undefined, MELRADEXBase.EventCategory.Undefined, Exception);
     }
 
     // Reached only after an exception. Nothing is logged until cSPI exists.
     return "(Unknown)";
   }
 
-  internal static string SPI_AssemblyFileVersion()
+  internal static string MELRADEX_AssemblyFileVersion()
   {
     try {
       return System.Diagnostics.FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly().Location).FileVersion;
     }
     catch (Exception Exception) {
-      _cSPI?.SPI_ErrAttach(0, "", false, -1, false,SPIBase.EventSeverity.Undefined, SPIBase.EventCategory.Undefined, Exception);
+      _cMELRADEX?.MELRADEX_ErrAttach(0, "", false, -1, false,MELRADEXBase.EventSeverity.Undefined, MELRADEXBase.EventCategory.Undefined, Exception);
     }
 
     return "";
   }
 
-  internal static LandaRia.SPIException SPI_AssertErrAttach(Exception Exception, string Desc="", string Suffix="")
+  internal static LandaRia.MELRADEXException MELRADEX_AssertErrAttach(Exception Exception, string Desc="", string Suffix="")
   {
-    SPIBaseSource.cSPI.SPI_ErrAttach(0, Desc, false, -1, false,SPIBase.EventSeverity.Undefined, SPIBase.EventCategory.Undefined, Exception, Suffix);
+    MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrAttach(0, Desc, false, -1, false,MELRADEXBase.EventSeverity.Undefined, MELRADEXBase.EventCategory.Undefined, Exception, Suffix);
 
-    SPIException cSPIException = SPIBaseSource.cSPI.SPI_ThreadException;
+    MELRADEXException cSPIException = MELRADEXBaseSource.cMELRADEX.MELRADEX_ThreadException;
     // All threads' buffered log lines are flushed only for Error severity or higher.
-    if (cSPIException.EventSeverity >= SPIBase.EventSeverity.Error) {
-      cSPI.cSPILog.FlushBufferedLinesAllThreads();
+    if (cSPIException.EventSeverity >= MELRADEXBase.EventSeverity.Error) {
+      cMELRADEX.cMELRADEXLog.FlushBufferedLinesAllThreads();
     }
 
     return cSPIException;

@@ -26,7 +26,7 @@ Public Class SQLBackupFiles
             ' DataContext must hold a SQLRestoreItem; another type fails the implicit cast and
             ' Nothing fails on the next line.
             Dim sqlBackupInfo As SQLRestoreItem = Me.DataContext
-            Dim pServerItem As SPIServerItem = Nothing
+            Dim pServerItem As MELRADEXServerItem = Nothing
 
             pServerItem = ServerSet.Item(sqlBackupInfo.ServerId)
             If (dlg.GetFolder(sqlBackupInfo.AgentId, sqlBackupInfo.ServerId, pServerItem.AgentReg1, pServerItem.AgentReg2,

@@ -18,7 +18,7 @@ Partial Public Class SQLDestinationControl
         .Owner = Application.Current.MainWindow
       }
       Dim RPI As RootPathItem = DirectCast(Me.DataContext, DesktopJobItem).DestSQLRootPath
-      Dim SI As QuaroTo.SPIServerItem = Globals.ServerSet.Item(RPI.ServerId)
+      Dim SI As QuaroTo.MELRADEXServerItem = Globals.ServerSet.Item(RPI.ServerId)
       Dim OrigServerId As Integer = RPI.ServerId
       Dim OrigAgentId As Integer = RPI.AgentId
       If Not BrowseForm.GetFolder(RPI, False) Then Return     ' Get the folder from cloud or local machine
@@ -36,7 +36,7 @@ Partial Public Class SQLDestinationControl
     Catch ex As Exception
       g_WPFThemes.DebugNotify(ex, Me)
     Finally
-      cSPI.SPIExit(CurEnter)
+      cSPI.MELRADEXExit(CurEnter)
     End Try
   End Sub
 
@@ -48,7 +48,7 @@ Partial Public Class SQLDestinationControl
       Dim RPI As RootPathItem = DirectCast(Me.DataContext, DesktopJobItem).DestSQLRootPath
       Dim SqlPassword As String = ""
       Dim SqlUserName As String = ""
-      Dim sqlServerItem As QuaroTo.SPIServerItem = Nothing
+      Dim sqlServerItem As QuaroTo.MELRADEXServerItem = Nothing
       sqlServerItem = Globals.ServerSet.Item(RPI.ServerId)
       If BrowseForm.GetSqlServer(sqlServerItem.AgentReg1,
                                  sqlServerItem.AgentReg2,

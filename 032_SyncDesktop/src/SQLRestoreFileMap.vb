@@ -1,4 +1,4 @@
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports ZendaTec
 Imports SyncSQLDBLib
 
@@ -22,13 +22,13 @@ Public Class SQLRestoreFileMap
     Public Sub New()
         Dim EnterLevel As Integer
         Try
-            EnterLevel = cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name)
+            EnterLevel = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name)
             Me.MustRaiseParentHasChanges = True
         Catch ex As Exception
             SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPIExit(EnterLevel)
+            cSPI.MELRADEXExit(EnterLevel)
         End Try
     End Sub
 
@@ -181,12 +181,12 @@ Public Class SQLRestoreFileMap
         Dim EnterLevel As Integer
 
         Try
-            EnterLevel = cSPI.SPIEnter("SetOriginalValues")
+            EnterLevel = cSPI.MELRADEXEnter("SetOriginalValues")
 
         Catch ex As Exception
             Throw
         Finally
-            cSPI.SPIExit(EnterLevel)
+            cSPI.MELRADEXExit(EnterLevel)
         End Try
 
     End Sub

@@ -6,10 +6,10 @@ Imports System.Threading.Thread
 Imports System.Windows
 Imports SPIComServiceSetLib
 Imports LandaRia
-Imports LandaRia.SPIException
+Imports LandaRia.MELRADEXException
 Imports SPIStdBaseWLib.MachineName
-Imports LandaRia.SPIBase
-Imports ElvaVo.SPIEnums
+Imports LandaRia.MELRADEXBase
+Imports ElvaVo.MELRADEXEnums
 Imports ZendaTec
 Imports SyncSQLDBLib
 Imports SPISqlLib
@@ -43,16 +43,16 @@ Public Class SQLRestoreItem
 	Private m_SqlUserName As String = ""
 	Private m_SqlPassword As String = ""
 	Private m_SqlAuthorizationType As SQL_DBAuthenticationCodes = SQL_DBAuthenticationCodes.PassThrough
-	Private m_SqlServerDbs As New ObservableCollection(Of SPISqlDatabase)
+	Private m_SqlServerDbs As New ObservableCollection(Of MELRADEXSqlDatabase)
 	Private m_SQLBackupType As SQL_BackupTypes = Nothing
 	Private m_VerifySqlBackupBeforeRestore As Boolean = False
 	Private m_RestoreRecoveryState As SQL_RecoveryStates = SQL_RecoveryStates.NoRecovery
-	Private m_SqlBackupFiles As New ObservableCollection(Of SPISqlBackupFile)
-	Private m_FilesToRestore As New ObservableCollection(Of SPISqlBackupFile)
+	Private m_SqlBackupFiles As New ObservableCollection(Of MELRADEXSqlBackupFile)
+	Private m_FilesToRestore As New ObservableCollection(Of MELRADEXSqlBackupFile)
 #End Region
 
 	Private WithEvents m_ProgressTimer As System.Timers.Timer
-	Private m_RestoreServerItem As QuaroTo.SPIServerItem = Nothing
+	Private m_RestoreServerItem As QuaroTo.MELRADEXServerItem = Nothing
 
 	''' <summary>
 	''' Allow an abort
@@ -72,7 +72,7 @@ Public Class SQLRestoreItem
 		Dim TraceToken As Integer
 		Try
 			'Goes first in routine
-			TraceToken = cSPI.SPIEnter(ModuleName & "." & MethodBase.GetCurrentMethod.Name, EnterExitTraceLevels.Top)
+			TraceToken = cSPI.MELRADEXEnter(ModuleName & "." & MethodBase.GetCurrentMethod.Name, EnterExitTraceLevels.Top)
 
 			FolderType = TreeObjectType.SqlRestore
 			IsSqlProtectionObject = True
@@ -91,7 +91,7 @@ Public Class SQLRestoreItem
 			g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 
 		Finally
-			cSPI.SPIExit(TraceToken)
+			cSPI.MELRADEXExit(TraceToken)
 		End Try
 
 	End Sub
@@ -105,7 +105,7 @@ Public Class SQLRestoreItem
 		End Get
 	End Property
 
-	Public ReadOnly Property FilesToRestore As ObservableCollection(Of SPISqlBackupFile)
+	Public ReadOnly Property FilesToRestore As ObservableCollection(Of MELRADEXSqlBackupFile)
 		Get
 			Return m_FilesToRestore
 		End Get
@@ -135,13 +135,13 @@ Public Class SQLRestoreItem
 	''' <summary>Should SQL restore the database.</summary>
 	Public Property SqlWillRestore As Boolean = True
 
-	Private m_SelectedDataBase As SPISqlDatabase = Nothing
+	Private m_SelectedDataBase As MELRADEXSqlDatabase = Nothing
 	''' <summary>Database selected by user, from list of SPISqlDatabase from selected server.</summary>
-	Public Property SelectedDatabase As SPISqlDatabase
+	Public Property SelectedDatabase As MELRADEXSqlDatabase
 		Get
 			Return m_SelectedDataBase
 		End Get
-		Set(value As SPISqlDatabase)
+		Set(value As MELRADEXSqlDatabase)
 			m_SelectedDataBase = value
 			Me.OnPropertyChanged(NameOf(SelectedDatabase), True, False)
 		End Set
@@ -185,12 +185,12 @@ Public Class SQLRestoreItem
 	End Property
 
 	''' <summary>Collection of database names found on SQL server (once validated).</summary>
-	Public ReadOnly Property SqlServerDbs As ObservableCollection(Of SPISqlDatabase)
+	Public ReadOnly Property SqlServerDbs As ObservableCollection(Of MELRADEXSqlDatabase)
 		Get
 			Return m_SqlServerDbs
 		End Get
 	End Property
-	Public ReadOnly Property SqlBackupFiles As ObservableCollection(Of SPISqlBackupFile)
+	Public ReadOnly Property SqlBackupFiles As ObservableCollection(Of MELRADEXSqlBackupFile)
 		Get
 			Return m_SqlBackupFiles
 		End Get
@@ -505,7 +505,7 @@ Public Class SQLRestoreItem
 		Dim TraceToken As Integer
 		Try
 			'Goes first in routine
-			TraceToken = cSPI.SPIEnter(ModuleName & "." & NameOf(SetOriginalValues), EnterExitTraceLevels.Top)
+			TraceToken = cSPI.MELRADEXEnter(ModuleName & "." & NameOf(SetOriginalValues), EnterExitTraceLevels.Top)
 
 			If Not ServerSet.LocalServer Is Nothing Then
 				m_ServerId = ServerSet.LocalServer.ServerId
@@ -513,7 +513,7 @@ Public Class SQLRestoreItem
 		Catch
 			Throw
 		Finally
-			cSPI.SPIExit(TraceToken)
+			cSPI.MELRADEXExit(TraceToken)
 		End Try
 	End Sub
 
@@ -537,7 +537,7 @@ Public Class SQLRestoreItem
 		Try
 
 			'Goes first in routine
-			TraceToken = cSPI.SPIEnter(ModuleName & "." & NameOf(ValidateProperty), EnterExitTraceLevels.Top)
+			TraceToken = cSPI.MELRADEXEnter(ModuleName & "." & NameOf(ValidateProperty), EnterExitTraceLevels.Top)
 
 			Select Case PropName
 				Case NameOf(SqlServerName)
@@ -655,7 +655,7 @@ Public Class SQLRestoreItem
 		Catch
 			Throw
 		Finally
-			cSPI.SPIExit(TraceToken)
+			cSPI.MELRADEXExit(TraceToken)
 		End Try
 	End Sub
 
@@ -664,7 +664,7 @@ Public Class SQLRestoreItem
 		Dim SkipAhead As Boolean = False
 		Dim WizardControl As Object = Nothing
 		Try
-			TraceToken = cSPI.SPIEnter(ModuleName & "." & NameOf(RunWizard), EnterExitTraceLevels.Top)
+			TraceToken = cSPI.MELRADEXEnter(ModuleName & "." & NameOf(RunWizard), EnterExitTraceLevels.Top)
 
 			' The loop repeats only when the selected tab is skipped in recovery mode. It then
 			' applies NextOperation again, so the skipped tab is stepped over.
@@ -797,9 +797,9 @@ Public Class SQLRestoreItem
 
 			Loop While SkipAhead
 		Catch ex As Exception
-			g_WPFThemes.DisplayAlert(SPI_ExceptionMessage(ex), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
+			g_WPFThemes.DisplayAlert(MELRADEX_ExceptionMessage(ex), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
 		Finally
-			cSPI.SPIExit(TraceToken)
+			cSPI.MELRADEXExit(TraceToken)
 		End Try
 		Return WizardControl
 	End Function
@@ -808,7 +808,7 @@ Public Class SQLRestoreItem
 		Dim TraceToken As Integer
 		Try
 			'Goes first in routine
-			TraceToken = cSPI.SPIEnter(ModuleName & "." & NameOf(ValidateInput), EnterExitTraceLevels.Top)
+			TraceToken = cSPI.MELRADEXEnter(ModuleName & "." & NameOf(ValidateInput), EnterExitTraceLevels.Top)
 
 			If UITabType = UIPropertyTabs.All OrElse UITabType = UIPropertyTabs.SQLServer Then
 				ValidateProperty(NameOf(SqlServerName))
@@ -845,7 +845,7 @@ Public Class SQLRestoreItem
 			g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 			Throw
 		Finally
-			cSPI.SPIExit(TraceToken)
+			cSPI.MELRADEXExit(TraceToken)
 		End Try
 	End Sub
 
@@ -877,7 +877,7 @@ Public Class SQLRestoreItem
 		Dim TraceToken As Integer
 		Try
 			'Goes first in routine
-			TraceToken = cSPI.SPIEnter(ModuleName & "." & NameOf(EnumerateSQLServerDbs), EnterExitTraceLevels.Top)
+			TraceToken = cSPI.MELRADEXEnter(ModuleName & "." & NameOf(EnumerateSQLServerDbs), EnterExitTraceLevels.Top)
 
 			If CurrentThread Is Application.Current.Dispatcher.Thread Then
 				m_SqlServerDbs.Clear()
@@ -895,7 +895,7 @@ Public Class SQLRestoreItem
 				Exit Sub
 			End If
 
-			Dim ServerItem As QuaroTo.SPIServerItem
+			Dim ServerItem As QuaroTo.MELRADEXServerItem
 			ServerItem = ServerSet(ServerId)
 
 			Dim TheBrowseRequest As New BrowseRequest
@@ -933,7 +933,7 @@ Public Class SQLRestoreItem
 
 				Else
 
-					Dim ConnectEx As SPIException = Nothing
+					Dim ConnectEx As MELRADEXException = Nothing
 					If Not TheComService.FileIOConnectToService(ConnectEx) Then
 
 						UpdatePropertyError(SPI_Msg(6052), String.Format(SPI_Msg(6018) & ControlChars.NewLine & "{1}", TheComService.AccessName, ConnectEx))
@@ -953,9 +953,9 @@ Public Class SQLRestoreItem
 				BusyProgressMessage = String.Format(SPI_Msg(6019), currentRecord)
 				currentRecord += 1
 
-				For Each sqlDbLvl2 As ZendaTec.SPISqlDatabase In TheBrowseRequest.EnumeratedObjects.Cast(Of ZendaTec.SPISqlDatabase)()
-					If cSPI.cSPILog.LogIsActive Then
-						cSPI.cSPILog.InsertMsg($"{sqlDbLvl2}", True, True)
+				For Each sqlDbLvl2 As ZendaTec.MELRADEXSqlDatabase In TheBrowseRequest.EnumeratedObjects.Cast(Of ZendaTec.MELRADEXSqlDatabase)()
+					If cSPI.cMELRADEXLog.LogIsActive Then
+						cSPI.cMELRADEXLog.InsertMsg($"{sqlDbLvl2}", True, True)
 					End If
 
 					If CurrentThread Is Application.Current.Dispatcher.Thread Then
@@ -992,7 +992,7 @@ Public Class SQLRestoreItem
 		Finally
 			BusyTaskMessage = ""
 			BusyProgressMessage = ""
-			cSPI.SPIExit(TraceToken)
+			cSPI.MELRADEXExit(TraceToken)
 		End Try
 	End Sub
 
@@ -1000,7 +1000,7 @@ Public Class SQLRestoreItem
 		Dim TraceToken As Integer
 		Try
 			'Goes first in routine
-			TraceToken = cSPI.SPIEnter(ModuleName & "." & NameOf(EnumerateStagingPath), EnterExitTraceLevels.Top)
+			TraceToken = cSPI.MELRADEXEnter(ModuleName & "." & NameOf(EnumerateStagingPath), EnterExitTraceLevels.Top)
 
 			If CurrentThread Is Application.Current.Dispatcher.Thread Then
 				m_SqlBackupFiles.Clear()
@@ -1017,7 +1017,7 @@ Public Class SQLRestoreItem
 			End If
 
 
-			Dim ServerItem As QuaroTo.SPIServerItem
+			Dim ServerItem As QuaroTo.MELRADEXServerItem
 			ServerItem = ServerSet(ServerId)
 
 			Dim BrowseRequest As New ZendaTec.BrowseRequest
@@ -1051,7 +1051,7 @@ Public Class SQLRestoreItem
 					TheSql.EnumerateStagingPath(BrowseRequest)
 
 				Else
-					Dim ConnectEx As SPIException = Nothing
+					Dim ConnectEx As MELRADEXException = Nothing
 					If Not TheComService.FileIOConnectToService(ConnectEx) Then
 						' A connection failure here is shown as an alert rather than recorded as
 						' an error on a property.
@@ -1074,7 +1074,7 @@ Public Class SQLRestoreItem
 				' AllObjectsReturned flag.
 				If BrowseRequest.EnumeratedObjects Is Nothing Then Exit Do
 
-				For Each backupFile As SPISqlBackupFile In BrowseRequest.EnumeratedObjects.Cast(Of ZendaTec.SPISqlBackupFile)()
+				For Each backupFile As MELRADEXSqlBackupFile In BrowseRequest.EnumeratedObjects.Cast(Of ZendaTec.MELRADEXSqlBackupFile)()
 					If CurrentThread Is Application.Current.Dispatcher.Thread Then
 						m_SqlBackupFiles.Add(backupFile)
 					Else
@@ -1111,7 +1111,7 @@ Public Class SQLRestoreItem
 			BusyProgressMessage = ""
 
 
-			cSPI.SPIExit(TraceToken)
+			cSPI.MELRADEXExit(TraceToken)
 		End Try
 	End Sub
 
@@ -1139,7 +1139,7 @@ Public Class SQLRestoreItem
 
 		Try
 			'Goes first in routine
-			TraceToken = cSPI.SPIEnter(ModuleName & "." & NameOf(RestoreDatabase), EnterExitTraceLevels.Top)
+			TraceToken = cSPI.MELRADEXEnter(ModuleName & "." & NameOf(RestoreDatabase), EnterExitTraceLevels.Top)
 
 			'Update progress vars.
 			Action = ""
@@ -1168,7 +1168,7 @@ Public Class SQLRestoreItem
 			' The ExecId is set here, before any of the restore's events are logged.
 			cSyncCommon.ExecId = m_Execid
 
-			If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"Running with ExecId={m_Execid}", True, True)
+			If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Running with ExecId={m_Execid}", True, True)
 
 			BusyTaskMessage = String.Format(SPI_Msg(6056), SqlServerName, SqlDbName)
 			cSyncCommon.LogEvent(EventSeverity.Information, EventCategory.DefaultCategory, String.Format("{0} started: {1}\{2}, by {3} on {4}. Process ID={5}, Ver={6}.", "SQL Restore", SqlServerName, SqlDbName, Environment.UserDomainName & "\" & Environment.UserName, LocalMachine.ComputerName, CStr(WinAPIs.GetCurrentProcessId()), SPI_ProductVersion() & "." & CStr(FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly.Location).FileBuildPart)), Nothing, "", True, "", False, 0, 0, -1, False, True, Nothing, Nothing, 0, "", 0)
@@ -1238,7 +1238,7 @@ Public Class SQLRestoreItem
 					.USN = 0
 					.USNDate = DBDateZero
 					.VolumeKey = ""
-					.OpenFlags = SPIFileRequest.SPI_File_Request_Flags.None
+					.OpenFlags = MELRADEXFileRequest.MELRADEX_File_Request_Flags.None
 					.RequiredPrivileges = m_RestoreServerItem.PrivilegesNeeded
 					.AgentReg1 = m_RestoreServerItem.AgentReg1
 					.AgentReg2 = m_RestoreServerItem.AgentReg2
@@ -1320,16 +1320,16 @@ Public Class SQLRestoreItem
 					' rejected here.
 					Select Case m_FilesToRestore(PathCntr - 1).BackupType
 						Case SQL_BackupTypes.Complete
-							ap.SQLBackupFileType = SPISqlBackupFile.SQLBackupFileTypes.FullBackup
+							ap.SQLBackupFileType = MELRADEXSqlBackupFile.SQLBackupFileTypes.FullBackup
 
 						Case SQL_BackupTypes.TransactionLog
-							ap.SQLBackupFileType = SPISqlBackupFile.SQLBackupFileTypes.TransactionLogBackup
+							ap.SQLBackupFileType = MELRADEXSqlBackupFile.SQLBackupFileTypes.TransactionLogBackup
 
 						Case SQL_BackupTypes.Differential
-							ap.SQLBackupFileType = SPISqlBackupFile.SQLBackupFileTypes.DifferentialLogBackup
+							ap.SQLBackupFileType = MELRADEXSqlBackupFile.SQLBackupFileTypes.DifferentialLogBackup
 
 						Case Else
-							ap.SQLBackupFileType = SPISqlBackupFile.SQLBackupFileTypes.Missing
+							ap.SQLBackupFileType = MELRADEXSqlBackupFile.SQLBackupFileTypes.Missing
 					End Select
 
 				End If
@@ -1343,7 +1343,7 @@ Public Class SQLRestoreItem
 			' while this is set, and the Finally block resets it.
 			m_BusyRestoreJobId = m_RestoreRequest.JobId
 
-			Dim ConnectException As SPIException = Nothing
+			Dim ConnectException As MELRADEXException = Nothing
 			If Not m_RestoreServerItem.ComService.FileIOConnectToService(ConnectException) Then
 				cSyncCommon.LogEvent(ConnectException, "", "", False, 0, 0, -1, Nothing, Nothing, 0, "", 0)
 				Exit Sub
@@ -1369,7 +1369,7 @@ Public Class SQLRestoreItem
 
 			Dim retfr As FileTaskRequest = fiotr.EndInvoke(iasync)
 
-			If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"Returned request: {retfr}", True, True)
+			If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Returned request: {retfr}", True, True)
 
 			' A request-level exception and each path's ResultEx are logged separately, with each
 			' path error logged under that path's full name.
@@ -1380,7 +1380,7 @@ Public Class SQLRestoreItem
 			For Each path As ActionPath In retfr.ActionPaths
 				If Not path.ResultEx Is Nothing Then
 					With path
-						cSPI.SPI_ErrAttach(0, "", False, -1, False, 0, 0, .ResultEx, "")
+						cSPI.MELRADEX_ErrAttach(0, "", False, -1, False, 0, 0, .ResultEx, "")
 						cSyncCommon.LogEvent(0, 0, "", m_RestoreRequest.TaskFinishTime, m_RestoreRequest.FullPath(.IdxPath, True), False, m_RestoreServerItem.ComService.ComServerName, False, 0, 0, -1, False, True, Nothing, Nothing, 0, "", 0)
 					End With
 				End If
@@ -1416,7 +1416,7 @@ Public Class SQLRestoreItem
 			BusyProgressMessage = ""
 			ShowStatusInBusy = False
 
-			cSPI.SPIExit(TraceToken)
+			cSPI.MELRADEXExit(TraceToken)
 		End Try
 	End Sub
 
@@ -1430,7 +1430,7 @@ Public Class SQLRestoreItem
 			Dim copyStatus() As FileActionStatus = Nothing
 
 			copyStatus = m_RestoreServerItem.ComService.GetCopyProgress
-			cSPI.cSPILog.InsertMsg($"CopyStatus.Count={copyStatus.Count}", True, True)
+			cSPI.cMELRADEXLog.InsertMsg($"CopyStatus.Count={copyStatus.Count}", True, True)
 			For Each fas As FileActionStatus In copyStatus
 				' Only SqlRestoreDb entries update the display. If several are returned, the last
 				' one in the array is what remains shown.
@@ -1469,13 +1469,13 @@ Public Class SQLRestoreItem
 		Dim TraceToken As Integer
 		Try
 			'Goes first in routine
-			TraceToken = cSPI.SPIEnter(ModuleName & "." & NameOf(BuildFileMap), EnterExitTraceLevels.Top)
+			TraceToken = cSPI.MELRADEXEnter(ModuleName & "." & NameOf(BuildFileMap), EnterExitTraceLevels.Top)
 
 			BusyTaskMessage = SPI_Msg(6063)
 
 			'Make dictionary from backup files.
 			Dim RestoreMaps As New Dictionary(Of String, SQLRestoreFileMap)(256, StringComparer.OrdinalIgnoreCase)
-			For Each ffile As SPISqlBackupFile In m_FilesToRestore
+			For Each ffile As MELRADEXSqlBackupFile In m_FilesToRestore
 				If Not ffile.FileItems Is Nothing Then
 					For Each bfile As SqlFileItem In ffile.FileItems
 						If Not RestoreMaps.ContainsKey(bfile.LogicalName) Then
@@ -1494,8 +1494,8 @@ Public Class SQLRestoreItem
 						If RestoreMaps.TryGetValue(dbFile.LogicalName, restoreMap) Then
 							restoreMap.DestFileItem = dbFile
 						Else
-							If cSPI.cSPILog.LogIsActive Then
-								cSPI.cSPILog.InsertMsg($"Existing Server file {dbFile.LogicalName}/{dbFile.FileName} will be deleted by this restore.", True, True)
+							If cSPI.cMELRADEXLog.LogIsActive Then
+								cSPI.cMELRADEXLog.InsertMsg($"Existing Server file {dbFile.LogicalName}/{dbFile.FileName} will be deleted by this restore.", True, True)
 							End If
 						End If
 					Next
@@ -1525,7 +1525,7 @@ Public Class SQLRestoreItem
 
 			BusyTaskMessage = ""
 			Me.OnPropertyChanged(NameOf(RestoreFileMaps), True, False)
-			cSPI.SPIExit(TraceToken)
+			cSPI.MELRADEXExit(TraceToken)
 		End Try
 	End Sub
 
@@ -1533,7 +1533,7 @@ Public Class SQLRestoreItem
 		Dim TraceToken As Integer
 		Try
 			'Goes first in routine
-			TraceToken = cSPI.SPIEnter(ModuleName & "." & NameOf(CancelRestoreDatabase), EnterExitTraceLevels.Top)
+			TraceToken = cSPI.MELRADEXEnter(ModuleName & "." & NameOf(CancelRestoreDatabase), EnterExitTraceLevels.Top)
 
 			' A cancel is sent only while a restore is in progress and the cancel request has been
 			' prepared. Otherwise this call does nothing but clear the progress message.
@@ -1541,7 +1541,7 @@ Public Class SQLRestoreItem
 				Try
 					m_RestoreServerItem.ComService.FileIOFileTaskRequest(m_CancelRestoreRequest, False, 10000)
 				Catch ex As Exception
-					cSPI.SPI_ErrAttach(0, "", False, -1, False, 0, 0, ex, "")
+					cSPI.MELRADEX_ErrAttach(0, "", False, -1, False, 0, 0, ex, "")
 					' If sending the cancel fails, the original request is reported to ServiceSet
 					' as aborted instead.
 					ServiceSet.FileIORequestAborted(m_RestoreRequest.RequestId)
@@ -1553,17 +1553,17 @@ Public Class SQLRestoreItem
 		Finally
 
 			BusyProgressMessage = ""
-			cSPI.SPIExit(TraceToken)
+			cSPI.MELRADEXExit(TraceToken)
 		End Try
 	End Sub
 
 	Public Sub ReloadFilesToRestore()
 		' Clearing and re-adding the same items, in the same order, raises collection-change
 		' notifications without changing the content.
-		Dim oldItems() As SPISqlBackupFile = m_FilesToRestore.ToArray
+		Dim oldItems() As MELRADEXSqlBackupFile = m_FilesToRestore.ToArray
 		m_FilesToRestore.Clear()
 
-		For Each item As SPISqlBackupFile In oldItems
+		For Each item As MELRADEXSqlBackupFile In oldItems
 			m_FilesToRestore.Add(item)
 		Next
 	End Sub
@@ -1575,7 +1575,7 @@ Public Class SQLRestoreItem
 		Dim TraceToken As Integer
 		Try
 			'Goes first in routine
-			TraceToken = cSPI.SPIEnter(ModuleName & "." & "JobLogCommand_Executed", EnterExitTraceLevels.Top)
+			TraceToken = cSPI.MELRADEXEnter(ModuleName & "." & "JobLogCommand_Executed", EnterExitTraceLevels.Top)
 
 			' "/X0" is used when no ExecId was obtained, which is while m_Execid is still -1.
 			Dim CommandLine As String = "/X0"
@@ -1586,7 +1586,7 @@ Public Class SQLRestoreItem
 		Catch ex As Exception
 			g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 		Finally
-			cSPI.SPIExit(TraceToken)
+			cSPI.MELRADEXExit(TraceToken)
 		End Try
 	End Sub
 

@@ -53,7 +53,7 @@ Public Class SQLRestoreWindow
             ' left by earlier checks.
             CurrentItem.ValidateInput()
             If CurrentItem.HasErrors Then
-                g_WPFThemes.DisplayAlert(String.Format(MELRADEX_Msg(6260) & vbNewLine & "{0}", CurrentItem.Error))
+                g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(6260) & vbNewLine & "{0}", CurrentItem.Error))
             Else
                 ' The restore runs on a thread-pool thread so the window stays responsive.
                 ' Progress reaches the UI through the bound BusyMessage and status grid.
@@ -65,7 +65,7 @@ Public Class SQLRestoreWindow
     End Sub
 
     Private Sub CancelJobCommand_Executed(sender As Object, e As ExecutedRoutedEventArgs)
-        If (DataContext IsNot Nothing) AndAlso g_WPFThemes.DisplayConfirm(String.Format(MELRADEX_Msg(6064)), Me) Then
+        If (DataContext IsNot Nothing) AndAlso g_WPFThemes.DisplayConfirm(String.Format(SPI_Msg(6064)), Me) Then
             ' CancelRestore is looked up by name through reflection, so it must stay a public
             ' writable property of the data context or this fails at run time.
             Dim CancelProperty = DataContext.GetType().GetProperty("CancelRestore")
@@ -117,7 +117,7 @@ Public Class SQLRestoreWindow
                     End Select
                 End If
                 If CurrentItem.HasErrors Then
-                    g_WPFThemes.DisplayAlert(MELRADEX_Msg(6065) & MELRADEX_Msg(6066), Me)
+                    g_WPFThemes.DisplayAlert(SPI_Msg(6065) & SPI_Msg(6066), Me)
                     ' Marking the preview event handled cancels the tab switch, so the user stays
                     ' on the tab until its errors are cleared.
                     e.Handled = True

@@ -39,7 +39,7 @@ namespace SyncDesktop
 
     private void BrowseFolders_Executed(object sender, ExecutedRoutedEventArgs e)
     {   
-      int EnterId = SPIBaseSource.cSPI.SPIEnter(nameof(SQLSource2Control) + "." + nameof(BrowseFolders_Executed));
+      int EnterId = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter(nameof(SQLSource2Control) + "." + nameof(BrowseFolders_Executed));
 
       try {
         BrowseFolderForm cWindow = new BrowseFolderForm();
@@ -49,7 +49,7 @@ namespace SyncDesktop
 
         // The server entry is fetched from the shared set, and browse results for Reg1/Reg2 are
         // written back into it.
-        SPIServerItem cServer = Globals.ServerSet[cRoot.ServerId];  //need local copy cuz its passed byRef
+        MELRADEXServerItem cServer = Globals.ServerSet[cRoot.ServerId];  //need local copy cuz its passed byRef
         int AgentId = cRoot.AgentId;
         int ServerId = cRoot.ServerId;
         string Reg1 = cServer.AgentReg1;
@@ -77,14 +77,14 @@ namespace SyncDesktop
         Globals.g_WPFThemes.DebugNotify(Exception, this);
       }
       finally {
-        SPIBaseSource.cSPI.SPIExit(EnterId);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(EnterId);
       }
 
     }
 
     private void BrowseSQLServers_Executed(object sender, ExecutedRoutedEventArgs e)
     {   
-      int EnterId = SPIBaseSource.cSPI.SPIEnter(nameof(SQLSource2Control) + "." + nameof(BrowseSQLServers_Executed));
+      int EnterId = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter(nameof(SQLSource2Control) + "." + nameof(BrowseSQLServers_Executed));
 
       try {
         BrowseFolderForm cWindow = new BrowseFolderForm();
@@ -93,13 +93,13 @@ namespace SyncDesktop
         RootPathItem cRoot = ((DesktopJobItem)this.DataContext).SourceSQLRootPath;
         string Password = "";
         string User = "";
-        SPIServerItem cServer = Globals.ServerSet[cRoot.ServerId];  //need local copy cuz its passed byRef
+        MELRADEXServerItem cServer = Globals.ServerSet[cRoot.ServerId];  //need local copy cuz its passed byRef
         int AgentId = cRoot.AgentId;
         int ServerId = cRoot.ServerId;
         string SqlServerName = cRoot.SqlServerName;
         string ServerReg1 = cServer.AgentReg1;
         string ServerReg2 = cServer.AgentReg2;
-        SPIEnums.SQL_DBAuthenticationCodes Auth = cRoot.SqlAuthorizationType;
+        MELRADEXEnums.SQL_DBAuthenticationCodes Auth = cRoot.SqlAuthorizationType;
 
         if (cWindow.GetSqlServer(ref ServerReg1, ref ServerReg2, ref Auth, ref User, ref Password, ref SqlServerName, ref AgentId, ref ServerId, false)) {
           cRoot.SqlAuthorizationType = Auth;
@@ -114,8 +114,8 @@ namespace SyncDesktop
             if (cRoot.ServerId != 0) {  //dont show message for new job, that would biug me already
               // In wizard mode the alert is skipped, but the clearing below still happens.
               if (!m_RunningAsWizard) {
-                Globals.g_WPFThemes.DisplayAlert(SPIBaseSource.SPI_Msg(6264) +
-                  SPIBaseSource.SPI_Msg(6265), this);
+                Globals.g_WPFThemes.DisplayAlert(MELRADEXBaseSource.MELRADEX_Msg(6264) +
+                  MELRADEXBaseSource.MELRADEX_Msg(6265), this);
                 }
 
               cRoot.AgentId = AgentId;
@@ -129,7 +129,7 @@ namespace SyncDesktop
           }
 
           cRoot.SqlServerName = SqlServerName;
-          if (cRoot.SqlAuthorizationType == SPIEnums.SQL_DBAuthenticationCodes.Windows) {
+          if (cRoot.SqlAuthorizationType == MELRADEXEnums.SQL_DBAuthenticationCodes.Windows) {
             this.txtSourceUserName.CurrentText = "";
             // Set before assigning the box, so PasswordChanged does not write the blank or decoded
             // text back into SqlPassword. It is reset in finally.
@@ -153,7 +153,7 @@ namespace SyncDesktop
 
       }
       finally {
-        SPIBaseSource.cSPI.SPIExit(EnterId);
+        MELRADEXBaseSource.cMELRADEX.MELRADEXExit(EnterId);
         // Reset even when an exception occurs, so later typing is stored again.
         IgnorePasswordChange = false;
       }
@@ -257,7 +257,7 @@ namespace SyncDesktop
         // DBDateZero means the list was never loaded, so the refresh always runs then. Otherwise
         // it is throttled to once a minute: after a refresh at 10:00:30, openings before 10:01:30
         // do nothing.
-        if (RootPath.LastSQLDbRefresh != SPIBase.DBDateZero) {
+        if (RootPath.LastSQLDbRefresh != MELRADEXBase.DBDateZero) {
           if (RootPath.LastSQLDbRefresh.AddMinutes(1) > DateTime.UtcNow) {  //refresh occures every minute
             return;  //we only want to load db names once a minute, clicking the down arrow multiple times only loads once if inside that time window
           }

@@ -2,10 +2,10 @@ Imports System.Threading
 Imports System.Windows
 Imports System.Windows.Controls
 
-Imports QuaroTo.SPIServerSet
+Imports QuaroTo.MELRADEXServerSet
 Imports SPILicenseLib.SPICrypto
-Imports LandaRia.SPIBase
-Imports ElvaVo.SPIEnums
+Imports LandaRia.MELRADEXBase
+Imports ElvaVo.MELRADEXEnums
 Imports SyncCommonLib.SPISyncCommon
 
 
@@ -26,7 +26,7 @@ Partial Public Class SQLSourceControl
     '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
     Private Sub BrowseFolders_Executed(sender As Object, e As System.Windows.Input.ExecutedRoutedEventArgs)
 
-        Dim iCallDepth As Integer = cSPI.SPIEnter(ModuleName & ".BrowseFolders_Executed")
+        Dim iCallDepth As Integer = cSPI.MELRADEXEnter(ModuleName & ".BrowseFolders_Executed")
         Try
 
             Dim pForm As BrowseFolderForm = New BrowseFolderForm
@@ -34,7 +34,7 @@ Partial Public Class SQLSourceControl
 
             Dim poRootPath As RootPathItem = CType(Me.DataContext, DesktopJobItem).SourceSQLRootPath
 
-            Dim pDirServer As QuaroTo.SPIServerItem = Nothing
+            Dim pDirServer As QuaroTo.MELRADEXServerItem = Nothing
             pDirServer = Globals.ServerSet.Item(poRootPath.ServerId)
 
             pForm.GetFolder(poRootPath.AgentId, poRootPath.ServerId, pDirServer.AgentReg1, pDirServer.AgentReg2,
@@ -43,14 +43,14 @@ Partial Public Class SQLSourceControl
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(iCallDepth)
+            cSPI.MELRADEXExit(iCallDepth)
         End Try
 
     End Sub
     '++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
     Private Sub BrowseSQLServers_Executed(sender As Object, e As System.Windows.Input.ExecutedRoutedEventArgs)
 
-        Dim iCallDepth As Integer = cSPI.SPIEnter(ModuleName & ".BrowseSQLServers_Executed")
+        Dim iCallDepth As Integer = cSPI.MELRADEXEnter(ModuleName & ".BrowseSQLServers_Executed")
         Try
 
             Dim pForm As BrowseFolderForm = New BrowseFolderForm
@@ -60,7 +60,7 @@ Partial Public Class SQLSourceControl
             Dim sPwd As String = ""
             Dim sUserId As String = ""
 
-            Dim pDirServer As QuaroTo.SPIServerItem = Nothing
+            Dim pDirServer As QuaroTo.MELRADEXServerItem = Nothing
             pDirServer = Globals.ServerSet.Item(poRootPath.ServerId)
 
             Dim iServerId As Integer = poRootPath.ServerId
@@ -121,7 +121,7 @@ Partial Public Class SQLSourceControl
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(iCallDepth)
+            cSPI.MELRADEXExit(iCallDepth)
             ' Cleared in Finally so a failed decryption cannot leave later user edits ignored.
             IgnorePasswordChange = False
         End Try

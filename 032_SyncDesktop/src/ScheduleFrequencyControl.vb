@@ -7,7 +7,7 @@ Imports Telerik.Windows.Controls
 
 Imports LandaRia
 Imports ElvaVo
-Imports MELRADEXStdBaseWLib
+Imports SPIStdBaseWLib
 Imports GalbeTec
 Imports GalbeTec.MELRADEXThemes
 Imports SPIEMailLib

@@ -5,8 +5,8 @@ Imports System.Windows.Forms
 Imports System.Globalization
 Imports Telerik.Windows.Controls
 
-Imports MELRADEXSqlLib.cSISSQLDBRel
-Imports MELRADEXCommonSource
+Imports SPISqlLib.cSISSQLDBRel
+Imports SPICommonSource
 
 Namespace SyncDesktop
 Public Class ScheduleScriptsControl
@@ -71,11 +71,11 @@ Public Class ScheduleScriptsControl
         Try
             ' Also, just in case, take care of unexpected quoting inside the original string.
             ' Strip off the filename and just leave us a directory.
-            Dim SingleFilePath As String = cMELRADEX.MELRADEX_ParseDelimitedString(WorkScriptPath, " ").Trim
+            Dim SingleFilePath As String = cSPI.MELRADEX_ParseDelimitedString(WorkScriptPath, " ").Trim
 
             Dim dlg As Microsoft.Win32.OpenFileDialog = New Microsoft.Win32.OpenFileDialog
-            dlg.Title = MELRADEX_Msg(FileActionNVPair.FindScriptFile)
-            dlg.FileName = cMELRADEX.MELRADEX_GetFileFromPath(SingleFilePath)
+            dlg.Title = SPI_Msg(FileActionNVPair.FindScriptFile)
+            dlg.FileName = cSPI.MELRADEX_GetFileFromPath(SingleFilePath)
             dlg.Filter = "Batch file (*.bat)|*.bat|Programs (*.exe)|*.exe|Windows Scripting Host (*.vbs)|*.vbs|Batch & Script Files (*.bat; *.vbs)|*.Bat; *.Vbs|All Files|*.*"
 
             ' FilterIndex is one-based, so 4 preselects the combined batch and script filter.
@@ -94,11 +94,11 @@ Public Class ScheduleScriptsControl
             ' (B) if we do not, we'll start the user in the shared data folder.
 
             If Not String.IsNullOrEmpty(WorkScriptPath) Then
-                dlg.InitialDirectory = cMELRADEX.MELRADEX_GetDirFromPath(SingleFilePath)
+                dlg.InitialDirectory = cSPI.MELRADEX_GetDirFromPath(SingleFilePath)
             Else
                 ' Callers pass trimmed text, so a blank or whitespace-only box starts in the
                 ' shared data folder.
-                dlg.InitialDirectory = cMELRADEX.SharedDataFolderForProductVersion
+                dlg.InitialDirectory = cSPI.SharedDataFolderForProductVersion
             End If
 
 
@@ -110,7 +110,7 @@ Public Class ScheduleScriptsControl
                 Return Path
             End If
 
-            dlg.FileName = cSPIW.MELRADEX_UNCPath(dlg.FileName)
+            dlg.FileName = cSPIW.SPI_UNCPath(dlg.FileName)
 
             ' Add double-quotes around value, in case of embedded spaces. Add argument list, if there is one.
             Path = """" & dlg.FileName & """ " & WorkScriptPath

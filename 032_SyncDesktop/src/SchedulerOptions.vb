@@ -2,7 +2,7 @@ Option Strict On
 Option Explicit On
 Option Infer On
 
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports ZendaTec
 Imports ElvaVo
 Imports SyncSQLDBLib
@@ -116,7 +116,7 @@ Public Class SchedulerOptions
     Public Sub New()
         Dim iEntryID As Integer
         Try
-            iEntryID = cSPI.SPIEnter($"{ModuleName}.{System.Reflection.MethodBase.GetCurrentMethod().Name}")
+            iEntryID = cSPI.MELRADEXEnter($"{ModuleName}.{System.Reflection.MethodBase.GetCurrentMethod().Name}")
             ' Loads the stored values and records them as the originals, so a new instance starts
             ' with no pending changes.
             SetOriginalValues()
@@ -124,7 +124,7 @@ Public Class SchedulerOptions
             SPI_AssertErrAttach(e)
             Throw
         Finally
-            cSPI.SPIExit(iEntryID)
+            cSPI.MELRADEXExit(iEntryID)
         End Try
     End Sub
 #End Region
@@ -135,7 +135,7 @@ Public Class SchedulerOptions
         Dim OptionChanged As Boolean = False
 
         Try
-            iEntryID = cSPI.SPIEnter($"{ModuleName}.ApplyUpdates")
+            iEntryID = cSPI.MELRADEXEnter($"{ModuleName}.ApplyUpdates")
 
             ' Only properties recorded as changed are written; unchanged values are not touched in
             ' the database.
@@ -171,7 +171,7 @@ Public Class SchedulerOptions
             ' not written is replaced by the stored value. Change events stay off here.
             SetOriginalValues()
             RaiseHasChanges()
-            cSPI.SPIExit(iEntryID)
+            cSPI.MELRADEXExit(iEntryID)
         End Try
     End Sub
     Public Overrides Sub DbUpdateCompleted(UpdatePerformed As UpdateType, Optional SkipObjectChanges As Boolean = False)
@@ -190,7 +190,7 @@ Public Class SchedulerOptions
     Protected Overrides Sub SetOriginalValues(Optional IsNewItem As Boolean = False, Optional RaiseChangeEvents As Boolean = False)
         Dim iEntryID As Integer
         Try
-            iEntryID = cSPI.SPIEnter($"{ModuleName}.{NameOf(SetOriginalValues)}")
+            iEntryID = cSPI.MELRADEXEnter($"{ModuleName}.{NameOf(SetOriginalValues)}")
             m_ChangedHash.Clear()
             m_OriginalHash.Clear()
 
@@ -219,7 +219,7 @@ Public Class SchedulerOptions
             ' with the current field values.
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(iEntryID)
+            cSPI.MELRADEXExit(iEntryID)
         End Try
     End Sub
     Public Overrides Function UpdateFolderItem(ArgClass As ObjectChange) As TreeObjectItem

@@ -98,7 +98,7 @@ Partial Public Class SecurityControl
   Private Sub lbSecurityItems_SelectionChanged(sender As Object, e As Controls.SelectionChangedEventArgs) Handles lbSecurityItems.SelectionChanged
     Dim CurEnter As Integer
     Try
-      CurEnter = cSPI.SPIEnter("SecurityControl.lbSecurityItems_SelectionChanged")
+      CurEnter = cSPI.MELRADEXEnter("SecurityControl.lbSecurityItems_SelectionChanged")
       ' A deselection clears the grid so it does not keep showing the previous entry's
       ' permissions.
       If e.AddedItems Is Nothing OrElse e.AddedItems.Count = 0 Then
@@ -109,7 +109,7 @@ Partial Public Class SecurityControl
     Catch ex As Exception
       g_WPFThemes.DebugNotify(ex, Me)
     Finally
-      cSPI.SPIExit(CurEnter)
+      cSPI.MELRADEXExit(CurEnter)
     End Try
   End Sub
 

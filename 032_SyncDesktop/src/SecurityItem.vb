@@ -1,6 +1,6 @@
 Imports System.ComponentModel
 Imports ElvaVo
-Imports ElvaVo.SPIEnums
+Imports ElvaVo.MELRADEXEnums
 Imports System.Data.Entity
 Imports SyncSQLDBLib
 
@@ -24,7 +24,7 @@ Namespace SyncDesktop
         ''' Working mask edited by UpdatePermissions. The row's own Permissions keeps the stored
         ''' value, and HasChanges compares the two.
         ''' </summary>
-        Private m_PermissionFlags As ElvaVo.SPIEnums.PermissionGrantedFlags = 0
+        Private m_PermissionFlags As ElvaVo.MELRADEXEnums.PermissionGrantedFlags = 0
         Private m_IsInherited As Boolean = False
         Private m_GroupName As String
         Private m_IsNewRecord As Boolean ' nothing saved in DB
@@ -40,14 +40,14 @@ Namespace SyncDesktop
                        IsNewRecord As Boolean)
             Dim FTN As Integer
             Try
-                FTN = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name, CType(1, LandaRia.SPIBase.EnterExitTraceLevels))
+                FTN = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name, CType(1, LandaRia.MELRADEXBase.EnterExitTraceLevels))
 
                 m_SecurityRow = SecRow
-                If (SPICommonSource.cSPI.cSPILog.LogIsActive) Then SPICommonSource.cSPI.cSPILog.InsertMsg(m_SecurityRow.ToString, True, True)
+                If (SPICommonSource.cSPI.cMELRADEXLog.LogIsActive) Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(m_SecurityRow.ToString, True, True)
 
                 m_IsNewRecord = IsNewRecord
 
-                m_PermissionFlags = CType(m_SecurityRow.Permissions, ElvaVo.SPIEnums.PermissionGrantedFlags)
+                m_PermissionFlags = CType(m_SecurityRow.Permissions, ElvaVo.MELRADEXEnums.PermissionGrantedFlags)
                 '
                 ' get group name 
                 m_ParentTreeObjectItem = ParentTreeObjectItem
@@ -69,7 +69,7 @@ Namespace SyncDesktop
                 ' Rethrown, unlike the other methods here. Clone catches it and returns Nothing.
                 Throw
             Finally
-                SPICommonSource.cSPI.SPIExit(FTN)
+                SPICommonSource.cSPI.MELRADEXExit(FTN)
             End Try
         End Sub
 
@@ -134,8 +134,8 @@ Namespace SyncDesktop
                 ' in both sets ends up cleared. Example: mask ViewPermissions (Read denied), then
                 ' Allow on Read is ticked: Read is checked and View cleared, leaving
                 ' ReadPermissions, and the Read row shows Allow only.
-                Dim AllowToCheck As SPIEnums.PermissionGrantedFlags = 0
-                Dim AllowToUncheck As SPIEnums.PermissionGrantedFlags = 0
+                Dim AllowToCheck As MELRADEXEnums.PermissionGrantedFlags = 0
+                Dim AllowToUncheck As MELRADEXEnums.PermissionGrantedFlags = 0
 
                 Select Case ChangedPermission
                     Case SecurityPermission.PermissionType.FullControl
@@ -408,7 +408,7 @@ Namespace SyncDesktop
 
             Dim FTN As Integer
             Try
-                FTN = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name, CType(1, LandaRia.SPIBase.EnterExitTraceLevels))
+                FTN = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name, CType(1, LandaRia.MELRADEXBase.EnterExitTraceLevels))
 
                 Using dbcontext = Globals.cSyncDBAccess.CreateDBContext(System.Data.IsolationLevel.ReadCommitted, 0, False)
 
@@ -425,7 +425,7 @@ Namespace SyncDesktop
                 ' deleted.
                 Globals.g_WPFThemes.DebugNotify(ex, Nothing, "", "")
             Finally
-                SPICommonSource.cSPI.SPIExit(FTN)
+                SPICommonSource.cSPI.MELRADEXExit(FTN)
             End Try
         End Sub
 
@@ -436,7 +436,7 @@ Namespace SyncDesktop
         Public Sub ApplyUpdates()
             Dim FTN As Integer
             Try
-                FTN = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name, CType(1, LandaRia.SPIBase.EnterExitTraceLevels))
+                FTN = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name, CType(1, LandaRia.MELRADEXBase.EnterExitTraceLevels))
 
                 Using dbcontext = Globals.cSyncDBAccess.CreateDBContext(System.Data.IsolationLevel.ReadCommitted, 0, False)
 
@@ -482,7 +482,7 @@ Namespace SyncDesktop
             Catch ex As Exception
                 Globals.g_WPFThemes.DebugNotify(ex, Nothing, "", "")
             Finally
-                SPICommonSource.cSPI.SPIExit(FTN)
+                SPICommonSource.cSPI.MELRADEXExit(FTN)
             End Try
         End Sub
 
@@ -581,7 +581,7 @@ Namespace SyncDesktop
         Public Sub New(ParentSecurityItem As SecurityItem,
                        ParentFolderType As TreeObjectItem.TreeObjectType,
                        PermissionType As PermissionType,
-                       PermissionFlags As ElvaVo.SPIEnums.PermissionGrantedFlags)
+                       PermissionFlags As ElvaVo.MELRADEXEnums.PermissionGrantedFlags)
             m_ParentSecurityItem = ParentSecurityItem
             m_ParentFolderType = ParentFolderType
             Me.SecurityPermissionType = PermissionType
@@ -674,7 +674,7 @@ Namespace SyncDesktop
         ''' Maps the mask onto this row. The allow flag wins when both flags are set, so Allow and
         ''' Deny are never both True afterwards.
         ''' </summary>
-        Public Sub UpdateValues(PermissionFlags As ElvaVo.SPIEnums.PermissionGrantedFlags)
+        Public Sub UpdateValues(PermissionFlags As ElvaVo.MELRADEXEnums.PermissionGrantedFlags)
             Try
                 ' Guard for the setter calls below. The Finally block always clears it, even when
                 ' an error is reported.
@@ -684,12 +684,12 @@ Namespace SyncDesktop
                     Case PermissionType.FullControl
                         ' FULL CONTROL
 
-                        If ((PermissionFlags And ElvaVo.SPIEnums.PermissionGrantedFlags.FullControl) <> 0) Then
+                        If ((PermissionFlags And ElvaVo.MELRADEXEnums.PermissionGrantedFlags.FullControl) <> 0) Then
                             ' Each setter raises its own PropertyChanged, but with the guard set
                             ' neither setter reaches the parent.
                             Allow = True
                             Deny = False
-                        ElseIf ((PermissionFlags And ElvaVo.SPIEnums.PermissionGrantedFlags.ExecutePermissions) <> 0) Then
+                        ElseIf ((PermissionFlags And ElvaVo.MELRADEXEnums.PermissionGrantedFlags.ExecutePermissions) <> 0) Then
                             Deny = True
                             Allow = False
                         Else
@@ -700,10 +700,10 @@ Namespace SyncDesktop
                     Case PermissionType.Modify
                         ' MODIFY JOB DEFINITION
 
-                        If ((PermissionFlags And ElvaVo.SPIEnums.PermissionGrantedFlags.EditPermissions) <> 0) Then
+                        If ((PermissionFlags And ElvaVo.MELRADEXEnums.PermissionGrantedFlags.EditPermissions) <> 0) Then
                             Allow = True
                             Deny = False
-                        ElseIf ((PermissionFlags And ElvaVo.SPIEnums.PermissionGrantedFlags.DeletePermissions) <> 0) Then
+                        ElseIf ((PermissionFlags And ElvaVo.MELRADEXEnums.PermissionGrantedFlags.DeletePermissions) <> 0) Then
                             Deny = True
                             Allow = False
                         Else
@@ -714,10 +714,10 @@ Namespace SyncDesktop
                     Case PermissionType.Read
                         ' READ JOB DEFINITION
 
-                        If ((PermissionFlags And ElvaVo.SPIEnums.PermissionGrantedFlags.ReadPermissions) <> 0) Then
+                        If ((PermissionFlags And ElvaVo.MELRADEXEnums.PermissionGrantedFlags.ReadPermissions) <> 0) Then
                             Allow = True
                             Deny = False
-                        ElseIf ((PermissionFlags And ElvaVo.SPIEnums.PermissionGrantedFlags.ViewPermissions) <> 0) Then
+                        ElseIf ((PermissionFlags And ElvaVo.MELRADEXEnums.PermissionGrantedFlags.ViewPermissions) <> 0) Then
                             Deny = True
                             Allow = False
                         Else
@@ -728,10 +728,10 @@ Namespace SyncDesktop
                     Case PermissionType.ReadAndExecute
                         ' READ AND EXECUTE
 
-                        If ((PermissionFlags And ElvaVo.SPIEnums.PermissionGrantedFlags.ExecPermissions) <> 0) Then
+                        If ((PermissionFlags And ElvaVo.MELRADEXEnums.PermissionGrantedFlags.ExecPermissions) <> 0) Then
                             Allow = True
                             Deny = False
-                        ElseIf ((PermissionFlags And ElvaVo.SPIEnums.PermissionGrantedFlags.RunSchedPermissions) <> 0) Then
+                        ElseIf ((PermissionFlags And ElvaVo.MELRADEXEnums.PermissionGrantedFlags.RunSchedPermissions) <> 0) Then
                             Deny = True
                             Allow = False
                         Else
@@ -741,10 +741,10 @@ Namespace SyncDesktop
 
                     Case PermissionType.StopJob
                         ' STOP JOB AND PROCESS ALERTS
-                        If ((PermissionFlags And ElvaVo.SPIEnums.PermissionGrantedFlags.SetAlertPermissions) <> 0) Then
+                        If ((PermissionFlags And ElvaVo.MELRADEXEnums.PermissionGrantedFlags.SetAlertPermissions) <> 0) Then
                             Allow = True
                             Deny = False
-                        ElseIf ((PermissionFlags And ElvaVo.SPIEnums.PermissionGrantedFlags.StopAllAlertsPerms) <> 0) Then
+                        ElseIf ((PermissionFlags And ElvaVo.MELRADEXEnums.PermissionGrantedFlags.StopAllAlertsPerms) <> 0) Then
                             Deny = True
                             Allow = False
                         Else
@@ -754,10 +754,10 @@ Namespace SyncDesktop
 
                     Case PermissionType.ViewStatus
                         ' VIEW STATUS
-                        If ((PermissionFlags And ElvaVo.SPIEnums.PermissionGrantedFlags.AcceptAllAlertsPerms) <> 0) Then
+                        If ((PermissionFlags And ElvaVo.MELRADEXEnums.PermissionGrantedFlags.AcceptAllAlertsPerms) <> 0) Then
                             Allow = True
                             Deny = False
-                        ElseIf ((PermissionFlags And ElvaVo.SPIEnums.PermissionGrantedFlags.ViewAlertsPermissions) <> 0) Then
+                        ElseIf ((PermissionFlags And ElvaVo.MELRADEXEnums.PermissionGrantedFlags.ViewAlertsPermissions) <> 0) Then
                             Deny = True
                             Allow = False
                         Else

@@ -6,7 +6,7 @@ Option Strict On
 #Region "Imports Statements"
 Imports GalbeTec
 Imports LandaRia
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports SPISqlLib.SPISql
 Imports WelreRix
 Imports SyncObjSecurityLib
@@ -22,7 +22,7 @@ Public Class SelectGroupsForm
     Private Sub SelectGroupsForm_Loaded(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
         Dim EnterLevel As Integer
         Try
-            EnterLevel = cSPI.SPIEnter(ModuleName & ".SelectGroupsForm_Loaded")
+            EnterLevel = cSPI.MELRADEXEnter(ModuleName & ".SelectGroupsForm_Loaded")
             Me.Icon = g_MainIcon
             g_WPFThemes.SetWindowToTheme(Me)
             g_WPFThemes.SetPanelToTheme(panelPage, Nothing, Nothing, Nothing, True, True, False)
@@ -32,7 +32,7 @@ Public Class SelectGroupsForm
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(EnterLevel)
+            cSPI.MELRADEXExit(EnterLevel)
         End Try
         Return
 
@@ -48,7 +48,7 @@ Public Class SelectGroupsForm
         Dim Item As Telerik.Windows.Controls.RadTreeViewItem
         Dim DE As DirectoryEntryInfo
         Try
-            EnterLevel = cSPI.SPIEnter(ModuleName & ".DETree_LoadChildren")
+            EnterLevel = cSPI.MELRADEXEnter(ModuleName & ".DETree_LoadChildren")
 
             ' Without a DataContext, an expanded node loads no children.
             If (Not Me.DataContext Is Nothing) Then
@@ -60,7 +60,7 @@ Public Class SelectGroupsForm
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPIExit(EnterLevel)
+            cSPI.MELRADEXExit(EnterLevel)
         End Try
     End Sub
 

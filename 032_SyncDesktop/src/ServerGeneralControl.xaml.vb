@@ -48,7 +48,7 @@ Public Class ServerGeneralControl
         Dim lWasEntered As Integer
 
         Try
-            lWasEntered = cSPI.SPIEnter(ModuleName & "." & MethodBase.GetCurrentMethod().Name, SPIBase.EnterExitTraceLevels.Normal)
+            lWasEntered = cSPI.MELRADEXEnter(ModuleName & "." & MethodBase.GetCurrentMethod().Name, MELRADEXBase.EnterExitTraceLevels.Normal)
 
 
             ' The XAML Password preset raises PasswordChanged during InitializeComponent, before
@@ -65,7 +65,7 @@ Public Class ServerGeneralControl
             g_WPFThemes.DebugNotify(ex, CType(Me, ContentControl), "", "")
         Finally
             ' Runs on every path, so each SPIEnter is matched by one SPIExit.
-            cSPI.SPIExit(lWasEntered)
+            cSPI.MELRADEXExit(lWasEntered)
         End Try
     End Sub
 
@@ -92,7 +92,7 @@ Public Class ServerGeneralControl
         Dim lWasEntered As Integer
 
         Try
-            lWasEntered = cSPI.SPIEnter(ModuleName & ".btnTestConnections_Click", SPIBase.EnterExitTraceLevels.Normal)
+            lWasEntered = cSPI.MELRADEXEnter(ModuleName & ".btnTestConnections_Click", MELRADEXBase.EnterExitTraceLevels.Normal)
 
             Dim lServerItem = CType(DataContext, ServerItem)
             lServerItem.TestConnections()
@@ -100,7 +100,7 @@ Public Class ServerGeneralControl
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, CType(Me, ContentControl), "", "")
         Finally
-            cSPI.SPIExit(lWasEntered)
+            cSPI.MELRADEXExit(lWasEntered)
         End Try
     End Sub
 

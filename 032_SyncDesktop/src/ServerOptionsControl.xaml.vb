@@ -32,7 +32,7 @@ Public Class ServerOptionsControl
 
 		Try
 
-			nEventID = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+			nEventID = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
 			' Declining returns before anything is sent; the Finally still runs, so the exit call
 			' stays paired.
@@ -48,7 +48,7 @@ Public Class ServerOptionsControl
 		Catch ex As Exception
 			g_WPFThemes.DebugNotify(ex, Me)
 		Finally
-			cMELRADEX.MELRADEXExit(nEventID)
+			cSPI.MELRADEXExit(nEventID)
 		End Try
 
 	End Sub
@@ -59,7 +59,7 @@ Public Class ServerOptionsControl
 
 		Try
 
-			nEventID = cMELRADEX.MELRADEXEnter(ModuleName & "." & ProcName)
+			nEventID = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
 
 			Dim TestServer As ServerItem = DirectCast(DataContext, ServerItem)
 			TestServer.TestDestConnection()
@@ -67,7 +67,7 @@ Public Class ServerOptionsControl
 		Catch ex As Exception
 			g_WPFThemes.DebugNotify(ex, Me)
 		Finally
-			cMELRADEX.MELRADEXExit(nEventID)
+			cSPI.MELRADEXExit(nEventID)
 		End Try
 	End Sub
 

@@ -21,7 +21,7 @@ Partial Public Class Splash
     Set
       lblLoadStatus.Text = Value
       ' Each status change is also written to the log, but only while logging is active.
-      If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Splash.LoadStatus=" & Value, True, True)
+      If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Splash.LoadStatus=" & Value, True, True)
     End Set
   End Property
 #End Region
@@ -35,7 +35,7 @@ Partial Public Class Splash
     '
     Try
       '
-      lTraceIndex = cSPI.SPIEnter(ThisMethod)
+      lTraceIndex = cSPI.MELRADEXEnter(ThisMethod)
       '
     Catch ex As Exception
       '
@@ -43,7 +43,7 @@ Partial Public Class Splash
       '
     Finally
       '
-      cSPI.SPIExit(lTraceIndex)
+      cSPI.MELRADEXExit(lTraceIndex)
       '
     End Try
     '
@@ -59,7 +59,7 @@ Partial Public Class Splash
     '
     Try
       '
-      lTraceIndex = cSPI.SPIEnter(ThisMethod)
+      lTraceIndex = cSPI.MELRADEXEnter(ThisMethod)
       '
       Dim xScale As Double = WPFScreen.PrimaryScreenXScale
       Dim yScale As Double = WPFScreen.PrimaryScreenYScale
@@ -86,7 +86,7 @@ Partial Public Class Splash
       '
     Finally
       '
-      cSPI.SPIExit(lTraceIndex)
+      cSPI.MELRADEXExit(lTraceIndex)
       '
     End Try
     '
@@ -102,7 +102,7 @@ Partial Public Class Splash
     '
     Try
       '
-      lTraceIndex = cSPI.SPIEnter(ThisMethod)
+      lTraceIndex = cSPI.MELRADEXEnter(ThisMethod)
       '
       Me.Close()
       '
@@ -112,7 +112,7 @@ Partial Public Class Splash
       '
     Finally
       '
-      cSPI.SPIExit(lTraceIndex)
+      cSPI.MELRADEXExit(lTraceIndex)
       '
     End Try
     '

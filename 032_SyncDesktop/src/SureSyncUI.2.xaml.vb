@@ -39,7 +39,7 @@ Partial Public Class SureSyncUI
     Dim iEntry As Integer
     Dim RetVal As Boolean = False
     Try
-      iEntry = cSPI.SPIEnter("SureSyncUI.GetFolder", SPIBase.EnterExitTraceLevels.FuncProcs)
+      iEntry = cSPI.MELRADEXEnter("SureSyncUI.GetFolder", MELRADEXBase.EnterExitTraceLevels.FuncProcs)
       Dim newWindow As New BrowseFolderForm
       newWindow.Owner = Application.Current.MainWindow
       If newWindow.GetFolder(RootInfo, AgentUserId, AgentPassword, Options, DirectCast(ParentWindow, System.Windows.Window)) Then
@@ -48,7 +48,7 @@ Partial Public Class SureSyncUI
     Catch ex As Exception
       SPI_AssertNotify(ex)
     Finally
-      cSPI.SPIExit(iEntry)
+      cSPI.MELRADEXExit(iEntry)
     End Try
     Return RetVal
   End Function
@@ -59,7 +59,7 @@ Partial Public Class SureSyncUI
     Dim iEntry As Integer
     Dim RetVal As Boolean = False
     Try
-      iEntry = cSPI.SPIEnter("SureSyncUI.GetSubFolders", SPIBase.EnterExitTraceLevels.FuncProcs)
+      iEntry = cSPI.MELRADEXEnter("SureSyncUI.GetSubFolders", MELRADEXBase.EnterExitTraceLevels.FuncProcs)
       Dim newwindow As New BrowseFolderForm
       newwindow.Owner = Application.Current.MainWindow
       ' Returns False on cancel or on any exception, which is reported through DebugNotify.
@@ -69,7 +69,7 @@ Partial Public Class SureSyncUI
     Catch ex As Exception
       g_WPFThemes.DebugNotify(ex, Me)
     Finally
-      cSPI.SPIExit(iEntry)
+      cSPI.MELRADEXExit(iEntry)
     End Try
     Return RetVal
   End Function
@@ -77,7 +77,7 @@ Partial Public Class SureSyncUI
   Private Sub CheckActionsForInternalObjectChange(ByVal ObjChange As ObjectChange, Optional ByVal SkipSendChanges As Boolean = False, Optional ByVal ParentFolder As TreeObjectItem = Nothing)
     Dim iEntry As Integer
     Try
-      iEntry = cSPI.SPIEnter("SureSyncUI.CheckActionsForInternalObjectChange", SPIBase.EnterExitTraceLevels.FuncProcs)
+      iEntry = cSPI.MELRADEXEnter("SureSyncUI.CheckActionsForInternalObjectChange", MELRADEXBase.EnterExitTraceLevels.FuncProcs)
       Dim SelectedDesktopTv As TreeObjectItem
       ' Changes that came from the service stop here, so they are never passed on through
       ' SendChangeRec.
@@ -101,7 +101,7 @@ Partial Public Class SureSyncUI
               Dim DesktopJob As DesktopJobItem
               ' For rule types, the selected tree item is cast to DesktopRuleItem, so the
               ' selection must be a rule at this point.
-              If ObjChange.PropertyType = ElvaVo.SPIEnums.PropertyPageTypes.RuleTypes Then
+              If ObjChange.PropertyType = ElvaVo.MELRADEXEnums.PropertyPageTypes.RuleTypes Then
                 DesktopJob = (CType(SelectedDesktopTv, DesktopRuleItem)).ParentJobItem
               ElseIf SelectedDesktopTv.FolderType = TreeObjectItem.TreeObjectType.JobDefinitions Then
                 DesktopJob = (CType(SelectedDesktopTv, JobDefinitionItem)).JobItem
@@ -113,7 +113,7 @@ Partial Public Class SureSyncUI
 
             ElseIf DisplayPreview.UserChoice = PreviewRestoreForm.PreviewRestoreChoice.RunRestore Then
               Dim DesktopJob As DesktopJobItem
-              If ObjChange.PropertyType = ElvaVo.SPIEnums.PropertyPageTypes.RuleTypes Then
+              If ObjChange.PropertyType = ElvaVo.MELRADEXEnums.PropertyPageTypes.RuleTypes Then
                 DesktopJob = (CType(SelectedDesktopTv, DesktopRuleItem)).ParentJobItem
               ElseIf SelectedDesktopTv.FolderType = TreeObjectItem.TreeObjectType.JobDefinitions Then
                 DesktopJob = (CType(SelectedDesktopTv, JobDefinitionItem)).JobItem
@@ -134,7 +134,7 @@ Partial Public Class SureSyncUI
                                            "Would you like to preview this job now? ")) Then
             SelectedDesktopTv = CType(treeObjects.SelectedItem, TreeObjectItem)
             Dim DesktopJob As DesktopJobItem
-            If ObjChange.PropertyType = ElvaVo.SPIEnums.PropertyPageTypes.RuleTypes Then
+            If ObjChange.PropertyType = ElvaVo.MELRADEXEnums.PropertyPageTypes.RuleTypes Then
               ' When nothing is selected in the tree, the caller's ParentFolder is used instead. A
               ' rule wrapper is resolved through its job definition to the job.
               If SelectedDesktopTv Is Nothing Then
@@ -159,7 +159,7 @@ Partial Public Class SureSyncUI
 
       ' A processing change for a monitor always ends here, whether or not the schedule is found,
       ' so it is never sent through SendChangeRec.
-      If (ObjChange.NewStatus And ElvaVo.SPIEnums.ObjectStatusFlags.Processing) <> 0 AndAlso ObjChange.PropertyType = ElvaVo.SPIEnums.PropertyPageTypes.MonitorTypes Then
+      If (ObjChange.NewStatus And ElvaVo.MELRADEXEnums.ObjectStatusFlags.Processing) <> 0 AndAlso ObjChange.PropertyType = ElvaVo.MELRADEXEnums.PropertyPageTypes.MonitorTypes Then
         'From scheduler
         Dim SchedItem As DesktopScheduleItem = m_DesktopFoldersSet.GetScheduleBySchedDesktopIds(CType(ObjChange.FolderId, TreeObjectItem.TreeObjectType), ObjChange.ScheduleId)
         If SchedItem IsNot Nothing Then
@@ -171,15 +171,15 @@ Partial Public Class SureSyncUI
       End If
 
       If (ObjChange.Flags And MFTEnums.ObjectChangeFlags.FromControlPanel) <> 0 Then
-        If ObjChange.PropertyType = ElvaVo.SPIEnums.PropertyPageTypes.ScheduleTypes OrElse ObjChange.PropertyType = ElvaVo.SPIEnums.PropertyPageTypes.MonitorTypes Then
+        If ObjChange.PropertyType = ElvaVo.MELRADEXEnums.PropertyPageTypes.ScheduleTypes OrElse ObjChange.PropertyType = ElvaVo.MELRADEXEnums.PropertyPageTypes.MonitorTypes Then
           ' Need to be sure we have latest list of servers and services to make sure we can run this schedule or job from a service that is running
           ' If ServerId on server was altered by Control Panel.
           Globals.ServerSet.InitializeFromDatabase()
           'Double check schedule option to choose a specific server or if this job is running on any server (then we can run until a scheduler is found)
           Dim SchedItem As DesktopScheduleItem = m_DesktopFoldersSet.GetScheduleBySchedDesktopIds(CType(ObjChange.FolderId, TreeObjectItem.TreeObjectType), ObjChange.ScheduleId)
           If SchedItem Is Nothing Then
-            If cSPI.cSPILog.LogIsActive Then
-              cSPI.cSPILog.InsertMsg(String.Format("Could not locate Schedule for DesktopId={0}, ScheduleId={1}", ObjChange.FolderId, ObjChange.ScheduleId), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+              cSPI.cMELRADEXLog.InsertMsg(String.Format("Could not locate Schedule for DesktopId={0}, ScheduleId={1}", ObjChange.FolderId, ObjChange.ScheduleId), True, True)
             End If
             Exit Sub
           End If
@@ -189,8 +189,8 @@ Partial Public Class SureSyncUI
             If FirstBusySchedulerDefined Is Nothing Then
               If Not ParentWindow.ActivateScheduler(MainWindow.LoadSchedPrompt.firstprompt) Then
                 'User unable to specify a scheduler, so cancel activation of this job
-                If ObjChange.PropertyType = ElvaVo.SPIEnums.PropertyPageTypes.ScheduleTypes Then
-                  If (ObjChange.NewStatus And ElvaVo.SPIEnums.ObjectStatusFlags.Active) <> 0 Then
+                If ObjChange.PropertyType = ElvaVo.MELRADEXEnums.PropertyPageTypes.ScheduleTypes Then
+                  If (ObjChange.NewStatus And ElvaVo.MELRADEXEnums.ObjectStatusFlags.Active) <> 0 Then
                     g_WPFThemes.DisplayAlert(SPICommonSource.SPI_Msg(5203))
                   ElseIf FirstSchedulerDefined IsNot Nothing Then
                     g_WPFThemes.DisplayAlert(SPICommonSource.SPI_Msg(5204))
@@ -209,7 +209,7 @@ Partial Public Class SureSyncUI
           Else
             'Confirm the desired server is a scheduler or wait for this scheduler
             Dim IsValid As Boolean = False
-            For Each serv As SPIServerItem In Globals.ServerSet.Servers
+            For Each serv As MELRADEXServerItem In Globals.ServerSet.Servers
               ' Scheduler names are matched case-insensitively with the invariant culture.
               If serv.HasScheduler AndAlso serv.ServerName.Equals(SchedItem.DesiredScheduler, StringComparison.InvariantCultureIgnoreCase) Then
                 IsValid = True
@@ -231,7 +231,7 @@ Partial Public Class SureSyncUI
 
       ' After a job is removed, every schedule and monitor in every desktop folder reloads its
       ' available jobs. Otherwise they could still offer the removed job.
-      If (ObjChange.PropertyType = ElvaVo.SPIEnums.PropertyPageTypes.JobTypes AndAlso (ObjChange.Flags And MFTEnums.ObjectChangeFlags.Remove) = MFTEnums.ObjectChangeFlags.Remove) Then
+      If (ObjChange.PropertyType = ElvaVo.MELRADEXEnums.PropertyPageTypes.JobTypes AndAlso (ObjChange.Flags And MFTEnums.ObjectChangeFlags.Remove) = MFTEnums.ObjectChangeFlags.Remove) Then
         Dim dft As DesktopFolder
         For Each dft In m_DesktopFoldersSet.DesktopFoldersCollection()
           If dft.SchedulesSystemFolder IsNot Nothing Then
@@ -253,7 +253,7 @@ Partial Public Class SureSyncUI
     Catch ex As Exception
       g_WPFThemes.DebugNotify(ex, Me)
     Finally
-      cSPI.SPIExit(iEntry)
+      cSPI.MELRADEXExit(iEntry)
     End Try
   End Sub
 
@@ -262,14 +262,14 @@ Partial Public Class SureSyncUI
   ''' schedules and SQL backups run in SyncStatusD.exe, and previews run in SyncPreview.exe.
   ''' </summary>
   Public Sub RunJobNow(ByVal DesktopObject As TreeObjectItem, Optional ByVal ConfirmRun As Boolean = True, Optional ByVal ScheduleId As Integer = 0, Optional ByVal RelationId As Integer = 0,
-                       Optional ByVal PropertyType As ElvaVo.SPIEnums.PropertyPageTypes = ElvaVo.SPIEnums.PropertyPageTypes.NotSet, Optional ByVal ObjName As String = "", Optional ByVal AsPreview As Boolean = False, Optional ByVal AsTrialRun As Boolean = False, Optional ByVal SQLBkupType As ElvaVo.SPIEnums.SQL_BackupTypes = ElvaVo.SPIEnums.SQL_BackupTypes.Unknown)
+                       Optional ByVal PropertyType As ElvaVo.MELRADEXEnums.PropertyPageTypes = ElvaVo.MELRADEXEnums.PropertyPageTypes.NotSet, Optional ByVal ObjName As String = "", Optional ByVal AsPreview As Boolean = False, Optional ByVal AsTrialRun As Boolean = False, Optional ByVal SQLBkupType As ElvaVo.MELRADEXEnums.SQL_BackupTypes = ElvaVo.MELRADEXEnums.SQL_BackupTypes.Unknown)
     Dim CmdLineSB As New StringBuilder(512)
     Dim JobName As String
     Dim iEntry As Integer
-    Dim SchedServer As SPIServerItem
+    Dim SchedServer As MELRADEXServerItem
 
     Try
-      iEntry = cSPI.SPIEnter("SureSyncUI.RunJobNow", SPIBase.EnterExitTraceLevels.FuncProcs)
+      iEntry = cSPI.MELRADEXEnter("SureSyncUI.RunJobNow", MELRADEXBase.EnterExitTraceLevels.FuncProcs)
 
       Dim DesktopSched As DesktopScheduleItem = Nothing
       Dim DesktopJob As DesktopJobItem = Nothing
@@ -346,9 +346,9 @@ Partial Public Class SureSyncUI
           CmdLineSB.Append(" /M""" & Replace(ObjName, """", """""") & """ ")
         ElseIf DesktopSched.IsSqlProtectionObject Then
           Dim SQLBkupMsg As String = SPICommonSource.SPI_Msg(6069)
-          If SQLBkupType = ElvaVo.SPIEnums.SQL_BackupTypes.DifferentialBackup Then
+          If SQLBkupType = ElvaVo.MELRADEXEnums.SQL_BackupTypes.DifferentialBackup Then
             SQLBkupMsg = SPICommonSource.SPI_Msg(6070)
-          ElseIf SQLBkupType = ElvaVo.SPIEnums.SQL_BackupTypes.FullBackup Then
+          ElseIf SQLBkupType = ElvaVo.MELRADEXEnums.SQL_BackupTypes.FullBackup Then
             SQLBkupMsg = SPICommonSource.SPI_Msg(6071)
           End If
           JobName = String.Format(SPICommonSource.SPI_Msg(6072), ObjName, SQLBkupMsg)
@@ -461,8 +461,8 @@ Partial Public Class SureSyncUI
       CmdLineSB.Append("/7" & cSyncCommon.GetDatabaseGUID() & " ")
       CmdLineSB.Append("/C""" & Replace(SPIStdBaseWLib.MachineName.LocalMachine.ComputerName, """", """""") & """ ")
       CmdLineSB.Append("/U""" & Replace(Environment.UserDomainName & "\" & Environment.UserName, """", """""") & """ ")
-      If Len(cSPI.cSPILog.LogFolder) > 0 Then
-        CmdLineSB.Append("/P""" & cSPI.cSPILog.LogFolder & """ ")
+      If Len(cSPI.cMELRADEXLog.LogFolder) > 0 Then
+        CmdLineSB.Append("/P""" & cSPI.cMELRADEXLog.LogFolder & """ ")
       End If
       If Globals.cSyncCommon.OptTraceUserInterface Then
         If Globals.OptTraceWrap Then
@@ -474,8 +474,8 @@ Partial Public Class SureSyncUI
 
       'Save variables in this function to be used in this thread to avoid accessing variables on a different thread (which tries to update UI elements)
       Dim cCommand As String = """" & cShellToRun & """ " & CmdLineSB.ToString
-      If cSPI.cSPILog.LogIsActive Then
-        cSPI.cSPILog.InsertMsg("Shell: " & cCommand, True, True)
+      If cSPI.cMELRADEXLog.LogIsActive Then
+        cSPI.cMELRADEXLog.InsertMsg("Shell: " & cCommand, True, True)
       End If
       ' The command string is built before the task starts, so the task reads no UI state.
       Task.Factory.StartNew(
@@ -496,7 +496,7 @@ Partial Public Class SureSyncUI
       ' Every early Exit Sub also passes through here, including exits taken before
       ' DesktopBusyStart was called.
       ParentWindow.DesktopBusyEnd()
-      cSPI.SPIExit(iEntry)
+      cSPI.MELRADEXExit(iEntry)
     End Try
   End Sub
 
@@ -504,15 +504,15 @@ Partial Public Class SureSyncUI
   ''' Returns True when the object may be launched. SchedServer is set only when a specific
   ''' scheduler server was chosen, and it is reset to Nothing on entry.
   ''' </summary>
-  Private Function GetScheduler(ByVal DesktopObj As TreeObjectItem, ByRef SchedServer As SPIServerItem) As Boolean
+  Private Function GetScheduler(ByVal DesktopObj As TreeObjectItem, ByRef SchedServer As MELRADEXServerItem) As Boolean
     Dim RetVal As Boolean = False
     Dim iEntry As Integer, DesktopScheduler As String = ""
     SchedServer = Nothing
     Try
-      iEntry = cSPI.SPIEnter("SureSyncUI.GetScheduler", SPIBase.EnterExitTraceLevels.FuncProcs)
+      iEntry = cSPI.MELRADEXEnter("SureSyncUI.GetScheduler", MELRADEXBase.EnterExitTraceLevels.FuncProcs)
 
       'Note: This code executes only when the desktop is connected to a service on a scheduler machine.
-      If cSPI.ProductCategory = SPIBase.ProductCategories.Services Then
+      If cSPI.ProductCategory = MELRADEXBase.ProductCategories.Services Then
         RetVal = True
         GoTo exit_function
       End If
@@ -569,7 +569,7 @@ Partial Public Class SureSyncUI
 
       ' There is no Exit For, so if several schedulers are busy, the last one in the list is kept.
       ' If none is busy, a server found by name above stays in SchedServer.
-      For Each serv As SPIServerItem In ServerSet.Servers
+      For Each serv As MELRADEXServerItem In ServerSet.Servers
         If serv.HasScheduler AndAlso serv.SchedBusyProcessId <> 0 Then
           SchedServer = serv
         End If
@@ -590,7 +590,7 @@ Partial Public Class SureSyncUI
     Catch ex As Exception
       SPI_AssertNotify(ex)
     Finally
-      cSPI.SPIExit(iEntry)
+      cSPI.MELRADEXExit(iEntry)
     End Try
 exit_function:
     Return RetVal

@@ -16,7 +16,7 @@ Imports SyncSQLDBLib
 Imports SyncCommonLib.cSyncDBAccess
 Imports SyncCommonLib.cSyncCommon
 Imports SyncCommonLib
-Imports ElvaVo.SPIEnums
+Imports ElvaVo.MELRADEXEnums
 Imports LandaRia.cSPISharedShared
 Imports LandaRia
 Imports ZendaTec
@@ -40,12 +40,12 @@ Partial Public Class SureSyncUI
       ' May occur on background thread - should be marshalled up to WPF dispatcher
       ' Warning 941 may occur during this method, acquire mutex/monitor lock when necessary
       '
-      If (cSPI.SPI_TerminateProgram) Then
+      If (cSPI.MELRADEX_TerminateProgram) Then
          Return
       End If
 
       Try
-         EnterExitFlowId = cSPI.SPIEnter("SureSyncUI.ServiceSet_StatusObjectChange", SPIBase.EnterExitTraceLevels.NonCriticalError)
+         EnterExitFlowId = cSPI.MELRADEXEnter("SureSyncUI.ServiceSet_StatusObjectChange", MELRADEXBase.EnterExitTraceLevels.NonCriticalError)
          ' Every Return below passes through Finally, which releases this mutex and requests a
          ' command requery, even for changes that are ignored or handled early.
          m_StatusUpdateLock.WaitOne()
@@ -56,13 +56,13 @@ Partial Public Class SureSyncUI
          '  don't propagate the status change to another database
          '
          If (ObjectChange.DBGuid <> New Guid(Globals.cSyncCommon.GetDatabaseGUID(False))) Then
-            cSPI.cSPILog.InsertMsg(String.Format("ObjectChange not for this database ({0}) and is ignored. ", ObjectChange.DBGuid) + vbCrLf +
+            cSPI.cMELRADEXLog.InsertMsg(String.Format("ObjectChange not for this database ({0}) and is ignored. ", ObjectChange.DBGuid) + vbCrLf +
                                    ObjectChange.ToString(), True, True)    '1684
             Return
          End If
 
-         If (cSPI.cSPILog.LogIsActive) Then
-            cSPI.cSPILog.InsertMsg(ObjectChange.ToString, True, True)            '3888
+         If (cSPI.cMELRADEXLog.LogIsActive) Then
+            cSPI.cMELRADEXLog.InsertMsg(ObjectChange.ToString, True, True)            '3888
          End If
 
          '
@@ -113,7 +113,7 @@ Partial Public Class SureSyncUI
          g_MainWindow.Dispatcher.BeginInvoke(New Action(
                 AddressOf CommandManager.InvalidateRequerySuggested))
 
-         cSPI.SPIExit(EnterExitFlowId)
+         cSPI.MELRADEXExit(EnterExitFlowId)
          m_StatusUpdateLock.ReleaseMutex()
       End Try
    End Sub ' StatusObjectChangeMain ( ObjectChange )
@@ -235,7 +235,7 @@ Partial Public Class SureSyncUI
       Dim FlowId As Integer
 
       Try
-         FlowId = cSPI.SPIEnter("SureSyncUI.AnySchedulerIsActive", SPIBase.EnterExitTraceLevels.NonCriticalError)
+         FlowId = cSPI.MELRADEXEnter("SureSyncUI.AnySchedulerIsActive", MELRADEXBase.EnterExitTraceLevels.NonCriticalError)
 
          ' SchedulerActive returns to Nothing, meaning unknown. It becomes False when a scheduler
          ' server is queued for testing and True only when a test sees a busy process id. With no
@@ -258,7 +258,7 @@ Partial Public Class SureSyncUI
          If (ServiceItem.StatusConnected = False) Then
             ' Then it must register for updated status messages
             Try
-               Dim Exc As SPIException = Nothing
+               Dim Exc As MELRADEXException = Nothing
                If (ServiceItem.StatusConnectToService(Exc)) Then
                   ' Make sense to subscribe to all status messages
                   ServiceItem.StatusSubscribe(Request)
@@ -268,13 +268,13 @@ Partial Public Class SureSyncUI
                End If
 
             Catch ex As Exception
-               cSPI.SPI_ErrAttach(0, "", False, -1, False, SPIBase.EventSeverity.NotSpecified, SPIBase.EventCategory.NotSpecified, ex, "")
+               cSPI.MELRADEX_ErrAttach(0, "", False, -1, False, MELRADEXBase.EventSeverity.NotSpecified, MELRADEXBase.EventCategory.NotSpecified, ex, "")
             End Try
          ElseIf (StatusServices.Contains(ServiceItem) = False) Then
             StatusServices.Add(ServiceItem)
          End If
 
-         For Each Server As SPIServerItem In Globals.ServerSet.Servers
+         For Each Server As MELRADEXServerItem In Globals.ServerSet.Servers
             If (Server.HasScheduler) Then
                SyncLock (TestingSchedulerNames) ' 1683
                   TestingSchedulerNames.Add(Server.ServerName)
@@ -302,12 +302,12 @@ Partial Public Class SureSyncUI
             End If
          Next
 
-      Catch ex As SPIException
-         g_WPFThemes.DisplayAlert(SPIException.SPI_ExceptionMessage(ex), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
+      Catch ex As MELRADEXException
+         g_WPFThemes.DisplayAlert(MELRADEXException.MELRADEX_ExceptionMessage(ex), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
       Catch ex As Exception
          SPI_AssertNotify(ex, "", "")
       Finally
-         cSPI.SPIExit(FlowId)
+         cSPI.MELRADEXExit(FlowId)
       End Try
 
    End Sub ' AnySchedulerIsActive
@@ -316,11 +316,11 @@ Partial Public Class SureSyncUI
    ''' Detects if a scheduler is active on the server
    ''' </summary>
    ''' <param name="ServerItem"></param>
-   Private Sub TestSchedulerStatus(ByVal ServerItem As SPIServerItem, Optional NewDB As Boolean = False)
+   Private Sub TestSchedulerStatus(ByVal ServerItem As MELRADEXServerItem, Optional NewDB As Boolean = False)
       Dim EnterExitFlowId As Integer
 
       Try
-         EnterExitFlowId = cSPI.SPIEnter("SureSyncUI.TestSchedulerStatus", SPIBase.EnterExitTraceLevels.NonCriticalError)
+         EnterExitFlowId = cSPI.MELRADEXEnter("SureSyncUI.TestSchedulerStatus", MELRADEXBase.EnterExitTraceLevels.NonCriticalError)
 
          ' 1695 - does not make sense to wait a minute and then detect the scheduler for an arbitrary time
          ' Instead, keep checking it repeatedly
@@ -332,7 +332,7 @@ Partial Public Class SureSyncUI
             RetryLoop = False
 
             ' During wait to exit, check the activity of the scheduler
-            If (cSPI.SPI_TerminateProgram) Then
+            If (cSPI.MELRADEX_TerminateProgram) Then
                Exit Sub
             End If
 
@@ -383,7 +383,7 @@ Partial Public Class SureSyncUI
 
          Loop While RetryLoop
 
-         If (cSPI.SPI_TerminateProgram) Then
+         If (cSPI.MELRADEX_TerminateProgram) Then
             Exit Sub
          End If
 
@@ -409,7 +409,7 @@ Partial Public Class SureSyncUI
                           CommandManager.InvalidateRequerySuggested()
                        End Sub))
 
-         cSPI.SPIExit(EnterExitFlowId)
+         cSPI.MELRADEXExit(EnterExitFlowId)
       End Try
 
    End Sub ' TestSchedulerStatus ( ByVal ServerItem As SPIServerItem )
@@ -423,7 +423,7 @@ Partial Public Class SureSyncUI
       Dim EnterExitFlowId As Integer
 
       Try
-         EnterExitFlowId = cSPI.SPIEnter("SureSyncUI.ConnectToStatusServices", SPIBase.EnterExitTraceLevels.NonCriticalError)
+         EnterExitFlowId = cSPI.MELRADEXEnter("SureSyncUI.ConnectToStatusServices", MELRADEXBase.EnterExitTraceLevels.NonCriticalError)
 
       ' The status list and the log agent are rebuilt on every call. The agent stays unset, and
       ' MustConnectToServerLogAgent stays True, unless a log-receiver server is found below.
@@ -455,7 +455,7 @@ Partial Public Class SureSyncUI
          Try
             ' NewDB forces a reconnect and a new subscription even when the local service already
             ' reports connected, so the subscription carries the current database GUID.
-            Dim Exc As SPIException = Nothing
+            Dim Exc As MELRADEXException = Nothing
             If (ServiceItem.StatusConnectToService(Exc)) Then
                ' Make sense to subscribe to all status messages
                ServiceItem.StatusSubscribe(Request)
@@ -463,7 +463,7 @@ Partial Public Class SureSyncUI
             End If
 
          Catch ex As Exception
-            cSPI.SPI_ErrAttach(0, "", False, -1, False, SPIBase.EventSeverity.NotSpecified, SPIBase.EventCategory.NotSpecified, ex, "")
+            cSPI.MELRADEX_ErrAttach(0, "", False, -1, False, MELRADEXBase.EventSeverity.NotSpecified, MELRADEXBase.EventCategory.NotSpecified, ex, "")
             ' No exception => Will continue even with error, will try again when the next status request is done
          End Try
       Else
@@ -472,7 +472,7 @@ Partial Public Class SureSyncUI
       End If
       ServiceItem = Nothing
 
-      If (cSPI.SPI_TerminateProgram) Then
+      If (cSPI.MELRADEX_TerminateProgram) Then
          Exit Sub
       End If
 
@@ -481,7 +481,7 @@ Partial Public Class SureSyncUI
 
       ' Only servers whose scheduler holds a busy process, or the log receiver, are subscribed.
       ' The Contains checks keep a single entry when a service is already listed.
-      For Each Server As SPIServerItem In Globals.ServerSet.Servers
+      For Each Server As MELRADEXServerItem In Globals.ServerSet.Servers
          If ((Server.HasScheduler AndAlso Server.SchedBusyProcessId <> 0) _
               OrElse Server.IsLogReceiver) Then
             ' 1687
@@ -496,7 +496,7 @@ Partial Public Class SureSyncUI
                If (ServerService.StatusConnected = False) Then
                   ' Then it must register for updated status messages
                   Try
-                     Dim Exc As SPIException = Nothing
+                     Dim Exc As MELRADEXException = Nothing
                      If (ServerService.StatusConnectToService(Exc)) Then
                         ' Make sense to subscribe to all status messages
                         ServerService.StatusSubscribe(Request)
@@ -506,7 +506,7 @@ Partial Public Class SureSyncUI
                      End If
 
                   Catch ex As Exception
-                     cSPI.SPI_ErrAttach(0, "", False, -1, False, SPIBase.EventSeverity.NotSpecified, SPIBase.EventCategory.NotSpecified, ex, "")
+                     cSPI.MELRADEX_ErrAttach(0, "", False, -1, False, MELRADEXBase.EventSeverity.NotSpecified, MELRADEXBase.EventCategory.NotSpecified, ex, "")
                      ' No exception => Will continue even with error, will try again when the next status request is done
                   End Try
                ElseIf (Globals.StatusServices.Contains(ServerService) = False) Then
@@ -516,12 +516,12 @@ Partial Public Class SureSyncUI
          End If
       Next
 
-      Catch ex As SPIException
-         g_WPFThemes.DisplayAlert(SPIException.SPI_ExceptionMessage(ex), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
+      Catch ex As MELRADEXException
+         g_WPFThemes.DisplayAlert(MELRADEXException.MELRADEX_ExceptionMessage(ex), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
       Catch ex As Exception
          g_WPFThemes.DebugNotify(ex, Me, "", "")
       Finally
-         cSPI.SPIExit(EnterExitFlowId)
+         cSPI.MELRADEXExit(EnterExitFlowId)
       End Try
    End Sub ' ConnectToStatusServices ( NewDB )
 
@@ -540,7 +540,7 @@ Partial Public Class SureSyncUI
       Dim EnterExitFlowId As Integer
 
       Try
-         EnterExitFlowId = cSPI.SPIEnter("SureSyncUI.CheckSchedulerDBChange", SPIBase.EnterExitTraceLevels.NonCriticalError)
+         EnterExitFlowId = cSPI.MELRADEXEnter("SureSyncUI.CheckSchedulerDBChange", MELRADEXBase.EnterExitTraceLevels.NonCriticalError)
 
          Dim CurFileName As String
 
@@ -615,8 +615,8 @@ Partial Public Class SureSyncUI
             End If
          End If
 
-         If (cSPI.cSPILog.LogIsActive) Then
-            cSPI.cSPILog.InsertMsg("Replacing scheduler configuration with standard configuration. ", True, True)
+         If (cSPI.cMELRADEXLog.LogIsActive) Then
+            cSPI.cMELRADEXLog.InsertMsg("Replacing scheduler configuration with standard configuration. ", True, True)
          End If
 
          ' The standard configuration is copied over the scheduler file, replacing it.
@@ -630,7 +630,7 @@ Partial Public Class SureSyncUI
          ' continues.
          Throw
       Finally
-         cSPI.SPIExit(EnterExitFlowId)
+         cSPI.MELRADEXExit(EnterExitFlowId)
       End Try
    End Sub ' CheckSchedulerDBChange ( AskOnChange, PriorDBHasScheduler ) 
 
@@ -642,7 +642,7 @@ Partial Public Class SureSyncUI
       Dim FlowId As Integer
 
       Try
-         FlowId = cSPI.SPIEnter("SureSyncUI.SelectSavedTreeNode", SPIBase.EnterExitTraceLevels.NonCriticalError)
+         FlowId = cSPI.MELRADEXEnter("SureSyncUI.SelectSavedTreeNode", MELRADEXBase.EnterExitTraceLevels.NonCriticalError)
 
          ' An empty tree has nothing to select.
          If (m_DesktopFoldersSet.DesktopFoldersCollection.Count = 0) Then
@@ -663,7 +663,7 @@ Partial Public Class SureSyncUI
 
          Dim Path As String = ""
 
-         Path = Globals.cSyncDBAccess.ControlValueGet(TypeString + "TreeKey." + cSPI.SPI_GetLogonId(), Path)
+         Path = Globals.cSyncDBAccess.ControlValueGet(TypeString + "TreeKey." + cSPI.MELRADEX_GetLogonId(), Path)
 
          If (Len(Path) > 0) Then
             Dim TreeObjectItem As TreeObjectItem = CType(treeObjects.SelectedItem, TreeObjectItem)
@@ -674,7 +674,7 @@ Partial Public Class SureSyncUI
             ' Select all the nodes on the path which are currently to be expanded
             Dim ExpNodeFlags As ExpNode_Flags
             ' The default passed here is 0, so with no saved value no expansion flags are set.
-            ExpNodeFlags = CType(Globals.cSyncDBAccess.ControlValueGet(TypeString + "ExpNodes." + cSPI.SPI_GetLogonId(), CInt(ExpNodeFlags)), ExpNode_Flags)
+            ExpNodeFlags = CType(Globals.cSyncDBAccess.ControlValueGet(TypeString + "ExpNodes." + cSPI.MELRADEX_GetLogonId(), CInt(ExpNodeFlags)), ExpNode_Flags)
 
             Dim ParentGroup As DesktopFolder = CType(m_DesktopFoldersSet.GetTreeJobGroupFromPath(Path), DesktopFolder)
             If (ParentGroup Is Nothing) Then
@@ -696,7 +696,7 @@ Partial Public Class SureSyncUI
       Catch ex As Exception
          SPI_AssertNotify(ex, "", "")
       Finally
-         cSPI.SPIExit(FlowId)
+         cSPI.MELRADEXExit(FlowId)
       End Try
 
    End Sub ' SelectSavedTreeNode
@@ -719,7 +719,7 @@ Partial Public Class SureSyncUI
             Dim TV_Item As TreeObjectItem = CType(treeObjects.SelectedItem, TreeObjectItem)
 
             Dim Path As String = TV_Item.Path
-            Globals.cSyncDBAccess.ControlValueSet(TypeString + "TreeKey." + cSPI.SPI_GetLogonId(), Path)
+            Globals.cSyncDBAccess.ControlValueSet(TypeString + "TreeKey." + cSPI.MELRADEX_GetLogonId(), Path)
 
             ' Save the current expanded nodes
             Dim ExpandedNodeFlags As ExpNode_Flags
@@ -762,7 +762,7 @@ Partial Public Class SureSyncUI
                   End If
                End If
 
-               Globals.cSyncDBAccess.ControlValueSet(TypeString + "ExpNodes." + cSPI.SPI_GetLogonId(), CInt(ExpandedNodeFlags))
+               Globals.cSyncDBAccess.ControlValueSet(TypeString + "ExpNodes." + cSPI.MELRADEX_GetLogonId(), CInt(ExpandedNodeFlags))
             End If
          End If
 

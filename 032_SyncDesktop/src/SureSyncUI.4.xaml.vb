@@ -55,7 +55,7 @@ Partial Public Class SureSyncUI
         Dim Job As DesktopJobItem = Nothing
 
         Try
-            CurSub = cSPI.SPIEnter("SureSyncUI.RescanFiles")
+            CurSub = cSPI.MELRADEXEnter("SureSyncUI.RescanFiles")
             If treeObjects.SelectedItem Is Nothing Then
                 DisplayAlert(SPI_Msg(4684))
                 Exit Sub
@@ -127,7 +127,7 @@ Partial Public Class SureSyncUI
                     ' The bare root "\" skips both the trailing backslash step and the character
                     ' check.
                     If NewRootPath <> "\" Then
-                        NewRootPath = cSPI.SPI_BackslashAtEnd(NewRootPath)
+                        NewRootPath = cSPI.MELRADEX_BackslashAtEnd(NewRootPath)
                         ' Regex.Escape keeps the invalid characters literal inside the character
                         ' class.
                         Dim InvalidPathRegex As New Regex("[" + Regex.Escape(New String(Path.GetInvalidPathChars)) + "]")
@@ -200,7 +200,7 @@ Partial Public Class SureSyncUI
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(CurSub)
+            cSPI.MELRADEXExit(CurSub)
         End Try
     End Sub
 #End Region ' Rescan Files Methods
@@ -220,7 +220,7 @@ Partial Public Class SureSyncUI
         Dim NewFolder As String = ""
 
         Try
-            CurSub = cSPI.SPIEnter("SureSyncUI.ScanBackupFolders")
+            CurSub = cSPI.MELRADEXEnter("SureSyncUI.ScanBackupFolders")
             If treeObjects.SelectedItem Is Nothing Then
                 DisplayAlert("You must select a job in order to perform a scan. ")
                 Exit Sub
@@ -379,7 +379,7 @@ Partial Public Class SureSyncUI
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(CurSub)
+            cSPI.MELRADEXExit(CurSub)
         End Try
     End Sub
 
@@ -393,7 +393,7 @@ Partial Public Class SureSyncUI
         Dim Svc As ComServiceItem = Nothing
 
         Try
-            CurSub = cSPI.SPIEnter("SureSyncUI.SendRescanToStatusService")
+            CurSub = cSPI.MELRADEXEnter("SureSyncUI.SendRescanToStatusService")
             Svc = ServerSet.Item(ServerId).ComService
             If Execid <> 0 AndAlso Svc IsNot Nothing Then
                 Dim Req As CommandRequest
@@ -408,7 +408,7 @@ Partial Public Class SureSyncUI
                 Req.FolderId = DesktopFolderId
                 Req.JobId = BusyJobId
                 Req.PermissionsGranted = PermissionGrantedFlags.Unknown
-                Req.ProgramType = cSPI.SPIProgramId
+                Req.ProgramType = cSPI.MELRADEXProgramId
                 Req.RelationId = JobId
                 Req.RequestorGroups = CurUserSecurityGroups
                 Req.ScheduleId = SchedId
@@ -420,7 +420,7 @@ Partial Public Class SureSyncUI
                 ' the failure and returns; lower severities are cleared.
                 If Req.ExData IsNot Nothing Then
                     With Req.ExData
-                        If .EventSeverity >= SPIBase.EventSeverity.Error Then
+                        If .EventSeverity >= MELRADEXBase.EventSeverity.Error Then
                             DisplayAlert(String.Format(SPI_Msg(5217), PropTypeName) & ControlChars.NewLine & .Message)
                             Exit Sub
                         Else
@@ -434,7 +434,7 @@ Partial Public Class SureSyncUI
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(CurSub)
+            cSPI.MELRADEXExit(CurSub)
         End Try
     End Sub
 
@@ -444,7 +444,7 @@ Partial Public Class SureSyncUI
         Dim Svc As ComServiceItem = Nothing
 
         Try
-            CurSub = cSPI.SPIEnter("SureSyncUI.SendBackupScanToStatusService")
+            CurSub = cSPI.MELRADEXEnter("SureSyncUI.SendBackupScanToStatusService")
             Svc = ServerSet.Item(ServerId).ComService
             If Execid <> 0 AndAlso Svc IsNot Nothing Then
                 Dim Req As CommandRequest
@@ -455,7 +455,7 @@ Partial Public Class SureSyncUI
                 Req.FolderId = DesktopFolderId
                 Req.JobId = BusyJobId
                 Req.PermissionsGranted = PermissionGrantedFlags.Unknown
-                Req.ProgramType = cSPI.SPIProgramId
+                Req.ProgramType = cSPI.MELRADEXProgramId
                 Req.RelationId = JobId
                 Req.RequestorGroups = CurUserSecurityGroups
                 Req.ScheduleId = SchedId
@@ -465,12 +465,12 @@ Partial Public Class SureSyncUI
 
                 If Req.ExData IsNot Nothing Then
                     With Req.ExData
-                        If .EventSeverity >= SPIBase.EventSeverity.Error Then
+                        If .EventSeverity >= MELRADEXBase.EventSeverity.Error Then
                             DisplayAlert($"The attempt to send a Backup Scan request to the {PropTypeName} has failed. " & ControlChars.NewLine & .Message)
                             Exit Sub
                         ' An Info result shows the service's own text in place of the generic
                         ' transmitted message.
-                        ElseIf .EventSeverity = SPIBase.EventSeverity.Info Then
+                        ElseIf .EventSeverity = MELRADEXBase.EventSeverity.Info Then
                             DisplayAlert($"{Req.ExData.Message}")
                             Exit Sub
                         Else
@@ -484,7 +484,7 @@ Partial Public Class SureSyncUI
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(CurSub)
+            cSPI.MELRADEXExit(CurSub)
         End Try
     End Sub
 #End Region ' Schedule / Job scan backup folders Methods
@@ -501,7 +501,7 @@ Partial Public Class SureSyncUI
         Dim ExecId As Integer
 
         Try
-            CurSub = cSPI.SPIEnter("SureSyncUI.DeleteFileHistory")
+            CurSub = cSPI.MELRADEXEnter("SureSyncUI.DeleteFileHistory")
             If treeObjects.SelectedItem Is Nothing Then
                 g_WPFThemes.DisplayAlert(SPI_Msg(6073))
                 Exit Sub
@@ -575,7 +575,7 @@ Partial Public Class SureSyncUI
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPIExit(CurSub)
+            cSPI.MELRADEXExit(CurSub)
         End Try
     End Sub
 

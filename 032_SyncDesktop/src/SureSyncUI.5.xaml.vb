@@ -7,15 +7,15 @@ Imports System.Windows
 Imports System.Windows.Markup
 Imports System.Windows.Threading
 Imports ValriRiaLib
-Imports MELRADEXComServiceSetLib
+Imports SPIComServiceSetLib
 Imports WelreRix
 Imports SPIEMailLib
 Imports ZendaTec
-Imports MELRADEXLicenseLib
+Imports SPILicenseLib
 Imports QuaroTo
-Imports MELRADEXSqlLib
+Imports SPISqlLib
 Imports LandaRia
-Imports MELRADEXStdBaseWLib
+Imports SPIStdBaseWLib
 Imports ElvaVo
 Imports GalbeTec
 Imports SyncCommonLib
@@ -52,7 +52,7 @@ Partial Public Class SureSyncUI
             'Instead, the info needed to copy is copied to the clipboard. This info
             'needs to match the pattern in the paste routine. If this routine changes,
             'it will affect the paste routine, too.
-            MELRADEXTrace = cMELRADEX.MELRADEXEnter("SureSyncUI.CopyItemToClipboard", MELRADEXBase.EnterExitTraceLevels.BeginEnd)
+            MELRADEXTrace = cSPI.MELRADEXEnter("SureSyncUI.CopyItemToClipboard", MELRADEXBase.EnterExitTraceLevels.BeginEnd)
 
             Dim SelectedObject As TreeObjectItem
 
@@ -160,7 +160,7 @@ Partial Public Class SureSyncUI
             ' quoted database name, the quoted server text, then TreeKey.Key. PasteItem takes the
             ' fields off in exactly this order. Quotes inside the names are doubled so each name
             ' stays one quoted field.
-            ServerName = cMELRADEX.ProductName + "," + Title + "," + MELRADEX_ProductVersion() + ",Copy,""""," +
+            ServerName = cSPI.ProductName + "," + Title + "," + SPI_ProductVersion() + ",Copy,""""," +
                   """" + Replace(Globals.cSyncDBAccess.SQLDatabaseName, """", """""") +
                   """,""" + Replace(DatabaseName, """", """""") + """," + TreeKey.Key
 
@@ -168,16 +168,16 @@ Partial Public Class SureSyncUI
             'when Visual Studio has the Clipboard open, this needs to be investigated.
             System.Windows.Forms.Clipboard.SetDataObject(ServerName, False, 10, 200)
 
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("TextForClipboard: " & ServerName, True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("TextForClipboard: " & ServerName, True, True)
         Catch exCom As COMException
             ' A clipboard failure names the window that holds the clipboard open, so the user can
             ' close it.
-            g_WPFThemes.DisplayAlert(String.Format(MELRADEX_Msg(msgids.MSG6081_OpenClipboard_Fail), GetOpenClipboardWindowText()))
-            MELRADEX_AssertNotify(exCom)
+            g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(msgids.MSG6081_OpenClipboard_Fail), GetOpenClipboardWindowText()))
+            SPI_AssertNotify(exCom)
         Catch ex As Exception
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
         Finally
-            cMELRADEX.MELRADEXExit(MELRADEXTrace)
+            cSPI.MELRADEXExit(MELRADEXTrace)
         End Try
     End Sub
 
@@ -185,7 +185,7 @@ Partial Public Class SureSyncUI
         Dim windowHandle As IntPtr
         ' This text is returned when no window holds the clipboard or the lookup fails. Errors are
         ' reported, not thrown.
-        Dim windowText As String = MELRADEX_Msg(1851)
+        Dim windowText As String = SPI_Msg(1851)
         'Make a best effort to get the text of the window that is holding the clipboard open
 
         Try
@@ -208,18 +208,18 @@ Partial Public Class SureSyncUI
     Public Sub PasteItem()
         Dim MELRADEXTrace As Int32
         Try
-            MELRADEXTrace = cMELRADEX.MELRADEXEnter("SureSyncUI.PasteItem", MELRADEXBase.EnterExitTraceLevels.BeginEnd)
+            MELRADEXTrace = cSPI.MELRADEXEnter("SureSyncUI.PasteItem", MELRADEXBase.EnterExitTraceLevels.BeginEnd)
             Dim PasteAction As String
             Dim ClipboardText As String
             Dim CopyOrMove As String
 
             ClipboardText = Clipboard.GetText
 
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Clipboard text: " & ClipboardText, True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Clipboard text: " & ClipboardText, True, True)
 
             'Determine if item from another SureSync screen:
-            Dim ObjectType As String = cMELRADEX.MELRADEX_ParseDelimitedString(ClipboardText, ",").Trim()
-            If ObjectType <> cMELRADEX.ProductName Then
+            Dim ObjectType As String = cSPI.MELRADEX_ParseDelimitedString(ClipboardText, ",").Trim()
+            If ObjectType <> cSPI.ProductName Then
                 ' ArchiveSync text is accepted only with an archive licence. Any other foreign
                 ' product beeps.
                 If Not (Globals.cSyncLicense.ArchiveLicense AndAlso ObjectType = "ArchiveSync") Then
@@ -228,7 +228,7 @@ Partial Public Class SureSyncUI
                 End If
             End If
 
-            PasteAction = cMELRADEX.MELRADEX_ParseDelimitedString(ClipboardText, ",").Trim()
+            PasteAction = cSPI.MELRADEX_ParseDelimitedString(ClipboardText, ",").Trim()
 
             ' A tree title from another tab exits without a beep. If the tab is none of these
             ' three, any title passes.
@@ -242,7 +242,7 @@ Partial Public Class SureSyncUI
 
             '04/10/2021: Include minor version in version number on product record.
             'Compare this product record's major and minor version only, not the point revision.
-            PasteAction = cMELRADEX.MELRADEX_ParseDelimitedString(ClipboardText, ",").Trim()
+            PasteAction = cSPI.MELRADEX_ParseDelimitedString(ClipboardText, ",").Trim()
             ' The trailing dot makes the prefix test exact on the minor part. For example, with
             ' product 8.3 the prefix is "8.3.": "8.3.2" passes, but "8.30.1" fails.
             Dim VersionStringMajMin = FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly.Location).ProductMajorPart &
@@ -257,10 +257,10 @@ Partial Public Class SureSyncUI
             ' These four calls drop the Copy marker, the empty field, the database name and the
             ' server field, in the order CopyItemToClipboard writes them. Afterwards ClipboardText
             ' holds only TreeKey.Key. CopyOrMove keeps everything from the Copy marker on.
-            PasteAction = cMELRADEX.MELRADEX_ParseDelimitedString(ClipboardText, ",")
-            PasteAction = cMELRADEX.MELRADEX_ParseDelimitedString(ClipboardText, ",")
-            PasteAction = cMELRADEX.MELRADEX_ParseDelimitedString(ClipboardText, ",")
-            PasteAction = cMELRADEX.MELRADEX_ParseDelimitedString(ClipboardText, ",")
+            PasteAction = cSPI.MELRADEX_ParseDelimitedString(ClipboardText, ",")
+            PasteAction = cSPI.MELRADEX_ParseDelimitedString(ClipboardText, ",")
+            PasteAction = cSPI.MELRADEX_ParseDelimitedString(ClipboardText, ",")
+            PasteAction = cSPI.MELRADEX_ParseDelimitedString(ClipboardText, ",")
             'The fields from the clipboard don't affect the paste operation
 
             Dim ParentFolderID As Integer
@@ -297,7 +297,7 @@ Partial Public Class SureSyncUI
                 ACOJobId = JobItem.JobId
             End If
 
-            ParentWindow.DesktopBusyStart(MELRADEX_Msg(5219))
+            ParentWindow.DesktopBusyStart(SPI_Msg(5219))
             Dim TreeKey = New TreeViewTag()
             ' The kind of copied object comes from the pasted key, not from the paste target. It
             ' must be one of the PropPageType values CopyItemToClipboard sets. Any other kind
@@ -316,10 +316,10 @@ Partial Public Class SureSyncUI
             ' Exit Try still runs Finally, which ends the busy indicator and the trace.
             Exit Try
         Catch ex As Exception
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
         Finally
             ParentWindow.DesktopBusyEnd()
-            cMELRADEX.MELRADEXExit(MELRADEXTrace)
+            cSPI.MELRADEXExit(MELRADEXTrace)
         End Try
     End Sub
 
@@ -339,8 +339,8 @@ Partial Public Class SureSyncUI
         Dim CloseOriginalSchedulerSet As Boolean = False
 
         Try
-            MELRADEXTrace = cMELRADEX.MELRADEXEnter("SureSyncUI.SwitchDatabase", MELRADEXBase.EnterExitTraceLevels.BeginEnd)
-            Dim Msg As String = MELRADEX_Msg(msgids.MSG4691_SwitchDatabase)
+            MELRADEXTrace = cSPI.MELRADEXEnter("SureSyncUI.SwitchDatabase", MELRADEXBase.EnterExitTraceLevels.BeginEnd)
+            Dim Msg As String = SPI_Msg(msgids.MSG4691_SwitchDatabase)
 
             ParentWindow.DesktopBusyStart(Msg)
 
@@ -351,9 +351,9 @@ Partial Public Class SureSyncUI
                 ' must be 0 before the database is switched.
                 If ServerItem.HasScheduler AndAlso ServerItem.ServerName.ToLower = MachineName.LocalMachine.ComputerName.ToLower Then
                     SchedulerExists = True
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("A Scheduler is defined in the original database for the current machine. ", True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("A Scheduler is defined in the original database for the current machine. ", True, True)
                     If ServerItem.SchedBusyProcessId <> 0 Then
-                        g_WPFThemes.DisplayAlert(MELRADEX_Msg(msgids.MSG5221_ViewAiborted))
+                        g_WPFThemes.DisplayAlert(SPI_Msg(msgids.MSG5221_ViewAiborted))
                         ' Exit Try skips the teardown and the switch, and nothing is restored. The
                         ' reload block after this Try still runs against the unchanged connection.
                         Exit Try
@@ -397,7 +397,7 @@ Partial Public Class SureSyncUI
                 CloseOriginalSchedulerSet = True  ' Shut down the original Scheduler set if it exists
             End If
         Catch ex As Exception
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
             'The original database was reconnected, but all our database-specific stuff is still in the process of being reset
             CloseOriginalSchedulerSet = True  ' Shut down the original Scheduler set if it exists
         Finally
@@ -426,7 +426,7 @@ Partial Public Class SureSyncUI
         Try
             Globals.cSyncCommon.GetDatabaseGUID(True)
 
-            Globals.ServerSet = New MELRADEXServerSet(cMELRADEX, Globals.ServiceSet, Globals.cSyncDBAccess)
+            Globals.ServerSet = New MELRADEXServerSet(cSPI, Globals.ServiceSet, Globals.cSyncDBAccess)
 
             Globals.ServerSet.InitializeFromDatabase()
 
@@ -434,7 +434,7 @@ Partial Public Class SureSyncUI
             ' cMELRADEXLicense is then taken from the new one.
             Globals.cMELRADEXLicense.Dispose()
 
-            Globals.cSyncLicense = New SyncLicense(cMELRADEX, Globals.cSPIW, Globals.cSyncCommon, Globals.ServiceSet, Globals.ServerSet, Globals.g_WPFThemes)
+            Globals.cSyncLicense = New SyncLicense(cSPI, Globals.cSPIW, Globals.cSyncCommon, Globals.ServiceSet, Globals.ServerSet, Globals.g_WPFThemes)
 
             Globals.cMELRADEXLicense = Globals.cSyncLicense.cMELRADEXLicense
 
@@ -446,7 +446,7 @@ Partial Public Class SureSyncUI
 
             Globals.VerifyAgents()
 
-            ParentWindow.BusyProgressMessage = MELRADEX_Msg(msgids.MSG3980_LoadSuresyncRegistration)
+            ParentWindow.BusyProgressMessage = SPI_Msg(msgids.MSG3980_LoadSuresyncRegistration)
             Globals.cSyncLicense.GetSureSyncLicenses(Nothing, False)
 
             ' These flags are reset so SetLicensedTabs does not see values left from the previous
@@ -472,7 +472,7 @@ Partial Public Class SureSyncUI
             ' Tells bindings to re-read CurrentDbIsJet for the newly connected database.
             RaisePropertyChanged("CurrentDbIsJet")
 
-            cMELRADEX.MELRADEXExit(MELRADEXTrace)
+            cSPI.MELRADEXExit(MELRADEXTrace)
         End Try
     End Sub
 
@@ -504,17 +504,17 @@ Partial Public Class SureSyncUI
         Static Throttle As Boolean = False
         If Not Throttle Then
             Try
-                MELRADEXTrace = cMELRADEX.MELRADEXEnter("SureSyncUI.RefreshDesktopObjects", MELRADEXBase.EnterExitTraceLevels.BeginEnd)
+                MELRADEXTrace = cSPI.MELRADEXEnter("SureSyncUI.RefreshDesktopObjects", MELRADEXBase.EnterExitTraceLevels.BeginEnd)
                 ' Serialises this refresh with LoadObjectStatus.
                 m_StatusUpdateLock.WaitOne()
                 Throttle = True
 
-                ParentWindow.DesktopBusyStart(MELRADEX_Msg(msgids.MSG6082_FolderLoad))
+                ParentWindow.DesktopBusyStart(SPI_Msg(msgids.MSG6082_FolderLoad))
 
                 Dim RE As New ObjectChange()
                 ' Exit Sub inside the Try still runs Finally, so the mutex is released and
                 ' Throttle is reset on every early exit.
-                If cMELRADEX.MELRADEX_TerminateProgram Then Exit Sub
+                If cSPI.MELRADEX_TerminateProgram Then Exit Sub
 
                 For Each DesktopFolder As DesktopFolder In m_DesktopFoldersSet.DesktopFoldersCollection
 
@@ -530,7 +530,7 @@ Partial Public Class SureSyncUI
                         For Each Schedule As DesktopScheduleItem In
                             DesktopFolder.FolderObjects.Cast(Of DesktopScheduleItem)()
 
-                            If cMELRADEX.MELRADEX_TerminateProgram Then Exit Sub
+                            If cSPI.MELRADEX_TerminateProgram Then Exit Sub
 
                             If ScheduleBusyChanged(Schedule) Then
                                 RE.PropertyType = PropertyPageTypes.Schedule_Status
@@ -542,7 +542,7 @@ Partial Public Class SureSyncUI
                             'UPD XSP-1276
                             For Each JobItem As JobDefinitionItem In Schedule.JobsInSchedule
 
-                                If cMELRADEX.MELRADEX_TerminateProgram Then Exit Sub
+                                If cSPI.MELRADEX_TerminateProgram Then Exit Sub
 
                                 ' A job definition without a job record is skipped.
                                 If Not JobItem.JobItem Is Nothing AndAlso RelationBusyChanged(JobItem.JobItem) Then
@@ -557,7 +557,7 @@ Partial Public Class SureSyncUI
                             For Each Schedule As DesktopScheduleItem In
                                 DesktopFolder.SchedulesSystemFolder.FolderObjects.Cast(Of DesktopScheduleItem)()
 
-                                If cMELRADEX.MELRADEX_TerminateProgram Then Exit Sub
+                                If cSPI.MELRADEX_TerminateProgram Then Exit Sub
 
                                 If ScheduleBusyChanged(Schedule) Then
                                     RE.PropertyType = PropertyPageTypes.Schedule_Status
@@ -574,7 +574,7 @@ Partial Public Class SureSyncUI
                         For Each Schedule As DesktopScheduleItem In
                             DesktopFolder.MonitorsSystemFolder.FolderObjects.Cast(Of DesktopScheduleItem)()
 
-                            If cMELRADEX.MELRADEX_TerminateProgram Then Exit Sub
+                            If cSPI.MELRADEX_TerminateProgram Then Exit Sub
 
                             If ScheduleBusyChanged(Schedule) Then
                                 RE.PropertyType = PropertyPageTypes.Schedule_Status_Monitor
@@ -594,7 +594,7 @@ Partial Public Class SureSyncUI
                         For Each JobItem As DesktopJobItem In
                                     DesktopFolder.RelationsSystemFolder.FolderObjects.Cast(Of DesktopJobItem)()
 
-                            If cMELRADEX.MELRADEX_TerminateProgram Then Exit Sub
+                            If cSPI.MELRADEX_TerminateProgram Then Exit Sub
 
                             If RelationBusyChanged(JobItem) Then
                                 RE.PropertyType = PropertyPageTypes.Relation_Status
@@ -608,7 +608,7 @@ Partial Public Class SureSyncUI
                         For Each JobItem As DesktopJobItem In
                                         DesktopFolder.RestoresSystemFolder.FolderObjects.Cast(Of DesktopJobItem)()
 
-                            If cMELRADEX.MELRADEX_TerminateProgram Then Exit Sub
+                            If cSPI.MELRADEX_TerminateProgram Then Exit Sub
 
                             If RelationBusyChanged(JobItem) Then
                                 RE.PropertyType = PropertyPageTypes.Relation_Status
@@ -627,7 +627,7 @@ Partial Public Class SureSyncUI
                 If Not SelectedObject Is Nothing Then ScrollTreeNodeIntoView(SelectedObject, ExpNode_Flags.None, Nothing)
                 ParentWindow.DesktopBusyEnd()
                 Throttle = False
-                cMELRADEX.MELRADEXExit(MELRADEXTrace)
+                cSPI.MELRADEXExit(MELRADEXTrace)
                 m_StatusUpdateLock.ReleaseMutex()
             End Try
         End If
@@ -653,7 +653,7 @@ Partial Public Class SureSyncUI
             End Try
 
             ' Only a job whose busy state was actually reset is logged.
-            If IsStatusChanged Then Globals.cSPIW.MELRADEX_LogEvent(String.Format(MELRADEX_Msg(msgids.MSG5225_RelationHasChanged), RelItem.ObjectName), System.Diagnostics.EventLogEntryType.Information, 0)
+            If IsStatusChanged Then Globals.cSPIW.SPI_LogEvent(String.Format(SPI_Msg(msgids.MSG5225_RelationHasChanged), RelItem.ObjectName), System.Diagnostics.EventLogEntryType.Information, 0)
             bStatusChanged = IsStatusChanged
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
@@ -681,12 +681,12 @@ Partial Public Class SureSyncUI
             End Try
 
             If IsStatusChanged Then
-                cMELRADEX.MELRADEX_ErrClear()
+                cSPI.MELRADEX_ErrClear()
                 ' Monitors and ordinary schedules log different messages.
                 If SchedItem.IsMonitor Then
-                    Globals.cSPIW.MELRADEX_LogEvent(String.Format(MELRADEX_Msg(770), SchedItem.ObjectName), System.Diagnostics.EventLogEntryType.Information, 0)
+                    Globals.cSPIW.SPI_LogEvent(String.Format(SPI_Msg(770), SchedItem.ObjectName), System.Diagnostics.EventLogEntryType.Information, 0)
                 Else
-                    Globals.cSPIW.MELRADEX_LogEvent(String.Format(MELRADEX_Msg(649), SchedItem.ObjectName), System.Diagnostics.EventLogEntryType.Information, 0)
+                    Globals.cSPIW.SPI_LogEvent(String.Format(SPI_Msg(649), SchedItem.ObjectName), System.Diagnostics.EventLogEntryType.Information, 0)
                 End If
             End If
             bStatusChanged = IsStatusChanged

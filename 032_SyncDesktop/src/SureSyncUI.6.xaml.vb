@@ -42,7 +42,7 @@ Partial Public Class SureSyncUI
 		' throws, SPIExit receives 0.
 		Dim hEnter As Integer
 		Try
-			hEnter = cSPI.SPIEnter("SureSyncUI.ReloadDataFromDb", SPIBase.EnterExitTraceLevels.Normal)
+			hEnter = cSPI.MELRADEXEnter("SureSyncUI.ReloadDataFromDb", MELRADEXBase.EnterExitTraceLevels.Normal)
 			With ObjectChange
 
 			End With
@@ -52,7 +52,7 @@ Partial Public Class SureSyncUI
 			' failure.
 			Throw
 		Finally
-			cSPI.SPIExit(hEnter)
+			cSPI.MELRADEXExit(hEnter)
 		End Try
 	End Sub
 
@@ -96,12 +96,12 @@ Partial Public Class SureSyncUI
 	Private Sub CopyCommand_Executed(sender As Object, e As System.Windows.Input.ExecutedRoutedEventArgs)
 		Dim hEnter As Integer
 		Try
-			hEnter = cSPI.SPIEnter("SureSyncUI.CopyCommand_Executed", SPIBase.EnterExitTraceLevels.Normal)
+			hEnter = cSPI.MELRADEXEnter("SureSyncUI.CopyCommand_Executed", MELRADEXBase.EnterExitTraceLevels.Normal)
 			CopyItemToClipboard()
 		Catch ex As Exception
 			g_WPFThemes.DebugNotify(ex, Me, "", "")
 		Finally
-			cSPI.SPIExit(hEnter)
+			cSPI.MELRADEXExit(hEnter)
 		End Try
 
 	End Sub
@@ -121,14 +121,14 @@ Partial Public Class SureSyncUI
 	Private Sub PasteCommand_Executed(sender As Object, e As System.Windows.Input.ExecutedRoutedEventArgs)
 		Dim hEnter As Integer
 		Try
-			hEnter = cSPI.SPIEnter("SureSyncUI.PasteCommand_Executed", SPIBase.EnterExitTraceLevels.Normal)
+			hEnter = cSPI.MELRADEXEnter("SureSyncUI.PasteCommand_Executed", MELRADEXBase.EnterExitTraceLevels.Normal)
 
 			PasteItem()
 
 		Catch ex As Exception
 			g_WPFThemes.DebugNotify(ex, Me, "", "")
 		Finally
-			cSPI.SPIExit(hEnter)
+			cSPI.MELRADEXExit(hEnter)
 		End Try
 	End Sub
 
@@ -149,12 +149,12 @@ Partial Public Class SureSyncUI
 	Private Sub DeleteCommand_Executed(sender As Object, e As System.Windows.Input.ExecutedRoutedEventArgs)
 		Dim hEnter As Integer
 		Try
-			hEnter = cSPI.SPIEnter("SureSyncUI.DeleteCommand_Executed", SPIBase.EnterExitTraceLevels.Normal)
+			hEnter = cSPI.MELRADEXEnter("SureSyncUI.DeleteCommand_Executed", MELRADEXBase.EnterExitTraceLevels.Normal)
 			DeleteSyncObject()
 		Catch ex As Exception
 			g_WPFThemes.DebugNotify(ex, Me, "", "")
 		Finally
-			cSPI.SPIExit(hEnter)
+			cSPI.MELRADEXExit(hEnter)
 		End Try
 	End Sub
 
@@ -163,7 +163,7 @@ Partial Public Class SureSyncUI
 
 	Private m_TreeMenuItems As TreeViewContextMenuItems = Nothing
 
-	Private m_StatusUpdateLock As New LandaRia.SPIMutexTraced("m_StatusUpdateLock")
+	Private m_StatusUpdateLock As New LandaRia.MELRADEXMutexTraced("m_StatusUpdateLock")
 	Private m_ControlLoaded As Boolean = False
 
 

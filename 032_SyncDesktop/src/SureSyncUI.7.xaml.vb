@@ -154,7 +154,7 @@ End Class
 
 #Region "Branch_jb_Lambda"
 Friend NotInheritable Class jb
-    Public ask As SPIServerItem
+    Public ask As MELRADEXServerItem
     Public asl As jc
 
     Public Sub New(ByVal arg0 As jb)

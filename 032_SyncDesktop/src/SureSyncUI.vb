@@ -31,10 +31,10 @@ Partial Public Class SureSyncUI
         Dim FatalSetupErrorShown As Boolean
         Dim sFtpProfileName As String
         Dim ComService As ComServiceItem = Nothing
-        Dim PathInfo As SPIPathInfo = Nothing
+        Dim PathInfo As MELRADEXPathInfo = Nothing
         Try
             ' Paired with SPIExit in the Finally block.
-            iFiles = cSPI.SPIEnter("SureSyncUI.ImportRelations", SPIBase.EnterExitTraceLevels.Normal)
+            iFiles = cSPI.MELRADEXEnter("SureSyncUI.ImportRelations", MELRADEXBase.EnterExitTraceLevels.Normal)
             If (treeObjects.SelectedItem Is Nothing) Then
                 g_WPFThemes.DisplayAlert(SPI_Msg(5189), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
                 Return
@@ -127,10 +127,10 @@ Partial Public Class SureSyncUI
                     ' agent machine, path, enabling, recurse, purge, monitoring, security, FTP
                     ' user, FTP password, FTP profile, verify, keep include, agent user, agent
                     ' password, and one more that is ignored.
-                    Dim sServer As String = cSPI.SPI_ParseDelimitedString(sLine, vbTab).Trim()
-                    Dim sServerName As String = cSPI.SPI_ParseDelimitedString(sLine, vbTab).Trim()
+                    Dim sServer As String = cSPI.MELRADEX_ParseDelimitedString(sLine, vbTab).Trim()
+                    Dim sServerName As String = cSPI.MELRADEX_ParseDelimitedString(sLine, vbTab).Trim()
 
-                    Dim sRUN_adT As String = cSPI.SPI_ParseDelimitedString(sLine, vbTab).Trim().ToLower()
+                    Dim sRUN_adT As String = cSPI.MELRADEX_ParseDelimitedString(sLine, vbTab).Trim().ToLower()
                     ' An empty value counts as no for this column; for purge, monitoring and
                     ' security below, an empty value counts as yes.
                     Select Case sRUN_adT
@@ -146,7 +146,7 @@ Partial Public Class SureSyncUI
                             Exit Sub
                     End Select
 
-                    Dim sRECURSE_adT As String = cSPI.SPI_ParseDelimitedString(sLine, vbTab).Trim().ToLower()
+                    Dim sRECURSE_adT As String = cSPI.MELRADEX_ParseDelimitedString(sLine, vbTab).Trim().ToLower()
                     Select Case sRECURSE_adT
                         Case "1", "t", "true", "y", "yes"
                             RootPathFlags = RootPathFlags Or SureSyncEnums.RootPathFlags.CompleteRecurse
@@ -162,7 +162,7 @@ Partial Public Class SureSyncUI
 
                     ' Unlike the enabling and recurse columns, an empty value here turns purging
                     ' on.
-                    Dim sPURGEDELETE_adT As String = cSPI.SPI_ParseDelimitedString(sLine, vbTab).Trim().ToLower()
+                    Dim sPURGEDELETE_adT As String = cSPI.MELRADEX_ParseDelimitedString(sLine, vbTab).Trim().ToLower()
                     Select Case sPURGEDELETE_adT
                         Case "1", "t", "true", "y", "yes", ""
                             RootPathFlags = RootPathFlags Or SureSyncEnums.RootPathFlags.CompletePurge
@@ -177,7 +177,7 @@ Partial Public Class SureSyncUI
                     End Select
 
                     ' An empty value turns monitoring on.
-                    Dim sERROUT_adT As String = cSPI.SPI_ParseDelimitedString(sLine, vbTab).Trim().ToLower()
+                    Dim sERROUT_adT As String = cSPI.MELRADEX_ParseDelimitedString(sLine, vbTab).Trim().ToLower()
                     Dim sERROUT As Boolean
                     Select Case sERROUT_adT
                         Case "1", "t", "true", "y", "yes", ""
@@ -193,7 +193,7 @@ Partial Public Class SureSyncUI
                             Exit Sub
                     End Select
 
-                    Dim sSECURITY_adT As String = cSPI.SPI_ParseDelimitedString(sLine, vbTab).Trim().ToLower()
+                    Dim sSECURITY_adT As String = cSPI.MELRADEX_ParseDelimitedString(sLine, vbTab).Trim().ToLower()
                     ' An empty value turns the security flag on.
                     Select Case sSECURITY_adT
                         Case "1", "t", "true", "y", "yes", ""
@@ -208,11 +208,11 @@ Partial Public Class SureSyncUI
                             Exit Sub
                     End Select
 
-                    Dim sFTP_User_Key As String = cSPI.SPI_ParseDelimitedString(sLine, vbTab).Trim()
-                    Dim sFTP_Password_Token As String = cSPI.SPI_ParseDelimitedString(sLine, vbTab).Trim()
-                    sFtpProfileName = cSPI.SPI_ParseDelimitedString(sLine, vbTab).Trim()
+                    Dim sFTP_User_Key As String = cSPI.MELRADEX_ParseDelimitedString(sLine, vbTab).Trim()
+                    Dim sFTP_Password_Token As String = cSPI.MELRADEX_ParseDelimitedString(sLine, vbTab).Trim()
+                    sFtpProfileName = cSPI.MELRADEX_ParseDelimitedString(sLine, vbTab).Trim()
 
-                    Dim sVERIFY_adT As String = cSPI.SPI_ParseDelimitedString(sLine, vbTab).Trim().ToLower()
+                    Dim sVERIFY_adT As String = cSPI.MELRADEX_ParseDelimitedString(sLine, vbTab).Trim().ToLower()
                     ' An empty value leaves verify off.
                     Select Case sVERIFY_adT
                         Case "1", "t", "true", "y", "yes"
@@ -227,7 +227,7 @@ Partial Public Class SureSyncUI
                             Exit Sub
                     End Select
 
-                    Dim sKEEPINCLUDE_adT As String = cSPI.SPI_ParseDelimitedString(sLine, vbTab).Trim().ToLower()
+                    Dim sKEEPINCLUDE_adT As String = cSPI.MELRADEX_ParseDelimitedString(sLine, vbTab).Trim().ToLower()
                     Dim sKEEPINCLUDE As Boolean
                     ' An empty value leaves keep include off.
                     Select Case sKEEPINCLUDE_adT
@@ -244,17 +244,17 @@ Partial Public Class SureSyncUI
                             Exit Sub
                     End Select
 
-                    Dim sAgent_User_Key As String = cSPI.SPI_ParseDelimitedString(sLine, vbTab).Trim()
-                    Dim sAgent_Password_Token As String = cSPI.SPI_ParseDelimitedString(sLine, vbTab).Trim()
+                    Dim sAgent_User_Key As String = cSPI.MELRADEX_ParseDelimitedString(sLine, vbTab).Trim()
+                    Dim sAgent_Password_Token As String = cSPI.MELRADEX_ParseDelimitedString(sLine, vbTab).Trim()
                     ' The fifteenth field is read and discarded; nothing after the agent password
                     ' is used.
-                    cSPI.SPI_ParseDelimitedString(sLine, vbTab).Trim()
+                    cSPI.MELRADEX_ParseDelimitedString(sLine, vbTab).Trim()
 
                     ' All strings have been parsed.
 
                     ' check server entity
                     If (Len(sServer) > 0) Then
-                        Dim oAService As SPIServerItem
+                        Dim oAService As MELRADEXServerItem
                         oAService = ServerSet.FindServerByName(sServer)
                         If (oAService Is Nothing) Then
                             g_WPFThemes.DisplayAlert(String.Format("The machine name of '{0}' is not defined. ", sServer), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
@@ -269,7 +269,7 @@ Partial Public Class SureSyncUI
                             End If
                         End If
 
-                        Dim SPIEx As SPIException
+                        Dim SPIEx As MELRADEXException
                         ' The logon dialog appears only when no credential is stored and the file
                         ' did not supply one; the file values are taken only when both agent user
                         ' and password columns are filled.
@@ -329,7 +329,7 @@ Partial Public Class SureSyncUI
                     ' This lookup uses the machine name taken from the path itself, which may
                     ' differ from the agent server in the first column; an unknown name aborts the
                     ' import.
-                    Dim oServer As SPIServerItem = ServerSet.FindServerByName(PathInfo.ServerName(False))
+                    Dim oServer As MELRADEXServerItem = ServerSet.FindServerByName(PathInfo.ServerName(False))
                     ' This server will be stored in the serverset table. How do we know if our table is big enough to hold all servers? The find routine will automatically expand the table if it needs to..
                     If (oServer Is Nothing) Then
                         g_WPFThemes.DisplayAlert(String.Format("The machine name of '{0}' is not defined. ", PathInfo.ServerName(False)), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
@@ -397,7 +397,7 @@ Partial Public Class SureSyncUI
                         .BackupRootPathId = Guid.Empty
                         .SQLDatabase = ""
                         .SQLInstance = ""
-                        .DateChecked = SPIBase.DBDateZero
+                        .DateChecked = MELRADEXBase.DBDateZero
                         .EnableMonitoring = sERROUT
                         .Flags = RootPathFlags
                         .FtpProfileID = iFtpProfileID
@@ -412,7 +412,7 @@ Partial Public Class SureSyncUI
                         End If
                         .IsBackupRoot = False
                         .IsSource = False
-                        .LastBackupPurgeDate = SPIBase.DBDateZero
+                        .LastBackupPurgeDate = MELRADEXBase.DBDateZero
                         .LastVolumeName = String.Empty
                         .LastVolumeSerial = 0
                         .PriorityAdjust = 0
@@ -572,7 +572,7 @@ Partial Public Class SureSyncUI
             ParentWindow.DesktopBusyEnd("")
             ' Use the focus feature to reset Toolbar and Menu (IsMouseOver) status logic
             treeObjects.Focus()
-            cSPI.SPIExit(iFiles)
+            cSPI.MELRADEXExit(iFiles)
         End Try
         Return
     End Sub

@@ -28,20 +28,20 @@ Partial Public Class SureSyncUI
     ''' Creates a folder, job, schedule or server in the tree through the wizard. The new item's
     ''' parent is taken from the current tree selection.
     ''' </summary>
-    Public Sub BuildObjectWithWPFWizard(ObjType As ElvaVo.SPIEnums.PropertyPageTypes, Optional ByVal NewRuleNum As Integer = Int16.MaxValue, Optional ByVal IsRootFolder As Boolean = False, Optional ByVal IsSqlObject As Boolean = False, Optional ByVal IsEndpointObject As Boolean = False)
+    Public Sub BuildObjectWithWPFWizard(ObjType As ElvaVo.MELRADEXEnums.PropertyPageTypes, Optional ByVal NewRuleNum As Integer = Int16.MaxValue, Optional ByVal IsRootFolder As Boolean = False, Optional ByVal IsSqlObject As Boolean = False, Optional ByVal IsEndpointObject As Boolean = False)
         Dim level As Integer
         Dim objectItem As TreeObjectItem = Nothing
         Try
-            level = cSPI.SPIEnter("SureSyncUI.BuildObjectWithWPFWizard", cSPI.EnterExitTraceLevels.FunctionSpew)
+            level = cSPI.MELRADEXEnter("SureSyncUI.BuildObjectWithWPFWizard", cSPI.EnterExitTraceLevels.FunctionSpew)
             ' The lock is held while the wizard dialog is open and is released in Finally, so
             ' every Exit Sub and Return below still releases it.
             m_StatusUpdateLock.WaitOne()
 
             Select Case ObjType
-                Case ElvaVo.SPIEnums.PropertyPageTypes.FolderObject
+                Case ElvaVo.MELRADEXEnums.PropertyPageTypes.FolderObject
                     m_DesktopFoldersSet.CreateNewDesktopFolder(IsSqlObject, IsRootFolder, IsEndpointObject)
                     Exit Sub
-                Case ElvaVo.SPIEnums.PropertyPageTypes.FolderPairObject, ElvaVo.SPIEnums.PropertyPageTypes.FolderPairTemplateObject
+                Case ElvaVo.MELRADEXEnums.PropertyPageTypes.FolderPairObject, ElvaVo.MELRADEXEnums.PropertyPageTypes.FolderPairTemplateObject
                     Dim treeParentFolder As DesktopFolder = Nothing
                     ' SQL and endpoint jobs are added only through a selected schedule. With any
                     ' other selection nothing is created, and the wizard below is skipped.
@@ -77,11 +77,11 @@ Partial Public Class SureSyncUI
                     ' job templates.
                     objectItem = New DesktopJobItem(treeParentFolder,
                                              treeParentFolder,
-                                             ObjType = ElvaVo.SPIEnums.PropertyPageTypes.FolderPairTemplateObject,
+                                             ObjType = ElvaVo.MELRADEXEnums.PropertyPageTypes.FolderPairTemplateObject,
                                              IsSqlObject,
                                              IsEndpointObject,
                                              True)
-                Case ElvaVo.SPIEnums.PropertyPageTypes.ScheduleObject, ElvaVo.SPIEnums.PropertyPageTypes.ScheduleTemplateObject
+                Case ElvaVo.MELRADEXEnums.PropertyPageTypes.ScheduleObject, ElvaVo.MELRADEXEnums.PropertyPageTypes.ScheduleTemplateObject
                     Dim treeParentFolder As DesktopFolder = Nothing
                     If Not treeObjects.SelectedItem Is Nothing Then
                         Dim treeItem As TreeObjectItem = DirectCast(treeObjects.SelectedItem, TreeObjectItem)
@@ -110,12 +110,12 @@ Partial Public Class SureSyncUI
                     If treeParentFolder Is Nothing Then
                         Throw New Exception(SPI_Msg(6067))
                     End If
-                    objectItem = New DesktopScheduleItem(treeParentFolder, treeParentFolder, IsSqlObject, IsEndpointObject, ObjType = ElvaVo.SPIEnums.PropertyPageTypes.ScheduleTemplateObject, True)
-                Case ElvaVo.SPIEnums.PropertyPageTypes.ServerObject
+                    objectItem = New DesktopScheduleItem(treeParentFolder, treeParentFolder, IsSqlObject, IsEndpointObject, ObjType = ElvaVo.MELRADEXEnums.PropertyPageTypes.ScheduleTemplateObject, True)
+                Case ElvaVo.MELRADEXEnums.PropertyPageTypes.ServerObject
                     Dim treeParentFolder = Me.DesktopFoldersSet.GetDesktopFolderById(Globals.g_ComputersFolderId)
                     objectItem = New ServerItem(treeParentFolder)
-                Case ElvaVo.SPIEnums.PropertyPageTypes.LicenseObject
-                Case ElvaVo.SPIEnums.PropertyPageTypes.OptionsObject, ElvaVo.SPIEnums.PropertyPageTypes.DefaultOptionsObject
+                Case ElvaVo.MELRADEXEnums.PropertyPageTypes.LicenseObject
+                Case ElvaVo.MELRADEXEnums.PropertyPageTypes.OptionsObject, ElvaVo.MELRADEXEnums.PropertyPageTypes.DefaultOptionsObject
             End Select
 
             Dim wcd As New WizardForm(objectItem, False)
@@ -141,7 +141,7 @@ Partial Public Class SureSyncUI
             ElseIf Globals.g_SelectedRibbonTab = SyncDesktop.MainWindow.SelectedTabType.SyncEndpoint Then
                 Globals.g_HelpTopicId = ""
             End If
-            cSPI.SPIExit(level)
+            cSPI.MELRADEXExit(level)
             ' Released after the trace exit, on every path including cancel and exceptions.
             m_StatusUpdateLock.ReleaseMutex()
         End Try
@@ -155,7 +155,7 @@ Partial Public Class SureSyncUI
     Public Sub ImportRelations()
         Dim level As Integer
         Try
-            level = cSPI.SPIEnter("SureSyncUI.ImportRelations", cSPI.EnterExitTraceLevels.FunctionSpew)
+            level = cSPI.MELRADEXEnter("SureSyncUI.ImportRelations", cSPI.EnterExitTraceLevels.FunctionSpew)
 
             Dim relationRootFolder As String = ""
             If Not treeObjects.SelectedItem Is Nothing Then
@@ -179,7 +179,7 @@ Partial Public Class SureSyncUI
         Catch ex As Exception
             Globals.g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            cSPI.SPIExit(level)
+            cSPI.MELRADEXExit(level)
         End Try
     End Sub
 

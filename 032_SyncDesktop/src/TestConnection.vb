@@ -11,20 +11,20 @@ Public Class TestConnection
     ''' Sends the current config to the source server, then tests its links to the destination. The
     ''' result text is always shown to the user, even when a step fails.
     ''' </summary>
-    Friend Shared Sub TestEachConnection(ConfigIdToTest As Guid, SourceServer As QuaroTo.SPIServerItem, DestServer As QuaroTo.SPIServerItem, DestTreeItem As TreeObjectItem, DestServerItem As ServerItem, WizardForm As WizardForm)
+    Friend Shared Sub TestEachConnection(ConfigIdToTest As Guid, SourceServer As QuaroTo.MELRADEXServerItem, DestServer As QuaroTo.MELRADEXServerItem, DestTreeItem As TreeObjectItem, DestServerItem As ServerItem, WizardForm As WizardForm)
         Dim SPI_Tracking_ As Integer
         Dim TestResult As New StringBuilder(4096)
         Try
-            SPI_Tracking_ = cSPI.SPIEnter(ModuleName & ".TestEachConnection", LandaRia.SPIBase.EnterExitTraceLevels.Trace_Level_1)
+            SPI_Tracking_ = cSPI.MELRADEXEnter(ModuleName & ".TestEachConnection", LandaRia.MELRADEXBase.EnterExitTraceLevels.Trace_Level_1)
 
-            Dim SPI_Exp As SPIException = Nothing
+            Dim SPI_Exp As MELRADEXException = Nothing
 
             ' If the source's File I/O service cannot be reached, no config can be sent. Exit Try
             ' still runs Finally, so the user sees this message.
             If SourceServer.ComService.FileIOConnectToService(SPI_Exp) = False Then
                 'Need to be sure the File I/O Service is up to date on the config info required.
                 TestResult.AppendFormat("Failed to connect to {0} to send your test connection request. ", SourceServer.ComService.DisplayName(False))
-                TestResult.Append(vbCrLf & SPIException.SPI_ExceptionMessage(SPI_Exp))
+                TestResult.Append(vbCrLf & MELRADEXException.MELRADEX_ExceptionMessage(SPI_Exp))
                 Exit Try
             End If
 
@@ -44,7 +44,7 @@ Public Class TestConnection
             Try
                 SourceServer.ComService.StatusMergeConfig(ConfigDataXML, "", 0)
             Catch ex As Exception
-                SPI_Exp = New SPIException(cSPI, ex, 0, "", EventSeverity.ErrorStop, EventCategory.General, "")
+                SPI_Exp = New MELRADEXException(cSPI, ex, 0, "", EventSeverity.ErrorStop, EventCategory.General, "")
             End Try
 
             If TestResult.Length > 0 Then TestResult.Append(vbCrLf & vbCrLf)
@@ -55,7 +55,7 @@ Public Class TestConnection
                     TestResult.AppendFormat("Configuration data was not sent to '{0}' because it appears to be another Scheduler service. ", SourceServer.ServerName)
                 Else
                     TestResult.AppendFormat("Failed while sending configuration to {0}. ", SourceServer.ServerName)
-                    TestResult.Append(vbCrLf & SPIException.SPI_ExceptionMessage(SPI_Exp))
+                    TestResult.Append(vbCrLf & MELRADEXException.MELRADEX_ExceptionMessage(SPI_Exp))
                     Exit Try
                 End If
             Else
@@ -76,7 +76,7 @@ Public Class TestConnection
                 ' A non-null SPI_Exp here carries the source server's test response, whether it
                 ' passed or failed. Nothing means no response came back at all.
                 If SPI_Exp IsNot Nothing Then
-                    TestResult.Append(SPIException.SPI_ExceptionMessage(SPI_Exp))
+                    TestResult.Append(MELRADEXException.MELRADEX_ExceptionMessage(SPI_Exp))
                 Else
                     TestResult.AppendFormat("No test response was received from {0}. ", SourceServer.ServerName)
                 End If
@@ -142,7 +142,7 @@ Public Class TestConnection
                         End If
 
                         TestResult.Append("The Communications Service may not be running, communications may be blocked, or you may have specified the DNS name or IP address incorrectly. ")
-                        TestResult.Append(vbCrLf & SPIException.SPI_ExceptionMessage(SPI_Exp))
+                        TestResult.Append(vbCrLf & MELRADEXException.MELRADEX_ExceptionMessage(SPI_Exp))
                     Else
                         'Connected.
                         If TestResult.Length > 0 Then TestResult.Append(vbCrLf & vbCrLf)
@@ -163,7 +163,7 @@ Public Class TestConnection
                             End If
 
                             TestResult.Append("The Communications Service may not be running, communications may be blocked, or you may have specified the DNS name or IP address incorrectly. ")
-                            TestResult.Append(vbCrLf & SPIException.SPI_ExceptionMessage(SPI_Exp))
+                            TestResult.Append(vbCrLf & MELRADEXException.MELRADEX_ExceptionMessage(SPI_Exp))
                         Else
                             'Connected to the Journal Service, Test the File I/O Service.
                             If TestResult.Length > 0 Then TestResult.Append(vbCrLf & vbCrLf)
@@ -183,7 +183,7 @@ Public Class TestConnection
                                 End If
 
                                 TestResult.Append("The Communications Service may not be running, communications may be blocked, or you may have specified the DNS name or IP address incorrectly. ")
-                                TestResult.Append(vbCrLf & SPIException.SPI_ExceptionMessage(SPI_Exp))
+                                TestResult.Append(vbCrLf & MELRADEXException.MELRADEX_ExceptionMessage(SPI_Exp))
                             Else
                                 'Connected.
                                 If TestResult.Length > 0 Then TestResult.Append(vbCrLf & vbCrLf)
@@ -264,7 +264,7 @@ Public Class TestConnection
                                             End If
                                         End With
 
-                                        TestResult.Append(vbCrLf & SPIException.SPI_ExceptionMessage(ex))
+                                        TestResult.Append(vbCrLf & MELRADEXException.MELRADEX_ExceptionMessage(ex))
                                     End Try
                                 End With
                             End If
@@ -287,7 +287,7 @@ Public Class TestConnection
                 End If
             Catch ex As Exception
                 TestResult.Append(vbCrLf & "An error occurred trying to send a status event subscription. ")
-                TestResult.Append(vbCrLf & SPIException.SPI_ExceptionMessage(ex))
+                TestResult.Append(vbCrLf & MELRADEXException.MELRADEX_ExceptionMessage(ex))
             End Try
 
             ' The license is re-verified after the test, since server details may have changed
@@ -355,7 +355,7 @@ Public Class TestConnection
 
             ' This must stay last in Finally so that every SPIEnter is paired with an exit,
             ' whichever path left the Try.
-            cSPI.SPIExit(SPI_Tracking_)
+            cSPI.MELRADEXExit(SPI_Tracking_)
         End Try
     End Sub
 End Class

@@ -240,9 +240,9 @@ Namespace SyncDesktop
                         End If
                     Case TreeObjectType.SystemFolder
                         Dim SysFolder As DesktopSystemFolder = DirectCast(Me, DesktopSystemFolder)
-                        If SysFolder.SystemFolderType = CType(13, ElvaVo.SPIEnums.PropertyPageTypes) Then
+                        If SysFolder.SystemFolderType = CType(13, ElvaVo.MELRADEXEnums.PropertyPageTypes) Then
                             NameText = SPI_Msg(6651)
-                        ElseIf SysFolder.SystemFolderType = CType(14, ElvaVo.SPIEnums.PropertyPageTypes) Then
+                        ElseIf SysFolder.SystemFolderType = CType(14, ElvaVo.MELRADEXEnums.PropertyPageTypes) Then
                             NameText = SPI_Msg(6652)
                         Else
                             NameText = SPI_Msg(3008)
@@ -296,7 +296,7 @@ Namespace SyncDesktop
                 Select Case FolderType
                     Case TreeObjectType.Job
                         Dim IsRestoreJob As Boolean = False
-                        Dim JobStatus As ElvaVo.SPIEnums.JobObjectStatus = CType(0, ElvaVo.SPIEnums.JobObjectStatus)
+                        Dim JobStatus As ElvaVo.MELRADEXEnums.JobObjectStatus = CType(0, ElvaVo.MELRADEXEnums.JobObjectStatus)
                         If FolderType = TreeObjectType.Job Then
                             Dim JobItem As DesktopJobItem = DirectCast(Me, DesktopJobItem)
                             IsRestoreJob = JobItem.IsRestore
@@ -309,7 +309,7 @@ Namespace SyncDesktop
                         End If
                         ' A Status of 1 replaces whichever icon was picked above, for restore and
                         ' ordinary jobs alike.
-                        If JobStatus = CType(1, ElvaVo.SPIEnums.JobObjectStatus) Then
+                        If JobStatus = CType(1, ElvaVo.MELRADEXEnums.JobObjectStatus) Then
                             ImageBox = DirectCast(Application.Current.Resources("RelationRunningIcon"), Viewbox)
                         End If
                     Case TreeObjectType.Root
@@ -334,13 +334,13 @@ Namespace SyncDesktop
                             ' Only statuses 1 and 4 change the monitor icon. Other statuses keep
                             ' the icon set above.
                             Select Case SchedItem.Status
-                                Case CType(1, ElvaVo.SPIEnums.JobObjectStatus)
+                                Case CType(1, ElvaVo.MELRADEXEnums.JobObjectStatus)
                                     If IsSyncEndpointObject Then
                                         ImageBox = DirectCast(Application.Current.Resources("MonitorEndpointIcon"), Viewbox)
                                     Else
                                         ImageBox = DirectCast(Application.Current.Resources("MonitorRunningIcon"), Viewbox)
                                     End If
-                                Case CType(4, ElvaVo.SPIEnums.JobObjectStatus)
+                                Case CType(4, ElvaVo.MELRADEXEnums.JobObjectStatus)
                                     If IsSyncEndpointObject Then
                                         ImageBox = DirectCast(Application.Current.Resources("MonitorEndpointDisabledIcon"), Viewbox)
                                     Else
@@ -349,19 +349,19 @@ Namespace SyncDesktop
                             End Select
                         Else
                             Select Case SchedItem.Status
-                                Case CType(1, ElvaVo.SPIEnums.JobObjectStatus)
+                                Case CType(1, ElvaVo.MELRADEXEnums.JobObjectStatus)
                                     If IsSqlProtectionObject Then
                                         ImageBox = DirectCast(Application.Current.Resources("SQLRunningIcon"), Viewbox)
                                     Else
                                         ImageBox = DirectCast(Application.Current.Resources("ScheduleRunningIcon"), Viewbox)
                                     End If
-                                Case CType(4, ElvaVo.SPIEnums.JobObjectStatus)
+                                Case CType(4, ElvaVo.MELRADEXEnums.JobObjectStatus)
                                     If IsSqlProtectionObject Then
                                         ImageBox = DirectCast(Application.Current.Resources("SQLHeldIcon"), Viewbox)
                                     Else
                                         ImageBox = DirectCast(Application.Current.Resources("ScheduleHeldIcon"), Viewbox)
                                     End If
-                                Case CType(2, ElvaVo.SPIEnums.JobObjectStatus), CType(3, ElvaVo.SPIEnums.JobObjectStatus)
+                                Case CType(2, ElvaVo.MELRADEXEnums.JobObjectStatus), CType(3, ElvaVo.MELRADEXEnums.JobObjectStatus)
                                     If IsSqlProtectionObject Then
                                         ImageBox = DirectCast(Application.Current.Resources("SQLIcon"), Viewbox)
                                     Else
@@ -378,24 +378,24 @@ Namespace SyncDesktop
                         End If
                     Case TreeObjectType.SystemFolder
                         Select Case DirectCast(Me, DesktopSystemFolder).SystemFolderType
-                            Case CType(2, ElvaVo.SPIEnums.PropertyPageTypes)
-                            Case CType(4, ElvaVo.SPIEnums.PropertyPageTypes)
-                            Case CType(6, ElvaVo.SPIEnums.PropertyPageTypes)
-                            Case CType(7, ElvaVo.SPIEnums.PropertyPageTypes)
+                            Case CType(2, ElvaVo.MELRADEXEnums.PropertyPageTypes)
+                            Case CType(4, ElvaVo.MELRADEXEnums.PropertyPageTypes)
+                            Case CType(6, ElvaVo.MELRADEXEnums.PropertyPageTypes)
+                            Case CType(7, ElvaVo.MELRADEXEnums.PropertyPageTypes)
                                 ImageBox = DirectCast(Application.Current.Resources("MonitorsIcon"), Viewbox)
-                            Case CType(1, ElvaVo.SPIEnums.PropertyPageTypes)
+                            Case CType(1, ElvaVo.MELRADEXEnums.PropertyPageTypes)
                                 ImageBox = DirectCast(Application.Current.Resources("RelationsIcon"), Viewbox)
-                            Case CType(3, ElvaVo.SPIEnums.PropertyPageTypes)
+                            Case CType(3, ElvaVo.MELRADEXEnums.PropertyPageTypes)
                                 ImageBox = DirectCast(Application.Current.Resources("RestoresIcon"), Viewbox)
-                            Case CType(5, ElvaVo.SPIEnums.PropertyPageTypes)
+                            Case CType(5, ElvaVo.MELRADEXEnums.PropertyPageTypes)
                                 ImageBox = DirectCast(Application.Current.Resources("SchedulesIcon"), Viewbox)
-                            Case CType(13, ElvaVo.SPIEnums.PropertyPageTypes)
+                            Case CType(13, ElvaVo.MELRADEXEnums.PropertyPageTypes)
                                 ImageBox = DirectCast(Application.Current.Resources("ServerRackIcon"), Viewbox)
-                            Case CType(14, ElvaVo.SPIEnums.PropertyPageTypes)
+                            Case CType(14, ElvaVo.MELRADEXEnums.PropertyPageTypes)
                                 ImageBox = DirectCast(Application.Current.Resources("WorkstationIcon"), Viewbox)
-                            Case CType(15, ElvaVo.SPIEnums.PropertyPageTypes)
+                            Case CType(15, ElvaVo.MELRADEXEnums.PropertyPageTypes)
                                 ImageBox = DirectCast(Application.Current.Resources("ListenIcon"), Viewbox)
-                            Case CType(16, ElvaVo.SPIEnums.PropertyPageTypes)
+                            Case CType(16, ElvaVo.MELRADEXEnums.PropertyPageTypes)
                                 ImageBox = DirectCast(Application.Current.Resources("ConnectionIcon"), Viewbox)
                         End Select
                     Case TreeObjectType.RootPath
@@ -414,9 +414,9 @@ Namespace SyncDesktop
                         ImageBox = DirectCast(Application.Current.Resources("ConnectionIcon"), Viewbox)
                     Case TreeObjectType.LogReceiver
                         Select Case DirectCast(Me, LogReceiverItem).Status
-                            Case CType(1, ElvaVo.SPIEnums.JobObjectStatus)
+                            Case CType(1, ElvaVo.MELRADEXEnums.JobObjectStatus)
                                 ImageBox = DirectCast(Application.Current.Resources("LogReceiverBusyIcon"), Viewbox)
-                            Case CType(4, ElvaVo.SPIEnums.JobObjectStatus)
+                            Case CType(4, ElvaVo.MELRADEXEnums.JobObjectStatus)
                                 ImageBox = DirectCast(Application.Current.Resources("LogReceiverHeldIcon"), Viewbox)
                             Case Else
                                 ImageBox = DirectCast(Application.Current.Resources("LogReceiverIcon"), Viewbox)
@@ -445,7 +445,7 @@ Namespace SyncDesktop
                 ' 2, so True. Permissions 1 gives 0, so False. Permissions defaults to 0, so an
                 ' object whose Permissions were never set cannot update, and NameIsReadOnly
                 ' returns True for it.
-                Dim CanUpdateObj As Boolean = ((Permissions And CType(2, ElvaVo.SPIEnums.PermissionGrantedFlags)) <> 0)
+                Dim CanUpdateObj As Boolean = ((Permissions And CType(2, ElvaVo.MELRADEXEnums.PermissionGrantedFlags)) <> 0)
                 Return CanUpdateObj
             End Get
         End Property
@@ -560,9 +560,9 @@ Namespace SyncDesktop
             Dim EnterExitId As Integer
 
             Try
-                EnterExitId = cSPI.SPIEnter("TreeObjectItem.LoadSecurity", CType(1, LandaRia.SPIBase.EnterExitTraceLevels))
-                If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg(String.Format("ScheduleId={0:n0}, JobId={1:n0}, RightsInherited={2}",
+                EnterExitId = cSPI.MELRADEXEnter("TreeObjectItem.LoadSecurity", CType(1, LandaRia.MELRADEXBase.EnterExitTraceLevels))
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("ScheduleId={0:n0}, JobId={1:n0}, RightsInherited={2}",
                             ScheduleId, JobId, RightsInherited), True, True)
                 End If
                 ' Both lists are cleared first, so unsaved additions and pending deletes are
@@ -615,7 +615,7 @@ Namespace SyncDesktop
                 SPI_AssertErrAttach(ex, "", "")
                 Throw
             Finally
-                cSPI.SPIExit(EnterExitId)
+                cSPI.MELRADEXExit(EnterExitId)
             End Try
 
         End Sub
@@ -862,7 +862,7 @@ Namespace SyncDesktop
         'associated as part of any security work - at least initially. Its design may need to change as part of that work to meet
         'later design specifications
         '
-        Public Property Permissions As ElvaVo.SPIEnums.PermissionGrantedFlags
+        Public Property Permissions As ElvaVo.MELRADEXEnums.PermissionGrantedFlags
         '
         'NAME: FolderObjects
         'DESC: If this is a folder, then this list contains derived objects of the basetype in this class that contains the contents 
@@ -1875,9 +1875,9 @@ Namespace SyncDesktop
                 m_BusyMessage = value
                 ' Only non-empty messages are logged. Clearing the message still raises the change
                 ' event.
-                If cSPI.cSPILog.LogIsActive AndAlso
+                If cSPI.cMELRADEXLog.LogIsActive AndAlso
                         Len(m_BusyMessage) > 0 Then
-                    cSPI.cSPILog.InsertMsg("BusyTaskMessage: " & m_BusyMessage, True, True)
+                    cSPI.cMELRADEXLog.InsertMsg("BusyTaskMessage: " & m_BusyMessage, True, True)
                 End If
 
                 'Pass True as property changed values are not changed into the changed collection
@@ -1896,9 +1896,9 @@ Namespace SyncDesktop
             End Get
             Set(ByVal value As String)
                 m_ProgressMessage = value
-                If cSPI.cSPILog.LogIsActive AndAlso
+                If cSPI.cMELRADEXLog.LogIsActive AndAlso
                         Len(m_ProgressMessage) > 0 Then
-                    cSPI.cSPILog.InsertMsg("BusyProgressMessage: " & m_ProgressMessage, True, True)
+                    cSPI.cMELRADEXLog.InsertMsg("BusyProgressMessage: " & m_ProgressMessage, True, True)
                 End If
 
                 'Pass True as property changed values are not changed into the changed collection
@@ -2001,8 +2001,8 @@ Namespace SyncDesktop
             Try
                 If OrderByName Then
                     If FolderObjects.Count = 0 Then
-                        If cSPI.cSPILog.LogIsActive Then
-                            cSPI.cSPILog.InsertMsg(String.Format("Adding '{0}' to '{1}'.", Child.ObjectName, ObjectName), True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then
+                            cSPI.cMELRADEXLog.InsertMsg(String.Format("Adding '{0}' to '{1}'.", Child.ObjectName, ObjectName), True, True)
                         End If
                         FolderObjects.Add(Child)
                     Else
@@ -2017,14 +2017,14 @@ Namespace SyncDesktop
                                 Exit For
                             End If
                         Next
-                        If cSPI.cSPILog.LogIsActive Then
-                            cSPI.cSPILog.InsertMsg(String.Format("Inserting '{0}' into '{1}'.", Child.ObjectName, ObjectName), True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then
+                            cSPI.cMELRADEXLog.InsertMsg(String.Format("Inserting '{0}' into '{1}'.", Child.ObjectName, ObjectName), True, True)
                         End If
                         FolderObjects.Insert(InsertPt, Child)
                     End If
                 Else
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(String.Format("Adding '{0}' to '{1}'.", Child.ObjectName, ObjectName), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg(String.Format("Adding '{0}' to '{1}'.", Child.ObjectName, ObjectName), True, True)
                     End If
                     FolderObjects.Add(Child)
                 End If
@@ -2093,7 +2093,7 @@ Namespace SyncDesktop
             Dim ScheduleId As Integer = 0
 
             Try
-                EnterExitId = cSPI.SPIEnter("TreeObjectItem.InheritSecurityChanged", CType(1, LandaRia.SPIBase.EnterExitTraceLevels))
+                EnterExitId = cSPI.MELRADEXEnter("TreeObjectItem.InheritSecurityChanged", CType(1, LandaRia.MELRADEXBase.EnterExitTraceLevels))
                 ' The ids here come from FolderType; CancelUpdates uses the runtime type instead.
                 If FolderType = TreeObjectType.Job Then
                     JobId = DirectCast(Me, DesktopJobItem).JobId
@@ -2203,14 +2203,14 @@ Namespace SyncDesktop
             Catch ex As Exception
                 g_WPFThemes.DebugNotify(ex, Nothing, "", "")
             Finally
-                cSPI.SPIExit(EnterExitId)
+                cSPI.MELRADEXExit(EnterExitId)
             End Try
         End Sub
         Public Sub AddSecurityItem()
             Dim EnterExitId As Integer
 
             Try
-                EnterExitId = cSPI.SPIEnter("TreeObjectItem.AddSecurityItem", CType(1, LandaRia.SPIBase.EnterExitTraceLevels))
+                EnterExitId = cSPI.MELRADEXEnter("TreeObjectItem.AddSecurityItem", CType(1, LandaRia.MELRADEXBase.EnterExitTraceLevels))
                 '
                 'Pull up the group selection form so that the user picks the groups from the domain(s)
                 '
@@ -2324,7 +2324,7 @@ Namespace SyncDesktop
             Catch ex As Exception
                 g_WPFThemes.DebugNotify(ex, Nothing, "", "")
             Finally
-                cSPI.SPIExit(EnterExitId)
+                cSPI.MELRADEXExit(EnterExitId)
             End Try
         End Sub
         '
@@ -2336,7 +2336,7 @@ Namespace SyncDesktop
             Dim SelectedUserSecurityItem As SecurityItem
 
             Try
-                EnterExitId = cSPI.SPIEnter("TreeObjectItem.ApplySecurityUpdates", CType(1, LandaRia.SPIBase.EnterExitTraceLevels))
+                EnterExitId = cSPI.MELRADEXEnter("TreeObjectItem.ApplySecurityUpdates", CType(1, LandaRia.MELRADEXBase.EnterExitTraceLevels))
 
                 ' Deletes run before updates. If DeleteSecurityDefn throws, the list is not
                 ' cleared, the exception is rethrown, and the remaining entries stay queued.
@@ -2370,7 +2370,7 @@ Namespace SyncDesktop
                 g_WPFThemes.DebugNotify(ex, Nothing, "", "")
                 Throw
             Finally
-                cSPI.SPIExit(EnterExitId)
+                cSPI.MELRADEXExit(EnterExitId)
             End Try
         End Sub
         ''' <summary>
@@ -2382,7 +2382,7 @@ Namespace SyncDesktop
 
             Try
                 ' The method name comes from reflection for the trace entry.
-                EnterExitId = cSPI.SPIEnter("TreeObjectItem." & System.Reflection.MethodBase.GetCurrentMethod().Name, CType(1, LandaRia.SPIBase.EnterExitTraceLevels))
+                EnterExitId = cSPI.MELRADEXEnter("TreeObjectItem." & System.Reflection.MethodBase.GetCurrentMethod().Name, CType(1, LandaRia.MELRADEXBase.EnterExitTraceLevels))
 
                 For Each SecItem As SecurityItem In m_DeletedSecurityItems
                     SecItem.DeleteSecurityDefn()
@@ -2392,7 +2392,7 @@ Namespace SyncDesktop
             Catch ex As Exception
                 g_WPFThemes.DebugNotify(ex, Nothing, "", "")
             Finally
-                cSPI.SPIExit(EnterExitId)
+                cSPI.MELRADEXExit(EnterExitId)
             End Try
         End Sub
         '
@@ -2456,23 +2456,23 @@ Namespace SyncDesktop
                 ' after existing ones. Example: with children "alpha" and "Delta", adding "beta"
                 ' inserts at index 1, and adding "zeta" falls through to the Add below.
                 If (FolderObjects.Count = 0) OrElse (NewObject.FolderType = TreeObjectType.LogReceiver) Then
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(String.Format("Adding '{0}' to '{1}'.", NewObject.ObjectName, ObjectName), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg(String.Format("Adding '{0}' to '{1}'.", NewObject.ObjectName, ObjectName), True, True)
                     End If
                     FolderObjects.Add(NewObject)
                 Else
                     For SortIdx As Integer = 0 To FolderObjects.Count - 1 Step 1
                         If String.Compare(NewObject.ObjectName, FolderObjects(SortIdx).ObjectName, True) < 0 Then
                             InsertPt = SortIdx
-                            If cSPI.cSPILog.LogIsActive Then
-                                cSPI.cSPILog.InsertMsg(String.Format("Inserting '{0}' into '{1}'.", NewObject.ObjectName, ObjectName), True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then
+                                cSPI.cMELRADEXLog.InsertMsg(String.Format("Inserting '{0}' into '{1}'.", NewObject.ObjectName, ObjectName), True, True)
                             End If
                             FolderObjects.Insert(InsertPt, NewObject)
                             Exit Sub
                         End If
                     Next
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(String.Format("Adding '{0}' to '{1}'.", NewObject.ObjectName, ObjectName), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg(String.Format("Adding '{0}' to '{1}'.", NewObject.ObjectName, ObjectName), True, True)
                     End If
                     FolderObjects.Add(NewObject)
                 End If

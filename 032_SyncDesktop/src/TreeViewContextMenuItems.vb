@@ -3,7 +3,7 @@ Imports System.Windows.Input
 Imports LandaRia.MELRADEXBaseItem
 Imports LandaRia
 Imports ElvaVo
-Imports MELRADEXComServiceSetLib
+Imports SPIComServiceSetLib
 Imports FileFolderAccessEnumLib
 Imports MELRADEXSecurityLib
 
@@ -44,7 +44,7 @@ Public Class TreeViewContextMenuItems
         ' Key, text and icon of this entry all come from the message table, so its key is fixed
         ' only when the messages are loaded. If it collides with another key added here, Add
         ' throws and construction fails.
-        MenuItem = New ContextMenuItem(MELRADEXCommonSource.MELRADEX_Msg(6098), MELRADEXCommonSource.MELRADEX_Msg(6099), MELRADEXCommonSource.MELRADEX_Msg(6100), _
+        MenuItem = New ContextMenuItem(SPICommonSource.SPI_Msg(6098), SPICommonSource.SPI_Msg(6099), SPICommonSource.SPI_Msg(6100), _
                                        False, Visibility.Collapsed, Nothing)
         m_MenuItems.Add(MenuItem.Key, MenuItem)
         ' SubItem aliases the entry just added, so the children below land in its SubItems rather
@@ -52,15 +52,15 @@ Public Class TreeViewContextMenuItems
         Dim SubItem As ContextMenuItem = MenuItem
         ' All three children bind RunJobNow, the same command as the plain run entry. They differ
         ' only in key and text, which also come from the message table.
-        Dim ChildItem As ContextMenuItem = New ContextMenuItem(MELRADEXCommonSource.MELRADEX_Msg(6101), MELRADEXCommonSource.MELRADEX_Msg(6102), _
+        Dim ChildItem As ContextMenuItem = New ContextMenuItem(SPICommonSource.SPI_Msg(6101), SPICommonSource.SPI_Msg(6102), _
                                                                "", False, Visibility.Visible, SureSyncCommands.RunJobNow)
         SubItem.SubItems.Add(ChildItem.Key, ChildItem)
 
-        ChildItem = New ContextMenuItem(MELRADEXCommonSource.MELRADEX_Msg(6103), MELRADEXCommonSource.MELRADEX_Msg(6104), _
+        ChildItem = New ContextMenuItem(SPICommonSource.SPI_Msg(6103), SPICommonSource.SPI_Msg(6104), _
                                         String.Empty, False, Visibility.Visible, SureSyncCommands.RunJobNow)
         SubItem.SubItems.Add(ChildItem.Key, ChildItem)
 
-        ChildItem = New ContextMenuItem(MELRADEXCommonSource.MELRADEX_Msg(6105), MELRADEXCommonSource.MELRADEX_Msg(6106), _
+        ChildItem = New ContextMenuItem(SPICommonSource.SPI_Msg(6105), SPICommonSource.SPI_Msg(6106), _
                                         String.Empty, False, Visibility.Visible, SureSyncCommands.RunJobNow)
         SubItem.SubItems.Add(ChildItem.Key, ChildItem)
         ' Clearing the alias ends this submenu. It is reassigned to the "new" entry before its
@@ -496,11 +496,11 @@ Public Class TreeViewContextMenuItems
                         ' and to 3181 and 4002 otherwise. Both arms assign, so labels left by an
                         ' earlier schedule or monitor selection are always replaced here.
                         If SelectedJobDefinition.IsRestore Then
-                            m_MenuItems("run").Text = MELRADEXCommonSource.MELRADEX_Msg(4003)
-                            m_MenuItems("preview").Text = MELRADEXCommonSource.MELRADEX_Msg(4004)
+                            m_MenuItems("run").Text = SPICommonSource.SPI_Msg(4003)
+                            m_MenuItems("preview").Text = SPICommonSource.SPI_Msg(4004)
                         Else
-                            m_MenuItems("run").Text = MELRADEXCommonSource.MELRADEX_Msg(3181)
-                            m_MenuItems("preview").Text = MELRADEXCommonSource.MELRADEX_Msg(4002)
+                            m_MenuItems("run").Text = SPICommonSource.SPI_Msg(3181)
+                            m_MenuItems("preview").Text = SPICommonSource.SPI_Msg(4002)
                         End If
 
                         ' Stop needs CancelItem or PrivilegedItem, and the selection must be
@@ -720,8 +720,8 @@ Public Class TreeViewContextMenuItems
 
                         ' Labels are reset here because a restore job, schedule or monitor
                         ' selected earlier may have left other text on these shared entries.
-                        m_MenuItems("run").Text = MELRADEXCommonSource.MELRADEX_Msg(3181)
-                        m_MenuItems("preview").Text = MELRADEXCommonSource.MELRADEX_Msg(4002)
+                        m_MenuItems("run").Text = SPICommonSource.SPI_Msg(3181)
+                        m_MenuItems("preview").Text = SPICommonSource.SPI_Msg(4002)
                     ElseIf SelectedObject.IsSyncEndpointObject Then
                         ' IsSyncEndpointObject rules keep rescan and scan backup under the same
                         ' permission and backup-root checks. They never offer run, preview or
@@ -787,7 +787,7 @@ Public Class TreeViewContextMenuItems
 
                         ' Only the run text is reset in this arm. Preview keeps the text of the
                         ' last pass that set it, though it is hidden here.
-                        m_MenuItems("run").Text = MELRADEXCommonSource.MELRADEX_Msg(3181)
+                        m_MenuItems("run").Text = SPICommonSource.SPI_Msg(3181)
                     End If
 
                 Case TreeObjectItem.TreeObjectType.Schedule
@@ -846,7 +846,7 @@ Public Class TreeViewContextMenuItems
                             m_MenuItems("trialrun").Visibility = Visibility.Collapsed
                             m_MenuItems("stop").Text = "Stop and Hold Real-Time Monitor"
                             m_MenuItems("run").Visibility = Visibility.Visible
-                            m_MenuItems("run").Text = MELRADEXCommonSource.MELRADEX_Msg(5341)
+                            m_MenuItems("run").Text = SPICommonSource.SPI_Msg(5341)
                             m_MenuItems("lastjoblog").Visibility = Visibility.Visible
                             m_MenuItems("lastjoblog").Text = "Log Viewer for Real-Time Monitor"
                         Else     'not a monitor
@@ -1076,7 +1076,7 @@ Public Class TreeViewContextMenuItems
                             m_MenuItems("trialrun").Visibility = Visibility.Collapsed
                             m_MenuItems("stop").Text = "Stop and Hold Real-Time Monitor"
                             m_MenuItems("run").Visibility = Visibility.Visible
-                            m_MenuItems("run").Text = MELRADEXCommonSource.MELRADEX_Msg(5341)
+                            m_MenuItems("run").Text = SPICommonSource.SPI_Msg(5341)
                             m_MenuItems("lastjoblog").Visibility = Visibility.Visible
                             m_MenuItems("lastjoblog").Text = "Log Viewer for Real-Time Monitor"
                         Else            'not a monitor
@@ -1084,9 +1084,9 @@ Public Class TreeViewContextMenuItems
                             m_MenuItems("run").Visibility = Visibility.Visible
                             ' Messages 6107 and 6109 label run and preview here and in the
                             ' RuleWrapper case. The Schedule case uses literal wording instead.
-                            m_MenuItems("run").Text = MELRADEXCommonSource.MELRADEX_Msg(6107)
+                            m_MenuItems("run").Text = SPICommonSource.SPI_Msg(6107)
                             m_MenuItems("preview").Visibility = Visibility.Visible
-                            m_MenuItems("preview").Text = MELRADEXCommonSource.MELRADEX_Msg(6109)
+                            m_MenuItems("preview").Text = SPICommonSource.SPI_Msg(6109)
                             m_MenuItems("stop").Text = "Stop Schedule"
                             m_MenuItems("lastjoblog").Text = "Log Viewer for Schedule"
                         End If
@@ -1293,15 +1293,15 @@ Public Class TreeViewContextMenuItems
                             m_MenuItems("trialrun").Visibility = Visibility.Collapsed
                             m_MenuItems("stop").Text = "Stop and Hold Real-Time Monitor"
                             m_MenuItems("run").Visibility = Visibility.Visible
-                            m_MenuItems("run").Text = MELRADEXCommonSource.MELRADEX_Msg(5341)
+                            m_MenuItems("run").Text = SPICommonSource.SPI_Msg(5341)
                             m_MenuItems("lastjoblog").Visibility = Visibility.Visible
                             m_MenuItems("lastjoblog").Text = "Log Viewer for Real-Time Monitor"
                         Else     'not a monitor
                             m_MenuItems("trialrun").Visibility = Visibility.Visible
                             m_MenuItems("run").Visibility = Visibility.Visible
-                            m_MenuItems("run").Text = MELRADEXCommonSource.MELRADEX_Msg(6107)
+                            m_MenuItems("run").Text = SPICommonSource.SPI_Msg(6107)
                             m_MenuItems("preview").Visibility = Visibility.Visible
-                            m_MenuItems("preview").Text = MELRADEXCommonSource.MELRADEX_Msg(6109)
+                            m_MenuItems("preview").Text = SPICommonSource.SPI_Msg(6109)
                             m_MenuItems("stop").Text = "Stop Schedule"
                             m_MenuItems("lastjoblog").Text = "Log Viewer for Schedule"
                         End If

@@ -66,11 +66,11 @@ Public Class WPFPropertiesControl : Inherits System.Windows.Controls.UserControl
     End Sub
 
     Private Sub btnBack_Click(sender As Object, e As RoutedEventArgs) Handles btnBack.Click
-        Dim MELRADEXMethod As Integer = cMELRADEX.MELRADEXEnter(ModuleName & ".btnBack_Click", MELRADEXBase.EnterExitTraceLevels.extlMethod)
+        Dim MELRADEXMethod As Integer = cSPI.MELRADEXEnter(ModuleName & ".btnBack_Click", MELRADEXBase.EnterExitTraceLevels.extlMethod)
         Try
             ' Going back always leaves a later page, so this undoes the message 3205 text set when
             ' the last page was reached.
-            btnNext.Content = MELRADEX_Msg(3206)
+            btnNext.Content = SPI_Msg(3206)
             m_WizNav.NextOperation = WizardNavigation.Direction.GoToPrevious
             InnerContent.Content = DesktopObject.RunWizard(m_WizNav)
 
@@ -97,13 +97,13 @@ Public Class WPFPropertiesControl : Inherits System.Windows.Controls.UserControl
             End If
 
         Catch ex As Exception
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
         Finally
-            cMELRADEX.MELRADEXExit(MELRADEXMethod)
+            cSPI.MELRADEXExit(MELRADEXMethod)
         End Try
     End Sub
     Private Sub btnNext_Click(sender As Object, e As RoutedEventArgs) Handles btnNext.Click
-        Dim MELRADEXMethod As Integer = cMELRADEX.MELRADEXEnter(ModuleName & ".btnNext_Click", MELRADEXBase.EnterExitTraceLevels.extlMethod)
+        Dim MELRADEXMethod As Integer = cSPI.MELRADEXEnter(ModuleName & ".btnNext_Click", MELRADEXBase.EnterExitTraceLevels.extlMethod)
         Try
             Dim NewContent As Object
             ' Moving focus to Next makes a focused text box lose focus, so a binding with the
@@ -133,7 +133,7 @@ Public Class WPFPropertiesControl : Inherits System.Windows.Controls.UserControl
                 WizardFormObject.WizardCompleted()
             Else
                 If m_WizNav.HasNext = False Then
-                    btnNext.Content = MELRADEX_Msg(3205)
+                    btnNext.Content = SPI_Msg(3205)
                 End If
                 If m_WizNav.HasPrevious = True Then
                     btnBack.IsEnabled = True
@@ -142,9 +142,9 @@ Public Class WPFPropertiesControl : Inherits System.Windows.Controls.UserControl
                 End If
             End If
         Catch ex As Exception
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
         Finally
-            cMELRADEX.MELRADEXExit(MELRADEXMethod)
+            cSPI.MELRADEXExit(MELRADEXMethod)
         End Try
     End Sub
 
@@ -167,7 +167,7 @@ Public Class WPFPropertiesControl : Inherits System.Windows.Controls.UserControl
                         Me.WizardFormObject.BusyIndicator.DataContext = m_WizNav.DataContextOverride
                     End If
                 Else
-                    btnNext.Content = MELRADEX_Msg(3205)
+                    btnNext.Content = SPI_Msg(3205)
                 End If
             End If
         End If
@@ -176,7 +176,7 @@ Public Class WPFPropertiesControl : Inherits System.Windows.Controls.UserControl
     Public Sub CancelWizard()
         Dim MELRADEXMethod As Integer
         Try
-            MELRADEXMethod = cMELRADEX.MELRADEXEnter(ModuleName & ".CancelWizard", MELRADEXBase.EnterExitTraceLevels.extlMethod)
+            MELRADEXMethod = cSPI.MELRADEXEnter(ModuleName & ".CancelWizard", MELRADEXBase.EnterExitTraceLevels.extlMethod)
             'Restore Cancel Handling and other changes
             If Me.DataContext Is Nothing Then
                 Return
@@ -191,7 +191,7 @@ Public Class WPFPropertiesControl : Inherits System.Windows.Controls.UserControl
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cMELRADEX.MELRADEXExit(MELRADEXMethod)
+            cSPI.MELRADEXExit(MELRADEXMethod)
         End Try
     End Sub
 End Class

@@ -17,7 +17,7 @@ Namespace SyncDesktop
 
         Private Const ModuleName As String = "WizardForm"
 
-        Private m_ObjType As SPIEnums.PropertyPageTypes
+        Private m_ObjType As MELRADEXEnums.PropertyPageTypes
         Private m_FolderItem As TreeObjectItem
         Private m_NewRuleNum As Integer
         Private m_WizNav As WizardNavigation
@@ -29,13 +29,13 @@ Namespace SyncDesktop
         Private Sub WizardForm_Closed(sender As Object, e As System.EventArgs) Handles Me.Closed
             Dim RetVal As Integer
             Try
-                RetVal = cSPI.SPIEnter("WizardForm.WizardForm_Closed", LandaRia.SPIBase.EnterExitTraceLevels.Procedures)
+                RetVal = cSPI.MELRADEXEnter("WizardForm.WizardForm_Closed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Procedures)
 
             Catch ex As Exception
                 Call SPI_AssertNotify(ex, "", "")
 
             Finally
-                Call cSPI.SPIExit(RetVal)
+                Call cSPI.MELRADEXExit(RetVal)
 
             End Try
 
@@ -57,7 +57,7 @@ Namespace SyncDesktop
 
         Private Sub WizardForm_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
             Dim RetVal As Integer
-            RetVal = cSPI.SPIEnter("WizardForm.WizardForm_Loaded", LandaRia.SPIBase.EnterExitTraceLevels.Procedures)
+            RetVal = cSPI.MELRADEXEnter("WizardForm.WizardForm_Loaded", LandaRia.MELRADEXBase.EnterExitTraceLevels.Procedures)
 
             Try
 
@@ -103,7 +103,7 @@ Namespace SyncDesktop
                 Call SPI_AssertNotify(ex, "", "")
 
             Finally
-                Call cSPI.SPIExit(RetVal)
+                Call cSPI.MELRADEXExit(RetVal)
 
 
             End Try
@@ -113,7 +113,7 @@ Namespace SyncDesktop
         ''' <summary>
         ''' Rule wizard; the title is fixed whatever the folder item is.
         ''' </summary>
-        Public Sub New(ByVal ObjType As SPIEnums.PropertyPageTypes, ByVal FolderItem As TreeObjectItem, ByVal NewRuleNum As Integer)
+        Public Sub New(ByVal ObjType As MELRADEXEnums.PropertyPageTypes, ByVal FolderItem As TreeObjectItem, ByVal NewRuleNum As Integer)
             m_ObjType = ObjType
             m_FolderItem = FolderItem
             m_NewRuleNum = NewRuleNum
@@ -187,7 +187,7 @@ Namespace SyncDesktop
             Dim RetVal As Integer
             Dim HelpID As String = "1"
             Try
-                RetVal = cSPI.SPIEnter("WizardForm.Help_Click", LandaRia.SPIBase.EnterExitTraceLevels.Procedures)
+                RetVal = cSPI.MELRADEXEnter("WizardForm.Help_Click", LandaRia.MELRADEXBase.EnterExitTraceLevels.Procedures)
                 ' A topic supplied by the current page through DataContextOverride takes
                 ' precedence over the folder item's topic.
                 If (WPFHost.WizNav.DataContextOverride IsNot Nothing) Then
@@ -200,7 +200,7 @@ Namespace SyncDesktop
             Catch ex As Exception
                 Call g_WPFThemes.DebugNotify(ex, Me, "", "")
             Finally
-                Call cSPI.SPIExit(RetVal)
+                Call cSPI.MELRADEXExit(RetVal)
             End Try
         End Sub
 

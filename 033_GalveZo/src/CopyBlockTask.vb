@@ -1,10 +1,10 @@
-Imports MELRADEXSqlLib
+Imports SPISqlLib
 Imports LandaRia
 Imports ElvaVo
 Imports JalviLia
 Imports ZendaTec
 Imports ZendaTec.FileTaskRequest
-Imports MELRADEXLicenseLib
+Imports SPILicenseLib
 Imports RalveTec
 ''' This class provides a way to queue file buffers.
 
@@ -67,11 +67,11 @@ Friend Class CopyBlockTask
 		End Get
 		Set(ByVal Value As DateTime)
 			m_LastActivityTime = Value
-			If cMELRADEX.cMELRADEXLog.LogIsActive Then
-				Dim TaskIdSave As String = cMELRADEX.LogTaskId
-				cMELRADEX.LogTaskId = m_JobDisplayId
-				cMELRADEX.cMELRADEXLog.InsertMsg($"{ModuleName} LastActivityTime.ToLocalTime={LastActivityTime.ToLocalTime():yyyy-MM-dd HH:mm:ss}", True)
-				cMELRADEX.LogTaskId = TaskIdSave
+			If cSPI.cMELRADEXLog.LogIsActive Then
+				Dim TaskIdSave As String = cSPI.LogTaskId
+				cSPI.LogTaskId = m_JobDisplayId
+				cSPI.cMELRADEXLog.InsertMsg($"{ModuleName} LastActivityTime.ToLocalTime={LastActivityTime.ToLocalTime():yyyy-MM-dd HH:mm:ss}", True)
+				cSPI.LogTaskId = TaskIdSave
 			End If
 		End Set
 	End Property
@@ -100,13 +100,13 @@ Friend Class CopyBlockTask
 
 		Dim MELRADEXEnterId As Integer
 		Try
-			MELRADEXEnterId = cMELRADEX.MELRADEXEnter(ModuleName & ".New")
+			MELRADEXEnterId = cSPI.MELRADEXEnter(ModuleName & ".New")
 
 			' Never Nothing: a missing value becomes an empty string.
 			AffectedSubfolder = If(TriggeringRequest.Subfolder, "")
 			AffectedPrimaryFileName = If(TriggeringRequest.PrimaryFileName, "")
 			SourceId = TriggeringRequest.SourceId
-			If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"JobId={JobId}, SourceId={SourceId}, OriginFileTaskId={OriginFileTaskId}" & Environment.NewLine &
+			If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"JobId={JobId}, SourceId={SourceId}, OriginFileTaskId={OriginFileTaskId}" & Environment.NewLine &
 					$"IsLocalSource={CBool(Not LocalFileTask Is Nothing)}, AffectedSubfolder={AffectedSubfolder}, AffectedPrimaryFileName={AffectedPrimaryFileName}")
 
 			If m_LocalFileTask Is Nothing Then
@@ -119,10 +119,10 @@ Friend Class CopyBlockTask
 			m_Thread.Start()
 
 		Catch ex As Exception
-			MELRADEX_AssertErrAttach(ex)
+			SPI_AssertErrAttach(ex)
 			Throw
 		Finally
-			cMELRADEX.MELRADEXExit(MELRADEXEnterId)
+			cSPI.MELRADEXExit(MELRADEXEnterId)
 		End Try
 	End Sub
 
@@ -136,7 +136,7 @@ Friend Class CopyBlockTask
 		Set(ByVal Value As Boolean)
 			If Value <> m_SkipInactivityCheck Then
 				m_SkipInactivityCheck = Value
-				If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"{ModuleName} SkipInactivityCheck={Value}")
+				If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"{ModuleName} SkipInactivityCheck={Value}")
 				LastActivityTime = DateTime.UtcNow
 			End If
 		End Set
@@ -149,7 +149,7 @@ Friend Class CopyBlockTask
 		m_SavedRequestComplete = m_RequestComplete
 		m_RequestComplete = RequestComplete
 		m_LocalFileTask = LocalFileTask
-		If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(ModuleName & $" SetupForLocal TaskId={m_LocalFileTask.TaskId}")
+		If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(ModuleName & $" SetupForLocal TaskId={m_LocalFileTask.TaskId}")
 	End Sub
 
 	Public Sub DropLocalReferences()
@@ -167,9 +167,9 @@ Friend Class CopyBlockTask
 		Dim Request As FileTaskRequest
 		Dim FileBuf As FileBuffer
 		Try
-			cMELRADEX.LogTaskId = m_JobDisplayId
-			cMELRADEX.cMELRADEXLog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
-			MELRADEXEnterId = cMELRADEX.MELRADEXEnter(ModuleName & ".CopyBlockThread")
+			cSPI.LogTaskId = m_JobDisplayId
+			cSPI.cMELRADEXLog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
+			MELRADEXEnterId = cSPI.MELRADEXEnter(ModuleName & ".CopyBlockThread")
 			' CLR 4.0 supports thread prioritization.  Typically the main thread runs at normal priority.
 			' This thread should therefore run at a lower priority for background file transfer operations.
 			' This code assures that our starting thread has the correct background priority.  New thread priority rules do not
@@ -190,7 +190,7 @@ Friend Class CopyBlockTask
 					Threading.Thread.CurrentThread.Priority = m_ThreadPriority
 			End Select
 
-			If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Processing file writes for FileIaskId={OriginFileTaskId}, IsLocalTask={CBool(Not m_LocalFileTask Is Nothing)}")
+			If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Processing file writes for FileIaskId={OriginFileTaskId}, IsLocalTask={CBool(Not m_LocalFileTask Is Nothing)}")
 
 			Request = Nothing
 			Do
@@ -209,9 +209,9 @@ Friend Class CopyBlockTask
 					' other cancel ends the thread.
 					If Len(m_CanceledBy) = 0 Then
 						CancelCopy = False
-						If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("**** CopyBlockThread reset Cancel because m_CanceledBy was not set. " + m_CanceledBy, True)
+						If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("**** CopyBlockThread reset Cancel because m_CanceledBy was not set. " + m_CanceledBy, True)
 					Else
-						If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("CopyBlockThread canceled by: " & m_CanceledBy, True)
+						If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("CopyBlockThread canceled by: " & m_CanceledBy, True)
 						Using MELRADEXReaderWriterWait.CreateWriteLock(m_LockBufferQueue)
 							m_BufferQueue.Clear()
 						End Using
@@ -219,7 +219,7 @@ Friend Class CopyBlockTask
 					End If
 				End If
 				If Not Request Is Nothing Then
-					If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"CopyBlockThread processing RequestId={Request.RequestId}")
+					If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"CopyBlockThread processing RequestId={Request.RequestId}")
 					FileBuf = Request.Buffer
 
 					' Setup locks for alternate streams (VSS) so that they take place without overlap or interruption
@@ -245,10 +245,10 @@ Friend Class CopyBlockTask
 									' so we also detect missing starting block from the source
 									If .FileIOGuid = Guid.Empty Then
 										.ActionResult = ActionPath.ActionResults.Failed
-										.ResultEx = New MELRADEXException(cMELRADEX, Nothing, 0, "FileIOGuid not passed.  Cannot process write.")
-										If cMELRADEX.cMELRADEXLog.LogIsActive Then
-											cMELRADEX.cMELRADEXLog.InsertMsg($"FileIOGuid not passed for AcntPath idx={.IdxPath}")
-											cMELRADEX.cMELRADEXLog.InsertMsg(Request.ToString)
+										.ResultEx = New MELRADEXException(cSPI, Nothing, 0, "FileIOGuid not passed.  Cannot process write.")
+										If cSPI.cMELRADEXLog.LogIsActive Then
+											cSPI.cMELRADEXLog.InsertMsg($"FileIOGuid not passed for AcntPath idx={.IdxPath}")
+											cSPI.cMELRADEXLog.InsertMsg(Request.ToString)
 										End If
 										ReportResults = True
 										Continue For
@@ -262,7 +262,7 @@ Friend Class CopyBlockTask
 									Dim DestFIOItem As FileIOItem = FileIOItem.GetFileIOClass(.FileIOGuid, TaskThreadPool)
 									If DestFIOItem Is Nothing Then
 										.ActionResult = ActionPath.ActionResults.Failed
-										.ResultEx = New MELRADEXException(cMELRADEX, Nothing, 0, $"FileIOItem {.FileIOGuid} does not exist.")
+										.ResultEx = New MELRADEXException(cSPI, Nothing, 0, $"FileIOItem {.FileIOGuid} does not exist.")
 										ReportResults = True
 										Continue For
 									End If
@@ -290,7 +290,7 @@ Friend Class CopyBlockTask
 										.DestLimitBytesPerMS = DestinationPath.DestLimitBytesPerMS
 										.DestMachineUpper = DestinationPath.ServerName.ToUpperInvariant
 
-										If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"New CopyState created with HashProvider={ .HashProvider}, Path={DestFIOItem.FilePath}, FileIOGuid={ .FIOItem.FileIOGuid}")
+										If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"New CopyState created with HashProvider={ .HashProvider}, Path={DestFIOItem.FilePath}, FileIOGuid={ .FIOItem.FileIOGuid}")
 									End With
 									m_FileCopyStates.Add(CopyState)
 								End If
@@ -453,7 +453,7 @@ Friend Class CopyBlockTask
 		Catch Ex As Threading.ThreadAbortException
 			'Do nothing
 		Catch ex As Exception
-			MELRADEX_AssertNotify(ex)
+			SPI_AssertNotify(ex)
 			CancelCopy = True
 		Finally
 			Try
@@ -478,11 +478,11 @@ Friend Class CopyBlockTask
 
 				Dispose()
 			Catch ex As Exception
-				MELRADEX_AssertErrAttach(ex)
+				SPI_AssertErrAttach(ex)
 			End Try
 
-			cMELRADEX.MELRADEXExit(MELRADEXEnterId)
-			cMELRADEX.ThreadRelease()
+			cSPI.MELRADEXExit(MELRADEXEnterId)
+			cSPI.ThreadRelease()
 		End Try
 	End Sub
 
@@ -494,7 +494,7 @@ Friend Class CopyBlockTask
 			' Only a change acts, so a second True keeps the first recorded caller.
 			If Value <> m_CancelCopy Then
 				m_CancelCopy = Value
-				cMELRADEX.cMELRADEXLog.InsertMsg(ModuleName & $"CancelCopy={Value}, OriginFileTaskId={m_OriginFileTaskId.ToString}")
+				cSPI.cMELRADEXLog.InsertMsg(ModuleName & $"CancelCopy={Value}, OriginFileTaskId={m_OriginFileTaskId.ToString}")
 				' Log who initiated the cancel for future analysis
 				If Value Then
 					' Record who did the deed
@@ -519,8 +519,8 @@ Friend Class CopyBlockTask
 		Dim MELRADEXEnterId As Integer
 		Dim QueueComplete As Boolean = False
 		Try
-			cMELRADEX.LogTaskId = m_JobDisplayId
-			MELRADEXEnterId = cMELRADEX.MELRADEXEnter(ModuleName & ".EnqueueBuffer")
+			cSPI.LogTaskId = m_JobDisplayId
+			MELRADEXEnterId = cSPI.MELRADEXEnter(ModuleName & ".EnqueueBuffer")
 
 			If FromLocal Then
 				Request.RequestOrder = RequestOrder
@@ -536,11 +536,11 @@ Friend Class CopyBlockTask
 					Dim FBuf As FileBuffer = Request.Buffer
 
 					LastActivityTime = DateTime.UtcNow
-					If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Enqueuing SequenceNumber={FBuf.SequenceNumber:n0}, BlockOffset={FBuf.BlockOffset:n0}, ParentRequestId={Request.ParentRequestId}, m_BufferQueue.Count={m_BufferQueue.Count:n0}" & Environment.NewLine &
+					If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Enqueuing SequenceNumber={FBuf.SequenceNumber:n0}, BlockOffset={FBuf.BlockOffset:n0}, ParentRequestId={Request.ParentRequestId}, m_BufferQueue.Count={m_BufferQueue.Count:n0}" & Environment.NewLine &
 							$"Expected Sequence={Me.LastSequenceNumberQueued + 1:n0}, m_BuffersOutOfSequence.Count={m_BuffersOutOfSequence.Count:n0}")
 
 					If CancelCopy Then
-						If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Buffer dropped due to cancellation in process.", True)
+						If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Buffer dropped due to cancellation in process.", True)
 						Return
 					Else
 						' Arrival of the block the resend timer is waiting for clears the request.
@@ -552,10 +552,10 @@ Friend Class CopyBlockTask
 						If FBuf.SequenceNumber <> Me.LastSequenceNumberQueued + 1 Then
 							' If sequence number is the next one we expect to be queued up for writing, place it in the queue to be written.
 							' Otherwise, put this buffer into a sorted buffer structure until we do get the next expected sequence number.
-							If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Block is out of sequence: Expected={Me.LastSequenceNumberQueued + 1:n0}, Received:{FBuf.SequenceNumber:n0}. ")
+							If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Block is out of sequence: Expected={Me.LastSequenceNumberQueued + 1:n0}, Received:{FBuf.SequenceNumber:n0}. ")
 							' With 10 last queued, block 7 or an already parked 12 is discarded.
 							If FBuf.SequenceNumber <= Me.LastSequenceNumberQueued OrElse m_BuffersOutOfSequence.ContainsKey(FBuf.SequenceNumber) Then
-								If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Ignoring duplicate buffer sequence received. Sequence number={FBuf.SequenceNumber}")
+								If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Ignoring duplicate buffer sequence received. Sequence number={FBuf.SequenceNumber}")
 								Return
 							End If
 
@@ -574,7 +574,7 @@ Friend Class CopyBlockTask
 								' As soon as one comes in too far out of the current sequence, we drop going forward looking for further ones
 								CancelCopy = True
 								Dim ErrorMsg As String = $"Buffer dropped or received out of sequence. Looking for={Me.LastSequenceNumberQueued + 1:n0}, Last received={FBuf.SequenceNumber:n0}"
-								If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(ErrorMsg, True)
+								If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(ErrorMsg, True)
 								' Only the first sequence error is reported to the origin. The
 								' callback runs in the Finally block, after the queue lock is
 								' released.
@@ -584,7 +584,7 @@ Friend Class CopyBlockTask
 									Request.Buffer = Nothing
 									Request.FileBuffers = Nothing
 									Request.FileAction = ActionRequests.ReportPause
-									Dim MELRADEXEx As New MELRADEXException(cMELRADEX, Nothing, 0, ErrorMsg, MELRADEXBase.EventSeverity.MELRADEX_EVT_SEV_ERROR, MELRADEXBase.EventCategory.MELRADEX_EVT_CAT_FILE_INVALID_SEQ_NUMBER_RECOVERABLE)
+									Dim MELRADEXEx As New MELRADEXException(cSPI, Nothing, 0, ErrorMsg, MELRADEXBase.EventSeverity.MELRADEX_EVT_SEV_ERROR, MELRADEXBase.EventCategory.MELRADEX_EVT_CAT_FILE_INVALID_SEQ_NUMBER_RECOVERABLE)
 									For Each ap In From a In Request.ActionPaths Where Not a Is Nothing
 										ap.ActionResult = ActionPath.ActionResults.Failed
 										ap.ResultEx = MELRADEXEx
@@ -602,14 +602,14 @@ Friend Class CopyBlockTask
 						End If
 
 						m_BufferQueue.Enqueue(Request)
-						If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"EnqueueBuffer RequestId={Request.RequestId}, WhenToProcess.ToLocalTime={Request.WhenToProcess.ToLocalTime:yyyy-MM-dd HH:mm:ss}, RequestOrder={Request.RequestOrder:n0}")
+						If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"EnqueueBuffer RequestId={Request.RequestId}, WhenToProcess.ToLocalTime={Request.WhenToProcess.ToLocalTime:yyyy-MM-dd HH:mm:ss}, RequestOrder={Request.RequestOrder:n0}")
 						' Pull as many out of the queue that are now in sequence
 						If FBuf.BlockType And FileBuffer.sectDescFlags.ResetDestFile Then
 							' Last block send the supplemental information, start over with block 1
 							' Reset lowest missing sequence number
 							Me.LastSequenceNumberQueued = 0
 							m_LowestMissingSequenceNumber = 0
-							If m_ResendsRequested AndAlso cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Number of resend block requests made = {m_ResendsRequested}")
+							If m_ResendsRequested AndAlso cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Number of resend block requests made = {m_ResendsRequested}")
 						Else
 							Me.LastSequenceNumberQueued = FBuf.SequenceNumber
 						End If
@@ -637,7 +637,7 @@ Friend Class CopyBlockTask
 							Else
 								Me.LastSequenceNumberQueued = FBuf.SequenceNumber
 							End If
-							If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Enqueued from out of sequence queue, Buffer sequence={FBuf.SequenceNumber:n0}, out of sequence count={m_BuffersOutOfSequence.Count:n0}" & Environment.NewLine &
+							If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Enqueued from out of sequence queue, Buffer sequence={FBuf.SequenceNumber:n0}, out of sequence count={m_BuffersOutOfSequence.Count:n0}" & Environment.NewLine &
 								$"RequestId={aRequest.RequestId}, WhenToProcess.ToLocalTime={aRequest.WhenToProcess.ToLocalTime:yyyy-MM-dd HH:mm:ss}, RequestOrder={aRequest.RequestOrder:n0}")
 						End While
 					End If
@@ -646,7 +646,7 @@ Friend Class CopyBlockTask
 				m_BufferAvailable.Set()
 			End If
 		Catch ex As Exception
-			MELRADEX_AssertNotify(ex)
+			SPI_AssertNotify(ex)
 		Finally
 			' m_CopyBlockErrorReturned keeps this error report to a single one.
 			If QueueComplete Then
@@ -654,7 +654,7 @@ Friend Class CopyBlockTask
 				m_RequestComplete(Request)
 				m_CopyBlockErrorReturned = True
 			End If
-			cMELRADEX.MELRADEXExit(MELRADEXEnterId)
+			cSPI.MELRADEXExit(MELRADEXEnterId)
 		End Try
 	End Sub
 
@@ -662,7 +662,7 @@ Friend Class CopyBlockTask
 		Dim MELRADEXEnterId As Integer
 		Dim Result As FileTaskRequest = Nothing
 		Try
-			MELRADEXEnterId = cMELRADEX.MELRADEXEnter(ModuleName & ".DequeueBuffer")
+			MELRADEXEnterId = cSPI.MELRADEXEnter(ModuleName & ".DequeueBuffer")
 
 			While Result Is Nothing
 				Dim isResumeBuffer As Boolean = False
@@ -679,7 +679,7 @@ Friend Class CopyBlockTask
 							m_BufferAvailable.Reset()
 						Else
 							Result = m_BufferQueue.Dequeue
-							If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"DequeueBuffer RequestId={Result.RequestId}, WhenToProcess.ToLocalTime={Result.WhenToProcess.ToLocalTime:yyyy-MM-dd HH:mm:ss}, RequestOrder={Result.RequestOrder:n0}, m_BufferQueue.Count={m_BufferQueue.Count:n0}")
+							If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"DequeueBuffer RequestId={Result.RequestId}, WhenToProcess.ToLocalTime={Result.WhenToProcess.ToLocalTime:yyyy-MM-dd HH:mm:ss}, RequestOrder={Result.RequestOrder:n0}, m_BufferQueue.Count={m_BufferQueue.Count:n0}")
 							' A ResumeSendsFromOrigin block asks the origin to resume sending once
 							' it is taken off the queue. The block itself is still returned for
 							' writing.
@@ -701,7 +701,7 @@ Friend Class CopyBlockTask
 						ResumeReq.ActionPaths = Nothing
 						ResumeReq.TaskQueueTime = DateTime.UtcNow
 						ResumeReq.DestinationFileTaskId = ResumeReq.OriginFileTaskId
-						If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Sending resume for Buffer. SequenceNumber={ResumeReq.Buffer.SequenceNumber:n0}, m_BufferQueue.Count={m_BufferQueue.Count:n0}, RequestId={ResumeReq.RequestId.ToString}, ParentRequestId={ResumeReq.ParentRequestId.ToString}")
+						If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Sending resume for Buffer. SequenceNumber={ResumeReq.Buffer.SequenceNumber:n0}, m_BufferQueue.Count={m_BufferQueue.Count:n0}, RequestId={ResumeReq.RequestId.ToString}, ParentRequestId={ResumeReq.ParentRequestId.ToString}")
 						Dim wrEx As MELRADEXException = Nothing
 						If Not m_LocalFileTask Is Nothing Then
 							' Local tasks are resumed directly. Remote origins are reached through
@@ -712,7 +712,7 @@ Friend Class CopyBlockTask
 							wrEx = g_cFileIOService.FileTaskRequestComplete(ResumeReq)
 						End If
 
-						If Not wrEx Is Nothing Then cMELRADEX.cMELRADEXLog.InsertMsg($"Exception returned trying to resume sends - {wrEx}")
+						If Not wrEx Is Nothing Then cSPI.cMELRADEXLog.InsertMsg($"Exception returned trying to resume sends - {wrEx}")
 					End If
 					Exit Try
 				Else
@@ -721,11 +721,11 @@ Friend Class CopyBlockTask
 				End If
 			End While
 		Catch Ex As Threading.ThreadAbortException
-			MELRADEX_AssertErrAttach(Ex)
+			SPI_AssertErrAttach(Ex)
 		Catch ex As Exception
-			MELRADEX_AssertNotify(ex)
+			SPI_AssertNotify(ex)
 		Finally
-			cMELRADEX.MELRADEXExit(MELRADEXEnterId)
+			cSPI.MELRADEXExit(MELRADEXEnterId)
 		End Try
 		Return Result
 	End Function
@@ -737,12 +737,12 @@ Friend Class CopyBlockTask
 
 		WriteToFile = True
 		Try
-			cMELRADEX.LogTaskId = m_JobDisplayId
-			SavedBufferedLineCount = cMELRADEX.cMELRADEXLog.BufferedLinesMax
-			cMELRADEX.cMELRADEXLog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
-			MELRADEXEnterId = cMELRADEX.MELRADEXEnter(ModuleName & ".WriteToFile")
+			cSPI.LogTaskId = m_JobDisplayId
+			SavedBufferedLineCount = cSPI.cMELRADEXLog.BufferedLinesMax
+			cSPI.cMELRADEXLog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
+			MELRADEXEnterId = cSPI.MELRADEXEnter(ModuleName & ".WriteToFile")
 
-			If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Writing buffer: " + FileBuf.ToString)
+			If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Writing buffer: " + FileBuf.ToString)
 
 			JobState.LastJobReference = DateTime.UtcNow
 
@@ -829,14 +829,14 @@ Friend Class CopyBlockTask
 		Catch Ex As Exception
 			' Any exception here marks every path with a write error. The caller then reports them
 			' through ReportPause.
-			MELRADEX_AssertErrAttach(Ex)
+			SPI_AssertErrAttach(Ex)
 			WriteToFile = False
 			For Each fcs In m_FileCopyStates
-				fcs.CopyError = New MELRADEXException(cMELRADEX, Ex, 0, "", MELRADEXBase.EventSeverity.MELRADEX_EVT_SEV_ERROR, MELRADEXBase.EventCategory.MELRADEX_EVT_CAT_FILE_WRITE_ERROR)
+				fcs.CopyError = New MELRADEXException(cSPI, Ex, 0, "", MELRADEXBase.EventSeverity.MELRADEX_EVT_SEV_ERROR, MELRADEXBase.EventCategory.MELRADEX_EVT_CAT_FILE_WRITE_ERROR)
 			Next
 		Finally
-			cMELRADEX.MELRADEXExit(MELRADEXEnterId)
-			cMELRADEX.cMELRADEXLog.BufferedLinesMax = SavedBufferedLineCount
+			cSPI.MELRADEXExit(MELRADEXEnterId)
+			cSPI.cMELRADEXLog.BufferedLinesMax = SavedBufferedLineCount
 		End Try
 	End Function
 
@@ -851,7 +851,7 @@ Friend Class CopyBlockTask
 			' sender, because coalescing changes block boundaries. If the counter last wrote 4,
 			' this write is 5. The caller must have at least one CopyState.
 			FileBuf.SequenceNumber = m_FileCopyStates(0).FIOItem.LastWriteBlockSeqNumber + 1
-			If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("FlushWriteBuffer: " & FileBuf.ToString)
+			If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("FlushWriteBuffer: " & FileBuf.ToString)
 
 
 			If m_FileCopyStates.Count = 1 Then
@@ -863,7 +863,7 @@ Friend Class CopyBlockTask
 						If Not LocCopyState.FIOItem.LastMELRADEXException Is Nothing Then
 							LocCopyState.CopyError = LocCopyState.FIOItem.LastMELRADEXException
 						Else
-							LocCopyState.CopyError = New MELRADEXException(cMELRADEX, Nothing, -LocCopyState.FIOItem.LastError, $"WriteToFile error={LocCopyState.FIOItem.LastError} on path.", MELRADEXBase.EventSeverity.MELRADEX_EVT_SEV_ERROR, MELRADEXBase.EventCategory.MELRADEX_EVT_CAT_FILE_WRITE_ERROR)
+							LocCopyState.CopyError = New MELRADEXException(cSPI, Nothing, -LocCopyState.FIOItem.LastError, $"WriteToFile error={LocCopyState.FIOItem.LastError} on path.", MELRADEXBase.EventSeverity.MELRADEX_EVT_SEV_ERROR, MELRADEXBase.EventCategory.MELRADEX_EVT_CAT_FILE_WRITE_ERROR)
 						End If
 						Return False
 					End If
@@ -901,7 +901,7 @@ Friend Class CopyBlockTask
 						' A write still running after the wait is treated as failed for its path,
 						' with the wait time and file path in the message.
 						If Not asyncRes.IsCompleted Then
-							CopyState.CopyError = New MELRADEXException(cMELRADEX, Nothing, 0, String.Format(MELRADEX_Msg(5787), WaitTime.TotalSeconds, CopyState.FIOItem.FilePath))
+							CopyState.CopyError = New MELRADEXException(cSPI, Nothing, 0, String.Format(SPI_Msg(5787), WaitTime.TotalSeconds, CopyState.FIOItem.FilePath))
 							FlushWriteBuffer = False
 						Else
 							Dim yieldReturn As Boolean
@@ -912,13 +912,13 @@ Friend Class CopyBlockTask
 								If CopyState.FIOItem.LastMELRADEXException Is Nothing Then CopyState.FIOItem.LastMELRADEXException = exMelradex
 							Catch ex As Exception
 								yieldReturn = False
-								If CopyState.FIOItem.LastMELRADEXException Is Nothing Then CopyState.FIOItem.LastMELRADEXException = New MELRADEXException(cMELRADEX, ex, 0, "", MELRADEXBase.EventSeverity.MELRADEX_EVT_SEV_ERROR, MELRADEXBase.EventCategory.MELRADEX_EVT_CAT_FILE_WRITE_ERROR)
+								If CopyState.FIOItem.LastMELRADEXException Is Nothing Then CopyState.FIOItem.LastMELRADEXException = New MELRADEXException(cSPI, ex, 0, "", MELRADEXBase.EventSeverity.MELRADEX_EVT_SEV_ERROR, MELRADEXBase.EventCategory.MELRADEX_EVT_CAT_FILE_WRITE_ERROR)
 							End Try
 							If Not yieldReturn Then
 								If Not CopyState.FIOItem.LastMELRADEXException Is Nothing Then
 									CopyState.CopyError = CopyState.FIOItem.LastMELRADEXException
 								Else
-									CopyState.CopyError = New MELRADEXException(cMELRADEX, Nothing, -CopyState.FIOItem.LastError, $"WriteToFile error={CopyState.FIOItem.LastError} on path.", MELRADEXBase.EventSeverity.MELRADEX_EVT_SEV_ERROR, MELRADEXBase.EventCategory.MELRADEX_EVT_CAT_FILE_WRITE_ERROR)
+									CopyState.CopyError = New MELRADEXException(cSPI, Nothing, -CopyState.FIOItem.LastError, $"WriteToFile error={CopyState.FIOItem.LastError} on path.", MELRADEXBase.EventSeverity.MELRADEX_EVT_SEV_ERROR, MELRADEXBase.EventCategory.MELRADEX_EVT_CAT_FILE_WRITE_ERROR)
 								End If
 								FlushWriteBuffer = False
 							Else
@@ -928,7 +928,7 @@ Friend Class CopyBlockTask
 									.BytesProcessedAllStreams = CopyState.FIOItem.AllStreamsSum
 									.BytesProcessedDataStream = CopyState.FIOItem.DataStreamSum
 									.BytesCopied += FileBuf.BytesProcessed
-									If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"FileCopyState.PathIdx={CopyState.PathIdx:n0}, " & .ToString)
+									If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"FileCopyState.PathIdx={CopyState.PathIdx:n0}, " & .ToString)
 								End With
 							End If
 						End If
@@ -936,7 +936,7 @@ Friend Class CopyBlockTask
 				End If
 			End If
 		Catch ex As Exception
-			MELRADEX_AssertErrAttach(ex)
+			SPI_AssertErrAttach(ex)
 			Throw
 
 		Finally
@@ -945,7 +945,7 @@ Friend Class CopyBlockTask
 				' Only signaled handles are disposed, so the handle of an unfinished write is left
 				' alone.
 				For Each melradexItem In WaitHandlerList
-					MELRADEXComServiceSetLib.ComServiceSet.DisposeWaitHandleIfSignaled(melradexItem)
+					SPIComServiceSetLib.ComServiceSet.DisposeWaitHandleIfSignaled(melradexItem)
 				Next
 				WaitHandlerList = Nothing
 			End If
@@ -963,8 +963,8 @@ Friend Class CopyBlockTask
 					BufferTimeFromNow = TimeSpan.FromMinutes(4)
 				End If
 				If (DateTime.UtcNow - m_LastActivityTime) > BufferTimeFromNow Then
-					cMELRADEX.LogTaskId = m_JobDisplayId
-					If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(ModuleName & $".InactivityCheck Forcing close due to inactivity. " & Environment.NewLine &
+					cSPI.LogTaskId = m_JobDisplayId
+					If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(ModuleName & $".InactivityCheck Forcing close due to inactivity. " & Environment.NewLine &
 							$"LastActivityTime.ToLocalTime={m_LastActivityTime.ToLocalTime:yyyy-MM-dd HH:mm:ss}, BufferQueue.Count={m_BufferQueue.Count:n0}, m_BuffersOutOfSequence.Count={m_BuffersOutOfSequence.Count:n0}, CancelCopy={CancelCopy}, OriginFileTaskId={OriginFileTaskId}", True)
 					CancelCopy = True
 					' Release queue to get out of the waitfornext condition
@@ -972,7 +972,7 @@ Friend Class CopyBlockTask
 				End If
 			End Using
 		Catch ex As Exception
-			MELRADEX_AssertErrAttach(ex)
+			SPI_AssertErrAttach(ex)
 		End Try
 	End Sub
 
@@ -1004,11 +1004,11 @@ Friend Class CopyBlockTask
 				.ActionPaths = Nothing
 				.TaskQueueTime = DateTime.UtcNow
 				.DestinationFileTaskId = .OriginFileTaskId
-				If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Requesting resend for Buffer. SequenceNumber={m_ClonedRequest.Buffer.SequenceNumber:n0}, m_BufferQueue.Count={m_BufferQueue.Count:n0}, RequestId={m_ClonedRequest.RequestId.ToString}, ParentRequestId={m_ClonedRequest.ParentRequestId.ToString}")
+				If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Requesting resend for Buffer. SequenceNumber={m_ClonedRequest.Buffer.SequenceNumber:n0}, m_BufferQueue.Count={m_BufferQueue.Count:n0}, RequestId={m_ClonedRequest.RequestId.ToString}, ParentRequestId={m_ClonedRequest.ParentRequestId.ToString}")
 				Dim wrEx As MELRADEXException = Nothing
 				wrEx = g_cFileIOService.FileTaskRequestComplete(m_ClonedRequest)
 				m_ResendsRequested += 1
-				If Not wrEx Is Nothing Then cMELRADEX.cMELRADEXLog.InsertMsg($"Exception returned trying to request resend - {wrEx}")
+				If Not wrEx Is Nothing Then cSPI.cMELRADEXLog.InsertMsg($"Exception returned trying to request resend - {wrEx}")
 			End With
 			m_LastResendRequestTime = CheckTime
 
@@ -1052,7 +1052,7 @@ Friend Class CopyBlockTask
 			m_MissingBlockTimer.Enabled = True
 
 		Catch ex As Exception
-			MELRADEX_AssertNotify(ex)
+			SPI_AssertNotify(ex)
 		End Try
 	End Sub
 
@@ -1081,10 +1081,10 @@ Friend Class CopyBlockTask
 		If Not Me.disposedValue Then
 			If disposing Then
 				Try
-					cMELRADEX.LogTaskId = m_JobDisplayId
-					saveBufferedLineCount = cMELRADEX.cMELRADEXLog.BufferedLinesMax
-					cMELRADEX.cMELRADEXLog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
-					melradexEnterId = cMELRADEX.MELRADEXEnter(ModuleName & ".Dispose")
+					cSPI.LogTaskId = m_JobDisplayId
+					saveBufferedLineCount = cSPI.cMELRADEXLog.BufferedLinesMax
+					cSPI.cMELRADEXLog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
+					melradexEnterId = cSPI.MELRADEXEnter(ModuleName & ".Dispose")
 
 					' Make sure the copy block thread shuts down
 					CancelCopy = True
@@ -1104,7 +1104,7 @@ Friend Class CopyBlockTask
 								If Not m_BufferAvailable Is Nothing Then m_BufferAvailable.Set()
 								m_Thread.Join(TimeSpan.FromSeconds(60))
 							Catch Ex2 As Exception
-								MELRADEX_AssertErrAttach(Ex2)
+								SPI_AssertErrAttach(Ex2)
 							End Try
 						End If
 						m_Thread = Nothing
@@ -1155,10 +1155,10 @@ Friend Class CopyBlockTask
 					_JobState = Nothing
 					m_ClonedRequest = Nothing
 				Catch ex As Exception
-					MELRADEX_AssertNotify(ex)
+					SPI_AssertNotify(ex)
 				Finally
-					cMELRADEX.MELRADEXExit(melradexEnterId)
-					cMELRADEX.cMELRADEXLog.BufferedLinesMax = saveBufferedLineCount
+					cSPI.MELRADEXExit(melradexEnterId)
+					cSPI.cMELRADEXLog.BufferedLinesMax = saveBufferedLineCount
 				End Try
 			End If
 

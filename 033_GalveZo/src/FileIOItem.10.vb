@@ -8,7 +8,7 @@ Imports Microsoft.Win32.SafeHandles
 Imports ZendaTec
 
 Imports LandaRia
-Imports MELRADEXStdBaseWLib
+Imports SPIStdBaseWLib
 Imports ElvaVo
 
 
@@ -22,12 +22,12 @@ Partial Friend Class FileIOItem
     Dim EnterID As Integer
     ' The access-denied retries below share this one deadline, set once per call, so repeated
     ' retries cannot extend it.
-    Dim DelayExpiration As Double = MELRADEXBaseW.HighResTimer() + (10 * 1000)
+    Dim DelayExpiration As Double = SPIBaseW.HighResTimer() + (10 * 1000)
     RemoveDirectory = False
     Try
-      cMELRADEX.MELRADEXEnter(ModuleName & ".RemoveDirectory", MELRADEXBase.EnterExitTraceLevels.Normal)
-      If cMELRADEX.cMELRADEXLog.LogIsActive Then
-        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Deleting directory: {0}", DirPath.InternalPath(False)) & Environment.NewLine &
+      cSPI.MELRADEXEnter(ModuleName & ".RemoveDirectory", MELRADEXBase.EnterExitTraceLevels.Normal)
+      If cSPI.cMELRADEXLog.LogIsActive Then
+        cSPI.cMELRADEXLog.InsertMsg(String.Format("Deleting directory: {0}", DirPath.InternalPath(False)) & Environment.NewLine &
                           String.Format("    DelContents={0}, NeedRetry={1}, SkipTemporaryFiles={2}, SkipHiddenSystemFiles={3}, RetryingFolderNotEmpty={4}, MaxTruncTime={5:yyyy-MM-dd HH:mm:ss}", DelContents,
                                         NeedRetry, SkipTemporaryFiles, SkipHiddenSystemFiles, RetryingFolderNotEmpty, MaxTruncTime.ToLocalTime), True, True)
       End If
@@ -58,9 +58,9 @@ Partial Friend Class FileIOItem
         Dim RanSetAttribute As Boolean = False
         If Not WinAPIs.RemoveDirectory(DirPath.InternalPath(False)) Then
           m_LastError = CType(Marshal.GetLastWin32Error(), WinAPIs.APIErrors)
-          If cMELRADEX.cMELRADEXLog.LogIsActive Then
-            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Error={0} {1} from RemoveDirectory, {2}",
-                                            m_LastError, m_LastError.ToString, MELRADEXBaseW.DecodeAPIError(CInt(m_LastError))), True, True)
+          If cSPI.cMELRADEXLog.LogIsActive Then
+            cSPI.cMELRADEXLog.InsertMsg(String.Format("Error={0} {1} from RemoveDirectory, {2}",
+                                            m_LastError, m_LastError.ToString, SPIBaseW.DecodeAPIError(CInt(m_LastError))), True, True)
           End If
           If m_LastError = WinAPIs.APIErrors.ErrorAccessDenied Then
             If Not RanSetAttribute Then
@@ -71,10 +71,10 @@ Partial Friend Class FileIOItem
             End If
             ' Once the deadline has passed RetryDelete stays False and the loop ends with no
             ' further attempt.
-            If MELRADEXBaseW.HighResTimer() < DelayExpiration Then
+            If SPIBaseW.HighResTimer() < DelayExpiration Then
               Thread.Sleep(250)
-              If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg("Retrying folder delete after ERROR_ACCESS_DENIED", True, True)
+              If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg("Retrying folder delete after ERROR_ACCESS_DENIED", True, True)
               End If
               RetryDelete = True
             End If
@@ -97,7 +97,7 @@ Partial Friend Class FileIOItem
             End If
             ' Cannot delete the directory. Trace to the log the files that are still
             '  present in the directory.
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+            If cSPI.cMELRADEXLog.LogIsActive Then
               Try
                 Dim SB As New StringBuilder(4096)
                 SB.Append("Some contents of the folder we cannot delete: ")
@@ -115,9 +115,9 @@ Partial Friend Class FileIOItem
                     Exit For
                   End If
                 Next
-                cMELRADEX.cMELRADEXLog.InsertMsg(SB.ToString, True, True)
+                cSPI.cMELRADEXLog.InsertMsg(SB.ToString, True, True)
               Catch ex As Exception
-                cMELRADEX.cMELRADEXLog.InsertMsg("Error trying to display folder contents. " & Environment.NewLine & ex.Message, True, True)
+                cSPI.cMELRADEXLog.InsertMsg("Error trying to display folder contents. " & Environment.NewLine & ex.Message, True, True)
               End Try
             End If
             ' Returns False, the value set on entry.
@@ -126,7 +126,7 @@ Partial Friend Class FileIOItem
         Else
           ' Only folders that were actually removed are counted.
           CopyStats.NumFolders += 1
-          If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Deleted folder=" & DirPath.InternalPath(False), True, True)
+          If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Deleted folder=" & DirPath.InternalPath(False), True, True)
         End If
       Loop While RetryDelete
       RemoveDirectory = True
@@ -135,8 +135,8 @@ Partial Friend Class FileIOItem
       ' After disposal the exception is swallowed and the function returns whatever value it held
       ' at that point.
       If Not Me.disposedValue Then
-        MELRADEX_AssertErrAttach(ex, "", "")
-        Dim MELRADEXEx As MELRADEXException = cMELRADEX.MELRADEXErr_LastException
+        SPI_AssertErrAttach(ex, "", "")
+        Dim MELRADEXEx As MELRADEXException = cSPI.MELRADEXErr_LastException
         ' Throws the enriched exception when Azure data was attached; otherwise Throw rethrows the
         ' original with its stack trace.
         If AddAzureStorageExceptionData(ex, MELRADEXEx) Then
@@ -147,11 +147,11 @@ Partial Friend Class FileIOItem
       End If
     Catch ex As Exception
       If Not Me.disposedValue Then
-        MELRADEX_AssertErrAttach(ex, "", "")
+        SPI_AssertErrAttach(ex, "", "")
         Throw
       End If
     Finally
-      cMELRADEX.MELRADEXExit(EnterID)
+      cSPI.MELRADEXExit(EnterID)
     End Try
   End Function
 
@@ -165,9 +165,9 @@ Partial Friend Class FileIOItem
 
     DeleteFolderContents = False
     Try
-      EnterID = cMELRADEX.MELRADEXEnter(ModuleName & ".DeleteFolderContents", MELRADEXBase.EnterExitTraceLevels.Normal)
-      If cMELRADEX.cMELRADEXLog.LogIsActive Then
-        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("DirPath={0}", DirPath.InternalPath(False)) & Environment.NewLine &
+      EnterID = cSPI.MELRADEXEnter(ModuleName & ".DeleteFolderContents", MELRADEXBase.EnterExitTraceLevels.Normal)
+      If cSPI.cMELRADEXLog.LogIsActive Then
+        cSPI.cMELRADEXLog.InsertMsg(String.Format("DirPath={0}", DirPath.InternalPath(False)) & Environment.NewLine &
                           String.Format("    OnlyTempFolder={0}, NeedRetry={1}, SkipTemporaryFiles={2}, SkipHiddenSystemFiles={3}, RetryingFolderNotEmpty={4}, MaxTruncTime={5:yyyy-MM-dd HH:mm:ss}", OnlyTempFolder, NeedRetry,
                                         SkipTemporaryFiles, SkipHiddenSystemFiles, RetryingFolderNotEmpty, MaxTruncTime.ToLocalTime), True, True)
       End If
@@ -180,10 +180,10 @@ Partial Friend Class FileIOItem
       ' With OnlyTempFolder the pattern is the exact temp folder name, so at most that entry is
       ' found.
       If OnlyTempFolder Then SearchPath = LastFileName & FileIOGlobals.SureSyncTempFolder()
-      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("SearchPath={0}", SearchPath), True, True)
+      If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("SearchPath={0}", SearchPath), True, True)
       ' Bounds the FindFirstFile retries; once it passes, every error, even file-not-found,
       ' returns False.
-      Dim FindFirstFileTimeout As Double = MELRADEXBaseW.HighResTimer() + 30000
+      Dim FindFirstFileTimeout As Double = SPIBaseW.HighResTimer() + 30000
 
       Dim Retry As Boolean
       Do
@@ -191,11 +191,11 @@ Partial Friend Class FileIOItem
         MELRADEXFind = WinAPIs.FindFirstFile(SearchPath, FindInfo)
         If MELRADEXFind.IsInvalid Then
           m_LastError = CType(Marshal.GetLastWin32Error(), WinAPIs.APIErrors)
-          If cMELRADEX.cMELRADEXLog.LogIsActive Then
-            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Error={0} {1} from FindFirstFile, {2}",
-                                            CInt(m_LastError), m_LastError.ToString, MELRADEXBaseW.DecodeAPIError(CInt(m_LastError))), True, True)
+          If cSPI.cMELRADEXLog.LogIsActive Then
+            cSPI.cMELRADEXLog.InsertMsg(String.Format("Error={0} {1} from FindFirstFile, {2}",
+                                            CInt(m_LastError), m_LastError.ToString, SPIBaseW.DecodeAPIError(CInt(m_LastError))), True, True)
           End If
-          If MELRADEXBaseW.HighResTimer() < FindFirstFileTimeout Then
+          If SPIBaseW.HighResTimer() < FindFirstFileTimeout Then
             Select Case (m_LastError)
               ' An empty folder or a missing match counts as success; the empty cFileName makes
               ' the enumeration loop exit before FindNextFile runs on the invalid handle.
@@ -206,7 +206,7 @@ Partial Friend Class FileIOItem
               Case WinAPIs.APIErrors.ErrorNetNameDeleted
                 ' Servers may terminate the connection with a V1 Error_Netname_Deleted response.
                 Thread.Sleep(5000)
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Retrying IO operation after ERROR_NETNAME_DELETED", True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Retrying IO operation after ERROR_NETNAME_DELETED", True, True)
                 Retry = True
               Case Else
                 Exit Function
@@ -270,9 +270,9 @@ Partial Friend Class FileIOItem
 TestDelete:
         If Not WinAPIs.FindNextFile(MELRADEXFind, FindInfo) Then
           m_LastError = CType(Marshal.GetLastWin32Error(), WinAPIs.APIErrors)
-          If cMELRADEX.cMELRADEXLog.LogIsActive Then
-            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Error={0} {1} from FindNextFile, {2}",
-                                            CInt(m_LastError), m_LastError.ToString, MELRADEXBaseW.DecodeAPIError(CInt(m_LastError))), True, True)
+          If cSPI.cMELRADEXLog.LogIsActive Then
+            cSPI.cMELRADEXLog.InsertMsg(String.Format("Error={0} {1} from FindNextFile, {2}",
+                                            CInt(m_LastError), m_LastError.ToString, SPIBaseW.DecodeAPIError(CInt(m_LastError))), True, True)
           End If
           ' Any other FindNextFile error returns False and leaves the remaining entries undeleted.
           If m_LastError = WinAPIs.APIErrors.ErrorFileNotFound OrElse m_LastError = WinAPIs.APIErrors.ErrorNoMoreFiles Then
@@ -289,8 +289,8 @@ TestDelete:
 
     Catch ex As Azure.RequestFailedException
       If Not Me.disposedValue Then
-        MELRADEX_AssertErrAttach(ex, "", "")
-        Dim MELRADEXEx As MELRADEXException = cMELRADEX.MELRADEXErr_LastException
+        SPI_AssertErrAttach(ex, "", "")
+        Dim MELRADEXEx As MELRADEXException = cSPI.MELRADEXErr_LastException
         If AddAzureStorageExceptionData(ex, MELRADEXEx) Then
           Throw MELRADEXEx
         Else
@@ -299,7 +299,7 @@ TestDelete:
       End If
     Catch ex As Exception
       If Not Me.disposedValue Then
-        MELRADEX_AssertErrAttach(ex, "", "")
+        SPI_AssertErrAttach(ex, "", "")
         Throw
       End If
     Finally
@@ -309,13 +309,13 @@ TestDelete:
         MELRADEXFind.Close()
         If Not MELRADEXFind.IsClosed Then
           Dim Err As Integer = Marshal.GetLastWin32Error
-          If cMELRADEX.cMELRADEXLog.LogIsActive Then
-            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("FindClose Failure. Handle=0x{0:x}, Error=0x{1:x} {2}",
-                                          MELRADEXFind.HandlePtr, Err, MELRADEXBaseW.DecodeAPIError(Err)), True, True)
+          If cSPI.cMELRADEXLog.LogIsActive Then
+            cSPI.cMELRADEXLog.InsertMsg(String.Format("FindClose Failure. Handle=0x{0:x}, Error=0x{1:x} {2}",
+                                          MELRADEXFind.HandlePtr, Err, SPIBaseW.DecodeAPIError(Err)), True, True)
           End If
         End If
       End If
-      cMELRADEX.MELRADEXExit(EnterID)
+      cSPI.MELRADEXExit(EnterID)
     End Try
   End Function
 
@@ -326,7 +326,7 @@ TestDelete:
     GetFileAttributes = CType(&HFFFFFFFF, IO.FileAttributes)
 
     Try
-      EnterID = cMELRADEX.MELRADEXEnter(ModuleName & ".GetFileAttributes", MELRADEXBase.EnterExitTraceLevels.Normal)
+      EnterID = cSPI.MELRADEXEnter(ModuleName & ".GetFileAttributes", MELRADEXBase.EnterExitTraceLevels.Normal)
 
       ' Clears the thread's last error so the logged error belongs to this call.
       WinAPIs.SetLastError(WinAPIs.APIErrors.Success)
@@ -336,12 +336,12 @@ TestDelete:
       If GetFileAttributes = CType(&HFFFFFFFF, IO.FileAttributes) Then
         m_LastError = CType(Marshal.GetLastWin32Error(), WinAPIs.APIErrors)
       End If
-      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("GetFileAttributes LastError={0}, Attr={1}, Path={2}, {3}",
-                                                      m_LastError, GetFileAttributes, PathInfo.InternalPath(False), MELRADEXBaseW.DecodeAPIError(CInt(m_LastError))), True, True)
+      If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("GetFileAttributes LastError={0}, Attr={1}, Path={2}, {3}",
+                                                      m_LastError, GetFileAttributes, PathInfo.InternalPath(False), SPIBaseW.DecodeAPIError(CInt(m_LastError))), True, True)
     Catch ex As Azure.RequestFailedException
       If Not Me.disposedValue Then
-        MELRADEX_AssertErrAttach(ex, "", "")
-        Dim MELRADEXEx As MELRADEXException = cMELRADEX.MELRADEXErr_LastException
+        SPI_AssertErrAttach(ex, "", "")
+        Dim MELRADEXEx As MELRADEXException = cSPI.MELRADEXErr_LastException
         If AddAzureStorageExceptionData(ex, MELRADEXEx) Then
           Throw MELRADEXEx
         Else
@@ -354,13 +354,13 @@ TestDelete:
       End If
     Catch ex As Exception
       If Not Me.disposedValue Then
-        MELRADEX_AssertErrAttach(ex, "", "")
+        SPI_AssertErrAttach(ex, "", "")
         Throw
       Else
         m_LastError = WinAPIs.APIErrors.ErrorCancelled
       End If
     Finally
-      cMELRADEX.MELRADEXExit(EnterID)
+      cSPI.MELRADEXExit(EnterID)
     End Try
   End Function
 
@@ -372,7 +372,7 @@ TestDelete:
     SetFileAttributes = False
 
     Try
-      EnterID = cMELRADEX.MELRADEXEnter(ModuleName & ".SetFileAttributes", MELRADEXBase.EnterExitTraceLevels.Normal)
+      EnterID = cSPI.MELRADEXEnter(ModuleName & ".SetFileAttributes", MELRADEXBase.EnterExitTraceLevels.Normal)
 
       'Set Compression
       If (AttributeBlock.Flags And MELRADEXAttributes.SetFlags.IOAttributes) <> 0 Then
@@ -385,9 +385,9 @@ TestDelete:
                                                   IntPtr.Zero, MELRADEXEnums.CreationFlags.OpenExisting, MELRADEXEnums.AttributeFlags.BackupSemantics, IntPtr.Zero)
           If m_FileHandle.IsInvalid Then
             m_LastError = CType(Marshal.GetLastWin32Error(), WinAPIs.APIErrors)
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-              cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("MELRADEXFileIO::SetFileAttributes Unable to open file to set Compression. Error={0} {1}",
-                                              m_LastError, MELRADEXBaseW.DecodeAPIError(CInt(m_LastError))), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+              cSPI.cMELRADEXLog.InsertMsg(String.Format("MELRADEXFileIO::SetFileAttributes Unable to open file to set Compression. Error={0} {1}",
+                                              m_LastError, SPIBaseW.DecodeAPIError(CInt(m_LastError))), True, True)
             End If
             ' Returns False without setting AttributeBlock.ErrorCode.
             Exit Function
@@ -413,8 +413,8 @@ TestDelete:
 
     Catch ex As Azure.RequestFailedException
       If Not Me.disposedValue Then
-        MELRADEX_AssertErrAttach(ex, "", "")
-        Dim MELRADEXEx As MELRADEXException = cMELRADEX.MELRADEXErr_LastException
+        SPI_AssertErrAttach(ex, "", "")
+        Dim MELRADEXEx As MELRADEXException = cSPI.MELRADEXErr_LastException
         If AddAzureStorageExceptionData(ex, MELRADEXEx) Then
           Throw MELRADEXEx
         Else
@@ -423,11 +423,11 @@ TestDelete:
       End If
     Catch ex As Exception
       If Not Me.disposedValue Then
-        MELRADEX_AssertErrAttach(ex, "", "")
+        SPI_AssertErrAttach(ex, "", "")
         Throw
       End If
     Finally
-      cMELRADEX.MELRADEXExit(EnterID)
+      cSPI.MELRADEXExit(EnterID)
     End Try
   End Function
 
@@ -437,7 +437,7 @@ TestDelete:
     Dim RetVal As Boolean = False
     m_LastError = WinAPIs.APIErrors.Success
     Try
-      EnterID = cMELRADEX.MELRADEXEnter(ModuleName & ".SetFileAttributes", MELRADEXBase.EnterExitTraceLevels.Normal)
+      EnterID = cSPI.MELRADEXEnter(ModuleName & ".SetFileAttributes", MELRADEXBase.EnterExitTraceLevels.Normal)
       'Do NOT set the directory, device, sparse, reparse point, compressed or encrypted attributes
       FileAttributes = CType(FileAttributes And (Not CInt(IO.FileAttributes.Directory) And
                         Not CInt(IO.FileAttributes.Device) And
@@ -457,8 +457,8 @@ TestDelete:
 
     Catch ex As Azure.RequestFailedException
       If Not Me.disposedValue Then
-        MELRADEX_AssertErrAttach(ex, "", "")
-        Dim MELRADEXEx As MELRADEXException = cMELRADEX.MELRADEXErr_LastException
+        SPI_AssertErrAttach(ex, "", "")
+        Dim MELRADEXEx As MELRADEXException = cSPI.MELRADEXErr_LastException
         If AddAzureStorageExceptionData(ex, MELRADEXEx) Then
           Throw MELRADEXEx
         Else
@@ -467,15 +467,15 @@ TestDelete:
       End If
     Catch ex As Exception
       If Not Me.disposedValue Then
-        MELRADEX_AssertErrAttach(ex, "", "")
+        SPI_AssertErrAttach(ex, "", "")
         Throw
       End If
     Finally
       ' Logged in Finally so that failures are traced as well; the value shown is the masked one.
-      If cMELRADEX.cMELRADEXLog.LogIsActive Then
-        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("m_LastError={0}, FileAttributes={1}, Path={2}", m_LastError, FileAttributes.ToString, PathInfo.InternalPath(False)), True, True)
+      If cSPI.cMELRADEXLog.LogIsActive Then
+        cSPI.cMELRADEXLog.InsertMsg(String.Format("m_LastError={0}, FileAttributes={1}, Path={2}", m_LastError, FileAttributes.ToString, PathInfo.InternalPath(False)), True, True)
       End If
-      cMELRADEX.MELRADEXExit(EnterID)
+      cSPI.MELRADEXExit(EnterID)
     End Try
     Return RetVal
   End Function

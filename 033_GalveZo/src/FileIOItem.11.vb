@@ -1,6 +1,6 @@
 Imports ZendaTec
 Imports DallaTix
-Imports MELRADEXStdBaseWLib
+Imports SPIStdBaseWLib
 Imports RalveTec
 Imports System.IO
 Imports System.Runtime.InteropServices
@@ -29,17 +29,17 @@ Partial Friend Class FileIOItem
         Dim LastWriteTime As Long
 
         '*  Temporarily increase the buffer count to ensure all of the log info is saved
-        Dim saveBufferCount = cMELRADEX.cMELRADEXLog.BufferedLinesMax
+        Dim saveBufferCount = cSPI.cMELRADEXLog.BufferedLinesMax
         GetVssSnapshot = False  'default
 
         Try
             ' Restored in the Finally block on every exit, including exceptions.
-            cMELRADEX.cMELRADEXLog.BufferedLinesMax = DefaultBufferedLinesMax
+            cSPI.cMELRADEXLog.BufferedLinesMax = DefaultBufferedLinesMax
 
-            hMELRADEX = cMELRADEX.MELRADEXEnter(ModuleName & "." & FuncDesc)
+            hMELRADEX = cSPI.MELRADEXEnter(ModuleName & "." & FuncDesc)
 
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(FileRequest.ToString())
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(FileRequest.ToString())
             End If
 
             Dim ForceNewVssSnapshot As Boolean
@@ -53,9 +53,9 @@ Partial Friend Class FileIOItem
                 Dim filepath As String = FileRequest.FileName.FullPath
                 Dim pathinfo As New MELRADEXPathInfo(filepath)
                 '*  Do we have a local path?
-                If String.Compare(pathinfo.ServerName(False), cMELRADEX.MELRADEX_GetComputerName, True) <> 0 Then
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg("Path is not local to this agent. Advanced Open File request ignored.")
+                If String.Compare(pathinfo.ServerName(False), cSPI.MELRADEX_GetComputerName, True) <> 0 Then
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("Path is not local to this agent. Advanced Open File request ignored.")
                     End If
                     m_UseVSS = False
                     FileRequest.Flags = FileRequest.Flags And (Not MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseVssSnapshot)
@@ -73,8 +73,8 @@ Partial Friend Class FileIOItem
                 ' Only a two-character drive form such as "C:" can be snapshotted. Any other drive
                 ' or share value falls back to a normal open.
                 If Len(pathinfo.DriveOrShare(False)) <> 2 Then
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Path cannot be converted to a drive letter. Drive={0} Advanced Open File request ignored.", pathinfo.DriveOrShare(False)))
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg(String.Format("Path cannot be converted to a drive letter. Drive={0} Advanced Open File request ignored.", pathinfo.DriveOrShare(False)))
                     End If
                     m_UseVSS = False
                     FileRequest.Flags = FileRequest.Flags And (Not MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseVssSnapshot)
@@ -94,8 +94,8 @@ Partial Friend Class FileIOItem
                 End If
                 Dim SnapshotDateTaken As Date = LandaRia.MELRADEXBase.DBDateZero
                 If g_cVssFunctions.DoVssSnapshot(pathinfo.DriveOrShare(False), ForceNewVssSnapshot, StaticDrivePath, SnapshotDateTaken) = False Then
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg("VSS open failed. Retrying with normal open file processing. ")
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("VSS open failed. Retrying with normal open file processing. ")
                     End If
                     m_UseVSS = False
                     FileRequest.Flags = FileRequest.Flags And (Not MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseVssSnapshot)
@@ -116,8 +116,8 @@ Partial Friend Class FileIOItem
                 filepath = StaticDrivePath
                 filepath &= pathinfo.Directory & pathinfo.FileNameAndExt
                 pathinfo.FullPath = filepath
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("SnapshotDateTaken={0}, StaticPath={1}", SnapshotDateTaken, filepath))
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("SnapshotDateTaken={0}, StaticPath={1}", SnapshotDateTaken, filepath))
                 End If
 
                 ' On failure the branches below rely on m_LastError as set by this call. On
@@ -152,8 +152,8 @@ Partial Friend Class FileIOItem
                         '*  Looks like the snaphot format is off.....force a new snapshot so we 
                         '*  can see if it contains files.....
                         ForceNewVssSnapshot = True
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                            cMELRADEX.cMELRADEXLog.InsertMsg("Forcing a new VSS Snapshot because the source file was not found in the snapshot. ")
+                        If cSPI.cMELRADEXLog.LogIsActive Then
+                            cSPI.cMELRADEXLog.InsertMsg("Forcing a new VSS Snapshot because the source file was not found in the snapshot. ")
                         End If
                         Continue Do
                     End If
@@ -162,14 +162,14 @@ Partial Friend Class FileIOItem
                     '* 'not supported
 
                     '*  We may get this just on the first call if the function is run during shutdown
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg(Space(4) & "VssBackupComplete before or CoInitializeEx after CoUninitialize. Retrying both before generating new VSS snapshot")
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg(Space(4) & "VssBackupComplete before or CoInitializeEx after CoUninitialize. Retrying both before generating new VSS snapshot")
                     End If
 
                 Else
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg("Suppressing VSS usage for this file open due to a verify failure. " & Environment.NewLine &
-                            String.Format("SnapshotDateTaken={0}, m_LastError={1} {2}", SnapshotDateTaken, m_LastError, MELRADEXBaseW.DecodeAPIError(m_LastError)))
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("Suppressing VSS usage for this file open due to a verify failure. " & Environment.NewLine &
+                            String.Format("SnapshotDateTaken={0}, m_LastError={1} {2}", SnapshotDateTaken, m_LastError, SPIBaseW.DecodeAPIError(m_LastError)))
                     End If
 
                     m_UseVSS = False
@@ -185,18 +185,18 @@ Partial Friend Class FileIOItem
                 '*  Should we instruct vss to create a new snapshot?
                 If SnapshotValidTil < Date.UtcNow Then
                     ForceNewVssSnapshot = True
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg("Forcing new VSS Snapshot.")
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("Forcing new VSS Snapshot.")
                     End If
 
                 Else
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg("Using recent VSS snapshot even though source no longer matches.")
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("Using recent VSS snapshot even though source no longer matches.")
                         If m_FileRequest2.CurFileSize <> FileSize Then
-                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Source CurFileSize updated from {0:n0} to {1:n0}", m_FileRequest2.CurFileSize, FileSize))
+                            cSPI.cMELRADEXLog.InsertMsg(String.Format("Source CurFileSize updated from {0:n0} to {1:n0}", m_FileRequest2.CurFileSize, FileSize))
                         End If
                         If m_FileRequest2.CurLastWriteTime <> LastWriteTime Then
-                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Source CurLastWriteTime updated from {0} to {1}",
+                            cSPI.cMELRADEXLog.InsertMsg(String.Format("Source CurLastWriteTime updated from {0} to {1}",
                                                                  Date.FromFileTime(m_FileRequest2.CurLastWriteTime), Date.FromFileTime(LastWriteTime)))
                         End If
                     End If
@@ -229,14 +229,14 @@ Partial Friend Class FileIOItem
             ' After disposal, exceptions are swallowed and the Finally block still restores the
             ' log buffer size.
             If disposedValue = False Then
-                MELRADEX_AssertErrAttach(ex)
+                SPI_AssertErrAttach(ex)
                 Throw
             End If
 
         Finally
-            cMELRADEX.MELRADEXExit(hMELRADEX)
+            cSPI.MELRADEXExit(hMELRADEX)
             '*  Restore to the original level
-            cMELRADEX.cMELRADEXLog.BufferedLinesMax = saveBufferCount
+            cSPI.cMELRADEXLog.BufferedLinesMax = saveBufferCount
         End Try
 
 
@@ -248,7 +248,7 @@ Partial Friend Class FileIOItem
     ''' <remarks></remarks>
     Private Sub IOStart()
         ' A start time of zero means no interval is open. IOComplete relies on this.
-        m_IOStartTime = MELRADEXBaseW.HighResTimer
+        m_IOStartTime = SPIBaseW.HighResTimer
 
     End Sub
 
@@ -263,7 +263,7 @@ Partial Friend Class FileIOItem
         ' call from counting the same interval twice.
         If m_IOStartTime = 0 Then Exit Sub
 
-        Dim ioTime As Double = MELRADEXBaseW.HighResTimer - m_IOStartTime
+        Dim ioTime As Double = SPIBaseW.HighResTimer - m_IOStartTime
         m_TotalIOMilliSeconds += ioTime
 
         If m_FilePathInfo IsNot Nothing Then
@@ -304,15 +304,15 @@ Partial Friend Class FileIOItem
         FileExists = False
 
         Try
-            hMELRADEX = cMELRADEX.MELRADEXEnter(ModuleName & "." & FuncDesc)
+            hMELRADEX = cSPI.MELRADEXEnter(ModuleName & "." & FuncDesc)
 
             m_LastError = ElvaVo.WinAPIs.APIErrors.ERROR_SUCCESS
             m_LastException = Nothing
 
             '* make sure path was passed
             If String.IsNullOrEmpty(FilePath.FullPath) Then
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg("Invalid path passed.  Must not be empty or null.")
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg("Invalid path passed.  Must not be empty or null.")
                 End If
                 Exit Function
             End If
@@ -342,11 +342,11 @@ Partial Friend Class FileIOItem
 
         Catch ex As Azure.RequestFailedException
             If disposedValue = False Then
-                MELRADEX_AssertErrAttach(ex)
+                SPI_AssertErrAttach(ex)
                 ' The enriched exception is thrown only when storage data was added. Otherwise the
                 ' original is rethrown. After disposal the exception is swallowed and False
                 ' returned.
-                Dim ThrowEx As LandaRia.MELRADEXException = cMELRADEX.MELRADEXErr_LastException
+                Dim ThrowEx As LandaRia.MELRADEXException = cSPI.MELRADEXErr_LastException
                 If AddAzureStorageExceptionData(ex, ThrowEx) Then
                     Throw ThrowEx
                 End If
@@ -356,21 +356,21 @@ Partial Friend Class FileIOItem
 
         Catch ex As Exception
             If disposedValue = False Then
-                MELRADEX_AssertErrAttach(ex)
+                SPI_AssertErrAttach(ex)
                 Throw
             End If
 
         Finally
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+            If cSPI.cMELRADEXLog.LogIsActive Then
                 If m_LastError = ElvaVo.WinAPIs.APIErrors.ERROR_SUCCESS Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("FileExists={0}, Path={1}", FileExists, FilePath.InternalPath))
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("FileExists={0}, Path={1}", FileExists, FilePath.InternalPath))
                 Else
-                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("FileExists={0}, Path={1}, m_LastError={2} {3}", FileExists, FilePath.InternalPath, m_LastError,
-                                           MELRADEXBaseW.DecodeAPIError(m_LastError)))
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("FileExists={0}, Path={1}, m_LastError={2} {3}", FileExists, FilePath.InternalPath, m_LastError,
+                                           SPIBaseW.DecodeAPIError(m_LastError)))
                 End If
             End If
 
-            cMELRADEX.MELRADEXExit(hMELRADEX)
+            cSPI.MELRADEXExit(hMELRADEX)
         End Try
 
 
@@ -394,14 +394,14 @@ Partial Friend Class FileIOItem
         FolderExists = False
 
         Try
-            hMELRADEX = cMELRADEX.MELRADEXEnter(ModuleName & "." & FuncDesc)
+            hMELRADEX = cSPI.MELRADEXEnter(ModuleName & "." & FuncDesc)
 
             m_LastError = ElvaVo.WinAPIs.APIErrors.ERROR_SUCCESS
 
             '* make sure path was passed
             If FullPath Is Nothing Then
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg("Invalid path passed.  Must not be empty or null.")
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg("Invalid path passed.  Must not be empty or null.")
                 End If
                 '*  Treat it the same as not exists
                 m_LastError = ElvaVo.WinAPIs.APIErrors.ERROR_FILE_NOT_FOUND
@@ -410,7 +410,7 @@ Partial Friend Class FileIOItem
 
             ' The trailing backslash makes "c:" and "c:\" both three characters, so drive roots
             ' take the shortcut below.
-            Dim tstring As String = cMELRADEX.MELRADEX_BackslashAtEnd(FullPath.FullPath)
+            Dim tstring As String = cSPI.MELRADEX_BackslashAtEnd(FullPath.FullPath)
 
             '*  Drive roots (or local) and share roots should always exist
             If Len(tstring) <= Len("c:\") Then
@@ -418,7 +418,7 @@ Partial Friend Class FileIOItem
                 Exit Function
 
             ElseIf FullPath.IsUNC Then
-                Dim s() As String = cMELRADEX.MELRADEX_NoBackslashAtEnd(FullPath.FullPath).Split("\"c)
+                Dim s() As String = cSPI.MELRADEX_NoBackslashAtEnd(FullPath.FullPath).Split("\"c)
                 If s.Length <= 2 Then
                     FolderExists = Directory.Exists(FullPath.FullPath)
                     Exit Function
@@ -430,24 +430,24 @@ Partial Friend Class FileIOItem
             If FileAttr = -1 Then
                 '*  Looks like the directory doesn't exist
                 m_LastError = Marshal.GetLastWin32Error
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Error in GetFileAttributes for {0}. ErrorCode={1} {2}", FullPath, m_LastError, MELRADEXBaseW.DecodeAPIError(m_LastError)))
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("Error in GetFileAttributes for {0}. ErrorCode={1} {2}", FullPath, m_LastError, SPIBaseW.DecodeAPIError(m_LastError)))
                 End If
             ElseIf FileAttr And FileAttributes.Directory Then
                 '*  Must be a directory
                 FolderExists = True
                 Exit Function
             Else
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Passed path {0} is not a folder. Returned attributes={1}", FullPath, FileAttr.ToString))
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("Passed path {0} is not a folder. Returned attributes={1}", FullPath, FileAttr.ToString))
                 End If
             End If
 
 
         Catch ex As Azure.RequestFailedException
             If disposedValue = False Then
-                MELRADEX_AssertErrAttach(ex)
-                Dim ThrowEx As LandaRia.MELRADEXException = cMELRADEX.MELRADEXErr_LastException
+                SPI_AssertErrAttach(ex)
+                Dim ThrowEx As LandaRia.MELRADEXException = cSPI.MELRADEXErr_LastException
                 If AddAzureStorageExceptionData(ex, ThrowEx) Then
                     Throw ThrowEx
                 End If
@@ -456,22 +456,22 @@ Partial Friend Class FileIOItem
 
         Catch ex As Exception
             If disposedValue = False Then
-                MELRADEX_AssertErrAttach(ex)
+                SPI_AssertErrAttach(ex)
                 Throw
             End If
 
         Finally
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+            If cSPI.cMELRADEXLog.LogIsActive Then
                 Dim LogPath As String = If(FullPath Is Nothing, String.Empty, FullPath.InternalPath)
                 If m_LastError = ElvaVo.WinAPIs.APIErrors.ERROR_SUCCESS Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("FolderExists={0}, Path={1}", FolderExists, LogPath))
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("FolderExists={0}, Path={1}", FolderExists, LogPath))
                 Else
-                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("FolderExists={0}, Path={1}, m_LastError={2} {3}", FolderExists, LogPath, m_LastError,
-                                           MELRADEXBaseW.DecodeAPIError(m_LastError)))
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("FolderExists={0}, Path={1}, m_LastError={2} {3}", FolderExists, LogPath, m_LastError,
+                                           SPIBaseW.DecodeAPIError(m_LastError)))
                 End If
             End If
 
-            cMELRADEX.MELRADEXExit(hMELRADEX)
+            cSPI.MELRADEXExit(hMELRADEX)
         End Try
 
     End Function
@@ -490,7 +490,7 @@ Partial Friend Class FileIOItem
         ReadBlock = False
 
         Try
-            hMELRADEX = cMELRADEX.MELRADEXEnter(ModuleName & "." & FuncDesc)
+            hMELRADEX = cSPI.MELRADEXEnter(ModuleName & "." & FuncDesc)
 
             m_LastError = ElvaVo.WinAPIs.APIErrors.ERROR_SUCCESS
             m_LastException = Nothing
@@ -514,8 +514,8 @@ Partial Friend Class FileIOItem
                 Exit Function
             End If
 
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("m_DeltaSupport={0}, CurrentFilePosition={1:n0}, BlockType={2}", m_DeltaSupport,
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("m_DeltaSupport={0}, CurrentFilePosition={1:n0}, BlockType={2}", m_DeltaSupport,
                                                      CurrentFilePosition, BlockType))
             End If
 
@@ -542,7 +542,7 @@ Partial Friend Class FileIOItem
                     ' The error code is always passed as zero or negative. For example, LastError
                     ' 5 becomes -5, and -5 stays -5. An exception already recorded by WaitOnIo is
                     ' kept.
-                    m_LastException = New LandaRia.MELRADEXException(cMELRADEX, Nothing, If(LastError < 0, LastError, 0 - LastError), MELRADEX_Msg(4939),
+                    m_LastException = New LandaRia.MELRADEXException(cSPI, Nothing, If(LastError < 0, LastError, 0 - LastError), SPI_Msg(4939),
                           LandaRia.MELRADEXBase.EventSeverity.eSeverityCritical, LandaRia.MELRADEXBase.EventCategory.ecFileIO)
                 End If
             Else
@@ -564,12 +564,12 @@ Partial Friend Class FileIOItem
 
         Finally
 
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Error code={0}, DeltaSupport={1}", m_LastError, m_DeltaSupport))
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("Error code={0}, DeltaSupport={1}", m_LastError, m_DeltaSupport))
             End If
 
 
-            cMELRADEX.MELRADEXExit(hMELRADEX)
+            cSPI.MELRADEXExit(hMELRADEX)
         End Try
 
     End Function
@@ -584,7 +584,7 @@ Partial Friend Class FileIOItem
         WriteBlockInternal = False
 
         Try
-            hMELRADEX = cMELRADEX.MELRADEXEnter(ModuleName & "." & FuncDesc)
+            hMELRADEX = cSPI.MELRADEXEnter(ModuleName & "." & FuncDesc)
 
             m_LastError = ElvaVo.WinAPIs.APIErrors.ERROR_SUCCESS
 
@@ -607,8 +607,8 @@ Partial Friend Class FileIOItem
             If FlushStream Then
                 '*  Even though the file will be flushed at close this is helpful for bottleneck determination and perf tuning....
                 If Not m_FileStream Is Nothing Then
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg("Starting flush of stream.")
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("Starting flush of stream.")
                     End If
 
                     Dim FlushDelay As Single = g_cFileIOService.NeedDiskFlush(m_FilePathInfo.DriveOrShare(False))
@@ -643,8 +643,8 @@ Partial Friend Class FileIOItem
 
         Catch ex As Azure.RequestFailedException
             If disposedValue = False Then
-                MELRADEX_AssertErrAttach(ex)
-                m_LastException = cMELRADEX.MELRADEXErr_LastException
+                SPI_AssertErrAttach(ex)
+                m_LastException = cSPI.MELRADEXErr_LastException
                 If AddAzureStorageExceptionData(ex, m_LastException) Then
                     Throw m_LastException
                 End If
@@ -653,14 +653,14 @@ Partial Friend Class FileIOItem
 
         Catch ex As Exception
             If disposedValue = False Then
-                MELRADEX_AssertErrAttach(ex)
-                m_LastException = cMELRADEX.MELRADEXErr_LastException
+                SPI_AssertErrAttach(ex)
+                m_LastException = cSPI.MELRADEXErr_LastException
                 Throw
             End If
 
         Finally
 
-            cMELRADEX.MELRADEXExit(hMELRADEX)
+            cSPI.MELRADEXExit(hMELRADEX)
         End Try
 
 
@@ -677,12 +677,12 @@ Partial Friend Class FileIOItem
         Dim hMELRADEX As Integer
 
         Try
-            hMELRADEX = cMELRADEX.MELRADEXEnter(FuncDesc)
+            hMELRADEX = cSPI.MELRADEXEnter(FuncDesc)
 
 
             ' Valid only for FTP sources. Any other source throws, so callers need no error check.
             If Not m_IsFtp Then
-                Throw New Exception(MELRADEX_Msg(4940))
+                Throw New Exception(SPI_Msg(4940))
             End If
 
             If EmptySourceStream Then
@@ -694,7 +694,7 @@ Partial Friend Class FileIOItem
                 m_FileStream = m_FtpClass.PrepareForCopy(ResumeOffset)
             End If
 
-            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Stream Type={0}", m_FileStream.GetType.ToString))
+            cSPI.cMELRADEXLog.InsertMsg(String.Format("Stream Type={0}", m_FileStream.GetType.ToString))
 
 
         Catch ex As Exception
@@ -702,7 +702,7 @@ Partial Friend Class FileIOItem
 
         Finally
 
-            cMELRADEX.MELRADEXExit(hMELRADEX)
+            cSPI.MELRADEXExit(hMELRADEX)
 
         End Try
 
@@ -727,10 +727,10 @@ Partial Friend Class FileIOItem
 
             ' Set before MELRADEXEnter so the entry trace is logged under this id.
             If String.IsNullOrEmpty(TraceLogId) = False Then
-                cMELRADEX.LogTaskId = TraceLogId
+                cSPI.LogTaskId = TraceLogId
             End If
 
-            hMELRADEX = cMELRADEX.MELRADEXEnter(ModuleName & "." & FuncDesc)
+            hMELRADEX = cSPI.MELRADEXEnter(ModuleName & "." & FuncDesc)
 
             If m_FileStream Is Nothing Then
                 m_LastError = ElvaVo.WinAPIs.APIErrors.ERROR_INVALID_FUNCTION
@@ -745,8 +745,8 @@ Partial Friend Class FileIOItem
                     SetFilePosition = True
 
                 Else
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Changing FileOffset from {0:n0} to {1:n0}, MoveMethod={2}", CurrentFilePosition, FileOffset, MoveMethod.ToString))
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg(String.Format("Changing FileOffset from {0:n0} to {1:n0}, MoveMethod={2}", CurrentFilePosition, FileOffset, MoveMethod.ToString))
                     End If
 
                     ' Counted before the seekability check, so a rejected reposition still adds to
@@ -768,7 +768,7 @@ Partial Friend Class FileIOItem
                         ' A non-seekable stream returns False with both an error code and an
                         ' exception set. A missing stream sets only the error code.
                         m_LastError = ElvaVo.WinAPIs.APIErrors.ERROR_INVALID_FUNCTION
-                        m_LastException = New LandaRia.MELRADEXException(cMELRADEX, Nothing, 0, "Stream does not support repositioning.",
+                        m_LastException = New LandaRia.MELRADEXException(cSPI, Nothing, 0, "Stream does not support repositioning.",
                             LandaRia.MELRADEXBase.EventSeverity.eSeveritySignificant, LandaRia.MELRADEXBase.EventCategory.ecFileIO)
                         Exit Function
                     End If
@@ -783,17 +783,17 @@ Partial Friend Class FileIOItem
 
         Catch ex As Azure.RequestFailedException
             If disposedValue = False Then
-                MELRADEX_AssertErrAttach(ex)
+                SPI_AssertErrAttach(ex)
                 m_LastException = New LandaRia.MELRADEXException("Unexpected error. ", ex)
                 AddAzureStorageExceptionData(ex, m_LastException)
             End If
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             m_LastException = New LandaRia.MELRADEXException("Unexpected error.", ex)
 
         Finally
-            cMELRADEX.MELRADEXExit(hMELRADEX)
+            cSPI.MELRADEXExit(hMELRADEX)
         End Try
 
 

@@ -1,7 +1,7 @@
 Imports System.Runtime.InteropServices
 Imports ZendaTec
 Imports LandaRia
-Imports MELRADEXStdBaseWLib
+Imports SPIStdBaseWLib
 Imports DallaTix
 Imports ElvaVo
 Imports RalveTec
@@ -37,14 +37,14 @@ Partial Friend Class FileIOItem
         pAzureSD = IntPtr.Zero
         ' The original flags are saved because the archive checks below may rewrite them.
         MelradexSDFlags = MelradexSD.Flags
-        saveMELRADEXLog_BufferedLinesMax = cMELRADEX.cMELRADEXLog.BufferedLinesMax
+        saveMELRADEXLog_BufferedLinesMax = cSPI.cMELRADEXLog.BufferedLinesMax
 
         BRet = False
         Try
             ' The log buffer limit is changed only for this call and restored in Finally.
-            cMELRADEX.cMELRADEXLog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
+            cSPI.cMELRADEXLog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
 
-            lFunctionEN = cMELRADEX.MELRADEXEnter(ModuleName & cFunction, MELRADEXBase.EnterExitTraceLevels.Detailed)
+            lFunctionEN = cSPI.MELRADEXEnter(ModuleName & cFunction, MELRADEXBase.EnterExitTraceLevels.Detailed)
 
             WinAPIs.SetLastError(0)
             m_LastError = 0
@@ -81,16 +81,16 @@ Partial Friend Class FileIOItem
                                     ReDim bytArchive(-1)
                                     Exit Do
                                 End If
-                                pStreamHdr = g_cBaseW.MELRADEX_MemoryAllocate(Marshal.SizeOf(StreamHdr))
+                                pStreamHdr = g_cBaseW.SPI_MemoryAllocate(Marshal.SizeOf(StreamHdr))
                                 Marshal.Copy(bytArchive, 0, pStreamHdr, SizeOfStreamHdr)
                                 StreamHdr = DirectCast(Marshal.PtrToStructure(pStreamHdr, GetType(WinAPIs.MELRADEX_SimStream)), WinAPIs.MELRADEX_SimStream)
-                                g_cBaseW.MELRADEX_MemoryFree(pStreamHdr)
+                                g_cBaseW.SPI_MemoryFree(pStreamHdr)
                                 pStreamHdr = IntPtr.Zero
                                 If StreamHdr.Type = MELRADEXEnums.MELRADEX_SimStreamTypes.MELRADEX_SimStreamTypes_Security Then
                                     ' The cap bounds the buffer allocated from this length field.
                                     ' Exceeding it returns False with ErrorCode 0.
                                     If StreamHdr.DataLength < 0 OrElse StreamHdr.DataLength > 32768 Then     'Should never happen, but prevent throwing a memory exception
-                                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Ignoring invalid security stream. ", True, True)
+                                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Ignoring invalid security stream. ", True, True)
                                         ReDim bytArchive(-1)
                                         Exit Try
                                     End If
@@ -98,7 +98,7 @@ Partial Friend Class FileIOItem
                                     ' On this path only DataLength bytes follow the header.
                                     NumBytesRead = m_FileStream.Read(bytSecurity, 0, StreamHdr.DataLength)
                                     If NumBytesRead <> StreamHdr.DataLength Then
-                                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Length error encountered while reading security: NumBytesRead={0:n0}, sizeof(StreamHdr)={1:n0}", NumBytesRead, SizeOfStreamHdr), True, True)
+                                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Length error encountered while reading security: NumBytesRead={0:n0}, sizeof(StreamHdr)={1:n0}", NumBytesRead, SizeOfStreamHdr), True, True)
                                         m_LastError = WinAPIs.APIErrors.ERROR_INVALID_DATA
                                         ReDim bytSecurity(-1)
                                         ReDim bytArchive(-1)
@@ -106,11 +106,11 @@ Partial Friend Class FileIOItem
                                         MelradexSD.SecurityDescriptor = New Security.AccessControl.CommonSecurityDescriptor(IsFolder, IsFolder, bytSecurity, 0)
                                         ReDim bytSecurity(-1)
                                         ReDim bytArchive(-1)
-                                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                                        If cSPI.cMELRADEXLog.LogIsActive Then
                                             ' A descriptor is traced only when detail bit 128 is
                                             ' set or DontAuditSecurity is clear.
-                                            If (cMELRADEX.cMELRADEXLog.DetailLevel And 128) <> 0 OrElse (MelradexSD.Flags And MELRADEXSecurityDescriptor.MELRADEX_SecurityDescriptor_Flags.MELRADEX_SecurityDescriptor_Flags_DontAuditSecurity) = 0 Then
-                                                cMELRADEX.cMELRADEXLog.InsertMsg(MELRADEXSecurityDescriptor.TraceSecurityDescriptor(CType(MelradexSD.SecurityDescriptor, Security.AccessControl.CommonSecurityDescriptor)), True, True)
+                                            If (cSPI.cMELRADEXLog.DetailLevel And 128) <> 0 OrElse (MelradexSD.Flags And MELRADEXSecurityDescriptor.MELRADEX_SecurityDescriptor_Flags.MELRADEX_SecurityDescriptor_Flags_DontAuditSecurity) = 0 Then
+                                                cSPI.cMELRADEXLog.InsertMsg(MELRADEXSecurityDescriptor.TraceSecurityDescriptor(CType(MelradexSD.SecurityDescriptor, Security.AccessControl.CommonSecurityDescriptor)), True, True)
                                             End If
                                         End If
                                         BRet = True
@@ -136,7 +136,7 @@ Partial Friend Class FileIOItem
                         ' These formats carry no security, so the method returns False with no
                         ' error.
                         Case MELRADEXEnums.ArchInternalTypes.ArchInternal_GZip, MELRADEXEnums.ArchInternalTypes.ArchInternal_TAR
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Cannot return security for archive file type={0}", arcIntTyp), True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Cannot return security for archive file type={0}", arcIntTyp), True, True)
                             Exit Try
                         Case MELRADEXEnums.ArchInternalTypes.ArchInternal_SevenZip, MELRADEXEnums.ArchInternalTypes.ArchInternal_Zip
                             ' The two source flags are kept mutually exclusive. Zip and 7z read
@@ -150,7 +150,7 @@ Partial Friend Class FileIOItem
                     End Select
                 End If
 
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Reading security values from {0}, Flags={1}", MelradexSD.FilePath.FullPath, MelradexSD.Flags.ToString), True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Reading security values from {0}, Flags={1}", MelradexSD.FilePath.FullPath, MelradexSD.Flags.ToString), True, True)
                 ' With neither source flag set, the security is taken from the operating system
                 ' instead.
                 If (MelradexSD.Flags And (MELRADEXSecurityDescriptor.MELRADEX_SecurityDescriptor_Flags.MELRADEX_SecurityDescriptor_Flags_FromAlternateDataStream Or MELRADEXSecurityDescriptor.MELRADEX_SecurityDescriptor_Flags.MELRADEX_SecurityDescriptor_Flags_FromSimStream)) <> 0 Then
@@ -164,9 +164,9 @@ Partial Friend Class FileIOItem
                     SecurityStream = MelradexPathInfo.InternalPath(False)
                     If (MelradexSD.Flags And MELRADEXSecurityDescriptor.MELRADEX_SecurityDescriptor_Flags.MELRADEX_SecurityDescriptor_Flags_FromAlternateDataStream) <> 0 Then
                         SecurityStream += ":~MELRADEXSecur"
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Security stream read from alternate data stream: {0}", SecurityStream), True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Security stream read from alternate data stream: {0}", SecurityStream), True, True)
                     Else
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Security stream read from SimStream: {0}", SecurityStream), True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Security stream read from SimStream: {0}", SecurityStream), True, True)
                     End If
                     ' BackupSemantics is required to open a handle when the path is a directory.
                     hFile = WinAPIs.CreateFile(SecurityStream, MELRADEXEnums.AccessFlags.Read, MELRADEXEnums.ShareFlags.ReadWrite, Nothing, MELRADEXEnums.CreationFlags.OpenExisting, MELRADEXEnums.AttributeFlags.BackupSemantics Or MELRADEXEnums.AttributeFlags.SequentialScan, IntPtr.Zero)
@@ -176,7 +176,7 @@ Partial Friend Class FileIOItem
                         ' sees ErrorCode 0 with a False result.
                         If m_LastError = WinAPIs.APIErrors.ERROR_FILE_NOT_FOUND Then                          'No alternate security stream: Need to try to read the '\~MELRADEXSecur' file for older V9 backups
                             m_LastError = 0                   'clear error
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("No Security stream was found.", True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("No Security stream was found.", True, True)
                         End If
                         Exit Try                    'Unable to open stream
                     End If
@@ -188,9 +188,9 @@ Partial Friend Class FileIOItem
                             ' A header buffer is allocated on every pass, so the previous one is
                             ' freed first or it would be lost. The last one is freed in Finally.
                             If pPacket <> IntPtr.Zero Then                      'issue 7950
-                                g_cBaseW.MELRADEX_MemoryFree(pPacket)
+                                g_cBaseW.SPI_MemoryFree(pPacket)
                             End If
-                            pPacket = g_cBaseW.MELRADEX_MemoryAllocate(Marshal.SizeOf(StreamHdr))
+                            pPacket = g_cBaseW.SPI_MemoryAllocate(Marshal.SizeOf(StreamHdr))
                             wbRet = WinAPIs.ReadFile(hFile, pPacket, Marshal.SizeOf(StreamHdr), lpNumberOfBytesRead, IntPtr.Zero)        'Read the stream header
 
                             If Not wbRet Then
@@ -200,11 +200,11 @@ Partial Friend Class FileIOItem
                             ' Zero bytes at a header boundary is end of file with no security
                             ' record. This returns False without an error code.
                             If lpNumberOfBytesRead = 0 Then
-                                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("EOF encountered while reading stream header", True, True)
+                                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("EOF encountered while reading stream header", True, True)
                                 Exit Try                    'EOF with no security data
                             End If
                             If lpNumberOfBytesRead <> Marshal.SizeOf(StreamHdr) Then
-                                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Length error encountered while reading stream header: NumBytesRead={0:n0}, sizeof(StreamHdr)={1:n0}", lpNumberOfBytesRead, Marshal.SizeOf(StreamHdr)), True, True)
+                                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Length error encountered while reading stream header: NumBytesRead={0:n0}, sizeof(StreamHdr)={1:n0}", lpNumberOfBytesRead, Marshal.SizeOf(StreamHdr)), True, True)
                                 m_LastError = WinAPIs.APIErrors.ERROR_INVALID_DATA
                                 Exit Try                    'EOF with no security data
                             End If
@@ -214,15 +214,15 @@ Partial Friend Class FileIOItem
                                 ' reach the next header.
                                 If Not WinAPIs.SetFilePointerEx(hFile, StreamHdr.DataLength, 0, IO.SeekOrigin.Current) Then
                                     m_LastError = CType(Marshal.GetLastWin32Error(), WinAPIs.APIErrors)
-                                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Error repositioning to next stream header: Error={0}, sizeof(StreamHdr)={1:n0}", m_LastError, Marshal.SizeOf(StreamHdr)), True, True)
+                                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Error repositioning to next stream header: Error={0}, sizeof(StreamHdr)={1:n0}", m_LastError, Marshal.SizeOf(StreamHdr)), True, True)
                                     Exit Try
                                 End If
                             Else
-                                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("StreamHdr: Type={0} , DataLength={1:n0} , Flags={2} , NameLength={3:n0} ", StreamHdr.Type, StreamHdr.DataLength, StreamHdr.Flags, StreamHdr.NameLength), True, True)
+                                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("StreamHdr: Type={0} , DataLength={1:n0} , Flags={2} , NameLength={3:n0} ", StreamHdr.Type, StreamHdr.DataLength, StreamHdr.Flags, StreamHdr.NameLength), True, True)
                                 ' The cap bounds the allocation made from an untrusted length
                                 ' field. Exit Try leaves ErrorCode 0.
                                 If StreamHdr.DataLength < 0 OrElse StreamHdr.DataLength > 32768 OrElse StreamHdr.NameLength < 0 Then     'Should never happen, but prevent throwing a memory exception
-                                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Ignoring invalid security stream. ", True, True)
+                                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Ignoring invalid security stream. ", True, True)
                                     Exit Try
                                 End If
                             End If
@@ -238,7 +238,7 @@ Partial Friend Class FileIOItem
                     ' until all 120 arrive.
                     SizeOfStreamHdr = CType(DataLength, Integer)
                     If SizeOfStreamHdr = 0 Then SizeOfStreamHdr = 32768
-                    pSecurityDescriptor = g_cBaseW.MELRADEX_MemoryAllocate(SizeOfStreamHdr)
+                    pSecurityDescriptor = g_cBaseW.SPI_MemoryAllocate(SizeOfStreamHdr)
                     Dim NumBytesToRead As Integer = SizeOfStreamHdr
                     Dim pCurReadPos = pSecurityDescriptor
                     Dim ToTalNumBytesRead As Long
@@ -249,7 +249,7 @@ Partial Friend Class FileIOItem
                             Exit Try                    'Unable to read stream
                         End If
                         If lpNumberOfBytesRead = 0 Then
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Length error encountered while reading archive dates: NumBytesRead={0:n0}, sizeof(StreamHdr)={1:n0}", ToTalNumBytesRead, Marshal.SizeOf(StreamHdr)), True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Length error encountered while reading archive dates: NumBytesRead={0:n0}, sizeof(StreamHdr)={1:n0}", ToTalNumBytesRead, Marshal.SizeOf(StreamHdr)), True, True)
                             m_LastError = WinAPIs.APIErrors.ERROR_INVALID_DATA
                             Exit Try                    'EOF with no dates data
                         End If
@@ -263,7 +263,7 @@ Partial Friend Class FileIOItem
                     ' The length used next is read from inside the buffer, so the structure is
                     ' validated first. Failing here returns False with ErrorCode 0.
                     If Not WinAPIs.IsValidSecurityDescriptor(pSecurityDescriptor) Then
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("IsValidSecurityDescriptor=False", True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("IsValidSecurityDescriptor=False", True, True)
                         Exit Try
                     End If
                     Dim SecurityDescLen As Integer
@@ -274,9 +274,9 @@ Partial Friend Class FileIOItem
                     ReDim bytSecurity(SecurityDescLen - 1)
                     System.Runtime.InteropServices.Marshal.Copy(pSecurityDescriptor, bytSecurity, 0, SecurityDescLen)
                     MelradexSD.SecurityDescriptor = New Security.AccessControl.CommonSecurityDescriptor(IsFolder, IsFolder, bytSecurity, 0)
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        If (cMELRADEX.cMELRADEXLog.DetailLevel And 128) <> 0 OrElse (MelradexSD.Flags And MELRADEXSecurityDescriptor.MELRADEX_SecurityDescriptor_Flags.MELRADEX_SecurityDescriptor_Flags_DontAuditSecurity) = 0 Then
-                            cMELRADEX.cMELRADEXLog.InsertMsg(MELRADEXSecurityDescriptor.TraceSecurityDescriptor(CType(MelradexSD.SecurityDescriptor, Security.AccessControl.CommonSecurityDescriptor)), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        If (cSPI.cMELRADEXLog.DetailLevel And 128) <> 0 OrElse (MelradexSD.Flags And MELRADEXSecurityDescriptor.MELRADEX_SecurityDescriptor_Flags.MELRADEX_SecurityDescriptor_Flags_DontAuditSecurity) = 0 Then
+                            cSPI.cMELRADEXLog.InsertMsg(MELRADEXSecurityDescriptor.TraceSecurityDescriptor(CType(MelradexSD.SecurityDescriptor, Security.AccessControl.CommonSecurityDescriptor)), True, True)
                         End If
                     End If
 
@@ -286,7 +286,7 @@ Partial Friend Class FileIOItem
                     Dim iRetryCount As Integer
                     Dim DoRetry As Boolean
                     Dim cAPIError As WinAPIs.APIErrors
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Using GetnamedSecurityInfo for {0}", MelradexSD.FilePath.FullPath), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Using GetnamedSecurityInfo for {0}", MelradexSD.FilePath.FullPath), True, True)
                     iRetryCount = 0
                     Do
                         DoRetry = False
@@ -302,9 +302,9 @@ Partial Friend Class FileIOItem
                             System.Runtime.InteropServices.Marshal.Copy(pAzureSD, bytSecurity, 0, SecurityDescLen)
                             MelradexSD.SecurityDescriptor = New Security.AccessControl.CommonSecurityDescriptor(IsFolder, IsFolder, bytSecurity, 0)
                             ReDim bytSecurity(-1)
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                If (cMELRADEX.cMELRADEXLog.DetailLevel And 128) <> 0 OrElse (MelradexSD.Flags And MELRADEXSecurityDescriptor.MELRADEX_SecurityDescriptor_Flags.MELRADEX_SecurityDescriptor_Flags_DontAuditSecurity) = 0 Then
-                                    cMELRADEX.cMELRADEXLog.InsertMsg(MELRADEXSecurityDescriptor.TraceSecurityDescriptor(CType(MelradexSD.SecurityDescriptor, Security.AccessControl.CommonSecurityDescriptor)), True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then
+                                If (cSPI.cMELRADEXLog.DetailLevel And 128) <> 0 OrElse (MelradexSD.Flags And MELRADEXSecurityDescriptor.MELRADEX_SecurityDescriptor_Flags.MELRADEX_SecurityDescriptor_Flags_DontAuditSecurity) = 0 Then
+                                    cSPI.cMELRADEXLog.InsertMsg(MELRADEXSecurityDescriptor.TraceSecurityDescriptor(CType(MelradexSD.SecurityDescriptor, Security.AccessControl.CommonSecurityDescriptor)), True, True)
                                 End If
                             End If
 
@@ -312,7 +312,7 @@ Partial Friend Class FileIOItem
                         ElseIf cAPIError = WinAPIs.APIErrors.ERROR_PRIVILEGE_NOT_HELD AndAlso iRetryCount = 0 Then
                             ' The retry is allowed only once, when iRetryCount is 0. A second
                             ' privilege error falls to the last branch and is reported.
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("GetNamedSecurity returned error=1314, will retry after setting privileges.", True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("GetNamedSecurity returned error=1314, will retry after setting privileges.", True, True)
                             ' Privileges can only be reset through a thread pool item. Without
                             ' one, the privilege error is returned as is.
                             If CurThreadPoolItem Is Nothing Then                  'issue 8969
@@ -320,7 +320,7 @@ Partial Friend Class FileIOItem
                                 Exit Try
                             Else
                                 If Not CurThreadPoolItem.ResetPrivileges(PathServerName) Then
-                                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Failed to enable privileges.", True, True)
+                                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Failed to enable privileges.", True, True)
                                     m_LastError = cAPIError
                                     Exit Try
                                 End If
@@ -340,8 +340,8 @@ Partial Friend Class FileIOItem
             ' Once the item is disposed, exceptions are swallowed and the method returns its
             ' current result, normally False.
             If Not disposedValue Then
-                MELRADEX_AssertErrAttach(ex, "", "")
-                m_LastException = cMELRADEX.MELRADEXErr_LastException
+                SPI_AssertErrAttach(ex, "", "")
+                m_LastException = cSPI.MELRADEXErr_LastException
                 ' The exception enriched with storage details is thrown when data was added.
                 ' Otherwise the original is rethrown with its stack.
                 If AddAzureStorageExceptionData(ex, m_LastException) Then
@@ -352,7 +352,7 @@ Partial Friend Class FileIOItem
             End If
         Catch ex As Exception
             If Not disposedValue Then
-                MELRADEX_AssertErrAttach(ex, "", "")
+                SPI_AssertErrAttach(ex, "", "")
                 Throw
             End If
         Finally
@@ -367,13 +367,13 @@ Partial Friend Class FileIOItem
             ' released with LocalFree. The other two buffers came from MELRADEX_MemoryAllocate and
             ' go back through MELRADEX_MemoryFree.
             If pAzureSD <> IntPtr.Zero Then WinAPIs.LocalFree(pAzureSD)
-            If pSecurityDescriptor <> IntPtr.Zero Then g_cBaseW.MELRADEX_MemoryFree(pSecurityDescriptor)
-            If pPacket <> IntPtr.Zero Then g_cBaseW.MELRADEX_MemoryFree(pPacket)
+            If pSecurityDescriptor <> IntPtr.Zero Then g_cBaseW.SPI_MemoryFree(pSecurityDescriptor)
+            If pPacket <> IntPtr.Zero Then g_cBaseW.SPI_MemoryFree(pPacket)
             ' Flags are restored here, so the archive-type changes made below only steer this
             ' call. The caller always gets back the flags it passed in.
             MelradexSD.Flags = MelradexSDFlags
-            cMELRADEX.MELRADEXExit(lFunctionEN)
-            cMELRADEX.cMELRADEXLog.BufferedLinesMax = saveMELRADEXLog_BufferedLinesMax
+            cSPI.MELRADEXExit(lFunctionEN)
+            cSPI.cMELRADEXLog.BufferedLinesMax = saveMELRADEXLog_BufferedLinesMax
         End Try
         Return BRet
 

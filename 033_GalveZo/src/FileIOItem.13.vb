@@ -18,15 +18,15 @@ Partial Friend Class FileIOItem
 		Dim ptrDACL As IntPtr = IntPtr.Zero
 		Dim ptrSACL As IntPtr = IntPtr.Zero
 		Dim buffsize As Integer
-		Dim SaveBufferLinesMax As Integer = MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.BufferedLinesMax
+		Dim SaveBufferLinesMax As Integer = SPICommonSource.cSPI.cMELRADEXLog.BufferedLinesMax
 		Dim EnterExitLvl As Integer
 
 		Dim SO As New ElvaVo.WinAPIs.MELRADEX_SimStream
 		Dim SOLength As Integer
 
 		Try
-			MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.BufferedLinesMax = RalveTec.ServiceBus.DefaultBufferedLinesMax
-			EnterExitLvl = MELRADEXCommonSource.cMELRADEX.MELRADEXEnter(ModuleName & ".SetSecurityDescriptor", LandaRia.MELRADEXBase.EnterExitTraceLevels.ENTER_EXIT_TraceEvent)
+			SPICommonSource.cSPI.cMELRADEXLog.BufferedLinesMax = RalveTec.ServiceBus.DefaultBufferedLinesMax
+			EnterExitLvl = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & ".SetSecurityDescriptor", LandaRia.MELRADEXBase.EnterExitTraceLevels.ENTER_EXIT_TraceEvent)
 			' Clearing both error values first keeps a stale error from an earlier call out of
 			' MelradexSD.ErrorCode.
 			ElvaVo.WinAPIs.SetLastError(0)
@@ -52,7 +52,7 @@ Partial Friend Class FileIOItem
 
 				' The header is marshalled to native memory and copied back out to get its exact
 				' byte layout. lpSD is freed in Finally.
-				lpSD = g_cBaseW.MELRADEX_MemoryAllocate(Runtime.InteropServices.Marshal.SizeOf(SO))
+				lpSD = g_cBaseW.SPI_MemoryAllocate(Runtime.InteropServices.Marshal.SizeOf(SO))
 				Runtime.InteropServices.Marshal.StructureToPtr(SO, lpSD, False)
 
 				Dim bData(SOLength - 1) As Byte
@@ -71,7 +71,7 @@ Partial Friend Class FileIOItem
 						m_FileStream.Write(sdData, 0, sdData.Length)
 					End If
 				Catch ex As Exception
-					If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("WriteFile error writing archive dates stream. Error={0}",
+					If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("WriteFile error writing archive dates stream. Error={0}",
 						 ex.Message), True, True)
 				End Try
 				ReDim bData(-1)
@@ -93,14 +93,14 @@ Partial Friend Class FileIOItem
 					MelradexSD.Flags = (MelradexSD.Flags Or ZendaTec.MELRADEXSecurityDescriptor.MELRADEX_SecurityDescriptor_Flags.AFI_SD_ClearSimStream) And Not ZendaTec.MELRADEXSecurityDescriptor.MELRADEX_SecurityDescriptor_Flags.AFI_SD_SimStream
 				End If
 NoSimStream:
-				If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then
-					MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Writing security values for Target path={0}" & Environment.NewLine & "Internal path={1}" & Environment.NewLine & "Flags={2}",
+				If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+					SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("Writing security values for Target path={0}" & Environment.NewLine & "Internal path={1}" & Environment.NewLine & "Flags={2}",
 					filePathToSet.FullPath, filePathToSet.InternalPath(False), MelradexSD.Flags.ToString), True, True)
 					' The full descriptor dump is logged at IMPL detail, or whenever
 					' AFI_SD_ClearACL is not set.
-					If (MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.DetailLevel And LandaRia.MELRADEXLogs.MSG_Details.IMPL) <> 0 OrElse
+					If (SPICommonSource.cSPI.cMELRADEXLog.DetailLevel And LandaRia.MELRADEXLogs.MSG_Details.IMPL) <> 0 OrElse
 						(MelradexSD.Flags And ZendaTec.MELRADEXSecurityDescriptor.MELRADEX_SecurityDescriptor_Flags.AFI_SD_ClearACL) = 0 Then
-						MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(ZendaTec.MELRADEXSecurityDescriptor.TraceSecurityDescriptor(MelradexSD.SecurityDescriptor), True, True)
+						SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(ZendaTec.MELRADEXSecurityDescriptor.TraceSecurityDescriptor(MelradexSD.SecurityDescriptor), True, True)
 					End If
 				End If
 
@@ -127,13 +127,13 @@ NoSimStream:
 						If (MelradexSD.Flags And ZendaTec.MELRADEXSecurityDescriptor.MELRADEX_SecurityDescriptor_Flags.AFI_SD_SimStream) = ZendaTec.MELRADEXSecurityDescriptor.MELRADEX_SecurityDescriptor_Flags.AFI_SD_SimStream Then
 							' will create/overwrite the current stream.
 							sSimFile = filePathToSet.InternalPath(False) & ":~MELRADEXSecur"
-							If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg("Writing security data to: " & sSimFile, True, True)
+							If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Writing security data to: " & sSimFile, True, True)
 							' This open call that allows us to replace the Stream with new contents.
 							hFile = ElvaVo.WinAPIs.CreateFile(sSimFile, ElvaVo.MELRADEXEnums.AccessFlags.GENERIC_WRITE, ElvaVo.MELRADEXEnums.ShareFlags.SHARE_NONE,
 																   IntPtr.Zero, ElvaVo.MELRADEXEnums.CreationFlags.CREATE_ALWAYS, ElvaVo.MELRADEXEnums.FileFlags.FILE_FLAG_SEQUENTIAL_SCAN Or ElvaVo.MELRADEXEnums.FileFlags.FILE_FLAG_BACKUP_SEMANTICS, IntPtr.Zero)
 						Else
 							' Open existing file and append the stream to it.
-							If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg("Writing security data to: " & sSimFile, True, True)
+							If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Writing security data to: " & sSimFile, True, True)
 							hFile = ElvaVo.WinAPIs.CreateFile(sSimFile, ElvaVo.MELRADEXEnums.AccessFlags.GENERIC_WRITE, ElvaVo.MELRADEXEnums.ShareFlags.SHARE_NONE,
 																   IntPtr.Zero, ElvaVo.MELRADEXEnums.CreationFlags.OPEN_EXISTING, ElvaVo.MELRADEXEnums.FileFlags.FILE_FLAG_SEQUENTIAL_SCAN Or ElvaVo.MELRADEXEnums.FileFlags.FILE_FLAG_BACKUP_SEMANTICS, IntPtr.Zero)
 						End If
@@ -143,7 +143,7 @@ NoSimStream:
 							Exit For
 						End If
 						m_LastError = System.Runtime.InteropServices.Marshal.GetLastWin32Error()
-						If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Open file error while processing streams. Error={0} {1}", m_LastError, MELRADEXStdBaseWLib.MELRADEXBaseW.DecodeAPIError(m_LastError)), True, True)
+						If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("Open file error while processing streams. Error={0} {1}", m_LastError, SPIStdBaseWLib.SPIBaseW.DecodeAPIError(m_LastError)), True, True)
 						If hFile IsNot Nothing Then
 							hFile.Dispose()
 							hFile = Nothing
@@ -166,11 +166,11 @@ NoSimStream:
 							'// -----------------------------------------------------------------------
 
 							m_LastError = System.Runtime.InteropServices.Marshal.GetLastWin32Error()
-							If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("SetFilePointerEx error={0} {1}", m_LastError, MELRADEXStdBaseWLib.MELRADEXBaseW.DecodeAPIError(m_LastError)), True, True)
+							If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("SetFilePointerEx error={0} {1}", m_LastError, SPIStdBaseWLib.SPIBaseW.DecodeAPIError(m_LastError)), True, True)
 							Return False
 						End If
 					Else
-						MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg("Setting EOF in SetSecurityDescriptor", True, True)
+						SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Setting EOF in SetSecurityDescriptor", True, True)
 						' The stream was just created at offset 0, so this leaves it empty. No
 						' header is written in this case, only the raw descriptor bytes.
 						ElvaVo.WinAPIs.SetEndOfFile(hFile)
@@ -181,7 +181,7 @@ NoSimStream:
 					SO.Flags = 0
 					SO.Type = ElvaVo.MELRADEXEnums.MELRADEX_SimStreamTypes.STREAM_SECURITY_DATA
 
-					lpSD = g_cBaseW.MELRADEX_MemoryAllocate(Runtime.InteropServices.Marshal.SizeOf(SO))
+					lpSD = g_cBaseW.SPI_MemoryAllocate(Runtime.InteropServices.Marshal.SizeOf(SO))
 					Runtime.InteropServices.Marshal.StructureToPtr(SO, lpSD, False)
 
 					' The header goes in front of the descriptor only for ClearSimStream, the same
@@ -190,7 +190,7 @@ NoSimStream:
 
 						If Not ElvaVo.WinAPIs.WriteFile(hFile, lpSD, Runtime.InteropServices.Marshal.SizeOf(SO), bytesWritten, IntPtr.Zero) Then
 							m_LastError = System.Runtime.InteropServices.Marshal.GetLastWin32Error()
-							If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("WriteFile error writing sim header. Error={0} {1}", m_LastError, MELRADEXStdBaseWLib.MELRADEXBaseW.DecodeAPIError(m_LastError)), True, True)
+							If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("WriteFile error writing sim header. Error={0} {1}", m_LastError, SPIStdBaseWLib.SPIBaseW.DecodeAPIError(m_LastError)), True, True)
 							Return False
 						End If
 					End If
@@ -199,7 +199,7 @@ NoSimStream:
 					MelradexSD.SecurityDescriptor.GetBinaryForm(sdData, 0)
 					If Not ElvaVo.WinAPIs.WriteFile(hFile, sdData, MelradexSD.SecurityDescriptor.BinaryLength, bytesWritten, IntPtr.Zero) Then
 						m_LastError = System.Runtime.InteropServices.Marshal.GetLastWin32Error()
-						If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("WriteFile error writing security stream. Error={0} {1}", m_LastError, MELRADEXStdBaseWLib.MELRADEXBaseW.DecodeAPIError(m_LastError)), True, True)
+						If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("WriteFile error writing security stream. Error={0} {1}", m_LastError, SPIStdBaseWLib.SPIBaseW.DecodeAPIError(m_LastError)), True, True)
 						ReDim sdData(-1)
 						Return False
 					End If
@@ -208,14 +208,14 @@ NoSimStream:
 				End If
 
 				If (MelradexSD.SecInfo And ElvaVo.WinAPIs.SECURITY_INFORMATION.OWNER_SECURITY_INFORMATION) <> 0 Then
-					If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then
-						MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg("Issuing GetFileSecurity (1) ...", True, True)
+					If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+						SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Issuing GetFileSecurity (1) ...", True, True)
 					End If
 
 					' 32768 bytes is the first attempt and is grown only when GetFileSecurity
 					' reports a larger need.
 					buffsize = 32768
-					ptrSID = g_cBaseW.MELRADEX_MemoryAllocate(buffsize)
+					ptrSID = g_cBaseW.SPI_MemoryAllocate(buffsize)
 					Dim tryAgain As Boolean = False
 					Dim times As Integer = 0
 					Do
@@ -226,16 +226,16 @@ NoSimStream:
 							' Only a too-small buffer is retried, once, with the exact size the
 							' API reported. Any other failure ends the loop.
 							If lenNeeded > buffsize Then
-								If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then
-									MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Buffer too small for SD, current size={0:n0}, requires={1:n0}", buffsize, lenNeeded), True, True)
+								If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+									SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("Buffer too small for SD, current size={0:n0}, requires={1:n0}", buffsize, lenNeeded), True, True)
 								End If
 								If times = 0 Then
-									g_cBaseW.MELRADEX_MemoryFree(ptrSID)
-									ptrSID = g_cBaseW.MELRADEX_MemoryAllocate(lenNeeded)
+									g_cBaseW.SPI_MemoryFree(ptrSID)
+									ptrSID = g_cBaseW.SPI_MemoryAllocate(lenNeeded)
 									buffsize = lenNeeded
 									tryAgain = True
-									If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then
-										MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg("Will retry with larger buffer.", True, True)
+									If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+										SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Will retry with larger buffer.", True, True)
 									End If
 									Continue Do
 								End If
@@ -244,8 +244,8 @@ NoSimStream:
 							' and then cleared, cSSD stays Nothing, and the owner bit remains set,
 							' so the owner is written anyway.
 							m_LastError = System.Runtime.InteropServices.Marshal.GetLastWin32Error()
-							If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Unable to get security values to compare owner. Error={0} {1}",
-								 m_LastError, MELRADEXStdBaseWLib.MELRADEXBaseW.DecodeAPIError(m_LastError)), True, True)
+							If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("Unable to get security values to compare owner. Error={0} {1}",
+								 m_LastError, SPIStdBaseWLib.SPIBaseW.DecodeAPIError(m_LastError)), True, True)
 							m_LastError = 0
 						Else
 							Dim SDLength As Integer
@@ -264,7 +264,7 @@ NoSimStream:
 						If (cSSD.Owner Is Nothing) AndAlso (MelradexSD.SecurityDescriptor.Owner Is Nothing) OrElse
 						   ((cSSD.Owner IsNot Nothing) AndAlso (MelradexSD.SecurityDescriptor.Owner IsNot Nothing)) AndAlso (cSSD.Owner.Value = MelradexSD.SecurityDescriptor.Owner.Value) Then
 							MelradexSD.SecInfo = MelradexSD.SecInfo And Not ElvaVo.WinAPIs.SECURITY_INFORMATION.OWNER_SECURITY_INFORMATION
-							If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg("Owner id matches.  No need to update.", True, True)
+							If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Owner id matches.  No need to update.", True, True)
 						End If
 					End If
 				End If
@@ -278,7 +278,7 @@ NoSimStream:
 											 ElvaVo.WinAPIs.SECURITY_INFORMATION.SACL_SECURITY_INFORMATION)
 				Select Case secInfoToSet
 					Case 0 ' nothing to set
-						If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg("No security needs to be set. ", True, True)
+						If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("No security needs to be set. ", True, True)
 						Return True
 				End Select
 
@@ -287,7 +287,7 @@ NoSimStream:
 					If MelradexSD.SecurityDescriptor.SystemAcl IsNot Nothing Then
 						Dim bACL(CType(MelradexSD.SecurityDescriptor.SystemAcl, System.Security.AccessControl.CommonAcl).BinaryLength - 1) As Byte
 						CType(MelradexSD.SecurityDescriptor.SystemAcl, System.Security.AccessControl.CommonAcl).GetBinaryForm(bACL, 0)
-						ptrSACL = g_cBaseW.MELRADEX_MemoryAllocate(CType(MelradexSD.SecurityDescriptor.SystemAcl, System.Security.AccessControl.CommonAcl).BinaryLength)
+						ptrSACL = g_cBaseW.SPI_MemoryAllocate(CType(MelradexSD.SecurityDescriptor.SystemAcl, System.Security.AccessControl.CommonAcl).BinaryLength)
 						Runtime.InteropServices.Marshal.Copy(bACL, 0, ptrSACL, CType(MelradexSD.SecurityDescriptor.SystemAcl, System.Security.AccessControl.CommonAcl).BinaryLength)
 						ReDim bACL(-1)
 					End If
@@ -309,7 +309,7 @@ NoSimStream:
 					If (MelradexSD.SecurityDescriptor.ControlFlags And System.Security.AccessControl.ControlFlags.DiscretionaryAclPresent) <> 0 Then
 						Dim bDACL(CType(MelradexSD.SecurityDescriptor.DiscretionaryAcl, System.Security.AccessControl.CommonAcl).BinaryLength - 1) As Byte
 						CType(MelradexSD.SecurityDescriptor.DiscretionaryAcl, System.Security.AccessControl.CommonAcl).GetBinaryForm(bDACL, 0)
-						ptrDACL = g_cBaseW.MELRADEX_MemoryAllocate(CType(MelradexSD.SecurityDescriptor.DiscretionaryAcl, System.Security.AccessControl.CommonAcl).BinaryLength)
+						ptrDACL = g_cBaseW.SPI_MemoryAllocate(CType(MelradexSD.SecurityDescriptor.DiscretionaryAcl, System.Security.AccessControl.CommonAcl).BinaryLength)
 						Runtime.InteropServices.Marshal.Copy(bDACL, 0, ptrDACL, CType(MelradexSD.SecurityDescriptor.DiscretionaryAcl, System.Security.AccessControl.CommonAcl).BinaryLength)
 						ReDim bDACL(-1)
 					End If
@@ -330,21 +330,21 @@ NoSimStream:
 					If MelradexSD.SecurityDescriptor.Owner IsNot Nothing Then
 						Dim bOwner(MelradexSD.SecurityDescriptor.Owner.BinaryLength - 1) As Byte
 						MelradexSD.SecurityDescriptor.Owner.GetBinaryForm(bOwner, 0)
-						ptrOwner = g_cBaseW.MELRADEX_MemoryAllocate(MelradexSD.SecurityDescriptor.Owner.BinaryLength)
+						ptrOwner = g_cBaseW.SPI_MemoryAllocate(MelradexSD.SecurityDescriptor.Owner.BinaryLength)
 						Runtime.InteropServices.Marshal.Copy(bOwner, 0, ptrOwner, MelradexSD.SecurityDescriptor.Owner.BinaryLength)
 						ReDim bOwner(-1)
 						Info &= "Set Owner; "
 					End If
 				End If
 
-				If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then
+				If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
 					Dim sb As New Text.StringBuilder("Issuing SetNamedSecurityInfo for ")
 					sb.Append(filePathToSet.FullPath)
 					sb.AppendFormat(", ptrOwner=0x{0:x}, ptrDACL=0x{1:x}, ptrSACL=0x{2:x},", ptrOwner, ptrDACL, ptrSACL)
 					sb.Append(Environment.NewLine)
 					sb.AppendFormat("    SecInfo={0}, ", secInfoToSet)
 					sb.Append(Info)
-					MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(sb.ToString, True, True)
+					SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(sb.ToString, True, True)
 				End If
 
 				ElvaVo.WinAPIs.SetLastError(0)
@@ -360,18 +360,18 @@ NoSimStream:
 														   secInfoToSet, ptrOwner, IntPtr.Zero, ptrDACL, ptrSACL), ElvaVo.WinAPIs.APIErrors)
 					Catch ex As System.Exception
 						m_LastError = System.Runtime.InteropServices.Marshal.GetLastWin32Error()
-						If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("SetNamedSecurityInfo exception caught. LastError={0}, Msg={1}, {2}", m_LastError, ex.Message, MELRADEXStdBaseWLib.MELRADEXBaseW.DecodeAPIError(m_LastError)), True, True)
+						If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("SetNamedSecurityInfo exception caught. LastError={0}, Msg={1}, {2}", m_LastError, ex.Message, SPIStdBaseWLib.SPIBaseW.DecodeAPIError(m_LastError)), True, True)
 					End Try
 					' Error 1314 gets exactly one retry after ResetPrivileges succeeds. A second
 					' 1314 is no longer caught here, falls to the ElseIf and returns False.
 					If status = ElvaVo.WinAPIs.APIErrors.ERROR_PRIVILEGE_NOT_HELD AndAlso resetPrivRetries = 0 Then
-						If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg("SetNamedSecurity returned error=1314, will retry after setting privileges.", True, True)
+						If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("SetNamedSecurity returned error=1314, will retry after setting privileges.", True, True)
 						If CurThreadPoolItem Is Nothing Then
 							m_LastError = status
 							Return False
 						End If
 						If Not CurThreadPoolItem.ResetPrivileges(PathServerName) Then
-							If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg("Failed to enable privileges.", True, True)
+							If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Failed to enable privileges.", True, True)
 							m_LastError = status
 							Return False
 						Else
@@ -380,7 +380,7 @@ NoSimStream:
 						End If
 					ElseIf status <> ElvaVo.WinAPIs.APIErrors.ERROR_SUCCESS Then
 						m_LastError = status
-						If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("SetNamedSecurityInfo Error={0}, SecInfo={1}, Path={2}", m_LastError, secInfoToSet, filePathToSet.InternalPath(False)), True, True)
+						If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("SetNamedSecurityInfo Error={0}, SecInfo={1}, Path={2}", m_LastError, secInfoToSet, filePathToSet.InternalPath(False)), True, True)
 						Return False
 					End If
 				Loop While retryIt
@@ -391,8 +391,8 @@ NoSimStream:
 			' Once disposed, exceptions are swallowed: m_LastError becomes ERROR_CANCELLED and the
 			' method falls through to return rStatus.
 			If Not disposedValue Then
-				MELRADEXCommonSource.MELRADEX_AssertErrAttach(ex, "", "")
-				Dim lastEx As LandaRia.MELRADEXException = MELRADEXCommonSource.cMELRADEX.MELRADEXErr_LastException
+				SPICommonSource.SPI_AssertErrAttach(ex, "", "")
+				Dim lastEx As LandaRia.MELRADEXException = SPICommonSource.cSPI.MELRADEXErr_LastException
 				' The enriched MELRADEX exception is thrown when Azure details could be attached;
 				' otherwise the original is rethrown.
 				If AddAzureStorageExceptionData(ex, lastEx) Then
@@ -404,7 +404,7 @@ NoSimStream:
 			m_LastError = ElvaVo.WinAPIs.APIErrors.ERROR_CANCELLED
 		Catch ex As Exception
 			If Not disposedValue Then
-				MELRADEXCommonSource.MELRADEX_AssertErrAttach(ex, "", "")
+				SPICommonSource.SPI_AssertErrAttach(ex, "", "")
 				Throw
 			End If
 			m_LastError = ElvaVo.WinAPIs.APIErrors.ERROR_CANCELLED
@@ -417,24 +417,24 @@ NoSimStream:
 				hFile = Nothing
 			End If
 			If lpSD <> IntPtr.Zero Then
-				g_cBaseW.MELRADEX_MemoryFree(lpSD)
+				g_cBaseW.SPI_MemoryFree(lpSD)
 			End If
 			If ptrSID <> IntPtr.Zero Then
-				g_cBaseW.MELRADEX_MemoryFree(ptrSID)
+				g_cBaseW.SPI_MemoryFree(ptrSID)
 			End If
 			If ptrDACL <> IntPtr.Zero Then
-				g_cBaseW.MELRADEX_MemoryFree(ptrDACL)
+				g_cBaseW.SPI_MemoryFree(ptrDACL)
 			End If
 			If ptrOwner <> IntPtr.Zero Then
-				g_cBaseW.MELRADEX_MemoryFree(ptrOwner)
+				g_cBaseW.SPI_MemoryFree(ptrOwner)
 			End If
 			If ptrSACL <> IntPtr.Zero Then
-				g_cBaseW.MELRADEX_MemoryFree(ptrSACL)
+				g_cBaseW.SPI_MemoryFree(ptrSACL)
 			End If
-			MELRADEXCommonSource.cMELRADEX.MELRADEXExit(EnterExitLvl)
+			SPICommonSource.cSPI.MELRADEXExit(EnterExitLvl)
 			' This restores the log buffer limit that was replaced on entry, even when an
 			' exception escapes.
-			MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.BufferedLinesMax = SaveBufferLinesMax
+			SPICommonSource.cSPI.cMELRADEXLog.BufferedLinesMax = SaveBufferLinesMax
 		End Try
 
 		Return rStatus

@@ -5,11 +5,11 @@ Imports Microsoft.Win32.SafeHandles
 Imports Azure
 Imports DallaTix
 
-Imports MELRADEXCommonSource
+Imports SPICommonSource
 Imports ZendaTec
-Imports MELRADEXLicenseLib
+Imports SPILicenseLib
 Imports LandaRia
-Imports MELRADEXStdBaseWLib
+Imports SPIStdBaseWLib
 Imports ElvaVo
 Imports ElvaVo.WinAPIs
 
@@ -26,7 +26,7 @@ Partial Friend Class FileIOItem
     ' ******************************************************************
 
     ' ********   Class-Level members  *********
-    Private m_HashProvider As MELRADEXLicenseLib.MELRADEXCrypto.Hash.Provider
+    Private m_HashProvider As SPILicenseLib.MELRADEXCrypto.Hash.Provider
     ' To detect redundant calls
 
 #End Region  'Class-Level Objects
@@ -69,7 +69,7 @@ Partial Friend Class FileIOItem
 
         Try
             SySProcName = ModuleName & ".GetArchiveDates"
-            cMELRADEX.MELRADEXEnter(SySProcName, MELRADEXBase.EnterExitTraceLevels.Level1)
+            cSPI.MELRADEXEnter(SySProcName, MELRADEXBase.EnterExitTraceLevels.Level1)
             ' Clears both the thread's Win32 error and m_LastError, so a False result with
             ' ERROR_SUCCESS means no dates were present rather than a failure.
             SetLastError(0)
@@ -121,7 +121,7 @@ Partial Friend Class FileIOItem
                         End If
 
                         ' ***** Allocate memory and copy ManagedBuffer to MemoryBuffer.
-                        BufferPtr = g_cBaseW.MELRADEX_MemoryAllocate(Marshal.SizeOf(StreamHdr))
+                        BufferPtr = g_cBaseW.SPI_MemoryAllocate(Marshal.SizeOf(StreamHdr))
                         ' The bytes go through unmanaged memory so PtrToStructure applies the
                         ' struct's marshalled layout. The block is freed right after use.
                         Marshal.Copy(ManagedBuff, 0, BufferPtr, StreamHdrSize)
@@ -130,7 +130,7 @@ Partial Friend Class FileIOItem
                         ' ******************************************************************
                         ' *            Found the Database Archive Dates.
                         ' ******************************************************************
-                        g_cBaseW.MELRADEX_MemoryFree(BufferPtr)
+                        g_cBaseW.SPI_MemoryFree(BufferPtr)
                         ' Zeroed so the Finally block does not free the same block again.
                         BufferPtr = IntPtr.Zero
 
@@ -146,7 +146,7 @@ Partial Friend Class FileIOItem
 
                             ' ***** If number of bytes read does not equal size of struct, then GET OUT NOW.
                             If NumRead <> ArchDatesLen Then
-                                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Length error encountered while reading archive dates: NumBytesRead={0:n0}, sizeof(StreamHdr)={1:n0}", NumRead, StreamHdrSize), True, True)
+                                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Length error encountered while reading archive dates: NumBytesRead={0:n0}, sizeof(StreamHdr)={1:n0}", NumRead, StreamHdrSize), True, True)
                                 ' A truncated dates block is the one cloud failure that sets
                                 ' ERROR_INVALID_DATA.
                                 Me.m_LastError = WinAPIs.APIErrors.ERROR_INVALID_DATA
@@ -155,14 +155,14 @@ Partial Friend Class FileIOItem
                             End If
 
                             ' ***** Copy managed buffer to unmanaged memory and load the structure.
-                            ArchDatesPtr = g_cBaseW.MELRADEX_MemoryAllocate(ArchDatesLen)
+                            ArchDatesPtr = g_cBaseW.SPI_MemoryAllocate(ArchDatesLen)
                             Marshal.Copy(ManagedReadBuff, 0, ArchDatesPtr, ArchDatesLen)
                             ArchDateInfo = CType(Marshal.PtrToStructure(ArchDatesPtr, GetType(MELRADEX_ArchiveDates)), MELRADEX_ArchiveDates)
 
                             ' ******************************************************************
                             ' *                   Load Archive Dates structure
                             ' ******************************************************************
-                            g_cBaseW.MELRADEX_MemoryFree(ArchDatesPtr)
+                            g_cBaseW.SPI_MemoryFree(ArchDatesPtr)
                             ' Zeroed so the Finally block does not free the same block again.
                             ArchDatesPtr = IntPtr.Zero
 
@@ -213,10 +213,10 @@ Partial Friend Class FileIOItem
                 OffsetToArchiveDates = 0
                 InternalNativePath = ArchPath.InternalPath(False)
                 If SimStreamCreate Then
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Security stream read from SimStream: {0}", InternalNativePath), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Security stream read from SimStream: {0}", InternalNativePath), True, True)
                 Else
                     InternalNativePath &= ":~MELRADEXCr"
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Security stream read from alternate data stream: {0}", InternalNativePath), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Security stream read from alternate data stream: {0}", InternalNativePath), True, True)
                 End If
                 ' CreateFile needs FILE_FLAG_BACKUP_SEMANTICS to open a directory handle, so
                 ' directory archives can be opened here too. Read and write sharing let the
@@ -230,7 +230,7 @@ Partial Friend Class FileIOItem
                     If Me.m_LastError = WinAPIs.APIErrors.ERROR_FILE_NOT_FOUND Then
                         ' ***** Directory non-data streams are not required to exist.
                         Me.m_LastError = WinAPIs.APIErrors.ERROR_SUCCESS
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Archive create date stream not found.", True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Archive create date stream not found.", True, True)
                     End If
                     GoTo ExitProc
 
@@ -246,9 +246,9 @@ Partial Friend Class FileIOItem
                         If BufferPtr <> IntPtr.Zero Then
                             ' Frees the previous pass's buffer before allocating a new one, so
                             ' at most one header buffer is outstanding.
-                            g_cBaseW.MELRADEX_MemoryFree(BufferPtr)
+                            g_cBaseW.SPI_MemoryFree(BufferPtr)
                         End If
-                        BufferPtr = g_cBaseW.MELRADEX_MemoryAllocate(Marshal.SizeOf(StreamHdr))
+                        BufferPtr = g_cBaseW.SPI_MemoryAllocate(Marshal.SizeOf(StreamHdr))
                         If Not ReadFile(hASAFile, BufferPtr, Marshal.SizeOf(StreamHdr), NumBytesRead, IntPtr.Zero) Then
                             Me.m_LastError = CType(Marshal.GetLastWin32Error, WinAPIs.APIErrors)
                             GoTo ExitProc
@@ -259,13 +259,13 @@ Partial Friend Class FileIOItem
                         If NumBytesRead = 0 Then
                             ' Reaching end of data without a dates header is normal. False is
                             ' returned with m_LastError left at ERROR_SUCCESS.
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("EOF encountered. Archive dates not found.", True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("EOF encountered. Archive dates not found.", True, True)
                             GoTo ExitProc
                         End If
 
                         ' ***** If number of bytes read does not equal size of struct, then GET OUT NOW.
                         If NumBytesRead <> Marshal.SizeOf(StreamHdr) Then
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Length error encountered while reading stream header: NumBytesRead={0:n0}, sizeof(StreamHdr)={1:n0}", NumBytesRead, Marshal.SizeOf(StreamHdr)), True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Length error encountered while reading stream header: NumBytesRead={0:n0}, sizeof(StreamHdr)={1:n0}", NumBytesRead, Marshal.SizeOf(StreamHdr)), True, True)
                             ' A partial header means the stream is damaged, and it is reported
                             ' as ERROR_INVALID_DATA rather than as end of data.
                             Me.m_LastError = WinAPIs.APIErrors.ERROR_INVALID_DATA
@@ -289,14 +289,14 @@ Partial Friend Class FileIOItem
                         If StreamHdr.Type <> ElvaVo.MELRADEXEnums.MELRADEX_SimStreamTypes.MELRADEX_STREAMTYPE_ARCHIVEDATES Then
                             If Not SetFilePointerEx(hASAFile, OffsetToArchiveDates, 0, SeekOrigin.Current) Then
                                 Me.m_LastError = CType(Marshal.GetLastWin32Error, WinAPIs.APIErrors)
-                                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Error repositioning to end of sim stream: Error={0}, sizeof(StreamHdr)={1:n0}", Me.m_LastError, Marshal.SizeOf(StreamHdr)), True, True)
+                                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Error repositioning to end of sim stream: Error={0}, sizeof(StreamHdr)={1:n0}", Me.m_LastError, Marshal.SizeOf(StreamHdr)), True, True)
                                 GoTo ExitProc
 
                             End If
                         End If
                     Loop Until StreamHdr.Type = MELRADEXEnums.MELRADEX_SimStreamTypes.MELRADEX_STREAMTYPE_ARCHIVEDATES
 
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("StreamHdr: Type={0} , DataLength={1:n0} , Flags={2} , NameLength={3:n0} ", StreamHdr.Type, StreamHdr.DataLength, StreamHdr.Flags, StreamHdr.NameLength), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("StreamHdr: Type={0} , DataLength={1:n0} , Flags={2} , NameLength={3:n0} ", StreamHdr.Type, StreamHdr.DataLength, StreamHdr.Flags, StreamHdr.NameLength), True, True)
                     ' A header with DataLength outside 0 to 32768 or a negative NameLength is
                     ' treated as absent dates, and the function returns False without setting
                     ' an error.
@@ -304,7 +304,7 @@ Partial Friend Class FileIOItem
                         ' ***** Ignore invalid stream header for backward compatibility. This
                         ' ***** situation has been Trapped during development testing.
                         ' ***** Log this for Beta testing.
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Ignoring invalid archive dates. ", True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Ignoring invalid archive dates. ", True, True)
                         GoTo ExitProc
                     End If
                     '  overall max is 32768
@@ -323,7 +323,7 @@ Partial Friend Class FileIOItem
                 ' of &H8000 (32768) bytes is then requested instead.
                 If LenToRead = 0 Then LenToRead = &H8000 ' max length of one block
 
-                ArchDatesPtr = g_cBaseW.MELRADEX_MemoryAllocate(LenToRead)
+                ArchDatesPtr = g_cBaseW.SPI_MemoryAllocate(LenToRead)
                 Dim LenRemaining As Integer
                 LenRemaining = LenToRead
                 ' ***** Start of Absolute Move Read Loop.
@@ -340,7 +340,7 @@ Partial Friend Class FileIOItem
                         GoTo ExitProc
                     End If
                     If NumBytesRead = 0 Then
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Length error encountered while reading archive dates: NumBytesRead={0:n0}, sizeof(StreamHdr)={1:n0}", TotalRead, Marshal.SizeOf(StreamHdr)), True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Length error encountered while reading archive dates: NumBytesRead={0:n0}, sizeof(StreamHdr)={1:n0}", TotalRead, Marshal.SizeOf(StreamHdr)), True, True)
                         Me.m_LastError = WinAPIs.APIErrors.ERROR_INVALID_DATA
                         GoTo ExitProc
                     End If
@@ -366,9 +366,9 @@ Partial Friend Class FileIOItem
             ' then falls through to ExitProc and returns whatever LoadedArchiveDates held,
             ' normally False.
             If Not disposedValue Then
-                MELRADEX_AssertErrAttach(oEx, "", "")
+                SPI_AssertErrAttach(oEx, "", "")
                 Dim CloudEx As MELRADEXException
-                CloudEx = cMELRADEX.MELRADEXErr_LastException
+                CloudEx = cSPI.MELRADEXErr_LastException
                 Dim NewException As Boolean
                 NewException = AddAzureStorageExceptionData(oEx, CloudEx)
                 If NewException Then
@@ -386,7 +386,7 @@ Partial Friend Class FileIOItem
             ' *  Leave in block comment when not processing unhandled exceptions.
             ' ******************************************************************
             If Not disposedValue Then
-                MELRADEX_AssertErrAttach(oEx, "", "")
+                SPI_AssertErrAttach(oEx, "", "")
                 Throw
             End If
         Finally
@@ -400,9 +400,9 @@ Partial Friend Class FileIOItem
                 hASAFile.Dispose()
                 hASAFile = Nothing
             End If
-            If ArchDatesPtr <> IntPtr.Zero Then g_cBaseW.MELRADEX_MemoryFree(ArchDatesPtr)
-            If BufferPtr <> IntPtr.Zero Then g_cBaseW.MELRADEX_MemoryFree(BufferPtr)
-            cMELRADEX.MELRADEXExit(SySRetVal)
+            If ArchDatesPtr <> IntPtr.Zero Then g_cBaseW.SPI_MemoryFree(ArchDatesPtr)
+            If BufferPtr <> IntPtr.Zero Then g_cBaseW.SPI_MemoryFree(BufferPtr)
+            cSPI.MELRADEXExit(SySRetVal)
 
         End Try
 
@@ -448,7 +448,7 @@ ExitProc:
 
         Try
             SySProcName = ModuleName & ".SetArchiveDates"
-            SySRetVal = cMELRADEX.MELRADEXEnter(SySProcName, MELRADEXBase.EnterExitTraceLevels.Level1)
+            SySRetVal = cSPI.MELRADEXEnter(SySProcName, MELRADEXBase.EnterExitTraceLevels.Level1)
             If ArchPath.FileExt <> ".~~A" Then GoTo ExitProc
             Dim bADSStream As Boolean = False
             Dim ArchType As MELRADEXEnums.ArchInternalTypes
@@ -475,8 +475,8 @@ ExitProc:
             ' *
             ' * 1) Create the data structure for the Archive Dates stream.
             ' ***********************************************************************
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format(
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format(
                     "Writing archive dates to Target path={0}" & Environment.NewLine &
                     "Internal path={1}" & Environment.NewLine &
                     "Create Date={2:yyyy-MM-dd HH:mm:ss}, Event Date={3:yyyy-MM-dd HH:mm:ss}",
@@ -506,16 +506,16 @@ ExitProc:
                 ' header.
                 Dim WriteBuffer(StreamHdrLength + ArchiveDatesLength - 1) As Byte
 
-                StreamHdrHandle = g_cBaseW.MELRADEX_MemoryAllocate(Marshal.SizeOf(ArchiveInfoCreateSimStream))
+                StreamHdrHandle = g_cBaseW.SPI_MemoryAllocate(Marshal.SizeOf(ArchiveInfoCreateSimStream))
                 Marshal.StructureToPtr(ArchiveInfoCreateSimStream, StreamHdrHandle, False)
                 Marshal.Copy(StreamHdrHandle, WriteBuffer, 0, StreamHdrLength)
-                g_cBaseW.MELRADEX_MemoryFree(StreamHdrHandle)
+                g_cBaseW.SPI_MemoryFree(StreamHdrHandle)
                 StreamHdrHandle = IntPtr.Zero
 
-                ArchiveStuctPtr = g_cBaseW.MELRADEX_MemoryAllocate(ArchiveInfoCreateSimStream.DataLength)
+                ArchiveStuctPtr = g_cBaseW.SPI_MemoryAllocate(ArchiveInfoCreateSimStream.DataLength)
                 Marshal.StructureToPtr(ArchiveDates, ArchiveStuctPtr, False)
                 Marshal.Copy(ArchiveStuctPtr, WriteBuffer, StreamHdrLength, ArchiveDatesLength)
-                g_cBaseW.MELRADEX_MemoryFree(ArchiveStuctPtr)
+                g_cBaseW.SPI_MemoryFree(ArchiveStuctPtr)
                 ArchiveStuctPtr = IntPtr.Zero
 
                 Try
@@ -529,7 +529,7 @@ ExitProc:
                     End If
                 Catch ex As Exception
                     ' Write failures here are only logged and are not rethrown.
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("WriteFile error writing archive dates stream. Error={0}", ex.Message), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("WriteFile error writing archive dates stream. Error={0}", ex.Message), True, True)
                 End Try
 
                 Array.Resize(WriteBuffer, 0)
@@ -549,14 +549,14 @@ ExitProc:
             ' ****************************************************************
             NumBytesWritten = 0
             If bADSStream Then
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Writing archive dates to: " & InternalPath, True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Writing archive dates to: " & InternalPath, True, True)
                 ' Opened for exclusive write with OPEN_EXISTING, so the call fails if the
                 ' archive is missing or open elsewhere. The failure is logged and False is
                 ' returned.
                 hASAFile = WinAPIs.CreateFile(InternalPath, MELRADEXEnums.AccessFlags.GENERIC_WRITE, 0, IntPtr.Zero, MELRADEXEnums.CreationFlags.OPEN_EXISTING, CInt(MELRADEXEnums.AttributeFlags.FILE_FLAG_SEQUENTIAL_SCAN Or MELRADEXEnums.AttributeFlags.FILE_FLAG_BACKUP_SEMANTICS), IntPtr.Zero)
             Else
                 InternalPath &= ":~MELRADEXCr"
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Writing archive dates to: " & InternalPath, True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Writing archive dates to: " & InternalPath, True, True)
                 ' CREATE_ALWAYS creates the alternate data stream or truncates an existing
                 ' one, so earlier dates are replaced rather than appended.
                 hASAFile = WinAPIs.CreateFile(InternalPath, MELRADEXEnums.AccessFlags.GENERIC_WRITE, 0, IntPtr.Zero, MELRADEXEnums.CreationFlags.CREATE_ALWAYS, CInt(MELRADEXEnums.AttributeFlags.FILE_FLAG_SEQUENTIAL_SCAN Or MELRADEXEnums.AttributeFlags.FILE_FLAG_BACKUP_SEMANTICS), IntPtr.Zero)
@@ -564,7 +564,7 @@ ExitProc:
 
             If hASAFile.IsInvalid Then
                 Me.m_LastError = CType(Marshal.GetLastWin32Error, WinAPIs.APIErrors)
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Open file error while processing streams. Error={0} {1}", Me.m_LastError, MELRADEXBaseW.DecodeAPIError(CInt(Me.m_LastError))), True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Open file error while processing streams. Error={0} {1}", Me.m_LastError, SPIBaseW.DecodeAPIError(CInt(Me.m_LastError))), True, True)
                 GoTo ExitProc
 
             End If
@@ -582,12 +582,12 @@ ExitProc:
                 ' offset.
                 If Not SetFilePointerEx(hASAFile, 0, FilePointerToArchDates, SeekOrigin.End) Then
                     Me.m_LastError = CType(Marshal.GetLastWin32Error, WinAPIs.APIErrors)
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("SetFilePointerEx error={0} {1}", Me.m_LastError, MELRADEXBaseW.DecodeAPIError(CInt(Me.m_LastError))), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("SetFilePointerEx error={0} {1}", Me.m_LastError, SPIBaseW.DecodeAPIError(CInt(Me.m_LastError))), True, True)
                     GoTo ExitProc
 
                 End If
             Else
-                cMELRADEX.cMELRADEXLog.InsertMsg("Setting EOF in SetArchiveDates", True, True)
+                cSPI.cMELRADEXLog.InsertMsg("Setting EOF in SetArchiveDates", True, True)
                 ' The stream was just created or truncated and its pointer is at 0, so this
                 ' leaves it empty before the dates are written.
                 SetEndOfFile(hASAFile)
@@ -600,14 +600,14 @@ ExitProc:
             ArchiveInfoCreateSimStream.NameLength = 0
             ArchiveInfoCreateSimStream.Flags = 0
             ArchiveInfoCreateSimStream.Type = MELRADEXEnums.MELRADEX_SimStreamTypes.MELRADEX_STREAMTYPE_ARCHIVEDATES
-            StreamHdrHandle = g_cBaseW.MELRADEX_MemoryAllocate(Marshal.SizeOf(ArchiveInfoCreateSimStream))
+            StreamHdrHandle = g_cBaseW.SPI_MemoryAllocate(Marshal.SizeOf(ArchiveInfoCreateSimStream))
             Marshal.StructureToPtr(ArchiveInfoCreateSimStream, StreamHdrHandle, False)
             ' Only the appended form carries a header. The alternate data stream holds the
             ' bare dates structure, which is what GetArchiveDates reads from ':~MELRADEXCr'.
             If bADSStream Then
                 If Not WriteFile(hASAFile, StreamHdrHandle, Marshal.SizeOf(ArchiveInfoCreateSimStream), NumBytesWritten, IntPtr.Zero) Then
                     Me.m_LastError = CType(Marshal.GetLastWin32Error, WinAPIs.APIErrors)
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("WriteFile error writing sim header. Error={0} {1}", Me.m_LastError, MELRADEXBaseW.DecodeAPIError(CInt(Me.m_LastError))), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("WriteFile error writing sim header. Error={0} {1}", Me.m_LastError, SPIBaseW.DecodeAPIError(CInt(Me.m_LastError))), True, True)
                     GoTo ExitProc
 
                 End If
@@ -616,11 +616,11 @@ ExitProc:
             ' ***********************************************************************
             ' *                  Write Archive Dates Stream to disk.
             ' ***********************************************************************
-            ArchiveStuctPtr = g_cBaseW.MELRADEX_MemoryAllocate(ArchiveInfoCreateSimStream.DataLength)
+            ArchiveStuctPtr = g_cBaseW.SPI_MemoryAllocate(ArchiveInfoCreateSimStream.DataLength)
             Marshal.StructureToPtr(ArchiveDates, ArchiveStuctPtr, False)
             If Not WriteFile(hASAFile, ArchiveStuctPtr, ArchiveInfoCreateSimStream.DataLength, NumBytesWritten, IntPtr.Zero) Then
                 Me.m_LastError = CType(Marshal.GetLastWin32Error, WinAPIs.APIErrors)
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("WriteFile error writing archive dates stream. Error={0} {1}", Me.m_LastError, MELRADEXBaseW.DecodeAPIError(CInt(Me.m_LastError))), True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("WriteFile error writing archive dates stream. Error={0} {1}", Me.m_LastError, SPIBaseW.DecodeAPIError(CInt(Me.m_LastError))), True, True)
                 GoTo ExitProc
 
             End If
@@ -632,9 +632,9 @@ ExitProc:
         Catch oEx As RequestFailedException
 
             If Not disposedValue Then
-                MELRADEX_AssertErrAttach(oEx, "", "")
+                SPI_AssertErrAttach(oEx, "", "")
                 Dim CloudEx As MELRADEXException
-                CloudEx = cMELRADEX.MELRADEXErr_LastException
+                CloudEx = cSPI.MELRADEXErr_LastException
                 Dim NewException As Boolean
                 NewException = AddAzureStorageExceptionData(oEx, CloudEx)
                 If NewException Then
@@ -652,7 +652,7 @@ ExitProc:
             ' *  Leave in block comment when not processing unhandled exceptions.
             ' ******************************************************************
             If Not disposedValue Then
-                MELRADEX_AssertErrAttach(oEx, "", "")
+                SPI_AssertErrAttach(oEx, "", "")
                 Throw
             End If
         Finally
@@ -669,12 +669,12 @@ ExitProc:
             ' These buffers are still set only when an exit happened between allocation and
             ' the explicit free.
             If StreamHdrHandle <> IntPtr.Zero Then
-                g_cBaseW.MELRADEX_MemoryFree(StreamHdrHandle)
+                g_cBaseW.SPI_MemoryFree(StreamHdrHandle)
             End If
             If ArchiveStuctPtr <> IntPtr.Zero Then
-                g_cBaseW.MELRADEX_MemoryFree(ArchiveStuctPtr)
+                g_cBaseW.SPI_MemoryFree(ArchiveStuctPtr)
             End If
-            cMELRADEX.MELRADEXExit(SySRetVal)
+            cSPI.MELRADEXExit(SySRetVal)
 
         End Try
 
@@ -744,10 +744,10 @@ ExitProc:
         ' The provider is recorded before the hash object is built. Each call replaces
         ' m_clsHash with a new instance.
         m_HashProvider = HashProvider
-        If cMELRADEX.cMELRADEXLog.LogIsActive Then
-            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format(ModuleName & ".InitializeNewHash for HashProvider={0}", HashProvider), True, True)
+        If cSPI.cMELRADEXLog.LogIsActive Then
+            cSPI.cMELRADEXLog.InsertMsg(String.Format(ModuleName & ".InitializeNewHash for HashProvider={0}", HashProvider), True, True)
         End If
-        m_clsHash = New MELRADEXLicenseLib.MELRADEXCrypto.Hash(HashProvider)
+        m_clsHash = New SPILicenseLib.MELRADEXCrypto.Hash(HashProvider)
 
     End Sub
 

@@ -13,7 +13,7 @@ Imports LandaRia
 Imports LandaRia.MELRADEXBase
 Imports ElvaVo.MELRADEXEnums
 Imports ElvaVo.WinAPIs
-Imports MELRADEXStdBaseWLib.MELRADEXBaseW
+Imports SPIStdBaseWLib.SPIBaseW
 
 Partial Friend Class FileIOItem
     Implements IDisposable
@@ -30,13 +30,13 @@ Partial Friend Class FileIOItem
         If Not disposedValue AndAlso disposing Then
             ' BufferedLinesMax is changed only for the length of this Dispose; the Finally
             ' block puts the caller's value back.
-            Dim RestoreBufferedLinesMax = cMELRADEX.cMELRADEXLog.BufferedLinesMax
+            Dim RestoreBufferedLinesMax = cSPI.cMELRADEXLog.BufferedLinesMax
             Try
                 ' Avoid numerous review messages.
-                cMELRADEX.cMELRADEXLog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
+                cSPI.cMELRADEXLog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
 
                 ' The trace is entered inside the Try so the Finally block always exits it.
-                PrevTrace = cMELRADEX.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name)
+                PrevTrace = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name)
 
                 ' Take the lock so the removal and the counter update happen together with
                 ' those in DisposeFileIOClass and the Release methods. When one of them has
@@ -47,8 +47,8 @@ Partial Friend Class FileIOItem
                         ' This might not be necessary, just being SAFE.
                         s_FileIOClasses.Remove(FileIOGuid)
                         JobState.NumActiveFileIOClasses -= 1
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                            cMELRADEX.cMELRADEXLog.InsertMsg($"Total FileIOClasses.Count={s_FileIOClasses.Count:n0}, " &
+                        If cSPI.cMELRADEXLog.LogIsActive Then
+                            cSPI.cMELRADEXLog.InsertMsg($"Total FileIOClasses.Count={s_FileIOClasses.Count:n0}, " &
                                                    $"Job.NumActiveFileIOClasses={JobState.NumActiveFileIOClasses:n0}")
                         End If
                     End If
@@ -121,10 +121,10 @@ Partial Friend Class FileIOItem
 
             Catch ex As Exception
                 ' Any exception is attached and swallowed, so Dispose never throws.
-                MELRADEX_AssertErrAttach(ex)
+                SPI_AssertErrAttach(ex)
             Finally
-                cMELRADEX.MELRADEXExit(PrevTrace)
-                cMELRADEX.cMELRADEXLog.BufferedLinesMax = RestoreBufferedLinesMax
+                cSPI.MELRADEXExit(PrevTrace)
+                cSPI.cMELRADEXLog.BufferedLinesMax = RestoreBufferedLinesMax
             End Try
         End If
 
@@ -187,8 +187,8 @@ Partial Friend Class FileIOItem
                     ' default of Nothing.
                     .CurThreadPoolItem = ThreadPoolItem
 
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg($"GetFileIOClass returning FileIOItem.FileIOGuid={ .FileIOGuid}, " &
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg($"GetFileIOClass returning FileIOItem.FileIOGuid={ .FileIOGuid}, " &
                                                 $"IsDisposed={ .IsDisposed}, " &
                                                 $"FileHandle { If(.FileHandle Is Nothing,
                                                                     " is nothing",
@@ -214,7 +214,7 @@ Partial Friend Class FileIOItem
 
         SyncLock s_FileIOClassesLock
             With FileIOClass
-                .TraceLogId = cMELRADEX.LogTaskId
+                .TraceLogId = cSPI.LogTaskId
                 .CurThreadPoolItem = ThreadPoolItem
                 s_FileIOClasses.Add(.FileIOGuid, FileIOClass)
                 JobState.NumActiveFileIOClasses += 1
@@ -224,15 +224,15 @@ Partial Friend Class FileIOItem
                 ' creation replaces that exception.
                 If JobState.NumActiveFileIOClasses >= 500 Then
                     'This is to prevent run away bugs i.e. a new one is being created for every new file. Job is toast
-                    cMELRADEX.cMELRADEXLog.LogStart(True)
-                    JobState.CancelException = New MELRADEXException(cMELRADEX, Nothing, ,
+                    cSPI.cMELRADEXLog.LogStart(True)
+                    JobState.CancelException = New MELRADEXException(cSPI, Nothing, ,
                                                                 $"Excessive FileIOItem classes. Job.NumActiveFileIOClasses={JobState.NumActiveFileIOClasses:n0}. " &
                                                                 "Job cancel is being forced. ",
                                                                 EventSeverity.sevFatalServiceError, EventCategory.MELRADEXService)
                 End If
 
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg($"CreateFileIOItem created FileIOGuid={ .FileIOGuid}, total FileIOClasses.Count={ s_FileIOClasses.Count:n0}" & Environment.NewLine &
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg($"CreateFileIOItem created FileIOGuid={ .FileIOGuid}, total FileIOClasses.Count={ s_FileIOClasses.Count:n0}" & Environment.NewLine &
                                            $"OriginFileTaskId={OriginFileTaskId.ToString}, Job.NumActiveFileIOClasses={JobState.NumActiveFileIOClasses:n0}")
                 End If
             End With
@@ -276,8 +276,8 @@ Partial Friend Class FileIOItem
                 Exit Sub
             End If
 
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg($"DisposeFileIOClass FileIOGuid={FileIOGuid.ToString}, " &
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg($"DisposeFileIOClass FileIOGuid={FileIOGuid.ToString}, " &
                                        $"Remaining FileIOItems={s_FileIOClasses.Count:n0}")
             End If
 
@@ -304,9 +304,9 @@ Partial Friend Class FileIOItem
         Dim PrevTrace As Integer
 
         Try
-            PrevTrace = cMELRADEX.MELRADEXEnter("FileIOItem.ReleaseFileIOForJob")
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg($"ReleaseFileIOForJob releasing FileIOClasses for " &
+            PrevTrace = cSPI.MELRADEXEnter("FileIOItem.ReleaseFileIOForJob")
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg($"ReleaseFileIOForJob releasing FileIOClasses for " &
                                        $"JobDisplayId={JobState.JobDisplayId}, JobId={JobState.JobId.ToString}")
             End If
 
@@ -342,9 +342,9 @@ Partial Friend Class FileIOItem
         Catch ex As Exception
             ' An exception stops the loop, so items still registered for the job stay in the
             ' collection.
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
         Finally
-            cMELRADEX.MELRADEXExit(PrevTrace)
+            cSPI.MELRADEXExit(PrevTrace)
         End Try
     End Sub
 
@@ -358,9 +358,9 @@ Partial Friend Class FileIOItem
         Dim PrevTrace As Integer
 
         Try
-            PrevTrace = cMELRADEX.MELRADEXEnter("FileIOItem.ReleaseFileIOForFileTaskId")
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg($"ReleaseFileIOForFileTaskId releasing FileIOClasses for OriginFileTaskId={OriginFileTaskId.ToString}")
+            PrevTrace = cSPI.MELRADEXEnter("FileIOItem.ReleaseFileIOForFileTaskId")
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg($"ReleaseFileIOForFileTaskId releasing FileIOClasses for OriginFileTaskId={OriginFileTaskId.ToString}")
             End If
 
             'continually loop until return condition
@@ -393,9 +393,9 @@ Partial Friend Class FileIOItem
             Loop
 
         Catch ex As Exception
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
         Finally
-            cMELRADEX.MELRADEXExit(PrevTrace)
+            cSPI.MELRADEXExit(PrevTrace)
         End Try
     End Sub
 
@@ -458,7 +458,7 @@ Partial Friend Class FileIOItem
 
         Dim ret As Boolean
 
-        Dim BackupPath As New MELRADEXPathInfo(cMELRADEX.MELRADEX_NoBackslashAtEnd(ActnPath.BackupFolder) & Request.Subfolder)
+        Dim BackupPath As New MELRADEXPathInfo(cSPI.MELRADEX_NoBackslashAtEnd(ActnPath.BackupFolder) & Request.Subfolder)
         ' This overwrites the item's destination path. The private overload below moves
         ' whatever m_DestinationPathInfo holds.
         m_DestinationPathInfo = New MELRADEXPathInfo(Request.FullPath(ActnPath.IdxPath))
@@ -486,13 +486,13 @@ Partial Friend Class FileIOItem
 
         Dim ret As Boolean = False
         Try
-            PrevTrace = cMELRADEX.MELRADEXEnter(ModuleName & ".MoveToBackupFolder")
+            PrevTrace = cSPI.MELRADEXEnter(ModuleName & ".MoveToBackupFolder")
             m_LastError = 0
 
             'make the backup folder in case it does not exist (if it already exists, this returns true also)
             If Not MakeNestedDirs(BackupFolderPath, Nothing, UserReadOnlyAccess, UserNoAccess, Nothing) Then
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg($"Unable to create backup folder. Path={BackupFolderPath.FullPath}")
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg($"Unable to create backup folder. Path={BackupFolderPath.FullPath}")
                 End If
                 ' Exit Try still runs the Finally block, so the trace is exited and ret stays
                 ' False.
@@ -517,10 +517,10 @@ Partial Friend Class FileIOItem
                                                                     Nothing)
 
             'call this to clear any existing security descriptor
-            If Not SetSecurityDescriptor(NewSD) AndAlso cMELRADEX.cMELRADEXLog.LogIsActive Then
+            If Not SetSecurityDescriptor(NewSD) AndAlso cSPI.cMELRADEXLog.LogIsActive Then
                 With NewSD
                     Dim LastError = Marshal.GetLastWin32Error()
-                    cMELRADEX.cMELRADEXLog.InsertMsg($"Unable to clear security on '{m_DestinationPathInfo.DisplayPath}'. " & Environment.NewLine &
+                    cSPI.cMELRADEXLog.InsertMsg($"Unable to clear security on '{m_DestinationPathInfo.DisplayPath}'. " & Environment.NewLine &
                                            $"Error=0x{LastError:x}, {DecodeAPIError(LastError)}")
                 End With
             End If
@@ -535,9 +535,9 @@ Partial Friend Class FileIOItem
                                Nothing)
             ' If the file cannot be opened, nothing is moved and False is returned.
             If hFile Is Nothing OrElse hFile.IsInvalid Then
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                If cSPI.cMELRADEXLog.LogIsActive Then
                     Dim LastError As Integer = Marshal.GetLastWin32Error()
-                    cMELRADEX.cMELRADEXLog.InsertMsg($"Unable to open '{m_DestinationPathInfo.InternalPath}'. " & Environment.NewLine &
+                    cSPI.cMELRADEXLog.InsertMsg($"Unable to open '{m_DestinationPathInfo.InternalPath}'. " & Environment.NewLine &
                                            $"Error=0x{LastError:x}, {DecodeAPIError(LastError)}")
                 End If
                 Exit Try
@@ -552,9 +552,9 @@ Partial Friend Class FileIOItem
             BkupCreateDate = MELRADEX_IntegersToLong(BackupDate.dwHighDateTime, BackupDate.dwLowDateTime)
 
             ' A failure to stamp the creation time is only logged; the move still goes ahead.
-            If Not SetFileTime(hFile, BackupDate, Nothing, Nothing) AndAlso cMELRADEX.cMELRADEXLog.LogIsActive Then
+            If Not SetFileTime(hFile, BackupDate, Nothing, Nothing) AndAlso cSPI.cMELRADEXLog.LogIsActive Then
                 Dim LastError As Integer = Marshal.GetLastWin32Error()
-                cMELRADEX.cMELRADEXLog.InsertMsg($"SetFileTime failed to set Create Time. " &
+                cSPI.cMELRADEXLog.InsertMsg($"SetFileTime failed to set Create Time. " &
                                        $"Error=0x{LastError:x} {DecodeAPIError(LastError)}")
             End If
 
@@ -564,9 +564,9 @@ Partial Friend Class FileIOItem
             hFile = Nothing
 
             'create the final path, closing it with a backslash if necessary
-            Dim DestPathInfo As New MELRADEXPathInfo(cMELRADEX.MELRADEX_BackslashAtEnd(BackupFolderPath.FullPath) & m_DestinationPathInfo.FileNameAndExt)
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg($"Saving file to backup location={DestPathInfo.InternalPath}")
+            Dim DestPathInfo As New MELRADEXPathInfo(cSPI.MELRADEX_BackslashAtEnd(BackupFolderPath.FullPath) & m_DestinationPathInfo.FileNameAndExt)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg($"Saving file to backup location={DestPathInfo.InternalPath}")
             End If
 
             Dim Retries As Integer
@@ -582,8 +582,8 @@ Partial Friend Class FileIOItem
                                   MoveFileOptions.MOVEFILE_WRITE_THROUGH) Then
                     'log it
                     Dim ErrCode As APIErrors = Marshal.GetLastWin32Error
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg($"MoveFile error={ErrCode} {DecodeAPIError(ErrCode)}")
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg($"MoveFile error={ErrCode} {DecodeAPIError(ErrCode)}")
                     End If
                     'just sleep for a bit to give the system a chance to release the file
                     Thread.Sleep(1000)
@@ -596,14 +596,14 @@ Partial Friend Class FileIOItem
                 Retries += 1
             Loop Until Retries > 2
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
         Finally
             If hFile IsNot Nothing Then
                 hFile.Dispose()
                 hFile = Nothing
             End If
 
-            cMELRADEX.MELRADEXExit(PrevTrace)
+            cSPI.MELRADEXExit(PrevTrace)
         End Try
 
         Return ret
@@ -621,15 +621,15 @@ Partial Friend Class FileIOItem
         Dim PrevTrace As Integer
         Dim ApiErr As Integer = 0
         Try
-            PrevTrace = cMELRADEX.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name)
+            PrevTrace = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name)
 
             'need to open the destination file to set the new creation date
             If m_FileHandle Is Nothing OrElse
                m_FileHandle.IsInvalid OrElse
                m_FileHandle.IsClosed Then
 
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg($"Opening {FilePath.InternalPath}")
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg($"Opening {FilePath.InternalPath}")
                 End If
 
                 m_FileHandle = CreateFile(FilePath.InternalPath,
@@ -643,8 +643,8 @@ Partial Friend Class FileIOItem
                 If m_FileHandle.IsInvalid Then
                     'Log error 
                     ApiErr = Marshal.GetLastWin32Error
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg($"MELRADEXFileIO::SetFileTimes Unable to open file to set dates. Error=0x{ApiErr:x} {DecodeAPIError(ApiErr)}")
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg($"MELRADEXFileIO::SetFileTimes Unable to open file to set dates. Error=0x{ApiErr:x} {DecodeAPIError(ApiErr)}")
                     End If
                     Exit Try
                 End If
@@ -684,23 +684,23 @@ Partial Friend Class FileIOItem
                            LastAccessDate,
                            LastWriteDate) Then
 
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg($"SetFileTime successful on destination file.")
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg($"SetFileTime successful on destination file.")
                 End If
                 ' Zero is returned only on success.
                 ApiErr = 0
             Else
                 ApiErr = Marshal.GetLastWin32Error
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg($"SetFileTime failed on destination. Error=0x{ApiErr:x} {DecodeAPIError(ApiErr)}")
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg($"SetFileTime failed on destination. Error=0x{ApiErr:x} {DecodeAPIError(ApiErr)}")
                 End If
             End If
         Catch AzureEx As RequestFailedException
             'Azure calls lead to SubmitRequest() that wraps exceptions in RequestFailedException. We want to extract
             'the really useful exception.
             If Not disposedValue Then
-                MELRADEX_AssertErrAttach(AzureEx)
-                Dim MelradexEx As MELRADEXException = cMELRADEX.MELRADEXErr_LastException
+                SPI_AssertErrAttach(AzureEx)
+                Dim MelradexEx As MELRADEXException = cSPI.MELRADEXErr_LastException
                 ' The enriched MELRADEXException is thrown when Azure data could be added;
                 ' otherwise the original exception is rethrown.
                 If AddAzureStorageExceptionData(AzureEx, MelradexEx) Then
@@ -711,12 +711,12 @@ Partial Friend Class FileIOItem
             End If
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             ' Other exceptions are attached and rethrown, so callers see them as well as the
             ' log.
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(PrevTrace)
+            cSPI.MELRADEXExit(PrevTrace)
         End Try
 
         Return ApiErr

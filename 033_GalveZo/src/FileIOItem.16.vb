@@ -2,7 +2,7 @@ Imports System.IO
 Imports Azure.Messaging
 Imports Azure.Storage.Blobs
 Imports DallaTix
-Imports MELRADEXComServiceSetLib.MELRADEXComServiceSet
+Imports SPIComServiceSetLib.MELRADEXComServiceSet
 Imports ZendaTec
 Imports ZendaTec.FileMetaData
 Imports ZendaTec.MELRADEXFileIOConfigurationSettings
@@ -29,7 +29,7 @@ Partial Friend Class FileIOItem
         Dim DestinationFileName As String
         Dim DoSetDates As Boolean
         Try
-            ErrNum = cMELRADEX.MELRADEXEnter(ModuleName & ".CloseAzureBlob")
+            ErrNum = cSPI.MELRADEXEnter(ModuleName & ".CloseAzureBlob")
             ' The attribute handling in CloseFile follows the export/import flags, independent of
             ' PreserveDates.
             DoSetAttrs = ((Not RequestInfo Is Nothing) AndAlso (RequestInfo.Flags And (MELRADEXFileUtility.UtilityFlags.ExportFromNetAchieve Or MELRADEXFileUtility.UtilityFlags.ImportToNetAchieve)) <> 0)
@@ -83,7 +83,7 @@ Partial Friend Class FileIOItem
                         End If
 
                         ' Get the stream for the attr file
-                        DestinationFileName = cMELRADEX.MELRADEX_GetFileFromPath(AttrFileNameForCopy)
+                        DestinationFileName = cSPI.MELRADEX_GetFileFromPath(AttrFileNameForCopy)
 
                         m_FileStream = m_AzureBlobServices.GetBlobStream(m_AzureContainerName, AttrFileNameForCopy, m_OpenDesiredAccess, BUFFER_SIZE4096)
 
@@ -171,8 +171,8 @@ Partial Friend Class FileIOItem
             ' When the item is already disposed, the storage exception is neither logged nor
             ' rethrown, and the method returns normally.
             If Not disposedValue Then
-                MELRADEX_AssertErrAttach(stgx)
-                Dim mspex As MELRADEXException = cMELRADEX.MELRADEXErr_LastException
+                SPI_AssertErrAttach(stgx)
+                Dim mspex As MELRADEXException = cSPI.MELRADEXErr_LastException
                 ' A True result throws the enriched MELRADEXException. Otherwise the original
                 ' exception is rethrown with its stack intact.
                 If AddAzureStorageExceptionData(stgx, mspex) Then
@@ -182,10 +182,10 @@ Partial Friend Class FileIOItem
                 End If
             End If
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(ErrNum)
+            cSPI.MELRADEXExit(ErrNum)
         End Try
     End Sub
 
@@ -199,9 +199,9 @@ Partial Friend Class FileIOItem
         Dim BlobName As String = AzureBlobStorage.BlobFileName(ActnPath, FileRequest.Subfolder, FileNameForBlob)
         Dim BlobRef As Specialized.BlockBlobClient = m_AzureBlobServices.GetBlobReference(m_AzureContainerName, BlobName)
         Try
-            ErrNum = cMELRADEX.MELRADEXEnter(ModuleName & "." & MethodBase.GetCurrentMethod.Name)
+            ErrNum = cSPI.MELRADEXEnter(ModuleName & "." & MethodBase.GetCurrentMethod.Name)
 
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Saving metadata for Container={m_AzureContainerName}, BlobName={BlobName}")
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Saving metadata for Container={m_AzureContainerName}, BlobName={BlobName}")
 
             Dim Metadata = New Generic.Dictionary(Of String, String)
             Metadata.Add("attributes", CInt(m_FileRequest2.NewIOAttributes).ToString)
@@ -216,9 +216,9 @@ Partial Friend Class FileIOItem
             BlobRef.SetMetadata(Metadata)
 
         Catch stgx As Azure.RequestFailedException
-            cMELRADEX.MELRADEX_ErrAttach(0, "", severity:=MELRADEXBase.EventSeverity.Critical, ex:=stgx)
+            cSPI.MELRADEX_ErrAttach(0, "", severity:=MELRADEXBase.EventSeverity.Critical, ex:=stgx)
 
-            Dim mspex As MELRADEXException = cMELRADEX.MELRADEXErr_LastException
+            Dim mspex As MELRADEXException = cSPI.MELRADEXErr_LastException
             AddAzureStorageExceptionData(stgx, mspex)
 
             ' Retries with only the three basic keys, dropping volpath. A failure here is also
@@ -231,14 +231,14 @@ Partial Friend Class FileIOItem
 
                 BlobRef.SetMetadata(Metadata)
             Catch ex As Exception
-                cMELRADEX.MELRADEX_ErrAttach(0, "", ex:=ex)
+                cSPI.MELRADEX_ErrAttach(0, "", ex:=ex)
             End Try
 
         Catch ex As Exception
-            cMELRADEX.MELRADEX_ErrAttach(0, "", ex:=ex)
+            cSPI.MELRADEX_ErrAttach(0, "", ex:=ex)
 
         Finally
-            cMELRADEX.MELRADEXExit(ErrNum)
+            cSPI.MELRADEXExit(ErrNum)
         End Try
 
     End Sub
@@ -260,7 +260,7 @@ Partial Friend Class FileIOItem
         Dim Buff As IntPtr
 
         Try
-            ErrNum = cMELRADEX.MELRADEXEnter(ModuleName & ".SetArchiveFileAttributes")
+            ErrNum = cSPI.MELRADEXEnter(ModuleName & ".SetArchiveFileAttributes")
 
             StreamHdrSize = Marshal.SizeOf(SimStream)
 
@@ -274,11 +274,11 @@ Partial Friend Class FileIOItem
 
             ' The header passes through unmanaged memory because StructureToPtr writes only to a
             ' pointer. The buffer is freed before any write is attempted.
-            Buff = g_cBaseW.MELRADEX_MemoryAllocate(StreamHdrSize)
+            Buff = g_cBaseW.SPI_MemoryAllocate(StreamHdrSize)
             Marshal.StructureToPtr(SimStream, Buff, False)
             Marshal.Copy(Buff, ByteArray, 0, StreamHdrSize)
 
-            g_cBaseW.MELRADEX_MemoryFree(Buff)
+            g_cBaseW.SPI_MemoryFree(Buff)
             Buff = IntPtr.Zero
 
             BA.CopyTo(ByteArray, StreamHdrSize)
@@ -294,15 +294,15 @@ Partial Friend Class FileIOItem
             Catch ex As Exception
                 ' Write failures are only logged. The caller is not told that the record is
                 ' missing.
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"WriteFile error writing attributes stream. Error={ex.Message}")
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"WriteFile error writing attributes stream. Error={ex.Message}")
             Finally
                 ReDim ByteArray(-1)
             End Try
 
         Catch stgx As Azure.RequestFailedException
             If Not disposedValue Then
-                MELRADEX_AssertErrAttach(stgx)
-                Dim mspex As MELRADEXException = cMELRADEX.MELRADEXErr_LastException
+                SPI_AssertErrAttach(stgx)
+                Dim mspex As MELRADEXException = cSPI.MELRADEXErr_LastException
                 If AddAzureStorageExceptionData(stgx, mspex) Then
                     Throw mspex
                 Else
@@ -310,10 +310,10 @@ Partial Friend Class FileIOItem
                 End If
             End If
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(ErrNum)
+            cSPI.MELRADEXExit(ErrNum)
         End Try
     End Sub
 
@@ -335,7 +335,7 @@ Partial Friend Class FileIOItem
         Dim RetVal As Boolean = False
 
         Try
-            ErrNum = cMELRADEX.MELRADEXEnter(ModuleName & ".GetArchiveFileAttrs")
+            ErrNum = cSPI.MELRADEXEnter(ModuleName & ".GetArchiveFileAttrs")
 
             If ArchPath.FileExt <> ".~~A" Then Exit Try
 
@@ -356,11 +356,11 @@ Partial Friend Class FileIOItem
                     Exit Try
                 End If
 
-                Buff = g_cBaseW.MELRADEX_MemoryAllocate(Marshal.SizeOf(SimTmp))
+                Buff = g_cBaseW.SPI_MemoryAllocate(Marshal.SizeOf(SimTmp))
                 Marshal.Copy(ByteArray, 0, Buff, StreamHdrSize)
 
                 SimTmp = CType(Marshal.PtrToStructure(Buff, GetType(WinAPIs.MELRADEX_SimStream)), WinAPIs.MELRADEX_SimStream)
-                g_cBaseW.MELRADEX_MemoryFree(Buff)
+                g_cBaseW.SPI_MemoryFree(Buff)
                 Buff = IntPtr.Zero
                 If SimTmp.Type = MELRADEXEnums.MELRADEX_SimStreamTypes.ArchAttr Then
                     ' Marshal.SizeOf of an Integer is 4, matching the 4 bytes
@@ -368,7 +368,7 @@ Partial Friend Class FileIOItem
                     ReDim AttrBytes(Marshal.SizeOf(Attributes) - 1)
                     BytesRead = m_FileStream.Read(AttrBytes, 0, AttrBytes.Length)
                     If BytesRead <> AttrBytes.Length Then
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Length error encountered while reading archive attributes: NumBytesRead={BytesRead:n0}, sizeof(StreamHdr)={StreamHdrSize:n0}")
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Length error encountered while reading archive attributes: NumBytesRead={BytesRead:n0}, sizeof(StreamHdr)={StreamHdrSize:n0}")
                         ' Only a truncated attribute payload sets ErrorInvalidData.
                         m_LastError = WinAPIs.APIErrors.ErrorInvalidData
                         ReDim AttrBytes(-1)
@@ -392,8 +392,8 @@ Partial Friend Class FileIOItem
 
         Catch stgx As Azure.RequestFailedException
             If Not disposedValue Then
-                MELRADEX_AssertErrAttach(stgx)
-                Dim mspex As MELRADEXException = cMELRADEX.MELRADEXErr_LastException
+                SPI_AssertErrAttach(stgx)
+                Dim mspex As MELRADEXException = cSPI.MELRADEXErr_LastException
                 If AddAzureStorageExceptionData(stgx, mspex) Then
                     Throw mspex
                 Else
@@ -401,10 +401,10 @@ Partial Friend Class FileIOItem
                 End If
             End If
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(ErrNum)
+            cSPI.MELRADEXExit(ErrNum)
         End Try
         Return RetVal
     End Function
@@ -419,7 +419,7 @@ Partial Friend Class FileIOItem
                          ByVal ActnPath As ActionPath, ByVal CreateAttrFileForCopy As Boolean)
         Dim ErrNum As Integer
         Try
-            ErrNum = cMELRADEX.MELRADEXEnter(ModuleName & ".CloseAmazon")
+            ErrNum = cSPI.MELRADEXEnter(ModuleName & ".CloseAmazon")
 
             Dim DoSetAttrs As Boolean = ((Not RequestInfo Is Nothing) AndAlso (RequestInfo.Flags And (MELRADEXFileUtility.UtilityFlags.ExportFromNetAchieve Or MELRADEXFileUtility.UtilityFlags.ImportToNetAchieve)) <> 0)
             Dim DoSetDates As Boolean = ((Not RequestInfo Is Nothing) AndAlso (RequestInfo.Flags And MELRADEXFileUtility.UtilityFlags.PreserveDates) <> 0)
@@ -529,10 +529,10 @@ Partial Friend Class FileIOItem
             CloseFile(CopyStats, DoSetAttrs)
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(ErrNum)
+            cSPI.MELRADEXExit(ErrNum)
         End Try
     End Sub
 
@@ -545,7 +545,7 @@ Partial Friend Class FileIOItem
         Dim ErrNum As Integer
         Dim ArchType As MELRADEXEnums.ArchInternalTypes
         Try
-            ErrNum = cMELRADEX.MELRADEXEnter(ModuleName & ".FTPArchiveClose")
+            ErrNum = cSPI.MELRADEXEnter(ModuleName & ".FTPArchiveClose")
             DoFileDatesAndAttrs = ((Not RequestInfo Is Nothing) AndAlso (RequestInfo.Flags And MELRADEXFileUtility.UtilityFlags.PreserveDates) <> 0)
             ArchType = ArchiveExtractType(m_DestinationPathInfo.FileNameAndExt)
             If DoFileDatesAndAttrs Then
@@ -630,10 +630,10 @@ Partial Friend Class FileIOItem
             End If
             CloseFile(CopyStats, False, Nothing)
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(ErrNum)
+            cSPI.MELRADEXExit(ErrNum)
         End Try
     End Sub
 

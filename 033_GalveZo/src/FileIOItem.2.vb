@@ -3,22 +3,22 @@ Imports System.Runtime.InteropServices
 Imports System.Threading
 Imports Microsoft.SqlServer.Management.Smo
 Imports Microsoft.Win32.SafeHandles
-Imports MELRADEXCommonSource.Globals
-Imports MELRADEXCommonSource.cMELRADEX
-Imports MELRADEXCommonSource.MELRADEX_DIExtensions
-Imports MELRADEXCommonSource.MELRADEX_Helper
-Imports MELRADEXCommonSource.MELRADEX_ManagedVSS
-Imports MELRADEXCommonSource.MELRADEX_METS
-Imports MELRADEXCommonSource.MELRADEX_BAU
-Imports MELRADEXCommonSource.MELRADEX_xmlRecord
+Imports SPICommonSource.Globals
+Imports SPICommonSource.cSPI
+Imports SPICommonSource.MELRADEX_DIExtensions
+Imports SPICommonSource.MELRADEX_Helper
+Imports SPICommonSource.MELRADEX_ManagedVSS
+Imports SPICommonSource.MELRADEX_METS
+Imports SPICommonSource.MELRADEX_BAU
+Imports SPICommonSource.MELRADEX_xmlRecord
 Imports MELRADEXFileIOService.FileIOGlobals
-Imports MELRADEXLicenseLib
+Imports SPILicenseLib
 Imports LandaRia.MELRADEXException
 Imports ZendaTec.MELRADEXFileRequest
 Imports ZendaTec.MELRADEXFileRequest.FileIOCmdEnum
 Imports RalveTec.ServiceBus
 Imports LandaRia.MELRADEXBase
-Imports MELRADEXStdBaseWLib
+Imports SPIStdBaseWLib
 Imports ElvaVo
 Imports ElvaVo.MELRADEXEnums
 Imports ElvaVo.WinAPIs
@@ -55,20 +55,20 @@ Partial Friend Class FileIOItem : Implements IDisposable
     Const FindNextFileTimeOutMs As Double = 60000   ' Wait up to 60 seconds for FindNextFile to fail after ERROR_NETNAME_DELETED.
     ' Deadline for ERROR_NETNAME_DELETED retries; HighResTimer is in milliseconds, per the comment
     ' above.
-    Dim tTimeOut As Double = MELRADEXBaseW.HighResTimer() + FindNextFileTimeOutMs
+    Dim tTimeOut As Double = SPIBaseW.HighResTimer() + FindNextFileTimeOutMs
     ' Separate two-minute cap on the whole call, checked after each entry, including entries that
     ' were skipped.
     Dim CancelDateTimeUTC As Date = Date.UtcNow.AddMinutes(2)
     ' Captured before Try so the Finally block can restore the caller's log buffer limit on every
     ' exit path.
-    Dim PrevBufferedLinesMax As Integer = cMELRADEX.cMELRADEXLog.BufferedLinesMax
+    Dim PrevBufferedLinesMax As Integer = cSPI.cMELRADEXLog.BufferedLinesMax
 
     Try
-      cMELRADEX.cMELRADEXLog.BufferedLinesMax = DefaultBufferedLinesMax
-      idx = cMELRADEX.MELRADEXEnter(ModuleName & ".FindNextFile", EnterExitTraceLevels.Normal)
+      cSPI.cMELRADEXLog.BufferedLinesMax = DefaultBufferedLinesMax
+      idx = cSPI.MELRADEXEnter(ModuleName & ".FindNextFile", EnterExitTraceLevels.Normal)
       If Not InternalCall Then
         'Log all public calls, but not internal calls.
-        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"MELRADEXFindData: {FindData.ToString()}", True, True)
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"MELRADEXFindData: {FindData.ToString()}", True, True)
       End If
       FindNextFile = False
       If FindData.IsFTPPath Then
@@ -151,12 +151,12 @@ Partial Friend Class FileIOItem : Implements IDisposable
             m_LastError = 0
             If WinAPIs.FindNextFile(m_FindHandle, Win32FindData) Then Exit Do
             m_LastError = CType(Marshal.GetLastWin32Error, APIErrors)
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"FindNextFile returned ErrorCode={m_LastError} {MELRADEXBaseW.DecodeAPIError(m_LastError)}", True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"FindNextFile returned ErrorCode={m_LastError} {MELRADEXBaseW.DecodeAPIError(m_LastError)}", True, True)
             ' ERROR_ENVVAR_NOT_FOUND from the enumeration is treated as the end of the listing.
             If m_LastError = ERROR_ENVVAR_NOT_FOUND Then
               m_LastError = ERROR_NO_MORE_FILES
               AtEOF = True
-              cMELRADEX.cMELRADEXLog.InsertMsg("ERROR_ENVVAR_NOT_FOUND is being converted to ERROR_NO_MORE_FILES. ", True, True)
+              cSPI.cMELRADEXLog.InsertMsg("ERROR_ENVVAR_NOT_FOUND is being converted to ERROR_NO_MORE_FILES. ", True, True)
             End If
 
             If m_LastError = 0 Then
@@ -166,9 +166,9 @@ Partial Friend Class FileIOItem : Implements IDisposable
             ElseIf m_LastError = ERROR_NO_MORE_FILES Then
               AtEOF = True
               Exit While
-            ElseIf m_LastError = ERROR_NETNAME_DELETED AndAlso MELRADEXBaseW.HighResTimer() < tTimeOut Then
-              If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Retrying IO operation after ERROR_NETNAME_DELETED", True, True)
-              cMELRADEX.MELRADEX_SleepRandom(500, 1500)
+            ElseIf m_LastError = ERROR_NETNAME_DELETED AndAlso SPIBaseW.HighResTimer() < tTimeOut Then
+              If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Retrying IO operation after ERROR_NETNAME_DELETED", True, True)
+              cSPI.MELRADEX_SleepRandom(500, 1500)
               SetLastError(0)
             Else
               ' Exit Try skips the final FindNextFile = True, so the call returns False with
@@ -180,7 +180,7 @@ Partial Friend Class FileIOItem : Implements IDisposable
           ' Skips "." and "..". On an archive path, only directories and names ending in ".~~A"
           ' pass, unless cMELRADEX.IsMFT is set.
           If Win32FindData.cFileName <> "." AndAlso Win32FindData.cFileName <> ".." AndAlso
-             (Not FindData.IsArchivePath OrElse ((Win32FindData.dwFileAttributes And FILE_ATTRIBUTE_DIRECTORY) <> 0 OrElse cMELRADEX.IsMFT OrElse Win32FindData.cFileName.EndsWith(".~~A"))) Then
+             (Not FindData.IsArchivePath OrElse ((Win32FindData.dwFileAttributes And FILE_ATTRIBUTE_DIRECTORY) <> 0 OrElse cSPI.IsMFT OrElse Win32FindData.cFileName.EndsWith(".~~A"))) Then
             Dim tFindDataMember As ZendaTec.MELRADEXFindDataMember = CreateMELRADEXFindDataMember(Win32FindData, FindData)
             ' A member whose SecurityError is ERROR_REQUEST_ABORTED is dropped and is not charged
             ' against the budget.
@@ -189,7 +189,7 @@ Partial Friend Class FileIOItem : Implements IDisposable
               BuffBytesAvailable -= CInt(tFindDataMember.ClassSize * 1.3)
             End If
           Else
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Skipping cFileName={Win32FindData.cFileName}, dwFileAttributes={Win32FindData.dwFileAttributes}", True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Skipping cFileName={Win32FindData.cFileName}, dwFileAttributes={Win32FindData.dwFileAttributes}", True, True)
           End If
           ' The wall-clock cutoff zeroes the budget so the caller sees a full buffer. AtEOF stays
           ' False, so the caller is expected to call again.
@@ -205,8 +205,8 @@ Partial Friend Class FileIOItem : Implements IDisposable
       ' Once the item is disposed, exceptions are swallowed and the function returns its current
       ' value, which is False unless already set.
       If Not disposedValue Then  'We could be here because of an error caught below in the cleanup action.
-        MELRADEX_AssertErrAttach(ex, "", "")
-        Dim tMELRADEXException As LandaRia.MELRADEXException = cMELRADEX.MELRADEXErr_LastException
+        SPI_AssertErrAttach(ex, "", "")
+        Dim tMELRADEXException As LandaRia.MELRADEXException = cSPI.MELRADEXErr_LastException
         ' When AddAzureStorageExceptionData returns True, the enriched MELRADEX exception is
         ' thrown in place of the Azure one.
         If AddAzureStorageExceptionData(ex, tMELRADEXException) Then Throw tMELRADEXException
@@ -215,12 +215,12 @@ Partial Friend Class FileIOItem : Implements IDisposable
     Catch ex As Exception
       'We could be here because of an error caught below in the cleanup action.
       If Not disposedValue Then
-        MELRADEX_AssertErrAttach(ex, "", "")
+        SPI_AssertErrAttach(ex, "", "")
         Throw
       End If
     Finally
-      cMELRADEX.MELRADEXExit(idx)
-      cMELRADEX.cMELRADEXLog.BufferedLinesMax = PrevBufferedLinesMax
+      cSPI.MELRADEXExit(idx)
+      cSPI.cMELRADEXLog.BufferedLinesMax = PrevBufferedLinesMax
     End Try
 
   End Function
@@ -231,7 +231,7 @@ Partial Friend Class FileIOItem : Implements IDisposable
     Dim idx As Integer
 
     Try
-      idx = cMELRADEX.MELRADEXEnter(ModuleName & ".FindClose", EnterExitTraceLevels.Normal)
+      idx = cSPI.MELRADEXEnter(ModuleName & ".FindClose", EnterExitTraceLevels.Normal)
 
       FindClose = False
 
@@ -302,15 +302,15 @@ Partial Friend Class FileIOItem : Implements IDisposable
         If m_FindHandle.IsClosed = False Then
           m_LastError = CType(Marshal.GetLastWin32Error, APIErrors)
           If m_LastError <> 0 Then
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"FindClose Failure. Handle=0x{m_FindHandle.HandlePtr:x}, Error={m_LastError} {MELRADEXBaseW.DecodeAPIError(m_LastError)}", True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"FindClose Failure. Handle=0x{m_FindHandle.HandlePtr:x}, Error={m_LastError} {MELRADEXBaseW.DecodeAPIError(m_LastError)}", True, True)
             FindData.ErrorCode = CType(m_LastError, APIErrors)
             m_FindHandle = Nothing
             Exit Try
           Else
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"FindClose returned not yet closed, but no error. Handle=0x{m_FindHandle.HandlePtr:x} ", True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"FindClose returned not yet closed, but no error. Handle=0x{m_FindHandle.HandlePtr:x} ", True, True)
           End If
         Else
-          If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"FindClose Success. Handle=0x{m_FindHandle.HandlePtr:x} ", True, True)
+          If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"FindClose Success. Handle=0x{m_FindHandle.HandlePtr:x} ", True, True)
         End If
       End If
       ' Also reached when the handle is Nothing or invalid, so a second FindClose returns True.
@@ -319,19 +319,19 @@ Partial Friend Class FileIOItem : Implements IDisposable
 
     Catch ex As Azure.RequestFailedException
       If Not disposedValue Then  'We could be here because of an error caught below in the cleanup action.
-        MELRADEX_AssertErrAttach(ex, "", "")
-        Dim tMELRADEXException As LandaRia.MELRADEXException = cMELRADEX.MELRADEXErr_LastException
+        SPI_AssertErrAttach(ex, "", "")
+        Dim tMELRADEXException As LandaRia.MELRADEXException = cSPI.MELRADEXErr_LastException
         If AddAzureStorageExceptionData(ex, tMELRADEXException) Then Throw tMELRADEXException
         Throw
       End If
     Catch ex As Exception
       'We could be here because of an error caught below in the cleanup action.
       If Not disposedValue Then
-        MELRADEX_AssertErrAttach(ex, "", "")
+        SPI_AssertErrAttach(ex, "", "")
         Throw
       End If
     Finally
-      cMELRADEX.MELRADEXExit(idx)
+      cSPI.MELRADEXExit(idx)
     End Try
 
   End Function
@@ -344,16 +344,16 @@ Partial Friend Class FileIOItem : Implements IDisposable
     Dim FileAttribData As New WIN32_FILE_ATTRIBUTE_DATA
 
     Try
-      idx = cMELRADEX.MELRADEXEnter(ModuleName & ".GetFindData", EnterExitTraceLevels.Normal)
+      idx = cSPI.MELRADEXEnter(ModuleName & ".GetFindData", EnterExitTraceLevels.Normal)
 
-      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"MELRADEXFindData: {FindData.ToString()}", True, True)
+      If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"MELRADEXFindData: {FindData.ToString()}", True, True)
 
       GetFindData = False
 
       m_FilePathInfo = FindData.SearchPath
       ' Other storage types return False without setting ErrorCode.
       If FindData.StorageType <> 0 Then 'NFS or local
-        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"StorageType={CType(FindData.StorageType, MFTEnums.StorageTypes)} is not supported. ", True, True)
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"StorageType={CType(FindData.StorageType, MFTEnums.StorageTypes)} is not supported. ", True, True)
         Exit Try
       End If
 
@@ -392,21 +392,21 @@ Partial Friend Class FileIOItem : Implements IDisposable
 
     Catch ex As Azure.RequestFailedException
       If Not disposedValue Then  'We could be here because of an error caught below in the cleanup action.
-        MELRADEX_AssertErrAttach(ex, "", "")
-        Dim tMELRADEXException As LandaRia.MELRADEXException = cMELRADEX.MELRADEXErr_LastException
+        SPI_AssertErrAttach(ex, "", "")
+        Dim tMELRADEXException As LandaRia.MELRADEXException = cSPI.MELRADEXErr_LastException
         If AddAzureStorageExceptionData(ex, tMELRADEXException) Then Throw tMELRADEXException
         Throw
       End If
     Catch ex As Exception
       'We could be here because of an error caught below in the cleanup action.
       If Not disposedValue Then
-        MELRADEX_AssertErrAttach(ex, "", "")
+        SPI_AssertErrAttach(ex, "", "")
         Throw
       End If
     Finally
       ' Logged in Finally so every early Exit Try with an error code is traced.
-      If FindData.ErrorCode <> 0 AndAlso cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"FindData.ErrorCode={FindData.ErrorCode} {MELRADEXBaseW.DecodeAPIError(FindData.ErrorCode)}", True, True)
-      cMELRADEX.MELRADEXExit(idx)
+      If FindData.ErrorCode <> 0 AndAlso cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"FindData.ErrorCode={FindData.ErrorCode} {MELRADEXBaseW.DecodeAPIError(FindData.ErrorCode)}", True, True)
+      cSPI.MELRADEXExit(idx)
     End Try
 
   End Function
@@ -427,10 +427,10 @@ Partial Friend Class FileIOItem : Implements IDisposable
     Dim GoodDefaultLogLineCount As Integer
 
 
-    GoodDefaultLogLineCount = cMELRADEX.cMELRADEXLog.BufferedLinesMax
+    GoodDefaultLogLineCount = cSPI.cMELRADEXLog.BufferedLinesMax
     Try
-      cMELRADEX.cMELRADEXLog.BufferedLinesMax = DefaultBufferedLinesMax
-      idx = cMELRADEX.MELRADEXEnter(ModuleName & ".OpenAzureBlob", EnterExitTraceLevels.Normal)
+      cSPI.cMELRADEXLog.BufferedLinesMax = DefaultBufferedLinesMax
+      idx = cSPI.MELRADEXEnter(ModuleName & ".OpenAzureBlob", EnterExitTraceLevels.Normal)
 
       OpenAzureBlob = False
       Dim ActnPath As ZendaTec.ActionPath = FileTaskReq.ActionPaths(ActnPathIdx)
@@ -445,7 +445,7 @@ Partial Friend Class FileIOItem : Implements IDisposable
         azureProfile.AccountType = DallaTix.AzureStorageAccountProfile.AccountTypes.BlobStorage
         azureProfile.Reg1 = g_cFileIOService.ProcessValue(ActnPath.PathUserId)
         azureProfile.Reg2 = g_cFileIOService.ProcessValue(ActnPath.PathPassword)
-        m_AzureBlobServices = New DallaTix.AzureBlobStorage(cMELRADEX, azureProfile)
+        m_AzureBlobServices = New DallaTix.AzureBlobStorage(cSPI, azureProfile)
       End If
 
       ' GENERIC_READ for a source path. A destination path gets GENERIC_WRITE, and the expected
@@ -468,9 +468,9 @@ Partial Friend Class FileIOItem : Implements IDisposable
       If fp1 = -1 Then Throw New ApplicationException("Azure container name is missing.")
       m_AzureContainerName = azFullPath.Substring(0, fp1 - 1)
       az_BlobName = DallaTix.AzureBlobStorage.BlobFileName(ActnPath, FileTaskReq.Subfolder, azFullPath.Substring(fp2 + 1))
-      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Opening Azure file Container={m_AzureContainerName}, blob={az_BlobName}{System.Environment.NewLine}FullPath={azFullPath} ", True, True)
+      If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Opening Azure file Container={m_AzureContainerName}, blob={az_BlobName}{System.Environment.NewLine}FullPath={azFullPath} ", True, True)
       m_FileStream = m_AzureBlobServices.GetBlobStream(m_AzureContainerName, az_BlobName, m_OpenDesiredAccess, FileSize)
-      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Azure blob {ActnPath.ServerName & azFullPath} has been opened for {CType(IIf(m_OpenDesiredAccess = CType(&H80000000, ElvaVo.MELRADEXEnums.AccessFlags), "Read", "Write"), String)} access", True, True)
+      If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Azure blob {ActnPath.ServerName & azFullPath} has been opened for {CType(IIf(m_OpenDesiredAccess = CType(&H80000000, ElvaVo.MELRADEXEnums.AccessFlags), "Read", "Write"), String)} access", True, True)
       ' All three path fields refer to the same object for cloud opens; there is no separate
       ' pre-VSS path.
       m_FilePathInfo = New ZendaTec.MELRADEXPathInfo(azFullPath, False, False, 0, False, 0, "")
@@ -483,20 +483,20 @@ Partial Friend Class FileIOItem : Implements IDisposable
 
     Catch ex As Azure.RequestFailedException
       If Not disposedValue Then  'We could be here because of an error caught below in the cleanup action.
-        MELRADEX_AssertErrAttach(ex, "", "")
-        Dim tMELRADEXException As LandaRia.MELRADEXException = cMELRADEX.MELRADEXErr_LastException
+        SPI_AssertErrAttach(ex, "", "")
+        Dim tMELRADEXException As LandaRia.MELRADEXException = cSPI.MELRADEXErr_LastException
         If AddAzureStorageExceptionData(ex, tMELRADEXException) Then Throw tMELRADEXException
         Throw
       End If
     Catch ex As Exception
       'We could be here because of an error caught below in the cleanup action.
       If Not disposedValue Then
-        MELRADEX_AssertErrAttach(ex, "", "")
+        SPI_AssertErrAttach(ex, "", "")
         Throw
       End If
     Finally
-      cMELRADEX.MELRADEXExit(idx)
-      cMELRADEX.cMELRADEXLog.BufferedLinesMax = GoodDefaultLogLineCount
+      cSPI.MELRADEXExit(idx)
+      cSPI.cMELRADEXLog.BufferedLinesMax = GoodDefaultLogLineCount
     End Try
 
   End Function
@@ -509,10 +509,10 @@ Partial Friend Class FileIOItem : Implements IDisposable
     Dim GoodDefaultLogLineCount As Integer
 
 
-    GoodDefaultLogLineCount = cMELRADEX.cMELRADEXLog.BufferedLinesMax
+    GoodDefaultLogLineCount = cSPI.cMELRADEXLog.BufferedLinesMax
     Try
-      cMELRADEX.cMELRADEXLog.BufferedLinesMax = DefaultBufferedLinesMax
-      idx = cMELRADEX.MELRADEXEnter(ModuleName & ".OpenAzureBlob", EnterExitTraceLevels.Normal)
+      cSPI.cMELRADEXLog.BufferedLinesMax = DefaultBufferedLinesMax
+      idx = cSPI.MELRADEXEnter(ModuleName & ".OpenAzureBlob", EnterExitTraceLevels.Normal)
 
       OpenAmazonS3 = False
       Dim ActnPath As ZendaTec.ActionPath = FileTaskReq.ActionPaths(ActnPathIdx)
@@ -523,7 +523,7 @@ Partial Friend Class FileIOItem : Implements IDisposable
         azureProfile.AccessKey = g_cFileIOService.ProcessValue(ActnPath.PathPassword)
         azureProfile.AccessKeyId = g_cFileIOService.ProcessValue(ActnPath.PathUserId)
         azureProfile.RegionName = ActnPath.AmazonRegionName
-        m_AmazonS3Services = New DallaTix.AmazonS3(azureProfile, cMELRADEX)
+        m_AmazonS3Services = New DallaTix.AmazonS3(azureProfile, cSPI)
       End If
 
       m_OpenDesiredAccess = CType(&H80000000, AccessFlags)
@@ -548,7 +548,7 @@ Partial Friend Class FileIOItem : Implements IDisposable
       Else
         m_FileStream = m_AmazonS3Services.GetS3FileStream(az_Bucket, Az_ObjectName, m_OpenDesiredAccess)
       End If
-      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Amazon file {ActnPath.ServerName & az_Container} has been opend for {CType(IIf(m_OpenDesiredAccess = CType(&H80000000, ElvaVo.MELRADEXEnums.AccessFlags), "Read", "Write"), String)} access", True, True)
+      If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Amazon file {ActnPath.ServerName & az_Container} has been opend for {CType(IIf(m_OpenDesiredAccess = CType(&H80000000, ElvaVo.MELRADEXEnums.AccessFlags), "Read", "Write"), String)} access", True, True)
       ' The path info holds PathToOpen.FullPath, not the S3 object name built above.
       m_FilePathInfo = New ZendaTec.MELRADEXPathInfo(az_Container, False, False, 0, False, 0, "")
       m_DestinationPathInfo = m_FilePathInfo
@@ -561,12 +561,12 @@ Partial Friend Class FileIOItem : Implements IDisposable
     Catch ex As Exception
       'We could be here because of an error caught below in the cleanup action.
       If Not disposedValue Then
-        MELRADEX_AssertErrAttach(ex, "", "")
+        SPI_AssertErrAttach(ex, "", "")
         Throw
       End If
     Finally
-      cMELRADEX.MELRADEXExit(idx)
-      cMELRADEX.cMELRADEXLog.BufferedLinesMax = GoodDefaultLogLineCount
+      cSPI.MELRADEXExit(idx)
+      cSPI.cMELRADEXLog.BufferedLinesMax = GoodDefaultLogLineCount
     End Try
 
   End Function

@@ -4,21 +4,21 @@ Imports RalveTec
 Imports RalveTec.ServiceBus
 Imports SPIStdBaseWLib.SPIBaseW
 Imports LandaRia
-Imports LandaRia.SPIBase
-Imports ElvaVo.SPIEnums
+Imports LandaRia.MELRADEXBase
+Imports ElvaVo.MELRADEXEnums
 Imports ElvaVo.WinAPIs
 
 Imports SPILicenseLib.SPICrypto
 
 Imports SPIComServiceSetLib
-Imports SPIBrowseLib.SPIFolderBrowser
+Imports MELRADEXBrowseLib.SPIFolderBrowser
 Imports System.Runtime.InteropServices
 Imports Microsoft.Win32.SafeHandles
 
 Imports ElvaVo
 Imports SPISqlLib
 Imports ZendaTec
-Imports SuperOpenFlags = ZendaTec.SPIFileRequest2.SPI_File_Request_Flags2
+Imports SuperOpenFlags = ZendaTec.MELRADEXFileRequest2.MELRADEX_File_Request_Flags2
 Imports System.Threading
 Imports DallaTix
 Imports Azure
@@ -33,7 +33,7 @@ Friend Partial Class FileIOItem : Implements IDisposable
     ''' <param name="ParentTask"></param>
     ''' <returns>True if successful</returns>
     ''' <remarks></remarks>
-    Public Function OpenFile(ByVal FileRequest As SPIFileRequest, ByVal FtpProperties As SPIFtpProperties,
+    Public Function OpenFile(ByVal FileRequest As MELRADEXFileRequest, ByVal FtpProperties As MELRADEXFtpProperties,
                              ByVal ParentTask As FileTask,
                              ByVal CopyStats As CopyStats,
                              ByVal IsArchiveSource As Boolean,
@@ -55,13 +55,13 @@ Friend Partial Class FileIOItem : Implements IDisposable
 
         ' The log buffer limit is changed for the duration of the call, and the Finally block puts
         ' the saved value back.
-        Dim dblSavedBufferedLinesMax As Double = cSPI.cSPILog.BufferedLinesMax
+        Dim dblSavedBufferedLinesMax As Double = cSPI.cMELRADEXLog.BufferedLinesMax
         Dim IsOK As Boolean = False
 
         Try
-            cSPI.cSPILog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
+            cSPI.cMELRADEXLog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
 
-            nRet = cSPI.SPIEnter(ModuleName & ".OpenFile")
+            nRet = cSPI.MELRADEXEnter(ModuleName & ".OpenFile")
 
 
             ' Any handle or stream from a previous open is released before the per-file counters
@@ -88,9 +88,9 @@ Friend Partial Class FileIOItem : Implements IDisposable
             ' Dont want to clear advanced flag once we have turned it on.
             ' appears we may have problems with reversing the caller request and can clear it back on
 #Disable Warning BC42016 ' Conversion from 'Integer' to 'ZendaTec.SPIFileRequest.SPI_File_Request_Flags' is not allowed
-            FileRequest.Flags = FileRequest.Flags And Not SPIFileRequest.SPI_File_Request_Flags.ReuseDataFromFileOnDisk
+            FileRequest.Flags = FileRequest.Flags And Not MELRADEXFileRequest.MELRADEX_File_Request_Flags.ReuseDataFromFileOnDisk
 
-            FileRequest.Flags = FileRequest.Flags And Not (SPIFileRequest.SPI_File_Request_Flags.UseOverlappedIO Or SPIFileRequest.SPI_File_Request_Flags.WasHidden)
+            FileRequest.Flags = FileRequest.Flags And Not (MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseOverlappedIO Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.WasHidden)
 #Enable Warning BC42016 ' Conversion from 'Integer' to 'ZendaTec.SPIFileRequest.SPI_File_Request_Flags' is not allowed
 
             'Need to  set the flags.
@@ -101,16 +101,16 @@ Friend Partial Class FileIOItem : Implements IDisposable
             ' UseRDC is stripped when this item cannot do deltas, so the caller's flags never
             ' promise them.
             If m_RDCSupported = False Then
-                FileRequest.Flags = FileRequest.Flags And Not SPIFileRequest.SPI_File_Request_Flags.UseRDC
+                FileRequest.Flags = FileRequest.Flags And Not MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseRDC
             End If
 
 
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(FileRequest.ToString, True,,,)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(FileRequest.ToString, True,,,)
             End If
 
 
-            m_DeltaSupport = ((FileRequest.Flags And SPIFileRequest.SPI_File_Request_Flags.UseRDC) <> 0) AndAlso m_RDCSupported
+            m_DeltaSupport = ((FileRequest.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseRDC) <> 0) AndAlso m_RDCSupported
 
 
             'Need to check AgentVersion for this computerName, if OldDeltaCalucation (0.9.1.7), disable Deltas
@@ -124,16 +124,16 @@ Friend Partial Class FileIOItem : Implements IDisposable
                 ' service set or its agent version is below OldDeltaAgentVersion. A missing
                 ' computer is logged with an empty version.
                 If cComServiceItem Is Nothing OrElse cComServiceItem.AgentVersion < OldDeltaAgentVersion Then
-                    cSPI.cSPILog.InsertMsg("Suppressing deltas for old agent Version=" & If(cComServiceItem Is Nothing, "", cComServiceItem.FileSvcDLLVersion) & ". ", True,,,)
+                    cSPI.cMELRADEXLog.InsertMsg("Suppressing deltas for old agent Version=" & If(cComServiceItem Is Nothing, "", cComServiceItem.FileSvcDLLVersion) & ". ", True,,,)
                     m_DeltaSupport = False
-                    FileRequest.Flags = FileRequest.Flags And Not SPIFileRequest.SPI_File_Request_Flags.UseRDC
+                    FileRequest.Flags = FileRequest.Flags And Not MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseRDC
                 End If
             End If
 
 
-            m_BackupSecurity = ((FileRequest.Flags And (SPIFileRequest.SPI_File_Request_Flags.SpiBackup_s)) <> 0)
-            m_RestoreSecurity = ((FileRequest.Flags And (SPIFileRequest.SPI_File_Request_Flags.SpiRestore_s)) <> 0)
-            m_CopySecurity = ((FileRequest.Flags And SPIFileRequest.SPI_File_Request_Flags.CopySecurity) <> 0)
+            m_BackupSecurity = ((FileRequest.Flags And (MELRADEXFileRequest.MELRADEX_File_Request_Flags.SpiBackup_s)) <> 0)
+            m_RestoreSecurity = ((FileRequest.Flags And (MELRADEXFileRequest.MELRADEX_File_Request_Flags.SpiRestore_s)) <> 0)
+            m_CopySecurity = ((FileRequest.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.CopySecurity) <> 0)
             m_IsArchiveSource = IsArchiveSource
 
             m_UseVSS = False
@@ -146,12 +146,12 @@ Friend Partial Class FileIOItem : Implements IDisposable
 #Disable Warning BC42016 ' Conversion from 'Integer' to 'ZendaTec.SPIFileRequest.SPI_File_Request_Flags' is not allowed
             ' These flags are outputs of this call, set by the verification, delete and create-new
             ' checks below. Clearing them first means the caller sees only this attempt's outcome.
-            FileRequest.Flags = FileRequest.Flags And Not (SPIFileRequest.SPI_File_Request_Flags.VerifyFileUnchanged Or SPIFileRequest.SPI_File_Request_Flags.FileCouldNotBeDeleted Or SPIFileRequest.SPI_File_Request_Flags.FileAlreadyExistsWhenNotExpected)
+            FileRequest.Flags = FileRequest.Flags And Not (MELRADEXFileRequest.MELRADEX_File_Request_Flags.VerifyFileUnchanged Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.FileCouldNotBeDeleted Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.FileAlreadyExistsWhenNotExpected)
 #Enable Warning BC42016 ' Conversion from 'Integer' to 'ZendaTec.SPIFileRequest.SPI_File_Request_Flags' is not allowed
 
 
             Dim DebugBuffer As System.Text.StringBuilder
-            If cSPI.cSPILog.LogIsActive Then
+            If cSPI.cMELRADEXLog.LogIsActive Then
                 DebugBuffer = New System.Text.StringBuilder
 
                 DebugBuffer.AppendFormat("Open File: InternalPath={0}, m_IsFtp={1}, ThreadPriority={2}", FileRequest.FileName.InternalPath, m_IsFtp, ThreadPriority)
@@ -188,7 +188,7 @@ Friend Partial Class FileIOItem : Implements IDisposable
                     DebugBuffer.AppendFormat("SuperOpen Flags = {0}", m_FileRequest2.Flags.ToString)
                 End If
 
-                cSPI.cSPILog.InsertMsg(DebugBuffer.ToString, True,,,)
+                cSPI.cMELRADEXLog.InsertMsg(DebugBuffer.ToString, True,,,)
             End If
 
 
@@ -196,7 +196,7 @@ Friend Partial Class FileIOItem : Implements IDisposable
             m_OpenDesiredAccess = FileRequest.FileAccess
 
             If m_IsFtp Then
-                m_FtpClass = SPIFtp.GetFTPConnection(FtpProperties)
+                m_FtpClass = MELRADEXFtp.GetFTPConnection(FtpProperties)
 
                 Dim srcComputerName As String = ""
                 Dim destComputerName As String = ""
@@ -215,12 +215,12 @@ Friend Partial Class FileIOItem : Implements IDisposable
                 m_FtpClass.Connect(JobState, srcComputerName, destComputerName)
 
                 ' Need to handle the Preserve temp file name option for FTP.
-                If (FileRequest.Flags And SPIFileRequest.SPI_File_Request_Flags.UseSPIRecover) <> 0 Then
+                If (FileRequest.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseSPIRecover) <> 0 Then
                     m_FtpClass.CheckTempPathUse(FileRequest.FileName.Directory.TrimEnd("\"c).TrimEnd("/"c))
 
                     'If successful, Temp path will be used instead of directly within same folder as destination Path
                     If (m_FtpClass.Properties.UseTempFolder = False) Then
-                        FileRequest.Flags = FileRequest.Flags And Not SPIFileRequest.SPI_File_Request_Flags.UseSPIRecover
+                        FileRequest.Flags = FileRequest.Flags And Not MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseSPIRecover
                     End If
                 End If
             End If
@@ -245,14 +245,14 @@ Friend Partial Class FileIOItem : Implements IDisposable
             m_OpenFlagsAndAttributes = m_OpenFlagsAndAttributes Or &H8000000 ' FILE_FLAG_SEQUENTIAL_SCAN
 
 
-            m_CanWriteStreams = ((FileRequest.Flags And SPIFileRequest.SPI_File_Request_Flags.AllStreams) <> 0)
+            m_CanWriteStreams = ((FileRequest.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.AllStreams) <> 0)
             If (m_FileRequest2 IsNot Nothing) Then
                 ' This assumed size is replaced on backup reads by the stream length, and is
                 ' returned in TotalFileSize.
                 m_TotalFileSize = m_FileRequest2.CurFileSize  ' Assume Bytes need to be written
             End If
 
-            m_PreserveOutputFile = ((FileRequest.Flags And SPIFileRequest.SPI_File_Request_Flags.PreserveDestinationOnFailure) <> 0)
+            m_PreserveOutputFile = ((FileRequest.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.PreserveDestinationOnFailure) <> 0)
 
 
             m_DestinationPathInfo = FileRequest.FileName
@@ -261,7 +261,7 @@ Friend Partial Class FileIOItem : Implements IDisposable
             m_FilePathInfo_PreVSS = FileRequest.FileName
 
             m_VSSSnapshotPath = String.Empty
-            m_UseVSS = ((FileRequest.Flags And SPIFileRequest.SPI_File_Request_Flags.UseVssSnapShot) <> 0)
+            m_UseVSS = ((FileRequest.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseVssSnapShot) <> 0)
 
             Dim bVssRetried As Boolean = True
 
@@ -285,11 +285,11 @@ Friend Partial Class FileIOItem : Implements IDisposable
                 End If
 
 
-                If ((FileRequest.Flags And SPIFileRequest.SPI_File_Request_Flags.UseDeltaPath)) Then
+                If ((FileRequest.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseDeltaPath)) Then
                     m_DeltaPath = FileRequest.FileName
 
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg($"Delta source path={m_DeltaPath.FullPath}", True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg($"Delta source path={m_DeltaPath.FullPath}", True)
                     End If
                 Else
                     m_DeltaPath = m_DestinationPathInfo
@@ -299,11 +299,11 @@ Friend Partial Class FileIOItem : Implements IDisposable
                 ' Reads, and writes without CopyToTempFileName, go straight to the destination
                 ' path. TempName is cleared so the caller does not act on a name left over from an
                 ' earlier request.
-                If ((m_OpenDesiredAccess And AccessFlags.GenericRead) <> 0 OrElse (FileRequest.Flags And SPIFileRequest.SPI_File_Request_Flags.CopyToTempFileName) = 0) Then
+                If ((m_OpenDesiredAccess And AccessFlags.GenericRead) <> 0 OrElse (FileRequest.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.CopyToTempFileName) = 0) Then
                     m_FilePathInfo = m_DestinationPathInfo  'FileRequest.FileName
                     FileRequest.TempName = String.Empty
 
-                ElseIf (FileRequest.Flags And SPIFileRequest.SPI_File_Request_Flags.UseSPIRecover) Then
+                ElseIf (FileRequest.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseSPIRecover) Then
                     ' Need to handle the Preserve temp file name option for FTP.
                     m_FilePathInfo = m_DestinationPathInfo
                     If VerifyDestinationFolder(FileRequest, CopyStats, ParentTask) = False Then Exit Do
@@ -313,16 +313,16 @@ Friend Partial Class FileIOItem : Implements IDisposable
                     ' the caller's TempName, rather than to the destination folder.
                     sTempName = String.Format("{0}\{1}\{2}", m_DestinationPathInfo.RootPath, FileIOGlobals.SureSyncTempFolder(), FileRequest.TempName)
 
-                    m_FilePathInfo = New SPIPathInfo(sTempName, False)
+                    m_FilePathInfo = New MELRADEXPathInfo(sTempName, False)
                     m_FilePathInfo_PreVSS = m_FilePathInfo
                 ElseIf Len(sTempName) > 0 Then
                     sTempName = String.Format("{0}{1}{2}", m_DestinationPathInfo.DriveOrShare, m_DestinationPathInfo.Directory, FileRequest.TempName)
 
-                    m_FilePathInfo = New SPIPathInfo(sTempName, False)
+                    m_FilePathInfo = New MELRADEXPathInfo(sTempName, False)
                     m_FilePathInfo_PreVSS = m_FilePathInfo
 
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(String.Format("Temp write path={0}", m_FilePathInfo.FullPath), True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg(String.Format("Temp write path={0}", m_FilePathInfo.FullPath), True)
                     End If
                 Else
                     ' Without a supplied temp name, one is generated and stored back in
@@ -331,12 +331,12 @@ Friend Partial Class FileIOItem : Implements IDisposable
 
                     sTempName = String.Format("{0}{1}{2}", m_DestinationPathInfo.DriveOrShare, m_DestinationPathInfo.Directory, sNewTempName)
 
-                    m_FilePathInfo = New SPIPathInfo(sTempName, False)
+                    m_FilePathInfo = New MELRADEXPathInfo(sTempName, False)
                     m_FilePathInfo_PreVSS = m_FilePathInfo
 
                     FileRequest.TempName = sNewTempName
-                    If cSPI.cSPILog.LogIsActive Then
-                        cSPI.cSPILog.InsertMsg(String.Format("Temp write path={0}", m_FilePathInfo.FullPath), True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg(String.Format("Temp write path={0}", m_FilePathInfo.FullPath), True)
                     End If
                 End If
 
@@ -364,7 +364,7 @@ Friend Partial Class FileIOItem : Implements IDisposable
                             ' than 300000 bytes, not EFS, overwrite with verification requested,
                             ' not hidden or system, and not read-only.
                             If ((m_FileRequest2.CurFileSize > 300000) AndAlso
-                                        ((FileRequest.Flags And SPIFileRequest.SPI_File_Request_Flags.EncryptedFileFormat) = 0) AndAlso
+                                        ((FileRequest.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.EncryptedFileFormat) = 0) AndAlso
                                         ((m_FileRequest2.Flags And SuperOpenFlags.Overwrite) <> 0) AndAlso
                                         ((m_FileRequest2.Flags And SuperOpenFlags.OpenHiddenOrSystem) = 0) AndAlso
                                         ((m_FileRequest2.Flags And SuperOpenFlags.VerifyOverwriteFileUnchanged) <> 0) AndAlso
@@ -382,15 +382,15 @@ Friend Partial Class FileIOItem : Implements IDisposable
                                     m_DestLock = CreateFile(m_DestinationPathInfo.InternalPath, AccessFlags.GenericWrite, ShareFlags.None, New IntPtr, CreationFlags.ExistingOnly, FileFlagsAndAttributeFlags.NONE, IntPtr.Zero)
                                     If m_DestLock.IsInvalid Then
                                         m_LastError = CType(Marshal.GetLastWin32Error, APIErrors)
-                                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"CreateFile to lock destination file failed. Error={m_LastError} {DecodeAPIError(CInt(m_LastError))}", True,,,)
+                                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"CreateFile to lock destination file failed. Error={m_LastError} {DecodeAPIError(CInt(m_LastError))}", True,,,)
 
                                         ' If the module does not exist on the remote LANMAN server.
                                         If m_LastError = APIErrors.ErrNetNameDeleted AndAlso
                                             HighResTimer < dblStartTime Then
                                             Thread.Sleep(3000)
 
-                                            If cSPI.cSPILog.LogIsActive Then
-                                                cSPI.cSPILog.InsertMsg($"Retrying IO operation after ERROR_NETNAME_DELETED", True,,,)
+                                            If cSPI.cMELRADEXLog.LogIsActive Then
+                                                cSPI.cMELRADEXLog.InsertMsg($"Retrying IO operation after ERROR_NETNAME_DELETED", True,,,)
                                             End If
 
 
@@ -404,28 +404,28 @@ Friend Partial Class FileIOItem : Implements IDisposable
                                     End If
                                 Loop While bRetrySpecial
 
-                                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"Destination file successfully locked.", True,,,)
+                                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Destination file successfully locked.", True,,,)
 
                                 ' If six is set, then we should verify that the file has not changed.
                                 ' and close that file.
                                 If ((m_FileRequest2.Flags And SuperOpenFlags.VerifyOverwriteFileUnchanged) = 0) OrElse m_DeltaSupport Then
-                                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"Verifying that locked destination file to replace is unchanged.", True,,,)
+                                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Verifying that locked destination file to replace is unchanged.", True,,,)
                                     If (Not IsArchiveSource) OrElse cSPI.IsMFT Then
                                         Dim llgh As Long = Nothing
                                         Dim llgi As Long = Nothing
                                         If VerifyFile(m_DestLock, m_DestinationPathInfo.InternalPath, VerifyCheck.CheckTime, 500000, FileAttributes.ReadOnly Or FileAttributes.Hidden Or FileAttributes.System, llgh, llgi) = False Then
-                                            FileRequest.Flags = FileRequest.Flags Or SPIFileRequest.SPI_File_Request_Flags.VerifyFileUnchanged
+                                            FileRequest.Flags = FileRequest.Flags Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.VerifyFileUnchanged
                                             m_LastError = APIErrors.FileNotFound
                                             m_DestLock.Close()
                                             m_DestLock = Nothing
                                             Exit Do
                                         End If
                                     End If
-                                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"Verified that locked destination file to replace is unchanged.", True,,,)
+                                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Verified that locked destination file to replace is unchanged.", True,,,)
 
                                     m_DestLock.Close()
                                     m_DestLock = Nothing
-                                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"Destination file lock released.", True,,,)
+                                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Destination file lock released.", True,,,)
                                 End If
 
                             ElseIf ((m_FileRequest2.Flags And SuperOpenFlags.Overwrite) <> 0 AndAlso m_FileRequest2.CurFileSize > 10000000) AndAlso
@@ -439,12 +439,12 @@ Friend Partial Class FileIOItem : Implements IDisposable
                                     Dim llgh As Long = Nothing
                                     Dim llgi As Long = Nothing
                                     If VerifyFile(Nothing, m_DestinationPathInfo.InternalPath, VerifyCheck.CheckTime, 500000, FileAttributes.ReadOnly Or FileAttributes.Hidden Or FileAttributes.System, llgi, llgh) = False Then
-                                        FileRequest.Flags = FileRequest.Flags Or SPIFileRequest.SPI_File_Request_Flags.VerifyFileUnchanged
+                                        FileRequest.Flags = FileRequest.Flags Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.VerifyFileUnchanged
                                         m_LastError = APIErrors.FileNotFound
                                         Exit Do
                                     End If
                                 End If
-                                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"Verified that destination file to replace is unchanged.", True,,,)
+                                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Verified that destination file to replace is unchanged.", True,,,)
                             End If
 #Enable Warning BC42016 ' Conversion from 'Integer' to 'ZendaTec.SPIFileRequest.SPI_File_Request_Flags' is not allowed
 
@@ -465,7 +465,7 @@ Friend Partial Class FileIOItem : Implements IDisposable
                                     If ((m_FileRequest2.Flags And SuperOpenFlags.OpenHiddenOrSystem) <> 0) AndAlso (m_LastError = APIErrors.AccessDenied OrElse m_LastError = APIErrors.ShareViolation) Then
                                         m_LastError = APIErrors.Success
                                     Else
-                                        FileRequest.Flags = FileRequest.Flags Or SPIFileRequest.SPI_File_Request_Flags.FileCouldNotBeDeleted
+                                        FileRequest.Flags = FileRequest.Flags Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.FileCouldNotBeDeleted
                                         FileRequest.ErrorCode = m_LastError
                                         Exit Do
                                     End If
@@ -480,15 +480,15 @@ Friend Partial Class FileIOItem : Implements IDisposable
                             ' OpenExisting failed, fail this command
                             If GetFileAttributes(m_DestinationPathInfo.InternalPath) <> -1 Then
 
-                                FileRequest.Flags = FileRequest.Flags Or SPIFileRequest.SPI_File_Request_Flags.FileAlreadyExistsWhenNotExpected
+                                FileRequest.Flags = FileRequest.Flags Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.FileAlreadyExistsWhenNotExpected
                                 m_LastError = APIErrors.AlreadyExists
                                 FileRequest.ErrorCode = m_LastError
 
-                                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Destination file exists when it should not. ", True,,,)
+                                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Destination file exists when it should not. ", True,,,)
                                 Exit Do
                             Else
 
-                                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"Verified that Destination file does not yet exist.  ", True,,,)
+                                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Verified that Destination file does not yet exist.  ", True,,,)
                             End If
                         End If
                     End If
@@ -499,12 +499,12 @@ Friend Partial Class FileIOItem : Implements IDisposable
                     'the overlapped IO or not since it normally does not do any extra processing for the caller with dejaopen.
 
 
-                    m_UseBackupRead = ((FileRequest.Flags And SPIFileRequest.SPI_File_Request_Flags.UseBackupReadApi) <> 0)
+                    m_UseBackupRead = ((FileRequest.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseBackupReadApi) <> 0)
 
 
-                    m_UseBackupWrite = ((FileRequest.Flags And SPIFileRequest.SPI_File_Request_Flags.UseBackupWriteApi) <> 0)
-                    m_SparseFile = ((FileRequest.Flags And SPIFileRequest.SPI_File_Request_Flags.SparseFile) = SPIFileRequest.SPI_File_Request_Flags.SparseFile)
-                    m_IsEFSFileFormat = ((FileRequest.Flags And SPIFileRequest.SPI_File_Request_Flags.EncryptedFileFormat) = SPIFileRequest.SPI_File_Request_Flags.EncryptedFileFormat)
+                    m_UseBackupWrite = ((FileRequest.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseBackupWriteApi) <> 0)
+                    m_SparseFile = ((FileRequest.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.SparseFile) = MELRADEXFileRequest.MELRADEX_File_Request_Flags.SparseFile)
+                    m_IsEFSFileFormat = ((FileRequest.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.EncryptedFileFormat) = MELRADEXFileRequest.MELRADEX_File_Request_Flags.EncryptedFileFormat)
 #Disable Warning BC42016 ' Conversion from 'Integer' to 'ZendaTec.SPIFileRequest.SPI_File_Request_Flags' is not allowed
                     If ((m_OpenDesiredAccess And AccessFlags.GenericWrite) = 0) Then
 #Enable Warning BC42016 ' Conversion from 'Integer' to 'ZendaTec.SPIFileRequest.SPI_File_Request_Flags' is not allowed
@@ -549,7 +549,7 @@ Friend Partial Class FileIOItem : Implements IDisposable
 
                         m_FileStream = objEFSStream
 
-                        cSPI.cSPILog.InsertMsg($"Stream Type={m_FileStream.GetType.ToString()}", True,,,)
+                        cSPI.cMELRADEXLog.InsertMsg($"Stream Type={m_FileStream.GetType.ToString()}", True,,,)
 
 
                         CalculateCRC = False
@@ -573,7 +573,7 @@ Friend Partial Class FileIOItem : Implements IDisposable
                         ' The code below reads the content of files that may be changed on the source.
                         ' It needs to ALWAYS calculate the CRC on data being read so that it can detect if the content has changed or not.
                         ' which is done in DeltaCalculationState.uDeltaCalculationState.CRC
-                        If m_DeltaSupport OrElse (FileRequest.Flags And (SPIFileRequest.SPI_File_Request_Flags.OptCheckTempReplaceOnError Or SPIFileRequest.SPI_File_Request_Flags.UseSPIHash)) <> 0 Then
+                        If m_DeltaSupport OrElse (FileRequest.Flags And (MELRADEXFileRequest.MELRADEX_File_Request_Flags.OptCheckTempReplaceOnError Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseSPIHash)) <> 0 Then
                             ' The hash is re-created on every pass of this loop. A retried open
                             ' starts from an empty hash, not from data read during a failed
                             ' attempt.
@@ -623,7 +623,7 @@ Friend Partial Class FileIOItem : Implements IDisposable
 
                         End If
 
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("CreateFile Access={0}, AddOpenAccess={1}, ShareMode={2},  DeltaSupport={3}, Disp={4}, Flags=0x{5:x}{6}Path={7}", m_OpenDesiredAccess, AddOpenAccess, m_OpenShareMode, m_DeltaSupport, m_OpenCreationDisposition, m_OpenFlagsAndAttributes, Environment.NewLine, m_FilePathInfo.InternalPath), True,,,)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("CreateFile Access={0}, AddOpenAccess={1}, ShareMode={2},  DeltaSupport={3}, Disp={4}, Flags=0x{5:x}{6}Path={7}", m_OpenDesiredAccess, AddOpenAccess, m_OpenShareMode, m_DeltaSupport, m_OpenCreationDisposition, m_OpenFlagsAndAttributes, Environment.NewLine, m_FilePathInfo.InternalPath), True,,,)
 
 
                         m_FileHandle = CreateFile(m_FilePathInfo.InternalPath, CType(m_OpenDesiredAccess Or AddOpenAccess, AccessFlags), _
@@ -633,14 +633,14 @@ Friend Partial Class FileIOItem : Implements IDisposable
 
                         If m_FileHandle.IsInvalid Then
                             m_LastError = CType(Marshal.GetLastWin32Error, APIErrors)
-                            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"CreateFile error={m_LastError} {DecodeAPIError(CInt(m_LastError))}", True,,,)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"CreateFile error={m_LastError} {DecodeAPIError(CInt(m_LastError))}", True,,,)
 
 
                             ' If the module does not exist on the remote LANMAN server.
                             If m_LastError = APIErrors.ErrNetNameDeleted AndAlso
                                 HighResTimer < dblStartTime Then
                                 Thread.Sleep(3000)
-                                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Retrying IO operation after ERROR_NETNAME_DELETED", True,,,)
+                                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Retrying IO operation after ERROR_NETNAME_DELETED", True,,,)
                                 Continue Do
 
                             ElseIf (m_OpenDesiredAccess And AccessFlags.GenericWrite) AndAlso
@@ -650,7 +650,7 @@ Friend Partial Class FileIOItem : Implements IDisposable
                                 Thread.Sleep(5000)
                                 NumPathNotFoundRetries += 1
 
-                                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Retrying Open File after path not found.", True,,,)
+                                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Retrying Open File after path not found.", True,,,)
                                 GoTo LoopBottom2
 
                             ElseIf (lRetry AndAlso m_LastError = APIErrors.ErrFileExists) Then
@@ -664,9 +664,9 @@ Friend Partial Class FileIOItem : Implements IDisposable
                                    ((m_LastError = APIErrors.ShareViolation) OrElse (m_LastError = APIErrors.LockViolation)) AndAlso
                                    ((m_OpenShareMode And ShareFlags.Write) = 0) AndAlso
                                    ((m_FileRequest2.Flags And SuperOpenFlags.InUseAllowSharing) <> 0) AndAlso
-                                   ((FileRequest.Flags And SPIFileRequest.SPI_File_Request_Flags.UseVssSnapShot) = 0) Then
+                                   ((FileRequest.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseVssSnapShot) = 0) Then
                                 m_OpenShareMode = m_OpenShareMode Or ShareFlags.Read Or ShareFlags.Write
-                                FileRequest.Flags = FileRequest.Flags Or SPIFileRequest.SPI_File_Request_Flags.UseOpenNew
+                                FileRequest.Flags = FileRequest.Flags Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseOpenNew
 
                                 If ((m_FileRequest2.Flags And SuperOpenFlags.AllowUseVssSnapShot) <> 0) Then
                                     ' bVssRetried is False once a snapshot has been taken in this
@@ -674,16 +674,16 @@ Friend Partial Class FileIOItem : Implements IDisposable
                                     ' with a snapshot, can therefore happen only when none has
                                     ' been tried yet.
                                     If bVssRetried Then
-                                        FileRequest.Flags = FileRequest.Flags Or SPIFileRequest.SPI_File_Request_Flags.UseVssSnapShot
+                                        FileRequest.Flags = FileRequest.Flags Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseVssSnapShot
                                         m_UseVSS = True
-                                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Retrying with Advanced Open File", True,,,)
+                                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Retrying with Advanced Open File", True,,,)
                                         GoTo LoopBottom3
                                     End If
                                 End If
 
                                 'We shared before or for some reason it is loger in share mode.
-                                FileRequest.Flags = FileRequest.Flags Or SPIFileRequest.SPI_File_Request_Flags.UseSPIHash
-                                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Retrying Open File", True,,,)
+                                FileRequest.Flags = FileRequest.Flags Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseSPIHash
+                                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Retrying Open File", True,,,)
                                 Continue Do
                             Else
                                 IsOK = False
@@ -691,7 +691,7 @@ Friend Partial Class FileIOItem : Implements IDisposable
                             End If
 
                         Else
-                            If ((m_OpenDesiredAccess And AccessFlags.GenericWrite) <> 0) AndAlso ((FileRequest.Flags And SPIFileRequest.SPI_File_Request_Flags.UseSPIRecover) <> 0) Then
+                            If ((m_OpenDesiredAccess And AccessFlags.GenericWrite) <> 0) AndAlso ((FileRequest.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseSPIRecover) <> 0) Then
                                 m_LastError = CType(Marshal.GetLastWin32Error, APIErrors)
                                 ' A successful write open that reports AlreadyExists found an
                                 ' earlier partial file. Its size and last-write time are passed
@@ -700,9 +700,9 @@ Friend Partial Class FileIOItem : Implements IDisposable
                                 If m_LastError = APIErrors.AlreadyExists Then
                                     Dim FindInfo As BY_HANDLE_FILE_INFORMATION
                                     If GetFileInformationByHandle(m_FileHandle, FindInfo) Then
-                                        FileRequest.RecoveredFileSize = SPI_IntegersToLong(FindInfo.nFileSizeHigh, FindInfo.nFileSizeLow)
+                                        FileRequest.RecoveredFileSize = MELRADEX_IntegersToLong(FindInfo.nFileSizeHigh, FindInfo.nFileSizeLow)
                                         FileRequest.LastWriteTime = FindInfo.ftLastWriteTime
-                                        FileRequest.Flags = FileRequest.Flags Or (SPIFileRequest.SPI_File_Request_Flags.WasHidden)
+                                        FileRequest.Flags = FileRequest.Flags Or (MELRADEXFileRequest.MELRADEX_File_Request_Flags.WasHidden)
                                     End If
                                 End If
                             End If
@@ -726,12 +726,12 @@ Friend Partial Class FileIOItem : Implements IDisposable
                                     End If
 
 
-                                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"Verifying that file is unchanged.", True,,,)
+                                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Verifying that file is unchanged.", True,,,)
                                     If (Not IsArchiveSource) OrElse cSPI.IsMFT Then
                                         Dim llgh As Long
                                         Dim llgi As Long
                                         If VerifyFile(checkFile, m_FilePathInfo.InternalPath, VerifyCheck.CheckTime, 500000, FileAttributes.ReadOnly Or FileAttributes.Hidden Or FileAttributes.System, llgh, llgi) = False Then
-                                            FileRequest.Flags = FileRequest.Flags Or SPIFileRequest.SPI_File_Request_Flags.VerifyFileUnchanged
+                                            FileRequest.Flags = FileRequest.Flags Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.VerifyFileUnchanged
                                             Dim tempError As APIErrors = m_LastError
 
                                             ' CloseFile may overwrite m_LastError, so the
@@ -743,7 +743,7 @@ Friend Partial Class FileIOItem : Implements IDisposable
                                     End If
 
 
-                                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"Verified that file is unchanged.", True,,,)
+                                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Verified that file is unchanged.", True,,,)
                                 End If
                             End If
                         End If
@@ -762,8 +762,8 @@ Friend Partial Class FileIOItem : Implements IDisposable
                                                           Marshal.SizeOf(UsePri)) = False Then
                                 Dim pError = CType(Marshal.GetLastWin32Error, APIErrors)
 
-                                If cSPI.cSPILog.LogIsActive Then
-                                    cSPI.cSPILog.InsertMsg($"SetFileInformationByHandle Error={pError} 0x{pError:x} {SPIStdBaseWLib.SPIBaseW.DecodeAPIError(pError)}", True,,,)
+                                If cSPI.cMELRADEXLog.LogIsActive Then
+                                    cSPI.cMELRADEXLog.InsertMsg($"SetFileInformationByHandle Error={pError} 0x{pError:x} {SPIStdBaseWLib.SPIBaseW.DecodeAPIError(pError)}", True,,,)
                                 End If
                             End If
 
@@ -793,12 +793,12 @@ Friend Partial Class FileIOItem : Implements IDisposable
 
 
                         If m_UseBackupRead OrElse m_UseBackupWrite Then
-                            Dim objBackupStream As New SPIBackupStream(m_FileHandle, (FileRequest.Flags And SPIFileRequest.SPI_File_Request_Flags.OptCheckTempReplaceOnError) <> 0, m_CopySecurity, m_BackupSecurity, m_RestoreSecurity, False, (FileRequest.Flags And SPIFileRequest.SPI_File_Request_Flags.EncryptedFileFormat) <> 0, FileAccess, TraceLogId, IsRestoreCopyAction)
+                            Dim objBackupStream As New MELRADEXBackupStream(m_FileHandle, (FileRequest.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.OptCheckTempReplaceOnError) <> 0, m_CopySecurity, m_BackupSecurity, m_RestoreSecurity, False, (FileRequest.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.EncryptedFileFormat) <> 0, FileAccess, TraceLogId, IsRestoreCopyAction)
                             ' Fail for read case, but may be Disk is full, for now, assume write and device to spool on remote machine until data written or error encountered
                             If (m_OpenDesiredAccess And AccessFlags.GenericWrite) = 0 Then
                                 FileRequest.NumStreams = objBackupStream.NumberOfStreams
                                 If objBackupStream.NumberOfStreams = 0 Then
-                                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"No streams to process were returned. ", True,,,)
+                                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"No streams to process were returned. ", True,,,)
                                     m_UseBackupRead = False
 
                                     ' Zero streams caused by a reparse point: the handle is closed
@@ -812,14 +812,14 @@ Friend Partial Class FileIOItem : Implements IDisposable
                                         m_FileHandle.Close()
                                         m_FileHandle = Nothing
 
-                                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"ReparsePointFound=True. Retrying without BackupRead. ", True,,,)
+                                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"ReparsePointFound=True. Retrying without BackupRead. ", True,,,)
                                         Continue Do
 
                                     ElseIf objBackupStream.LastError <> 0 Then
-                                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"Retrying without BackupRead. ", True,,,)
+                                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Retrying without BackupRead. ", True,,,)
 
 
-                                        FileRequest.Flags = FileRequest.Flags Or SPIFileRequest.SPI_File_Request_Flags.OpenedWithoutBackupReadApi
+                                        FileRequest.Flags = FileRequest.Flags Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.OpenedWithoutBackupReadApi
                                         objBackupStream.Dispose()
                                         m_FileHandle.Close()
                                         m_FileHandle = Nothing
@@ -841,11 +841,11 @@ Friend Partial Class FileIOItem : Implements IDisposable
                                     objBackupStream.Dispose()
                                 Else
                                     m_FileStream = objBackupStream
-                                    cSPI.cSPILog.InsertMsg($"Stream Type={m_FileStream.GetType.ToString()}", True,,,)
+                                    cSPI.cMELRADEXLog.InsertMsg($"Stream Type={m_FileStream.GetType.ToString()}", True,,,)
                                 End If
                             Else
                                 m_FileStream = objBackupStream
-                                cSPI.cSPILog.InsertMsg($"Stream Type={m_FileStream.GetType.ToString()}", True,,,)
+                                cSPI.cMELRADEXLog.InsertMsg($"Stream Type={m_FileStream.GetType.ToString()}", True,,,)
 
                             End If
 
@@ -857,7 +857,7 @@ Friend Partial Class FileIOItem : Implements IDisposable
                             ' The async argument follows the overlapped flag actually used to open
                             ' the handle. FileStream requires the two to match.
                             m_FileStream = New FileStream(m_FileHandle, FileAccess, 65536, (m_OpenFlagsAndAttributes And FILE_FLAG_OVERLAPPED) <> 0)
-                            cSPI.cSPILog.InsertMsg($"Stream Type={m_FileStream.GetType.ToString()}", True,,,)
+                            cSPI.cMELRADEXLog.InsertMsg($"Stream Type={m_FileStream.GetType.ToString()}", True,,,)
                         End If
 
                         Exit Do
@@ -878,7 +878,7 @@ LoopBottom3:
             If disposedValue = False Then
 
                 SPI_AssertErrAttach(ex)
-                Dim siEX As SPIException = cSPI.SPIErr_LastException
+                Dim siEX As MELRADEXException = cSPI.MELRADEXErr_LastException
                 If AddAzureStorageExceptionData(ex, siEX) Then
                     ' Handing back the SPIException is only possible when
                     ' AddAzureStorageExceptionData succeeds; otherwise the original Azure
@@ -900,11 +900,11 @@ LoopBottom3:
             ' The caller's backup, EFS and hash flags are rewritten here to describe what this
             ' open actually chose, not what was requested. Any fallback path taken above is
             ' therefore visible to the caller, even when an exception is on its way out.
-            FileRequest.Flags = FileRequest.Flags And Not (SPIFileRequest.SPI_File_Request_Flags.UseBackupReadApi Or SPIFileRequest.SPI_File_Request_Flags.UseBackupWriteApi Or SPIFileRequest.SPI_File_Request_Flags.EncryptedFileFormat)
-            If m_UseBackupRead Then FileRequest.Flags = FileRequest.Flags Or SPIFileRequest.SPI_File_Request_Flags.UseBackupReadApi
-            If m_UseBackupWrite Then FileRequest.Flags = FileRequest.Flags Or SPIFileRequest.SPI_File_Request_Flags.UseBackupWriteApi
-            If m_IsEFSFileFormat Then FileRequest.Flags = FileRequest.Flags Or SPIFileRequest.SPI_File_Request_Flags.EncryptedFileFormat
-            If Not CalculateCRC Then FileRequest.Flags = FileRequest.Flags And Not SPIFileRequest.SPI_File_Request_Flags.UseSPIHash
+            FileRequest.Flags = FileRequest.Flags And Not (MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseBackupReadApi Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseBackupWriteApi Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.EncryptedFileFormat)
+            If m_UseBackupRead Then FileRequest.Flags = FileRequest.Flags Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseBackupReadApi
+            If m_UseBackupWrite Then FileRequest.Flags = FileRequest.Flags Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseBackupWriteApi
+            If m_IsEFSFileFormat Then FileRequest.Flags = FileRequest.Flags Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.EncryptedFileFormat
+            If Not CalculateCRC Then FileRequest.Flags = FileRequest.Flags And Not MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseSPIHash
 
 
             ' The share mode returned may be wider than requested when the in-use fallback added
@@ -912,17 +912,17 @@ LoopBottom3:
             FileRequest.FileShareMode = m_OpenShareMode
             FileRequest.TotalFileSize = m_TotalFileSize
 
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg($"UseOverlapped={m_UseOverlapped}, UseBackupRead={m_UseBackupRead}, UseBackupWrite={m_UseBackupWrite}, IsEFSFileFormat={m_IsEFSFileFormat}", True,,,)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg($"UseOverlapped={m_UseOverlapped}, UseBackupRead={m_UseBackupRead}, UseBackupWrite={m_UseBackupWrite}, IsEFSFileFormat={m_IsEFSFileFormat}", True,,,)
             End If
-            cSPI.cSPILog.InsertMsg($"m_LastError={m_LastError}", True,,,)
+            cSPI.cMELRADEXLog.InsertMsg($"m_LastError={m_LastError}", True,,,)
             ' Delta setup runs only after a successful open. Failing to open the delta path, or an
             ' exception, clears UseRDC and turns deltas off, but the file stays open. The
             ' exception is kept as a warning in m_LastException.
             If m_LastError = APIErrors.Success Then
                 If m_DeltaSupport Then
                     Try
-                        m_SPIDelta = New SPIDelta(Me, TraceLogId, ParentTask.DataBlockSize)
+                        m_MELRADEXDelta = New MELRADEXDelta(Me, TraceLogId, ParentTask.DataBlockSize)
                         If ((m_OpenDesiredAccess And AccessFlags.GenericWrite) <> 0) Then
                             Dim sDeltaPath As String = DeltaPath.InternalPath
                             ' FileRequest.DeltaPath overrides the item's DeltaPath only when it
@@ -931,33 +931,33 @@ LoopBottom3:
                                 sDeltaPath = FileRequest.DeltaPath.InternalPath
                             End If
 
-                            If Not m_SPIDelta.Open(sDeltaPath, CopyStats, HashProvider) Then
-                                FileRequest.Flags = FileRequest.Flags And Not SPIFileRequest.SPI_File_Request_Flags.UseRDC
-                                m_SPIDelta.Dispose()
-                                m_SPIDelta = Nothing
+                            If Not m_MELRADEXDelta.Open(sDeltaPath, CopyStats, HashProvider) Then
+                                FileRequest.Flags = FileRequest.Flags And Not MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseRDC
+                                m_MELRADEXDelta.Dispose()
+                                m_MELRADEXDelta = Nothing
                                 m_DeltaSupport = False
                             End If
                         End If
                     Catch ex As System.Runtime.InteropServices.COMException
 
-                        m_LastException = New SPIException(cSPI, ex, 0, SPI_Msg(4936) & SPI_Msg(4937), SPIBase.EventSeverity.ssEvSevWarning, SPIBase.EventCategory.ssEvCatServer)
-                        FileRequest.Flags = FileRequest.Flags And Not SPIFileRequest.SPI_File_Request_Flags.UseRDC
+                        m_LastException = New MELRADEXException(cSPI, ex, 0, SPI_Msg(4936) & SPI_Msg(4937), MELRADEXBase.EventSeverity.ssEvSevWarning, MELRADEXBase.EventCategory.ssEvCatServer)
+                        FileRequest.Flags = FileRequest.Flags And Not MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseRDC
 
 
-                        If m_SPIDelta IsNot Nothing Then
-                            m_SPIDelta.Dispose()
-                            m_SPIDelta = Nothing
+                        If m_MELRADEXDelta IsNot Nothing Then
+                            m_MELRADEXDelta.Dispose()
+                            m_MELRADEXDelta = Nothing
                         End If
                         ' After a COM failure m_RDCSupported stays False, so later opens on this
                         ' item strip UseRDC at the start.
                         m_RDCSupported = False
                         m_DeltaSupport = False
                     Catch ex As Exception
-                        m_LastException = New SPIException(cSPI, ex, 0, SPI_Msg(4938) & SPI_Msg(4937), SPIBase.EventSeverity.ssEvSevWarning, SPIBase.EventCategory.ssEvCatServer)
-                        FileRequest.Flags = FileRequest.Flags And Not SPIFileRequest.SPI_File_Request_Flags.UseRDC
-                        If m_SPIDelta IsNot Nothing Then
-                            m_SPIDelta.Dispose()
-                            m_SPIDelta = Nothing
+                        m_LastException = New MELRADEXException(cSPI, ex, 0, SPI_Msg(4938) & SPI_Msg(4937), MELRADEXBase.EventSeverity.ssEvSevWarning, MELRADEXBase.EventCategory.ssEvCatServer)
+                        FileRequest.Flags = FileRequest.Flags And Not MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseRDC
+                        If m_MELRADEXDelta IsNot Nothing Then
+                            m_MELRADEXDelta.Dispose()
+                            m_MELRADEXDelta = Nothing
                         End If
                         m_DeltaSupport = False
                     End Try
@@ -971,9 +971,9 @@ LoopBottom3:
                     (m_FileRequest2.NewFileSize > 500000) AndAlso
                     (Not m_UseBackupWrite) AndAlso
                     (Not m_IsEFSFileFormat) AndAlso
-                    ((FileRequest.Flags And SPIFileRequest.SPI_File_Request_Flags.UseSPIRecover) = 0) Then
+                    ((FileRequest.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseSPIRecover) = 0) Then
                     Dim lPos As Long
-                    cSPI.cSPILog.InsertMsg(String.Format("Setting EOF for large file. Flags={0}", FileRequest.Flags), True,,,)
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("Setting EOF for large file. Flags={0}", FileRequest.Flags), True,,,)
 
 
                     Dim bResult As Boolean = SetFilePointerEx(m_FileHandle, m_FileRequest2.NewFileSize, lPos, SeekOrigin.Begin)
@@ -996,10 +996,10 @@ LoopBottom3:
 
             OpenFile = (m_LastError = APIErrors.Success)
 
-            cSPI.SPIExit(nRet)
+            cSPI.MELRADEXExit(nRet)
 
 
-            cSPI.cSPILog.BufferedLinesMax = dblSavedBufferedLinesMax
+            cSPI.cMELRADEXLog.BufferedLinesMax = dblSavedBufferedLinesMax
         End Try
 
     End Function

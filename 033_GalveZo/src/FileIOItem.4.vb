@@ -6,7 +6,7 @@ Imports System.Security.AccessControl
 Imports ZendaTec
 Imports System.Runtime.ConstrainedExecution
 Imports LandaRia
-Imports MELRADEXStdBaseWLib
+Imports SPIStdBaseWLib
 Imports System.Threading
 Imports Ionic.Zlib
 Imports ElvaVo
@@ -58,36 +58,36 @@ Partial Friend Class FileIOItem
 		Dim EnterLogLevel As Integer
 		Dim HadSetFileAttribs As Boolean
 
-		Dim WaitUntil As Double = MELRADEXBaseW.HighResTimer() + 5000 '--- Timeout period used to try and keep from hitting potential failure and having backup bloat.
+		Dim WaitUntil As Double = SPIBaseW.HighResTimer() + 5000 '--- Timeout period used to try and keep from hitting potential failure and having backup bloat.
 		Dim TryAgain As Boolean = False
 		Dim HadWaitForDeleteMessage As Boolean
 		Dim Status As Boolean = False
 		Try
-			EnterLogLevel = cMELRADEX.MELRADEXEnter(ModuleName & ".DeleteFile")
+			EnterLogLevel = cSPI.MELRADEXEnter(ModuleName & ".DeleteFile")
 
 			Do
 				TryAgain = False
 				m_LastError = WinAPIs.APIErrors.ERROR_SUCCESS
-				If cMELRADEX.cMELRADEXLog.LogIsActive Then _
-					cMELRADEX.cMELRADEXLog.InsertMsg($"Issuing DeleteFile for {FilePath.InternalPath(False)}")
+				If cSPI.cMELRADEXLog.LogIsActive Then _
+					cSPI.cMELRADEXLog.InsertMsg($"Issuing DeleteFile for {FilePath.InternalPath(False)}")
 				If WinAPIs.DeleteFile(FilePath.InternalPath(False)) = 0 Then
 					m_LastError = Marshal.GetLastWin32Error
-					If cMELRADEX.cMELRADEXLog.LogIsActive Then _
-						cMELRADEX.cMELRADEXLog.InsertMsg($"Error attempting delete. Error={m_LastError} {MELRADEXBaseW.DecodeAPIError(m_LastError)}, Path={FilePath.InternalPath(False)}")
+					If cSPI.cMELRADEXLog.LogIsActive Then _
+						cSPI.cMELRADEXLog.InsertMsg($"Error attempting delete. Error={m_LastError} {MELRADEXBaseW.DecodeAPIError(m_LastError)}, Path={FilePath.InternalPath(False)}")
 					Select Case m_LastError
 						' A missing file or path counts as success. SuccessDueToNotFound is
 						' only ever set to True here, never reset, so the caller must start it
 						' at False.
 						Case WinAPIs.APIErrors.ERROR_FILE_NOT_FOUND, WinAPIs.APIErrors.ERROR_PATH_NOT_FOUND
-							If cMELRADEX.cMELRADEXLog.LogIsActive Then _
-								cMELRADEX.cMELRADEXLog.InsertMsg($"Attempted to delete a file that no longer exists.")
+							If cSPI.cMELRADEXLog.LogIsActive Then _
+								cSPI.cMELRADEXLog.InsertMsg($"Attempted to delete a file that no longer exists.")
 							SuccessDueToNotFound = True
 							m_LastError = WinAPIs.APIErrors.ERROR_SUCCESS
 						' A pending delete is retried every 100 until the shared deadline,
 						' then reported as ERROR_ACCESS_DENIED, so callers such as RenameFile
 						' treat it the same as a locked file.
 						Case WinAPIs.APIErrors.ERROR_IO_PENDING
-							If MELRADEXBaseW.HighResTimer() < WaitUntil Then
+							If SPIBaseW.HighResTimer() < WaitUntil Then
 								Thread.Sleep(100)
 								TryAgain = True
 							Else
@@ -103,7 +103,7 @@ Partial Friend Class FileIOItem
 								HadSetFileAttribs = True
 								WinAPIs.SetFileAttributes(FilePath.InternalPath(False), 0)
 							End If
-							If MELRADEXBaseW.HighResTimer() < WaitUntil Then
+							If SPIBaseW.HighResTimer() < WaitUntil Then
 								Thread.Sleep(100)
 								TryAgain = True
 							End If
@@ -123,11 +123,11 @@ Partial Friend Class FileIOItem
 					Do While FileExists(FilePath)
 						'--- Make sure file has been deleted
 						If Not HadWaitForDeleteMessage Then
-							If cMELRADEX.cMELRADEXLog.LogIsActive Then _
-								cMELRADEX.cMELRADEXLog.InsertMsg($"Had to wait for file to finish being deleted. ")
+							If cSPI.cMELRADEXLog.LogIsActive Then _
+								cSPI.cMELRADEXLog.InsertMsg($"Had to wait for file to finish being deleted. ")
 							HadWaitForDeleteMessage = True
 						End If
-						If MELRADEXBaseW.HighResTimer() < WaitUntil Then
+						If SPIBaseW.HighResTimer() < WaitUntil Then
 							Thread.Sleep(20)
 						Else
 							Exit Do
@@ -141,8 +141,8 @@ Partial Friend Class FileIOItem
 			' After Dispose, exceptions are swallowed and the method returns the Status
 			' reached so far.
 			If Not disposedValue Then
-				MELRADEX_AssertErrAttach(ex)
-				Dim NewExcept As MELRADEXException = cMELRADEX.MELRADEXErr_LastException
+				SPI_AssertErrAttach(ex)
+				Dim NewExcept As MELRADEXException = cSPI.MELRADEXErr_LastException
 				If AddAzureStorageExceptionData(ex, NewExcept) Then
 					Throw NewExcept
 				Else
@@ -151,11 +151,11 @@ Partial Friend Class FileIOItem
 			End If
 		Catch ex As Exception
 			If Not disposedValue Then
-				MELRADEX_AssertErrAttach(ex)
+				SPI_AssertErrAttach(ex)
 				Throw
 			End If
 		Finally
-			cMELRADEX.MELRADEXExit(EnterLogLevel)
+			cSPI.MELRADEXExit(EnterLogLevel)
 		End Try
 		Return Status
 	End Function
@@ -170,10 +170,10 @@ Partial Friend Class FileIOItem
 		Dim Status As Boolean = False
 		' Saved here and restored in Finally, so the temporary logging buffer size never
 		' outlives this call.
-		SaveBufferedLinesMaxValue = cMELRADEX.cMELRADEXLog.BufferedLinesMax
+		SaveBufferedLinesMaxValue = cSPI.cMELRADEXLog.BufferedLinesMax
 		Try
-			cMELRADEX.cMELRADEXLog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
-			EnterLogLevel = cMELRADEX.MELRADEXEnter(ModuleName & ".CloseFile")
+			cSPI.cMELRADEXLog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
+			EnterLogLevel = cSPI.MELRADEXEnter(ModuleName & ".CloseFile")
 			' Limits how many closes run at once across all instances. Every path, including
 			' the early Exit Try branches, releases it in the outer Finally.
 			s_LimitCloses.WaitOne()
@@ -209,8 +209,8 @@ Partial Friend Class FileIOItem
 			End If
 
 			If m_SecurityStream IsNot Nothing Then
-				If cMELRADEX.cMELRADEXLog.LogIsActive Then
-					If ((cMELRADEX.cMELRADEXLog.DetailLevel And LogDetailLevels.TraceDetail) <> 0) OrElse
+				If cSPI.cMELRADEXLog.LogIsActive Then
+					If ((cSPI.cMELRADEXLog.DetailLevel And LogDetailLevels.TraceDetail) <> 0) OrElse
 			 ((ActnPath IsNot Nothing) AndAlso
 			  ((ActnPath.Flags And ClassifyFlags.TraceSecurity) <> 0)) Then
 						' The descriptor starts after m_SecurityStreamHeaderLength header
@@ -221,7 +221,7 @@ Partial Friend Class FileIOItem
 						Array.Copy(m_SecurityStream, m_SecurityStreamHeaderLength, tmpSecurityStream, 0, tmpSecurityStreamLength)
 						Dim targetDescriptor As New CommonSecurityDescriptor(False, False, tmpSecurityStream, 0)
 						ReDim tmpSecurityStream(-1)
-						cMELRADEX.cMELRADEXLog.InsertMsg($"Security stream copied inside file: {Environment.NewLine}{MELRADEXSecurityDescriptor.TraceSecurityDescriptor(targetDescriptor)}")
+						cSPI.cMELRADEXLog.InsertMsg($"Security stream copied inside file: {Environment.NewLine}{MELRADEXSecurityDescriptor.TraceSecurityDescriptor(targetDescriptor)}")
 					End If
 				End If
 
@@ -231,11 +231,11 @@ Partial Friend Class FileIOItem
 				If m_CopySecurity AndAlso
 		 m_BackupSecurity AndAlso
 		 m_UseBackupWrite Then
-					If cMELRADEX.cMELRADEXLog.LogIsActive Then _
-						cMELRADEX.cMELRADEXLog.InsertMsg($"Writing original security stream of {m_SecurityStream.Length:n0} bytes")
+					If cSPI.cMELRADEXLog.LogIsActive Then _
+						cSPI.cMELRADEXLog.InsertMsg($"Writing original security stream of {m_SecurityStream.Length:n0} bytes")
 					If Not WriteBlockInternal(m_SecurityStream, 0, m_SecurityStream.Length, False, True) Then
-						If cMELRADEX.cMELRADEXLog.LogIsActive Then _
-							cMELRADEX.cMELRADEXLog.InsertMsg("Error writing security.")
+						If cSPI.cMELRADEXLog.LogIsActive Then _
+							cSPI.cMELRADEXLog.InsertMsg("Error writing security.")
 					End If
 				Else
 					'--- We don't need to write the security stream, it was set by the current process when opened the file.
@@ -255,7 +255,7 @@ Partial Friend Class FileIOItem
 					' takes them over further down.
 					If m_AmazonS3Services Is Nothing OrElse Not m_AmazonS3Services.WriteToMemoryStream Then
 						'--- Release the stream. We will create it as needed.
-						cMELRADEX.cMELRADEXLog.InsertMsg("Starting FileStream Flush")
+						cSPI.cMELRADEXLog.InsertMsg("Starting FileStream Flush")
 						If TypeOf m_FileStream Is System.IO.FileStream Then
 							' Flush(True) also flushes to disk, not only out of the stream
 							' buffer.
@@ -263,7 +263,7 @@ Partial Friend Class FileIOItem
 						Else
 							m_FileStream.Flush()
 						End If
-						cMELRADEX.cMELRADEXLog.InsertMsg("Starting FileStream Close")
+						cSPI.cMELRADEXLog.InsertMsg("Starting FileStream Close")
 						m_FileStream.Close()
 						m_FileStream = Nothing
 					End If
@@ -272,17 +272,17 @@ Partial Friend Class FileIOItem
 					'--- Close down the handle if necessary
 
 					If Not m_FileHandle.IsClosed Then
-						cMELRADEX.cMELRADEXLog.InsertMsg("Closing Handle")
+						cSPI.cMELRADEXLog.InsertMsg("Closing Handle")
 						m_FileHandle.Close()
 					End If
-					cMELRADEX.cMELRADEXLog.InsertMsg("Disposing Handle")
+					cSPI.cMELRADEXLog.InsertMsg("Disposing Handle")
 					m_FileHandle.Dispose()
 					m_FileHandle = Nothing
 				End If
 			Catch ex As RequestFailedException
 				If Not disposedValue Then
-					MELRADEX_AssertErrAttach(ex)
-					Dim NewExcept As MELRADEXException = cMELRADEX.MELRADEXErr_LastException
+					SPI_AssertErrAttach(ex)
+					Dim NewExcept As MELRADEXException = cSPI.MELRADEXErr_LastException
 					If AddAzureStorageExceptionData(ex, NewExcept) Then
 						Throw NewExcept
 					Else
@@ -290,7 +290,7 @@ Partial Friend Class FileIOItem
 					End If
 				End If
 			Catch ex As Exception
-				MELRADEX_AssertErrAttach(ex)
+				SPI_AssertErrAttach(ex)
 				Throw
 			Finally
 				s_LockCloseFunction.Release()
@@ -306,11 +306,11 @@ Partial Friend Class FileIOItem
 			' Puts back the path that was in use before switching to the VSS shadow copy.
 			m_FilePathInfo = m_FilePathInfo_PreVSS
 			Status = True
-			If cMELRADEX.cMELRADEXLog.LogIsActive Then
+			If cSPI.cMELRADEXLog.LogIsActive Then
 				If m_TotalWrites = 0 Then
-					cMELRADEX.cMELRADEXLog.InsertMsg($"TotalReads={m_TotalReads:n0}, IO Duration={TimeSpan.FromMilliseconds(m_TotalIOMilliSeconds)}, Repositions={m_TotalRepositions:n0}, Bytes Read={m_TotalReadBytes:n0}")
+					cSPI.cMELRADEXLog.InsertMsg($"TotalReads={m_TotalReads:n0}, IO Duration={TimeSpan.FromMilliseconds(m_TotalIOMilliSeconds)}, Repositions={m_TotalRepositions:n0}, Bytes Read={m_TotalReadBytes:n0}")
 				Else
-					cMELRADEX.cMELRADEXLog.InsertMsg($"TotalWrites={m_TotalWrites:n0}, IO Duration={TimeSpan.FromMilliseconds(m_TotalIOMilliSeconds)}, Repositions={m_TotalRepositions:n0}, Bytes Written={m_AllStreamsBytesWritten:n0}")
+					cSPI.cMELRADEXLog.InsertMsg($"TotalWrites={m_TotalWrites:n0}, IO Duration={TimeSpan.FromMilliseconds(m_TotalIOMilliSeconds)}, Repositions={m_TotalRepositions:n0}, Bytes Written={m_AllStreamsBytesWritten:n0}")
 				End If
 			End If
 			If m_AmazonS3Services IsNot Nothing AndAlso
@@ -331,8 +331,8 @@ Partial Friend Class FileIOItem
 			End If
 		Catch ex As RequestFailedException
 			If Not disposedValue Then
-				MELRADEX_AssertErrAttach(ex)
-				Dim NewExcept As MELRADEXException = cMELRADEX.MELRADEXErr_LastException
+				SPI_AssertErrAttach(ex)
+				Dim NewExcept As MELRADEXException = cSPI.MELRADEXErr_LastException
 				If AddAzureStorageExceptionData(ex, NewExcept) Then
 					Throw NewExcept
 				Else
@@ -341,7 +341,7 @@ Partial Friend Class FileIOItem
 			End If
 		Catch ex As Exception
 			If Not disposedValue Then
-				MELRADEX_AssertErrAttach(ex)
+				SPI_AssertErrAttach(ex)
 				Throw
 			End If
 		Finally
@@ -352,9 +352,9 @@ Partial Friend Class FileIOItem
 				m_FileHandle = Nothing
 			End If
 			m_SecurityStream = Nothing
-			cMELRADEX.MELRADEXExit(EnterLogLevel)
+			cSPI.MELRADEXExit(EnterLogLevel)
 			s_LimitCloses.Release()
-			cMELRADEX.cMELRADEXLog.BufferedLinesMax = SaveBufferedLinesMaxValue
+			cSPI.cMELRADEXLog.BufferedLinesMax = SaveBufferedLinesMaxValue
 			If m_AmazonS3Services IsNot Nothing AndAlso (m_AmazonS3Services.IsMultiPartUpload OrElse m_AmazonS3Services.WriteToMemoryStream) Then
 				m_AmazonS3Services.S3AbortUpload()
 				m_FileStream = Nothing ' S3AbortUpload disposes of this
@@ -374,7 +374,7 @@ Partial Friend Class FileIOItem
 		Dim pNTFSCompress As IntPtr = IntPtr.Zero
 		Dim Status As Boolean = False
 		Try
-			EnterLogLevel = cMELRADEX.MELRADEXEnter(ModuleName & ".SetNTFSCompression")
+			EnterLogLevel = cSPI.MELRADEXEnter(ModuleName & ".SetNTFSCompression")
 			' Only the Compressed bit matters. For FSCTL_SET_COMPRESSION, 1 requests the
 			' default compression and 0 removes it.
 			NTFSCompression = CBool(FileAttributes And FileAttributes.Compressed)
@@ -384,7 +384,7 @@ Partial Friend Class FileIOItem
 				NTFSCompress = 0
 			End If
 			'--- Marshal NTFSCompress
-			pNTFSCompress = g_cBaseW.MELRADEX_MemoryAllocate(Marshal.SizeOf(NTFSCompress))
+			pNTFSCompress = g_cBaseW.SPI_MemoryAllocate(Marshal.SizeOf(NTFSCompress))
 			Marshal.WriteInt32(pNTFSCompress, NTFSCompress)
 			' m_FileHandle must be open. A failure is returned as False with m_LastError set,
 			' not thrown.
@@ -400,20 +400,20 @@ Partial Friend Class FileIOItem
 			) = False Then
 				'--- Log the error.
 				m_LastError = Marshal.GetLastWin32Error
-				If cMELRADEX.cMELRADEXLog.LogIsActive Then _
-					cMELRADEX.cMELRADEXLog.InsertMsg($"MELRADEXFileIO::SetNTFSCompression DeviceIoControl FSCTL_SET_COMPRESSION error={m_LastError} {MELRADEXBaseW.DecodeAPIError(m_LastError)}")
+				If cSPI.cMELRADEXLog.LogIsActive Then _
+					cSPI.cMELRADEXLog.InsertMsg($"MELRADEXFileIO::SetNTFSCompression DeviceIoControl FSCTL_SET_COMPRESSION error={m_LastError} {MELRADEXBaseW.DecodeAPIError(m_LastError)}")
 			Else 'IOControl succeeded
 				Status = True
 			End If
 		Catch ex As Exception
 			If Not disposedValue Then
-				MELRADEX_AssertErrAttach(ex)
+				SPI_AssertErrAttach(ex)
 				Throw
 			End If
 		Finally
 			' The unmanaged buffer is freed on every path, including exceptions.
-			If pNTFSCompress <> IntPtr.Zero Then g_cBaseW.MELRADEX_MemoryFree(pNTFSCompress)
-			cMELRADEX.MELRADEXExit(EnterLogLevel)
+			If pNTFSCompress <> IntPtr.Zero Then g_cBaseW.SPI_MemoryFree(pNTFSCompress)
+			cSPI.MELRADEXExit(EnterLogLevel)
 		End Try
 		Return Status
 	End Function
@@ -438,7 +438,7 @@ Partial Friend Class FileIOItem
 		MovedToBackupFolder = False
 		FileFRN = New FRN With {.FRN1 = 0, .FRN2 = 0}
 		Try
-			EnterLogLevel = cMELRADEX.MELRADEXEnter(ModuleName & ".RenameFile")
+			EnterLogLevel = cSPI.MELRADEXEnter(ModuleName & ".RenameFile")
 			m_LastError = WinAPIs.APIErrors.ERROR_SUCCESS
 
 			Dim ReplaceCreation As System.Runtime.InteropServices.ComTypes.FILETIME = New System.Runtime.InteropServices.ComTypes.FILETIME
@@ -460,19 +460,19 @@ Partial Friend Class FileIOItem
 					'--- If the file no longer exists, then we need to skip
 					PreserveDates = False
 					Dim ReturnValue As Integer = Marshal.GetLastWin32Error
-					If cMELRADEX.cMELRADEXLog.LogIsActive Then _
-					cMELRADEX.cMELRADEXLog.InsertMsg($"CreateFile failed trying to re-open old file name to time-stamp. Error={ReturnValue} {MELRADEXBaseW.DecodeAPIError(ReturnValue)}")
+					If cSPI.cMELRADEXLog.LogIsActive Then _
+					cSPI.cMELRADEXLog.InsertMsg($"CreateFile failed trying to re-open old file name to time-stamp. Error={ReturnValue} {MELRADEXBaseW.DecodeAPIError(ReturnValue)}")
 				ElseIf WinAPIs.GetFileTime(SaveHandle, ReplaceCreation, ReplaceLastWrite, ReplaceLastAccess) Then
-					If cMELRADEX.cMELRADEXLog.LogIsActive Then _
-					cMELRADEX.cMELRADEXLog.InsertMsg($"GetFileTime successful on old file name.")
+					If cSPI.cMELRADEXLog.LogIsActive Then _
+					cSPI.cMELRADEXLog.InsertMsg($"GetFileTime successful on old file name.")
 					SaveHandle.Close()
 					SaveHandle = Nothing
 				Else
 					'--- Couldn't get the time, don't update the time.
 					PreserveDates = False
 					Dim ReturnValue As Integer = Marshal.GetLastWin32Error
-					If cMELRADEX.cMELRADEXLog.LogIsActive Then _
-					cMELRADEX.cMELRADEXLog.InsertMsg($"GetFileTime failed. Error=0x{ReturnValue:x} {MELRADEXBaseW.DecodeAPIError(ReturnValue)}")
+					If cSPI.cMELRADEXLog.LogIsActive Then _
+					cSPI.cMELRADEXLog.InsertMsg($"GetFileTime failed. Error=0x{ReturnValue:x} {MELRADEXBaseW.DecodeAPIError(ReturnValue)}")
 				End If ' if get cr\l\a times successful
 			End If 'preserving dates
 
@@ -487,8 +487,8 @@ Partial Friend Class FileIOItem
 					'--- Don't try to backup and restore the same file.
 					If BackupFolderPath IsNot Nothing Then
 						If MoveToBackupFolder(BackupFolderPath, BkupCreateDate) = False Then
-							If cMELRADEX.cMELRADEXLog.LogIsActive Then _
-							cMELRADEX.cMELRADEXLog.InsertMsg("Unable to save the original file to the backup folder. ")
+							If cSPI.cMELRADEXLog.LogIsActive Then _
+							cSPI.cMELRADEXLog.InsertMsg("Unable to save the original file to the backup folder. ")
 						Else
 							'--- Successfully created a backup copy of original file in \MELRADEX_ArchAttrib\
 							MovedToBackupFolder = True
@@ -527,14 +527,14 @@ Partial Friend Class FileIOItem
 			' each failure. Status stays False if all three fail.
 			Dim TryCount As Integer = 0
 			Do
-				If cMELRADEX.cMELRADEXLog.LogIsActive Then _
-				cMELRADEX.cMELRADEXLog.InsertMsg($"Renaming file from '{ExistingFileName.InternalPath(False)}' to '{NewFileName.InternalPath(False)}'. ")
+				If cSPI.cMELRADEXLog.LogIsActive Then _
+				cSPI.cMELRADEXLog.InsertMsg($"Renaming file from '{ExistingFileName.InternalPath(False)}' to '{NewFileName.InternalPath(False)}'. ")
 				'--- Move the tempfilename to the original name
 				If WinAPIs.MoveFile(ExistingFileName.InternalPath(False), NewFileName.InternalPath(False)) = 0 Then
 					'--- There was an error on rename of tempfilename to the the original name.
 					m_LastError = Marshal.GetLastWin32Error
-					If cMELRADEX.cMELRADEXLog.LogIsActive Then _
-					cMELRADEX.cMELRADEXLog.InsertMsg($"Rename error={m_LastError} {MELRADEXBaseW.DecodeAPIError(m_LastError)}")
+					If cSPI.cMELRADEXLog.LogIsActive Then _
+					cSPI.cMELRADEXLog.InsertMsg($"Rename error={m_LastError} {MELRADEXBaseW.DecodeAPIError(m_LastError)}")
 					Thread.Sleep(1000)
 				Else 'Rename succeeded.
 					Status = True
@@ -554,22 +554,22 @@ Partial Friend Class FileIOItem
 						If SaveHandle.IsInvalid Then
 							'--- Problem with open of the new file. This is bad.
 							Dim ReturnValue As Integer = Marshal.GetLastWin32Error
-							If cMELRADEX.cMELRADEXLog.LogIsActive Then _
-							cMELRADEX.cMELRADEXLog.InsertMsg($"CreateFile failed trying to re-open new file name to time-stamp. Error={ReturnValue} {MELRADEXBaseW.DecodeAPIError(ReturnValue)}")
+							If cSPI.cMELRADEXLog.LogIsActive Then _
+							cSPI.cMELRADEXLog.InsertMsg($"CreateFile failed trying to re-open new file name to time-stamp. Error={ReturnValue} {MELRADEXBaseW.DecodeAPIError(ReturnValue)}")
 						Else
 							'--- CreateFile succeeded. Now set the new file times.
 							If WinAPIs.SetFileTime(SaveHandle, ReplaceCreation, ReplaceLastWrite, ReplaceLastAccess) Then
-								If cMELRADEX.cMELRADEXLog.LogIsActive Then _
-								cMELRADEX.cMELRADEXLog.InsertMsg($"SetFileTime successful on new file name.")
+								If cSPI.cMELRADEXLog.LogIsActive Then _
+								cSPI.cMELRADEXLog.InsertMsg($"SetFileTime successful on new file name.")
 							Else 'SetFileTime failed
 								Dim ReturnValue As Integer = Marshal.GetLastWin32Error
-								If cMELRADEX.cMELRADEXLog.LogIsActive Then _
-								cMELRADEX.cMELRADEXLog.InsertMsg($"SetFileTime failed. Error=0x{ReturnValue:x} {MELRADEXBaseW.DecodeAPIError(ReturnValue)}")
+								If cSPI.cMELRADEXLog.LogIsActive Then _
+								cSPI.cMELRADEXLog.InsertMsg($"SetFileTime failed. Error=0x{ReturnValue:x} {MELRADEXBaseW.DecodeAPIError(ReturnValue)}")
 							End If 'setting file times
 
 							' FRN1 combines nFileIndexHigh and nFileIndexLow into one value.
 							' FRN2 is always zero here.
-							If cMELRADEX.IsMFT Then
+							If cSPI.IsMFT Then
 								'--- IMPORTANT NOTE: after each close of a file handle, the FRN may be updated
 								'    In particular, CloseHandle() will flush attribute changes to the disk, which
 								'    will cause a file record to move.
@@ -595,7 +595,7 @@ Partial Friend Class FileIOItem
 						'    will cause a file record to move.
 						'    Therefore, after all handle operations, we must open the file one last time and 
 						'    get the FRN here
-						If cMELRADEX.IsMFT Then
+						If cSPI.IsMFT Then
 							Dim hNewFileName As Microsoft.Win32.SafeHandles.SafeFileHandle = WinAPIs.CreateFile(
 						 NewFileName.InternalPath(False),
 						 SPIENums.AccessFlags.FILE_WRITE_ATTRIBUTES,
@@ -629,8 +629,8 @@ Done:
 		Catch ex As RequestFailedException
 			' After Dispose, exceptions are swallowed and Status is returned as it stands.
 			If Not disposedValue Then
-				MELRADEX_AssertErrAttach(ex)
-				Dim NewExcept As MELRADEXException = cMELRADEX.MELRADEXErr_LastException
+				SPI_AssertErrAttach(ex)
+				Dim NewExcept As MELRADEXException = cSPI.MELRADEXErr_LastException
 				If AddAzureStorageExceptionData(ex, NewExcept) Then
 					Throw NewExcept
 				Else
@@ -639,11 +639,11 @@ Done:
 			End If
 		Catch ex As Exception
 			If Not disposedValue Then
-				MELRADEX_AssertErrAttach(ex)
+				SPI_AssertErrAttach(ex)
 				Throw
 			End If
 		Finally
-			cMELRADEX.MELRADEXExit(EnterLogLevel)
+			cSPI.MELRADEXExit(EnterLogLevel)
 		End Try
 		Return Status
 	End Function

@@ -7,7 +7,7 @@ Imports System.Runtime.InteropServices
 Imports System.Security.Cryptography
 Imports System.Security.AccessControl
 Imports Microsoft.Win32.SafeHandles
-Imports MELRADEXStdBaseWLib
+Imports SPIStdBaseWLib
 Imports System.Data.SqlClient
 Imports Rebex.Net
 Imports Rebex.Common
@@ -37,11 +37,11 @@ Partial Friend Class FileIOItem
 		Try
 
 			If Not String.IsNullOrEmpty(TraceLogId) Then
-				cMELRADEX.LogTaskId = TraceLogId
+				cSPI.LogTaskId = TraceLogId
 			End If
 
 			'initialize
-			lerrnbr = cMELRADEX.MELRADEXEnter(ModuleName & ".Write")
+			lerrnbr = cSPI.MELRADEXEnter(ModuleName & ".Write")
 
 			'Reset the error state
 			m_LastError = 0
@@ -53,8 +53,8 @@ Partial Friend Class FileIOItem
 			'make copies of the buffer and NumberBytesToWrite as we may need to change these values
 			If Buffer Is Nothing Then Buffer = New Byte() {}
 
-			If cMELRADEX.cMELRADEXLog.LogIsActive Then
-				cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Write called for FileIOItem.FileIOGuid={0}, IsDisposed={1}" & Environment.NewLine &
+			If cSPI.cMELRADEXLog.LogIsActive Then
+				cSPI.cMELRADEXLog.InsertMsg(String.Format("Write called for FileIOItem.FileIOGuid={0}, IsDisposed={1}" & Environment.NewLine &
 																						 "NumBytesToWrite={2:n0}, BlockType={3}, SequenceNumber={4:n0}, HeaderBytesInBuffer={5:n0}, Buffer.Length={6:n0}", FileIOGuid, IsDisposed, NumBytesToWrite, BlockType, SequenceNumber, HeaderBytesInBuffer, Buffer.Length) & Environment.NewLine & "Path=" & m_FilePathInfo.FullPath, True, True)
 				Dim DebugMsg = "FileHandle "
 				If FileHandle Is Nothing Then
@@ -62,7 +62,7 @@ Partial Friend Class FileIOItem
 				Else
 					DebugMsg &= $"IsClosed={FileHandle.IsClosed}, IsInvalid={FileHandle.IsInvalid}"
 				End If
-				cMELRADEX.cMELRADEXLog.InsertMsg(DebugMsg, True, True)
+				cSPI.cMELRADEXLog.InsertMsg(DebugMsg, True, True)
 			End If
 
 			'For now, sequence numbers must be consecutive...
@@ -70,10 +70,10 @@ Partial Friend Class FileIOItem
 				' A block out of sequence is rejected before anything is written and the counter
 				' is not advanced, so the caller can resend the expected block number.
 				Dim errmsg = $"Buffer presented out of sequence. Passed={SequenceNumber:n0}, Last={m_lastWriteBlockSequenceNumber:n0}"
-				If cMELRADEX.cMELRADEXLog.LogIsActive Then
-					cMELRADEX.cMELRADEXLog.InsertMsg(errmsg, True, True)
+				If cSPI.cMELRADEXLog.LogIsActive Then
+					cSPI.cMELRADEXLog.InsertMsg(errmsg, True, True)
 				End If
-				m_LastException = New MELRADEXException(cMELRADEX, , , errmsg, MELRADEXBase.EventSeverity.StdErr, MELRADEXBase.EventCategory.sysAppError)
+				m_LastException = New MELRADEXException(cSPI, , , errmsg, MELRADEXBase.EventSeverity.StdErr, MELRADEXBase.EventCategory.sysAppError)
 				Exit Function
 			End If
 
@@ -96,8 +96,8 @@ Partial Friend Class FileIOItem
 				If m_CompressClass Is Nothing Then
 					m_CompressClass = New MELRADEXCompress
 					m_CompressClass.Initialize(Ionic.Zlib.CompressionMode.Decompress)
-					If cMELRADEX.cMELRADEXLog.LogIsActive Then
-            cMELRADEX.cMELRADEXLog.InsertMsg("Allocating new MELRADEXCompress class", True, True)
+					If cSPI.cMELRADEXLog.LogIsActive Then
+            cSPI.cMELRADEXLog.InsertMsg("Allocating new MELRADEXCompress class", True, True)
           End If
 				End If
 
@@ -140,7 +140,7 @@ Partial Friend Class FileIOItem
 					If lException IsNot Nothing Then
 						Throw lException
 					End If
-					cMELRADEX.cMELRADEXLog.InsertMsg($"FinishInflate={FinishInflate}, WriteBuffer={WriteBuffer}, SourceAtEOS={CompressedIsAtEOFEOS}, SourceAtSegmentEnd={CompressedIsAtSegmentEnd}", True, True)
+					cSPI.cMELRADEXLog.InsertMsg($"FinishInflate={FinishInflate}, WriteBuffer={WriteBuffer}, SourceAtEOS={CompressedIsAtEOFEOS}, SourceAtSegmentEnd={CompressedIsAtSegmentEnd}", True, True)
 
 					If WriteBuffer Then
 
@@ -224,24 +224,24 @@ Partial Friend Class FileIOItem
 
 			' After disposal the exception is not recorded and the call simply returns False.
 			If disposedValue = False Then
-				MELRADEX_AssertErrAttach(ex)
-				m_LastException = cMELRADEX.MELRADEXErr_LastException
+				SPI_AssertErrAttach(ex)
+				m_LastException = cSPI.MELRADEXErr_LastException
 
 				AddAzureStorageExceptionData(ex, m_LastException)
 			End If
 
 		Catch ex As Exception
 			If disposedValue = False Then
-				MELRADEX_AssertErrAttach(ex)
-				m_LastException = cMELRADEX.MELRADEXErr_LastException
+				SPI_AssertErrAttach(ex)
+				m_LastException = cSPI.MELRADEXErr_LastException
 			End If
 		Finally
-			If cMELRADEX.cMELRADEXLog.LogIsActive Then
+			If cSPI.cMELRADEXLog.LogIsActive Then
 				' On failure these totals still show any chunks already written in this call.
-				cMELRADEX.cMELRADEXLog.InsertMsg($"NumBytesWritten={NumBytesWritten:n0}, DataBytesWritten={DataBytesWritten:n0}", True, True)
+				cSPI.cMELRADEXLog.InsertMsg($"NumBytesWritten={NumBytesWritten:n0}, DataBytesWritten={DataBytesWritten:n0}", True, True)
 			End If
 
-			cMELRADEX.MELRADEXExit(lerrnbr)
+			cSPI.MELRADEXExit(lerrnbr)
 
 		End Try
 	End Function

@@ -6,7 +6,7 @@ Imports LandaRia
 Imports ElvaVo
 Imports System.IO
 Imports System.Runtime.InteropServices
-Imports MELRADEXLicenseLib
+Imports SPILicenseLib
 Imports ZendaTec
 Imports ZendaTec.MELRADEXFileRequest2
 Imports ZendaTec.MELRADEXPathInfo
@@ -84,8 +84,8 @@ Partial Friend Class FileIOItem
     Dim sArchiveDates As WinAPIs.MELRADEX_ArchiveDates
 
     Try
-      iEnter = cMELRADEX.MELRADEXEnter(String.Concat(ModuleName, ".WriteBlock"))
-      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("NumBytesToWrite={0:n0}, BlockType={1}, HdrBytesInBuffer={2:n0}", NumBytesToWrite, BlockType, HdrBytesInBuffer))
+      iEnter = cSPI.MELRADEXEnter(String.Concat(ModuleName, ".WriteBlock"))
+      If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("NumBytesToWrite={0:n0}, BlockType={1}, HdrBytesInBuffer={2:n0}", NumBytesToWrite, BlockType, HdrBytesInBuffer))
 
       NumBytesWritten = 0
       DataBytesWritten = 0
@@ -135,7 +135,7 @@ Partial Friend Class FileIOItem
       iMaxBufPos = NumBytesToWrite
       m_ProcessingBkupReadBuf = True
 
-      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Processing BackupRead block. Bytes remaining in stream={0:n0}", m_BytesLeftInStream))
+      If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Processing BackupRead block. Bytes remaining in stream={0:n0}", m_BytesLeftInStream))
 
       bWriteThisPass = False
       iStartBufPos = iBufPos
@@ -268,7 +268,7 @@ Partial Friend Class FileIOItem
 
                 m_FileRequest2.SecurityDescriptor.CopyTo(abyThisBuf, iBPos)
 
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Concat(String.Format("ArchiveStreamName={0}, dwStreamId={1}, dwStreamAttributes={2}, dwStreamNameSize={3:n0}, Size={4:n0}", strArchStrmName, sBkupStreamId.dwStreamId, sBkupStreamId.dwStreamAttributes, sBkupStreamId.dwStreamNameSize, sBkupStreamId.Size), System.Environment.NewLine, String.Format("    Writing Archive Security stream, Length={0:n0}", abyThisBuf.Length)))
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Concat(String.Format("ArchiveStreamName={0}, dwStreamId={1}, dwStreamAttributes={2}, dwStreamNameSize={3:n0}, Size={4:n0}", strArchStrmName, sBkupStreamId.dwStreamId, sBkupStreamId.dwStreamAttributes, sBkupStreamId.dwStreamNameSize, sBkupStreamId.Size), System.Environment.NewLine, String.Format("    Writing Archive Security stream, Length={0:n0}", abyThisBuf.Length)))
                 ' The record goes straight to m_FileStream, bypassing WriteBlockInternal.
                 ' bWriteThisPass stays False here, so the source security data in this buffer is
                 ' skipped afterwards.
@@ -404,7 +404,7 @@ Partial Friend Class FileIOItem
             End If
         End Select
 
-        If cMELRADEX.cMELRADEXLog.LogIsActive Then
+        If cSPI.cMELRADEXLog.LogIsActive Then
           Dim sb As New Text.StringBuilder(2048)
           If bWriteThisPass Then
             sb.Append(String.Concat("Writing Stream Type=", strStreamName))
@@ -417,7 +417,7 @@ Partial Friend Class FileIOItem
           sb.Append(System.Environment.NewLine)
           sb.AppendFormat("    Path={0}", m_FilePathInfo.InternalPath)
           sb.AppendFormat(", DestPath={0}", m_DestinationPathInfo.FileNameAndExt)
-          cMELRADEX.cMELRADEXLog.InsertMsg(sb.ToString)
+          cSPI.cMELRADEXLog.InsertMsg(sb.ToString)
         End If
 
         If bWriteThisPass Then
@@ -495,10 +495,10 @@ Partial Friend Class FileIOItem
               Dim abyBuffer(iStreamLen - 1) As Byte
               ' Round-tripping through unmanaged memory yields the marshalled byte layout of the
               ' structure, which is what gets written.
-              Dim ptrBuf As IntPtr = g_cBaseW.MELRADEX_MemoryAllocate(iStreamLen)
+              Dim ptrBuf As IntPtr = g_cBaseW.SPI_MemoryAllocate(iStreamLen)
               Marshal.StructureToPtr(sSimStream, ptrBuf, False)
               Marshal.Copy(ptrBuf, abyBuffer, 0, iStreamLen)
-              g_cBaseW.MELRADEX_MemoryFree(ptrBuf)
+              g_cBaseW.SPI_MemoryFree(ptrBuf)
               ptrBuf = IntPtr.Zero
               m_FileStream.Write(abyBuffer, 0, iStreamLen)
               iToSaveBeforeCRC -= iThisHdrBytesInBuffer
@@ -513,10 +513,10 @@ Partial Friend Class FileIOItem
               sSimStream.Flags = 0
               sSimStream.Type = MELRADEX_SimStreamTypes.MELRADEX_STREAM_TYPE_MELRADEX_METADATA
               Dim abyBuffer(iStreamLen - 1) As Byte
-              Dim ptrBuf As IntPtr = g_cBaseW.MELRADEX_MemoryAllocate(iStreamLen)
+              Dim ptrBuf As IntPtr = g_cBaseW.SPI_MemoryAllocate(iStreamLen)
               Marshal.StructureToPtr(sSimStream, ptrBuf, False)
               Marshal.Copy(ptrBuf, abyBuffer, 0, iStreamLen)
-              g_cBaseW.MELRADEX_MemoryFree(ptrBuf)
+              g_cBaseW.SPI_MemoryFree(ptrBuf)
               ptrBuf = IntPtr.Zero
               m_FileStream.Write(abyBuffer, 0, iStreamLen)
               iToSaveBeforeCRC -= iThisHdrBytesInBuffer
@@ -528,7 +528,7 @@ Partial Friend Class FileIOItem
 
             If m_FileStream IsNot Nothing Then
               'Flush, close, and clean up the existing FileStream.
-              If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Flushing prior stream.")
+              If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Flushing prior stream.")
               If TypeOf m_FileStream Is System.IO.FileStream Then
                 ' Flush(True) also asks the OS to flush its buffers to disk before the handle is
                 ' closed.
@@ -538,7 +538,7 @@ Partial Friend Class FileIOItem
 
               End If
 
-              If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Closing stream.")
+              If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Closing stream.")
               m_FileStream.Close()
               m_FileStream = Nothing
 
@@ -557,7 +557,7 @@ Partial Friend Class FileIOItem
             End If
             Dim strCreateFileStreamPath As String = String.Concat(m_FilePathInfo.InternalPath, strStrmName)
 
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Opening stream={0}", strCreateFileStreamPath))
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Opening stream={0}", strCreateFileStreamPath))
             ' Create the new file.
             m_FileHandle = WinAPIs.CreateFile(strCreateFileStreamPath, m_OpenDesiredAccess, m_OpenShareMode, m_ptrOpenSecurityAttributes, CreationFlags.OPEN_ALWAYS, m_OpenFlagsAndAttributes, IntPtr.Zero)
 
@@ -568,12 +568,12 @@ Partial Friend Class FileIOItem
               Exit Function
             Else
               m_LastError = APIErrors.ERROR_SUCCESS
-              If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Creating new FileStream.")
+              If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Creating new FileStream.")
 
               ' &H40000000 is FILE_FLAG_OVERLAPPED. The FileStream's isAsync argument must match
               ' how the handle was opened.
               m_FileStream = New System.IO.FileStream(m_FileHandle, FileAccess.Write, 65536, (m_OpenFlagsAndAttributes And &H40000000) <> 0)
-              cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Stream Type={0}", m_FileStream.GetType.ToString))
+              cSPI.cMELRADEXLog.InsertMsg(String.Format("Stream Type={0}", m_FileStream.GetType.ToString))
             End If
           End If
         End If ' If bWriteThisPass Then
@@ -590,12 +590,12 @@ Partial Friend Class FileIOItem
         If m_BytesInSecurityStream = 0 Then
           Array.Copy(Buffer, iStartBufPos, m_SecurityStream, 0, iMaxBufPos - iStartBufPos)
           m_BytesInSecurityStream = iMaxBufPos - iStartBufPos
-          If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Saved {0:n0} bytes of {1:n0} for m_SecurityStream", m_BytesInSecurityStream, m_SecurityStream.Length))
+          If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Saved {0:n0} bytes of {1:n0} for m_SecurityStream", m_BytesInSecurityStream, m_SecurityStream.Length))
 
         Else
           Array.Copy(Buffer, iBufPos, m_SecurityStream, m_BytesInSecurityStream, iMaxBufPos - iBufPos)
           m_BytesInSecurityStream += iMaxBufPos - iBufPos
-          If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Added {0:n0} bytes of {1:n0} to m_SecurityStream", iMaxBufPos - iBufPos, m_SecurityStream.Length))
+          If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Added {0:n0} bytes of {1:n0} to m_SecurityStream", iMaxBufPos - iBufPos, m_SecurityStream.Length))
         End If
       End If
 
@@ -617,7 +617,7 @@ Partial Friend Class FileIOItem
         ' Computing a Cyclic Redundency Check (CRC)?
         If CalculateCRC Then
           If Not m_IsEFSFileFormat Then
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Skipping {0:n0} bytes in stream", iMaxBufPos - iBufPos))
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Skipping {0:n0} bytes in stream", iMaxBufPos - iBufPos))
 
             If (BlockType And sectDescFlags.SECT_DESC_LAST_DATA) <> 0 Then
               m_clsHash.CalculateFinalBlock(Buffer, iBufPos, iMaxBufPos - iBufPos)
@@ -641,8 +641,8 @@ Partial Friend Class FileIOItem
       ' block still logs and exits the trace.
       If Me.disposedValue Then Exit Try
 
-      MELRADEX_AssertErrAttach(rfx)
-      m_LastException = cMELRADEX.MELRADEXErr_LastException
+      SPI_AssertErrAttach(rfx)
+      m_LastException = cSPI.MELRADEXErr_LastException
 
       ' If Azure details could be attached, the wrapped exception is thrown. Otherwise the
       ' original is rethrown with its stack intact.
@@ -657,14 +657,14 @@ Partial Friend Class FileIOItem
     Catch excbase As Exception
       If Me.disposedValue Then Exit Try
 
-      MELRADEX_AssertErrAttach(excbase)
+      SPI_AssertErrAttach(excbase)
       ' We had a exception.  Return it to the caller and let FileIOHandler finish it.
-      m_LastException = cMELRADEX.MELRADEXErr_LastException
+      m_LastException = cSPI.MELRADEXErr_LastException
       Throw
     Finally
 
-      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("NumBytesWritten={0:n0}, DataBytesWritten={1:n0}", NumBytesWritten, DataBytesWritten))
-      cMELRADEX.MELRADEXExit(iEnter)
+      If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("NumBytesWritten={0:n0}, DataBytesWritten={1:n0}", NumBytesWritten, DataBytesWritten))
+      cSPI.MELRADEXExit(iEnter)
     End Try
   End Function
 
@@ -680,15 +680,15 @@ Partial Friend Class FileIOItem
 
     Dim iBytesRead As Integer
     ' The log line limit is saved here and restored in Finally, even when the read fails.
-    Dim ePriorQueueMax As Integer = cMELRADEX.cMELRADEXLog.BufferedLinesMax
+    Dim ePriorQueueMax As Integer = cSPI.cMELRADEXLog.BufferedLinesMax
 
     Try
 
       ' Turn off buffering of data.
-      cMELRADEX.cMELRADEXLog.BufferedLinesMax = RalveTec.ServiceBus.DefaultBufferedLinesMax
+      cSPI.cMELRADEXLog.BufferedLinesMax = RalveTec.ServiceBus.DefaultBufferedLinesMax
 
       ' For tracing.
-      iEnter = cMELRADEX.MELRADEXEnter(String.Concat(ModuleName, ".ReReadForCRC"), MELRADEXBase.EnterExitTraceLevels.Normal)
+      iEnter = cSPI.MELRADEXEnter(String.Concat(ModuleName, ".ReReadForCRC"), MELRADEXBase.EnterExitTraceLevels.Normal)
 
       ' Allocate the buffer
       Dim byBuffer() As Byte
@@ -745,9 +745,9 @@ Partial Friend Class FileIOItem
       ' FileIOItem is being shut down.  We had a I/O abort.  Ignore the exception stuff.
       If Me.disposedValue Then Exit Try
 
-      MELRADEX_AssertErrAttach(azx, "", "")
+      SPI_AssertErrAttach(azx, "", "")
       ' We had a exception.  Return it to the caller and let FileIOHandler finish the restart data info.
-      Dim exLast As MELRADEXException = cMELRADEX.MELRADEXErr_LastException
+      Dim exLast As MELRADEXException = cSPI.MELRADEXErr_LastException
 
       If AddAzureStorageExceptionData(azx, exLast) Then
         ' We had a exception.  Return it to the caller and let FileIOHandler finish it.
@@ -757,14 +757,14 @@ Partial Friend Class FileIOItem
         Throw
       End If
     Catch ex As Exception
-      MELRADEX_AssertErrAttach(ex, "", "")
+      SPI_AssertErrAttach(ex, "", "")
       ' We had a exception.  Return it to the caller and let FileIOHandler finish the restart data info.
       Throw
     Finally
 
-      cMELRADEX.MELRADEXExit(iEnter)
+      cSPI.MELRADEXExit(iEnter)
       ' The saved log limit is restored after the exit trace, on every path.
-      cMELRADEX.cMELRADEXLog.BufferedLinesMax = ePriorQueueMax
+      cSPI.cMELRADEXLog.BufferedLinesMax = ePriorQueueMax
 
     End Try
 

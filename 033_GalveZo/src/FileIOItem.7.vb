@@ -3,13 +3,13 @@ Imports AltaNix.MELRADEXServices
 Imports ZendaTec.MELRADEXFileUtility
 Imports ZendaTec.CompressedFileAttributeSize64
 Imports LandaRia.MELRADEXBase
-Imports MELRADEXStdBaseWLib.MELRADEXBaseW
+Imports SPIStdBaseWLib.SPIBaseW
 Imports ZendaTec
 Imports MELRADEXAzureToolsLib
 Imports MELRADEXFileManagerLib
 Imports MELRADEXJobEnums
-Imports MELRADEXLicenseLib.MELRADEXCrypto.Hash
-Imports JalviLia.MELRADEXThrottle.MELRADEXThrottleRequest
+Imports SPILicenseLib.MELRADEXCrypto.Hash
+Imports JalviLia.SPIThrottle.MELRADEXThrottleRequest
 Imports RalveTec
 Imports System.Net.Security
 Imports Microsoft.Win32.SafeHandles
@@ -43,14 +43,14 @@ Partial Friend Class FileIOItem : Implements IDisposable
 
 		Try
 			If Not String.IsNullOrEmpty(TraceLogId) Then
-				cMELRADEX.LogTaskId = TraceLogId
+				cSPI.LogTaskId = TraceLogId
 			End If
 
 			' Save the caller's log buffer limit before switching to the service default. The
 			' Finally block puts it back even when an exception escapes.
-			saveBufferedLinesMax = cMELRADEX.cMELRADEXLog.BufferedLinesMax
-			cMELRADEX.cMELRADEXLog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
-			enterstatus = cMELRADEX.MELRADEXEnter(ModuleName & ".FileUtility")
+			saveBufferedLinesMax = cSPI.cMELRADEXLog.BufferedLinesMax
+			cSPI.cMELRADEXLog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
+			enterstatus = cSPI.MELRADEXEnter(ModuleName & ".FileUtility")
 			' Clear the error state so that a code left by an earlier call on this item is not
 			' reported for this request.
 			m_LastError = CType(0, APIErrors)
@@ -81,7 +81,7 @@ Partial Friend Class FileIOItem : Implements IDisposable
 								If Len(ActnPath.BackupFolder) > 0 Then
 									' The trailing backslash is stripped from BackupFolder so that
 									' Request.Subfolder is appended directly.
-									ArchFolder = New MELRADEXPathInfo(cMELRADEX.MELRADEX_NoBackslashAtEnd(ActnPath.BackupFolder, "") & Request.Subfolder, False, False, 0, False, 0, "")
+									ArchFolder = New MELRADEXPathInfo(cSPI.MELRADEX_NoBackslashAtEnd(ActnPath.BackupFolder, "") & Request.Subfolder, False, False, 0, False, 0, "")
 								End If
 							End If
 
@@ -141,15 +141,15 @@ Partial Friend Class FileIOItem : Implements IDisposable
 			' Once the item is disposed, the exception is not logged and no error code is set
 			' here.
 			If Not disposedValue Then
-				MELRADEX_AssertErrAttach(ex, "", "")
-				LastMELRADEXException = New MELRADEXException(cMELRADEX, ex, 0, "", EventSeverity.Fatal, EventCategory.File, "")
+				SPI_AssertErrAttach(ex, "", "")
+				LastMELRADEXException = New MELRADEXException(cSPI, ex, 0, "", EventSeverity.Fatal, EventCategory.File, "")
 				AddAzureStorageExceptionData(ex, LastMELRADEXException)
 				m_LastError = CType(996, APIErrors)
 			End If
 		Catch ex As Exception
 			If Not disposedValue Then
-				MELRADEX_AssertErrAttach(ex, "", "")
-				LastMELRADEXException = New MELRADEXException(cMELRADEX, ex, 0, "", EventSeverity.Fatal, EventCategory.File, "")
+				SPI_AssertErrAttach(ex, "", "")
+				LastMELRADEXException = New MELRADEXException(cSPI, ex, 0, "", EventSeverity.Fatal, EventCategory.File, "")
 			End If
 			' Unlike the Azure handler above, this sets the error code even after disposal.
 			m_LastError = CType(996, APIErrors)
@@ -157,9 +157,9 @@ Partial Friend Class FileIOItem : Implements IDisposable
 			' An error code set by a case (such as the re-read below) wins over m_LastError.
 			' m_LastError only fills a code that is still zero.
 			If RequestInfo.ErrorCode = 0 Then RequestInfo.ErrorCode = m_LastError
-			If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Exiting with ErrorCode={0} {1}, FileUtility={2}", RequestInfo.ErrorCode, MELRADEXBase.DecodeAPIError(RequestInfo.ErrorCode), flag), True, True)
-			cMELRADEX.MELRADEXExit(enterstatus)
-			cMELRADEX.cMELRADEXLog.BufferedLinesMax = saveBufferedLinesMax
+			If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Exiting with ErrorCode={0} {1}, FileUtility={2}", RequestInfo.ErrorCode, MELRADEXBase.DecodeAPIError(RequestInfo.ErrorCode), flag), True, True)
+			cSPI.MELRADEXExit(enterstatus)
+			cSPI.cMELRADEXLog.BufferedLinesMax = saveBufferedLinesMax
 		End Try
 
 		Return flag
@@ -178,7 +178,7 @@ Partial Friend Class FileIOItem : Implements IDisposable
 		Dim enterStatus As Integer
 
 		Try
-			enterStatus = cMELRADEX.MELRADEXEnter(ModuleName & ".SetFileTime")
+			enterStatus = cSPI.MELRADEXEnter(ModuleName & ".SetFileTime")
 
 			If (RequestInfo.Flags And MELRADEXFileUtility_Set_Create) = MELRADEXFileUtility_Set_Create Then
 				CreateTime = New ComTypes.FILETIME
@@ -209,7 +209,7 @@ Partial Friend Class FileIOItem : Implements IDisposable
 			If Not WinAPIs.SetFileTime(FileHandle, CreateTime, LastAccTime, LastWrtTime) Then
 				' Read the Win32 error immediately, before any logging call can overwrite it.
 				m_LastError = CType(Marshal.GetLastWin32Error(), APIErrors)
-				If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("SetFileTime error={0} {1}", m_LastError, MELRADEXBaseW.DecodeAPIError(m_LastError)))
+				If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("SetFileTime error={0} {1}", m_LastError, SPIBaseW.DecodeAPIError(m_LastError)))
 				' Exit Try leaves Ret False. The Finally block still releases the handle and exits
 				' the trace scope.
 				Exit Try
@@ -219,8 +219,8 @@ Partial Friend Class FileIOItem : Implements IDisposable
 
 		Catch ex As Azure.RequestFailedException
 			If Not disposedValue Then
-				MELRADEX_AssertErrAttach(ex)
-				Dim melradexEx As MELRADEXException = cMELRADEX.MELRADEXErr_LastException
+				SPI_AssertErrAttach(ex)
+				Dim melradexEx As MELRADEXException = cSPI.MELRADEXErr_LastException
 				If AddAzureStorageExceptionData(ex, melradexEx) Then
 					' The exception is rethrown so that ExecuteFileUtility records it. After
 					' disposal it is swallowed and False is returned.
@@ -231,7 +231,7 @@ Partial Friend Class FileIOItem : Implements IDisposable
 			End If
 		Catch ex As Exception
 			If Not disposedValue Then
-				MELRADEX_AssertErrAttach(ex)
+				SPI_AssertErrAttach(ex)
 				Throw													'Error while setting file time, return error as is
 			End If
 		Finally
@@ -239,7 +239,7 @@ Partial Friend Class FileIOItem : Implements IDisposable
 			' the item's own close.
 			If FileHandle IsNot Nothing AndAlso m_IsEFSFileFormat Then FileHandle.Dispose()
 			FileHandle = Nothing
-			cMELRADEX.MELRADEXExit(enterStatus)
+			cSPI.MELRADEXExit(enterStatus)
 		End Try
 		Return Ret
 	End Function

@@ -32,7 +32,7 @@ Partial Friend Class FileIOItem
     Dim bRC As Boolean
     Dim lVal As Integer = 0
     Dim bSetCompression As Boolean = False
-    Dim SaveMaxLines As Integer = MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.BufferedLinesMax
+    Dim SaveMaxLines As Integer = SPICommonSource.cSPI.cMELRADEXLog.BufferedLinesMax
 
     Dim BooleanStatus As Boolean
     Dim bNameCollision As Boolean
@@ -42,9 +42,9 @@ Partial Friend Class FileIOItem
     bRC = False
     Try
       ' The log buffer limit is switched for this call and restored in Finally.
-      MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.BufferedLinesMax = RalveTec.ServiceBus.DefaultBufferedLinesMax
-      lVal = MELRADEXCommonSource.cMELRADEX.MELRADEXEnter(ModuleName & ".CloseSuccess")
-      If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(RequestInfo.ToString & Environment.NewLine & ActnPath.ToString, True, True)
+      SPICommonSource.cSPI.cMELRADEXLog.BufferedLinesMax = RalveTec.ServiceBus.DefaultBufferedLinesMax
+      lVal = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & ".CloseSuccess")
+      If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(RequestInfo.ToString & Environment.NewLine & ActnPath.ToString, True, True)
       ' True when the open had no GENERIC_WRITE. That case only clears the source's archive bit
       ' and preserves access time: no rename, security or destination attributes.
       BooleanStatus = (m_OpenDesiredAccess And ElvaVo.MELRADEXEnums.AccessFlags.GENERIC_WRITE) = 0
@@ -120,11 +120,11 @@ CheckTimeSet:
           ctTime.dwHighDateTime = -1
           ctTime.dwLowDateTime = -1
           If ElvaVo.WinAPIs.SetFileTime(m_FileHandle, New ComTypes.FILETIME, ctTime, New ComTypes.FILETIME) Then
-            If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg("SetFileTime success on source file to preserve Last Access Time", True, True)
+            If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("SetFileTime success on source file to preserve Last Access Time", True, True)
           Else
-            If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then
+            If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
               Dim ErrorNumber As Integer = Marshal.GetLastWin32Error
-              MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg($"SetFileTime failed to preserve Last Access Time. Error=0x{ErrorNumber:x} {MELRADEXStdBaseWLib.MELRADEXBaseW.DecodeAPIError(ErrorNumber)}", True, True)
+              SPICommonSource.cSPI.cMELRADEXLog.InsertMsg($"SetFileTime failed to preserve Last Access Time. Error=0x{ErrorNumber:x} {MELRADEXStdBaseWLib.MELRADEXBaseW.DecodeAPIError(ErrorNumber)}", True, True)
             End If
           End If
         End If
@@ -157,9 +157,9 @@ CheckTimeSet:
             If Not ElvaVo.WinAPIs.SetFileAttributes(m_FilePathInfo.InternalPath(False), m_FileRequest2.CurIOAttributes And Not IO.FileAttributes.Archive) Then
               m_LastError = Marshal.GetLastWin32Error()
               RequestInfo.EventCategory = LandaRia.MELRADEXBase.EventCategory.SetFileAttributes
-              If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("SetFileAttributes failed. Error={0} {1}", m_LastError, MELRADEXStdBaseWLib.MELRADEXBaseW.DecodeAPIError(m_LastError)), True, True)
+              If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("SetFileAttributes failed. Error={0} {1}", m_LastError, SPIStdBaseWLib.SPIBaseW.DecodeAPIError(m_LastError)), True, True)
             Else
-              If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg("SetFileAttributes cleared Archive attribute on source", True, True)
+              If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("SetFileAttributes cleared Archive attribute on source", True, True)
             End If
           End If
           ' This is the fallback when the handle lacked FILE_WRITE_ATTRIBUTES. Times are reset by
@@ -182,7 +182,7 @@ CheckTimeSet:
         ' bit and keep all its others.
         If ((m_FileRequest2.Flags And ZendaTec.MELRADEXFileRequest2.MELRADEX_File_Request_Flags2.MELRADEX_SETDESTROOTCOMPRESSED) <> 0) AndAlso
            (m_FilePathInfo.Directory <> "\") Then
-          DirAttributes = CType(ElvaVo.WinAPIs.GetFileAttributes(MELRADEXCommonSource.cMELRADEX.MELRADEX_GetDirFromPath(m_FilePathInfo.InternalPath(False))), IO.FileAttributes)
+          DirAttributes = CType(ElvaVo.WinAPIs.GetFileAttributes(SPICommonSource.cSPI.MELRADEX_GetDirFromPath(m_FilePathInfo.InternalPath(False))), IO.FileAttributes)
           m_FileRequest2.NewIOAttributes = (m_FileRequest2.NewIOAttributes And Not IO.FileAttributes.NotContentIndexed) Or (DirAttributes And IO.FileAttributes.NotContentIndexed)
         End If
 
@@ -194,7 +194,7 @@ CheckTimeSet:
           ' Always_Replace is dropped once more than 5000 HighResTimer units have passed since
           ' open, while Overwrite_Always stays. Without a destination lock, this makes the
           ' destination check at 199 run.
-          If MELRADEXStdBaseWLib.MELRADEXBaseW.HighResTimer() - m_TimeOfOpen > 5000.0R Then m_FileRequest2.Flags = m_FileRequest2.Flags And Not ZendaTec.MELRADEXFileRequest2.MELRADEX_File_Request_Flags2.MELRADEX_Always_Replace
+          If SPIStdBaseWLib.SPIBaseW.HighResTimer() - m_TimeOfOpen > 5000.0R Then m_FileRequest2.Flags = m_FileRequest2.Flags And Not ZendaTec.MELRADEXFileRequest2.MELRADEX_File_Request_Flags2.MELRADEX_Always_Replace
 
           'With the lock flag, we must release BEFORE any other actions which may have a try to protect it from the errors.
           'If skip if newer is on,we will restore the destination lock created here.
@@ -202,14 +202,14 @@ CheckTimeSet:
           If (m_DestLock IsNot Nothing) AndAlso Not m_DestLock.IsInvalid Then
             m_DestLock.Close()
             m_DestLock = Nothing
-            If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg("Closed lock on file to replace", True, True)
+            If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Closed lock on file to replace", True, True)
           Else
             If (m_FileRequest2.Flags And ZendaTec.MELRADEXFileRequest2.MELRADEX_File_Request_Flags2.MELRADEX_Always_Replace) = 0 Then
               ' On MFT only a missing destination is tolerated, so the error is cleared and the
               ' replace goes on. Any other failure stops here without renaming. Outside MFT every
               ' failure stops.
               If Not VerifyFile(Nothing, m_DestinationPathInfo.InternalPath(False), 4, 500000, IO.FileAttributes.ReadOnly Or IO.FileAttributes.Hidden, 0, 0) Then
-                If MELRADEXCommonSource.cMELRADEX.IsMFT Then
+                If SPICommonSource.cSPI.IsMFT Then
                   If m_LastError <> ElvaVo.WinAPIs.APIErrors.ERROR_FILE_NOT_FOUND Then
                     If m_LastError = ElvaVo.WinAPIs.APIErrors.ERROR_INVALID_DATA Then RequestInfo.EventCategory = LandaRia.MELRADEXBase.EventCategory.VerifyFileExists
                     Exit Try
@@ -266,11 +266,11 @@ CheckTimeSet:
             Dim NewAttr As IO.FileAttributes = m_FileRequest2.CurIOAttributes And Not IO.FileAttributes.ReadOnly
             If ElvaVo.WinAPIs.SetFileAttributes(Me.m_DestinationPathInfo.InternalPath(False), NewAttr) Then
               m_FileRequest2.CurIOAttributes = NewAttr
-              If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg("SetFileAttributes successfully reset Read-Only on destination.", True, True)
+              If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("SetFileAttributes successfully reset Read-Only on destination.", True, True)
             Else
-              If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then
+              If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
                 Dim ErrorNumber As Integer = Marshal.GetLastWin32Error
-                MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg($"SetFileAttributes failed on Read-Only reset. Error=0x{ErrorNumber:x} {MELRADEXStdBaseWLib.MELRADEXBaseW.DecodeAPIError(ErrorNumber)}", True, True)
+                SPICommonSource.cSPI.cMELRADEXLog.InsertMsg($"SetFileAttributes failed on Read-Only reset. Error=0x{ErrorNumber:x} {MELRADEXStdBaseWLib.MELRADEXBaseW.DecodeAPIError(ErrorNumber)}", True, True)
               End If
             End If
           End If
@@ -337,7 +337,7 @@ CheckTimeSet:
           If (ActnPath IsNot Nothing) AndAlso bNameCollision Then ActnPath.OpenFlags = ActnPath.OpenFlags Or ZendaTec.MELRADEXFileRequest.MELRADEX_File_Request_Flags.MELRADEX_RENAMED_BACKUP_FILE
 
           ' On MFT an internal rename error zeroes the stored last write time.
-          If MELRADEXCommonSource.cMELRADEX.IsMFT AndAlso bInternalError Then ActnPath.SuperOpenParams.CurLastWriteTime = 0
+          If SPICommonSource.cSPI.IsMFT AndAlso bInternalError Then ActnPath.SuperOpenParams.CurLastWriteTime = 0
         End If
 FixFileIOAttributes:
         If (RequestInfo.Flags And ZendaTec.MELRADEXFileUtility.MELRADEXFileIOFlags.SPECIAL_FILE_NAME_EXTRACT) <> 0 Then
@@ -362,8 +362,8 @@ FixFileIOAttributes:
                                                           ActnPath.StorageType = ZendaTec.MELRADEXFileRequest.MELRADEX_File_Storage_Types.AZURE_BLOB OrElse
                                                           ActnPath.StorageType = ZendaTec.MELRADEXFileRequest.MELRADEX_File_Storage_Types.FOLDER,
                                                           m_FileRequest2.NewCreateDate, m_FileRequest2.NewEventDate) Then
-              If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive AndAlso MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then
-                MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg($"SetArchiveDates for archive failed with error={m_LastError}", True, True)
+              If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive AndAlso SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+                SPICommonSource.cSPI.cMELRADEXLog.InsertMsg($"SetArchiveDates for archive failed with error={m_LastError}", True, True)
               End If
             End If
           End If
@@ -415,7 +415,7 @@ FixFileIOAttributes:
             ' When security was already written as a stream, the descriptor is not applied a
             ' second time.
             If m_SecurityStreamWritten Then
-              If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg("The security stream has already been written. ", True, True)
+              If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("The security stream has already been written. ", True, True)
             Else
               If Not SetSecurityDescriptor(SecDescr, IsAnArchive, ActnPath.StorageType = ZendaTec.MELRADEXFileRequest.MELRADEX_File_Storage_Types.AMAZON_S3_OBJECT OrElse
                                                                      ActnPath.StorageType = ZendaTec.MELRADEXFileRequest.MELRADEX_File_Storage_Types.AZURE_BLOB OrElse
@@ -431,7 +431,7 @@ FixFileIOAttributes:
 
         'Handle archive filter security here.
         '-------------------------------------------------------------------------------------------------------------------------------
-        If (m_FileRequest2 IsNot Nothing) AndAlso MELRADEXCommonSource.cMELRADEX.IsMFT AndAlso (ActnPath IsNot Nothing) AndAlso
+        If (m_FileRequest2 IsNot Nothing) AndAlso SPICommonSource.cSPI.IsMFT AndAlso (ActnPath IsNot Nothing) AndAlso
           (Not ActnPath.IsSourcePath AndAlso ActnPath.FileName.EndsWith(".~~A")) Then
           Dim SecDescr As New ZendaTec.MELRADEXSecurityDescriptor With {
             .NetType = m_FileRequest2.NetType,
@@ -441,7 +441,7 @@ FixFileIOAttributes:
             .FilePath = m_DestinationPathInfo
           }
           If Not GetSecurityDescriptor(SecDescr, False, True) Then
-            If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg($"GetSecurityDescriptor for archive security failed with error={SecDescr.ErrorCode}", True, True)
+            If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg($"GetSecurityDescriptor for archive security failed with error={SecDescr.ErrorCode}", True, True)
           Else
             ' VB array bounds are upper indexes, so BinaryLength - 1 gives a buffer exactly
             ' BinaryLength bytes long for GetBinaryForm.
@@ -466,8 +466,8 @@ FixFileIOAttributes:
           ' they fail themselves, so this error remains the result.
           If m_FileHandle.IsInvalid Then
             m_LastError = Marshal.GetLastWin32Error()
-            If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("MELRADEXFileIO::SetFileAttributes Unable to open file to set Compression. error={0} {1}",
-                                                                                                                  m_LastError, MELRADEXStdBaseWLib.MELRADEXBaseW.DecodeAPIError(m_LastError)), True, True)
+            If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("MELRADEXFileIO::SetFileAttributes Unable to open file to set Compression. error={0} {1}",
+                                                                                                                  m_LastError, SPIStdBaseWLib.SPIBaseW.DecodeAPIError(m_LastError)), True, True)
           Else
             ' Compression is applied through a fresh handle on the destination, which is closed
             ' straight after.
@@ -494,7 +494,7 @@ FixFileIOAttributes:
           m_LastError = Marshal.GetLastWin32Error()
           RequestInfo.EventCategory = LandaRia.MELRADEXBase.EventCategory.SetFileAttributes
         Else
-          If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg("SetFileAttributes successful on destination file.", True, True)
+          If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("SetFileAttributes successful on destination file.", True, True)
         End If
       End If
 
@@ -504,8 +504,8 @@ FixFileIOAttributes:
       m_LastError = ElvaVo.WinAPIs.APIErrors.ERROR_CANCELLED
       ' After dispose, exceptions are swallowed and the call returns False with ERROR_CANCELLED.
       If Not disposedValue Then
-        MELRADEXCommonSource.MELRADEX_AssertErrAttach(Ex, "", "")
-        Dim eb As LandaRia.MELRADEXException = MELRADEXCommonSource.cMELRADEX.MELRADEXErr_LastException
+        SPICommonSource.SPI_AssertErrAttach(Ex, "", "")
+        Dim eb As LandaRia.MELRADEXException = SPICommonSource.cSPI.MELRADEXErr_LastException
         ' Throws the enriched exception when Azure request data could be attached, otherwise the
         ' original.
         If AddAzureStorageExceptionData(Ex, eb) Then Throw eb
@@ -518,7 +518,7 @@ FixFileIOAttributes:
     Catch ex As Exception
       m_LastError = ElvaVo.WinAPIs.APIErrors.ERROR_CANCELLED
       If Not disposedValue Then
-        MELRADEXCommonSource.MELRADEX_AssertErrAttach(ex, "", "")
+        SPICommonSource.SPI_AssertErrAttach(ex, "", "")
         Throw
       End If
 
@@ -528,8 +528,8 @@ FixFileIOAttributes:
       ' block is overwritten.
       RequestInfo.ErrorCode = m_LastError
       bRC = (m_LastError = 0)
-      MELRADEXCommonSource.cMELRADEX.MELRADEXExit(lVal)
-      MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.BufferedLinesMax = SaveMaxLines
+      SPICommonSource.cSPI.MELRADEXExit(lVal)
+      SPICommonSource.cSPI.cMELRADEXLog.BufferedLinesMax = SaveMaxLines
     End Try
 
 CloseDoneExit:
@@ -544,26 +544,26 @@ CloseDoneExit:
     Dim lVal As Integer
 
     Try
-      MELRADEXCommonSource.cMELRADEX.MELRADEXEnter(ModuleName & ".GetStatistics")
+      SPICommonSource.cSPI.MELRADEXEnter(ModuleName & ".GetStatistics")
 
       ' Reports counters gathered during writing. They are not reset here, so repeated calls
       ' return the same totals.
       RequestInfo.HashValue = HashValue
       RequestInfo.cbDataStream = m_DataStreamBytesWritten
       RequestInfo.cbAllStreams = m_AllStreamsBytesWritten
-      If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("HashValue={0}, DataStreamSum={1:n0}, AllStreamSum={2:n0}",
+      If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("HashValue={0}, DataStreamSum={1:n0}, AllStreamSum={2:n0}",
                                                                                                             HashValueString, m_DataStreamBytesWritten,
                                                                                                             m_AllStreamsBytesWritten), True, True)
       bRC = True
 
     Catch ex As Exception
       If Not disposedValue Then
-        MELRADEXCommonSource.MELRADEX_AssertErrAttach(ex, "", "")
+        SPICommonSource.SPI_AssertErrAttach(ex, "", "")
         Throw
       End If
 
     Finally
-      MELRADEXCommonSource.cMELRADEX.MELRADEXExit(lVal)
+      SPICommonSource.cSPI.MELRADEXExit(lVal)
 
     End Try
 

@@ -3,10 +3,10 @@ Imports Azure
 Imports Microsoft.Win32.SafeHandles
 Imports ZendaTec
 Imports LandaRia
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports SPIStdBaseWLib
 Imports ElvaVo
-Imports ElvaVo.SPIEnums
+Imports ElvaVo.MELRADEXEnums
 Imports ElvaVo.WinAPIs
 Imports System.Runtime.InteropServices
 Imports RalveTec
@@ -22,7 +22,7 @@ Partial Friend Class FileIOItem
    ''' <summary>
    ''' Shared by all instances, so CreateDirectory calls are serialized across every FileIOItem.
    ''' </summary>
-   Private Shared s_LockCreateFolder As SPIMutexTraced
+   Private Shared s_LockCreateFolder As MELRADEXMutexTraced
 
 #End Region
 
@@ -40,7 +40,7 @@ Partial Friend Class FileIOItem
 
       Try
 
-         LV_BlockTime = cSPI.SPIEnter(ModuleName + ".WaitOnIo")
+         LV_BlockTime = cSPI.MELRADEXEnter(ModuleName + ".WaitOnIo")
 
          m_LastError = 0
 
@@ -60,8 +60,8 @@ Partial Friend Class FileIOItem
                m_DataStreamBytesWritten += StreamState.BytesToProcess
             End If
             If m_FilePathInfo IsNot Nothing Then
-               If cSPI.cSPILog.LogIsActive Then
-                  cSPI.cSPILog.InsertMsg(String.Format("Write File Offset={0:n0}, Stream Offset={1:n0}, Bytes={2:n0}, m_AllStreamsBytesWritten={3:n0}",
+               If cSPI.cMELRADEXLog.LogIsActive Then
+                  cSPI.cMELRADEXLog.InsertMsg(String.Format("Write File Offset={0:n0}, Stream Offset={1:n0}, Bytes={2:n0}, m_AllStreamsBytesWritten={3:n0}",
                                          CurrentFilePosition - StreamState.BytesToProcess, CurrentStreamPosition - StreamState.BytesToProcess,
                                          StreamState.BytesToProcess, m_AllStreamsBytesWritten) & Environment.NewLine &
                                          "Path=" & m_FilePathInfo.FullPath, True)
@@ -71,9 +71,9 @@ Partial Friend Class FileIOItem
             LV_BytesTransferred = NumBytesRead
 
             If m_FilePathInfo IsNot Nothing Then
-               If cSPI.cSPILog.LogIsActive Then
+               If cSPI.cMELRADEXLog.LogIsActive Then
                   m_TotalReadBytes += NumBytesRead
-                  cSPI.cSPILog.InsertMsg(String.Format("Read  File Offset={0:n0}, Stream Offset={1:n0}, Bytes={2:n0}, m_TotalReadBytes={3:n0}",
+                  cSPI.cMELRADEXLog.InsertMsg(String.Format("Read  File Offset={0:n0}, Stream Offset={1:n0}, Bytes={2:n0}, m_TotalReadBytes={3:n0}",
                                          CurrentFilePosition - NumBytesRead, CurrentStreamPosition - NumBytesRead, NumBytesRead, m_TotalReadBytes) & Environment.NewLine &
                                          "Path=" & m_FilePathInfo.FullPath, True)
 
@@ -114,9 +114,9 @@ Partial Friend Class FileIOItem
                LV_NumBytesRead = NumBytesRead
                LV_Offset = StreamState.Offset
                If m_UseBackupRead Then
-                  Dim LV_Stream As SPIBackupStream
+                  Dim LV_Stream As MELRADEXBackupStream
 
-                  LV_Stream = DirectCast(m_FileStream, SPIBackupStream)
+                  LV_Stream = DirectCast(m_FileStream, MELRADEXBackupStream)
                   ' Skip the backup header bytes at the start of the last buffer so only file data
                   ' is hashed. For example, 4,096 bytes read at offset 0 with 20 header bytes
                   ' hashes bytes 20 to 4,095, which is 4,076 bytes.
@@ -153,7 +153,7 @@ Partial Friend Class FileIOItem
             Else
                LV_Msg = SPI_Msg(5789)
             End If
-            m_LastException = New SPIException(cSPI, True, ex, 0, LV_Msg, EventSeverity.eSPIErrorMed, EventCategory.eSPIFileIO)
+            m_LastException = New MELRADEXException(cSPI, True, ex, 0, LV_Msg, EventSeverity.eSPIErrorMed, EventCategory.eSPIFileIO)
             AddAzureStorageExceptionData(ex, m_LastException)
          End If
 
@@ -166,7 +166,7 @@ Partial Friend Class FileIOItem
             LV_Msg = SPI_Msg(5789)
          End If
 
-         m_LastException = New SPIException(cSPI, True, ex, 0, LV_Msg, EventSeverity.eSPIErrorMed, EventCategory.eSPIFileIO)
+         m_LastException = New MELRADEXException(cSPI, True, ex, 0, LV_Msg, EventSeverity.eSPIErrorMed, EventCategory.eSPIFileIO)
 
       Finally
 
@@ -176,7 +176,7 @@ Partial Friend Class FileIOItem
                EOF = True
             End If
          End If
-         cSPI.SPIExit(LV_BlockTime)
+         cSPI.MELRADEXExit(LV_BlockTime)
 
       End Try
 
@@ -198,7 +198,7 @@ Partial Friend Class FileIOItem
 
       Try
 
-         LV_BlockTime = cSPI.SPIEnter(ModuleName + ".CRCCalcToPosition")
+         LV_BlockTime = cSPI.MELRADEXEnter(ModuleName + ".CRCCalcToPosition")
 
          Dim LV_RemainingBytesToRead As Long
          Dim LV_BytesToRead As Integer
@@ -229,7 +229,7 @@ Partial Friend Class FileIOItem
          If disposedValue Then
          Else
             SPI_AssertErrAttach(ex)
-            Dim LV_cException As SPIException = cSPI.SPIErr_LastException
+            Dim LV_cException As MELRADEXException = cSPI.MELRADEXErr_LastException
             If AddAzureStorageExceptionData(ex, LV_cException) Then
                Throw LV_cException
             Else
@@ -242,7 +242,7 @@ Partial Friend Class FileIOItem
          Throw
 
       Finally
-         cSPI.SPIExit(LV_BlockTime)
+         cSPI.MELRADEXExit(LV_BlockTime)
 
       End Try
 
@@ -265,13 +265,13 @@ Partial Friend Class FileIOItem
       Dim LV_BlockTime As Integer
       Dim LV_RtVal As Boolean = False
       Dim LV_File_Attributes As System.IO.FileAttributes
-      Dim LV_OldLogBufferMax As Integer = cSPI.cSPILog.BufferedLinesMax
+      Dim LV_OldLogBufferMax As Integer = cSPI.cMELRADEXLog.BufferedLinesMax
       'Set for the whole method
       Try
          ' The previous limit is restored in Finally on every exit path.
-         cSPI.cSPILog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
+         cSPI.cMELRADEXLog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
 
-         LV_BlockTime = cSPI.SPIEnter(ModuleName + ".VerifyFile")
+         LV_BlockTime = cSPI.MELRADEXEnter(ModuleName + ".VerifyFile")
 
          If IsFtp Then
             LV_RtVal = True
@@ -291,13 +291,13 @@ Partial Friend Class FileIOItem
          If HandleToTest IsNot Nothing Then
             Dim LV_FileInfoData As BY_HANDLE_FILE_INFORMATION = Nothing
             If GetFileInformationByHandle(HandleToTest, LV_FileInfoData) Then
-               CurFileSize = SPI_IntegersToLong(LV_FileInfoData.nFileSizeHigh, LV_FileInfoData.nFileSizeLow)
+               CurFileSize = MELRADEX_IntegersToLong(LV_FileInfoData.nFileSizeHigh, LV_FileInfoData.nFileSizeLow)
                CurFileTime = LV_FileInfoData.ftLastWriteTime
                LV_File_Attributes = LV_FileInfoData.dwFileAttributes
             Else
                m_LastError = CType(Marshal.GetLastWin32Error(), APIErrors)
-               If cSPI.cSPILog.LogIsActive Then
-                  cSPI.cSPILog.InsertMsg(String.Format("Error on GetFileInformationByHandle. ErrorCode={0} {1}",
+               If cSPI.cMELRADEXLog.LogIsActive Then
+                  cSPI.cMELRADEXLog.InsertMsg(String.Format("Error on GetFileInformationByHandle. ErrorCode={0} {1}",
                                                        m_LastError, SPIBaseW.DecodeAPIError(m_LastError)), True)
                End If
                Exit Try
@@ -318,14 +318,14 @@ Partial Friend Class FileIOItem
                If LV_ZeroWriteTime Then
                   'Do nothing
                Else
-                  CurFileSize = SPI_IntegersToLong(LV_Win32Data.nFileSizeHigh, LV_Win32Data.nFileSizeLow)
+                  CurFileSize = MELRADEX_IntegersToLong(LV_Win32Data.nFileSizeHigh, LV_Win32Data.nFileSizeLow)
                End If
                CurFileTime = LV_Win32Data.ftLastWriteTime
                LV_File_Attributes = LV_Win32Data.dwFileAttributes
             Else
                m_LastError = CType(Marshal.GetLastWin32Error(), APIErrors)
-               If cSPI.cSPILog.LogIsActive Then
-                  cSPI.cSPILog.InsertMsg(String.Format("Error on GetFileAttributesEx. ErrorCode={0} {1}",
+               If cSPI.cMELRADEXLog.LogIsActive Then
+                  cSPI.cMELRADEXLog.InsertMsg(String.Format("Error on GetFileAttributesEx. ErrorCode={0} {1}",
                                                m_LastError, SPIBaseW.DecodeAPIError(m_LastError)) & Environment.NewLine &
                                                "Path=" & PathToTest, True)
                End If
@@ -367,8 +367,8 @@ Partial Friend Class FileIOItem
               (CurFileSize < m_FileRequest2.CurFileSize OrElse
               CurFileSize - m_FileRequest2.CurFileSize > ByteIncreaseAllowed OrElse
                LV_TimeDiff > LV_TimeDiffAllowed)) Then
-            If cSPI.cSPILog.LogIsActive Then
-               cSPI.cSPILog.InsertMsg(
+            If cSPI.cMELRADEXLog.LogIsActive Then
+               cSPI.cMELRADEXLog.InsertMsg(
                   String.Format("File changed. Time Difference={0:n1} secs, ExpectedDate={1:yyyy-MM-dd HH:mm:ss}, Found={2:yyyy-MM-dd HH:mm:ss}. " & Environment.NewLine &
                                 "Expected Attr={3}, Found={4}. Expected FileSize={5:n0}, Found={6:n0}",
                                 LV_TimeDiff / 10000000.0,
@@ -381,8 +381,8 @@ Partial Friend Class FileIOItem
             m_LastError = APIErrors.ERROR_INVALID_DATA
             Exit Try
          Else
-            If cSPI.cSPILog.LogIsActive Then
-               cSPI.cSPILog.InsertMsg("Verified that file is unchanged.", True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+               cSPI.cMELRADEXLog.InsertMsg("Verified that file is unchanged.", True)
             End If
          End If
 
@@ -393,7 +393,7 @@ Partial Friend Class FileIOItem
          If disposedValue Then
          Else
             SPI_AssertErrAttach(ex)
-            Dim LV_cException As SPIException = cSPI.SPIErr_LastException
+            Dim LV_cException As MELRADEXException = cSPI.MELRADEXErr_LastException
             If AddAzureStorageExceptionData(ex, LV_cException) Then
                Throw LV_cException
             Else
@@ -410,8 +410,8 @@ Partial Friend Class FileIOItem
          End If
 
       Finally
-         cSPI.SPIExit(LV_BlockTime)
-         cSPI.cSPILog.BufferedLinesMax = LV_OldLogBufferMax
+         cSPI.MELRADEXExit(LV_BlockTime)
+         cSPI.cMELRADEXLog.BufferedLinesMax = LV_OldLogBufferMax
       End Try
 
       Return LV_RtVal
@@ -421,21 +421,21 @@ Partial Friend Class FileIOItem
    ''' Only acts on write opens when the destination overlays the source or attributes are being
    ''' refreshed. In every other case it returns True without touching the disk.
    ''' </summary>
-   Private Function VerifyDestinationFolder(ByVal FileRequest As SPIFileRequest,
+   Private Function VerifyDestinationFolder(ByVal FileRequest As MELRADEXFileRequest,
                                             ByVal CopyStats As CopyStats,
                                             ByVal ParentTask As FileTask) As Boolean
 
       Dim LV_BlockTime As Integer
       Dim LV_RtVal As Boolean = False
-      Dim LV_OldLogBufferMax As Integer = cSPI.cSPILog.BufferedLinesMax
+      Dim LV_OldLogBufferMax As Integer = cSPI.cMELRADEXLog.BufferedLinesMax
       'Set for the whole method
       Try
-         cSPI.cSPILog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
+         cSPI.cMELRADEXLog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
 
-         LV_BlockTime = cSPI.SPIEnter(ModuleName + ".VerifyDestinationFolder")
+         LV_BlockTime = cSPI.MELRADEXEnter(ModuleName + ".VerifyDestinationFolder")
 
-         If cSPI.cSPILog.LogIsActive Then
-            cSPI.cSPILog.InsertMsg(FileRequest.ToString & Environment.NewLine &
+         If cSPI.cMELRADEXLog.LogIsActive Then
+            cSPI.cMELRADEXLog.InsertMsg(FileRequest.ToString & Environment.NewLine &
                                    "m_FilePathInfo: " & m_FilePathInfo.ToString, True)
          End If
 
@@ -443,31 +443,31 @@ Partial Friend Class FileIOItem
                   (m_OpenDesiredAccess And AccessFlags.SPI_GENERIC_WRITE) = 0 Then
             'Do nothing
          Else
-            Dim LV_DestParentPath As SPIPathInfo
+            Dim LV_DestParentPath As MELRADEXPathInfo
 
-            LV_DestParentPath = New SPIPathInfo(m_FilePathInfo.DriveOrShare & m_FilePathInfo.Directory.TrimEnd(New Char() {"\"c}))
+            LV_DestParentPath = New MELRADEXPathInfo(m_FilePathInfo.DriveOrShare & m_FilePathInfo.Directory.TrimEnd(New Char() {"\"c}))
 
-            If (m_FileRequest2.Flags And SPIFileRequest.SPI_File_Request_Flags.SPI_Destination_overlays_source) <> 0 OrElse
-                     (FileRequest.Flags And SPIFileRequest.SPI_File_Request_Flags.SPI_RefreshAttr) <> 0 Then
+            If (m_FileRequest2.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.SPI_Destination_overlays_source) <> 0 OrElse
+                     (FileRequest.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.SPI_RefreshAttr) <> 0 Then
                Dim LV_bCreatedPrimeFolderUnderTempFolder As Boolean
                Dim LV_bCreatedPrimeFolder As Boolean
 
                ' Unless the destination overlays the source, the prime folder must already exist.
                ' It is not created here.
-               If (m_FileRequest2.Flags And SPIFileRequest.SPI_File_Request_Flags.SPI_Destination_overlays_source) = 0 Then
-                  Dim LV_DestPrimeFolder As SPIPathInfo
+               If (m_FileRequest2.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.SPI_Destination_overlays_source) = 0 Then
+                  Dim LV_DestPrimeFolder As MELRADEXPathInfo
 
-                  LV_DestPrimeFolder = New SPIPathInfo(LV_DestParentPath.FullPath)
+                  LV_DestPrimeFolder = New MELRADEXPathInfo(LV_DestParentPath.FullPath)
 
                   ' With RefreshAttr, the prime folder is taken from the destination's drive or
                   ' share plus the Directory part of the parent path.
-                  If (FileRequest.Flags And SPIFileRequest.SPI_File_Request_Flags.SPI_RefreshAttr) <> 0 Then
+                  If (FileRequest.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.SPI_RefreshAttr) <> 0 Then
                      LV_DestPrimeFolder.FullPath = m_DestinationPathInfo.DriveOrShare &
                                               LV_DestParentPath.Directory.TrimEnd(New Char() {"\"c})
                   End If
 
-                  If cSPI.cSPILog.LogIsActive Then
-                     cSPI.cSPILog.InsertMsg(String.Format("DestPrimeFolder={0}", LV_DestPrimeFolder.InternalPath), True)
+                  If cSPI.cMELRADEXLog.LogIsActive Then
+                     cSPI.cMELRADEXLog.InsertMsg(String.Format("DestPrimeFolder={0}", LV_DestPrimeFolder.InternalPath), True)
                   End If
 
                   If Not FolderExists(LV_DestPrimeFolder) Then
@@ -495,7 +495,7 @@ Partial Friend Class FileIOItem
                   Exit Try
                Else
                   If LV_bCreatedPrimeFolderUnderTempFolder Then
-                     FileRequest.Flags = FileRequest.Flags Or SPIFileRequest.SPI_File_Request_Flags.SPICopied_Dest_Prime_Folder
+                     FileRequest.Flags = FileRequest.Flags Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.SPICopied_Dest_Prime_Folder
                   End If
                   If LV_bCreatedPrimeFolder AndAlso
                            Not m_IsFtp Then
@@ -506,16 +506,16 @@ Partial Friend Class FileIOItem
                   ' refused unless forced. A forced copy needs the destination to exist, otherwise
                   ' it fails with ERROR_FILE_NOT_FOUND.
                   If m_OpenCreationDisposition = CreationFlags.OPEN_ALWAYS AndAlso
-                           (m_FileRequest2.Flags And SPIFileRequest.SPI_File_Request_Flags.SPIPreserveCreationTime) <> 0 AndAlso
-                           (m_FileRequest2.Flags And SPIFileRequest.SPI_File_Request_Flags.SPICreateShortcut) = 0 Then
+                           (m_FileRequest2.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.SPIPreserveCreationTime) <> 0 AndAlso
+                           (m_FileRequest2.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.SPICreateShortcut) = 0 Then
                      If FileExists(m_DestinationPathInfo) Then
-                        If (m_FileRequest2.Flags And SPIFileRequest.SPI_File_Request_Flags.SPIForceCopyoverDest) = 0 Then
-                           FileRequest.Flags = FileRequest.Flags Or SPIFileRequest.SPI_File_Request_Flags.SPIDestNotCopiedOverExistingFile
+                        If (m_FileRequest2.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.SPIForceCopyoverDest) = 0 Then
+                           FileRequest.Flags = FileRequest.Flags Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.SPIDestNotCopiedOverExistingFile
                            m_LastError = APIErrors.ERROR_ALREADY_EXISTS
                            FileRequest.ErrorCode = m_LastError
                            Exit Try
                         End If
-                     ElseIf (m_FileRequest2.Flags And SPIFileRequest.SPI_File_Request_Flags.SPIForceCopyoverDest) <> 0 Then
+                     ElseIf (m_FileRequest2.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.SPIForceCopyoverDest) <> 0 Then
                         m_LastError = APIErrors.ERROR_FILE_NOT_FOUND
                         FileRequest.ErrorCode = m_LastError
                         Exit Try
@@ -532,7 +532,7 @@ Partial Friend Class FileIOItem
          If disposedValue Then
          Else
             SPI_AssertErrAttach(ex)
-            Dim LV_cException As SPIException = cSPI.SPIErr_LastException
+            Dim LV_cException As MELRADEXException = cSPI.MELRADEXErr_LastException
             If AddAzureStorageExceptionData(ex, LV_cException) Then
                Throw LV_cException
             Else
@@ -549,8 +549,8 @@ Partial Friend Class FileIOItem
          End If
 
       Finally
-         cSPI.SPIExit(LV_BlockTime)
-         cSPI.cSPILog.BufferedLinesMax = LV_OldLogBufferMax
+         cSPI.MELRADEXExit(LV_BlockTime)
+         cSPI.cMELRADEXLog.BufferedLinesMax = LV_OldLogBufferMax
 
       End Try
 
@@ -562,8 +562,8 @@ Partial Friend Class FileIOItem
    ''' TemplatePath applies only to the last segment. It returns True only if m_LastError ends as
    ''' success. Exceptions are logged and return False.
    ''' </summary>
-   Public Function MakeNestedDirs(ByVal OutputPath As SPIPathInfo,
-                                  ByVal TemplatePath As SPIPathInfo,
+   Public Function MakeNestedDirs(ByVal OutputPath As MELRADEXPathInfo,
+                                  ByVal TemplatePath As MELRADEXPathInfo,
                                   ByRef FolderCreated As Boolean,
                                   ByRef TempFolderCreated As Boolean,
                                   ByVal CopyStats As CopyStats) As Boolean
@@ -573,15 +573,15 @@ Partial Friend Class FileIOItem
       Dim LV_StartIdx As Integer = 0
       Dim LV_SegIdx As Integer = 0
       Dim LV_DirIdx As Integer = 0
-      Dim LV_NewPath As SPIPathInfo
-      Dim LV_OldLogBufferMax As Integer = cSPI.cSPILog.BufferedLinesMax
+      Dim LV_NewPath As MELRADEXPathInfo
+      Dim LV_OldLogBufferMax As Integer = cSPI.cMELRADEXLog.BufferedLinesMax
       'Set for the whole method
       FolderCreated = False
       TempFolderCreated = False
       Try
-         cSPI.cSPILog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
+         cSPI.cMELRADEXLog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
 
-         LV_BlockTime = cSPI.SPIEnter(ModuleName + ".MakeNestedDirs")
+         LV_BlockTime = cSPI.MELRADEXEnter(ModuleName + ".MakeNestedDirs")
 
          FolderCreated = False
          TempFolderCreated = False
@@ -597,7 +597,7 @@ Partial Friend Class FileIOItem
          ' Segments before this index are covered by DriveOrShare, which seeds LV_NewPath.
          LV_StartIdx = CInt(IIf(OutputPath.IsUNC, 3, 2))
 
-         LV_NewPath = New SPIPathInfo(OutputPath.DriveOrShare)
+         LV_NewPath = New MELRADEXPathInfo(OutputPath.DriveOrShare)
 
          'See if a parent folder exists
          For LV_DirIdx = OutputPath.Segments - 1 To LV_StartIdx Step -1
@@ -606,8 +606,8 @@ Partial Friend Class FileIOItem
             Next LV_SegIdx
 
             If FolderExists(LV_NewPath) Then
-               If cSPI.cSPILog.LogIsActive Then
-                  cSPI.cSPILog.InsertMsg("Right most existing folder is " & LV_NewPath.InternalPath, True)
+               If cSPI.cMELRADEXLog.LogIsActive Then
+                  cSPI.cMELRADEXLog.InsertMsg("Right most existing folder is " & LV_NewPath.InternalPath, True)
                End If
                Exit For
             Else
@@ -621,11 +621,11 @@ Partial Friend Class FileIOItem
          ' creation starts at the first segment after the drive or share.
          For LV_SegIdx = LV_DirIdx + 1 To OutputPath.Segments
             LV_NewPath.FullPath = LV_NewPath.FullPath & "\" & OutputPath.Segment(LV_SegIdx)
-            If cSPI.cSPILog.LogIsActive Then
-               cSPI.cSPILog.InsertMsg("Creating folder: " & LV_NewPath.InternalPath, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+               cSPI.cMELRADEXLog.InsertMsg("Creating folder: " & LV_NewPath.InternalPath, True)
             End If
 
-            Dim LV_TemplatePath As SPIPathInfo = Nothing
+            Dim LV_TemplatePath As MELRADEXPathInfo = Nothing
 
             If LV_SegIdx = OutputPath.Segments Then
                LV_TemplatePath = TemplatePath
@@ -657,8 +657,8 @@ Partial Friend Class FileIOItem
             LV_FoldersCreated = CopyStats.NumFolders
          End If
 
-         If cSPI.cSPILog.LogIsActive Then
-            cSPI.cSPILog.InsertMsg(String.Format("Exiting MakeNestedDirs LastError={0}, Folders Created={1}",
+         If cSPI.cMELRADEXLog.LogIsActive Then
+            cSPI.cMELRADEXLog.InsertMsg(String.Format("Exiting MakeNestedDirs LastError={0}, Folders Created={1}",
                                              m_LastError, LV_FoldersCreated), True)
          End If
 
@@ -669,7 +669,7 @@ Partial Friend Class FileIOItem
          If disposedValue Then
          Else
             SPI_AssertErrAttach(ex)
-            Dim LV_cException As SPIException = cSPI.SPIErr_LastException
+            Dim LV_cException As MELRADEXException = cSPI.MELRADEXErr_LastException
             AddAzureStorageExceptionData(ex, LV_cException)
          End If
 
@@ -679,8 +679,8 @@ Partial Friend Class FileIOItem
 
       Finally
 
-         cSPI.SPIExit(LV_BlockTime)
-         cSPI.cSPILog.BufferedLinesMax = LV_OldLogBufferMax
+         cSPI.MELRADEXExit(LV_BlockTime)
+         cSPI.cMELRADEXLog.BufferedLinesMax = LV_OldLogBufferMax
 
       End Try
 
@@ -692,8 +692,8 @@ Partial Friend Class FileIOItem
    ''' Creates one folder and copies attributes from TemplatePath when that template exists. An
    ''' existing folder counts as success. Exceptions set ERROR_CANCELLED and return False.
    ''' </summary>
-   Public Function CreateDirectory(ByVal PathName As SPIPathInfo,
-                                   Optional ByVal TemplatePath As SPIPathInfo = Nothing) As Boolean
+   Public Function CreateDirectory(ByVal PathName As MELRADEXPathInfo,
+                                   Optional ByVal TemplatePath As MELRADEXPathInfo = Nothing) As Boolean
 
       Dim LV_BlockTime As Integer
       Dim LV_EndTime As Date
@@ -703,12 +703,12 @@ Partial Friend Class FileIOItem
       Dim LV_CreateDirResult As Boolean
 
       Try
-         LV_BlockTime = cSPI.SPIEnter(ModuleName + ".CreateDirectory")
+         LV_BlockTime = cSPI.MELRADEXEnter(ModuleName + ".CreateDirectory")
 
          If TemplatePath IsNot Nothing AndAlso
                   Not String.IsNullOrEmpty(TemplatePath.InternalPath) AndAlso
                   FolderExists(TemplatePath) Then
-            Dim LV_Handle As ElvaVo.SPISafeFindHandle
+            Dim LV_Handle As ElvaVo.MELRADEXSafeFindHandle
             Dim LV_LPWin32_FindData As New WIN32_FIND_DATA
 
             LV_Handle = FindFirstFile(TemplatePath.InternalPath, LV_LPWin32_FindData)
@@ -782,7 +782,7 @@ Partial Friend Class FileIOItem
          If disposedValue Then
          Else
             SPI_AssertErrAttach(ex)
-            Dim LV_cException As SPIException = cSPI.SPIErr_LastException
+            Dim LV_cException As MELRADEXException = cSPI.MELRADEXErr_LastException
             AddAzureStorageExceptionData(ex, LV_cException)
          End If
 
@@ -793,12 +793,12 @@ Partial Friend Class FileIOItem
          m_LastError = APIErrors.ERROR_CANCELLED
 
       Finally
-         If cSPI.cSPILog.LogIsActive Then
-            cSPI.cSPILog.InsertMsg(String.Format("Error code={0}, AlreadyExists={1}, TemplateExists={2}, Path={3}",
+         If cSPI.cMELRADEXLog.LogIsActive Then
+            cSPI.cMELRADEXLog.InsertMsg(String.Format("Error code={0}, AlreadyExists={1}, TemplateExists={2}, Path={3}",
                                                  m_LastError, LV_AlreadyExists, LV_TemplateExists,
                                                  PathName.InternalPath), True)
          End If
-         cSPI.SPIExit(LV_BlockTime)
+         cSPI.MELRADEXExit(LV_BlockTime)
 
       End Try
 

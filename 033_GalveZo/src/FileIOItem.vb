@@ -7,7 +7,7 @@ Imports Microsoft.Win32.SafeHandles   'needed for SafeFileHandle
 Imports DallaTix
 Imports ZendaTec
 Imports LandaRia
-Imports MELRADEXStdBaseWLib
+Imports SPIStdBaseWLib
 Imports ElvaVo
 Imports RalveTec
 
@@ -40,18 +40,18 @@ Partial Friend Class FileIOItem
         Dim LogLevel As Integer
         ' Deadline for the ERROR_NETNAME_DELETED retries: 60000 timer units after entry. Once it
         ' has passed, the function gives up and returns False.
-        Dim HighResTimeout As Double = MELRADEXBaseW.HighResTimer + 60000
-        Dim BufferedLinesMaxSave As Integer = cMELRADEX.cMELRADEXLog.BufferedLinesMax
+        Dim HighResTimeout As Double = SPIBaseW.HighResTimer + 60000
+        Dim BufferedLinesMaxSave As Integer = cSPI.cMELRADEXLog.BufferedLinesMax
         Dim ReturnValue As Boolean = False
 
         AtEOF = False
         Try
             ' Overridden for the whole call. It is saved before the Try and restored in Finally,
             ' so it cannot leak past an exception.
-            cMELRADEX.cMELRADEXLog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
-            LogLevel = cMELRADEX.MELRADEXEnter(ModuleName & ".FindFirstFile", MELRADEXBase.EnterExitTraceLevels.Normal)
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(FindData.ToString, True, True)
+            cSPI.cMELRADEXLog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
+            LogLevel = cSPI.MELRADEXEnter(ModuleName & ".FindFirstFile", MELRADEXBase.EnterExitTraceLevels.Normal)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(FindData.ToString, True, True)
             End If
 
             ' A wildcard selects FindFirstFileEx and queues every match, then drains the rest
@@ -80,7 +80,7 @@ Partial Friend Class FileIOItem
                     SAProfile.Reg1 = g_cFileIOService.ProcessValue(FindData.PathUserName)
                     SAProfile.Reg2 = g_cFileIOService.ProcessValue(FindData.PathPassword)
 
-                    m_AzureBlobServices = New AzureBlobStorage(cMELRADEX, SAProfile)
+                    m_AzureBlobServices = New AzureBlobStorage(cSPI, SAProfile)
 
                     Dim AzureBrowseRequest As New BrowseRequest
                     With AzureBrowseRequest
@@ -106,7 +106,7 @@ Partial Friend Class FileIOItem
                             ' gets no separator added.
                             .Path = String.Format("{0}~~{1}\{2}", VolumeName, FindData.ParentFolderId, FindData.SearchPath.FileNameAndExt)
                         End If
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(AzureBrowseRequest.ToString, True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(AzureBrowseRequest.ToString, True, True)
                     End With
                     m_AzureBlobServices.EnumerateAzure(AzureBrowseRequest)
                     AtEOF = (AzureBrowseRequest.Flags And BrowseRequest.BrowseFlags.AtEOF)
@@ -141,7 +141,7 @@ Partial Friend Class FileIOItem
                     S3Profile.AccessKeyId = g_cFileIOService.ProcessValue(FindData.PathUserName)
                     S3Profile.RegionName = FindData.AmazonRegionName
 
-                    m_AmazonS3Services = New AmazonS3(S3Profile, cMELRADEX)
+                    m_AmazonS3Services = New AmazonS3(S3Profile, cSPI)
 
                     Dim S3BrowseRequest As New BrowseRequest
                     With S3BrowseRequest
@@ -165,7 +165,7 @@ Partial Friend Class FileIOItem
                             End If
                             .Path = String.Format("{0}~~{1}\{2}", VolumeName, FindData.ParentFolderId, FindData.SearchPath.FileNameAndExt)
                         End If
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(S3BrowseRequest.ToString, True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(S3BrowseRequest.ToString, True, True)
                     End With
                     m_AmazonS3Services.EnumerateS3(S3BrowseRequest)
                     AtEOF = (S3BrowseRequest.Flags And BrowseRequest.BrowseFlags.AtEOF)
@@ -190,14 +190,14 @@ Partial Friend Class FileIOItem
                     'it looks like we need to close the preivous handle so the win32 resources can be freed up.  
                     If m_FindHandle IsNot Nothing Then
                         If Not m_FindHandle.IsInvalid Then
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Closing existing handle. Handle=0x{0:x} ", m_FindHandle.HandlePtr), True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Closing existing handle. Handle=0x{0:x} ", m_FindHandle.HandlePtr), True, True)
                             m_FindHandle.Close()
                             If m_FindHandle.IsClosed Then
-                                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("FindClose Success. Handle=0x{0:x} ", m_FindHandle.HandlePtr), True, True)
+                                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("FindClose Success. Handle=0x{0:x} ", m_FindHandle.HandlePtr), True, True)
                             Else
                                 m_LastError = CType(Marshal.GetLastWin32Error(), WinAPIs.APIErrors)
-                                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("FindClose Failure. Handle=0x{0:x}, Error={1} {2}", m_FindHandle.HandlePtr, m_LastError, MELRADEXBaseW.DecodeAPIError(m_LastError)), True, True)
+                                If cSPI.cMELRADEXLog.LogIsActive Then
+                                    cSPI.cMELRADEXLog.InsertMsg(String.Format("FindClose Failure. Handle=0x{0:x}, Error={1} {2}", m_FindHandle.HandlePtr, m_LastError, SPIBaseW.DecodeAPIError(m_LastError)), True, True)
                                     FindData.ErrorCode = CInt(m_LastError)
                                     m_FindHandle = Nothing
                                     Exit While
@@ -210,7 +210,7 @@ Partial Friend Class FileIOItem
 
                     Dim SaveSearchPath = FindData.SearchPath
                     Dim SaveSecurityToReturn = FindData.SecurityToReturn
-                    Dim SearchPath = cMELRADEX.MELRADEX_GetDirFromPath(SaveSearchPath.FullPath, False)
+                    Dim SearchPath = cSPI.MELRADEX_GetDirFromPath(SaveSearchPath.FullPath, False)
                     ' Skip the parent probe only for a bare drive such as "C:". "C:\x" (length 4)
                     ' and "ab" (no colon) are still probed.
                     If (SearchPath.Length = 2 AndAlso SearchPath(1) <> ":") _
@@ -230,8 +230,8 @@ Partial Friend Class FileIOItem
                             If FindData.ErrorCode = CInt(WinAPIs.APIErrors.ERROR_PATH_NOT_FOUND) Then
                                 ReturnValue = True
                             End If
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                cMELRADEX.cMELRADEXLog.InsertMsg("Skipping folder that does not exist or is recursive reparse.", True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then
+                                cSPI.cMELRADEXLog.InsertMsg("Skipping folder that does not exist or is recursive reparse.", True, True)
                             End If
                             Exit While
                         End If
@@ -242,7 +242,7 @@ Partial Friend Class FileIOItem
 
                     ' FindFirstFileEx is used only when both conditions hold. It uses the basic
                     ' info level with large fetch.
-                    If cMELRADEX.MELRADEX_IsWin7 AndAlso UseFindFirstFileEx Then
+                    If cSPI.MELRADEX_IsWin7 AndAlso UseFindFirstFileEx Then
                         Dim FFEFlags As WinAPIs.FindExFlags = 0
                         If UseFindFirstFileEx Then
                             FFEFlags = WinAPIs.FindExFlags.FIND_FIRST_EX_LARGE_FETCH
@@ -256,7 +256,7 @@ Partial Friend Class FileIOItem
 
                     If m_FindHandle.IsInvalid Then
                         m_LastError = CType(Marshal.GetLastWin32Error(), WinAPIs.APIErrors)
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("FindFirstFile failed for search path {0}, error={1} {2}", FindData.SearchPath, m_LastError, MELRADEXBaseW.DecodeAPIError(m_LastError)), True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("FindFirstFile failed for search path {0}, error={1} {2}", FindData.SearchPath, m_LastError, SPIBaseW.DecodeAPIError(m_LastError)), True, True)
 
                         'when there are no files in the folder ERROR_FILE_NOT_FOUND is set.
                         If m_LastError = WinAPIs.APIErrors.ERROR_FILE_NOT_FOUND _
@@ -267,9 +267,9 @@ Partial Friend Class FileIOItem
 
                         'for FailCode64 retry till timeout.
                         If m_LastError = WinAPIs.APIErrors.ERROR_NETNAME_DELETED Then
-                            If MELRADEXBaseW.HighResTimer < HighResTimeout Then
-                                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Retrying IO operation after ERROR_NETNAME_DELETED", True, True)
-                                cMELRADEX.MELRADEX_SleepRandom(500, 1500)
+                            If SPIBaseW.HighResTimer < HighResTimeout Then
+                                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Retrying IO operation after ERROR_NETNAME_DELETED", True, True)
+                                cSPI.MELRADEX_SleepRandom(500, 1500)
                                 ' Clear the stale error so the next attempt reads only its own
                                 ' result.
                                 WinAPIs.SetLastError(0)
@@ -284,8 +284,8 @@ Partial Friend Class FileIOItem
                         ' Test hook: a "*" search in a folder ending "\MELRADEXForceTimeoutError\"
                         ' on one named host blocks for six minutes.
                         If FindData.SearchPath.FileName = "*" AndAlso FindData.SearchPath.Directory.EndsWith("\MELRADEXForceTimeoutError\") AndAlso MachineName.LocalMachine.ComputerNameUpper = "TESTHOST.EXAMPLE" Then
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                cMELRADEX.cMELRADEXLog.InsertMsg("Forcing timeout error.", True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then
+                                cSPI.cMELRADEXLog.InsertMsg("Forcing timeout error.", True, True)
                             End If
                             Dim EndTime As DateTime = Date.UtcNow.AddMinutes(6)
                             Do While Date.UtcNow < EndTime
@@ -297,13 +297,13 @@ Partial Friend Class FileIOItem
                         If WinFindData.cFileName = "." OrElse WinFindData.cFileName = ".." OrElse WinFindData.cFileName.StartsWith("~~SureSync") Then
                             'Windows SMB does not provide these entries,
                             'so FindFirstFile can't fail Citrx FTP does return them.
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Skipping cFileName='{0}', dwFileAttributes={1}", WinFindData.cFileName, WinFindData.dwFileAttributes), True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then
+                                cSPI.cMELRADEXLog.InsertMsg(String.Format("Skipping cFileName='{0}', dwFileAttributes={1}", WinFindData.cFileName, WinFindData.dwFileAttributes), True, True)
                             End If
                             FindNextFile(FindData, DataMembersQueue, BuffBytesAvailable, AtEOF, True)
                         ElseIf FindData.IsArchivePath AndAlso (WinFindData.dwFileAttributes And WinAPIs.FileAttributes.FILE_ATTRIBUTE_DIRECTORY) = 0 AndAlso Not WinFindData.cFileName.EndsWith(".~~A") Then
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Skipping Non-archive file in the archive folder: '{0}'", WinFindData.cFileName), True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then
+                                cSPI.cMELRADEXLog.InsertMsg(String.Format("Skipping Non-archive file in the archive folder: '{0}'", WinFindData.cFileName), True, True)
                             End If
 
                             'need to keep looking 
@@ -323,8 +323,8 @@ Partial Friend Class FileIOItem
                                 FindNextFile(FindData, DataMembersQueue, BuffBytesAvailable, AtEOF, True)
                             End If
                         Else
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Search for '{0}' found and ignored cFileName='{1}', dwFileAttributes={2}", FindData.SearchPath.FileNameAndExt, WinFindData.cFileName, WinFindData.dwFileAttributes), True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then
+                                cSPI.cMELRADEXLog.InsertMsg(String.Format("Search for '{0}' found and ignored cFileName='{1}', dwFileAttributes={2}", FindData.SearchPath.FileNameAndExt, WinFindData.cFileName, WinFindData.dwFileAttributes), True, True)
                             End If
                         End If
                     End If
@@ -337,8 +337,8 @@ Partial Friend Class FileIOItem
         Catch Err As Azure.RequestFailedException
             'If I don't do this, then in Item.vb wrong error gets reported to the user from AppErrorMsg 
             If Not disposedValue Then
-                MELRADEX_AssertErrAttach(Err, "", "")
-                Dim Ex As LandaRia.MELRADEXException = cMELRADEX.MELRADEXErr_LastException
+                SPI_AssertErrAttach(Err, "", "")
+                Dim Ex As LandaRia.MELRADEXException = cSPI.MELRADEXErr_LastException
                 If AddAzureStorageExceptionData(Err, Ex) Then
                     Throw Ex
                 Else
@@ -348,18 +348,18 @@ Partial Friend Class FileIOItem
 
         Catch Err As Exception
             If Not disposedValue Then
-                MELRADEX_AssertErrAttach(Err, "", "")
+                SPI_AssertErrAttach(Err, "", "")
                 Throw
             End If
         Finally
             ' Every exit logs a nonzero ErrorCode once, including exits by exception.
             If FindData.ErrorCode <> 0 Then
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("FindData.ErrorCode={0} {1}", FindData.ErrorCode, MELRADEXBaseW.DecodeAPIError(FindData.ErrorCode)), True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("FindData.ErrorCode={0} {1}", FindData.ErrorCode, SPIBaseW.DecodeAPIError(FindData.ErrorCode)), True, True)
                 End If
             End If
-            cMELRADEX.MELRADEXExit(LogLevel)
-            cMELRADEX.cMELRADEXLog.BufferedLinesMax = BufferedLinesMaxSave
+            cSPI.MELRADEXExit(LogLevel)
+            cSPI.cMELRADEXLog.BufferedLinesMax = BufferedLinesMaxSave
         End Try
 
         Return ReturnValue
@@ -374,7 +374,7 @@ Partial Friend Class FileIOItem
         Dim LogLevel As Integer
 
         Try
-            LogLevel = cMELRADEX.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name, MELRADEXBase.EnterExitTraceLevels.Normal)
+            LogLevel = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name, MELRADEXBase.EnterExitTraceLevels.Normal)
             CreateMELRADEXFindDataMember = New MELRADEXFindDataMember(WinFindData, FindData.Flags And FindDataRequestFlags.M_FRFFindWithFRN, FindData.Flags And FindDataRequestFlags.M_FRFDetectDuplicates)
 
             ' Reparse data is read only for entries that carry the reparse point attribute.
@@ -382,7 +382,7 @@ Partial Friend Class FileIOItem
                 GetReparseData(WinFindData, FindData, CreateMELRADEXFindDataMember)
             End If
 
-            If cMELRADEX.IsMFT Then
+            If cSPI.IsMFT Then
                 ' Only directories still lacking an FRN get one, and only on MFT.
                 If CreateMELRADEXFindDataMember.FRN.FRN1 = 0 AndAlso CreateMELRADEXFindDataMember.FRN.FRN2 = 0 _
                     AndAlso (WinFindData.dwFileAttributes And WinAPIs.FileAttributes.FILE_ATTRIBUTE_DIRECTORY) <> 0 Then
@@ -421,16 +421,16 @@ Partial Friend Class FileIOItem
                     ElseIf FindData.IsArchivePath OrElse GetArchiveSecurity Then
                         'avoid accessing items in archvie folders
                         If .FileIOAttributes And FileAttributes.Directory OrElse (.FileIOAttributes And FileAttributes.Encrypted) Then
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Skipping security for archive folder or archive encrypted file. ", True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Skipping security for archive folder or archive encrypted file. ", True, True)
                             SkipFileSecurity = True
                         End If
                     End If
 
                     ' On MFT this block always runs, and SkipFileSecurity only suppresses the
                     ' archive-level read further down.
-                    If Not SkipFileSecurity OrElse cMELRADEX.IsMFT Then
+                    If Not SkipFileSecurity OrElse cSPI.IsMFT Then
                         SecComm.NetType = FindData.NetType
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Will attempt to get security types {0}", FindData.SecurityToReturn), True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Will attempt to get security types {0}", FindData.SecurityToReturn), True, True)
                         Dim TrueIsDir As Boolean
                         TrueIsDir = CBool(.FileIOAttributes And FileAttributes.Directory)
                         If FindData.IsArchivePath OrElse GetArchiveSecurity Then
@@ -445,9 +445,9 @@ Partial Friend Class FileIOItem
                         ' Archives on MFT take two reads: the third argument False fills Security
                         ' and True fills ArchiveSecurity. A failure of the second overwrites the
                         ' SecurityError of the first.
-                        If GetArchiveSecurity AndAlso cMELRADEX.IsMFT Then
+                        If GetArchiveSecurity AndAlso cSPI.IsMFT Then
                             If Not GetSecurityDescriptor(SecComm, TrueIsDir, False) Then
-                                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("GetSecurityDescriptor for file security failed with error={0}", SecComm.ErrorCode), True, True)
+                                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("GetSecurityDescriptor for file security failed with error={0}", SecComm.ErrorCode), True, True)
                                 .SecurityError = SecComm.ErrorCode
                             Else
                                 ' The buffer must be exactly BinaryLength bytes before
@@ -457,7 +457,7 @@ Partial Friend Class FileIOItem
                             End If
                             If Not SkipFileSecurity Then
                                 If Not GetSecurityDescriptor(SecComm, TrueIsDir, True) Then
-                                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("GetSecurityDescriptor for archive security failed with error={0}", SecComm.ErrorCode), True, True)
+                                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("GetSecurityDescriptor for archive security failed with error={0}", SecComm.ErrorCode), True, True)
                                     .SecurityError = SecComm.ErrorCode
                                 Else
                                     ReDim .ArchiveSecurity(SecComm.SecurityDescriptor.BinaryLength - 1)
@@ -465,7 +465,7 @@ Partial Friend Class FileIOItem
                                 End If
                             End If
                         ElseIf Not GetSecurityDescriptor(SecComm, TrueIsDir, True) Then
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("GetSecurityDescriptor failed with error={0}", SecComm.ErrorCode), True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("GetSecurityDescriptor failed with error={0}", SecComm.ErrorCode), True, True)
                             .SecurityError = SecComm.ErrorCode
                         Else
                             ReDim .Security(SecComm.SecurityDescriptor.BinaryLength - 1)
@@ -475,7 +475,7 @@ Partial Friend Class FileIOItem
                     End If
 
                     'get the archive create date and event date 
-                    If GetArchiveSecurity AndAlso cMELRADEX.IsMFT Then
+                    If GetArchiveSecurity AndAlso cSPI.IsMFT Then
                         ' Archive dates are looked up only for DMGCompress, WinCompressFolder and
                         ' 7Zip. A failure is logged and the entry is still returned.
                         If ArchiveType = MELRADEXEnums.ArchInternalTypes.chInternalDMGCompress OrElse ArchiveType = MELRADEXEnums.ArchInternalTypes.chInternalZipWinCompressFolder OrElse ArchiveType = MELRADEXEnums.ArchInternalTypes.chInternal7Zip Then
@@ -485,8 +485,8 @@ Partial Friend Class FileIOItem
                             ' mobile matching.
                             Dim UseMobileMatching As Boolean = (FindData.StorageType = MELRADEXEnums.StorageModeEnum.chAmazonS3 OrElse FindData.StorageType = MELRADEXEnums.StorageModeEnum.chAzureBlobStorage OrElse FindData.StorageType = MELRADEXEnums.StorageModeEnum.chBackBlaze)
                             If Not GetArchiveDates(ArchivePath, UseMobileMatching, .ArchiveCreateDate, .ArchiveEventDate) Then
-                                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("GetArchiveDates for archive failed with error={0}", m_LastError), True, True)
+                                If cSPI.cMELRADEXLog.LogIsActive Then
+                                    cSPI.cMELRADEXLog.InsertMsg(String.Format("GetArchiveDates for archive failed with error={0}", m_LastError), True, True)
                                 End If
                             End If
                         End If
@@ -494,15 +494,15 @@ Partial Friend Class FileIOItem
 
                 End If
 
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(CreateMELRADEXFindDataMember.ToString, True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(CreateMELRADEXFindDataMember.ToString, True, True)
             End With
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex, "", "")
+            SPI_AssertErrAttach(ex, "", "")
             Throw
 
         Finally
-            cMELRADEX.MELRADEXExit(LogLevel)
+            cSPI.MELRADEXExit(LogLevel)
         End Try
     End Function
 
@@ -525,15 +525,15 @@ Partial Friend Class FileIOItem
         Dim FileHandle As SafeFileHandle = WinAPIs.CreateFile(FilePath, WinAPIs.GENERIC_READ, (WinAPIs.FILE_SHARE_READ Or WinAPIs.FILE_SHARE_WRITE Or WinAPIs.FILE_SHARE_DELETE), Nothing, WinAPIs.OPEN_EXISTING, (WinAPIs.FILE_FLAG_BACKUP_SEMANTICS Or WinAPIs.FILE_FLAG_OPEN_REPARSE_POINT), Nothing)
         If FileHandle.IsInvalid Then
             Dim LastError As WinAPIs.APIErrors = CType(Marshal.GetLastWin32Error(), WinAPIs.APIErrors)
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Error={0} when trying to open reparse point. {1}", LastError, MELRADEXBaseW.DecodeAPIError(LastError)), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Error={0} when trying to open reparse point. {1}", LastError, SPIBaseW.DecodeAPIError(LastError)), True, True)
         Else
-            Dim pReparseData As IntPtr = g_cBaseW.MELRADEX_MemoryAllocate(MAXIMUM_REPARSE_DATA_BUFFER_SIZE * 2)
+            Dim pReparseData As IntPtr = g_cBaseW.SPI_MemoryAllocate(MAXIMUM_REPARSE_DATA_BUFFER_SIZE * 2)
             Dim ReparseDataBuffer As New REPARSE_DATA_BUFFER
 
             Dim BytesReturned As Integer
             If WinAPIs.DeviceIoControl(FileHandle, WinAPIs.EIOControlCode.FsctlGetReparsePoint, IntPtr.Zero, 0, pReparseData, MAXIMUM_REPARSE_DATA_BUFFER_SIZE, BytesReturned, IntPtr.Zero) = False Then
                 Dim LastError As WinAPIs.APIErrors = CType(Marshal.GetLastWin32Error(), WinAPIs.APIErrors)
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Error={0} on DeviceIoControl reading reparse point. {1}", LastError, MELRADEXBaseW.DecodeAPIError(LastError)), True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Error={0} on DeviceIoControl reading reparse point. {1}", LastError, SPIBaseW.DecodeAPIError(LastError)), True, True)
             Else
                 'Populate the reparse data buffer
                 ReparseDataBuffer = CType(Marshal.PtrToStructure(pReparseData, GetType(REPARSE_DATA_BUFFER)), REPARSE_DATA_BUFFER)
@@ -586,14 +586,14 @@ Partial Friend Class FileIOItem
                     ' and a one-char target is prefixed too.
                     If GetReparsePath.Length < 2 OrElse GetReparsePath.Substring(1, 1) <> ":" Then
                         'need to make reparse path fully qualified.
-                        GetReparsePath = cMELRADEX.MELRADEX_GetDirFromPath(FilePath, True) & GetReparsePath
+                        GetReparsePath = cSPI.MELRADEX_GetDirFromPath(FilePath, True) & GetReparsePath
                     End If
 
-                    If cMELRADEX.cMELRADEXLog.LogIsActive AndAlso Len(GetReparsePath) > 0 Then
+                    If cSPI.cMELRADEXLog.LogIsActive AndAlso Len(GetReparsePath) > 0 Then
                         If FilePath.StartsWith("\\?\") Then
-                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("ReparsePath={0} for {1}", GetReparsePath, FilePath.Substring(4)), True, True)
+                            cSPI.cMELRADEXLog.InsertMsg(String.Format("ReparsePath={0} for {1}", GetReparsePath, FilePath.Substring(4)), True, True)
                         Else
-                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("ReparsePath={0} for {1}", GetReparsePath, FilePath), True, True)
+                            cSPI.cMELRADEXLog.InsertMsg(String.Format("ReparsePath={0} for {1}", GetReparsePath, FilePath), True, True)
                         End If
                     End If
                 End If
@@ -601,7 +601,7 @@ Partial Friend Class FileIOItem
 
             ' Freed whether or not DeviceIoControl succeeded. Only the open-failure branch
             ' allocates nothing.
-            g_cBaseW.MELRADEX_MemoryFree(pReparseData)
+            g_cBaseW.SPI_MemoryFree(pReparseData)
         End If
 
         ' The handle is disposed even when invalid, so every path releases it.

@@ -37,7 +37,7 @@ Public Class MELRADEXCompress
         Const ProcName As String = ModuleName & ".Initialize"
         Dim AssertLocalMethodHandle As Integer
         Try
-            AssertLocalMethodHandle = cMELRADEX.MELRADEXEnter(ProcName, MELRADEXBase.EnterExitTraceLevels.Standard) 'MELRADEXAssert Issue 11894
+            AssertLocalMethodHandle = cSPI.MELRADEXEnter(ProcName, MELRADEXBase.EnterExitTraceLevels.Standard) 'MELRADEXAssert Issue 11894
 
             If (ZlibMode = CompressionMode.Compress) Then
                 m_Codec.InitializeDeflate()
@@ -49,10 +49,10 @@ Public Class MELRADEXCompress
             m_TotalBytesOut = 0
 
         Catch MELRADEXEx As Exception
-            MELRADEX_AssertErrAttach(MELRADEXEx, "", "")
+            SPI_AssertErrAttach(MELRADEXEx, "", "")
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(AssertLocalMethodHandle)
+            cSPI.MELRADEXExit(AssertLocalMethodHandle)
         End Try
     End Sub
 
@@ -63,17 +63,17 @@ Public Class MELRADEXCompress
         Const ProcName As String = ModuleName & ".SetInputBuffer"
         Dim AssertLocalMethodHandle As Integer
         Try
-            AssertLocalMethodHandle = cMELRADEX.MELRADEXEnter(ProcName, MELRADEXBase.EnterExitTraceLevels.Standard) 'MELRADEXAssert Issue 11894
+            AssertLocalMethodHandle = cSPI.MELRADEXEnter(ProcName, MELRADEXBase.EnterExitTraceLevels.Standard) 'MELRADEXAssert Issue 11894
 
             m_Codec.InputBuffer = InputBuffer
             m_Codec.NextIn = InputBufferOffset
             m_Codec.AvailableBytesIn = BytesInBuffer
 
         Catch MELRADEXEx As Exception
-            MELRADEX_AssertErrAttach(MELRADEXEx, "", "")
+            SPI_AssertErrAttach(MELRADEXEx, "", "")
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(AssertLocalMethodHandle)
+            cSPI.MELRADEXExit(AssertLocalMethodHandle)
         End Try
     End Sub
 
@@ -81,7 +81,7 @@ Public Class MELRADEXCompress
         Const ProcName As String = ModuleName & ".SetOutputBuffer"
         Dim AssertLocalMethodHandle As Integer
         Try
-            AssertLocalMethodHandle = cMELRADEX.MELRADEXEnter(ProcName, MELRADEXBase.EnterExitTraceLevels.Standard) 'MELRADEXAssert Issue 11894
+            AssertLocalMethodHandle = cSPI.MELRADEXEnter(ProcName, MELRADEXBase.EnterExitTraceLevels.Standard) 'MELRADEXAssert Issue 11894
 
             m_Codec.OutputBuffer = OutputBuffer
             m_Codec.NextOut = OutputBufferOffset
@@ -90,10 +90,10 @@ Public Class MELRADEXCompress
             m_Codec.AvailableBytesOut = OutputBuffer.Length - OutputBufferOffset
 
         Catch MELRADEXEx As Exception
-            MELRADEX_AssertErrAttach(MELRADEXEx, "", "")
+            SPI_AssertErrAttach(MELRADEXEx, "", "")
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(AssertLocalMethodHandle)
+            cSPI.MELRADEXExit(AssertLocalMethodHandle)
         End Try
     End Sub
 
@@ -104,12 +104,12 @@ Public Class MELRADEXCompress
         Dim InpDtaLen As Integer = 0
         Dim OutDtaLen As Integer = 0
         Try
-            AssertLocalMethodHandle = cMELRADEX.MELRADEXEnter(ProcName, MELRADEXBase.EnterExitTraceLevels.Standard) 'MELRADEXAssert Issue 11894
+            AssertLocalMethodHandle = cSPI.MELRADEXEnter(ProcName, MELRADEXBase.EnterExitTraceLevels.Standard) 'MELRADEXAssert Issue 11894
 
             Dim FlushMode As FlushType = FlushType.None
             If (FinishDeflate) Then FlushMode = FlushType.Finish
-            If (cMELRADEX.cMELRADEXLog.LogIsActive) Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Entry NextIn={0:n0}, AvailableIn={1:n0}, NextOut={2:n0}, AvailableOut={3:n0}, FinishDeflate={4}",
+            If (cSPI.cMELRADEXLog.LogIsActive) Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("Entry NextIn={0:n0}, AvailableIn={1:n0}, NextOut={2:n0}, AvailableOut={3:n0}, FinishDeflate={4}",
                                                         m_Codec.NextIn, m_Codec.AvailableBytesIn, m_Codec.NextOut, m_Codec.AvailableBytesOut, FinishDeflate), True, True)
             End If
             Dim BufInIdx As Integer = m_Codec.NextIn
@@ -156,26 +156,26 @@ Public Class MELRADEXCompress
                 End If
             End If
 
-            If (cMELRADEX.cMELRADEXLog.LogIsActive) Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Exit NextIn={0:n0}, AvailableIn={1:n0}, NextOut={2:n0}, AvailableOut={3:n0}" + Environment.NewLine +
+            If (cSPI.cMELRADEXLog.LogIsActive) Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("Exit NextIn={0:n0}, AvailableIn={1:n0}, NextOut={2:n0}, AvailableOut={3:n0}" + Environment.NewLine +
                                                        "FinishDeflate={4}, BytesInProcessed={5:n0}, BytesOutReturned={6:n0}, TotalInput={7:n0}, TotalOutput={8:n0}",
                                                       m_Codec.NextIn, m_Codec.AvailableBytesIn, m_Codec.NextOut, m_Codec.AvailableBytesOut, FinishDeflate,
                                                       InpDtaLen, OutDtaLen, m_TotalBytesIn, m_TotalBytesOut), True, True)
             End If
 
         Catch CaughtEx As Exception
-            If (cMELRADEX.cMELRADEXLog.LogIsActive) Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Exception caught: NextIn={0}, AvailableIn={1}, NextOut={2}, AvailableOut={3}" + Environment.NewLine +
+            If (cSPI.cMELRADEXLog.LogIsActive) Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("Exception caught: NextIn={0}, AvailableIn={1}, NextOut={2}, AvailableOut={3}" + Environment.NewLine +
                                                        ", FinishDeflate={4}, BytesInProcessed={5}, BytesOutReturned={6}, TotalInput={7}, TotalOutput={8}",
                                                        m_Codec.NextIn, m_Codec.AvailableBytesIn, m_Codec.NextOut, m_Codec.AvailableBytesOut, FinishDeflate,
                                                        InpDtaLen, OutDtaLen, m_TotalBytesIn, m_TotalBytesOut), True, True)
             End If
-            MELRADEX_AssertErrAttach(CaughtEx, "", "")
+            SPI_AssertErrAttach(CaughtEx, "", "")
             Throw
         Finally
             'for bytes processed info only
             DeflateBuffer = InpDtaLen
-            cMELRADEX.MELRADEXExit(AssertLocalMethodHandle)
+            cSPI.MELRADEXExit(AssertLocalMethodHandle)
         End Try
     End Function
 
@@ -192,12 +192,12 @@ Public Class MELRADEXCompress
         Dim InpDtaLen As Integer = 0
         Dim OutDtaLen As Integer
         Try
-            AssertLocalMethodHandle = cMELRADEX.MELRADEXEnter(ProcName, MELRADEXBase.EnterExitTraceLevels.Standard) 'MELRADEXAssert Issue 11894
+            AssertLocalMethodHandle = cSPI.MELRADEXEnter(ProcName, MELRADEXBase.EnterExitTraceLevels.Standard) 'MELRADEXAssert Issue 11894
 
             Dim FlushMode As FlushType = FlushType.None
             If (FinishInflate) Then FlushMode = FlushType.Finish
-            If (cMELRADEX.cMELRADEXLog.LogIsActive) Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Entry: NextIn={0:n0}, AvailableBytesIn={1:n0}, NextOut={2:n0}, AvailableBytesOut={3:n0}, FinishInflate={4}",
+            If (cSPI.cMELRADEXLog.LogIsActive) Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("Entry: NextIn={0:n0}, AvailableBytesIn={1:n0}, NextOut={2:n0}, AvailableBytesOut={3:n0}, FinishInflate={4}",
                                                       m_Codec.NextIn, m_Codec.AvailableBytesIn, m_Codec.NextOut, m_Codec.AvailableBytesOut, FinishInflate), True, True)
             End If
             Dim BufInIdx As Integer = m_Codec.NextIn
@@ -210,14 +210,14 @@ Public Class MELRADEXCompress
                 Try
                     Status = m_Codec.Inflate(FlushMode)
                 Catch Ex As Exception
-                    MELRADEX_AssertErrAttach(Ex, "", "")
-                    If (cMELRADEX.cMELRADEXLog.LogIsActive) Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Exception caught: NextIn={0}, AvailableIn={1:n0}, NextOut={2:n0}, AvailableOut={3:n0}, FinishInflate={4}" + Environment.NewLine +
+                    SPI_AssertErrAttach(Ex, "", "")
+                    If (cSPI.cMELRADEXLog.LogIsActive) Then
+                        cSPI.cMELRADEXLog.InsertMsg(String.Format("Exception caught: NextIn={0}, AvailableIn={1:n0}, NextOut={2:n0}, AvailableOut={3:n0}, FinishInflate={4}" + Environment.NewLine +
                                                                 "BytesInProcessed={5:n0}, BytesOutReturned={6:n0}, TotalInput={7:n0}, TotalOutput={8:n0}, CodecTotalIn={9:n0}, CodecTotalOut={10:n0}",
                                                                 m_Codec.NextIn, m_Codec.AvailableBytesIn, m_Codec.NextOut, m_Codec.AvailableBytesOut, FinishInflate,
                                                                 InpDtaLen, OutDtaLen, m_TotalBytesIn, m_TotalBytesOut, m_Codec.TotalBytesIn, m_Codec.TotalBytesOut), True, True)
                     End If
-                    MELRADEXEx = New MELRADEXException(cMELRADEX, Ex, 0, String.Format("Error compressing buffer.,  Rc={0}", Status),
+                    MELRADEXEx = New MELRADEXException(cSPI, Ex, 0, String.Format("Error compressing buffer.,  Rc={0}", Status),
                                              MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.Compression, "")
                     ' The Finally block still runs, so the trace exit is recorded.
                     Exit Sub
@@ -225,7 +225,7 @@ Public Class MELRADEXCompress
                 ' Any status other than OK or stream end stops the call, and no progress is
                 ' counted in the totals.
                 If (Status <> ZlibConstants.Z_OK AndAlso Status <> ZlibConstants.Z_STREAM_END) Then
-                    MELRADEXEx = New MELRADEXException(cMELRADEX, Nothing, 0, String.Format("Error compressing buffer.,  Rc={0}", Status),
+                    MELRADEXEx = New MELRADEXException(cSPI, Nothing, 0, String.Format("Error compressing buffer.,  Rc={0}", Status),
                                              MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.Compression, "")
                     Exit Sub
                 End If
@@ -243,7 +243,7 @@ Public Class MELRADEXCompress
             m_TotalBytesOut += OutDtaLen
 
             If (FinishInflate) Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("InputBufferComplete={0}, OutputBufferFull={1}", InputBufferComplete, OutputBufferFull), True, True)
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("InputBufferComplete={0}, OutputBufferFull={1}", InputBufferComplete, OutputBufferFull), True, True)
                 If (InputBufferComplete) Then
                     ' As in DeflateBuffer, a full output buffer forces another call so the
                     ' remaining output can be drained.
@@ -255,13 +255,13 @@ Public Class MELRADEXCompress
                 ' buffer is actually full.
                 If (InputBufferComplete AndAlso
                     Not OutputBufferFull) Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg("Terminating Inflate", True, True)
+                    cSPI.cMELRADEXLog.InsertMsg("Terminating Inflate", True, True)
                     OutputBufferFull = True
                     m_Codec.EndInflate()
                 End If
             End If
-            If (cMELRADEX.cMELRADEXLog.LogIsActive) Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Exit NextIn={0:n0}, AvailableIn={1:n0}, NextOut={2:n0}, AvailableOut={3:n0}, FinishInflate={4:n0}" + Environment.NewLine +
+            If (cSPI.cMELRADEXLog.LogIsActive) Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("Exit NextIn={0:n0}, AvailableIn={1:n0}, NextOut={2:n0}, AvailableOut={3:n0}, FinishInflate={4:n0}" + Environment.NewLine +
                                                          "BytesInProcessed={5:n0}, BytesOutReturned={6:n0}, TotalInput={7:n0}, TotalOutput={8:n0}",
                                                         m_Codec.NextIn, m_Codec.AvailableBytesIn, m_Codec.NextOut, m_Codec.AvailableBytesOut, FinishInflate,
                                                         InpDtaLen, OutDtaLen, m_TotalBytesIn, m_TotalBytesOut), True, True)
@@ -269,19 +269,19 @@ Public Class MELRADEXCompress
 
         Catch CaughtEx As Exception
             'Don't let this be caught and retried by other code which might be on the stack
-            If (cMELRADEX.cMELRADEXLog.LogIsActive) Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Exception caught: NextIn={0}, AvailableIn={1}, NextOut={2}, AvailableOut={3}, FinishInflate={4}" + Environment.NewLine +
+            If (cSPI.cMELRADEXLog.LogIsActive) Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("Exception caught: NextIn={0}, AvailableIn={1}, NextOut={2}, AvailableOut={3}, FinishInflate={4}" + Environment.NewLine +
                                                          ", BytesInProcessed={5}, BytesOutReturned={6}, TotalInput={7}, TotalOutput={8}, CodecTotalIn={9}, CodecTotalOut={10}",
                                                     m_Codec.NextIn, m_Codec.AvailableBytesIn, m_Codec.NextOut, m_Codec.AvailableBytesOut, FinishInflate,
                                                     InpDtaLen, OutDtaLen, m_TotalBytesIn, m_TotalBytesOut, m_Codec.TotalBytesIn, m_Codec.TotalBytesOut), True, True)
             End If
 
             ' Replaces any exception set by the inner handler, so the caller sees the outer one.
-            MELRADEX_AssertErrAttach(CaughtEx, "", "")
-            MELRADEXEx = New MELRADEXException(cMELRADEX, CaughtEx, 0, "Exception caught",
+            SPI_AssertErrAttach(CaughtEx, "", "")
+            MELRADEXEx = New MELRADEXException(cSPI, CaughtEx, 0, "Exception caught",
                                      MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.Compression, "")
         Finally
-            cMELRADEX.MELRADEXExit(AssertLocalMethodHandle)
+            cSPI.MELRADEXExit(AssertLocalMethodHandle)
         End Try
     End Sub
 

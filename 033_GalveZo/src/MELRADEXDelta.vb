@@ -4,12 +4,12 @@ Imports DallaTix
 Imports RdcApi
 Imports RalveTec
 Imports LandaRia
-Imports MELRADEXStdBaseWLib
+Imports SPIStdBaseWLib
 Imports System.IO.MemoryMappedFiles
 Imports System.Runtime.InteropServices
 Imports System.Threading
 Imports ElvaVo
-Imports MELRADEXLicenseLib
+Imports SPILicenseLib
 #End Region  'Namespace Imports
 
 ''' <summary>
@@ -87,7 +87,7 @@ Friend Class MELRADEXDelta : Implements IDisposable
                  ByVal DataBlockSize As Integer)
     Dim intMELRADEXEntryIndex As Integer
     Try
-      intMELRADEXEntryIndex = cMELRADEX.MELRADEXEnter(ModuleName & ".New", LandaRia.MELRADEXBase.EnterExitTraceLevels.Intermediate)
+      intMELRADEXEntryIndex = cSPI.MELRADEXEnter(ModuleName & ".New", LandaRia.MELRADEXBase.EnterExitTraceLevels.Intermediate)
       m_ParentFile = FileIOCls
       m_TracelogidId = TraceLogId
       m_InputBufferSize = DataBlockSize
@@ -99,16 +99,16 @@ Friend Class MELRADEXDelta : Implements IDisposable
         m_InputBufferSize = 1073741824
       End If
 
-      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Buffer size on entry={0:n0}, after buffer size checks={1:n0}", DataBlockSize, m_InputBufferSize))
+      If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Buffer size on entry={0:n0}, after buffer size checks={1:n0}", DataBlockSize, m_InputBufferSize))
 
       m_IRDCLibrary = New RdcLibrary()
       m_IRDCLibrary.GetRDCVersion(m_RDCVersion, m_MinimumRDCVersion)
-      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("RDCVersion={0:n0}, Minimum level needed={1:n0}", m_RDCVersion, m_MinimumRDCVersion))
+      If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("RDCVersion={0:n0}, Minimum level needed={1:n0}", m_RDCVersion, m_MinimumRDCVersion))
     Catch ex As Exception
-      MELRADEX_AssertErrAttach(ex)
+      SPI_AssertErrAttach(ex)
       Throw
     Finally
-      cMELRADEX.MELRADEXExit(intMELRADEXEntryIndex)
+      cSPI.MELRADEXExit(intMELRADEXEntryIndex)
     End Try
   End Sub
 
@@ -143,9 +143,9 @@ Friend Class MELRADEXDelta : Implements IDisposable
     Dim blnReturnValue As Boolean = False
 
     Try
-      cMELRADEX.LogTaskId = m_TracelogidId
-      intMELRADEXEntryIndex = cMELRADEX.MELRADEXEnter(ModuleName & ".Open", LandaRia.MELRADEXBase.EnterExitTraceLevels.Intermediate)
-      cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("SeedFilePath={0}", SeedFilePath))
+      cSPI.LogTaskId = m_TracelogidId
+      intMELRADEXEntryIndex = cSPI.MELRADEXEnter(ModuleName & ".Open", LandaRia.MELRADEXBase.EnterExitTraceLevels.Intermediate)
+      cSPI.cMELRADEXLog.InsertMsg(String.Format("SeedFilePath={0}", SeedFilePath))
 
       'Open the signature file with the same streams structure as the original file.
       Dim MELRADEXFileRequest As New MELRADEXFileRequest
@@ -178,7 +178,7 @@ Friend Class MELRADEXDelta : Implements IDisposable
                                  False, _
                                  HashProvider) Then
         FileIOItem.DisposeFileIOClass(m_SeedFile)
-        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Seed file open failed. OpenRequest.ErrorCode={0} {1}", CType(MELRADEXFileRequest.ErrorCode, WinAPIs.APIErrors).ToString, MELRADEXBaseW.DecodeAPIError(CInt(MELRADEXFileRequest.ErrorCode))))
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Seed file open failed. OpenRequest.ErrorCode={0} {1}", CType(MELRADEXFileRequest.ErrorCode, WinAPIs.APIErrors).ToString, SPIBaseW.DecodeAPIError(CInt(MELRADEXFileRequest.ErrorCode))))
         Exit Function
       End If
 
@@ -187,14 +187,14 @@ Friend Class MELRADEXDelta : Implements IDisposable
         ' The depth computed here also bounds which levels SetSourceSignatures accepts.
         ' GenerateSignatures applies the 1..8 clamp later.
         Dim rdcError As Integer = m_IRDCLibrary.ComputeDefaultRecursionDepth(m_SeedFile.CurrentFileSize, m_RecursionDepth)
-        If rdcError <> 0 Then Throw New MELRADEXException(cMELRADEX, Nothing, 0 - rdcError, String.Format("Failed to compute the recursion depth. Error={0}", rdcError), MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.DeltaCopy, "")
+        If rdcError <> 0 Then Throw New MELRADEXException(cSPI, Nothing, 0 - rdcError, String.Format("Failed to compute the recursion depth. Error={0}", rdcError), MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.DeltaCopy, "")
       End If
 
       blnReturnValue = True
     Catch ex As Exception
-      Throw New MELRADEXException(cMELRADEX, ex, 0, "An unexpected program exception has occurred.", MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.ProgramError, "")
+      Throw New MELRADEXException(cSPI, ex, 0, "An unexpected program exception has occurred.", MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.ProgramError, "")
     Finally
-      cMELRADEX.MELRADEXExit(intMELRADEXEntryIndex)
+      cSPI.MELRADEXExit(intMELRADEXEntryIndex)
     End Try
 
     Return blnReturnValue
@@ -209,15 +209,15 @@ Friend Class MELRADEXDelta : Implements IDisposable
     Dim intMELRADEXEntryIndex As Integer
 
     Try
-      intMELRADEXEntryIndex = cMELRADEX.MELRADEXEnter(ModuleName & ".StartSignatureGeneration", LandaRia.MELRADEXBase.EnterExitTraceLevels.Intermediate)
-      Dim currentId As String = cMELRADEX.LogTaskId
+      intMELRADEXEntryIndex = cSPI.MELRADEXEnter(ModuleName & ".StartSignatureGeneration", LandaRia.MELRADEXBase.EnterExitTraceLevels.Intermediate)
+      Dim currentId As String = cSPI.LogTaskId
       ' The caller's log task id is captured here so the worker thread logs under it.
       m_SigTask = Task.Factory.StartNew(Sub() GenerateSignaturesThread(FileIO, ParentTask, currentId), TaskCreationOptions.LongRunning)
     Catch ex As Exception
-      MELRADEX_AssertErrAttach(ex)
+      SPI_AssertErrAttach(ex)
       Throw
     Finally
-      cMELRADEX.MELRADEXExit(intMELRADEXEntryIndex)
+      cSPI.MELRADEXExit(intMELRADEXEntryIndex)
     End Try
   End Sub
 
@@ -251,15 +251,15 @@ Friend Class MELRADEXDelta : Implements IDisposable
     Dim eofInput As Boolean
 
     Try
-      cMELRADEX.LogTaskId = m_TracelogidId
-      intMELRADEXEntryIndex = cMELRADEX.MELRADEXEnter(ModuleName & ".GenerateSignatures", LandaRia.MELRADEXBase.EnterExitTraceLevels.Intermediate)
-      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Generating signatures for {0}, StreamId={1}, StreamName={2}", FileIO.FilePath, FileIO.CurrentStreamId, FileIO.CurrentStreamName))
+      cSPI.LogTaskId = m_TracelogidId
+      intMELRADEXEntryIndex = cSPI.MELRADEXEnter(ModuleName & ".GenerateSignatures", LandaRia.MELRADEXBase.EnterExitTraceLevels.Intermediate)
+      If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Generating signatures for {0}, StreamId={1}, StreamName={2}", FileIO.FilePath, FileIO.CurrentStreamId, FileIO.CurrentStreamName))
 
       'Compute recursion depth
       If m_RecursionDepth < 1 Then
         rdcError = m_IRDCLibrary.ComputeDefaultRecursionDepth(FileIO.CurrentFileSize, m_RecursionDepth)
-        If rdcError <> 0 Then Throw New MELRADEXException(cMELRADEX, Nothing, 0 - rdcError, String.Format("Failed to compute the recursion depth. Error={0}", rdcError), MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.DeltaCopy, "")
-        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("New m_RecursionDepth={0}", m_RecursionDepth))
+        If rdcError <> 0 Then Throw New MELRADEXException(cSPI, Nothing, 0 - rdcError, String.Format("Failed to compute the recursion depth. Error={0}", rdcError), MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.DeltaCopy, "")
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("New m_RecursionDepth={0}", m_RecursionDepth))
 
         'Validate recursion depth
         If m_RecursionDepth < 1 Then
@@ -272,7 +272,7 @@ Friend Class MELRADEXDelta : Implements IDisposable
         'Redim following to new size
         ReDim OutputPointers(m_RecursionDepth), ptrOutputPointers(m_RecursionDepth)
       Else
-        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Current m_RecursionDepth={0}", m_RecursionDepth))
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Current m_RecursionDepth={0}", m_RecursionDepth))
         ' Clamping can only lower the depth, so the arrays declared with the earlier value stay
         ' large enough without a ReDim.
         If m_RecursionDepth < 1 Then
@@ -303,7 +303,7 @@ Friend Class MELRADEXDelta : Implements IDisposable
       For recursion = 0 To m_RecursionDepth - 1
 
         rdcError = m_IRDCLibrary.CreateGeneratorParameters(GeneratorParametersType.FilterMax, recursion + 1, RdcSigGenParams(recursion))
-        If rdcError <> 0 Then Throw New MELRADEXException(cMELRADEX, Nothing, 0 - rdcError, String.Format("Failed to compute the generator parameters. Error={0}", rdcError), MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.DeltaCopy, "")
+        If rdcError <> 0 Then Throw New MELRADEXException(cSPI, Nothing, 0 - rdcError, String.Format("Failed to compute the generator parameters. Error={0}", rdcError), MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.DeltaCopy, "")
         Dim filterMaxParams As IRdcGeneratorFilterMaxParameters = CType(RdcSigGenParams(recursion), IRdcGeneratorFilterMaxParameters)
         ' Level 1 hashes the raw file bytes and needs a wide window and horizon. Deeper levels
         ' run over the signatures of the level below, so they use the small values 2 and 128.
@@ -314,16 +314,16 @@ Friend Class MELRADEXDelta : Implements IDisposable
       rdcError = m_IRDCLibrary.CreateGenerator(m_RecursionDepth, _
                                                RdcSigGenParams, _
                                                RdcGen)
-      If rdcError <> 0 Then Throw New MELRADEXException(cMELRADEX, Nothing, 0 - rdcError, String.Format("Failed to create the RdcGenerator. Error={0}", rdcError), MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.DeltaCopy, "")
+      If rdcError <> 0 Then Throw New MELRADEXException(cSPI, Nothing, 0 - rdcError, String.Format("Failed to create the RdcGenerator. Error={0}", rdcError), MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.DeltaCopy, "")
 
       'Setup generator output buffer 
       For i As Integer = 0 To m_RecursionDepth - 1
         ' Each level gets a 1024-byte output buffer with 16 spare bytes. The structure is copied
         ' to unmanaged memory because Process takes an array of pointers to these structures.
         OutputPointers(i).Size = m_OutputBufferSize
-        OutputPointers(i).Data = g_cBaseW.MELRADEX_MemoryAllocate(m_OutputBufferSize + 16)
+        OutputPointers(i).Data = g_cBaseW.SPI_MemoryAllocate(m_OutputBufferSize + 16)
         OutputPointers(i).Used = 0
-        ptrOutputPointers(i) = g_cBaseW.MELRADEX_MemoryAllocate(Marshal.SizeOf(OutputPointers(i)))
+        ptrOutputPointers(i) = g_cBaseW.SPI_MemoryAllocate(Marshal.SizeOf(OutputPointers(i)))
         Marshal.StructureToPtr(OutputPointers(i), ptrOutputPointers(i), False)
       Next
 
@@ -332,7 +332,7 @@ Friend Class MELRADEXDelta : Implements IDisposable
       'Setup generator input buffer
       OutputPointer.Size = 0
       OutputPointer.Used = 0
-      OutputPointer.Data = g_cBaseW.MELRADEX_MemoryAllocate(m_InputBufferSize + 16)
+      OutputPointer.Data = g_cBaseW.SPI_MemoryAllocate(m_InputBufferSize + 16)
       ReadBuffer = BufferManager.GetBuffer(m_InputBufferSize)
       CumulativeBytesRead = 0
       eof = False
@@ -360,7 +360,7 @@ Friend Class MELRADEXDelta : Implements IDisposable
               ' and the wrapper still sets m_SignaturesGenerated. Waiters are then released with
               ' no error and only partial signatures.
               If m_CancelDeltas Then
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Signature generation canceled by request.")
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Signature generation canceled by request.")
                 Exit Sub
               End If
 
@@ -368,7 +368,7 @@ Friend Class MELRADEXDelta : Implements IDisposable
                                       bytesRemainingToRead, _
                                       bytesToRead, _
                                       bytesRead) Then
-                Throw New Exception(MELRADEX_Msg(5005))
+                Throw New Exception(SPI_Msg(5005))
               Else
                 totalBytesRead += bytesRead
                 bytesToRead -= bytesRead
@@ -394,7 +394,7 @@ Friend Class MELRADEXDelta : Implements IDisposable
               Marshal.Copy(ReadBuffer, FileIO.HeaderBytesInLastBuffer, OutputPointer.Data, OutputPointer.Size)
             End If
 
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Bytes read for signatures={0:n0}, total bytes read={1:n0}, eof={2}", totalBytesRead, CumulativeBytesRead, eofInput))
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Bytes read for signatures={0:n0}, total bytes read={1:n0}, eof={2}", totalBytesRead, CumulativeBytesRead, eofInput))
 
           End If
 
@@ -404,7 +404,7 @@ Friend Class MELRADEXDelta : Implements IDisposable
         LastRdcError = RdcApi.RdcError.NoError
 
         rdcError = RdcGen.Process(eofInput, eof, OutputPointer, m_RecursionDepth, ptrOutputPointers, LastRdcError)
-        If rdcError <> 0 OrElse LastRdcError <> RdcApi.RdcError.NoError Then Throw New MELRADEXException(cMELRADEX, Nothing, 0 - LastRdcError, String.Format("RdcGenerator failed to process the signature block. Error={0}", LastRdcError), MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.DeltaCopy, "")
+        If rdcError <> 0 OrElse LastRdcError <> RdcApi.RdcError.NoError Then Throw New MELRADEXException(cSPI, Nothing, 0 - LastRdcError, String.Format("RdcGenerator failed to process the signature block. Error={0}", LastRdcError), MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.DeltaCopy, "")
 
         'Copy data blocks returned from generator into array of buffers
 
@@ -415,7 +415,7 @@ Friend Class MELRADEXDelta : Implements IDisposable
           ' before its pointer is freed. Fresh copies are marshaled again at the bottom of the
           ' loop for the next call, and the Data buffers are reused.
           OutputPointers(recursionIndex) = CType(Marshal.PtrToStructure(ptrOutputPointers(recursionIndex), GetType(RdcBufferPointer)), RdcBufferPointer)
-          g_cBaseW.MELRADEX_MemoryFree(ptrOutputPointers(recursionIndex))
+          g_cBaseW.SPI_MemoryFree(ptrOutputPointers(recursionIndex))
         Next
 
 
@@ -433,7 +433,7 @@ Friend Class MELRADEXDelta : Implements IDisposable
           ' Newly generated signatures are appended to the previously generated signature.
           If OutputPointers(recursionIndex).Used <> 0 Then
 
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Generate sigs for level={0:n0}, buffer size={1:n0}, buffer bytes used={2:n0}", recursionIndex, OutputPointers(recursionIndex).Size, OutputPointers(recursionIndex).Used))
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Generate sigs for level={0:n0}, buffer size={1:n0}, buffer bytes used={2:n0}", recursionIndex, OutputPointers(recursionIndex).Size, OutputPointers(recursionIndex).Used))
             ' This running total is used only for the log line that compares it with each file's
             ' size.
             fstRdcSigLengths(recursionIndex) += OutputPointers(recursionIndex).Used
@@ -463,7 +463,7 @@ Friend Class MELRADEXDelta : Implements IDisposable
         For recursionIndex As Integer = 0 To m_RecursionDepth - 1
           ' The Used values were reset to 0 above, so the generator writes each level's next
           ' output from the start of its 1024-byte buffer.
-          ptrOutputPointers(recursionIndex) = g_cBaseW.MELRADEX_MemoryAllocate(Marshal.SizeOf(OutputPointers(recursionIndex)))
+          ptrOutputPointers(recursionIndex) = g_cBaseW.SPI_MemoryAllocate(Marshal.SizeOf(OutputPointers(recursionIndex)))
           Marshal.StructureToPtr(OutputPointers(recursionIndex), ptrOutputPointers(recursionIndex), False)
         Next
       End While
@@ -472,31 +472,31 @@ Friend Class MELRADEXDelta : Implements IDisposable
       For Each Signature As KeyValuePair(Of Integer, DeltaSignatureItem) In m_SeedSignatures
         ' Marks the end of every level once the generator reports eof.
         Signature.Value.MarkEOF()
-        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Signature file level {0:n0}, FileSize={1:n0}, calculated length={2:n0}", Signature.Key, Signature.Value.FileSize, fstRdcSigLengths(Signature.Key - 1)))
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Signature file level {0:n0}, FileSize={1:n0}, calculated length={2:n0}", Signature.Key, Signature.Value.FileSize, fstRdcSigLengths(Signature.Key - 1)))
       Next
 
-      If cMELRADEX.cMELRADEXLog.LogIsActive Then
+      If cSPI.cMELRADEXLog.LogIsActive Then
         If FileIO.HashValue Is Nothing Then
-          cMELRADEX.cMELRADEXLog.InsertMsg("Hash value not calculated.")
+          cSPI.cMELRADEXLog.InsertMsg("Hash value not calculated.")
         Else
-          cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Hash value for file is: {0}", FileIO.HashValueString))
+          cSPI.cMELRADEXLog.InsertMsg(String.Format("Hash value for file is: {0}", FileIO.HashValueString))
         End If
       End If
 
     Catch ex As Exception
-      MELRADEX_AssertErrAttach(ex)
+      SPI_AssertErrAttach(ex)
       Throw
     Finally
       'Free rdc generator input buffer
-      g_cBaseW.MELRADEX_MemoryFree(OutputPointer.Data)
+      g_cBaseW.SPI_MemoryFree(OutputPointer.Data)
 
       'Release file read buffer
       BufferManager.ReleaseBuffer(ReadBuffer)
 
       'Free rdc generator output buffers
       For i As Integer = 0 To m_RecursionDepth - 1
-        g_cBaseW.MELRADEX_MemoryFree(OutputPointers(i).Data)
-        g_cBaseW.MELRADEX_MemoryFree(ptrOutputPointers(i))
+        g_cBaseW.SPI_MemoryFree(OutputPointers(i).Data)
+        g_cBaseW.SPI_MemoryFree(ptrOutputPointers(i))
       Next
 
       'Release the rdc generator interface
@@ -505,8 +505,8 @@ Friend Class MELRADEXDelta : Implements IDisposable
         RdcGen = Nothing
       End If
 
-      cMELRADEX.MELRADEXExit(intMELRADEXEntryIndex)
-      cMELRADEX.ThreadRelease()
+      cSPI.MELRADEXExit(intMELRADEXEntryIndex)
+      cSPI.ThreadRelease()
     End Try
   End Sub
 #End Region 'GenerateSignatures
@@ -532,13 +532,13 @@ Friend Class MELRADEXDelta : Implements IDisposable
     Dim blnReturnValue As Boolean = False
 
     Try
-      cMELRADEX.LogTaskId = m_TracelogidId
-      MELRADEXEntryIndex = cMELRADEX.MELRADEXEnter(ModuleName & ".GenerateNeedsList", LandaRia.MELRADEXBase.EnterExitTraceLevels.Intermediate)
+      cSPI.LogTaskId = m_TracelogidId
+      MELRADEXEntryIndex = cSPI.MELRADEXEnter(ModuleName & ".GenerateNeedsList", LandaRia.MELRADEXBase.EnterExitTraceLevels.Intermediate)
 
       'Wait for signatures to be generated before processing the signature data
       m_SignaturesGenerated.WaitOne()
       If GenerateSignatureError IsNot Nothing Then Exit Function
-      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Generating needs list for level={0:n0}", RecursionLevel))
+      If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Generating needs list for level={0:n0}", RecursionLevel))
 
       NeedsList = New Queue(Of RdcNeed)()
 
@@ -551,7 +551,7 @@ Friend Class MELRADEXDelta : Implements IDisposable
       'Reset position for input (source signature) file
       SeedSigItem.FilePosition = 0
       SourceSigItem.FilePosition = 0
-      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("SeedSigs.FileSize={0:n0}, SeedSigs.FilePosition={1:n0}, SourceSigs.FileSize={2:n0}, SourceSigs.FilePosition={3:n0}", SeedSigItem.FileSize, SeedSigItem.FilePosition, SourceSigItem.FileSize, SourceSigItem.FilePosition))
+      If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("SeedSigs.FileSize={0:n0}, SeedSigs.FilePosition={1:n0}, SourceSigs.FileSize={2:n0}, SourceSigs.FilePosition={3:n0}", SeedSigItem.FileSize, SeedSigItem.FilePosition, SourceSigItem.FileSize, SourceSigItem.FilePosition))
 
       'Create rdc reader from the seed signature data and create the comparator 
       Dim SeedSigReader As IRdcFileReader = New RDCFileReader(SeedSigItem)
@@ -563,7 +563,7 @@ Friend Class MELRADEXDelta : Implements IDisposable
       ReadBuffer = BufferManager.GetBuffer(m_InputBufferSize)
       inputPointer.Size = 0
       inputPointer.Used = 0
-      inputPointer.Data = g_cBaseW.MELRADEX_MemoryAllocate(m_InputBufferSize + 16)
+      inputPointer.Data = g_cBaseW.SPI_MemoryAllocate(m_InputBufferSize + 16)
 
       'Main processing loop which will continue to process the source signature until
       'eof is reached.
@@ -589,16 +589,16 @@ Friend Class MELRADEXDelta : Implements IDisposable
         'Set output buffer to read back one need.
         currentNeed.Size = 256
         currentNeed.Used = 0
-        currentNeed.Data = g_cBaseW.MELRADEX_MemoryAllocate(Marshal.SizeOf(GetType(RdcNeed)) * 256)
-        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Before eof={4}, eofoutput={5}, Comparator.Process InputPointer size={0:n0}, used={1:n0}" & Environment.NewLine & "OutputPointer size={2:n0}, used={3:n0}", inputPointer.Size, inputPointer.Used, currentNeed.Size, currentNeed.Used, eof, eofOutput))
+        currentNeed.Data = g_cBaseW.SPI_MemoryAllocate(Marshal.SizeOf(GetType(RdcNeed)) * 256)
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Before eof={4}, eofoutput={5}, Comparator.Process InputPointer size={0:n0}, used={1:n0}" & Environment.NewLine & "OutputPointer size={2:n0}, used={3:n0}", inputPointer.Size, inputPointer.Used, currentNeed.Size, currentNeed.Used, eof, eofOutput))
 
         'Process the next needs block
         rdcError = rdcComparator.Process(eof, eofOutput, inputPointer, currentNeed, lastRdcError)
         If rdcError <> 0 OrElse lastRdcError <> RdcApi.RdcError.NoError Then
-          m_GenerateSignaturesError = New MELRADEXException(cMELRADEX, Nothing, 0 - rdcError, String.Format("Comparator.Process returned error={0}, RdcErr={1}", rdcError, lastRdcError), MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.ProgramError, "")
+          m_GenerateSignaturesError = New MELRADEXException(cSPI, Nothing, 0 - rdcError, String.Format("Comparator.Process returned error={0}, RdcErr={1}", rdcError, lastRdcError), MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.ProgramError, "")
           Exit Function
         End If
-        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("After eof={4}, eofoutput={5}, Comparator.Process InputPointer size={0:n0}, used={1:n0}" & Environment.NewLine & "OutputPointer size={2:n0}, used={3:n0}", inputPointer.Size, inputPointer.Used, currentNeed.Size, currentNeed.Used, eof, eofOutput))
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("After eof={4}, eofoutput={5}, Comparator.Process InputPointer size={0:n0}, used={1:n0}" & Environment.NewLine & "OutputPointer size={2:n0}, used={3:n0}", inputPointer.Size, inputPointer.Used, currentNeed.Size, currentNeed.Used, eof, eofOutput))
 
         'Retrieve data back from current need
         Dim rdcNeedPtr As IntPtr = currentNeed.Data
@@ -616,14 +616,14 @@ Friend Class MELRADEXDelta : Implements IDisposable
       blnReturnValue = True
 
     Catch ex As Exception
-      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("After exception eof={4}, eofoutput={5}, InputPointer size={0:n0}, used={1:n0}" & Environment.NewLine & "OutputPointer size={2:n0}, used={3:n0}" & Environment.NewLine & "Last Result={6}, Last RDCErr={7}", inputPointer.Size, inputPointer.Used, currentNeed.Size, currentNeed.Used, eof, eofOutput, rdcError, lastRdcError))
-      MELRADEX_AssertErrAttach(ex)
-      m_GenerateSignaturesError = New MELRADEXException(cMELRADEX, ex, 0, String.Format("Unexpected error generating needs list. Last Result={0}, Last RDCErr={1}", rdcError, lastRdcError), MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.ProgramError, "")
+      If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("After exception eof={4}, eofoutput={5}, InputPointer size={0:n0}, used={1:n0}" & Environment.NewLine & "OutputPointer size={2:n0}, used={3:n0}" & Environment.NewLine & "Last Result={6}, Last RDCErr={7}", inputPointer.Size, inputPointer.Used, currentNeed.Size, currentNeed.Used, eof, eofOutput, rdcError, lastRdcError))
+      SPI_AssertErrAttach(ex)
+      m_GenerateSignaturesError = New MELRADEXException(cSPI, ex, 0, String.Format("Unexpected error generating needs list. Last Result={0}, Last RDCErr={1}", rdcError, lastRdcError), MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.ProgramError, "")
     Finally
-      g_cBaseW.MELRADEX_MemoryFree(inputPointer.Data)
-      g_cBaseW.MELRADEX_MemoryFree(currentNeed.Data)
+      g_cBaseW.SPI_MemoryFree(inputPointer.Data)
+      g_cBaseW.SPI_MemoryFree(currentNeed.Data)
       BufferManager.ReleaseBuffer(ReadBuffer)
-      cMELRADEX.MELRADEXExit(MELRADEXEntryIndex)
+      cSPI.MELRADEXExit(MELRADEXEntryIndex)
     End Try
 
     Return blnReturnValue
@@ -638,8 +638,8 @@ Friend Class MELRADEXDelta : Implements IDisposable
     Dim ReturnValue As FileBuffer = Nothing
 
     Try
-      cMELRADEX.LogTaskId = m_TracelogidId
-      MELRADEXEntryIndex = cMELRADEX.MELRADEXEnter(ModuleName & ".GetSignatureHeaders", LandaRia.MELRADEXBase.EnterExitTraceLevels.Intermediate)
+      cSPI.LogTaskId = m_TracelogidId
+      MELRADEXEntryIndex = cSPI.MELRADEXEnter(ModuleName & ".GetSignatureHeaders", LandaRia.MELRADEXBase.EnterExitTraceLevels.Intermediate)
 
       'Wait for signatures to be generated before returning header information.
       m_SignaturesGenerated.WaitOne()
@@ -659,7 +659,7 @@ Friend Class MELRADEXDelta : Implements IDisposable
 
       'Summarize the signature recursion length.
       For Each BlockToReturn As KeyValuePair(Of Integer, DeltaSignatureItem) In m_SeedSignatures.Reverse
-        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Return header for level={0:n0}, length={1:n0}", BlockToReturn.Key, BlockToReturn.Value.FileSize))
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Return header for level={0:n0}, length={1:n0}", BlockToReturn.Key, BlockToReturn.Value.FileSize))
         Dim Data As Byte() = BitConverter.GetBytes(BlockToReturn.Key)
         Array.Copy(Data, 0, blnReturnValue.Buffer, ReturnOffset, Data.Length)
         ReturnOffset += Data.Length
@@ -675,7 +675,7 @@ Friend Class MELRADEXDelta : Implements IDisposable
     Catch ex As Exception
       m_GenerateSignaturesError = New MELRADEXException("Unexpected error.", ex)
     Finally
-      cMELRADEX.MELRADEXExit(MELRADEXEntryIndex)
+      cSPI.MELRADEXExit(MELRADEXEntryIndex)
     End Try
 
     Return ReturnValue
@@ -695,9 +695,9 @@ Friend Class MELRADEXDelta : Implements IDisposable
     Dim SmallestLevelSignature As Integer = 1
 
     Try
-      cMELRADEX.LogTaskId = m_TracelogidId
-      MELRADEXEnterIndex = cMELRADEX.MELRADEXEnter(ModuleName & ".SetSourceSignatures", LandaRia.MELRADEXBase.EnterExitTraceLevels.Intermediate)
-      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("FileBuf.StreamId={0}, ParentTaskId={1}, m_SeedFile={2}", FileBuf.StreamId.ToString, If(ParentTask Is Nothing, "(Nothing)", ParentTask.TaskId.ToString), If(m_SeedFile Is Nothing, "(Nothing)", "exists")))
+      cSPI.LogTaskId = m_TracelogidId
+      MELRADEXEnterIndex = cSPI.MELRADEXEnter(ModuleName & ".SetSourceSignatures", LandaRia.MELRADEXBase.EnterExitTraceLevels.Intermediate)
+      If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("FileBuf.StreamId={0}, ParentTaskId={1}, m_SeedFile={2}", FileBuf.StreamId.ToString, If(ParentTask Is Nothing, "(Nothing)", ParentTask.TaskId.ToString), If(m_SeedFile Is Nothing, "(Nothing)", "exists")))
 
       Dim BytesLeft As Integer = FileBuf.BytesProcessed
       Dim CurrentOffset As Integer = 0
@@ -740,10 +740,10 @@ Friend Class MELRADEXDelta : Implements IDisposable
       StartSignatureGeneration(m_SeedFile, ParentTask)
 
     Catch ex As Exception
-      MELRADEX_AssertErrAttach(ex)
+      SPI_AssertErrAttach(ex)
       Throw
     Finally
-      cMELRADEX.MELRADEXExit(MELRADEXEnterIndex)
+      cSPI.MELRADEXExit(MELRADEXEnterIndex)
     End Try
 
     Return SmallestLevelSignature
@@ -769,8 +769,8 @@ Friend Class MELRADEXDelta : Implements IDisposable
     Dim blnReturnValue As Boolean = False
 
     Try
-      cMELRADEX.LogTaskId = m_TracelogidId
-      MELRADEXEntryIndex = cMELRADEX.MELRADEXEnter(ModuleName & ".ReturnSignatures", LandaRia.MELRADEXBase.EnterExitTraceLevels.Intermediate)
+      cSPI.LogTaskId = m_TracelogidId
+      MELRADEXEntryIndex = cSPI.MELRADEXEnter(ModuleName & ".ReturnSignatures", LandaRia.MELRADEXBase.EnterExitTraceLevels.Intermediate)
 
       'Wait for the signatures to be generated before starting to return signatures
       m_SignaturesGenerated.WaitOne()
@@ -784,11 +784,11 @@ Friend Class MELRADEXDelta : Implements IDisposable
       ' batch does.
       Dim ApplyEOF As Boolean = CBool(DeltaRequestStateToProcess.DeltaRequestNowProcessing.Flags And DeltaRequestsSignature.Flags.SetFileSize)
 
-      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Returning DestComServerName={0}, RecursionLevel={1:n0}, ForceEofFlag={2}, CompressData={3}" & Environment.NewLine & "m_InputBufferSize={4:n0}, FileOffset={5:n0}, BytesRemaining={6:n0}", DeltaRequestStateToProcess.DestComServerName, recursionLevel, ApplyEOF, CompressData, m_InputBufferSize, startOffset, CurrentNeed.BytesRemaining))
+      If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Returning DestComServerName={0}, RecursionLevel={1:n0}, ForceEofFlag={2}, CompressData={3}" & Environment.NewLine & "m_InputBufferSize={4:n0}, FileOffset={5:n0}, BytesRemaining={6:n0}", DeltaRequestStateToProcess.DestComServerName, recursionLevel, ApplyEOF, CompressData, m_InputBufferSize, startOffset, CurrentNeed.BytesRemaining))
 
       'Get the seed signature object for the requested signature level
       If Not m_SeedSignatures.TryGetValue(recursionLevel, CurrentSeedSigItem) Then
-        m_GenerateSignaturesError = New MELRADEXException(cMELRADEX, Nothing, 0, String.Format("Requested signature level {0} does not exist.", recursionLevel), MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.ProgramError, "")
+        m_GenerateSignaturesError = New MELRADEXException(cSPI, Nothing, 0, String.Format("Requested signature level {0} does not exist.", recursionLevel), MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.ProgramError, "")
         Exit Try
       End If
 
@@ -933,7 +933,7 @@ Friend Class MELRADEXDelta : Implements IDisposable
       m_GenerateSignaturesError = New MELRADEXException("Unexpected error.", ex)
     Finally
       If SeedFileStream IsNot Nothing Then SeedFileStream.Dispose()
-      cMELRADEX.MELRADEXExit(MELRADEXEntryIndex)
+      cSPI.MELRADEXExit(MELRADEXEntryIndex)
     End Try
 
     Return blnReturnValue
@@ -961,14 +961,14 @@ Friend Class MELRADEXDelta : Implements IDisposable
     Dim blnReturnValue As Boolean = False
 
     Try
-      MELRADEXEntryIndex = cMELRADEX.MELRADEXEnter(ModuleName & ".CopySeedSignaturesForNeed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Intermediate)
+      MELRADEXEntryIndex = cSPI.MELRADEXEnter(ModuleName & ".CopySeedSignaturesForNeed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Intermediate)
 
       'Get a buffer for copying the seed signatures for matches
       SigCopyBuffer = BufferManager.GetBuffer(m_InputBufferSize)
 
       'Get the seed signature object for the requested signature level
       If Not m_SeedSignatures.TryGetValue(RecursionLevel, CurrentSeedSigItem) Then
-        m_GenerateSignaturesError = New MELRADEXException(cMELRADEX, Nothing, 0, String.Format("Requested seed signature level {0} does not exist.", RecursionLevel), MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.ProgramError, "")
+        m_GenerateSignaturesError = New MELRADEXException(cSPI, Nothing, 0, String.Format("Requested seed signature level {0} does not exist.", RecursionLevel), MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.ProgramError, "")
         Exit Try
 
       End If
@@ -996,7 +996,7 @@ Friend Class MELRADEXDelta : Implements IDisposable
           Dim BytesWritten As Integer = 0
           CurrentSourceSigItem.Write(SigCopyBuffer, 0, bytesRead, BytesWritten)
           If BytesWritten <> bytesRead Then
-            m_GenerateSignaturesError = New MELRADEXException(cMELRADEX, Nothing, 0, String.Format("Error writing to signature file.  Bytes written = {0}/Expected={1}", BytesWritten, bytesRead), MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.ProgramError, "")
+            m_GenerateSignaturesError = New MELRADEXException(cSPI, Nothing, 0, String.Format("Error writing to signature file.  Bytes written = {0}/Expected={1}", BytesWritten, bytesRead), MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.ProgramError, "")
             Exit Try
           End If
           NumBytesCopied += BytesWritten
@@ -1006,7 +1006,7 @@ Friend Class MELRADEXDelta : Implements IDisposable
 
       'Confirm equal bytes copiedd
       If NumBytesCopied <> BytesToCopy Then
-        m_GenerateSignaturesError = New MELRADEXException(cMELRADEX, Nothing, 0, String.Format("Error copying signature data.  Bytes copied = {0}/Expected={1}", NumBytesCopied, BytesToCopy), MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.ProgramError, "")
+        m_GenerateSignaturesError = New MELRADEXException(cSPI, Nothing, 0, String.Format("Error copying signature data.  Bytes copied = {0}/Expected={1}", NumBytesCopied, BytesToCopy), MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.ProgramError, "")
         Exit Try
       End If
 
@@ -1019,7 +1019,7 @@ Friend Class MELRADEXDelta : Implements IDisposable
     Finally
       If SeedFileStream IsNot Nothing Then SeedFileStream.Dispose()
       BufferManager.ReleaseBuffer(SigCopyBuffer)
-      cMELRADEX.MELRADEXExit(MELRADEXEntryIndex)
+      cSPI.MELRADEXExit(MELRADEXEntryIndex)
     End Try
 
     Return blnReturnValue
@@ -1048,12 +1048,12 @@ Friend Class MELRADEXDelta : Implements IDisposable
     Dim TotalBytesWritten As Integer
 
     Try
-      cMELRADEX.LogTaskId = m_TracelogidId
-      MELRADEXEntryIndex = cMELRADEX.MELRADEXEnter(ModuleName & ".ReceiveSourceSignatures", LandaRia.MELRADEXBase.EnterExitTraceLevels.Intermediate)
+      cSPI.LogTaskId = m_TracelogidId
+      MELRADEXEntryIndex = cSPI.MELRADEXEnter(ModuleName & ".ReceiveSourceSignatures", LandaRia.MELRADEXBase.EnterExitTraceLevels.Intermediate)
       EOFBlock = (FileBuf.BlockType And FileBuffer.sectDescFlags.secEndOfDataGroup) <> 0
       LastBlockInStream = (FileBuf.BlockType And FileBuffer.sectDescFlags.secEndOfData) <> 0
       CompressDataBlock = (FileBuf.BlockType And FileBuffer.sectDescFlags.secCompressInflate) <> 0
-      If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(FileBuf.ToString)
+      If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(FileBuf.ToString)
 
       'Get the signature segment to which the signature data is associated with
       TargetSigItem = m_SourceSignatures.Item(FileBuf.SignatureRecursionLevel)
@@ -1131,18 +1131,18 @@ Friend Class MELRADEXDelta : Implements IDisposable
         ' EOF is marked only at the end of a data group, not at the end of each compressed
         ' stream.
         TargetSigItem.MarkEOF()
-        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("MarkEOF called for Signature file level {0:n0}, length={1:n0}", FileBuf.SignatureRecursionLevel, TargetSigItem.FileSize))
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("MarkEOF called for Signature file level {0:n0}, length={1:n0}", FileBuf.SignatureRecursionLevel, TargetSigItem.FileSize))
       End If
 
     Catch ex As Exception
-      MELRADEX_AssertErrAttach(ex)
+      SPI_AssertErrAttach(ex)
       Throw
     Finally
       ' Assigned in the Finally, so a failed write still reports the bytes written so far,
       ' although the exception is rethrown.
       returnValue = TotalBytesWritten
       BufferManager.ReleaseBuffer(FileBuf.Buffer)
-      cMELRADEX.MELRADEXExit(MELRADEXEntryIndex)
+      cSPI.MELRADEXExit(MELRADEXEntryIndex)
     End Try
 
     Return returnValue
@@ -1161,22 +1161,22 @@ Friend Class MELRADEXDelta : Implements IDisposable
     Dim blnReturnValue As Boolean = True
 
     Try
-      MELRADEXEntryIndex = cMELRADEX.MELRADEXEnter(ModuleName & ".CloseFile", LandaRia.MELRADEXBase.EnterExitTraceLevels.Intermediate)
+      MELRADEXEntryIndex = cSPI.MELRADEXEnter(ModuleName & ".CloseFile", LandaRia.MELRADEXBase.EnterExitTraceLevels.Intermediate)
       If m_SeedFile IsNot Nothing Then
         blnReturnValue = m_SeedFile.CloseFile(CopyStats, False, Nothing)
         With CopyStats
           If .BytesFromLocal <> m_SeedFile.AllStreamsSum Then
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Updating BytesFromLocal from {0:n0} to {1:n0}", .BytesFromLocal, m_SeedFile.AllStreamsSum))
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Updating BytesFromLocal from {0:n0} to {1:n0}", .BytesFromLocal, m_SeedFile.AllStreamsSum))
             .BytesFromLocal = m_SeedFile.AllStreamsSum
           End If
         End With  'CopyStats
       End If
 
     Catch ex As Exception
-      MELRADEX_AssertErrAttach(ex)
+      SPI_AssertErrAttach(ex)
       Throw
     Finally
-      cMELRADEX.MELRADEXExit(MELRADEXEntryIndex)
+      cSPI.MELRADEXExit(MELRADEXEntryIndex)
     End Try
 
     Return blnReturnValue
@@ -1275,19 +1275,19 @@ Friend Class MELRADEXDelta : Implements IDisposable
     Dim intMELRADEXEntryIndex As Integer
 
     Try
-      cMELRADEX.LogTaskId = LogTaskId
+      cSPI.LogTaskId = LogTaskId
       ' Lines buffered on this thread are flushed in the Finally.
-      cMELRADEX.cMELRADEXLog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
-      intMELRADEXEntryIndex = cMELRADEX.MELRADEXEnter(ModuleName & ".GenerateSignaturesThread", LandaRia.MELRADEXBase.EnterExitTraceLevels.Intermediate)
+      cSPI.cMELRADEXLog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
+      intMELRADEXEntryIndex = cSPI.MELRADEXEnter(ModuleName & ".GenerateSignaturesThread", LandaRia.MELRADEXBase.EnterExitTraceLevels.Intermediate)
       GenerateSignatures(FileClass, ParentTask)
     Catch ex As Exception
-      m_GenerateSignaturesError = New MELRADEXException(MELRADEX_Msg(5006), ex)
-      MELRADEX_AssertNotify(ex)
+      m_GenerateSignaturesError = New MELRADEXException(SPI_Msg(5006), ex)
+      SPI_AssertNotify(ex)
     Finally
       m_SignaturesGenerated.Set()
-      cMELRADEX.MELRADEXExit(intMELRADEXEntryIndex)
-      cMELRADEX.cMELRADEXLog.FlushBufferedLines()
-      cMELRADEX.ThreadRelease()
+      cSPI.MELRADEXExit(intMELRADEXEntryIndex)
+      cSPI.cMELRADEXLog.FlushBufferedLines()
+      cSPI.ThreadRelease()
     End Try
   End Sub
 #End Region 'GenerateSignaturesThread

@@ -1,11 +1,11 @@
 REM These functions use Rebex FTP/SSL component.
 
 Imports AltaNix
-Imports MELRADEXComServiceSetLib
+Imports SPIComServiceSetLib
 Imports ValriRiaLib
 Imports ZendaTec
-Imports MELRADEXCommonSource
-Imports MELRADEXLicenseLib.MELRADEXCrypto
+Imports SPICommonSource
+Imports SPILicenseLib.MELRADEXCrypto
 Imports Rebex.Net
 Imports Rebex
 Imports System.IO
@@ -43,23 +43,23 @@ Public Class MELRADEXFtp
 
     Friend Shared Function GetFTPConnection(Properties As MELRADEXFtpProperties) As MELRADEXFtp
         If Properties Is Nothing Then Throw New ArgumentNullException(NameOf(Properties))
-        If String.IsNullOrEmpty(Properties.HostName) Then Throw New ArgumentException(MELRADEX_Msg(4201))
+        If String.IsNullOrEmpty(Properties.HostName) Then Throw New ArgumentException(SPI_Msg(4201))
         Dim EnterExit As Integer
         Dim ret As MELRADEXFtp = Nothing
         Try
-            EnterExit = cMELRADEX.MELRADEXEnter("MELRADEXFtp.GetFTPConnection", MELRADEXLogLevel)
+            EnterExit = cSPI.MELRADEXEnter("MELRADEXFtp.GetFTPConnection", MELRADEXLogLevel)
             SyncLock s_ConnectionPool
                 Dim OldestAllowed As Date = Date.UtcNow.AddMinutes(-3)
                 Dim ThisConnectionKey As String = CreateConnectionKey(Properties)
                 For ndx As Integer = s_ConnectionPool.Count - 1 To 0 Step -1
                     Dim ftp As MELRADEXFtp = s_ConnectionPool(ndx)
                     If ftp.m_WhenAddedToConnectionPool < OldestAllowed OrElse (ftp.m_FtpClient IsNot Nothing AndAlso ftp.m_FtpClient.State <> FtpState.Connected) OrElse (ftp.m_SftpClient IsNot Nothing AndAlso ftp.m_SftpClient.State <> SftpState.Connected) Then
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Releasing FTP connection for " & ftp.DisplayName, True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Releasing FTP connection for " & ftp.DisplayName, True, True)
                         s_ConnectionPool.RemoveAt(ndx)
                         ftp.Dispose()
                     Else
                         If ftp.ConnectionKey = ThisConnectionKey Then
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Reusing FTP connection for " & ftp.DisplayName, True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Reusing FTP connection for " & ftp.DisplayName, True, True)
                             s_ConnectionPool.RemoveAt(ndx)
                             Return ftp
                         End If
@@ -72,10 +72,10 @@ Public Class MELRADEXFtp
                 RebexParseHandlerActive = True
             End If
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(EnterExit)
+            cSPI.MELRADEXExit(EnterExit)
         End Try
         Return ret
     End Function
@@ -83,23 +83,23 @@ Public Class MELRADEXFtp
     Friend Shared Sub ReleaseFTPConnection(FTPClass As MELRADEXFtp)
         Dim EnterExit As Integer
         Try
-            EnterExit = cMELRADEX.MELRADEXEnter("MELRADEXFtp.ReleaseFTPConnection", MELRADEXLogLevel)
+            EnterExit = cSPI.MELRADEXEnter("MELRADEXFtp.ReleaseFTPConnection", MELRADEXLogLevel)
 
             If (FTPClass.m_FtpClient IsNot Nothing AndAlso FTPClass.m_FtpClient.State <> FtpState.Connected) OrElse (FTPClass.m_SftpClient IsNot Nothing AndAlso FTPClass.m_SftpClient.State <> SftpState.Connected) OrElse ((FTPClass.m_FtpClient Is Nothing) AndAlso (FTPClass.m_SftpClient Is Nothing)) Then
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Disposing invalid FTP connection for " & FTPClass.DisplayName, True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Disposing invalid FTP connection for " & FTPClass.DisplayName, True, True)
                 FTPClass.Dispose()
                 Return
             End If
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Saving connection for " & FTPClass.DisplayName, True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Saving connection for " & FTPClass.DisplayName, True, True)
             SyncLock s_ConnectionPool
                 FTPClass.m_WhenAddedToConnectionPool = Date.UtcNow
                 s_ConnectionPool.Add(FTPClass)
             End SyncLock
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(EnterExit)
+            cSPI.MELRADEXExit(EnterExit)
         End Try
     End Sub
 
@@ -128,15 +128,15 @@ Public Class MELRADEXFtp
     Private Sub New(Properties As MELRADEXFtpProperties)
         Dim EnterExit As Integer
         Try
-            EnterExit = cMELRADEX.MELRADEXEnter(ModuleName & ".New", MELRADEXLogLevel)
+            EnterExit = cSPI.MELRADEXEnter(ModuleName & ".New", MELRADEXLogLevel)
             m_Properties = Properties
             _ConnectionKey = CreateConnectionKey(Properties)
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("New connection class created for " & DisplayName, True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("New connection class created for " & DisplayName, True, True)
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(EnterExit)
+            cSPI.MELRADEXExit(EnterExit)
         End Try
     End Sub
 
@@ -154,16 +154,16 @@ Public Class MELRADEXFtp
     Friend Sub Connect(JobState As JobStateItem, SourceServerName As String, DestServerName As String)
         Dim EnterExit As Integer
         Try
-            EnterExit = cMELRADEX.MELRADEXEnter(ModuleName & ".Connect", MELRADEXLogLevel)
+            EnterExit = cSPI.MELRADEXEnter(ModuleName & ".Connect", MELRADEXLogLevel)
 
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Establishing {0} connection to server {1}", m_Properties.FtpConnectionType, m_Properties.HostName), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("Establishing {0} connection to server {1}", m_Properties.FtpConnectionType, m_Properties.HostName), True, True)
                 If Not m_Properties.IsSftp Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("..... Port:{0}, Passive:{1}, Security:{2}, Suites:{3}, Versions:{4}, ClearChannelCmds:{5} ", m_Properties.PortNumber, m_Properties.UsePassive, m_Properties.FtpSecurityType, m_Properties.AllowedTlsCipherSuites, m_Properties.AllowedTlsProtocols, IIf(m_Properties.UseClearChannelCmds, "Yes", "No")), True, True)
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("..... Port:{0}, Passive:{1}, Security:{2}, Suites:{3}, Versions:{4}, ClearChannelCmds:{5} ", m_Properties.PortNumber, m_Properties.UsePassive, m_Properties.FtpSecurityType, m_Properties.AllowedTlsCipherSuites, m_Properties.AllowedTlsProtocols, IIf(m_Properties.UseClearChannelCmds, "Yes", "No")), True, True)
                 Else
-                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("..... Port:{0} ", m_Properties.PortNumber), True, True)
+                    cSPI.cMELRADEXLog.InsertMsg(String.Format("..... Port:{0} ", m_Properties.PortNumber), True, True)
                 End If
-                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("..... ProxyType:{0}, ProxyHost:{1}, ProxyPort:{2}, ProxyUserName:{3}", m_Properties.ProxyType, m_Properties.ProxyHostName, m_Properties.ProxyPortNumber, m_Properties.ProxyUserName), True, True)
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("..... ProxyType:{0}, ProxyHost:{1}, ProxyPort:{2}, ProxyUserName:{3}", m_Properties.ProxyType, m_Properties.ProxyHostName, m_Properties.ProxyPortNumber, m_Properties.ProxyUserName), True, True)
             End If
 
             If Not m_Properties.IsSftp Then
@@ -175,19 +175,19 @@ Public Class MELRADEXFtp
                     m_FtpClient.Timeout = 0     'infinity
                     m_FtpClient.MaxDownloadSpeed = TargetBandWidth(m_Properties, JobState, SourceServerName, DestServerName)
                     m_FtpClient.MaxUploadSpeed = m_FtpClient.MaxDownloadSpeed
-                    If (cMELRADEX.cMELRADEXLog.DetailLevel And LoggingDetailLevels.BIGFILES) Then
-                        Dim sLogFileName As String = cMELRADEX.cMELRADEXLog.LogFolder & "RebexLog.txt"
+                    If (cSPI.cMELRADEXLog.DetailLevel And LoggingDetailLevels.BIGFILES) Then
+                        Dim sLogFileName As String = cSPI.cMELRADEXLog.LogFolder & "RebexLog.txt"
                         m_FtpClient.LogWriter = New Rebex.FileLogWriter(sLogFileName, LogLevel.Verbose)
                     End If
                 Else
                     Select Case m_FtpClient.State
                         Case FtpState.Busy
                         Case FtpState.Connected
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Changing to folder: " & m_HomeDir, True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Changing to folder: " & m_HomeDir, True, True)
                             m_FtpClient.ChangeDirectory(m_HomeDir)
                             Exit Sub
                         Case Else
-                            Throw New Exception(String.Format(MELRADEX_Msg(4324), m_FtpClient.State))
+                            Throw New Exception(String.Format(SPI_Msg(4324), m_FtpClient.State))
                     End Select
                 End If
 
@@ -195,15 +195,15 @@ Public Class MELRADEXFtp
                     Dim proxy As New Rebex.Net.FtpProxy
                     With proxy
                         If String.IsNullOrEmpty(m_Properties.ProxyHostName) Then
-                            Throw New Exception(String.Format(MELRADEX_Msg(4202), m_Properties.HostName))
+                            Throw New Exception(String.Format(SPI_Msg(4202), m_Properties.HostName))
                         End If
                         .Host = m_Properties.ProxyHostName
                         .Port = m_Properties.ProxyPortNumber
                         .ProxyType = CType(m_Properties.ProxyType, Rebex.Net.FtpProxyType)
                         .UserName = m_Properties.ProxyUserName
-                        If Not String.IsNullOrEmpty(.UserName) Then .UserName = MELRADEXLicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(m_Properties.ProxyUserName), 1)
+                        If Not String.IsNullOrEmpty(.UserName) Then .UserName = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(m_Properties.ProxyUserName), 1)
                         .Password = m_Properties.ProxyPassword
-                        If Not String.IsNullOrEmpty(.Password) Then .Password = MELRADEXLicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(m_Properties.ProxyPassword), 2)
+                        If Not String.IsNullOrEmpty(.Password) Then .Password = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(m_Properties.ProxyPassword), 2)
                     End With
                     m_FtpClient.Proxy = proxy
                 End If
@@ -214,24 +214,24 @@ Public Class MELRADEXFtp
                         .AllowedSuites = m_Properties.AllowedTlsCipherSuites
                         .CommonName = m_Properties.HostName
                         .Version = m_Properties.AllowedTlsProtocols
-                        .CertificateVerifier = New RebexCertificateVerifier(cMELRADEX, m_Properties.IgnoreCertificateErrors)
+                        .CertificateVerifier = New RebexCertificateVerifier(cSPI, m_Properties.IgnoreCertificateErrors)
                     End With
                 End If
 
                 RegisterForFtpEvents()
                 m_FtpClient.Connect(m_Properties.HostName, m_Properties.PortNumber, m_Properties.FtpSecurityType)
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Connection to {0} has been established.", m_Properties.HostName), True, True)
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("     Enabled extensions: {0}", m_FtpClient.EnabledExtensions), True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Connection to {0} has been established.", m_Properties.HostName), True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("     Enabled extensions: {0}", m_FtpClient.EnabledExtensions), True, True)
 
                 Dim UserName As String = m_Properties.UserName
-                If Not String.IsNullOrEmpty(UserName) Then UserName = MELRADEXLicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(UserName), 1)
+                If Not String.IsNullOrEmpty(UserName) Then UserName = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(UserName), 1)
 
                 Dim Userpw As String = m_Properties.UserPassword
-                If Not String.IsNullOrEmpty(Userpw) Then Userpw = MELRADEXLicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(Userpw), 2)
+                If Not String.IsNullOrEmpty(Userpw) Then Userpw = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(Userpw), 2)
 
                 m_FtpClient.Login(UserName, Userpw)
                 m_HomeDir = m_FtpClient.GetCurrentDirectory()
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Home directory for Ftp server {0} is {1}", m_Properties.HostName, m_HomeDir), True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Home directory for Ftp server {0} is {1}", m_Properties.HostName, m_HomeDir), True, True)
             Else
 
                 If m_SftpClient Is Nothing OrElse m_SftpClient.State = SftpState.Disposed Then
@@ -239,8 +239,8 @@ Public Class MELRADEXFtp
                     m_SftpClient.Settings.UseLargeBuffers = True
                     m_SftpClient.Settings.DisablePathNormalization = True
                     m_SftpClient.Timeout = 0     'infinity
-                    If (cMELRADEX.cMELRADEXLog.DetailLevel And LoggingDetailLevels.BIGFILES) Then
-                        Dim sLogFileName As String = cMELRADEX.cMELRADEXLog.LogFolder & "RebexLog.txt"
+                    If (cSPI.cMELRADEXLog.DetailLevel And LoggingDetailLevels.BIGFILES) Then
+                        Dim sLogFileName As String = cSPI.cMELRADEXLog.LogFolder & "RebexLog.txt"
                         m_SftpClient.LogWriter = New Rebex.FileLogWriter(sLogFileName, LogLevel.Verbose)
                     End If
                 Else
@@ -248,15 +248,15 @@ Public Class MELRADEXFtp
                         Case SftpState.Busy
                         Case SftpState.WaitingForData
                         Case SftpState.Connected
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Changing to folder: /", True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Changing to folder: /", True, True)
                             Try
                                 m_SftpClient.ChangeDirectory("/")
                             Catch ex As Exception
-                                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Error changing to / - {0}", ex), True, True)
+                                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Error changing to / - {0}", ex), True, True)
                             End Try
                             Exit Sub
                         Case Else
-                            Throw New Exception(String.Format(MELRADEX_Msg(4324), m_SftpClient.State))
+                            Throw New Exception(String.Format(SPI_Msg(4324), m_SftpClient.State))
                     End Select
                 End If
 
@@ -265,42 +265,42 @@ Public Class MELRADEXFtp
                         Dim proxy As New Rebex.Net.Proxy()
                         With proxy
                             If String.IsNullOrEmpty(m_Properties.ProxyHostName) Then
-                                Throw New Exception(String.Format(MELRADEX_Msg(4202), m_Properties.HostName))
+                                Throw New Exception(String.Format(SPI_Msg(4202), m_Properties.HostName))
                             End If
                             .Host = m_Properties.ProxyHostName
                             .Port = m_Properties.ProxyPortNumber
                             .ProxyType = CType(m_Properties.ProxyType, Rebex.Net.ProxyType)
-                            If String.IsNullOrEmpty(m_Properties.ProxyUserName) = False Then .UserName = MELRADEXLicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(m_Properties.ProxyUserName), 1)
+                            If String.IsNullOrEmpty(m_Properties.ProxyUserName) = False Then .UserName = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(m_Properties.ProxyUserName), 1)
                             .Password = m_Properties.ProxyPassword
-                            If String.IsNullOrEmpty(m_Properties.ProxyPassword) = False Then .Password = MELRADEXLicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(m_Properties.ProxyPassword), 2)
+                            If String.IsNullOrEmpty(m_Properties.ProxyPassword) = False Then .Password = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(m_Properties.ProxyPassword), 2)
                         End With
                         m_SftpClient.Proxy = proxy
                     End If
 
                     RegisterForSFtpEvents()
                     m_SftpClient.Connect(m_Properties.HostName, m_Properties.PortNumber)
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Connection to {0} has been established.", m_Properties.HostName), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Connection to {0} has been established.", m_Properties.HostName), True, True)
 
                     Dim UserName As String = m_Properties.UserName
-                    If String.IsNullOrEmpty(UserName) = False Then UserName = MELRADEXLicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(UserName), 1)
+                    If String.IsNullOrEmpty(UserName) = False Then UserName = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(UserName), 1)
 
                     Dim Userpw As String = m_Properties.UserPassword
-                    If String.IsNullOrEmpty(Userpw) = False Then Userpw = MELRADEXLicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(Userpw), 2)
+                    If String.IsNullOrEmpty(Userpw) = False Then Userpw = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(Userpw), 2)
 
                     m_SftpClient.Login(UserName, Userpw)
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Login to {0} has completed.", m_Properties.HostName), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Login to {0} has completed.", m_Properties.HostName), True, True)
 
                     m_HomeDir = m_SftpClient.GetCurrentDirectory()
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Home directory for SFTP server {0} is {1}", m_Properties.HostName, m_HomeDir), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Home directory for SFTP server {0} is {1}", m_Properties.HostName, m_HomeDir), True, True)
                     m_Properties.UseTempFolder = True
                 End If
             End If
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex, MELRADEX_Msg(389))
-            cMELRADEX.MELRADEX_ErrRaise()
+            SPI_AssertErrAttach(ex, SPI_Msg(389))
+            cSPI.MELRADEX_ErrRaise()
         Finally
-            cMELRADEX.MELRADEXExit(EnterExit)
+            cSPI.MELRADEXExit(EnterExit)
         End Try
     End Sub
 
@@ -308,7 +308,7 @@ Public Class MELRADEXFtp
         If m_Properties.IsSftp Then Return
         Dim EnterExit As Integer
         Try
-            EnterExit = cMELRADEX.MELRADEXEnter(ModuleName & ".CheckTempPathUse", MELRADEXLogLevel)
+            EnterExit = cSPI.MELRADEXEnter(ModuleName & ".CheckTempPathUse", MELRADEXLogLevel)
             s_LockTempFolder.WaitOne()
 
             If m_HaveCheckedFtpTemp = False Then
@@ -335,7 +335,7 @@ Public Class MELRADEXFtp
                         m_Properties.UseTempFolder = True
                     End If
                 Catch ex As Exception
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Cannot use temporary directory for Ftp copies on {0}, exception={1}", m_Properties.HostName, MELRADEXException.MELRADEX_ExceptionMessage(ex)), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Cannot use temporary directory for Ftp copies on {0}, exception={1}", m_Properties.HostName, MELRADEXException.MELRADEX_ExceptionMessage(ex)), True, True)
                 Finally
                     'we now know the appropriate temp location, or that we never created a folder...so delete what we created
                     Try
@@ -351,7 +351,7 @@ Public Class MELRADEXFtp
                         fileCreated = False
                         Foldercreated = False
                     Catch ex As Exception
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Error deleting temporary files from {0} - {1}, may not have permission to delete files/directories!", m_Properties.HostName, MELRADEXException.MELRADEX_ExceptionMessage(ex)), True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Error deleting temporary files from {0} - {1}, may not have permission to delete files/directories!", m_Properties.HostName, MELRADEXException.MELRADEX_ExceptionMessage(ex)), True, True)
                     End Try
                     m_HaveCheckedFtpTemp = True
                 End Try
@@ -359,10 +359,10 @@ Public Class MELRADEXFtp
 
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(EnterExit)
+            cSPI.MELRADEXExit(EnterExit)
             s_LockTempFolder.ReleaseMutex()
         End Try
     End Sub
@@ -374,7 +374,7 @@ Public Class MELRADEXFtp
                         Optional ByRef FileTime As Long = Nothing)
         Dim EnterExit As Integer
         Try
-            EnterExit = cMELRADEX.MELRADEXEnter(ModuleName & ".OpenFile", MELRADEXLogLevel)
+            EnterExit = cSPI.MELRADEXEnter(ModuleName & ".OpenFile", MELRADEXLogLevel)
             Dim bWriteAccess As Boolean = (DesiredAccess And AccessFlags.GENERIC_WRITE)
             m_DestFilePath = DestFilePath
             Dim NormalizedPath As String = NormalizePath(FilePath.FullPath, m_Properties.FtpPathIsAbsolute)
@@ -408,10 +408,10 @@ Public Class MELRADEXFtp
             m_FilePath = FilePath
             m_FileAccess = DesiredAccess
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(EnterExit)
+            cSPI.MELRADEXExit(EnterExit)
         End Try
     End Sub
 
@@ -421,7 +421,7 @@ Public Class MELRADEXFtp
 
         For PrepATmp As Integer = 1 To 3
             Try
-                EnterExit = cMELRADEX.MELRADEXEnter(ModuleName & ".PrepareForCopy", MELRADEXLogLevel)
+                EnterExit = cSPI.MELRADEXEnter(ModuleName & ".PrepareForCopy", MELRADEXLogLevel)
 
                 Dim NormalizedPath As String = NormalizePath(m_FilePath.FullPath, m_Properties.FtpPathIsAbsolute)
                 If m_FileAccess = AccessFlags.GENERIC_WRITE Then
@@ -442,15 +442,15 @@ Public Class MELRADEXFtp
                 ErrRetsult = m_FileStream
                 Exit For
             Catch ex As FtpException
-                MELRADEX_AssertErrAttach(ex)
+                SPI_AssertErrAttach(ex)
                 If (PrepATmp = 3) OrElse (ex.Message.Contains("Timeout exceeded") = False) Then
                     Throw
                 End If
             Catch ex As Exception
-                MELRADEX_AssertErrAttach(ex)
+                SPI_AssertErrAttach(ex)
                 Throw
             Finally
-                cMELRADEX.MELRADEXExit(EnterExit)
+                cSPI.MELRADEXExit(EnterExit)
             End Try
         Next
 
@@ -460,20 +460,20 @@ Public Class MELRADEXFtp
     Friend Sub CloseFile(CloseSucces As Boolean, CopyStats As ZendaTec.CopyStats, JobState As JobStateItem, Optional DeleteOnClose As Boolean = False, Optional FileTimeToSet As Long = Nothing)
         Dim EnterExit As Integer
         Try
-            EnterExit = cMELRADEX.MELRADEXEnter(ModuleName & ".CloseFile", MELRADEXLogLevel)
+            EnterExit = cSPI.MELRADEXEnter(ModuleName & ".CloseFile", MELRADEXLogLevel)
 
             If m_FileStream Is Nothing Then Exit Sub
             Try
                 m_FileStream.Close()
             Catch ex As FtpException
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Error calling FileStream.Close = {0}", ex), True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Error calling FileStream.Close = {0}", ex), True, True)
                 Throw
             End Try
 
             If CloseSucces Then
                 If FileExists(m_DestFilePath.FullPath, JobState) Then DeleteFile(m_DestFilePath.FullPath, CopyStats, JobState)
                 If Not RenameFile(m_FilePath.FullPath, m_DestFilePath.FullPath, JobState) Then
-                    Throw New Exception(MELRADEX_Msg(5014))
+                    Throw New Exception(SPI_Msg(5014))
                 End If
                 Try
                     If FileTimeToSet Then
@@ -487,7 +487,7 @@ Public Class MELRADEXFtp
                     End If
                 Catch ex As Exception      'for Sftp we can always set the file date time
                     If Not m_Properties.IsSftp Then m_Properties.CanSetModTime = False
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("SetFileDateTime does not appear to be supported. - {0}.", ex.Message), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("SetFileDateTime does not appear to be supported. - {0}.", ex.Message), True, True)
                 End Try
             ElseIf DeleteOnClose Then
                 Try
@@ -498,19 +498,19 @@ Public Class MELRADEXFtp
             End If
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(EnterExit)
+            cSPI.MELRADEXExit(EnterExit)
         End Try
     End Sub
 
     Friend Sub CreateFolder(FolderPath As String, RootPathLength As Integer, CopyStats As ZendaTec.CopyStats, JobState As JobStateItem) 'just creates the folder
         Dim EnterExit As Integer
         Try
-            EnterExit = cMELRADEX.MELRADEXEnter(ModuleName & ".CreateFolder", MELRADEXLogLevel)
+            EnterExit = cSPI.MELRADEXEnter(ModuleName & ".CreateFolder", MELRADEXLogLevel)
             If String.IsNullOrEmpty(FolderPath) Then
-                Throw New ArgumentException(MELRADEX_Msg(5015))
+                Throw New ArgumentException(SPI_Msg(5015))
             End If
             Dim SourceServerName As String = String.Empty
             Dim DestServerName As String = String.Empty
@@ -521,15 +521,15 @@ Public Class MELRADEXFtp
             MakeNestedDirs(FolderPath, RootPathLength, FolderCreated, TempFolderCreated, CopyStats, JobState)
         Catch ex As FtpException
             If ex.Response.Code <> 521 AndAlso ex.Message.ToLower.Contains("already exists") = False Then
-                MELRADEX_AssertErrAttach(ex)
+                SPI_AssertErrAttach(ex)
                 Throw
             End If
 
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(EnterExit)
+            cSPI.MELRADEXExit(EnterExit)
         End Try
     End Sub
 
@@ -539,7 +539,7 @@ Public Class MELRADEXFtp
 
         FileExists = False
         Try
-            EnterExit = cMELRADEX.MELRADEXEnter(ModuleName & ".FileExists", MELRADEXLogLevel)
+            EnterExit = cSPI.MELRADEXEnter(ModuleName & ".FileExists", MELRADEXLogLevel)
             NormalizedPath = NormalizePath(FilePath, m_Properties.FtpPathIsAbsolute)
             Dim SourceServerName As String = String.Empty
             Dim DestServerName As String = String.Empty
@@ -551,9 +551,9 @@ Public Class MELRADEXFtp
                 FileExists = m_SftpClient.FileExists(NormalizedPath)
             End If
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
         Finally
-            cMELRADEX.MELRADEXExit(EnterExit)
+            cSPI.MELRADEXExit(EnterExit)
         End Try
     End Function
 
@@ -562,7 +562,7 @@ Public Class MELRADEXFtp
 
         FolderExists = False
         Try
-            EnterExit = cMELRADEX.MELRADEXEnter(ModuleName & ".FolderExists", MELRADEXLogLevel)
+            EnterExit = cSPI.MELRADEXEnter(ModuleName & ".FolderExists", MELRADEXLogLevel)
 
             Dim NormalizedPath As String = NormalizePath(FolderPath, m_Properties.FtpPathIsAbsolute)
             Dim SourceServerName As String = String.Empty
@@ -580,17 +580,17 @@ Public Class MELRADEXFtp
                 FolderExists = m_SftpClient.DirectoryExists(NormalizedPath)
             End If
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(EnterExit)
+            cSPI.MELRADEXExit(EnterExit)
         End Try
     End Function
 
     Friend Sub DeleteFile(FilePath As String, CopyStats As ZendaTec.CopyStats, JobState As JobStateItem) 'just deletes a file
         Dim EnterExit As Integer
         Try
-            EnterExit = cMELRADEX.MELRADEXEnter(ModuleName & ".DeleteFile", MELRADEXLogLevel)
+            EnterExit = cSPI.MELRADEXEnter(ModuleName & ".DeleteFile", MELRADEXLogLevel)
             Dim NormalizedPath As String = NormalizePath(FilePath, m_Properties.FtpPathIsAbsolute)
             Dim SourceServerName As String = String.Empty
             Dim DestServerName As String = String.Empty
@@ -604,10 +604,10 @@ Public Class MELRADEXFtp
 
             CopyStats.NumFiles += 1
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(EnterExit)
+            cSPI.MELRADEXExit(EnterExit)
         End Try
     End Sub
 
@@ -616,7 +616,7 @@ Public Class MELRADEXFtp
 
         RemoveDirectory = False
         Try
-            EnterExit = cMELRADEX.MELRADEXEnter(ModuleName & ".RemoveDirectory", MELRADEXLogLevel)
+            EnterExit = cSPI.MELRADEXEnter(ModuleName & ".RemoveDirectory", MELRADEXLogLevel)
             s_LockTempFolder.WaitOne()
 
             Dim NormalizedPath As String = NormalizePath(DirectoryPath, m_Properties.FtpPathIsAbsolute)
@@ -634,10 +634,10 @@ Public Class MELRADEXFtp
             CopyStats.NumFolders += 1
             RemoveDirectory = True
         Catch ex As Exception
-            cMELRADEX.MELRADEX_ErrAttach(0, , , , , , , ex)
+            cSPI.MELRADEX_ErrAttach(0, , , , , , , ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(EnterExit)
+            cSPI.MELRADEXExit(EnterExit)
             s_LockTempFolder.ReleaseMutex()
         End Try
     End Function
@@ -647,7 +647,7 @@ Public Class MELRADEXFtp
 
         RenameFile = False
         Try
-            EnterExit = cMELRADEX.MELRADEXEnter(ModuleName & ".RenameFile", MELRADEXLogLevel)
+            EnterExit = cSPI.MELRADEXEnter(ModuleName & ".RenameFile", MELRADEXLogLevel)
             Dim NormalizedExisting As String = NormalizePath(ExistingFileName, m_Properties.FtpPathIsAbsolute)
             Dim NormalizedNew As String = NormalizePath(NewFileName, m_Properties.FtpPathIsAbsolute)
             Dim SourceServerName As String = String.Empty
@@ -661,10 +661,10 @@ Public Class MELRADEXFtp
             End If
             RenameFile = True
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(EnterExit)
+            cSPI.MELRADEXExit(EnterExit)
         End Try
     End Function
 
@@ -674,16 +674,16 @@ Public Class MELRADEXFtp
         DeleteFolderContents = False
 
         Try
-            EnterExit = cMELRADEX.MELRADEXEnter(ModuleName & ".DeleteFolderContents", MELRADEXLogLevel)
+            EnterExit = cSPI.MELRADEXEnter(ModuleName & ".DeleteFolderContents", MELRADEXLogLevel)
 
             If m_Properties.IsSftp = False Then
                 CurrentDirectory = m_FtpClient.GetCurrentDirectory()
                 If Len(FtpPath) = 0 OrElse m_FtpClient.DirectoryExists(FtpPath) Then
                     If Len(FtpPath) = 0 Then
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Changing to folder: /", True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Changing to folder: /", True, True)
                         m_FtpClient.ChangeDirectory("/")
                     Else
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Changing to folder: " & FtpPath, True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Changing to folder: " & FtpPath, True, True)
                         m_FtpClient.ChangeDirectory(FtpPath)
                     End If
                     Dim FileList As FtpItemCollection = m_FtpClient.GetList()
@@ -699,17 +699,17 @@ Public Class MELRADEXFtp
 
                     DeleteFolderContents = True
 
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Changing to folder: " & CurrentDirectory, True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Changing to folder: " & CurrentDirectory, True, True)
                     m_FtpClient.ChangeDirectory(CurrentDirectory)
                 End If
             Else
                 CurrentDirectory = m_SftpClient.GetCurrentDirectory()
                 If Len(FtpPath) = 0 OrElse m_SftpClient.DirectoryExists(FtpPath) Then
                     If Len(FtpPath) = 0 Then
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Changing to folder: /", True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Changing to folder: /", True, True)
                         m_SftpClient.ChangeDirectory("/")
                     Else
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Changing to folder: " & FtpPath, True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Changing to folder: " & FtpPath, True, True)
                         m_SftpClient.ChangeDirectory(FtpPath)
                     End If
                     Dim FileList As SftpItemCollection = m_SftpClient.GetList()
@@ -724,15 +724,15 @@ Public Class MELRADEXFtp
                     Next
 
                     DeleteFolderContents = True
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Changing to folder: " & CurrentDirectory, True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Changing to folder: " & CurrentDirectory, True, True)
                     m_SftpClient.ChangeDirectory(CurrentDirectory)
                 End If
             End If
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(EnterExit)
+            cSPI.MELRADEXExit(EnterExit)
         End Try
     End Function
 
@@ -743,43 +743,43 @@ Public Class MELRADEXFtp
         MakeNestedDirs = False
 
         Try
-            EnterExit = cMELRADEX.MELRADEXEnter(ModuleName & ".MakeNestedDirs", MELRADEXLogLevel)
+            EnterExit = cSPI.MELRADEXEnter(ModuleName & ".MakeNestedDirs", MELRADEXLogLevel)
             s_LockMakeDirs.WaitOne()
             Dim SourceServerName As String = String.Empty
             Dim DestServerName As String = String.Empty
             Connect(JobState, SourceServerName, DestServerName)
             URL = StripFtpRoot(FolderPath)
 
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("MakeNestedDirs called for path {0}", URL), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("MakeNestedDirs called for path {0}", URL), True, True)
 
-            URL = cMELRADEX.MELRADEX_NoBackslashAtEnd(URL)
+            URL = cSPI.MELRADEX_NoBackslashAtEnd(URL)
             If Not URL.StartsWith("/") Then URL = "/" & URL
 
             If FolderExists(URL, JobState) Then
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Folder {0} already exists.", URL), True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Folder {0} already exists.", URL), True, True)
                 Return True
             End If
 
             Directory = URL
             Do    'work our way up the structure until we find a folder that exists
-                Directory = cMELRADEX.MELRADEX_GetDirFromPath(Directory, False)
+                Directory = cSPI.MELRADEX_GetDirFromPath(Directory, False)
                 If String.IsNullOrEmpty(Directory) Then Exit Do
 
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Checking folder: {0}", Directory), True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Checking folder: {0}", Directory), True, True)
 
                 If FolderExists(Directory, JobState) Then
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Folder '{0}' already exists.", Directory), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Folder '{0}' already exists.", Directory), True, True)
                     Exit Do
                 End If
 
                 If Len(Directory) <= RootPathLength Then
-                    cMELRADEX.MELRADEX_ErrAttach(0, MELRADEX_Msg(5016), , 3)
+                    cSPI.MELRADEX_ErrAttach(0, SPI_Msg(5016), , 3)
                     Exit Function
                 End If
             Loop
 
             Dim URLRoot As String = Right(URL, Len(URL) - Len(Directory) - 1)
-            Directory = cMELRADEX.MELRADEX_BackslashAtEnd(Directory, "/")
+            Directory = cSPI.MELRADEX_BackslashAtEnd(Directory, "/")
             While Len(URLRoot)
                 Dim NextBreak As Integer
                 NextBreak = InStr(URLRoot, "/")
@@ -792,8 +792,8 @@ Public Class MELRADEXFtp
                     URLRoot = Mid(URLRoot, NextBreak + 1)
                 End If
 
-                cMELRADEX.MELRADEX_ErrClear()
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Creating folder: {0}", Directory), True, True)
+                cSPI.MELRADEX_ErrClear()
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Creating folder: {0}", Directory), True, True)
                 Try
                     Dim Created As String = ""
                     If m_Properties.IsSftp = False Then
@@ -801,7 +801,7 @@ Public Class MELRADEXFtp
                     Else
                         Created = m_SftpClient.CreateDirectory(NormalizePath(Directory, m_Properties.FtpPathIsAbsolute))
                     End If
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Created folder {0}", Created), True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Created folder {0}", Created), True, True)
                 Catch ex As Exception
                     Dim FolderExists As Boolean = False
                     Try
@@ -826,10 +826,10 @@ Public Class MELRADEXFtp
 
             MakeNestedDirs = True
         Catch ex As Exception
-            cMELRADEX.MELRADEX_ErrAttach(0, , , , , , , ex)
+            cSPI.MELRADEX_ErrAttach(0, , , , , , , ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(EnterExit)
+            cSPI.MELRADEXExit(EnterExit)
             s_LockMakeDirs.ReleaseMutex()
         End Try
     End Function
@@ -839,28 +839,28 @@ Public Class MELRADEXFtp
         Dim CurrentDirectory As String = String.Empty
 
         Try
-            EnterExit = cMELRADEX.MELRADEXEnter(ModuleName & ".EnumerateFolder", MELRADEXLogLevel)
+            EnterExit = cSPI.MELRADEXEnter(ModuleName & ".EnumerateFolder", MELRADEXLogLevel)
             Dim SourceServerName As String = String.Empty
             Dim DestServerName As String = String.Empty
             Connect(JobState, SourceServerName, DestServerName)
             CurrentDirectory = NormalizePath(FindData.SearchPath.Directory.TrimEnd("\"c).TrimEnd("/"c), FindData.FtpProperties.FtpPathIsAbsolute)
             m_SearchString = FindData.SearchPath.FileNameAndExt
 
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Enumerating folder={0}, Search={1}", CurrentDirectory, m_SearchString), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Enumerating folder={0}, Search={1}", CurrentDirectory, m_SearchString), True, True)
 
             If FindData.FtpProperties.IsSftp = False Then
                 If Len(CurrentDirectory) > 0 Then
                     If m_FtpClient.DirectoryExists(CurrentDirectory) = False Then
                         Exit Sub
                     End If
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Changing to folder: " & CurrentDirectory, True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Changing to folder: " & CurrentDirectory, True, True)
                     m_FtpClient.ChangeDirectory(CurrentDirectory)
                 Else
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Changing to folder: /", True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Changing to folder: /", True, True)
                     m_FtpClient.ChangeDirectory("/")
                 End If
 
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Current folder: " & m_FtpClient.GetCurrentDirectory(), True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Current folder: " & m_FtpClient.GetCurrentDirectory(), True, True)
 
                 m_FtpFileList = m_FtpClient.GetList()
 
@@ -871,14 +871,14 @@ Public Class MELRADEXFtp
                     If m_SftpClient.DirectoryExists(CurrentDirectory) = False Then
                         Exit Sub
                     End If
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Changing to folder: " & CurrentDirectory, True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Changing to folder: " & CurrentDirectory, True, True)
                     m_SftpClient.ChangeDirectory(CurrentDirectory)
                 Else
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Changing to folder: /", True, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Changing to folder: /", True, True)
                     m_SftpClient.ChangeDirectory("/")
                 End If
 
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Current folder: " & m_SftpClient.GetCurrentDirectory(), True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Current folder: " & m_SftpClient.GetCurrentDirectory(), True, True)
 
                 If Len(m_SearchString) = 0 Then
                     m_SftpFileList = m_SftpClient.GetList()
@@ -886,7 +886,7 @@ Public Class MELRADEXFtp
                     Try
                         m_SftpFileList = m_SftpClient.GetList(m_SearchString)
                     Catch ex As Exception   'if this call fails just try to get the whole list
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Retrying GetList for full folder list.", True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Retrying GetList for full folder list.", True, True)
                         m_SftpFileList = m_SftpClient.GetList()
                     End Try
                 End If
@@ -896,7 +896,7 @@ Public Class MELRADEXFtp
             End If
 
         Catch ex As Exception
-            Dim ex2 As New MELRADEXException(cMELRADEX, MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.NetIOConnect, String.Format("Ftp error returned enumerating folder {0}", CurrentDirectory), Nothing, ex.StackTrace, ex)
+            Dim ex2 As New MELRADEXException(cSPI, MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.NetIOConnect, String.Format("Ftp error returned enumerating folder {0}", CurrentDirectory), Nothing, ex.StackTrace, ex)
             Try
                 If m_FtpClient IsNot Nothing Then
                     m_FtpClient.Disconnect()
@@ -907,7 +907,7 @@ Public Class MELRADEXFtp
             End Try
             Throw ex2
         Finally
-            cMELRADEX.MELRADEXExit(EnterExit)
+            cSPI.MELRADEXExit(EnterExit)
         End Try
     End Sub
 
@@ -917,7 +917,7 @@ Public Class MELRADEXFtp
         Dim EnterExit As Integer
         Dim StopTime As Date = Date.UtcNow.AddMinutes(2)
         Try
-            EnterExit = cMELRADEX.MELRADEXEnter(ModuleName & ".FillFindData", MELRADEXLogLevel)
+            EnterExit = cSPI.MELRADEXEnter(ModuleName & ".FillFindData", MELRADEXLogLevel)
 
             Dim FindDataMember As ZendaTec.MELRADEXFindDataMember = Nothing
             Do While BuffBytesAvailable > 0 OrElse Date.UtcNow > StopTime
@@ -974,10 +974,10 @@ Public Class MELRADEXFtp
                 BuffBytesAvailable -= CInt(FindDataMember.ClassSize * 1.3)
             Loop
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(EnterExit)
+            cSPI.MELRADEXExit(EnterExit)
         End Try
     End Sub
 
@@ -1026,7 +1026,7 @@ Public Class MELRADEXFtp
     Private Sub RegisterForSFtpEvents()
         With m_SftpClient
             AddHandler .TransferProgressChanged, AddressOf SFtpClient_TransferProgress
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+            If cSPI.cMELRADEXLog.LogIsActive Then
                 AddHandler .CommandSent, AddressOf SFtpClient_CommandSent
                 AddHandler .ResponseRead, AddressOf SFtpClient_ResponseRead
                 AddHandler .StateChanged, AddressOf SFtpClient_StateChanged
@@ -1037,7 +1037,7 @@ Public Class MELRADEXFtp
     Private Sub UnregistersFtpEvents(ByVal sFtpClient As Sftp)
         With sFtpClient
             RemoveHandler .TransferProgressChanged, AddressOf SFtpClient_TransferProgress
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+            If cSPI.cMELRADEXLog.LogIsActive Then
                 RemoveHandler .CommandSent, AddressOf SFtpClient_CommandSent
                 RemoveHandler .ResponseRead, AddressOf SFtpClient_ResponseRead
                 RemoveHandler .StateChanged, AddressOf SFtpClient_StateChanged
@@ -1046,26 +1046,26 @@ Public Class MELRADEXFtp
     End Sub
 
     Private Sub SFtpClient_CommandSent(ByVal sender As Object, ByVal e As SftpCommandSentEventArgs)
-        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Host: {0}, Command Sent: {1}", IIf(m_Properties Is Nothing, "Unknown", m_Properties.HostName), e.Command), True, True)
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Host: {0}, Command Sent: {1}", IIf(m_Properties Is Nothing, "Unknown", m_Properties.HostName), e.Command), True, True)
     End Sub
 
     Private Sub SFtpClient_ResponseRead(sender As Object, e As SftpResponseReadEventArgs)
-        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Host: {0}, Response Read: {1}", IIf(m_Properties Is Nothing, "Unknown", m_Properties.HostName), e.Response), True, True)
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Host: {0}, Response Read: {1}", IIf(m_Properties Is Nothing, "Unknown", m_Properties.HostName), e.Response), True, True)
     End Sub
 
     Private Sub SFtpClient_StateChanged(ByVal sender As Object, ByVal e As SftpStateChangedEventArgs)
-        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Host: {0}, Sftp Connection state changed from {1} to {2}", IIf(m_Properties Is Nothing, "Unknown", m_Properties.HostName), e.OldState, e.NewState), True, True)
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Host: {0}, Sftp Connection state changed from {1} to {2}", IIf(m_Properties Is Nothing, "Unknown", m_Properties.HostName), e.OldState, e.NewState), True, True)
     End Sub
 
     Private Sub SFtpClient_TransferProgress(sender As Object, e As SftpTransferProgressChangedEventArgs)
         m_BytesTransferred = e.BytesTransferred
-        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Host: {0}, Transfer Progress: {1:n0} of {2:n0} Bytes Transferred, {3:n0} Bytes since last event", IIf(m_Properties Is Nothing, "Unknown", m_Properties.HostName), e.BytesTransferred, e.BytesTotal, e.BytesSinceLastEvent), True, True)
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Host: {0}, Transfer Progress: {1:n0} of {2:n0} Bytes Transferred, {3:n0} Bytes since last event", IIf(m_Properties Is Nothing, "Unknown", m_Properties.HostName), e.BytesTransferred, e.BytesTotal, e.BytesSinceLastEvent), True, True)
     End Sub
 
     Private Sub RegisterForFtpEvents()
         With m_FtpClient
             AddHandler .TransferProgressChanged, AddressOf FtpClient_TransferProgress
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+            If cSPI.cMELRADEXLog.LogIsActive Then
                 AddHandler .CommandSent, AddressOf FtpClient_CommandSent
                 AddHandler .ResponseRead, AddressOf FtpClient_ResponseRead
                 AddHandler .StateChanged, AddressOf FtpClient_StateChanged
@@ -1076,7 +1076,7 @@ Public Class MELRADEXFtp
     Private Sub UnregisterFtpEvents(ftpClient As Ftp)
         With ftpClient
             RemoveHandler .TransferProgressChanged, AddressOf FtpClient_TransferProgress
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+            If cSPI.cMELRADEXLog.LogIsActive Then
                 RemoveHandler .CommandSent, AddressOf FtpClient_CommandSent
                 RemoveHandler .ResponseRead, AddressOf FtpClient_ResponseRead
                 RemoveHandler .StateChanged, AddressOf FtpClient_StateChanged
@@ -1085,23 +1085,23 @@ Public Class MELRADEXFtp
     End Sub
 
     Private Sub FtpClient_CommandSent(sender As Object, e As FtpCommandSentEventArgs)
-        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Host: {0}, Command Sent: {1}", IIf(m_Properties Is Nothing, "Unknown", m_Properties.HostName), e.Command), True, True)
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Host: {0}, Command Sent: {1}", IIf(m_Properties Is Nothing, "Unknown", m_Properties.HostName), e.Command), True, True)
         m_LastCommandSent = e.Command
     End Sub
 
     Private Sub FtpClient_ResponseRead(sender As Object, e As FtpResponseReadEventArgs)
-        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Host: {0}, Response Read: {1}", IIf(m_Properties Is Nothing, "Unknown", m_Properties.HostName), e.Response), True, True)
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Host: {0}, Response Read: {1}", IIf(m_Properties Is Nothing, "Unknown", m_Properties.HostName), e.Response), True, True)
         If m_LastCommandSent.ToLower = "feat" Then
         End If
     End Sub
 
     Private Sub FtpClient_StateChanged(sender As Object, e As FtpStateChangedEventArgs)
-        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Host: {0}, FTP Connection state changed from {1} to {2}", IIf(m_Properties Is Nothing, "Unknown", m_Properties.HostName), e.OldState, e.NewState), True, True)
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Host: {0}, FTP Connection state changed from {1} to {2}", IIf(m_Properties Is Nothing, "Unknown", m_Properties.HostName), e.OldState, e.NewState), True, True)
     End Sub
 
     Private Sub FtpClient_TransferProgress(sender As Object, e As FtpTransferProgressChangedEventArgs)
         m_BytesTransferred = e.BytesTransferred
-        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Host: {0}, Transfer Progress: {1:n0} of {2:n0} Bytes Transferred, {3:n0} Bytes since last event", IIf(m_Properties Is Nothing, "Unknown", m_Properties.HostName), e.BytesTransferred, e.BytesTotal, e.BytesSinceLastEvent), True, True)
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Host: {0}, Transfer Progress: {1:n0} of {2:n0} Bytes Transferred, {3:n0} Bytes since last event", IIf(m_Properties Is Nothing, "Unknown", m_Properties.HostName), e.BytesTransferred, e.BytesTotal, e.BytesSinceLastEvent), True, True)
     End Sub
 
 #End Region
@@ -1146,7 +1146,7 @@ Public Class MELRADEXFtp
                 e.Item = New FtpItem(fileName, FileLength, itemtype, FileModTime, Nothing)
             End SyncLock
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
         End Try
     End Sub
 #End Region
@@ -1198,7 +1198,7 @@ Public Class MELRADEXFtp
         If Not disposedValue Then
             If disposing Then
                 Try
-                    EnterExit = cMELRADEX.MELRADEXEnter(ModuleName & ".Dispose", MELRADEXLogLevel)
+                    EnterExit = cSPI.MELRADEXEnter(ModuleName & ".Dispose", MELRADEXLogLevel)
                     If m_FtpClient IsNot Nothing Then
                         m_FtpClient.Disconnect()
                         m_FtpClient.Dispose()
@@ -1239,10 +1239,10 @@ Public Class MELRADEXFtp
                     m_FilePath = Nothing
                     m_DestFilePath = Nothing
                 Catch ex As Exception
-                    MELRADEX_AssertErrAttach(ex)
+                    SPI_AssertErrAttach(ex)
                     Throw
                 Finally
-                    cMELRADEX.MELRADEXExit(EnterExit)
+                    cSPI.MELRADEXExit(EnterExit)
                 End Try
             End If
 

@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Threading
 Imports System.Windows.Forms
 Imports GalbeTec
-Imports LandaRia.SPIBase
+Imports LandaRia.MELRADEXBase
 Imports SPIStdBaseWLib
 
 Module SPIServiceUpdate
@@ -17,13 +17,13 @@ Module SPIServiceUpdate
     Private SchedCtl As New ServiceProcess.ServiceController
 	<STAThread>
 	Public Sub Main()
-		SPICommonSource.cSPI = New LandaRia.SPIBase("SPI", ProductIds.BasePac, SPICommonSource.SPI_ProductVersion, SPICommonSource.SPI_AssemblyFileVersion, False, SPIProgramIds.None)
+		SPICommonSource.cSPI = New LandaRia.MELRADEXBase("SPI", ProductIds.BasePac, SPICommonSource.SPI_ProductVersion, SPICommonSource.SPI_AssemblyFileVersion, False, MELRADEXProgramIds.None)
 		' Set before ProcessCommandLine starts logging.
-		SPICommonSource.cSPI.cSPILog.LogFileNamePrefix = ModuleName
+		SPICommonSource.cSPI.cMELRADEXLog.LogFileNamePrefix = ModuleName
 		Dim Progress As Integer
 		Dim CopiedCount As Integer
 		Try
-			Progress = SPICommonSource.cSPI.SPIEnter("SPIServiceUpdate.Main")
+			Progress = SPICommonSource.cSPI.MELRADEXEnter("SPIServiceUpdate.Main")
 
 			If ProcessCommandLine() = False Then
 				Exit Sub
@@ -125,7 +125,7 @@ Module SPIServiceUpdate
         Catch ex As Exception
             SPICommonSource.SPI_AssertNotify(ex)
         Finally
-			SPICommonSource.cSPI.SPIExit(Progress)
+			SPICommonSource.cSPI.MELRADEXExit(Progress)
 		End Try
 
 	End Sub
@@ -144,7 +144,7 @@ Module SPIServiceUpdate
 
 		Try
 
-			Progress = SPICommonSource.cSPI.SPIEnter("SPIServiceUpdate.ProcessCommandLine")
+			Progress = SPICommonSource.cSPI.MELRADEXEnter("SPIServiceUpdate.ProcessCommandLine")
 
 			' get the command line
 			curArg = Command()
@@ -153,7 +153,7 @@ Module SPIServiceUpdate
             ' The loop ends only when curArg is empty, and nothing here but the parse call changes
             ' it.
             While Len(curArg) <> 0
-                option1 = Trim(SPICommonSource.cSPI.SPI_ParseDelimitedString(curArg, " "))
+                option1 = Trim(SPICommonSource.cSPI.MELRADEX_ParseDelimitedString(curArg, " "))
                 If Len(option1) = 0 Then
                     Continue While
                 End If
@@ -163,7 +163,7 @@ Module SPIServiceUpdate
                 optSpec = UCase(Left(option1, 2))
 
                 If Len(option1) > 2 Then
-                    argVal = Trim(SPICommonSource.cSPI.SPI_ParseDelimitedString(Mid(option1, 3), " "))
+                    argVal = Trim(SPICommonSource.cSPI.MELRADEX_ParseDelimitedString(Mid(option1, 3), " "))
                 Else
                     argVal = ""
                 End If
@@ -174,7 +174,7 @@ Module SPIServiceUpdate
                         SPICommonSource.cSPI.NoUserInterface = False
                         ' The UI flag is forced on so help is shown. The Exit Function returns
                         ' False, so Main touches no service.
-                        Response = String.Format(SPICommonSource.SPI_Msg(2810), SPICommonSource.cSPI.SPI_ProgramName) & vbCrLf
+                        Response = String.Format(SPICommonSource.SPI_Msg(2810), SPICommonSource.cSPI.MELRADEX_ProgramName) & vbCrLf
                         Response &= SPICommonSource.SPI_Msg(2831)
                         Response &= SPICommonSource.SPI_Msg(2811)
                         Response &= SPICommonSource.SPI_Msg(2812)
@@ -211,7 +211,7 @@ Module SPIServiceUpdate
                     Case "/T"
                         If UCase(argVal) = "W" Then
                             syncOnly = True
-                            SPICommonSource.cSPI.cSPILog.LogStart(startTrace:=True, SyncStart:=True, minDisplaySeverity:=1000)
+                            SPICommonSource.cSPI.cMELRADEXLog.LogStart(startTrace:=True, SyncStart:=True, minDisplaySeverity:=1000)
                         ElseIf Len(argVal) = 0 Then
                             syncOnlyClear = True
                         Else
@@ -278,11 +278,11 @@ Module SPIServiceUpdate
             End While
 
             ' Complete the logging options processing
-            SPICommonSource.cSPI.cSPILog.LogFolder = LogDir
+            SPICommonSource.cSPI.cMELRADEXLog.LogFolder = LogDir
             If syncOnly Then
-				SPICommonSource.cSPI.cSPILog.LogStart(startTrace:=True, SyncStart:=True, minDisplaySeverity:=1000)
+				SPICommonSource.cSPI.cMELRADEXLog.LogStart(startTrace:=True, SyncStart:=True, minDisplaySeverity:=1000)
             ElseIf syncOnlyClear Then
-                SPICommonSource.cSPI.cSPILog.LogStart(startTrace:=True, SyncStart:=True, minDisplaySeverity:=0)
+                SPICommonSource.cSPI.cMELRADEXLog.LogStart(startTrace:=True, SyncStart:=True, minDisplaySeverity:=0)
             End If
             ' Complete the command line processing.
             If Len(paramComputerName) = 0 Then
@@ -334,7 +334,7 @@ Module SPIServiceUpdate
 			' The rethrow ends in Main's Catch, which notifies instead of logging.
 			Throw
 		Finally
-			SPICommonSource.cSPI.SPIExit(Progress)
+			SPICommonSource.cSPI.MELRADEXExit(Progress)
 		End Try
 	End Function
     Public Function ServiceStart() As Boolean
@@ -343,7 +343,7 @@ Module SPIServiceUpdate
         Dim retVal As Boolean
         retVal = True
         Try
-            Progress = SPICommonSource.cSPI.SPIEnter("SPIServiceUpdate.ServiceStart")
+            Progress = SPICommonSource.cSPI.MELRADEXEnter("SPIServiceUpdate.ServiceStart")
             Dim iStart As Integer
 
             ' Starts services in the reverse of the /N order used for stopping.
@@ -387,7 +387,7 @@ Module SPIServiceUpdate
                             End Using
                         End If
                     Catch ex As Exception
-                        SPICommonSource.cSPI.SPI_ErrAttach(0, "", False, -1, False, Nothing, Nothing, ex)
+                        SPICommonSource.cSPI.MELRADEX_ErrAttach(0, "", False, -1, False, Nothing, Nothing, ex)
                         ' A service that failed is blanked, so later passes skip it, but retVal
                         ' stays True. A start timeout is therefore logged without making
                         ' ServiceStart return False.
@@ -400,7 +400,7 @@ Module SPIServiceUpdate
             SPICommonSource.SPI_AssertErrAttach(ex)
             retVal = False
         Finally
-            SPICommonSource.cSPI.SPIExit(Progress)
+            SPICommonSource.cSPI.MELRADEXExit(Progress)
         End Try
         Return retVal
 
@@ -412,7 +412,7 @@ Module SPIServiceUpdate
 		Dim retVal As Boolean
 		retVal = True
 		Try
-			Progress = SPICommonSource.cSPI.SPIEnter("SPIServiceUpdate.ServiceStop")
+			Progress = SPICommonSource.cSPI.MELRADEXEnter("SPIServiceUpdate.ServiceStop")
 			Dim iStop As Integer
 			For iStop = 0 To ServiceNames.Length - 1
 				If Len(ServiceNames(iStop)) <> 0 Then
@@ -440,7 +440,7 @@ Module SPIServiceUpdate
                             End If
                         End If
 			        Catch ex As Exception
-						SPICommonSource.cSPI.SPI_ErrAttach(0, "", False, -1, False, Nothing, Nothing, ex)
+						SPICommonSource.cSPI.MELRADEX_ErrAttach(0, "", False, -1, False, Nothing, Nothing, ex)
 						' Blanking a service that could not be stopped keeps ServiceStart from
 						' restarting it later; retVal stays True for this case.
 						ServiceNames(iStop) = ""
@@ -453,7 +453,7 @@ Module SPIServiceUpdate
 			SPICommonSource.SPI_AssertErrAttach(ex)
 			retVal = False
 		Finally
-			SPICommonSource.cSPI.SPIExit(Progress)
+			SPICommonSource.cSPI.MELRADEXExit(Progress)
 		End Try
 		ServiceStop = retVal
 	End Function

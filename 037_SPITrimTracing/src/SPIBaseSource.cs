@@ -9,49 +9,49 @@ using System.Resources;
 using System.Runtime.CompilerServices;
 using System.Text;
 using LandaRia;
-using static LandaRia.SPIBase;
+using static LandaRia.MELRADEXBase;
 
 /// <summary>
 /// C#(DotNet) replacement for SPIBaseSource.BAS
 /// General purpose functions supporting error handling, tracing, etc.
 /// </summary>
-internal static class SPIBaseSource
+internal static class MELRADEXBaseSource
 {
 	private static readonly object m_LockTextResourceMgr = new object();
 	private static ResourceManager m_TextResourceMgr;
 	private static bool m_MsgInit = false;
-	private static bool m_SPI_MsgEnabled = true;
+	private static bool m_MELRADEX_MsgEnabled = true;
 	private static string _AppPath;
 
 	/// <summary>
 	/// SPIBase instance singleton for the current application
 	/// </summary>
-	internal static SPIBase cSPI
+	internal static MELRADEXBase cMELRADEX
 	{
 		get
 		{
 			// Created lazily with default product values when no instance was assigned first; Main
 			// assigns its own instance before use, so this one is not created there.
-			if (_cSPI == null)
+			if (_cMELRADEX == null)
 			{
-				_cSPI = new SPIBase("SPI", SPIBase.ProductIds.NotSet, SPI_ProductVersion(), SPI_AssemblyFileVersion(), false);
+				_cMELRADEX = new MELRADEXBase("SPI", MELRADEXBase.ProductIds.NotSet, MELRADEX_ProductVersion(), MELRADEX_AssemblyFileVersion(), false);
 			}
-			return _cSPI;
+			return _cMELRADEX;
 		}
 		set
 		{
 			// Only the first assignment, or a reset to null, replaces the instance; any other
 			// change is logged with a stack trace and ignored, so every caller keeps the same
 			// SPIBase.
-			if (value == null || _cSPI == null)
+			if (value == null || _cMELRADEX == null)
 			{
-				_cSPI = value;
+				_cMELRADEX = value;
 			}
 			else
 			{
-				if (value != _cSPI)
+				if (value != _cMELRADEX)
 				{
-					_cSPI.cSPILog.InsertMsg(string.Format("Attempt to change instance of SPIBase from Instance={0} to {1} ignored. ", _cSPI.InstanceId.ToString(), value.InstanceId.ToString()) + Environment.NewLine + SPIBase.StackTrace(), true);
+					_cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Attempt to change instance of SPIBase from Instance={0} to {1} ignored. ", _cMELRADEX.InstanceId.ToString(), value.InstanceId.ToString()) + Environment.NewLine + MELRADEXBase.StackTrace(), true);
 				}
 			}
 		}
@@ -60,16 +60,16 @@ internal static class SPIBaseSource
 	/// <summary>
 	/// True when SPIBase has been initialized for the current application
 	/// </summary>
-	internal static bool IsSPICommonInitialized
+	internal static bool IsMELRADEXCommonInitialized
 	{
 		get
 		{
-			return _cSPI != null;
+			return _cMELRADEX != null;
 		}
 	}
 
 	private readonly static CultureInfo m_EnglishCultureInfo = new CultureInfo("en-US");
-	private static SPIBase _cSPI = null;
+	private static MELRADEXBase _cMELRADEX = null;
 
 	internal static ResourceManager TextResourceMgr(bool ForceInit = false)
 	{
@@ -111,11 +111,11 @@ internal static class SPIBaseSource
 		// method and would otherwise nest the lock.
 		if (m_TextResourceMgr == null)
 		{
-			SPI_MsgEnabled = false;
+			MELRADEX_MsgEnabled = false;
 		}
 		else
 		{
-			SPI_Msg("xlxll");                                       // Load some standard messages
+			MELRADEX_Msg("xlxll");                                       // Load some standard messages
 		}
 		return m_TextResourceMgr;
 	}
@@ -123,19 +123,19 @@ internal static class SPIBaseSource
 	/// <summary>
 	/// True to enable SPI_Msg functions
 	/// </summary>
-	internal static bool SPI_MsgEnabled
+	internal static bool MELRADEX_MsgEnabled
 	{
 		get
 		{
 			if (TextResourceMgr() == null)
 			{
-				m_SPI_MsgEnabled = false;
+				m_MELRADEX_MsgEnabled = false;
 			}
-			return m_SPI_MsgEnabled;
+			return m_MELRADEX_MsgEnabled;
 		}
 		set
 		{
-			m_SPI_MsgEnabled = value;
+			m_MELRADEX_MsgEnabled = value;
 		}
 	}
 
@@ -144,7 +144,7 @@ internal static class SPIBaseSource
 	/// </summary>
 	/// <param name="Key">Text resource identifier</param>
 	/// <returns>Localized string or "Undefined Msg: key" when key not found</returns>
-	internal static string SPI_Msg(string Key)
+	internal static string MELRADEX_Msg(string Key)
 	{
 		string sResult = null;
 		try
@@ -165,14 +165,14 @@ internal static class SPIBaseSource
 				// wording.
 				if (!CultureInfo.CurrentUICulture.Name.StartsWith("en-"))
 				{
-					if (_cSPI != null)
+					if (_cMELRADEX != null)
 					{
-						if (cSPI.cSPILog.LogIsActive)                           // Is differential trace supported?
+						if (cMELRADEX.cMELRADEXLog.LogIsActive)                           // Is differential trace supported?
 						{
 							string sEnglish = m.GetString(Key, m_EnglishCultureInfo);
 							if (sEnglish != sResult)
 							{
-								_cSPI.cSPILog.InsertMsg("SPI_Msg " + Key + "=" + sEnglish, true);
+								_cMELRADEX.cMELRADEXLog.InsertMsg("SPI_Msg " + Key + "=" + sEnglish, true);
 							}
 						}
 					}
@@ -181,18 +181,18 @@ internal static class SPIBaseSource
 		}
 		catch (MissingManifestResourceException e)
 		{
-			if (IsSPICommonInitialized)
+			if (IsMELRADEXCommonInitialized)
 			{
-				SPI_AssertErrAttach(e);
+				MELRADEX_AssertErrAttach(e);
 			}
-			SPI_MsgEnabled = false;
+			MELRADEX_MsgEnabled = false;
 			sResult = "Undefined Msg: " + Key;
 		}
 		catch (Exception e)
 		{
-			if (IsSPICommonInitialized)
+			if (IsMELRADEXCommonInitialized)
 			{
-				SPI_AssertErrAttach(e);
+				MELRADEX_AssertErrAttach(e);
 			}
 			sResult = "Undefined Msg: " + Key;
 		}
@@ -204,7 +204,7 @@ internal static class SPIBaseSource
 	/// </summary>
 	/// <param name="Key">Text resource identifier</param>
 	/// <returns>Localized string or "Undefined Msg: key" when key not found</returns>
-	internal static string SPI_Msg(string Key, CultureInfo CultureInfo)
+	internal static string MELRADEX_Msg(string Key, CultureInfo CultureInfo)
 	{
 		var sResult = default(string);
 		try
@@ -222,14 +222,14 @@ internal static class SPIBaseSource
 			{
 				if (!CultureInfo.CurrentUICulture.Name.StartsWith("en-"))
 				{
-					if (_cSPI != null)
+					if (_cMELRADEX != null)
 					{
-						if (_cSPI.cSPILog.LogIsActive)                          // Is differential trace supported?
+						if (_cMELRADEX.cMELRADEXLog.LogIsActive)                          // Is differential trace supported?
 						{
 							string English = m.GetString(Key, m_EnglishCultureInfo);
 							if (English != sResult)
 							{
-								_cSPI.cSPILog.InsertMsg("SPI_Msg " + Key + "=" + English, true);
+								_cMELRADEX.cMELRADEXLog.InsertMsg("SPI_Msg " + Key + "=" + English, true);
 							}
 						}
 					}
@@ -238,18 +238,18 @@ internal static class SPIBaseSource
 		}
 		catch (MissingManifestResourceException e)
 		{
-			if (IsSPICommonInitialized)
+			if (IsMELRADEXCommonInitialized)
 			{
-				SPI_AssertErrAttach(e);
+				MELRADEX_AssertErrAttach(e);
 			}
-			SPI_MsgEnabled = false;
+			MELRADEX_MsgEnabled = false;
 			sResult = "Undefined Msg: " + Key;
 		}
 		catch (Exception e)
 		{
-			if (IsSPICommonInitialized)
+			if (IsMELRADEXCommonInitialized)
 			{
-				SPI_AssertErrAttach(e);
+				MELRADEX_AssertErrAttach(e);
 			}
 			sResult = "Undefined Msg: " + Key;
 		}
@@ -263,7 +263,7 @@ internal static class SPIBaseSource
 	/// <param name="MsgNumber">Numeric msg key</param>
 	/// <param name="Inserts">Substitution parameters</param>
 	/// <returns>Localized string</returns>
-	internal static string SPI_Msg(int MsgNumber, params string[] Inserts)
+	internal static string MELRADEX_Msg(int MsgNumber, params string[] Inserts)
 	{
 		string sResult = "";
 		var sEnglish = default(string);
@@ -282,9 +282,9 @@ internal static class SPIBaseSource
 			{
 				if (!CultureInfo.CurrentUICulture.Name.StartsWith("en-"))
 				{
-					if (_cSPI != null)
+					if (_cMELRADEX != null)
 					{
-						if (cSPI.cSPILog.LogIsActive)                           // Is differential trace supported?
+						if (cMELRADEX.cMELRADEXLog.LogIsActive)                           // Is differential trace supported?
 						{
 							sEnglish = m.GetString(MsgNumber.ToString(), m_EnglishCultureInfo);
 						}
@@ -351,18 +351,18 @@ internal static class SPIBaseSource
 		}
 		catch (MissingManifestResourceException e)
 		{
-			if (IsSPICommonInitialized)
+			if (IsMELRADEXCommonInitialized)
 			{
-				SPI_AssertErrAttach(e);
+				MELRADEX_AssertErrAttach(e);
 			}
-			SPI_MsgEnabled = false;
+			MELRADEX_MsgEnabled = false;
 			sResult = "Undefined Msg: " + MsgNumber.ToString();
 		}
 		catch (Exception e)
 		{
-			if (IsSPICommonInitialized)
+			if (IsMELRADEXCommonInitialized)
 			{
-				SPI_AssertErrAttach(e);
+				MELRADEX_AssertErrAttach(e);
 			}
 			sResult = "Undefined Msg: " + MsgNumber.ToString();
 		}
@@ -372,11 +372,11 @@ internal static class SPIBaseSource
 			// failed.
 			if (!string.IsNullOrWhiteSpace(sEnglish))
 			{
-				if (_cSPI != null)
+				if (_cMELRADEX != null)
 				{
-					if (_cSPI.cSPILog.LogIsActive)                          // Is differential trace requested?
+					if (_cMELRADEX.cMELRADEXLog.LogIsActive)                          // Is differential trace requested?
 					{
-						cSPI.cSPILog.InsertMsg(sEnglish, true);
+						cMELRADEX.cMELRADEXLog.InsertMsg(sEnglish, true);
 					}
 				}
 			}
@@ -390,7 +390,7 @@ internal static class SPIBaseSource
 	/// <param name="Token">Unsigned 64-bit integer containing assembly's value</param>
 	/// <param name="RaiseError">True to throw an ApplicationException on failure</param>
 	/// <returns>True when token matches</returns>
-	internal static bool SPI_MsgToken(ulong Token, bool RaiseError = true)
+	internal static bool MELRADEX_MsgToken(ulong Token, bool RaiseError = true)
 	{
 		byte[] PublicKey = Assembly.GetExecutingAssembly().GetName().GetPublicKeyToken();
 		ulong V = 0UL;
@@ -414,7 +414,7 @@ internal static class SPIBaseSource
 	/// <summary>
 	/// Returns calling assembly's product version
 	/// </summary>
-	internal static string SPI_ProductVersion()
+	internal static string MELRADEX_ProductVersion()
 	{
 		
 		var sResult = default(string);
@@ -431,9 +431,9 @@ internal static class SPIBaseSource
 		}
 		catch (Exception e)
 		{
-			if (_cSPI != null)
+			if (_cMELRADEX != null)
 			{
-				_cSPI.SPI_ErrAttach(0, "", false, -1, false, SPIBase.EventSeverity.NA, SPIBase.EventCategory.Appl, e);
+				_cMELRADEX.MELRADEX_ErrAttach(0, "", false, -1, false, MELRADEXBase.EventSeverity.NA, MELRADEXBase.EventCategory.Appl, e);
 			}
 			// Versions that cannot be read fall back to fixed text so that creating SPIBase never
 			// fails.
@@ -445,7 +445,7 @@ internal static class SPIBaseSource
 	/// <summary>
 	/// Get file version of this assembly
 	/// </summary>
-	internal static string SPI_AssemblyFileVersion()
+	internal static string MELRADEX_AssemblyFileVersion()
 	{
 		try
 		{
@@ -453,9 +453,9 @@ internal static class SPIBaseSource
 		}
 		catch (Exception e)
 		{
-			if (_cSPI != null)
+			if (_cMELRADEX != null)
 			{
-				_cSPI.SPI_ErrAttach(0, "", false, -1, false, SPIBase.EventSeverity.NA, SPIBase.EventCategory.Appl, e);
+				_cMELRADEX.MELRADEX_ErrAttach(0, "", false, -1, false, MELRADEXBase.EventSeverity.NA, MELRADEXBase.EventCategory.Appl, e);
 			}
 			return "";
 		}
@@ -464,15 +464,15 @@ internal static class SPIBaseSource
 	/// <summary>
 	/// Convert an exception to a SPIException (if required) and attach to SPI_ThreadException
 	/// </summary>
-	internal static SPIException SPI_AssertErrAttach(Exception Exception, string Desc = "", string Suffix = "")
+	internal static MELRADEXException MELRADEX_AssertErrAttach(Exception Exception, string Desc = "", string Suffix = "")
 	{
-		cSPI.SPI_ErrAttach(0, Desc, false, -1, false, SPIBase.EventSeverity.NA, SPIBase.EventCategory.Appl, Exception, Suffix);
-		var X = cSPI.SPI_ThreadException;
+		cMELRADEX.MELRADEX_ErrAttach(0, Desc, false, -1, false, MELRADEXBase.EventSeverity.NA, MELRADEXBase.EventCategory.Appl, Exception, Suffix);
+		var X = cMELRADEX.MELRADEX_ThreadException;
 		// Only errors and anything more severe force a flush of all threads' buffers; lesser
 		// events stay buffered.
-		if (X.EventSeverity >= SPIBase.EventSeverity.Err)
+		if (X.EventSeverity >= MELRADEXBase.EventSeverity.Err)
 		{
-			cSPI.cSPILog.FlushBufferedLinesAllThreads();                        // Without this, last error message might not make it into trace.
+			cMELRADEX.cMELRADEXLog.FlushBufferedLinesAllThreads();                        // Without this, last error message might not make it into trace.
 		}
 		return X;
 	}
@@ -485,23 +485,23 @@ internal static class SPIBaseSource
 			// fixed install folders.
 			if (string.IsNullOrWhiteSpace(_AppPath))
 			{
-				_AppPath = cSPI.SPI_GetAppPath();
-				if (cSPI.DebugMode)
+				_AppPath = cMELRADEX.MELRADEX_GetAppPath();
+				if (cMELRADEX.DebugMode)
 				{
-					switch (cSPI.SPI_ProductId)
+					switch (cMELRADEX.MELRADEX_ProductId)
 					{
 						// in MFT debug mode, find everything in the MFT production install location
-						case SPIBase.ProductIds.MFT:
-						case SPIBase.ProductIds.Suresync:
-						case SPIBase.ProductIds.MFTService:
+						case MELRADEXBase.ProductIds.MFT:
+						case MELRADEXBase.ProductIds.Suresync:
+						case MELRADEXBase.ProductIds.MFTService:
 							_AppPath = @"C:\Program Files (x86)\BravaDor\SureSync MFT\";
 							break;
 						// in 9 debug mode, find everything in the production install location
-						case SPIBase.ProductIds.Sync9:
-						case SPIBase.ProductIds.Sync9Utilities:
-						case SPIBase.ProductIds.Sync9ConfigurationTester:
-						case SPIBase.ProductIds.VmWareCbt:
-						case SPIBase.ProductIds.Sync9Service:
+						case MELRADEXBase.ProductIds.Sync9:
+						case MELRADEXBase.ProductIds.Sync9Utilities:
+						case MELRADEXBase.ProductIds.Sync9ConfigurationTester:
+						case MELRADEXBase.ProductIds.VmWareCbt:
+						case MELRADEXBase.ProductIds.Sync9Service:
 							_AppPath = @"C:\Program Files (x86)\BravaDor\SureSync 9\";
 							break;
 						default:

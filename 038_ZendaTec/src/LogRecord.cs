@@ -17,9 +17,9 @@ namespace ZendaTec
         [DataMember(Order = 2)]
         public int EventNum { get; set; }
         [DataMember(Order = 3)]
-        public SPIBase.EventSeverity EventSeverity { get; set; }
+        public MELRADEXBase.EventSeverity EventSeverity { get; set; }
         [DataMember(Order = 4)]
-        public SPIBase.EventCategory EventCategory { get; set; }
+        public MELRADEXBase.EventCategory EventCategory { get; set; }
         [DataMember(Order = 5)]
         public int MsgNum { get; set; }
         [DataMember(Order = 6)]

@@ -29,7 +29,7 @@ namespace ZendaTec
         [DataMember(Order = 9)]
         public Int64 EventTimestamp { get; set; }
         [DataMember(Order = 10)]
-        public ElvaVo.SPIEnums.USN_ReasonCodes USN_ReasonCode { get; set; }
+        public ElvaVo.MELRADEXEnums.USN_ReasonCodes USN_ReasonCode { get; set; }
         [DataMember(Order = 11)]
         public WinAPIs.FileAttributes FileAttributes { get; set; }
         /// <summary>
@@ -49,7 +49,7 @@ namespace ZendaTec
         /// Dates default to the shared zero date rather than DateTime.MinValue, and every setter
         /// drops the Kind.
         /// </summary>
-        private DateTime _ModificationDate = LandaRia.SPIBase.DBDateZero;
+        private DateTime _ModificationDate = LandaRia.MELRADEXBase.DBDateZero;
         [DataMember(Order = 14)]
         public DateTime ModificationDate
         {
@@ -59,7 +59,7 @@ namespace ZendaTec
             }
             set { _ModificationDate = DateTime.SpecifyKind(value, DateTimeKind.Unspecified); }
         }
-        private DateTime _FileCreationDate = LandaRia.SPIBase.DBDateZero;
+        private DateTime _FileCreationDate = LandaRia.MELRADEXBase.DBDateZero;
         [DataMember(Order = 15)]
         public DateTime FileCreationDate
         {
@@ -73,20 +73,20 @@ namespace ZendaTec
         [DataMember(Order = 18)]
         public Int64 FileSize { get; set; }
         [DataMember(Order = 19)]
-        public SPIExceptionData SPIEx { get; set; }
+        public MELRADEXExceptionData SPIEx { get; set; }
         [DataMember(Order = 20)]
         public string AccessedBy { get; set; }
         [DataMember(Order = 21)]
         public byte[] ArchiveSecurity { get; set; }
 
-        private DateTime _ArchiveCreateDate = LandaRia.SPIBase.DBDateZero;
+        private DateTime _ArchiveCreateDate = LandaRia.MELRADEXBase.DBDateZero;
         [DataMember(Order = 22)]
         public DateTime ArchiveCreateDate
         {
             get { return _ArchiveCreateDate; }
             set { _ArchiveCreateDate = DateTime.SpecifyKind(value, DateTimeKind.Unspecified); }
         }
-        private DateTime _ArchiveEventDate = LandaRia.SPIBase.DBDateZero;
+        private DateTime _ArchiveEventDate = LandaRia.MELRADEXBase.DBDateZero;
         [DataMember(Order = 23)]
         public DateTime ArchiveEventDate
         {

@@ -14,7 +14,7 @@ namespace ZendaTec
         private DateTime _NextExecution;
         private DateTime _LastStarted;
         [DataMember(Order = 1)]
-        public SPIEnums.PropertyPageTypes PropertyType { get; set; }
+        public MELRADEXEnums.PropertyPageTypes PropertyType { get; set; }
         [DataMember(Order = 2)]
         public int FolderId { get; set; }
         [DataMember(Order = 3)]
@@ -28,7 +28,7 @@ namespace ZendaTec
         [DataMember(Order = 7)]
         public Guid DBGuid { get; set; }
         [DataMember(Order = 8)]
-        public SPIEnums.JobObjectStatus NewStatus { get; set; }
+        public MELRADEXEnums.JobObjectStatus NewStatus { get; set; }
         [Flags]
         public enum ObjChangeFlags
         {
@@ -70,7 +70,7 @@ namespace ZendaTec
         [DataMember(Order = 14)]
         public int ServerId { get; set; }
         [DataMember(Order = 15)]
-        public SPIBase.SPIProgramIds PublisherType { get; set; }
+        public MELRADEXBase.MELRADEXProgramIds PublisherType { get; set; }
         [DataMember(Order = 16)]
         public Guid RuleSetId { get; set; }
         [DataMember(Order = 17)]
@@ -141,7 +141,7 @@ namespace ZendaTec
         /// </summary>
         public ObjectChange()
         {
-            this.NextExecution = LandaRia.SPIBase.DBDateZero;
+            this.NextExecution = LandaRia.MELRADEXBase.DBDateZero;
         }
         #endregion Constructors
         private int _ClassSize;

@@ -5,16 +5,16 @@ using System.Runtime.Serialization;
 using ElvaVo;
 using System.Linq;
 
-using static LandaRia.SPIBase;
+using static LandaRia.MELRADEXBase;
 
-using SPIBase = LandaRia.SPIBase;
+using MELRADEXBase = LandaRia.MELRADEXBase;
 
 namespace ZendaTec {
 	[DataContract]
 	public class PublisherInfo {
 
 		[DataMember(Order = 1)]
-		public SPIBase.SPIProgramIds PublisherType { set; get; }
+		public MELRADEXBase.MELRADEXProgramIds PublisherType { set; get; }
 
 		[DataMember(Order = 2)]
 		public SubscribeRequest.StatusDetailFlags PublisherDetailLevel { set; get; }
@@ -105,7 +105,7 @@ namespace ZendaTec {
 		public Guid RequestId { set; get; }
 
 		[DataMember(Order = 33)]
-		public Dictionary<string, SPIEnums.PermissionGrantedFlags> PermissionsDictionary { set; get; }
+		public Dictionary<string, MELRADEXEnums.PermissionGrantedFlags> PermissionsDictionary { set; get; }
 
 		// Add a number of system unresolved alerts.
 		[DataMember(Order = 34)]
@@ -144,7 +144,7 @@ namespace ZendaTec {
 			if (PermissionsDictionary != null)
 			{
 				if ((StatusNeeded & StatusChangeFlags.PermissionsDictionary) != 0) {
-					NewPubInfo.PermissionsDictionary = new Dictionary<string, SPIEnums.PermissionGrantedFlags>( PermissionsDictionary );
+					NewPubInfo.PermissionsDictionary = new Dictionary<string, MELRADEXEnums.PermissionGrantedFlags>( PermissionsDictionary );
 				}
 				else {
 					NewPubInfo.PermissionsDictionary = null;
@@ -691,7 +691,7 @@ namespace ZendaTec {
 				sb.Append( Environment.NewLine );
 				sb.Append( Environment.NewLine );
 				sb.Append( "PermissionsDictionary: " );
-				sb.Append( SPIBase.DisplayDictionary( PermissionsDictionary, false ) );
+				sb.Append( MELRADEXBase.DisplayDictionary( PermissionsDictionary, false ) );
 			}			
 
 			if (JobStatus != null) {
@@ -903,7 +903,7 @@ namespace ZendaTec {
 
 			if (PermissionsDictionary != null)
 			{
-					NewPubInfo.PermissionsDictionary = new Dictionary<string, SPIEnums.PermissionGrantedFlags>( PermissionsDictionary );
+					NewPubInfo.PermissionsDictionary = new Dictionary<string, MELRADEXEnums.PermissionGrantedFlags>( PermissionsDictionary );
 			}
 
 			if (JobStatus != null) {

@@ -15,7 +15,7 @@ namespace ZendaTec
     {
         [OperationContract]
         [ProtoBuf.ServiceModel.ProtoBehavior]
-        SPIExceptionData QueueRequest(RequestMonitor Request);
+        MELRADEXExceptionData QueueRequest(RequestMonitor Request);
 
         /// <summary>
         /// ExchangeLockLists and LockList are separate operations with the same LockList argument
@@ -31,7 +31,7 @@ namespace ZendaTec
 
         [OperationContract]
         [ProtoBuf.ServiceModel.ProtoBehavior]
-        SPIExceptionData ExecuteRequest(RequestTrace Request);
+        MELRADEXExceptionData ExecuteRequest(RequestTrace Request);
 
         /// <summary>
         /// Takes the client version string and flags, unlike the FileIO GetServiceStatus, so the
@@ -78,14 +78,14 @@ namespace ZendaTec
         String LockListWithReply(LockList LockList);
 
         [OperationContract(IsOneWay = true)]
-        void SendSPISerialized(SPISerialized SPISerialized);
+        void SendSPISerialized(MELRADEXSerialized MELRADEXSerialized);
 
         /// <summary>
         /// The reply type here is SPIExceptionData, while the other contracts return SPISerialized
         /// from this operation.
         /// </summary>
         [OperationContract(IsOneWay = false)]
-        SPIExceptionData SendSPISerializedWithReply(SPISerialized SPISerialized);
+        MELRADEXExceptionData SendSPISerializedWithReply(MELRADEXSerialized MELRADEXSerialized);
     }
 
     /// <summary>
@@ -124,7 +124,7 @@ namespace ZendaTec
 
         [OperationContract]
         [ProtoBuf.ServiceModel.ProtoBehavior]
-        SPIExceptionData CallbackQueueRequest(RequestMonitor Request);
+        MELRADEXExceptionData CallbackQueueRequest(RequestMonitor Request);
 
         [OperationContract(IsOneWay = true)]
         [ProtoBuf.ServiceModel.ProtoBehavior]
@@ -136,7 +136,7 @@ namespace ZendaTec
 
         [OperationContract]
         [ProtoBuf.ServiceModel.ProtoBehavior]
-        SPIExceptionData CallbackExecuteRequest(RequestTrace Request);
+        MELRADEXExceptionData CallbackExecuteRequest(RequestTrace Request);
 
         [OperationContract]
         [ProtoBuf.ServiceModel.ProtoBehavior]
@@ -148,9 +148,9 @@ namespace ZendaTec
             int ClientFlags);
 
         [OperationContract(IsOneWay = true)]
-        void CallbackSPISerialized(SPISerialized SPISerialized);
+        void CallbackMELRADEXSerialized(MELRADEXSerialized MELRADEXSerialized);
 
         [OperationContract(IsOneWay = false)]
-        SPISerialized CallbackSPISerializedWithReply(SPISerialized SPISerialized);
+        MELRADEXSerialized CallbackMELRADEXSerializedWithReply(MELRADEXSerialized MELRADEXSerialized);
     }
 }

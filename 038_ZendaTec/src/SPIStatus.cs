@@ -1,6 +1,6 @@
 using System;
 using System.ServiceModel;
-using ZendaTec.SPICommonLib4;
+using ZendaTec.MELRADEXCommonLib4;
 using SPILicenseLib;
 using LandaRia;
 
@@ -15,15 +15,15 @@ namespace ZendaTec
     {
         [OperationContract]
         [ProtoBuf.ServiceModel.ProtoBehavior]
-        SPIExceptionData Publish(PublisherInfo PublisherInfo);
+        MELRADEXExceptionData Publish(PublisherInfo PublisherInfo);
 
         [OperationContract]
         [ProtoBuf.ServiceModel.ProtoBehavior]
-        SPIExceptionData Subscribe(SubscribeRequest Request);
+        MELRADEXExceptionData Subscribe(SubscribeRequest Request);
 
         [OperationContract]
         [ProtoBuf.ServiceModel.ProtoBehavior]
-        SPIExceptionData SendCommand(CommandRequest CommandRequest);
+        MELRADEXExceptionData SendCommand(CommandRequest CommandRequest);
 
         /// <summary>
         /// Takes a CommandRequest as the completion object. The reply goes out to subscribers
@@ -31,11 +31,11 @@ namespace ZendaTec
         /// </summary>
         [OperationContract]
         [ProtoBuf.ServiceModel.ProtoBehavior]
-        SPIExceptionData SendCommandCompletion(CommandRequest CommandResponse);
+        MELRADEXExceptionData SendCommandCompletion(CommandRequest CommandResponse);
 
         [OperationContract]
         [ProtoBuf.ServiceModel.ProtoBehavior]
-        SPIExceptionData TraceRequest(RequestTrace Request);
+        MELRADEXExceptionData TraceRequest(RequestTrace Request);
 
         /// <summary>
         /// Returns StatusServiceStatus, whose Flags can tell the client to upgrade or to exchange a
@@ -51,7 +51,7 @@ namespace ZendaTec
             int ClientFlags);
 
         [OperationContract]
-        SPIExceptionData SendConfiguration(String Config);
+        MELRADEXExceptionData SendConfiguration(String Config);
 
         /// <summary>
         /// Options is a raw Int32 whose meaning is not fixed by this contract.
@@ -68,17 +68,17 @@ namespace ZendaTec
         /// </summary>
         [OperationContract]
         [ProtoBuf.ServiceModel.ProtoBehavior]
-        SPIExceptionData MergeConfig(
+        MELRADEXExceptionData MergeConfig(
             String ConnectionDB,
             String JobDisplayId,
             Int32 Options
             );
 
         [OperationContract(IsOneWay = true)]
-        void SendSPISerialized(SPISerialized SPISerialized);
+        void SendSPISerialized(MELRADEXSerialized MELRADEXSerialized);
 
         [OperationContract(IsOneWay = false)]
-        SPISerialized SendSPISerializedWithReply(SPISerialized SPISerialized);
+        MELRADEXSerialized SendSPISerializedWithReply(MELRADEXSerialized MELRADEXSerialized);
     }
 
     /// <summary>
@@ -141,20 +141,20 @@ namespace ZendaTec
 
         [OperationContract(IsOneWay = false)]
         [ProtoBuf.ServiceModel.ProtoBehavior]
-        SPIExceptionData MergeConfigCallback(
+        MELRADEXExceptionData MergeConfigCallback(
             string ConnectionDB,
             string JobDisplayId,
             int Options);
 
         [OperationContract(IsOneWay = true)]
-        void CallbackSPISerialized(SPISerialized SPISerialized);
+        void CallbackMELRADEXSerialized(MELRADEXSerialized MELRADEXSerialized);
 
         [OperationContract(IsOneWay = false)]
-        SPISerialized CallbackSPISerializedWithReply(SPISerialized SPISerialized);
+        MELRADEXSerialized CallbackMELRADEXSerializedWithReply(MELRADEXSerialized MELRADEXSerialized);
 
         [OperationContract]
         [ProtoBuf.ServiceModel.ProtoBehavior]
-        SPIExceptionData CallbackTraceRequest(RequestTrace Request);
+        MELRADEXExceptionData CallbackTraceRequest(RequestTrace Request);
 
         [OperationContract]
         [ProtoBuf.ServiceModel.ProtoBehavior]
@@ -177,8 +177,8 @@ namespace ZendaTec
     [ServiceContract(Namespace = "http://BravaDor.com/FileIOService")]
     [ServiceKnownType(typeof(ShellObject))]
     [ServiceKnownType(typeof(SPISQLServer))]
-    [ServiceKnownType(typeof(SPISqlBackupFile))]
-    [ServiceKnownType(typeof(SPISqlDatabase))]
+    [ServiceKnownType(typeof(MELRADEXSqlBackupFile))]
+    [ServiceKnownType(typeof(MELRADEXSqlDatabase))]
     [ServiceKnownType(typeof(SqlFileItem))]
     [ServiceKnownType(typeof(CloudObject))]
     public interface IUdpFileIOService

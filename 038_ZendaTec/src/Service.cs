@@ -1,5 +1,5 @@
 using SPIStdExterns.SPILicense;
-using ZendaTec.SPICommonLib4;
+using ZendaTec.MELRADEXCommonLib4;
 using SPILicenseLib;
 using System;
 using System.Dynamic;
@@ -58,10 +58,10 @@ namespace ZendaTec
         String CallbackPingCopyBlockTaskWithReply(Guid TaskId);
 
         [OperationContract(IsOneWay = true)]
-        void CallbackSPISerialized(SPISerialized SPISerialized);
+        void CallbackMELRADEXSerialized(MELRADEXSerialized MELRADEXSerialized);
 
         [OperationContract(IsOneWay = false)]
-        SPISerialized CallbackSPISerializedWithReply(SPISerialized SPISerialized);
+        MELRADEXSerialized CallbackMELRADEXSerializedWithReply(MELRADEXSerialized MELRADEXSerialized);
 
         #endregion
 
@@ -91,7 +91,7 @@ namespace ZendaTec
 
         [OperationContract]
         [ProtoBuf.ServiceModel.ProtoBehavior]
-        SPIExceptionData CallbackExecuteRequest(RequestTrace Request);
+        MELRADEXExceptionData CallbackExecuteRequest(RequestTrace Request);
 
         [OperationContract]
         [ProtoBuf.ServiceModel.ProtoBehavior]
@@ -101,7 +101,7 @@ namespace ZendaTec
             String RequestorMachine);
 
         [OperationContract]
-        SPIExceptionData CallbackSetCredentials(SPICredentials Credentials);
+        MELRADEXExceptionData CallbackSetCredentials(MELRADEXCredentials Credentials);
         #endregion
 
     }
@@ -116,8 +116,8 @@ namespace ZendaTec
         Namespace = "http://BravaDor.com/FileIOService")]
     [ServiceKnownType(typeof(ShellObject))]
     [ServiceKnownType(typeof(SPISQLServer))]
-    [ServiceKnownType(typeof(SPISqlBackupFile))]
-    [ServiceKnownType(typeof(SPISqlDatabase))]
+    [ServiceKnownType(typeof(MELRADEXSqlBackupFile))]
+    [ServiceKnownType(typeof(MELRADEXSqlDatabase))]
     [ServiceKnownType(typeof(SqlFileItem))]
     [ServiceKnownType(typeof(CloudObject))]
     public interface IFileIOService
@@ -161,7 +161,7 @@ namespace ZendaTec
 
         [OperationContract]
         [ProtoBuf.ServiceModel.ProtoBehavior]
-        SPIExceptionData ExecuteRequest(RequestTrace Request);
+        MELRADEXExceptionData ExecuteRequest(RequestTrace Request);
 
         [OperationContract]
         [ProtoBuf.ServiceModel.ProtoBehavior]
@@ -197,13 +197,13 @@ namespace ZendaTec
         void PingCopyBlockTask(Guid TaskId);
 
         [OperationContract]
-        SPIExceptionData SetCredentials(
-            SPICredentials Credentials
+        MELRADEXExceptionData SetCredentials(
+            MELRADEXCredentials Credentials
             );
 
         [OperationContract]
         [ProtoBuf.ServiceModel.ProtoBehavior]
-        SPIExceptionData TestOutboundConnection(
+        MELRADEXExceptionData TestOutboundConnection(
             Guid RequestId,
             String JobDisplayId,
             String DestComputerName,
@@ -212,10 +212,10 @@ namespace ZendaTec
             );
 
         [OperationContract(IsOneWay = true)]
-        void SendSPISerialized(SPISerialized SPISerialized);
+        void SendSPISerialized(MELRADEXSerialized MELRADEXSerialized);
 
         [OperationContract(IsOneWay = false)]
-        SPISerialized SendSPISerializedWithReply(SPISerialized SPISerialized);
+        MELRADEXSerialized SendSPISerializedWithReply(MELRADEXSerialized MELRADEXSerialized);
 
         [OperationContract]
         FileTaskRequestReply BrowseResponseDirect(BrowseRequest BrowseRequest);

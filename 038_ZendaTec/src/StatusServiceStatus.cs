@@ -64,9 +64,9 @@ namespace ZendaTec
         /// </summary>
         public StatusServiceStatus()
         {
-            CurrentUTCTime = SPIBase.DBDateZero;
-            DBDateZero = SPIBase.DBDateZero;
-            ServiceStartTime = SPIBase.DBDateZero;
+            CurrentUTCTime = MELRADEXBase.DBDateZero;
+            DBDateZero = MELRADEXBase.DBDateZero;
+            ServiceStartTime = MELRADEXBase.DBDateZero;
         }
 
         /// <summary>

@@ -45,7 +45,7 @@ namespace ZendaTec
         public SubscribeRequest() { }
 
         [DataMember(Order = 1)]
-        public SPIBase.SPIProgramIds SubscriberType { set; get; }
+        public MELRADEXBase.MELRADEXProgramIds SubscriberType { set; get; }
 
         [DataMember(Order = 2)]
         public Guid RequestorJobId { set; get; }

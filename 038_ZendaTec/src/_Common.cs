@@ -6,7 +6,7 @@ using System.Runtime.InteropServices;
 using System.Runtime.Serialization;
 using System.ServiceModel;
 using System.Text;
-using MELRADEXLicense = MELRADEXLicenseLib.MELRADEXLicense;
+using MELRADEXLicense = SPILicenseLib.MELRADEXLicense;
 using static LandaRia.MELRADEXBase;
 using static ElvaVo.MELRADEXEnums;
 using static VelvaTec.IOHelper;

@@ -23,32 +23,32 @@ Public Class F_ValleVio
             'to prevent any other help sources from attempting to show Help
             hlpevent.Handled = True
         Catch ex As Exception
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
         End Try
 
     End Sub
     Private Sub ValleVio_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
         Dim Entry As Integer
 
-        cMELRADEX = New MELRADEXCommon("SureSync", MELRADEXCommon.ProductIds.SureSync, MELRADEX_ProductVersion(), MELRADEX_AssemblyFileVersion(), True, MELRADEXCommon.MELRADEXProgramIds.MELRADEX_NULL)
-        cMELRADEX.cMELRADEXLog.LogFileNamePrefix = "ValleVio"
+        cSPI = New MELRADEXCommon("SureSync", MELRADEXCommon.ProductIds.SureSync, SPI_ProductVersion(), SPI_AssemblyFileVersion(), True, MELRADEXCommon.MELRADEXProgramIds.MELRADEX_NULL)
+        cSPI.cMELRADEXLog.LogFileNamePrefix = "ValleVio"
         Try
-            Entry = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ValleVio_Load", MELRADEXCommon.MELRADEX_MODULE.MAIN)
+            Entry = cSPI.MELRADEX_RoutinePush(ModuleName & ".ValleVio_Load", MELRADEXCommon.MELRADEX_MODULE.MAIN)
 
             m_cRemoteCmd = New ValleVio
 
             Dim cmdLine As String = Environment.CommandLine
 
-            cMELRADEX.cMELRADEXLog.StartFileNameWithDate = False
-            cMELRADEX.cMELRADEXLog.LogFileNamePrefix = cMELRADEX.ProductTracePrefix & ModuleName
-            cMELRADEX.cMELRADEXLog.LogFolder = cMELRADEX.SharedDataFolderForProductVersion & "Traces\"
-            cMELRADEX.cMELRADEXLog.LogStart(True, True, 1000)
+            cSPI.cMELRADEXLog.StartFileNameWithDate = False
+            cSPI.cMELRADEXLog.LogFileNamePrefix = cSPI.ProductTracePrefix & ModuleName
+            cSPI.cMELRADEXLog.LogFolder = cSPI.SharedDataFolderForProductVersion & "Traces\"
+            cSPI.cMELRADEXLog.LogStart(True, True, 1000)
             ' Only a trailing " /t" or " /T" switch counts, so the switch must be the last thing
             ' on the command line. The second LogStart call replaces the limit of 1000 with 0 for
             ' a full trace.
             If cmdLine.EndsWith(" /t") OrElse cmdLine.EndsWith(" /T") Then
                 'Get full trace
-                cMELRADEX.cMELRADEXLog.LogStart(True, True, 0)
+                cSPI.cMELRADEXLog.LogStart(True, True, 0)
             End If
 
             Dim CultureInfo As String = Thread.CurrentThread.CurrentUICulture.TwoLetterISOLanguageName.ToLower()
@@ -56,9 +56,9 @@ Public Class F_ValleVio
             ' Looks for a help file in a per-language folder first; for "en" this is AppPath &
             ' "en\" & ProductName & ".en.chm". Otherwise the neutral ProductName.chm in AppPath is
             ' used.
-            m_HelpNamespace = AppPath & CultureInfo & "\" & cMELRADEX.ProductName & "." & CultureInfo & ".chm"
+            m_HelpNamespace = AppPath & CultureInfo & "\" & cSPI.ProductName & "." & CultureInfo & ".chm"
             If Not IO.File.Exists(m_HelpNamespace) Then
-                m_HelpNamespace = AppPath & cMELRADEX.ProductName & ".chm"
+                m_HelpNamespace = AppPath & cSPI.ProductName & ".chm"
             End If
 
             ' The worker is started after m_MainFunc and m_NetRes are set, so its first run
@@ -84,9 +84,9 @@ Public Class F_ValleVio
             cmbDomain.Text = CStr(cmbDomain.Items.Item(0))
             m_CurrentDomain = cmbDomain.Text
         Catch ex As Exception
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(Entry)
+            cSPI.MELRADEX_RoutinePop(Entry)
         End Try
     End Sub
     Private Sub RefreshServers()
@@ -94,7 +94,7 @@ Public Class F_ValleVio
         Dim DomainName As String = Nothing
 
         Try
-            Entry = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".RefreshServers", MELRADEXCommon.MELRADEX_MODULE.MAIN)
+            Entry = cSPI.MELRADEX_RoutinePush(ModuleName & ".RefreshServers", MELRADEXCommon.MELRADEX_MODULE.MAIN)
             btnInstall.Enabled = False
             tvwServers.Nodes.Clear()
             DomainName = m_CurrentDomain
@@ -135,21 +135,21 @@ Public Class F_ValleVio
             Loop Until Not m_cRemoteCmd.m_bResult
             tvwServers.Sort()
         Catch ex As Exception
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(Entry)
+            cSPI.MELRADEX_RoutinePop(Entry)
         End Try
     End Sub
 
     Private Sub chkTrace_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chkTrace.CheckedChanged
         Dim Entry As Integer
 
-        Entry = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".chkTrace_CheckedChanged", MELRADEXCommon.MELRADEX_MODULE.MAIN)
+        Entry = cSPI.MELRADEX_RoutinePush(ModuleName & ".chkTrace_CheckedChanged", MELRADEXCommon.MELRADEX_MODULE.MAIN)
         ' Unchecking does not stop tracing; only checking starts a full trace.
         If chkTrace.Checked Then
-            cMELRADEX.cMELRADEXLog.LogStart(True, True, 0)
+            cSPI.cMELRADEXLog.LogStart(True, True, 0)
         End If
-        cMELRADEX.MELRADEX_RoutinePop(Entry)
+        cSPI.MELRADEX_RoutinePop(Entry)
     End Sub
 
     Private Sub btnInstall_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnInstall.Click
@@ -158,10 +158,10 @@ Public Class F_ValleVio
         Dim max As Integer
         Dim bSelected As Boolean = False
 
-        Entry = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".btnInstall_Click", MELRADEXCommon.MELRADEX_MODULE.MAIN)
+        Entry = cSPI.MELRADEX_RoutinePush(ModuleName & ".btnInstall_Click", MELRADEXCommon.MELRADEX_MODULE.MAIN)
         txtOutputMsg.Text = ""
         If (txtCommand.Text.Length < 1) Then
-            txtOutputMsg.Text = MELRADEX_Msg(5695)
+            txtOutputMsg.Text = SPI_Msg(5695)
         Else
             btnInstall.Enabled = False
             'count how many object are selected
@@ -187,20 +187,20 @@ Public Class F_ValleVio
             Next
             If Not bSelected Then
                 ' When no server is checked, this message replaces anything else in the output.
-                txtOutputMsg.Text = MELRADEX_Msg(5696)
+                txtOutputMsg.Text = SPI_Msg(5696)
             End If
         End If
         btnInstall.Enabled = True
-        cMELRADEX.MELRADEX_RoutinePop(Entry)
+        cSPI.MELRADEX_RoutinePop(Entry)
     End Sub
 
     Private Sub btnBrowse_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnBrowse.Click
         Dim Entry As Integer
 
-        Entry = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".btnBrowse_Click", MELRADEXCommon.MELRADEX_MODULE.MAIN)
+        Entry = cSPI.MELRADEX_RoutinePush(ModuleName & ".btnBrowse_Click", MELRADEXCommon.MELRADEX_MODULE.MAIN)
         txtOutputMsg.Text = ""
         SourceFile.InitialDirectory = "C:\"
-        SourceFile.Title = MELRADEX_Msg(5697)
+        SourceFile.Title = SPI_Msg(5697)
         SourceFile.Filter = "Executable (*.exe)|*.exe|Install file (*.msi)|*.msi|Batch (*.bat)|*.bat"
         SourceFile.FilterIndex = 1
         ' Cancelling the dialog clears the command, so Install then reports that no file is
@@ -210,32 +210,32 @@ Public Class F_ValleVio
         Else
             txtCommand.Text = ""
         End If
-        cMELRADEX.MELRADEX_RoutinePop(Entry)
+        cSPI.MELRADEX_RoutinePop(Entry)
     End Sub
 
     Private Sub tvwServers_AfterCheck(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles tvwServers.AfterCheck
         Dim Entry As Integer
 
-        Entry = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".tvwServers_AfterCheck", MELRADEXCommon.MELRADEX_MODULE.MAIN)
+        Entry = cSPI.MELRADEX_RoutinePush(ModuleName & ".tvwServers_AfterCheck", MELRADEXCommon.MELRADEX_MODULE.MAIN)
         ' RefreshServers disables Install, and checking or unchecking a server is what re-enables
         ' it.
         btnInstall.Enabled = True
-        cMELRADEX.MELRADEX_RoutinePop(Entry)
+        cSPI.MELRADEX_RoutinePop(Entry)
     End Sub
 
     Private Sub btnRefresh_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnRefresh.Click
         Dim Entry As Integer
 
-        Entry = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".btnRefresh_Click", MELRADEXCommon.MELRADEX_MODULE.MAIN)
+        Entry = cSPI.MELRADEX_RoutinePush(ModuleName & ".btnRefresh_Click", MELRADEXCommon.MELRADEX_MODULE.MAIN)
         txtOutputMsg.Text = ""
         RefreshServers()
-        cMELRADEX.MELRADEX_RoutinePop(Entry)
+        cSPI.MELRADEX_RoutinePop(Entry)
     End Sub
 
     Private Sub cmbDomain_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbDomain.SelectedIndexChanged
         Dim Entry As Integer
 
-        Entry = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".cmbDomain_SelectedIndexChanged", MELRADEXCommon.MELRADEX_MODULE.MAIN)
+        Entry = cSPI.MELRADEX_RoutinePush(ModuleName & ".cmbDomain_SelectedIndexChanged", MELRADEXCommon.MELRADEX_MODULE.MAIN)
         txtOutputMsg.Text = ""
         ' The tree is reloaded only when the domain really changes. The placeholder entry just
         ' empties the tree.
@@ -247,17 +247,17 @@ Public Class F_ValleVio
                 tvwServers.Nodes.Clear()
             End If
         End If
-        cMELRADEX.MELRADEX_RoutinePop(Entry)
+        cSPI.MELRADEX_RoutinePop(Entry)
     End Sub
 
     Private Sub F_ValleVio_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         Dim Entry As Integer
 
-        Entry = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".F_ValleVio_FormClosing", MELRADEXCommon.MELRADEX_MODULE.MAIN)
+        Entry = cSPI.MELRADEX_RoutinePush(ModuleName & ".F_ValleVio_FormClosing", MELRADEXCommon.MELRADEX_MODULE.MAIN)
         ' m_bExit is set before the worker is woken, so the worker sees it when it resumes.
         m_cRemoteCmd.m_bExit = True
         m_cRemoteCmd.m_SignalWorkerThread.Set()
-        cMELRADEX.MELRADEX_RoutinePop(Entry)
+        cSPI.MELRADEX_RoutinePop(Entry)
     End Sub
 
 

@@ -4,7 +4,7 @@ Imports SyncSQLDBLib
 Imports System.Data.Entity
 Imports LandaRia.MELRADEXBase
 Imports System.Data.Entity.Core.Objects
-Imports MELRADEXStdBaseWLib.MELRADEXBaseW
+Imports SPIStdBaseWLib.SPIBaseW
 Imports WelreRix.EntityHelper
 Imports System.Data.Entity.Core.EntityClient
 Imports System.ComponentModel
@@ -292,7 +292,7 @@ Public Class ConnectionItem
         Dim enterTraceLevel As Integer
         Dim CreateEntitiesContext As Boolean = False
         Try
-            enterTraceLevel = cMELRADEX.MELRADEXEnter(ModuleName & ".DeleteConfig", EnterExitTraceLevels.Normal)
+            enterTraceLevel = cSPI.MELRADEXEnter(ModuleName & ".DeleteConfig", EnterExitTraceLevels.Normal)
 
             ' Exit Sub inside Try still runs Finally, so the trace exit stays paired with the
             ' enter above.
@@ -309,14 +309,14 @@ Public Class ConnectionItem
             ' parent's list.
             m_ParentClass.ConnectionsFromAgent.Remove(Me)
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex, "", "")
+            SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
             If CreateEntitiesContext Then
                 EntitiesContext.Dispose()
                 EntitiesContext = Nothing
             End If
-            cMELRADEX.MELRADEXExit(enterTraceLevel)
+            cSPI.MELRADEXExit(enterTraceLevel)
         End Try
     End Sub
 
@@ -327,7 +327,7 @@ Public Class ConnectionItem
         ' This check sits before Try, so an empty item returns without any trace enter or exit.
         If _AgentConnectionsRow Is Nothing Then Exit Sub
         Try
-            enterTraceLevel = cMELRADEX.MELRADEXEnter(ModuleName & ".RejectChanges", EnterExitTraceLevels.Normal)
+            enterTraceLevel = cSPI.MELRADEXEnter(ModuleName & ".RejectChanges", EnterExitTraceLevels.Normal)
             If EntitiesContext Is Nothing Then
                 EntitiesContext = g_SyncDB.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
                 CreateEntitiesContext = True
@@ -341,14 +341,14 @@ Public Class ConnectionItem
             ConnectionHasChanges = False            'Set load state back to unchanged, no need to save
             SaveOriginalClone()                'Save the unchanged original
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex, "", "")
+            SPI_AssertErrAttach(ex, "", "")
             Throw
         Finally
             If CreateEntitiesContext Then
                 EntitiesContext.Dispose()
                 EntitiesContext = Nothing
             End If
-            cMELRADEX.MELRADEXExit(enterTraceLevel)
+            cSPI.MELRADEXExit(enterTraceLevel)
         End Try
     End Sub
 
@@ -356,15 +356,15 @@ Public Class ConnectionItem
         If ConnectionHasChanges Then    'Has anything changed?
             'Update the base/overhead fields
             AgentConnectionsRow.AlterDate = Date.UtcNow
-            AgentConnectionsRow.AlterUser = MELRADEXStdBaseWLib.MELRADEXBaseW.UserAndMachineNames
+            AgentConnectionsRow.AlterUser = SPIStdBaseWLib.SPIBaseW.UserAndMachineNames
 
             If m_OrigConnectionRow Is Nothing Then    'Record Added?
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Adding: " & AgentConnectionsRow.ToString, True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Adding: " & AgentConnectionsRow.ToString, True, True)
                 ' No save happens here. The caller calls SaveChanges on the same context after
                 ' this returns.
                 EntitiesContext.AgentConnections.Add(AgentConnectionsRow)
             Else
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Updating: " & AgentConnectionsRow.ToString, True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Updating: " & AgentConnectionsRow.ToString, True, True)
                 ' Attach fails if the context already tracks an entity with the same key. Setting
                 ' the state to Modified marks every column, so the update writes the whole row,
                 ' not just the fields that differ.

@@ -6,9 +6,9 @@ Imports System.Data.Entity.Core.Objects
 Imports System.Collections.ObjectModel
 Imports System.Threading
 Imports System.Security.Cryptography.X509Certificates
-Imports MELRADEXStdBaseWLib
+Imports SPIStdBaseWLib
 Imports System.ComponentModel
-Imports MELRADEXComServiceSetLib
+Imports SPIComServiceSetLib
 Imports System.Text
 Imports ElvaVo.MFTEnums
 
@@ -25,10 +25,10 @@ Public Class MELRADEXServerItem
     Private m_ServerId As Integer
     Private m_SvrInfo As New ZendaTec.ServerInfo
     Private m_ServerVoid As Boolean
-    Friend m_ComService As MELRADEXComServiceSetLib.ComServiceItem
+    Friend m_ComService As SPIComServiceSetLib.ComServiceItem
     Private m_ServerActivated As Boolean = True
     Private m_ActivationChecked As Boolean = True
-    Friend cMELRADEXLicense As MELRADEXLicenseLib.MELRADEXLicense
+    Friend cMELRADEXLicense As SPILicenseLib.MELRADEXLicense
     Private m_OrigServersRow As Server
     Private _ServersRow As Server
     Private WithEvents _AgentConfigs As New ObservableCollection(Of AgentConfig)
@@ -273,7 +273,7 @@ Public Class MELRADEXServerItem
     ''' otherwise the item for ServerName with Listen_Binary. The AgentRunning setter and
     ''' DeleteServer drop the cache so it is resolved again.
     ''' </summary>
-    Public ReadOnly Property ComService() As MELRADEXComServiceSetLib.ComServiceItem
+    Public ReadOnly Property ComService() As SPIComServiceSetLib.ComServiceItem
         Get
             If m_ComService Is Nothing Then
                 If Not AgentRunning Then
@@ -301,7 +301,7 @@ Public Class MELRADEXServerItem
             Dim hDBContext As Integer
             Dim rc As Boolean = False
             Try
-                hDBContext = cMELRADEX.MELRADEXEnter(ModuleName & ".RejectChanges")
+                hDBContext = cSPI.MELRADEXEnter(ModuleName & ".RejectChanges")
                 If EntitiesContext Is Nothing Then
                     EntitiesContext = g_SyncDB.CreateDBContext
                     rc = True
@@ -326,14 +326,14 @@ Public Class MELRADEXServerItem
                 ' Signalled last, so bindings read the reloaded row and the flag ends False.
                 SignalAllPropertiesChanged()
             Catch ex As Exception
-                MELRADEX_AssertErrAttach(ex)
+                SPI_AssertErrAttach(ex)
                 Throw
             Finally
                 If rc Then
                     EntitiesContext.Dispose()
                     EntitiesContext = Nothing
                 End If
-                cMELRADEX.MELRADEXExit(hDBContext)
+                cSPI.MELRADEXExit(hDBContext)
             End Try
         End If
     End Sub
@@ -346,7 +346,7 @@ Public Class MELRADEXServerItem
     Friend Sub DeleteServer(ByVal EntitiesContext As SureSyncEntities)
         Dim hMELRADEX As Integer
         Try
-            hMELRADEX = cMELRADEX.MELRADEXEnter(ModuleName & ".DeleteServer")
+            hMELRADEX = cSPI.MELRADEXEnter(ModuleName & ".DeleteServer")
             Dim MakeAnotherPass As Boolean = True
             ' The collection cannot change inside For Each, so each pass deletes one item and
             ' starts over. The loop ends only when DeleteConnection takes the item out of
@@ -392,8 +392,8 @@ Public Class MELRADEXServerItem
             ' Captured before the row is removed, for the comparison with ComServerNameUpper
             ' below.
             Dim sServerName As String = ServerName.ToUpperInvariant
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg("Deleting: " & ServersRow.ToString, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg("Deleting: " & ServersRow.ToString, True)
             End If
             EntitiesContext.Servers.Remove(ServersRow)
 
@@ -403,10 +403,10 @@ Public Class MELRADEXServerItem
                 m_ComService = Nothing
             End If
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(hMELRADEX)
+            cSPI.MELRADEXExit(hMELRADEX)
         End Try
     End Sub
 
@@ -415,7 +415,7 @@ Public Class MELRADEXServerItem
     ''' The list keeps its trailing ", ".
     ''' </summary>
     Public Sub TraceLicenses()
-        If cMELRADEX.cMELRADEXLog.LogIsActive Then
+        If cSPI.cMELRADEXLog.LogIsActive Then
             Dim sbData As New StringBuilder(1024)
             sbData.Append(ServerName)
             If CBool(Flags And ElvaVo.SureSyncEnums.ServersFlags.Workstation) Then
@@ -444,7 +444,7 @@ Public Class MELRADEXServerItem
             If (LicensedUse And ElvaVo.SureSyncEnums.ProductFlags.SQLProtect) <> 0 Then
                 sbData.Append("SQL Protect, ")
             End If
-            cMELRADEX.cMELRADEXLog.InsertMsg(sbData.ToString, True)
+            cSPI.cMELRADEXLog.InsertMsg(sbData.ToString, True)
         End If
     End Sub
 
@@ -459,7 +459,7 @@ Public Class MELRADEXServerItem
             If Not m_ServerVoid = value Then
                 m_ServerVoid = value
                 If m_ServerVoid Then
-                    _ServerVoidReason = New MELRADEXException(cMELRADEX, Nothing, 0, String.Format(MELRADEX_Msg(5852), Me.ServerName), MELRADEXBase.EventSeverity.Fault, MELRADEXBase.EventCategory.Communication, "")
+                    _ServerVoidReason = New MELRADEXException(cSPI, Nothing, 0, String.Format(SPI_Msg(5852), Me.ServerName), MELRADEXBase.EventSeverity.Fault, MELRADEXBase.EventCategory.Communication, "")
                 Else
                     _ServerVoidReason = Nothing
                 End If
@@ -530,7 +530,7 @@ Public Class MELRADEXServerItem
     Public Sub SetOSVersion(ByVal VersionMajor As Integer, VersionMinor As Integer)
         Dim hMELRADEX As Integer
         Try
-            hMELRADEX = cMELRADEX.MELRADEXEnter(ModuleName & ".SetOSVersion")
+            hMELRADEX = cSPI.MELRADEXEnter(ModuleName & ".SetOSVersion")
             m_SvrInfo.VersionMajor = VersionMajor
             m_SvrInfo.VersionMinor = VersionMinor
             With ServersRow
@@ -542,10 +542,10 @@ Public Class MELRADEXServerItem
             End With
             ServerHasChanges = True
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(hMELRADEX)
+            cSPI.MELRADEXExit(hMELRADEX)
         End Try
     End Sub
     Public ReadOnly Property ServerType As ElvaVo.WinAPIs.SV_101_TYPES
@@ -700,7 +700,7 @@ Public Class MELRADEXServerItem
     Friend Sub AddDefaultListenConnections()
         Dim hList As Integer
         Try
-            hList = cMELRADEX.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name)
+            hList = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name)
             Dim AccessName As String = ServerName
             If Not String.IsNullOrEmpty(NewServerAccessName) Then
                 AccessName = NewServerAccessName
@@ -710,7 +710,7 @@ Public Class MELRADEXServerItem
                 .AgentConfigId = System.Guid.NewGuid
                 .AgentId = ServerId
                 .AlterDate = DateTime.UtcNow
-                .AlterUser = MELRADEXBaseW.UserAndMachineNames
+                .AlterUser = SPIBaseW.UserAndMachineNames
                 .BindingType = BindingTypes.TCP
                 .EncryptionType = EncryptionTypes.None
                 .Flags = Agent_ConfigsFlags.Listen_Binary
@@ -725,7 +725,7 @@ Public Class MELRADEXServerItem
                 .AgentConfigId = System.Guid.NewGuid
                 .AgentId = ServerId
                 .AlterDate = DateTime.UtcNow
-                .AlterUser = MELRADEXBaseW.UserAndMachineNames
+                .AlterUser = SPIBaseW.UserAndMachineNames
                 .BindingType = BindingTypes.TCP
                 .EncryptionType = CInt(ValriRiaLib.ConnectionConfig.DefaultConfigEncryptionType)
                 .Flags = Agent_ConfigsFlags.Listen_Binary Or Agent_ConfigsFlags.Listen
@@ -734,10 +734,10 @@ Public Class MELRADEXServerItem
                 AgentConfigs.Add(New AgentConfig(Me, cListener, False))
             End With
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(hList)
+            cSPI.MELRADEXExit(hList)
         End Try
     End Sub
 
@@ -772,7 +772,7 @@ Public Class MELRADEXServerItem
     End Property
     Public ReadOnly Property OptionsText() As String
         Get
-            Return String.Format(MELRADEX_Msg(4922), DisplayName)
+            Return String.Format(SPI_Msg(4922), DisplayName)
         End Get
     End Property
     ''' <summary>
@@ -1346,9 +1346,9 @@ Public Class MELRADEXServerItem
                 Return ""
             Else
                 Try
-                    Return MELRADEXLicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(ServersRow.AgentReg1, 1)
+                    Return SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(ServersRow.AgentReg1, 1)
                 Catch ex As Exception
-                    MELRADEX_AssertErrAttach(ex)
+                    SPI_AssertErrAttach(ex)
                     Return ""
                 End Try
             End If
@@ -1357,7 +1357,7 @@ Public Class MELRADEXServerItem
             ' When the stored value starts with "*7", the new value is encoded and written without
             ' any comparison.
             If Len(ServersRow.AgentReg1) > 0 AndAlso ServersRow.AgentReg1.StartsWith("*7") Then
-                ServersRow.AgentReg1 = MELRADEXLicenseLib.MELRADEXCrypto.Symmetric.TranslateTo(value, 1)
+                ServersRow.AgentReg1 = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateTo(value, 1)
                 _AgentReg1S = Nothing
                 OnPropertyChanged("AgentReg1C")
                 Exit Property
@@ -1366,14 +1366,14 @@ Public Class MELRADEXServerItem
             ' written.
             Dim s1 As String = ""
             Try
-                s1 = MELRADEXLicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(ServersRow.AgentReg1, 1)
+                s1 = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(ServersRow.AgentReg1, 1)
             Catch ex As Exception
                 'ignore error
             End Try
             ' The value is also rewritten when the plain text matches but the stored value does
             ' not start with "*8".
             If value <> s1 OrElse Not ServersRow.AgentReg1.StartsWith("*8") Then
-                ServersRow.AgentReg1 = MELRADEXLicenseLib.MELRADEXCrypto.Symmetric.TranslateTo(value, 1)
+                ServersRow.AgentReg1 = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateTo(value, 1)
                 _AgentReg1S = Nothing
                 OnPropertyChanged("AgentReg1C")
             End If
@@ -1414,9 +1414,9 @@ Public Class MELRADEXServerItem
                 Return ""
             Else
                 Try
-                    Return MELRADEXLicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(ServersRow.AgentReg2, 2)
+                    Return SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(ServersRow.AgentReg2, 2)
                 Catch ex As Exception
-                    MELRADEX_AssertErrAttach(ex)
+                    SPI_AssertErrAttach(ex)
                     Return ""
                 End Try
             End If
@@ -1425,18 +1425,18 @@ Public Class MELRADEXServerItem
             ' Writes through the row without touching NumPswdChanges, so the ten-change limit of
             ' AgentReg2 does not apply here.
             If Len(ServersRow.AgentReg2) > 0 AndAlso ServersRow.AgentReg2.StartsWith("*7") Then
-                ServersRow.AgentReg2 = MELRADEXLicenseLib.MELRADEXCrypto.Symmetric.TranslateTo(value, 2)
+                ServersRow.AgentReg2 = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateTo(value, 2)
                 OnPropertyChanged("AgentReg2C")
                 Exit Property
             End If
             Dim s2 As String = ""
             Try
-                s2 = MELRADEXLicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(ServersRow.AgentReg2, 2)
+                s2 = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(ServersRow.AgentReg2, 2)
             Catch ex As Exception
                 'ignore error
             End Try
             If value <> s2 OrElse Not ServersRow.AgentReg2.StartsWith("*8") Then
-                ServersRow.AgentReg2 = MELRADEXLicenseLib.MELRADEXCrypto.Symmetric.TranslateTo(value, 2)
+                ServersRow.AgentReg2 = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateTo(value, 2)
                 OnPropertyChanged("AgentReg2C")
             End If
         End Set
@@ -1478,14 +1478,14 @@ Public Class MELRADEXServerItem
         Dim hMELRADEX As Integer
         Try
             ' UseServer tests SV_Type for 0 when deciding whether to fetch details again.
-            hMELRADEX = cMELRADEX.MELRADEXEnter(ModuleName & ".ForceNewServerInfo")
+            hMELRADEX = cSPI.MELRADEXEnter(ModuleName & ".ForceNewServerInfo")
             'want to make sure OS Name is blank when we do a redo of the info
             m_SvrInfo.SV_Type = CType(0, ElvaVo.WinAPIs.SV_101_TYPES)
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(hMELRADEX)
+            cSPI.MELRADEXExit(hMELRADEX)
         End Try
     End Sub
     ''' <summary>
@@ -1503,14 +1503,14 @@ Public Class MELRADEXServerItem
         Dim hUseServer As Integer
         Dim Today As Date = DateTime.UtcNow.Date
         Try
-            hUseServer = cMELRADEX.MELRADEXEnter(ModuleName & ".UseServer")
+            hUseServer = cSPI.MELRADEXEnter(ModuleName & ".UseServer")
             'if not used for a long time, must determine if still OK
             If (ServersRow.Flags And ElvaVo.SureSyncEnums.ServersFlags.ftp) <> 0 AndAlso Me.AgentRunning AndAlso (Not ComService Is Nothing) Then
                 ServersRow.Flags = ServersRow.Flags And Not ElvaVo.SureSyncEnums.ServersFlags.ftp
                 m_SvrInfo.SV_Type = CType(0, ElvaVo.WinAPIs.SV_101_TYPES)
             End If
             Dim DoInfoRecheck As Boolean = m_SvrInfo.SV_Type = 0
-            If Not DoInfoRecheck AndAlso cMELRADEX.NoUserInterface Then
+            If Not DoInfoRecheck AndAlso cSPI.NoUserInterface Then
                 '1.10 status engine test
                 DoInfoRecheck = ServersRow.DateChecked.AddMonths(6) < Today AndAlso (DateForConfirmInActive = MELRADEXBase.DBDateZero OrElse System.DateTime.UtcNow() < DateForConfirmInActive.AddSeconds(10))
                 If DoInfoRecheck AndAlso DateForConfirmInActive = MELRADEXBase.DBDateZero Then
@@ -1568,8 +1568,8 @@ Public Class MELRADEXServerItem
                             ' valid even if it carries an error code. The code is logged and then
                             ' cleared.
                             If tServerInfo.SV_Type <> ElvaVo.WinAPIs.SV_101_TYPES.Null AndAlso tServerInfo.VersionMajor > 0 Then
-                                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                                    cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Ignoring error={0} 0x{0:x} from GetServerInfo", tServerInfo.ErrorCode), True)
+                                If cSPI.cMELRADEXLog.LogIsActive Then
+                                    cSPI.cMELRADEXLog.InsertMsg(String.Format("Ignoring error={0} 0x{0:x} from GetServerInfo", tServerInfo.ErrorCode), True)
                                 End If
                                 tServerInfo.ErrorCode = 0
                             End If
@@ -1631,7 +1631,7 @@ Public Class MELRADEXServerItem
             If Len(ComService.FileSvcDLLVersion) > 0 Then
                 ServiceVersion = ComService.FileSvcDLLVersion
             End If
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+            If cSPI.cMELRADEXLog.LogIsActive Then
                 Dim NetworkTypeString As String = m_SvrInfo.NetType.ToString
                 ' A value with no enum name keeps its plain number.
                 Try
@@ -1639,9 +1639,9 @@ Public Class MELRADEXServerItem
                 Catch ex2 As Exception
                     'ignore error
                 End Try
-                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Domain={0}, ServerName={1}, AgentAccessName={2}, ServerVoid={3}", Domain, ServerName, AgentAccessName, m_ServerVoid) & vbNewLine & _
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("Domain={0}, ServerName={1}, AgentAccessName={2}, ServerVoid={3}", Domain, ServerName, AgentAccessName, m_ServerVoid) & vbNewLine & _
                                        String.Format("Comment={0}, Flags={1}, ErrorCode={2}", Comment, Flags.ToString, m_SvrInfo.ErrorCode) & vbNewLine & _
-                                       String.Format("NetType={0}, PlatformId={1}, Version={2} {3}", NetworkTypeString, PlatformId, VersionMajor & "." & VersionMinor, cMELRADEX.GetOperatingSystemName(VersionMajor, VersionMinor, Not IsServer)) & vbNewLine & _
+                                       String.Format("NetType={0}, PlatformId={1}, Version={2} {3}", NetworkTypeString, PlatformId, VersionMajor & "." & VersionMinor, cSPI.GetOperatingSystemName(VersionMajor, VersionMinor, Not IsServer)) & vbNewLine & _
                                        String.Format("ServerType={0}, Provider={1}, ProviderVersion={2}", ServerType.ToString, Provider, ProviderVersion) & vbNewLine & _
                                        String.Format("IsServer={0}, IsWinNT={1}, IsWin2K={2}", IsServer, IsWinNT, IsWin2K), True)
                 Me.TraceLicenses()
@@ -1650,11 +1650,11 @@ Public Class MELRADEXServerItem
             ' refresh happened.
             ServerSetGlobals.g_ServerSet.UpdateDatabase()
         Catch ex As Exception
-            cMELRADEX.MELRADEX_ErrAttach(, , , , , , , ex)
+            cSPI.MELRADEX_ErrAttach(, , , , , , , ex)
             ' The field is set directly, so no notification is raised here; the Finally raises
             ' ServerVoid.
             m_ServerVoid = True
-            _ServerVoidReason = New MELRADEXException(cMELRADEX, ex, 0, String.Format(MELRADEX_Msg(5852), Me.ServerName), MELRADEXBase.EventSeverity.Fault, MELRADEXBase.EventCategory.Communication, "")
+            _ServerVoidReason = New MELRADEXException(cSPI, ex, 0, String.Format(SPI_Msg(5852), Me.ServerName), MELRADEXBase.EventSeverity.Fault, MELRADEXBase.EventCategory.Communication, "")
         Finally
             ' These notifications are raised on success and failure alike.
             OnPropertyChanged("ServerVoid")
@@ -1676,7 +1676,7 @@ Public Class MELRADEXServerItem
             OnPropertyChanged("Domain")
             OnPropertyChanged("Provider")
             OnPropertyChanged("OperSysName")
-            cMELRADEX.MELRADEXExit(hUseServer)
+            cSPI.MELRADEXExit(hUseServer)
         End Try
         Return ReturnValue
     End Function
@@ -1696,7 +1696,7 @@ Public Class MELRADEXServerItem
     Protected Overridable Sub Dispose(FromFinalize As Boolean)
         ' The finalizer path only writes a log line; the licence object is left alone.
         If FromFinalize Then
-            cMELRADEX.cMELRADEXLog.InsertMsg(ModuleName & ".Finalize called", True)
+            cSPI.cMELRADEXLog.InsertMsg(ModuleName & ".Finalize called", True)
             Exit Sub
         End If
         Try
@@ -1707,7 +1707,7 @@ Public Class MELRADEXServerItem
             End If
             GC.SuppressFinalize(Me)
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         End Try
     End Sub
@@ -1727,7 +1727,7 @@ Public Class MELRADEXServerItem
         Dim Rc As Boolean = False
         Dim hWaitForUpdate As Integer
         Try
-            hWaitForUpdate = cMELRADEX.MELRADEXEnter(ModuleName & ".PrepareForWrite")
+            hWaitForUpdate = cSPI.MELRADEXEnter(ModuleName & ".PrepareForWrite")
             ' Runs first: it folds m_SvrInfo into the row and recomputes Security2, so the saved
             ' checksum matches the columns being written.
             CopySvrInfoToRecord()
@@ -1747,17 +1747,17 @@ Public Class MELRADEXServerItem
                     ServersRow.AgentReg2 = sClearPassword
                 End If
                 ServersRow.AlterDate = DateTime.UtcNow
-                ServersRow.AlterUser = MELRADEXBaseW.UserAndMachineNames
+                ServersRow.AlterUser = SPIBaseW.UserAndMachineNames
                 ' No baseline means the row was never saved, so Add inserts it. Otherwise Attach
                 ' plus Modified updates every column.
                 If m_OrigServersRow Is Nothing Then
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg("Adding: " & ServersRow.ToString, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("Adding: " & ServersRow.ToString, True)
                     End If
                     EntitiesContext.Servers.Add(ServersRow)
                 Else
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                        cMELRADEX.cMELRADEXLog.InsertMsg("Updating: " & ServersRow.ToString, True)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("Updating: " & ServersRow.ToString, True)
                     End If
                     EntitiesContext.Servers.Attach(ServersRow)
                     CType(EntitiesContext, DbContext).Entry(Of Server)(ServersRow).State = System.Data.Entity.EntityState.Modified
@@ -1776,13 +1776,13 @@ Public Class MELRADEXServerItem
                 Rc = True
             End If
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
             If Rc Then
                 NumPswdChanges = 0
             End If
-            cMELRADEX.MELRADEXExit(hWaitForUpdate)
+            cSPI.MELRADEXExit(hWaitForUpdate)
         End Try
         Return Rc
     End Function
@@ -1790,7 +1790,7 @@ Public Class MELRADEXServerItem
     Private Sub DeleteAllAgentConfigs(ByVal EntitiesContext As SureSyncEntities)
         Dim hSender As Integer
         Try
-            hSender = cMELRADEX.MELRADEXEnter(ModuleName & ".DeleteAllAgentConfigs")
+            hSender = cSPI.MELRADEXEnter(ModuleName & ".DeleteAllAgentConfigs")
             ' A call from any thread other than the dispatcher's is rerun on the dispatcher with
             ' Invoke, which waits until it finishes.
             If g_ServerSet.Dispatcher IsNot Nothing AndAlso g_ServerSet.Dispatcher.Thread.ManagedThreadId <> System.Threading.Thread.CurrentThread.ManagedThreadId Then
@@ -1804,10 +1804,10 @@ Public Class MELRADEXServerItem
                 AgentConfigs.Clear()
             End If
         Catch ex As Exception
-            MELRADEX_AssertErrAttach(ex)
+            SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEXExit(hSender)
+            cSPI.MELRADEXExit(hSender)
         End Try
     End Sub
 
@@ -1881,30 +1881,30 @@ Public Class MELRADEXServerItem
             Dim retVal As String
             ' An SV_Type of 0 means no details have been fetched yet.
             If SvrInfo.SV_Type = 0 Then
-                retVal = MELRADEX_Msg(4924)
+                retVal = SPI_Msg(4924)
             Else
-                retVal = String.Format("OS Version {0}.{1} {2} ", VersionMajor, VersionMinor, cMELRADEX.GetOperatingSystemName(VersionMajor, VersionMinor, Not IsServer))
+                retVal = String.Format("OS Version {0}.{1} {2} ", VersionMajor, VersionMinor, cSPI.GetOperatingSystemName(VersionMajor, VersionMinor, Not IsServer))
             End If
             If Len(ServiceVersion) > 0 Then
-                retVal &= String.Format(MELRADEX_Msg(4927), ServiceVersion)
+                retVal &= String.Format(SPI_Msg(4927), ServiceVersion)
             End If
             ' Uses the field rather than ComService, so reading this property never creates a
             ' service item.
             If m_ComService IsNot Nothing Then
                 If ComService.FileIOConnected Then
                     If ComService.RDCVersion = 0 Then
-                        retVal &= vbNewLine & MELRADEX_Msg(4928)
+                        retVal &= vbNewLine & SPI_Msg(4928)
                     End If
                 End If
             End If
             If ServersRow IsNot Nothing Then
                 If (ServersRow.Flags And ElvaVo.SureSyncEnums.ServersFlags.RUsn7Period) <> 0 Then
-                    retVal &= vbNewLine & MELRADEX_Msg(5854)
+                    retVal &= vbNewLine & SPI_Msg(5854)
                 End If
             End If
             ' Logs on every read, including each binding refresh.
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("MELRADEXServerItem ServerName={0}, OperSysName={1}", ServerName, retVal), True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("MELRADEXServerItem ServerName={0}, OperSysName={1}", ServerName, retVal), True)
             End If
             Return retVal
         End Get
@@ -1919,14 +1919,14 @@ Public Class MELRADEXServerItem
         Try
             ' Uses the parameter because Me.ServersRow is not assigned yet.
             ModuleName &= String.Format("[{0},{1}]", ServersRow.ServerId, ServersRow.ServerName)
-            hMELRADEX = cMELRADEX.MELRADEXEnter(ModuleName & ".New")
+            hMELRADEX = cSPI.MELRADEXEnter(ModuleName & ".New")
             Me.ServersRow = ServersRow
             If IsInDatabase Then
                 ' The baseline is taken before the security handling below. Any change it makes to
                 ' the row, such as a cleared LicensedUse, therefore counts as unsaved.
                 SaveOriginalClone()
             End If
-            cMELRADEXLicense = New MELRADEXLicenseLib.MELRADEXLicense(cMELRADEX)
+            cMELRADEXLicense = New SPILicenseLib.MELRADEXLicense(cSPI)
             Volumes = Nothing
             ' This replaces what the ServersRow setter copied in. For rows from the database, the
             ' Else branch below restores version, net type and flags from the row.
@@ -1945,7 +1945,7 @@ Public Class MELRADEXServerItem
                 With Me.ServersRow
                     ' Security holds ServerName passed through TranslateTo with 3. On load it must
                     ' translate back to ServerName.
-                    .Security = MELRADEXLicenseLib.MELRADEXCrypto.Symmetric.TranslateTo(.ServerName, 3)
+                    .Security = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateTo(.ServerName, 3)
                     .Security2 = MELRADEXServerSet.Servers_Security2_Calc(.ServerId, .NetType, .NetSubType, .DateChecked, .Flags, .VersionMajor, .VersionMinor, .SV_Type, .SV_Flags, .LicensedUse, .ProductUse)
                 End With
                 If IsFTP Then
@@ -1994,13 +1994,13 @@ Public Class MELRADEXServerItem
                     ' With an empty Security, both values are regenerated and written straight to
                     ' the database with SQL. This happens outside any context the caller may hold.
                     If Len(.Security) = 0 Then
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                            cMELRADEX.cMELRADEXLog.InsertMsg("Correcting security values. ", True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then
+                            cSPI.cMELRADEXLog.InsertMsg("Correcting security values. ", True)
                         End If
                         ' Taking the freshly computed checksum makes the mismatch test below pass
                         ' for this row.
                         .Security2 = iCheckSum
-                        .Security = MELRADEXLicenseLib.MELRADEXCrypto.Symmetric.TranslateTo(.ServerName, 3)
+                        .Security = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateTo(.ServerName, 3)
                         Using EntitiesContext As SureSyncEntities = g_SyncDB.CreateDBContext()
                             g_SyncDB.ExecuteSqlCommand(EntitiesContext, "Update Servers Set Security=@P0, Security2=@P1 Where ServerId=@P2 ", .Security, .Security2, .ServerId)
                         End Using
@@ -2009,20 +2009,20 @@ Public Class MELRADEXServerItem
                     ' UseServer refreshes the details. The server is marked void, the Workstation
                     ' bit is cleared and licensed use drops to 0.
                     If iCheckSum <> .Security2 Then
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Security2=0x{0:x}", iCheckSum), True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then
+                            cSPI.cMELRADEXLog.InsertMsg(String.Format("Security2=0x{0:x}", iCheckSum), True)
                         End If
                         .DateChecked = MELRADEXBase.DBDateZero 'Reset this so that we don't see it as currently 'ok'
                         m_SvrInfo.SV_Type = CType(0, ElvaVo.WinAPIs.SV_101_TYPES)
                         m_ServerVoid = True
-                        _ServerVoidReason = New MELRADEXException(cMELRADEX, Nothing, 0, String.Format(MELRADEX_Msg(5855), Me.ServerName), MELRADEXBase.EventSeverity.Fault, MELRADEXBase.EventCategory.Communication, "")
+                        _ServerVoidReason = New MELRADEXException(cSPI, Nothing, 0, String.Format(SPI_Msg(5855), Me.ServerName), MELRADEXBase.EventSeverity.Fault, MELRADEXBase.EventCategory.Communication, "")
                         m_SvrInfo.Flags = ZendaTec.ServerInfo.MELRADEXServerInfoFlags.cant_connect
                         .Flags = .Flags And Not ElvaVo.SureSyncEnums.ServersFlags.Workstation
                         .LicensedUse = 0
-                    ElseIf MELRADEXLicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(.Security, 3) <> .ServerName Then
+                    ElseIf SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(.Security, 3) <> .ServerName Then
                         m_SvrInfo.SV_Type = CType(0, ElvaVo.WinAPIs.SV_101_TYPES)
                         m_ServerVoid = True
-                        _ServerVoidReason = New MELRADEXException(cMELRADEX, Nothing, 0, String.Format(MELRADEX_Msg(5856), Me.ServerName), MELRADEXBase.EventSeverity.Fault, MELRADEXBase.EventCategory.Communication, "")
+                        _ServerVoidReason = New MELRADEXException(cSPI, Nothing, 0, String.Format(SPI_Msg(5856), Me.ServerName), MELRADEXBase.EventSeverity.Fault, MELRADEXBase.EventCategory.Communication, "")
                         m_SvrInfo.Flags = ZendaTec.ServerInfo.MELRADEXServerInfoFlags.cant_connect
                         .Flags = .Flags And Not ElvaVo.SureSyncEnums.ServersFlags.Workstation
                         .LicensedUse = 0
@@ -2041,13 +2041,13 @@ Public Class MELRADEXServerItem
                 End With
             End If
         Catch ex As Exception
-            cMELRADEX.MELRADEX_ErrAttach(, , , , , , , ex)
+            cSPI.MELRADEX_ErrAttach(, , , , , , , ex)
             Throw
         Finally
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                cMELRADEX.cMELRADEXLog.InsertMsg(ToString, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(ToString, True)
             End If
-            cMELRADEX.MELRADEXExit(hMELRADEX)
+            cSPI.MELRADEXExit(hMELRADEX)
         End Try
     End Sub
 
@@ -2131,7 +2131,7 @@ Public Class MELRADEXServerItem
         Dim FoundAgentConfig As AgentConfig = Nothing
         ErrorMessage = ""
         Try
-            hMELRADEX = cMELRADEX.MELRADEXEnter(ModuleName & ".FindOrAddListenPort")
+            hMELRADEX = cSPI.MELRADEXEnter(ModuleName & ".FindOrAddListenPort")
             Dim SearchPortNumber As Integer = PortNumber
             ' Port 0 searches for the default port: the configured default TCP port for TCP, and
             ' 80 for HTTP. Other bindings search for 0. The new record still stores the PortNumber
@@ -2154,7 +2154,7 @@ Public Class MELRADEXServerItem
                     .AgentConfigId = System.Guid.NewGuid
                     .AgentId = Me.ServerId
                     .AlterDate = DateTime.UtcNow
-                    .AlterUser = MELRADEXBaseW.UserAndMachineNames
+                    .AlterUser = SPIBaseW.UserAndMachineNames
                     .BindingType = CInt(BindingType)
                     .EncryptionType = CInt(EncryptionType)
                     .Flags = 0
@@ -2171,11 +2171,11 @@ Public Class MELRADEXServerItem
                 AgentConfigs.Add(FoundAgentConfig)
             End If
         Catch ex As Exception
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
             ErrorMessage = "Unexpected error. " & LandaRia.MELRADEXException.MELRADEX_ExceptionMessage(ex)
             FoundAgentConfig = Nothing
         Finally
-            cMELRADEX.MELRADEXExit(hMELRADEX)
+            cSPI.MELRADEXExit(hMELRADEX)
         End Try
         Return FoundAgentConfig
     End Function
@@ -2184,12 +2184,12 @@ Public Class MELRADEXServerItem
         ' Returns Nothing when there is no match, and also after an error has been reported.
         Dim Output As ConnectionItem = Nothing
         Try
-            hMELRADEX = cMELRADEX.MELRADEXEnter(ModuleName & ".FindAgentConnection")
+            hMELRADEX = cSPI.MELRADEXEnter(ModuleName & ".FindAgentConnection")
             Output = ConnectionsFromAgent.Where(Function(c) c.SourceAgentId = SourceAgentId AndAlso c.AgentConfigId = AgentConfigId).Select(Function(c) c).FirstOrDefault
         Catch ex As Exception
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
         Finally
-            cMELRADEX.MELRADEXExit(hMELRADEX)
+            cSPI.MELRADEXExit(hMELRADEX)
         End Try
         Return Output
     End Function
@@ -2202,7 +2202,7 @@ Public Class MELRADEXServerItem
         Dim hFindOrAdd As Integer
         ErrorMessage = ""
         Try
-            hFindOrAdd = cMELRADEX.MELRADEXEnter(ModuleName & ".FindOrAddAgentConnection")
+            hFindOrAdd = cSPI.MELRADEXEnter(ModuleName & ".FindOrAddAgentConnection")
             FoundConnection = ConnectionsFromAgent.Where(Function(c) c.SourceAgentId = SourceAgentId AndAlso c.AgentConfigId = AgentConfigId).Select(Function(c) c).FirstOrDefault
             If FoundConnection IsNot Nothing Then
                 'good
@@ -2233,10 +2233,10 @@ Public Class MELRADEXServerItem
                 ConnectionsFromAgent.Add(FoundConnection)
             End If
         Catch ex As Exception
-            MELRADEX_AssertNotify(ex)
+            SPI_AssertNotify(ex)
             ErrorMessage = "Unexpected error. " & LandaRia.MELRADEXException.MELRADEX_ExceptionMessage(ex)
         Finally
-            cMELRADEX.MELRADEXExit(hFindOrAdd)
+            cSPI.MELRADEXExit(hFindOrAdd)
         End Try
         Return FoundConnection
     End Function

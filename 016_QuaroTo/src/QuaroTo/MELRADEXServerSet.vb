@@ -1,5 +1,5 @@
 Imports ValriRiaLib.DBAgentConfig
-Imports MELRADEXComServiceSetLib
+Imports SPIComServiceSetLib
 Imports System.Collections.ObjectModel
 Imports System.Data.Entity
 Imports WelreRix.EntityHelper
@@ -7,8 +7,8 @@ Imports ZendaTec
 Imports LandaRia
 Imports LandaRia.MELRADEXBase
 Imports LandaRia.MELRADEXException
-Imports MELRADEXStdBaseWLib
-Imports MELRADEXStdBaseWLib.MELRADEXBaseW
+Imports SPIStdBaseWLib
+Imports SPIStdBaseWLib.SPIBaseW
 Imports ElvaVo
 Imports ElvaVo.MELRADEXEnums
 Imports SyncSQLDBLib
@@ -118,7 +118,7 @@ Public Sub InitializeFromDatabase(ByVal OnlySchedulers As Boolean)
 	Dim TraceId As Integer
 	Try
 		Const METHOD_NAME As String = "MELRADEXServerSet.InitializeFromDatabase"
-		TraceId = cMELRADEX.MELRADEXEnter(METHOD_NAME, EnterExitTraceLevels.Detailed)
+		TraceId = cSPI.MELRADEXEnter(METHOD_NAME, EnterExitTraceLevels.Detailed)
 
         ' Marshals to the Dispatcher's thread, so Servers and m_ServersById are only changed on
         ' that thread. Invoke blocks until the call has finished there.
@@ -197,12 +197,12 @@ Public Sub InitializeFromDatabase(ByVal OnlySchedulers As Boolean)
 
 
 	Catch ex As Exception
-		MELRADEX_AssertErrAttach(ex, "", "")
+		SPI_AssertErrAttach(ex, "", "")
 		Throw
 	Finally
         ' Set in Finally, so the timestamp moves (in UTC) even when loading fails.
         LastInitializeFromDatabase = DateTime.UtcNow
-        cMELRADEX.MELRADEXExit(TraceId)
+        cSPI.MELRADEXExit(TraceId)
 	End Try
 End Sub
 
@@ -210,7 +210,7 @@ Private Sub BuildDBConfigDataset(ByVal OnlySchedulers As Boolean)
 	Dim TraceId As Integer
 	Try
 		Const METHOD_NAME As String = "MELRADEXServerSet.BuildDBConfigDataset"
-		TraceId = cMELRADEX.MELRADEXEnter(METHOD_NAME, EnterExitTraceLevels.Detailed)
+		TraceId = cSPI.MELRADEXEnter(METHOD_NAME, EnterExitTraceLevels.Detailed)
 
 		Dim DBConfig As New ValriRiaLib.DBAgentConfig
 
@@ -444,10 +444,10 @@ Private Sub BuildDBConfigDataset(ByVal OnlySchedulers As Boolean)
 		End Using
 
 	Catch ex As Exception
-		MELRADEX_AssertErrAttach(ex, "", "")
+		SPI_AssertErrAttach(ex, "", "")
 		Throw
 	Finally
-		cMELRADEX.MELRADEXExit(TraceId)
+		cSPI.MELRADEXExit(TraceId)
 	End Try
 End Sub
 
@@ -467,10 +467,10 @@ End Sub
 Protected Overridable Overloads Sub Dispose(ByVal FromFinalize As Boolean)
 	Try
 		If FromFinalize Then
-			cMELRADEX.cMELRADEXLog.InsertMsg("MELRADEXServerSet.Finalize called", True, True)
+			cSPI.cMELRADEXLog.InsertMsg("MELRADEXServerSet.Finalize called", True, True)
 		Else 'if not from finalize
 			Const METHOD_NAME As String = "MELRADEXServerSet.Dispose"
-			Dim TraceId As Integer = cMELRADEX.MELRADEXEnter(METHOD_NAME, EnterExitTraceLevels.Detailed)
+			Dim TraceId As Integer = cSPI.MELRADEXEnter(METHOD_NAME, EnterExitTraceLevels.Detailed)
 
 			For Each Svr In Servers
 				RemoveHandler Svr.GettingServerInfo, AddressOf m_Server_GettingServerInfo
@@ -488,12 +488,12 @@ Protected Overridable Overloads Sub Dispose(ByVal FromFinalize As Boolean)
 
 			_LocalServer = Nothing
 
-			cMELRADEX.MELRADEXExit(TraceId)
+			cSPI.MELRADEXExit(TraceId)
 		End If
 
 	Catch ex As Exception
 		' Errors during disposal are logged and not rethrown.
-		MELRADEX_AssertErrAttach(ex, "", "")
+		SPI_AssertErrAttach(ex, "", "")
 	End Try
 End Sub
 
@@ -507,14 +507,14 @@ Public Function FindServerByName(ByVal ServerName As String) As MELRADEXServerIt
 	FindServerByName = Nothing
 	Try
         Const METHOD_NAME As String = "MELRADEXServerSet.FindServerByName"
-        TraceId = cMELRADEX.MELRADEXEnter(METHOD_NAME, EnterExitTraceLevels.Detailed)
-        cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Requesting ServerName={0}", ServerName), True, True)
+        TraceId = cSPI.MELRADEXEnter(METHOD_NAME, EnterExitTraceLevels.Detailed)
+        cSPI.cMELRADEXLog.InsertMsg(String.Format("Requesting ServerName={0}", ServerName), True, True)
         For Each Server In Servers
             ' The in-memory match ignores case and returns the first server with the name. The
             ' database query uses the database's own comparison.
             If Server.ServerName.Equals(ServerName, StringComparison.InvariantCultureIgnoreCase) Then
                 FindServerByName = Server
-                cMELRADEX.cMELRADEXLog.InsertMsg("Matched on ServerName", True, True)
+                cSPI.cMELRADEXLog.InsertMsg("Matched on ServerName", True, True)
                 Exit Function
             End If
         Next 'Server
@@ -527,10 +527,10 @@ Public Function FindServerByName(ByVal ServerName As String) As MELRADEXServerIt
         End Using
 
     Catch ex As Exception
-        MELRADEX_AssertErrAttach(ex, "", "")
+        SPI_AssertErrAttach(ex, "", "")
         Throw
     Finally
-        cMELRADEX.MELRADEXExit(TraceId)
+        cSPI.MELRADEXExit(TraceId)
     End Try
 End Function
 
@@ -545,7 +545,7 @@ Public Function CreateServerItem(ByVal ServersRow As SyncSQLDBLib.Server, ByVal 
 	Try
 		CreateServerItem = Nothing
 		Const METHOD_NAME As String = "MELRADEXServerSet.CreateServerItem"
-		TraceId = cMELRADEX.MELRADEXEnter(METHOD_NAME, EnterExitTraceLevels.Detailed)
+		TraceId = cSPI.MELRADEXEnter(METHOD_NAME, EnterExitTraceLevels.Detailed)
 
 		' The item is added to Servers before m_ServersById. The caller must make sure the
 		' ServerId is not already cached, since Dictionary.Add throws on a duplicate.
@@ -556,10 +556,10 @@ Public Function CreateServerItem(ByVal ServersRow As SyncSQLDBLib.Server, ByVal 
 		CreateServerItem = ServerItem
 
 	Catch ex As Exception
-		MELRADEX_AssertErrAttach(ex, "", "")
+		SPI_AssertErrAttach(ex, "", "")
 		Throw
 	Finally
-		cMELRADEX.MELRADEXExit(TraceId)
+		cSPI.MELRADEXExit(TraceId)
 	End Try
 End Function
 
@@ -567,9 +567,9 @@ Public Sub Remove(ByVal ServerId As Integer, Optional ByVal DeleteServerRow As B
     Dim TraceId As Integer
     Try
         Const METHOD_NAME As String = "MELRADEXServerSet.Remove"
-        TraceId = cMELRADEX.MELRADEXEnter(METHOD_NAME, EnterExitTraceLevels.Detailed)
+        TraceId = cSPI.MELRADEXEnter(METHOD_NAME, EnterExitTraceLevels.Detailed)
 
-        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("ServerId={0}, DeleteServerRow={1}", ServerId, DeleteServerRow), True, True)
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("ServerId={0}, DeleteServerRow={1}", ServerId, DeleteServerRow), True, True)
 
         If Dispatcher IsNot Nothing AndAlso Dispatcher.Thread.ManagedThreadId <> Threading.Thread.CurrentThread.ManagedThreadId Then
             Dispatcher.Invoke(Sub() Me.Remove(ServerId, DeleteServerRow))
@@ -599,10 +599,10 @@ Public Sub Remove(ByVal ServerId As Integer, Optional ByVal DeleteServerRow As B
             ServerToRemove = Nothing
         End If
     Catch ex As Exception
-        MELRADEX_AssertErrAttach(ex, "", "")
+        SPI_AssertErrAttach(ex, "", "")
         Throw
     Finally
-        cMELRADEX.MELRADEXExit(TraceId)
+        cSPI.MELRADEXExit(TraceId)
     End Try
 
 End Sub
@@ -613,14 +613,14 @@ Public Function UpdateDatabase(Optional ByVal EntitiesContext As SureSyncEntitie
 	UpdateDatabase = False
 	Try
 		Const METHOD_NAME As String = "MELRADEXServerSet.UpdateDatabase"
-		TraceId = cMELRADEX.MELRADEXEnter(METHOD_NAME, EnterExitTraceLevels.Detailed)
+		TraceId = cSPI.MELRADEXEnter(METHOD_NAME, EnterExitTraceLevels.Detailed)
 
 		If Dispatcher IsNot Nothing AndAlso Dispatcher.Thread.ManagedThreadId <> Threading.Thread.CurrentThread.ManagedThreadId Then
             Return Dispatcher.Invoke(Of Boolean)(Function() UpdateDatabase(EntitiesContext))
 		End If
 
 		If g_ServiceSet.clsValriRia Is Nothing OrElse Not g_ServiceSet.clsValriRia.DBConfigLoaded() Then
-			If cMELRADEX.cMELRADEXLog.LogIsActive() Then cMELRADEX.cMELRADEXLog.InsertMsg("Loading the configuration because it is not yet loaded. ", True, True)
+			If cSPI.cMELRADEXLog.LogIsActive() Then cSPI.cMELRADEXLog.InsertMsg("Loading the configuration because it is not yet loaded. ", True, True)
 			BuildDBConfigDataset(False)
 		End If
 
@@ -670,7 +670,7 @@ Public Function UpdateDatabase(Optional ByVal EntitiesContext As SureSyncEntitie
 		UpdateDatabase = Records > 0
 
 	Catch ex As Exception
-		MELRADEX_AssertErrAttach(ex, "", "")
+		SPI_AssertErrAttach(ex, "", "")
 		Throw
 	Finally
 		' Only a context created by this method is disposed. A context passed in by the caller
@@ -679,7 +679,7 @@ Public Function UpdateDatabase(Optional ByVal EntitiesContext As SureSyncEntitie
 			EntitiesContext.Dispose()
 			EntitiesContext = Nothing
 		End If
-		cMELRADEX.MELRADEXExit(TraceId)
+		cSPI.MELRADEXExit(TraceId)
 	End Try
 End Function
 
@@ -694,7 +694,7 @@ Public Function IsAgent(ByVal AgentId As Integer, Optional ByVal ExcludeRootPath
     Dim TraceId As Integer
     IsAgent = False
     Try
-        TraceId = cMELRADEX.MELRADEXEnter(METHOD_NAME, EnterExitTraceLevels.Detailed)
+        TraceId = cSPI.MELRADEXEnter(METHOD_NAME, EnterExitTraceLevels.Detailed)
         Using edSync As SureSyncEntities = g_SyncDB.CreateDBContext(Data.IsolationLevel.ReadCommitted, 0, False)
             Dim ExcludeRootId As Guid = Guid.Empty
             If ExcludeRootPathId.HasValue Then
@@ -704,10 +704,10 @@ Public Function IsAgent(ByVal AgentId As Integer, Optional ByVal ExcludeRootPath
             IsAgent = ExecuteLinqQuery(Function() (From s As RootPath In edSync.RootPaths Where s.AgentId = AgentId AndAlso (s.RootPathId <> ExcludeRootId) AndAlso (s.RelationId <> ExcludeRelId) Select True).FirstOrDefault(), "IsAgent")
         End Using
     Catch ex As Exception
-        MELRADEX_AssertErrAttach(ex, "", "")
+        SPI_AssertErrAttach(ex, "", "")
         Throw
     End Try
-    cMELRADEX.MELRADEXExit(TraceId)
+    cSPI.MELRADEXExit(TraceId)
 End Function
 
 ''' <summary>
@@ -721,13 +721,13 @@ End Function
 ''' <param name="SubVariables">Substitute variables using idle and/or local database.</param>
 ''' <param name="ConvertToUNC">SubVariables should also do UNC conversion for remote paths.</param>
 ''' <param name="RequireComSvc">True means cannot execute this code unless com svc is specified, to avoid crash.</param>
-Public Sub ParsePath(ByVal Path As String, ByRef PathInfo As ZendaTec.MELRADEXPathInfo, ByVal ComService As MELRADEXComServiceSetLib.ComServiceItem, Optional ByVal GetServerName As Boolean = False, Optional ByVal SubVariables As Boolean = True, Optional ByVal ConvertToUNC As Boolean = False, Optional ByVal RequireComSvc As Boolean = True)
+Public Sub ParsePath(ByVal Path As String, ByRef PathInfo As ZendaTec.MELRADEXPathInfo, ByVal ComService As SPIComServiceSetLib.ComServiceItem, Optional ByVal GetServerName As Boolean = False, Optional ByVal SubVariables As Boolean = True, Optional ByVal ConvertToUNC As Boolean = False, Optional ByVal RequireComSvc As Boolean = True)
     Const METHOD_NAME As String = "MELRADEXServerSet.ParsePath"
     Dim TraceId As Integer
     Dim MachineName As String = ""
     Dim ReslvAddrSvr As Boolean
     Try
-        TraceId = cMELRADEX.MELRADEXEnter(METHOD_NAME, EnterExitTraceLevels.Detailed)
+        TraceId = cSPI.MELRADEXEnter(METHOD_NAME, EnterExitTraceLevels.Detailed)
 
         If ComService Is Nothing Then
             If RequireComSvc Then
@@ -790,10 +790,10 @@ Public Sub ParsePath(ByVal Path As String, ByRef PathInfo As ZendaTec.MELRADEXPa
         End If
 
     Catch ex As Exception
-        MELRADEX_AssertErrAttach(ex, "", "")
+        SPI_AssertErrAttach(ex, "", "")
         Throw
     Finally
-        cMELRADEX.MELRADEXExit(TraceId)
+        cSPI.MELRADEXExit(TraceId)
     End Try
 End Sub
 
@@ -825,7 +825,7 @@ Public Shared Function Servers_Security2_Calc(ByVal ServerId As Integer, ByVal N
         ' largest possible result is 16777215 + 13 + 16, which fits an Integer.
         Servers_Security2_Calc = CInt(Total + 13 + (Total Mod 17))
 	Catch ex As Exception
-		MELRADEX_AssertErrAttach(ex, "", "")
+		SPI_AssertErrAttach(ex, "", "")
 		Throw
 	End Try
 End Function
@@ -836,7 +836,7 @@ Friend Sub LogEvent(Optional ByVal EventSeverity As LandaRia.MELRADEXBase.EventS
 		' When no exception is passed, the last recorded exception is used for failures or when
 		' ForceErrUse is set. A zero severity or category is then taken from that exception.
 		If CInt(EventSeverity) >= EventSeverity.Failure OrElse ForceErrUse Then
-            MELRADEXException = cMELRADEX.MELRADEXErr_LastException
+            MELRADEXException = cSPI.MELRADEXErr_LastException
 		End If
 	End If
 	If MELRADEXException IsNot Nothing Then
@@ -849,13 +849,13 @@ End Sub
 
 Sub New(ByVal clsMELRADEX As MELRADEXBase, ByVal ComServiceSet As ComServiceSet, ByVal cSQLDB As SyncSQLDBLib.SyncSQLDB)
 	ConfigTables = New ValriRiaLib.DBAgentConfig
-	cMELRADEX = clsMELRADEX
+	cSPI = clsMELRADEX
 	Dim TraceId As Integer
 	Try
 		Const METHOD_NAME As String = "MELRADEXServerSet.New"
 
-		TraceId = cMELRADEX.MELRADEXEnter(METHOD_NAME, EnterExitTraceLevels.Detailed)
-		cMELRADEX.TraceDLLVersion()
+		TraceId = cSPI.MELRADEXEnter(METHOD_NAME, EnterExitTraceLevels.Detailed)
+		cSPI.TraceDLLVersion()
 		' Registers this instance and its database and service set in the global fields. A later
 		' instance replaces them.
 		g_ServerSet = Me
@@ -868,17 +868,17 @@ Sub New(ByVal clsMELRADEX As MELRADEXBase, ByVal ComServiceSet As ComServiceSet,
 		' disposal by Dispose.
 		If g_ServiceSet Is Nothing Then
 			m_LocalAgentSet = True
-            Dim ComConfig As New ValriRiaLib.ValriRia(cMELRADEX, LandaRia.MELRADEXBase.ProductIds.None)
-			g_ServiceSet = New ComServiceSet(cMELRADEX, ComConfig)
+            Dim ComConfig As New ValriRiaLib.ValriRia(cSPI, LandaRia.MELRADEXBase.ProductIds.None)
+			g_ServiceSet = New ComServiceSet(cSPI, ComConfig)
 		End If
 
-		MELRADEX_MsgToken(5179994158829308045UL, True)
+		SPI_MsgToken(5179994158829308045UL, True)
 
 	Catch ex As Exception
-		MELRADEX_AssertErrAttach(ex, "", "")
+		SPI_AssertErrAttach(ex, "", "")
 		Throw
 	Finally
-		cMELRADEX.MELRADEXExit(TraceId)
+		cSPI.MELRADEXExit(TraceId)
 	End Try
 End Sub
 
@@ -907,7 +907,7 @@ Function CreateNewServersRow(ByVal ServerName As String, ByVal ServerFlags As El
 		.AgentReg2 = ""
 		.AgentTracePath = ""
 		.AlterDate = DateTime.UtcNow()
-		.AlterUser = MELRADEXStdBaseWLib.MELRADEXBaseW.UserAndMachineNames
+		.AlterUser = SPIStdBaseWLib.SPIBaseW.UserAndMachineNames
 		.CertFindType = 7
 		.CertMatchValue = ""
 		.ClientId = ""

@@ -1,13 +1,13 @@
 Imports LandaRia
 Imports ElvaVo
-Imports CLS = MELRADEXComServiceSetLib.ComServiceSet
+Imports CLS = SPIComServiceSetLib.ComServiceSet
 Imports EWS = System.Text.Encoding
 Imports G = LandaRia.MELRADEXGlobal
-Imports MELRADEXComServiceSetLib
+Imports SPIComServiceSetLib
 Imports SyncSQLDBLib
 Imports TEW = System.Threading.ThreadStart
 Imports STD = ElvaVo
-Imports A2 = MELRADEXLicenseLib.MELRADEXLic
+Imports A2 = SPILicenseLib.MELRADEXLic
 Imports ValriRiaLib
 
 Namespace QuaroTo

@@ -4,7 +4,7 @@ Option Infer Off
 Imports System.Data.Entity
 
 Imports LandaRia
-Imports MELRADEXStdBaseWLib.MELRADEXBaseW
+Imports SPIStdBaseWLib.SPIBaseW
 
 Imports ElvaVo.MFTEnums
 Imports MELRADEXCom.Service.ContractGlobal
@@ -103,10 +103,10 @@ Public Class AgentConfig
       ' Otherwise it is attached and marked Modified, so every column is updated when the context
       ' saves.
       If m_OrigConfigsRow Is Nothing Then
-        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Adding: " & Me.AgentConfigsRow.ToString, True, True)
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Adding: " & Me.AgentConfigsRow.ToString, True, True)
         EntitiesContext.AgentConfigs.Add(Me.AgentConfigsRow)
       Else
-        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Updating: " & Me.AgentConfigsRow.ToString, True, True)
+        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Updating: " & Me.AgentConfigsRow.ToString, True, True)
         EntitiesContext.AgentConfigs.Attach(Me.AgentConfigsRow)
         EntitiesContext.Entry(Me.AgentConfigsRow).State = EntityState.Modified
       End If
@@ -326,7 +326,7 @@ Public Class AgentConfig
           Return New Uri(String.Format("https://{0}:{1}", ListenAccessName, Me.PortNumber))
 
         Case BindingTypes.wcf_netNamedPipeBinding
-          Return New Uri(String.Format("net.pipe://{0}", MELRADEXStdBaseWLib.MachineName.LocalMachine.ComputerName))
+          Return New Uri(String.Format("net.pipe://{0}", SPIStdBaseWLib.MachineName.LocalMachine.ComputerName))
         Case BindingTypes.wcf_netMsmqBinding
           Return New Uri(String.Format("net.msmq://{0}", ListenAccessName))
 
@@ -417,7 +417,7 @@ Public Class AgentConfig
     Dim LogActivthis As Integer
     Dim CloseContext As Boolean = False
     Try
-      LogActivthis = cMELRADEX.MELRADEXEnter(StrMod, MELRADEXBase.EnterExitTraceLevels.Normal)
+      LogActivthis = cSPI.MELRADEXEnter(StrMod, MELRADEXBase.EnterExitTraceLevels.Normal)
       ' The deletes and the removal from m_ParentClass.AgentConfigs must run on the dispatcher's
       ' thread. A call from any other thread is re-entered there through the blocking Invoke.
       If ServerSetGlobals.g_ServerSet.Dispatcher IsNot Nothing Then
@@ -454,14 +454,14 @@ Public Class AgentConfig
 
     Catch ex As Exception
       ' Report the error 
-      MELRADEX_AssertErrAttach(ex, "", "")
+      SPI_AssertErrAttach(ex, "", "")
       Throw
     Finally
       If CloseContext Then
         EntitiesContext.Dispose()
         EntitiesContext = Nothing
       End If
-      cMELRADEX.MELRADEXExit(LogActivthis)
+      cSPI.MELRADEXExit(LogActivthis)
     End Try
 
   End Sub
@@ -472,7 +472,7 @@ Public Class AgentConfig
     If _AgentConfigsRow Is Nothing Then Return
     Dim CloseContext As Boolean = False
     Try
-      LogActivthis = cMELRADEX.MELRADEXEnter(StrMod, MELRADEXBase.EnterExitTraceLevels.Normal)
+      LogActivthis = cSPI.MELRADEXEnter(StrMod, MELRADEXBase.EnterExitTraceLevels.Normal)
       ' A context created here is disposed in Finally. One passed in by the caller stays open.
       If EntitiesContext Is Nothing Then
         EntitiesContext = ServerSetGlobals.g_SyncDB.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
@@ -486,14 +486,14 @@ Public Class AgentConfig
       SaveOriginalClone()
     Catch ex As Exception
       ' Report the error 
-      MELRADEX_AssertErrAttach(ex, "", "")
+      SPI_AssertErrAttach(ex, "", "")
       Throw
     Finally
       If CloseContext Then
         EntitiesContext.Dispose()
         EntitiesContext = Nothing
       End If
-      cMELRADEX.MELRADEXExit(LogActivthis)
+      cSPI.MELRADEXExit(LogActivthis)
     End Try
   End Sub
 

@@ -1,7 +1,7 @@
 namespace VelvaTec
 {
     using LandaRia;
-    using MELRADEXStdBaseWLib;
+    using SPIStdBaseWLib;
     using System;
     using System.Collections.Generic;
     using System.IO;
@@ -14,7 +14,7 @@ namespace VelvaTec
         /// Stores the shared base object and the W-side object for later use; the base object
         /// setter ignores a different non-null instance once one is held.
         /// </summary>
-        public static void SetMELRADEXBase(MELRADEXBase clsMELRADEX, MELRADEXBaseW clsBaseW)
+        public static void SetMELRADEXBase(MELRADEXBase clsMELRADEX, SPIBaseW clsBaseW)
         {
             MELRADEXBaseSource.cMELRADEX = clsMELRADEX;
             g_cBaseW = clsBaseW;
@@ -56,7 +56,7 @@ namespace VelvaTec
             return true;
         }
 
-        internal static MELRADEXBaseW g_cBaseW = null;
+        internal static SPIBaseW g_cBaseW = null;
 
     }
 }

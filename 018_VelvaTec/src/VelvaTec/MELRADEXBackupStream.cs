@@ -3,7 +3,7 @@ using System.Linq;
 using System.Reflection;
 using System.Runtime.InteropServices;
 using LandaRia;
-using MELRADEXStdBaseWLib;
+using SPIStdBaseWLib;
 using ElvaVo;
 using System.Collections.Generic;
 using Microsoft.Win32.SafeHandles;
@@ -252,7 +252,7 @@ namespace VelvaTec
           {
             cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("BackupRead Release Error=0x{0:x} {1}",
                                                  err,
-                                                 MELRADEXBaseW.DecodeAPIError(err)),
+                                                 SPIBaseW.DecodeAPIError(err)),
                                                  true, true);
           }
         }
@@ -571,7 +571,7 @@ namespace VelvaTec
           throw new ApplicationException("BytesAvailableInBuffer <= 0");
         }
 
-        MarshalledBuffer = g_cBaseW.MELRADEX_MemoryAllocate(BytesAvailableInBuffer);
+        MarshalledBuffer = g_cBaseW.SPI_MemoryAllocate(BytesAvailableInBuffer);
         IntPtr pos = IntPtr.Zero;
         pos = MarshalledBuffer;
 
@@ -764,7 +764,7 @@ namespace VelvaTec
             {
               cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("BackupRead Error=0x{0:x} {1}",
                                       lerr,
-                                      MELRADEXBaseW.DecodeAPIError(LastError)), true, true);
+                                      SPIBaseW.DecodeAPIError(LastError)), true, true);
             }
 
             throw new MELRADEXException(cMELRADEX, null, lerr < 0 ? lerr : 0 - lerr, string.Format("Error on BackupRead:{0}.", lerr),
@@ -809,7 +809,7 @@ namespace VelvaTec
       {
         if (MarshalledBuffer != IntPtr.Zero)
         {
-          g_cBaseW.MELRADEX_MemoryFree(ref MarshalledBuffer);
+          g_cBaseW.SPI_MemoryFree(ref MarshalledBuffer);
         }
 
         if (cMELRADEX.cMELRADEXLog.LogIsActive)
@@ -940,7 +940,7 @@ namespace VelvaTec
           {
             var lerr = Marshal.GetLastWin32Error();
             string msg = string.Format("Error during BackupSeek for repositioning to offset={2}, BytesToSeek={3}. error=0x{0:x} {1}",
-                lerr, MELRADEXBaseW.DecodeAPIError(lerr), offset, BytesToSeek);
+                lerr, SPIBaseW.DecodeAPIError(lerr), offset, BytesToSeek);
 
             if (cMELRADEX.cMELRADEXLog.LogIsActive)
             {
@@ -1053,7 +1053,7 @@ namespace VelvaTec
           return;
         }
 
-        MarshalledBuffer = g_cBaseW.MELRADEX_MemoryAllocate(count);
+        MarshalledBuffer = g_cBaseW.SPI_MemoryAllocate(count);
         Marshal.Copy(buffer, offset, MarshalledBuffer, count);
 
         // Security is written when any of the three security options is set, and BackupWrite keeps
@@ -1080,7 +1080,7 @@ namespace VelvaTec
       {
         if (MarshalledBuffer != IntPtr.Zero)
         {
-          g_cBaseW.MELRADEX_MemoryFree(ref MarshalledBuffer);
+          g_cBaseW.SPI_MemoryFree(ref MarshalledBuffer);
         }
 
         cMELRADEX.MELRADEXExit(wi);
@@ -1103,7 +1103,7 @@ namespace VelvaTec
       {
         wi = cMELRADEX.MELRADEXEnter(ModuleName + ".GetNextStreamHeader");
 
-        lpCompletionContext = g_cBaseW.MELRADEX_MemoryAllocate(AllocSize);
+        lpCompletionContext = g_cBaseW.SPI_MemoryAllocate(AllocSize);
 
         m_NumIOs++;
 
@@ -1131,7 +1131,7 @@ namespace VelvaTec
             {
               cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("BackupRead Error=0x{0:x} {1}",
                                     lerr,
-                                    MELRADEXBaseW.DecodeAPIError(lerr)), true, true);
+                                    SPIBaseW.DecodeAPIError(lerr)), true, true);
             }
 
             retVal = (WinAPIs.APIErrors)lerr;
@@ -1199,8 +1199,8 @@ namespace VelvaTec
           // is a byte count of UTF-16 text.
           if (AllocSize < StreamHeader.dwStreamNameSize)
           {
-            g_cBaseW.MELRADEX_MemoryFree(ref lpCompletionContext);
-            lpCompletionContext = g_cBaseW.MELRADEX_MemoryAllocate((StreamHeader.dwStreamNameSize + 2) * 2);
+            g_cBaseW.SPI_MemoryFree(ref lpCompletionContext);
+            lpCompletionContext = g_cBaseW.SPI_MemoryAllocate((StreamHeader.dwStreamNameSize + 2) * 2);
           }
 
           m_NumIOs++;
@@ -1252,7 +1252,7 @@ namespace VelvaTec
       {
         if (lpCompletionContext != IntPtr.Zero)
         {
-          g_cBaseW.MELRADEX_MemoryFree(ref lpCompletionContext);
+          g_cBaseW.SPI_MemoryFree(ref lpCompletionContext);
         }
 
         cMELRADEX.MELRADEXExit(wi);
@@ -1274,7 +1274,7 @@ namespace VelvaTec
       {
         wi = cMELRADEX.MELRADEXEnter(ModuleName + ".GetStreamHeaders");
 
-        lpCompletionContext = g_cBaseW.MELRADEX_MemoryAllocate(AllocSize);
+        lpCompletionContext = g_cBaseW.SPI_MemoryAllocate(AllocSize);
 
         m_FileSize = 0;
 
@@ -1495,7 +1495,7 @@ namespace VelvaTec
                   {
                     cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("BackupRead Error=0x{0:x} {1}",
                                            lerr,
-                                           MELRADEXBaseW.DecodeAPIError(LastError)), true, true);
+                                           SPIBaseW.DecodeAPIError(LastError)), true, true);
                   }
                 }
 
@@ -1587,7 +1587,7 @@ namespace VelvaTec
       {
         if (lpCompletionContext != IntPtr.Zero)
         {
-          g_cBaseW.MELRADEX_MemoryFree(ref lpCompletionContext);
+          g_cBaseW.SPI_MemoryFree(ref lpCompletionContext);
         }
 
         // The index is reset in all cases, including after an exception, so Read starts by
@@ -1619,7 +1619,7 @@ namespace VelvaTec
               {
                 cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("BackupRead Release Error=0x{0:x} {1}",
                                                      lerr,
-                                                     MELRADEXBaseW.DecodeAPIError(lerr)), true, true);
+                                                     SPIBaseW.DecodeAPIError(lerr)), true, true);
               }
             }
           }
@@ -1677,7 +1677,7 @@ namespace VelvaTec
             {
               cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("BackupRead Release Error=0x{0:x} {1}",
                                                    lerr,
-                                                   MELRADEXBaseW.DecodeAPIError(lerr)), true, true);
+                                                   SPIBaseW.DecodeAPIError(lerr)), true, true);
             }
           }
 
@@ -1698,7 +1698,7 @@ namespace VelvaTec
             {
               cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("SetFilePointerEx error=0x{0:x} {1}",
                                      lerr,
-                                     MELRADEXBaseW.DecodeAPIError(LastError)), true, true);
+                                     SPIBaseW.DecodeAPIError(LastError)), true, true);
             }
 
             return retVal;

@@ -2,7 +2,7 @@ using System;
 using System.Linq;
 using System.Runtime.InteropServices;
 using LandaRia;
-using MELRADEXStdBaseWLib;
+using SPIStdBaseWLib;
 using ElvaVo;
 using System.Runtime.Serialization;
 
@@ -992,7 +992,7 @@ namespace VelvaTec
             m_LastError = WinAPIs.WNetGetConnection(DriveOrShareLocal, szDeviceName, ref BufSize);
             if (m_LastError != 0)
             {
-                m_LastErrorMessage = string.Format("WNetGetConnection Error={0} 0x{0:x} trying to convert to UNC path.", m_LastError, MELRADEXBaseW.DecodeAPIError(m_LastError));
+                m_LastErrorMessage = string.Format("WNetGetConnection Error={0} 0x{0:x} trying to convert to UNC path.", m_LastError, SPIBaseW.DecodeAPIError(m_LastError));
                 m_UNCPath = m_FullPath;
                 // On failure the path is kept as it is and the error code is cleared. The message
                 // stays available in LastErrorMessage.

@@ -1,5 +1,5 @@
 using ElvaVo;
-using MELRADEXStdBaseWLib;
+using SPIStdBaseWLib;
 using System;
 using System.Diagnostics;
 using System.IO;
@@ -184,7 +184,7 @@ namespace VelvaTec
 					do
 					{
 						blnRetry = false;
-						pv = IOHelper.g_cBaseW.MELRADEX_MemoryAllocate(cbLength);
+						pv = IOHelper.g_cBaseW.SPI_MemoryAllocate(cbLength);
                         Err = WinAPIs.WNetGetResourceInformation(ref np, pv, ref cbLength, ref MorePtr);
 
                         if (Err == 0)
@@ -206,7 +206,7 @@ namespace VelvaTec
 							// cbLength, so the next pass allocates a buffer of that size.
 							if (m_LastError == 234 || m_LastError == 2123)
 							{
-								IOHelper.g_cBaseW.MELRADEX_MemoryFree(ref pv);
+								IOHelper.g_cBaseW.SPI_MemoryFree(ref pv);
 								blnRetry = true;
 							}
 							else
@@ -253,14 +253,14 @@ namespace VelvaTec
 							else
 							{
 								m_LastError = Err;
-								IOHelper.g_cBaseW.MELRADEX_MemoryFree(ref pv);
+								IOHelper.g_cBaseW.SPI_MemoryFree(ref pv);
 								// On any error the buffer is freed first. On a size error a new
 								// buffer is allocated at the size the call reported and the loop
 								// runs again. On any other error the loop ends, and DomainName and
 								// Provider stay empty.
 								if (Err == 234 || Err == 2123)
 								{
-									pv = IOHelper.g_cBaseW.MELRADEX_MemoryAllocate(cbLength);
+									pv = IOHelper.g_cBaseW.SPI_MemoryAllocate(cbLength);
 									blnRetry = true;
 								}
 								if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive == true)
@@ -336,7 +336,7 @@ namespace VelvaTec
 
 					if (pv != IntPtr.Zero)
 					{
-						IOHelper.g_cBaseW.MELRADEX_MemoryFree(ref pv);
+						IOHelper.g_cBaseW.SPI_MemoryFree(ref pv);
 					}
                     MELRADEXBaseSource.cMELRADEX.MELRADEXExit(pid);
 				}
@@ -708,7 +708,7 @@ TheExit:
 
 				ForceClosed.FilesClosed = 0;
 
-				PathInfo = new MELRADEXPathInfo(IOHelper.g_cBaseW.MELRADEX_UNCPath(ForceClosed.FilePath), false, false, 0, false, 0, "");
+				PathInfo = new MELRADEXPathInfo(IOHelper.g_cBaseW.SPI_UNCPath(ForceClosed.FilePath), false, false, 0, false, 0, "");
 				// Setting ServerName collects the server information as a side effect. IsNt below
 				// depends on the SV_Type filled in by this assignment.
 				ServerName = PathInfo.ServerName(false);
@@ -908,7 +908,7 @@ TheExit:
 					m_LastError = Err;
 					if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive == true)
 					{
-						MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("NetServerGetInfo m_LastError={0:n0} 0x{0:x} {1}", m_LastError, MELRADEXBaseW.DecodeAPIError(m_LastError)), true, true);
+						MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("NetServerGetInfo m_LastError={0:n0} 0x{0:x} {1}", m_LastError, SPIBaseW.DecodeAPIError(m_LastError)), true, true);
 					}
 					// The name might not resolve as a network server. For the local computer a
 					// null server name asks the local API directly.
@@ -922,7 +922,7 @@ TheExit:
 							m_LastError = Err;
 							if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive == true)
 							{
-								MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("NetServerGetInfo m_LastError={0:n0} 0x{0:x} {1}", m_LastError, MELRADEXBaseW.DecodeAPIError(m_LastError)), true, true);
+								MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("NetServerGetInfo m_LastError={0:n0} 0x{0:x} {1}", m_LastError, SPIBaseW.DecodeAPIError(m_LastError)), true, true);
 							}
 
 
@@ -966,7 +966,7 @@ TheExit:
 				// calls.
 				int cbSIDLength = 128;
 				int cbDomainLength = 255;
-                pBufSID = IOHelper.g_cBaseW.MELRADEX_MemoryAllocate(cbSIDLength);
+                pBufSID = IOHelper.g_cBaseW.SPI_MemoryAllocate(cbSIDLength);
 				StringBuilder sbDomainName = new StringBuilder(cbDomainLength);
 
 				WinAPIs.SID_NAME_USE eUse = default(WinAPIs.SID_NAME_USE);
@@ -983,7 +983,7 @@ TheExit:
                             m_LastError = Marshal.GetLastWin32Error();
                             if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive == true)
 							{
-								MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("LookupAccountName m_LastError={0:n0} 0x{0:x} {1}", m_LastError, MELRADEXBaseW.DecodeAPIError(m_LastError)), true, true);
+								MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("LookupAccountName m_LastError={0:n0} 0x{0:x} {1}", m_LastError, SPIBaseW.DecodeAPIError(m_LastError)), true, true);
 							}
 
 							goto TheExit;
@@ -998,7 +998,7 @@ TheExit:
 					{
 						if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive == true)
 						{
-							MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("LookupAccountName m_LastError={0:n0} 0x{0:x} {1}", m_LastError, MELRADEXBaseW.DecodeAPIError(m_LastError)), true, true);
+							MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("LookupAccountName m_LastError={0:n0} 0x{0:x} {1}", m_LastError, SPIBaseW.DecodeAPIError(m_LastError)), true, true);
 						}
 
 						goto TheExit;
@@ -1023,7 +1023,7 @@ TheExit:
 			{
                 if (pBufSID != System.IntPtr.Zero)
                 {
-                    IOHelper.g_cBaseW.MELRADEX_MemoryFree(ref pBufSID);
+                    IOHelper.g_cBaseW.SPI_MemoryFree(ref pBufSID);
                 }
 				if (ptrCacheBuf != IntPtr.Zero)
 				{
@@ -1086,7 +1086,7 @@ TheExit:
 				// The resource name is lowercased before the UNC conversion, so the remote name
 				// and the local device name are passed in lowercase.
 				ResourceName = ResourceName.ToLowerInvariant();
-				UNCPath = IOHelper.g_cBaseW.MELRADEX_UNCPath(ResourceName);
+				UNCPath = IOHelper.g_cBaseW.SPI_UNCPath(ResourceName);
 
 				if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive == true)
 				{
@@ -1123,7 +1123,7 @@ TheExit:
 
                     if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive == true)
                     {
-                        MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("WNetAddConnection3 return code={0}, (0x{0:x}) {1}", Err, MELRADEXBaseW.DecodeAPIError((int)Err)), true, true);
+                        MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("WNetAddConnection3 return code={0}, (0x{0:x}) {1}", Err, SPIBaseW.DecodeAPIError((int)Err)), true, true);
                     }
 
                     if (Err == WinAPIs.APIErrors.ERROR_CANCELLED)
@@ -1206,7 +1206,7 @@ TheExit:
 				{
 					if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive == true)
 					{
-						MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("WNetCancelConnection2 Return=0x{0:x}, {1}", Err, MELRADEXBaseW.DecodeAPIError(Err)), true, true);
+						MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("WNetCancelConnection2 Return=0x{0:x}, {1}", Err, SPIBaseW.DecodeAPIError(Err)), true, true);
 					}
 				}
 

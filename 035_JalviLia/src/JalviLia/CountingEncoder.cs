@@ -79,13 +79,13 @@ namespace JalviLia
                 // The inner encoder decodes first. The statistics below then count the raw buffer
                 // size, not the decoded message.
                 message = this.m_InnerEncoder.ReadMessage(buffer, bufferManager, contentType);
-                if (MELRADEXThrottle.cMELRADEXThrottle is not null)
+                if (SPIThrottle.cSPIThrottle is not null)
                 {
                     var CurServiceType = m_BindingElement.ServiceType;
                     // The throttle may create the trace buffer, change the detail level, and
                     // change the service type. The new service type is stored on the binding
                     // element so later messages on this binding use it.
-                    MELRADEXThrottle.cMELRADEXThrottle.SaveReadStatistics(buffer.Count, message, ref LogLineBuffer, ref LogDetailLevel, ref CurServiceType);
+                    SPIThrottle.cSPIThrottle.SaveReadStatistics(buffer.Count, message, ref LogLineBuffer, ref LogDetailLevel, ref CurServiceType);
                     m_BindingElement.ServiceType = CurServiceType;
                 }
 
@@ -129,12 +129,12 @@ namespace JalviLia
                 // No session or job id is known here, so Guid.Empty is passed for both.
                 var CountingStream = new CountingStream(m_BindingElement, stream, Guid.Empty, Guid.Empty, MachineNameFromURI(m_BindingElement.EndpointAddress));
                 message = m_InnerEncoder.ReadMessage(CountingStream, maxSizeOfHeaders, contentType);
-                if (MELRADEXThrottle.cMELRADEXThrottle is not null)
+                if (SPIThrottle.cSPIThrottle is not null)
                 {
                     var CurServiceType = m_BindingElement.ServiceType;
                     // Uses the count read from the stream so far, because a stream has no buffer
                     // length to use.
-                    MELRADEXThrottle.cMELRADEXThrottle.SaveReadStatistics(CountingStream.BytesReadFromStream, message, ref LogLineBuffer, ref LogDetailLevel, ref CurServiceType);
+                    SPIThrottle.cSPIThrottle.SaveReadStatistics(CountingStream.BytesReadFromStream, message, ref LogLineBuffer, ref LogDetailLevel, ref CurServiceType);
                     m_BindingElement.ServiceType = CurServiceType;
                 }
 
@@ -173,10 +173,10 @@ namespace JalviLia
                 StringBuilder LogLineBuffer = null;
                 var LogDetailLevel = (MELRADEXEnums.LogDetailLevels)MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.DetailLevel;
                 message = m_InnerEncoder.ReadMessage(buffer, bufferManager);
-                if (MELRADEXThrottle.cMELRADEXThrottle is not null)
+                if (SPIThrottle.cSPIThrottle is not null)
                 {
                     var CurServiceType = m_BindingElement.ServiceType;
-                    MELRADEXThrottle.cMELRADEXThrottle.SaveReadStatistics(buffer.Count, message, ref LogLineBuffer, ref LogDetailLevel, ref CurServiceType);
+                    SPIThrottle.cSPIThrottle.SaveReadStatistics(buffer.Count, message, ref LogLineBuffer, ref LogDetailLevel, ref CurServiceType);
                     m_BindingElement.ServiceType = CurServiceType;
                 }
 
@@ -213,10 +213,10 @@ namespace JalviLia
                 var LogDetailLevel = (MELRADEXEnums.LogDetailLevels)MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.DetailLevel;
                 var CountingStream = new CountingStream(m_BindingElement, stream, Guid.Empty, Guid.Empty, MachineNameFromURI(m_BindingElement.EndpointAddress));
                 message = m_InnerEncoder.ReadMessage(CountingStream, maxSizeOfHeaders);
-                if (MELRADEXThrottle.cMELRADEXThrottle is not null)
+                if (SPIThrottle.cSPIThrottle is not null)
                 {
                     var CurServiceType = m_BindingElement.ServiceType;
-                    MELRADEXThrottle.cMELRADEXThrottle.SaveReadStatistics(CountingStream.BytesReadFromStream, message, ref LogLineBuffer, ref LogDetailLevel, ref CurServiceType);
+                    SPIThrottle.cSPIThrottle.SaveReadStatistics(CountingStream.BytesReadFromStream, message, ref LogLineBuffer, ref LogDetailLevel, ref CurServiceType);
                     m_BindingElement.ServiceType = CurServiceType;
                 }
 
@@ -255,10 +255,10 @@ namespace JalviLia
                 // The inner encoder writes the bytes first. Buffer.Count is then the encoded size
                 // reported to the throttle.
                 Buffer = m_InnerEncoder.WriteMessage(message, maxMessageSize, bufferManager, messageOffset);
-                if (MELRADEXThrottle.cMELRADEXThrottle is not null)
+                if (SPIThrottle.cSPIThrottle is not null)
                 {
                     var CurServiceType = m_BindingElement.ServiceType;
-                    MELRADEXThrottle.cMELRADEXThrottle.SaveWriteStatistics(Buffer.Count, message, SequenceId, ref LogLineBuffer, ref LogDetailLevel, ref CurServiceType, m_BindingElement.MaxMessageSize);
+                    SPIThrottle.cSPIThrottle.SaveWriteStatistics(Buffer.Count, message, SequenceId, ref LogLineBuffer, ref LogDetailLevel, ref CurServiceType, m_BindingElement.MaxMessageSize);
                     m_BindingElement.ServiceType = CurServiceType;
                 }
 
@@ -297,10 +297,10 @@ namespace JalviLia
                 var LogDetailLevel = (MELRADEXEnums.LogDetailLevels)MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.DetailLevel;
                 var SequenceId = 0;
                 Buffer = m_InnerEncoder.WriteMessage(message, maxMessageSize, bufferManager);
-                if (MELRADEXThrottle.cMELRADEXThrottle is not null)
+                if (SPIThrottle.cSPIThrottle is not null)
                 {
                     var CurServiceType = m_BindingElement.ServiceType;
-                    MELRADEXThrottle.cMELRADEXThrottle.SaveWriteStatistics(Buffer.Count, message, SequenceId, ref LogLineBuffer, ref LogDetailLevel, ref CurServiceType, m_BindingElement.MaxMessageSize);
+                    SPIThrottle.cSPIThrottle.SaveWriteStatistics(Buffer.Count, message, SequenceId, ref LogLineBuffer, ref LogDetailLevel, ref CurServiceType, m_BindingElement.MaxMessageSize);
                     m_BindingElement.ServiceType = CurServiceType;
                 }
 
@@ -340,12 +340,12 @@ namespace JalviLia
                 // Writes through a counting wrapper. The bytes are counted by CountingStream
                 // rather than passed to the throttle.
                 m_InnerEncoder.WriteMessage(message, new CountingStream(m_BindingElement, stream, SessionId, JobID, MachineNameFromURI(m_BindingElement.EndpointAddress)));
-                if (MELRADEXThrottle.cMELRADEXThrottle is not null)
+                if (SPIThrottle.cSPIThrottle is not null)
                 {
                     var CurServiceType = m_BindingElement.ServiceType;
                     // Passes 0 bytes because the stream path has no buffer size. The count for
                     // this path comes from the CountingStream wrapper.
-                    MELRADEXThrottle.cMELRADEXThrottle.SaveWriteStatistics(0, message, SequenceId, ref LogLineBuffer, ref LogDetailLevel, ref CurServiceType, m_BindingElement.MaxMessageSize);
+                    SPIThrottle.cSPIThrottle.SaveWriteStatistics(0, message, SequenceId, ref LogLineBuffer, ref LogDetailLevel, ref CurServiceType, m_BindingElement.MaxMessageSize);
                     m_BindingElement.ServiceType = CurServiceType;
                 }
 
@@ -401,7 +401,7 @@ namespace JalviLia
             // When routine tracing is on and another non-empty task id is current, the same text
             // is also written under the binding's task id. The original id is appended to that
             // line and restored afterwards.
-            if (MELRADEXThrottle.RoutineTraceLevel > 0 && MELRADEXBaseSource.cMELRADEX.LogTaskId != "" && MELRADEXBaseSource.cMELRADEX.LogTaskId != m_BindingElement.LogTaskId)
+            if (SPIThrottle.RoutineTraceLevel > 0 && MELRADEXBaseSource.cMELRADEX.LogTaskId != "" && MELRADEXBaseSource.cMELRADEX.LogTaskId != m_BindingElement.LogTaskId)
             {
                 string OriginalLogTaskId = MELRADEXBaseSource.cMELRADEX.LogTaskId;
                 MELRADEXBaseSource.cMELRADEX.LogTaskId = m_BindingElement.LogTaskId;

@@ -70,8 +70,8 @@ namespace JalviLia
 
          // The throttle is created and set up for client use here, before any encoder exists, so
          // the counting streams find it ready when messages are written.
-         MELRADEXThrottle.CreateThrottleClass(MELRADEXBaseSource.cMELRADEX);
-         MELRADEXThrottle.cMELRADEXThrottle.InitForClient();
+         SPIThrottle.CreateThrottleClass(MELRADEXBaseSource.cMELRADEX);
+         SPIThrottle.cSPIThrottle.InitForClient();
 
          if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
             MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("CountingEncoderBindingElement created for Service={0}, EndpointAddress={1}, innerBindingElement={2}",

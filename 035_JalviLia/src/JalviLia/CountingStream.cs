@@ -154,8 +154,8 @@ namespace JalviLia
          try
          {
             // Without a throttle instance the write is simply not counted.
-            if (MELRADEXThrottle.cMELRADEXThrottle != null)
-               MELRADEXThrottle.cMELRADEXThrottle.IncrementWriteStreamCounters(this.m_JobId, this.m_TaskId, this.m_MachineName, count, DetailLevel, LogMsg);
+            if (SPIThrottle.cSPIThrottle != null)
+               SPIThrottle.cSPIThrottle.IncrementWriteStreamCounters(this.m_JobId, this.m_TaskId, this.m_MachineName, count, DetailLevel, LogMsg);
          }
          catch (Exception e)
          {

@@ -13,7 +13,7 @@ namespace JalviLia
     using SPIStdBaseWLib;
     using ElvaVo;
     using System.Text;
-    using LogDetailLevels = ElvaVo.SPIEnums.LogDetailLevels;
+    using LogDetailLevels = ElvaVo.MELRADEXEnums.LogDetailLevels;
 
 	public class SPIThrottle
 	{
@@ -27,7 +27,7 @@ namespace JalviLia
 			get {return _cSPIThrottle;}
 		}
 
-		public static SPIBase.EnterExitTraceLevels RoutineTraceLevel
+		public static MELRADEXBase.EnterExitTraceLevels RoutineTraceLevel
 		{
 			get {return _RoutineTraceLevel;}
 		}
@@ -147,7 +147,7 @@ namespace JalviLia
 		}
 
 		// Trace routine entry/exit with local log only
-		private static SPIBase.EnterExitTraceLevels _RoutineTraceLevel = SPIBase.EnterExitTraceLevels.None;
+		private static MELRADEXBase.EnterExitTraceLevels _RoutineTraceLevel = MELRADEXBase.EnterExitTraceLevels.None;
 		private const string ModuleName = "SPIThrottle";
 		private static object m_LockObj = new object();
 		internal static string BaseLogTaskId;
@@ -177,18 +177,18 @@ namespace JalviLia
 		{
 			// Initialize the throttle for use as the client portion of a control channel.
 			// This method will conditionally set debugging. It is an alternative to calling InitializePerformanceCounters.
-			if (SPIBaseSource.cSPI.DebugMode)
+			if (MELRADEXBaseSource.cMELRADEX.DebugMode)
 			{
-				SPIBaseSource.cSPI.cSPILog.DetailLevel |= (int)LogDetailLevels.T_0200;
+				MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.DetailLevel |= (int)LogDetailLevels.T_0200;
 			}
 
 			if (
-				(SPIBaseSource.cSPI.DebugMode)
+				(MELRADEXBaseSource.cMELRADEX.DebugMode)
 				&&
-				((SPIBaseSource.cSPI.cSPILog.DetailLevel & (int)LogDetailLevels.T_0400) != 0)
+				((MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.DetailLevel & (int)LogDetailLevels.T_0400) != 0)
 			)
 			{
-				_RoutineTraceLevel = SPIBase.EnterExitTraceLevels.O;
+				_RoutineTraceLevel = MELRADEXBase.EnterExitTraceLevels.O;
 			}
 		}
 
@@ -201,28 +201,28 @@ namespace JalviLia
 			try
 			{
 				
-				RetVal = SPIBaseSource.cSPI.SPIEnter("SPIThrottle.InitializePerformanceCounters", SPIBase.EnterExitTraceLevels.O);
+				RetVal = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("SPIThrottle.InitializePerformanceCounters", MELRADEXBase.EnterExitTraceLevels.O);
 				
-				if (SPIBaseSource.cSPI.DebugMode)
+				if (MELRADEXBaseSource.cMELRADEX.DebugMode)
 				{
 					// If set Detail Log to include throttle details
-					SPIBaseSource.cSPI.cSPILog.DetailLevel |= (int)LogDetailLevels.T_0200;
-					_RoutineTraceLevel = SPIBase.EnterExitTraceLevels.O;
+					MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.DetailLevel |= (int)LogDetailLevels.T_0200;
+					_RoutineTraceLevel = MELRADEXBase.EnterExitTraceLevels.O;
 				}
 				
-				if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
+				if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
 				{
-					SPIBaseSource.cSPI.cSPILog.InsertMsg(string.Format(
+					MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(string.Format(
 						"DebugMode={0}, DetailLevel={1}", 
-						SPIBaseSource.cSPI.DebugMode, 
-						(LogDetailLevels)SPIBaseSource.cSPI.cSPILog.DetailLevel), 
+						MELRADEXBaseSource.cMELRADEX.DebugMode, 
+						(LogDetailLevels)MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.DetailLevel), 
 						true, true);
 				}
 
 			}
 			catch (Exception ex)
 			{
-				SPIBaseSource.SPI_AssertErrAttach(ex, "Performance Counters are probably corrupted. ");
+				MELRADEXBaseSource.MELRADEX_AssertErrAttach(ex, "Performance Counters are probably corrupted. ");
 			}
 			finally
 			{
@@ -241,7 +241,7 @@ namespace JalviLia
 					m_Timer.Start();
 				}
 
-				SPIBaseSource.cSPI.SPIExit(RetVal);
+				MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RetVal);
 			}
 			
 		}
@@ -288,11 +288,11 @@ namespace JalviLia
 					}
 				}
 
-				if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
+				if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
 				{
-					SPIBaseSource.cSPI.cSPILog.InsertMsg(
+					MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(
 						"SaveJobInfo: " + TransStats.ToString() + "\r\n" +
-						string.Format("LogDetailLevels={0}", (LogDetailLevels)SPIBaseSource.cSPI.cSPILog.DetailLevel),
+						string.Format("LogDetailLevels={0}", (LogDetailLevels)MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.DetailLevel),
 						true,
 						true);
 				}
@@ -300,7 +300,7 @@ namespace JalviLia
 			}
 			catch (Exception ex)
 			{
-				SPIBaseSource.cSPI.SPI_ErrAttach(0, "", false, -1, false, SPIBase.EventSeverity.Unknown, SPIBase.EventCategory.Unknown, ex);
+				MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrAttach(0, "", false, -1, false, MELRADEXBase.EventSeverity.Unknown, MELRADEXBase.EventCategory.Unknown, ex);
 				throw;
 			}
 		}
@@ -313,13 +313,13 @@ namespace JalviLia
 
 			try
 			{
-				RetVal = SPIBaseSource.cSPI.SPIEnter("SPIThrottle." + System.Reflection.MethodBase.GetCurrentMethod().Name, SPIBase.EnterExitTraceLevels.O);
+				RetVal = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("SPIThrottle." + System.Reflection.MethodBase.GetCurrentMethod().Name, MELRADEXBase.EnterExitTraceLevels.O);
 				
 				if (JobId == Guid.Empty)
 				{
-					if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
+					if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
 					{
-						SPIBaseSource.cSPI.cSPILog.InsertMsg(string.Format("JobId was not supplied."), true, true);
+						MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("JobId was not supplied."), true, true);
 					}
 				}
 				else
@@ -333,12 +333,12 @@ namespace JalviLia
 							// Adding new one
 							TransStats = new TransmissionStats();
 							TransStats.TransStats.JobId = JobId;
-							TransStats.TransStats.JobDisplayId = SPIBaseSource.cSPI.LogTaskId;
+							TransStats.TransStats.JobDisplayId = MELRADEXBaseSource.cMELRADEX.LogTaskId;
 							TransStats.JobEndpointDict = new Dictionary<string, EndpointStatsForJob>(256, StringComparer.OrdinalIgnoreCase);
 							m_TransStatsByJob.Add(JobId, TransStats);
 						}
 				
-						TransStats.TransStats.JobJournalLogTaskId = SPIBaseSource.cSPI.LogTaskId;
+						TransStats.TransStats.JobJournalLogTaskId = MELRADEXBaseSource.cMELRADEX.LogTaskId;
 						// Journals are always out-bound so no limits. Set to zero to allow Reads to Fall through and not get throttled.
 						TransStats.LimitBytesPerMS = 0;
 						TransStats.LimitPercentOfNet = 1.0; // 100% of network speed
@@ -348,11 +348,11 @@ namespace JalviLia
 						}
 					}
 
-					if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
+					if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
 					{
-						SPIBaseSource.cSPI.cSPILog.InsertMsg(
+						MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(
 							"SaveJobInfo: " + TransStats.ToString() + "\r\n" +
-							string.Format("LogDetailLevels={0}", (LogDetailLevels)SPIBaseSource.cSPI.cSPILog.DetailLevel),
+							string.Format("LogDetailLevels={0}", (LogDetailLevels)MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.DetailLevel),
 							true,
 							true);
 					}
@@ -361,12 +361,12 @@ namespace JalviLia
 			}
 			catch (Exception ex)
 			{
-				SPIBaseSource.SPI_AssertErrAttach(ex);
+				MELRADEXBaseSource.MELRADEX_AssertErrAttach(ex);
 				throw;
 			}
 			finally
 			{
-				SPIBaseSource.cSPI.SPIExit(RetVal);
+				MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RetVal);
 			}
 		}
 
@@ -389,14 +389,14 @@ namespace JalviLia
 					}
 				}
 
-				if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
+				if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
 				{
-					SPIBaseSource.cSPI.cSPILog.InsertMsg(string.Format("SPIThrottle.ReleaseJob complete for JobId={0}", JobId), true, true);
+					MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("SPIThrottle.ReleaseJob complete for JobId={0}", JobId), true, true);
 				}
 			}
 			catch (Exception ex)
 			{
-				SPIBaseSource.cSPI.SPI_ErrAttach(0, "", false, -1, false, SPIBase.EventSeverity.Unknown, SPIBase.EventCategory.Unknown, ex);
+				MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrAttach(0, "", false, -1, false, MELRADEXBase.EventSeverity.Unknown, MELRADEXBase.EventCategory.Unknown, ex);
 				throw;
 			}
 
@@ -419,14 +419,14 @@ namespace JalviLia
 					}
 				}
 
-				if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
+				if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
 				{
-					SPIBaseSource.cSPI.cSPILog.InsertMsg(string.Format("SPIThrottle.ReleaseTask complete for JobId={0}, TaskId={1}", JobId, TaskId), true, true);
+					MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("SPIThrottle.ReleaseTask complete for JobId={0}, TaskId={1}", JobId, TaskId), true, true);
 				}
 			}
 			catch (Exception ex)
 			{
-				SPIBaseSource.cSPI.SPI_ErrAttach(0, "", false, -1, false, SPIBase.EventSeverity.Unknown, SPIBase.EventCategory.Unknown, ex);
+				MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrAttach(0, "", false, -1, false, MELRADEXBase.EventSeverity.Unknown, MELRADEXBase.EventCategory.Unknown, ex);
 				throw;
 			}
 
@@ -477,20 +477,20 @@ namespace JalviLia
 			}
 			catch (Exception ex)
 			{
-				SPIBaseSource.cSPI.SPI_ErrAttach(0, "", false, -1, false, SPIBase.EventSeverity.Unknown, SPIBase.EventCategory.Unknown, ex);
+				MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrAttach(0, "", false, -1, false, MELRADEXBase.EventSeverity.Unknown, MELRADEXBase.EventCategory.Unknown, ex);
 				throw;
 			}
 			finally
 			{
-				if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
+				if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
 				{
 					if (JobId == Guid.Empty)
 					{
-						SPIBaseSource.cSPI.cSPILog.InsertMsg("StatisticsForSystem: " + RetVal.ToString(), true, true);
+						MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("StatisticsForSystem: " + RetVal.ToString(), true, true);
 					}
 					else
 					{
-						SPIBaseSource.cSPI.cSPILog.InsertMsg("StatisticsForJob: " + RetVal.ToString(), true, true);
+						MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("StatisticsForJob: " + RetVal.ToString(), true, true);
 					}
 				}
 			}
@@ -509,7 +509,7 @@ namespace JalviLia
 			int RetCode = 0;
 			try
 			{
-				RetCode = SPIBaseSource.cSPI.SPIEnter(ModuleName + ".StatisticsForEndpoint", SPIBase.EnterExitTraceLevels.O);
+				RetCode = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter(ModuleName + ".StatisticsForEndpoint", MELRADEXBase.EnterExitTraceLevels.O);
 				
 				// Endpoint keys are already case-insensitive. Uppercasing makes the stored URIPath
 				// consistent.
@@ -538,20 +538,20 @@ namespace JalviLia
 					}
 				}
 
-				if ((SPIBaseSource.cSPI.cSPILog.LogIsActive) && ((SPIBaseSource.cSPI.cSPILog.DetailLevel & (int)LogDetailLevels.T_0200) != 0))
+				if ((MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive) && ((MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.DetailLevel & (int)LogDetailLevels.T_0200) != 0))
 				{
-					SPIBaseSource.cSPI.cSPILog.InsertMsg("StatisticsForEndpoint: " + RetVal.ToString(), true, true);
+					MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("StatisticsForEndpoint: " + RetVal.ToString(), true, true);
 				}
 				
 			}
 			catch (Exception ex)
 			{
-				SPIBaseSource.cSPI.SPI_ErrAttach(0, "", false, -1, false, SPIBase.EventSeverity.Unknown, SPIBase.EventCategory.Unknown, ex);
+				MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrAttach(0, "", false, -1, false, MELRADEXBase.EventSeverity.Unknown, MELRADEXBase.EventCategory.Unknown, ex);
 				throw;
 			}
 			finally
 			{
-				SPIBaseSource.cSPI.SPIExit(RetCode);
+				MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RetCode);
 			}
 			
 			return RetVal;
@@ -594,14 +594,14 @@ namespace JalviLia
 			}
 			catch (Exception ex)
 			{
-				SPIBaseSource.cSPI.SPI_ErrAttach(0, "", false, -1, false, SPIBase.EventSeverity.Unknown, SPIBase.EventCategory.Unknown, ex);
+				MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrAttach(0, "", false, -1, false, MELRADEXBase.EventSeverity.Unknown, MELRADEXBase.EventCategory.Unknown, ex);
 				throw;
 			}
 			finally
 			{
-				if (SPIBaseSource.cSPI.cSPILog.LogIsActive && ((SPIBaseSource.cSPI.cSPILog.DetailLevel & (int)LogDetailLevels.T_0200) != 0))
+				if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive && ((MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.DetailLevel & (int)LogDetailLevels.T_0200) != 0))
 				{
-					SPIBaseSource.cSPI.cSPILog.InsertMsg("StatisticsForTask: " + RetVal.ToString(), true, true);
+					MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("StatisticsForTask: " + RetVal.ToString(), true, true);
 				}
 			}
 
@@ -640,15 +640,15 @@ namespace JalviLia
 				}
 
 				
-				if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
+				if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
 				{
-					SPIBaseSource.cSPI.cSPILog.InsertMsg("SaveConnectionInfo: " + TransStats.ToString(), true, true);
+					MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("SaveConnectionInfo: " + TransStats.ToString(), true, true);
 				}
 				
 			}
 			catch (Exception ex)
 			{
-				SPIBaseSource.cSPI.SPI_ErrAttach(0, "", false, -1, false, SPIBase.EventSeverity.Unknown, SPIBase.EventCategory.Unknown, ex);
+				MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrAttach(0, "", false, -1, false, MELRADEXBase.EventSeverity.Unknown, MELRADEXBase.EventCategory.Unknown, ex);
 				throw;
 			}
 		}
@@ -663,9 +663,9 @@ namespace JalviLia
 				// same scale as the throttle limits.
 				EncodedBytesRead = TCPTransmissionLoad(EncodedBytesRead);
 				
-				Guid JobId = SPIMsgHeader<Guid>.ValueFromHeaders(Message.Headers, "JobId");
-				Guid TaskId = SPIMsgHeader<Guid>.ValueFromHeaders(Message.Headers, "TaskIdR");
-				string DestMachine = SPIMsgHeader<string>.ValueFromHeaders(Message.Headers, "SourceMachine");
+				Guid JobId = MELRADEXMsgHeader<Guid>.ValueFromHeaders(Message.Headers, "JobId");
+				Guid TaskId = MELRADEXMsgHeader<Guid>.ValueFromHeaders(Message.Headers, "TaskIdR");
+				string DestMachine = MELRADEXMsgHeader<string>.ValueFromHeaders(Message.Headers, "SourceMachine");
 				bool FilterTimed;
 				// Empty and fault messages are not tied to an endpoint here. The branch below uses
 				// this flag to handle them differently.
@@ -683,7 +683,7 @@ namespace JalviLia
 				TransmissionStatistics TaskStats = null;
 				SPIThrottle.TransmissionStats EndpointStats = null;
 				bool TimedProcessed = false;
-				string WorkingTaskId = SPIBaseSource.cSPI.LogTaskId;
+				string WorkingTaskId = MELRADEXBaseSource.cMELRADEX.LogTaskId;
 
 				lock (m_LockObj)
 				{
@@ -706,7 +706,7 @@ namespace JalviLia
 							withBlock.ReadCount = withBlock.ReadCount + 1;
 							withBlock.ReadEncodedBytes = withBlock.ReadEncodedBytes + EncodedBytesRead;
 							// For the journal and file I/O services, log under the job's id instead of the task id.
-							if ((SPIBaseSource.cSPI.SPIProgramId == SPIBase.SPIProgramIds.JournalService) || (SPIBaseSource.cSPI.SPIProgramId == SPIBase.SPIProgramIds.SPIFileIOServices))
+							if ((MELRADEXBaseSource.cMELRADEX.MELRADEXProgramId == MELRADEXBase.MELRADEXProgramIds.JournalService) || (MELRADEXBaseSource.cMELRADEX.MELRADEXProgramId == MELRADEXBase.MELRADEXProgramIds.SPIFileIOServices))
 							{
 								if ((ServiceType == CountingEncoderBindingElement.ServiceTypes.ControlService) && ((withBlock.JobDisplayId ?? "").Length > 0))
 								{
@@ -837,20 +837,20 @@ namespace JalviLia
 				// restored here.
 				if ((WorkingTaskId ?? "").Length > 0)
 				{
-					SPIBaseSource.cSPI.LogTaskId = WorkingTaskId;
+					MELRADEXBaseSource.cMELRADEX.LogTaskId = WorkingTaskId;
 					// during a logging session we need to show how many bytes are being processed for each service
-					if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
+					if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
 					{
 						TraceMsg = new StringBuilder(2048);
-						LogDetailLevel = (LogDetailLevels)SPIBaseSource.cSPI.cSPILog.DetailLevel;
+						LogDetailLevel = (LogDetailLevels)MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.DetailLevel;
 					}
 				}
 				else
 				{
-					if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
+					if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
 					{
 						TraceMsg = new StringBuilder(2048);
-						LogDetailLevel = (LogDetailLevels)SPIBaseSource.cSPI.cSPILog.DetailLevel;
+						LogDetailLevel = (LogDetailLevels)MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.DetailLevel;
 					}
 				}
 
@@ -867,7 +867,7 @@ namespace JalviLia
 						TraceMsg.AppendFormat(" JobId={0}", JobId.ToString());
 						TraceMsg.AppendFormat(", EncodedBytesRead={0:n0}", EncodedBytesRead);
 						TraceMsg.AppendFormat(", Total Job Reads={0:n0}", JobSchedule.TransStats.ReadCount);
-						TraceMsg.AppendFormat(", Total Job Read Bytes={0}", SPIBaseSource.cSPI.SPI_FormatByteCount(JobSchedule.TransStats.ReadEncodedBytes));
+						TraceMsg.AppendFormat(", Total Job Read Bytes={0}", MELRADEXBaseSource.cMELRADEX.MELRADEX_FormatByteCount(JobSchedule.TransStats.ReadEncodedBytes));
 					}
 					
 					if (TaskStats != null)
@@ -880,7 +880,7 @@ namespace JalviLia
 						TraceMsg.AppendFormat(" TaskId={0}", TaskId.ToString());
 						TraceMsg.AppendFormat(", EncodedBytesRead={0:n0}", EncodedBytesRead);
 						TraceMsg.AppendFormat(", Total Task Reads={0:n0}", TaskStats.ReadCount);
-						TraceMsg.AppendFormat(", Total Task Read Bytes={0}", SPIBaseSource.cSPI.SPI_FormatByteCount(TaskStats.ReadEncodedBytes));
+						TraceMsg.AppendFormat(", Total Task Read Bytes={0}", MELRADEXBaseSource.cMELRADEX.MELRADEX_FormatByteCount(TaskStats.ReadEncodedBytes));
 					}
 
 					if (EndpointStats != null)
@@ -893,7 +893,7 @@ namespace JalviLia
 						TraceMsg.AppendFormat(" Machine={0}", DestMachine);
 						TraceMsg.AppendFormat(", EncodedBytesRead={0:n0}", EncodedBytesRead);
 						TraceMsg.AppendFormat(", Total Endpoint Reads={0:n0}", EndpointStats.TransStats.ReadCount);
-						TraceMsg.AppendFormat(", Total Endpoint Read Bytes={0}", SPIBaseSource.cSPI.SPI_FormatByteCount(EndpointStats.TransStats.ReadEncodedBytes));
+						TraceMsg.AppendFormat(", Total Endpoint Read Bytes={0}", MELRADEXBaseSource.cMELRADEX.MELRADEX_FormatByteCount(EndpointStats.TransStats.ReadEncodedBytes));
 					}
 
 					if (TraceMsg.Length > 0)
@@ -903,7 +903,7 @@ namespace JalviLia
 					TraceMsg.Append("SPIThrottle.SaveReadStatistics");
 					TraceMsg.AppendFormat(" EncodedBytesRead={0:n0}", EncodedBytesRead);
 					TraceMsg.AppendFormat(", Total System Reads={0:n0}", m_TransStatsForSystem.TransStats.ReadCount);
-					TraceMsg.AppendFormat(", Total System Read Bytes={0}", SPIBaseSource.cSPI.SPI_FormatByteCount(m_TransStatsForSystem.TransStats.ReadEncodedBytes));
+					TraceMsg.AppendFormat(", Total System Read Bytes={0}", MELRADEXBaseSource.cMELRADEX.MELRADEX_FormatByteCount(m_TransStatsForSystem.TransStats.ReadEncodedBytes));
 					TraceMsg.AppendFormat(", TransStatsByJob.Count={0:n0}", m_TransStatsByJob.Count);
 				}
 
@@ -917,9 +917,9 @@ namespace JalviLia
 			{
 				// Any failure while counting forces debug mode and starts the log before the error
 				// is recorded and rethrown.
-				SPIBaseSource.cSPI.DebugMode = true;
-				SPIBaseSource.cSPI.cSPILog.LogStart(true, true, 0);
-				SPIBaseSource.cSPI.SPI_ErrAttach(0, "", false, -1, false, SPIBase.EventSeverity.Unknown, SPIBase.EventCategory.Unknown, ex);
+				MELRADEXBaseSource.cMELRADEX.DebugMode = true;
+				MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogStart(true, true, 0);
+				MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrAttach(0, "", false, -1, false, MELRADEXBase.EventSeverity.Unknown, MELRADEXBase.EventCategory.Unknown, ex);
 				throw;
 			}
 			finally
@@ -1006,7 +1006,7 @@ namespace JalviLia
 			}
 			catch (Exception ex)
 			{
-				SPIBaseSource.cSPI.SPI_ErrAttach(0, "Unexpected error in SPIThrottle.ProcessTimedBlock", false, -1, false, SPIBase.EventSeverity.Unknown, SPIBase.EventCategory.Unknown, ex);
+				MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrAttach(0, "Unexpected error in SPIThrottle.ProcessTimedBlock", false, -1, false, MELRADEXBase.EventSeverity.Unknown, MELRADEXBase.EventCategory.Unknown, ex);
 			}
 			finally
 			{
@@ -1024,9 +1024,9 @@ namespace JalviLia
 			try
 			{
 				EncodedBytesWritten = TCPTransmissionLoad(EncodedBytesWritten);
-				Guid JobId = SPIMsgHeader<Guid>.ValueFromHeaders(Message.Headers, "JobId");
-				Guid TaskId = SPIMsgHeader<Guid>.ValueFromHeaders(Message.Headers, "TaskId");
-				string DestMachine = SPIMsgHeader<string>.ValueFromHeaders(Message.Headers, "DestMachine");
+				Guid JobId = MELRADEXMsgHeader<Guid>.ValueFromHeaders(Message.Headers, "JobId");
+				Guid TaskId = MELRADEXMsgHeader<Guid>.ValueFromHeaders(Message.Headers, "TaskId");
+				string DestMachine = MELRADEXMsgHeader<string>.ValueFromHeaders(Message.Headers, "DestMachine");
 				string AckSession = null;
 				long MessageNumber = GetMessageNumber(Message, ref AckSession, "");
 				bool FilterTimed;
@@ -1047,7 +1047,7 @@ namespace JalviLia
 				double CurrentTimer = 0.0;
 				double SleepInterval = 0.0;
 				CurrentTimer = SPIBaseW.HighResTimer();
-				string WorkingTaskId = SPIBaseSource.cSPI.LogTaskId;
+				string WorkingTaskId = MELRADEXBaseSource.cMELRADEX.LogTaskId;
 				double LastWrite;
 				long LastRead;
 				
@@ -1072,7 +1072,7 @@ namespace JalviLia
 							withBlock.WriteCount = withBlock.WriteCount + 1;
 							withBlock.WriteEncodedBytes = withBlock.WriteEncodedBytes + EncodedBytesWritten;
 							withBlock.WriteDataBytes = withBlock.WriteDataBytes + UnencodedLength;
-							if ((SPIBaseSource.cSPI.SPIProgramId == SPIBase.SPIProgramIds.JournalService) || (SPIBaseSource.cSPI.SPIProgramId == SPIBase.SPIProgramIds.SPIFileIOServices))
+							if ((MELRADEXBaseSource.cMELRADEX.MELRADEXProgramId == MELRADEXBase.MELRADEXProgramIds.JournalService) || (MELRADEXBaseSource.cMELRADEX.MELRADEXProgramId == MELRADEXBase.MELRADEXProgramIds.SPIFileIOServices))
 							{
 								if ((ServiceType == CountingEncoderBindingElement.ServiceTypes.ControlService) && (withBlock.JobDisplayId ?? "").Length > 0)
 								{
@@ -1201,19 +1201,19 @@ namespace JalviLia
 
 				if ((WorkingTaskId ?? "").Length > 0)
 				{
-					SPIBaseSource.cSPI.LogTaskId = WorkingTaskId;
-					if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
+					MELRADEXBaseSource.cMELRADEX.LogTaskId = WorkingTaskId;
+					if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
 					{
 						TraceMsg = new StringBuilder(2048);
-						LogDetailLevel = (LogDetailLevels)SPIBaseSource.cSPI.cSPILog.DetailLevel;
+						LogDetailLevel = (LogDetailLevels)MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.DetailLevel;
 					}
 				}
 				else
 				{
-					if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
+					if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
 					{
 						TraceMsg = new StringBuilder(2048);
-						LogDetailLevel = (LogDetailLevels)SPIBaseSource.cSPI.cSPILog.DetailLevel;
+						LogDetailLevel = (LogDetailLevels)MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.DetailLevel;
 					}
 				}
 				
@@ -1225,14 +1225,14 @@ namespace JalviLia
 					{
 						TraceMsg = new System.Text.StringBuilder(2048);
 					}
-					SPIBaseSource.cSPI.cSPILog.DetailLevel |= (int)LogDetailLevels.T_0400;
-					if (!(SPIBaseSource.cSPI.cSPILog.LogIsActive))
+					MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.DetailLevel |= (int)LogDetailLevels.T_0400;
+					if (!(MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive))
 					{
-						SPIBaseSource.cSPI.cSPILog.LogStart(true, true, 1000);
+						MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogStart(true, true, 1000);
 					}
 					TraceMsg.Append(Environment.NewLine);
 					TraceMsg.AppendFormat("*** _Warning: MaxMessageSize={0:n0} Exceeded", MaxMessageSize);
-					SPIBaseSource.cSPI.cSPILog.DumpWrapTrace(false);
+					MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.DumpWrapTrace(false);
 				}
 
 				if (JobSchedule != null)
@@ -1308,7 +1308,7 @@ namespace JalviLia
 						TraceMsg.AppendFormat(" JobId={0}", JobId.ToString());
 						TraceMsg.AppendFormat(", EncodedBytesWritten={0:n0}", EncodedBytesWritten);
 						TraceMsg.AppendFormat(", Total Job Writes={0:n0}", JobSchedule.TransStats.WriteCount);
-						TraceMsg.AppendFormat(", Total Job Write Bytes={0}", SPIBaseSource.cSPI.SPI_FormatByteCount(JobSchedule.TransStats.WriteEncodedBytes));
+						TraceMsg.AppendFormat(", Total Job Write Bytes={0}", MELRADEXBaseSource.cMELRADEX.MELRADEX_FormatByteCount(JobSchedule.TransStats.WriteEncodedBytes));
 						TraceMsg.AppendFormat(", TransStatsByTask.Count={0:n0}", JobSchedule.TransStatsByTask.Count);
 					}
 					
@@ -1324,7 +1324,7 @@ namespace JalviLia
 						TraceMsg.AppendFormat(" TaskId={0}", TaskId.ToString());
 						TraceMsg.AppendFormat(", EncodedBytesWritten={0:n0}", EncodedBytesWritten);
 						TraceMsg.AppendFormat(", Total Task Writes={0:n0}", TaskStats.WriteCount);
-						TraceMsg.AppendFormat(", Total Task Write Bytes={0}", SPIBaseSource.cSPI.SPI_FormatByteCount(TaskStats.WriteEncodedBytes));
+						TraceMsg.AppendFormat(", Total Task Write Bytes={0}", MELRADEXBaseSource.cMELRADEX.MELRADEX_FormatByteCount(TaskStats.WriteEncodedBytes));
 					}
 
 					if (EndpointStats != null)
@@ -1334,7 +1334,7 @@ namespace JalviLia
 						TraceMsg.AppendFormat(" Machine={0}", DestMachine);
 						TraceMsg.AppendFormat(", EncodedBytesWritten={0:n0}", EncodedBytesWritten);
 						TraceMsg.AppendFormat(", Total Endpoint Writes={0:n0}", EndpointStats.TransStats.WriteCount);
-						TraceMsg.AppendFormat(", Total Endpoint Write Bytes={0}", SPIBaseSource.cSPI.SPI_FormatByteCount(EndpointStats.TransStats.WriteEncodedBytes));
+						TraceMsg.AppendFormat(", Total Endpoint Write Bytes={0}", MELRADEXBaseSource.cMELRADEX.MELRADEX_FormatByteCount(EndpointStats.TransStats.WriteEncodedBytes));
 						TraceMsg.AppendFormat(", MessageNumber={0:n0}", MessageNumber);
 					}
 
@@ -1343,7 +1343,7 @@ namespace JalviLia
 					TraceMsg.Append(" AgentTotals");
 					TraceMsg.AppendFormat(" EncodedBytesWritten={0:n0}", EncodedBytesWritten);
 					TraceMsg.AppendFormat(", Total System Writes={0:n0}", m_TransStatsForSystem.TransStats.WriteCount);
-					TraceMsg.AppendFormat(", Total System Write Bytes={0}", SPIBaseSource.cSPI.SPI_FormatByteCount(m_TransStatsForSystem.TransStats.WriteEncodedBytes));
+					TraceMsg.AppendFormat(", Total System Write Bytes={0}", MELRADEXBaseSource.cMELRADEX.MELRADEX_FormatByteCount(m_TransStatsForSystem.TransStats.WriteEncodedBytes));
 					TraceMsg.AppendFormat(", TransStatsByJob.Count={0:n0}", m_TransStatsByJob.Count);
 					
 				}
@@ -1355,9 +1355,9 @@ namespace JalviLia
 			}
 			catch (Exception ex)
 			{
-				SPIBaseSource.cSPI.DebugMode = true;
-				SPIBaseSource.cSPI.cSPILog.LogStart(true, true, 0);
-				SPIBaseSource.cSPI.SPI_ErrAttach(0, "", false, -1, false, SPIBase.EventSeverity.Unknown, SPIBase.EventCategory.Unknown, ex);
+				MELRADEXBaseSource.cMELRADEX.DebugMode = true;
+				MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogStart(true, true, 0);
+				MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrAttach(0, "", false, -1, false, MELRADEXBase.EventSeverity.Unknown, MELRADEXBase.EventCategory.Unknown, ex);
 				throw;
 			}
 			finally
@@ -1532,15 +1532,15 @@ namespace JalviLia
 			// Timer to handle dynamic rate updates
 
 			int RetVal = 0;
-			string WorkingTaskId = SPIBaseSource.cSPI.LogTaskId;
+			string WorkingTaskId = MELRADEXBaseSource.cMELRADEX.LogTaskId;
 			// Timer callbacks run on a thread-pool thread. They log under the base task id, and
 			// the caller's id is put back in the finally block.
-			SPIBaseSource.cSPI.LogTaskId = BaseLogTaskId;
+			MELRADEXBaseSource.cMELRADEX.LogTaskId = BaseLogTaskId;
 			
 			try
 			{
 				
-				RetVal = SPIBaseSource.cSPI.SPIEnter(ModuleName + ".m_Timer_Elapsed", _RoutineTraceLevel);
+				RetVal = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter(ModuleName + ".m_Timer_Elapsed", _RoutineTraceLevel);
 				
 				// The timer is one-shot (AutoReset false) and is only restarted at the end of this
 				// handler. Recalculations therefore never overlap.
@@ -1552,7 +1552,7 @@ namespace JalviLia
 				// still give correct per-ms averages.
 				double IntervalTimerDuration = CurrentTimer - m_LastTimerStart;
 				StringBuilder TraceMsg;
-				if (SPIBaseSource.cSPI != null && SPIBaseSource.cSPI.cSPILog.LogIsActive)
+				if (MELRADEXBaseSource.cMELRADEX != null && MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
 				{
 					TraceMsg = new StringBuilder(4096);
 				}
@@ -1622,7 +1622,7 @@ namespace JalviLia
 						
 						if (TraceMsg != null)
 						{
-							if ((SPIBaseSource.cSPI.cSPILog.DetailLevel & (int)LogDetailLevels.T_0200) != 0)
+							if ((MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.DetailLevel & (int)LogDetailLevels.T_0200) != 0)
 							{
 								if (TraceMsg.Length > 0)
 								{
@@ -1684,7 +1684,7 @@ namespace JalviLia
 					
 					if (TraceMsg != null)
 					{
-						if ((SPIBaseSource.cSPI.cSPILog.DetailLevel & (int)LogDetailLevels.T_0200) != 0)
+						if ((MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.DetailLevel & (int)LogDetailLevels.T_0200) != 0)
 						{
 							if (TraceMsg.Length > 0)
 							{
@@ -1728,7 +1728,7 @@ namespace JalviLia
 
 								if (TraceMsg != null)
 								{
-									if ((SPIBaseSource.cSPI.cSPILog.DetailLevel & (int)LogDetailLevels.T_0200) != 0)
+									if ((MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.DetailLevel & (int)LogDetailLevels.T_0200) != 0)
 									{
 										double SureSyncPercent = 0.0;
 										if (EndpointStatsForJob.EndpointData.CurrentBytesPerMS > 0.0)
@@ -1774,7 +1774,7 @@ namespace JalviLia
 				
 				if ((TraceMsg != null) && (TraceMsg.Length > 0))
 				{
-					SPIBaseSource.cSPI.cSPILog.InsertMsg(TraceMsg.ToString(), true, true);
+					MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(TraceMsg.ToString(), true, true);
 				}
 
 				// Restart timer
@@ -1784,12 +1784,12 @@ namespace JalviLia
 			}
 			catch (Exception ex)
 			{
-				SPIBaseSource.cSPI.SPI_ErrAttach(0, "", false, -1, false, SPIBase.EventSeverity.Unknown, SPIBase.EventCategory.Unknown, ex);
+				MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrAttach(0, "", false, -1, false, MELRADEXBase.EventSeverity.Unknown, MELRADEXBase.EventCategory.Unknown, ex);
 			}
             finally
             {
-				SPIBaseSource.cSPI.SPIExit(RetVal);
-				SPIBaseSource.cSPI.LogTaskId = WorkingTaskId;
+				MELRADEXBaseSource.cMELRADEX.MELRADEXExit(RetVal);
+				MELRADEXBaseSource.cMELRADEX.LogTaskId = WorkingTaskId;
 			}
 			
 		}
@@ -1927,47 +1927,47 @@ namespace JalviLia
 			{
 				TraceMsg.Append(Environment.NewLine);
 				TraceMsg.Append("SPI Headers: ");
-				string Action = SPIMsgHeader<string>.ValueFromHeaders(Message.Headers, "Action");
+				string Action = MELRADEXMsgHeader<string>.ValueFromHeaders(Message.Headers, "Action");
 				if ((Action ?? "").Length > 0)
 				{
 					TraceMsg.Append(string.Format("Action={0}, ", Action));
 				}
-				Guid RequestId = SPIMsgHeader<Guid>.ValueFromHeaders(Message.Headers, "RequestId");
+				Guid RequestId = MELRADEXMsgHeader<Guid>.ValueFromHeaders(Message.Headers, "RequestId");
 				if (RequestId != Guid.Empty)
 				{
 					TraceMsg.Append(string.Format("RequestId={0}, ", RequestId));
 				}
-				int ClassSize = SPIMsgHeader<int>.ValueFromHeaders(Message.Headers, "ClassSize");
+				int ClassSize = MELRADEXMsgHeader<int>.ValueFromHeaders(Message.Headers, "ClassSize");
 				if (ClassSize > 0)
 				{
 					TraceMsg.Append(string.Format("ClassSize={0:n0}, ", ClassSize));
 				}
-				Guid JobId = SPIMsgHeader<Guid>.ValueFromHeaders(Message.Headers, "JobId");
+				Guid JobId = MELRADEXMsgHeader<Guid>.ValueFromHeaders(Message.Headers, "JobId");
 				if (JobId != Guid.Empty)
 				{
 					TraceMsg.Append(string.Format("JobId={0}, ", JobId));
 				}
-				Guid TaskId = SPIMsgHeader<Guid>.ValueFromHeaders(Message.Headers, "TaskId");
+				Guid TaskId = MELRADEXMsgHeader<Guid>.ValueFromHeaders(Message.Headers, "TaskId");
 				if (TaskId != Guid.Empty)
 				{
 					TraceMsg.Append(string.Format("TaskId={0}, ", TaskId));
 				}
-				Guid TaskIdR = SPIMsgHeader<Guid>.ValueFromHeaders(Message.Headers, "TaskIdR");
+				Guid TaskIdR = MELRADEXMsgHeader<Guid>.ValueFromHeaders(Message.Headers, "TaskIdR");
 				if (TaskIdR != Guid.Empty)
 				{
 					TraceMsg.Append(string.Format("TaskIdR={0}, ", TaskIdR));
 				}
-				string SourceMachine = SPIMsgHeader<string>.ValueFromHeaders(Message.Headers, "SourceMachine");
+				string SourceMachine = MELRADEXMsgHeader<string>.ValueFromHeaders(Message.Headers, "SourceMachine");
 				if ((SourceMachine ?? "").Length > 0)
 				{
 					TraceMsg.Append(string.Format("SourceMachine={0}, ", SourceMachine));
 				}
-				string DestMachine = SPIMsgHeader<string>.ValueFromHeaders(Message.Headers, "DestMachine");
+				string DestMachine = MELRADEXMsgHeader<string>.ValueFromHeaders(Message.Headers, "DestMachine");
 				if ((DestMachine ?? "").Length > 0)
 				{
 					TraceMsg.Append(string.Format("DestMachine={0}, ", DestMachine));
 				}
-				Guid SourceId = SPIMsgHeader<Guid>.ValueFromHeaders(Message.Headers, "SourceId");
+				Guid SourceId = MELRADEXMsgHeader<Guid>.ValueFromHeaders(Message.Headers, "SourceId");
 				if (SourceId != Guid.Empty)
 				{
 					TraceMsg.Append(string.Format("SourceId={0}, ", SourceId));
@@ -2032,7 +2032,7 @@ namespace JalviLia
 									OutStr = null;
 									if (((NodeDump.Value ?? "").Length) > 300)
 									{
-										OutStr = SPIBase.Left(NodeDump.Value ?? "", 300) + "... ";
+										OutStr = MELRADEXBase.Left(NodeDump.Value ?? "", 300) + "... ";
 									}
 									else
 									{
@@ -2052,7 +2052,7 @@ namespace JalviLia
 											}
 											if (((NodeDump.Value ?? "").Length) > 300)
 											{
-												OutStr = SPIBase.Left(NodeDump.Value ?? "", 300) + "... ";
+												OutStr = MELRADEXBase.Left(NodeDump.Value ?? "", 300) + "... ";
 											}
 											else
 											{
@@ -2085,7 +2085,7 @@ namespace JalviLia
 									OutStr = null;
 									if (((NodeDump.Value ?? "").Length) > 300)
 									{
-										OutStr = SPIBase.Left(NodeDump.Value ?? "", 300) + "... ";
+										OutStr = MELRADEXBase.Left(NodeDump.Value ?? "", 300) + "... ";
 									}
 									else
 									{
@@ -2097,7 +2097,7 @@ namespace JalviLia
 									OutStr = null;
 									if (((NodeDump.Value ?? "").Length) > 300)
 									{
-										OutStr = SPIBase.Left(NodeDump.Value ?? "", 300) + "... ";
+										OutStr = MELRADEXBase.Left(NodeDump.Value ?? "", 300) + "... ";
 									}
 									else
 									{
@@ -2114,7 +2114,7 @@ namespace JalviLia
 										}
 										if (((NodeDump.Value ?? "").Length) > 300)
 										{
-											OutStr = SPIBase.Left(NodeDump.Value ?? "", 300) + "... ";
+											OutStr = MELRADEXBase.Left(NodeDump.Value ?? "", 300) + "... ";
 										}
 										else
 										{
@@ -2137,7 +2137,7 @@ namespace JalviLia
 			}
 			catch (Exception ex)
 			{
-				SPIBaseSource.cSPI.SPI_ErrAttach(0, "", false, -1, false, SPIBase.EventSeverity.Unknown, SPIBase.EventCategory.Unknown, ex);
+				MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrAttach(0, "", false, -1, false, MELRADEXBase.EventSeverity.Unknown, MELRADEXBase.EventCategory.Unknown, ex);
 			}
 
 		}
@@ -2161,7 +2161,7 @@ namespace JalviLia
 		/// <summary>
 		/// Creates the shared throttle instance used by all modules.
 		/// </summary>
-		public static void CreateThrottleClass(LandaRia.SPIBase clsSPI)
+		public static void CreateThrottleClass(LandaRia.MELRADEXBase clsSPI)
 		{
 			
 			// Use a shared instance so all modules get the same throttling
@@ -2173,9 +2173,9 @@ namespace JalviLia
 					// The system entry is labeled "System" so its trace and throttle output can be
 					// told apart from machine endpoints.
 					_cSPIThrottle.m_TransStatsForSystem.TransStats.URIPath = "System";
-					SPIBaseSource.cSPI = clsSPI;
-					BaseLogTaskId = SPIBaseSource.cSPI.LogTaskId;
-					SPIBaseSource.cSPI.TraceDLLVersion();
+					MELRADEXBaseSource.cMELRADEX = clsSPI;
+					BaseLogTaskId = MELRADEXBaseSource.cMELRADEX.LogTaskId;
+					MELRADEXBaseSource.cMELRADEX.TraceDLLVersion();
 				}
 			}
 

@@ -80,7 +80,7 @@ namespace LandaRia
                             }
                             catch (Exception ex)
                             {
-                                MELRADEXBaseSource.cMELRADEX.MELRADEX_LogEvent($"LogWriter.LogWriterWorker error from FlushBufferedLinesSince: {Environment.NewLine}{ex.ToString()}", LogIsError: false, Severity: System.Diagnostics.EventLogEntryType.Warning);
+                                MELRADEXBaseSource.cMELRADEX.SPI_LogEvent($"LogWriter.LogWriterWorker error from FlushBufferedLinesSince: {Environment.NewLine}{ex.ToString()}", LogIsError: false, Severity: System.Diagnostics.EventLogEntryType.Warning);
                                 // Ignore this, we don't want to crash this wroer thread.
                             }
                         }
@@ -167,7 +167,7 @@ namespace LandaRia
                     }
                     catch (Exception ex)
                     {
-                        MELRADEXBaseSource.cMELRADEX.MELRADEX_LogEvent($"LogWriter.LogWriterWorker error writing or closing log: {Environment.NewLine}{ex.ToString()}", LogIsError: false, Severity: System.Diagnostics.EventLogEntryType.Information);
+                        MELRADEXBaseSource.cMELRADEX.SPI_LogEvent($"LogWriter.LogWriterWorker error writing or closing log: {Environment.NewLine}{ex.ToString()}", LogIsError: false, Severity: System.Diagnostics.EventLogEntryType.Information);
                         // Ignore this, we don't want to crash this wroer thread.
                     }
 
@@ -179,7 +179,7 @@ namespace LandaRia
             }
             catch (Exception ex)
             {
-                MELRADEXBaseSource.cMELRADEX.MELRADEX_LogEvent($"Exception from LogWriter.LogWriterWorker: {Environment.NewLine}{ex.ToString()}", LogIsError: false, Severity: System.Diagnostics.EventLogEntryType.Error);
+                MELRADEXBaseSource.cMELRADEX.SPI_LogEvent($"Exception from LogWriter.LogWriterWorker: {Environment.NewLine}{ex.ToString()}", LogIsError: false, Severity: System.Diagnostics.EventLogEntryType.Error);
             } 
 
         }
@@ -295,7 +295,7 @@ namespace LandaRia
                 }
                 catch (Exception ex)
                 {
-                    MELRADEXBaseSource.cMELRADEX.MELRADEX_LogEvent($"LogWriter.Dispose error. {Environment.NewLine}{ex.ToString()}", LogIsError: false, Severity: System.Diagnostics.EventLogEntryType.Warning);
+                    MELRADEXBaseSource.cMELRADEX.SPI_LogEvent($"LogWriter.Dispose error. {Environment.NewLine}{ex.ToString()}", LogIsError: false, Severity: System.Diagnostics.EventLogEntryType.Warning);
                 }
             }
         }

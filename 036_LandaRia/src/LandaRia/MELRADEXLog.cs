@@ -260,7 +260,7 @@ namespace LandaRia
 			}
 			catch (Exception e)
 			{
-				m_cMELRADEX.MELRADEX_LogEvent("MELRADEXLog.LogStart error: " + Environment.NewLine + e.ToString(), false);
+				m_cMELRADEX.SPI_LogEvent("MELRADEXLog.LogStart error: " + Environment.NewLine + e.ToString(), false);
 				LogStop();
 				return false;
 			}
@@ -394,7 +394,7 @@ namespace LandaRia
 				m_WrapTraceNext = -1;
 				this.m_LogFileSize = 0;
 				CloseLogFile();
-				m_cMELRADEX.MELRADEX_LogEvent("MELRADEXLog.OpenLogFile error: " + Environment.NewLine + e.ToString(), false);
+				m_cMELRADEX.SPI_LogEvent("MELRADEXLog.OpenLogFile error: " + Environment.NewLine + e.ToString(), false);
 			}
 		}
 
@@ -429,7 +429,7 @@ namespace LandaRia
 			}
 			catch (Exception e)
 			{
-				m_cMELRADEX.MELRADEX_LogEvent("MELRADEXLog.CloseLogFile error: " + Environment.NewLine + e.ToString(), false);
+				m_cMELRADEX.SPI_LogEvent("MELRADEXLog.CloseLogFile error: " + Environment.NewLine + e.ToString(), false);
 			}
 			finally
 			{
@@ -473,7 +473,7 @@ namespace LandaRia
 			}
 			catch (Exception e)
 			{
-				m_cMELRADEX.MELRADEX_LogEvent("MELRADEXLog.LogStop error: " + Environment.NewLine + e.ToString(), false);
+				m_cMELRADEX.SPI_LogEvent("MELRADEXLog.LogStop error: " + Environment.NewLine + e.ToString(), false);
 				CloseLogFile();
 				m_WrapTrace = new string[] { };
 				m_WrapTraceStart = 0;
@@ -693,7 +693,7 @@ namespace LandaRia
 			}
 			catch (Exception e)
 			{
-				m_cMELRADEX.MELRADEX_LogEvent("MELRADEXLog.InsertMsg error: " + Environment.NewLine + e.ToString(), false);
+				m_cMELRADEX.SPI_LogEvent("MELRADEXLog.InsertMsg error: " + Environment.NewLine + e.ToString(), false);
 				LogStop();
 			}
 			finally
@@ -955,7 +955,7 @@ namespace LandaRia
 			}
 			catch (Exception e)
 			{
-				m_cMELRADEX.MELRADEX_LogEvent("MELRADEXLog.FlushBufferedLinceSince error: " + Environment.NewLine + e.ToString(), false);
+				m_cMELRADEX.SPI_LogEvent("MELRADEXLog.FlushBufferedLinceSince error: " + Environment.NewLine + e.ToString(), false);
 				CloseLogFile();
 			}
 			finally
@@ -1011,7 +1011,7 @@ namespace LandaRia
 			}
 			catch (Exception e)
 			{
-				m_cMELRADEX.MELRADEX_LogEvent("MELRADEXLog.FlushBufferedLines error: " + Environment.NewLine + e.ToString(), false);
+				m_cMELRADEX.SPI_LogEvent("MELRADEXLog.FlushBufferedLines error: " + Environment.NewLine + e.ToString(), false);
 				CloseLogFile();
 			}
 			finally
@@ -1160,7 +1160,7 @@ namespace LandaRia
 			}
 			catch (Exception e)
 			{
-				m_cMELRADEX.MELRADEX_LogEvent("MELRADEXLog.WriteLineToOutput error: " + Environment.NewLine + e.ToString(), false);
+				m_cMELRADEX.SPI_LogEvent("MELRADEXLog.WriteLineToOutput error: " + Environment.NewLine + e.ToString(), false);
 				LogStop();
 			}
 		}
@@ -1319,7 +1319,7 @@ namespace LandaRia
 			}
 			catch (Exception e)
 			{
-				m_cMELRADEX.MELRADEX_LogEvent("MELRADEXLog.DumpWrapTrace error: " + Environment.NewLine + e.ToString(), false);
+				m_cMELRADEX.SPI_LogEvent("MELRADEXLog.DumpWrapTrace error: " + Environment.NewLine + e.ToString(), false);
 				CloseLogFile();
 				m_WrapTraceNext = -1;
 				m_LogFileSize = 0;
@@ -1363,7 +1363,7 @@ namespace LandaRia
 			}
 			catch (Exception e)
 			{
-				m_cMELRADEX.MELRADEX_LogEvent("MELRADEXLog.Dispose error: " + Environment.NewLine + e.ToString(), false);
+				m_cMELRADEX.SPI_LogEvent("MELRADEXLog.Dispose error: " + Environment.NewLine + e.ToString(), false);
 			}
 		}
 	}

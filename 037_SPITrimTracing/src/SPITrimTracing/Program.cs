@@ -17,24 +17,24 @@ namespace SPITrimTracing
 		private static DateTime OldestToKeep = DateTime.UtcNow.AddHours(-48);
 		static void Main(string[] args)
 		{
-			LandaRia.SPIBase.ProductIds ProductId = LandaRia.SPIBase.ProductIds.NotSet;
+			LandaRia.MELRADEXBase.ProductIds ProductId = LandaRia.MELRADEXBase.ProductIds.NotSet;
 			string ProductName;
 			string FileVersion;
 			ProductName = "SPI";
-			FileVersion = SPIBaseSource.SPI_AssemblyFileVersion();
+			FileVersion = MELRADEXBaseSource.MELRADEX_AssemblyFileVersion();
 			// Assigned before any other SPIBaseSource call so the lazy default instance in cSPI is
 			// never created.
-			SPIBaseSource.cSPI = new LandaRia.SPIBase(ProductName, ProductId, SPIBaseSource.SPI_ProductVersion(), FileVersion, false, LandaRia.SPIBase.SPIProgramIds.StartupLogger);
-			SPIBaseSource.cSPI.cSPILog.StartFileNameWithDate = false;
-			SPIBaseSource.cSPI.cSPILog.LogFileNamePrefix = "TraceTrimming";
+			MELRADEXBaseSource.cMELRADEX = new LandaRia.MELRADEXBase(ProductName, ProductId, MELRADEXBaseSource.MELRADEX_ProductVersion(), FileVersion, false, LandaRia.MELRADEXBase.MELRADEXProgramIds.StartupLogger);
+			MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.StartFileNameWithDate = false;
+			MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogFileNamePrefix = "TraceTrimming";
 			// Logging starts here so command-line parsing is traced; ProcessCommandLine then
 			// restarts it or stops it based on /T.
-			SPIBaseSource.cSPI.cSPILog.LogStart(true, true, 1000);
+			MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogStart(true, true, 1000);
 			int FilesDeleted = 0;
 			int EH = 0;
 			try
 			{
-				EH = SPIBaseSource.cSPI.SPIEnter(ModuleName + ".Main", LandaRia.SPIBase.EnterExitTraceLevels.Normal);
+				EH = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter(ModuleName + ".Main", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal);
 				if (!ProcessCommandLine())
 				{
 					return;
@@ -54,9 +54,9 @@ namespace SPITrimTracing
 				// Sorting by full path keeps files with the same prefix in the same folder next to
 				// each other, which the grouping below relies on.
 				List<FileInfo> FilesFound = EnumFiles.OrderBy(f => f.FullName).ToList();
-				if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
+				if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
 				{
-					SPIBaseSource.cSPI.cSPILog.InsertMsg(string.Format("{0:n0} log files will be examined. ", FilesFound.Count), true);
+					MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("{0:n0} log files will be examined. ", FilesFound.Count), true);
 				}
 				string PrimaryName = "";
 				FileInfo UnhandledFile = null;
@@ -128,34 +128,34 @@ namespace SPITrimTracing
 					{
 						File.Delete(D.FullName);
 						FilesDeleted += 1;
-						if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
+						if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
 						{
-							SPIBaseSource.cSPI.cSPILog.InsertMsg(string.Format("ModDate={0:yyyy-MM-dd HH:mm:ss} deleted {1}", D.LastWriteTime, D.FullName), true);
+							MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("ModDate={0:yyyy-MM-dd HH:mm:ss} deleted {1}", D.LastWriteTime, D.FullName), true);
 						}
 					}
 					catch (Exception e)
 					{
-						SPIBaseSource.cSPI.SPI_ErrAttach(0, "", false, -1, false, LandaRia.SPIBase.EventSeverity.NA, LandaRia.SPIBase.EventCategory.Appl, e);
-						if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
+						MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrAttach(0, "", false, -1, false, LandaRia.MELRADEXBase.EventSeverity.NA, LandaRia.MELRADEXBase.EventCategory.Appl, e);
+						if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
 						{
-							SPIBaseSource.cSPI.cSPILog.InsertMsg(string.Format("Failed to delete ModDate={0:yyyy-MM-dd HH:mm:ss}, {1}", D.LastWriteTime, D.FullName) + Environment.NewLine + "    " 
-								+ LandaRia.SPIException.SPI_ExceptionMessage(SPIBaseSource.cSPI.SPIErr_LastException), true);
+							MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("Failed to delete ModDate={0:yyyy-MM-dd HH:mm:ss}, {1}", D.LastWriteTime, D.FullName) + Environment.NewLine + "    " 
+								+ LandaRia.MELRADEXException.MELRADEX_ExceptionMessage(MELRADEXBaseSource.cMELRADEX.MELRADEXErr_LastException), true);
 						}
 					}
 				}
 			}
 			catch (Exception e)
 			{
-				SPIBaseSource.SPI_AssertErrAttach(e, "", "");
+				MELRADEXBaseSource.MELRADEX_AssertErrAttach(e, "", "");
 				throw;
 			}
 			finally
 			{
-				if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
+				if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
 				{
-					SPIBaseSource.cSPI.cSPILog.InsertMsg(string.Format("{0:n0} files deleted. ", FilesDeleted), true);
+					MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("{0:n0} files deleted. ", FilesDeleted), true);
 				}
-				SPIBaseSource.cSPI.SPIExit(EH);
+				MELRADEXBaseSource.cMELRADEX.MELRADEXExit(EH);
 			}
 		}
 
@@ -173,24 +173,24 @@ namespace SPITrimTracing
 			int EH = 0;
 			try
 			{
-				EH = SPIBaseSource.cSPI.SPIEnter(ModuleName + ".ProcessCommandLine", LandaRia.SPIBase.EnterExitTraceLevels.Normal);
+				EH = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter(ModuleName + ".ProcessCommandLine", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal);
 				cmd = System.Environment.CommandLine.Trim(' ');
 				cmdOrig = cmd;
 				// The first token is the program path and is discarded.
-				Operand = Convert.ToString(SPIBaseSource.cSPI.SPI_ParseDelimitedString(ref cmd, " ")).Trim(' ');
-				SPIBaseSource.cSPI.cSPILog.InsertMsg("CmdOperands = " + cmd, true, true);
+				Operand = Convert.ToString(MELRADEXBaseSource.cMELRADEX.MELRADEX_ParseDelimitedString(ref cmd, " ")).Trim(' ');
+				MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("CmdOperands = " + cmd, true, true);
 				while ((!string.IsNullOrEmpty(cmd)))
 				{
-					Operand = Convert.ToString(SPIBaseSource.cSPI.SPI_ParseDelimitedString(ref cmd, " ")).Trim(' ');
+					Operand = Convert.ToString(MELRADEXBaseSource.cMELRADEX.MELRADEX_ParseDelimitedString(ref cmd, " ")).Trim(' ');
 					if ((!string.IsNullOrEmpty(Operand)))
 					{
 						// Switches are matched on their first two characters, case-insensitively;
 						// the rest of the token is the value, e.g. "/D24" gives "/D" and "24".
-						cmdText = LandaRia.SPIBase.Left(Operand, 2).ToUpper();
+						cmdText = LandaRia.MELRADEXBase.Left(Operand, 2).ToUpper();
 						if (Operand.Length > 2)
 						{
-							string sOperand = LandaRia.SPIBase.Mid(Operand, 3);
-							OperandValue = Convert.ToString(SPIBaseSource.cSPI.SPI_ParseDelimitedString(ref sOperand, " ")).Trim(' ');
+							string sOperand = LandaRia.MELRADEXBase.Mid(Operand, 3);
+							OperandValue = Convert.ToString(MELRADEXBaseSource.cMELRADEX.MELRADEX_ParseDelimitedString(ref sOperand, " ")).Trim(' ');
 						}
 						else
 						{
@@ -210,7 +210,7 @@ namespace SPITrimTracing
 								}
 								else
 								{
-									sbError.Append(string.Format(SPIBaseSource.SPI_Msg(2825), cmdText, OperandValue));
+									sbError.Append(string.Format(MELRADEXBaseSource.MELRADEX_Msg(2825), cmdText, OperandValue));
 									sbError.Append("\r\n");
 								}
 								break;
@@ -218,7 +218,7 @@ namespace SPITrimTracing
 								// Only one /P is accepted; a second one is reported as an error.
 								if ((VolPath ?? "").Length > 0)
 								{
-									sbError.Append(string.Format(SPIBaseSource.SPI_Msg(2838), cmdText));
+									sbError.Append(string.Format(MELRADEXBaseSource.MELRADEX_Msg(2838), cmdText));
 									sbError.Append("\r\n");
 								}
 								else
@@ -241,7 +241,7 @@ namespace SPITrimTracing
 								}
 								break;
 							default:
-								sbError.Append(string.Format(SPIBaseSource.SPI_Msg(2841), Operand));
+								sbError.Append(string.Format(MELRADEXBaseSource.MELRADEX_Msg(2841), Operand));
 								sbError.Append("\r\n");
 								break;
 						}
@@ -249,24 +249,24 @@ namespace SPITrimTracing
 				}
 				if (VolPath.Length > 0)
 				{
-					FolderWithTraces = SPIBaseSource.cSPI.SPI_BackslashAtEnd(VolPath);
+					FolderWithTraces = MELRADEXBaseSource.cMELRADEX.MELRADEX_BackslashAtEnd(VolPath);
 				}
 				// /T alone logs with a buffer of 0, /TW logs with a buffer of 1000, and no /T
 				// stops the log started in Main.
 				if (logging)
 				{
-					SPIBaseSource.cSPI.cSPILog.LogStart(true, true, 0);
-					SPIBaseSource.cSPI.cSPILog.InsertMsg("CmdOperands = " + cmdOrig, true, true);
+					MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogStart(true, true, 0);
+					MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("CmdOperands = " + cmdOrig, true, true);
 				}
 				else
 				{
 					if (debug)
 					{
-						SPIBaseSource.cSPI.cSPILog.LogStart(true, true, 1000);
+						MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogStart(true, true, 1000);
 					}
 					else
 					{
-						SPIBaseSource.cSPI.cSPILog.LogStop();
+						MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogStop();
 					}
 
 				}
@@ -275,9 +275,9 @@ namespace SPITrimTracing
 				// line.
 				if (sbError.Length > 0)
 				{
-					if (SPIBaseSource.cSPI.cSPILog.LogIsActive)
+					if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
 					{
-						SPIBaseSource.cSPI.cSPILog.InsertMsg(sbError.ToString(), true, true);
+						MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(sbError.ToString(), true, true);
 					}
 					return false;
 				}
@@ -285,10 +285,10 @@ namespace SPITrimTracing
 			}
 			catch (Exception e)
 			{
-				SPIBaseSource.SPI_AssertErrAttach(e, "", "");
+				MELRADEXBaseSource.MELRADEX_AssertErrAttach(e, "", "");
 				return false;                                                                           // Instruct the caller to discontinue processing with an error
 			}
-			finally { SPIBaseSource.cSPI.SPIExit(EH); }
+			finally { MELRADEXBaseSource.cMELRADEX.MELRADEXExit(EH); }
 		}
 	}
 }

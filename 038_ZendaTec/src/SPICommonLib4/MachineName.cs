@@ -1,7 +1,7 @@
-using ZendaTec.SPICommonLib4;
+using ZendaTec.MELRADEXCommonLib4;
 using LandaRia;
 
-namespace ZendaTec.SPICommonLib4
+namespace ZendaTec.MELRADEXCommonLib4
 {
     /// <summary>
     /// protobuf-net contract whose fields are declared only by name through ProtoPartialMember. The
