@@ -39,7 +39,7 @@ internal static class MELRADEXBaseSource
             if (!ReferenceEquals(value, _cMELRADEX))
             {
                 _cMELRADEX.cMELRADEXLog.InsertMsg($"Attempt to change instance of MELRADEXBase from Instance={_cMELRADEX.InstanceId.ToString()} to {value.InstanceId.ToString()} ignored. "
-                    + Environment.NewLine + MELRADEXBase.StackTrace(true, 1), LineBreakAfter: true, InstanceIdentifier: true);
+                    + Environment.NewLine + MELRADEXBase.StackTrace(true, 1), true, true);
             }
         }
     }
@@ -121,7 +121,7 @@ internal static class MELRADEXBaseSource
             {
                 string EnglishMsg = ResMgr.GetString(Key, m_EnglishCultureInfo);
                 if (EnglishMsg != Msg)
-                    _cMELRADEX.cMELRADEXLog.InsertMsg("MELRADEX_Msg " + Key + "=" + EnglishMsg.ToString(), LineBreakAfter: true, InstanceIdentifier: true);
+                    _cMELRADEX.cMELRADEXLog.InsertMsg("MELRADEX_Msg " + Key + "=" + EnglishMsg.ToString(), true, true);
             }
         }
         catch (MissingManifestResourceException ex)
@@ -157,7 +157,7 @@ internal static class MELRADEXBaseSource
             {
                 string EnglishMsg = ResMgr.GetString(Key, m_EnglishCultureInfo);
                 if (EnglishMsg != Msg)
-                    _cMELRADEX.cMELRADEXLog.InsertMsg("MELRADEX_Msg " + Key + "=" + EnglishMsg.ToString(), LineBreakAfter: true, InstanceIdentifier: true);
+                    _cMELRADEX.cMELRADEXLog.InsertMsg("MELRADEX_Msg " + Key + "=" + EnglishMsg.ToString(), true, true);
             }
         }
         catch (MissingManifestResourceException ex)
@@ -254,7 +254,7 @@ internal static class MELRADEXBaseSource
             // The English text is logged in finally, so it is written even after a formatting
             // failure has been repaired.
             if (!string.IsNullOrWhiteSpace(EnglishMsg) && _cMELRADEX != null && _cMELRADEX.cMELRADEXLog.LogIsActive)
-                _cMELRADEX.cMELRADEXLog.InsertMsg(EnglishMsg, LineBreakAfter: true, InstanceIdentifier: true);
+                _cMELRADEX.cMELRADEXLog.InsertMsg(EnglishMsg, true, true);
         }
         return Msg;
     }

@@ -62,7 +62,7 @@ namespace LandaRia
                 Buffer = new byte[BytesNeeded];
                 if (MELRADEXBaseSource.IsMELRADEXCommonInitialized && MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
                 {
-                    MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg($"GetBuffer created non-pooled buffer with Bytes={BytesNeeded:n0}", LineBreakAfter: true, InstanceIdentifier: true);
+                    MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg($"GetBuffer created non-pooled buffer with Bytes={BytesNeeded:n0}", true, true);
                 }
                 return Buffer;
             }
@@ -115,7 +115,7 @@ namespace LandaRia
                     m_BytesInPool -= Buffer.Length;
                     if (MELRADEXBaseSource.IsMELRADEXCommonInitialized && MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
                     {
-                        MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg($"GetBuffer re-using buffer with Bytes={gResult.Bytes.Length:n0}, BytesNeeded={BytesNeeded:n0}, Pool Count={m_BufferList.Count:n0}, Pool Bytes={m_BytesInPool:n0}", LineBreakAfter: true, InstanceIdentifier: true);
+                        MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg($"GetBuffer re-using buffer with Bytes={gResult.Bytes.Length:n0}, BytesNeeded={BytesNeeded:n0}, Pool Count={m_BufferList.Count:n0}, Pool Bytes={m_BytesInPool:n0}", true, true);
                     }
                 }
                 else
@@ -136,7 +136,7 @@ namespace LandaRia
                     if (MELRADEXBaseSource.IsMELRADEXCommonInitialized && MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
                     {
                         MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg($"GetBuffer created new buffer. Bytes={Buffer.Length:n0}, BytesNeeded={BytesNeeded:n0}, Pool Count={m_BufferList.Count:n0}, Pool Bytes={m_BytesInPool:n0}",
-                            LineBreakAfter: true, InstanceIdentifier: true);
+                            true, true);
                     }
                 }
 
@@ -164,7 +164,7 @@ namespace LandaRia
                     if (MELRADEXBaseSource.IsMELRADEXCommonInitialized && MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
                     {
                         MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg($"ReleaseBuffer released non-pooled buffer with Bytes={Buffer.Length:n0}",
-                            LineBreakAfter: true, InstanceIdentifier: true);
+                            true, true);
                     }
                     Buffer = null;
                     return;
@@ -178,7 +178,7 @@ namespace LandaRia
                 if (MELRADEXBaseSource.IsMELRADEXCommonInitialized && MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
                 {
                     MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg($"ReleaseBuffer Bytes={NewDefn.Bytes.Length:n0}, Pool Count={m_BufferList.Count+1:n0}, Pool Bytes={m_BytesInPool:n0}",
-                        LineBreakAfter: true, InstanceIdentifier: true);
+                        true, true);
                 }
                 // Keeps the next-expire time no later than this buffer's expiry, so a purge never
                 // skips it.
@@ -197,7 +197,7 @@ namespace LandaRia
                     m_BytesInPool -= LastDefn.Value.Bytes.Length;
                     if (MELRADEXBaseSource.IsMELRADEXCommonInitialized && MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
                     {
-                        MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg($"Released old buffer. Bytes={LastDefn.Value.Bytes.Length:n0}, Pool Count={m_BufferList.Count:n0}, Pool Bytes={m_BytesInPool:n0}", LineBreakAfter: true, InstanceIdentifier: true);
+                        MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg($"Released old buffer. Bytes={LastDefn.Value.Bytes.Length:n0}, Pool Count={m_BufferList.Count:n0}, Pool Bytes={m_BytesInPool:n0}", true, true);
                     }
 
                     LastDefn.Value.Bytes = null;
@@ -242,7 +242,7 @@ namespace LandaRia
                             if (MELRADEXBaseSource.IsMELRADEXCommonInitialized && MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
                             {
                                 MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg($"PurgeExpiredBuffers released old buffer. Bytes={RemDefn.Value.Bytes.Length:n0}, Pool Count={m_BufferList.Count:n0}, Pool Bytes={m_BytesInPool:n0}",
-                                    LineBreakAfter: true, InstanceIdentifier: true);
+                                    true, true);
                             }
                             RemDefn.Value.Bytes = null; 
                         }

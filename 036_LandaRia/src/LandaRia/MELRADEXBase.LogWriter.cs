@@ -76,7 +76,7 @@ namespace LandaRia
                         {
                             try
                             { 
-                                FlushLog.FlushBufferedLinesSince(minutes: 6);
+                                FlushLog.FlushBufferedLinesSince(6 * 60);
                             }
                             catch (Exception ex)
                             {
