@@ -124,12 +124,12 @@ namespace LandaRia
             Category_SyncAllreadyUnderway, Category_SyncDataOutOfDate, Certificate, CodeDefect, ComServerError, ComService,
             CommandFailure, Communication, Communications, Compression, ConfigLogicIssue, Configuration, CopyFileSecurity, Database,
             DefaultCategory, DeltaCopy, DevWarning, ECSecurity, Exception, ExceptionRollbackAlertThird, File, FileAction, FileIO,
-            FileLocking, General, GenericText, ImageTagging, Internal, JrnlEventForOfflineSPIObject, License, Licensing,
+            FileLocking, General, GenericText, IO, ImageTagging, Internal, JrnlEventForOfflineSPIObject, License, Licensing,
             MELRADEXCategory_LoadBalance, MELRADEXService, MELRADEX_EVT_CAT_FILE_INTEGRITY_ERROR,
             MELRADEX_EVT_CAT_FILE_INVALID_SEQ_NUMBER_RECOVERABLE, MELRADEX_EVT_CAT_FILE_WRITE_ERROR,
             MELRADEX_EVT_CAT_FILE_WRITE_OVERFLOW, MoveFile, NetIOConnect, NetworkMachineOffline, PartEndJob, PendingMonitorUpdates,
             Permission, Program, ProgramError, QueueManager, RestoreStatistics, Schedule, Scheduler, Security, SecurityAccessDenied,
-            SendMonitorUpdates, Service, SetFileAttributes, SetFileSecurity, SetFileTimes, SystemError, UnManagedException,
+            SendMonitorUpdates, Service, SetFileAttributes, SetFileSecurity, SetFileTimes, Stream, SystemError, UnManagedException,
             VerifyFileExists, VolumeIsNotMounted, eSPIFileIO, ecFileIO, ecInternalError, kEvCatLicensing, nsAdd, nsAddToArchive,
             nsAlter, nsAlterInArchive, nsDelete, nsDeleteFromArchive, nsReplace, spiErrCategoryFileIO, ssEvCatAll, ssEvCatServer,
             sysAppError
@@ -463,6 +463,7 @@ namespace LandaRia
 
         private readonly ThreadLocal<MELRADEXException> m_ThreadException = new ThreadLocal<MELRADEXException>();
         private MELRADEXException m_LastException;
+        private string m_LastErrorSource;
 
         /// <summary>The error attached on this thread since the last MELRADEX_ErrClear (null when none).</summary>
         public MELRADEXException MELRADEX_ThreadException
@@ -486,6 +487,8 @@ namespace LandaRia
             MELRADEXException NewException = new MELRADEXException(this, true, Exception, Number, Desc, Severity, Category, Suffix);
             m_ThreadException.Value = NewException;
             m_LastException = NewException;
+            string[] Routines = MELRADEX_RoutineNames();
+            m_LastErrorSource = Routines.Length > 0 ? Routines[Routines.Length - 1] : "";
             if (ThrowException)
                 throw NewException;
             return NewException;
