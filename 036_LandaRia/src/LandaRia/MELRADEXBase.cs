@@ -166,6 +166,9 @@ namespace LandaRia
             this.MELRADEXProgramId = programId;
             this.NoUserInterface = !Environment.UserInteractive;
             this.cMELRADEXLog = new MELRADEXLog(this);
+            // The log is written by a background worker: at the end of the process the lines still
+            // queued are written and the file is closed.
+            AppDomain.CurrentDomain.ProcessExit += (Sender, Args) => cMELRADEXLog.LogStop();
         }
 
         public Guid InstanceId { get { return m_InstanceId; } }

@@ -102,14 +102,14 @@ namespace LandaRia
 					return m_LogFolder;
 				}
 			}
-			// Only a drive path such as c:\x or a UNC path is accepted; any other value is ignored
-			// and the current folder stays.
+			// Only a drive path such as c:\x or a UNC path is accepted (under Mono on Unix also a
+			// rooted path such as /x); any other value is ignored and the current folder stays.
 			set
 			{
 				value = (value ?? "").Trim(' ');
 				if (value.Length >= 2)
 				{
-					if (value.Substring(1, 1) == ":" || value.StartsWith(@"\\"))
+					if (value.Substring(1, 1) == ":" || value.StartsWith(@"\\") || (Path.DirectorySeparatorChar == '/' && value.StartsWith("/")))
 					{
 						value = m_cMELRADEX.MELRADEX_BackslashAtEnd(value);
 						// A UNC folder is ignored when running as SYSTEM.

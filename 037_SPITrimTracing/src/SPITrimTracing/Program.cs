@@ -49,7 +49,7 @@ namespace SPITrimTracing
 				}
 
 				DirectoryInfo diFolder = new DirectoryInfo(FolderWithTraces);
-				IEnumerable<FileInfo> EnumFiles = diFolder.EnumerateFiles("*.SPI_Log", SearchOption.AllDirectories);
+				IEnumerable<FileInfo> EnumFiles = diFolder.EnumerateFiles("*.MELRADEX_Log", SearchOption.AllDirectories);
 				List<FileInfo> DeleteList = new List<FileInfo>();
 				// Sorting by full path keeps files with the same prefix in the same folder next to
 				// each other, which the grouping below relies on.
