@@ -330,6 +330,28 @@ namespace ElvaVo {
             MFTHub          = 0x0200,
             MFTServer       = 0x0400,
             MFTClient       = 0x0800,
+            // The names the license, server and desktop parts use for the same bits.
+            kSureSync       = SureSync,
+            kMigratePro     = MigratePro,
+            ComService      = ComAgent,
+            ProductAgent    = ComAgent,
+            kComAgent       = ComAgent,
+            kArchiveSrc     = ArchiveSource,
+            kLocking        = Locking,
+            kSQLProtect     = SQLProtect,
+            SureSyncEndpoint = SyncEndpoint,
+            kSyncEndPoint   = SyncEndpoint,
+            kComAgentUse    = ComAgentLicenseRequired,
+            RelationsFilePath = 0x1000,
+            // Licensed feature bits of the license analysis product.
+            spdDir          = 0x00010000,
+            spdServer       = 0x00020000,
+            spdDel          = 0x00040000,
+            spdSqlDir       = 0x00080000,
+            spdSLM          = 0x00100000,
+            spdSLMAnl       = 0x00200000,
+            spdTelLog       = 0x00400000,
+            spdDirHist      = 0x00800000,
         }
         /// <summary>
         /// The backing type is byte, so codes must stay within 0 to 255; 48 and 50 are left unused
