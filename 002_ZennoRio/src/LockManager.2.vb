@@ -181,7 +181,7 @@ Partial Friend Class LockManager
                      cSPI.cMELRADEXLog.InsertMsg(
                         $"LookupAccountSid failed. " &
                         $"ptrSID=0x{ptrSID.ToInt64:x}, " &
-                        $"ErrorCode=0x{lastError:x} {MELRADEXBaseW.DecodeAPIError(lastError)}",
+                        $"ErrorCode=0x{lastError:x} {SPIBaseW.DecodeAPIError(lastError)}",
                            True, True)
                      Try
                         ' If the account lookup fails, the SID string is used as the owner. If

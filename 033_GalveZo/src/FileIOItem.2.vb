@@ -151,7 +151,7 @@ Partial Friend Class FileIOItem : Implements IDisposable
             m_LastError = 0
             If WinAPIs.FindNextFile(m_FindHandle, Win32FindData) Then Exit Do
             m_LastError = CType(Marshal.GetLastWin32Error, APIErrors)
-            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"FindNextFile returned ErrorCode={m_LastError} {MELRADEXBaseW.DecodeAPIError(m_LastError)}", True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"FindNextFile returned ErrorCode={m_LastError} {SPIBaseW.DecodeAPIError(m_LastError)}", True, True)
             ' ERROR_ENVVAR_NOT_FOUND from the enumeration is treated as the end of the listing.
             If m_LastError = ERROR_ENVVAR_NOT_FOUND Then
               m_LastError = ERROR_NO_MORE_FILES
@@ -302,7 +302,7 @@ Partial Friend Class FileIOItem : Implements IDisposable
         If m_FindHandle.IsClosed = False Then
           m_LastError = CType(Marshal.GetLastWin32Error, APIErrors)
           If m_LastError <> 0 Then
-            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"FindClose Failure. Handle=0x{m_FindHandle.HandlePtr:x}, Error={m_LastError} {MELRADEXBaseW.DecodeAPIError(m_LastError)}", True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"FindClose Failure. Handle=0x{m_FindHandle.HandlePtr:x}, Error={m_LastError} {SPIBaseW.DecodeAPIError(m_LastError)}", True, True)
             FindData.ErrorCode = CType(m_LastError, APIErrors)
             m_FindHandle = Nothing
             Exit Try
@@ -405,7 +405,7 @@ Partial Friend Class FileIOItem : Implements IDisposable
       End If
     Finally
       ' Logged in Finally so every early Exit Try with an error code is traced.
-      If FindData.ErrorCode <> 0 AndAlso cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"FindData.ErrorCode={FindData.ErrorCode} {MELRADEXBaseW.DecodeAPIError(FindData.ErrorCode)}", True, True)
+      If FindData.ErrorCode <> 0 AndAlso cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"FindData.ErrorCode={FindData.ErrorCode} {SPIBaseW.DecodeAPIError(FindData.ErrorCode)}", True, True)
       cSPI.MELRADEXExit(idx)
     End Try
 

@@ -73,7 +73,7 @@ Partial Friend Class FileIOItem
 				If WinAPIs.DeleteFile(FilePath.InternalPath(False)) = 0 Then
 					m_LastError = Marshal.GetLastWin32Error
 					If cSPI.cMELRADEXLog.LogIsActive Then _
-						cSPI.cMELRADEXLog.InsertMsg($"Error attempting delete. Error={m_LastError} {MELRADEXBaseW.DecodeAPIError(m_LastError)}, Path={FilePath.InternalPath(False)}")
+						cSPI.cMELRADEXLog.InsertMsg($"Error attempting delete. Error={m_LastError} {SPIBaseW.DecodeAPIError(m_LastError)}, Path={FilePath.InternalPath(False)}")
 					Select Case m_LastError
 						' A missing file or path counts as success. SuccessDueToNotFound is
 						' only ever set to True here, never reset, so the caller must start it
@@ -401,7 +401,7 @@ Partial Friend Class FileIOItem
 				'--- Log the error.
 				m_LastError = Marshal.GetLastWin32Error
 				If cSPI.cMELRADEXLog.LogIsActive Then _
-					cSPI.cMELRADEXLog.InsertMsg($"MELRADEXFileIO::SetNTFSCompression DeviceIoControl FSCTL_SET_COMPRESSION error={m_LastError} {MELRADEXBaseW.DecodeAPIError(m_LastError)}")
+					cSPI.cMELRADEXLog.InsertMsg($"MELRADEXFileIO::SetNTFSCompression DeviceIoControl FSCTL_SET_COMPRESSION error={m_LastError} {SPIBaseW.DecodeAPIError(m_LastError)}")
 			Else 'IOControl succeeded
 				Status = True
 			End If
@@ -461,7 +461,7 @@ Partial Friend Class FileIOItem
 					PreserveDates = False
 					Dim ReturnValue As Integer = Marshal.GetLastWin32Error
 					If cSPI.cMELRADEXLog.LogIsActive Then _
-					cSPI.cMELRADEXLog.InsertMsg($"CreateFile failed trying to re-open old file name to time-stamp. Error={ReturnValue} {MELRADEXBaseW.DecodeAPIError(ReturnValue)}")
+					cSPI.cMELRADEXLog.InsertMsg($"CreateFile failed trying to re-open old file name to time-stamp. Error={ReturnValue} {SPIBaseW.DecodeAPIError(ReturnValue)}")
 				ElseIf WinAPIs.GetFileTime(SaveHandle, ReplaceCreation, ReplaceLastWrite, ReplaceLastAccess) Then
 					If cSPI.cMELRADEXLog.LogIsActive Then _
 					cSPI.cMELRADEXLog.InsertMsg($"GetFileTime successful on old file name.")
@@ -472,7 +472,7 @@ Partial Friend Class FileIOItem
 					PreserveDates = False
 					Dim ReturnValue As Integer = Marshal.GetLastWin32Error
 					If cSPI.cMELRADEXLog.LogIsActive Then _
-					cSPI.cMELRADEXLog.InsertMsg($"GetFileTime failed. Error=0x{ReturnValue:x} {MELRADEXBaseW.DecodeAPIError(ReturnValue)}")
+					cSPI.cMELRADEXLog.InsertMsg($"GetFileTime failed. Error=0x{ReturnValue:x} {SPIBaseW.DecodeAPIError(ReturnValue)}")
 				End If ' if get cr\l\a times successful
 			End If 'preserving dates
 
@@ -534,7 +534,7 @@ Partial Friend Class FileIOItem
 					'--- There was an error on rename of tempfilename to the the original name.
 					m_LastError = Marshal.GetLastWin32Error
 					If cSPI.cMELRADEXLog.LogIsActive Then _
-					cSPI.cMELRADEXLog.InsertMsg($"Rename error={m_LastError} {MELRADEXBaseW.DecodeAPIError(m_LastError)}")
+					cSPI.cMELRADEXLog.InsertMsg($"Rename error={m_LastError} {SPIBaseW.DecodeAPIError(m_LastError)}")
 					Thread.Sleep(1000)
 				Else 'Rename succeeded.
 					Status = True
@@ -555,7 +555,7 @@ Partial Friend Class FileIOItem
 							'--- Problem with open of the new file. This is bad.
 							Dim ReturnValue As Integer = Marshal.GetLastWin32Error
 							If cSPI.cMELRADEXLog.LogIsActive Then _
-							cSPI.cMELRADEXLog.InsertMsg($"CreateFile failed trying to re-open new file name to time-stamp. Error={ReturnValue} {MELRADEXBaseW.DecodeAPIError(ReturnValue)}")
+							cSPI.cMELRADEXLog.InsertMsg($"CreateFile failed trying to re-open new file name to time-stamp. Error={ReturnValue} {SPIBaseW.DecodeAPIError(ReturnValue)}")
 						Else
 							'--- CreateFile succeeded. Now set the new file times.
 							If WinAPIs.SetFileTime(SaveHandle, ReplaceCreation, ReplaceLastWrite, ReplaceLastAccess) Then
@@ -564,7 +564,7 @@ Partial Friend Class FileIOItem
 							Else 'SetFileTime failed
 								Dim ReturnValue As Integer = Marshal.GetLastWin32Error
 								If cSPI.cMELRADEXLog.LogIsActive Then _
-								cSPI.cMELRADEXLog.InsertMsg($"SetFileTime failed. Error=0x{ReturnValue:x} {MELRADEXBaseW.DecodeAPIError(ReturnValue)}")
+								cSPI.cMELRADEXLog.InsertMsg($"SetFileTime failed. Error=0x{ReturnValue:x} {SPIBaseW.DecodeAPIError(ReturnValue)}")
 							End If 'setting file times
 
 							' FRN1 combines nFileIndexHigh and nFileIndexLow into one value.

@@ -124,7 +124,7 @@ CheckTimeSet:
           Else
             If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
               Dim ErrorNumber As Integer = Marshal.GetLastWin32Error
-              SPICommonSource.cSPI.cMELRADEXLog.InsertMsg($"SetFileTime failed to preserve Last Access Time. Error=0x{ErrorNumber:x} {MELRADEXStdBaseWLib.MELRADEXBaseW.DecodeAPIError(ErrorNumber)}", True, True)
+              SPICommonSource.cSPI.cMELRADEXLog.InsertMsg($"SetFileTime failed to preserve Last Access Time. Error=0x{ErrorNumber:x} {SPIStdBaseWLib.SPIBaseW.DecodeAPIError(ErrorNumber)}", True, True)
             End If
           End If
         End If
@@ -270,7 +270,7 @@ CheckTimeSet:
             Else
               If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
                 Dim ErrorNumber As Integer = Marshal.GetLastWin32Error
-                SPICommonSource.cSPI.cMELRADEXLog.InsertMsg($"SetFileAttributes failed on Read-Only reset. Error=0x{ErrorNumber:x} {MELRADEXStdBaseWLib.MELRADEXBaseW.DecodeAPIError(ErrorNumber)}", True, True)
+                SPICommonSource.cSPI.cMELRADEXLog.InsertMsg($"SetFileAttributes failed on Read-Only reset. Error=0x{ErrorNumber:x} {SPIStdBaseWLib.SPIBaseW.DecodeAPIError(ErrorNumber)}", True, True)
               End If
             End If
           End If

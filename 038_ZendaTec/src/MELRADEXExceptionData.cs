@@ -120,7 +120,7 @@ public class MELRADEXExceptionData
         }
         else if (this.ErrNumber < 0)
         {
-            ErrNumText = $", DLLErrNumber={0 - this.ErrNumber} 0x{0 - this.ErrNumber:x} {MELRADEXBaseW.DecodeAPIError(0 - this.ErrNumber)}";
+            ErrNumText = $", DLLErrNumber={0 - this.ErrNumber} 0x{0 - this.ErrNumber:x} {SPIBaseW.DecodeAPIError(0 - this.ErrNumber)}";
         }
 
         if (this.AppValue1 != 0)
