@@ -4,6 +4,7 @@ using System;
 using System.ServiceModel.Channels;
 using System.Text;
 using System.IO;
+using BufferManager = System.ServiceModel.Channels.BufferManager;
 
 namespace JalviLia
 {

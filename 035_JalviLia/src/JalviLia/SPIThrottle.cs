@@ -708,7 +708,7 @@ namespace JalviLia
 							// For the journal and file I/O services, log under the job's id instead of the task id.
 							if ((MELRADEXBaseSource.cMELRADEX.MELRADEXProgramId == MELRADEXBase.MELRADEXProgramIds.JournalService) || (MELRADEXBaseSource.cMELRADEX.MELRADEXProgramId == MELRADEXBase.MELRADEXProgramIds.SPIFileIOServices))
 							{
-								if ((ServiceType == CountingEncoderBindingElement.ServiceTypes.ControlService) && ((withBlock.JobDisplayId ?? "").Length > 0))
+								if ((ServiceType == CountingEncoderBindingElement.ServiceTypes.FileIOService) && ((withBlock.JobDisplayId ?? "").Length > 0))
 								{
 									WorkingTaskId = JobSchedule.TransStats.JobDisplayId;
 								}
@@ -1074,7 +1074,7 @@ namespace JalviLia
 							withBlock.WriteDataBytes = withBlock.WriteDataBytes + UnencodedLength;
 							if ((MELRADEXBaseSource.cMELRADEX.MELRADEXProgramId == MELRADEXBase.MELRADEXProgramIds.JournalService) || (MELRADEXBaseSource.cMELRADEX.MELRADEXProgramId == MELRADEXBase.MELRADEXProgramIds.SPIFileIOServices))
 							{
-								if ((ServiceType == CountingEncoderBindingElement.ServiceTypes.ControlService) && (withBlock.JobDisplayId ?? "").Length > 0)
+								if ((ServiceType == CountingEncoderBindingElement.ServiceTypes.FileIOService) && (withBlock.JobDisplayId ?? "").Length > 0)
 								{
 									WorkingTaskId = JobSchedule.TransStats.JobDisplayId;
 								}
@@ -1524,7 +1524,66 @@ namespace JalviLia
 		internal void IncrementWriteStreamCounters(Guid JobId, Guid TaskId, string DestMachine, int EncodedBytesWritten, 
 			LogDetailLevels LogDetailLevel, StringBuilder TraceMsg)
 		{
+			// Counts the bytes a CountingStream writes. The stream path passes no buffer size to
+			// SaveWriteStatistics, so its bytes reach the job, task, endpoint and system totals here.
+			// The message itself is counted (and throttled) by SaveWriteStatistics.
+			int LoadBytes = TCPTransmissionLoad(EncodedBytesWritten);
+			lock (m_LockObj)
+			{
+				TransmissionStats JobSchedule = null;
+				if ((JobId != Guid.Empty) && m_TransStatsByJob.TryGetValue(JobId, out JobSchedule))
+				{
+					JobSchedule.TransStats.WriteEncodedBytes += LoadBytes;
+					JobSchedule.TransStats.WriteDataBytes += EncodedBytesWritten;
+					JobSchedule.BytesInInterval += LoadBytes;
+					TransmissionStatistics TaskStats = null;
+					if ((TaskId != Guid.Empty) && JobSchedule.TransStatsByTask.TryGetValue(TaskId, out TaskStats))
+					{
+						TaskStats.WriteEncodedBytes += LoadBytes;
+						TaskStats.WriteDataBytes += EncodedBytesWritten;
+					}
+				}
 
+				TransmissionStats EndpointStats = null;
+				if (!string.IsNullOrEmpty(DestMachine))
+				{
+					if (m_TransStatsByEndpoint.TryGetValue(DestMachine, out EndpointStats) == false)
+					{
+						// First saved for this DestMachine
+						EndpointStats = new TransmissionStats();
+						EndpointStats.TransStats.URIPath = DestMachine;
+						EndpointStats.TransStats.JobDisplayId = "";
+						EndpointStats.TransStats.JobJournalLogTaskId = "";
+						m_TransStatsByEndpoint.Add(DestMachine, EndpointStats);
+					}
+					EndpointStats.TransStats.WriteEncodedBytes += LoadBytes;
+					EndpointStats.TransStats.WriteDataBytes += EncodedBytesWritten;
+					EndpointStats.BytesInInterval += LoadBytes;
+					if (EndpointStats.TimedMsgNumber > 0)
+					{
+						EndpointStats.TimedMsgWriteBytes += LoadBytes;
+					}
+					if (JobSchedule != null)
+					{
+						EndpointStatsForJob EndpointStatsForJob = null;
+						if (JobSchedule.JobEndpointDict.TryGetValue(DestMachine, out EndpointStatsForJob))
+						{
+							EndpointStatsForJob.BytesInInterval += LoadBytes;
+						}
+					}
+				}
+
+				m_TransStatsForSystem.TransStats.WriteEncodedBytes += LoadBytes;
+				m_TransStatsForSystem.TransStats.WriteDataBytes += EncodedBytesWritten;
+				m_TransStatsForSystem.BytesInInterval += LoadBytes;
+			}
+
+			if ((TraceMsg != null) && ((LogDetailLevel & LogDetailLevels.bkgrndthrottle) != 0))
+			{
+				TraceMsg.AppendFormat("SPIThrottle.IncrementWriteStreamCounters JobId={0}, TaskId={1}, Machine={2}, EncodedBytesWritten={3:n0}, Total System Write Bytes={4}",
+					JobId, TaskId, DestMachine, LoadBytes, MELRADEXBaseSource.cMELRADEX.MELRADEX_FormatByteCount(m_TransStatsForSystem.TransStats.WriteEncodedBytes));
+				MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(TraceMsg.ToString(), true, true);
+			}
 		}
 		
 		private void m_Timer_Elapsed(object sender, System.Timers.ElapsedEventArgs e)
