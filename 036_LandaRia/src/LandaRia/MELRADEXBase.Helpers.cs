@@ -409,6 +409,21 @@ namespace LandaRia
             return Text.ToString();
         }
 
+        /// <summary>The items of a list as text; OneLine puts them on one line, else one a line.</summary>
+        public static string DisplayArray<T>(IEnumerable<T> Values, bool OneLine)
+        {
+            if (Values == null)
+                return "Nothing";
+            StringBuilder Text = new StringBuilder();
+            foreach (T Value in Values)
+            {
+                if (Text.Length > 0)
+                    Text.Append(OneLine ? ", " : Environment.NewLine);
+                Text.Append(DisplayObject(Value));
+            }
+            return Text.ToString();
+        }
+
         /// <summary>A hex dump of Length bytes of unmanaged memory, 16 a line.</summary>
         public string MELRADEX_DumpMemory(IntPtr Address, int Length)
         {

@@ -145,9 +145,12 @@ namespace LandaRia
         public static readonly DateTime DBDateMax = new DateTime(9999, 12, 31);
         /// <summary>A far date that still leaves room for date arithmetic.</summary>
         public static readonly DateTime DBDateSafeMax = new DateTime(9000, 1, 1);
-        /// <summary>The range of a Windows file time.</summary>
-        public static readonly DateTime MinFileTime = new DateTime(1601, 1, 1, 0, 0, 0, DateTimeKind.Utc);
-        public static readonly DateTime MaxFileTime = new DateTime(9999, 12, 31, 0, 0, 0, DateTimeKind.Utc);
+        /// <summary>
+        /// The range of Windows file times (FILETIME, 100 ns since 1601) kept on files: a day in from
+        /// each end of what DateTime holds, so that a conversion to local time stays in range.
+        /// </summary>
+        public static readonly long MinFileTime = TimeSpan.TicksPerDay;
+        public static readonly long MaxFileTime = DateTime.MaxValue.AddDays(-1).ToFileTimeUtc();
 
         #endregion
 
