@@ -423,12 +423,12 @@ namespace LandaRia
         /// Records the entry into a routine on this thread's stack and traces it. Returns the new
         /// depth, which MELRADEXExit takes back.
         /// </summary>
-        public int MELRADEXEnter(string RoutineName, EnterExitTraceLevels TraceLevel = EnterExitTraceLevels.Normal)
+        public int MELRADEXEnter(string strMethodName, EnterExitTraceLevels iTraceLevel = EnterExitTraceLevels.Normal)
         {
             List<RoutineEntry> Stack = RoutineStack;
-            if (TraceLevel != EnterExitTraceLevels.None && cMELRADEXLog.LogIsActive)
-                cMELRADEXLog.InsertMsg("Enter " + RoutineName, true, true);
-            Stack.Add(new RoutineEntry { Name = RoutineName, Level = TraceLevel, Watch = Stopwatch.StartNew() });
+            if (iTraceLevel != EnterExitTraceLevels.None && cMELRADEXLog.LogIsActive)
+                cMELRADEXLog.InsertMsg("Enter " + strMethodName, true, true);
+            Stack.Add(new RoutineEntry { Name = strMethodName, Level = iTraceLevel, Watch = Stopwatch.StartNew() });
             return Stack.Count;
         }
 
