@@ -1,0 +1,208 @@
+// Stand-in for Telerik UI for WPF (a paid library that no registry serves): only what the project's XAML and code use.
+using System;
+using System.Collections.ObjectModel;
+using System.Windows;
+using System.Windows.Controls;
+using System.Windows.Controls.Primitives;
+using System.Windows.Input;
+using System.Windows.Markup;
+
+namespace Telerik.Windows.Controls
+{
+    /// <summary>A window that hosts a ribbon.</summary>
+    public class RadRibbonWindow : Window { }
+
+    /// <summary>Size of a ribbon button.</summary>
+    public enum ButtonSize { Small, Medium, Large }
+
+    /// <summary>
+    /// A ribbon: its tabs (RadRibbonTab) hold groups of buttons. IsBackstageOpen shows the Backstage under the ribbon;
+    /// F1 raises HelpRequested while the help button is visible.
+    /// </summary>
+    public class RadRibbonView : TabControl
+    {
+        public static readonly DependencyProperty ApplicationNameProperty = DependencyProperty.Register("ApplicationName", typeof(string), typeof(RadRibbonView),
+            new PropertyMetadata(null, (d, e) => ((RadRibbonView)d).ShowTitle()));
+        public static readonly DependencyProperty ApplicationButtonContentProperty = DependencyProperty.Register("ApplicationButtonContent", typeof(object), typeof(RadRibbonView));
+        public static readonly DependencyProperty HelpButtonVisibilityProperty = DependencyProperty.Register("HelpButtonVisibility", typeof(Visibility), typeof(RadRibbonView), new PropertyMetadata(Visibility.Collapsed));
+        public static readonly DependencyProperty BackstageProperty = DependencyProperty.Register("Backstage", typeof(RadRibbonBackstage), typeof(RadRibbonView),
+            new PropertyMetadata(null, (d, e) => ((RadRibbonView)d).backstagePopup.Child = (UIElement)e.NewValue));
+        public static readonly DependencyProperty QuickAccessToolBarProperty = DependencyProperty.Register("QuickAccessToolBar", typeof(QuickAccessToolBar), typeof(RadRibbonView));
+        public static readonly DependencyProperty IsBackstageOpenProperty = DependencyProperty.Register("IsBackstageOpen", typeof(bool), typeof(RadRibbonView),
+            new FrameworkPropertyMetadata(false, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, (d, e) => ((RadRibbonView)d).backstagePopup.IsOpen = (bool)e.NewValue));
+        public static readonly RoutedEvent HelpRequestedEvent = EventManager.RegisterRoutedEvent("HelpRequested", RoutingStrategy.Bubble,
+            typeof(EventHandler<RadRoutedEventArgs>), typeof(RadRibbonView));
+
+        private readonly Popup backstagePopup;
+
+        public RadRibbonView()
+        {
+            backstagePopup = new Popup { PlacementTarget = this, Placement = PlacementMode.Bottom, StaysOpen = false };
+            backstagePopup.Closed += (s, e) => SetCurrentValue(IsBackstageOpenProperty, false);
+            Loaded += (s, e) => ShowTitle();
+        }
+
+        public string ApplicationName { get { return (string)GetValue(ApplicationNameProperty); } set { SetValue(ApplicationNameProperty, value); } }
+        public object ApplicationButtonContent { get { return GetValue(ApplicationButtonContentProperty); } set { SetValue(ApplicationButtonContentProperty, value); } }
+        public Visibility HelpButtonVisibility { get { return (Visibility)GetValue(HelpButtonVisibilityProperty); } set { SetValue(HelpButtonVisibilityProperty, value); } }
+        public RadRibbonBackstage Backstage { get { return (RadRibbonBackstage)GetValue(BackstageProperty); } set { SetValue(BackstageProperty, value); } }
+        public QuickAccessToolBar QuickAccessToolBar { get { return (QuickAccessToolBar)GetValue(QuickAccessToolBarProperty); } set { SetValue(QuickAccessToolBarProperty, value); } }
+        public bool IsBackstageOpen { get { return (bool)GetValue(IsBackstageOpenProperty); } set { SetValue(IsBackstageOpenProperty, value); } }
+        public RadRibbonTab SelectedTab { get { return SelectedItem as RadRibbonTab; } set { SelectedItem = value; } }
+
+        public event EventHandler<RadRoutedEventArgs> HelpRequested
+        {
+            add { AddHandler(HelpRequestedEvent, value); }
+            remove { RemoveHandler(HelpRequestedEvent, value); }
+        }
+
+        protected override DependencyObject GetContainerForItemOverride() { return new RadRibbonTab(); }
+        protected override bool IsItemItsOwnContainerOverride(object item) { return item is RadRibbonTab; }
+
+        protected override void OnKeyDown(KeyEventArgs e)
+        {
+            if (e.Key == Key.F1 && HelpButtonVisibility == Visibility.Visible)
+            {
+                RaiseEvent(new RadRoutedEventArgs(HelpRequestedEvent, this));
+                e.Handled = true;
+            }
+            base.OnKeyDown(e);
+        }
+
+        private void ShowTitle()
+        {
+            Window window = Window.GetWindow(this);
+            if (window != null && string.IsNullOrEmpty(window.Title) && !string.IsNullOrEmpty(ApplicationName)) window.Title = ApplicationName;
+        }
+    }
+
+    /// <summary>A tab of a ribbon; its content is its groups, laid out in a row.</summary>
+    [ContentProperty("Items")]
+    public class RadRibbonTab : TabItem
+    {
+        private readonly ItemsControl host = RibbonPanels.Row();
+        public RadRibbonTab() { Content = host; }
+        public ItemCollection Items { get { return host.Items; } }
+    }
+
+    /// <summary>A titled group of ribbon buttons.</summary>
+    [ContentProperty("Items")]
+    public class RadRibbonGroup : System.Windows.Controls.GroupBox
+    {
+        private readonly ItemsControl host = RibbonPanels.Row();
+        public RadRibbonGroup() { Content = host; }
+        public ItemCollection Items { get { return host.Items; } }
+    }
+
+    internal static class RibbonPanels
+    {
+        public static ItemsControl Row()
+        {
+            ItemsControl items = new ItemsControl { Focusable = false };
+            FrameworkElementFactory panel = new FrameworkElementFactory(typeof(WrapPanel));
+            panel.SetValue(WrapPanel.OrientationProperty, Orientation.Horizontal);
+            items.ItemsPanel = new ItemsPanelTemplate(panel);
+            return items;
+        }
+    }
+
+    /// <summary>A ribbon button: shows Text unless it has Content; Size sets how large.</summary>
+    public class RadRibbonButton : RadButton
+    {
+        public static readonly DependencyProperty TextProperty = DependencyProperty.Register("Text", typeof(string), typeof(RadRibbonButton),
+            new PropertyMetadata(null, (d, e) => ((RadRibbonButton)d).ShowText()));
+        public static readonly DependencyProperty SizeProperty = DependencyProperty.Register("Size", typeof(ButtonSize), typeof(RadRibbonButton),
+            new PropertyMetadata(ButtonSize.Medium, (d, e) => ((RadRibbonButton)d).ApplySize()));
+
+        public string Text { get { return (string)GetValue(TextProperty); } set { SetValue(TextProperty, value); } }
+        public ButtonSize Size { get { return (ButtonSize)GetValue(SizeProperty); } set { SetValue(SizeProperty, value); } }
+
+        private void ShowText()
+        {
+            if (Content == null || Content is string) Content = Text;
+        }
+
+        private void ApplySize()
+        {
+            MinHeight = Size == ButtonSize.Large ? 60 : Size == ButtonSize.Medium ? 24 : 20;
+            MinWidth = Size == ButtonSize.Large ? 56 : 0;
+        }
+    }
+
+    /// <summary>A ribbon button that opens DropDownContent under itself; DropDownClosed is raised when that closes.</summary>
+    public class RadRibbonDropDownButton : RadRibbonButton
+    {
+        public static readonly DependencyProperty DropDownContentProperty = DependencyProperty.Register("DropDownContent", typeof(object), typeof(RadRibbonDropDownButton),
+            new PropertyMetadata(null, (d, e) => ((RadRibbonDropDownButton)d).host.Content = e.NewValue));
+        public static readonly DependencyProperty IsOpenProperty = DependencyProperty.Register("IsOpen", typeof(bool), typeof(RadRibbonDropDownButton),
+            new FrameworkPropertyMetadata(false, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, (d, e) => ((RadRibbonDropDownButton)d).popup.IsOpen = (bool)e.NewValue));
+        public static readonly RoutedEvent DropDownOpenedEvent = EventManager.RegisterRoutedEvent("DropDownOpened", RoutingStrategy.Bubble, typeof(RoutedEventHandler), typeof(RadRibbonDropDownButton));
+        public static readonly RoutedEvent DropDownClosedEvent = EventManager.RegisterRoutedEvent("DropDownClosed", RoutingStrategy.Bubble, typeof(RoutedEventHandler), typeof(RadRibbonDropDownButton));
+
+        private readonly Popup popup;
+        private readonly ContentControl host = new ContentControl();
+
+        public RadRibbonDropDownButton()
+        {
+            popup = new Popup { PlacementTarget = this, Placement = PlacementMode.Bottom, StaysOpen = false, Child = new Border { Child = host, Background = System.Windows.SystemColors.MenuBrush, BorderBrush = System.Windows.SystemColors.ActiveBorderBrush, BorderThickness = new Thickness(1), Padding = new Thickness(2) } };
+            popup.Opened += (s, e) => RaiseEvent(new RoutedEventArgs(DropDownOpenedEvent, this));
+            popup.Closed += (s, e) => { SetCurrentValue(IsOpenProperty, false); RaiseEvent(new RoutedEventArgs(DropDownClosedEvent, this)); };
+        }
+
+        public object DropDownContent { get { return GetValue(DropDownContentProperty); } set { SetValue(DropDownContentProperty, value); } }
+        public bool IsOpen { get { return (bool)GetValue(IsOpenProperty); } set { SetValue(IsOpenProperty, value); } }
+
+        public event RoutedEventHandler DropDownOpened { add { AddHandler(DropDownOpenedEvent, value); } remove { RemoveHandler(DropDownOpenedEvent, value); } }
+        public event RoutedEventHandler DropDownClosed { add { AddHandler(DropDownClosedEvent, value); } remove { RemoveHandler(DropDownClosedEvent, value); } }
+
+        protected override void OnClick()
+        {
+            base.OnClick();
+            if (DropDownContent != null) IsOpen = !IsOpen;
+        }
+    }
+
+    /// <summary>A combo box on a ribbon.</summary>
+    public class RadRibbonComboBox : RadComboBox { }
+
+    /// <summary>The tool bar above a ribbon.</summary>
+    public class QuickAccessToolBar : ToolBar { }
+
+    /// <summary>The backstage (file menu) of a ribbon: a list of items down its side.</summary>
+    public class RadRibbonBackstage : TabControl
+    {
+        public RadRibbonBackstage() { TabStripPlacement = Dock.Left; }
+        protected override DependencyObject GetContainerForItemOverride() { return new RadRibbonBackstageItem(); }
+        protected override bool IsItemItsOwnContainerOverride(object item) { return item is TabItem; }
+    }
+
+    /// <summary>An item of a backstage: clicking raises Click; an item that is not IsSelectable does not become selected.</summary>
+    public class RadRibbonBackstageItem : TabItem
+    {
+        public static readonly DependencyProperty IsSelectableProperty = DependencyProperty.Register("IsSelectable", typeof(bool), typeof(RadRibbonBackstageItem), new PropertyMetadata(true));
+        public static readonly DependencyProperty IsDefaultProperty = DependencyProperty.Register("IsDefault", typeof(bool), typeof(RadRibbonBackstageItem),
+            new PropertyMetadata(false, (d, e) => { if ((bool)e.NewValue) ((RadRibbonBackstageItem)d).IsSelected = true; }));
+        public static readonly RoutedEvent ClickEvent = EventManager.RegisterRoutedEvent("Click", RoutingStrategy.Bubble, typeof(RoutedEventHandler), typeof(RadRibbonBackstageItem));
+
+        public bool IsSelectable { get { return (bool)GetValue(IsSelectableProperty); } set { SetValue(IsSelectableProperty, value); } }
+        public bool IsDefault { get { return (bool)GetValue(IsDefaultProperty); } set { SetValue(IsDefaultProperty, value); } }
+        public event RoutedEventHandler Click { add { AddHandler(ClickEvent, value); } remove { RemoveHandler(ClickEvent, value); } }
+
+        protected override void OnMouseLeftButtonDown(MouseButtonEventArgs e)
+        {
+            if (!IsSelectable)
+            {
+                e.Handled = true;
+                RaiseEvent(new RoutedEventArgs(ClickEvent, this));
+                return;
+            }
+            base.OnMouseLeftButtonDown(e);
+        }
+
+        protected override void OnSelected(RoutedEventArgs e)
+        {
+            base.OnSelected(e);
+            RaiseEvent(new RoutedEventArgs(ClickEvent, this));
+        }
+    }
+}
