@@ -56,7 +56,7 @@ namespace VelvaTec
             return true;
         }
 
-        internal static SPIBaseW g_cBaseW = null;
+        public static SPIBaseW g_cBaseW = null;
 
     }
 }

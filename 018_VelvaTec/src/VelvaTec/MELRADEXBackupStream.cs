@@ -16,6 +16,7 @@ namespace VelvaTec
 {
   using static MELRADEXBaseSource;
   using static IOHelper;
+  using MELRADEXEvents = LandaRia.MELRADEXBase.EventCategory;
 
   public class MELRADEXBackupStream : System.IO.Stream
   {

@@ -283,6 +283,7 @@ namespace VelvaTec
                         // A bare "\\srv" has no share, so the share and directory indexes point at
                         // the end of the string.
                         m_IdxShare = m_FullPath.Length;
+                        m_IdxDirectory = m_FullPath.Length;
                         m_DriveOrShare = m_FullPath;
                         m_ServerName = m_FullPath.Substring(2);
                     }

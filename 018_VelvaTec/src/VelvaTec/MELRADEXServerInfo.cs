@@ -785,7 +785,7 @@ TheExit:
 			try
 			{
 
-				MELRADEXBaseSource.cMELRADEX.MELRADEXEnter(ModuleName + ".ForceCloseOnWindows", MELRADEXBase.EnterExitTraceLevels.Low);
+				pid = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter(ModuleName + ".ForceCloseOnWindows", MELRADEXBase.EnterExitTraceLevels.Low);
 
 				ShareName = PathInfo.DriveOrShare(false) + PathInfo.Directory;
 				if (PathInfo.IsUNC == true)
@@ -1254,7 +1254,7 @@ TheExit:
 			m_MinimumRDCVersion = 0;
 			try
 			{
-				RDCInterop.IRdcLibrary oRDC = (RDCInterop.IRdcLibrary)(new RDCInterop.RdcLibrary());
+				RdcApi.IRdcLibrary oRDC = (RdcApi.IRdcLibrary)(new RdcApi.RdcLibrary());
 
 				oRDC.GetRDCVersion(ref m_RDCVersion, ref m_MinimumRDCVersion);
 				MinimumRDCVersion = m_MinimumRDCVersion;

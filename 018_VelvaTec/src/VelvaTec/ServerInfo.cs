@@ -1,7 +1,7 @@
 namespace VelvaTec
 {
     using ElvaVo;
-    using ElvaVo.WinAPIs;
+    using static ElvaVo.WinAPIs;
     using System;
     using System.Linq;
     using System.Runtime.Serialization;
