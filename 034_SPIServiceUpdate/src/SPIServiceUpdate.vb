@@ -211,7 +211,7 @@ Module SPIServiceUpdate
                     Case "/T"
                         If UCase(argVal) = "W" Then
                             syncOnly = True
-                            SPICommonSource.cSPI.cMELRADEXLog.LogStart(startTrace:=True, SyncStart:=True, minDisplaySeverity:=1000)
+                            SPICommonSource.cSPI.cMELRADEXLog.LogStart(True, True, 1000)
                         ElseIf Len(argVal) = 0 Then
                             syncOnlyClear = True
                         Else
@@ -280,9 +280,9 @@ Module SPIServiceUpdate
             ' Complete the logging options processing
             SPICommonSource.cSPI.cMELRADEXLog.LogFolder = LogDir
             If syncOnly Then
-				SPICommonSource.cSPI.cMELRADEXLog.LogStart(startTrace:=True, SyncStart:=True, minDisplaySeverity:=1000)
+				SPICommonSource.cSPI.cMELRADEXLog.LogStart(True, True, 1000)
             ElseIf syncOnlyClear Then
-                SPICommonSource.cSPI.cMELRADEXLog.LogStart(startTrace:=True, SyncStart:=True, minDisplaySeverity:=0)
+                SPICommonSource.cSPI.cMELRADEXLog.LogStart(True, True, 0)
             End If
             ' Complete the command line processing.
             If Len(paramComputerName) = 0 Then
