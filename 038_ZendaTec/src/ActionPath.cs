@@ -416,7 +416,7 @@ namespace ZendaTec
 			// measuring it costs a full serialization.
 			if (SharedHelper.TraceSerializedSizes)
 			{
-				int nSize = SharedHelper.SerializedSize(this);
+				long nSize = SharedHelper.SerializedSize(this);
 				sb.Append($", SerializedSize={nSize:n0}");
 			}
 			sb.Append(Environment.NewLine);

@@ -102,11 +102,11 @@ namespace ZendaTec
     {
       get
       {
-        return (FileAttributes);
+        return ((System.IO.FileAttributes)FileAttributes);
       }
       set
       {
-        FileAttributes = value;
+        FileAttributes = (WinAPIs.FileAttributes)value;
       }
     }
 
@@ -468,9 +468,9 @@ namespace ZendaTec
       get;
       set;
     }
-    public JobStatistics Clone()
+    public JobGroupStatus Clone()
     {
-      return ((JobStatistics)base.MemberwiseClone());
+      return ((JobGroupStatus)base.MemberwiseClone());
     }
 
     /// <summary>

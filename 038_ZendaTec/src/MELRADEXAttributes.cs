@@ -32,7 +32,7 @@ namespace ZendaTec
 		/// <summary>
 		/// An alias of Attributes with no DataMember, so it is not serialized on its own.
 		/// </summary>
-		public System.IO.FileAttributes IOAttributes { get { return Attributes; } set { Attributes = value; } }
+		public System.IO.FileAttributes IOAttributes { get { return (System.IO.FileAttributes)Attributes; } set { Attributes = (WinAPIs.FileAttributes)value; } }
 
 		/// <summary>
 		/// Order 4 is unused. Keep the existing Order numbers unchanged.
