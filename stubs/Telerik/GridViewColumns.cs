@@ -154,16 +154,8 @@ namespace Telerik.Windows.Controls
         public override object GetValueForItem(object item)
         {
             Binding binding = DataMemberBinding as Binding;
-            if (item == null || binding == null || binding.Path == null || string.IsNullOrEmpty(binding.Path.Path)) return item;
-            object current = item;
-            foreach (string part in binding.Path.Path.Split('.'))
-            {
-                if (current == null) return null;
-                System.Reflection.PropertyInfo property = current.GetType().GetProperty(part);
-                if (property == null) return null;
-                current = property.GetValue(current, null);
-            }
-            return current;
+            if (item == null || binding == null || binding.Path == null) return item;
+            return Telerik.Windows.Data.ItemPropertyReader.GetValue(item, binding.Path.Path);
         }
     }
 
