@@ -313,7 +313,14 @@ namespace ZendaTec
 			ArchiveAttrFileCreated = 0x20000,
 			ParentIdInPath = 0x40000,
 			TraceSecurity = 0x80000,
-			UseLocalSystemForIO = 0x100000
+			UseLocalSystemForIO = 0x100000,
+			InvokeSqlRecovery = 0x200000,					// Restore: recover the database after the restore
+			ProcessingMultiStreamArchAttr = 0x400000,
+
+			// Other names the programs use for the same bits.
+			InvokeSqlVerify = SqlVerifyBackupFile,
+			InvokeSqlRelocation = SqlRestoreRelocateAllFiles,
+			RelocateSqlFilesToPassedPaths = SqlRestoreToRelocatonFiles
 		}
 
 		/// <summary>
@@ -330,7 +337,30 @@ namespace ZendaTec
 			PathLost,
 			Failure,
 			PathOffline,
-			ReevaluateRule
+			ReevaluateRule,
+
+			// Results only the task queue, the agent and the desktop use.
+			ErrorComServiceNotFound,
+			Skipped,
+			Comparison,
+			Copy,
+			Remove,
+			frFileLostServerCrash,
+			Does_Not_Exist,
+
+			// Other names the programs use for the same results (same values).
+			None = NoAction,
+			NotAttempted = NoAction,
+			NotDone = NoAction,
+			ToDo = NoAction,
+			Unknown = NoAction,
+			Pending = Busy,
+			Completed = Success,
+			SuccessfulComplete = Success,
+			Finished = Success,
+			Failed = Failure,
+			Unreachable = PathLost,
+			Offline = PathOffline
 		}
 
 		/// <summary>
@@ -372,7 +402,8 @@ namespace ZendaTec
 			IsDeltas = 0x2,
 			IsCompressed = 0x3,
 			IsArchive = 0x4,
-			IsSlow = 0x5
+			IsSlow = 0x5,
+			NoType = None
 		}
 		#endregion
 

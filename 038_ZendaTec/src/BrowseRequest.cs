@@ -127,7 +127,21 @@ namespace ZendaTec
 			CloseSQLDbEnumeration = 9,
 			StartSQLStagingPathEnumeration = 10,
 			ContinueSQLStagingPathEnumeration = 11,
-			CloseSQLStagingPathEnumeration = 12
+			CloseSQLStagingPathEnumeration = 12,
+
+			// Other names the programs use for the same requests (same values).
+			BrowseFirst = StartEnumeration,
+			Browse = StartEnumeration,
+			StartSearch = StartEnumeration,
+			GetNextSet = ContinueEnumeration,
+			EndServerBrowse = CloseEnumeration,
+			CancelSearch = CloseEnumeration,
+			BrowseForSqlServers = StartSQLEnumeration,
+			GetNextSqlServerSet = ContinueSQLEnumeration,
+			EndSqlServerBrowse = CloseSQLEnumeration,
+			BrowseSqlServerDbs = StartSQLDbEnumeration,
+			ContinueBrowseSqlServerDbs = ContinueSQLDbEnumeration,
+			CloseBrowseSqlServers = CloseSQLDbEnumeration
 		}
 
 		/// <summary>
@@ -142,7 +156,17 @@ namespace ZendaTec
 			UseSQLAuthorization = 0x2,
 			SQLBrowseLocalServersOnly = 0x4,
 			ReturnFiles = 0x8,
-			ProcessingFindData = 0x10
+			ProcessingFindData = 0x10,
+
+			// Other names the programs use for the same bits.
+			EndOfDirectory = EndOfEnumeration,
+			CloseBrowser = EndOfEnumeration,
+			FinalBatch = EndOfEnumeration,
+			AtEOF = EndOfEnumeration,
+			UseSQLAuth = UseSQLAuthorization,
+			LocalSqlOnly = SQLBrowseLocalServersOnly,
+			FilesOnly = ReturnFiles,
+			ReturnFileFindData = ProcessingFindData
 		}
 
 

@@ -159,6 +159,7 @@ namespace ZendaTec
             IncompleteCopyProgress = 128,  //This was stoped during the copy before it was complete.
             IsFolder = 256,                 //Eg. used banners for screen display
             VSSOpenInProgress = 512,       //Used banners for screen display
+            VssPathIsInUse = VSSOpenInProgress,
         }
 
         [DataMember(Order = 10)]

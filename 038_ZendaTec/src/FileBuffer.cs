@@ -55,6 +55,25 @@ namespace ZendaTec
             IsReply = 0x100000,  //Value = 1048576 (copied* from MELRADEXFileIO.ProcessFileOnManager)
 
             Encrypted = 0x200000,  // Encrypted using aes algorithm
+
+            // Block states of the agent's copy tasks.
+            EofTransfer = 0x400000,
+            ResetDestFile = 0x800000,
+            ResumeSendsFromOrigin = 0x1000000,
+            UseCallingToDestination = 0x2000000,
+            EncryptListPaths = 0x4000000,
+
+            // Other names the agent uses for the same bits.
+            secData = FileData,
+            secDataSignature = DeltaSignatures,
+            sectCompressed = Compressed,
+            secCompressInflate = Compressed,
+            ResendBufferRequest = ResendBlock,
+            ResendAllBufferRequest = ResendAllBlocks,
+            sectIsAtEOS = StreamEOF,
+            secEndOfData = StreamEOF,
+            sectIsAtEOF = LastOfSequence,
+            secEndOfDataGroup = LastOfSequence,
         }
 
         [DataMember(Order = 1)]

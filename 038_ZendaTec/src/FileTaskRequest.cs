@@ -353,7 +353,12 @@ namespace ZendaTec
             /// Bit 31 needs unchecked because the enum's underlying type is int, so this member is
             /// negative as a number.
             /// </summary>
-            ForArchiveThin = unchecked((int)0x80000000)
+            ForArchiveThin = unchecked((int)0x80000000),
+
+            // Other names the task queue uses for the same bits. (LockGranted, MonitorBasisCopy,
+            // MonitorContinue and NoMerge are in RequestFlags2: no bit is free here.)
+            NoFlag = None,
+            FileLockHeldFwkSvr = FileLockHeld
         }
 
         /// <summary>
@@ -610,7 +615,13 @@ namespace ZendaTec
             /// </summary>
             PossibleDuplicate = 0x1,
             ReturnSubfolders = 0x2, //not sent by the server, only by the client
-            UseLocalSystemForIO = 0x4 // value for the filetask requets - for the resources
+            UseLocalSystemForIO = 0x4, // value for the filetask requets - for the resources
+
+            // Task queue states; RequestFlags has no free bit left for them.
+            LockGranted = 0x8,
+            MonitorBasisCopy = 0x10,
+            MonitorContinue = 0x20,
+            NoMerge = 0x40
         }
         [DataMember(Order = 57)]
         public RequestFlags2 Flags2 { get; set; }
@@ -1568,7 +1579,21 @@ namespace ZendaTec
             DeleteTempFiles = 49,
             CancelRequest=50,
             ArchiveDeleteDir = 51,
-            ArchiveAlterDir = 52
+            ArchiveAlterDir = 52,
+
+            // Steps of the agent's task queue.
+            ForwardCopy = 53,
+            ProcessForward = 54,
+            ProcessJournalEvent = 55,
+            frRename = 56,
+            frSourceDelete = 57,
+
+            // Other names the programs use for the same requests (same values).
+            DeleteFile = Delete,
+            GetSingleFileInfo = FindData,
+            TestRootPath = ConnectToPath,
+            ForwardingRequest = ForwardRequest,
+            CancelRestore = CancelRequest
         }
     }
 }

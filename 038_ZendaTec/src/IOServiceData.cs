@@ -214,13 +214,32 @@ namespace ZendaTec
 			FindByGroupName	= 0x1000,				// Find Backup/Restore Job by name or group
 		
 			ForceStateScans = 0x2000,				// Will pass DomainScanStates.ForceStateScan to GetNodeStatus
+
+			ExternalJob = 0x4000,					// Log event of a job run outside the scheduler
+			LeaveDsiabledSchedulers = 0x8000,		// Registering a status provider leaves disabled schedulers disabled
+			TermDependent = 0x10000,				// Command valid only for a terminal-dependent object
+
+			MoreSegmentsComing = MoreData,			// A command sent in segments: more segments follow
+		}
+
+		/// <summary>
+		/// The CommandFlags bits the scheduler tests under these names.
+		/// </summary>
+		[Flags]
+		public enum CommandFlagMask
+		{
+			None = 0x0,
+			StandAlone = CommandFlags.IncludeStandAloneJobs,
+			TermDependent = CommandFlags.TermDependent,
 		}
 
 		[Flags]
 		public enum GetConfigurationOptions
 		{
 			None = 0x0,
-			Schedulers = 0x1
+			Schedulers = 0x1,
+			ServicesAgentsConnections = 0x2,		// The configuration subset also copies the other services' agents and connections
+			FullConfigDatabase = 0x4				// The whole configuration database
 		}
 	// ---------------------------------------------------------------
 		public enum CommandTypes
@@ -268,6 +287,46 @@ namespace ZendaTec
 			PingScheduler,							// ping the scheduling service
 			
 			RescanStates,							// Refresh file/folder states and determine latest states, but no other actions
+
+			// Commands the programs send under their own names; each is sent and handled only here.
+			CommandFailed,							// Callback of a command that failed (status service)
+			CommandSyncJob,							// Synchronize endpoint job run (scheduler)
+			DeleteServiceDetection,
+			GetStatus,
+			LogEvent,
+			OutgoingAlertStatus,
+			PrepareJob,
+			PreviewRunSync,
+			RefreshAlerts,
+			RegisterStatusProviderEx,
+			StatusPublish,
+			SyncOutputMsg,
+			UpdateAlertStatistics,
+
+			// Other names the programs use for the commands above (same values, so the sender's
+			// name and the scheduler's name meet).
+			StyRescanQry = RescanFiles,
+			ReScanRoot = RescanFiles,
+			CommandEndScheduleJob = CancelJob,
+			StyCancelQry = CancelJob,
+			CommandStartScheduleJob = StartJob,
+			StyLaunchQry = StartJob,
+			CommandSetTrace = Trace,
+			Command_ChangeJobLogDetailLevel = Trace,
+			REQUEST_STATUS = SendJobStatus,
+			CommandSubmitJob = JobRequest,
+			CommandAlertQuery = StatusAlertQuery,
+			cGetFilterAlerts = StatusAlertQuery,
+			CommandSubmitLogRecord = JobLog,
+			CommandEnableSyncEndpoint = SyncEndpointJobEnable,
+			CommandHoldSyncEndpointJob = SyncEndpointJobDisable,
+			CommandAlertSatisfy = SatisfyAlert,
+			cSatisfyAlerts = SatisfyAlert,
+			CommandAlertRetry = RetryAlert,
+			cRetryAlerts = RetryAlert,
+			ScanBackupFolders = RescanBackupFolder,
+			CommandResyncLog = ReturnLogRecords,
+			CommandResyncLogMetadata = ReturnLogJobList,
 		}
 	// ---------------------------------------------------------------
 		[DataMember(Order = 1)]

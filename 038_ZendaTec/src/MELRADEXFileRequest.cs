@@ -131,7 +131,47 @@ public class MELRADEXFileRequest
         ioBackupReadNotSupported = 0x1000000,
         ioDeltaForce = 0x2000000,
         ioUsedOpenFile = 0x04000000,
-        ioUsedOldSnapshot = 0x8000000
+        ioUsedOldSnapshot = 0x8000000,
+
+        // States the agent's file I/O keeps (the last free bits).
+        WasHidden = 0x10000000,
+        UseOverlappedIO = 0x20000000,
+        UseSPIRecover = 0x40000000,
+        SPI_RefreshAttr = unchecked((int)0x80000000),
+
+        // Other names the agent uses for the same bits.
+        UseBackupReadApi = ioUseBackupRead,
+        UseBackupWriteApi = ioUseBackupWrite,
+        AllStreams = ioStreamsSupport,
+        UseSPIHash = ioRunningCRC,
+        MovedToBackup = ioBackupCopySaved,
+        SPICopied_Dest_Prime_Folder = ioFolderCreated,
+        EncryptedFileFormat = ioEFSFormat,
+        UseRDC = ioDelta,
+        CopyToTempFileName = ioCreateTemp,
+        SparseFile = ioSparseFile,
+        SpiBackup_s = ioBackupSecurity,
+        SpiRestore_s = ioRestoreSecurity,
+        CopySecurity = ioCopySecurity,
+        UseDeltaPath = ioDeltaAltName,
+        UseVssSnapshot = ioUseVSSDriver,
+        PreserveDestinationOnFailure = ioPreserveFile,
+        VerifyFileUnchanged = ioFileChanged,
+        FileCouldNotBeDeleted = ioDeleteFail,
+        FileAlreadyExistsWhenNotExpected = ioExistingFound,
+        OpenedWithoutBackupReadApi = ioBackupReadNotSupported,
+        SPIDestNotCopiedOverExistingFile = ioExistingFound,
+        OptCheckTempReplaceOnError = ioUseTmpSubfolder,
+        ReuseDataFromFileOnDisk = ioDeltaForce,
+        UseOpenNew = ioUsedOpenFile,
+        ResetSnapshotTimer = ioUsedOldSnapshot,
+
+        // The agent tests these on the second request's flags (MELRADEXFileRequest2.Flags), so
+        // they carry those bits.
+        SPIPreserveCreationTime = (int)MELRADEXFileRequest2.MELRADEX_File_Request_Flags2.ioReq2_SetCreateDate,
+        SPIForceCopyoverDest = (int)MELRADEXFileRequest2.MELRADEX_File_Request_Flags2.ioReq2_ReplaceFile,
+        SPICreateShortcut = (int)MELRADEXFileRequest2.MELRADEX_File_Request_Flags2.SPICreateShortcut,
+        SPI_Destination_overlays_source = (int)MELRADEXFileRequest2.MELRADEX_File_Request_Flags2.SPI_Destination_overlays_source
     }
 }
 
@@ -440,7 +480,10 @@ public class MELRADEXFileRequest2
         ioReq2_NTFSCompressInherit = 0x4000,
         ioReq2_NTFSCompressNever = 0x8000,
         ioReq2_CreateFolders = 0x10000,
-        ioReq2_InheritIndexing = 0x20000
+        ioReq2_InheritIndexing = 0x20000,
+        SPICreateShortcut = 0x40000,
+        SPI_Destination_overlays_source = 0x80000,
+        UseVssSnapshot = 0x100000
     }
 
     public override string ToString() => this.ToString(0, MELRADEXEnums.LogDetailLevels.None);

@@ -377,7 +377,9 @@ namespace ZendaTec {
 		public enum ConnectionType {
 			None = 0,
 			FTP = 1,
-			SFTP = 2
+			SFTP = 2,
+			ctFTP = FTP,
+			ctSFTP = SFTP
 		}
 	}
 }

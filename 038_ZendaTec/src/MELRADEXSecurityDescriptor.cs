@@ -29,6 +29,9 @@ namespace ZendaTec
             MELRADEXSecurFlag_MELRADEX_SIDNames = 0x0010,
             MELRADEXSecurFlag_MELRADEX_DestSD = 0x0020,
             MELRADEXSecurFlag_Trace = 0x0040,
+            MELRADEX_SecurityDescriptor_Flags_FromAlternateDataStream = 0x0080,
+            MELRADEX_SecurityDescriptor_Flags_DontAuditSecurity = 0x0100,
+            MELRADEX_SecurityDescriptor_Flags_FromSimStream = MELRADEXSecurFlag_SimStream,
         }
 
         #endregion Data Structures

@@ -39,6 +39,7 @@ namespace ZendaTec
         public enum Methods
         {
             CallbackStatusPackages = 1,
+            ProtoBuf = CallbackStatusPackages,
         }
 
         #endregion Public Enumerations

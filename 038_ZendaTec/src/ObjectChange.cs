@@ -52,6 +52,24 @@ namespace ZendaTec
             OnlyRunStatusChanged = 0x10000,
             ForLogReceiver = 0x20000,
             JobGroup = 0x40000,
+
+            Async = 0x80000,                    // Desktop: the change is sent without waiting
+            NoComplete = 0x100000,
+            DeleteChildrenWizard = 0x200000,
+            DeletedCLSItem = 0x400000,
+            WizardCreated = 0x800000,
+            JobStatusChange = 0x1000000,        // Scheduler
+            NewJob = 0x2000000,                 // Scheduler
+            Selected = 0x4000000,               // Scheduler
+
+            // Other names the programs use for the flags above (same bits).
+            Delete = Deleted,
+            OJC_Delete = Deleted,
+            Create = NewObj,
+            OJC_New = NewObj,
+            OJC_UpdatePreview = Preview,
+            OJC_Restore = Restore,
+            OJC_Archive = ArchiveChange,
         }
         [DataMember(Order = 9)]
         public ObjChangeFlags Flags { get; set; }

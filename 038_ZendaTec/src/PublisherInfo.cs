@@ -79,6 +79,25 @@ namespace ZendaTec {
 			JobStatisticsL = 0x1000,
 			PermissionsDictionary = 0x2000,
 			All = 0x3FFF,
+
+			Schedule_JobChange = 0x4000,			// A schedule step starts a job (scheduler)
+			Schedule_UnitChange = 0x8000,			// A schedule unit changed (scheduler)
+			JobParameters = 0x10000,
+			MELRADEXServicesRunning = 0x20000,
+
+			// Other names the programs use for the flags above (same bits).
+			AllPublisherSendFlags = All,
+			RelationRunTime = Basic,
+			JobStatusChanged = JobStatus,
+			ObjChanged = ObjectChange,
+			SchedulerStatusChanged = ObjectChange,
+			StatsChanged = JobStatistics,
+			SPIStatistics = JobStatistics,
+			FileActions = FileActionStatuses,
+			RetryAlertData = QueuedForRetry,
+			LockStatus = LockStatuses,
+			DBConnectionChanged = DBConnectInfo,
+			Permissions = PermissionsDictionary,
 		}
 
 		[DataMember(Order = 22)]

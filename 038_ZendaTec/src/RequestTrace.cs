@@ -20,7 +20,38 @@ namespace ZendaTec
 			TraceStop,
 			TraceSplit,
 			TraceDumpWrap,
-			TraceDumpWrapAndContinue
+			TraceDumpWrapAndContinue,
+
+			// Other names the programs use for the same requests (same values, so sender and
+			// receiver meet).
+			StartTrace = TraceStart,
+			LogStart = TraceStart,
+			Request_StartLogging = TraceStart,
+			StartTraceWithWrapping = TraceStartWrap,
+			StartWrapTrace = TraceStartWrap,
+			LogStartLimit = TraceStartWrap,
+			TraceStillLive = TraceStartWrap,
+			TurnOn = TraceStart,
+			StopTrace = TraceStop,
+			TurnOff = TraceStop,
+			LogStop = TraceStop,
+			Request_StopLogging = TraceStop,
+			LogRecycle = TraceSplit,
+			Request_StartNewLogging = TraceSplit,
+			LogDumpWrapClear = TraceDumpWrap,
+			TraceClear = TraceDumpWrap,
+			LogDumpWrap = TraceDumpWrapAndContinue,
+			TraceDump = TraceDumpWrapAndContinue
+		}
+
+		/// <summary>
+		/// LogDetailLevel bits the scheduler tests under these names.
+		/// </summary>
+		[Flags]
+		public enum LogDetailTypes : int
+		{
+			None = 0,
+			VMStat = (int)MELRADEXEnums.LogDetailLevels.Memory		// Memory statistics in the trace
 		}
 
 		[DataMember(Order = 1)]

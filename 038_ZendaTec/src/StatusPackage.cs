@@ -25,7 +25,9 @@ namespace ZendaTec
 			None = 0,
 			JobUsesLocking = 1, LockingErrors = 2, SyncEndpointClient = 4, SQLProtectJob = 8,
 			MFTRuleSet = 0x10, PromptForStartComment = 0x20, PromptForStopComment = 0x40, ForLogReceiver = 0x80,
-            GroupStatus = 0x100, InMFTScheduledGroup = 0x200, DeletingRoots = 0x400
+            GroupStatus = 0x100, InMFTScheduledGroup = 0x200, DeletingRoots = 0x400,
+            // Set by the scheduler and the desktop.
+            IsRemoteAgent = 0x800, IsAlternateAgent = 0x1000, SchedulingDisabled = 0x2000, FolderNotActive = 0x4000, Async = 0x8000
 		}
 
         /// <summary>

@@ -83,6 +83,11 @@ namespace ZendaTec
             ClientMustUpgrade = 1,              /* Client must upgrade to latest version prior to connecting. */
             ClientUpgradeRecommended = 2,       /* Client is below version, but may still connect. */
             NeedLicenseExchange = 4,            /* Service needs client to exchange specific software license with Service. */
+            SchedulerBusy = 8,                  /* Asked with the request: is the scheduler busy. */
+            ServerStatusLocked = 16,            /* Asked with the request: the server's status under its lock. */
+            ProfileStatusClientIsStarted = 32,  /* The client's profile status client is started. */
+
+            refreshNone = None,
         }
 
         [DataMember(Order = 10)]
@@ -101,6 +106,11 @@ namespace ZendaTec
             None = 0,
             PartialConfig = 1,
             StartConfig = 2,
+
+            // Names the status service tests: a packet that more parts follow, and the first
+            // packet of a configuration that resets what was saved before.
+            PartialPacket = PartialConfig,
+            PartialPacketReset = StartConfig,
         }
 
         /// <summary>

@@ -39,7 +39,22 @@ namespace ZendaTec
             SchedulerActions = 8192,/* Scheduler active LogId information. */
             StandAloneJobs = 16384, /* Getting all configured file I/O services, even if job is not configured. */
             RuleSetGroup = 32768,   /* Subscribing to status across all hosts associated with common rule sets. */
-            RelayedRequest = 65536  /* Request is initially generated as a stub and updated by SubscribeRequestUpdate(). */
+            RelayedRequest = 65536, /* Request is initially generated as a stub and updated by SubscribeRequestUpdate(). */
+
+            CurrentStatus = 0x20000,                    /* A job's current status (preview) */
+            CurrentStatistics = 0x40000,                /* A job's current statistics (preview) */
+            JobStatus = 0x80000,                        /* Detail level of a schedule's job status publisher */
+            RelationStatistics = 0x100000,              /* Relation statistics of the publishers */
+            LockIds = 0x200000,                         /* Lock ids of a publisher's jobs */
+            LockListIgnoreBlocked = 0x400000,           /* Lock lists are sent even to blocked subscribers */
+            IndicateDirectPublisherStatus = 0x800000,   /* Told when a publisher's own status changes */
+            RequestPublisherDetails = 0x1000000,        /* Publishers are asked for their detailed status */
+            IncludesMFTStatus = 0x2000000,              /* Subscriber takes MFT status; never passed on to publishers */
+
+            IsPublisher = Publisher,
+            /* Every data channel; not the control bits Unsubscribe, Commands, Publisher and RelayedRequest. */
+            AllNeeded = ObjChanges | Summary | Detailed | RelationStatus | DBConnectInfo | CommandResponses | FileActions
+                | PendingActions | LockStatusAll | SchedulerActions | StandAloneJobs | RuleSetGroup,
         };
 
         public SubscribeRequest() { }

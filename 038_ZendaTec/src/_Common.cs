@@ -546,7 +546,9 @@ namespace ZendaTec
       ReturnLockList = 1,
       LocksFromService = 2,
       StartOfCompleteList = 4,
-      EndOfCompleteList = 8
+      EndOfCompleteList = 8,
+      FullLockListRequest = 16,
+      FullLockListIncluded = 32
     }
 
     public
@@ -763,7 +765,29 @@ namespace ZendaTec
       LockRelease = 128,
       NoTriggerEventNeeded = 256,
       FolderLockNeeded = 512,
-      LockWasReportedToJob = 1024
+      LockWasReportedToJob = 1024,
+
+      // States the lock manager keeps.
+      CheckCloseOnReopen = 0x800,
+      CloseTestPending = 0x1000,
+      Deleted = 0x2000,
+      FailedToOpen = 0x4000,
+      IsClosed = 0x8000,
+      LockClosed = 0x10000,
+      LockItem = 0x20000,
+      LockLostRequiresUserAttentionSupressed = 0x40000,
+      LockLostRequiresUserAttentionWasNotified = 0x80000,
+      NeedsLockTest = 0x100000,
+      ShowAll = 0x200000,
+      ShowDeleted = 0x400000,
+      Unlocked = 0x800000,
+      UseMasterlist = 0x1000000,
+
+      // Other names the lock manager uses for the same bits.
+      LockSubfolders = ContainsSubfolder,
+      LockReleased = LockRelease,
+      Released = LockRelease,
+      ReportedToJob = LockWasReportedToJob
     }
 
     public
