@@ -29,7 +29,7 @@ namespace ElvaVo {
         /// records the log clean-up keeps).
         /// </summary>
         public enum CreateUpdateDeleteFetchStatus {
-            NoEvent = 1,
+            NoEvent = MELRADEXEnums.SPIEventCategory.NoEvent,
         }
     }
 }

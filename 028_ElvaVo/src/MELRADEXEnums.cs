@@ -264,68 +264,147 @@ namespace ElvaVo {
         }
 
         /// <summary>
-        /// Rights a user holds on a folder, job or schedule. Permissions are stored as this value;
-        /// EffectiveRights turns the Grant/Deny group bits into these. Bit 2 (EditRun) is the right
-        /// to update an object.
+        /// Rights a user holds on a folder, job or schedule. A security record's Permissions holds
+        /// this value, and EffectiveRights reads the same field as PermissionGroupFlags: the bits
+        /// 0x100 to 0x2000 are the group's deny bits, so no right stands on them. EditRun (bit 2) is
+        /// the right to update and run an object. Names for the same right share its bit.
         /// </summary>
         [Flags]
         public enum PermissionGrantedFlags : int {
-            None                   = 0x00000000,
-            NoPermission           = None,
-            cpNone                 = None,
-            Unknown                = None,
-            Read                   = 0x00000001,
-            ReadPermissions        = Read,
-            ViewPermissions        = Read,
-            EditRun                = 0x00000002,
-            EditPermissions        = EditRun,
-            GrantAddDel            = 0x00000004,
-            AddObjects             = GrantAddDel,
-            DeletePermissions      = GrantAddDel,
-            InhEditRun             = 0x00000008,
-            InhGrantAddDel         = 0x00000010,
-            AlterRights            = 0x00000020,
-            ManagePermission       = AlterRights,
-            AlterRightsInh         = 0x00000040,
-            Status                 = 0x00000080,
-            JobControl             = 0x00000100,
-            ExecPermissions        = JobControl,
-            ExecutePermissions     = JobControl,
-            fJobCommands           = JobControl,
-            ScheduleControl        = 0x00000200,
-            RunSchedPermissions    = ScheduleControl,
-            fJobScheduling         = ScheduleControl,
-            StatusControl          = 0x00000400,
-            fIsOperationalCommand  = StatusControl,
-            JobDefinition          = 0x00000800,
-            fRootPathModify        = JobDefinition,
-            Audit                  = 0x00001000,
-            DetailedAudit          = 0x00002000,
-            SetAlertPermissions    = 0x00004000,
-            ViewAlertsPermissions  = 0x00008000,
-            AcceptAllAlertsPerms   = 0x00010000,
-            StopAllAlertsPerms     = 0x00020000,
-            pgShareFolderTask      = 0x00040000,
-            fAdvancedOptions       = 0x00080000,
-            fEncryptDecompressFiles = 0x00100000,
-            fImslCopyFiles         = 0x00200000,
-            Action                 = 0x00400000,
-            LocalNeedToUse         = 0x00800000,
-            OS_Admin               = 0x01000000,
-            AdminView              = 0x02000000,
-            SignedIntoLinkedAcct   = 0x04000000,
-            LinkedAcctAdminRO      = 0x08000000,
-            LinkedAcctAdminRW      = 0x10000000,
-            Purchased_Sync_Recover = 0x20000000,
-            DefaultPermissions     = Read | Status,
-            User                   = Read | EditRun | GrantAddDel | InhEditRun | InhGrantAddDel | Status | JobControl
-                                     | ScheduleControl | StatusControl | JobDefinition | Audit | DetailedAudit
-                                     | SetAlertPermissions | ViewAlertsPermissions | AcceptAllAlertsPerms
-                                     | StopAllAlertsPerms | pgShareFolderTask | fAdvancedOptions
-                                     | fEncryptDecompressFiles | fImslCopyFiles | Action,
-            FullControl            = User | AlterRights | AlterRightsInh,
-            pgFullAccess           = FullControl,
-            AllPermissions         = FullControl,
+            None                    = 0x00000000,
+            NoPermission            = None,
+            cpNone                  = None,
+            Unknown                 = None,
+            Read                    = 0x00000001,
+            ReadPermissions         = Read,
+            ViewPermissions         = Read,
+            EditRun                 = 0x00000002,
+            EditPermissions         = EditRun,
+            Action                  = EditRun,
+            fEncryptDecompressFiles = EditRun,
+            GrantAddDel             = 0x00000004,
+            AddObjects              = GrantAddDel,
+            DeletePermissions       = GrantAddDel,
+            pgShareFolderTask       = GrantAddDel,
+            InhEditRun              = 0x00000008,
+            InhGrantAddDel          = 0x00000010,
+            AlterRights             = 0x00000020,
+            ManagePermission        = AlterRights,
+            fAdvancedOptions        = AlterRights,
+            AlterRightsInh          = 0x00000040,
+            Status                  = 0x00000080,
+            JobControl              = 0x00004000,
+            ExecPermissions         = JobControl,
+            ExecutePermissions      = JobControl,
+            fJobCommands            = JobControl,
+            fImslCopyFiles          = JobControl,
+            ScheduleControl         = 0x00008000,
+            RunSchedPermissions     = ScheduleControl,
+            fJobScheduling          = ScheduleControl,
+            StatusControl           = 0x00010000,
+            fIsOperationalCommand   = StatusControl,
+            JobDefinition           = 0x00020000,
+            fRootPathModify         = JobDefinition,
+            Audit                   = 0x00040000,
+            DetailedAudit           = 0x00080000,
+            SetAlertPermissions     = 0x00100000,
+            ViewAlertsPermissions   = 0x00200000,
+            AcceptAllAlertsPerms    = 0x00400000,
+            StopAllAlertsPerms      = 0x00800000,
+            LocalNeedToUse          = 0x01000000,
+            OS_Admin                = 0x02000000,
+            AdminView               = 0x04000000,
+            SignedIntoLinkedAcct    = 0x08000000,
+            LinkedAcctAdminRO       = 0x10000000,
+            LinkedAcctAdminRW       = 0x20000000,
+            Purchased_Sync_Recover  = 0x40000000,
+            DefaultPermissions      = Read | Status,
+            /// <summary>
+            /// Every right on an object but changing its security: what the default security
+            /// records get, and what a user with GrantAddDel is given (who may add or delete may
+            /// see everything).
+            /// </summary>
+            User                    = Read | EditRun | GrantAddDel | InhEditRun | InhGrantAddDel | Status | JobControl
+                                      | ScheduleControl | StatusControl | JobDefinition | Audit | DetailedAudit
+                                      | SetAlertPermissions | ViewAlertsPermissions | AcceptAllAlertsPerms | StopAllAlertsPerms,
+            FullControl             = User | AlterRights | AlterRightsInh,
+            pgFullAccess            = FullControl,
+            AllPermissions          = FullControl,
+        }
+
+        /// <summary>
+        /// A security group's Permissions as EffectiveRights reads them: the grant bits are those of
+        /// PermissionGrantedFlags, each with a deny bit of its own.
+        /// </summary>
+        [Flags]
+        public enum PermissionGroupFlags : int {
+            None               = 0x00000000,
+            EditRun            = PermissionGrantedFlags.EditRun,
+            GrantAddDel        = PermissionGrantedFlags.GrantAddDel,
+            InhEditRun         = PermissionGrantedFlags.InhEditRun,
+            InhGrantAddDel     = PermissionGrantedFlags.InhGrantAddDel,
+            AlterRights        = PermissionGrantedFlags.AlterRights,
+            AlterRightsInh     = PermissionGrantedFlags.AlterRightsInh,
+            EditRunDeny        = 0x00000100,
+            GrantAddDelDeny    = 0x00000200,
+            InhEditRunDeny     = 0x00000400,
+            InhGrantAddDelDeny = 0x00000800,
+            AlterRightsDeny    = 0x00001000,
+            AlterRightsInhDeny = 0x00002000,
+        }
+
+        /// <summary>
+        /// DesktopFolders.Flags. SqlSchedules and EndpointSchedules sit on the bits of
+        /// SObjectFlags.SqlProtected and SyncEndpoint.
+        /// </summary>
+        [Flags]
+        public enum JobGroupFlags : int {
+            None                  = 0x00000000,
+            IsRoot                = 0x00000001,
+            DisplaySA_Jobs        = 0x00000002,
+            PromptForStartComment = 0x00000004,
+            PromptForStopComment  = 0x00000008,
+            LogReceivers          = 0x00000010,
+            EndpointSchedules     = 0x00000100,
+            SqlSchedules          = 0x00000200,
+        }
+
+        /// <summary>
+        /// Flags of a folder or schedule row that say what kind of object it is. Inheritance is
+        /// Schedules.Flags' DontUseScheduleSecurity: the schedule takes its folder's security.
+        /// </summary>
+        [Flags]
+        public enum SObjectFlags : int {
+            None          = 0x00000000,
+            Inheritance   = 0x00000004,
+            SyncEndpoint  = 0x00000100,
+            SqlProtected  = 0x00000200,
+        }
+
+        /// <summary>
+        /// JobLogs.EventCategory of the file actions a job logs; 1 is a record with no file event.
+        /// </summary>
+        public enum SPIEventCategory : short {
+            NoEvent                      = 1,
+            PerformingFileCopy           = 2,
+            PerformingDirectoryCopy      = 3,
+            PerformingFileDelete         = 4,
+            PerformingDirectoryDelete    = 5,
+            PerformingPurge              = 6,
+            PerformingNoAction_File      = 7,
+            PerformingNoAction_Directory = 8,
+        }
+
+        /// <summary>
+        /// What a status request asks the status service to fill in.
+        /// </summary>
+        [Flags]
+        public enum StatusDetailsNeededValues : int {
+            None              = 0x00000000,
+            DesktopFolderName = 0x00000001,
+            CheckSubscriber   = 0x00000002,
+            All_Clients       = 0x00000004,
+            LicenseCheck      = 0x00000008,
         }
 
         /// <summary>

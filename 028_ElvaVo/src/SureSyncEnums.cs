@@ -139,6 +139,15 @@ namespace ElvaVo {
             CompleteSecurity         = CopyPermissions,
         }
 
+        /// <summary>
+        /// RelationRulePaths.Flags.
+        /// </summary>
+        [Flags]
+        public enum RelationRulePathFlagValues {
+            None     = 0x00000000,
+            DestNode = 0x00000001,
+        }
+
         [Flags]
         public enum RootPathTypeFlags {
             None       = 0x00000000,
@@ -261,12 +270,16 @@ namespace ElvaVo {
             Monitor = 1,
         }
 
+        /// <summary>
+        /// Schedules.Flags. SchedulesFlags names more bits of the same field; SObjectFlags reads
+        /// Inheritance, SyncEndpoint and SqlProtected from it.
+        /// </summary>
         [Flags]
         public enum ScheduleFlags {
             None                    = 0x00000000,
             NoChanges               = 0x00000001,
             KeepSource              = 0x00000002,
-            DontUseScheduleSecurity = 0x00000004,
+            DontUseScheduleSecurity = (int)SObjectFlags.Inheritance,
             IsSQLDifferential       = 0x00000008,
             DifferentialPending     = 0x00000010,
             HoldJobEvents           = 0x00000020,
@@ -276,8 +289,9 @@ namespace ElvaVo {
         [Flags]
         public enum SchedulesFlags {
             None          = 0x00000000,
-            cOnlyPushPull = 0x00000001,
-            Endpoint      = 0x00000002,
+            cOnlyPushPull = 0x00000080,
+            Endpoint      = (int)SObjectFlags.SyncEndpoint,
+            SqlProtected  = (int)SObjectFlags.SqlProtected,
         }
 
         public enum ScheduleMsg {
