@@ -316,6 +316,7 @@ namespace ZendaTec
 			UseLocalSystemForIO = 0x100000,
 			InvokeSqlRecovery = 0x200000,					// Restore: recover the database after the restore
 			ProcessingMultiStreamArchAttr = 0x400000,
+			UseFullFileName = 0x800000,						// Cloud storage: FileName holds the full (deep) name
 
 			// Other names the programs use for the same bits.
 			InvokeSqlVerify = SqlVerifyBackupFile,

@@ -160,6 +160,21 @@ namespace ZendaTec
             IsFolder = 256,                 //Eg. used banners for screen display
             VSSOpenInProgress = 512,       //Used banners for screen display
             VssPathIsInUse = VSSOpenInProgress,
+            SqlRestoreDifferential = 1024, //The status should be an SQL differential backup restore.
+            SqlRestoreTransactionLog = 2048, //The status should be an SQL transaction log restore.
+        }
+
+        /// <summary>
+        /// The Flags bits under the names the desktop tests.
+        /// </summary>
+        [Flags]
+        public enum FileActionStatusFlags
+        {
+            None = 0,
+            SqlRestoreDatabase = FileActionFlags.SQLRestore,
+            SqlRestoreDifferential = FileActionFlags.SqlRestoreDifferential,
+            SqlRestoreTransactionLog = FileActionFlags.SqlRestoreTransactionLog,
+            SqlVerifyBackup = FileActionFlags.SQLVerifyBackup
         }
 
         [DataMember(Order = 10)]

@@ -444,6 +444,16 @@ namespace ZendaTec
       Deleted = 0x00000001,
       Scheduled = 0x00000002
     }
+    /// <summary>
+    /// The Flags bits under the names the status monitor tests.
+    /// </summary>
+    [Flags]
+    public enum CmdGroupStatusFlags : int
+    {
+      None = 0,
+      Deleted = JobGroupStatus_Flags.Deleted,
+      HasGroupSchedule = JobGroupStatus_Flags.Scheduled
+    }
     [DataMember(Order = 11)]
     public JobGroupStatus_Flags Flags
     {

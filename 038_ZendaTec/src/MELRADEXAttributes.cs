@@ -23,6 +23,16 @@ namespace ZendaTec
 			AttrFlag_UseNTFSCmprSetting = 2
 		}
 
+		/// <summary>
+		/// The Flags bits under the names the agent tests.
+		/// </summary>
+		[Flags]
+		public enum SetFlags : int
+		{
+			None = 0,
+			IOAttributes = Attribute_Flags.AttrFlag_UseNTFSCmprSetting
+		}
+
 		[DataMember(Order = 1)]
 		public short Version {get; set;}
 		[DataMember(Order = 2)]

@@ -32,4 +32,27 @@ public class MELRADEXEnumerations
         FullPermissions = AllowFullControl | AllowModify | AllowExecute | AllowRead | AllowViewStatus | AllowStopJob |
                           AllowAlterAlerts | AllowRestores
     }
+
+    /// <summary>
+    /// System flags of a server folder row.
+    /// </summary>
+    [System.Flags]
+    public enum ServerFolderSystemFlags
+    {
+        None = 0,
+        SystemFolder_Recycle = 0x1
+    }
+
+    /// <summary>
+    /// The SubscribeRequest.DetailsNeeded bits under the names the status service tests.
+    /// </summary>
+    [System.Flags]
+    public enum DetailedStatusFlags
+    {
+        None = 0,
+        ObjectChanges = SubscribeRequest.StatusDetailFlags.ObjChanges,
+        SummaryInfo = SubscribeRequest.StatusDetailFlags.Summary,
+        PublisherDbInfo = SubscribeRequest.StatusDetailFlags.DBConnectInfo,
+        FileActionStatus = SubscribeRequest.StatusDetailFlags.FileActions
+    }
 }

@@ -96,6 +96,16 @@ public class MELRADEXFileRequest
     /// Bit flags that describe how the copy is done and record what happened; several may be set
     /// together.
     /// </summary>
+    /// <summary>
+    /// The kinds of storage an ActionPath.StorageType holds (the values of MFTEnums.StorageTypes).
+    /// </summary>
+    public enum MELRADEX_File_Storage_Types
+    {
+        FOLDER = ElvaVo.MFTEnums.StorageTypes.WindowsFileSystem,
+        AZURE_BLOB = ElvaVo.MFTEnums.StorageTypes.AzureBlob,
+        AMAZON_S3_OBJECT = ElvaVo.MFTEnums.StorageTypes.Amazon
+    }
+
     [System.Flags]
     public enum MELRADEX_File_Request_Flags
     {

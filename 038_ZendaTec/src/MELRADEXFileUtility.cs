@@ -58,7 +58,29 @@ namespace ZendaTec
 			ioDeleteFile = 8,
 			ioDontReposition = 16,
 			ioCloseSuccess = 64,
-			ioIsArchiveFile = 256
+			ioIsArchiveFile = 256,
+			KEEP_FILE_OPEN = 0x200,				// Close request: the file stays open
+			SPECIAL_FILE_NAME_EXTRACT = 0x400,
+			ExportFromNetAchieve = 0x800,
+			ImportToNetAchieve = 0x1000
+		}
+
+		/// <summary>
+		/// The Flags bits under the names the agent tests.
+		/// </summary>
+		[System.Flags] public enum MELRADEXFileIOFlags
+		{
+			None = 0,
+			KEEP_FILE_OPEN = MELRADEX_File_Utility_Flags.KEEP_FILE_OPEN,
+			SPECIAL_FILE_NAME_EXTRACT = MELRADEX_File_Utility_Flags.SPECIAL_FILE_NAME_EXTRACT
+		}
+
+		[System.Flags] public enum UtilityFlags
+		{
+			None = 0,
+			PreserveDates = MELRADEX_File_Utility_Flags.ioCreationTime | MELRADEX_File_Utility_Flags.ioLastAccessTime | MELRADEX_File_Utility_Flags.ioLastWriteTime,
+			ExportFromNetAchieve = MELRADEX_File_Utility_Flags.ExportFromNetAchieve,
+			ImportToNetAchieve = MELRADEX_File_Utility_Flags.ImportToNetAchieve
 		}
 
 		public override string ToString()

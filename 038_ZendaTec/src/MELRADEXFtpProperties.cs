@@ -381,5 +381,22 @@ namespace ZendaTec {
 			ctFTP = FTP,
 			ctSFTP = SFTP
 		}
+
+		/// <summary>
+		/// Data channel security as FtpSecurityType holds it (the values of MELRADEXEnums.SslMode).
+		/// </summary>
+		public enum DataSecurity {
+			dsDataUnsecure = ElvaVo.MELRADEXEnums.SslMode.None,
+			dsDataSecImplicit = ElvaVo.MELRADEXEnums.SslMode.Implicit,
+			dsDataSecExplicit = ElvaVo.MELRADEXEnums.SslMode.Explicit
+		}
+
+		/// <summary>
+		/// The TLS cipher suites a profile allows: all of them, or the secure ones only.
+		/// </summary>
+		public enum TlsCipherSuite {
+			tcSecureSuitesOnly = 1,
+			tcAllSuites = int.MaxValue
+		}
 	}
 }

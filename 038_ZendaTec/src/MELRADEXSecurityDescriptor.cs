@@ -32,6 +32,17 @@ namespace ZendaTec
             MELRADEX_SecurityDescriptor_Flags_FromAlternateDataStream = 0x0080,
             MELRADEX_SecurityDescriptor_Flags_DontAuditSecurity = 0x0100,
             MELRADEX_SecurityDescriptor_Flags_FromSimStream = MELRADEXSecurFlag_SimStream,
+            SEC_TARGET_IS_WINDOWS = 0x0200,
+        }
+
+        /// <summary>
+        /// The SecFlags bits under the names the agent tests.
+        /// </summary>
+        [Flags]
+        public enum SecurityFlags
+        {
+            None = 0x0000,
+            SEC_TARGET_IS_WINDOWS = MELRADEX_SecurityDescriptor_Flags.SEC_TARGET_IS_WINDOWS,
         }
 
         #endregion Data Structures

@@ -70,6 +70,28 @@ namespace ZendaTec
             OJC_UpdatePreview = Preview,
             OJC_Restore = Restore,
             OJC_Archive = ArchiveChange,
+
+            IsDbStateChange = 0x8000000,        // Status service: a database state change
+            UpdatedDB = 0x10000000,             // Desktop: the database was updated
+        }
+
+        /// <summary>
+        /// The Flags bits under the names the status service, the status monitor and the desktop test.
+        /// </summary>
+        [Flags]
+        public enum ObjectChangeFlags
+        {
+            None = 0,
+            Deleted = ObjChangeFlags.Deleted,
+            IsDbStateChange = ObjChangeFlags.IsDbStateChange
+        }
+
+        [Flags]
+        public enum ChangeFlags
+        {
+            None = 0,
+            Delete = ObjChangeFlags.Deleted,
+            UpdatedDB = ObjChangeFlags.UpdatedDB
         }
         [DataMember(Order = 9)]
         public ObjChangeFlags Flags { get; set; }

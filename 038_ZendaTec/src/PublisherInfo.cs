@@ -100,6 +100,28 @@ namespace ZendaTec {
 			Permissions = PermissionsDictionary,
 		}
 
+		// The Flags bits the scheduler adds for a schedule's job and relation status.
+		public const StatusPackage.StatusPkg_Flags StatusPkg_Job = StatusPackage.StatusPkg_Flags.JobStatusPkg;
+		public const StatusPackage.StatusPkg_Flags StatusPkg_Rel = StatusPackage.StatusPkg_Flags.RelationStatusPkg;
+
+		// The Flags bits (StatusPackage.StatusPkg_Flags) under the names the status service tests.
+		[Flags]
+		public enum PubInfoFlags {
+			None = 0,
+			UpdatingMaster = StatusPackage.StatusPkg_Flags.UpdatingMaster
+		}
+		[Flags]
+		public enum PIFlags {
+			None = 0,
+			EndPointDetails = StatusPackage.StatusPkg_Flags.EndPointDetails
+		}
+		[Flags]
+		public enum Flags_Values {
+			None = 0,
+			Log = StatusPackage.StatusPkg_Flags.Log,
+			InvokeJobs = StatusPackage.StatusPkg_Flags.InvokeJobs
+		}
+
 		[DataMember(Order = 22)]
 		public StatusChangeFlags StatusChange { set; get; }
 		[DataMember(Order = 23)]

@@ -27,8 +27,28 @@ namespace ZendaTec
 			MFTRuleSet = 0x10, PromptForStartComment = 0x20, PromptForStopComment = 0x40, ForLogReceiver = 0x80,
             GroupStatus = 0x100, InMFTScheduledGroup = 0x200, DeletingRoots = 0x400,
             // Set by the scheduler and the desktop.
-            IsRemoteAgent = 0x800, IsAlternateAgent = 0x1000, SchedulingDisabled = 0x2000, FolderNotActive = 0x4000, Async = 0x8000
+            IsRemoteAgent = 0x800, IsAlternateAgent = 0x1000, SchedulingDisabled = 0x2000, FolderNotActive = 0x4000, Async = 0x8000,
+            RunningNotCompleted = 0x10000,
+            // Set on a PublisherInfo (its Flags are these flags).
+            UpdatingMaster = 0x20000, EndPointDetails = 0x40000, Log = 0x80000, InvokeJobs = 0x100000,
+            // Set by the scheduler on the status of a schedule's job and relation.
+            JobStatusPkg = 0x200000, RelationStatusPkg = 0x400000
 		}
+
+        /// <summary>
+        /// The Flags bits under the names the status monitor tests.
+        /// </summary>
+        [Flags]
+        public enum StatusPackagesFlags
+        {
+            None = 0,
+            SourceXXX = StatusPkg_Flags.SyncEndpointClient,
+            SQLProtectOption = StatusPkg_Flags.SQLProtectJob,
+            PromptForStartComment = StatusPkg_Flags.PromptForStartComment,
+            PromptForStopComment = StatusPkg_Flags.PromptForStopComment,
+            IsGroup = StatusPkg_Flags.GroupStatus,
+            RunningNotCompleted = StatusPkg_Flags.RunningNotCompleted
+        }
 
         /// <summary>
         /// Outdated!!  Only left in here to avoid serialization issues.

@@ -782,12 +782,23 @@ namespace ZendaTec
       ShowDeleted = 0x400000,
       Unlocked = 0x800000,
       UseMasterlist = 0x1000000,
+      NotReallyBlocked = 0x2000000,
 
       // Other names the lock manager uses for the same bits.
       LockSubfolders = ContainsSubfolder,
       LockReleased = LockRelease,
       Released = LockRelease,
       ReportedToJob = LockWasReportedToJob
+    }
+
+    /// <summary>
+    /// The Flags bits under the name the status service tests.
+    /// </summary>
+    [Flags]
+    public enum StatusFlags : int
+    {
+      None = 0,
+      NotReallyBlocked = LockStatus_Flags.NotReallyBlocked
     }
 
     public
