@@ -79,6 +79,12 @@ namespace ZendaTec
 
         [OperationContract(IsOneWay = false)]
         MELRADEXSerialized SendSPISerializedWithReply(MELRADEXSerialized MELRADEXSerialized);
+
+        /// <summary>
+        /// The operation context of the client connected from a machine (upper-case name), for the
+        /// in-process buses. No operation contract: it is not sent over the wire.
+        /// </summary>
+        OperationContext GetStatusOperationContext(string MachineNameUpper);
     }
 
     /// <summary>
