@@ -93,7 +93,7 @@ namespace Telerik.Windows.Controls
 namespace Telerik.Windows.Controls.GridView
 {
     /// <summary>A row was activated (double-clicked or Enter pressed).</summary>
-    public class RowEventArgs : EventArgs
+    public class RowEventArgs : RoutedEventArgs
     {
         public RowEventArgs(GridViewRowItem row) { Row = row; }
         public GridViewRowItem Row { get; private set; }

@@ -134,6 +134,8 @@ namespace Telerik.Windows.Controls
         public static readonly DependencyProperty DisplayFormatProperty = DependencyProperty.Register("DisplayFormat", typeof(DateTimePickerFormat), typeof(RadDateTimePicker),
             new PropertyMetadata(DateTimePickerFormat.DateTime));
         public static readonly DependencyProperty ShowPopupButtonProperty = DependencyProperty.Register("ShowPopupButton", typeof(bool), typeof(RadDateTimePicker), new PropertyMetadata(true));
+        public static readonly DependencyProperty CultureProperty = DependencyProperty.Register("Culture", typeof(CultureInfo), typeof(RadDateTimePicker),
+            new PropertyMetadata(null, (d, e) => ((RadDateTimePicker)d).OnCultureChanged()));
         public static readonly DependencyProperty LoopSelectionProperty = DependencyProperty.Register("LoopSelection", typeof(bool), typeof(RadDateTimePicker), new PropertyMetadata(false));
 
         private bool syncing;
@@ -141,6 +143,15 @@ namespace Telerik.Windows.Controls
         public DateTime? SelectedValue { get { return (DateTime?)GetValue(SelectedValueProperty); } set { SetValue(SelectedValueProperty, value); } }
         public DateTimePickerFormat DisplayFormat { get { return (DateTimePickerFormat)GetValue(DisplayFormatProperty); } set { SetValue(DisplayFormatProperty, value); } }
         public bool ShowPopupButton { get { return (bool)GetValue(ShowPopupButtonProperty); } set { SetValue(ShowPopupButtonProperty, value); } }
+        /// <summary>The culture the value is shown in (the element's language follows it).</summary>
+        public CultureInfo Culture { get { return (CultureInfo)GetValue(CultureProperty); } set { SetValue(CultureProperty, value); } }
+
+        private void OnCultureChanged()
+        {
+            if (Culture != null) Language = System.Windows.Markup.XmlLanguage.GetLanguage(Culture.IetfLanguageTag);
+            else ClearValue(LanguageProperty);
+        }
+
         public bool LoopSelection { get { return (bool)GetValue(LoopSelectionProperty); } set { SetValue(LoopSelectionProperty, value); } }
 
         /// <summary>The time of day of the value.</summary>
@@ -150,7 +161,7 @@ namespace Telerik.Windows.Controls
             set { SelectedValue = value.HasValue ? (SelectedValue ?? DateTime.Today).Date + value.Value : (DateTime?)null; }
         }
 
-        public string DateTimeText { get { return SelectedValue.HasValue ? SelectedValue.Value.ToString(CultureInfo.CurrentCulture) : string.Empty; } }
+        public string DateTimeText { get { return SelectedValue.HasValue ? SelectedValue.Value.ToString(Culture ?? CultureInfo.CurrentCulture) : string.Empty; } }
 
         private void OnSelectedValueChanged()
         {

@@ -30,6 +30,7 @@ namespace Telerik.Windows.Controls
         public static readonly DependencyProperty QuickAccessToolBarProperty = DependencyProperty.Register("QuickAccessToolBar", typeof(QuickAccessToolBar), typeof(RadRibbonView));
         public static readonly DependencyProperty IsBackstageOpenProperty = DependencyProperty.Register("IsBackstageOpen", typeof(bool), typeof(RadRibbonView),
             new FrameworkPropertyMetadata(false, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, (d, e) => ((RadRibbonView)d).backstagePopup.IsOpen = (bool)e.NewValue));
+        public static readonly DependencyProperty ApplicationMenuProperty = DependencyProperty.Register("ApplicationMenu", typeof(ApplicationMenu), typeof(RadRibbonView));
         public static readonly RoutedEvent HelpRequestedEvent = EventManager.RegisterRoutedEvent("HelpRequested", RoutingStrategy.Bubble,
             typeof(EventHandler<RadRoutedEventArgs>), typeof(RadRibbonView));
 
@@ -48,6 +49,7 @@ namespace Telerik.Windows.Controls
         public RadRibbonBackstage Backstage { get { return (RadRibbonBackstage)GetValue(BackstageProperty); } set { SetValue(BackstageProperty, value); } }
         public QuickAccessToolBar QuickAccessToolBar { get { return (QuickAccessToolBar)GetValue(QuickAccessToolBarProperty); } set { SetValue(QuickAccessToolBarProperty, value); } }
         public bool IsBackstageOpen { get { return (bool)GetValue(IsBackstageOpenProperty); } set { SetValue(IsBackstageOpenProperty, value); } }
+        public ApplicationMenu ApplicationMenu { get { return (ApplicationMenu)GetValue(ApplicationMenuProperty); } set { SetValue(ApplicationMenuProperty, value); } }
         public RadRibbonTab SelectedTab { get { return SelectedItem as RadRibbonTab; } set { SelectedItem = value; } }
 
         public event EventHandler<RadRoutedEventArgs> HelpRequested
@@ -73,6 +75,21 @@ namespace Telerik.Windows.Controls
         {
             Window window = Window.GetWindow(this);
             if (window != null && string.IsNullOrEmpty(window.Title) && !string.IsNullOrEmpty(ApplicationName)) window.Title = ApplicationName;
+        }
+    }
+
+    /// <summary>The application menu of a ribbon: a list of menu items.</summary>
+    public class ApplicationMenu : ItemsControl
+    {
+        /// <summary>Closes the sub-menus of its items.</summary>
+        public void HideInternalPopups()
+        {
+            foreach (MenuItem item in this.ChildrenOfType<MenuItem>()) item.IsSubmenuOpen = false;
+            foreach (object item in Items)
+            {
+                MenuItem menuItem = item as MenuItem;
+                if (menuItem != null) menuItem.IsSubmenuOpen = false;
+            }
         }
     }
 
@@ -136,6 +153,7 @@ namespace Telerik.Windows.Controls
             new PropertyMetadata(null, (d, e) => ((RadRibbonDropDownButton)d).host.Content = e.NewValue));
         public static readonly DependencyProperty IsOpenProperty = DependencyProperty.Register("IsOpen", typeof(bool), typeof(RadRibbonDropDownButton),
             new FrameworkPropertyMetadata(false, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, (d, e) => ((RadRibbonDropDownButton)d).popup.IsOpen = (bool)e.NewValue));
+        public static readonly DependencyProperty KeepOpenProperty = DependencyProperty.Register("KeepOpen", typeof(bool), typeof(RadRibbonDropDownButton), new PropertyMetadata(false));
         public static readonly RoutedEvent DropDownOpenedEvent = EventManager.RegisterRoutedEvent("DropDownOpened", RoutingStrategy.Bubble, typeof(RoutedEventHandler), typeof(RadRibbonDropDownButton));
         public static readonly RoutedEvent DropDownClosedEvent = EventManager.RegisterRoutedEvent("DropDownClosed", RoutingStrategy.Bubble, typeof(RoutedEventHandler), typeof(RadRibbonDropDownButton));
 
@@ -145,12 +163,15 @@ namespace Telerik.Windows.Controls
         public RadRibbonDropDownButton()
         {
             popup = new Popup { PlacementTarget = this, Placement = PlacementMode.Bottom, StaysOpen = false, Child = new Border { Child = host, Background = System.Windows.SystemColors.MenuBrush, BorderBrush = System.Windows.SystemColors.ActiveBorderBrush, BorderThickness = new Thickness(1), Padding = new Thickness(2) } };
+            host.AddHandler(ButtonBase.ClickEvent, new RoutedEventHandler((s, e) => { if (!KeepOpen) IsOpen = false; }));
             popup.Opened += (s, e) => RaiseEvent(new RoutedEventArgs(DropDownOpenedEvent, this));
             popup.Closed += (s, e) => { SetCurrentValue(IsOpenProperty, false); RaiseEvent(new RoutedEventArgs(DropDownClosedEvent, this)); };
         }
 
         public object DropDownContent { get { return GetValue(DropDownContentProperty); } set { SetValue(DropDownContentProperty, value); } }
         public bool IsOpen { get { return (bool)GetValue(IsOpenProperty); } set { SetValue(IsOpenProperty, value); } }
+        /// <summary>Whether the drop-down stays open after a button in it is clicked.</summary>
+        public bool KeepOpen { get { return (bool)GetValue(KeepOpenProperty); } set { SetValue(KeepOpenProperty, value); } }
 
         public event RoutedEventHandler DropDownOpened { add { AddHandler(DropDownOpenedEvent, value); } remove { RemoveHandler(DropDownOpenedEvent, value); } }
         public event RoutedEventHandler DropDownClosed { add { AddHandler(DropDownClosedEvent, value); } remove { RemoveHandler(DropDownClosedEvent, value); } }

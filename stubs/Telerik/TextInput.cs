@@ -33,6 +33,9 @@ namespace Telerik.Windows.Controls
             set { WatermarkContent = value; }
         }
 
+        /// <summary>The text as typed so far (the same as Text).</summary>
+        public string CurrentText { get { return Text; } set { Text = value; } }
+
         public TextTrimming TextTrimming { get { return (TextTrimming)GetValue(TextTrimmingProperty); } set { SetValue(TextTrimmingProperty, value); } }
 
         public bool IsWatermarkVisible { get { return string.IsNullOrEmpty(Text) && !IsKeyboardFocusWithin && WatermarkContent != null; } }

@@ -37,6 +37,7 @@ namespace Telerik.Windows.Controls
         public static readonly RoutedEvent SelectionChangedEvent = EventManager.RegisterRoutedEvent("SelectionChanged", RoutingStrategy.Bubble, typeof(SelectionChangedEventHandler), typeof(RadTreeView));
 
         private bool reverting;
+        private readonly System.Collections.ObjectModel.ObservableCollection<object> selectedItems = new System.Collections.ObjectModel.ObservableCollection<object>();
 
         public RadTreeView()
         {
@@ -46,6 +47,12 @@ namespace Telerik.Windows.Controls
         public bool IsLoadOnDemandEnabled { get { return (bool)GetValue(IsLoadOnDemandEnabledProperty); } set { SetValue(IsLoadOnDemandEnabledProperty, value); } }
         public bool IsOptionElementsEnabled { get { return (bool)GetValue(IsOptionElementsEnabledProperty); } set { SetValue(IsOptionElementsEnabledProperty, value); } }
         public string PathSeparator { get { return (string)GetValue(PathSeparatorProperty); } set { SetValue(PathSeparatorProperty, value); } }
+
+        /// <summary>The selected items (the one SelectedItem, or none).</summary>
+        public System.Collections.ObjectModel.ObservableCollection<object> SelectedItems { get { return selectedItems; } }
+
+        /// <summary>The scroll viewer of the tree's template.</summary>
+        public ScrollViewer ScrollViewer { get { return this.FindChildByType<ScrollViewer>(); } }
 
         public event EventHandler<RadRoutedEventArgs> LoadOnDemand { add { AddHandler(LoadOnDemandEvent, value); } remove { RemoveHandler(LoadOnDemandEvent, value); } }
         public event EventHandler<RadRoutedEventArgs> Checked { add { AddHandler(CheckedEvent, value); } remove { RemoveHandler(CheckedEvent, value); } }
@@ -88,6 +95,8 @@ namespace Telerik.Windows.Controls
                     return;
                 }
             }
+            selectedItems.Clear();
+            if (e.NewValue != null) selectedItems.Add(e.NewValue);
             RaiseEvent(new SelectionChangedEventArgs(SelectionChangedEvent, removed, added));
         }
 
