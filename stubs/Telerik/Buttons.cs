@@ -45,6 +45,44 @@ namespace Telerik.Windows.Controls
         {
             showTimer = new System.Windows.Threading.DispatcherTimer();
             showTimer.Tick += (s, e) => { showTimer.Stop(); ShowIndication(IsBusy); };
+            Template = OverlayTemplate();
+        }
+
+        /// <summary>The content, and over it (while IsBusyIndicationVisible) a shaded layer with BusyContent and a running bar.</summary>
+        private static ControlTemplate OverlayTemplate()
+        {
+            FrameworkElementFactory root = new FrameworkElementFactory(typeof(Grid));
+            FrameworkElementFactory content = new FrameworkElementFactory(typeof(ContentPresenter));
+            root.AppendChild(content);
+
+            FrameworkElementFactory shade = new FrameworkElementFactory(typeof(Border));
+            shade.SetValue(Border.BackgroundProperty, new System.Windows.Media.SolidColorBrush(System.Windows.Media.Color.FromArgb(0x60, 0xFF, 0xFF, 0xFF)));
+            shade.SetBinding(UIElement.VisibilityProperty, new System.Windows.Data.Binding("IsBusyIndicationVisible")
+            {
+                RelativeSource = System.Windows.Data.RelativeSource.TemplatedParent,
+                Converter = new BooleanToVisibilityConverter(),
+            });
+            FrameworkElementFactory box = new FrameworkElementFactory(typeof(Border));
+            box.SetValue(FrameworkElement.HorizontalAlignmentProperty, HorizontalAlignment.Center);
+            box.SetValue(FrameworkElement.VerticalAlignmentProperty, VerticalAlignment.Center);
+            box.SetValue(Border.BackgroundProperty, SystemColors.WindowBrush);
+            box.SetValue(Border.BorderBrushProperty, SystemColors.ActiveBorderBrush);
+            box.SetValue(Border.BorderThicknessProperty, new Thickness(1));
+            box.SetValue(Border.PaddingProperty, new Thickness(12, 8, 12, 8));
+            FrameworkElementFactory stack = new FrameworkElementFactory(typeof(StackPanel));
+            FrameworkElementFactory message = new FrameworkElementFactory(typeof(ContentPresenter));
+            message.SetValue(ContentPresenter.ContentProperty, new TemplateBindingExtension(BusyContentProperty));
+            message.SetValue(FrameworkElement.HorizontalAlignmentProperty, HorizontalAlignment.Center);
+            FrameworkElementFactory bar = new FrameworkElementFactory(typeof(ProgressBar));
+            bar.SetValue(ProgressBar.IsIndeterminateProperty, true);
+            bar.SetValue(FrameworkElement.HeightProperty, 8.0);
+            bar.SetValue(FrameworkElement.MarginProperty, new Thickness(0, 6, 0, 0));
+            stack.AppendChild(message);
+            stack.AppendChild(bar);
+            box.AppendChild(stack);
+            shade.AppendChild(box);
+            root.AppendChild(shade);
+            return new ControlTemplate(typeof(RadBusyIndicator)) { VisualTree = root };
         }
 
         public bool IsBusy { get { return (bool)GetValue(IsBusyProperty); } set { SetValue(IsBusyProperty, value); } }
@@ -71,7 +109,6 @@ namespace Telerik.Windows.Controls
             SetValue(IsBusyIndicationVisiblePropertyKey, show);
             UIElement content = Content as UIElement;
             if (content != null) content.IsEnabled = !show;
-            ToolTip = show ? BusyContent : null;
             Cursor = show ? System.Windows.Input.Cursors.Wait : null;
         }
     }

@@ -16,8 +16,8 @@ namespace Telerik.Windows.Controls
     public enum ButtonSize { Small, Medium, Large }
 
     /// <summary>
-    /// A ribbon: its tabs (RadRibbonTab) hold groups of buttons. IsBackstageOpen shows the Backstage under the ribbon;
-    /// F1 raises HelpRequested while the help button is visible.
+    /// A ribbon: its tabs (RadRibbonTab) hold groups of buttons. The application button (IsBackstageOpen) shows the
+    /// Backstage under the ribbon; the help button (HelpButtonVisibility) and F1 raise HelpRequested.
     /// </summary>
     public class RadRibbonView : TabControl
     {
@@ -40,7 +40,57 @@ namespace Telerik.Windows.Controls
         {
             backstagePopup = new Popup { PlacementTarget = this, Placement = PlacementMode.Bottom, StaysOpen = false };
             backstagePopup.Closed += (s, e) => SetCurrentValue(IsBackstageOpenProperty, false);
+            AddLogicalChild(backstagePopup);
             Loaded += (s, e) => ShowTitle();
+            Template = RibbonTemplate();
+        }
+
+        /// <summary>Top row: application button (toggles the backstage), tab headers, help button; below: the selected tab's groups.</summary>
+        private static ControlTemplate RibbonTemplate()
+        {
+            FrameworkElementFactory root = new FrameworkElementFactory(typeof(DockPanel));
+            FrameworkElementFactory top = new FrameworkElementFactory(typeof(DockPanel));
+            top.SetValue(DockPanel.DockProperty, Dock.Top);
+
+            FrameworkElementFactory appButton = new FrameworkElementFactory(typeof(ToggleButton));
+            appButton.SetValue(DockPanel.DockProperty, Dock.Left);
+            appButton.SetValue(FrameworkElement.MarginProperty, new Thickness(0, 0, 4, 0));
+            appButton.SetValue(Control.PaddingProperty, new Thickness(10, 2, 10, 2));
+            appButton.SetBinding(ContentControl.ContentProperty, new System.Windows.Data.Binding("ApplicationButtonContent")
+            { RelativeSource = System.Windows.Data.RelativeSource.TemplatedParent, TargetNullValue = "File" });
+            appButton.SetBinding(ToggleButton.IsCheckedProperty, new System.Windows.Data.Binding("IsBackstageOpen")
+            { RelativeSource = System.Windows.Data.RelativeSource.TemplatedParent, Mode = System.Windows.Data.BindingMode.TwoWay });
+            top.AppendChild(appButton);
+
+            FrameworkElementFactory help = new FrameworkElementFactory(typeof(Button));
+            help.SetValue(DockPanel.DockProperty, Dock.Right);
+            help.SetValue(ContentControl.ContentProperty, "?");
+            help.SetValue(FrameworkElement.MinWidthProperty, 22.0);
+            help.SetValue(Button.CommandProperty, ApplicationCommands.Help);
+            help.SetValue(UIElement.VisibilityProperty, new TemplateBindingExtension(HelpButtonVisibilityProperty));
+            top.AppendChild(help);
+
+            FrameworkElementFactory tabs = new FrameworkElementFactory(typeof(TabPanel));
+            tabs.SetValue(Panel.IsItemsHostProperty, true);
+            top.AppendChild(tabs);
+            root.AppendChild(top);
+
+            FrameworkElementFactory body = new FrameworkElementFactory(typeof(Border));
+            body.SetValue(Border.BorderBrushProperty, SystemColors.ActiveBorderBrush);
+            body.SetValue(Border.BorderThicknessProperty, new Thickness(1));
+            body.SetValue(Border.BackgroundProperty, new TemplateBindingExtension(BackgroundProperty));
+            FrameworkElementFactory content = new FrameworkElementFactory(typeof(ContentPresenter));
+            content.SetValue(ContentPresenter.ContentSourceProperty, "SelectedContent");
+            content.SetValue(FrameworkElement.MarginProperty, new Thickness(2));
+            body.AppendChild(content);
+            root.AppendChild(body);
+            return new ControlTemplate(typeof(RadRibbonView)) { VisualTree = root };
+        }
+
+        protected override void OnInitialized(EventArgs e)
+        {
+            base.OnInitialized(e);
+            CommandBindings.Add(new CommandBinding(ApplicationCommands.Help, (s, a) => RaiseEvent(new RadRoutedEventArgs(HelpRequestedEvent, this))));
         }
 
         public string ApplicationName { get { return (string)GetValue(ApplicationNameProperty); } set { SetValue(ApplicationNameProperty, value); } }
@@ -60,16 +110,6 @@ namespace Telerik.Windows.Controls
 
         protected override DependencyObject GetContainerForItemOverride() { return new RadRibbonTab(); }
         protected override bool IsItemItsOwnContainerOverride(object item) { return item is RadRibbonTab; }
-
-        protected override void OnKeyDown(KeyEventArgs e)
-        {
-            if (e.Key == Key.F1 && HelpButtonVisibility == Visibility.Visible)
-            {
-                RaiseEvent(new RadRoutedEventArgs(HelpRequestedEvent, this));
-                e.Handled = true;
-            }
-            base.OnKeyDown(e);
-        }
 
         private void ShowTitle()
         {
@@ -163,6 +203,7 @@ namespace Telerik.Windows.Controls
         public RadRibbonDropDownButton()
         {
             popup = new Popup { PlacementTarget = this, Placement = PlacementMode.Bottom, StaysOpen = false, Child = new Border { Child = host, Background = System.Windows.SystemColors.MenuBrush, BorderBrush = System.Windows.SystemColors.ActiveBorderBrush, BorderThickness = new Thickness(1), Padding = new Thickness(2) } };
+            AddLogicalChild(popup);
             host.AddHandler(ButtonBase.ClickEvent, new RoutedEventHandler((s, e) => { if (!KeepOpen) IsOpen = false; }));
             popup.Opened += (s, e) => RaiseEvent(new RoutedEventArgs(DropDownOpenedEvent, this));
             popup.Closed += (s, e) => { SetCurrentValue(IsOpenProperty, false); RaiseEvent(new RoutedEventArgs(DropDownClosedEvent, this)); };
