@@ -10,7 +10,7 @@ Imports SPIComServiceSetLib.MELRADEXComServiceSet
 Imports SPIDBLib.SPIDB
 Imports ZendaTec
 Imports ZendaTec.FileTransferFileIOShared
-Imports SPILicenseLib.MELRADEXLicense
+Imports SPILicenseLib.SPILicense
 Imports LandaRia
 Imports LandaRia.MELRADEXBase
 Imports LandaRia.MELRADEXReaderWriterWait

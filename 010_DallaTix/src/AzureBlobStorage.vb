@@ -686,12 +686,12 @@ Public Class AzureBlobStorage
         Try
             Method = cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name, MELRADEXBase.EnterExitTraceLevels.Normal)
 
-            Using New MELRADEXLicense(cSPI)
+            Using New SPILicense(cSPI)
                 ''Establish the credentials. Valid for 1+ call
                 'Decrypt the IDs
-                Dim rawName As String = MELRADEXCrypto.Symmetric.TranslateFrom(m_Profile.Reg1, 1)
+                Dim rawName As String = SPICrypto.Symmetric.TranslateFrom(m_Profile.Reg1, 1)
 
-                Dim credentials As New StorageSharedKeyCredential(rawName, MELRADEXCrypto.Symmetric.TranslateFrom(m_Profile.Reg2, 2))
+                Dim credentials As New StorageSharedKeyCredential(rawName, SPICrypto.Symmetric.TranslateFrom(m_Profile.Reg2, 2))
 
                 Dim URL As String = m_Profile.AccessName
                 If String.IsNullOrEmpty(URL) Then

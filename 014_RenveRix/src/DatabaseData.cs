@@ -73,7 +73,7 @@ namespace RenveRix
 
         public LicenseData TempLicense { get; set; }
 
-        public MELRADEXLicense cMELRADEXLicense { get; set; }
+        public SPILicense cMELRADEXLicense { get; set; }
 
         /// <summary>
         /// Parses both licenses into a new MELRADEXLicense and returns error text, empty on
@@ -87,7 +87,7 @@ namespace RenveRix
             {
                 MELRADEXEnterId = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter(ModuleName + ".GetLicenses", MELRADEXBase.EnterExitTraceLevels.Diagnostics);
 
-                cMELRADEXLicense = new MELRADEXLicense(MELRADEXBaseSource.cMELRADEX);
+                cMELRADEXLicense = new SPILicense(MELRADEXBaseSource.cMELRADEX);
                 // Both permanent and temporary license text are required; either missing aborts
                 // loading.
                 if (PermLicense == null)

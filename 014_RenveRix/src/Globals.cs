@@ -16,7 +16,7 @@ namespace RenveRix
         internal static WPFTheme g_WPFThemes = null;
         internal static string g_HelpTopicId = "";
         internal static MainWindow g_MainWindow = null;
-        internal static MELRADEXLicense g_cMELRADEXLicense = null;
+        internal static SPILicense g_cMELRADEXLicense = null;
         internal static List<DatabaseData> g_DatabaseList = new List<DatabaseData>();
         private const string ModuleName = "Globals";
 
@@ -66,7 +66,7 @@ namespace RenveRix
 
                         foreach (var LicInfo in g_cMELRADEXLicense.LicenseSummaries)
                         {
-                            MELRADEXLicense.MELRADEX_ActiveMachine ASrv = null;
+                            SPILicense.SPI_ActiveMachine ASrv = null;
                             if (LicInfo.Value.ActiveMachines == null)
                                 continue;
                             if (LicInfo.Value.ActiveMachines.TryGetValue(ServerName, out ASrv) == false)

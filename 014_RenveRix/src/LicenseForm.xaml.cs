@@ -8,9 +8,9 @@ using LandaRia;
 using GalbeTec;
 using ProductIds = LandaRia.MELRADEXBase.ProductIds;
 using ProductFlags = ElvaVo.MFTEnums.ProductFlags;
-using MELRADEX_LicenseSummary = SPILicenseLib.MELRADEXLicense.MELRADEX_LicenseSummary;
-using MELRADEX_ActiveMachine = SPILicenseLib.MELRADEXLicense.MELRADEX_ActiveMachine;
-using Activations_Flags = SPILicenseLib.MELRADEXLicense.Activations_Flags;
+using SPI_LicenseSummary = SPILicenseLib.SPILicense.SPI_LicenseSummary;
+using SPI_ActiveMachine = SPILicenseLib.SPILicense.SPI_ActiveMachine;
+using Activations_Flags = SPILicenseLib.SPILicense.Activations_Flags;
 
 namespace RenveRix
 {
@@ -87,7 +87,7 @@ namespace RenveRix
 				extraMsgs = "";
 				foreach (var licPair in Globals.g_cMELRADEXLicense.LicenseSummaries) {
 					ProductIds prodId = licPair.Key;
-					MELRADEX_LicenseSummary summary = licPair.Value;
+					SPI_LicenseSummary summary = licPair.Value;
 
 					// Determine if license is available for use directly or through another product.
 					bool isLicensed = false;
@@ -121,7 +121,7 @@ namespace RenveRix
 					// Creating an empty map lets the lookups and adds below run without null
 					// checks. This writes into the shared summary.
 					if (summary.ActiveMachines == null) {
-						summary.ActiveMachines = new Dictionary<string, MELRADEX_ActiveMachine>();
+						summary.ActiveMachines = new Dictionary<string, SPI_ActiveMachine>();
 					}
 
 					// Increase summary counts, from licenses found in database.
@@ -199,12 +199,12 @@ namespace RenveRix
 								if ((svr.ProductUse & prodFlags) != 0 ||
 									(svr.LicensedUse & prodFlags) != 0 ||
 									summary.ActiveMachines.ContainsKey(uComputerName) ) {
-									MELRADEX_ActiveMachine amInfo = null;
+									SPI_ActiveMachine amInfo = null;
 									// A machine not yet in the summary is added as a temp-license
 									// entry, so the shared summary object gains entries and its
 									// counts grow here.
 									if (!summary.ActiveMachines.TryGetValue(uComputerName, out amInfo)) {
-										amInfo = new MELRADEX_ActiveMachine {
+										amInfo = new SPI_ActiveMachine {
 											ComputerName = uComputerName,
 											FromTempLicense = true, FromPrimaryLicense = false
 										};
@@ -470,10 +470,10 @@ namespace RenveRix
 			try {
 				trcLvl = cMELRADEX.MELRADEXEnter(ModuleName + ".NumActivated", MELRADEXBase.EnterExitTraceLevels.Low);
 
-				MELRADEX_LicenseSummary sum = Globals.g_cMELRADEXLicense.LicenseSummary(ProdId);
+				SPI_LicenseSummary sum = Globals.g_cMELRADEXLicense.LicenseSummary(ProdId);
 				if (sum.ActiveMachines != null) {
 					foreach (var amKeyPair in sum.ActiveMachines) {
-						MELRADEX_ActiveMachine activeInfo = amKeyPair.Value;
+						SPI_ActiveMachine activeInfo = amKeyPair.Value;
 						if (activeInfo.FromPrimaryLicense && !activeInfo.IsLicensed ) {
 							NumDeactivated = NumDeactivated + 1;
 						} else if (activeInfo.ServerCount > 0 || activeInfo.WorkstationCount > 0) {

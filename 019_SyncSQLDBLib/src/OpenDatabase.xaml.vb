@@ -488,8 +488,8 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
          ' not block this one.
          m_BusyCancelRequested = False
          Dim DBPw1 As String         'Prevent license disposition
-         Using SafeMELRADEX As New MELRADEXLicense(cSPI)
-            DBPw1 = MELRADEXCrypto.Symmetric.TranslateFrom(m_Register4, 2)
+         Using SafeMELRADEX As New SPILicense(cSPI)
+            DBPw1 = SPICrypto.Symmetric.TranslateFrom(m_Register4, 2)
          End Using
          ' This runs off the UI thread. Anything it does to this window must go through
          ' Dispatcher, as the BusyProgress setters do.

@@ -1025,7 +1025,7 @@ Public Class StatusMon
             Dim TempFile As String = "SureSyncWebTempLicense.lic"
             Dim TrialPermFile As String = "SureSyncWebTrialLicense.lic"
 
-            Using clsMELRADEXLicense As New MELRADEXLicense(cSPI)
+            Using clsMELRADEXLicense As New SPILicense(cSPI)
                 ' The audit file name is the numeric product id plus ".adt". For example,
                 ' product id 12 gives "12.adt" inside AuditPath.
                 Dim AuditName As String = CStr(CInt(cSPI.MELRADEX_ProductId)) & ".adt"

@@ -338,7 +338,7 @@ Public MustInherit Class MELRADEXServiceBase
 
     Public Shared Function FindOrCreateCert(clsMELRADEX As MELRADEXBase, CertFindType As X509FindType, CertMatchValue As String) As MELRADEXException
         Dim MELRADEXEnterDepth As Integer
-        Dim clsMELRADEXLicense = New MELRADEXLicense(clsMELRADEX)
+        Dim clsMELRADEXLicense = New SPILicense(clsMELRADEX)
         Dim RetEx As MELRADEXException = Nothing
         Try
             MELRADEXEnterDepth = clsMELRADEX.MELRADEXEnter("MELRADEXServiceBase.FindOrCreateCert")

@@ -37,8 +37,8 @@ Public Class SQLServerControl
                 Else
                     ' The user name is decoded with index 1 and the password with index 2, the
                     ' index also used for SqlPassword.
-                    txtUserName.CurrentText = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(strUserName, 1)
-                    txtPassword.Password = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(strPassword, 2)
+                    txtUserName.CurrentText = SPILicenseLib.SPICrypto.Symmetric.TranslateFrom(strUserName, 1)
+                    txtPassword.Password = SPILicenseLib.SPICrypto.Symmetric.TranslateFrom(strPassword, 2)
                 End If
             End If
         Catch ex As Exception
@@ -61,7 +61,7 @@ Public Class SQLServerControl
             If SqlPassword Is Nothing OrElse String.IsNullOrEmpty(SqlPassword) Then Return
             ' Setting the box raises PasswordChanged, which encrypts the trimmed text and writes
             ' it back to SqlPassword.
-            txtPassword.Password = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(SqlPassword, 2)
+            txtPassword.Password = SPILicenseLib.SPICrypto.Symmetric.TranslateFrom(SqlPassword, 2)
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         End Try
@@ -74,7 +74,7 @@ Public Class SQLServerControl
             If TypeOf e.OriginalSource Is PasswordBox Then
                 Dim PasswordProp = Me.DataContext.GetType.GetProperty("SqlPassword")
                 If PasswordProp Is Nothing Then Return
-                PasswordProp.SetValue(Me.DataContext, SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateTo(txtPassword.Password.Trim, 2), Nothing)
+                PasswordProp.SetValue(Me.DataContext, SPILicenseLib.SPICrypto.Symmetric.TranslateTo(txtPassword.Password.Trim, 2), Nothing)
                 e.Handled = True
             End If
         Catch ex As Exception

@@ -45,7 +45,7 @@ Friend Class CopyBlockTask
 	Private m_LocalWriteBuffer As FileBuffer
 	Private m_LocalFileTask As FileTask
 	Private m_CountedAsBusyFileCopy As Boolean
-	Private m_SymCrypto As MELRADEXCrypto.Symmetric
+	Private m_SymCrypto As SPICrypto.Symmetric
 	Private m_ClonedRequest As FileTaskRequest = Nothing
 	''' <summary>
 	''' Zero means no gap is known. Otherwise this is the block the resend timer asks for.
@@ -280,11 +280,11 @@ Friend Class CopyBlockTask
 
 										' Determine Hash type to use
 										If (Request.Flags And FileTaskRequest.FileTaskFlags.HashSourceMD5) Then
-											.HashProvider = MELRADEXCrypto.Hash.Provider.MD5CryptoServiceProvider
+											.HashProvider = SPICrypto.Hash.Provider.MD5CryptoServiceProvider
 										ElseIf (Request.Flags And FileTaskRequest.FileTaskFlags.HashTargetMD5) Then
-											.HashProvider = MELRADEXCrypto.Hash.Provider.XXHash64
+											.HashProvider = SPICrypto.Hash.Provider.XXHash64
 										Else
-											.HashProvider = MELRADEXCrypto.Hash.Provider.Default
+											.HashProvider = SPICrypto.Hash.Provider.Default
 										End If
 
 										.DestLimitBytesPerMS = DestinationPath.DestLimitBytesPerMS
@@ -325,24 +325,24 @@ Friend Class CopyBlockTask
 						If Not CancelCopy Then
 							' If encrypted block, decrypt
 							If Len(Request.SymKey) > 0 AndAlso (Request.Flags And FileTaskRequest.FileTaskFlags.DoNotUseEncrypt) <> 0 AndAlso (FileBuf.BlockType And FileBuffer.sectDescFlags.EncryptListPaths) AndAlso FileBuf.Buffer IsNot Nothing AndAlso FileBuf.DataInBuffer > 0 Then
-								If m_SymCrypto Is Nothing Then m_SymCrypto = New MELRADEXCrypto.Symmetric(Request.SymKeyType, True)
+								If m_SymCrypto Is Nothing Then m_SymCrypto = New SPICrypto.Symmetric(Request.SymKeyType, True)
 								g_cFileIOService.GetSymKey(Request.SymKey)
 
 								Dim ByteArrayLoc As Byte() = Nothing
-								Dim InData As MELRADEXCrypto.Data
+								Dim InData As SPICrypto.Data
 								' A payload filling the whole array from offset 0 is decrypted as
 								' is. Otherwise the used span is copied into a pooled array first,
 								' which is released after decryption.
 								If FileBuf.Buffer.Length = FileBuf.DataInBuffer AndAlso FileBuf.BufferOffset = 0 Then
-									InData = New MELRADEXCrypto.Data(FileBuf.Buffer)
+									InData = New SPICrypto.Data(FileBuf.Buffer)
 								Else
 									ByteArrayLoc = BufferManager.GetBuffer(FileBuf.DataInBuffer - 1)
 									Array.Copy(FileBuf.Buffer, FileBuf.BufferOffset, ByteArrayLoc, 0, FileBuf.DataInBuffer)
-									InData = New MELRADEXCrypto.Data(ByteArrayLoc)
+									InData = New SPICrypto.Data(ByteArrayLoc)
 								End If
 
 								' Decrypt Request Buffer
-								Dim OutData As MELRADEXCrypto.Data = m_SymCrypto.Decrypt(InData)
+								Dim OutData As SPICrypto.Data = m_SymCrypto.Decrypt(InData)
 
 								' Release original buffer and reset data pointers and length to match decrypted buffer returned
 								Dim OriginalBuffer As Byte() = FileBuf.Buffer
@@ -1065,7 +1065,7 @@ Friend Class CopyBlockTask
 		Public Property CopyError As MELRADEXException
 		Public Property PathIdx As Integer
 		Public Property Stats As CopyStats
-		Public Property HashProvider As MELRADEXCrypto.Hash.Provider
+		Public Property HashProvider As SPICrypto.Hash.Provider
 		Public Property DestLimitBytesPerMS As Single
 		Public Property DestMachineUpper As String
 	End Class

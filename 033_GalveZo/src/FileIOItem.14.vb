@@ -26,7 +26,7 @@ Partial Friend Class FileIOItem
     ' ******************************************************************
 
     ' ********   Class-Level members  *********
-    Private m_HashProvider As SPILicenseLib.MELRADEXCrypto.Hash.Provider
+    Private m_HashProvider As SPILicenseLib.SPICrypto.Hash.Provider
     ' To detect redundant calls
 
 #End Region  'Class-Level Objects
@@ -739,7 +739,7 @@ ExitProc:
     ''' <summary>
     '''  Instantiate a hash Object and set Hash Provider.
     ''' </summary>
-    Public Sub InitializeNewHash(HashProvider As MELRADEXCrypto.Hash.Provider)
+    Public Sub InitializeNewHash(HashProvider As SPICrypto.Hash.Provider)
 
         ' The provider is recorded before the hash object is built. Each call replaces
         ' m_clsHash with a new instance.
@@ -747,7 +747,7 @@ ExitProc:
         If cSPI.cMELRADEXLog.LogIsActive Then
             cSPI.cMELRADEXLog.InsertMsg(String.Format(ModuleName & ".InitializeNewHash for HashProvider={0}", HashProvider), True, True)
         End If
-        m_clsHash = New SPILicenseLib.MELRADEXCrypto.Hash(HashProvider)
+        m_clsHash = New SPILicenseLib.SPICrypto.Hash(HashProvider)
 
     End Sub
 
@@ -759,8 +759,8 @@ ExitProc:
     ''' <summary>
     '''  Get the Hash Provider used for file hashing on the current system.
     ''' </summary>
-    Private Shared _BestHashProvider As MELRADEXCrypto.Hash.Provider
-    Friend Shared ReadOnly Property BestHashProvider As MELRADEXCrypto.Hash.Provider
+    Private Shared _BestHashProvider As SPICrypto.Hash.Provider
+    Friend Shared ReadOnly Property BestHashProvider As SPICrypto.Hash.Provider
         Get
             ' Zero marks the provider as not yet chosen, so the value is computed once and
             ' then reused by every instance.
@@ -768,9 +768,9 @@ ExitProc:
             ' Both branches choose FIPS, so the result is the same whatever the Windows major
             ' version.
             If Environment.OSVersion.Version.Major < 6 Then
-                _BestHashProvider = MELRADEXCrypto.Hash.Provider.FIPS
+                _BestHashProvider = SPICrypto.Hash.Provider.FIPS
             Else
-                _BestHashProvider = MELRADEXCrypto.Hash.Provider.FIPS
+                _BestHashProvider = SPICrypto.Hash.Provider.FIPS
             End If
             Return _BestHashProvider
         End Get

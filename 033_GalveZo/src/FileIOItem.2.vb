@@ -422,7 +422,7 @@ Partial Friend Class FileIOItem : Implements IDisposable
     ByVal CopyStats As ZendaTec.CopyStats,
     ByVal PathToOpen As ZendaTec.MELRADEXPathInfo,
     ByVal DataBlockSize As Integer,
-    ByVal HashProvider As MELRADEXCrypto.Hash.Provider, ByVal ThreadPriority As ThreadPriority) As Boolean
+    ByVal HashProvider As SPICrypto.Hash.Provider, ByVal ThreadPriority As ThreadPriority) As Boolean
     Dim idx As Integer
     Dim GoodDefaultLogLineCount As Integer
 
@@ -504,7 +504,7 @@ Partial Friend Class FileIOItem : Implements IDisposable
   Public Function OpenAmazonS3(ByVal FileTaskReq As ZendaTec.FileTaskRequest, ByVal ActnPathIdx As Integer,
                           ByVal CopyStats As ZendaTec.CopyStats,
                           ByVal PathToOpen As ZendaTec.MELRADEXPathInfo,
-                          ByVal HashProvider As MELRADEXCrypto.Hash.Provider, ByVal ThreadPriority As ThreadPriority) As Boolean
+                          ByVal HashProvider As SPICrypto.Hash.Provider, ByVal ThreadPriority As ThreadPriority) As Boolean
     Dim idx As Integer
     Dim GoodDefaultLogLineCount As Integer
 

@@ -29,7 +29,7 @@ Partial Friend Class FileIOItem
   Private m_DeltaSupport As Boolean
   Private m_ProcessingBkupReadBuf As Boolean
 
-  Private m_clsHash As MELRADEXCrypto.Hash
+  Private m_clsHash As SPICrypto.Hash
 
   Private m_RestoreSecurity As Boolean
   Private m_IsArchiveSource As Boolean
@@ -673,7 +673,7 @@ Partial Friend Class FileIOItem
   ''' </summary>
   ''' <param name="HashProvider">The hash provider used to calculate the verification hash.</param>
   ''' <returns>True if the file was read to the end and the hash value was returned, false otherwise.</returns>
-  Private Function ReReadForCRC(ByVal RequestInfo As MELRADEXFileUtility, ByVal HashProvider As MELRADEXCrypto.Hash.Provider, ByVal FileCopyStatus As FileActionStatus) As Boolean
+  Private Function ReReadForCRC(ByVal RequestInfo As MELRADEXFileUtility, ByVal HashProvider As SPICrypto.Hash.Provider, ByVal FileCopyStatus As FileActionStatus) As Boolean
 
     Dim iEnter As Integer
     Dim iBuffersize As Integer

@@ -8,7 +8,7 @@ Imports ZendaTec
 Imports MELRADEXAzureToolsLib
 Imports MELRADEXFileManagerLib
 Imports MELRADEXJobEnums
-Imports SPILicenseLib.MELRADEXCrypto.Hash
+Imports SPILicenseLib.SPICrypto.Hash
 Imports JalviLia.SPIThrottle.MELRADEXThrottleRequest
 Imports RalveTec
 Imports System.Net.Security

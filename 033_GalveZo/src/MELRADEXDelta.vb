@@ -138,7 +138,7 @@ Friend Class MELRADEXDelta : Implements IDisposable
   ''' </summary>
   Public Function Open(ByVal SeedFilePath As String, _
                        ByVal CopyStats As CopyStats, _
-                       ByVal HashProvider As MELRADEXCrypto.Hash.Provider) As Boolean
+                       ByVal HashProvider As SPICrypto.Hash.Provider) As Boolean
     Dim intMELRADEXEntryIndex As Integer
     Dim blnReturnValue As Boolean = False
 

@@ -5,7 +5,7 @@ Imports SPIComServiceSetLib
 Imports ValriRiaLib
 Imports ZendaTec
 Imports SPICommonSource
-Imports SPILicenseLib.MELRADEXCrypto
+Imports SPILicenseLib.SPICrypto
 Imports Rebex.Net
 Imports Rebex
 Imports System.IO
@@ -201,9 +201,9 @@ Public Class MELRADEXFtp
                         .Port = m_Properties.ProxyPortNumber
                         .ProxyType = CType(m_Properties.ProxyType, Rebex.Net.FtpProxyType)
                         .UserName = m_Properties.ProxyUserName
-                        If Not String.IsNullOrEmpty(.UserName) Then .UserName = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(m_Properties.ProxyUserName), 1)
+                        If Not String.IsNullOrEmpty(.UserName) Then .UserName = SPILicenseLib.SPICrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(m_Properties.ProxyUserName), 1)
                         .Password = m_Properties.ProxyPassword
-                        If Not String.IsNullOrEmpty(.Password) Then .Password = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(m_Properties.ProxyPassword), 2)
+                        If Not String.IsNullOrEmpty(.Password) Then .Password = SPILicenseLib.SPICrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(m_Properties.ProxyPassword), 2)
                     End With
                     m_FtpClient.Proxy = proxy
                 End If
@@ -224,10 +224,10 @@ Public Class MELRADEXFtp
                 If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("     Enabled extensions: {0}", m_FtpClient.EnabledExtensions), True, True)
 
                 Dim UserName As String = m_Properties.UserName
-                If Not String.IsNullOrEmpty(UserName) Then UserName = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(UserName), 1)
+                If Not String.IsNullOrEmpty(UserName) Then UserName = SPILicenseLib.SPICrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(UserName), 1)
 
                 Dim Userpw As String = m_Properties.UserPassword
-                If Not String.IsNullOrEmpty(Userpw) Then Userpw = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(Userpw), 2)
+                If Not String.IsNullOrEmpty(Userpw) Then Userpw = SPILicenseLib.SPICrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(Userpw), 2)
 
                 m_FtpClient.Login(UserName, Userpw)
                 m_HomeDir = m_FtpClient.GetCurrentDirectory()
@@ -270,9 +270,9 @@ Public Class MELRADEXFtp
                             .Host = m_Properties.ProxyHostName
                             .Port = m_Properties.ProxyPortNumber
                             .ProxyType = CType(m_Properties.ProxyType, Rebex.Net.ProxyType)
-                            If String.IsNullOrEmpty(m_Properties.ProxyUserName) = False Then .UserName = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(m_Properties.ProxyUserName), 1)
+                            If String.IsNullOrEmpty(m_Properties.ProxyUserName) = False Then .UserName = SPILicenseLib.SPICrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(m_Properties.ProxyUserName), 1)
                             .Password = m_Properties.ProxyPassword
-                            If String.IsNullOrEmpty(m_Properties.ProxyPassword) = False Then .Password = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(m_Properties.ProxyPassword), 2)
+                            If String.IsNullOrEmpty(m_Properties.ProxyPassword) = False Then .Password = SPILicenseLib.SPICrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(m_Properties.ProxyPassword), 2)
                         End With
                         m_SftpClient.Proxy = proxy
                     End If
@@ -282,10 +282,10 @@ Public Class MELRADEXFtp
                     If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Connection to {0} has been established.", m_Properties.HostName), True, True)
 
                     Dim UserName As String = m_Properties.UserName
-                    If String.IsNullOrEmpty(UserName) = False Then UserName = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(UserName), 1)
+                    If String.IsNullOrEmpty(UserName) = False Then UserName = SPILicenseLib.SPICrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(UserName), 1)
 
                     Dim Userpw As String = m_Properties.UserPassword
-                    If String.IsNullOrEmpty(Userpw) = False Then Userpw = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(Userpw), 2)
+                    If String.IsNullOrEmpty(Userpw) = False Then Userpw = SPILicenseLib.SPICrypto.Symmetric.TranslateFrom(g_cFileIOService.ProcessValue(Userpw), 2)
 
                     m_SftpClient.Login(UserName, Userpw)
                     If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Login to {0} has completed.", m_Properties.HostName), True, True)

@@ -28,7 +28,7 @@ Public Class MELRADEXServerItem
     Friend m_ComService As SPIComServiceSetLib.ComServiceItem
     Private m_ServerActivated As Boolean = True
     Private m_ActivationChecked As Boolean = True
-    Friend cMELRADEXLicense As SPILicenseLib.MELRADEXLicense
+    Friend cMELRADEXLicense As SPILicenseLib.SPILicense
     Private m_OrigServersRow As Server
     Private _ServersRow As Server
     Private WithEvents _AgentConfigs As New ObservableCollection(Of AgentConfig)
@@ -1346,7 +1346,7 @@ Public Class MELRADEXServerItem
                 Return ""
             Else
                 Try
-                    Return SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(ServersRow.AgentReg1, 1)
+                    Return SPILicenseLib.SPICrypto.Symmetric.TranslateFrom(ServersRow.AgentReg1, 1)
                 Catch ex As Exception
                     SPI_AssertErrAttach(ex)
                     Return ""
@@ -1357,7 +1357,7 @@ Public Class MELRADEXServerItem
             ' When the stored value starts with "*7", the new value is encoded and written without
             ' any comparison.
             If Len(ServersRow.AgentReg1) > 0 AndAlso ServersRow.AgentReg1.StartsWith("*7") Then
-                ServersRow.AgentReg1 = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateTo(value, 1)
+                ServersRow.AgentReg1 = SPILicenseLib.SPICrypto.Symmetric.TranslateTo(value, 1)
                 _AgentReg1S = Nothing
                 OnPropertyChanged("AgentReg1C")
                 Exit Property
@@ -1366,14 +1366,14 @@ Public Class MELRADEXServerItem
             ' written.
             Dim s1 As String = ""
             Try
-                s1 = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(ServersRow.AgentReg1, 1)
+                s1 = SPILicenseLib.SPICrypto.Symmetric.TranslateFrom(ServersRow.AgentReg1, 1)
             Catch ex As Exception
                 'ignore error
             End Try
             ' The value is also rewritten when the plain text matches but the stored value does
             ' not start with "*8".
             If value <> s1 OrElse Not ServersRow.AgentReg1.StartsWith("*8") Then
-                ServersRow.AgentReg1 = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateTo(value, 1)
+                ServersRow.AgentReg1 = SPILicenseLib.SPICrypto.Symmetric.TranslateTo(value, 1)
                 _AgentReg1S = Nothing
                 OnPropertyChanged("AgentReg1C")
             End If
@@ -1414,7 +1414,7 @@ Public Class MELRADEXServerItem
                 Return ""
             Else
                 Try
-                    Return SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(ServersRow.AgentReg2, 2)
+                    Return SPILicenseLib.SPICrypto.Symmetric.TranslateFrom(ServersRow.AgentReg2, 2)
                 Catch ex As Exception
                     SPI_AssertErrAttach(ex)
                     Return ""
@@ -1425,18 +1425,18 @@ Public Class MELRADEXServerItem
             ' Writes through the row without touching NumPswdChanges, so the ten-change limit of
             ' AgentReg2 does not apply here.
             If Len(ServersRow.AgentReg2) > 0 AndAlso ServersRow.AgentReg2.StartsWith("*7") Then
-                ServersRow.AgentReg2 = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateTo(value, 2)
+                ServersRow.AgentReg2 = SPILicenseLib.SPICrypto.Symmetric.TranslateTo(value, 2)
                 OnPropertyChanged("AgentReg2C")
                 Exit Property
             End If
             Dim s2 As String = ""
             Try
-                s2 = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(ServersRow.AgentReg2, 2)
+                s2 = SPILicenseLib.SPICrypto.Symmetric.TranslateFrom(ServersRow.AgentReg2, 2)
             Catch ex As Exception
                 'ignore error
             End Try
             If value <> s2 OrElse Not ServersRow.AgentReg2.StartsWith("*8") Then
-                ServersRow.AgentReg2 = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateTo(value, 2)
+                ServersRow.AgentReg2 = SPILicenseLib.SPICrypto.Symmetric.TranslateTo(value, 2)
                 OnPropertyChanged("AgentReg2C")
             End If
         End Set
@@ -1926,7 +1926,7 @@ Public Class MELRADEXServerItem
                 ' the row, such as a cleared LicensedUse, therefore counts as unsaved.
                 SaveOriginalClone()
             End If
-            cMELRADEXLicense = New SPILicenseLib.MELRADEXLicense(cSPI)
+            cMELRADEXLicense = New SPILicenseLib.SPILicense(cSPI)
             Volumes = Nothing
             ' This replaces what the ServersRow setter copied in. For rows from the database, the
             ' Else branch below restores version, net type and flags from the row.
@@ -1945,7 +1945,7 @@ Public Class MELRADEXServerItem
                 With Me.ServersRow
                     ' Security holds ServerName passed through TranslateTo with 3. On load it must
                     ' translate back to ServerName.
-                    .Security = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateTo(.ServerName, 3)
+                    .Security = SPILicenseLib.SPICrypto.Symmetric.TranslateTo(.ServerName, 3)
                     .Security2 = MELRADEXServerSet.Servers_Security2_Calc(.ServerId, .NetType, .NetSubType, .DateChecked, .Flags, .VersionMajor, .VersionMinor, .SV_Type, .SV_Flags, .LicensedUse, .ProductUse)
                 End With
                 If IsFTP Then
@@ -2000,7 +2000,7 @@ Public Class MELRADEXServerItem
                         ' Taking the freshly computed checksum makes the mismatch test below pass
                         ' for this row.
                         .Security2 = iCheckSum
-                        .Security = SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateTo(.ServerName, 3)
+                        .Security = SPILicenseLib.SPICrypto.Symmetric.TranslateTo(.ServerName, 3)
                         Using EntitiesContext As SureSyncEntities = g_SyncDB.CreateDBContext()
                             g_SyncDB.ExecuteSqlCommand(EntitiesContext, "Update Servers Set Security=@P0, Security2=@P1 Where ServerId=@P2 ", .Security, .Security2, .ServerId)
                         End Using
@@ -2019,7 +2019,7 @@ Public Class MELRADEXServerItem
                         m_SvrInfo.Flags = ZendaTec.ServerInfo.MELRADEXServerInfoFlags.cant_connect
                         .Flags = .Flags And Not ElvaVo.SureSyncEnums.ServersFlags.Workstation
                         .LicensedUse = 0
-                    ElseIf SPILicenseLib.MELRADEXCrypto.Symmetric.TranslateFrom(.Security, 3) <> .ServerName Then
+                    ElseIf SPILicenseLib.SPICrypto.Symmetric.TranslateFrom(.Security, 3) <> .ServerName Then
                         m_SvrInfo.SV_Type = CType(0, ElvaVo.WinAPIs.SV_101_TYPES)
                         m_ServerVoid = True
                         _ServerVoidReason = New MELRADEXException(cSPI, Nothing, 0, String.Format(SPI_Msg(5856), Me.ServerName), MELRADEXBase.EventSeverity.Fault, MELRADEXBase.EventCategory.Communication, "")
