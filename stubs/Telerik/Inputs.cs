@@ -39,6 +39,7 @@ namespace Telerik.Windows.Controls
             typeof(RadRangeBaseValueChangedEventHandler), typeof(RadNumericUpDown));
 
         private bool showing;
+        private bool parsing;
 
         public double? Value { get { return (double?)GetValue(ValueProperty); } set { SetValue(ValueProperty, value); } }
         public double Minimum { get { return (double)GetValue(MinimumProperty); } set { SetValue(MinimumProperty, value); } }
@@ -62,7 +63,7 @@ namespace Telerik.Windows.Controls
 
         private void OnValueChanged(double? oldValue, double? newValue)
         {
-            ShowValue();
+            if (!parsing) ShowValue();
             RaiseEvent(new RadRangeBaseValueChangedEventArgs(ValueChangedEvent, oldValue, newValue));
         }
 
@@ -82,8 +83,13 @@ namespace Telerik.Windows.Controls
             base.OnTextChanged(e);
             if (showing) return;
             double parsed;
-            if (string.IsNullOrWhiteSpace(Text)) SetCurrentValue(ValueProperty, null);
-            else if (double.TryParse(Text, NumberStyles.Number, CultureInfo.CurrentCulture, out parsed)) SetCurrentValue(ValueProperty, parsed);
+            parsing = true;
+            try
+            {
+                if (string.IsNullOrWhiteSpace(Text)) SetCurrentValue(ValueProperty, null);
+                else if (double.TryParse(Text, NumberStyles.Number, CultureInfo.CurrentCulture, out parsed)) SetCurrentValue(ValueProperty, parsed);
+            }
+            finally { parsing = false; }
         }
 
         protected override void OnLostKeyboardFocus(KeyboardFocusChangedEventArgs e)

@@ -252,18 +252,8 @@ namespace Telerik.Windows.Controls
 
         protected override void OnMouseLeftButtonDown(MouseButtonEventArgs e)
         {
-            if (!IsSelectable)
-            {
-                e.Handled = true;
-                RaiseEvent(new RoutedEventArgs(ClickEvent, this));
-                return;
-            }
-            base.OnMouseLeftButtonDown(e);
-        }
-
-        protected override void OnSelected(RoutedEventArgs e)
-        {
-            base.OnSelected(e);
+            if (IsSelectable) base.OnMouseLeftButtonDown(e);
+            else e.Handled = true;
             RaiseEvent(new RoutedEventArgs(ClickEvent, this));
         }
     }

@@ -237,7 +237,7 @@ namespace Telerik.Windows.Controls
         {
             if (tree.IsOptionElementsEnabled && !(Header is CheckBox))
             {
-                CheckBox box = new CheckBox { Content = Header ?? Item, VerticalAlignment = VerticalAlignment.Center };
+                CheckBox box = new CheckBox { Content = Header ?? Item, ContentTemplate = HeaderTemplate, ContentTemplateSelector = HeaderTemplateSelector, VerticalAlignment = VerticalAlignment.Center };
                 box.SetBinding(ToggleButton.IsCheckedProperty, new Binding("IsChecked") { Source = this, Mode = BindingMode.TwoWay });
                 Header = box;
             }
