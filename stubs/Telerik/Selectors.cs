@@ -8,9 +8,17 @@ namespace Telerik.Windows.Controls
     /// <summary>What an editable combo box does with typed text when it loses focus.</summary>
     public enum ActionOnLostFocus { CommitInput, CancelEdit, None }
 
-    /// <summary>A combo box; EmptyText is shown while nothing is selected.</summary>
+    /// <summary>A combo box; EmptyText is shown (greyed) while nothing is selected or typed.</summary>
     public class RadComboBox : ComboBox
     {
+        private HintAdorner hint;
+
+        public RadComboBox()
+        {
+            Loaded += (s, e) => ShowEmptyText();
+            AddHandler(System.Windows.Controls.Primitives.TextBoxBase.TextChangedEvent, new TextChangedEventHandler((s, e) => ShowEmptyText()));
+        }
+
         public static readonly DependencyProperty EmptyTextProperty = DependencyProperty.Register("EmptyText", typeof(string), typeof(RadComboBox),
             new PropertyMetadata(null, (d, e) => ((RadComboBox)d).ShowEmptyText()));
         public static readonly DependencyProperty SelectedItemTemplateProperty = DependencyProperty.Register("SelectedItemTemplate", typeof(DataTemplate), typeof(RadComboBox));
@@ -29,7 +37,7 @@ namespace Telerik.Windows.Controls
 
         private void ShowEmptyText()
         {
-            if (!IsEditable) ToolTip = SelectedItem == null ? EmptyText : null;
+            HintAdorner.Show(this, ref hint, SelectedItem == null && string.IsNullOrEmpty(Text) ? EmptyText : null);
         }
     }
 

@@ -17,7 +17,7 @@ namespace Telerik.Windows.Controls
         public static readonly DependencyProperty TextTrimmingProperty = DependencyProperty.Register(
             "TextTrimming", typeof(TextTrimming), typeof(RadWatermarkTextBox), new PropertyMetadata(TextTrimming.None));
 
-        private WatermarkAdorner adorner;
+        private HintAdorner adorner;
 
         public RadWatermarkTextBox()
         {
@@ -46,11 +46,27 @@ namespace Telerik.Windows.Controls
 
         private void UpdateWatermark()
         {
-            AdornerLayer layer = AdornerLayer.GetAdornerLayer(this);
+            HintAdorner.Show(this, ref adorner, IsWatermarkVisible ? Watermark : null);
+        }
+    }
+
+    /// <summary>Draws a grey hint text over an empty input.</summary>
+    internal sealed class HintAdorner : Adorner
+    {
+        private readonly Control owner;
+        private string text;
+
+        private HintAdorner(Control owner) : base(owner) { this.owner = owner; IsHitTestVisible = false; }
+
+        /// <summary>Shows the hint over the control (or removes it where text is null or empty).</summary>
+        public static void Show(Control owner, ref HintAdorner adorner, string text)
+        {
+            AdornerLayer layer = AdornerLayer.GetAdornerLayer(owner);
             if (layer == null) return;
-            if (IsWatermarkVisible)
+            if (!string.IsNullOrEmpty(text))
             {
-                if (adorner == null) { adorner = new WatermarkAdorner(this); layer.Add(adorner); }
+                if (adorner == null) { adorner = new HintAdorner(owner); layer.Add(adorner); }
+                adorner.text = text;
                 adorner.InvalidateVisual();
             }
             else if (adorner != null)
@@ -60,22 +76,15 @@ namespace Telerik.Windows.Controls
             }
         }
 
-        private sealed class WatermarkAdorner : Adorner
+        protected override void OnRender(DrawingContext dc)
         {
-            private readonly RadWatermarkTextBox box;
-            public WatermarkAdorner(RadWatermarkTextBox box) : base(box) { this.box = box; IsHitTestVisible = false; }
-
-            protected override void OnRender(DrawingContext dc)
-            {
-                string text = box.Watermark;
-                if (string.IsNullOrEmpty(text)) return;
-                FormattedText ft = new FormattedText(text, CultureInfo.CurrentUICulture, box.FlowDirection,
-                    new Typeface(box.FontFamily, FontStyles.Italic, box.FontWeight, box.FontStretch), box.FontSize, Brushes.Gray);
-                ft.MaxTextWidth = Math.Max(1, box.ActualWidth - box.Padding.Left - box.Padding.Right - 6);
-                ft.MaxLineCount = 1;
-                ft.Trimming = TextTrimming.CharacterEllipsis;
-                dc.DrawText(ft, new Point(box.Padding.Left + box.BorderThickness.Left + 3, box.Padding.Top + box.BorderThickness.Top + 1));
-            }
+            if (string.IsNullOrEmpty(text)) return;
+            FormattedText ft = new FormattedText(text, CultureInfo.CurrentUICulture, owner.FlowDirection,
+                new Typeface(owner.FontFamily, FontStyles.Italic, owner.FontWeight, owner.FontStretch), owner.FontSize, Brushes.Gray);
+            ft.MaxTextWidth = Math.Max(1, owner.ActualWidth - owner.Padding.Left - owner.Padding.Right - 6);
+            ft.MaxLineCount = 1;
+            ft.Trimming = TextTrimming.CharacterEllipsis;
+            dc.DrawText(ft, new Point(owner.Padding.Left + owner.BorderThickness.Left + 3, owner.Padding.Top + owner.BorderThickness.Top + 1));
         }
     }
 
