@@ -275,6 +275,22 @@ namespace VelvaTec
       }
     }
 
+    [DllImport("kernel32.dll", SetLastError = true)]
+    private static extern bool FlushFileBuffers(SafeFileHandle hFile);
+
+    /// <summary>
+    /// As FileStream.Flush(bool): Flush(), then with flushToDisk the file's buffers are written to disk.
+    /// </summary>
+    public void Flush(bool flushToDisk)
+    {
+      Flush();
+      if (flushToDisk && !FlushFileBuffers(m_FileHandle) && cMELRADEX.cMELRADEXLog.LogIsActive)
+      {
+        int err = Marshal.GetLastWin32Error();
+        cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("FlushFileBuffers Error=0x{0:x} {1}", err, SPIBaseW.DecodeAPIError(err)), true, true);
+      }
+    }
+
     //.....................................................
     public override long Length
     {
