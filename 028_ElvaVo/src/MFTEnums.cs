@@ -64,6 +64,31 @@ namespace ElvaVo {
             Defaulted           = 0x0020,
             UseForConfiguration = 0x0040,
             OmitAsDefaultConnection = 0x0080,
+            // The names the agent, status, scheduler and desktop parts use.
+            AnnounceDiscovery   = AnnounceToDiscovery,
+            DefaultConfig       = Defaulted,
+            AglFlag_HasScheduler = 0x00000100,
+            Scheduler           = AglFlag_HasScheduler,
+            Agent_ConfigEncrypt = 0x00000200,
+            Agent_DoNotUse      = 0x00000400,
+            Agent_IsStatusServer = 0x00000800,
+            AnnounceOnSureSyncService = 0x00001000,
+            ConnectToSureSyncService = 0x00002000,
+            ConfigCreatedOnServer = 0x00004000,
+            ServerDefaultConfig = 0x00008000,
+            FileIOService       = 0x00010000,
+            ComServer           = FileIOService,
+            InitializedTestEntry = 0x00020000,
+            Listen_Binary       = 0x00040000,
+            LocalPopulate_WCFCert = 0x00080000,
+            OverwriteUserChanges = 0x00100000,
+            RequireAgent        = 0x00200000,
+            SrvLocalService     = 0x00400000,
+            UserHasHitCancelOnFirstConnectPopup = 0x00800000,
+            ValidateEncryption  = 0x01000000,
+            aFlg_ActionsAppMonitor = 0x02000000,
+            acfJob_Remote       = 0x04000000,
+            UseOutboundProxySetting = 0x08000000,
         }
 
         [Flags]
@@ -77,6 +102,7 @@ namespace ElvaVo {
             None            = 0x0000,
             WriteToEventLog = 0x0001,
             SuppressEMail   = 0x0002,
+            Log             = WriteToEventLog,
         }
 
         /// <summary>
@@ -118,6 +144,117 @@ namespace ElvaVo {
             /// against it will exclude the new value.
             /// </summary>
             LastEnumValue = RestoreActions,
+
+            // The names the alert parts use for the types above.
+            None = NotSet,
+            none = NotSet,
+            Undefined = NotSet,
+            cJobFailure = JobFail,
+            Failure = JobFail,
+            cOffline = Offline,
+            cMissedSchedule = DeadlineMissed,
+            Deadline = DeadlineMissed,
+            cFileChangeCollision = MultiChanges,
+            MultiChange = MultiChanges,
+            cUnlicensed = Unlicensed,
+            SerialNumber = Unlicensed,
+            cMachineIdMismatch = MachineAuthentication,
+            MachineId = MachineAuthentication,
+            cLoginFailure = AccountAuthentication,
+            Login = AccountAuthentication,
+            cOtherWarnings = Warning,
+            AllOtherWarnings = Warning,
+            cOtherExceptions = Exception,
+            cScheduleCompletions = Completion,
+            Complete = Completion,
+            cRuleSetEnabled = RuleSetEnabled,
+            cRuleSetDisabled = RuleSetDisabled,
+            cRootPathEnabled = RootPathEnabled,
+            RootFilePathEnabled = RootPathEnabled,
+            cRootPathDisabled = RootPathDisabled,
+            RootFilePathDisabled = RootPathDisabled,
+            cRootPathScheduleStarted = ScheduleForRootStarted,
+            ScheduleStarted = ScheduleForRootStarted,
+            cRuleSetDeleted = RuleSetDeletes,
+            RuleSetDeleted = RuleSetDeletes,
+            cRuleSetChanged = RuleSetAlters,
+            RuleSetAltered = RuleSetAlters,
+            cAdHocCopyRestore = RestoreActions,
+            Restore = RestoreActions,
+
+            // Filter types of the other alert parts that have no type above; they lie beyond
+            // LastEnumValue, so the range of the types above is unchanged.
+            Abort = 19,
+            AllRetriesFailed,
+            AllWarnings,
+            AutoVerificationFailed,
+            ConcurrentJobErrorOrAbort,
+            DriverMissing,
+            FailedConnection,
+            InsufficientDestinationStorage,
+            MissedConcurrentJob,
+            TerminatedByUser,
+            AvgCPUTimeOptIOActionGT,
+            TotalCountGT,
+            AlertFilter_AnyFile,
+            AlertFilter_AnyDirectory,
+            AlertFilter_AnyRoot,
+            EalrtFilter_Any_Relations,
+            File,
+            Backup,
+            Client,
+            DataLoss,
+            FilterDataBase,
+            Operational,
+            Performance,
+            RsrchDVD,
+            Rules,
+            Service,
+            Storage,
+            SureSync,
+            System,
+        }
+
+        /// <summary>
+        /// AlertDefn_Flags under the names the alert library uses.
+        /// </summary>
+        [Flags]
+        public enum AlertDefnFlags {
+            None                   = 0x0000,
+            IsEventLogAlert        = AlertDefn_Flags.WriteToEventLog,
+            IsEMailAlertSuppressed = AlertDefn_Flags.SuppressEMail,
+        }
+
+        /// <summary>
+        /// AlertFilter_Flags under the names the alert parts use; a disabled filter is one that
+        /// blocks its alert.
+        /// </summary>
+        [Flags]
+        public enum AlertFilterFlags {
+            None                                     = 0x0000,
+            IsDisabled                               = AlertFilter_Flags.BlockAlert,
+            AlertFilterFlags_IncludeResolved         = 0x0002,
+            AlertFilterFlags_IncludeUnResolved       = 0x0004,
+            AlertFilterFlags_UseScheduleId           = 0x0008,
+            AlertFilterFlags_RelationsBroken         = 0x0010,
+            AlertFilterFlags_FolderMatchesRelation   = 0x0020,
+            AlertFilterFlags_FileNameMatchesRelation = 0x0040,
+        }
+
+        /// <summary>
+        /// AgentConfig_Flags under the names the server set and the service base use.
+        /// </summary>
+        [Flags]
+        public enum Agent_ConfigsFlags {
+            None          = 0x0000,
+            Listen_Binary = AgentConfig_Flags.Listen_Binary,
+            Listen        = 0x10000000,
+        }
+
+        [Flags]
+        public enum AgentConfigFlags {
+            None                   = 0x0000,
+            AllowsServiceDiscovery = AgentConfig_Flags.AnnounceToDiscovery,
         }
 
         [Flags]
@@ -130,8 +267,10 @@ namespace ElvaVo {
         /// Starts at 1, so Alert is 2 and Block is 3; a zero value is not a defined state.
         /// </summary>
         public enum AlertFilter_States {
+            None = 0,
             Inherited = 1,
             Alert,
+            Add = Alert,
             Block
         }
 
@@ -148,7 +287,11 @@ namespace ElvaVo {
             Days    = 0x00000001,
             Weeks   = 0x00000002,
             Months  = 0x00000004,
-            Years   = 0x00000008
+            Years   = 0x00000008,
+            IntervalFlag_Days   = Days,
+            IntervalFlag_Weeks  = Weeks,
+            IntervalFlag_Months = Months,
+            IntervalFlag_Years  = Years,
         }
 
         /// <summary>
@@ -161,6 +304,34 @@ namespace ElvaVo {
             UDP             = 15,
             ServiceBus      = 16,
             gRPC            = 17,
+            // The names the connection parts use; the bindings they add fill the gap from 3.
+            None            = 0,
+            NoneBinding     = None,
+            NotSet          = None,
+            NamedPipe       = NetNamedPipe,
+            NetNamedPipeBinding = NetNamedPipe,
+            wcf_netNamedPipeBinding = NetNamedPipe,
+            TCP             = NetTcp,
+            NetTCP          = NetTcp,
+            NetTcpBinding   = NetTcp,
+            wcf_netTcpBinding = NetTcp,
+            Primary         = NetTcp,
+            ComplexUDP      = UDP,
+            HTTP            = 3,
+            BasicHTTP       = HTTP,
+            wcf_BasicHttpBinding = HTTP,
+            WebHTTP         = 4,
+            wcf_WSDualHttpBinding = 5,
+            wcf_WS2007HttpBinding = 6,
+            wcf_WS2007FederationHttpBinding = 7,
+            wcf_netMsmqBinding = 8,
+            wcf_netTcpBinding_PortSharing = 9,
+            wcf_netTcpRelayBinding = 10,
+            wcf_BasicHttpRelayBinding = 11,
+            json_HttpNetMessage = 12,
+            json_WebSocketsNetMessage = 13,
+            json_TlsWebSocketsNetMessage = 14,
+            NetTcpCachedEndpoint = 18,
         }
 
         /// <summary>
@@ -239,6 +410,16 @@ namespace ElvaVo {
             /// None is 255 rather than 0 because 0 already means UseDefault.
             /// </summary>
             None                        = 255,
+            // The names the connection parts use.
+            NotSet                      = UseDefault,
+            Default                     = UseDefault,
+            From_Settings_Default_AES256 = UseDefault,
+            Invalid                     = -1,
+            CompressOnly                = 20,
+            LocalMachine                = 21,
+            Certificate                 = 102,
+            TransportCertEncryption     = Certificate,
+            Required                    = 103,
         }
         [Flags]
         public enum EndpointRootPath_Flags {
@@ -796,11 +977,90 @@ namespace ElvaVo {
             ClientCreatesConnection          = 0x01000000,
             OpenHandlesOnLockedReplicaFiles  = 0x02000000,
             TraceTransmissionHeaders         = 0x04000000,
+            // The names the service, status and connection parts use. The column is 32 bits wide,
+            // so where a name has no match above it takes a bit whose name above no part uses;
+            // no two options the parts use share a bit.
+            AllowDiscovery                   = DiscoverOtherServices,
+            RunsScheduler                    = Scheduler,
+            scfScheduler                     = Scheduler,
+            ConfiguredLocal                  = ManualAdd,
+            DeployLocallyConfigured          = ImportedConfig,
+            scfJustCreated                   = ImportedConfigFile,
+            scfHubOnly                       = TraceHubService,
+            TraceIOService                   = TraceIO,
+            TraceIOServiceWrap               = TraceIOWrap,
+            TraceJrnlService                 = TraceJournal,
+            TraceJrnlServiceWrap             = TraceJournalWrap,
+            TraceStatusService               = TraceStatus,
+            TraceStatusServiceWrap           = TraceStatusWrap,
+            TraceJrnlDriver                  = TraceDriver,
+            TraceJrnlForAllRuleSets          = TraceJournalForAllRuleSets,
+            SSTRACE                          = TraceClientJob,
+            SSTRACEVerbose                   = TraceClientWrap,
+            SSJAT                            = TraceClientJournal,
+            SSJATLowOverhead                 = TraceClientIO,
+            SSJATLimit                       = TraceTrayApp,
+            SSJTReset                        = TraceHubServiceWrap,
+            TraceReset                       = DisplayUACPrompt,
+            TraceHiResTimeStamp              = TraceTransmissionHeaders,
+            LogToFile                        = IncludeStandAloneJobs,
+            TraceJrnlDriver2                 = 0x08000000,
+            LocalPopulate_WCFName            = ClientCreatesConnection,
+            UseUniqueListenPorts2            = 0x10000000,
+            ErrorCheckFailover               = 0x20000000,
+            IsDirty                          = 0x40000000,
+            RequireHTTPS                     = unchecked((int)0x80000000),
+            WmiScanTasks                     = IsWorkstation,
         }
         [Flags]
         public enum SmtpProfile_Flags {
             None = 0x00000000,
             UseTLSEncryption = 0x00000001,
+        }
+
+        [Flags]
+        public enum SmtpProfileFlags {
+            None  = 0x00000000,
+            IsSsl = SmtpProfile_Flags.UseTLSEncryption,
+        }
+
+        /// <summary>
+        /// The trace options of Server_ServiceConfigsFlags under the names the service base uses.
+        /// </summary>
+        [Flags]
+        public enum ServiceConfigsFlags {
+            None                            = 0x00000000,
+            EnableIOTracing                 = Server_ServiceConfigsFlags.TraceIO,
+            EnableJournalTracing            = Server_ServiceConfigsFlags.TraceJournal,
+            EnableStatusTracing             = Server_ServiceConfigsFlags.TraceStatus,
+            EnableHubOperationTracing       = Server_ServiceConfigsFlags.TraceHubService,
+            EnableHubRemoteOperationTracing = Server_ServiceConfigsFlags.TraceHubServiceWrap,
+        }
+
+        /// <summary>
+        /// Bits of an ObjectChange's Flags (ZendaTec ObjectChange.ObjChangeFlags) under the names
+        /// the desktop tests, on the same bits: Deleted 0x2, Preview 0x8, Restore 0x20,
+        /// SignalFromExternal 0x80. FromControlPanel takes a bit ObjChangeFlags leaves free.
+        /// </summary>
+        [Flags]
+        public enum ObjectChangeFlags {
+            None                  = 0x00000000,
+            Remove                = 0x00000002,
+            Delete                = Remove,
+            BeginPreviewMode      = 0x00000008,
+            RestorePreviewSession = 0x00000020,
+            FromServiceChange     = 0x00000080,
+            FromControlPanel      = 0x20000000,
+        }
+
+        /// <summary>
+        /// Kind of machine a server entry is; Unknown until the machine has answered.
+        /// </summary>
+        public enum ComServerTypes {
+            Unknown = 0,
+            Workstation,
+            Server,
+            Ftp,
         }
 
         /// <summary>
@@ -829,6 +1089,9 @@ namespace ElvaVo {
         public enum TestConnection_Options : int {
             None                    = 0x00000000,
             CreateDefaultIfNeeded   = 0x00000001,
+            DropExistingConnection  = 0x00000002,
+            Exchange_Suppress       = 0x00000004,
+            Exchange_OnlyDestOutbound = 0x00000008,
         }
         /// <summary>
         /// RootPath is 1 and the rest count on to RootGroup at 5; None at 0 means no deletion type
