@@ -124,6 +124,7 @@ namespace ElvaVo {
         /// Win32 creation dispositions (CreateFile dwCreationDisposition).
         /// </summary>
         public enum CreationFlags : int {
+            None          = 0,
             CreateNew     = 1,
             CREATE_ALWAYS = 2,
             OPEN_EXISTING = 3,
