@@ -597,7 +597,7 @@ namespace ZendaTec
         /// SymKey Values used if decrypt
         /// </summary>
         [DataMember(Order = 55)]
-        public MELRADEXCryptoLib.MELRADEXCrypto.Symmetric.Provider SymKeyType { get; set; } = MELRADEXCryptoLib.MELRADEXCrypto.Symmetric.Provider.Crypto;
+        public SPICryptoLib.SPICrypto.Symmetric.Provider SymKeyType { get; set; } = SPICryptoLib.SPICrypto.Symmetric.Provider.Crypto;
 
         /// <summary>
         /// This value is set by the agent when the file task requests are on the local subnet

@@ -1,4 +1,4 @@
-using SPIStdExterns.SPILicense;
+using static SPILicenseLib.SPILicense;
 using ZendaTec.MELRADEXCommonLib4;
 using SPILicenseLib;
 using System;

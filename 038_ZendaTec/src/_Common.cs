@@ -6,7 +6,7 @@ using System.Runtime.InteropServices;
 using System.Runtime.Serialization;
 using System.ServiceModel;
 using System.Text;
-using MELRADEXLicense = SPILicenseLib.MELRADEXLicense;
+using SPILicense = SPILicenseLib.SPILicense;
 using static LandaRia.MELRADEXBase;
 using static ElvaVo.MELRADEXEnums;
 using static VelvaTec.IOHelper;
@@ -464,7 +464,7 @@ namespace ZendaTec
     [DataMember(Order = 4)]
     public int WorkstationsAvailable { get; set; }
     [DataMember(Order = 5)]
-    public List<MELRADEXLicense.MELRADEX_ActiveMachine> Activations { get; set; }
+    public List<SPILicense.SPI_ActiveMachine> Activations { get; set; }
     [DataMember(Order = 6)]
     public System.Guid RequestId { get; set; }
 
@@ -477,7 +477,7 @@ namespace ZendaTec
     public override string ToString()
     {
       StringBuilder StrBld = default;
-      var arrayObj0 = default(MELRADEXLicense.MELRADEX_ActiveMachine[]);
+      var arrayObj0 = default(SPILicense.SPI_ActiveMachine[]);
 
 
       StrBld = new StringBuilder(2048);
