@@ -317,11 +317,31 @@ namespace ZendaTec
 			InvokeSqlRecovery = 0x200000,					// Restore: recover the database after the restore
 			ProcessingMultiStreamArchAttr = 0x400000,
 			UseFullFileName = 0x800000,						// Cloud storage: FileName holds the full (deep) name
+			Exclusive = 0x1000000,							// Task queue: the path was opened exclusively
+			SelfGeneratedEvent = 0x2000000,					// Task queue: the action raises a journal event of its own
 
 			// Other names the programs use for the same bits.
 			InvokeSqlVerify = SqlVerifyBackupFile,
 			InvokeSqlRelocation = SqlRestoreRelocateAllFiles,
 			RelocateSqlFilesToPassedPaths = SqlRestoreToRelocatonFiles
+		}
+
+		/// <summary>
+		/// The Flags bits under the names the task queue tests.
+		/// </summary>
+		[Flags]
+		public enum PathFlags
+		{
+			None = 0,
+			DeleteFolder = ActionPathFlags.DeleteContents
+		}
+
+		[Flags]
+		public enum PathActionFlags
+		{
+			None = 0,
+			Exclusive = ActionPathFlags.Exclusive,
+			SelfGeneratedEvent = ActionPathFlags.SelfGeneratedEvent
 		}
 
 		/// <summary>

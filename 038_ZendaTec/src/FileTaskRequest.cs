@@ -358,7 +358,8 @@ namespace ZendaTec
             // Other names the task queue uses for the same bits. (LockGranted, MonitorBasisCopy,
             // MonitorContinue and NoMerge are in RequestFlags2: no bit is free here.)
             NoFlag = None,
-            FileLockHeldFwkSvr = FileLockHeld
+            FileLockHeldFwkSvr = FileLockHeld,
+            DelayFileCopy = DelayFileCopies
         }
 
         /// <summary>
