@@ -7,9 +7,10 @@ namespace ElvaVo {
     /// </summary>
     public class MELRADEXEnums : MFTEnums {
         /// <summary>
-        /// Trace level passed to MELRADEXEnter by callers that name no level of their own.
+        /// Trace level passed to MELRADEXEnter by callers that name no level of their own; the
+        /// value of MELRADEXBase.EnterExitTraceLevels.Normal.
         /// </summary>
-        public const int Normal = 2;
+        public const int Normal = 3;
 
         /// <summary>
         /// File masks of editor and office temporary files; jobs that skip temporary files compare
