@@ -44,10 +44,10 @@ namespace Telerik.Windows.Controls
         public bool Cancel { get; set; }
     }
 
-    /// <summary>Items added to and removed from a grid's selection.</summary>
-    public class SelectionChangeEventArgs : EventArgs
+    /// <summary>Items added to and removed from a grid's selection (a routed event: Source is the grid).</summary>
+    public class SelectionChangeEventArgs : Telerik.Windows.RadRoutedEventArgs
     {
-        public SelectionChangeEventArgs(IList removedItems, IList addedItems)
+        public SelectionChangeEventArgs(RoutedEvent routedEvent, object source, IList removedItems, IList addedItems) : base(routedEvent, source)
         {
             RemovedItems = removedItems ?? new object[0];
             AddedItems = addedItems ?? new object[0];
@@ -211,7 +211,7 @@ namespace Telerik.Windows.Controls.GridView
         private void OnBaseSelectionChanged(object sender, SelectionChangedEventArgs e)
         {
             if (e.OriginalSource != this) return;
-            RaiseEvent(new RoutedSelectionChangeEventArgs(SelectionChangedEvent, this, e.RemovedItems, e.AddedItems));
+            RaiseEvent(new SelectionChangeEventArgs(SelectionChangedEvent, this, e.RemovedItems, e.AddedItems));
         }
 
         protected override DependencyObject GetContainerForItemOverride() { return new GridViewRow(); }
@@ -377,24 +377,6 @@ namespace Telerik.Windows.Controls.GridView
                     writer.WriteLine(string.Join("\t", cells));
                     break;
             }
-        }
-    }
-
-    /// <summary>SelectionChangeEventArgs carried as a routed event.</summary>
-    internal sealed class RoutedSelectionChangeEventArgs : RoutedEventArgs
-    {
-        private readonly SelectionChangeEventArgs args;
-
-        public RoutedSelectionChangeEventArgs(RoutedEvent routedEvent, object source, IList removedItems, IList addedItems) : base(routedEvent, source)
-        {
-            args = new SelectionChangeEventArgs(removedItems, addedItems);
-        }
-
-        protected override void InvokeEventHandler(Delegate genericHandler, object genericTarget)
-        {
-            EventHandler<SelectionChangeEventArgs> handler = genericHandler as EventHandler<SelectionChangeEventArgs>;
-            if (handler != null) handler(genericTarget, args);
-            else base.InvokeEventHandler(genericHandler, genericTarget);
         }
     }
 
