@@ -45,7 +45,7 @@ namespace Telerik.Windows.Controls
             Template = RibbonTemplate();
         }
 
-        /// <summary>Top row: application button (toggles the backstage), tab headers, help button; below: the selected tab's groups.</summary>
+        /// <summary>Top row: application button (toggles the backstage), tab headers, quick access tool bar, help button; below: the selected tab's groups.</summary>
         private static ControlTemplate RibbonTemplate()
         {
             FrameworkElementFactory root = new FrameworkElementFactory(typeof(DockPanel));
@@ -69,6 +69,11 @@ namespace Telerik.Windows.Controls
             help.SetValue(Button.CommandProperty, ApplicationCommands.Help);
             help.SetValue(UIElement.VisibilityProperty, new TemplateBindingExtension(HelpButtonVisibilityProperty));
             top.AppendChild(help);
+
+            FrameworkElementFactory quickAccess = new FrameworkElementFactory(typeof(ContentPresenter));
+            quickAccess.SetValue(DockPanel.DockProperty, Dock.Right);
+            quickAccess.SetValue(ContentPresenter.ContentProperty, new TemplateBindingExtension(QuickAccessToolBarProperty));
+            top.AppendChild(quickAccess);
 
             FrameworkElementFactory tabs = new FrameworkElementFactory(typeof(TabPanel));
             tabs.SetValue(Panel.IsItemsHostProperty, true);
