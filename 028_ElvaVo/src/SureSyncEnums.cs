@@ -60,85 +60,6 @@ namespace ElvaVo {
             FromMonitor    = 0x00000002,
         }
 
-        [Flags]
-        public enum RelationFlags {
-            None                    = 0x00000000,
-            Deleted                 = 0x00000001,
-            NeedsTouch              = 0x00000002,
-            TemporaryObject         = 0x00000004,
-            DontUseRelationSecurity = 0x00000008,
-            MonitorOnly             = (int)SureSyncRelationFlags.MonitorOnly,
-            RestoreJob              = (int)SureSyncRelationFlags.RestoreJob,
-        }
-
-        /// <summary>
-        /// RootPaths.Flags (an Integer column), as the desktop's root path item reads it. Same
-        /// meaning, same bit as RootPathFlags.
-        /// </summary>
-        [Flags]
-        public enum RootPathFlagValues {
-            None                              = 0x00000000,
-            ConvertPathToUNC                  = 0x00000001,
-            CreateRoot                        = 0x00000002,
-            CopyNoDate                        = 0x00000004,
-            IgnoreCase                        = 0x00000008,
-            CopyPermissions                   = 0x00000010,
-            IsDisabled                        = 0x00000020,
-            SuprsVolCheck                     = 0x00000040,
-            CopyCreated                       = 0x00000080,
-            SqlBackupFirstUseSpecified        = 0x00000100,
-            IsArchivePath                     = 0x00000200,
-            ArchiveClean                      = 0x00000400,
-            ForceDeleting                     = 0x00000800,
-            FtpPathIsAbsolute                 = 0x00001000,
-            SymbLinksNotAllowed               = 0x00002000,
-            IsSyncEndpointRoot                = 0x00004000,
-            IsSqlProtect                      = 0x00008000,
-            SqlDbFile                         = 0x00010000,
-            SqlDbFileLog                      = 0x00020000,
-            SqlDbFileSource                   = 0x00040000,
-            SqlRelocateAllPaths               = 0x00080000,
-            SqlRelocateToPassedPaths          = 0x00100000,
-            SqlRestoreRecoveryLeaveDb         = 0x00200000,
-            SqlRestoreRecoveryLeaveDbReadOnly = 0x00400000,
-            SqlUseAuthAgentContext            = 0x00800000,
-            SqlUseAuthTaskContext             = 0x01000000,
-            SQLCloseExistingConnections       = 0x02000000,
-            VerifySqlBackupBeforeRestore      = 0x04000000,
-        }
-
-        /// <summary>
-        /// RootPaths.Flags under the names the other parts use. The Complete* and IncludeAlert
-        /// bits are what the job import sets from its columns; the import makes file roots, so
-        /// they sit on bits that only SQL roots use in RootPathFlagValues.
-        /// </summary>
-        [Flags]
-        public enum RootPathFlags {
-            None                     = 0x00000000,
-            CreateRoot               = (int)RootPathFlagValues.CreateRoot,
-            IgnoreCase               = (int)RootPathFlagValues.IgnoreCase,
-            CopyPermissions          = (int)RootPathFlagValues.CopyPermissions,
-            SupressVolChanged        = (int)RootPathFlagValues.SuprsVolCheck,
-            CopyCreated              = (int)RootPathFlagValues.CopyCreated,
-            IsArchivePath            = (int)RootPathFlagValues.IsArchivePath,
-            DeleteRoot               = (int)RootPathFlagValues.ForceDeleting,
-            Deleted                  = DeleteRoot,
-            FtpRootIsAbsolute        = (int)RootPathFlagValues.FtpPathIsAbsolute,
-            DisableSymbolicLinkCheck = (int)RootPathFlagValues.SymbLinksNotAllowed,
-            FK_Rootset_SyncEndpoint  = (int)RootPathFlagValues.IsSyncEndpointRoot,
-            ArchiveBatchDelete       = 0x08000000,
-            DoNotSchedule            = 0x10000000,
-            BackupPath               = 0x20000000,
-            DestinationPath          = 0x40000000,
-            cSyncDBUpdated           = unchecked((int)0x80000000),
-            IncludeAlert             = 0x00100000,
-            CompleteEnabling         = 0x00010000,
-            CompleteRecurse          = 0x00020000,
-            CompletePurge            = 0x00040000,
-            CompleteVerify           = 0x00080000,
-            CompleteSecurity         = CopyPermissions,
-        }
-
         /// <summary>
         /// RelationRulePaths.Flags.
         /// </summary>
@@ -322,6 +243,26 @@ namespace ElvaVo {
             RUsn7Period               = 0x00000100,
             SFE_AGENT_WAS_DISABLED    = 0x00000200,
             SFE_READ_COMPRESSED_DATA  = 0x00000400,
+            MachineDeleted            = (int)ComputerFlags.MachineDeleted,
+        }
+
+        /// <summary>
+        /// RootPaths.Flags under the name the license library tests: a root that keeps deleted
+        /// files is an archive path.
+        /// </summary>
+        [Flags]
+        public enum RootFlags {
+            None               = 0x00000000,
+            BackupDeletedFiles = (int)RootPathFlagValues.IsArchivePath,
+        }
+
+        /// <summary>
+        /// Flags of the server information an agent returns.
+        /// </summary>
+        [Flags]
+        public enum ServerFlags {
+            None               = 0x00000000,
+            SVF_SUREFS_SERVICE = 0x00000001,
         }
 
         public enum SourceAgents1_StorageTypes : short {
