@@ -115,6 +115,37 @@ Partial Public Class EntityHelper
 	End Function
 
 	''' <summary>
+	''' Turns an exception from a query, command or save into the MELRADEXException the caller
+	''' throws. The text is the exception chain, then the entities of a failed update
+	''' (DbUpdateException and DbUpdateConcurrencyException), then the summary of the first
+	''' SqlException in the chain of inner exceptions. That SqlException goes through
+	''' ProcessSQLException, which sets RetryCommand when the command is to be run again.
+	''' </summary>
+	Private Shared Function ProcessEntityException(ex As Exception, ByRef RetryCommand As Boolean, RetryTimeout As DateTime, DBProviderConnectionString As String) As MELRADEXException
+		Dim MsgBuilder As New StringBuilder(4096)
+		MsgBuilder.Append(MELRADEXException.MELRADEX_ExceptionMessage(ex))
+		If TypeOf ex Is DbUpdateException Then
+			Dim Entries As String = DisplayEntityList(CType(ex, DbUpdateException).Entries)
+			If Entries.Length > 0 Then
+				MsgBuilder.Append(Environment.NewLine)
+				MsgBuilder.Append(Entries)
+			End If
+		End If
+		' Entity Framework wraps the provider's error (EntityCommandExecutionException,
+		' UpdateException, RetryLimitExceededException), so the chain is searched for it.
+		Dim InnerEx As Exception = ex
+		Do While InnerEx IsNot Nothing
+			If TypeOf InnerEx Is SqlException Then
+				MsgBuilder.Append(Environment.NewLine)
+				MsgBuilder.Append(ProcessSQLException(CType(InnerEx, SqlException), RetryCommand, RetryTimeout, DBProviderConnectionString))
+				Exit Do
+			End If
+			InnerEx = InnerEx.InnerException
+		Loop
+		Return New MELRADEXException(MsgBuilder.ToString, ex)
+	End Function
+
+	''' <summary>
 	''' Entries are separated by a blank line, which DisplayEntityItem adds before every entry but
 	''' the first.
 	''' </summary>
