@@ -10,7 +10,7 @@ Imports ValriRiaLib.ComConfig
 Imports ZendaTec.ValueCollection
 Imports WelreRix.EntityHelper
 Imports SyncSQLDBLib
-Imports SyncSQLDBLib.SyncDBAccess
+Imports SyncDBLib.SyncDBAccess
 Imports SyncSchedulerLib.Scheduler
 
 Imports XT = SyncSQLDBLib.ExecutionTrace
