@@ -48,7 +48,7 @@ Public NotInheritable Class CertificateCreator
     ''' </summary>
     Public Shared Function CreateSelfSignCertificate(certSubjectName As X500DistinguishedName, startTime As DateTime, endTime As DateTime,
                                                      certStroreLocations As CertStoreLocations, keyContainerName As String) As X509Certificate2
-        Dim Location As StoreLocation = StoreLocation.LocalMachine
+        Dim Location As StoreLocation = If(certStroreLocations = CertStoreLocations.CurrentComputerPersonal, StoreLocation.LocalMachine, StoreLocation.CurrentUser)
         Dim Csp As New CspParameters(24) With {.KeyContainerName = keyContainerName} ' PROV_RSA_AES
         If Location = StoreLocation.LocalMachine Then Csp.Flags = CspProviderFlags.UseMachineKeyStore
         Using Rsa As New RSACryptoServiceProvider(2048, Csp)
