@@ -237,9 +237,10 @@ Public Class MELRADEXAdoNet
     End Function
 
     ''' <summary>
-    ''' Makes (or keeps) the adapter of the open database type for the table, selecting SelectStmt or all
-    ''' rows of the table named by Tbl.TableName. BuildCmds builds its insert, update and delete commands
-    ''' from the select; LoadSchema loads the database's columns and keys into Tbl.
+    ''' Makes a new adapter (a former one is disposed) of the open database type for the table,
+    ''' selecting SelectStmt or all rows of the table named by Tbl.TableName. BuildCmds joins a command
+    ''' builder that makes its insert, update and delete commands from the select; LoadSchema loads the
+    ''' database's columns and keys into Tbl.
     ''' </summary>
     Public Sub DataAdapterInit(ByVal Tbl As DataTable, ByVal BuildCmds As Boolean,
                                ByRef daSQL As SqlDataAdapter, ByRef daOle As OleDbDataAdapter,
@@ -251,22 +252,21 @@ Public Class MELRADEXAdoNet
             Dim da As DbDataAdapter
             Dim cb As DbCommandBuilder = Nothing
             If IsJet Then
-                If daOle Is Nothing Then daOle = New OleDbDataAdapter(New OleDbCommand(SelectStmt, _OleDBConnection))
-                daOle.SelectCommand.CommandText = SelectStmt
+                If daOle IsNot Nothing Then daOle.Dispose()
+                daOle = New OleDbDataAdapter(New OleDbCommand(SelectStmt, _OleDBConnection))
                 If BuildCmds Then cb = New OleDbCommandBuilder(daOle)
                 da = daOle
             Else
-                If daSQL Is Nothing Then daSQL = New SqlDataAdapter(New SqlCommand(SelectStmt, _SQLDBConnection))
-                daSQL.SelectCommand.CommandText = SelectStmt
+                If daSQL IsNot Nothing Then daSQL.Dispose()
+                daSQL = New SqlDataAdapter(New SqlCommand(SelectStmt, _SQLDBConnection))
                 If BuildCmds Then cb = New SqlCommandBuilder(daSQL)
                 da = daSQL
             End If
             If cb IsNot Nothing Then
+                ' The builder stays joined to the adapter and makes the commands from the select at
+                ' the first update, so a table without a key still loads.
                 cb.QuotePrefix = "["
                 cb.QuoteSuffix = "]"
-                da.InsertCommand = cb.GetInsertCommand(True)
-                da.UpdateCommand = cb.GetUpdateCommand(True)
-                da.DeleteCommand = cb.GetDeleteCommand(True)
             End If
             If LoadSchema Then da.FillSchema(Tbl, SchemaType.Mapped)
         Finally

@@ -377,7 +377,7 @@ Partial Public Class SyncDBAccess
         End Select
     End Sub
 
-    Public Sub DataAdapterInit(ByVal Tbl As System.Data.DataTable, ByVal BuildCmds As Boolean, Optional LoadSchema As Boolean = False, Optional SelectStmt As String = "")
+    Public Sub DataAdapterInit(ByVal Tbl As System.Data.DataTable, Optional ByVal BuildCmds As Boolean = True, Optional LoadSchema As Boolean = False, Optional SelectStmt As String = "")
         ' Creates and initializes (build the InsertCommand, UpdateCommand and DeleteCommand commands)
         ' a data adapter instance for the given data table
         ' If SelectStmt is present then the initial SelectCommand will be set to that value.
