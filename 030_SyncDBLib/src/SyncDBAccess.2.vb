@@ -40,7 +40,7 @@ Partial Public Class SyncDBAccess
                         cADONet.FillDataTable("Select top 5000 * from FileHistory WHERE RelationId=" & RelationId.ToString & " and RootNumber=" & RootNumber & " Order by FileId ", Nothing, CommandType.Text, 600, Nothing, Nothing, False, FHTable, 0, Nothing, Nothing, False)
 
                         If FHTable.Rows.Count = 0 Then Exit While
-                        lRows += cADONet.ExecuteCmd(cADONet.FormatSQLCommands("<DELETE *> FROM FileHistory WHERE RelationId=" & RelationId.ToString & " and FileId <= " & FHTable(FHTable.Rows.Count - 1).FileId), CommandType.Text, 1800, Nothing, Nothing, Nothing, False)
+                        lRows += cADONet.ExecuteCmd(cADONet.FormatSQLCommands("<DELETE *> FROM FileHistory WHERE RelationId=" & RelationId.ToString & " and RootNumber=" & RootNumber & " and FileId <= " & FHTable(FHTable.Rows.Count - 1).FileId), CommandType.Text, 1800, Nothing, Nothing, Nothing, False)
                     End While
                 Else
                     While True
