@@ -214,7 +214,7 @@ Partial Public Class Scheduler
                     If schedules Is Nothing Then
                         'If a problem getting schedules, check again in 5 minutes
                         CheckNextRun = Date.UtcNow.AddMinutes(5)
-                        SpiBase.SPI_LogEvent(SPI_Msg(3605) + String.Format(SPI_Msg(3606), CheckNextRun), EventLogEntryType.Warning, 0)
+                        MELRADEXBase.SPI_LogEvent(SPI_Msg(3605) + String.Format(SPI_Msg(3606), CheckNextRun), EventLogEntryType.Warning, 0)
                         SetNextScanTime(-1, CheckNextRun)
                         Exit Sub
                     End If
@@ -371,13 +371,13 @@ Partial Public Class Scheduler
                                             cSPI.MELRADEX_ErrClear()
                                             If (scheduleItem.Flags And 64) <> 0 Then
                                                 ' o	NoRemote && not run by deadline -> run now as watchdog detects & re-schedules
-                                                SpiBase.SPI_LogEvent(
+                                                MELRADEXBase.SPI_LogEvent(
                                                     String.Format(SPI_Msg(300), scheduleItem.ScheduleName, MachineName.LocalMachine.ComputerName, scheduleItem.SchedServer),
                                                     EventLogEntryType.Information, 0)
                                                 startJob = startJob Or RunJob(scheduleItem, False)
                                             Else
                                                 ' o	not NoRemote && not run by deadline -> do not run (will be run by other scheduler)
-                                                SpiBase.SPI_LogEvent(
+                                                MELRADEXBase.SPI_LogEvent(
                                                     String.Format(SPI_Msg(3607) +
                                                     SPI_Msg(3608), scheduleItem.ScheduleName, scheduleItem.SchedServer),
                                                         EventLogEntryType.Warning, 0)

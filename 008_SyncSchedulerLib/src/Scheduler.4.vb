@@ -436,7 +436,7 @@ Partial Public Class Scheduler
 			SendObjChange(ScheduleItem)
 
 			' Log a msg if the trace is > 0.
-			If Severity Then SpiBase.SPI_LogEvent(Msg, If(Severity < Global.LandaRia.MELRADEXBase.EventSeverity.Error, EventLogEntryType.Information, EventLogEntryType.Warning))
+			If Severity Then MELRADEXBase.SPI_LogEvent(Msg, If(Severity < Global.LandaRia.MELRADEXBase.EventSeverity.Error, EventLogEntryType.Information, EventLogEntryType.Warning))
 
 			cSyncCommon.LogEvent(Global.LandaRia.MELRADEXBase.EventSeverity.Warning, Global.LandaRia.MELRADEXBase.EventCategory.Schedule, String.Format("Schedule '{0}' missed its scheduled execution date and time of {1} and has been rescheduled to run {2}. ", ScheduleItem.ScheduleName, SavedNextExecution, ScheduleItem.NextExecution))
 			cSyncCommon.cAlertMessage.SendPendingAlerts(True, ScheduleItem.ScheduleName, New Dictionary(Of Integer, String))

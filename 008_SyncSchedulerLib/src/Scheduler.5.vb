@@ -43,7 +43,7 @@ Partial Public Class Scheduler
               ScheduleItem.Status, ScheduleItem.ScheduleId)
               cSPI.cMELRADEXLog.InsertMsg(String.Format("Schedule Status set to {0} for {1}.", ScheduleItem.Status, ScheduleItem.ScheduleName),
                                      True, True)
-              SpiBase.SPI_LogEvent(String.Format(SPI_Msg(313), ScheduleItem.ScheduleName), EventLogEntryType.Warning, 0)
+              MELRADEXBase.SPI_LogEvent(String.Format(SPI_Msg(313), ScheduleItem.ScheduleName), EventLogEntryType.Warning, 0)
             End If
           Else
             ScheduleItem.Status = SureSyncEnums.ScheduleStatus_Waiting
@@ -64,7 +64,7 @@ Partial Public Class Scheduler
             cSPI.cMELRADEXLog.InsertMsg(String.Format("Schedule Status set to {0} for {1}.", ScheduleItem.Status, ScheduleItem.ScheduleName),
               True, True)
             '  DEVNOTE: This will be received by the Status Service.  Status will send appropriate notifications.
-            SpiBase.SPI_LogEvent(
+            MELRADEXBase.SPI_LogEvent(
               String.Format(SPI_Msg(3614) & SPI_Msg(3615), ScheduleItem.ScheduleName), EventLogEntryType.Information, 0)
           End If
         End Using 'SureSync entities for transaction
@@ -149,7 +149,7 @@ Partial Public Class Scheduler
               CmdErr.Append(SPI_Msg(2839))
               CmdErr.Append(vbCrLf)
             Else
-              UNCPath = SpiBase.SPI_UNCPath(SwitchValue)
+              UNCPath = MELRADEXBase.SPI_UNCPath(SwitchValue)
             End If
 
             '************************************************
@@ -240,7 +240,7 @@ Partial Public Class Scheduler
       ' Any switch error stops startup here: the database is not opened and the function returns
       ' False.
       If CmdErr.Length > 0 Then
-        SpiBase.SPI_LogEvent(CmdErr.ToString, EventLogEntryType.Error, 0)
+        MELRADEXBase.SPI_LogEvent(CmdErr.ToString, EventLogEntryType.Error, 0)
       Else
         ' Default in computer name if only the AgentName is supplied
         If Len(JobName) > 0 AndAlso Len(AgentName) = 0 Then
@@ -308,7 +308,7 @@ Partial Public Class Scheduler
           Throw  '  something other than a SQL exception
         End Try
         If hDB <> 0 Then
-          SpiBase.SPI_LogEvent(String.Format("Error opening the {0} database. ", cSPI.ProductName),
+          MELRADEXBase.SPI_LogEvent(String.Format("Error opening the {0} database. ", cSPI.ProductName),
                              EventLogEntryType.Error, 0)
         Else
           cSPI.cMELRADEXLog.LogFolder = cSyncDBAccess.ControlValueGet("TraceFolder", "")
@@ -332,7 +332,7 @@ Partial Public Class Scheduler
 
     Catch ex As Exception
       SPICommonSource.SPI_AssertErrAttach(ex, "", "")
-      SpiBase.SPI_LogEvent("Error while initializing. " & MELRADEXException.MELRADEX_ExceptionMessage(ex), EventLogEntryType.Error, 0)
+      MELRADEXBase.SPI_LogEvent("Error while initializing. " & MELRADEXException.MELRADEX_ExceptionMessage(ex), EventLogEntryType.Error, 0)
     End Try
     cSPI.MELRADEXExit(hLog)
 
@@ -361,7 +361,7 @@ Partial Public Class Scheduler
       ' If startup fails, the scheduler is never initialized, and the Finally block still calls
       ' Terminate.
       If Not ProcessCommandLine(m_ArgString) Then
-        SpiBase.SPI_LogEvent(SPI_Msg(3814), EventLogEntryType.Error, 0)
+        MELRADEXBase.SPI_LogEvent(SPI_Msg(3814), EventLogEntryType.Error, 0)
         Return
       End If
 
@@ -502,7 +502,7 @@ Partial Public Class Scheduler
       If MELRADEXException.EventCategory = 0 Then MELRADEXException.EventCategory = EventCategory
       If Len(EventDesc) > 0 Then MELRADEXException.AddMessage(EventDesc)
     End If
-    SpiBase.SPI_LogEvent(String.Format("Error from {0}: ", AgentName) &
+    MELRADEXBase.SPI_LogEvent(String.Format("Error from {0}: ", AgentName) &
                        MELRADEXException.MELRADEX_ExceptionMessage(MELRADEXException), EventLogEntryType.Information, 0)
   End Sub
 
@@ -526,10 +526,10 @@ Partial Public Class Scheduler
           CachedSchedulerEnabled = False
 
           SER.AddMessagePrefix(SPI_Msg(5500))
-          SpiBase.SPI_LogEvent(MELRADEXException.MELRADEX_ExceptionMessage(SER), EventLogEntryType.Warning, 0)
+          MELRADEXBase.SPI_LogEvent(MELRADEXException.MELRADEX_ExceptionMessage(SER), EventLogEntryType.Warning, 0)
         Else
           If Not CachedSchedulerEnabled Then
-            SpiBase.SPI_LogEvent(SPI_Msg(5501), EventLogEntryType.Information, 0)
+            MELRADEXBase.SPI_LogEvent(SPI_Msg(5501), EventLogEntryType.Information, 0)
           End If
           CachedSchedulerEnabled = True
         End If

@@ -130,7 +130,7 @@ Partial Public Class Scheduler
       ' licences before seats are counted.
       m_NeedLicenseRefresh = True
       If (m_cSyncLicense Is Nothing) Then
-        m_cSyncLicense = New SyncLicense(cSPI, SpiBase, cSyncCommon, ServiceSet, ServerSet, Nothing)
+        m_cSyncLicense = New SyncLicense(cSPI, MELRADEXBase, cSyncCommon, ServiceSet, ServerSet, Nothing)
       End If
 
       If (m_NeedLicenseSave Or m_NeedLicenseRefresh) Then

@@ -66,7 +66,7 @@ Partial Public Class Scheduler
                         'Need to get permissions to run
                         Dim Processor As String
                         Using mtx As New MELRADEXMutexWait(cSyncCommon.LockTables)
-                            Using S As New SyncObjSecurityLib.SyncObjSecurity(cSPI, SpiBase, cSyncCommon)
+                            Using S As New SyncObjSecurityLib.SyncObjSecurity(cSPI, MELRADEXBase, cSyncCommon)
                                 .PermissionsGranted = S.EffectiveRights(.FolderId, .ScheduleId, .RelationId,
                                     True, .RequestorGroups)
                             End Using
@@ -157,7 +157,7 @@ Partial Public Class Scheduler
                     Case CommandRequest.CommandTypes.CommandAlertSatisfy
                         'Need to get permissions to Stop
                         Using mtx As New MELRADEXMutexWait(cSyncCommon.LockTables)
-                            Using S As New SyncObjSecurityLib.SyncObjSecurity(cSPI, SpiBase, cSyncCommon)
+                            Using S As New SyncObjSecurityLib.SyncObjSecurity(cSPI, MELRADEXBase, cSyncCommon)
                                 .PermissionsGranted = S.EffectiveRights(.FolderId, .ScheduleId, .RelationId,
                                     True, .RequestorGroups)
                             End Using

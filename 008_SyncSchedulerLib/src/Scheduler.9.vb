@@ -38,7 +38,7 @@ Partial Public Class Scheduler
             ' below, after the security object.
             Dim dbContext As SyncSQLDBContext = Me.cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
             Try
-                Using cObjSecurity As New SyncObjSecurityLib.SyncObjSecurity(cSPI, SpiBase, cSyncCommon)
+                Using cObjSecurity As New SyncObjSecurityLib.SyncObjSecurity(cSPI, MELRADEXBase, cSyncCommon)
                     'First update all of the stand-alone job's statuses
                     Dim RelationJobsList As List(Of RelationJob) = EntityHelper.ExecuteLinqQuery(Of List(Of RelationJob))(Function() _
                                                             (From rw In dbContext.RelationJobs

@@ -18,7 +18,7 @@ Partial Public Class Scheduler
 
     Private Const ModuleName As String = "Scheduler"
 
-    Friend Shared SpiBase As SPIBaseW
+    Friend Shared MELRADEXBase As SPIBaseW
 
     Friend cSyncDBAccess As SyncSQLDB
     Friend cSyncCommon As SyncCommon
@@ -82,7 +82,7 @@ Partial Public Class Scheduler
 
         SPICommonSource.cSPI = clsSPI
         ' SpiBase is Shared, so each construction replaces it for every instance.
-        SpiBase = New SPIBaseW(SPICommonSource.cSPI)
+        MELRADEXBase = New SPIBaseW(SPICommonSource.cSPI)
 
         Dim lIndent As Integer
         Try
@@ -146,12 +146,12 @@ Partial Public Class Scheduler
                     Else
                         ' Start-up continues without a database definition. Only this event-log
                         ' entry records the problem.
-                        SpiBase.SPI_LogEvent("No database definition was found for the Scheduler. ", EventLogEntryType.Error)
+                        MELRADEXBase.SPI_LogEvent("No database definition was found for the Scheduler. ", EventLogEntryType.Error)
                     End If
                 End If
             End If
 
-            cSyncCommon = New SyncCommon(SPICommonSource.cSPI, SpiBase, True, cSyncDBAccess)
+            cSyncCommon = New SyncCommon(SPICommonSource.cSPI, MELRADEXBase, True, cSyncDBAccess)
 
             ' The arguments are joined with single spaces. An empty argument list gives an empty
             ' string.
@@ -201,7 +201,7 @@ Partial Public Class Scheduler
                 ' finished.
                 m_threadService.Join(30000)
             Else
-                SpiBase.SPI_LogEvent(MELRADEXException.MELRADEX_ExceptionMessage(m_SchedInitException), EventLogEntryType.Error)
+                MELRADEXBase.SPI_LogEvent(MELRADEXException.MELRADEX_ExceptionMessage(m_SchedInitException), EventLogEntryType.Error)
             End If
 
         Catch ex As Exception
@@ -307,7 +307,7 @@ Partial Public Class Scheduler
             m_OurDBGUID = New Guid(cSyncCommon.GetDatabaseGUID(False))
 
             'Get the users security groups (the scheduler currently runs as system - could be modified to get the user that installed the service in future
-            Using cSyncObjectSecurity As New SyncObjSecurity(cSPI, SpiBase, cSyncCommon)
+            Using cSyncObjectSecurity As New SyncObjSecurity(cSPI, MELRADEXBase, cSyncCommon)
                 m_RequestorGroups = cSyncObjectSecurity.GetUserGroups()
             End Using
 
@@ -327,7 +327,7 @@ Partial Public Class Scheduler
 
             ' SyncLicense is created only while m_LockLicenses is held.
             Using New MELRADEXMutexWait(m_LockLicenses)
-                m_cSyncLicense = New SyncLicense(cSPI, SpiBase, cSyncCommon, ServiceSet, ServerSet)
+                m_cSyncLicense = New SyncLicense(cSPI, MELRADEXBase, cSyncCommon, ServiceSet, ServerSet)
             End Using
 
             'Connect this to the status server

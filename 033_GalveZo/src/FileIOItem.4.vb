@@ -448,10 +448,10 @@ Partial Friend Class FileIOItem
 			'--- If preserving dates, open 
 			If PreserveDates Then
 				Dim SaveHandle = WinAPIs.CreateFile(ExistingFileName.InternalPath(False),
-				  SPIENums.AccessFlags.FILE_WRITE_ATTRIBUTES, '--- We are accessing the attributes
-				  SPIENums.ShareFlags.FILE_SHARE_READ, '--- Allow other opens
+				  MELRADEXEnums.AccessFlags.FILE_WRITE_ATTRIBUTES, '--- We are accessing the attributes
+				  MELRADEXEnums.ShareFlags.FILE_SHARE_READ, '--- Allow other opens
 				  0,
-				  SPIENums.CreationFlags.OPEN_EXISTING, '--- Open only if it currently exists.
+				  MELRADEXEnums.CreationFlags.OPEN_EXISTING, '--- Open only if it currently exists.
 				  WinAPIs.FILE_FLAG_BACKUP_SEMANTICS, '--- Allow directory access 
 				  IntPtr.Zero '--- No template required
 			 )
@@ -504,10 +504,10 @@ Partial Friend Class FileIOItem
 								'    first try to use openfile to reset all the permissions on this file.
 								Dim hFileNewFileName As Microsoft.Win32.SafeHandles.SafeFileHandle = WinAPIs.CreateFile(
 							  NewFileName.InternalPath(False),
-							  SPIENums.AccessFlags.GENERIC_WRITE,
-							  SPIENums.ShareFlags.NONE,
+							  MELRADEXEnums.AccessFlags.GENERIC_WRITE,
+							  MELRADEXEnums.ShareFlags.NONE,
 							  0,
-							  SPIENums.CreationFlags.OPEN_EXISTING,
+							  MELRADEXEnums.CreationFlags.OPEN_EXISTING,
 							  0,
 							  IntPtr.Zero
 						   )
@@ -543,10 +543,10 @@ Partial Friend Class FileIOItem
 						'--- Open the NewFileName again to update the file times.
 						Dim SaveHandle = WinAPIs.CreateFile(
 					 NewFileName.InternalPath(False),
-					 SPIENums.AccessFlags.FILE_WRITE_ATTRIBUTES,
-					 SPIENums.ShareFlags.FILE_SHARE_READ Or SPIENums.ShareFlags.FILE_SHARE_WRITE,
+					 MELRADEXEnums.AccessFlags.FILE_WRITE_ATTRIBUTES,
+					 MELRADEXEnums.ShareFlags.FILE_SHARE_READ Or MELRADEXEnums.ShareFlags.FILE_SHARE_WRITE,
 					 0,
-					 SPIENums.CreationFlags.OPEN_EXISTING,
+					 MELRADEXEnums.CreationFlags.OPEN_EXISTING,
 					 WinAPIs.FILE_FLAG_BACKUP_SEMANTICS,
 					 IntPtr.Zero
 				  )
@@ -598,10 +598,10 @@ Partial Friend Class FileIOItem
 						If cSPI.IsMFT Then
 							Dim hNewFileName As Microsoft.Win32.SafeHandles.SafeFileHandle = WinAPIs.CreateFile(
 						 NewFileName.InternalPath(False),
-						 SPIENums.AccessFlags.FILE_WRITE_ATTRIBUTES,
-						 SPIENums.ShareFlags.FILE_SHARE_READ Or SPIENums.ShareFlags.FILE_SHARE_WRITE,
+						 MELRADEXEnums.AccessFlags.FILE_WRITE_ATTRIBUTES,
+						 MELRADEXEnums.ShareFlags.FILE_SHARE_READ Or MELRADEXEnums.ShareFlags.FILE_SHARE_WRITE,
 						 0,
-						 SPIENums.CreationFlags.OPEN_EXISTING,
+						 MELRADEXEnums.CreationFlags.OPEN_EXISTING,
 						 WinAPIs.FILE_FLAG_BACKUP_SEMANTICS,
 						 IntPtr.Zero
 					  )
