@@ -14,7 +14,7 @@ Public Class EntityHelperTests
 	''' SqlException has no public constructor; this builds one the way SqlClient does, from one
 	''' SqlError with the given number, severity class and message.
 	''' </summary>
-	Private Shared Function NewSqlException(Number As Integer, ErrorClass As Byte, Message As String) As SqlException
+	Friend Shared Function NewSqlException(Number As Integer, ErrorClass As Byte, Message As String) As SqlException
 		Dim ErrorCtor As ConstructorInfo = GetType(SqlError).GetConstructors(BindingFlags.NonPublic Or BindingFlags.Instance).OrderByDescending(Function(c) c.GetParameters.Length).First
 		Dim Args As New List(Of Object)
 		Dim Strings As New Queue(Of String)({"testserver", Message, "", ""})
