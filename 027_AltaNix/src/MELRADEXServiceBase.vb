@@ -88,25 +88,25 @@ Public MustInherit Class MELRADEXServiceBase
                 If ComputerConfig.TraceIO Then
                     m_clsMELRADEX.cMELRADEXLog.LogStart()
                 ElseIf (ComputerConfig.ServiceConfigsFlags And ServiceConfigsFlags.EnableIOTracing) Then
-                    m_clsMELRADEX.cMELRADEXLog.LogStart(MaxFileSizeBytes:=1000)
+                    m_clsMELRADEX.cMELRADEXLog.LogStart(WrapTraceSize:=1000)
                 End If
             ElseIf ServiceName.EndsWith("MELRADEXStatus") Then
                 If ComputerConfig.TraceStatus Then
                     m_clsMELRADEX.cMELRADEXLog.LogStart()
                 ElseIf (ComputerConfig.ServiceConfigsFlags And ServiceConfigsFlags.EnableStatusTracing) Then
-                    m_clsMELRADEX.cMELRADEXLog.LogStart(MaxFileSizeBytes:=1000)
+                    m_clsMELRADEX.cMELRADEXLog.LogStart(WrapTraceSize:=1000)
                 End If
             ElseIf ServiceName.EndsWith("MELRADEXFileJrnl") Then
                 If ComputerConfig.TraceJournal Then
                     m_clsMELRADEX.cMELRADEXLog.LogStart()
                 ElseIf (ComputerConfig.ServiceConfigsFlags And ServiceConfigsFlags.EnableJournalTracing) Then
-                    m_clsMELRADEX.cMELRADEXLog.LogStart(MaxFileSizeBytes:=1000)
+                    m_clsMELRADEX.cMELRADEXLog.LogStart(WrapTraceSize:=1000)
                 End If
             ElseIf ServiceName.EndsWith("MELRADEXHub") Then
                 If ComputerConfig.ServiceConfigsFlags And ServiceConfigsFlags.EnableHubOperationTracing Then
                     m_clsMELRADEX.cMELRADEXLog.LogStart()
                 ElseIf ComputerConfig.ServiceConfigsFlags And ServiceConfigsFlags.EnableHubRemoteOperationTracing Then
-                    m_clsMELRADEX.cMELRADEXLog.LogStart(MaxFileSizeBytes:=1000)
+                    m_clsMELRADEX.cMELRADEXLog.LogStart(WrapTraceSize:=1000)
                 End If
             End If
             m_ServiceHost = New ServiceHost(Me, ComputerConfig.BaseAddresses(ServiceName, m_clsMELRADEX.DebugMode))
@@ -400,7 +400,7 @@ Public MustInherit Class MELRADEXServiceBase
                     ServerCertPrivateKey = ""
                     If ii > 2 Then
                         RetEx = New MELRADEXException(clsMELRADEX, ex,
-                                            msg:=$"Cannot access certificate private key with CertFindType={CertFindType} and  CertMatchValue={CertMatchValue}. ",
+                                            Desc:=$"Cannot access certificate private key with CertFindType={CertFindType} and  CertMatchValue={CertMatchValue}. ",
                                             EventSeverity:=If(bServerCertExpected, MELRADEXBase.EventSeverity.Information, MELRADEXBase.EventSeverity.Warning),
                                             EventCategory:=MELRADEXBase.EventCategory.Certificate)
                     End If
@@ -425,7 +425,7 @@ Public MustInherit Class MELRADEXServiceBase
             Next
         Catch ex As Exception
             RetEx = New MELRADEXException(clsMELRADEX, ex,
-                                msg:="Failed to find or create encryption certificate. ",
+                                Desc:="Failed to find or create encryption certificate. ",
                                 EventSeverity:=MELRADEXBase.EventSeverity.Information,
                                 EventCategory:=MELRADEXBase.EventCategory.Certificate)
             ServerCertPrivateKey = ""
