@@ -163,6 +163,20 @@ Public Class ServiceConfig
         End Get
     End Property
 
+    Public ReadOnly Property ClientCreatesConnection As Boolean
+        Get
+            Return GetFlag(Server_ServiceConfigsFlags.ClientCreatesConnection)
+        End Get
+    End Property
+
+    ''' <summary>The bandwidth limit of the computer in bytes per millisecond (0: none).</summary>
+    Public ReadOnly Property SystemLimitBytesPerMS As Single
+        Get
+            If m_Row.IsSystemLimitBytesPerMSNull Then Return 0
+            Return m_Row.SystemLimitBytesPerMS
+        End Get
+    End Property
+
     Public Property TracePath As String
         Get
             Return m_Row.TracePath
