@@ -3,7 +3,7 @@ Imports System.IO
 Public Class LicenseTests
 
     Private Shared Function NewLicense() As SPILicense
-        Return New SPILicense(New MELRADEXBase("SPI", MELRADEXBase.ProductIds.kSureSync, "10.0.0.0", "10.0.0.0"))
+        Return New SPILicense(New MELRADEXBase("SPI", MELRADEXBase.ProductIds.Sync_516, "10.0.0.0", "10.0.0.0"))
     End Function
 
     <Theory>
@@ -27,7 +27,7 @@ Public Class LicenseTests
         Dim TempXml As String
         Using Lic = NewLicense()
             Lic.CreateTempLicenseDB("")
-            Dim lsum = Lic.LicenseSummary(MELRADEXBase.ProductIds.kSureSync)
+            Dim lsum = Lic.LicenseSummary(MELRADEXBase.ProductIds.Sync_516)
             lsum.ActiveMachines = New Dictionary(Of String, SPILicense.SPI_ActiveMachine)(StringComparer.OrdinalIgnoreCase)
             Dim am As New SPILicense.SPI_ActiveMachine With {.ComputerName = "ws1", .ServerCount = 1, .FromTempLicense = True, .Flags = SPILicense.Activations_Flags.kNeedActivation}
             lsum.ActiveMachines.Add(am.Key, am)
@@ -41,8 +41,8 @@ Public Class LicenseTests
         End Using
         Using Lic = NewLicense()
             Lic.LoadLicenseString(TempXml, True)
-            Lic.ComputeUsageFromActivations(MELRADEXBase.ProductIds.kSureSync)
-            Dim lsum = Lic.LicenseSummary(MELRADEXBase.ProductIds.kSureSync)
+            Lic.ComputeUsageFromActivations(MELRADEXBase.ProductIds.Sync_516)
+            Dim lsum = Lic.LicenseSummary(MELRADEXBase.ProductIds.Sync_516)
             Dim am = lsum.FindActiveMachine("", "", "WS1")
             Assert.False(am.IsLicensed)
             Assert.True(am.FromTempLicense)
@@ -61,7 +61,7 @@ Public Class LicenseTests
             Using Lic = NewLicense()
                 Assert.Throws(Of ApplicationException)(Sub() Lic.LoadLicenses(Path.Combine(Dir, "perm.lic"), Path.Combine(Dir, "temp.lic"), Path.Combine(Dir, "none.lic"), Path.Combine(Dir, "1.adt")))
                 Assert.Throws(Of ApplicationException)(Sub() Lic.LoadLicenses(Path.Combine(Dir, "perm.lic"), Path.Combine(Dir, "temp.lic"), Path.Combine(Dir, "trial.lic"), Path.Combine(Dir, "1.adt")))
-                Assert.Equal(0, Lic.LicenseSummary(MELRADEXBase.ProductIds.kSureSync).Servers)
+                Assert.Equal(0, Lic.LicenseSummary(MELRADEXBase.ProductIds.Sync_516).Servers)
             End Using
         Finally
             Directory.Delete(Dir, True)
