@@ -143,6 +143,29 @@ Public Class ComServiceItem
     Public ReadOnly Property FileSvcDLLVersion As String = ""
     Public ReadOnly Property ServerTimeDiff As TimeSpan
 
+    ''' <summary>The agent's version as a number (from its file I/O connection), 0 before it was connected.</summary>
+    Public ReadOnly Property AgentVersion As Integer
+
+    ''' <summary>The agent asked to hold back file copies (its last connection status says so).</summary>
+    Public ReadOnly Property DelayFileCopies As Boolean
+
+    ''' <summary>Round-trip time in milliseconds of the last connection test from this agent to each computer (upper-case name).</summary>
+    Public ReadOnly Property ConnectionsLatency As New ConcurrentDictionary(Of String, Double)
+
+    ''' <summary>The operating system of the agent's computer, asked of the agent the first time.</summary>
+    Public ReadOnly Property OSVersionString As String
+        Get
+            If m_OSVersionString Is Nothing Then
+                Dim ex As MELRADEXException = Nothing
+                Dim si = GetServerInfo(m_ComServerName, "", "", 0, ex)
+                If si Is Nothing OrElse ex IsNot Nothing Then Return ""
+                m_OSVersionString = String.Format("Platform {0}, Version {1}.{2}", si.PlatformID, si.VersionMajor, si.VersionMinor)
+            End If
+            Return m_OSVersionString
+        End Get
+    End Property
+    Private m_OSVersionString As String
+
     Public Property ForceSendingTraceCommand As Boolean
     Public Property StatusTracingService As RequestTrace.RequestTypes
     Public Property JrnlTracingService As RequestTrace.RequestTypes
@@ -376,7 +399,10 @@ Public Class ComServiceItem
                                                     If ConnectReply IsNot Nothing Then ThrowIfError(ConnectReply.ExData)
                                                 End Sub, m_FileIOFactory, m_FileIO, ex)
             If Ok Then
-                If ConnectReply IsNot Nothing Then _FileSvcDLLVersion = If(ConnectReply.VersionString, "")
+                If ConnectReply IsNot Nothing Then
+                    _FileSvcDLLVersion = If(ConnectReply.VersionString, "")
+                    _AgentVersion = ConnectReply.VersionInt
+                End If
                 Dim TraceType = If(TracingIOService <> 0, TracingIOService, m_Parent.TraceIOJob)
                 SendTraceRequest(TraceType, Function(r) m_FileIO.ExecuteRequest(r))
             End If
@@ -452,8 +478,11 @@ Public Class ComServiceItem
     ''' <summary>Has the agent test its outbound connection to another computer (all its connections when DestConfigId is empty).</summary>
     Public Function FileIOTestOutboundConnection(DestComputerName As String, DestConfigId As Guid, Options As Integer) As MELRADEXException
         Try
-            Dim exData = FileIOChannel.TestOutboundConnection(Guid.NewGuid, m_Parent.JobDisplayId, DestComputerName, DestConfigId, Options)
+            Dim Channel = FileIOChannel()
+            Dim Watch = Stopwatch.StartNew
+            Dim exData = Channel.TestOutboundConnection(Guid.NewGuid, m_Parent.JobDisplayId, DestComputerName, DestConfigId, Options)
             If exData IsNot Nothing AndAlso exData.ErrNumber <> 0 Then Return exData.CreateMELRADEXException(cSPI)
+            ConnectionsLatency(DestComputerName.ToUpperInvariant) = Watch.Elapsed.TotalMilliseconds
             Return Nothing
         Catch ex As MELRADEXException
             Return ex
@@ -461,6 +490,60 @@ Public Class ComServiceItem
             Return New MELRADEXException(cSPI, ex, 0, "Test of the outbound connection failed. ")
         End Try
     End Function
+
+    ''' <summary>
+    ''' The parts of a path as the agent sees them (variables expanded, server set, UNC form as asked).
+    ''' Worked out here for this machine; else asked of the agent. Ex is set when that failed.
+    ''' </summary>
+    Public Function GetFilePathInfo(FilePath As String, ExpandVariables As Boolean, SetServerName As Boolean, SetUNCPath As Boolean,
+                                    RootPathLength As Integer, NetType As Integer, ServerName As String, Privileges As MELRADEXEnums.TokenPrivileges,
+                                    AgentReg1 As String, AgentReg2 As String, ByRef ex As MELRADEXException) As MELRADEXPathInfo
+        ex = Nothing
+        Try
+            If OnLocalMachine Then
+                Return New MELRADEXPathInfo(FilePath, ExpandVariables, SetServerName, RootPathLength, SetUNCPath, NetType, ServerName)
+            End If
+            Dim Flags = MELRADEXPathRequest.MELRADEX_PathParts_Flags.None
+            If ExpandVariables Then Flags = Flags Or MELRADEXPathRequest.MELRADEX_PathParts_Flags.MELRADEX_PathParts_Flag_Expand
+            If SetServerName Then Flags = Flags Or MELRADEXPathRequest.MELRADEX_PathParts_Flags.MELRADEX_PathParts_Flag_SetServer
+            If SetUNCPath Then Flags = Flags Or MELRADEXPathRequest.MELRADEX_PathParts_Flags.MELRADEX_PathParts_Flag_MakeUNC
+            Dim Req As New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.PathInfo, .AgentReg1 = AgentReg1, .AgentReg2 = AgentReg2,
+                .PathRequest = New MELRADEXPathRequest With {.FilePath = FilePath, .Flags = Flags, .RootPathLength = RootPathLength, .NetType = NetType, .ServerName = ServerName}}
+            Dim Answer = FileIOFileTaskRequest(Req, True, 60000)
+            If Answer Is Nothing Then Throw New TimeoutException(String.Format("No path information from {0} for {1}.", m_ComServerName, FilePath))
+            If Answer.exData IsNot Nothing AndAlso Answer.exData.ErrNumber <> 0 Then Throw Answer.exData.CreateMELRADEXException(cSPI)
+            If Answer.PathRequest Is Nothing OrElse Answer.PathRequest.FilePathInfo Is Nothing Then Throw New InvalidOperationException(String.Format("{0} returned no path information for {1}.", m_ComServerName, FilePath))
+            Return Answer.PathRequest.FilePathInfo
+        Catch e As MELRADEXException
+            ex = e
+        Catch e As Exception
+            ex = New MELRADEXException(cSPI, e, 0, "Path information not had. ")
+        End Try
+        Return Nothing
+    End Function
+
+    ''' <summary>What the agent knows of a server (platform, version, domain, SID, the privileges it holds there). Ex is set when that failed.</summary>
+    Public Function GetServerInfo(ServerName As String, AgentReg1 As String, AgentReg2 As String, Privileges As MELRADEXEnums.TokenPrivileges,
+                                  ByRef ex As MELRADEXException) As ServerInfo
+        ex = Nothing
+        Try
+            Dim Req As New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.ServerInfo, .AgentReg1 = AgentReg1, .AgentReg2 = AgentReg2,
+                .ServerInfo = New ServerInfo With {.ServerName = ServerName, .RequiredPrivileges = Privileges}}
+            Dim Answer = FileIOFileTaskRequest(Req, True, 60000)
+            If Answer Is Nothing Then Throw New TimeoutException(String.Format("No server information from {0} for {1}.", m_ComServerName, ServerName))
+            If Answer.exData IsNot Nothing AndAlso Answer.exData.ErrNumber <> 0 Then Throw Answer.exData.CreateMELRADEXException(cSPI)
+            Return Answer.ServerInfo
+        Catch e As MELRADEXException
+            ex = e
+        Catch e As Exception
+            ex = New MELRADEXException(cSPI, e, 0, "Server information not had. ")
+        End Try
+        Return Nothing
+    End Function
+
+    Friend Sub OnConnectionStatus(Status As ConnectionStatus)
+        _DelayFileCopies = (Status.ConnStatus And ConnectionStatus.ConnectionStatuses.DelayFileCopies) <> 0
+    End Sub
 
     Friend Sub OnFileIOResponse(Request As FileTaskRequest)
         m_Parent.CompletePending(Request.RequestId, Request)
@@ -601,8 +684,10 @@ Public Class ComServiceItem
             Return New FileTaskRequestReply
         End Function
         Public Sub CallbackConnectionStatus(ConnectionStatus As ConnectionStatus) Implements IFileIOCallback.CallbackConnectionStatus
+            m_Item.OnConnectionStatus(ConnectionStatus)
         End Sub
         Public Function CallbackConnectionStatusWithReply(ConnectionStatus As ConnectionStatus) As ConnectionStatus Implements IFileIOCallback.CallbackConnectionStatusWithReply
+            m_Item.OnConnectionStatus(ConnectionStatus)
             Return ConnectionStatus
         End Function
         Public Sub CallbackPingCopyBlockTask(TaskId As Guid) Implements IFileIOCallback.CallbackPingCopyBlockTask
