@@ -214,12 +214,6 @@ Public Class ValriRia
         SyncLock m_Lock
             Dim Folder = Path.GetDirectoryName(ConfigPath)
             If Len(Folder) > 0 AndAlso Not Directory.Exists(Folder) Then Directory.CreateDirectory(Folder)
-            For Each r As DBAgentConfig.ServiceConfigsRow In m_DB.ServiceConfigs.Rows
-                If r.RowState = DataRowState.Modified OrElse r.RowState = DataRowState.Added Then
-                    r.AlterDate = Date.UtcNow
-                    r.AlterUser = Environment.UserName
-                End If
-            Next
             m_DB.AcceptChanges()
             Dim TempPath = ConfigPath & ".tmp"
             m_DB.WriteXml(TempPath, XmlWriteMode.IgnoreSchema)
@@ -376,9 +370,12 @@ Public Class ValriRia
 #End Region
 
 #Region "Data set exchange"
+    ''' <summary>A copy of the configuration as it stands (changes not yet written included).</summary>
     Public Function CloneConfigDataset() As DBAgentConfig
         SyncLock m_Lock
-            Return CType(m_DB.Copy, DBAgentConfig)
+            Dim cpy = CType(m_DB.Copy, DBAgentConfig)
+            cpy.AcceptChanges()
+            Return cpy
         End SyncLock
     End Function
 
