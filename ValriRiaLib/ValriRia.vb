@@ -656,9 +656,7 @@ Public Class ValriRia
                 w.MaxBufferSize = MaxMessageSize
                 b = w
             Case BindingTypes.UDP
-                Dim u As New UdpBinding()
-                u.MaxReceivedMessageSize = MaxMessageSize
-                b = u
+                b = CreateUdpBinding(MaxMessageSize)
             Case Else
                 Dim t As New NetTcpBinding(SecurityMode.None)
                 Select Case EncryptionType
@@ -682,7 +680,6 @@ Public Class ValriRia
                 t.MaxBufferSize = MaxMessageSize
                 t.ReaderQuotas.MaxArrayLength = MaxMessageSize
                 t.ReaderQuotas.MaxStringContentLength = MaxMessageSize
-                t.ReliableSession.Enabled = False
                 b = t
         End Select
         If TimeoutSeconds > 0 Then
@@ -692,6 +689,14 @@ Public Class ValriRia
         ' A service keeps an idle session open; a client notices a dead one through its own timeouts.
         b.ReceiveTimeout = If(IsService, TimeSpan.MaxValue, TimeSpan.FromHours(24))
         Return b
+    End Function
+
+    ''' <summary>Kept apart: the UDP binding's assembly is loaded only when a UDP connection is made.</summary>
+    <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+    Private Shared Function CreateUdpBinding(MaxMessageSize As Integer) As Binding
+        Dim u As New UdpBinding()
+        u.MaxReceivedMessageSize = MaxMessageSize
+        Return u
     End Function
 
     Private Shared Function IsMessageEncryption(et As EncryptionTypes) As Boolean
