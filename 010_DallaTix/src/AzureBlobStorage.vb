@@ -58,7 +58,7 @@ Public Class AzureBlobStorage
             If slashInx > 0 AndAlso slashInx < Len(ActnPath.RootPath) - 2 Then
                 Bucket = ActnPath.RootPath.Substring(slashInx + 1)
             End If
-            If (ActnPath.Flags And ActionPathFlags.UseFullFileName) = 0 Then
+            If (ActnPath.Flags And ActionPath.ActionPathFlags.UseFullFileName) = 0 Then
                 ' Subfolder must end in "\" when non-empty. For example, no bucket, Subfolder "a\"
                 ' and FileName "f.txt" give "a\f.txt".
                 BlobFileName = Bucket & Subfolder & FileName
@@ -280,7 +280,7 @@ Public Class AzureBlobStorage
 
                 Dim container As New CloudObject
                 With container
-                    .ObjType = SPObjtypes.ObjTypContainer
+                    .ObjType = CloudObject.ObjTypes.AzureContainer
                     ' Containers carry no creation time here, so LastModified stands in for both
                     ' dates.
                     .CreateDate = item.Properties.LastModified.UtcDateTime
@@ -419,7 +419,7 @@ Public Class AzureBlobStorage
                     If (Request.Flags And BrowseRequest.BrowseFlags.ReturnFileFindData) = 0 Then
                         Dim Folder As New CloudObject
                         With Folder
-                            .ObjType = SPObjtypes.ObjTypFolder
+                            .ObjType = CloudObject.ObjTypes.AzureFolder
                             ' The service gives no folder dates, so each listing reports the
                             ' current time.
                             .CreateDate = DateTime.UtcNow
@@ -476,7 +476,7 @@ Public Class AzureBlobStorage
                         '''Add file information
                         Dim NewFile As New CloudObject
                         With NewFile
-                            .ObjType = SPObjtypes.ObjTypFile
+                            .ObjType = CloudObject.ObjTypes.AzureBlob
                             ' CreatedOn, LastModified and ContentLength are read with .Value. A
                             ' blob lacking one of them raises an error, and the whole batch goes
                             ' to ExceptionData.
@@ -643,7 +643,7 @@ Public Class AzureBlobStorage
                         .BufferSize = buffersize2use}
                     ' An existing blob is replaced. The data is committed when the stream is
                     ' disposed.
-                    GetBlobStream = BlockBlob.OpenWrite(allowOverwrite:=True, BlockBlobOpenWriteOptions)
+                    GetBlobStream = BlockBlob.OpenWrite(overwrite:=True, options:=BlockBlobOpenWriteOptions)
 
                 Case Else
                     ' Only a value equal to exactly FileRead or FileWrite is accepted, so combined
