@@ -321,6 +321,17 @@ Public Class MELRADEXAdoNet
     End Function
 
     ''' <summary>
+    ''' Copies the value of each column of Table from SourceRow (a row of Table) into DestRow, a row of
+    ''' Table or of a table of the same shape in another data set, by column name. Computed (expression)
+    ''' columns take no value and are left out.
+    ''' </summary>
+    Public Shared Sub CopyDataRow(ByVal Table As DataTable, ByVal SourceRow As DataRow, ByVal DestRow As DataRow)
+        For Each Col As DataColumn In Table.Columns
+            If Len(Col.Expression) = 0 Then DestRow(Col.ColumnName) = SourceRow(Col)
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Next number after WithCheckDigit (a number whose last digit is its mod 11 check digit) that has a
     ''' valid check digit, check digit appended. For example 1236 (base 123) gives 1244 (base 124).
     ''' </summary>
