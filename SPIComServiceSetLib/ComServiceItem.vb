@@ -143,6 +143,58 @@ Public Class ComServiceItem
     Public ReadOnly Property FileSvcDLLVersion As String = ""
     Public ReadOnly Property ServerTimeDiff As TimeSpan
 
+    ''' <summary>The bandwidth limit of the computer (bytes per millisecond, 0 for none) from its configuration.</summary>
+    Public ReadOnly Property LimitBytesPerMS As Single
+        Get
+            Return m_ComputerConfig.SystemLimitBytesPerMS
+        End Get
+    End Property
+
+    ''' <summary>The computer was found by discovery (its connections were announced, not configured).</summary>
+    Public ReadOnly Property AutoDiscovered As Boolean
+        Get
+            Return m_ComputerConfig.ListenPorts.Count > 0 AndAlso
+                   m_ComputerConfig.ListenPorts.All(Function(c) (c.AgentConfigFlags And AgentConfig_Flags.Discovered) <> 0)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Version of remote differential compression on the agent's computer: known for this machine;
+    ''' no contract carries it for another one (0).
+    ''' </summary>
+    Public ReadOnly Property RDCVersion As Integer
+        Get
+            If Not OnLocalMachine Then Return 0
+            Dim MinimumVersion As Integer
+            Return MELRADEXServerInfo.RDCVersion(MinimumVersion)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' A credential as it is sent to the agent: the stored form ("*8", translated under key slot 1) is
+    ''' read back and sealed with the public key the agent gave at its file I/O connection (RSA, OAEP);
+    ''' without that key the value goes as stored.
+    ''' </summary>
+    Public Function ProcessValue(Value As String) As String
+        If String.IsNullOrEmpty(Value) Then Return ""
+        If String.IsNullOrEmpty(m_PublicKey) Then Return Value
+        Dim Plain As String = Value
+        If Value.StartsWith("*8", StringComparison.Ordinal) Then Plain = SPILicenseLib.SPICrypto.Symmetric.TranslateFrom(Value, 1)
+        Using Rsa As New Security.Cryptography.RSACryptoServiceProvider()
+            Rsa.PersistKeyInCsp = False
+            Rsa.FromXmlString(m_PublicKey)
+            Return Convert.ToBase64String(Rsa.Encrypt(Text.Encoding.UTF8.GetBytes(Plain), True))
+        End Using
+    End Function
+    Private m_PublicKey As String
+
+    Public ReadOnly Property StatusClientState As CommunicationState
+        Get
+            Dim co = TryCast(m_Status, ICommunicationObject)
+            Return If(co Is Nothing, CommunicationState.Closed, co.State)
+        End Get
+    End Property
+
     ''' <summary>The agent's version as a number (from its file I/O connection), 0 before it was connected.</summary>
     Public ReadOnly Property AgentVersion As Integer
 
@@ -402,6 +454,7 @@ Public Class ComServiceItem
                 If ConnectReply IsNot Nothing Then
                     _FileSvcDLLVersion = If(ConnectReply.VersionString, "")
                     _AgentVersion = ConnectReply.VersionInt
+                    m_PublicKey = ConnectReply.PublicCert
                 End If
                 Dim TraceType = If(TracingIOService <> 0, TracingIOService, m_Parent.TraceIOJob)
                 SendTraceRequest(TraceType, Function(r) m_FileIO.ExecuteRequest(r))

@@ -7,8 +7,11 @@ Imports ValriRiaLib
 ''' I/O requests waiting for their answer.
 ''' </summary>
 Public Class ComServiceSet
-    Inherits ConcurrentDictionary(Of Guid, ComServiceItem)
     Implements IDisposable
+
+    ' Not a dictionary itself: callers import the class's members (Imports ...ComServiceSet) and
+    ' use the name Item for their own variables.
+    Private ReadOnly m_Items As New ConcurrentDictionary(Of Guid, ComServiceItem)
 
     Friend ReadOnly cSPI As MELRADEXBase
     Private ReadOnly m_ValriRia As ValriRia
@@ -62,6 +65,23 @@ Public Class ComServiceSet
 #End Region
 
 #Region "Items"
+    Public ReadOnly Property Values As ICollection(Of ComServiceItem)
+        Get
+            Return m_Items.Values
+        End Get
+    End Property
+
+    Public ReadOnly Property Count As Integer
+        Get
+            Return m_Items.Count
+        End Get
+    End Property
+
+    ''' <summary>The item of a connection id (ComServiceId of the status messages).</summary>
+    Public Function TryGetValue(ComServiceId As Guid, ByRef ServiceItem As ComServiceItem) As Boolean
+        Return m_Items.TryGetValue(ComServiceId, ServiceItem)
+    End Function
+
     ''' <summary>The item of this machine.</summary>
     Public ReadOnly Property LocalServiceItem As ComServiceItem
         Get
@@ -82,13 +102,19 @@ Public Class ComServiceSet
     ''' </summary>
     Public Function FindOrCreateServiceItem(ComputerName As String, Optional AccessName As String = "",
                                             Optional AgentFlags As AgentConfig_Flags = AgentConfig_Flags.None) As ComServiceItem
+        Return FindOrCreateServiceItem(ComputerName, Server_ServiceConfigsFlags.None, AccessName, AgentFlags)
+    End Function
+
+    ''' <summary>As above; a computer new to the configuration gets ServiceFlags.</summary>
+    Public Function FindOrCreateServiceItem(ComputerName As String, ServiceFlags As Server_ServiceConfigsFlags, AccessName As String,
+                                            AgentFlags As AgentConfig_Flags) As ComServiceItem
         If Len(ComputerName) = 0 Then Throw New ArgumentException("A computer name is required.", NameOf(ComputerName))
         SyncLock m_CreateLock
             Dim ServiceItem = FindServiceByComputerName(ComputerName)
             If ServiceItem Is Nothing Then
-                Dim Config = m_ValriRia.FindOrCreateServiceConfig(ComputerName.Trim, AccessName, AgentFlags)
+                Dim Config = m_ValriRia.FindOrCreateServiceConfig(ComputerName.Trim, AccessName, AgentFlags, ServiceFlags:=ServiceFlags)
                 ServiceItem = New ComServiceItem(Me, Config.ComputerName)
-                TryAdd(ServiceItem.ComServerGuid, ServiceItem)
+                m_Items.TryAdd(ServiceItem.ComServerGuid, ServiceItem)
             End If
             Return ServiceItem
         End SyncLock
@@ -98,7 +124,7 @@ Public Class ComServiceSet
     Public Sub RemoveComServiceItem(ServiceItem As ComServiceItem)
         If ServiceItem Is Nothing Then Return
         Dim Removed As ComServiceItem = Nothing
-        TryRemove(ServiceItem.ComServerGuid, Removed)
+        m_Items.TryRemove(ServiceItem.ComServerGuid, Removed)
         ServiceItem.DropConnections(False, False, False, "")
     End Sub
 
@@ -176,6 +202,15 @@ Public Class ComServiceSet
             p.Aborted = True
             p.Done.Set()
         End If
+    End Sub
+
+    ''' <summary>Disposes a wait handle of a finished asynchronous call; one still waiting is left alone.</summary>
+    Public Shared Sub DisposeWaitHandleIfSignaled(Handle As Threading.WaitHandle)
+        If Handle Is Nothing Then Return
+        Try
+            If Handle.WaitOne(0) Then Handle.Dispose()
+        Catch ex As ObjectDisposedException
+        End Try
     End Sub
 
     ''' <summary>Hands back the data buffers a request carried, once they are written.</summary>

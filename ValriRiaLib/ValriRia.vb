@@ -283,7 +283,7 @@ Public Class ValriRia
     ''' added when missing. A service without connections gets the default ones: TCP on the default
     ''' port and, on this machine, a named pipe.
     ''' </summary>
-    Public Function FindOrCreateServiceConfig(ComputerName As String, AccessName As String,
+    Public Function FindOrCreateServiceConfig(ComputerName As String, Optional AccessName As String = "",
                                               Optional AgentFlags As AgentConfig_Flags = AgentConfig_Flags.None,
                                               Optional BindingType As BindingTypes = BindingTypes.NotSet,
                                               Optional EncryptionType As EncryptionTypes = EncryptionTypes.UseDefault,
