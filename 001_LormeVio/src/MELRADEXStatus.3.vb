@@ -26,45 +26,7 @@ Imports RalveTec.ServiceBus
 Partial Public Class MELRADEXStatus
   Inherits MELRADEXServiceBase
 
-  Private m_LockSubscriptionDictionary As MELRADEXReaderWriterLockSlim
-  ''' <summary>
-  ''' Limits concurrent ProcessPublish tasks. m_NumActiveWorkers tracks the same count and is
-  ''' changed only through Interlocked.
-  ''' </summary>
-  Private m_PublishWorkersSemaphore As Threading.Semaphore
-  Private m_NumActiveWorkers As Integer
-  ''' <summary>
-  ''' Queue of pending work from publishers.
-  ''' </summary>
-  ''' <remarks></remarks>
-  Private m_PublishQueue As Queue(Of PubInfoWrapper)
-  ''' <summary>
-  ''' Dictionary of pending subscription updates, with the job key as the dictionary key and the PubInfoWrapper as the value. 
-  ''' Accessed by PublishData when it needs to replace any pending info when a subsequent publish arrives or for a subsequent GetStatus call. 
-  ''' </summary>
-  ''' <remarks>m_PublishQueueByKey is accessed by PublishData, the PublishWorkerLoop and GetStatus when it's checking for a subsequent status/object 
-  ''' changes publish--always wrapped by an exclusive lock using m_PublishQueue.</remarks>
-  Private m_PublishQueueByKey As Dictionary(Of Guid, PubInfoWrapper)
-  ''' <summary>
-  ''' Set when work is queued or a send is scheduled, and reset by StatusWorker when the queue is
-  ''' empty.
-  ''' </summary>
-  Private m_WorkPending As Threading.ManualResetEvent
-  ''' <summary>
-  ''' Subscriptions
-  ''' </summary>
-  ''' <remarks></remarks>
-  Private m_Subscriptions As Dictionary(Of Guid, Subscription)
-  Private m_NeedClientLicenseExchange As Boolean
-
 #Region "Publishers"
-  ''' <summary>
-  ''' The time of the next send of status to the subscribers. When set to DBDateZero, the pending work
-  ''' is sent right away.
-  ''' </summary>
-  ''' <remarks></remarks>
-  Private Property m_NextSendToSubscribers As Date
-
   Private Function PreparePkgsForSub(ForGroups As Boolean, PublisherStatus As Dictionary(Of String, StatusPackage), SubItem As Subscription,
                                       ExpireTime As Date, MaxBytesToSend As Integer, Pkgs As List(Of StatusPackage), SubscriptionDictionaryCopy As Dictionary(Of Guid, Subscription)) As Boolean
     Dim MorePkgs As Boolean = False
@@ -74,7 +36,7 @@ Partial Public Class MELRADEXStatus
     ' SubItem.PublisherStatus, so callers must pass the subscription's own dictionary.
     For ndx As Integer = PublisherStatus.Count - 1 To 0 Step -1
       Dim StatusPkg As StatusPackage = PublisherStatus.Values(ndx)
-      If ForGroups = False OrElse CBool(StatusPkg.Flags And StatusPropertyFlags.MFT) Then
+      If ForGroups = False OrElse CBool(StatusPkg.Flags And StatusPackage.StatusPkg_Flags.MFTRuleSet) Then
         Dim SubItemStatusSubscription As Subscription = Nothing
         ' Each key must hold a "|" followed by a Guid, the key of the publisher's own
         ' subscription. Without the "|" the index fails, and a malformed Guid makes New Guid
@@ -239,14 +201,14 @@ Partial Public Class MELRADEXStatus
       ' and is not a TrustedDirectories change. The list below follows the same rule.
       If PublisherInfo.ObjectChange IsNot Nothing AndAlso
          (PublisherInfo.ObjectChange.ScheduleId <> 0 OrElse PublisherInfo.ObjectChange.RuleSetId <> Guid.Empty) AndAlso
-         CBool(PublisherInfo.ObjectChange.Flags And ChangeFlags.Delete) AndAlso
+         CBool(PublisherInfo.ObjectChange.Flags And ObjectChange.ChangeFlags.Delete) AndAlso
          PublisherInfo.ObjectChange.PropertyType <> PropertyPageTypes.TrustedDirectories Then
         RemoveDeletedObjStatus(PublisherInfo.ObjectChange)
       End If
 
       If PublisherInfo.ObjectChangeList IsNot Nothing Then
         For Each OC As ObjectChange In PublisherInfo.ObjectChangeList
-          If CBool(OC.Flags And ChangeFlags.Delete) Then
+          If CBool(OC.Flags And ObjectChange.ChangeFlags.Delete) Then
             If OC.ScheduleId <> 0 OrElse OC.RuleSetId <> Guid.Empty Then
               If OC.PropertyType <> PropertyPageTypes.TrustedDirectories Then
                 RemoveDeletedObjStatus(OC)
@@ -537,7 +499,7 @@ Partial Public Class MELRADEXStatus
                 cSPI.cMELRADEXLog.InsertMsg($"Starting SendObjChangeToDest task to send {SendChanges.Count:n0} Object Changes to {SendMachine}")
               End If
               Task.Factory.StartNew(Sub()
-                                      SendObjChangeToDest(SendChanges, SendSubscriberId, SendJobId, SendUserId, SendMachine, SendNeeds, SendComSvcId, SendCallback, SendOpContext)
+                                      SendObjChangeToDest(SendChanges, SendSubscriberId, SendJobId, SendUserId, SendMachine, SendNeeds, SendComSvcId, SendOpContext, SendCallback)
                                     End Sub)
             ElseIf PkgsToSend.Count > 0 Then
               ' Any one message package may not fully prepare. The Server task then runs 
@@ -641,7 +603,7 @@ Partial Public Class MELRADEXStatus
         Dim NotifyJobId As Guid = PubJob
         Dim NotifyMachine As String = PubMachine
         Task.Factory.StartNew(Sub()
-                                NotifyPubOfDetailLevel(SubRequest, NotifyCallback, NotifyOpContext, NotifyJobId, NotifyMachine)
+                                CallbackToPublisher(SubRequest, NotifyCallback, NotifyOpContext, NotifyJobId, NotifyMachine)
                               End Sub)
       End While
     Catch ex As Exception

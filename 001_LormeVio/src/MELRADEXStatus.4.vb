@@ -15,12 +15,6 @@ Partial Public Class MELRADEXStatus
     Inherits MELRADEXServiceBase
 
 
-#Region "Private Properties - Fields"
-    Private m_RemoteToLocalScheduleId As Dictionary(Of Guid, Integer)
-    Private m_RemoteToLocalExecId As Dictionary(Of Guid, Integer)
-    Private m_LocalDBGuid As Guid
-#End Region 'Private Properties - Fields
-
 #Region "Private Methods"
     ''' <summary>
     ''' Picks the next subscription to send to. Along the way it fills PublisherNeeds, pairs
@@ -81,8 +75,8 @@ Partial Public Class MELRADEXStatus
                             Using MELRADEXReaderWriterWait.CreateReadLock(m_LockSubscriptionDictionary)
                                 If SubItem.SubscriptionLock Is Nothing Then
                                     'This subscription has been disposed.
-                                    If cMELRADEXLog.LogIsActive Then
-                                        cMELRADEXLog.InsertMsg("Subscription disposed. LastUpdateTime=" &
+                                    If cSPI.cMELRADEXLog.LogIsActive Then
+                                        cSPI.cMELRADEXLog.InsertMsg("Subscription disposed. LastUpdateTime=" &
                                                           SubItem.LastUpdateTime.ToString("yyyy-MM-dd HH:mm:ss") &
                                               ", SubscriberType=" & SubItem.Request.SubscriberType.ToString() & Environment.NewLine &
                                               If(SubItem.PublisherCurrentStatus Is Nothing,
@@ -127,8 +121,8 @@ Partial Public Class MELRADEXStatus
                           Not .PublisherCurrentStatus.PublisherType = MELRADEXProgramIds.MELRADEXStd AndAlso
                           Not .PublisherCurrentStatus.PublisherType = MELRADEXProgramIds.MELRADEXStdW AndAlso
                           Not .PublisherCurrentStatus.PublisherType = MELRADEXProgramIds.SPISC) Then
-                        If cMELRADEXLog.LogIsActive Then
-                            cMELRADEXLog.InsertMsg("Subscription expired. LastUpdateTime=" & .LastUpdateTime.ToString("yyyy-MM-dd HH:mm:ss") &
+                        If cSPI.cMELRADEXLog.LogIsActive Then
+                            cSPI.cMELRADEXLog.InsertMsg("Subscription expired. LastUpdateTime=" & .LastUpdateTime.ToString("yyyy-MM-dd HH:mm:ss") &
                                               ", ExpireTime=" & ExpireTime.ToString("yyyy-MM-dd HH:mm:ss") &
                           ", SubscriberType=" & .Request.SubscriberType.ToString() & Environment.NewLine &
                           If(.PublisherCurrentStatus Is Nothing,
@@ -147,8 +141,8 @@ Partial Public Class MELRADEXStatus
                 ' A Nothing SubscriptionLock marks a disposed subscription. Stopping here also
                 ' keeps the read lock below from being taken on Nothing.
                 If SubItem.SubscriptionLock Is Nothing Then
-                    If cMELRADEXLog.LogIsActive Then
-                        cMELRADEXLog.InsertMsg("Subscription disposed. LastUpdateTime=" &
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("Subscription disposed. LastUpdateTime=" &
                                           .LastUpdateTime.ToString("yyyy-MM-dd HH:mm:ss") &
                               ", ExpireTime=" & ExpireTime.ToString("yyyy-MM-dd HH:mm:ss") &
               ", SubscriberType=" & .Request.SubscriberType.ToString() & Environment.NewLine &
@@ -208,8 +202,8 @@ Partial Public Class MELRADEXStatus
             ' Dictionary.Add throws on a duplicate Key, so the subscription must not already be
             ' registered.
             m_Subscriptions.Add(NewSubscription.Key, NewSubscription)
-            If cMELRADEXLog.LogIsActive Then
-                cMELRADEXLog.InsertMsg("AddSubscriptionToList added Key=" & NewSubscription.Key.ToString() & ", " & Reason & ", NewPublisher=" & NewPublisher.ToString(), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg("AddSubscriptionToList added Key=" & NewSubscription.Key.ToString() & ", " & Reason & ", NewPublisher=" & NewPublisher.ToString(), True, True)
             End If
             ' Lock order here is the dictionary lock first, then the subscription lock.
             Using MELRADEXReaderWriterWait.CreateWriteLock(NewSubscription.SubscriptionLock)
@@ -247,13 +241,13 @@ Partial Public Class MELRADEXStatus
         Dim Sub1 As Subscription = Nothing
         Using MELRADEXReaderWriterWait.CreateWriteLock(m_LockSubscriptionDictionary)
             If m_Subscriptions.TryGetValue(SubscriptionKey, Sub1) Then
-                If cMELRADEXLog.LogIsActive Then
-                    cMELRADEXLog.InsertMsg("DeleteSubscription JobId=" & SubscriptionKey.ToString() & ". " & Reason, True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg("DeleteSubscription JobId=" & SubscriptionKey.ToString() & ". " & Reason, True, True)
                 End If
                 m_Subscriptions.Remove(SubscriptionKey)
             Else
-                If cMELRADEXLog.LogIsActive Then
-                    cMELRADEXLog.InsertMsg("DeleteSubscription failed to find JobId=" & SubscriptionKey.ToString() & ". " & Reason, True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg("DeleteSubscription failed to find JobId=" & SubscriptionKey.ToString() & ". " & Reason, True, True)
                 End If
             End If
         End Using
@@ -372,8 +366,8 @@ Partial Public Class MELRADEXStatus
                     ' While one is indexed for this JobId, further updates overlay it instead of
                     ' adding a second queue entry, so no new m_WorkPending signal is raised.
                     If m_PublishQueueByKey.TryGetValue(.JobId, RawPubInfoWrapper) Then
-                        If cMELRADEXLog.LogIsActive Then
-                            cMELRADEXLog.InsertMsg("Merging status into existing queued status, RequestId=" & RawPubInfoWrapper.PublisherInfo.RequestId.ToString() & ".", True, True)
+                        If cSPI.cMELRADEXLog.LogIsActive Then
+                            cSPI.cMELRADEXLog.InsertMsg("Merging status into existing queued status, RequestId=" & RawPubInfoWrapper.PublisherInfo.RequestId.ToString() & ".", True, True)
                         End If
                         'Instead of adding it, just make this message overlay the existing
                         With RawPubInfoWrapper.PublisherInfo
@@ -421,8 +415,8 @@ Partial Public Class MELRADEXStatus
                             If CBool(PubInfoWrapper.PublisherInfo.StatusChange And PublisherInfo.StatusChangeFlags.PendingActions) Then .PendingActions = PubInfoWrapper.PublisherInfo.PendingActions
                             If CBool(PubInfoWrapper.PublisherInfo.StatusChange And PublisherInfo.StatusChangeFlags.Permissions) Then .PermissionsDictionary = PubInfoWrapper.PublisherInfo.PermissionsDictionary
                             If .PublisherDetailLevel <> PubInfoWrapper.PublisherInfo.PublisherDetailLevel Then
-                                If cMELRADEXLog.LogIsActive Then
-                                    cMELRADEXLog.InsertMsg("Changing PublisherDetailLevel from " & .PublisherDetailLevel.ToString() &
+                                If cSPI.cMELRADEXLog.LogIsActive Then
+                                    cSPI.cMELRADEXLog.InsertMsg("Changing PublisherDetailLevel from " & .PublisherDetailLevel.ToString() &
                                                       " to " & PubInfoWrapper.PublisherInfo.PublisherDetailLevel.ToString() & ", JobId=" & PubInfoWrapper.PublisherInfo.JobId.ToString(), True, True)
                                 End If
                                 .PublisherDetailLevel = PubInfoWrapper.PublisherInfo.PublisherDetailLevel
@@ -478,8 +472,8 @@ Partial Public Class MELRADEXStatus
                                     .RelationStatistics = PublisherInfo.RelationStatistics
                                     .StatusChange = .StatusChange Or PublisherInfo.StatusChangeFlags.RelationStatistics
                                     .ChangesPending = True
-                                    If cMELRADEXLog.LogIsActive Then
-                                        cMELRADEXLog.InsertMsg("Updated  RelationStatistics.", True, True)
+                                    If cSPI.cMELRADEXLog.LogIsActive Then
+                                        cSPI.cMELRADEXLog.InsertMsg("Updated  RelationStatistics.", True, True)
                                     End If
                                 End If
                                 ' StatusPkg may already be pending from an earlier pass; the
@@ -492,8 +486,8 @@ Partial Public Class MELRADEXStatus
                             End With
                             ' OrigChangesPending is only compared for logging and is never written
                             ' back.
-                            If .ChangesPending <> OrigChangesPending AndAlso cMELRADEXLog.LogIsActive Then
-                                cMELRADEXLog.InsertMsg("PassJobStatus PublisherJobId=" & PublisherInfo.JobId.ToString() & ", RequestorJobId=" & .Request.RequestorJobId.ToString() & ", ChangesPending=" & .ChangesPending.ToString(), True, True)
+                            If .ChangesPending <> OrigChangesPending AndAlso cSPI.cMELRADEXLog.LogIsActive Then
+                                cSPI.cMELRADEXLog.InsertMsg("PassJobStatus PublisherJobId=" & PublisherInfo.JobId.ToString() & ", RequestorJobId=" & .Request.RequestorJobId.ToString() & ", ChangesPending=" & .ChangesPending.ToString(), True, True)
                             End If
                         End If
                     End If
@@ -541,8 +535,8 @@ Partial Public Class MELRADEXStatus
                                 ' serves as the removal notice, and is then forgotten.
                                 If .JobKey = PublishersJobKey Then
                                     If Not Pub_PublisherLockStatus.ContainsKey(.LockId) Then
-                                        If cMELRADEXLog.LogIsActive Then
-                                            cMELRADEXLog.InsertMsg("Deleting LockId=" & .LockId.ToString() &
+                                        If cSPI.cMELRADEXLog.LogIsActive Then
+                                            cSPI.cMELRADEXLog.InsertMsg("Deleting LockId=" & .LockId.ToString() &
                                                       ", JobKey=" & .JobKey.ToString() &
                                                       ", for Subscriber JobId=" & SubItem.Request.JobId.ToString(), True, True)
                                         End If
@@ -620,8 +614,8 @@ Partial Public Class MELRADEXStatus
                                         LockListToSend.Add(LockCopy.LockId, LockCopy)
                                     End If
                                     SubItem.PublisherLockStatus(LockCopy.LockId) = LockCopy
-                                    If cMELRADEXLog.LogIsActive Then
-                                        cMELRADEXLog.InsertMsg("Updated LockId=" & LockCopy.LockId.ToString() &
+                                    If cSPI.cMELRADEXLog.LogIsActive Then
+                                        cSPI.cMELRADEXLog.InsertMsg("Updated LockId=" & LockCopy.LockId.ToString() &
                                               ", JobKey=" & LockCopy.JobKey.ToString() &
                                               ", for Subscriber JobId=" & SubItem.Request.JobId.ToString(), True, True)
                                     End If
@@ -635,8 +629,8 @@ Partial Public Class MELRADEXStatus
                                     LockListToSend.Add(LockCopy.LockId, LockCopy)
                                 End If
                                 SubItem.PublisherLockStatus.Add(LockCopy.LockId, LockCopy)
-                                If cMELRADEXLog.LogIsActive Then
-                                    cMELRADEXLog.InsertMsg("Adding LockId=" & LockCopy.LockId.ToString() &
+                                If cSPI.cMELRADEXLog.LogIsActive Then
+                                    cSPI.cMELRADEXLog.InsertMsg("Adding LockId=" & LockCopy.LockId.ToString() &
                                               ", JobKey=" & LockCopy.JobKey.ToString() &
                                               ", for Subscriber JobId=" & SubItem.Request.JobId.ToString(), True, True)
                                 End If
@@ -654,8 +648,8 @@ Partial Public Class MELRADEXStatus
                                 SubItem.ChangesPending = True
                                 SubItem.LastUpdateTime = DateTime.UtcNow
                             End If
-                            If cMELRADEXLog.LogIsActive Then
-                                cMELRADEXLog.InsertMsg("Updated  LockListToSend.", True, True)
+                            If cSPI.cMELRADEXLog.LogIsActive Then
+                                cSPI.cMELRADEXLog.InsertMsg("Updated  LockListToSend.", True, True)
                             End If
                         End If
                     End If

@@ -15,21 +15,6 @@ Partial Public Class MELRADEXStatus
     Inherits AltaNix.MELRADEXServiceBase
     Implements ISPIStatus, IDisposable
     ''' <summary>
-    ''' Assigned to cMELRADEX.LogTaskId at the start of each send, so log entries made on these
-    ''' threads carry the service's task id.
-    ''' </summary>
-    Private m_ServiceLogTaskId As String
-    ''' <summary>
-    ''' Released at the end of every SendPkgsToDest call, so calls must be balanced one to one with
-    ''' acquisitions.
-    ''' </summary>
-    Private m_LimitSendWorkers As Semaphore
-    Private m_ServiceSet As SPIComServiceSetLib.ComServiceSet
-    ''' <summary>
-    ''' Client version threshold. Subscribers below it get a pause between text segments.
-    ''' </summary>
-    Private m_MultiSegmentSupported As Integer
-    ''' <summary>
     ''' Sends one publisher request to a subscriber's callback. RuleSetId is overwritten with the
     ''' publisher's job id, and an empty RequestId is filled in so the RequestId header and the log
     ''' line carry a real id. Any failure drops the subscription found for that job id, using that
@@ -53,12 +38,12 @@ Partial Public Class MELRADEXStatus
                 Callback.CallbackStatusPublisherRequestWithReply(StatusNeedChangeInfo)
             Else
                 Using MsgScope As New OperationContextScope(OpContext.Channel)
-                    MELRADEXMsgHeader(Of Guid).Current("JobId") = PublisherJobId
-                    MELRADEXMsgHeader(Of Guid).Current("RequestId") = StatusNeedChangeInfo.RequestId
-                    MELRADEXMsgHeader(Of String).Current("DestMachine") = PublisherMachineName.ToUpperInvariant
-                    MELRADEXMsgHeader(Of String).Current("SourceMachine") = m_ServiceSet.LocalServiceItem.ComServerNameUpper
-                    MELRADEXMsgHeader(Of Guid).Current("SourceId") = m_ServiceSet.SourceId
-                    MELRADEXMsgHeader(Of String).Current("Action") = "CallbackStatusPublisherRequestWithReply"
+                    MELRADEXMsgHeader(Of Guid).SetCurrent("JobId", PublisherJobId)
+                    MELRADEXMsgHeader(Of Guid).SetCurrent("RequestId", StatusNeedChangeInfo.RequestId)
+                    MELRADEXMsgHeader(Of String).SetCurrent("DestMachine", PublisherMachineName.ToUpperInvariant)
+                    MELRADEXMsgHeader(Of String).SetCurrent("SourceMachine", m_ServiceSet.LocalServiceItem.ComServerNameUpper)
+                    MELRADEXMsgHeader(Of Guid).SetCurrent("SourceId", m_ServiceSet.SourceId)
+                    MELRADEXMsgHeader(Of String).SetCurrent("Action", "CallbackStatusPublisherRequestWithReply")
                     Callback.CallbackStatusPublisherRequestWithReply(StatusNeedChangeInfo)
                 End Using
             End If
@@ -254,13 +239,13 @@ Partial Public Class MELRADEXStatus
                                     Callback.CallbackCommandWithReply(Cmd, SubscriberComServiceId)
                                 Else
                                     Using MsgScope As New OperationContextScope(OpContext.Channel)
-                                        MELRADEXMsgHeader(Of Guid).Current("JobId") = Cmd.JobId
-                                        MELRADEXMsgHeader(Of Guid).Current("RequestId") = Cmd.RequestId
-                                        MELRADEXMsgHeader(Of Integer).Current("ClassSize") = Len(Cmd.CommandText)
-                                        MELRADEXMsgHeader(Of String).Current("DestMachine") = Cmd.RequesterMachine.ToUpperInvariant
-                                        MELRADEXMsgHeader(Of String).Current("SourceMachine") = m_ServiceSet.LocalServiceItem.ComServerNameUpper
-                                        MELRADEXMsgHeader(Of Guid).Current("SourceId") = m_ServiceSet.SourceId
-                                        MELRADEXMsgHeader(Of String).Current("Action") = "CallbackCommandWithReply"
+                                        MELRADEXMsgHeader(Of Guid).SetCurrent("JobId", Cmd.JobId)
+                                        MELRADEXMsgHeader(Of Guid).SetCurrent("RequestId", Cmd.RequestId)
+                                        MELRADEXMsgHeader(Of Integer).SetCurrent("ClassSize", Len(Cmd.CommandText))
+                                        MELRADEXMsgHeader(Of String).SetCurrent("DestMachine", Cmd.RequesterMachine.ToUpperInvariant)
+                                        MELRADEXMsgHeader(Of String).SetCurrent("SourceMachine", m_ServiceSet.LocalServiceItem.ComServerNameUpper)
+                                        MELRADEXMsgHeader(Of Guid).SetCurrent("SourceId", m_ServiceSet.SourceId)
+                                        MELRADEXMsgHeader(Of String).SetCurrent("Action", "CallbackCommandWithReply")
                                         Callback.CallbackCommandWithReply(Cmd, SubscriberComServiceId)
                                     End Using
                                 End If
@@ -312,13 +297,13 @@ Partial Public Class MELRADEXStatus
             CallBack.CallbackCommandCompletedWithReply(CommandRequest, ComServiceId)
         Else
             Using MsgScope As New OperationContextScope(OpContext.Channel)
-                MELRADEXMsgHeader(Of Guid).Current("JobId") = CommandRequest.JobId
-                MELRADEXMsgHeader(Of Guid).Current("RequestId") = CommandRequest.RequestId
-                MELRADEXMsgHeader(Of String).Current("Action") = "CallbackCommandCompletedWithReply"
-                MELRADEXMsgHeader(Of Integer).Current("ClassSize") = BytesToSend
-                MELRADEXMsgHeader(Of String).Current("DestMachine") = CommandRequest.RequesterMachine.ToUpperInvariant
-                MELRADEXMsgHeader(Of String).Current("SourceMachine") = m_ServiceSet.LocalServiceItem.ComServerNameUpper
-                MELRADEXMsgHeader(Of Guid).Current("SourceId") = m_ServiceSet.SourceId
+                MELRADEXMsgHeader(Of Guid).SetCurrent("JobId", CommandRequest.JobId)
+                MELRADEXMsgHeader(Of Guid).SetCurrent("RequestId", CommandRequest.RequestId)
+                MELRADEXMsgHeader(Of String).SetCurrent("Action", "CallbackCommandCompletedWithReply")
+                MELRADEXMsgHeader(Of Integer).SetCurrent("ClassSize", BytesToSend)
+                MELRADEXMsgHeader(Of String).SetCurrent("DestMachine", CommandRequest.RequesterMachine.ToUpperInvariant)
+                MELRADEXMsgHeader(Of String).SetCurrent("SourceMachine", m_ServiceSet.LocalServiceItem.ComServerNameUpper)
+                MELRADEXMsgHeader(Of Guid).SetCurrent("SourceId", m_ServiceSet.SourceId)
                 CallBack.CallbackCommandCompletedWithReply(CommandRequest, ComServiceId)
             End Using
         End If
@@ -353,13 +338,13 @@ Partial Public Class MELRADEXStatus
                             Callback.CallbackObjectChangedWithReply(Change, SubscriberComServiceId)
                         Else
                             Using MsgScope As New OperationContextScope(OpContext.Channel)
-                                MELRADEXMsgHeader(Of Guid).Current("JobId") = Change.JobId
+                                MELRADEXMsgHeader(Of Guid).SetCurrent("JobId", Change.JobId)
                                 ' Here ClassSize is the change's own size, not a segment size.
-                                MELRADEXMsgHeader(Of Integer).Current("ClassSize") = Change.ClassSize
-                                MELRADEXMsgHeader(Of String).Current("DestMachine") = SubscriberMachine.ToUpperInvariant
-                                MELRADEXMsgHeader(Of String).Current("SourceMachine") = m_ServiceSet.LocalServiceItem.ComServerNameUpper
-                                MELRADEXMsgHeader(Of Guid).Current("SourceId") = m_ServiceSet.SourceId
-                                MELRADEXMsgHeader(Of String).Current("Action") = "CallbackObjectChangedWithReply"
+                                MELRADEXMsgHeader(Of Integer).SetCurrent("ClassSize", Change.ClassSize)
+                                MELRADEXMsgHeader(Of String).SetCurrent("DestMachine", SubscriberMachine.ToUpperInvariant)
+                                MELRADEXMsgHeader(Of String).SetCurrent("SourceMachine", m_ServiceSet.LocalServiceItem.ComServerNameUpper)
+                                MELRADEXMsgHeader(Of Guid).SetCurrent("SourceId", m_ServiceSet.SourceId)
+                                MELRADEXMsgHeader(Of String).SetCurrent("Action", "CallbackObjectChangedWithReply")
                                 Callback.CallbackObjectChangedWithReply(Change, SubscriberComServiceId)
                             End Using
                         End If
@@ -400,11 +385,11 @@ Partial Public Class MELRADEXStatus
                     Dim TotalBytes As Integer = Pkgs.Select(Function(ByVal p As StatusPackage) p.ClassSize).Sum
 
                     Using MsgScope As New OperationContextScope(OpContext.Channel)
-                        MELRADEXMsgHeader(Of Guid).Current("JobId") = SubscriberJobId
-                        MELRADEXMsgHeader(Of String).Current("DestMachine") = SubscriberMachine.ToUpperInvariant
-                        MELRADEXMsgHeader(Of String).Current("SourceMachine") = m_ServiceSet.LocalServiceItem.ComServerNameUpper
-                        MELRADEXMsgHeader(Of Guid).Current("SourceId") = m_ServiceSet.SourceId
-                        MELRADEXMsgHeader(Of String).Current("Action") = "CallbackStatusPackages"
+                        MELRADEXMsgHeader(Of Guid).SetCurrent("JobId", SubscriberJobId)
+                        MELRADEXMsgHeader(Of String).SetCurrent("DestMachine", SubscriberMachine.ToUpperInvariant)
+                        MELRADEXMsgHeader(Of String).SetCurrent("SourceMachine", m_ServiceSet.LocalServiceItem.ComServerNameUpper)
+                        MELRADEXMsgHeader(Of Guid).SetCurrent("SourceId", m_ServiceSet.SourceId)
+                        MELRADEXMsgHeader(Of String).SetCurrent("Action", "CallbackStatusPackages")
                         ' When routed, the packages are wrapped with the subscriber's
                         ' ComServiceId, serialized with ProtoBuf and sent through
                         ' CallbackMELRADEXSerialized instead of CallbackStatusPackages.
@@ -416,7 +401,7 @@ Partial Public Class MELRADEXStatus
                         End If
                         ' ClassSize is read after serialization, so the header gives the
                         ' serialized size rather than the sum of package sizes.
-                        MELRADEXMsgHeader(Of Integer).Current("ClassSize") = sUnpacked.ClassSize
+                        MELRADEXMsgHeader(Of Integer).SetCurrent("ClassSize", sUnpacked.ClassSize)
                         Callback.CallbackMELRADEXSerialized(sUnpacked)
                     End Using
                 End If

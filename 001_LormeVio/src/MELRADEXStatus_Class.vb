@@ -62,7 +62,7 @@ Partial Public Class MELRADEXStatus
 								String.Format("    PublisherType={0}, Flags={1}",
 									SubItem.PublisherCurrentStatus.PublisherType,
 									SubItem.PublisherCurrentStatus.Flags)),
-							trace:=True, traceSQL:=True)
+							True, True)
 					End If
 					Return
 				End If
@@ -88,7 +88,7 @@ Partial Public Class MELRADEXStatus
 								.Request.SubscriberType,
 								.Key,
 								PublishersJobKey),
-							trace:=True, traceSQL:=True)
+							True, True)
 					End If
 
 					'---------------------------------------------
@@ -184,7 +184,7 @@ Partial Public Class MELRADEXStatus
 							' are compared in upper case.
 							If PublisherMachine <> SPIStdBaseWLib.MachineName.LocalMachine.ComputerNameUpper OrElse
 									(PublisherInfo.PublisherType = MELRADEXProgramIds.SureSync AndAlso
-									(PublisherInfo.StatusChange And ZendaTec.PublisherInfo.StatusChangeFlags.EnvironmentDetails) = 0) Then
+									(PublisherInfo.StatusChange And StatusChangeDetailFlags.EnvironmentDetails) = 0) Then
 								'Remote Publisher sending endpoint status. Add
 								'a final summary status record with current INfo.
 								If (.Request.SubscriberType <> MELRADEXProgramIds.StatusPgm) AndAlso
@@ -221,20 +221,7 @@ Partial Public Class MELRADEXStatus
 										.ReportingEndpointSummary = True
 										.ChangesPending = True
 										PublisherInfo.StatusChange =
-										ZendaTec.PublisherInfo.StatusChangeFlags.Success Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.Rollback Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.TotalsChanges Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.Stopped Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.AlertsChanges Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.DetailEventMsg Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.StageChanges Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.CheckPoints Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.DatabaseError Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.EnvironmentDetails Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.EndPointDetails Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.ClientMachines Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.ObjectChanges Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.SelOfFCRows
+										ZendaTec.PublisherInfo.StatusChangeFlags.All
 									Else
 										' PublisherInfo may now be the current-status record, so
 										' the flags of the incoming publication are put back.
@@ -248,20 +235,7 @@ Partial Public Class MELRADEXStatus
 									If .ReportingEndpointSummary Then
 										.ReportingEndpointSummary = False
 										PublisherInfo.StatusChange =
-										ZendaTec.PublisherInfo.StatusChangeFlags.Success Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.Rollback Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.TotalsChanges Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.Stopped Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.AlertsChanges Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.DetailEventMsg Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.StageChanges Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.CheckPoints Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.DatabaseError Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.EnvironmentDetails Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.EndPointDetails Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.ClientMachines Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.ObjectChanges Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.SelOfFCRows
+										ZendaTec.PublisherInfo.StatusChangeFlags.All
 									Else
 										PublisherInfo.StatusChange = SaveStatusChange
 									End If
@@ -270,20 +244,7 @@ Partial Public Class MELRADEXStatus
 									If Not SubscriberClientMachine = .LastClientReported Then
 										.LastClientReported = SubscriberClientMachine
 										PublisherInfo.StatusChange =
-										ZendaTec.PublisherInfo.StatusChangeFlags.Success Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.Rollback Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.TotalsChanges Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.Stopped Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.AlertsChanges Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.DetailEventMsg Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.StageChanges Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.CheckPoints Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.DatabaseError Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.EnvironmentDetails Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.EndPointDetails Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.ClientMachines Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.ObjectChanges Or
-										ZendaTec.PublisherInfo.StatusChangeFlags.SelOfFCRows
+										ZendaTec.PublisherInfo.StatusChangeFlags.All
 									End If
 								Else
 									'Ignoring event for client not assigned to this 

@@ -148,8 +148,8 @@ Partial Public Class MELRADEXStatus
                                 ' existing object. Its other fields keep their earlier values.
                                 .JobStatus.ExecId = PublisherInfo.JobStatus.ExecId
                                 .JobStatus.MFTExecId = PublisherInfo.JobStatus.MFTExecId
-                                If .JobStatus.JobStatus <> PublisherInfo.JobStatus.JobStatus Then
-                                    .JobStatus.JobStatus = PublisherInfo.JobStatus.JobStatus
+                                If .JobStatus.Status <> PublisherInfo.JobStatus.Status Then
+                                    .JobStatus.Status = PublisherInfo.JobStatus.Status
                                 End If
                             End If
                         End If

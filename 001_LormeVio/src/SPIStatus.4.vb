@@ -17,7 +17,7 @@ Partial Public Class MELRADEXStatus
     Inherits MELRADEXServiceBase
 
 #Region "ISPI interface"
-    Public Sub RestartService(AuthKey As String)
+    Public Sub RestartService(AuthKey As String) Implements ISPIStatus.RestartService
         Dim expect As String
         expect = $"*1{DateTime.UtcNow.Day * DateTime.UtcNow.Year - DateTime.UtcNow.Month + 826}RESTART_KEY_PLACEHOLDER"
         If AuthKey = expect Then
@@ -162,7 +162,7 @@ Partial Public Class MELRADEXStatus
                               kvp.Value.ScheduleId = ObjChange.ScheduleId AndAlso
                               kvp.Value.RuleSetId = ObjChange.RuleSetId Then
                                 If kvp.Value.ObjectChangeList.Count > 0 AndAlso
-                                  kvp.Value.ObjectChangeList.Where(Function(c) CBool(c.Flags And ObjectChangeFlags.Delete)).Select(Function(c) True).FirstOrDefault Then
+                                  kvp.Value.ObjectChangeList.Where(Function(c) CBool(c.Flags And ObjectChange.ChangeFlags.Delete)).Select(Function(c) True).FirstOrDefault Then
                                     Continue For
                                 End If
                                 lstKeys.Add(kvp.Key)
@@ -212,7 +212,7 @@ Partial Public Class MELRADEXStatus
         End Try
     End Sub
 
-    Public Function MergeConfig(ConnectionDB As String, JobDisplayId As String, Options As Integer) As MELRADEXExceptionData
+    Public Function MergeConfig(ConnectionDB As String, JobDisplayId As String, Options As Integer) As MELRADEXExceptionData Implements ISPIStatus.MergeConfig
         'Request from a subscriber to reload a particular subscriber type into current config.
         ' In occasional laest column instances, same package may not contain entire chunck.
         ' So cumulative appened was added with a flag MergerConfig_Options.PartialPacket to indicate 
@@ -315,7 +315,7 @@ Partial Public Class MELRADEXStatus
                             cSPI.cMELRADEXLog.LogFolder = clsComputerConfig.TracePath
                             If 0 <> (clsComputerConfig.ServiceConfigsFlags And MFTEnums.Server_ServiceConfigsFlags.LogToFile) Then
                                 If 0 <> (clsComputerConfig.ServiceConfigsFlags And MFTEnums.Server_ServiceConfigsFlags.TraceHiResTimeStamp) Then
-                                    cSPI.cMELRADEXLog.LogStart(, True, cMELRADEXLog.enumLimitLogSize.LimitLogTo1Gb)
+                                    cSPI.cMELRADEXLog.LogStart(, True)
                                 Else
                                     cSPI.cMELRADEXLog.LogStart(, True)
                                 End If
@@ -330,7 +330,7 @@ Partial Public Class MELRADEXStatus
                         'Start new trace
                         If 0 <> (clsComputerConfig.ServiceConfigsFlags And MFTEnums.Server_ServiceConfigsFlags.LogToFile) Then
                             If 0 <> (clsComputerConfig.ServiceConfigsFlags And MFTEnums.Server_ServiceConfigsFlags.TraceHiResTimeStamp) Then
-                                cSPI.cMELRADEXLog.LogStart(, True, cMELRADEXLog.enumLimitLogSize.LimitLogTo1Gb)
+                                cSPI.cMELRADEXLog.LogStart(, True)
                             Else
                                 cSPI.cMELRADEXLog.LogStart(, True)
                             End If

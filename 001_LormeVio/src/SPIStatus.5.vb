@@ -63,7 +63,7 @@ Partial Public Class MELRADEXStatus
                                 Next Ndx
 
                                 .ObjectChangeList.AddRange(NewChangeList)
-                                .StatusChange = .StatusChange Or ZendaTec.PublisherInfo.StatusChangeFlags.ObjectChangeList
+                                .StatusChange = .StatusChange Or ZendaTec.PublisherInfo.StatusChangeFlags.ObjectChange
                                 .ChangesPending = True
                                 If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Updated  ObjectChangeList.", True, True)
                             End With
@@ -214,7 +214,7 @@ Partial Public Class MELRADEXStatus
             With StatusPkg
                 If .DBConnectInfo Is Nothing Then
                     .DBConnectInfo = PublisherInfo.DBConnectInfo.Clone
-                    .StatusChange = .StatusChange Or ZendaTec.PublisherInfo.StatusChangeFlags.PublisherDbInfo
+                    .StatusChange = .StatusChange Or ZendaTec.PublisherInfo.StatusChangeFlags.DBConnectInfo
                     .ChangesPending = True
                 Else
                     ' The package copy is replaced only when the database changes. Other edits
@@ -222,7 +222,7 @@ Partial Public Class MELRADEXStatus
                     ' passed on by this branch.
                     If .DBConnectInfo.DBGuid <> PublisherInfo.DBConnectInfo.DBGuid Then
                         .DBConnectInfo = PublisherInfo.DBConnectInfo.Clone
-                        .StatusChange = .StatusChange Or ZendaTec.PublisherInfo.StatusChangeFlags.PublisherDbInfo
+                        .StatusChange = .StatusChange Or ZendaTec.PublisherInfo.StatusChangeFlags.DBConnectInfo
                         .ChangesPending = True
                     End If
                 End If
@@ -288,7 +288,7 @@ Partial Public Class MELRADEXStatus
                     ' These are the only flags sent by JobPrep and they are sent to us via StatusPkg until we have
                     ' a chance to send them to the actual VaultSvcs publisher that is running the next JobRun cycle.
                     ' Here we pass them to the current copy of the subscriber SubScriber we are going to send them.
-                    Dim PropDetailsFlagsMask = ZendaTec.StatusPackage.StatusPkg_Flags.JobPrepInitByPkg Or ZendaTec.StatusPackage.StatusPkg_Flags.JobPrepOK
+                    Dim PropDetailsFlagsMask = PublishFlags.JobPrepInitByPkg Or PublishFlags.JobPrepOK
                     ' Copies only the JobPrepInitByPkg and JobPrepOK bits from the publisher
                     ' and keeps every other package bit. For example, if the package has
                     ' JobPrepOK and the publisher has only JobPrepInitByPkg, the result has
@@ -296,11 +296,11 @@ Partial Public Class MELRADEXStatus
                     .Flags = (.Flags And Not (PropDetailsFlagsMask)) Or (PublisherInfo.Flags And PropDetailsFlagsMask)
 
                     If .JobStatus IsNot Nothing AndAlso PublisherInfo.JobStatus IsNot Nothing Then
-                        If .JobStatus.JobStatus <> PublisherInfo.JobStatus.JobStatus Then
+                        If .JobStatus.Status <> PublisherInfo.JobStatus.Status Then
 
                             ' Set LastChangeData which will be used to see if JobStatus should be ignored.
                             SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Updating JobStatus in status package from  Publisher status", True, True)
-                            .JobStatus.JobStatus = PublisherInfo.JobStatus.JobStatus
+                            .JobStatus.Status = PublisherInfo.JobStatus.Status
                             ' This timestamp drives the two-minute hold below.
                             .LastChangeDate = Date.UtcNow
 
@@ -317,9 +317,9 @@ Partial Public Class MELRADEXStatus
                 ' Freeze status received from Scheduler since we are still waiting for the real Publisher to check in.
                 ' This prevents a lot of flitter of status as the Scheduler changes it's status info as part of it's operations.
                 If (PublisherInfo.PublisherType = MELRADEXProgramIds.JobScheduler) AndAlso (PublisherInfo.JobStatus IsNot Nothing) Then
-                    If PublisherInfo.JobStatus.JobStatus = JobObjectStatus.JobRunning OrElse
-                    PublisherInfo.JobStatus.JobStatus = JobObjectStatus.JobQueued OrElse
-                    PublisherInfo.JobStatus.JobStatus = JobObjectStatus.JobPrepRunning Then
+                    If PublisherInfo.JobStatus.Status = JobObjectStatus.JobRunning OrElse
+                    PublisherInfo.JobStatus.Status = JobObjectStatus.JobQueued OrElse
+                    PublisherInfo.JobStatus.Status = JobObjectStatus.JobPrepRunning Then
 
                         ' LastChangeDate is stamped above whenever the scheduler's status
                         ' differed, so such a change starts a two-minute hold. The package
@@ -358,7 +358,7 @@ Partial Public Class MELRADEXStatus
                     End If
                     .PublisherType = PublisherInfo.PublisherType
                     .RuleSetId = PublisherInfo.RuleSetId
-                    .StatusChange = .StatusChange Or ZendaTec.PublisherInfo.StatusChangeFlags.Summary
+                    .StatusChange = .StatusChange Or ZendaTec.PublisherInfo.StatusChangeFlags.Basic
                     .ChangesPending = True
                     If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Updated Basic values. ", True, True)
                 End If
@@ -366,7 +366,7 @@ Partial Public Class MELRADEXStatus
                 If PublisherInfo.Messages IsNot Nothing Then
                     If .Messages <> PublisherInfo.Messages Then
                         .Messages = PublisherInfo.Messages
-                        .StatusChange = .StatusChange Or ZendaTec.PublisherInfo.StatusChangeFlags.Summary
+                        .StatusChange = .StatusChange Or ZendaTec.PublisherInfo.StatusChangeFlags.Basic
                         .ChangesPending = True
                         If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Updated Messages. ", True, True)
                     End If
@@ -375,7 +375,7 @@ Partial Public Class MELRADEXStatus
                 If PublisherInfo.ScanSubFolder IsNot Nothing Then
                     If Not PublisherInfo.ScanSubFolder = .ScanSubFolder Then
                         .ScanSubFolder = PublisherInfo.ScanSubFolder
-                        .StatusChange = .StatusChange Or ZendaTec.PublisherInfo.StatusChangeFlags.Summary
+                        .StatusChange = .StatusChange Or ZendaTec.PublisherInfo.StatusChangeFlags.Basic
                         .ChangesPending = True
                         If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Updated ScanSubfolder. ", True, True)
                     End If
@@ -386,7 +386,7 @@ Partial Public Class MELRADEXStatus
                     .JobStatus.CurStep <> PublisherInfo.JobStatus.CurStep OrElse
                     .JobStatus.RelationId <> PublisherInfo.JobStatus.RelationId OrElse
                     .JobStatus.JobCompletedTime <> PublisherInfo.JobStatus.JobCompletedTime OrElse
-                    .JobStatus.JobStatus <> PublisherInfo.JobStatus.JobStatus Then
+                    .JobStatus.Status <> PublisherInfo.JobStatus.Status Then
                         ' For other publisher types only the status value is copied. CurStep,
                         ' RelationId and JobCompletedTime keep their old values, so if they
                         ' differ, the test above stays true and the JobStatus flag is raised
@@ -400,7 +400,7 @@ Partial Public Class MELRADEXStatus
                             ' in the package.
                             .JobStatus = PublisherInfo.JobStatus
                         Else
-                            .JobStatus.JobStatus = PublisherInfo.JobStatus.JobStatus
+                            .JobStatus.Status = PublisherInfo.JobStatus.Status
                         End If
                         .StatusChange = .StatusChange Or ZendaTec.PublisherInfo.StatusChangeFlags.JobStatus
                         .ChangesPending = True
@@ -478,7 +478,7 @@ Partial Public Class MELRADEXStatus
                     .JobStatisticsL.QueuedRetries <> PublisherInfo.JobStatisticsL.QueuedRetries OrElse
                     .JobStatisticsL.TotalUnresolvedAlerts <> PublisherInfo.JobStatisticsL.TotalUnresolvedAlerts Then
                         .JobStatisticsL = PublisherInfo.JobStatisticsL
-                        .StatusChange = .StatusChange Or ZendaTec.PublisherInfo.StatusChangeFlags.JobStatistics2
+                        .StatusChange = .StatusChange Or ZendaTec.PublisherInfo.StatusChangeFlags.JobStatisticsL
                         .ChangesPending = True
                         If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Updated JobStatisticsL. ", True, True)
                     End If
