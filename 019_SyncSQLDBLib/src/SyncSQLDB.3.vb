@@ -137,9 +137,34 @@ Public Partial Class SyncSQLDB
     End Sub
 
     ''' <summary>
+    ''' The SQL Server connection string for a configured database and its decoded credentials.
+    ''' </summary>
+    Friend Shared Function ProviderConnectionString(DBInfo As SureSyncDBConfig.DBConfigRow, User1 As String, Pwd1 As String) As String
+            With New SqlConnectionStringBuilder
+                .ApplicationName = "EntityFramework"
+                .DataSource = DBInfo.SQLInstanceName
+                ' SqlConnectionStringBuilder rejects Nothing for string properties, hence the
+                ' empty-string fallback.
+                .FailoverPartner = If(DBInfo.FailoverPartner, "")
+                .InitialCatalog = DBInfo.DatabaseName
+                .MultipleActiveResultSets = True
+                ' An empty password selects Windows authentication, even if a user name was
+                ' supplied.
+                If Len(Pwd1) > 0 Then
+                    .IntegratedSecurity = False
+                    .UserID = User1
+                    .Password = Pwd1
+                Else
+                    .IntegratedSecurity = True
+                End If
+                Return .ConnectionString
+            End With
+    End Function
+
+    ''' <summary>
     ''' Validate and open if needed the DB.
     ''' </summary>
-    Public Function ValidateDB(Options As ValidateDB_Options, MRUItem As DbMRUItem, Optional ParentWindow As System.Windows.Window = Nothing) As MELRADEXException
+    Public Function ValidateDB(Options As ValidateDB_Options, Optional MRUItem As DbMRUItem = Nothing, Optional ParentWindow As System.Windows.Window = Nothing) As MELRADEXException
         Dim AuditErr As MELRADEXException = Nothing
 
         Dim SaveDBProviderConnectionString As String = DBProviderConnectionString
@@ -364,25 +389,7 @@ SearchAgain:
                 Register2 = Pwd
             End If
 
-            With New SqlConnectionStringBuilder
-                .ApplicationName = "EntityFramework"
-                .DataSource = DBInfo.SQLInstanceName
-                ' SqlConnectionStringBuilder rejects Nothing for string properties, hence the
-                ' empty-string fallback.
-                .FailoverPartner = If(DBInfo.FailoverPartner, "")
-                .InitialCatalog = DBInfo.DatabaseName
-                .MultipleActiveResultSets = True
-                ' An empty password selects Windows authentication, even if a user name was
-                ' supplied.
-                If Len(Pwd1) > 0 Then
-                    .IntegratedSecurity = False
-                    .UserID = User1
-                    .Password = Pwd1
-                Else
-                    .IntegratedSecurity = True
-                End If
-                DBProviderConnectionString = .ConnectionString
-            End With
+            DBProviderConnectionString = ProviderConnectionString(DBInfo, User1, Pwd1)
 
             ' Test the connection validity
             If cSPI.cMELRADEXLog.LogIsActive Then
@@ -482,7 +489,7 @@ SearchAgain:
             ' on success. Example: at 90 with both steps succeeding, the result is 92. If 90
             ' to 91 fails, it stays 90 and is rejected. Any version other than 90, 91 or 92 is
             ' rejected.
-            If DbVersion <> CurrentDbVersion Then
+            If DbVersion <> CurrentDbVersion AndAlso (Options And ValidateDB_Options.IgnoreDBVersion) = 0 Then
                 ' Convert or reject
                 If DbVersion = 90 Then
                     If ConvertDatabase90to91() Then

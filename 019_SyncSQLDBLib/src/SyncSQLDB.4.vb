@@ -78,9 +78,9 @@ Partial Public Class SyncSQLDB
                     '
                     Dim JobsToDelete As List(Of Integer) = ExecuteLinqQuery(Of List(Of Integer))(
                     Function()
-                        ' A job is orphaned when no root for it has an empty ReplicaRootId.
+                        ' A job is orphaned when no root for it has an empty BackupRootPathId.
                         Return (From j In ctx.RelationJobs
-                                Where Not ctx.RootPaths.Any(Function(rp) rp.RelationId = j.RelationId AndAlso rp.ReplicaRootId = Guid.Empty)
+                                Where Not ctx.RootPaths.Any(Function(rp) rp.RelationId = j.RelationId AndAlso rp.BackupRootPathId = Guid.Empty)
                                 Select j.RelationId).ToList
                     End Function, "JobsToDelete")
 
@@ -122,7 +122,7 @@ Partial Public Class SyncSQLDB
                     Dim RootsToProcess As List(Of RootPath) = ExecuteLinqQuery(Of List(Of RootPath))(
                     Function()
                         Return (From r In ctx.RootPaths
-                                Where r.ReplicaRootId = Guid.Empty OrElse r.RootPathId = Guid.Empty
+                                Where r.BackupRootPathId = Guid.Empty OrElse r.RootPathId = Guid.Empty
                                 Select r).ToList
                     End Function, "RootsToProcess")
 

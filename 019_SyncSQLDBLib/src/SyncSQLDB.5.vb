@@ -17,6 +17,24 @@ Partial Public Class SyncSQLDB
         ForcePrompt = 1
         PromptOnError = 2
         CreateNewDB = 4
+        ''' <summary>The database's DBVersion is neither converted nor checked.</summary>
+        IgnoreDBVersion = 8
+        ' The names the programs pass, by what they ask for: no prompt (errors come back to the
+        ' caller), a prompt when the database fails, the open dialog, the create dialog.
+        vdoNormal = None
+        DBONLY = None
+        FileOpen = None
+        MessagingDB = None
+        OpenWithoutAlert = None
+        ConnectSyncingDB = None
+        SilentOnPreviousFailure = None
+        VALIDATE_DB_CONNECT = None
+        Existing = PromptOnError
+        ValidateFromParams = PromptOnError
+        ExistingNoLicense = ForcePrompt
+        Create = CreateNewDB
+        CreateNew = CreateNewDB
+        VALIDATE_DB_IGNORE_DB_VERSION = IgnoreDBVersion
     End Enum
 End Class
 

@@ -231,7 +231,7 @@ Partial Public Class SyncSQLDB
                          From dt In DBContext.DesktopFolders
                          ).FirstOrDefault), "HasFolders") Then Exit Try
 
-                Dim DesktopFolder As New SPIEntityModel.DBModelStandard.DesktopFolder
+                Dim DesktopFolder As New DesktopFolder
                 ' Id 0 is the same value recorded as the FolderId control value after the save.
                 DesktopFolder.DesktopFolderId = 0
                 ' The folder name comes from the local computer name, e.g. "PC01 Jobs".

@@ -18,9 +18,8 @@ Partial Public Class SyncSQLDB
   Public Shared DefaultTimeout As Integer = 300
 
   Private m_LastConfigOpened As SureSyncDBConfig.DBConfigRow
-  Private Const CurrentDbVersion As Integer = 92
   Private m_DeleteQueue As New List(Of DeleteJobRequest)
-  Private m_DeleteWorkerThread As Threading.Thread
+  Private m_DeleteWorkerThread As System.Threading.Thread
   Public BackgroundExceptions As New Queue(Of MELRADEXException)
   Friend SyncDBConfig As SureSyncDBConfig
   Private _SyncDBConfigFolder As String
@@ -95,7 +94,7 @@ Partial Public Class SyncSQLDB
 
       'This method logic is copied from the source code of Help.ShowHelp method located in assembly System.Windows.Forms, method ShowHelp(Control, String, HelpNavigator, Object)
       'The only difference is that we build the CHM file name from the Language-specific folder instead of the parent folder where the executable file is located.
-      Dim LanguageName = Threading.Thread.CurrentThread.CurrentUICulture.TwoLetterISOLanguageName.ToLower
+      Dim LanguageName = System.Threading.Thread.CurrentThread.CurrentUICulture.TwoLetterISOLanguageName.ToLower
       ' For example, culture "de" gives AppPath\de\<ProductName>.de.chm, and if that file is
       ' missing the neutral AppPath\<ProductName>.chm is used.
       Dim ChmFileName = AppPath & LanguageName & "\" + cSPI.ProductName & "." & LanguageName & ".chm"
@@ -152,7 +151,7 @@ Partial Public Class SyncSQLDB
   End Property
   Private _EntityConnectionString As String
 
-  Public Function CreateDBContext(Optional IsolationLevel As Data.IsolationLevel = IsolationLevel.ReadCommitted, Optional DeadlockPriority As Integer = 0, Optional SuspendExecutionStrategy As Boolean = False) As SureSyncEntities
+  Public Function CreateDBContext(Optional IsolationLevel As System.Data.IsolationLevel = IsolationLevel.ReadCommitted, Optional DeadlockPriority As Integer = 0, Optional SuspendExecutionStrategy As Boolean = False) As SureSyncEntities
     If Len(_EntityConnectionString) = 0 Then
       If Len(SyncSQLDB.DBProviderConnectionString) = 0 Then
         Throw New ApplicationException("You cannot access the database before setting DBProviderConnectionString.")
@@ -236,7 +235,7 @@ Partial Public Class SyncSQLDB
   Public Function ControlNumIncrement(ItemName As String, Optional Increment As Integer = 1, Optional Mod11 As Boolean = False, Optional ByRef LastNumAllocated As Long = 0, Optional ByRef EndOfRange As Long = 0) As Long
     ' The mutex is unnamed, so it serializes callers only within this process; the conditional
     ' UPDATE below is what keeps separate processes from getting the same numbers.
-    Static g_Mutex_ControlNumIncrement As New Threading.Mutex
+    Static g_Mutex_ControlNumIncrement As New System.Threading.Mutex
     Dim Accessor As Integer
     Dim ReturnNum As Long = 0
     Try
