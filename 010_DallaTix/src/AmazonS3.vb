@@ -59,7 +59,7 @@ Public Class AmazonS3
     ''' are gathered in the returned memory stream. The attributes and dates travel as metadata.
     ''' </summary>
     Public Function S3WriteOpen(ByVal Bucket As String, ByVal ObjectName As String, ByVal Attributes As Integer,
-                                ByVal ModificationDate As Long, ByVal CreateDate As Long, ByVal FileSize As Long) As Stream
+                                ByVal ModificationDate As Date, ByVal CreateDate As Date, ByVal FileSize As Long) As Stream
         Dim Method As Integer
         Try
             Method = cSPI.MELRADEXEnter(ModuleName & ".S3WriteOpen", MELRADEXBase.EnterExitTraceLevels.Normal)
@@ -67,8 +67,8 @@ Public Class AmazonS3
             m_Key = ObjectName
             m_WriteMetadata = New Dictionary(Of String, String) From {
                 {"x-amz-meta-attributes", Attributes.ToString},
-                {"x-amz-meta-modified", ModificationDate.ToString},
-                {"x-amz-meta-created", CreateDate.ToString}}
+                {"x-amz-meta-modified", ModificationDate.ToUniversalTime.ToString("o")},
+                {"x-amz-meta-created", CreateDate.ToUniversalTime.ToString("o")}}
             m_PartETags.Clear()
             m_WriteStream = New MemoryStream
             If FileSize > MinPartSize Then

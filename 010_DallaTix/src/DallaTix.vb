@@ -12,6 +12,10 @@ Imports LandaRia.MELRADEXSettings
 ''' Amazon.
 ''' </summary>
 Public Class AzureStorageAccountProfile
+    ''' <summary>Kinds of storage account (values of AccountType).</summary>
+    Public Enum AccountTypes
+        BlobStorage = 0
+    End Enum
     Public Property AccountType As Integer
     Public Property AccountName As String
     Public Property AccessName As String

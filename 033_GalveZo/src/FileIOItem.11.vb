@@ -34,7 +34,7 @@ Partial Friend Class FileIOItem
 
         Try
             ' Restored in the Finally block on every exit, including exceptions.
-            cSPI.cMELRADEXLog.BufferedLinesMax = DefaultBufferedLinesMax
+            cSPI.cMELRADEXLog.BufferedLinesMax = RalveTec.ServiceBus.DefaultBufferedLinesMax
 
             hMELRADEX = cSPI.MELRADEXEnter(ModuleName & "." & FuncDesc)
 

@@ -4,9 +4,9 @@ Partial Friend Class FileIOItem
 #Region "Helper for Security logic"
 
 	Public Function SetSecurityDescriptor(ByVal MelradexSD As ZendaTec.MELRADEXSecurityDescriptor,
-										  ByVal IsFolder As Boolean,
-										  ByVal IsCloudPath As Boolean,
-										  Optional ByVal FilePath As ZendaTec.MELRADEXPathInfo = Nothing) As Boolean
+										  Optional ByVal IsFolder As Boolean = False,
+										  Optional ByVal IsCloudPath As Boolean = False,
+										  Optional ByVal FilePath As VelvaTec.MELRADEXPathInfo = Nothing) As Boolean
 
 		Dim rStatus As Boolean = False
 		Dim hFile As Microsoft.Win32.SafeHandles.SafeFileHandle = Nothing
@@ -31,7 +31,7 @@ Partial Friend Class FileIOItem
 			' MelradexSD.ErrorCode.
 			ElvaVo.WinAPIs.SetLastError(0)
 			m_LastError = 0&
-			Dim filePathToSet As ZendaTec.MELRADEXPathInfo
+			Dim filePathToSet As VelvaTec.MELRADEXPathInfo
 			' An explicit FilePath overrides the path stored in the descriptor.
 			If FilePath Is Nothing Then
 				filePathToSet = MelradexSD.FilePath

@@ -47,7 +47,7 @@ Partial Friend Class FileIOItem
     ''' <param name="IsCloudPath">True when ArchPath is a cloud path, otherwise False.</param>
     ''' <param name="ArchiveCreateDate">Returns the archive CreateDate stored in the archive file.</param>
     ''' <param name="ArchiveEventDate">Returns the archive EventDate stored in the archive file.</param>
-    Private Function GetArchiveDates(ArchPath As ZendaTec.MELRADEXPathInfo, IsCloudPath As Boolean, ByRef ArchiveCreateDate As Date, ByRef ArchiveEventDate As Date) As Boolean
+    Private Function GetArchiveDates(ArchPath As VelvaTec.MELRADEXPathInfo, IsCloudPath As Boolean, ByRef ArchiveCreateDate As Date, ByRef ArchiveEventDate As Date) As Boolean
 
         Dim SySProcName As String
         Dim SySRetVal As Integer
@@ -434,7 +434,7 @@ ExitProc:
     '''                                   is replaces the file Last Modified datetime used for files only.
     '''                                   The current Last Modified date is carried in the File Version
     '''                                   of the current file.</param>
-    Private Function SetArchiveDates(ArchPath As ZendaTec.MELRADEXPathInfo, IsCloudPath As Boolean, ArchCreateDate As Date, ArchEventDate As Date) As Boolean
+    Private Function SetArchiveDates(ArchPath As VelvaTec.MELRADEXPathInfo, IsCloudPath As Boolean, ArchCreateDate As Date, ArchEventDate As Date) As Boolean
 
         Dim SySProcName As String
         Dim SySRetVal As Integer

@@ -520,8 +520,8 @@ Partial Friend Class FileIOItem
             If Not SetSecurityDescriptor(NewSD) AndAlso cSPI.cMELRADEXLog.LogIsActive Then
                 With NewSD
                     Dim LastError = Marshal.GetLastWin32Error()
-                    cSPI.cMELRADEXLog.InsertMsg($"Unable to clear security on '{m_DestinationPathInfo.DisplayPath}'. " & Environment.NewLine &
-                                           $"Error=0x{LastError:x}, {DecodeAPIError(LastError)}")
+                    cSPI.cMELRADEXLog.InsertMsg($"Unable to clear security on '{m_DestinationPathInfo.FullPath}'. " & Environment.NewLine &
+                                           $"Error=0x{LastError:x}, {SPIStdBaseWLib.SPIBaseW.DecodeAPIError(LastError)}")
                 End With
             End If
 
@@ -538,7 +538,7 @@ Partial Friend Class FileIOItem
                 If cSPI.cMELRADEXLog.LogIsActive Then
                     Dim LastError As Integer = Marshal.GetLastWin32Error()
                     cSPI.cMELRADEXLog.InsertMsg($"Unable to open '{m_DestinationPathInfo.InternalPath}'. " & Environment.NewLine &
-                                           $"Error=0x{LastError:x}, {DecodeAPIError(LastError)}")
+                                           $"Error=0x{LastError:x}, {SPIStdBaseWLib.SPIBaseW.DecodeAPIError(LastError)}")
                 End If
                 Exit Try
             End If
@@ -552,10 +552,10 @@ Partial Friend Class FileIOItem
             BkupCreateDate = MELRADEX_IntegersToLong(BackupDate.dwHighDateTime, BackupDate.dwLowDateTime)
 
             ' A failure to stamp the creation time is only logged; the move still goes ahead.
-            If Not SetFileTime(hFile, BackupDate, Nothing, Nothing) AndAlso cSPI.cMELRADEXLog.LogIsActive Then
+            If Not ElvaVo.WinAPIs.SetFileTime(hFile, BackupDate, Nothing, Nothing) AndAlso cSPI.cMELRADEXLog.LogIsActive Then
                 Dim LastError As Integer = Marshal.GetLastWin32Error()
                 cSPI.cMELRADEXLog.InsertMsg($"SetFileTime failed to set Create Time. " &
-                                       $"Error=0x{LastError:x} {DecodeAPIError(LastError)}")
+                                       $"Error=0x{LastError:x} {SPIStdBaseWLib.SPIBaseW.DecodeAPIError(LastError)}")
             End If
 
             ' Close this handle before MoveFileEx. It was opened sharing only read access, so
@@ -583,7 +583,7 @@ Partial Friend Class FileIOItem
                     'log it
                     Dim ErrCode As APIErrors = Marshal.GetLastWin32Error
                     If cSPI.cMELRADEXLog.LogIsActive Then
-                        cSPI.cMELRADEXLog.InsertMsg($"MoveFile error={ErrCode} {DecodeAPIError(ErrCode)}")
+                        cSPI.cMELRADEXLog.InsertMsg($"MoveFile error={ErrCode} {SPIStdBaseWLib.SPIBaseW.DecodeAPIError(ErrCode)}")
                     End If
                     'just sleep for a bit to give the system a chance to release the file
                     Thread.Sleep(1000)
@@ -644,7 +644,7 @@ Partial Friend Class FileIOItem
                     'Log error 
                     ApiErr = Marshal.GetLastWin32Error
                     If cSPI.cMELRADEXLog.LogIsActive Then
-                        cSPI.cMELRADEXLog.InsertMsg($"MELRADEXFileIO::SetFileTimes Unable to open file to set dates. Error=0x{ApiErr:x} {DecodeAPIError(ApiErr)}")
+                        cSPI.cMELRADEXLog.InsertMsg($"MELRADEXFileIO::SetFileTimes Unable to open file to set dates. Error=0x{ApiErr:x} {SPIStdBaseWLib.SPIBaseW.DecodeAPIError(ApiErr)}")
                     End If
                     Exit Try
                 End If
@@ -679,7 +679,7 @@ Partial Friend Class FileIOItem
                 End If
             End With
 
-            If SetFileTime(m_FileHandle,
+            If ElvaVo.WinAPIs.SetFileTime(m_FileHandle,
                            CreationDate,
                            LastAccessDate,
                            LastWriteDate) Then
@@ -692,7 +692,7 @@ Partial Friend Class FileIOItem
             Else
                 ApiErr = Marshal.GetLastWin32Error
                 If cSPI.cMELRADEXLog.LogIsActive Then
-                    cSPI.cMELRADEXLog.InsertMsg($"SetFileTime failed on destination. Error=0x{ApiErr:x} {DecodeAPIError(ApiErr)}")
+                    cSPI.cMELRADEXLog.InsertMsg($"SetFileTime failed on destination. Error=0x{ApiErr:x} {SPIStdBaseWLib.SPIBaseW.DecodeAPIError(ApiErr)}")
                 End If
             End If
         Catch AzureEx As RequestFailedException

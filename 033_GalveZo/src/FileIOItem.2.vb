@@ -36,8 +36,8 @@ Partial Friend Class FileIOItem : Implements IDisposable
   Private m_FileStream As System.IO.Stream
   Private m_FileRequest2 As ZendaTec.MELRADEXFileRequest2
   Private m_OpenDesiredAccess As AccessFlags
-  Private m_FilePathInfo_PreVSS As ZendaTec.MELRADEXPathInfo
-  Private m_DestinationPathInfo As ZendaTec.MELRADEXPathInfo
+  Private m_FilePathInfo_PreVSS As VelvaTec.MELRADEXPathInfo
+  Private m_DestinationPathInfo As VelvaTec.MELRADEXPathInfo
   Private m_AzureContainerName As String
 
 #End Region
@@ -420,7 +420,7 @@ Partial Friend Class FileIOItem : Implements IDisposable
   ''' </summary>
   Public Function OpenAzureBlob(ByVal FileTaskReq As ZendaTec.FileTaskRequest, ByVal ActnPathIdx As Integer,
     ByVal CopyStats As ZendaTec.CopyStats,
-    ByVal PathToOpen As ZendaTec.MELRADEXPathInfo,
+    ByVal PathToOpen As VelvaTec.MELRADEXPathInfo,
     ByVal DataBlockSize As Integer,
     ByVal HashProvider As SPICrypto.Hash.Provider, ByVal ThreadPriority As ThreadPriority) As Boolean
     Dim idx As Integer
@@ -473,7 +473,7 @@ Partial Friend Class FileIOItem : Implements IDisposable
       If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Azure blob {ActnPath.ServerName & azFullPath} has been opened for {CType(IIf(m_OpenDesiredAccess = CType(&H80000000, ElvaVo.MELRADEXEnums.AccessFlags), "Read", "Write"), String)} access", True, True)
       ' All three path fields refer to the same object for cloud opens; there is no separate
       ' pre-VSS path.
-      m_FilePathInfo = New ZendaTec.MELRADEXPathInfo(azFullPath, False, False, 0, False, 0, "")
+      m_FilePathInfo = New VelvaTec.MELRADEXPathInfo(azFullPath, False, False, 0, False, 0, "")
       m_DestinationPathInfo = m_FilePathInfo
       m_FilePathInfo_PreVSS = m_FilePathInfo
       InitializeNewHash(HashProvider)
@@ -503,7 +503,7 @@ Partial Friend Class FileIOItem : Implements IDisposable
 #End Region
   Public Function OpenAmazonS3(ByVal FileTaskReq As ZendaTec.FileTaskRequest, ByVal ActnPathIdx As Integer,
                           ByVal CopyStats As ZendaTec.CopyStats,
-                          ByVal PathToOpen As ZendaTec.MELRADEXPathInfo,
+                          ByVal PathToOpen As VelvaTec.MELRADEXPathInfo,
                           ByVal HashProvider As SPICrypto.Hash.Provider, ByVal ThreadPriority As ThreadPriority) As Boolean
     Dim idx As Integer
     Dim GoodDefaultLogLineCount As Integer
@@ -550,7 +550,7 @@ Partial Friend Class FileIOItem : Implements IDisposable
       End If
       If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Amazon file {ActnPath.ServerName & az_Container} has been opend for {CType(IIf(m_OpenDesiredAccess = CType(&H80000000, ElvaVo.MELRADEXEnums.AccessFlags), "Read", "Write"), String)} access", True, True)
       ' The path info holds PathToOpen.FullPath, not the S3 object name built above.
-      m_FilePathInfo = New ZendaTec.MELRADEXPathInfo(az_Container, False, False, 0, False, 0, "")
+      m_FilePathInfo = New VelvaTec.MELRADEXPathInfo(az_Container, False, False, 0, False, 0, "")
       m_DestinationPathInfo = m_FilePathInfo
       m_FilePathInfo_PreVSS = m_FilePathInfo
       InitializeNewHash(HashProvider)

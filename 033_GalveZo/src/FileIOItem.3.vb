@@ -38,8 +38,8 @@ Friend Partial Class FileIOItem : Implements IDisposable
                              ByVal CopyStats As CopyStats,
                              ByVal IsArchiveSource As Boolean,
                              ByVal HashProvider As SPILicenseLib.SPICrypto.Hash.Provider,
-                             ByVal ThreadPriority As ThreadPriority,
-                             ByVal IsRestoreCopyAction As Boolean) As Boolean
+                             Optional ByVal ThreadPriority As ThreadPriority = ThreadPriority.Normal,
+                             Optional ByVal IsRestoreCopyAction As Boolean = False) As Boolean
         Dim nRet As Integer
         Dim bOK As Boolean = False
         Dim lRetry As Integer = 0
@@ -368,7 +368,7 @@ Friend Partial Class FileIOItem : Implements IDisposable
                                         ((m_FileRequest2.Flags And SuperOpenFlags.Overwrite) <> 0) AndAlso
                                         ((m_FileRequest2.Flags And SuperOpenFlags.OpenHiddenOrSystem) = 0) AndAlso
                                         ((m_FileRequest2.Flags And SuperOpenFlags.VerifyOverwriteFileUnchanged) <> 0) AndAlso
-                                        ((m_FileRequest2.CurIOAttributes And (FileAttributes.ReadOnly)) = 0)) Then
+                                        ((m_FileRequest2.CurIOAttributes And (IO.FileAttributes.ReadOnly)) = 0)) Then
 
                                 Dim bRetrySpecial As Boolean
                                 bRetrySpecial = False
@@ -382,7 +382,7 @@ Friend Partial Class FileIOItem : Implements IDisposable
                                     m_DestLock = CreateFile(m_DestinationPathInfo.InternalPath, AccessFlags.GenericWrite, ShareFlags.None, New IntPtr, CreationFlags.ExistingOnly, FileFlagsAndAttributeFlags.NONE, IntPtr.Zero)
                                     If m_DestLock.IsInvalid Then
                                         m_LastError = CType(Marshal.GetLastWin32Error, APIErrors)
-                                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"CreateFile to lock destination file failed. Error={m_LastError} {DecodeAPIError(CInt(m_LastError))}", True,,,)
+                                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"CreateFile to lock destination file failed. Error={m_LastError} {SPIStdBaseWLib.SPIBaseW.DecodeAPIError(CInt(m_LastError))}", True,,,)
 
                                         ' If the module does not exist on the remote LANMAN server.
                                         If m_LastError = APIErrors.ErrNetNameDeleted AndAlso
@@ -413,7 +413,7 @@ Friend Partial Class FileIOItem : Implements IDisposable
                                     If (Not IsArchiveSource) OrElse cSPI.IsMFT Then
                                         Dim llgh As Long = Nothing
                                         Dim llgi As Long = Nothing
-                                        If VerifyFile(m_DestLock, m_DestinationPathInfo.InternalPath, VerifyCheck.CheckTime, 500000, FileAttributes.ReadOnly Or FileAttributes.Hidden Or FileAttributes.System, llgh, llgi) = False Then
+                                        If VerifyFile(m_DestLock, m_DestinationPathInfo.InternalPath, VerifyCheck.CheckTime, 500000, IO.FileAttributes.ReadOnly Or IO.FileAttributes.Hidden Or IO.FileAttributes.System, llgh, llgi) = False Then
                                             FileRequest.Flags = FileRequest.Flags Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.VerifyFileUnchanged
                                             m_LastError = APIErrors.FileNotFound
                                             m_DestLock.Close()
@@ -438,7 +438,7 @@ Friend Partial Class FileIOItem : Implements IDisposable
                                 If (Not IsArchiveSource) OrElse cSPI.IsMFT Then
                                     Dim llgh As Long = Nothing
                                     Dim llgi As Long = Nothing
-                                    If VerifyFile(Nothing, m_DestinationPathInfo.InternalPath, VerifyCheck.CheckTime, 500000, FileAttributes.ReadOnly Or FileAttributes.Hidden Or FileAttributes.System, llgi, llgh) = False Then
+                                    If VerifyFile(Nothing, m_DestinationPathInfo.InternalPath, VerifyCheck.CheckTime, 500000, IO.FileAttributes.ReadOnly Or IO.FileAttributes.Hidden Or IO.FileAttributes.System, llgi, llgh) = False Then
                                         FileRequest.Flags = FileRequest.Flags Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.VerifyFileUnchanged
                                         m_LastError = APIErrors.FileNotFound
                                         Exit Do
@@ -478,7 +478,7 @@ Friend Partial Class FileIOItem : Implements IDisposable
                                 ((m_FileRequest2.Flags And SuperOpenFlags.SkipFileChecks) = 0) Then
 
                             ' OpenExisting failed, fail this command
-                            If GetFileAttributes(m_DestinationPathInfo.InternalPath) <> -1 Then
+                            If WinAPIs.GetFileAttributes(m_DestinationPathInfo.InternalPath) <> -1 Then
 
                                 FileRequest.Flags = FileRequest.Flags Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.FileAlreadyExistsWhenNotExpected
                                 m_LastError = APIErrors.AlreadyExists
@@ -633,7 +633,7 @@ Friend Partial Class FileIOItem : Implements IDisposable
 
                         If m_FileHandle.IsInvalid Then
                             m_LastError = CType(Marshal.GetLastWin32Error, APIErrors)
-                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"CreateFile error={m_LastError} {DecodeAPIError(CInt(m_LastError))}", True,,,)
+                            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"CreateFile error={m_LastError} {SPIStdBaseWLib.SPIBaseW.DecodeAPIError(CInt(m_LastError))}", True,,,)
 
 
                             ' If the module does not exist on the remote LANMAN server.
@@ -730,7 +730,7 @@ Friend Partial Class FileIOItem : Implements IDisposable
                                     If (Not IsArchiveSource) OrElse cSPI.IsMFT Then
                                         Dim llgh As Long
                                         Dim llgi As Long
-                                        If VerifyFile(checkFile, m_FilePathInfo.InternalPath, VerifyCheck.CheckTime, 500000, FileAttributes.ReadOnly Or FileAttributes.Hidden Or FileAttributes.System, llgh, llgi) = False Then
+                                        If VerifyFile(checkFile, m_FilePathInfo.InternalPath, VerifyCheck.CheckTime, 500000, IO.FileAttributes.ReadOnly Or IO.FileAttributes.Hidden Or IO.FileAttributes.System, llgh, llgi) = False Then
                                             FileRequest.Flags = FileRequest.Flags Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.VerifyFileUnchanged
                                             Dim tempError As APIErrors = m_LastError
 

@@ -9,7 +9,7 @@ Imports System.Runtime.InteropServices
 Imports SPILicenseLib
 Imports ZendaTec
 Imports ZendaTec.MELRADEXFileRequest2
-Imports ZendaTec.MELRADEXPathInfo
+Imports VelvaTec.MELRADEXPathInfo
 Imports ZendaTec.FileActionStatus
 Imports ZendaTec.MELRADEXFileUtility
 Imports ZendaTec.MELRADEXFileBase

@@ -142,14 +142,14 @@ Partial Friend Class FileIOItem : Implements IDisposable
 			' here.
 			If Not disposedValue Then
 				SPI_AssertErrAttach(ex, "", "")
-				LastMELRADEXException = New MELRADEXException(cSPI, ex, 0, "", EventSeverity.Fatal, EventCategory.File, "")
+				LastMELRADEXException = New MELRADEXException(cSPI, ex, 0, "", EventSeverity.Fatal, MELRADEXBase.EventCategory.File, "")
 				AddAzureStorageExceptionData(ex, LastMELRADEXException)
 				m_LastError = CType(996, APIErrors)
 			End If
 		Catch ex As Exception
 			If Not disposedValue Then
 				SPI_AssertErrAttach(ex, "", "")
-				LastMELRADEXException = New MELRADEXException(cSPI, ex, 0, "", EventSeverity.Fatal, EventCategory.File, "")
+				LastMELRADEXException = New MELRADEXException(cSPI, ex, 0, "", EventSeverity.Fatal, MELRADEXBase.EventCategory.File, "")
 			End If
 			' Unlike the Azure handler above, this sets the error code even after disposal.
 			m_LastError = CType(996, APIErrors)
@@ -201,7 +201,7 @@ Partial Friend Class FileIOItem : Implements IDisposable
 			' write with backup semantics to set its times.
 			If m_IsEFSFileFormat Then
 				CloseFile(CopyStats)
-				FileHandle = CreateFile(m_FilePathInfo.InternalPath, AccessFlags.GenericWrite, ShareFlags.FileShareRead Or ShareFlags.FileShareWrite, IntPtr.Zero, CreationFlags.OpenExisting, FileFlags.FlagBackupSemantics, IntPtr.Zero)
+				FileHandle = CreateFile(m_FilePathInfo.InternalPath, MELRADEXEnums.AccessFlags.GenericWrite, MELRADEXEnums.ShareFlags.FileShareRead Or MELRADEXEnums.ShareFlags.FileShareWrite, IntPtr.Zero, MELRADEXEnums.CreationFlags.OpenExisting, MELRADEXEnums.FileFlags.FlagBackupSemantics, IntPtr.Zero)
 			Else
 				FileHandle = m_FileHandle
 			End If
@@ -209,7 +209,7 @@ Partial Friend Class FileIOItem : Implements IDisposable
 			If Not WinAPIs.SetFileTime(FileHandle, CreateTime, LastAccTime, LastWrtTime) Then
 				' Read the Win32 error immediately, before any logging call can overwrite it.
 				m_LastError = CType(Marshal.GetLastWin32Error(), APIErrors)
-				If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("SetFileTime error={0} {1}", m_LastError, SPIBaseW.DecodeAPIError(m_LastError)))
+				If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("SetFileTime error={0} {1}", m_LastError, SPIStdBaseWLib.SPIBaseW.DecodeAPIError(m_LastError)))
 				' Exit Try leaves Ret False. The Finally block still releases the handle and exits
 				' the trace scope.
 				Exit Try

@@ -25,7 +25,7 @@ Partial Friend Class FileIOItem
 
   Private Function CloseSuccess(RequestInfo As ZendaTec.MELRADEXFileUtility,
                                 CopyStats As ZendaTec.CopyStats,
-                                BackupFolderPath As ZendaTec.MELRADEXPathInfo,
+                                BackupFolderPath As VelvaTec.MELRADEXPathInfo,
                                 ActnPath As ZendaTec.ActionPath,
                                 FileTask As ZendaTec.FileTaskRequest) As Boolean
 
@@ -293,7 +293,7 @@ CheckTimeSet:
             If (m_LastError = ElvaVo.WinAPIs.APIErrors.ERROR_ACCESS_DENIED) OrElse
                (m_LastError = ElvaVo.WinAPIs.APIErrors.ERROR_SHARING_VIOLATION) Then
               Dim LclServerInfo As New MELRADEXServerInfo With {.ServerName = ""}
-              Dim ForceClose As New ZendaTec.MELRADEXForceClose With {
+              Dim ForceClose As New VelvaTec.MELRADEXForceClose With {
                .ErrorCode = 0,
                .FilesClosed = 0,
                .Flags = 0,

@@ -711,7 +711,7 @@ Partial Friend Class FileIOItem
             Dim LV_Handle As ElvaVo.MELRADEXSafeFindHandle
             Dim LV_LPWin32_FindData As New WIN32_FIND_DATA
 
-            LV_Handle = FindFirstFile(TemplatePath.InternalPath, LV_LPWin32_FindData)
+            LV_Handle = WinAPIs.FindFirstFile(TemplatePath.InternalPath, LV_LPWin32_FindData)
 
             If LV_Handle.IsInvalid Then
                m_LastError = CType(Marshal.GetLastWin32Error(), APIErrors)

@@ -16,7 +16,6 @@ Partial Friend Class FileIOItem
 
     Private ModuleName As String
     'define constants used in determining reparse point type
-    Private Const MAXIMUM_REPARSE_DATA_BUFFER_SIZE = 16 * 1024
 
     Private m_FindHandle As MELRADEXSafeFindHandle
     Private m_FilePathInfo As MELRADEXPathInfo

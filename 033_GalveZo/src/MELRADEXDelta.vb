@@ -150,9 +150,9 @@ Friend Class MELRADEXDelta : Implements IDisposable
       'Open the signature file with the same streams structure as the original file.
       Dim MELRADEXFileRequest As New MELRADEXFileRequest
       With MELRADEXFileRequest
-        .FileAccess = AccessFlags.Generic_Read
-        .FileShareMode = ShareFlags.FILE_SHARE_READ
-        .FileDisposition = CreationFlags.OPEN_EXISTING
+        .FileAccess = MELRADEXEnums.AccessFlags.Generic_Read
+        .FileShareMode = MELRADEXEnums.ShareFlags.FILE_SHARE_READ
+        .FileDisposition = MELRADEXEnums.CreationFlags.OPEN_EXISTING
         .FileFlagsAttr = FileOpenFlags.FILE_FLAG_BACKUP_SEMANTICS _
                               Or FileOpenFlags.FILE_FLAG_SEQUENTIAL_SCAN
         ' Stream headers and data are read only when the parent can write streams, so both sides
@@ -782,7 +782,7 @@ Friend Class MELRADEXDelta : Implements IDisposable
       Dim startOffset As Long = CurrentNeed.FileOffset
       ' A request that sets the file size closes the data group the same way the last need in a
       ' batch does.
-      Dim ApplyEOF As Boolean = CBool(DeltaRequestStateToProcess.DeltaRequestNowProcessing.Flags And DeltaRequestsSignature.Flags.SetFileSize)
+      Dim ApplyEOF As Boolean = CBool(DeltaRequestStateToProcess.DeltaRequestNowProcessing.Flags And DeltaRequest.DeltaRequestFlags.ForceEOFFlag)
 
       If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Returning DestComServerName={0}, RecursionLevel={1:n0}, ForceEofFlag={2}, CompressData={3}" & Environment.NewLine & "m_InputBufferSize={4:n0}, FileOffset={5:n0}, BytesRemaining={6:n0}", DeltaRequestStateToProcess.DestComServerName, recursionLevel, ApplyEOF, CompressData, m_InputBufferSize, startOffset, CurrentNeed.BytesRemaining))
 

@@ -34,8 +34,8 @@ Public Class MELRADEXFtp
     Dim m_SftpFileList As SftpItemCollection = Nothing
     Dim m_SearchString As String
     Dim m_FileStream As Stream = Nothing
-    Dim m_FilePath As ZendaTec.MELRADEXPathInfo = Nothing
-    Dim m_DestFilePath As ZendaTec.MELRADEXPathInfo = Nothing
+    Dim m_FilePath As VelvaTec.MELRADEXPathInfo = Nothing
+    Dim m_DestFilePath As VelvaTec.MELRADEXPathInfo = Nothing
     Dim m_FileAccess As MELRADEXEnums.AccessFlags = 0
     Dim m_WhenAddedToConnectionPool As Date = Date.UtcNow
 
@@ -208,7 +208,7 @@ Public Class MELRADEXFtp
                     m_FtpClient.Proxy = proxy
                 End If
                 m_FtpClient.Passive = m_Properties.UsePassive
-                If m_Properties.FtpSecurityType <> SslMode.None Then
+                If m_Properties.FtpSecurityType <> Rebex.Net.SslMode.None Then
                     m_TlsParameter = New TlsParameters
                     With m_TlsParameter
                         .AllowedSuites = m_Properties.AllowedTlsCipherSuites
@@ -367,9 +367,9 @@ Public Class MELRADEXFtp
         End Try
     End Sub
 
-    Public Sub OpenFile(FilePath As ZendaTec.MELRADEXPathInfo, _
+    Public Sub OpenFile(FilePath As VelvaTec.MELRADEXPathInfo, _
                         DesiredAccess As ElvaVo.MELRADEXEnums.AccessFlags, _
-                        Optional DestFilePath As ZendaTec.MELRADEXPathInfo = Nothing, _
+                        Optional DestFilePath As VelvaTec.MELRADEXPathInfo = Nothing, _
                         Optional ByRef FileSize As Long = Nothing, _
                         Optional ByRef FileTime As Long = Nothing)
         Dim EnterExit As Integer

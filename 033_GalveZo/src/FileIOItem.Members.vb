@@ -1,0 +1,291 @@
+' FileIOItem's registry, state fields and read-only views that its other files use but no file declared.
+Imports System.IO
+Imports System.Runtime.InteropServices
+Imports Microsoft.Win32.SafeHandles
+Imports LandaRia
+Imports ElvaVo
+Imports ZendaTec
+Imports VelvaTec
+
+Partial Friend Class FileIOItem
+
+    ''' <summary>Every live FileIOItem by its FileIOGuid; guarded by s_FileIOClassesLock.</summary>
+    Private Shared s_FileIOClasses As New Dictionary(Of Guid, FileIOItem)
+    Private Shared ReadOnly s_FileIOClassesLock As New Object
+
+    Private ReadOnly m_ClassCreateTime As DateTime = DateTime.UtcNow
+    Private m_Volume As String
+    Private m_UseOverlapped As Boolean
+    Private m_SparseFile As Boolean
+    Private m_TotalFileSize As Long
+    Private m_RDCSupported As Boolean = True
+    Private m_DeltaPath As MELRADEXPathInfo
+    Private m_EOF As Boolean
+    ''' <summary>Whether reads and writes feed the hash (m_clsHash).</summary>
+    Private CalculateCRC As Boolean
+
+    Friend ReadOnly Property FileIOGuid As Guid = Guid.NewGuid
+    Friend ReadOnly Property OriginFileTaskId As Guid
+    ''' <summary>Log task id the item's lines are written under.</summary>
+    Friend Property TraceLogId As String
+    ''' <summary>Server of the path this item works on (for privilege resets).</summary>
+    Friend Property PathServerName As String
+    Friend Property LastMELRADEXException As MELRADEXException
+
+    Friend ReadOnly Property LastError As WinAPIs.APIErrors
+        Get
+            Return m_LastError
+        End Get
+    End Property
+    Friend ReadOnly Property FileHandle As SafeFileHandle
+        Get
+            Return m_FileHandle
+        End Get
+    End Property
+    Friend ReadOnly Property FileStream As Stream
+        Get
+            Return m_FileStream
+        End Get
+    End Property
+    Friend ReadOnly Property FilePath As String
+        Get
+            Return If(m_FilePathInfo Is Nothing, "", m_FilePathInfo.FullPath)
+        End Get
+    End Property
+    Friend ReadOnly Property DeltaPath As MELRADEXPathInfo
+        Get
+            Return m_DeltaPath
+        End Get
+    End Property
+    Friend ReadOnly Property IsDisposed As Boolean
+        Get
+            Return disposedValue
+        End Get
+    End Property
+    Friend ReadOnly Property IsEFS As Boolean
+        Get
+            Return m_IsEFSFileFormat
+        End Get
+    End Property
+    Friend ReadOnly Property IsFtp As Boolean
+        Get
+            Return m_IsFtp
+        End Get
+    End Property
+    Friend ReadOnly Property CanWriteStreams As Boolean
+        Get
+            Return m_CanWriteStreams
+        End Get
+    End Property
+    Friend ReadOnly Property UsingBackupRead As Boolean
+        Get
+            Return m_UseBackupRead
+        End Get
+    End Property
+    Friend ReadOnly Property AllStreamsSum As Long
+        Get
+            Return m_AllStreamsBytesWritten
+        End Get
+    End Property
+    Friend ReadOnly Property DataStreamSum As Long
+        Get
+            Return m_DataStreamBytesWritten
+        End Get
+    End Property
+    Friend Property LastWriteBlockSeqNumber As Integer
+        Get
+            Return m_lastWriteBlockSequenceNumber
+        End Get
+        Set(value As Integer)
+            m_lastWriteBlockSequenceNumber = value
+        End Set
+    End Property
+
+    ''' <summary>Set by the read path when the file (or, in backup mode, the whole backup stream) is read to its end.</summary>
+    Friend Property EOF As Boolean
+        Get
+            Return m_EOF
+        End Get
+        Set(value As Boolean)
+            m_EOF = value
+        End Set
+    End Property
+
+    ''' <summary>End of the current stream: of the backup stream being read, else of the file.</summary>
+    Friend ReadOnly Property EndOfStream As Boolean
+        Get
+            If m_UseBackupRead Then Return m_BytesLeftInStream <= 0
+            Return m_EOF
+        End Get
+    End Property
+
+    Friend ReadOnly Property CurrentFilePosition As Long
+        Get
+            If m_FileStream IsNot Nothing AndAlso m_FileStream.CanSeek Then Return m_FileStream.Position
+            Return m_TotalReadBytes
+        End Get
+    End Property
+    Friend ReadOnly Property CurrentStreamPosition As Long
+        Get
+            Return CurrentFilePosition
+        End Get
+    End Property
+    Friend ReadOnly Property CurrentFileSize As Long
+        Get
+            If m_FileStream IsNot Nothing AndAlso m_FileStream.CanSeek Then Return m_FileStream.Length
+            Return m_TotalFileSize
+        End Get
+    End Property
+    Friend ReadOnly Property CurrentStreamId As Integer
+        Get
+            Return m_StreamNumber
+        End Get
+    End Property
+    Friend ReadOnly Property CurrentStreamName As String
+        Get
+            Return If(m_PrimaryStream, "::$DATA", "")
+        End Get
+    End Property
+    ''' <summary>Header bytes at the front of the last buffer read (backup stream headers).</summary>
+    Friend Property HeaderBytesInLastBuffer As Integer
+
+    ''' <summary>The hash of the data written or read, once the last block went through it.</summary>
+    Friend ReadOnly Property HashValue As Byte()
+        Get
+            If m_clsHash Is Nothing Then Return Nothing
+            Return m_clsHash.Value.Bytes
+        End Get
+    End Property
+    Friend ReadOnly Property HashValueString As String
+        Get
+            Dim h = HashValue
+            Return If(h Is Nothing, "", MELRADEXBase.DisplayHexFromBytes(h))
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Adds the Azure error code and status to the MELRADEX exception; True when it did (the
+    ''' caller then throws the enriched exception).
+    ''' </summary>
+    Private Shared Function AddAzureStorageExceptionData(ex As Azure.RequestFailedException, ByRef MELRADEXEx As MELRADEXException) As Boolean
+        If ex Is Nothing OrElse MELRADEXEx Is Nothing Then Return False
+        MELRADEXEx = New MELRADEXException(cSPI, ex, ex.Status, $"Azure storage error {ex.ErrorCode} (HTTP {ex.Status}): {ex.Message}")
+        Return True
+    End Function
+
+    ''' <summary>Puts the target of a reparse point into the find data member.</summary>
+    Private Sub GetReparseData(WinFindData As WinAPIs.WIN32_FIND_DATA, FindData As MELRADEXFindData, Member As MELRADEXFindDataMember)
+        Dim Folder As String = FindData.SearchPath.InternalPath
+        Folder = Folder.Substring(0, Math.Max(0, Folder.LastIndexOf("\"c)))
+        Member.ReparsePath = GetReparsePath(Folder & "\" & WinFindData.cFileName)
+    End Sub
+
+    ''' <summary>Puts the file id (FRN) of a folder into the find data member.</summary>
+    Private Sub GetFRNForDataMember(WinFindData As WinAPIs.WIN32_FIND_DATA, FindData As MELRADEXFindData, Member As MELRADEXFindDataMember)
+        Dim Folder As String = FindData.SearchPath.InternalPath
+        Folder = Folder.Substring(0, Math.Max(0, Folder.LastIndexOf("\"c)))
+        Using h As SafeFileHandle = WinAPIs.CreateFile(Folder & "\" & WinFindData.cFileName, 0, MELRADEXEnums.ShareFlags.ReadWrite, IntPtr.Zero,
+                                                       MELRADEXEnums.CreationFlags.OpenExisting, MELRADEXEnums.AttributeFlags.BackupSemantics, IntPtr.Zero)
+            If h.IsInvalid Then Exit Sub
+            Dim Info As New WinAPIs.BY_HANDLE_FILE_INFORMATION
+            If WinAPIs.GetFileInformationByHandle(h, Info) Then
+                Member.FileId = (CLng(Info.nFileIndexHigh) << 32) Or (CLng(Info.nFileIndexLow) And &HFFFFFFFFL)
+            End If
+        End Using
+    End Sub
+
+    ''' <summary>Holds the write back so this destination stays under its bandwidth limit.</summary>
+    Private Sub ThrottleDestinationWrites(NumBytes As Integer, DestLimitBytesPerMS As Single, DestMachineUpper As String)
+        If DestLimitBytesPerMS <= 0 OrElse NumBytes <= 0 Then Exit Sub
+        Dim WantMs As Double = NumBytes / DestLimitBytesPerMS
+        Dim Now As Double = SPIStdBaseWLib.SPIBaseW.HighResTimer()
+        If m_NextWriteAllowed > Now Then Threading.Thread.Sleep(CInt(Math.Min(60000, m_NextWriteAllowed - Now)))
+        m_NextWriteAllowed = Math.Max(Now, m_NextWriteAllowed) + WantMs
+    End Sub
+    Private m_NextWriteAllowed As Double
+
+    ''' <summary>Tolerances VerifyFile is called with.</summary>
+    Friend NotInheritable Class VerifyCheck
+        ''' <summary>Seconds of modification time difference taken as unchanged.</summary>
+        Friend Const CheckTime As Integer = 4
+    End Class
+End Class
+
+''' <summary>Header of the reparse data DeviceIoControl(FSCTL_GET_REPARSE_POINT) returns (symbolic link / mount point layout).</summary>
+<StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode)>
+Friend Structure REPARSE_DATA_BUFFER
+    Public ReparseTag As UInteger
+    Public ReparseDataLength As UShort
+    Public Reserved As UShort
+    Public SubstituteNameOffset As UShort
+    Public SubstituteNameLength As UShort
+    Public PrintNameOffset As UShort
+    Public PrintNameLength As UShort
+    ''' <summary>Path buffer (after the 4-byte flags field for symbolic links).</summary>
+    <MarshalAs(UnmanagedType.ByValArray, SizeConst:=8184)>
+    Public ReparseTarget As Char()
+End Structure
+
+''' <summary>Feeds a seed signature file to the RDC comparator.</summary>
+Friend Class RDCFileReader
+    Implements RdcApi.IRdcFileReader
+
+    Private ReadOnly m_Signature As DeltaSignatureItem
+
+    Public Sub New(Signature As DeltaSignatureItem)
+        m_Signature = Signature
+    End Sub
+
+    Public Sub GetFileSize(ByRef fileSize As Long) Implements RdcApi.IRdcFileReader.GetFileSize
+        fileSize = m_Signature.FileSize
+    End Sub
+
+    Public Sub Read(offsetFileStart As Long, bytesToRead As Integer, ByRef bytesActuallyRead As Integer, buffer As IntPtr, ByRef eof As Boolean) Implements RdcApi.IRdcFileReader.Read
+        Dim Bytes(Math.Max(0, bytesToRead) - 1) As Byte
+        m_Signature.FilePosition = offsetFileStart
+        bytesActuallyRead = 0
+        Do While bytesActuallyRead < bytesToRead
+            Dim n As Integer = m_Signature.Read(Bytes, bytesActuallyRead, bytesToRead - bytesActuallyRead)
+            If n <= 0 Then Exit Do
+            bytesActuallyRead += n
+        Loop
+        If bytesActuallyRead > 0 Then Marshal.Copy(Bytes, 0, buffer, bytesActuallyRead)
+        eof = offsetFileStart + bytesActuallyRead >= m_Signature.FileSize
+    End Sub
+End Class
+
+''' <summary>Decides on the FTPS server certificate: accepted when valid, or always when told to ignore errors.</summary>
+Friend Class RebexCertificateVerifier
+    Implements Rebex.Net.ICertificateVerifier
+
+    Private ReadOnly m_MELRADEX As MELRADEXBase
+    Private ReadOnly m_IgnoreErrors As Boolean
+
+    Public Sub New(clsMELRADEX As MELRADEXBase, IgnoreCertificateErrors As Boolean)
+        m_MELRADEX = clsMELRADEX
+        m_IgnoreErrors = IgnoreCertificateErrors
+    End Sub
+
+    Public Function Verify(commonName As String, certificate As Security.Cryptography.X509Certificates.X509Certificate, errors As Net.Security.SslPolicyErrors) As Boolean Implements Rebex.Net.ICertificateVerifier.Verify
+        If errors = Net.Security.SslPolicyErrors.None OrElse m_IgnoreErrors Then Return True
+        If m_MELRADEX.cMELRADEXLog.LogIsActive Then m_MELRADEX.cMELRADEXLog.InsertMsg($"Certificate of {commonName} refused: {errors}")
+        Return False
+    End Function
+End Class
+
+''' <summary>Proxy kinds of MELRADEXFtpProperties.ProxyType, numbered as the FTP client's proxy types.</summary>
+Friend Enum MELRADEXFtpProxyType
+    None = 0
+    Socks4 = 1
+    Socks4a = 2
+    Socks5 = 3
+    HttpConnect = 4
+    FtpSite = 5
+    FtpUser = 6
+    FtpOpen = 7
+End Enum
+
+''' <summary>File utility flag bits the FTP write path tests, above those of MELRADEX_File_Utility_Flags.</summary>
+<Flags> Friend Enum WriteFileUtilityFlags
+    Flag_Reuse_Connection = &H8000
+End Enum
