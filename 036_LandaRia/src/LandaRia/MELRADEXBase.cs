@@ -137,6 +137,10 @@ namespace LandaRia
 
         public const string CRLF = "\r\n";
 
+        /// <summary>Database durations and ages count seconds since DBDateZero: the seconds of a day and of a year.</summary>
+        public const double DBDateTicksPerDay = 86400;
+        public const double DBDateTicksPerYear = 365.25 * 86400;
+
         /// <summary>The zero date of the database (SQL Server datetime 0); stands for "no date".</summary>
         public static readonly DateTime DBDateZero = new DateTime(1900, 1, 1);
         /// <summary>The zero date of Visual Basic (Nothing).</summary>

@@ -213,6 +213,46 @@ namespace LandaRia
 			this.StartFileNameWithDate = StartFileNameWithDate;
 		}
 
+		/// <summary>
+		/// The size at which a log file is split: the default m_MaxLogFileSize, or 1 GB for a
+		/// large trace.
+		/// </summary>
+		public enum enumLimitLogSize
+		{
+			Default = 0,
+			LimitLogTo1Gb = 1
+		}
+
+		private decimal m_LogSizeLimit = m_MaxLogFileSize;
+
+		/// <summary>
+		/// Detail bits of DetailLevel that the log's callers test by these names.
+		/// </summary>
+		[Flags]
+		public enum lvlEnum
+		{
+			/// <summary>The SQL commands a database context sends (the T_0100 bit of the detail level).</summary>
+			lvl_SqlCommands = 0x00000100
+		}
+
+		/// <summary>
+		/// Starts the log with its file split at the given size; the limit holds until LogStop.
+		/// </summary>
+		public bool LogStart([Optional, DefaultParameterValue(true)] bool IncludeTimeStamp, [Optional, DefaultParameterValue(true)] bool IncludeDurations, enumLimitLogSize LimitLogSize)
+		{
+			m_LogSizeLimit = LimitLogSize == enumLimitLogSize.LimitLogTo1Gb ? 1024m * 1024 * 1024 : m_MaxLogFileSize;
+			return LogStart(IncludeTimeStamp, IncludeDurations, true, 0);
+		}
+
+		/// <summary>
+		/// Writes a text handed over by other code (e.g. a database context's log) as a log line.
+		/// </summary>
+		public void mthActivityLogText(string Text)
+		{
+			if (LogIsActive && !string.IsNullOrEmpty(Text))
+				InsertMsg(Text.TrimEnd('\r', '\n'), true, true);
+		}
+
 		public bool LogStart(bool GenerateInfoLines, int WrapTraceSize)
 		{
 			return LogStart(false, false, GenerateInfoLines, WrapTraceSize);
@@ -449,6 +489,7 @@ namespace LandaRia
 				this.BufferedLinesMax = 0;
 				if (!m_SplittingTrace)
 				{
+					m_LogSizeLimit = m_MaxLogFileSize;
 					this.m_TaskOptionList.Clear();
 				}
 				this.m_LogFileSize = 0;
@@ -530,7 +571,7 @@ namespace LandaRia
 				int FormatStrLen;
 
 				// check for max log file size
-				if ((m_LogFileSize > m_MaxLogFileSize && !this.m_FlushingBuffers))
+				if ((m_LogFileSize > m_LogSizeLimit && !this.m_FlushingBuffers))
 				{
 					FlushBufferedLinesAllThreads();
 					BufferedLinesMax = 0;
