@@ -188,12 +188,6 @@ namespace LandaRia
             return Environment.MachineName;
         }
 
-        /// <summary>DOMAIN\user on MACHINE.</summary>
-        public string UserAndMachineNames
-        {
-            get { return Environment.UserDomainName + @"\" + Environment.UserName + " on " + Environment.MachineName; }
-        }
-
         /// <summary>Writes the name, version and location of each loaded assembly to the log.</summary>
         public void TraceDLLVersion()
         {
