@@ -98,17 +98,15 @@ Public MustInherit Class OutboundConnection
         End Set
     End Property
 
-    ''' <summary>The encryption in force: the default when none is set (the configuration default where the connection carries configuration).</summary>
+    ''' <summary>
+    ''' The encryption in force, as the service names its endpoint: none on named pipes and UDP, the
+    ''' default where the connection sets none.
+    ''' </summary>
     Public ReadOnly Property EncryptionTypeResolved As EncryptionTypes
         Get
+            If BindingType = BindingTypes.NetNamedPipe OrElse BindingType = BindingTypes.UDP Then Return EncryptionTypes.None
             Dim et = EncryptionType
-            If et = EncryptionTypes.UseDefault Then
-                If (AgentConfigFlags And AgentConfig_Flags.Agent_ConfigEncrypt) <> 0 Then
-                    et = ConnectionConfig.DefaultConfigEncryptionType
-                Else
-                    et = ConnectionConfig.DefaultEncryptionType
-                End If
-            End If
+            If et = EncryptionTypes.UseDefault Then et = ConnectionConfig.DefaultEncryptionType
             Return et
         End Get
     End Property
@@ -263,16 +261,10 @@ Public Class ConnectionConfig
         MyBase.New(Parent, Row)
     End Sub
 
-    ''' <summary>The encryption choices a screen offers.</summary>
-    Public Shared ReadOnly Property DisplayEncryptionTypes As List(Of KeyValuePair(Of EncryptionTypes, String))
+    ''' <summary>The encryption choices a screen offers: the values themselves, so a list bound to a connection's EncryptionType selects its own.</summary>
+    Public Shared ReadOnly Property DisplayEncryptionTypes As List(Of EncryptionTypes)
         Get
-            Dim lst As New List(Of KeyValuePair(Of EncryptionTypes, String))
-            For Each et In New EncryptionTypes() {EncryptionTypes.UseDefault, EncryptionTypes.Basic256Sha256, EncryptionTypes.Basic256,
-                                                    EncryptionTypes.TripleDesSha256, EncryptionTypes.TripleDes, EncryptionTypes.Transport,
-                                                    EncryptionTypes.TransportCertEncryption, EncryptionTypes.CompressOnly, EncryptionTypes.None}
-                lst.Add(New KeyValuePair(Of EncryptionTypes, String)(et, EncryptionShortName(et)))
-            Next
-            Return lst
+            Return [Enum].GetValues(GetType(EncryptionTypes)).Cast(Of EncryptionTypes).Where(Function(e) e <> EncryptionTypes.Invalid).Distinct.OrderBy(Function(e) CInt(e)).ToList
         End Get
     End Property
 

@@ -483,6 +483,8 @@ Public Class ValriRia
             cpy.AcceptChanges()
             SetDataset(cpy)
             m_Loaded = True
+            ' The file as it stands now is older than this configuration: no reload replaces it.
+            If File.Exists(ConfigPath) Then m_LoadedFileTime = File.GetLastWriteTimeUtc(ConfigPath)
         End SyncLock
     End Sub
 
