@@ -1,10 +1,5 @@
 ' The file I/O service's shared state and the small job, task and delta helper types that
 ' FileIOItem, CopyBlockTask and MELRADEXDelta use. Written from their callers in this part.
-Imports System.IO
-Imports System.Threading
-Imports LandaRia
-Imports ElvaVo
-Imports ZendaTec
 
 Namespace Global.MELRADEXFileIOService
 

@@ -1,11 +1,4 @@
 ' FileIOItem's registry, state fields and read-only views that its other files use but no file declared.
-Imports System.IO
-Imports System.Runtime.InteropServices
-Imports Microsoft.Win32.SafeHandles
-Imports LandaRia
-Imports ElvaVo
-Imports ZendaTec
-Imports VelvaTec
 
 Partial Friend Class FileIOItem
 
