@@ -373,7 +373,7 @@ Public Class ComServiceItem
                                                 Dim st = ch.GetServiceStatus(m_Parent.JobId, ProgramType, Local, ClientVersion, 0)
                                                 If st IsNot Nothing Then _ServerTimeDiff = st.CurrentUTCTime - Date.UtcNow
                                             End Sub, m_StatusFactory, m_Status, ex)
-            If Ok Then SendTraceRequest(StatusTracingService, Function(r) m_Status.TraceRequest(r))
+            If Ok Then SendTraceRequest(If(StatusTracingService <> 0, StatusTracingService, m_Parent.TraceStatusServices), Function(r) m_Status.TraceRequest(r))
             Return Ok
         End SyncLock
     End Function

@@ -48,8 +48,8 @@ Public Class ComServiceSet
     Public Property JobDisplayId As String
     ''' <summary>Trace asked of the file I/O services for this program's jobs.</summary>
     Public Property TraceIOJob As RequestTrace.RequestTypes
-    ''' <summary>Trace the status connections of this program (in its own trace).</summary>
-    Public Property TraceStatusServices As Boolean
+    ''' <summary>Trace asked of the status services this program connects to.</summary>
+    Public Property TraceStatusServices As RequestTrace.RequestTypes
     Public Property LogDetailLevel As MELRADEXEnums.LogDetailLevels
 
     ''' <summary>Retransmissions counted by the file transfers of this program, per second.</summary>
