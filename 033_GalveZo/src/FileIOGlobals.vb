@@ -1,5 +1,6 @@
 ' The file I/O service's shared state and the small job, task and delta helper types that
 ' FileIOItem, CopyBlockTask and MELRADEXDelta use. Written from their callers in this part.
+<Assembly: System.Runtime.CompilerServices.InternalsVisibleTo("GalveZo.Tests")>
 
 Namespace Global.MELRADEXFileIOService
 

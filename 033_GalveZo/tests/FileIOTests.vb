@@ -1,0 +1,108 @@
+Imports Xunit
+
+Public Class CompressTests
+
+    Private Shared Function Deflate(Data As Byte(), OutChunk As Integer) As Byte()
+        Dim Codec As New GalveZo.MELRADEXCompress()
+        Codec.Initialize(Ionic.Zlib.CompressionMode.Compress)
+        Codec.SetInputBuffer(Data, 0, Data.Length)
+        Dim Result As New IO.MemoryStream
+        Dim InputDone As Boolean, OutLen As Integer, Full As Boolean
+        Do
+            Dim Chunk(OutChunk - 1) As Byte
+            Codec.SetOutputBuffer(Chunk, 0)
+            Codec.DeflateBuffer(True, InputDone, OutLen, Full)
+            Result.Write(Chunk, 0, OutLen)
+        Loop While Full OrElse Not InputDone
+        Return Result.ToArray
+    End Function
+
+    Private Shared Function Inflate(Data As Byte(), Size As Integer) As Byte()
+        Dim Codec As New GalveZo.MELRADEXCompress()
+        Codec.Initialize(Ionic.Zlib.CompressionMode.Decompress)
+        Codec.SetInputBuffer(Data, 0, Data.Length)
+        Dim Output(Size - 1) As Byte
+        Codec.SetOutputBuffer(Output, 0)
+        Dim InputDone As Boolean, OutLen As Integer, Full As Boolean
+        Dim Err As LandaRia.MELRADEXException = Nothing
+        Codec.InflateBuffer(True, InputDone, OutLen, Full, Err)
+        If Err IsNot Nothing Then Throw Err
+        ReDim Preserve Output(OutLen - 1)
+        Return Output
+    End Function
+
+    ' A block compressed for the wire comes back byte for byte.
+    <Fact>
+    Public Sub CompressedBlockInflatesToTheSameBytes()
+        Dim Data As Byte() = System.Text.Encoding.UTF8.GetBytes(String.Join(",", Enumerable.Range(0, 5000)))
+        Dim Packed As Byte() = Deflate(Data, 65536)
+        Assert.True(Packed.Length < Data.Length)
+        Assert.Equal(Data, Inflate(Packed, Data.Length))
+    End Sub
+
+    ' An output buffer smaller than the compressed data is filled, handed back and refilled until
+    ' the input is done; the pieces joined inflate to the input.
+    <Fact>
+    Public Sub SmallOutputBuffersAreFilledInTurn()
+        Dim Rnd As New Random(7)
+        Dim Data(20000) As Byte
+        Rnd.NextBytes(Data)
+        Dim Packed As Byte() = Deflate(Data, 1024)
+        Assert.True(Packed.Length > 1024)
+        Assert.Equal(Data, Inflate(Packed, Data.Length))
+    End Sub
+
+End Class
+
+Public Class FileIOItemRegistryTests
+
+    ' Releasing a job's items leaves the items of other jobs registered.
+    <Fact>
+    Public Sub ReleaseForJobDropsOnlyThatJobsItems()
+        Dim JobA As New GalveZo.JobStateItem(Guid.NewGuid, "A")
+        Dim JobB As New GalveZo.JobStateItem(Guid.NewGuid, "B")
+        Dim A1 = GalveZo.FileIOItem.CreateFileIOItem(JobA, Guid.NewGuid, 0)
+        Dim A2 = GalveZo.FileIOItem.CreateFileIOItem(JobA, Guid.NewGuid, 0)
+        Dim B1 = GalveZo.FileIOItem.CreateFileIOItem(JobB, Guid.NewGuid, 0)
+        Assert.Equal(2, JobA.NumActiveFileIOClasses)
+
+        GalveZo.FileIOItem.ReleaseFileIOForJob(JobA)
+
+        Assert.Null(GalveZo.FileIOItem.GetFileIOClass(A1.FileIOGuid))
+        Assert.Null(GalveZo.FileIOItem.GetFileIOClass(A2.FileIOGuid))
+        Assert.Same(B1, GalveZo.FileIOItem.GetFileIOClass(B1.FileIOGuid))
+        Assert.Equal(0, JobA.NumActiveFileIOClasses)
+        GalveZo.FileIOItem.ReleaseFileIOForJob(JobB)
+    End Sub
+
+End Class
+
+Public Class FileIOServiceTests
+
+    ' A request the service has no handler for comes back as an error, not as silence.
+    <Fact>
+    Public Sub UnservedActionIsReported()
+        Using Service As New MELRADEXFileIOService.FileIOService(False, 0, False, SPICommonSource.cSPI, Nothing, Nothing)
+            Dim Request As New ZendaTec.FileTaskRequest With {.JobId = Guid.NewGuid, .JobDisplayId = "T", .FileAction = ZendaTec.FileTaskRequest.ActionRequests.SQLBackupDb}
+            Dim Reply = Service.FileIORequestWithReply(Request)
+            Assert.Contains("SQLBackupDb", Reply.Message)
+        End Using
+    End Sub
+
+    ' Closing a path whose FileIOItem is gone marks that path failed and still returns the request.
+    <Fact>
+    Public Sub CloseOfUnknownItemFailsThatPath()
+        Dim Returned As ZendaTec.FileTaskRequest = Nothing
+        Using Service As New MELRADEXFileIOService.FileIOService(False, 0, False, SPICommonSource.cSPI, Nothing, Nothing)
+            RalveTec.SPIIOBus.ptrFileIOResponse = Sub(r) Returned = r
+            Dim Path As New ZendaTec.ActionPath With {.FileIOGuid = Guid.NewGuid, .ActionResult = ZendaTec.ActionPath.ActionResults.NotAttempted}
+            Dim Request As New ZendaTec.FileTaskRequest With {.JobId = Guid.NewGuid, .JobDisplayId = "T", .FileAction = ZendaTec.FileTaskRequest.ActionRequests.CloseFile,
+                                                             .ActionPaths = {Path}}
+            Service.FileIORequestWithReply(Request)
+            Assert.Same(Request, Returned)
+            Assert.Equal(ZendaTec.ActionPath.ActionResults.Failed, Path.ActionResult)
+        End Using
+        RalveTec.SPIIOBus.ptrFileIOResponse = Nothing
+    End Sub
+
+End Class
