@@ -106,7 +106,7 @@ Public Class ComServiceItem
     End Property
 
     ''' <summary>The connection in use (the last one connected), else the computer's first destination.</summary>
-    Public ReadOnly Property CurrentConnection As ConnectionConfig
+    Private ReadOnly Property CurrentConnection As ConnectionConfig
         Get
             If m_Connection IsNot Nothing Then Return m_Connection
             Return m_ComputerConfig.DestinationConfigs.FirstOrDefault
@@ -418,9 +418,6 @@ Public Class ComServiceItem
         Return ThrowIfError(StatusChannel.MergeConfig(ConnectionDB, JobDisplayId, Options))
     End Function
 
-    Public Function StatusTraceRequest(Request As RequestTrace) As MELRADEXExceptionData
-        Return ThrowIfError(StatusChannel.TraceRequest(Request))
-    End Function
 #End Region
 
 #Region "File I/O service"
@@ -672,7 +669,6 @@ Public Class ComServiceItem
             Return ""
         End Function
         Public Sub CallbackCommandCompleted(CommandRequest As CommandRequest, ComServiceId As Guid) Implements ISPIStatusCallback.CallbackCommandCompleted
-            SetOf.OnStatusCommandCompleted(CommandRequest, ComServiceId)
         End Sub
         Public Function CallbackCommandCompletedWithReply(CommandRequest As CommandRequest, ComServiceId As Guid) As String Implements ISPIStatusCallback.CallbackCommandCompletedWithReply
             CallbackCommandCompleted(CommandRequest, ComServiceId)

@@ -21,7 +21,6 @@ Public Class ComServiceSet
 
     Public Event StatusPackages(StatusPackages As StatusPackage(), ComServiceId As Guid)
     Public Event StatusCommand(CommandRequest As CommandRequest, ComServiceId As Guid)
-    Public Event StatusCommandCompleted(CommandRequest As CommandRequest, ComServiceId As Guid)
     Public Event StatusObjectChange(ObjectChange As ObjectChange, ComServiceId As Guid)
     Public Event StatusLicenseUpdate(ServiceLicenses As LicenseUpdate, SchedLicenses As LicenseUpdate)
     Public Event ConnectionLost(ServiceItem As ComServiceItem, exMELRADEX As MELRADEXException, ServiceName As String)
@@ -151,10 +150,6 @@ Public Class ComServiceSet
 
     Friend Sub OnStatusCommand(Request As CommandRequest, ComServiceId As Guid)
         RaiseEvent StatusCommand(Request, ComServiceId)
-    End Sub
-
-    Friend Sub OnStatusCommandCompleted(Request As CommandRequest, ComServiceId As Guid)
-        RaiseEvent StatusCommandCompleted(Request, ComServiceId)
     End Sub
 
     Friend Sub OnStatusObjectChange(Change As ObjectChange, ComServiceId As Guid)
