@@ -208,11 +208,22 @@ Public Class ComServiceSet
         End Try
     End Sub
 
-    ''' <summary>Hands back the data buffers a request carried, once they are written.</summary>
+    ''' <summary>Hands the data blocks a request carried back to the buffer pool (LandaRia.BufferManager).</summary>
     Public Sub ReleaseBuffers(Request As FileTaskRequest)
         If Request Is Nothing Then Return
-        If Request.Buffer IsNot Nothing Then Request.Buffer = Nothing
-        If Request.FileBuffers IsNot Nothing Then Request.FileBuffers.Clear()
+        If Request.Buffer IsNot Nothing Then ReleaseBlock(Request.Buffer)
+        If Request.FileBuffers IsNot Nothing Then
+            For Each fb In Request.FileBuffers
+                If fb IsNot Nothing Then ReleaseBlock(fb)
+            Next
+        End If
+    End Sub
+
+    Private Shared Sub ReleaseBlock(fb As FileBuffer)
+        Dim Bytes = fb.Buffer
+        If Bytes Is Nothing Then Return
+        fb.Buffer = Nothing
+        LandaRia.BufferManager.ReleaseBuffer(Bytes)
     End Sub
 #End Region
 
