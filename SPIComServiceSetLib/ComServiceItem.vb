@@ -73,6 +73,12 @@ Public Class ComServiceItem
         End Get
     End Property
 
+    Public ReadOnly Property MachineName As SPIStdBaseWLib.MachineName
+        Get
+            Return New SPIStdBaseWLib.MachineName(m_ComServerName)
+        End Get
+    End Property
+
     Public ReadOnly Property OnLocalMachine As Boolean
         Get
             Return ComServerNameUpper = SPIStdBaseWLib.MachineName.LocalMachine.ComputerNameUpper

@@ -9,7 +9,7 @@ Public Class MachineName
 
     Private ReadOnly m_ComputerName As String
 
-    Private Sub New(ByVal ComputerName As String)
+    Public Sub New(ByVal ComputerName As String)
         m_ComputerName = ComputerName
     End Sub
 
