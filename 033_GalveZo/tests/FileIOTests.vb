@@ -1,4 +1,4 @@
-Imports Xunit
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Class CompressTests
 
