@@ -23,11 +23,13 @@ Namespace Global.MELRADEXFileIOService
         ''' <summary>Copies counted as busy at once before further incoming copies wait in the delayed queue.</summary>
         Public Property MaxActiveFileCopies As Integer = 64
 
-        Public Sub New(TraceIOServices As Boolean, TraceRequestFlags As Integer, MemoryStatsActive As Boolean,
+        Public Sub New(TraceIOServices As RequestTrace.RequestTypes, TraceRequestFlags As MELRADEXEnums.LogDetailLevels, MemoryStatsActive As Boolean,
                        clsMELRADEX As MELRADEXBase, clsMELRADEXW As SPIBaseW, ServiceSet As ComServiceSet)
             ModuleName = "FileIOService"
             m_clsMELRADEX = clsMELRADEX
-            m_TraceIOServices = TraceIOServices
+            ' The trace the host asked for on its command line starts with the service.
+            If TraceRequestFlags <> 0 Then m_clsMELRADEX.cMELRADEXLog.DetailLevel = m_clsMELRADEX.cMELRADEXLog.DetailLevel Or TraceRequestFlags
+            ApplyTraceRequest(TraceIOServices)
             Me.ServiceSet = ServiceSet
             If clsMELRADEXW IsNot Nothing Then VelvaTec.IOHelper.SetMELRADEXBase(clsMELRADEX, clsMELRADEXW)
             g_cFileIOService = Me
@@ -197,19 +199,23 @@ Namespace Global.MELRADEXFileIOService
         ''' <summary>Trace requests start, wrap, split or stop this service's trace log.</summary>
         Public Function ExecuteRequest(Request As RequestTrace) As MELRADEXExceptionData Implements IFileIOService.ExecuteRequest
             Try
-                Dim Log = m_clsMELRADEX.cMELRADEXLog
-                Select Case Request.RequestType
-                    Case RequestTrace.RequestTypes.TraceStart : Log.LogStart()
-                    Case RequestTrace.RequestTypes.TraceStartWrap : Log.LogStart(WrapTraceSize:=1000)
-                    Case RequestTrace.RequestTypes.TraceStop : Log.LogStop()
-                    Case RequestTrace.RequestTypes.TraceSplit : Log.LogStop() : Log.LogStart()
-                End Select
-                m_TraceIOServices = Log.LogIsActive
+                ApplyTraceRequest(Request.RequestType)
                 Return Nothing
             Catch ex As Exception
                 Return New MELRADEXExceptionData(m_clsMELRADEX, ex)
             End Try
         End Function
+
+        Private Sub ApplyTraceRequest(RequestType As RequestTrace.RequestTypes)
+            Dim Log = m_clsMELRADEX.cMELRADEXLog
+            Select Case RequestType
+                Case RequestTrace.RequestTypes.TraceStart : Log.LogStart()
+                Case RequestTrace.RequestTypes.TraceStartWrap : Log.LogStart(WrapTraceSize:=1000)
+                Case RequestTrace.RequestTypes.TraceStop : Log.LogStop()
+                Case RequestTrace.RequestTypes.TraceSplit : Log.LogStop() : Log.LogStart()
+            End Select
+            m_TraceIOServices = Log.LogIsActive
+        End Sub
 
         Public Function GetServiceStatus(JobId As Guid, ProgramType As Integer, RequestorMachine As String) As IOServiceStatus Implements IFileIOService.GetServiceStatus
             Dim v = GetType(FileIOService).Assembly.GetName.Version

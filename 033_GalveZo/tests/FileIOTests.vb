@@ -82,7 +82,7 @@ Public Class FileIOServiceTests
     ' A request the service has no handler for comes back as an error, not as silence.
     <Fact>
     Public Sub UnservedActionIsReported()
-        Using Service As New MELRADEXFileIOService.FileIOService(False, 0, False, SPICommonSource.cSPI, Nothing, Nothing)
+        Using Service As New MELRADEXFileIOService.FileIOService(ZendaTec.RequestTrace.RequestTypes.None, 0, False, SPICommonSource.cSPI, Nothing, Nothing)
             Dim Request As New ZendaTec.FileTaskRequest With {.JobId = Guid.NewGuid, .JobDisplayId = "T", .FileAction = ZendaTec.FileTaskRequest.ActionRequests.SQLBackupDb}
             Dim Reply = Service.FileIORequestWithReply(Request)
             Assert.Contains("SQLBackupDb", Reply.Message)
@@ -93,7 +93,7 @@ Public Class FileIOServiceTests
     <Fact>
     Public Sub CloseOfUnknownItemFailsThatPath()
         Dim Returned As ZendaTec.FileTaskRequest = Nothing
-        Using Service As New MELRADEXFileIOService.FileIOService(False, 0, False, SPICommonSource.cSPI, Nothing, Nothing)
+        Using Service As New MELRADEXFileIOService.FileIOService(ZendaTec.RequestTrace.RequestTypes.None, 0, False, SPICommonSource.cSPI, Nothing, Nothing)
             RalveTec.SPIIOBus.ptrFileIOResponse = Sub(r) Returned = r
             Dim Path As New ZendaTec.ActionPath With {.FileIOGuid = Guid.NewGuid, .ActionResult = ZendaTec.ActionPath.ActionResults.NotAttempted}
             Dim Request As New ZendaTec.FileTaskRequest With {.JobId = Guid.NewGuid, .JobDisplayId = "T", .FileAction = ZendaTec.FileTaskRequest.ActionRequests.CloseFile,
