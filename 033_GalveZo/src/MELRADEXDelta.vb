@@ -501,7 +501,7 @@ Friend Class MELRADEXDelta : Implements IDisposable
 
       'Release the rdc generator interface
       If Not RdcGen Is Nothing Then
-        Marshal.ReleaseComObject(RdcGen)
+        If Marshal.IsComObject(RdcGen) Then Marshal.ReleaseComObject(RdcGen)
         RdcGen = Nothing
       End If
 
