@@ -229,7 +229,9 @@ Namespace Global.MELRADEXFileIOService
             SyncLock m_CopyBlockTasks
                 Return (From t In m_CopyBlockTasks.Values
                         Where CopyProgressRequest Is Nothing OrElse t.JobId = CopyProgressRequest.JobId
-                        Select New FileActionStatus With {.FileAction = FileTaskRequest.ActionRequests.WriteFileBlock}).ToArray
+                        Select New FileActionStatus With {.FileAction = FileTaskRequest.ActionRequests.WriteFileBlock, .SubFolder = t.AffectedSubfolder,
+                                                          .FileName = t.AffectedPrimaryFileName, .RequestId = t.OriginFileTaskId,
+                                                          .RetransmitsPerSec = If(ServiceSet Is Nothing, 0, ServiceSet.RetransmitsPerSecond)}).ToArray
             End SyncLock
         End Function
 
