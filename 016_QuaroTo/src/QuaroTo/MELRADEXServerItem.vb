@@ -23,7 +23,7 @@ Public Class MELRADEXServerItem
     Dim ModuleName As String = "MELRADEXServerItem"
 #Region "Members"
     Private m_ServerId As Integer
-    Private m_SvrInfo As New ZendaTec.ServerInfo
+    Private m_SvrInfo As New VelvaTec.ServerInfo
     Private m_ServerVoid As Boolean
     Friend m_ComService As SPIComServiceSetLib.ComServiceItem
     Private m_ServerActivated As Boolean = True
@@ -91,7 +91,7 @@ Public Class MELRADEXServerItem
                         m_SvrInfo.NetType = CInt(.NetType)
                     End If
                     If CInt(m_SvrInfo.Flags) <> .SV_Flags Then
-                        m_SvrInfo.Flags = CType(.SV_Flags, ZendaTec.ServerInfo.MELRADEXServerInfoFlags)
+                        m_SvrInfo.Flags = CType(.SV_Flags, VelvaTec.ServerInfo.MELRADEXServerInfoFlags)
                     End If
                 End With
             Else
@@ -1538,7 +1538,7 @@ Public Class MELRADEXServerItem
                         .DomainName = ""
                         .Provider = "FTP"
                         .NetType = False
-                        .Flags = ZendaTec.ServerInfo.MELRADEXServerInfoFlags.cant_connect
+                        .Flags = VelvaTec.ServerInfo.MELRADEXServerInfoFlags.MELRADEX_Server_Info_Flag_None
                     End With
                     ServersRow.DateChecked = DateTime.UtcNow
                     CopySvrInfoToRecord()
@@ -1556,7 +1556,7 @@ Public Class MELRADEXServerItem
                     ' is refreshed below.
                     If tServerItem.ComService.FileIOConnected Then
                         Dim ComErrorInfo As MELRADEXException = Nothing
-                        Dim tServerInfo As ZendaTec.ServerInfo = ComService.GetServerInfo(ServerName, _
+                        Dim tServerInfo As VelvaTec.ServerInfo = ComService.GetServerInfo(ServerName, _
                                                                                       tServerItem.AgentReg1, tServerItem.AgentReg2, _
                                                                                       PrivilegesNeeded, ComErrorInfo)
                         ' A communication error is rethrown so the Catch below records it as the
@@ -1595,7 +1595,7 @@ Public Class MELRADEXServerItem
                                         .DomainName = ""
                                         .Provider = ""
                                         .NetType = False
-                                        .Flags = ZendaTec.ServerInfo.MELRADEXServerInfoFlags.cant_connect
+                                        .Flags = VelvaTec.ServerInfo.MELRADEXServerInfoFlags.MELRADEX_Server_Info_Flag_None
                                     End With
                                 Else
                                     ServersRow.DateChecked = DateTime.UtcNow
@@ -1611,7 +1611,7 @@ Public Class MELRADEXServerItem
                     .DateChecked = DateTime.UtcNow
                     If Not m_SvrInfo.SV_Type = ElvaVo.WinAPIs.SV_101_TYPES.Null Then
                         'store some info in database
-                        If CBool(m_SvrInfo.Flags And ZendaTec.ServerInfo.MELRADEXServerInfoFlags.workstation) Then
+                        If CBool(m_SvrInfo.Flags And VelvaTec.ServerInfo.MELRADEXServerInfoFlags.MELRADEX_Server_Info_Flag_IsServer) Then
                             .Flags = .Flags And Not ElvaVo.SureSyncEnums.ServersFlags.Workstation
                         Else
                             .Flags = .Flags Or ElvaVo.SureSyncEnums.ServersFlags.Workstation
@@ -1854,11 +1854,11 @@ Public Class MELRADEXServerItem
         End With
     End Sub
 
-    Public Property SvrInfo() As ZendaTec.ServerInfo
+    Public Property SvrInfo() As VelvaTec.ServerInfo
         Get
             Return m_SvrInfo
         End Get
-        Set(value As ZendaTec.ServerInfo)
+        Set(value As VelvaTec.ServerInfo)
             ' The row columns do change, but the flag is cleared at the end, so replacing the info
             ' does not by itself count as a change.
             m_SvrInfo = value
@@ -1930,7 +1930,7 @@ Public Class MELRADEXServerItem
             Volumes = Nothing
             ' This replaces what the ServersRow setter copied in. For rows from the database, the
             ' Else branch below restores version, net type and flags from the row.
-            m_SvrInfo = New ZendaTec.ServerInfo
+            m_SvrInfo = New VelvaTec.ServerInfo
             m_SvrInfo.ServerName = ServerName
             m_SvrInfo.Comment = ""
             m_SvrInfo.SV_Type = CType(0, ElvaVo.WinAPIs.SV_101_TYPES)
@@ -1940,7 +1940,7 @@ Public Class MELRADEXServerItem
             m_SvrInfo.DomainName = ""
             m_SvrInfo.Provider = ""
             m_SvrInfo.NetType = False
-            m_SvrInfo.Flags = ZendaTec.ServerInfo.MELRADEXServerInfoFlags.cant_connect
+            m_SvrInfo.Flags = VelvaTec.ServerInfo.MELRADEXServerInfoFlags.MELRADEX_Server_Info_Flag_None
             If Not IsInDatabase Then
                 With Me.ServersRow
                     ' Security holds ServerName passed through TranslateTo with 3. On load it must
@@ -1957,7 +1957,7 @@ Public Class MELRADEXServerItem
                         .DomainName = ""
                         .Provider = "FTP"
                         .NetType = False
-                        .Flags = ZendaTec.ServerInfo.MELRADEXServerInfoFlags.cant_connect
+                        .Flags = VelvaTec.ServerInfo.MELRADEXServerInfoFlags.MELRADEX_Server_Info_Flag_None
                     End With
                 ElseIf IsSyncEndpointClient Then
                     With m_SvrInfo
@@ -1979,7 +1979,7 @@ Public Class MELRADEXServerItem
                         .DomainName = ""
                         .Provider = ""
                         .NetType = False
-                        .Flags = ZendaTec.ServerInfo.MELRADEXServerInfoFlags.cant_connect
+                        .Flags = VelvaTec.ServerInfo.MELRADEXServerInfoFlags.MELRADEX_Server_Info_Flag_None
                     End With
                 End If
             Else
@@ -2016,14 +2016,14 @@ Public Class MELRADEXServerItem
                         m_SvrInfo.SV_Type = CType(0, ElvaVo.WinAPIs.SV_101_TYPES)
                         m_ServerVoid = True
                         _ServerVoidReason = New MELRADEXException(cSPI, Nothing, 0, String.Format(SPI_Msg(5855), Me.ServerName), MELRADEXBase.EventSeverity.Fault, MELRADEXBase.EventCategory.Communication, "")
-                        m_SvrInfo.Flags = ZendaTec.ServerInfo.MELRADEXServerInfoFlags.cant_connect
+                        m_SvrInfo.Flags = VelvaTec.ServerInfo.MELRADEXServerInfoFlags.MELRADEX_Server_Info_Flag_None
                         .Flags = .Flags And Not ElvaVo.SureSyncEnums.ServersFlags.Workstation
                         .LicensedUse = 0
                     ElseIf SPILicenseLib.SPICrypto.Symmetric.TranslateFrom(.Security, 3) <> .ServerName Then
                         m_SvrInfo.SV_Type = CType(0, ElvaVo.WinAPIs.SV_101_TYPES)
                         m_ServerVoid = True
                         _ServerVoidReason = New MELRADEXException(cSPI, Nothing, 0, String.Format(SPI_Msg(5856), Me.ServerName), MELRADEXBase.EventSeverity.Fault, MELRADEXBase.EventCategory.Communication, "")
-                        m_SvrInfo.Flags = ZendaTec.ServerInfo.MELRADEXServerInfoFlags.cant_connect
+                        m_SvrInfo.Flags = VelvaTec.ServerInfo.MELRADEXServerInfoFlags.MELRADEX_Server_Info_Flag_None
                         .Flags = .Flags And Not ElvaVo.SureSyncEnums.ServersFlags.Workstation
                         .LicensedUse = 0
                         ' Exit Sub still runs the Finally block, so the trace entry and
@@ -2036,7 +2036,7 @@ Public Class MELRADEXServerItem
                         ' NetSubType 5 give &H00020005.
                         m_SvrInfo.NetType = (CInt(.NetType) << 16) Or .NetSubType
                         m_SvrInfo.ProviderVersion = 0
-                        m_SvrInfo.Flags = CType(.SV_Flags, ZendaTec.ServerInfo.MELRADEXServerInfoFlags)
+                        m_SvrInfo.Flags = CType(.SV_Flags, VelvaTec.ServerInfo.MELRADEXServerInfoFlags)
                     End If
                 End With
             End If

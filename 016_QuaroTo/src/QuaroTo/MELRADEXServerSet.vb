@@ -127,7 +127,7 @@ Public Sub InitializeFromDatabase(ByVal OnlySchedulers As Boolean)
             Return
         End If
 
-		Using EntitiesContext As SureSyncEntities = g_SyncDB.CreateDBContext(Data.IsolationLevel.ReadCommitted, 0, False)
+		Using EntitiesContext As SureSyncEntities = g_SyncDB.CreateDBContext(System.Data.IsolationLevel.ReadCommitted, 0, False)
 			Dim srvList As List(Of Server) = ExecuteLinqQuery(Function() (From s As Server In EntitiesContext.Servers.AsNoTracking Where s.HasScheduler OrElse (Not OnlySchedulers) Order By s.ServerName, s.ServerId Select s).ToList(), "ServerList")
 
 			'sync these rows with database records
@@ -224,7 +224,7 @@ Private Sub BuildDBConfigDataset(ByVal OnlySchedulers As Boolean)
 			g_SyncDB.ControlValueSet("DatabaseGUID", PrevDBGUID.ToString())
 		End If
 
-		Using EntitiesContext As SureSyncEntities = g_SyncDB.CreateDBContext(Data.IsolationLevel.ReadCommitted, 0, False)
+		Using EntitiesContext As SureSyncEntities = g_SyncDB.CreateDBContext(System.Data.IsolationLevel.ReadCommitted, 0, False)
 			Dim LatestAlterDate As DateTime = DBDateZero
 
 			Dim altDate1 As DateTime = ExecuteLinqQuery(Function() (From a In EntitiesContext.AgentConfigs Order By a.AlterDate Descending Select a.AlterDate).FirstOrDefault(), "LatestAgentConfigsAlter")
@@ -519,7 +519,7 @@ Public Function FindServerByName(ByVal ServerName As String) As MELRADEXServerIt
             End If
         Next 'Server
 
-        Using EntitiesContext As SureSyncEntities = g_SyncDB.CreateDBContext(Data.IsolationLevel.ReadCommitted, 0, False)
+        Using EntitiesContext As SureSyncEntities = g_SyncDB.CreateDBContext(System.Data.IsolationLevel.ReadCommitted, 0, False)
             Dim Server As Server = ExecuteLinqQuery(Function() (From s As Server In EntitiesContext.Servers.AsNoTracking Where s.ServerName = ServerName Select s).FirstOrDefault(), "ServersRow")
             'if we got this far, it is not memory and we have DB Context
             'if it's not in memory yet, try db again and add if needed
@@ -587,7 +587,7 @@ Public Sub Remove(ByVal ServerId As Integer, Optional ByVal DeleteServerRow As B
 
             ' The row is deleted by direct SQL only after the item has left the cache.
             If DeleteServerRow Then
-                Using edSync As SureSyncEntities = g_SyncDB.CreateDBContext(Data.IsolationLevel.ReadCommitted, 0, False)
+                Using edSync As SureSyncEntities = g_SyncDB.CreateDBContext(System.Data.IsolationLevel.ReadCommitted, 0, False)
                     g_SyncDB.ExecuteSqlCommand(edSync, "Delete s From Servers as s Where s.ServerId=@P0 ", ServerId)
                 End Using
             End If
@@ -625,7 +625,7 @@ Public Function UpdateDatabase(Optional ByVal EntitiesContext As SureSyncEntitie
 		End If
 
 		If EntitiesContext Is Nothing Then
-			EntitiesContext = g_SyncDB.CreateDBContext(Data.IsolationLevel.ReadCommitted, 0, False)
+			EntitiesContext = g_SyncDB.CreateDBContext(System.Data.IsolationLevel.ReadCommitted, 0, False)
 			LocalEC = True
 		End If
 
@@ -695,7 +695,7 @@ Public Function IsAgent(ByVal AgentId As Integer, Optional ByVal ExcludeRootPath
     IsAgent = False
     Try
         TraceId = cSPI.MELRADEXEnter(METHOD_NAME, EnterExitTraceLevels.Detailed)
-        Using edSync As SureSyncEntities = g_SyncDB.CreateDBContext(Data.IsolationLevel.ReadCommitted, 0, False)
+        Using edSync As SureSyncEntities = g_SyncDB.CreateDBContext(System.Data.IsolationLevel.ReadCommitted, 0, False)
             Dim ExcludeRootId As Guid = Guid.Empty
             If ExcludeRootPathId.HasValue Then
                 ExcludeRootId = ExcludeRootPathId.Value
@@ -721,7 +721,7 @@ End Function
 ''' <param name="SubVariables">Substitute variables using idle and/or local database.</param>
 ''' <param name="ConvertToUNC">SubVariables should also do UNC conversion for remote paths.</param>
 ''' <param name="RequireComSvc">True means cannot execute this code unless com svc is specified, to avoid crash.</param>
-Public Sub ParsePath(ByVal Path As String, ByRef PathInfo As ZendaTec.MELRADEXPathInfo, ByVal ComService As SPIComServiceSetLib.ComServiceItem, Optional ByVal GetServerName As Boolean = False, Optional ByVal SubVariables As Boolean = True, Optional ByVal ConvertToUNC As Boolean = False, Optional ByVal RequireComSvc As Boolean = True)
+Public Sub ParsePath(ByVal Path As String, ByRef PathInfo As VelvaTec.MELRADEXPathInfo, ByVal ComService As SPIComServiceSetLib.ComServiceItem, Optional ByVal GetServerName As Boolean = False, Optional ByVal SubVariables As Boolean = True, Optional ByVal ConvertToUNC As Boolean = False, Optional ByVal RequireComSvc As Boolean = True)
     Const METHOD_NAME As String = "MELRADEXServerSet.ParsePath"
     Dim TraceId As Integer
     Dim MachineName As String = ""
@@ -893,7 +893,7 @@ End Sub
 Function CreateNewServersRow(ByVal ServerName As String, ByVal ServerFlags As ElvaVo.SureSyncEnums.ServersFlags) As SyncSQLDBLib.Server
 
 	Dim MaxServerId As Integer = 0
-	Using EntitiesContext As SureSyncEntities = g_SyncDB.CreateDBContext(Data.IsolationLevel.ReadCommitted, 0, False)
+	Using EntitiesContext As SureSyncEntities = g_SyncDB.CreateDBContext(System.Data.IsolationLevel.ReadCommitted, 0, False)
 		' The new id is the highest existing id plus one. On an empty table FirstOrDefault yields
 		' 0, so the first id is 1. The row is only built here, not added to a context or saved.
 		MaxServerId = (From s As Server In EntitiesContext.Servers Order By s.ServerId Descending Select s.ServerId).FirstOrDefault() + 1

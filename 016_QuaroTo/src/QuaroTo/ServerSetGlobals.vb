@@ -5,7 +5,6 @@ Imports EWS = System.Text.Encoding
 Imports G = LandaRia.MELRADEXGlobal
 Imports SPIComServiceSetLib
 Imports SyncSQLDBLib
-Imports TEW = System.Threading.ThreadStart
 Imports STD = ElvaVo
 Imports A2 = SPILicenseLib.MELRADEXLic
 Imports ValriRiaLib
