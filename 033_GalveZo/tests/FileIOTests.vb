@@ -105,4 +105,24 @@ Public Class FileIOServiceTests
         RalveTec.SPIIOBus.ptrFileIOResponse = Nothing
     End Sub
 
+    ' A data block for a destination whose FileIOItem is gone: the path is failed and the origin is
+    ' told to pause, through the copy task that the first block of the origin's task creates.
+    <Fact>
+    Public Sub BlockForMissingDestinationReportsPause()
+        Dim Returned As New Concurrent.BlockingCollection(Of ZendaTec.FileTaskRequest)
+        Using Service As New MELRADEXFileIOService.FileIOService(ZendaTec.RequestTrace.RequestTypes.None, 0, False, SPICommonSource.cSPI, Nothing, Nothing)
+            RalveTec.SPIIOBus.ptrFileIOResponse = Sub(r) Returned.Add(r)
+            Dim Dest As New ZendaTec.ActionPath With {.IdxPath = 0, .FileIOGuid = Guid.NewGuid, .ServerName = "DEST", .ActionResult = ZendaTec.ActionPath.ActionResults.NotAttempted}
+            Dim Request As New ZendaTec.FileTaskRequest With {.JobId = Guid.NewGuid, .JobDisplayId = "T", .OriginFileTaskId = Guid.NewGuid, .RequestId = Guid.NewGuid,
+                                                             .FileAction = ZendaTec.FileTaskRequest.ActionRequests.WriteFileBlock, .ActionPaths = {Dest},
+                                                             .Buffer = New ZendaTec.FileBuffer With {.SequenceNumber = 1, .Buffer = New Byte(15) {}, .DataInBuffer = 16}}
+            Assert.Equal("", Service.FileIORequestWithReply(Request).Message)
+            Dim Reply As ZendaTec.FileTaskRequest = Nothing
+            Assert.True(Returned.TryTake(Reply, 20000))
+            Assert.Equal(ZendaTec.FileTaskRequest.ActionRequests.ReportPause, Reply.FileAction)
+            Assert.Equal(ZendaTec.ActionPath.ActionResults.Failed, Reply.ActionPaths(0).ActionResult)
+        End Using
+        RalveTec.SPIIOBus.ptrFileIOResponse = Nothing
+    End Sub
+
 End Class
