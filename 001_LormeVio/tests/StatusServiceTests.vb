@@ -1,0 +1,239 @@
+''' <summary>
+''' The status service as the agent (003) hosts it: MELRADEXStatus opens its WCF endpoint on a
+''' local TCP port and joins the in-process status bus. Subscribers reach it over WCF or the bus.
+''' </summary>
+Public Class StatusServiceTests
+    Implements IDisposable
+
+    Private ReadOnly m_Folder As String = Path.Combine(Path.GetTempPath(), "StatusServiceTests" & Guid.NewGuid.ToString("N"))
+    Private ReadOnly m_cSPI As New MELRADEXBase("StatusServiceTests", MELRADEXBase.ProductIds.Undefined, "1.0", "1.0")
+    Private ReadOnly m_Config As ValriRia
+    Private ReadOnly m_Connection As ConnectionConfig
+    Private ReadOnly m_ServiceSet As SPIComServiceSetLib.ComServiceSet
+    Private ReadOnly m_Status As MELRADEXStatus
+    Private ReadOnly m_Local As String = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
+
+    Public Sub New()
+        ' The agent creates the service bus before the services; the status worker reads its wake time.
+        Dim Bus As New RalveTec.ServiceBus(m_cSPI)
+        m_Config = New ValriRia(m_cSPI)
+        m_Config.ConfigPath = Path.Combine(m_Folder, "Config.xml")
+        m_Config.InitServiceConfig2(False)
+        m_Connection = m_Config.FindOrCreateServiceConfig(m_Local, "localhost", AgentConfig_Flags.None, BindingTypes.NetTcp, EncryptionTypes.None, FreePort).ListenPorts.Single
+        m_ServiceSet = New SPIComServiceSetLib.ComServiceSet(m_cSPI, m_Config)
+        m_Status = New MELRADEXStatus(RequestTrace.RequestTypes.None, ElvaVo.MELRADEXEnums.LogDetailLevels.None, False, m_Config, m_cSPI, m_ServiceSet)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        m_Status.Dispose()
+        m_ServiceSet.Dispose()
+        RalveTec.MELRADEXStatusBus.ptrCallbackCommand = Nothing
+        If Directory.Exists(m_Folder) Then Directory.Delete(m_Folder, True)
+    End Sub
+
+    Private Shared Function FreePort() As Integer
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim Port = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Return Port
+    End Function
+
+    ''' <summary>A WCF subscriber connected as SPIComServiceSetLib connects to the status service.</summary>
+    Private Function Connect(Callback As StatusCallback) As DuplexChannelFactory(Of ISPIStatus)
+        Dim Binding = m_Config.CreateBinding(m_Connection.BindingType, m_Connection.EncryptionTypeResolved, m_Config.DefaultMaxBuffSize, False, m_Connection.TimeoutSeconds)
+        Return New DuplexChannelFactory(Of ISPIStatus)(New InstanceContext(Callback), Binding, New EndpointAddress(m_Connection.EndpointAddress(m_Config.ServiceName_StatusService)))
+    End Function
+
+    Private Shared Function NextPackage(Callback As StatusCallback) As StatusPackage
+        Dim Pkg As StatusPackage = Nothing
+        Assert.True(Callback.Packages.TryTake(Pkg, TimeSpan.FromSeconds(30)), "No status package arrived.")
+        Return Pkg
+    End Function
+
+    ' A job publisher's status reaches a WCF subscriber as a status package, and a later publish is
+    ' merged into the package the subscriber holds: the new message with the job status sent before.
+    <Fact>
+    Public Sub Publish_IsMergedIntoTheSubscribersStatusPackage()
+        Dim Callback As New StatusCallback
+        Dim Factory = Connect(Callback)
+        Try
+            Dim Channel = Factory.CreateChannel
+            Assert.Null(Channel.Subscribe(New SubscribeRequest With {
+                .SubscriberType = MELRADEXBase.MELRADEXProgramIds.StatusPgm, .RequestorJobId = Guid.NewGuid,
+                .RequestorMachine = "Tester", .RequestorUserId = "tester", .RequestorGroups = "",
+                .DetailsNeeded = SubscribeRequest.StatusDetailFlags.Summary}))
+
+            Dim JobId = Guid.NewGuid
+            Dim DBGuid = Guid.NewGuid
+            Assert.Null(RalveTec.MELRADEXStatusBus.Publish(New PublisherInfo With {
+                .PublisherType = MELRADEXBase.MELRADEXProgramIds.SPIFE, .JobId = JobId, .DBGuid = DBGuid, .ScheduleId = 7,
+                .PublisherMachine = m_Local, .Messages = "Scanning", .SendImmediately = True,
+                .JobStatus = New JobStatus With {.Status = ElvaVo.MELRADEXEnums.JobObjectStatus.JobRunning, .CurStep = 1},
+                .StatusChange = PublisherInfo.StatusChangeFlags.Basic Or PublisherInfo.StatusChangeFlags.JobStatus}))
+            Dim First = NextPackage(Callback)
+            Assert.Equal(JobId, First.JobId)
+            Assert.Equal(DBGuid, First.DBGuid)
+            Assert.Equal(7, First.ScheduleId)
+            Assert.Equal("Scanning", First.Messages)
+            Assert.Equal(ElvaVo.MELRADEXEnums.JobObjectStatus.JobRunning, First.JobStatus.Status)
+
+            Assert.Null(RalveTec.MELRADEXStatusBus.Publish(New PublisherInfo With {
+                .PublisherType = MELRADEXBase.MELRADEXProgramIds.SPIFE, .JobId = JobId, .DBGuid = DBGuid, .ScheduleId = 7,
+                .PublisherMachine = m_Local, .Messages = "Copying", .SendImmediately = True,
+                .StatusChange = PublisherInfo.StatusChangeFlags.Basic}))
+            Dim Second = NextPackage(Callback)
+            Assert.Equal(JobId, Second.JobId)
+            Assert.Equal("Copying", Second.Messages)
+            Assert.True((Second.StatusChange And PublisherInfo.StatusChangeFlags.Basic) <> 0)
+        Finally
+            Factory.Abort()
+        End Try
+    End Sub
+
+    ' A job's published permissions decide what a subscriber sees: a subscriber whose groups hold
+    ' no status right on the job gets no package, one whose group does gets it.
+    <Fact>
+    Public Sub Publish_ReachesOnlySubscribersWithTheStatusRight()
+        Dim Denied As New StatusCallback
+        Dim Allowed As New StatusCallback
+        Dim DeniedFactory = Connect(Denied)
+        Dim AllowedFactory = Connect(Allowed)
+        Try
+            For Each Item In {Tuple.Create(DeniedFactory, "DOM/Guests"), Tuple.Create(AllowedFactory, "DOM/Users,DOM/Operators")}
+                Assert.Null(Item.Item1.CreateChannel.Subscribe(New SubscribeRequest With {
+                    .SubscriberType = MELRADEXBase.MELRADEXProgramIds.StatusPgm, .RequestorJobId = Guid.NewGuid,
+                    .RequestorMachine = "Tester", .RequestorUserId = "tester", .RequestorGroups = Item.Item2,
+                    .DetailsNeeded = SubscribeRequest.StatusDetailFlags.Summary}))
+            Next
+            Dim JobId = Guid.NewGuid
+            Assert.Null(RalveTec.MELRADEXStatusBus.Publish(New PublisherInfo With {
+                .PublisherType = MELRADEXBase.MELRADEXProgramIds.SPIFE, .JobId = JobId, .DBGuid = Guid.NewGuid, .ScheduleId = 11,
+                .PublisherMachine = m_Local, .Messages = "Guarded", .SendImmediately = True,
+                .PermissionsDictionary = New Dictionary(Of String, ElvaVo.MELRADEXEnums.PermissionGrantedFlags) From {
+                    {"DOM/Operators", ElvaVo.MELRADEXEnums.PermissionGrantedFlags.Status},
+                    {"DOM/Guests", ElvaVo.MELRADEXEnums.PermissionGrantedFlags.Read}},
+                .StatusChange = PublisherInfo.StatusChangeFlags.Basic Or PublisherInfo.StatusChangeFlags.Permissions}))
+            Assert.Equal("Guarded", NextPackage(Allowed).Messages)
+            Dim Pkg As StatusPackage = Nothing
+            Assert.False(Denied.Packages.TryTake(Pkg, TimeSpan.FromSeconds(3)))
+        Finally
+            DeniedFactory.Abort()
+            AllowedFactory.Abort()
+        End Try
+    End Sub
+
+    ' A command for a job goes to that job's subscription and is delivered through its callback
+    ' (here the in-process bus); the completion goes back to the job that asked.
+    <Fact>
+    Public Sub SendCommand_ReachesTheJobAndTheCompletionReturnsToTheRequestor()
+        Dim Received As New Concurrent.BlockingCollection(Of CommandRequest)
+        RalveTec.MELRADEXStatusBus.ptrCallbackCommand = Sub(Sent, ComServiceId) Received.Add(Sent)
+        Dim Target = Guid.NewGuid
+        Dim Requestor = Guid.NewGuid
+        For Each Job In {Target, Requestor}
+            Assert.Null(RalveTec.MELRADEXStatusBus.Subscribe(New SubscribeRequest With {
+                .SubscriberType = MELRADEXBase.MELRADEXProgramIds.SPIFE, .RequestorJobId = Job,
+                .RequestorMachine = m_Local, .RequestorUserId = "", .RequestorGroups = ""}))
+        Next
+
+        Dim Cmd As New CommandRequest With {.CommandType = CommandRequest.CommandTypes.StartJob, .JobId = Target,
+                                            .RequestorJobId = Requestor, .RequestorMachine = m_Local, .CommandText = "run"}
+        Assert.Null(RalveTec.MELRADEXStatusBus.SendCommand(Cmd))
+        Dim Got As CommandRequest = Nothing
+        Assert.True(Received.TryTake(Got, TimeSpan.FromSeconds(30)))
+        Assert.Equal(Target, Got.JobId)
+        Assert.Equal(CommandRequest.CommandTypes.StartJob, Got.CommandType)
+        Assert.Equal("run", Got.CommandText)
+
+        Got.CommandType = CommandRequest.CommandTypes.Reply
+        Got.CommandText = "done"
+        Assert.Null(RalveTec.MELRADEXStatusBus.SendCommandCompletion(Got))
+        Dim Reply As CommandRequest = Nothing
+        Assert.True(Received.TryTake(Reply, TimeSpan.FromSeconds(30)))
+        Assert.Equal(Requestor, Reply.JobId)
+        Assert.Equal("done", Reply.CommandText)
+    End Sub
+
+    ' A command for a job nothing has subscribed for comes back as a warning.
+    <Fact>
+    Public Sub SendCommand_ToAnUnknownJobIsAWarning()
+        Dim Result = m_Status.SendCommand(New CommandRequest With {.CommandType = CommandRequest.CommandTypes.Ping, .JobId = Guid.NewGuid})
+        Assert.NotNull(Result)
+        Assert.Equal(MELRADEXBase.EventSeverity.Warning, Result.EventSeverity)
+    End Sub
+
+    ' Clients name their version; one without a version, with a malformed one or older than 8.0.1.1
+    ' must upgrade.
+    <Theory>
+    <InlineData("", True)>
+    <InlineData("9.1", True)>
+    <InlineData("8.0.1.0", True)>
+    <InlineData("8.0.1.1", False)>
+    <InlineData("10.2.0.5", False)>
+    Public Sub GetServiceStatus_TellsOldClientsToUpgrade(ClientVersion As String, MustUpgrade As Boolean)
+        Dim Status = RalveTec.MELRADEXStatusBus.GetServiceStatus(Guid.Empty, CInt(MELRADEXBase.MELRADEXProgramIds.StatusPgm), m_Local, ClientVersion, 0)
+        Assert.Equal(MustUpgrade, (Status.Flags And StatusServiceStatus.Status_Flags.ClientMustUpgrade) <> 0)
+    End Sub
+End Class
+
+''' <summary>A WCF subscriber's callback: keeps the status packages the service sends.</summary>
+<CallbackBehavior(ConcurrencyMode:=ConcurrencyMode.Multiple, UseSynchronizationContext:=False)>
+Public Class StatusCallback
+    Implements ISPIStatusCallback
+
+    Public ReadOnly Packages As New Concurrent.BlockingCollection(Of StatusPackage)
+
+    Public Sub CallbackMELRADEXSerialized(MELRADEXSerialized As MELRADEXSerialized) Implements ISPIStatusCallback.CallbackMELRADEXSerialized
+        For Each Pkg In MELRADEXSerialized.Deserialize(Of StatusPackages)().Packages
+            Packages.Add(Pkg)
+        Next
+    End Sub
+    Public Sub CallbackStatusPackages(StatusPackages() As StatusPackage, ComServiceId As Guid) Implements ISPIStatusCallback.CallbackStatusPackages
+        For Each Pkg In StatusPackages
+            Packages.Add(Pkg)
+        Next
+    End Sub
+    Public Function CallbackStatusPackagesWithReply(StatusPackages() As StatusPackage, ComServiceId As Guid) As String Implements ISPIStatusCallback.CallbackStatusPackagesWithReply
+        CallbackStatusPackages(StatusPackages, ComServiceId)
+        Return Nothing
+    End Function
+    Public Function CallbackMELRADEXSerializedWithReply(MELRADEXSerialized As MELRADEXSerialized) As MELRADEXSerialized Implements ISPIStatusCallback.CallbackMELRADEXSerializedWithReply
+        CallbackMELRADEXSerialized(MELRADEXSerialized)
+        Return Nothing
+    End Function
+    Public Sub CallbackObjectChanged(ObjectChange As ObjectChange, ComServiceId As Guid) Implements ISPIStatusCallback.CallbackObjectChanged
+    End Sub
+    Public Function CallbackObjectChangedWithReply(ObjectChange As ObjectChange, ComServiceId As Guid) As String Implements ISPIStatusCallback.CallbackObjectChangedWithReply
+        Return Nothing
+    End Function
+    Public Sub CallbackStatusPublisherRequest(StatusNeedChangeInfo As PublisherRequest) Implements ISPIStatusCallback.CallbackStatusPublisherRequest
+    End Sub
+    Public Function CallbackStatusPublisherRequestWithReply(StatusNeedChangeInfo As PublisherRequest) As String Implements ISPIStatusCallback.CallbackStatusPublisherRequestWithReply
+        Return Nothing
+    End Function
+    Public Sub CallbackCommand(CommandRequest As CommandRequest, ComServiceId As Guid) Implements ISPIStatusCallback.CallbackCommand
+    End Sub
+    Public Function CallbackCommandWithReply(CommandRequest As CommandRequest, ComServiceId As Guid) As String Implements ISPIStatusCallback.CallbackCommandWithReply
+        Return Nothing
+    End Function
+    Public Sub CallbackCommandCompleted(CommandRequest As CommandRequest, ComServiceId As Guid) Implements ISPIStatusCallback.CallbackCommandCompleted
+    End Sub
+    Public Function CallbackCommandCompletedWithReply(CommandRequest As CommandRequest, ComServiceId As Guid) As String Implements ISPIStatusCallback.CallbackCommandCompletedWithReply
+        Return Nothing
+    End Function
+    Public Function CallbackLicenseUpdate(ServiceLicenses As LicenseUpdate) As LicenseUpdate Implements ISPIStatusCallback.CallbackLicenseUpdate
+        Return Nothing
+    End Function
+    Public Function MergeConfigCallback(ConnectionDB As String, JobDisplayId As String, Options As Integer) As MELRADEXExceptionData Implements ISPIStatusCallback.MergeConfigCallback
+        Return Nothing
+    End Function
+    Public Function CallbackTraceRequest(Request As RequestTrace) As MELRADEXExceptionData Implements ISPIStatusCallback.CallbackTraceRequest
+        Return Nothing
+    End Function
+    Public Function CallbackGetServiceStatus(JobId As Guid, ProgramType As Integer, RequestorMachine As String, ClientVersionString As String, ClientFlags As Integer) As StatusServiceStatus Implements ISPIStatusCallback.CallbackGetServiceStatus
+        Return Nothing
+    End Function
+    Public Sub CallbackRestartService(AuthKey As String) Implements ISPIStatusCallback.CallbackRestartService
+    End Sub
+End Class
