@@ -315,7 +315,7 @@ Partial Public Class MELRADEXStatus
                             cSPI.cMELRADEXLog.LogFolder = clsComputerConfig.TracePath
                             If 0 <> (clsComputerConfig.ServiceConfigsFlags And MFTEnums.Server_ServiceConfigsFlags.LogToFile) Then
                                 If 0 <> (clsComputerConfig.ServiceConfigsFlags And MFTEnums.Server_ServiceConfigsFlags.TraceHiResTimeStamp) Then
-                                    cSPI.cMELRADEXLog.LogStart(, True)
+                                    cSPI.cMELRADEXLog.LogStart(, True, MELRADEXLog.enumLimitLogSize.LimitLogTo1Gb)
                                 Else
                                     cSPI.cMELRADEXLog.LogStart(, True)
                                 End If
@@ -330,7 +330,7 @@ Partial Public Class MELRADEXStatus
                         'Start new trace
                         If 0 <> (clsComputerConfig.ServiceConfigsFlags And MFTEnums.Server_ServiceConfigsFlags.LogToFile) Then
                             If 0 <> (clsComputerConfig.ServiceConfigsFlags And MFTEnums.Server_ServiceConfigsFlags.TraceHiResTimeStamp) Then
-                                cSPI.cMELRADEXLog.LogStart(, True)
+                                cSPI.cMELRADEXLog.LogStart(, True, MELRADEXLog.enumLimitLogSize.LimitLogTo1Gb)
                             Else
                                 cSPI.cMELRADEXLog.LogStart(, True)
                             End If
