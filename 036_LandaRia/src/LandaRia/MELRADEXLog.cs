@@ -536,7 +536,11 @@ namespace LandaRia
 			InsertMsg(Message, true, true);
 		}
 
-		public void InsertMsg(string Message, bool AutoIndent = true, bool AllowWrap = true)
+		/// <summary>
+		/// Writes a line. IndentLevel indents it by that many more steps of 4; ForceFlush writes the
+		/// lines the task holds back (BufferedLinesMax) out with it.
+		/// </summary>
+		public void InsertMsg(string Message, bool AutoIndent = true, bool AllowWrap = true, bool ForceFlush = false, int IndentLevel = 0)
 		{
 			if (!LogIsActive)
 			{
@@ -655,6 +659,7 @@ namespace LandaRia
 					// indent is 14.
 					IndentPrefixLen = m_cMELRADEX.MELRADEX_StackEntries * 4 + 2;
 				}
+				IndentPrefixLen += Math.Max(IndentLevel, 0) * 4;
 
 				if (m_IncludeTimeStamp)
 				{
@@ -722,7 +727,7 @@ namespace LandaRia
 				// Once the task buffer reaches its limit it is written out in one go.
 				if (TaskOption.TaskBufferedLines != null)
 				{
-					if ((TaskOption.TaskBufferedLines.Count >= TaskOption.TaskBufferedLinesMax))
+					if ((TaskOption.TaskBufferedLines.Count >= TaskOption.TaskBufferedLinesMax) || ForceFlush)
 					{
 						FlushBufferedLines();
 					}
