@@ -303,6 +303,33 @@ namespace ElvaVo {
         }
 
         /// <summary>
+        /// RelationJobs.Flags as 019's delete worker sets them: DeleteInProgress is the Deleted bit
+        /// of RelationFlags.
+        /// </summary>
+        [Flags]
+        public enum RelationJobFlags {
+            None             = 0x00000000,
+            DeleteInProgress = RelationFlags.Deleted,
+        }
+
+        /// <summary>
+        /// Schedules.Repeat (a tinyint), as 019's Schedule prints it; the values of
+        /// Schedule_RepeatValues.
+        /// </summary>
+        public enum SchedulesRepeatValues : byte {
+            None      = Schedule_RepeatValues.None,
+            FromStart = Schedule_RepeatValues.FromStart,
+            FromEnd   = Schedule_RepeatValues.FromEnd,
+        }
+
+        /// <summary>
+        /// DesktopFolders.Flags of the folder 019 makes in a new database.
+        /// </summary>
+        public enum DesktopFolderStatus {
+            Normal = 0,
+        }
+
+        /// <summary>
         /// Run status of a sync; callers compare by order (a worse status is larger).
         /// </summary>
         public enum SyncStsTypes {

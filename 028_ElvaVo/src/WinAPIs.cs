@@ -11,6 +11,7 @@ namespace ElvaVo {
     /// </summary>
     public sealed class MELRADEXSafeFindHandle : SafeHandleZeroOrMinusOneIsInvalid {
         public MELRADEXSafeFindHandle() : base(true) { }
+        public IntPtr HandlePtr => handle;
 
         protected override bool ReleaseHandle() {
             return WinAPIs.FindClose(handle);
@@ -528,6 +529,8 @@ namespace ElvaVo {
 
         [DllImport("kernel32.dll", SetLastError = true)]
         public static extern bool GetFileTime(SafeFileHandle hFile, ref long lpCreationTime, ref long lpLastAccessTime, ref long lpLastWriteTime);
+        [DllImport("kernel32.dll", SetLastError = true)]
+        public static extern bool GetFileTime(SafeFileHandle hFile, ref FILETIME lpCreationTime, ref FILETIME lpLastAccessTime, ref FILETIME lpLastWriteTime);
 
         [DllImport("kernel32.dll", CharSet = CharSet.Unicode, SetLastError = true)]
         public static extern int GetFileAttributes(string lpFileName);

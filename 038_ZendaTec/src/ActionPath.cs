@@ -323,8 +323,9 @@ namespace ZendaTec
 			// Other names the programs use for the same bits.
 			InvokeSqlVerify = SqlVerifyBackupFile,
 			InvokeSqlRelocation = SqlRestoreRelocateAllFiles,
-			RelocateSqlFilesToPassedPaths = SqlRestoreToRelocatonFiles
-		}
+			RelocateSqlFilesToPassedPaths = SqlRestoreToRelocatonFiles,
+            NO_SEC_FILE = 0x4000000,
+        }
 
 		/// <summary>
 		/// The Flags bits under the names the task queue tests.

@@ -141,8 +141,10 @@ namespace ZendaTec
 			EndSqlServerBrowse = CloseSQLEnumeration,
 			BrowseSqlServerDbs = StartSQLDbEnumeration,
 			ContinueBrowseSqlServerDbs = ContinueSQLDbEnumeration,
-			CloseBrowseSqlServers = CloseSQLDbEnumeration
-		}
+			CloseBrowseSqlServers = CloseSQLDbEnumeration,
+            BrowseRequest = StartEnumeration,
+            CloseRequest = CloseEnumeration,
+        }
 
 		/// <summary>
 		/// Each member is a separate bit. EndOfEnumeration tells the caller that no further
@@ -166,8 +168,11 @@ namespace ZendaTec
 			UseSQLAuth = UseSQLAuthorization,
 			LocalSqlOnly = SQLBrowseLocalServersOnly,
 			FilesOnly = ReturnFiles,
-			ReturnFileFindData = ProcessingFindData
-		}
+			ReturnFileFindData = ProcessingFindData,
+            DisableLogging = 0x20,
+            ReturnAll = 0x40,
+            TerminateFound = 0x80,
+        }
 
 
 		public override string ToString()

@@ -74,6 +74,10 @@ namespace ZendaTec
             secEndOfData = StreamEOF,
             sectIsAtEOF = LastOfSequence,
             secEndOfDataGroup = LastOfSequence,
+            SECT_DESC_LAST_DATA = StreamEOF,
+            SECT_DESC_BACKUP_READ = BackupRead,
+            SourceMedia = 0x8000000,
+            DeltaDevice = 0x10000000,
         }
 
         [DataMember(Order = 1)]

@@ -166,6 +166,8 @@ namespace ZendaTec
         }
 
         [Flags()]
+        public enum FileTaskFlags { None = 0, HashSourceMD5 = RequestFlags.HashSHA256Crypto, HashTargetMD5 = RequestFlags.HashSHA512Crypto, DoNotUseEncrypt = 0x1 }
+        [Flags]
         public enum RequestFlags
         {
             None = 0,
@@ -1594,7 +1596,11 @@ namespace ZendaTec
             GetSingleFileInfo = FindData,
             TestRootPath = ConnectToPath,
             ForwardingRequest = ForwardRequest,
-            CancelRestore = CancelRequest
+            CancelRestore = CancelRequest,
+            Write = WriteFileBlock,
+            RetryBlock = ResendBlock,
+            ReportPause = PauseCopyBlockSends,
+            StopOrigin = CancelFileActions,
         }
     }
 }

@@ -181,8 +181,11 @@ public class MELRADEXFileRequest
         SPIPreserveCreationTime = (int)MELRADEXFileRequest2.MELRADEX_File_Request_Flags2.ioReq2_SetCreateDate,
         SPIForceCopyoverDest = (int)MELRADEXFileRequest2.MELRADEX_File_Request_Flags2.ioReq2_ReplaceFile,
         SPICreateShortcut = (int)MELRADEXFileRequest2.MELRADEX_File_Request_Flags2.SPICreateShortcut,
-        SPI_Destination_overlays_source = (int)MELRADEXFileRequest2.MELRADEX_File_Request_Flags2.SPI_Destination_overlays_source
-    }
+        SPI_Destination_overlays_source = (int)MELRADEXFileRequest2.MELRADEX_File_Request_Flags2.SPI_Destination_overlays_source,
+            CopyStreamHeaders = ioUsedOpenFile,
+            CopyStreamData = ioUsedOldSnapshot,
+            MELRADEX_RENAMED_BACKUP_FILE = WasHidden,
+        }
 }
 
 /// <summary>
@@ -493,8 +496,32 @@ public class MELRADEXFileRequest2
         ioReq2_InheritIndexing = 0x20000,
         SPICreateShortcut = 0x40000,
         SPI_Destination_overlays_source = 0x80000,
-        UseVssSnapshot = 0x100000
-    }
+        UseVssSnapshot = 0x100000,
+            Overwrite = ioReq2_ReplaceFile,
+            MELRADEX_Overwrite_Always = ioReq2_ReplaceFile,
+            MELRADEX_Always_Replace = ioReq2_ReplaceFile,
+            Existing = ioReq2_OpenFile,
+            MELRADEX_Force_Close = ioReq2_ForceClose,
+            MELRADEX_SET_ACCESS_TIME = ioReq2_SrcAccessDate,
+            MELRADEX_COPY_COMPRESSION = ioReq2_NTFSCompressUseSrc,
+            MELRADEX_SET_COMPRESSED = ioReq2_NTFSCompressAlways,
+            MELRADEX_SETDESTROOTCOMPRESSED = ioReq2_NTFSCompressInherit,
+            MELRADEX_CLEAR_COMPRESSED = ioReq2_NTFSCompressNever,
+            AllowUseVssSnapShot = UseVssSnapshot,
+            SkipFileChecks = ioReq2_NoOpenVerify,
+            VerifyOverwriteFileUnchanged = ioReq2_VerifyAdd,
+            MELRADEX_SET_SECURITY = ioReq2_UseReplacedSecur,
+            RestoreSecurityDescriptor = ioReq2_UseReplacedSecur,
+            CreateNew = 0x200000,
+            OpenForReadShared = 0x400000,
+            OpenHiddenOrSystem = 0x800000,
+            InUseAllowSharing = 0x1000000,
+            BackupSecurityDescriptor = 0x2000000,
+            CopySecurity = 0x4000000,
+            UseDeltaPath = 0x8000000,
+            MELRADEX_CLEAR_ARCHIVE = 0x10000000,
+            MELRADEX_BYPASS_COMPRESSION = 0x20000000,
+        }
 
     public override string ToString() => this.ToString(0, MELRADEXEnums.LogDetailLevels.None);
 

@@ -33,6 +33,9 @@ namespace ZendaTec
             MELRADEX_SecurityDescriptor_Flags_DontAuditSecurity = 0x0100,
             MELRADEX_SecurityDescriptor_Flags_FromSimStream = MELRADEXSecurFlag_SimStream,
             SEC_TARGET_IS_WINDOWS = 0x0200,
+            AFI_SD_SimStream = MELRADEXSecurFlag_SimStream,
+            AFI_SD_ClearSimStream = 0x0400,
+            AFI_SD_ClearACL = 0x0800,
         }
 
         /// <summary>
