@@ -163,6 +163,23 @@ Public Class StatusServiceTests
         Assert.Equal(MELRADEXBase.EventSeverity.Warning, Result.EventSeverity)
     End Sub
 
+    ' A configuration can come in parts: each part but the last is kept, the first one drops what an
+    ' earlier unfinished send left, and the last one merges the whole into this machine's configuration.
+    <Fact>
+    Public Sub MergeConfig_JoinsThePartsOfAConfigurationBeforeMerging()
+        Dim Sender As New ValriRia(m_cSPI) With {.ConfigPath = Path.Combine(m_Folder, "Sender.xml")}
+        Sender.InitServiceConfig2(False)
+        Sender.FindOrCreateServiceConfig("Remote3", "remote3.example", AgentConfig_Flags.None, BindingTypes.NetTcp, EncryptionTypes.None, 9300)
+        Dim Xml = Sender.CloneDBtoXML("", "", {"REMOTE3"})
+        Dim Half = Xml.Length \ 2
+
+        Assert.Null(m_Status.MergeConfig("<left from an earlier send", "", StatusServiceStatus.MergeConfig_Options.PartialPacket))
+        Assert.Null(m_Status.MergeConfig(Xml.Substring(0, Half), "", StatusServiceStatus.MergeConfig_Options.PartialPacket Or StatusServiceStatus.MergeConfig_Options.PartialPacketReset))
+        Assert.DoesNotContain(m_Config.ServiceConfigList, Function(s) s.ComputerNameUpper = "REMOTE3")
+        Assert.Null(m_Status.MergeConfig(Xml.Substring(Half), "", StatusServiceStatus.MergeConfig_Options.None))
+        Assert.Equal(9300, m_Config.ServiceConfigList.Single(Function(s) s.ComputerNameUpper = "REMOTE3").ListenPorts.Single.Port)
+    End Sub
+
     ' Clients name their version; one without a version, with a malformed one or older than 8.0.1.1
     ' must upgrade.
     <Theory>
