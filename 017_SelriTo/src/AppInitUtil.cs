@@ -56,7 +56,7 @@ namespace SelriTo
                 strOperand = MELRADEXBaseSource.cMELRADEX.MELRADEX_ParseDelimitedString(ref CmdOperands, " ").Trim(); // blank will break out
                 if (MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogIsActive)
                 {
-                    MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("CmdOperands: " + CmdOperands, Bypass: true);
+                    MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("CmdOperands: " + CmdOperands, true, true);
                 }
 
                 // The loop ends only when ParseDelimitedString has used up CmdOperands.
@@ -161,7 +161,7 @@ namespace SelriTo
                 else if (noGUI)
                     MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.LogStart(true, true, 0);
 
-                MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("Command Line: " + CmdLine, Bypass: true);
+                MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("Command Line: " + CmdLine, true, true);
 
                 // stack error messages and display as one message when done
                 if (ParseErrors.Length > 0)

@@ -60,7 +60,7 @@ internal static class MELRADEXBaseSource
             {
                 // A rejected change is logged with a stack trace instead of throwing, so the
                 // caller carries on with the existing instance.
-                _cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Attempt to change instance of MELRADEXBase from Instance={0} to {1} ignored. ", _cMELRADEX.InstanceId.ToString(), value.InstanceId.ToString()) + Environment.NewLine + MELRADEXBase.StackTrace(true), Bypass: true);
+                _cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Attempt to change instance of MELRADEXBase from Instance={0} to {1} ignored. ", _cMELRADEX.InstanceId.ToString(), value.InstanceId.ToString()) + Environment.NewLine + MELRADEXBase.StackTrace(true), true, true);
             }
         }
     }
@@ -186,7 +186,7 @@ internal static class MELRADEXBaseSource
                     string MsgEng = TextResourceMgr().GetString(Key, m_EnglishCultureInfo);
                     if (MsgEng != Msg)
                     {
-                        _cMELRADEX.cMELRADEXLog.InsertMsg("MELRADEX_Msg " + Key + "=" + MsgEng.ToString(), Bypass: true);
+                        _cMELRADEX.cMELRADEXLog.InsertMsg("MELRADEX_Msg " + Key + "=" + MsgEng.ToString(), true, true);
                     }
                 }
             }
@@ -243,7 +243,7 @@ internal static class MELRADEXBaseSource
                     string MsgEng = TextResourceMgr().GetString(Key, m_EnglishCultureInfo);
                     if (MsgEng != Msg)
                     {
-                        _cMELRADEX.cMELRADEXLog.InsertMsg("MELRADEX_Msg " + Key + "=" + MsgEng.ToString(), Bypass: true);
+                        _cMELRADEX.cMELRADEXLog.InsertMsg("MELRADEX_Msg " + Key + "=" + MsgEng.ToString(), true, true);
                     }
                 }
             }
@@ -377,7 +377,7 @@ internal static class MELRADEXBaseSource
             // when it was produced and logging is active.
             if (!String.IsNullOrWhiteSpace(Eng) && _cMELRADEX != null && _cMELRADEX.cMELRADEXLog.LogIsActive)
             {
-                _cMELRADEX.cMELRADEXLog.InsertMsg(Eng, Bypass: true);
+                _cMELRADEX.cMELRADEXLog.InsertMsg(Eng, true, true);
             }
         }
 

@@ -218,7 +218,7 @@ namespace SelriTo
             {
                 _ToolTipMessage = value;
                 // Every assignment is logged, including repeats of the same text.
-                MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("ToolTipMessage=" + _ToolTipMessage, Bypass: true);
+                MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg("ToolTipMessage=" + _ToolTipMessage, true, true);
                 OnPropertyChanged("ToolTipMessage");
                 OnPropertyChanged("StatusMessage");
             }

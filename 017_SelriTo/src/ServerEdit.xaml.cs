@@ -971,7 +971,7 @@ namespace SelriTo
                 // is null, this line can throw inside the catch block.
                 if (ServerItem != null)
                     HostStation = ServerItem.ComService.MachineName.ComputerName;
-                m_TestConnectionMessage = MELRADEXBaseSource.MELRADEX_Msg("2196|Error encountered while attempting to contact {0}.  ", HostStation) +
+                m_TestConnectionMessage = String.Format(MELRADEXBaseSource.MELRADEX_Msg("2196|Error encountered while attempting to contact {0}.  "), HostStation) +
                     MELRADEXBaseSource.MELRADEX_Msg("2197|The reported error was:\r\n") + cMELRADEX.MELRADEXErr_Description;
             }
             finally
