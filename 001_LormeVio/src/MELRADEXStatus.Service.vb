@@ -9,8 +9,9 @@ Partial Public Class MELRADEXStatus
     Private ReadOnly JobPermissions As New PublishedJobPermissions
 
     ''' <summary>
-    ''' Sets up the caches, starts the worker that drains the publish queue and sends to the
-    ''' subscribers, joins the in-process status bus (031) and opens the WCF host (027).
+    ''' Sets up the caches, starts the trace the agent was asked for, starts the worker that drains
+    ''' the publish queue and sends to the subscribers, joins the in-process status bus (031) and
+    ''' opens the WCF host (027).
     ''' </summary>
     Public Sub New(TraceStatusServices As RequestTrace.RequestTypes, TraceRequestFlags As ElvaVo.MELRADEXEnums.LogDetailLevels,
                    MemoryStatsActive As Boolean, clsValriRia As ValriRiaLib.ValriRia, clsMELRADEX As MELRADEXBase,
@@ -49,6 +50,14 @@ Partial Public Class MELRADEXStatus
         RalveTec.MELRADEXStatusBus.ptrGetConfiguration = AddressOf GetConfiguration
         RalveTec.MELRADEXStatusBus.ptrRestartService = AddressOf RestartService
         RalveTec.MELRADEXStatusBus.ptrGetServiceOperationContext = AddressOf GetStatusOperationContext
+
+        ' Tracing asked for on the agent's command line (/T).
+        If MemoryStatsActive Then
+            cSPI.cMELRADEXLog.MemoryStatsStart()
+        End If
+        If TraceStatusServices <> RequestTrace.RequestTypes.None Then
+            TraceRequest(New RequestTrace With {.RequestType = TraceStatusServices, .LogDetailLevel = TraceRequestFlags})
+        End If
 
         m_WorkerThread = New Threading.Thread(AddressOf StatusWorker) With {.IsBackground = True, .Name = ModuleName}
         m_WorkerThread.Start()
