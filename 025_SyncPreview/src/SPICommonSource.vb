@@ -50,11 +50,11 @@ Module SPICommonSource
 #Region "Initialize SPI_Msg(n) language cross-reference"
 
 
-   Private m_TextResourceMgr As Resources.ResourceManager
+   Private m_TextResourceMgr As System.Resources.ResourceManager
    ''' <summary>
    ''' Thread safe instance to application defined default resource manager. 
    ''' </summary>
-   Friend ReadOnly Property TextResourceMgr(Optional ByVal ForceInit As Boolean = False) As Resources.ResourceManager
+   Friend ReadOnly Property TextResourceMgr(Optional ByVal ForceInit As Boolean = False) As System.Resources.ResourceManager
       Get
          SyncLock m_LockTextResourceMgr
             ' IsInitialized is set even when no resource is found, so later calls return Nothing
@@ -87,7 +87,7 @@ Module SPICommonSource
                   Dim ResourceName As String = ResourceNames(0)
                   ' No ".spitext.resources" entry, so the first manifest resource is used instead.
                   ' Its name is cut the same way, so it must also end in ".resources".
-                  m_TextResourceMgr = New Resources.ResourceManager(ResourceName.Substring(0, ResourceName.Length - 10), System.Reflection.Assembly.GetCallingAssembly)
+                  m_TextResourceMgr = New System.Resources.ResourceManager(ResourceName.Substring(0, ResourceName.Length - 10), System.Reflection.Assembly.GetCallingAssembly)
                End If
             End If
          End SyncLock
