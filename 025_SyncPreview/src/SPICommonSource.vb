@@ -146,7 +146,7 @@ Module SPICommonSource
                End If
             End If
          End If
-      Catch ex As Resources.MissingManifestResourceException
+      Catch ex As System.Resources.MissingManifestResourceException
          ' SPI_AssertErrAttach goes through cSPI, which would create an instance. So errors are
          ' only reported once one exists.
          If IsSPICommonInitialized Then SPI_AssertErrAttach(ex)
@@ -182,7 +182,7 @@ Module SPICommonSource
                End If
             End If
          End If
-      Catch ex As Resources.MissingManifestResourceException
+      Catch ex As System.Resources.MissingManifestResourceException
          If IsSPICommonInitialized Then SPI_AssertErrAttach(ex)
          'No point in repeated failure if resources aren't loaded.
          SPI_MsgEnabled = False
@@ -259,7 +259,7 @@ Module SPICommonSource
             English &= Pending
          End If
 
-      Catch ex As Resources.MissingManifestResourceException
+      Catch ex As System.Resources.MissingManifestResourceException
          If IsSPICommonInitialized Then SPI_AssertErrAttach(ex)
          'No point in repeated failure if resources aren't loaded.
          SPI_MsgEnabled = False
