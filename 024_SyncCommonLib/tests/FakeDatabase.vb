@@ -39,9 +39,13 @@ Public Class FakeDatabase
         If Not Tables.TryGetValue(TableName, Rows) Then Rows = New List(Of Dictionary(Of String, Object))
         ' A row with an ItemName is a setting: only the setting the query asks for answers.
         Rows = Rows.Where(Function(r) Not r.ContainsKey("ItemName") OrElse Asked.Values.Contains(r("ItemName"))).ToList
-        ' The outer select names the columns the materializer reads, in its order; a query
-        ' answered with no rows gets its first column.
-        Dim OuterColumns = If(Rows.Count > 0, Columns.Where(Function(c) Rows(0).ContainsKey(c)).ToList, Columns.Take(1).ToList)
+        ' The outer select names the columns the materializer reads, in its order. A query for
+        ' columns the rows don't hold (an Any over the table) is answered with no rows.
+        Dim OuterColumns = If(Rows.Count > 0, Columns.Where(Function(c) Rows(0).ContainsKey(c)).ToList, New List(Of String))
+        If OuterColumns.Count = 0 Then
+            Rows = New List(Of Dictionary(Of String, Object))
+            OuterColumns = Columns.Take(1).ToList
+        End If
         For Each Name In OuterColumns
             Result.Columns.Add(Name, If(Rows.Count > 0, Rows(0)(Name).GetType, GetType(Object)))
         Next
@@ -69,14 +73,28 @@ Public Class FakeDatabase
     Public Sub ScalarExecuted(command As DbCommand, interceptionContext As DbCommandInterceptionContext(Of Object)) Implements IDbCommandInterceptor.ScalarExecuted
     End Sub
 
+    ' A connection counts as open from its Open to its Close; the change is announced as the
+    ' connection itself would (Entity Framework follows it through StateChange).
+    Private ReadOnly OpenConnections As New HashSet(Of DbConnection)
+    Private Sub ChangeState(Connection As DbConnection, Opened As Boolean)
+        SyncLock OpenConnections
+            If Opened Then OpenConnections.Add(Connection) Else OpenConnections.Remove(Connection)
+        End SyncLock
+        Dim Args = If(Opened, New Data.StateChangeEventArgs(ConnectionState.Closed, ConnectionState.Open), New Data.StateChangeEventArgs(ConnectionState.Open, ConnectionState.Closed))
+        GetType(DbConnection).GetMethod("OnStateChange", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Connection, {Args})
+    End Sub
     Public Sub Opening(connection As DbConnection, interceptionContext As DbConnectionInterceptionContext) Implements IDbConnectionInterceptor.Opening
         interceptionContext.SuppressExecution()
+        ChangeState(connection, True)
     End Sub
     Public Sub Closing(connection As DbConnection, interceptionContext As DbConnectionInterceptionContext) Implements IDbConnectionInterceptor.Closing
         interceptionContext.SuppressExecution()
+        ChangeState(connection, False)
     End Sub
     Public Sub StateGetting(connection As DbConnection, interceptionContext As DbConnectionInterceptionContext(Of ConnectionState)) Implements IDbConnectionInterceptor.StateGetting
-        interceptionContext.Result = ConnectionState.Open
+        SyncLock OpenConnections
+            interceptionContext.Result = If(OpenConnections.Contains(connection), ConnectionState.Open, ConnectionState.Closed)
+        End SyncLock
     End Sub
     Public Sub BeginningTransaction(connection As DbConnection, interceptionContext As BeginTransactionInterceptionContext) Implements IDbConnectionInterceptor.BeginningTransaction
         ' A SqlTransaction that no server holds, live (an inner transaction on an inner connection)
