@@ -75,7 +75,7 @@ Partial Public Class TaskQueueManager
                             'If file/folder was being copied to destination make sure to sleep 500 ms.  
                             'Otherwise it is possible to access a file before it is committed locally.
                             'Noticed issue where SPI misses lastaccessed event when watching on Copy/CO volumes.
-                            If req.IsCopyAction AndAlso (req.Flags And FileTaskRequest.RequestFlags.MonitorBasisCopy) <> FileTaskRequest.RequestFlags.NoFlag Then
+                            If req.IsCopyAction AndAlso (req.Flags2 And FileTaskRequest.RequestFlags2.MonitorBasisCopy) <> FileTaskRequest.RequestFlags2.None Then
                                 ' The pause runs inside the send loop, so it also delays sending
                                 ' the remaining requests of the batch.
                                 System.Threading.Thread.Sleep(500)
@@ -158,7 +158,7 @@ Partial Public Class TaskQueueManager
                     Next
                 Next
             End If
-            exReq.Flags = exReq.Flags And (Not FileTaskRequest.RequestFlags.MonitorBasisCopy)
+            exReq.Flags2 = exReq.Flags2 And (Not FileTaskRequest.RequestFlags2.MonitorBasisCopy)
             Me.FileTaskRequestComplete(exReq)
         Catch ex As Exception
             SPI_AssertNotify(ex)
@@ -242,7 +242,7 @@ Partial Public Class TaskQueueManager
                 ' case share one key.
                 Dim PathKey As String = .NodeItemId & .PrimaryFileName.ToUpperInvariant
                 If .TriggerPathIdx >= 0 Then
-                    Dim TriggerPathFRN = .ActionPaths.Item(.TriggerPathIdx).FRN
+                    Dim TriggerPathFRN = .ActionPaths(.TriggerPathIdx).FRN
                     If TriggerPathFRN.FRN1 <> 0 OrElse TriggerPathFRN.FRN2 <> 0 Then
                         If (.MonReason And (USN_ReasonCodes.RENAME_NEW_NAME Or USN_ReasonCodes.RENAME_OLD_NAME)) <> 0 Then
                             ' The key is "IdxRel~VolumeKey~FRN", e.g. IdxRel 3 on volume key V
@@ -251,9 +251,9 @@ Partial Public Class TaskQueueManager
                             RenameFRNKey = New StringBuilder(256)
                             RenameFRNKey.Append(.IdxRel.ToString)
                             RenameFRNKey.Append("~"c)
-                            RenameFRNKey.Append(.ActionPaths.Item(.TriggerPathIdx).VolumeKey)
+                            RenameFRNKey.Append(.ActionPaths(.TriggerPathIdx).VolumeKey)
                             RenameFRNKey.Append("~"c)
-                            RenameFRNKey.Append(.ActionPaths.Item(.TriggerPathIdx).FRN.ToString)
+                            RenameFRNKey.Append(.ActionPaths(.TriggerPathIdx).FRN.ToString)
                             m_JrnlWorkQueueIndexes.TryGetValue(RenameFRNKey.ToString, ExistingRequest)
 
                             If ExistingRequest IsNot Nothing AndAlso .TriggerPathIdx = ExistingRequest.TriggerPathIdx Then
@@ -265,7 +265,7 @@ Partial Public Class TaskQueueManager
                                     'An existing jrnl was for a creation/or name change already.  Make sure 
                                     '   this Rename Old request doesn't merge w/ that type of MonReason while
                                     '   we still match/merge requests by FRN.  
-                                    .ActionPaths.Item(.TriggerPathIdx).FRN = New FRN With {.FRN1 = 0, .FRN2 = 0}
+                                    .ActionPaths(.TriggerPathIdx).FRN = New FRN With {.FRN1 = 0, .FRN2 = 0}
                                     .MonReason = USN_ReasonCodes.BASIS_INFORMATION_CHANGE
                                     RenameFRNKey = Nothing
                                     ExistingRequest = Nothing
@@ -273,11 +273,11 @@ Partial Public Class TaskQueueManager
                                         cSPI.cMELRADEXLog.InsertMsg("Preventing the merge of a new Rename Old into an existing rename. ", True, True)
                                     End If
                                 ElseIf (ExistingRequest.MonReason And USN_ReasonCodes.RENAME_NEW_NAME) <> 0 AndAlso ExistingRequest.TriggerPathIdx >= 0 _
-                                        AndAlso .Subfolder & .PrimaryFileName <> ExistingRequest.ActionPaths.Item(ExistingRequest.TriggerPathIdx).NewFileName Then
+                                        AndAlso .Subfolder & .PrimaryFileName <> ExistingRequest.ActionPaths(ExistingRequest.TriggerPathIdx).NewFileName Then
                                     'An existing jrnl was for a creation already.  Make sure 
                                     '   this Rename New request doesn't merge w/ that type of MonReason while
                                     '   we still match/merge requests by FRN.  
-                                    .ActionPaths.Item(.TriggerPathIdx).FRN = New FRN With {.FRN1 = 0, .FRN2 = 0}
+                                    .ActionPaths(.TriggerPathIdx).FRN = New FRN With {.FRN1 = 0, .FRN2 = 0}
                                     .MonReason = USN_ReasonCodes.BASIS_INFORMATION_CHANGE
                                     RenameFRNKey = Nothing
                                     ExistingRequest = Nothing
@@ -291,7 +291,7 @@ Partial Public Class TaskQueueManager
                                     ' rename. Names equal ignoring case are only a case change,
                                     ' and RenameMatched stays False.
                                     If Not .Subfolder.Equals(ExistingRequest.Subfolder, StringComparison.InvariantCultureIgnoreCase) OrElse
-                                                Not .PrimaryFileName.Equals(ExistingRequest.ActionPaths.Item(ExistingRequest.TriggerPathIdx).NewFileName, StringComparison.InvariantCultureIgnoreCase) Then
+                                                Not .PrimaryFileName.Equals(ExistingRequest.ActionPaths(ExistingRequest.TriggerPathIdx).NewFileName, StringComparison.InvariantCultureIgnoreCase) Then
                                         RenameMatched = True
                                         If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Matched for full rename on JrnlItemNumber={0}. NewName={1}", ExistingRequest.JrnlItemNumber, .Subfolder & .PrimaryFileName), True, True)
                                     Else
@@ -305,8 +305,8 @@ Partial Public Class TaskQueueManager
                                         ExistingRequest.ActionPaths(idx).NewFileName = .Subfolder & .PrimaryFileName
                                     Next
                                     ' m_PendingLockCloses rises once per queued request, when it
-                                    ' first gains LockGranted, not once per merged event.
-                                    If (.Flags And FileTaskRequest.RequestFlags.LockGranted) <> 0 AndAlso (ExistingRequest.Flags And FileTaskRequest.RequestFlags.LockGranted) = FileTaskRequest.RequestFlags.NoFlag Then
+                                    ' first gains the held file lock flag, not once per merged event.
+                                    If (.Flags And FileTaskRequest.RequestFlags.FileLockHeldFwkSvr) <> 0 AndAlso (ExistingRequest.Flags And FileTaskRequest.RequestFlags.FileLockHeldFwkSvr) = FileTaskRequest.RequestFlags.NoFlag Then
                                         ExistingRequest.Flags = ExistingRequest.Flags Or .Flags
                                         m_PendingLockCloses += 1
                                     End If
@@ -324,7 +324,7 @@ Partial Public Class TaskQueueManager
                                 'The first/confirm event will not have a FRN entry in its Action but this event has one here.  Clear the FRN value
                                 '   so that if this event is merged w/ the existing trigger request that has the FRN, there won't be duplicate FRNs.
                                 If (.MonReason And USN_ReasonCodes.RENAME_OLD_NAME) = 0 Then
-                                    .ActionPaths.Item(.TriggerPathIdx).FRN = New FRN With {.FRN1 = 0, .FRN2 = 0}
+                                    .ActionPaths(.TriggerPathIdx).FRN = New FRN With {.FRN1 = 0, .FRN2 = 0}
                                     RenameFRNKey = Nothing
                                     ExistingRequest = Nothing
                                 End If
@@ -332,7 +332,7 @@ Partial Public Class TaskQueueManager
                         Else
                             ' Without a rename reason the FRN is dropped, so FRN keys exist only
                             ' for rename events.
-                            .ActionPaths.Item(.TriggerPathIdx).FRN = New FRN With {.FRN1 = 0, .FRN2 = 0}
+                            .ActionPaths(.TriggerPathIdx).FRN = New FRN With {.FRN1 = 0, .FRN2 = 0}
                         End If
                     End If
                 End If
@@ -377,11 +377,11 @@ Partial Public Class TaskQueueManager
                     ' Events with different trigger paths merge without the rename key. When both
                     ' trigger paths carry a USN, the queued item is flagged MonitorContinue.
                     If .TriggerPathIdx >= 0 AndAlso .TriggerPathIdx <> ExistingRequest.TriggerPathIdx Then
-                        .ActionPaths.Item(.TriggerPathIdx).FRN = New FRN With {.FRN1 = 0, .FRN2 = 0}
+                        .ActionPaths(.TriggerPathIdx).FRN = New FRN With {.FRN1 = 0, .FRN2 = 0}
                         RenameFRNKey = Nothing
-                        If .ActionPaths.Item(.TriggerPathIdx).USN <> 0 AndAlso ExistingRequest.TriggerPathIdx >= 0 AndAlso
-                                ExistingRequest.ActionPaths.Item(ExistingRequest.TriggerPathIdx).USN <> 0 Then
-                            ExistingRequest.Flags = ExistingRequest.Flags Or FileTaskRequest.RequestFlags.MonitorContinue
+                        If .ActionPaths(.TriggerPathIdx).USN <> 0 AndAlso ExistingRequest.TriggerPathIdx >= 0 AndAlso
+                                ExistingRequest.ActionPaths(ExistingRequest.TriggerPathIdx).USN <> 0 Then
+                            ExistingRequest.Flags2 = ExistingRequest.Flags2 Or FileTaskRequest.RequestFlags2.MonitorContinue
                         End If
                     End If
 
@@ -407,7 +407,7 @@ Partial Public Class TaskQueueManager
                             ExistingRequest.ActionPaths(i).USN = .ActionPaths(i).USN
                         End If
                     Next
-                    If (.Flags And FileTaskRequest.RequestFlags.LockGranted) <> 0 AndAlso (ExistingRequest.Flags And FileTaskRequest.RequestFlags.LockGranted) = FileTaskRequest.RequestFlags.NoFlag Then
+                    If (.Flags And FileTaskRequest.RequestFlags.FileLockHeldFwkSvr) <> 0 AndAlso (ExistingRequest.Flags And FileTaskRequest.RequestFlags.FileLockHeldFwkSvr) = FileTaskRequest.RequestFlags.NoFlag Then
                         'Jrnl monitor doesn't get opportunity to lock target path
                         ExistingRequest.Flags = ExistingRequest.Flags Or .Flags
                         m_PendingLockCloses += 1
@@ -436,12 +436,12 @@ Partial Public Class TaskQueueManager
                             Dim RemFRNKey As New StringBuilder(256)
                             RemFRNKey.Append(ExistingRequest.IdxRel.ToString)
                             RemFRNKey.Append("~"c)
-                            RemFRNKey.Append(ExistingRequest.ActionPaths.Item(.TriggerPathIdx).VolumeKey)
+                            RemFRNKey.Append(ExistingRequest.ActionPaths(.TriggerPathIdx).VolumeKey)
                             RemFRNKey.Append("~"c)
-                            RemFRNKey.Append(ExistingRequest.ActionPaths.Item(.TriggerPathIdx).FRN.ToString)
+                            RemFRNKey.Append(ExistingRequest.ActionPaths(.TriggerPathIdx).FRN.ToString)
                             m_JrnlWorkQueueIndexes.Remove(RemFRNKey.ToString)
                         End If
-                        ExistingRequest.ActionPaths.Item(.TriggerPathIdx).FRN = Request.ActionPaths.Item(.TriggerPathIdx).FRN
+                        ExistingRequest.ActionPaths(.TriggerPathIdx).FRN = Request.ActionPaths(.TriggerPathIdx).FRN
                         Me.m_JrnlWorkQueueIndexes.Add(RenameFRNKey.ToString, ExistingRequest)
                         If cSPI.cMELRADEXLog.LogIsActive Then
                             cSPI.cMELRADEXLog.InsertMsg(String.Format("JrnlWorkQueueIndexes entry added for JrnlItemNumber={0}, Key={1}", ExistingRequest.JrnlItemNumber, RenameFRNKey.ToString), True, True)
@@ -453,7 +453,7 @@ Partial Public Class TaskQueueManager
 
                     m_JrnlItemNumber += 1
                     .JrnlItemNumber = m_JrnlItemNumber
-                    If (.Flags And FileTaskRequest.RequestFlags.LockGranted) <> 0 Then m_PendingLockCloses += 1
+                    If (.Flags And FileTaskRequest.RequestFlags.FileLockHeldFwkSvr) <> 0 Then m_PendingLockCloses += 1
                     m_JrnlWorkQueue.Add(Request.RequestKeyValue, Request)
                     ' PathKey is absent here: reaching this branch means the path lookup above ran
                     ' and failed.

@@ -209,7 +209,7 @@ Partial Public Class TaskQueueManager
                         If ptrAnyScanPending(CandidateRequest) Then
                             m_DelayedRequestQueue.AddLast(CandidateRequest)
                             If cSPI.cMELRADEXLog.LogIsActive Then _
-                                cSPI.cMELRADEXLog.InsertMsg("Scan pending for folder or subfolder. QID=" & CandidateRequest.QID & " placed on DelayedRequestQueue, Count=" & m_DelayedRequestQueue.Count.ToString("n0") & ", RequestId=" & CandidateRequest.RequestId.ToString, True, True)
+                                cSPI.cMELRADEXLog.InsertMsg("Scan pending for folder or subfolder. QID=" & CandidateRequest.QID.ToString & " placed on DelayedRequestQueue, Count=" & m_DelayedRequestQueue.Count.ToString("n0") & ", RequestId=" & CandidateRequest.RequestId.ToString, True, True)
                             CandidateRequest = Nothing
                             Continue Do
 
@@ -288,7 +288,7 @@ Partial Public Class TaskQueueManager
                     Dim DelayFileCopy As Boolean = False
                     For Each ActionPath In CandidateRequest.ActionPaths
                         With ActionPath
-                            If .ActionResult = ActionResults.frReadyForCopy Then
+                            If .ActionResult = ActionResults.Copy Then
                                 If m_ComServiceSet.FindServiceByComputerName(.ComServerNameUpper).DelayFileCopies Then
                                     If cSPI.cMELRADEXLog.LogIsActive Then _
                                         cSPI.cMELRADEXLog.InsertMsg(
@@ -550,7 +550,7 @@ Partial Public Class TaskQueueManager
                             ' paths flagged SelfGeneratedEvent do.
                             If .IsSourcePath Then
                                 If Not .SuperOpenParams Is Nothing AndAlso
-                                        (.SuperOpenParams.Flags And ZendaTec.VolSuperOpenParms.FlagsEnum.PreserveLastAccessDate) <> 0 Then
+                                        (.SuperOpenParams.Flags And MELRADEXFileRequest2.MELRADEX_File_Request_Flags2.ioReq2_SrcAccessDate) <> 0 Then
                                 End If
 
                             ElseIf (.Flags And PathActionFlags.SelfGeneratedEvent) <> 0 Then
@@ -562,14 +562,14 @@ Partial Public Class TaskQueueManager
                                 ' successful paths are filtered.
                                 If ForCompletion Then
                                     Select Case ActionPath.ActionResult
-                                        Case ActionResults.frNone
+                                        Case ActionResults.None
                                             Continue For
-                                        Case ActionResults.frReadyForCopy, ActionResults.frSuccessful
+                                        Case ActionResults.Copy, ActionResults.Success
                                         Case Else
                                             AllowAddFilter = False
                                     End Select
-                                ElseIf ActionPath.ActionResult <> ActionResults.frReadyForCopy AndAlso
-                                        ActionPath.ActionResult <> ActionResults.frSuccessful Then
+                                ElseIf ActionPath.ActionResult <> ActionResults.Copy AndAlso
+                                        ActionPath.ActionResult <> ActionResults.Success Then
                                     Continue For
                                 End If
 

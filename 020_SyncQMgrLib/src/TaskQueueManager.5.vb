@@ -479,7 +479,7 @@ Partial Public Class TaskQueueManager
                 If NextCopyDate > MELRADEXBase.DBDateZero Then
                   ' Force all copies to occur after delete or rename completes
                   Request.WhenToProcess = NextCopyDate
-                ElseIf (Node.Flags And ActionPath.FileActionFlags.ProcessedSelfGen) Then
+                ElseIf (Node.Flags2 And FileTaskRequest.RequestFlags2.ProcessedSelfGen) Then
                   NextCopyDate = Date.UtcNow.AddSeconds(1)
                 End If
               End If

@@ -193,10 +193,10 @@ SkipTS:
 
             For Each kvp As KeyValuePair(Of RequestKey, FileTaskRequest) In m_JrnlWorkQueue
                 ' The file lock is released and m_PendingLockCloses is reduced only for items that
-                ' ReleaseJrnlWorkItem accepts and that carry LockCloseOnCompleted. This must
+                ' ReleaseJrnlWorkItem accepts and that hold a file lock. This must
                 ' happen before the Clear below, or those locks can no longer be reached.
                 If ReleaseJrnlWorkItem(kvp.Value, False) Then
-                    If (kvp.Value.Flags And RequestFlags.LockCloseOnCompleted) <> 0 Then
+                    If (kvp.Value.Flags And RequestFlags.FileLockHeldFwkSvr) <> 0 Then
                         ptrReleaseFileLock(kvp.Value)
                         m_PendingLockCloses -= 1
                     End If

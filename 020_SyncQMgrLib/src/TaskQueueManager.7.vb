@@ -361,7 +361,7 @@ Partial Public Class TaskQueueManager
                         Next
                     Else
                         'Get local NODECOPY progress
-                        If (busyrq.Flags And FileTaskRequestFlags.IsGroupSubRequest) = 0 Then
+                        If (busyrq.Flags2 And FileTaskRequest.RequestFlags2.IsGroupSubRequest) = 0 Then
                             'We could add DB Tasks from phase II, too, even though they don't do a copy.
                             'Actually, copies are done by a ComServer thru IPC to DB process.  ComServerSearch in filelib should handle reporting status for these files.
                             'If we didn't do that and specify ComServerIdTaskCopy, then this would be used instead.

@@ -214,7 +214,7 @@ Partial Public Class TaskQueueManager
                         For Each ActionPath In RequestInfo.ActionPaths
                             If ActionPath.ActionResult = ZendaTec.ActionPath.ActionResults.Pending Then
                                 If ActionPath.RootIndex = IdxRoot Then
-                                    ActionPath.ActionResult = ZendaTec.ActionPath.ActionResults.Lost
+                                    ActionPath.ActionResult = ZendaTec.ActionPath.ActionResults.PathLost
                                     If cSPI.cMELRADEXLog.LogIsActive Then
                                         cSPI.cMELRADEXLog.InsertMsg(String.Format("Offline path set for RequestId={0}, RootPath={1}",
                                                                              RequestInfo.RequestId, ActionPath.RootPath))
@@ -252,7 +252,7 @@ Partial Public Class TaskQueueManager
                         For Each ActionPath In RequestInfo.ActionPaths
                             If ActionPath.ActionResult = ZendaTec.ActionPath.ActionResults.Pending Then
                                 If ActionPath.RootIndex = IdxRoot Then
-                                    ActionPath.ActionResult = ZendaTec.ActionPath.ActionResults.Lost
+                                    ActionPath.ActionResult = ZendaTec.ActionPath.ActionResults.PathLost
                                     If cSPI.cMELRADEXLog.LogIsActive Then
                                         cSPI.cMELRADEXLog.InsertMsg(String.Format("Offline path set for RequestId={0}, RootPath={1}",
                                                                              RequestInfo.RequestId, ActionPath.RootPath))

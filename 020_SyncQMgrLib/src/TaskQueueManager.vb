@@ -21,7 +21,6 @@ Namespace SyncQMgrLib
         ''' <summary>Thread to pump requests from the JrnlEventRequestQueue when work is done.</summary>
         Private m_PumpReqThread As Thread
 
-        Public Delegate Function AnyScanPending() As Boolean
         ''' <summary>Pointer to the function in ServiceEngine class to determine if any scan is 
         ''' currently pending. If any scan is pending when the existing bulk load queue is completed
         ''' successfully, the bulk load queue is marked as completed. Then no other bulk load queue
@@ -187,7 +186,7 @@ Namespace SyncQMgrLib
                     If m_QueueIndexes.ContainsKey(FileKey) Then
                         ' A merged request returns before any counter is incremented or anything
                         ' is queued. The Finally block still releases the lock.
-                        If (.Flags And FileTaskRequest.RequestFlags.NoMerge) = 0 AndAlso MergeRequestActions(Request) Then
+                        If (.Flags2 And FileTaskRequest.RequestFlags2.NoMerge) = 0 AndAlso MergeRequestActions(Request) Then
                             Return
                         End If
                         m_QueueIndexes(FileKey) += 1
