@@ -78,7 +78,8 @@ Public Class SPIComService
         Try
             SPICommonSource.cSPI.LogTaskId = ModuleName
             ' Allow the base Windows Service class enough time to perform startup activities before we start processing
-            RequestAdditionalTime(8000)
+            ' Mono's ServiceBase has no service control manager to ask (NotImplementedException there).
+            If Type.GetType("Mono.Runtime") Is Nothing Then RequestAdditionalTime(8000)
             ' Set the current thread name for debugging purposes
             If Len(Threading.Thread.CurrentThread.Name) = 0 Then
                 Threading.Thread.CurrentThread.Name = "Service Thread"
@@ -191,7 +192,8 @@ Public Class SPIComService
                 SPICommonSource.cSPI.MELRADEX_TerminateProgram = True
 
                 ' Ask OS to delay stopping for up to 20 seconds in order for us to gracefully close 
-                RequestAdditionalTime(20000)
+                ' Mono's ServiceBase has no service control manager to ask (NotImplementedException there).
+                If Type.GetType("Mono.Runtime") Is Nothing Then RequestAdditionalTime(20000)
 
                 ' Default Service exit code to Success; individual services can indicate an error to the COMSC for a given request
                 ExitCode = 0
