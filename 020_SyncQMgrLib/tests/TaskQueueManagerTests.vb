@@ -132,4 +132,31 @@ Public Class TaskQueueManagerTests
         m_Queue.QueueFileTaskRequest(NoMerge)
         Assert.Equal(2, m_Queue.RequestQueueCount)
     End Sub
+
+    ' Journal events for one file merge into one queued item. The file lock the monitor holds is
+    ' counted once as a pending close and, when the item is taken and released, handed back once
+    ' through ptrReleaseFileLock.
+    <Fact>
+    Public Sub JournalEventsForOneFile_Merge_AndTheirFileLockIsReleasedOnce()
+        Dim Released As New List(Of FileTaskRequest)
+        m_Queue.ptrReleaseFileLock = Sub(LockItem As FileTaskRequest) Released.Add(LockItem)
+        Dim First = NewRequest(FileTaskRequest.ActionRequests.JournalEvent, "doc.txt", False, "NOSUCHAGENT", Date.UtcNow.AddSeconds(-1), True)
+        First.Flags = FileTaskRequest.RequestFlags.FileLockHeldFwkSvr
+        Dim Second = NewRequest(FileTaskRequest.ActionRequests.JournalEvent, "DOC.TXT", False, "NOSUCHAGENT", Date.UtcNow, True)
+        Second.Flags = FileTaskRequest.RequestFlags.FileLockHeldFwkSvr
+
+        Assert.True(m_Queue.QueueJrnlWork(First))
+        Assert.False(m_Queue.QueueJrnlWork(Second))
+        Assert.Equal(1, m_Queue.PendingLockCloses)
+
+        Dim NextTime As Date
+        Dim Item = m_Queue.GetJrnlWork(NextTime)
+        Assert.Same(First, Item)
+        Assert.Equal(FileTaskRequest.ActionRequests.PreProcessJrnlWork, Item.FileAction)
+        Assert.Null(m_Queue.GetJrnlWork(NextTime))
+
+        Assert.True(m_Queue.ReleaseJrnlWorkItem(Item))
+        Assert.Same(Item, Assert.Single(Released))
+        Assert.Equal(0, m_Queue.PendingLockCloses)
+    End Sub
 End Class
