@@ -223,7 +223,7 @@ Public Class ImportLicenseForm : Inherits Window
                 ' There is at most one backup per serial. Each import overwrites the previous
                 ' backup instead of adding another row.
                 If (backupLicRow Is Nothing) Then
-                    backupLicRow = New License()
+                    backupLicRow = New SyncSQLDBLib.License()
                     backupLicRow.Flags = curLicRow.Flags
                     backupLicRow.AlterDate = DateTime.UtcNow
                     backupLicRow.AlterUser = System.Environment.UserDomainName & "\" & System.Environment.UserName
@@ -245,7 +245,7 @@ Public Class ImportLicenseForm : Inherits Window
                 Dim backupTempLicRow = EntityHelper.ExecuteLinqQuery(Function() (Context.Licenses.Where(Function(l) l.Serial =
                                                                                "TL-1").FirstOrDefault), "BackupTempLicRow")
                 If (backupTempLicRow Is Nothing) Then
-                    backupTempLicRow = New License()
+                    backupTempLicRow = New SyncSQLDBLib.License()
                     backupTempLicRow.Flags = curTempLicRow.Flags
                     backupTempLicRow.AlterDate = DateTime.UtcNow
                     backupTempLicRow.AlterUser = System.Environment.UserDomainName & "\" & System.Environment.UserName
