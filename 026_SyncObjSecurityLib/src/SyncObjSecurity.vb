@@ -29,6 +29,17 @@ Public Class SyncObjSecurity : Implements IDisposable
     Private cSyncDBAccess As SyncSQLDB
     Private cSPIW As SPIBaseW
 
+    ''' <summary>
+    ''' The rights the scheduler tests on what EffectiveRights returns before it starts or stops a job:
+    ''' full control of the object (its AlterRights bit) or the right to command the job.
+    ''' </summary>
+    <Flags>
+    Public Enum PermissionsFlags As Integer
+        OBJECT_FULL = PermissionGrantedFlags.AlterRights
+        OBJECT_START = PermissionGrantedFlags.JobControl
+        OBJECT_STOP = PermissionGrantedFlags.JobControl
+    End Enum
+
 #Region "Public Methods..."
 
     Public Function EffectiveRights(FolderId As Integer, ScheduleId As Integer, RelationId As Integer, Inherit As Boolean, Optional GroupString As String = Nothing) As PermissionGrantedFlags
