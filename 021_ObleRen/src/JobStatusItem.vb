@@ -36,6 +36,7 @@ Public Class JobStatusItem
     Public Property ComServiceId As Guid
     Public Property DBGuid As Guid
 
+    Private _JobId As Guid
     Public Property JobId As Guid
         Set(Value As Guid)
             If Not (Value = _JobId) Then
@@ -862,7 +863,7 @@ Public Class JobStatusItem
     End Property
     Public ReadOnly Property BytesCopiedFormatted As String
         Get
-            Return MELRADEX_FormatByteCount(BytesCopied, False, False, False)
+            Return cSPI.MELRADEX_FormatByteCount(BytesCopied, False, False, False)
         End Get
     End Property
     Private _BytesCopiedStep As Long
@@ -952,7 +953,7 @@ Public Class JobStatusItem
                 End If
                 ' Every change is logged while logging is active, including each rollup step
                 ' arriving from children.
-                If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg(String.Format("ScheduleName={0}, ItemsAdded={1:n0}", ScheduleName, _ItemsAdded), True, True)
+                If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("ScheduleName={0}, ItemsAdded={1:n0}", ScheduleName, _ItemsAdded), True, True)
                 OnPropertyChanged("ItemsAdded")
                 OnPropertyChanged("NumActions")
             End If
@@ -1113,7 +1114,7 @@ Public Class JobStatusItem
     End Property
     Public ReadOnly Property BytesTransmittedFormatted As String
         Get
-            Return MELRADEX_FormatByteCount(BytesTransmitted, False, False, False)
+            Return cSPI.MELRADEX_FormatByteCount(BytesTransmitted, False, False, False)
         End Get
     End Property
     Public ReadOnly Property BytesTransmittedTooltip As String
@@ -1189,7 +1190,7 @@ Public Class JobStatusItem
     End Property
     Public ReadOnly Property QueuedDestBytesFormatted As String
         Get
-            Return MELRADEX_FormatByteCount(QueuedDestBytes, False, False, False)
+            Return cSPI.MELRADEX_FormatByteCount(QueuedDestBytes, False, False, False)
         End Get
     End Property
     Private _QueuedFolderScans As Long
@@ -1807,7 +1808,7 @@ Public Class JobStatusItem
         ' active-scan counts stay local. Each assignment goes through the parent's setter, so
         ' totals reach every ancestor.
         If Not IsMFT AndAlso ParentNode IsNot Nothing Then
-            If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg(String.Format("UpdateParentCounts ScheduleName={0}, Increment={1}", ScheduleName, Increment), True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("UpdateParentCounts ScheduleName={0}, Increment={1}", ScheduleName, Increment), True, True)
             If Increment Then
                 ParentNode.BytesCopied += BytesCopied
                 ParentNode.BytesTransmitted += BytesTransmitted

@@ -123,7 +123,7 @@ Public Class StatusMon
         End Set
     End Property
 
-    Public ReadOnly Property LicensedOrgId As Integer
+    Public ReadOnly Property LicensedOrgId As Guid
     Public ReadOnly Property LicensedOrgName As String
     Public ReadOnly Property LicenseExpirationDate As Date
 
@@ -176,7 +176,7 @@ Public Class StatusMon
             m_LocalComputerName = LocalComputerName
 
             ' Non-Web products watch only their own product and return here, so they never
-            ' load licences. LicensedOrgId then stays 0 and the expiry check in
+            ' load licences. LicensedOrgId then stays empty and the expiry check in
             ' ProcessStatusPackages never fires.
             If cSPI.ProductCategory <> MELRADEXBase.ProductCategories.Web Then
                 AddServerSet(cSPI.MELRADEX_ProductId)
@@ -199,7 +199,7 @@ Public Class StatusMon
             End If
 
             ' Licence data is only loaded for the Web category. Every other category keeps
-            ' LicensedOrgId at 0.
+            ' LicensedOrgId empty.
             If cSPI.ProductCategory = MELRADEXBase.ProductCategories.Web Then
                 LoadLicenses()
             End If
@@ -558,7 +558,7 @@ Public Class StatusMon
 
                     With ServiceConfig
 
-                        If (.ConfigFlags And Agent_Flags.AglFlag_HasScheduler) <> 0 Then
+                        If (.ConfigFlags And Server_ServiceConfigsFlags.Scheduler) <> 0 Then
 
                             ' Lookup uses the upper-case computer name.
                             clsComServiceItem = clsComServiceSet.FindServiceByComputerName(.ComputerNameUpper)
@@ -611,7 +611,7 @@ Public Class StatusMon
                                                 .DBGuid = Guid.Empty ' all DBs
 
                                                 If (clsComServiceItem.ComputerConfig.ServiceConfigsFlags And
-                                                    ZendaTec.Agent_Flags.AglFlag_LeaveEnabled) <> 0 Then
+                                                    Server_ServiceConfigsFlags.AglFlag_LeaveEnabled) <> 0 Then
 
                                                     .Flags = .Flags Or CommandRequest.CommandFlags.LeaveDsiabledSchedulers
 
@@ -654,7 +654,7 @@ Public Class StatusMon
                                                 .RelationId = RelationId
 
                                                 If (clsComServiceItem.ComputerConfig.ServiceConfigsFlags And
-                                                ZendaTec.Agent_Flags.AglFlag_LeaveEnabled) <> 0 Then
+                                                Server_ServiceConfigsFlags.AglFlag_LeaveEnabled) <> 0 Then
 
                                                     .Flags = .Flags Or CommandRequest.CommandFlags.LeaveDsiabledSchedulers
 
@@ -1301,7 +1301,7 @@ Public Class StatusMon
 
         CollectionToAddTo = TopJobGroup.Children
         ' Parent counts are updated only when there is a parent. Root items have none.
-        NewItem.UpdateParentCounts(IsAdd:=True)
+        NewItem.UpdateParentCounts(Increment:=True)
 
 ' The root branch jumps here with ParentNode Nothing and no count update. It shares the sorted
 ' insert below.
@@ -1407,7 +1407,7 @@ FoundCollectionToAddTo:
                     JobStatusRootTreeItems.Remove(JobStatusToRemove)
                 Else
                     JobStatusToRemove.ParentNode.Children.Remove(JobStatusToRemove)
-                    JobStatusToRemove.UpdateParentCounts(IsAdd:=False)
+                    JobStatusToRemove.UpdateParentCounts(Increment:=False)
                     JobStatusToRemove.ParentNode.ChildrenListUpdated()
 
                 End If
@@ -1506,7 +1506,7 @@ FoundCollectionToAddTo:
             End If
 
             ' Make sure License is still vaild
-            If Not LicensedOrgId = 0 AndAlso Not LicenseExpirationDate = MELRADEXBase.DBDateZero AndAlso
+            If Not LicensedOrgId = Guid.Empty AndAlso Not LicenseExpirationDate = MELRADEXBase.DBDateZero AndAlso
                 Today >= LicenseExpirationDate Then
 
                 ' recheck Licnense in agent thread
@@ -1586,7 +1586,7 @@ FoundCollectionToAddTo:
                     ' A negative ScheduleId is a stand-alone job. These are shown only when
                     ' the scheduler's computer config has AglFlag_PollStandAloneJobs.
                     If .ScheduleId < 0 AndAlso (ServiceItem.ComputerConfig.ServiceConfigsFlags And
-                        ZendaTec.Agent_Flags.AglFlag_PollStandAloneJobs) = 0 Then
+                        Server_ServiceConfigsFlags.IncludeStandAloneJobs) = 0 Then
 
                         If cSPI.cMELRADEXLog.LogIsActive = True Then
                             cSPI.cMELRADEXLog.InsertMsg(String.Format("Skipping stand-alone job for ScheduleId={0:n0}", .ScheduleId))
@@ -1770,7 +1770,7 @@ FoundCollectionToAddTo:
                                 ' For a busy SureSync job, only insert the new item or raise
                                 ' its change. Messages, statistics, status lines and parent
                                 ' groups are not updated until the job is no longer busy.
-                                If MELRADEXEnums.JobObjectStatusIsBusy(.JobStatus.JobStatus) = True Then
+                                If MELRADEXEnums.JobObjectStatusIsBusy(.JobStatus.Status) = True Then
 
                                     If IsNewItem = True Then
                                         InsertNewStatusRow(Key, JobStatusItem)
@@ -1879,7 +1879,7 @@ FoundCollectionToAddTo:
                                 JobStatusItem.ServerName = .ServerName
 
                                 ' PreferredSchedulerName is in status beta 4 in constant update
-                                If .PublisherType = MELRADEXBase.MELRADEXProgramIds.melradexMELRADEX Then
+                                If StatusPackage.PublisherType = MELRADEXBase.MELRADEXProgramIds.melradexMELRADEX Then
                                     JobStatusItem.PreferredSchedulerName = .PreferredSchedulerName
                                 End If
 
@@ -1889,7 +1889,7 @@ FoundCollectionToAddTo:
                                         .RelationStartTime <> MELRADEXBase.DBDateZero
 
                                 ' update job status in the item, but compare for end here, so we start Queued timer again
-                                JobStatusItem.JobStatus = .JobStatus
+                                JobStatusItem.JobStatus = .Status
 
                             End With
                         End If
@@ -2075,7 +2075,7 @@ FoundCollectionToAddTo:
 
                                     ' Add, but check existing so we don;t kill time settings which could be updated in another thread
                                     AddSureSyncGroup(JS.DBGuid, JS.ParentFolderIds(CIndex), ParentGroupId, JS.ParentFolderNames(CIndex),
-                                                  .PublisherMachine, (.Flags And StatusPackage.StatusPackagesFlags.SourceXXX) <> 0, .PublisherType, ServiceItem.ComServerGuid, JS.JobStatus, JS.ServerName, JobStatusItem.GroupPermissions)
+                                                  .PublisherMachine, (.Flags And StatusPackage.StatusPackagesFlags.SourceXXX) <> 0, .PublisherType, ServiceItem.ComServerGuid, JS.Status, JS.ServerName, JobStatusItem.GroupPermissions)
                                     ' ParentFolderIds is walked from last to first, so the top
                                     ' group is created first with parent -1, and each later
                                     ' folder gets the one before it as parent. Example:
@@ -2088,7 +2088,7 @@ FoundCollectionToAddTo:
 
                             ' add thes job itself
                             AddSureSyncGroup(JS.DBGuid, JS.FolderId, ParentGroupId, JS.DesktopFolderName,
-                                              .PublisherMachine, (.Flags And StatusPackage.StatusPackagesFlags.SourceXXX) <> 0, .PublisherType, ServiceItem.ComServerGuid, JS.JobStatus, JS.ServerName, JobStatusItem.GroupPermissions)
+                                              .PublisherMachine, (.Flags And StatusPackage.StatusPackagesFlags.SourceXXX) <> 0, .PublisherType, ServiceItem.ComServerGuid, JS.Status, JS.ServerName, JobStatusItem.GroupPermissions)
                         End If
 
                         ' A new item goes through InsertNewStatusRow and the waiting list. An
