@@ -1281,9 +1281,10 @@ Public Class StatusMon
         End If
 
         ' The whole tree is searched for a group whose DesktopFolderId, RuleSetId and DBGuid
-        ' match this item's DesktopFolderId, DesktopFolderIdGuid and DBGuid.
+        ' match this item's DesktopFolderId, DesktopFolderIdGuid and DBGuid. A SureSync folder
+        ' group holds its own folder id there, so it looks for the folder of its ParentNode.
         Dim TopJobGroup As JobStatusItem = FindParentWithChildrenToUpdate(DBGuid:=NewItem.DBGuid,
-                ParentGroupId:=NewItem.DesktopFolderId,
+                ParentGroupId:=If(NewItem.IsGroup AndAlso Not NewItem.IsMFT, NewItem.ParentNode.DesktopFolderId, NewItem.DesktopFolderId),
                 ParentGroupIdGuid:=NewItem.DesktopFolderIdGuid,
                 ListToSearch:=JobStatusRootTreeItems)
 

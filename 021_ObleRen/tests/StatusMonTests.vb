@@ -133,6 +133,21 @@ Public Class StatusMonTests
     End Sub
 
     <Fact>
+    Public Sub JobInNestedFolder_StandsUnderEachOfItsFolders()
+        StartMonitor()
+        Dim Pkg = Package(JobObjectStatus.Done, "Copying", 3)
+        Pkg.JobStatus.ParentFolderIds = New List(Of Integer) From {3}
+        Pkg.JobStatus.ParentFolderNames = New List(Of String) From {"Company"}
+        Poll(Pkg)
+
+        Dim Top = m_Mon.JobStatusRootTreeItems.Single(Function(g) g.ScheduleName = "Company")
+        Dim Folder = Top.Children.Single
+        Assert.Equal("Finance", Folder.ScheduleName)
+        Assert.Same(Job(), Folder.Children.Single)
+        Assert.Equal(4, Top.ItemsAdded)
+    End Sub
+
+    <Fact>
     Public Sub PackageWithoutJobName_AddsNoItem()
         StartMonitor()
         Dim Nameless = Package(JobObjectStatus.Done, "Copying", 3)
