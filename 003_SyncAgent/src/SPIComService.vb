@@ -140,7 +140,12 @@ Public Class SPIComService
             End If
 
             ' Set the priority to High priority class
-            Process.GetCurrentProcess.PriorityClass = ProcessPriorityClass.High
+            Try
+                Process.GetCurrentProcess.PriorityClass = ProcessPriorityClass.High
+            Catch ex As System.ComponentModel.Win32Exception When Type.GetType("Mono.Runtime") IsNot Nothing
+                ' Under Mono only a privileged user may raise it; the agent runs on at normal priority.
+                cSPIW.SPI_LogEvent(MELRADEX_ExceptionMessage(ex), EventLogEntryType.Warning, 0)
+            End Try
 
             ' Create the collection of services
             m_ServiceSet = New SPIComServiceSetLib.ComServiceSet(SPICommonSource.cSPI, ConfigMgr)
