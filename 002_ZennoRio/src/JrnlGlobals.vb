@@ -7,4 +7,7 @@ Module JrnlGlobals
     ''' </summary>
     Friend g_cSPIW As SPIStdBaseWLib.SPIBaseW          ' wide object to get common functionality
 
+    ''' <summary>Runs the service's background work items.</summary>
+    Friend gTaskMgr As New JrnlTaskManager
+
 End Module

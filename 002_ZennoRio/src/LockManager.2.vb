@@ -411,7 +411,7 @@ SendReply:
                   End If
                End If
                SPIMFCmd = New SPIMFCmd()
-               SPIMFCmd.AgentProcessID = Diagnostics.Process.GetCurrentProcess.Id
+               SPIMFCmd.AgentProcessID = System.Diagnostics.Process.GetCurrentProcess.Id
                SPIMFCmd.bMonSubtree = True
                SPIMFCmd.Cmd = SPIMFCmd.CmdCodes.REPLY
                ' EvtSeqNbr and ReplyWaitIdx are echoed back so the driver can match this reply to

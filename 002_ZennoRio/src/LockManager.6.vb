@@ -604,6 +604,11 @@ Friend Class RootPath : Implements IDisposable
             Return m_Job
         End Get
     End Property
+    Public ReadOnly Property RelationId As Integer
+        Get
+            Return m_Request.RelationId
+        End Get
+    End Property
     Friend Property LockRuleIndex As Integer
         Get
             Return _LockRuleIndex
