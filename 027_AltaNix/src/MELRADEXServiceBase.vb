@@ -144,8 +144,10 @@ Public MustInherit Class MELRADEXServiceBase
             ssb.MessageAuthenticationAuditLevel = System.ServiceModel.AuditLevel.Failure
             ssb.ServiceAuthorizationAuditLevel = System.ServiceModel.AuditLevel.Failure
             ssb.SuppressAuditFailure = True
+            If Type.GetType("Mono.Runtime") Is Nothing Then
             m_ServiceHost.Description.Behaviors.Remove(Of ServiceSecurityAuditBehavior)()
             m_ServiceHost.Description.Behaviors.Add(ssb)
+            End If
 
             Dim bUsesDiscovery As Boolean = False
             Dim bUsesTransportCertEncrypt As Boolean = False
@@ -200,7 +202,7 @@ Public MustInherit Class MELRADEXServiceBase
 
                             clsValriRia.UpdateBinding(CB, ipl.BindingType, sAddr)
 
-                            For iEnc As Integer = 0 To CB.Elements.Count - 1
+                            For iEnc As Integer = 0 To If(Type.GetType("Mono.Runtime") Is Nothing, CB.Elements.Count - 1, -1)
                                 If TypeOf CB.Elements(iEnc) Is MessageEncodingBindingElement Then
                                     Dim iDTE As CountingEncoderBindingElement = New CountingEncoderBindingElement(m_clsMELRADEX, CType(CB.Elements(iEnc), MessageEncodingBindingElement), uAddr.Authority, sAddr, intMaxMessageSize)
                                     CB.Elements(iEnc) = iDTE

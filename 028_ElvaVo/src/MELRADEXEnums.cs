@@ -403,10 +403,11 @@ namespace ElvaVo {
         [Flags]
         public enum StatusDetailsNeededValues : int {
             None              = 0x00000000,
-            DesktopFolderName = 0x00000001,
-            CheckSubscriber   = 0x00000002,
-            All_Clients       = 0x00000004,
-            LicenseCheck      = 0x00000008,
+            // Tested against SubscribeRequest.DetailsNeeded (038's StatusDetailFlags), on bits it leaves free.
+            DesktopFolderName = 0x04000000,
+            CheckSubscriber   = 0x08000000,
+            All_Clients       = 0x10000000,
+            LicenseCheck      = 0x20000000,
         }
 
         [Flags]

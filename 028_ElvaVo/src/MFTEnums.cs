@@ -1011,6 +1011,8 @@ namespace ElvaVo {
             IsDirty                          = 0x40000000,
             RequireHTTPS                     = unchecked((int)0x80000000),
             WmiScanTasks                     = IsWorkstation,
+            // 021 StatusMon: registering with a scheduler leaves its disabled schedules disabled (no part sets it).
+            AglFlag_LeaveEnabled             = TraceHubServiceWrap,
         }
         [Flags]
         public enum SmtpProfile_Flags {

@@ -624,7 +624,9 @@ namespace ZendaTec
             LockGranted = 0x8,
             MonitorBasisCopy = 0x10,
             MonitorContinue = 0x20,
-            NoMerge = 0x40
+            NoMerge = 0x40,
+            ProcessedSelfGen = 0x80,
+            IsGroupSubRequest = 0x100
         }
         [DataMember(Order = 57)]
         public RequestFlags2 Flags2 { get; set; }
@@ -1590,6 +1592,13 @@ namespace ZendaTec
             ProcessJournalEvent = 55,
             frRename = 56,
             frSourceDelete = 57,
+            PreProcessJrnlWork = 58,
+            frTempFileRemove = 59,
+            frFolderTempRemove = 60,
+            frTempBackupRemove = 61,
+            frHistSafeCopyRemove = 62,
+            frSecurity = 63,
+            LegacyRefRecreate = 64,
 
             // Other names the programs use for the same requests (same values).
             DeleteFile = Delete,

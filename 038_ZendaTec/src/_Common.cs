@@ -548,7 +548,9 @@ namespace ZendaTec
       StartOfCompleteList = 4,
       EndOfCompleteList = 8,
       FullLockListRequest = 16,
-      FullLockListIncluded = 32
+      FullLockListIncluded = 32,
+      RunCleanup = 64,
+      ComServiceSync = 128
     }
 
     public
