@@ -97,7 +97,8 @@ namespace LandaRia.Tests
             string Accepted = Log.LogFolder;
             Log.LogFolder = "relative" + Path.DirectorySeparatorChar + "folder";
             Assert.Equal(Accepted, Log.LogFolder);
-            Assert.StartsWith(m_Folder, Accepted);
+            // The folder ends with the separator of its own kind (a Unix path takes '/').
+            Assert.Equal(m_Folder + Path.DirectorySeparatorChar, Accepted);
         }
 
         [Fact]

@@ -492,7 +492,7 @@ internal static class MELRADEXBaseSource
 					{
 						// in MFT debug mode, find everything in the MFT production install location
 						case MELRADEXBase.ProductIds.MFT:
-						case MELRADEXBase.ProductIds.Suresync:
+						case MELRADEXBase.ProductIds.SureSync:
 						case MELRADEXBase.ProductIds.MFTService:
 							_AppPath = @"C:\Program Files (x86)\BravaDor\SureSync MFT\";
 							break;

@@ -31,9 +31,9 @@ namespace LandaRia
             SPIe2eVersionControl, SPVAnl, SPVPerf, SPVPlus, SPX_516, SQLProtect9, SQLSure, SS8SGWorkstation, SS9SGServer,
             SS9SGWorkstation, SS9Server, SS9SingleWorkstation, SS9Workstation, SSHubx64, SSHubx86, SSProductCategory, Scheduler,
             SqlDir, SqlDirLight, SureIDMFT, SureLockMFT, SureSync, SureSync9, SureSync9Agent, SureSync9Editor, SureSync9Service,
-            SureSync9Status, SureSyncBEDTPlus, SureSyncBusiness, SureSyncDTCloud, SureSyncDTPlus, SureSyncEndPoint, SureSyncEndpoint,
+            SureSync9Status, SureSyncBEDTPlus, SureSyncBusiness, SureSyncDTCloud, SureSyncDTPlus, SureSyncEndpoint,
             SureSyncLinux, SureSyncMFT, SureSyncMFTAgent, SureSyncMFTEditor, SureSyncPremium, SureSyncUnix, SureSyncWin,
-            SureSyncWinAgent, SureSyncWinMFT1, SureSyncWinMFT2, SureSyncWinMFTAgent, SureSyncWindows, Suresync, Sync9,
+            SureSyncWinAgent, SureSyncWinMFT1, SureSyncWinMFT2, SureSyncWinMFTAgent, SureSyncWindows, Sync9,
             Sync9ConfigurationTester, Sync9Service, Sync9Utilities, SyncComputerMFT, SyncDesktop, SyncEndpoint9, SyncLockStatus9,
             SyncRegistry, SyncServer, SyncServerMFT, SyncServer_LicenseUploadTool, SyncServiceX, Sync_516, TaskManager, TaskMonitor,
             TaskScheduler, TelHost, TelLog, TelLogLight, ThroughAgent, UseLicenseTextResource_SS8AlwaysRunning,
@@ -105,7 +105,7 @@ namespace LandaRia
             Event_Warning = 30, Warning = 30, DebugInfoWarning = 30, MELRADEX_EVT_SEV_WARNING = 30, Severity_Warning = 30,
             eSeveritySignificant = 30, nsWarn = 30, ssEvSevWarning = 30, spiErrSeverityWarning = 30,
             ErrorNonCritical = 40, ErrorLogOnly = 45, ErrorNoAlert = 45, eSPIErrorMed = 45, nsIncomplete = 45,
-            Event_Error = 50, Error = 50, Error_Severity = 50, Alert = 50, Bad = 50, DebugInfoError = 50, ESError = 50, Err = 50,
+            Event_Error = 50, Error = 50, Error_Severity = 50, Alert = 50, Bad = 50, DebugInfoError = 50, Err = 50,
             ErrAlert = 50, Fault = 50, MELRADEX_EVT_SEV_ERROR = 50, Severity_Error = 50, StdErr = 50, eSev03_Error = 50, esError = 50,
             nsError = 50,
             Event_Fatal_Error = 70, Fatal = 70, Critical = 70, Catastrophe = 70, AbnormalTaskStop = 70, ESCritical = 70, ErrorStop = 70,
@@ -583,9 +583,14 @@ namespace LandaRia
             return Text.Substring(From, Length);
         }
 
+        /// <summary>
+        /// Path with Separator at its end. A rooted Unix path (under Mono) takes '/' in place of the
+        /// default backslash.
+        /// </summary>
         public string MELRADEX_BackslashAtEnd(string Path, string Separator = @"\")
         {
             Path = Path ?? "";
+            Separator = UnixSeparator(Path, Separator);
             if (string.IsNullOrEmpty(Separator) || Path.EndsWith(Separator))
                 return Path;
             return Path + Separator;
@@ -594,11 +599,19 @@ namespace LandaRia
         public string MELRADEX_NoBackslashAtEnd(string Path, string Separator = @"\")
         {
             Path = Path ?? "";
+            Separator = UnixSeparator(Path, Separator);
             if (string.IsNullOrEmpty(Separator))
                 return Path.TrimEnd('\\', '/');
             while (Path.Length > 0 && Path.EndsWith(Separator))
                 Path = Path.Substring(0, Path.Length - Separator.Length);
             return Path;
+        }
+
+        private static string UnixSeparator(string Path, string Separator)
+        {
+            if (Separator == @"\" && System.IO.Path.DirectorySeparatorChar == '/' && Path.StartsWith("/"))
+                return "/";
+            return Separator;
         }
 
         private static int LastSeparator(string FullPath)
