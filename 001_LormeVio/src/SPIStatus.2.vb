@@ -1,6 +1,6 @@
 Imports LandaRia
 Imports LandaRia.MELRADEXBase
-Imports ElvaVo.MELRADEXEnumerations
+Imports ZendaTec.MELRADEXEnumerations
 Imports ZendaTec
 Imports ZendaTec.SPIClientSvcShared
 Imports ZendaTec.BatchPubSub

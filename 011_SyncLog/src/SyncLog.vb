@@ -16,7 +16,7 @@ Imports System.Windows.Input
 Imports ElvaVo.CallerRouteId
 Imports SyncCommonLib
 Imports SyncSQLDBLib
-Imports ElvaVo.MELRADEXBase
+Imports LandaRia.MELRADEXBase
 Imports LandaRia.MELRADEXBase
 Imports Microsoft.Win32
 

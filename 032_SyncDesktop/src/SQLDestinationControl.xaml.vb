@@ -54,7 +54,7 @@ Partial Public Class SQLDestinationControl
                                  sqlServerItem.AgentReg2,
                                  RPI.SqlAuthorizationType, SqlUserName, SqlPassword, RPI.SqlServerName, RPI.AgentId, RPI.ServerId) Then
         ' Windows authentication uses no SQL credentials, so both fields are blanked.
-        If RPI.SqlAuthorizationType = ElvaVo.SQL_DBAuthenticationCodes.UseWindowsAuthentication Then
+        If RPI.SqlAuthorizationType = ElvaVo.MELRADEXEnums.SQL_DBAuthenticationCodes.UseWindowsAuthentication Then
           txtDestUserName.CurrentText = ""
           IgnorePasswordChange = True
           txtDestPassword.Password = ""
