@@ -2,6 +2,12 @@ Imports System.Text
 Imports ElvaVo.MFTEnums
 Imports ElvaVo.SureSyncEnums
 Public Class RelationJob
+    ''' <summary>RelationJobs.Flags bits SyncLicenseLib reads.</summary>
+    <Flags>
+    Public Enum JobFlags As Integer
+        ForceTestBusy = &H10
+    End Enum
+
     Public Sub New()
         ' Every collection starts empty rather than Nothing, so callers can add related records
         ' without a null check.

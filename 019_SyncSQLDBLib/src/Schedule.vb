@@ -2,6 +2,14 @@ Imports System.Text
 Imports ElvaVo.SureSyncEnums
 
 Partial Public Class Schedule
+    ''' <summary>Schedules.Flags bits SyncLicenseLib reads (SQLMailbox is the SQL schedule bit the scheduler names).</summary>
+    <Flags>
+    Public Enum SchFlags As Integer
+        Disabled = &H400
+        KeepForwardPaths = &H800
+        SQLMailbox = &H40000
+    End Enum
+
     ' Properties    
     Public Property ScheduleId As Integer
     Public Property DesktopFolderId As Integer

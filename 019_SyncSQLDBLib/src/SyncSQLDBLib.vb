@@ -113,6 +113,11 @@ End Class
 
 Public Class RelationRulePath
 
+    ''' <summary>RelationRulePaths.Action (a tinyint): Backup is SyncActions.cPossibleBackup.</summary>
+    Public Enum Actions As Byte
+        Backup = ElvaVo.SureSyncEnums.SyncActions.cPossibleBackup
+    End Enum
+
     Public Property RelationId As Integer
     Public Property RootPathId As Guid
     Public Property RuleNumber As Short
