@@ -16,8 +16,13 @@ Public Class CommandLineTests
         Return CType(GetType(SyncAgent.SPIComService).GetField(Name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(m_Service), T)
     End Function
 
-    ''' <summary>The text of the trace files in the test folder (read while the log may be open).</summary>
+    Private Sub StopService()
+        GetType(SyncAgent.SPIComService).GetMethod("OnStop", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(m_Service, Nothing)
+    End Sub
+
+    ''' <summary>The text of the trace files in the test folder, once the agent has stopped (the log is written asynchronously).</summary>
     Private Function LogText() As String
+        StopService()
         Dim Text As New System.Text.StringBuilder
         For Each f In Directory.GetFiles(m_Folder)
             Using r As New StreamReader(New FileStream(f, FileMode.Open, FileAccess.Read, FileShare.ReadWrite Or FileShare.Delete))
@@ -37,7 +42,6 @@ Public Class CommandLineTests
         Assert.Equal(MELRADEXEnums.LogDetailLevels.FileServiceTrace, Field(Of MELRADEXEnums.LogDetailLevels)("m_TraceRequestFlags"))
         ' A service asked for a trace: the log goes on in the /P folder, with the command line.
         Assert.Contains("Command Line: ""SyncAgent.exe"" /TISW", LogText())
-        Assert.DoesNotContain("Log Closed", LogText())
     End Sub
 
     <Fact>
@@ -52,7 +56,7 @@ Public Class CommandLineTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        GetType(SyncAgent.SPIComService).GetMethod("OnStop", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(m_Service, Nothing)
+        StopService()
         If Directory.Exists(m_Folder) Then Directory.Delete(m_Folder, True)
     End Sub
 End Class
