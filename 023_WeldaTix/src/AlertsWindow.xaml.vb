@@ -241,13 +241,13 @@ Public Class AlertsWindow
                 ' With "Only the last execution" checked, the date pickers are ignored. Otherwise
                 ' the local picker values are converted to UTC.
                 If chkOnlyLastExecution.IsChecked = True Then
-                    .Flags = .Flags Or (StatusAlertQuery.StatusAlertQuery_Flags.Only_TimeLessThanOrEqual)
+                    .Flags = .Flags Or (ZendaTec.StatusAlertQuery.StatusAlertQuery_Flags.Only_TimeLessThanOrEqual)
                 Else
                     .HighEventTime = dtFilterEndDate.SelectedValue.Value.ToUniversalTime
                     .LowEventTime = dtFilterStartDate.SelectedValue.Value.ToUniversalTime
                 End If
-                If chkSelectResolved.IsChecked = True Then .Flags = .Flags Or (StatusAlertQuery.StatusAlertQuery_Flags.Resolved)
-                If chkSelectUnresolved.IsChecked = True Then .Flags = .Flags Or (StatusAlertQuery.StatusAlertQuery_Flags.UnResolved)
+                If chkSelectResolved.IsChecked = True Then .Flags = .Flags Or (ZendaTec.StatusAlertQuery.StatusAlertQuery_Flags.Resolved)
+                If chkSelectUnresolved.IsChecked = True Then .Flags = .Flags Or (ZendaTec.StatusAlertQuery.StatusAlertQuery_Flags.UnResolved)
                 .AlertTypes = New List(Of MFTEnums.AlertFilter_FilterTypes)
                 For Each item As AlertsManager.AlertFilterType In m_AlertsManager.AlertFilterTypes
                     If item.IsChecked Then .AlertTypes.Add(item.ID)
@@ -341,13 +341,13 @@ Public Class AlertsWindow
                 .HighEventTime = MELRADEXBase.DBDateSafeMax
                 .LowEventTime = MELRADEXBase.DBDateZero
                 If chkOnlyLastExecution.IsChecked = True Then
-                    .Flags = .Flags Or (StatusAlertQuery.StatusAlertQuery_Flags.Only_TimeLessThanOrEqual)
+                    .Flags = .Flags Or (ZendaTec.StatusAlertQuery.StatusAlertQuery_Flags.Only_TimeLessThanOrEqual)
                 Else
                     .HighEventTime = dtFilterEndDate.SelectedValue.Value.ToUniversalTime
                     .LowEventTime = dtFilterStartDate.SelectedValue.Value.ToUniversalTime
                 End If
-                If chkSelectResolved.IsChecked = True Then .Flags = .Flags Or (StatusAlertQuery.StatusAlertQuery_Flags.Resolved)
-                If chkSelectUnresolved.IsChecked = True Then .Flags = .Flags Or (StatusAlertQuery.StatusAlertQuery_Flags.UnResolved)
+                If chkSelectResolved.IsChecked = True Then .Flags = .Flags Or (ZendaTec.StatusAlertQuery.StatusAlertQuery_Flags.Resolved)
+                If chkSelectUnresolved.IsChecked = True Then .Flags = .Flags Or (ZendaTec.StatusAlertQuery.StatusAlertQuery_Flags.UnResolved)
                 .AlertTypes = New List(Of MFTEnums.AlertFilter_FilterTypes)
                 For Each item As AlertsManager.AlertFilterType In m_AlertsManager.AlertFilterTypes
                     If item.IsChecked Then .AlertTypes.Add(item.ID)
