@@ -101,7 +101,7 @@ Partial Public Class Scheduler
         Catch ex As Exception
             SPI_AssertErrAttach(ex, "", "")
             If Len(sMessage) > 0 Then sMessage = sMessage + vbCrLf
-            sMessage = sMessage + "Unexpected error while processing satisfy alert request. " + MELRADEX_ExceptionMessage(ex)
+            sMessage = sMessage + "Unexpected error while processing satisfy alert request. " + MELRADEXException.MELRADEX_ExceptionMessage(ex)
 
         Finally
             If Len(sMessage) > 0 Then sMessage = sMessage + vbCrLf

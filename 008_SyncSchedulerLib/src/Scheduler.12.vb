@@ -46,7 +46,7 @@ Partial Public Class Scheduler
         Dim TotalRetries As Integer = 0
         Dim ResponseString As String = ""
         Try
-            jStart = MELRADEXEnter("Scheduler.ProcessRetryAlert", S.EnterExitTraceLevels.Normal)
+            jStart = cSPI.MELRADEXEnter("Scheduler.ProcessRetryAlert", S.EnterExitTraceLevels.Normal)
             cSyncCommon.LockTables.WaitOne()
             Using ctx = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
                 Dim AlertList As List(Of Integer) = Nothing
@@ -66,7 +66,7 @@ Partial Public Class Scheduler
                     ' Integer when added, and a non-numeric id throws and is reported through the
                     ' catch. When ids are listed, the relation, folder, file and schedule-time
                     ' filters below are not applied.
-                    Dim IdList() As String = Command.CommandText.Split(",", System.StringSplitOptions.RemoveEmptyEntries)
+                    Dim IdList() As String = Command.CommandText.Split({","}, System.StringSplitOptions.RemoveEmptyEntries)
                     AlertList = New List(Of Integer)
                     For Each Id As String In IdList
                         AlertList.Add(Id)
@@ -300,7 +300,7 @@ Partial Public Class Scheduler
             Command.FolderId = TotalRetries
             ResponseString += String.Format("{0:n0} retries queued on {1}. ", TotalRetries, SPIStdBaseWLib.MachineName.LocalMachine.ComputerName)
             Command.CommandText = ResponseString
-            MELRADEXExit(jStart)
+            cSPI.MELRADEXExit(jStart)
             ' LockTables is taken at the start of the Try and released here on every path.
             ' ReleaseMutex must run on the thread that called WaitOne.
             cSyncCommon.LockTables.ReleaseMutex()

@@ -44,7 +44,7 @@ Partial Public Class Scheduler
                         Exit Try
                     Else
                         'If row doesn't exist, we need to create a Schedule row for it.
-                        Dim DFRow = WelreRix.EntityHelper.ExecuteLinqQuery(Function() (dbContext.DesktopFolders.Where(Function(folders) folders.Description = "LogReceiver")).SingleOrDefault, "SchedRow")
+                        Dim DFRow = WelreRix.EntityHelper.ExecuteLinqQuery(Function() (dbContext.DesktopFolders.Where(Function(folders) folders.FolderDescription = "LogReceiver")).SingleOrDefault, "SchedRow")
                         If DFRow Is Nothing Then
                             If cSPI.cMELRADEXLog.LogIsActive Then
                                 cSPI.cMELRADEXLog.InsertMsg("Cannot save log records because there is no DesktopFolder record for LogReceiver.", True, True)

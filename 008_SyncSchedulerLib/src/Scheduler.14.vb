@@ -32,7 +32,7 @@ Partial Public Class Scheduler
 	Private Sub ProcessReturnLogJobList(ByVal Command As CommandRequest)
 		Dim Caller As Integer
 		Try
-			Caller = cSPI.MELRADEXEnter("Scheduler." & System.Reflection.MethodBase.GetCurrentMethod().Name, MELRADEXBase.EnterExitTraceLevels.Normal)
+			Caller = cSPI.MELRADEXEnter("Scheduler." & System.Reflection.MethodBase.GetCurrentMethod().Name, LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
 
 			' make the connection
 			Using dbContext As SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)

@@ -29,14 +29,7 @@ Partial Public Class Scheduler
 #Region " PROPERTIES "
 
   '-------------------------------------
-  'Setup
-  ''' <summary>Handles all the server details</summary>
-  ''' <remarks></remarks>
-  Friend Overridable Property ServerSet As QuaroTo.MELRADEXServerSet
-
-  ''' <summary>Handles all the service details.</summary>
-  ''' <remarks></remarks>
-  Friend Overridable Property ServiceSet As SPIComServiceSetLib.ComServiceSet
+  'Setup: ServerSet and ServiceSet are the WithEvents fields in Scheduler.vb
 
 #End Region
 

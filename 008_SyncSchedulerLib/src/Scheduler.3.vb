@@ -563,7 +563,7 @@ Partial Public Class Scheduler
                         .JobName = GetScheduleName(ScheduleItem)
                         .JobStartTime = ScheduleItem.LastStarted
                         ' This copies NewStatus, so the Select Case above must run first.
-                        .JobStatus = publisherInfo.ObjectChange.NewStatus
+                        .Status = publisherInfo.ObjectChange.NewStatus
                         .JobType = MELRADEXEnums.SyncObjectTypes.Schedule
                         .NextExecution = DBDateZero
                         .NumSteps = 1

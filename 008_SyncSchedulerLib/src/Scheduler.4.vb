@@ -248,17 +248,17 @@ Partial Public Class Scheduler
 				' Only rows with an empty SchedulerUsed are taken, so a schedule claimed by any
 				' machine is left out; monitors are also left out while SchedulerLocked is set.
 				List = EntityHelper.ExecuteLinqQuery(Function() (From s In sdb.Schedules _
-															 Where (s.ScheduleType = Schedule.ScheduleType.Task _
+															 Where (s.ScheduleType = ScheduleType.Task _
 															 AndAlso s.NextExecution <= LastScheduleCheckUTC _
 															 AndAlso s.Status <> ScheduleStatus_Busy _
-															 AndAlso (s.Flags And Schedule.ScheduleFlags.HoldJobEvents) = 0 _
+															 AndAlso (s.Flags And ScheduleFlags.HoldJobEvents) = 0 _
 															 AndAlso s.Status <> ScheduleStatus_NoJob _
 															 AndAlso s.SchedulerUsed = "") _
 																 Or (s.ScheduleType = ScheduleType.Monitor _
 															 AndAlso s.NextExecution <= LastScheduleCheckUTC _
 															 AndAlso s.Status <> ScheduleStatus_Busy _
-															 AndAlso (s.Flags And Schedule.ScheduleFlags.SchedulerLocked) = 0 _
-															AndAlso (s.Flags And Schedule.ScheduleFlags.HoldJobEvents) = 0 _
+															 AndAlso (s.Flags And ScheduleFlags.SchedulerLocked) = 0 _
+															AndAlso (s.Flags And ScheduleFlags.HoldJobEvents) = 0 _
 															 AndAlso s.Status <> ScheduleStatus_NoJob _
 															 AndAlso s.SchedulerUsed = "") _
 													  Order By s.ScheduleType, s.ScheduleId Select s).ToList, "SchedulesList")

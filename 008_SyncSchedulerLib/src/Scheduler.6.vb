@@ -32,7 +32,7 @@ Partial Public Class Scheduler
     Try
       ProcessReturn = cSPI.MELRADEXEnter("Scheduler.MarkSchedulerAsStoppedInDB", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
 
-      Using dbCtx As SyncSQLDB.SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
+      Using dbCtx As SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
 
         With ServerSet.LocalServer()
           ' The in-memory server item is cleared along with its database row, so both show the

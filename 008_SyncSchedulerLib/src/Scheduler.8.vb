@@ -25,7 +25,7 @@ Partial Public Class Scheduler
 
 #Region " Component Variables "
 
-    Friend Shared MelradexBase As SPIStdBaseWLib.SPIBaseW
+    ' MELRADEXBase (SPIBaseW) is declared in Scheduler.vb
 
 #End Region    ' Component Variables
 
@@ -187,17 +187,17 @@ Partial Public Class Scheduler
                                 ' failing, unlike ScheduleType below.
                                 Select Case Schedule.Status
                                     Case ScheduleStatus_Hold
-                                        .JobStatus = JobObjectStatus.ScheduledButOnHold
+                                        .Status = JobObjectStatus.ScheduledButOnHold
                                     Case ScheduleStatus_Busy
-                                        .JobStatus = JobObjectStatus.Busy
+                                        .Status = JobObjectStatus.Busy
                                     Case ScheduleStatus_Done
-                                        .JobStatus = JobObjectStatus.Done
+                                        .Status = JobObjectStatus.Done
                                     Case ScheduleStatus_BetweenIntervals
-                                        .JobStatus = JobObjectStatus.DoneBetweenIntervals
+                                        .Status = JobObjectStatus.DoneBetweenIntervals
                                     Case ScheduleStatus_Ready
-                                        .JobStatus = JobObjectStatus.ScheduledAndReady
+                                        .Status = JobObjectStatus.ScheduledAndReady
                                     Case Else
-                                        .JobStatus = JobObjectStatus.NoJobStatusAvailable
+                                        .Status = JobObjectStatus.NoJobStatusAvailable
                                 End Select
                                 If Schedule.ScheduleType = 1 Then
                                     .JobType = SyncObjectTypes.JobTypeInterval

@@ -32,17 +32,17 @@ Partial Public Class Scheduler
         Dim LogIndex As Integer
 
         Try
-            LogIndex = cSPI.MELRADEXEnter("Scheduler.PublishStandAloneJobs", MELRADEXBase.EnterExitTraceLevels.Normal)
+            LogIndex = cSPI.MELRADEXEnter("Scheduler.PublishStandAloneJobs", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
             If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("RelationId={0}, RefreshAlerts={1}", RelationId, RefreshAlerts), True, True)
             ' The context is created outside the Using block, so it is disposed in the Finally
             ' below, after the security object.
-            Dim dbContext As SyncSQLDBContext = Me.cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
+            Dim dbContext As SureSyncEntities = Me.cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
             Try
                 Using cObjSecurity As New SyncObjSecurityLib.SyncObjSecurity(cSPI, MELRADEXBase, cSyncCommon)
                     'First update all of the stand-alone job's statuses
                     Dim RelationJobsList As List(Of RelationJob) = EntityHelper.ExecuteLinqQuery(Of List(Of RelationJob))(Function() _
                                                             (From rw In dbContext.RelationJobs
-                                                             Where rw.RelationType = 1 And rw.LastExecuted <> MELRADEXBase.DBDateZero
+                                                             Where rw.RelationType = 1 And rw.LastExecuted <> LandaRia.MELRADEXBase.DBDateZero
                                                              Where (rw.Flags And 4) > 0
                                                              Order By rw.LastCompleted).ToList, "JobsList")
                     ' The query keeps only relation type 1 jobs that have run at least once and
@@ -88,7 +88,7 @@ Partial Public Class Scheduler
                                     .JobKey = Guid.Empty
                                     'Include the connection information required to get here so that this installation can find and communicate
                                     ' with this database by itself
-                                    .PublisherDetailLevel = ZendaTec.SubscribeRequest.StatusDetailFlags.RelationJobStatus
+                                    .PublisherDetailLevel = ZendaTec.SubscribeRequest.StatusDetailFlags.JobStatus
                                     .StatusChange = PublisherInfo.StatusChangeFlags.DBConnectionChanged
                                     .DBConnectInfo = New DBConnectInfo
                                     With .DBConnectInfo
@@ -125,16 +125,16 @@ Partial Public Class Scheduler
                                         ' ScheduledDisabled. Any nonzero process id is reported as
                                         ' Active.
                                         If Job.BusyProcessId = 0 Then
-                                            .JobStatus = JobObjectStatus.ScheduledDisabled
+                                            .Status = JobObjectStatus.ScheduledDisabled
                                         Else
-                                            .JobStatus = JobObjectStatus.Active
+                                            .Status = JobObjectStatus.Active
                                         End If
                                         .JobType = SyncObjectTypes.StandAlone
-                                        .NextExecution = MELRADEXBase.DBDateZero
+                                        .NextExecution = LandaRia.MELRADEXBase.DBDateZero
                                         .NumSteps = 1
                                         .RelationId = Job.RelationId
                                         .RelationName = Job.RelationName
-                                        .RelationStartTime = MELRADEXBase.DBDateZero
+                                        .RelationStartTime = LandaRia.MELRADEXBase.DBDateZero
                                         .ScheduleId = -Job.RelationId
                                         .ServerName = MachineName.LocalMachine.ComputerName
 

@@ -327,7 +327,7 @@ Partial Public Class Scheduler
 
             ' SyncLicense is created only while m_LockLicenses is held.
             Using New MELRADEXMutexWait(m_LockLicenses)
-                m_cSyncLicense = New SyncLicense(cSPI, MELRADEXBase, cSyncCommon, ServiceSet, ServerSet)
+                m_cSyncLicense = New SyncLicense(cSPI, MELRADEXBase, cSyncCommon, ServiceSet, ServerSet, Nothing)
             End Using
 
             'Connect this to the status server

@@ -19,6 +19,8 @@ Public Class DesktopFolder
     Public Property ParentDesktopFolderId As Nullable(Of Integer)
     Public Property FolderName As String
     Public Property FolderDescription As String
+    Public Property FolderGuid As Nullable(Of Guid)
+    Public Property SystemFlags As Nullable(Of Integer)
     Public Property NextSecurityId As Integer
     Public Property Flags As Integer
     Public Property AlterDate As Date

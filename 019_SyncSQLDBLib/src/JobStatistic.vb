@@ -8,6 +8,7 @@ Public Class JobStatistic
   Public Property ScheduleId As Integer
   Public Property RelationId As Integer
   Public Property RootPathId As Guid
+  Public Property JobId As Guid
   Public Property StartTime As DateTime
   Public Property CompletionTime As DateTime
   Public Property Duration As Double

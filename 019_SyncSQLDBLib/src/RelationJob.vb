@@ -23,6 +23,7 @@ Public Class RelationJob
     Public Property DesktopFolderId As Integer
     Public Property RelationName As String
     Public Property RelationDesc As String
+    Public Property RelationType As Byte
     Public Property LastExecuted As DateTime
     Public Property BusyMachine As String
     Public Property LastScheduleId As Integer

@@ -15,6 +15,7 @@ namespace ElvaVo {
         public const string ScheduleStatus_BetweenIntervals = "I";
         public const string ScheduleStatus_Hold             = "H";
         public const string ScheduleStatus_Done             = "D";
+        public const string ScheduleStatus_NoJob            = "N"; // a schedule without a job (008 leaves it out)
 
         /// <summary>
         /// Length of the QueuedScans.RelativeScanPathKey column; longer paths are cut to it.
