@@ -420,6 +420,11 @@ namespace ElvaVo {
             public string lpRemoteName;
             public string lpComment;
             public string lpProvider;
+
+            /// <summary>Clears every field, as a fresh structure.</summary>
+            public void Init() {
+                this = new NETRESOURCE();
+            }
         }
 
         [StructLayout(LayoutKind.Sequential, CharSet = CharSet.Unicode)]
@@ -716,6 +721,15 @@ namespace ElvaVo {
 
         [DllImport("mpr.dll", CharSet = CharSet.Unicode)]
         public static extern int WNetGetResourceInformation(ref NETRESOURCE lpNetResource, IntPtr lpBuffer, ref int lpcbBuffer, ref IntPtr lplpSystem);
+
+        [DllImport("mpr.dll", CharSet = CharSet.Unicode)]
+        public static extern int WNetOpenEnum(int dwScope, int dwType, int dwUsage, ref NETRESOURCE lpNetResource, out IntPtr lphEnum);
+
+        [DllImport("mpr.dll", CharSet = CharSet.Unicode)]
+        public static extern int WNetEnumResource(IntPtr hEnum, ref int lpcCount, IntPtr lpBuffer, ref int lpBufferSize);
+
+        [DllImport("mpr.dll")]
+        public static extern int WNetCloseEnum(IntPtr hEnum);
 
         [DllImport("mpr.dll", CharSet = CharSet.Unicode)]
         public static extern int WNetGetResourceParent(ref NETRESOURCE lpNetResource, IntPtr lpBuffer, ref int lpcbBuffer);
