@@ -192,7 +192,7 @@ Public Class MainWindow
             ' The Closing handler does nothing until this is set. A window closed before Loaded
             ' finishes skips the unsaved-changes prompt and the empty-configuration cleanup.
             g_MainWindow = Me
-            g_clsValriRia = New ValriRiaLib.ValriRia(cSPI, MELRADEXBase.ProductIds.[Nothing])
+            g_clsValriRia = New ValriRiaLib.ValriRia(cSPI, MELRADEXBase.ProductIds.None)
             g_clsValriRia.ForLocalConfigUtility = True
 
             g_clsValriRia.InitServiceConfig2(False, True)
@@ -337,7 +337,7 @@ Public Class MainWindow
                                     ' For listener saves, the running service is asked to re-read
                                     ' its configuration instead of changing trace state.
                                     Dim FileTaskRequest As ZendaTec.FileTaskRequest = New ZendaTec.FileTaskRequest(0)
-                                    FileTaskRequest.FileAction = ZendaTec.FileTaskRequest.ActionRequests.ReReadConfig
+                                    FileTaskRequest.FileAction = ZendaTec.FileTaskRequest.ActionRequests.RefreshConfig
 
 
                                     clsItem.FileIOFileTaskRequest(FileTaskRequest, False, Integer.MaxValue)
@@ -511,7 +511,7 @@ Public Class MainWindow
 
             ' The two-letter UI language picks a localised help file in a subfolder named after
             ' it, for example "de". If that file does not exist, the file in AppPath is used.
-            Dim sCultureName As String = Threading.Thread.CurrentThread.CurrentUICulture.TwoLetterISOLanguageName.ToLower()
+            Dim sCultureName As String = System.Threading.Thread.CurrentThread.CurrentUICulture.TwoLetterISOLanguageName.ToLower()
             Dim MyHelpFile As String = AppPath & sCultureName & "\SureSync." & sCultureName & ".chm"
             If System.IO.File.Exists(MyHelpFile) = False Then
                 MyHelpFile = AppPath & "SureSync.chm"
