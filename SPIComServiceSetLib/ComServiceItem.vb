@@ -126,6 +126,20 @@ Public Class ComServiceItem
         End Get
     End Property
 
+    Public ReadOnly Property BindingType As BindingTypes
+        Get
+            Dim c = CurrentConnection
+            Return If(c Is Nothing, BindingTypes.NetTcp, c.BindingType)
+        End Get
+    End Property
+
+    Public ReadOnly Property PortNumber As Integer
+        Get
+            Dim c = CurrentConnection
+            Return If(c Is Nothing, ValriRia.DefaultTCPPortNumber, c.PortResolved)
+        End Get
+    End Property
+
     Public ReadOnly Property EncryptionType As EncryptionTypes
         Get
             Dim c = CurrentConnection

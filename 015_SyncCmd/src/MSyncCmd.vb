@@ -730,7 +730,7 @@ Module MSyncCmd
 
       'On JobId and JobKey values because LocateBusyJob might not have ' identified
       ' it as a source job since destination jobs might also be running ' under JobId value.
-      If (Rights And SyncPermits.SYNC_PERMIT_RSYNC) = Nothing Then
+      If (Rights And SyncObjSecurity.PermissionsFlags.OBJECT_STOP) = Nothing Then
         cSPIW.SPI_LogEvent(String.Format(SPI_Msg(5040), JobName, StatusServer.DisplayName), EventLogEntryType.Warning)
         Return False
       End If

@@ -20,4 +20,13 @@ namespace ElvaVo {
     /// </summary>
     public static class FilePath {
     }
+
+    /// <summary>
+    /// Include sets a flag on the caller's own variable (SyncCmd's agent test: With opt: .Include(...)).
+    /// </summary>
+    public static class EnumFlagExtensions {
+        public static void Include(ref this MFTEnums.TestConnection_Options value, MFTEnums.TestConnection_Options flag) {
+            value |= flag;
+        }
+    }
 }

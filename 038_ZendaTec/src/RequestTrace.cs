@@ -41,7 +41,11 @@ namespace ZendaTec
 			LogDumpWrapClear = TraceDumpWrap,
 			TraceClear = TraceDumpWrap,
 			LogDumpWrap = TraceDumpWrapAndContinue,
-			TraceDump = TraceDumpWrapAndContinue
+			TraceDump = TraceDumpWrapAndContinue,
+			// SyncCmd's /T choices: a plain trace (its own log starts unwrapped) and a web trace
+			// (its own log wraps).
+			Sync = TraceStart,
+			Web = TraceStartWrap
 		}
 
 		/// <summary>
