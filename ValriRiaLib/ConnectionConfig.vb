@@ -178,6 +178,28 @@ Public MustInherit Class OutboundConnection
         End Set
     End Property
 
+    ''' <summary>The configuration window's "Announce" box: the connection carries AnnounceToDiscovery.</summary>
+    Public Property AnnounceToDiscovery As Boolean
+        Get
+            Return (AgentConfigFlags And AgentConfig_Flags.AnnounceToDiscovery) <> 0
+        End Get
+        Set(value As Boolean)
+            If value Then AgentConfigFlags = AgentConfigFlags Or AgentConfig_Flags.AnnounceToDiscovery Else AgentConfigFlags = AgentConfigFlags And Not AgentConfig_Flags.AnnounceToDiscovery
+            OnPropertyChanged("AnnounceToDiscovery")
+        End Set
+    End Property
+
+    ''' <summary>The configuration window's "Used for configuration only" box: the connection carries UseForConfiguration.</summary>
+    Public Property WantsAllDataOffMachine As Boolean
+        Get
+            Return (AgentConfigFlags And AgentConfig_Flags.UseForConfiguration) <> 0
+        End Get
+        Set(value As Boolean)
+            If value Then AgentConfigFlags = AgentConfigFlags Or AgentConfig_Flags.UseForConfiguration Else AgentConfigFlags = AgentConfigFlags And Not AgentConfig_Flags.UseForConfiguration
+            OnPropertyChanged("WantsAllDataOffMachine")
+        End Set
+    End Property
+
     Public ReadOnly Property IsNetTcp As Boolean
         Get
             Return BindingType = BindingTypes.NetTcp

@@ -750,7 +750,7 @@ Public Class MainWindow
 
         Try
             intEnter = cSPI.MELRADEXEnter(ModuleName & "." & ProcName)
-
+            grpListnerConfig.DataContext = m_LastListenItemSelected 'the group's fields edit the selected connection
 
             ' With no listener selected, the fields are reset and the whole configuration group is
             ' hidden.
