@@ -237,7 +237,7 @@ Public Class AlertsManager
     Private _BusyTaskMessage As String = ""
     Public Property BusyTaskMessage As String
         Get
-            Return _BusyProgressMessage
+            Return _BusyTaskMessage
         End Get
         Set
             If Value <> _BusyTaskMessage Then

@@ -9,9 +9,9 @@ namespace ZendaTec
     /// <summary>
     /// The filter of an alert query (CommandRequest.StatusAlertQuery): alerts whose EventTime lies in
     /// LowEventTime..HighEventTime, chosen further by Flags and AlertTypes. The flag values are the
-    /// ones the scheduling service tests (Resolved 1, UnResolved 2, 4 and 8 exclude the request's
-    /// folder and file name, 16 drops the request's relation, 32 keeps alerts since the schedule
-    /// last started).
+    /// ones the scheduling service tests (MFTEnums.AlertFilterFlags: resolved, unresolved, the
+    /// request's folder and file name excluded, the request's relation dropped, alerts since the
+    /// schedule last started).
     /// </summary>
     [DataContract]
     public class StatusAlertQuery
@@ -20,12 +20,12 @@ namespace ZendaTec
         public enum StatusAlertQuery_Flags
         {
             None = 0x0,
-            Resolved = 0x1,
-            UnResolved = 0x2,
-            ExcludeFolderIds = 0x4,
-            ExcludeFileNames = 0x8,
-            IncludeOtherRelations = 0x10,
-            Only_TimeLessThanOrEqual = 0x20
+            Resolved = MFTEnums.AlertFilterFlags.AlertFilterFlags_IncludeResolved,
+            UnResolved = MFTEnums.AlertFilterFlags.AlertFilterFlags_IncludeUnResolved,
+            ExcludeFolderIds = MFTEnums.AlertFilterFlags.AlertFilterFlags_FolderMatchesRelation,
+            ExcludeFileNames = MFTEnums.AlertFilterFlags.AlertFilterFlags_FileNameMatchesRelation,
+            IncludeOtherRelations = MFTEnums.AlertFilterFlags.AlertFilterFlags_RelationsBroken,
+            Only_TimeLessThanOrEqual = MFTEnums.AlertFilterFlags.AlertFilterFlags_UseScheduleId
         }
 
         [DataMember(Order = 1)]
