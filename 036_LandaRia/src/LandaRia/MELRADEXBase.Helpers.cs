@@ -19,6 +19,12 @@ namespace LandaRia
             ToLog = 1
         }
 
+        /// <summary>Module ids a program passes to MELRADEX_RoutinePush (traced like TraceOptions.ToLog).</summary>
+        public enum MELRADEX_MODULE
+        {
+            MAIN = 1
+        }
+
         /// <summary>Options a program sets from its command line.</summary>
         [Flags]
         public enum SPIAppOption
