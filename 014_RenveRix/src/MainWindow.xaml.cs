@@ -1,7 +1,5 @@
 using Microsoft.Win32;
-using SPILicenseBumpWindow;
 using SPILicenseLib;
-using RenveRix.Views;
 using LandaRia;
 using System;
 using System.Collections.Generic;
@@ -44,13 +42,13 @@ namespace RenveRix
             cMELRADEX = new MELRADEXBase("SureSync", ProgProductId, MELRADEX_ProductVersion(), MELRADEX_AssemblyFileVersion(), true);
             cMELRADEX.cMELRADEXLog.StartFileNameWithDate = false;
             cMELRADEX.cMELRADEXLog.LogFileNamePrefix = cMELRADEX.ProductTracePrefix + "LicSummary";
-            cMELRADEX.cMELRADEXLog.LogStart(bCheckForConfigValue: true, bOffOn: true, CircularLogSizeMB: 1000);
+            cMELRADEX.cMELRADEXLog.LogStart(true, true, 1000);
             // In debug mode the log is restarted in a fixed folder with a circular size of 0 in
             // place of 1000 MB.
             if (cMELRADEX.DebugMode)
             {
                 cMELRADEX.cMELRADEXLog.LogFolder = @"c:\Traces";
-                cMELRADEX.cMELRADEXLog.LogStart(bCheckForConfigValue: true, bOffOn: true, CircularLogSizeMB: 0);
+                cMELRADEX.cMELRADEXLog.LogStart(true, true, 0);
             }
             int RoutineIdx = 0;
             try
@@ -669,9 +667,9 @@ namespace RenveRix
                     // Keeps the package with the latest PackageCreateDate across all databases.
                     // The comparison is strict, so on equal dates the database that comes first in
                     // g_DatabaseList wins.
-                    if (g_cSPILicense == null || DBItem.cSPILicense.PackageCreateDate > g_cSPILicense.PackageCreateDate)
+                    if (g_cMELRADEXLicense == null || DBItem.cMELRADEXLicense.PackageCreateDate > g_cMELRADEXLicense.PackageCreateDate)
                     {
-                        g_cSPILicense = DBItem.cSPILicense;
+                        g_cMELRADEXLicense = DBItem.cMELRADEXLicense;
                     }
                     if ((LicMsgs ?? String.Empty).Length > 0)
                     {
@@ -680,21 +678,21 @@ namespace RenveRix
                     // Adds one summary line per database, with the package date printed as
                     // year-month-day and the licensed group name.
                     LicMsgs += String.Format("{0} {1} Licenses from {2:yyyy-MM-dd}, Group={3}",
-                        DBItem.DatabaseInstance, DBItem.DatabaseName, DBItem.cSPILicense.PackageCreateDate, DBItem.cSPILicense.LicensedGroupName);
+                        DBItem.DatabaseInstance, DBItem.DatabaseName, DBItem.cMELRADEXLicense.PackageCreateDate, DBItem.cMELRADEXLicense.LicensedGroupName);
                 }
                 // make sure all the databases have the same licenses
                 foreach (var DBItem in g_DatabaseList)
                 {
-                    // Reference comparison: the database whose package became g_cSPILicense is
+                    // Reference comparison: the database whose package became g_cMELRADEXLicense is
                     // skipped, and every other one is compared with it product by product. Only
                     // products present in the newest package are checked, so a product licensed
                     // only in an older database raises no message.
-                    if (DBItem.cSPILicense != g_cSPILicense)
+                    if (DBItem.cMELRADEXLicense != g_cMELRADEXLicense)
                     {
-                        foreach (var LicItem in g_cSPILicense.LicenseSummaries)
+                        foreach (var LicItem in g_cMELRADEXLicense.LicenseSummaries)
                         {
                             SPILicense.SPI_LicenseSummary RenveRix = null;
-                            if (!DBItem.cSPILicense.LicenseSummaries.TryGetValue(LicItem.Key, out RenveRix))
+                            if (!DBItem.cMELRADEXLicense.LicenseSummaries.TryGetValue(LicItem.Key, out RenveRix))
                             {
                                 LicMsgs += System.Environment.NewLine + String.Format("{0} {1} is missing licenses for {2}",
                                     DBItem.DatabaseInstance, DBItem.DatabaseName, cMELRADEX.MELRADEX_ProductNameAndVersionFromId(LicItem.Key));

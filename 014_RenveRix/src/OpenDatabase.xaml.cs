@@ -9,7 +9,7 @@ using System.Windows.Controls;
 using System.Windows.Threading;
 using static LandaRia.MELRADEXBase;
 using static RenveRix.Globals;
-using static RenveRix.MELRADEXBaseSource;
+using static MELRADEXBaseSource;
 using static GalbeTec.WPFScreen;
 using Constants = LandaRia.SPIConstants;
 using Controls = Telerik.Windows.Controls;

@@ -23,7 +23,7 @@ using Telerik.Windows.Controls.GridView;
 using Telerik.Windows.Data;
 using static GalbeTec.WPFDataGrid;
 using static RenveRix.Globals;
-using static RenveRix.MELRADEXBaseSource;
+using static MELRADEXBaseSource;
 using static GalbeTec.WPFScreen;
 using Constants = LandaRia.SPIConstants;
 using Controls = Telerik.Windows.Controls;

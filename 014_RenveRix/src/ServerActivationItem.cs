@@ -2,7 +2,7 @@ using System;
 using System.ComponentModel;
 using static SPILicenseLib.SPILicense;
 using static LandaRia.MELRADEXBase;
-using static RenveRix.MELRADEXBaseSource;
+using static MELRADEXBaseSource;
 
 namespace RenveRix
 {
