@@ -43,7 +43,7 @@ Friend Class AppInitializeSchedMgr
                                              MELRADEXBase.EnterExitTraceLevels.AllExceptBlockIfs)
             ' The base name is the assembly name plus ".SchedMgrResources", so renaming either the
             ' assembly or the resource breaks every lookup.
-            ResourceMgr = New Resources.ResourceManager(
+            ResourceMgr = New System.Resources.ResourceManager(
                 Assembly.GetExecutingAssembly.GetName.Name & ".SchedMgrResources",
                 System.Reflection.Assembly.GetExecutingAssembly)
             ' cSyncDBAccess must exist before SyncCommon, which takes it, and before DBInfoFolder
@@ -171,13 +171,13 @@ Friend Class AppInitializeSchedMgr
             ' Valid option prefixes
 
             Do Until Len(Operands) = 0
-                Operand = Trim$(cSPI.MELRADEX_ParseDelimitedString(Operands))
+                Operand = Trim$(cSPI.MELRADEX_ParseDelimitedString(Operands, " "))
                 If Len(Operand) Then
                     ' The first two characters pick the option and the rest is its value. For
                     ' example, "/Pc:\logs" gives "/P" and a value parsed from "c:\logs".
                     SubOperandUpper = UCase$(Left(Operand, 2))
                     If Len(Operand) > 2 Then
-                        SubOperand = Trim$(cSPI.MELRADEX_ParseDelimitedString(Mid$(Operand, 3)))
+                        SubOperand = Trim$(cSPI.MELRADEX_ParseDelimitedString(Mid$(Operand, 3), " "))
                     Else
                         SubOperand = ""
                     End If

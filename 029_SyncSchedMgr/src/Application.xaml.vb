@@ -1,7 +1,6 @@
 Imports System.Reflection
 Imports System.Windows
 Imports System.Runtime.Remoting
-Namespace SyncSchedMgr
 Partial Public Class Application
 
     ''' <summary>
@@ -14,4 +13,3 @@ Partial Public Class Application
         End Get
     End Property
 End Class
-End Namespace
