@@ -122,6 +122,8 @@ Partial Public Class Scheduler
         cSPI.cMELRADEXLog.StartFileNameWithDate = False
         cSPI.cMELRADEXLog.LogFileNamePrefix = cSPI.ProductTracePrefix & ModuleName
         cSPI.cMELRADEXLog.LogStart()
+        ' The service start builds the SPIBaseW that SyncCommon and the event log calls use, as New does.
+        MELRADEXBase = New SPIBaseW(SPICommonSource.cSPI)
 
         Dim lIndent As Integer
         Try
