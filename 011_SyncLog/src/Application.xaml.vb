@@ -1,4 +1,2 @@
-Namespace SyncLog
 Partial Public Class Application
 End Class
-End Namespace

@@ -15,7 +15,7 @@ Partial Public Class SyncLog
     ''' <summary>
     ''' SwitchDatabase resets this event and waits on it after queuing RefreshJobList.
     ''' </summary>
-    Private m_RefreshJobListExited As Threading.ManualResetEvent
+    Private m_RefreshJobListExited As System.Threading.ManualResetEvent
 
 #End Region
 
@@ -221,7 +221,7 @@ Partial Public Class SyncLog
         End Try
     End Sub
 
-    Private Sub SwitchDatabase(NewSQLDBName As String, NewSQLServer As String, NewSQLFailServer As String, Register1 As String, Register2 As String)
+    Private Sub SwitchDatabase(Optional NewSQLDBName As String = "", Optional NewSQLServer As String = "", Optional NewSQLFailServer As String = "", Optional Register1 As String = "", Optional Register2 As String = "")
 
         ' VERIFY THAT NEW DATABASE IS BOTH SYNC AND CURRENT SESSION COMPATIBLE
         Dim newOptionsHndl As Integer

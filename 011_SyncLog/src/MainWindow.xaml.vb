@@ -463,13 +463,13 @@ Partial Public Class SyncLog
             traceId = cSPI.MELRADEXEnter("MainWindow.menuExport_Click")
             Dim exportFilename As String
             Dim exportAll As Boolean
-            Dim headers As Boolean
-            Dim exportFileType As MELRADEXBase.FileExtensionType
+            Dim exportSingle As Boolean
+            Dim deleteLogs As Boolean
 
             ' Get the file name and type of output
             Dim exportSelection As New ExportSelectWindow
             exportSelection.Owner = Me
-            exportFilename = exportSelection.DisplayExportSelect(exportAll, headers, exportFileType)
+            exportFilename = exportSelection.DisplayExportSelect(exportAll, exportSingle, deleteLogs)
             ' The export is treated as cancelled when the returned name is empty or Nothing, since
             ' Len gives 0 for both.
             If Len(exportFilename) = 0 Then
@@ -487,7 +487,7 @@ Partial Public Class SyncLog
             ' LongRunning gives the export its own thread, and this handler returns at once, so
             ' the trace exit runs before the export finishes. Exceptions thrown inside DoExport
             ' are not caught here; they stay on m_ExportTask.
-            m_ExportTask = Task.Factory.StartNew(Sub() DoExport(exportFilename, headers, exportFileType, ExportFromDate), TaskCreationOptions.LongRunning)
+            m_ExportTask = Task.Factory.StartNew(Sub() ExportLogFiles(ExportFromDate, exportFilename, exportSingle, deleteLogs), TaskCreationOptions.LongRunning)
 
         Catch Ex As Exception
             g_WPFThemes.DebugNotify(Ex, Me)

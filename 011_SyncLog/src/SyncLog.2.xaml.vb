@@ -272,12 +272,12 @@ Partial Public Class SyncLog
          If DeleteLogs Then
             ' This is queued after the context is disposed. IsLoaded guards against the window
             ' having closed by then.
-            Dispatcher.BeginInvoke(DispatcherPriority.Normal, Sub()
+            Dispatcher.BeginInvoke(DispatcherPriority.Normal, New Action(Sub()
                                                                  If Me.IsLoaded Then
                                                                     g_WPFThemes.DisplayAlert("Events exported. Log entries deleted.", Me, 3)
-                                                                    RefreshJobLists()
+                                                                    RefreshJobList()
                                                                  End If
-                                                              End Sub)
+                                                              End Sub))
          End If
       Catch ex As Exception
          ' Errors are reported, not rethrown. Finally still clears the busy message and closes the

@@ -23,29 +23,17 @@ Partial Public Class SyncLog
     Inherits Telerik.Windows.Controls.RadRibbonWindow
     Implements INotifyPropertyChanged
 
-    Friend WithEvents rddbFilterJobs As Telerik.Windows.Controls.RadRibbonDropDownButton
 
-    Friend WithEvents panelFilterJobs As System.Windows.Controls.StackPanel
 
-    Friend WithEvents rddbFilterDetails As Telerik.Windows.Controls.RadRibbonDropDownButton
 
-    Friend WithEvents panelFilterDetails As System.Windows.Controls.StackPanel
 
-    Friend WithEvents panelEndpointFilter As System.Windows.Controls.StackPanel
 
-    Friend WithEvents grpDetailLevel As System.Windows.Controls.GroupBox
 
-    Friend WithEvents panelEvents As System.Windows.Controls.StackPanel
 
-    Friend WithEvents menuExport As Telerik.Windows.Controls.RadRibbonButton
 
-    Friend WithEvents rddDeleteLogs As Telerik.Windows.Controls.RadRibbonDropDownButton
 
-    Friend WithEvents panelLogMaint As System.Windows.Controls.StackPanel
 
-    Friend WithEvents ContentArea As System.Windows.Controls.Grid
 
-    Friend WithEvents menuCopy As System.Windows.Controls.MenuItem
 
     Partial Private Class DeleteLogParms
         Public Property MsgToDisplay As String

@@ -17,7 +17,6 @@ Imports ElvaVo.CallerRouteId
 Imports SyncCommonLib
 Imports SyncSQLDBLib
 Imports LandaRia.MELRADEXBase
-Imports LandaRia.MELRADEXBase
 Imports Microsoft.Win32
 
 Namespace SyncLog
@@ -29,18 +28,6 @@ Partial Public Class SyncLog
     Private m_HelpTopicId As String
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
-    Friend WithEvents DetailLogBusyIndicator As RadBusyIndicator
-    Friend WithEvents lblBusyTaskMessage As TextBlock
-    Friend WithEvents lblBusyProgressMessage As TextBlock
-    Friend WithEvents RibbonBar As RadRibbonView
-    Friend WithEvents panelRecentDB As StackPanel
-    Friend WithEvents lbMRUList As RadListBox
-    Friend WithEvents menuSwitchDB As RadRibbonBackstageItem
-    Friend WithEvents rrbWebSite As RadRibbonButton
-    Friend WithEvents menuExit As RadRibbonBackstageItem
-    Friend WithEvents tabMain As RadRibbonTab
-    Friend WithEvents tabGroupJob As RadRibbonGroup
-    Friend WithEvents rcbJobs As RadRibbonComboBox
 
 #Region "Delete Log Files from DB"
 
@@ -261,7 +248,7 @@ Partial Public Class SyncLog
                             Dim scheduleName = ScheduleSlct.ScheduleName
                             ' Only region-type schedules get the region label. Every other type is
                             ' shown as a folder.
-                            If ScheduleSlct.ScheduleType = ScheduleType.ScheduleTypeRegion Then
+                            If ScheduleSlct.ScheduleType = ElvaVo.MELRADEXEnums.ScheduleType.ScheduleTypeRegion Then
                                 InfoMsgBuilder.AppendFormat(SPI_Msg(MsgID.MID_LogDetail_Region_name), scheduleName)
                             Else
                                 InfoMsgBuilder.AppendFormat(SPI_Msg(MsgID.MID_LogDetail_Folder_name), scheduleName)

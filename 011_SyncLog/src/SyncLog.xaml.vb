@@ -34,26 +34,6 @@ Partial Public Class SyncLog
     Private m_JobIdInScheduleFilter As Integer
     Private m_LoggingMachineName As String
 
-    Friend WithEvents cmbJobNameFilter As Telerik.Windows.Controls.RadComboBox
-    Friend WithEvents cmbRelationNameFilter As Telerik.Windows.Controls.RadComboBox
-    Friend WithEvents rdtJobStartTime As Telerik.Windows.Controls.RadDateTimePicker
-    Friend WithEvents rdtJobEndTime As Telerik.Windows.Controls.RadDateTimePicker
-    Friend WithEvents rcbJobFilter As Telerik.Windows.Controls.RadComboBox
-    Friend WithEvents rcbEndpointFilter As Telerik.Windows.Controls.RadComboBox
-    Friend WithEvents rdtLogStartDate As Telerik.Windows.Controls.RadDateTimePicker
-    Friend WithEvents rdtLogEndDate As Telerik.Windows.Controls.RadDateTimePicker
-    Friend WithEvents txtFileFilter As System.Windows.Controls.TextBox
-    Friend WithEvents lbLevelOfDetails As System.Windows.Controls.ListBox
-    Friend WithEvents chkAdds As System.Windows.Controls.CheckBox
-    Friend WithEvents chkReplaces As System.Windows.Controls.CheckBox
-    Friend WithEvents chkDeletes As System.Windows.Controls.CheckBox
-    Friend WithEvents chkAlters As System.Windows.Controls.CheckBox
-    Friend WithEvents rbDeleteJob As System.Windows.Controls.RadioButton
-    Friend WithEvents rbDeleteAll As System.Windows.Controls.RadioButton
-    Friend WithEvents rbDeleteByAge As System.Windows.Controls.RadioButton
-    Friend WithEvents chkDontDeleteUncsheduled As System.Windows.Controls.CheckBox
-    Friend WithEvents rcbLevelToDelete As Telerik.Windows.Controls.RadComboBox
-    Friend WithEvents rgvLog As Telerik.Windows.Controls.RadGridView
 
     Private Sub MainWindow_Closed(ByVal sender As Object, ByVal e As EventArgs)
         Dim iEnter As Integer
@@ -343,22 +323,8 @@ Partial Public Class SyncLog
                                       'Extra: This is a background task, so allow it to retry if it does not work the first time to deal with potential deadlock
                                       While (True)
                                           Try
-                                              If (DeleteOneJob = True) Then
-                                                  ' g_ExecId is the execution chosen in
-                                                  ' JobSelectionChanged, read when the task runs
-                                                  ' rather than when the button was clicked.
-                                                  DeletedRowCount = SQL_ExecuteNonQuery("DeleteLogEntriesForJob", CommandType.StoredProcedure, ref_sqlConn, ref_sqlTrans,
-                                                                                     g_ExecId, LogLevel)
-                                                  DebugMsg = SPI_Msg(5380, DeletedRowCount, g_ExecId, LogLevel) 'Deleted all {0} rows from job {1} with log level {2} or higher.
-                                              ElseIf (DeleteAll = True) Then
-                                                  DeletedRowCount = SQL_ExecuteNonQuery("DeleteLogEntriesAllJobs", CommandType.StoredProcedure, ref_sqlConn, ref_sqlTrans,
-                                                                                     LogLevel, IIf(OnlyRemoveOldUnsched = True, "Y", "N"))
-                                                  DebugMsg = SPI_Msg(5378, DeletedRowCount, LogLevel) 'Deleted all {0} rows from job logs with log level {1} or higher.
-                                              Else
-                                                  DeletedRowCount = SQL_ExecuteNonQuery("DeleteLogEntriesByAgeForAllJobs", CommandType.StoredProcedure, ref_sqlConn, ref_sqlTrans,
-                                                                                     LogLevel, DeleteBeforeDate)
-                                                  DebugMsg = SPI_Msg(5379, DeletedRowCount, LogLevel, DeleteBeforeDate) 'Deleted all {0} rows from job logs with log level {1} older than {2}.
-                                              End If
+                                              DebugMsg = ExceptionText
+                                              DeleteLogsFromDb(DebugMsg, LogLevel, DeleteOneJob, DeleteAll, OnlyRemoveOldUnsched, DeleteBeforeDate)
 
                                               Dispatcher.BeginInvoke(New ThreadStart(AddressOf Me.RefreshLog))
 
@@ -368,7 +334,7 @@ Partial Public Class SyncLog
                                               If (DbAttempts >= MaxDbAttempts) Then
                                                   Throw
                                               Else
-                                                  cDebug.Common_DebugMsg(DebugMsg & " Retrying")
+                                                  cSPI.cMELRADEXLog.InsertMsg(DebugMsg & " Retrying")
                                               End If
                                           End Try
                                       End While

@@ -393,6 +393,13 @@ namespace Telerik.Windows.Controls.GridView
     /// <summary>A data row; a double-click activates it; IsExpanded shows its hierarchy (details) part.</summary>
     public class GridViewRow : GridViewRowItem
     {
+        /// <summary>Null until set, as in Telerik; null shows the details collapsed.</summary>
+        public new Visibility? DetailsVisibility
+        {
+            get { return ReadLocalValue(DataGridRow.DetailsVisibilityProperty) == DependencyProperty.UnsetValue ? (Visibility?)null : base.DetailsVisibility; }
+            set { base.DetailsVisibility = value ?? Visibility.Collapsed; }
+        }
+
         public bool IsExpanded
         {
             get { return DetailsVisibility == Visibility.Visible; }
