@@ -121,6 +121,15 @@ Partial Public Class SyncLog
         End Get
     End Property
 
+    ''' <summary>
+    ''' The jobs of the selected schedule (LoadJobsInSchedule fills it); the job-in-schedule filter binds it.
+    ''' </summary>
+    Public ReadOnly Property JobsInSchedule As ObservableCollection(Of JobInSchedule)
+        Get
+            Return m_JobsInSchedule
+        End Get
+    End Property
+
     Public ReadOnly Property EndpointMachines As ObservableCollection(Of String)
         Get
             Return _EndpointMachines
