@@ -30,10 +30,10 @@ Public Class F_ValleVio
     Private Sub ValleVio_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
         Dim Entry As Integer
 
-        cSPI = New MELRADEXCommon("SureSync", MELRADEXCommon.ProductIds.SureSync, SPI_ProductVersion(), SPI_AssemblyFileVersion(), True, MELRADEXCommon.MELRADEXProgramIds.MELRADEX_NULL)
+        cSPI = New MELRADEXBase("SureSync", MELRADEXBase.ProductIds.SureSync, SPI_ProductVersion(), SPI_AssemblyFileVersion(), True, MELRADEXBase.MELRADEXProgramIds.MELRADEX_NULL)
         cSPI.cMELRADEXLog.LogFileNamePrefix = "ValleVio"
         Try
-            Entry = cSPI.MELRADEX_RoutinePush(ModuleName & ".ValleVio_Load", MELRADEXCommon.MELRADEX_MODULE.MAIN)
+            Entry = cSPI.MELRADEX_RoutinePush(ModuleName & ".ValleVio_Load", MELRADEXBase.MELRADEX_MODULE.MAIN)
 
             m_cRemoteCmd = New ValleVio
 
@@ -65,7 +65,7 @@ Public Class F_ValleVio
             ' enumerates domains without waiting for m_SignalWorkerThread.
             m_WorkThread = New Thread(New ThreadStart(AddressOf m_cRemoteCmd.Main))
             m_WorkThread.IsBackground = True
-            m_cRemoteCmd.m_MainFunc = AddressOf m_cRemoteCmd.FuncEnumDomains
+            m_cRemoteCmd.m_MainFunc = m_cRemoteCmd.FuncEnumDomains
             m_cRemoteCmd.m_NetRes.Init()
             m_WorkThread.Start()
             cmbDomain.Items.Add(m_SelectDomain)
@@ -94,7 +94,7 @@ Public Class F_ValleVio
         Dim DomainName As String = Nothing
 
         Try
-            Entry = cSPI.MELRADEX_RoutinePush(ModuleName & ".RefreshServers", MELRADEXCommon.MELRADEX_MODULE.MAIN)
+            Entry = cSPI.MELRADEX_RoutinePush(ModuleName & ".RefreshServers", MELRADEXBase.MELRADEX_MODULE.MAIN)
             btnInstall.Enabled = False
             tvwServers.Nodes.Clear()
             DomainName = m_CurrentDomain
@@ -116,7 +116,7 @@ Public Class F_ValleVio
                 .sv101_type = -1
                 .sv101_comment = ""
             End With
-            m_cRemoteCmd.m_MainFunc = AddressOf m_cRemoteCmd.FuncEnumServers
+            m_cRemoteCmd.m_MainFunc = m_cRemoteCmd.FuncEnumServers
             m_cRemoteCmd.m_DomainName = DomainName
             ' m_bReset is True only for the first request, so the worker starts a new enumeration
             ' there. Later requests continue it.
@@ -144,7 +144,7 @@ Public Class F_ValleVio
     Private Sub chkTrace_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chkTrace.CheckedChanged
         Dim Entry As Integer
 
-        Entry = cSPI.MELRADEX_RoutinePush(ModuleName & ".chkTrace_CheckedChanged", MELRADEXCommon.MELRADEX_MODULE.MAIN)
+        Entry = cSPI.MELRADEX_RoutinePush(ModuleName & ".chkTrace_CheckedChanged", MELRADEXBase.MELRADEX_MODULE.MAIN)
         ' Unchecking does not stop tracing; only checking starts a full trace.
         If chkTrace.Checked Then
             cSPI.cMELRADEXLog.LogStart(True, True, 0)
@@ -158,7 +158,7 @@ Public Class F_ValleVio
         Dim max As Integer
         Dim bSelected As Boolean = False
 
-        Entry = cSPI.MELRADEX_RoutinePush(ModuleName & ".btnInstall_Click", MELRADEXCommon.MELRADEX_MODULE.MAIN)
+        Entry = cSPI.MELRADEX_RoutinePush(ModuleName & ".btnInstall_Click", MELRADEXBase.MELRADEX_MODULE.MAIN)
         txtOutputMsg.Text = ""
         If (txtCommand.Text.Length < 1) Then
             txtOutputMsg.Text = SPI_Msg(5695)
@@ -169,7 +169,7 @@ Public Class F_ValleVio
             For k = 0 To max - 1
                 If tvwServers.Nodes.Item(k).Checked Then
                     bSelected = True
-                    m_cRemoteCmd.m_MainFunc = AddressOf m_cRemoteCmd.FuncInstallProduct
+                    m_cRemoteCmd.m_MainFunc = m_cRemoteCmd.FuncInstallProduct
                     m_cRemoteCmd.m_ProductPath = txtCommand.Text
                     m_cRemoteCmd.m_Switches = txtSwitches.Text
                     m_cRemoteCmd.m_ServerName = tvwServers.Nodes.Item(k).Text
@@ -197,7 +197,7 @@ Public Class F_ValleVio
     Private Sub btnBrowse_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnBrowse.Click
         Dim Entry As Integer
 
-        Entry = cSPI.MELRADEX_RoutinePush(ModuleName & ".btnBrowse_Click", MELRADEXCommon.MELRADEX_MODULE.MAIN)
+        Entry = cSPI.MELRADEX_RoutinePush(ModuleName & ".btnBrowse_Click", MELRADEXBase.MELRADEX_MODULE.MAIN)
         txtOutputMsg.Text = ""
         SourceFile.InitialDirectory = "C:\"
         SourceFile.Title = SPI_Msg(5697)
@@ -216,7 +216,7 @@ Public Class F_ValleVio
     Private Sub tvwServers_AfterCheck(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles tvwServers.AfterCheck
         Dim Entry As Integer
 
-        Entry = cSPI.MELRADEX_RoutinePush(ModuleName & ".tvwServers_AfterCheck", MELRADEXCommon.MELRADEX_MODULE.MAIN)
+        Entry = cSPI.MELRADEX_RoutinePush(ModuleName & ".tvwServers_AfterCheck", MELRADEXBase.MELRADEX_MODULE.MAIN)
         ' RefreshServers disables Install, and checking or unchecking a server is what re-enables
         ' it.
         btnInstall.Enabled = True
@@ -226,7 +226,7 @@ Public Class F_ValleVio
     Private Sub btnRefresh_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnRefresh.Click
         Dim Entry As Integer
 
-        Entry = cSPI.MELRADEX_RoutinePush(ModuleName & ".btnRefresh_Click", MELRADEXCommon.MELRADEX_MODULE.MAIN)
+        Entry = cSPI.MELRADEX_RoutinePush(ModuleName & ".btnRefresh_Click", MELRADEXBase.MELRADEX_MODULE.MAIN)
         txtOutputMsg.Text = ""
         RefreshServers()
         cSPI.MELRADEX_RoutinePop(Entry)
@@ -235,7 +235,7 @@ Public Class F_ValleVio
     Private Sub cmbDomain_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbDomain.SelectedIndexChanged
         Dim Entry As Integer
 
-        Entry = cSPI.MELRADEX_RoutinePush(ModuleName & ".cmbDomain_SelectedIndexChanged", MELRADEXCommon.MELRADEX_MODULE.MAIN)
+        Entry = cSPI.MELRADEX_RoutinePush(ModuleName & ".cmbDomain_SelectedIndexChanged", MELRADEXBase.MELRADEX_MODULE.MAIN)
         txtOutputMsg.Text = ""
         ' The tree is reloaded only when the domain really changes. The placeholder entry just
         ' empties the tree.
@@ -253,7 +253,7 @@ Public Class F_ValleVio
     Private Sub F_ValleVio_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         Dim Entry As Integer
 
-        Entry = cSPI.MELRADEX_RoutinePush(ModuleName & ".F_ValleVio_FormClosing", MELRADEXCommon.MELRADEX_MODULE.MAIN)
+        Entry = cSPI.MELRADEX_RoutinePush(ModuleName & ".F_ValleVio_FormClosing", MELRADEXBase.MELRADEX_MODULE.MAIN)
         ' m_bExit is set before the worker is woken, so the worker sees it when it resumes.
         m_cRemoteCmd.m_bExit = True
         m_cRemoteCmd.m_SignalWorkerThread.Set()
