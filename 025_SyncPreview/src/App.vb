@@ -1,9 +1,9 @@
 Imports System
 Imports System.Collections.Generic
 Imports System.ComponentModel
-Namespace SyncPreview
 Partial Public Class Application
 End Class
+Namespace SyncPreview
 ''' <summary>
 ''' One preview row per file. Each setter stores and notifies only when the value differs, so
 ''' assigning an unchanged value raises no PropertyChanged and causes no binding refresh.
@@ -441,7 +441,7 @@ Public Class FileDetailsForPath : Implements INotifyPropertyChanged
     ''' </summary>
     Public ReadOnly Property FileSizeStr As String
         Get
-            Dim Str = SPICommonSource.CurrentSpi.MELRADEX_FormatByteCount(m_FileSize, False, False, False)
+            Dim Str = SPICommonSource.cSPI.MELRADEX_FormatByteCount(m_FileSize, False, False, False)
             Return Str
         End Get
     End Property
@@ -663,7 +663,7 @@ Public Class FileDetailsForPath : Implements INotifyPropertyChanged
             ' failure.
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            SPICommonSource.CurrentSpi.MELRADEXExit(Idx_1)
+            SPICommonSource.cSPI.MELRADEXExit(Idx_1)
         End Try
     End Sub
 End Class

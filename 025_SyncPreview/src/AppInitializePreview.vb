@@ -22,7 +22,7 @@ Class AppInitializePreview
 		Dim LevelStat As Integer
 
 		Try
-			LevelStat = CurrentSpi.MELRADEXEnter(ModuleName & ".AppInit", LandaRia.MELRADEXBase.EnterExitTraceLevels.Routines)
+			LevelStat = cSPI.MELRADEXEnter(ModuleName & ".AppInit", LandaRia.MELRADEXBase.EnterExitTraceLevels.Routines)
 
 			' Reset first so the status view has defined values even when the command line is
 			' rejected.
@@ -108,7 +108,7 @@ Class AppInitializePreview
 						.WindowStyle = ProcessWindowStyle.Normal
 						.WorkingDirectory = AppPath
 					End With
-					CurrentSpi.cMELRADEXLog.InsertMsg("Starting Process: " & strPath & " " & m_OutputCmd.ToString, True, True)
+					cSPI.cMELRADEXLog.InsertMsg("Starting Process: " & strPath & " " & m_OutputCmd.ToString, True, True)
 					' Process.Start does not wait for the engine. A missing executable throws and
 					' ends in the Catch with False.
 					Process.Start(SPIProcessInfo)
@@ -125,7 +125,7 @@ Class AppInitializePreview
 			g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 
 		Finally
-			CurrentSpi.MELRADEXExit(LevelStat)
+			cSPI.MELRADEXExit(LevelStat)
 
 		End Try
 
@@ -170,14 +170,14 @@ AppInitExit:
 			' The loop ends only when cmdLine becomes empty. Nothing here shortens it except the
 			' SPI_ParseDelimitedString call, so that call must consume the token it returns.
 			Do While Len(cmdLine) <> 0
-				operand = Trim(CurrentSpi.MELRADEX_ParseDelimitedString(cmdLine, " "))
+				operand = Trim(cSPI.MELRADEX_ParseDelimitedString(cmdLine, " "))
 				If Len(operand) <> 0 Then
 					' Switches are matched on their first two characters, case-insensitively. The
 					' rest of the token is the value, so "/5port" gives "/5" with "port", and
 					' "/djobs" gives "/D" with "jobs". A lone "/" falls to Case Else.
 					toneop = UCase(Left(operand, 2))
 					If Len(operand) > 2 Then
-						paramValue = Trim(CurrentSpi.MELRADEX_ParseDelimitedString(CStr(Mid(operand, 3)), " "))
+						paramValue = Trim(cSPI.MELRADEX_ParseDelimitedString(CStr(Mid(operand, 3)), " "))
 					Else
 						paramValue = ""
 					End If
@@ -187,7 +187,7 @@ AppInitExit:
 						' earlier errors in sb are shown along with the help text.
 						Case "/?"
 							With sb
-								.Append(String.Format(SPI_Msg(2810), CurrentSpi.MELRADEX_ProgramName))
+								.Append(String.Format(SPI_Msg(2810), cSPI.MELRADEX_ProgramName))
 								.Append(vbNewLine)
 								.Append(SPI_Msg(2831))
 								.Append(SPI_Msg(2811))
@@ -429,7 +429,7 @@ AppInitExit:
 							If paramValue.StartsWith("*") Then	'If "*" prefix, decrypted value passed for allowing the program to be run without the Command Source.
 								sKeycode1 = paramValue
 							Else
-								Using cSPILicense1 As New SPILicenseLib.SPILicense(CurrentSpi)
+								Using cSPILicense1 As New SPILicenseLib.SPILicense(cSPI)
 									sKeycode1 = SPILicenseLib.SPICrypto.Symmetric.TranslateTo(paramValue, 1)
 								End Using
 							End If
@@ -439,7 +439,7 @@ AppInitExit:
 							If paramValue.StartsWith("*") Then	'If "*" prefix, decrypted value passed for allowing the program to be run without the Command Source.
 								sKeycode2 = paramValue
 							Else
-								Using mcrSPILicense As New SPILicenseLib.SPILicense(CurrentSpi)
+								Using mcrSPILicense As New SPILicenseLib.SPILicense(cSPI)
 									sKeycode2 = SPILicenseLib.SPICrypto.Symmetric.TranslateTo(paramValue, 2)
 								End Using
 							End If
@@ -459,20 +459,20 @@ AppInitExit:
 
 			' Must precede LogStart below so that the trace file opens in the /P folder.
 			If Len(strLogFolder) > 0 Then
-				CurrentSpi.cMELRADEXLog.LogFolder = CurrentSpi.MELRADEX_BackslashAtEnd(strLogFolder, "\")
+				cSPI.cMELRADEXLog.LogFolder = cSPI.MELRADEX_BackslashAtEnd(strLogFolder, "\")
 			End If
 
 			' Moved here 4/29/2010.  Need parameters processed first, including validating and getting language set.
 			If paramTrace Then
-				CurrentSpi.cMELRADEXLog.LogStart(True, True, 0)
+				cSPI.cMELRADEXLog.LogStart(True, True, 0)
 				' Masks the values of /$ and /# before the command line reaches the trace log,
 				' whether quoted or not. For example, /$"a b" /#xyz is logged as /$*** /#***. Only
 				' the plain-trace branch logs operands, so wrap tracing never writes them.
-				CurrentSpi.cMELRADEXLog.InsertMsg("CmdOperands=" & System.Text.RegularExpressions.Regex.Replace(Command(), "(/[$#])(""[^""]*""|\S*)", "$1***"), True, True)
+				cSPI.cMELRADEXLog.InsertMsg("CmdOperands=" & System.Text.RegularExpressions.Regex.Replace(Command(), "(/[$#])(""[^""]*""|\S*)", "$1***"), True, True)
 			ElseIf paramTraceWrap Then
-				CurrentSpi.cMELRADEXLog.LogStart(True, True, 1000)
+				cSPI.cMELRADEXLog.LogStart(True, True, 1000)
 			Else
-				CurrentSpi.cMELRADEXLog.LogStop()
+				cSPI.cMELRADEXLog.LogStop()
 			End If
 
 			If Len(RelationName) = 0 AndAlso Len(ScheduleName) = 0 Then
@@ -495,8 +495,8 @@ AppInitExit:
 
 			' These objects are created only here. AppInit uses cSyncCommon and cSyncDBAccess, so
 			' it must not touch them unless this function returned True.
-			cSyncDBAccess = New SyncSQLDB(CurrentSpi, g_WPFThemes, "")
-			cSyncCommon = New SyncCommonLib.SyncCommon(CurrentSpi, cSPIW, True, cSyncDBAccess)
+			cSyncDBAccess = New SyncSQLDB(cSPI, g_WPFThemes, "")
+			cSyncCommon = New SyncCommonLib.SyncCommon(cSPI, cSPIW, True, cSyncDBAccess)
 
 
 			Dim mruItem As DbMRUItem = Nothing
@@ -564,10 +564,10 @@ AppInitExit:
 				End If
 			End Using
 
-			Dim ComConfig As New ValriRiaLib.ValriRia(CurrentSpi, MELRADEXBase.ProductIds.Client)
-			ServiceSet = New SPIComServiceSetLib.ComServiceSet(CurrentSpi, ComConfig)
-			ServiceSet.JobDisplayId = CurrentSpi.ProductTracePrefix & "Preview"
-			Dim SPIMyServerSet As New QuaroTo.MELRADEXServerSet(CurrentSpi, ServiceSet, cSyncDBAccess)
+			Dim ComConfig As New ValriRiaLib.ValriRia(cSPI, MELRADEXBase.ProductIds.Client)
+			ServiceSet = New SPIComServiceSetLib.ComServiceSet(cSPI, ComConfig)
+			ServiceSet.JobDisplayId = cSPI.ProductTracePrefix & "Preview"
+			Dim SPIMyServerSet As New QuaroTo.MELRADEXServerSet(cSPI, ServiceSet, cSyncDBAccess)
 			SPIMyServerSet.InitializeFromDatabase()
 			' m_OutputCmd is only appended to, never cleared. Embedded quotes are doubled inside
 			' quoted values, so a name like A"B becomes /R"A""B".

@@ -89,7 +89,7 @@ Friend Module GlobalsPreview
             ' Len treats Nothing as 0, so the groups are fetched on first use. If the fetch
             ' returns an empty string, it is fetched again on every read.
             If Len(bs) = 0 Then
-                Dim mySecurity As New SyncObjSecurityLib.SyncObjSecurity(SPICommonSource.CurrentSpi, cSPIW, cSyncCommon)
+                Dim mySecurity As New SyncObjSecurityLib.SyncObjSecurity(SPICommonSource.cSPI, cSPIW, cSyncCommon)
                 ' Stored in upper case, so callers can compare group names without caring about
                 ' case.
                 bs = mySecurity.GetUserGroups.ToUpperInvariant
@@ -107,9 +107,9 @@ Friend Module GlobalsPreview
     Private Sub ServiceSet_ConnectionLost(ByVal ServiceItem As SPIComServiceSetLib.ComServiceItem, ByVal exSPI As LandaRia.MELRADEXException, ByVal ServiceName As String) Handles ServiceSet.ConnectionLost
         Dim EnterExitId As Integer
         ' Make sure we have not terminated the program
-        If (SPICommonSource.CurrentSpi Is Nothing) OrElse SPICommonSource.CurrentSpi.MELRADEX_TerminateProgram Then Return
+        If (SPICommonSource.cSPI Is Nothing) OrElse SPICommonSource.cSPI.MELRADEX_TerminateProgram Then Return
         Try
-            EnterExitId = SPICommonSource.CurrentSpi.MELRADEXEnter("Globals.ServiceSet_ConnectionLost")
+            EnterExitId = SPICommonSource.cSPI.MELRADEXEnter("Globals.ServiceSet_ConnectionLost")
 
             ' With no exception given, the alert shows only the fixed text and no details.
             If exSPI Is Nothing Then
@@ -126,7 +126,7 @@ Friend Module GlobalsPreview
             PreviewAssertNotify(ex)
 
         Finally
-            SPICommonSource.CurrentSpi.MELRADEXExit(EnterExitId)
+            SPICommonSource.cSPI.MELRADEXExit(EnterExitId)
         End Try
     End Sub ' ServiceSet_ConnectionLost
 
@@ -137,16 +137,16 @@ Friend Module GlobalsPreview
     Private Sub ServiceSet_StatusCommand(CommandRequest As CommandRequest, ComServiceId As Guid) Handles ServiceSet.StatusCommand
         Dim EnterExitId As Integer
         ' Make sure we have not terminated the program
-        If (SPICommonSource.CurrentSpi Is Nothing) OrElse SPICommonSource.CurrentSpi.MELRADEX_TerminateProgram Then Return
+        If (SPICommonSource.cSPI Is Nothing) OrElse SPICommonSource.cSPI.MELRADEX_TerminateProgram Then Return
         Dim CS1 As SPIComServiceSetLib.ComServiceItem = Nothing
         Try
-            EnterExitId = SPICommonSource.CurrentSpi.MELRADEXEnter("Globals.ServiceSet_StatusCommand")
+            EnterExitId = SPICommonSource.cSPI.MELRADEXEnter("Globals.ServiceSet_StatusCommand")
             ' This is Nothing when the id is not in the set. The StopPreview and
             ' ConnectionVerification replies are skipped in that case.
             CS1 = ServiceSet(ComServiceId)
 
-            If SPICommonSource.CurrentSpi.cMELRADEXLog.LogIsActive Then
-                SPICommonSource.CurrentSpi.cMELRADEXLog.InsertMsg(CommandRequest.ToString(), True)
+            If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+                SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(CommandRequest.ToString(), True)
             End If
 
 
@@ -218,7 +218,7 @@ Friend Module GlobalsPreview
             PreviewAssertNotify(ex)
 
         Finally
-            SPICommonSource.CurrentSpi.MELRADEXExit(EnterExitId)
+            SPICommonSource.cSPI.MELRADEXExit(EnterExitId)
         End Try
     End Sub
 
@@ -231,7 +231,7 @@ Friend Module GlobalsPreview
         Try
             ServiceItem.StatusSendCommandCompletion(CommandRequest)
         Catch ex As Exception
-            SPICommonSource.CurrentSpi.MELRADEX_ErrAttach(Desc:="", Exception:=ex)
+            SPICommonSource.cSPI.MELRADEX_ErrAttach(Desc:="", Exception:=ex)
         End Try
     End Sub
 
@@ -245,10 +245,10 @@ Friend Module GlobalsPreview
     Private Sub ServiceSet_StatusPackages(StatusPackages As StatusPackage(), ComServiceId As Guid) Handles ServiceSet.StatusPackages
         Dim EnterExitId As Integer
         ' Make sure we have not terminated the program
-        If (SPICommonSource.CurrentSpi Is Nothing) OrElse SPICommonSource.CurrentSpi.MELRADEX_TerminateProgram OrElse SPICommonSource.CurrentSpi.MELRADEX_TerminateProgram Then Return
+        If (SPICommonSource.cSPI Is Nothing) OrElse SPICommonSource.cSPI.MELRADEX_TerminateProgram OrElse SPICommonSource.cSPI.MELRADEX_TerminateProgram Then Return
 
         Try
-            EnterExitId = SPICommonSource.CurrentSpi.MELRADEXEnter("Globals.ServiceSet_StatusPackages")
+            EnterExitId = SPICommonSource.cSPI.MELRADEXEnter("Globals.ServiceSet_StatusPackages")
 
             ' ------------------------------------------
             ' Build the CurrentStatus structure. This contains the status
@@ -262,8 +262,8 @@ Friend Module GlobalsPreview
                 g_LastPingTime = DateTime.UtcNow
                 With g_CurrentStatus
                     For Each Sp In StatusPackages
-                        If SPICommonSource.CurrentSpi.cMELRADEXLog.LogIsActive Then
-                            SPICommonSource.CurrentSpi.cMELRADEXLog.InsertMsg(Sp.ToString, True)
+                        If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+                            SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(Sp.ToString, True)
                         End If
 
                         If Sp.DBConnectInfo IsNot Nothing Then
@@ -307,7 +307,7 @@ Friend Module GlobalsPreview
                                                       .FilesDeleted + .FilesReplaced)
                             If .BytesCopied > 0 Then
                                 ActionCounts.Append(", ")
-                                ActionCounts.Append(SPICommonSource.CurrentSpi.MELRADEX_FormatByteCount(.BytesCopied, False))
+                                ActionCounts.Append(SPICommonSource.cSPI.MELRADEX_FormatByteCount(.BytesCopied, False))
                             End If
 
                             If .NumWarnings > 0 Then
@@ -348,7 +348,7 @@ Friend Module GlobalsPreview
 
                             If .BytesCopied > 0 Then
                                 ActionCounts.Append(vbNewLine)
-                                ActionCounts.AppendFormat(SPICommonSource.SPI_Msg(5684), SPICommonSource.CurrentSpi.MELRADEX_FormatByteCount(.BytesCopied, False))
+                                ActionCounts.AppendFormat(SPICommonSource.SPI_Msg(5684), SPICommonSource.cSPI.MELRADEX_FormatByteCount(.BytesCopied, False))
                             End If
 
                             If .NumExceptions > 0 Then
@@ -374,8 +374,8 @@ Friend Module GlobalsPreview
                         cSyncPreview.cStatusBarMsg.ActionCounts = ""
                     End If
 
-                    If SPICommonSource.CurrentSpi.cMELRADEXLog.LogIsActive Then
-                        SPICommonSource.CurrentSpi.cMELRADEXLog.InsertMsg(.ToString, True)
+                    If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
+                        SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(.ToString, True)
                     End If
                 End With
             End SyncLock
@@ -384,19 +384,19 @@ Friend Module GlobalsPreview
             PreviewAssertNotify(ex)
 
         Finally
-            SPICommonSource.CurrentSpi.MELRADEXExit(EnterExitId)
+            SPICommonSource.cSPI.MELRADEXExit(EnterExitId)
         End Try
     End Sub
 
 #Region "Preview Exception Handler"
     Friend Sub PreviewAssertNotify(ex As Exception, Optional Desc As String = "", Optional Suffix As String = "", Optional OptIcon As MsgBoxStyle = MsgBoxStyle.Critical)
 
-        SPICommonSource.CurrentSpi.MELRADEX_ErrAttach(Desc:=Desc, Exception:=ex, Suffix:=Suffix)
+        SPICommonSource.cSPI.MELRADEX_ErrAttach(Desc:=Desc, Exception:=ex, Suffix:=Suffix)
         ' The log buffers are flushed only when an error number was recorded, so the error output
         ' is written before the notification appears.
-        If SPICommonSource.CurrentSpi.MELRADEX_ThreadException.ErrNumber <> 0 Then
+        If SPICommonSource.cSPI.MELRADEX_ThreadException.ErrNumber <> 0 Then
             ' They have to wait for the error output.
-            SPICommonSource.CurrentSpi.cMELRADEXLog.FlushBufferedLinesAllThreads()
+            SPICommonSource.cSPI.cMELRADEXLog.FlushBufferedLinesAllThreads()
         End If
 
         g_WPFThemes.DebugNotify(ex)

@@ -104,7 +104,7 @@ Partial Public Class SyncPreview
         ' matched even when an exception occurs. If SPIEnter itself throws, the id stays 0.
         ' Exceptions go to DebugNotify and are not rethrown.
         Try
-            nSPIEnterExitId = SPICommonSource.CurrentSpi.MELRADEXEnter("PreviewForm.OverrideCommand_Executed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Basic)
+            nSPIEnterExitId = SPICommonSource.cSPI.MELRADEXEnter("PreviewForm.OverrideCommand_Executed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Basic)
 
 
             '
@@ -117,7 +117,7 @@ Partial Public Class SyncPreview
             GlobalsPreview.g_WPFThemes.DebugNotify(ex, Me, "", "")
 
         Finally
-            SPICommonSource.CurrentSpi.MELRADEXExit(nSPIEnterExitId)
+            SPICommonSource.cSPI.MELRADEXExit(nSPIEnterExitId)
 
         End Try
 
@@ -149,7 +149,7 @@ Partial Public Class SyncPreview
 
         Dim nSPIEnterExitId As Integer
         Try
-            nSPIEnterExitId = SPICommonSource.CurrentSpi.MELRADEXEnter("PreviewForm.FilterItemsCommand_Executed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Basic)
+            nSPIEnterExitId = SPICommonSource.cSPI.MELRADEXEnter("PreviewForm.FilterItemsCommand_Executed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Basic)
 
             ' While the drop-down is open the help topic follows it. Otherwise the pending
             ' filter-change flag is cleared.
@@ -163,7 +163,7 @@ Partial Public Class SyncPreview
             GlobalsPreview.g_WPFThemes.DebugNotify(ex, Me, "", "")
 
         Finally
-            SPICommonSource.CurrentSpi.MELRADEXExit(nSPIEnterExitId)
+            SPICommonSource.cSPI.MELRADEXExit(nSPIEnterExitId)
 
         End Try
 
@@ -186,7 +186,7 @@ Partial Public Class SyncPreview
 
         Dim nSPIEnterExitId As Integer
         Try
-            nSPIEnterExitId = SPICommonSource.CurrentSpi.MELRADEXEnter("PreviewForm.FilterPathsCommand_Executed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Basic)
+            nSPIEnterExitId = SPICommonSource.cSPI.MELRADEXEnter("PreviewForm.FilterPathsCommand_Executed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Basic)
 
             If btnFilterPathsDropDown.IsOpen Then
                 m_HelpTopicId = "83"
@@ -197,7 +197,7 @@ Partial Public Class SyncPreview
 
 
         Finally
-            SPICommonSource.CurrentSpi.MELRADEXExit(nSPIEnterExitId)
+            SPICommonSource.cSPI.MELRADEXExit(nSPIEnterExitId)
 
         End Try
 
@@ -225,7 +225,7 @@ Partial Public Class SyncPreview
 
         Dim nSPIEnterExitId As Integer
         Try
-            nSPIEnterExitId = SPICommonSource.CurrentSpi.MELRADEXEnter("PreviewForm.OverrideCopyCommand_Executed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Basic)
+            nSPIEnterExitId = SPICommonSource.cSPI.MELRADEXEnter("PreviewForm.OverrideCopyCommand_Executed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Basic)
 
             ' Copy is the only override here that sets KeepOpen to False on the override
             ' drop-down.
@@ -239,7 +239,7 @@ Partial Public Class SyncPreview
 
 
         Finally
-            SPICommonSource.CurrentSpi.MELRADEXExit(nSPIEnterExitId)
+            SPICommonSource.cSPI.MELRADEXExit(nSPIEnterExitId)
 
         End Try
 
@@ -272,7 +272,7 @@ Partial Public Class SyncPreview
 
         Dim nSPIEnterExitId As Integer
         Try
-            nSPIEnterExitId = SPICommonSource.CurrentSpi.MELRADEXEnter("PreviewForm.OverrideMoveCommand_Executed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Basic)
+            nSPIEnterExitId = SPICommonSource.cSPI.MELRADEXEnter("PreviewForm.OverrideMoveCommand_Executed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Basic)
 
             ProcessOverrideRequest(GlobalsPreview.OverrideMethods.Move, False, True)
 
@@ -281,7 +281,7 @@ Partial Public Class SyncPreview
 
 
         Finally
-            SPICommonSource.CurrentSpi.MELRADEXExit(nSPIEnterExitId)
+            SPICommonSource.cSPI.MELRADEXExit(nSPIEnterExitId)
 
         End Try
 
@@ -314,7 +314,7 @@ Partial Public Class SyncPreview
         Try
             ' Trace entries for this handler are logged under this button-click name, not the
             ' command name.
-            nSPIEnterExitId = SPICommonSource.CurrentSpi.MELRADEXEnter("PreviewForm.btnOverrideSkipAll_Click", LandaRia.MELRADEXBase.EnterExitTraceLevels.Basic)
+            nSPIEnterExitId = SPICommonSource.cSPI.MELRADEXEnter("PreviewForm.btnOverrideSkipAll_Click", LandaRia.MELRADEXBase.EnterExitTraceLevels.Basic)
 
             ProcessOverrideRequest(GlobalsPreview.OverrideMethods.Skip, True, False)
 
@@ -324,7 +324,7 @@ Partial Public Class SyncPreview
 
 
         Finally
-            SPICommonSource.CurrentSpi.MELRADEXExit(nSPIEnterExitId)
+            SPICommonSource.cSPI.MELRADEXExit(nSPIEnterExitId)
 
         End Try
 
@@ -350,7 +350,7 @@ Partial Public Class SyncPreview
 
         Dim nSPIEnterExitId As Integer
         Try
-            nSPIEnterExitId = SPICommonSource.CurrentSpi.MELRADEXEnter("PreviewForm.OverrideSkipSomeCommand_Executed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Basic)
+            nSPIEnterExitId = SPICommonSource.cSPI.MELRADEXEnter("PreviewForm.OverrideSkipSomeCommand_Executed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Basic)
 
             ProcessOverrideRequest(GlobalsPreview.OverrideMethods.Skip, False, True)
 
@@ -358,7 +358,7 @@ Partial Public Class SyncPreview
             GlobalsPreview.g_WPFThemes.DebugNotify(ex, Me, "", "")
 
         Finally
-            SPICommonSource.CurrentSpi.MELRADEXExit(nSPIEnterExitId)
+            SPICommonSource.cSPI.MELRADEXExit(nSPIEnterExitId)
 
         End Try
 
@@ -384,7 +384,7 @@ Partial Public Class SyncPreview
 
         Dim nSPIEnterExitId As Integer
         Try
-            nSPIEnterExitId = SPICommonSource.CurrentSpi.MELRADEXEnter("PreviewForm.OverrideDeleteAllCommand_Executed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Basic)
+            nSPIEnterExitId = SPICommonSource.cSPI.MELRADEXEnter("PreviewForm.OverrideDeleteAllCommand_Executed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Basic)
 
             ProcessOverrideRequest(GlobalsPreview.OverrideMethods.Delete, True, False)
 
@@ -394,7 +394,7 @@ Partial Public Class SyncPreview
 
 
         Finally
-            SPICommonSource.CurrentSpi.MELRADEXExit(nSPIEnterExitId)
+            SPICommonSource.cSPI.MELRADEXExit(nSPIEnterExitId)
 
         End Try
 
@@ -418,7 +418,7 @@ Partial Public Class SyncPreview
 
         Dim nSPIEnterExitId As Integer
         Try
-            nSPIEnterExitId = SPICommonSource.CurrentSpi.MELRADEXEnter("PreviewForm.OverrideDeleteSomeCommand_Executed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Basic)
+            nSPIEnterExitId = SPICommonSource.cSPI.MELRADEXEnter("PreviewForm.OverrideDeleteSomeCommand_Executed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Basic)
 
             ProcessOverrideRequest(GlobalsPreview.OverrideMethods.Delete, False, True)
 
@@ -428,7 +428,7 @@ Partial Public Class SyncPreview
 
 
         Finally
-            SPICommonSource.CurrentSpi.MELRADEXExit(nSPIEnterExitId)
+            SPICommonSource.cSPI.MELRADEXExit(nSPIEnterExitId)
 
         End Try
 
@@ -453,7 +453,7 @@ Partial Public Class SyncPreview
 
         Dim nSPIEnterExitId As Integer
         Try
-            nSPIEnterExitId = SPICommonSource.CurrentSpi.MELRADEXEnter("PreviewForm.OverrideUndoCommand_Executed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Basic)
+            nSPIEnterExitId = SPICommonSource.cSPI.MELRADEXEnter("PreviewForm.OverrideUndoCommand_Executed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Basic)
 
             ' Undo has no CanExecute handler in this class, so its enablement comes from
             ' elsewhere.
@@ -465,7 +465,7 @@ Partial Public Class SyncPreview
 
 
         Finally
-            SPICommonSource.CurrentSpi.MELRADEXExit(nSPIEnterExitId)
+            SPICommonSource.cSPI.MELRADEXExit(nSPIEnterExitId)
 
         End Try
 

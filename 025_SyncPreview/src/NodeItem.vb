@@ -60,7 +60,7 @@ Public Class NodeItem
         Dim Lvl As Integer = 0
 
         Try
-            Lvl = CurrentSpi.MELRADEXEnter(ModuleName & ".New", MELRADEXBase.EnterExitTraceLevels.Normal)
+            Lvl = cSPI.MELRADEXEnter(ModuleName & ".New", MELRADEXBase.EnterExitTraceLevels.Normal)
             _RelationId = RelationId
             If Not FolderId.HasValue Then
                 _FolderId = 0
@@ -80,8 +80,8 @@ Public Class NodeItem
             ' Once the id is known it is added to the trace name, so later trace entries for this
             ' node can be told apart.
             ModuleName = "SPINodeItem[" & NodeItemId & "]"
-            If CurrentSpi.cMELRADEXLog.LogIsActive Then
-                CurrentSpi.cMELRADEXLog.InsertMsg("New NodeItemId=" & NodeItemId, True, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg("New NodeItemId=" & NodeItemId, True, True)
             End If
             ' The id must not already be cached, because Dictionary.Add throws on a duplicate key.
             ' Callers look in the cache before constructing.
@@ -92,7 +92,7 @@ Public Class NodeItem
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            CurrentSpi.MELRADEXExit(Lvl)
+            cSPI.MELRADEXExit(Lvl)
         End Try
     End Sub
 
@@ -162,7 +162,7 @@ Public Class NodeItem
             ' construction leaves it False and the next call with FromDatabase retries the read.
             If FromDatabase AndAlso Not _SubNodesLoadedFromDatabase Then
                 Try
-                    Lvl = CurrentSpi.MELRADEXEnter(ModuleName & ".SubNodes", MELRADEXBase.EnterExitTraceLevels.Normal)
+                    Lvl = cSPI.MELRADEXEnter(ModuleName & ".SubNodes", MELRADEXBase.EnterExitTraceLevels.Normal)
 
                     Using cSureSync As SureSyncEntities = cSyncDBAccess.CreateDBContext(System.Data.IsolationLevel.ReadCommitted, 0, False)
                         Dim Children As List(Of FileAction) = EntityHelper.ExecuteLinqQuery(Of List(Of FileAction))(Function()
@@ -188,7 +188,7 @@ Public Class NodeItem
                     SPI_AssertErrAttach(ex, "", "")
                     Throw
                 Finally
-                    CurrentSpi.MELRADEXExit(Lvl)
+                    cSPI.MELRADEXExit(Lvl)
                 End Try
             End If
 

@@ -91,7 +91,7 @@ Public Class OverrideForm
         Dim TraceLvl As Integer
         Dim lbThisItem As Integer = 0
         Try
-            TraceLvl = CurrentSpi.MELRADEXEnter("OverrideForm.DestCheckBox_Checked")
+            TraceLvl = cSPI.MELRADEXEnter("OverrideForm.DestCheckBox_Checked")
             'This code unchecks the "Select All" when we have clicked something else.
             If CInt((TryCast(e.OriginalSource, CheckBox)).Tag) = 0 Then 'we know that Select All is checked, so uncheck all the rest.
                 ' Starts at 1 so the "Select All" row stays checked while every real destination
@@ -107,7 +107,7 @@ Public Class OverrideForm
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            CurrentSpi.MELRADEXExit(TraceLvl)
+            cSPI.MELRADEXExit(TraceLvl)
         End Try
     End Sub
 
@@ -115,7 +115,7 @@ Public Class OverrideForm
         'Send back nothing but a message that we did just that...then exit.
         Dim TraceLvl As Integer
         Try
-            TraceLvl = CurrentSpi.MELRADEXEnter("OverrideForm.btnCancel_Click")
+            TraceLvl = cSPI.MELRADEXEnter("OverrideForm.btnCancel_Click")
             cSyncPreview.cStatusBarMsg.StatusMsg = SPI_Msg(TextMsgs.eMsg356)
             ' Both values are reset, so a caller that reads them after Cancel finds no source and
             ' no destinations left from an earlier run.
@@ -127,7 +127,7 @@ Public Class OverrideForm
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            CurrentSpi.MELRADEXExit(TraceLvl)
+            cSPI.MELRADEXExit(TraceLvl)
         End Try
     End Sub
 
@@ -138,7 +138,7 @@ Public Class OverrideForm
         Dim idx As Integer = 0 'To make a nice loop below
         Dim HasSelectedItem As Boolean = False
         Try
-            TraceLvl = CurrentSpi.MELRADEXEnter("OverrideForm.btnOK_Click")
+            TraceLvl = cSPI.MELRADEXEnter("OverrideForm.btnOK_Click")
             'Grab the Root Path Id of the Source Id selected from the combo box, if any.
             cSyncPreview.OverrideSourcePathId = Guid.Empty 'Always reset to empty, then find out if we have a selection...
             ' A source is required whenever the source list has been created. Exiting without
@@ -188,7 +188,7 @@ Public Class OverrideForm
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            CurrentSpi.MELRADEXExit(TraceLvl)
+            cSPI.MELRADEXExit(TraceLvl)
         End Try
     End Sub
 
@@ -196,7 +196,7 @@ Public Class OverrideForm
         Dim TraceLvl As Integer
         Dim ReturnCode As Boolean = False
         Try
-            TraceLvl = CurrentSpi.MELRADEXEnter("OverrideForm.Initialize")
+            TraceLvl = cSPI.MELRADEXEnter("OverrideForm.Initialize")
             'Is this a relationship that requires the selection of a source?
             'If so, then we should get it from an indexed listbox....OR give the user the option from "Any"...
             m_OverrideAction = Action
@@ -366,7 +366,7 @@ Public Class OverrideForm
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            CurrentSpi.MELRADEXExit(TraceLvl)
+            cSPI.MELRADEXExit(TraceLvl)
         End Try
         Return ReturnCode
     End Function
@@ -375,7 +375,7 @@ Public Class OverrideForm
         Dim TraceLvl As Integer
         Dim ReturnCode As Boolean = False
         Try
-            TraceLvl = CurrentSpi.MELRADEXEnter("OverrideForm.WaitForUser")
+            TraceLvl = cSPI.MELRADEXEnter("OverrideForm.WaitForUser")
             'Ok, let's wait for this form to show and get a result.
             Me.Visibility = Visibility.Visible
             ' True only when btnOK_Click set DialogResult to True. Cancel and closing the window
@@ -385,7 +385,7 @@ Public Class OverrideForm
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            CurrentSpi.MELRADEXExit(TraceLvl)
+            cSPI.MELRADEXExit(TraceLvl)
         End Try
         Return ReturnCode
     End Function

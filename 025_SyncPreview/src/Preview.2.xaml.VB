@@ -31,7 +31,7 @@ Partial Public Class SyncPreview
         Dim enter As Integer
 
         Try
-            enter = CurrentSpi.MELRADEXEnter("PreviewForm.SendBrowseCommand")
+            enter = cSPI.MELRADEXEnter("PreviewForm.SendBrowseCommand")
             Dim CommandRequest As New CommandRequest
             Dim cmdInfo = CommandRequest
             cmdInfo.CommandType = CommandRequest.CommandTypes.BrowseRequest
@@ -49,7 +49,7 @@ Partial Public Class SyncPreview
                 Await ServiceSet.LocalServiceItem.StatusSendCommandAsync(CommandRequest)
 
                 If CommandRequest.ExData IsNot Nothing Then
-                    Dim spix As LandaRia.MELRADEXException = CommandRequest.ExData.CreateMELRADEXException(CurrentSpi)
+                    Dim spix As LandaRia.MELRADEXException = CommandRequest.ExData.CreateMELRADEXException(cSPI)
                     spix.AddMessagePrefix(SPI_Msg(5480))
                     cSPIW.SPI_LogEvent(LandaRia.MELRADEXException.MELRADEX_ExceptionMessage(spix), EventLogEntryType.Warning, 0)
                     g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(5481) & "{0}", spix.ToString), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
@@ -74,7 +74,7 @@ Partial Public Class SyncPreview
             PreviewAssertNotify(ex, "", "", MsgBoxStyle.Critical)
         Finally
             SetBusyIndicator(False, False)
-            CurrentSpi.MELRADEXExit(enter)
+            cSPI.MELRADEXExit(enter)
         End Try
 
     End Function
@@ -104,7 +104,7 @@ Partial Public Class SyncPreview
         Dim enter As Integer
 
         Try
-            enter = CurrentSpi.MELRADEXEnter("PreviewForm.GetFileVersions")
+            enter = cSPI.MELRADEXEnter("PreviewForm.GetFileVersions")
 
             Dim CommandRequest As New CommandRequest
             With CommandRequest
@@ -124,7 +124,7 @@ Partial Public Class SyncPreview
 
                 If CommandRequest.ExData IsNot Nothing Then
                     ' the current exception
-                    Dim spix As LandaRia.MELRADEXException = CommandRequest.ExData.CreateMELRADEXException(CurrentSpi)
+                    Dim spix As LandaRia.MELRADEXException = CommandRequest.ExData.CreateMELRADEXException(cSPI)
                     spix.AddMessagePrefix(SPI_Msg(5480))
                     cSPIW.SPI_LogEvent(LandaRia.MELRADEXException.MELRADEX_ExceptionMessage(spix), EventLogEntryType.Warning, 0)
                     g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(5482) & "{0}", spix.ToString), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
@@ -147,7 +147,7 @@ Partial Public Class SyncPreview
         Catch ex As System.Exception
             PreviewAssertNotify(ex, "", "", MsgBoxStyle.Critical)
         Finally
-            CurrentSpi.MELRADEXExit(enter)
+            cSPI.MELRADEXExit(enter)
         End Try
 
         Return Results

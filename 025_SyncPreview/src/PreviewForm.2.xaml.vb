@@ -21,7 +21,7 @@ Partial Public Class SyncPreview
     Private Async Sub btnFilterItemsDropDown_Closed(Sender As Object, Args As RoutedEventArgs)
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.MELRADEXEnter("PreviewForm.btnFilterItemsDropDown_Closed")
+            TraceId = cSPI.MELRADEXEnter("PreviewForm.btnFilterItemsDropDown_Closed")
 
             If SelectedFolder IsNot Nothing AndAlso m_FilterItemsChanged Then
                 Dim RelationId As Integer = SelectedFolder.RelationId
@@ -33,14 +33,14 @@ Partial Public Class SyncPreview
             g_WPFThemes.DebugNotify(ex, Me)
 
         Finally
-            Call CurrentSpi.MELRADEXExit(TraceId)
+            Call cSPI.MELRADEXExit(TraceId)
         End Try
     End Sub
 
     Private Async Sub SyncPreview_Closed(Sender As Object, Args As EventArgs) Handles Me.Closed
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.MELRADEXEnter("PreviewForm.SyncPreview_Closed")
+            TraceId = cSPI.MELRADEXEnter("PreviewForm.SyncPreview_Closed")
 
             ' Set before the cancel so SendCancelJob's Finally does not call Close on a window
             ' that is already closing, and so its alert gets no owner.
@@ -51,7 +51,7 @@ Partial Public Class SyncPreview
             End If
 
             'Let any SPI function, loops, or other process abort
-            CurrentSpi.MELRADEX_TerminateProgram = True
+            cSPI.MELRADEX_TerminateProgram = True
 
             'destroy the SPIServerSet object
             If ServiceSet IsNot Nothing Then
@@ -72,16 +72,16 @@ Partial Public Class SyncPreview
             SPI_AssertNotify(ex)
 
         Finally
-            CurrentSpi.MELRADEXExit(TraceId)
+            cSPI.MELRADEXExit(TraceId)
             ' Logging stops last, after SPIExit, even when cleanup throws.
-            CurrentSpi.cMELRADEXLog.LogStop()
+            cSPI.cMELRADEXLog.LogStop()
         End Try
     End Sub
 
     Private Async Sub NodesTree_SelectionChanged(ByVal Sender As Object, ByVal Args As System.Windows.Controls.SelectionChangedEventArgs)
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.MELRADEXEnter("PreviewForm.NodesTree_SelectionChanged")
+            TraceId = cSPI.MELRADEXEnter("PreviewForm.NodesTree_SelectionChanged")
 
             Dim RelationId As Integer
             Dim FolderId As Long
@@ -106,7 +106,7 @@ Partial Public Class SyncPreview
             g_WPFThemes.DebugNotify(ex, Me)
 
         Finally
-            Call CurrentSpi.MELRADEXExit(TraceId)
+            Call cSPI.MELRADEXExit(TraceId)
         End Try
     End Sub
 #End Region
@@ -117,7 +117,7 @@ Partial Public Class SyncPreview
         Dim SequenceTag As Long = FolderId
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.MELRADEXEnter("PreviewForm.BuildFileList")
+            TraceId = cSPI.MELRADEXEnter("PreviewForm.BuildFileList")
 
             'Don't attempt to show files until reading has finished
             SetBusyIndicator(True)
@@ -125,8 +125,8 @@ Partial Public Class SyncPreview
             cStatusBarMsg.FileListStatusMsg = ""
             cStatusBarMsg.BusyIndicatorMessage = SPI_Msg(5464)
 
-            If CurrentSpi.cMELRADEXLog.LogIsActive Then
-                CurrentSpi.cMELRADEXLog.InsertMsg("BuildFileList called for RelationId=" & SequenceNumber & ", FolderId=" & SequenceTag, True)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg("BuildFileList called for RelationId=" & SequenceNumber & ", FolderId=" & SequenceTag, True)
             End If
 
             Dim NewItem As FilePreviewItem
@@ -176,8 +176,8 @@ Partial Public Class SyncPreview
                                 End If
                             Next
                             If Not foundit Then
-                                If CurrentSpi.cMELRADEXLog.LogIsActive Then
-                                    CurrentSpi.cMELRADEXLog.InsertMsg("'" & Preview.FileName & "' skipped due to path filter", True)
+                                If cSPI.cMELRADEXLog.LogIsActive Then
+                                    cSPI.cMELRADEXLog.InsertMsg("'" & Preview.FileName & "' skipped due to path filter", True)
                                 End If
                                 Continue For
                             End If
@@ -222,14 +222,14 @@ Partial Public Class SyncPreview
             cStatusBarMsg.FileListStatusMsg = ""
             SetBusyIndicator(False)
 
-            Call CurrentSpi.MELRADEXExit(TraceId)
+            Call cSPI.MELRADEXExit(TraceId)
         End Try
     End Function
 
     Private Async Function SendCancelJob() As Task
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.MELRADEXEnter("PreviewForm.SendCancelJob")
+            TraceId = cSPI.MELRADEXEnter("PreviewForm.SendCancelJob")
 
             ' This flag is set before the await and never cleared here, so a second call, such as
             ' the Closed handler firing after Close below, exits at this guard instead of sending
@@ -276,7 +276,7 @@ Partial Public Class SyncPreview
                 Me.Close()
             End If
             SetBusyIndicator(False)
-            Call CurrentSpi.MELRADEXExit(TraceId)
+            Call cSPI.MELRADEXExit(TraceId)
         End Try
     End Function
 #End Region

@@ -43,7 +43,7 @@ Partial Class SyncPreview
     Private Async Function SendRunFromPreview() As Task
 
         Const cFnName As String = "PreviewForm.SendRunFromPreview"
-        Dim hSPI As Integer = CurrentSpi.MELRADEXEnter(cFnName)
+        Dim hSPI As Integer = cSPI.MELRADEXEnter(cFnName)
 
         Try
 
@@ -102,9 +102,9 @@ Partial Class SyncPreview
                 ElseIf paramTrace Then
                     .Append(" /T")
                 End If
-                If Len(CurrentSpi.cMELRADEXLog.LogFolder) > 0 Then
+                If Len(cSPI.cMELRADEXLog.LogFolder) > 0 Then
                     .Append(" /P""")
-                    .Append(CurrentSpi.cMELRADEXLog.LogFolder)
+                    .Append(cSPI.cMELRADEXLog.LogFolder)
                     .Append("""")
                 End If
                 .Append(" /C""")
@@ -140,7 +140,7 @@ Partial Class SyncPreview
             proc.Start()
             ' Logged only after a successful start. If Start throws, the catch reports it and
             ' nothing is logged.
-            CurrentSpi.cMELRADEXLog.InsertMsg("FileSyncArgs=" + args.ToString() + vbCrLf + "WorkingDirectory=" + proc.StartInfo.WorkingDirectory, True, True)
+            cSPI.cMELRADEXLog.InsertMsg("FileSyncArgs=" + args.ToString() + vbCrLf + "WorkingDirectory=" + proc.StartInfo.WorkingDirectory, True, True)
 
             ' The form closes only after the command was accepted and the process started. Any
             ' failure above leaves it open.
@@ -151,7 +151,7 @@ Partial Class SyncPreview
         Finally
             ' SPIExit runs on every path, pairing with SPIEnter, including the early Exit Try
             ' cases.
-            CurrentSpi.MELRADEXExit(hSPI)
+            cSPI.MELRADEXExit(hSPI)
         End Try
     End Function
 
@@ -160,12 +160,12 @@ Partial Class SyncPreview
 
     Private Async Sub ProcessOverrideRequest(ByVal Action As OverrideMethods, ByVal AlterAllPaths As Boolean, ByVal AskForPaths As Boolean)
         Const cFnName As String = "PreviewForm.ProcessOverrideRequest"
-        Dim hSPI As Integer = CurrentSpi.MELRADEXEnter(cFnName)
+        Dim hSPI As Integer = cSPI.MELRADEXEnter(cFnName)
 
         Try
             cStatusBarMsg.StatusMsg = SPI_Msg(3570)
-            If CurrentSpi.cMELRADEXLog.LogIsActive Then
-                CurrentSpi.cMELRADEXLog.InsertMsg("Action=" & Action.ToString & ", AlterAllPaths=" & AlterAllPaths.ToString &
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg("Action=" & Action.ToString & ", AlterAllPaths=" & AlterAllPaths.ToString &
                ", AskForPaths=" & AskForPaths.ToString, True, True)
             End If
 
@@ -308,13 +308,13 @@ Partial Class SyncPreview
             ' The status text set at the start is reset here on every exit path, including errors
             ' and cancellation.
             cStatusBarMsg.StatusMsg = SPI_Msg(5442)
-            CurrentSpi.MELRADEXExit(hSPI)
+            cSPI.MELRADEXExit(hSPI)
         End Try
     End Sub
 
     Private Async Function StartJobLog() As Task
         Const cFnName As String = "PreviewForm.StartJobLog"
-        Dim hSPI As Integer = CurrentSpi.MELRADEXEnter(cFnName)
+        Dim hSPI As Integer = cSPI.MELRADEXEnter(cFnName)
 
         Dim args As CommandRequest
         Dim cmdEntryId As Integer
@@ -386,7 +386,7 @@ Partial Class SyncPreview
         Catch ex As Exception
             PreviewAssertNotify(ex, SPI_Msg(5479))
         Finally
-            CurrentSpi.MELRADEXExit(hSPI)
+            cSPI.MELRADEXExit(hSPI)
         End Try
 
     End Function

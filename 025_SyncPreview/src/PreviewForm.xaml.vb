@@ -26,89 +26,66 @@ Partial Public Class SyncPreview
 #Region " Controls "
 
 #Region "SyncPreview.MainRibbonBar"
-    Friend WithEvents MainRibbonBar As Telerik.Windows.Controls.RadRibbonView
 #End Region
 
 #Region "SyncPreview.btnHelp"
-    Friend WithEvents btnHelp As Telerik.Windows.Controls.RadRibbonButton
 #End Region
 #Region "SyncPreview.btnAbout"
-    Friend WithEvents btnAbout As Telerik.Windows.Controls.RadRibbonButton
 #End Region
 #Region "SyncPreview.btnWebSite"
-    Friend WithEvents btnWebSite As Telerik.Windows.Controls.RadRibbonButton
 #End Region
 
 
 #Region "SyncPreview.menuExit"
-    Friend WithEvents menuExit As Telerik.Windows.Controls.RadRibbonBackstageItem
 #End Region
 
 
 #Region "SyncPreview.btnRunNow"
-    Friend WithEvents btnRunNow As Telerik.Windows.Controls.RadRibbonButton
 #End Region
 
 #Region "SyncPreview.btnCancel"
-    Friend WithEvents btnCancel As Telerik.Windows.Controls.RadRibbonButton
 #End Region
 
 #Region "SyncPreview.btnShowLog"
-    Friend WithEvents btnShowLog As Telerik.Windows.Controls.RadRibbonButton
 #End Region
 
 #Region "SyncPreview.Actions"
-    Friend WithEvents Actions As Telerik.Windows.Controls.RadRibbonGroup
 #End Region
 
 #Region "SyncPreview.btnOverrideDropDown"
-    Friend WithEvents btnOverrideDropDown As Telerik.Windows.Controls.RadRibbonDropDownButton
 #End Region
 #Region "SyncPreview.btnFilterItemsDropDown"
-    Friend WithEvents btnFilterItemsDropDown As Telerik.Windows.Controls.RadRibbonDropDownButton
 #End Region
 
 #Region "SyncPreview.checksItemsToDisplay"
-    Friend WithEvents checksItemsToDisplay As System.Windows.Controls.StackPanel
 #End Region
 
 #Region "SyncPreview.chkDisplayAdds"
-    Friend WithEvents chkDisplayAdds As System.Windows.Controls.CheckBox
 #End Region
 
 #Region "SyncPreview.chkDisplayReplaces"
-    Friend WithEvents chkDisplayReplaces As System.Windows.Controls.CheckBox
 #End Region
 #Region "SyncPreview.chkDisplayDeletes"
-    Friend WithEvents chkDisplayDeletes As System.Windows.Controls.CheckBox
 #End Region
 #Region "SyncPreview.chkDisplayAlters"
-    Friend WithEvents chkDisplayAlters As System.Windows.Controls.CheckBox
 #End Region
 #Region "SyncPreview.chkDisplaySource"
-    Friend WithEvents chkDisplaySource As System.Windows.Controls.CheckBox
 #End Region
 #Region "SyncPreview.chkDisplayNoAction"
-    Friend WithEvents chkDisplayNoAction As System.Windows.Controls.CheckBox
 #End Region
 #Region "SyncPreview.chkDisplayFolders"
-    Friend WithEvents chkDisplayFolders As System.Windows.Controls.CheckBox
 #End Region
 
 #Region "SyncPreview.cmdClearAll"
-    Friend WithEvents cmdClearAll As Telerik.Windows.Controls.RadButton
 #End Region
 
 #Region "SyncPreview.cmdSetAll"
-    Friend WithEvents cmdSetAll As Telerik.Windows.Controls.RadButton
 #End Region
 
 #Region "SyncPreview.btnFilterPathsDropDown"
-    Friend WithEvents btnFilterPathsDropDown As Telerik.Windows.Controls.RadRibbonDropDownButton
 #End Region
 
 #Region "SyncPreview.panelFilterPaths"
-    Friend WithEvents panelFilterPaths As System.Windows.Controls.StackPanel
 #End Region
 
 #Region "SyncPreview.FilterPathsRelation"
@@ -118,30 +95,24 @@ Partial Public Class SyncPreview
 #End Region
 
 #Region "SyncPreview.Grid"
-    Friend WithEvents Grid As Telerik.Windows.Controls.RadRibbonGroup
 #End Region
 
 #Region "SyncPreview.StatusBar"
-    Friend WithEvents StatusBar As System.Windows.Controls.Primitives.StatusBar
 #End Region
 #Region "SyncPreview.BusyIndicator"
-    Friend WithEvents BusyIndicator As Telerik.Windows.Controls.RadBusyIndicator
 #End Region
 
 
 #Region "SyncPreview.gridPreviewPanes"
-    Friend WithEvents gridPreviewPanes As System.Windows.Controls.Grid
 #End Region
 
 #Region "SyncPreview.NodesTree"
 #End Region
 
 #Region "SyncPreview.FileGrid"
-    Friend WithEvents FileGrid As Telerik.Windows.Controls.RadGridView
 #End Region
 
 #Region "SyncPreview.TreeContextMenu"
-    Friend WithEvents TreeContextMenu As Telerik.Windows.Controls.RadContextMenu
 #End Region
 
 #End Region
@@ -150,8 +121,6 @@ Partial Public Class SyncPreview
     ''' Gates the override commands; until it is True their CanExecute always returns False.
     ''' </summary>
     Public Property PreviewIsReady As Boolean
-    Public Property RunningArchive As Boolean
-    Public Property RunningRestore As Boolean
 #End Region
 #Region " Event Handlers for Main Window"
 #Region " RibbonBar and Actions "
@@ -178,7 +147,6 @@ Partial Public Class SyncPreview
     End Sub
 
 #Region "Property Changing Events"
-    Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
 
 #End Region
     ''' <summary>
@@ -217,7 +185,7 @@ Partial Public Class SyncPreview
         Try
             ' The level returned by SPIEnter is handed to SPIExit in Finally, so the exit trace is
             ' written even when the override request throws.
-            TraceLevel = CurrentSpi.MELRADEXEnter("PreviewForm.SelectArchiveVersionCommand_Executed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
+            TraceLevel = cSPI.MELRADEXEnter("PreviewForm.SelectArchiveVersionCommand_Executed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
 
             ProcessOverrideRequest(GlobalsPreview.OverrideMethods.ArchiveVersion, False, False)
         Catch ex As Exception
@@ -225,7 +193,7 @@ Partial Public Class SyncPreview
             ' preview window.
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            CurrentSpi.MELRADEXExit(TraceLevel)
+            cSPI.MELRADEXExit(TraceLevel)
         End Try
     End Sub
 
@@ -263,7 +231,7 @@ Partial Public Class SyncPreview
     Private Sub gridPathDetails_SelectionChanged(sender As Object, e As SelectionChangeEventArgs)
         Dim TraceLevel As Integer
         Try
-            TraceLevel = CurrentSpi.MELRADEXEnter("PreviewForm.gridPathDetails_SelectionChanged", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
+            TraceLevel = cSPI.MELRADEXEnter("PreviewForm.gridPathDetails_SelectionChanged", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
 
             ' The event comes from a nested details grid. Clearing the outer grid's selection and
             ' then selecting the parent row leaves that row as the only selected outer row, so
@@ -275,7 +243,7 @@ Partial Public Class SyncPreview
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            CurrentSpi.MELRADEXExit(TraceLevel)
+            cSPI.MELRADEXExit(TraceLevel)
         End Try
     End Sub
 

@@ -70,7 +70,7 @@ Public Class SubfolderOptionsForm
         Dim ThisTraceLevel As Integer
 
         Try
-            ThisTraceLevel = CurrentSpi.MELRADEXEnter(ThisMethod)
+            ThisTraceLevel = cSPI.MELRADEXEnter(ThisMethod)
 
             cSyncPreview.m_HelpTopicId = "85"
 
@@ -78,7 +78,7 @@ Public Class SubfolderOptionsForm
             g_WPFThemes.DebugNotify(ex, Me)
 
         Finally
-            CurrentSpi.MELRADEXExit(ThisTraceLevel)
+            cSPI.MELRADEXExit(ThisTraceLevel)
 
         End Try
 
@@ -89,7 +89,7 @@ Public Class SubfolderOptionsForm
         Dim ThisTraceLevel As Integer
 
         Try
-            ThisTraceLevel = CurrentSpi.MELRADEXEnter(ThisMethod)
+            ThisTraceLevel = cSPI.MELRADEXEnter(ThisMethod)
 
             cSyncPreview.m_SubMethod = SubFolderMethods.DontProcess
 
@@ -97,7 +97,7 @@ Public Class SubfolderOptionsForm
             g_WPFThemes.DebugNotify(ex, Me)
 
         Finally
-            CurrentSpi.MELRADEXExit(ThisTraceLevel)
+            cSPI.MELRADEXExit(ThisTraceLevel)
 
         End Try
 
@@ -108,7 +108,7 @@ Public Class SubfolderOptionsForm
         Dim ThisTraceLevel As Integer
 
         Try
-            ThisTraceLevel = CurrentSpi.MELRADEXEnter(ThisMethod)
+            ThisTraceLevel = cSPI.MELRADEXEnter(ThisMethod)
 
             cSyncPreview.m_SubMethod = SubFolderMethods.ProcessAll
 
@@ -116,7 +116,7 @@ Public Class SubfolderOptionsForm
             g_WPFThemes.DebugNotify(ex, Me)
 
         Finally
-            CurrentSpi.MELRADEXExit(ThisTraceLevel)
+            cSPI.MELRADEXExit(ThisTraceLevel)
 
         End Try
 
@@ -127,7 +127,7 @@ Public Class SubfolderOptionsForm
         Dim ThisTraceLevel As Integer
 
         Try
-            ThisTraceLevel = CurrentSpi.MELRADEXEnter(ThisMethod)
+            ThisTraceLevel = cSPI.MELRADEXEnter(ThisMethod)
 
             cSyncPreview.m_SubMethod = SubFolderMethods.AskUser
 
@@ -135,7 +135,7 @@ Public Class SubfolderOptionsForm
             g_WPFThemes.DebugNotify(ex, Me)
 
         Finally
-            CurrentSpi.MELRADEXExit(ThisTraceLevel)
+            cSPI.MELRADEXExit(ThisTraceLevel)
 
         End Try
 
@@ -150,7 +150,7 @@ Public Class SubfolderOptionsForm
         Dim ThisTraceLevel As Integer
 
         Try
-            ThisTraceLevel = CurrentSpi.MELRADEXEnter(ThisMethod)
+            ThisTraceLevel = cSPI.MELRADEXEnter(ThisMethod)
 
             cSyncPreview.m_SubMethod = SubFolderMethods.DontProcess
 
@@ -161,7 +161,7 @@ Public Class SubfolderOptionsForm
             g_WPFThemes.DebugNotify(ex, Me)
 
         Finally
-            CurrentSpi.MELRADEXExit(ThisTraceLevel)
+            cSPI.MELRADEXExit(ThisTraceLevel)
 
         End Try
 
@@ -176,7 +176,7 @@ Public Class SubfolderOptionsForm
         Dim ThisTraceLevel As Integer
 
         Try
-            ThisTraceLevel = CurrentSpi.MELRADEXEnter(ThisMethod)
+            ThisTraceLevel = cSPI.MELRADEXEnter(ThisMethod)
 
             DialogResult = True
 
@@ -184,7 +184,7 @@ Public Class SubfolderOptionsForm
             g_WPFThemes.DebugNotify(ex, Me)
 
         Finally
-            CurrentSpi.MELRADEXExit(ThisTraceLevel)
+            cSPI.MELRADEXExit(ThisTraceLevel)
 
         End Try
 
@@ -198,7 +198,7 @@ Public Class SubfolderOptionsForm
         Dim DialogResult As Boolean = False
 
         Try
-            ThisTraceLevel = CurrentSpi.MELRADEXEnter(ThisMethod)
+            ThisTraceLevel = cSPI.MELRADEXEnter(ThisMethod)
 
             Select Case Action
                 ' Delete returns False at once, without setting labels or showing the dialog.
@@ -236,7 +236,7 @@ Public Class SubfolderOptionsForm
             g_WPFThemes.DebugNotify(ex, Me)
 
         Finally
-            CurrentSpi.MELRADEXExit(ThisTraceLevel)
+            cSPI.MELRADEXExit(ThisTraceLevel)
 
         End Try
 

@@ -14,19 +14,19 @@ Partial Public Class SyncPreview
         ' Stays 0 if SPIEnter throws, and the Finally still passes it to SPIExit.
         Dim TraceToken As Integer
         Try
-            TraceToken = SPICommonSource.CurrentSpi.MELRADEXEnter("PreviewForm.RunJobNowCommand_Executed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Level1)
+            TraceToken = SPICommonSource.cSPI.MELRADEXEnter("PreviewForm.RunJobNowCommand_Executed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Level1)
             Await SendRunFromPreview()
         Catch ex As Exception
             GlobalsPreview.g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            SPICommonSource.CurrentSpi.MELRADEXExit(TraceToken)
+            SPICommonSource.cSPI.MELRADEXExit(TraceToken)
         End Try
     End Sub
 
     Private Async Sub CancelJobCommand_Executed(sender As Object, e As ExecutedRoutedEventArgs)
         Dim TraceToken As Integer
         Try
-            TraceToken = SPICommonSource.CurrentSpi.MELRADEXEnter("PreviewForm.CancelJobCommand_Executed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Level1)
+            TraceToken = SPICommonSource.cSPI.MELRADEXEnter("PreviewForm.CancelJobCommand_Executed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Level1)
             ' Set before the indicator appears, so the busy text is shown while the cancel call is
             ' awaited.
             cStatusBarMsg.BusyIndicatorMessage = SPICommonSource.SPI_Msg(6454, New String() {})
@@ -35,19 +35,19 @@ Partial Public Class SyncPreview
         Catch ex As Exception
             GlobalsPreview.g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            SPICommonSource.CurrentSpi.MELRADEXExit(TraceToken)
+            SPICommonSource.cSPI.MELRADEXExit(TraceToken)
         End Try
     End Sub
 
     Private Async Sub JobLogCommand_Executed(sender As Object, e As ExecutedRoutedEventArgs)
         Dim TraceToken As Integer
         Try
-            TraceToken = SPICommonSource.CurrentSpi.MELRADEXEnter("PreviewForm.JobLogCommand_Executed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Level1)
+            TraceToken = SPICommonSource.cSPI.MELRADEXEnter("PreviewForm.JobLogCommand_Executed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Level1)
             Await StartJobLog()
         Catch ex As Exception
             GlobalsPreview.g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            SPICommonSource.CurrentSpi.MELRADEXExit(TraceToken)
+            SPICommonSource.cSPI.MELRADEXExit(TraceToken)
         End Try
     End Sub
 

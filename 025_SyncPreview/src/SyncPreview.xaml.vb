@@ -113,10 +113,10 @@ Partial Public Class SyncPreview
     Public Sub New()
         ' CurrentSpi must be assigned first because SPIBaseW and WPFTheme on the next lines both
         ' take it.
-        SPICommonSource.CurrentSpi = New MELRADEXBase("SureSync", MELRADEXBase.ProductIds.SureSync, SPI_ProductVersion(), SPI_AssemblyFileVersion(), True, MELRADEXBase.MELRADEXProgramIds.SyncPreview)
-        cSPIW = New SPIBaseW(CurrentSpi)
+        SPICommonSource.cSPI = New MELRADEXBase("SureSync", MELRADEXBase.ProductIds.SureSync, SPI_ProductVersion(), SPI_AssemblyFileVersion(), True, MELRADEXBase.MELRADEXProgramIds.SyncPreview)
+        cSPIW = New SPIBaseW(cSPI)
         '***   Create the Wpf Theme
-        g_WPFThemes = New WPFTheme(CurrentSpi, System.Windows.Application.Current, "")
+        g_WPFThemes = New WPFTheme(cSPI, System.Windows.Application.Current, "")
 
         InitializeComponent()
         '****  we need to manually set the theme for the FileGrid (and other RadGridViews)
@@ -135,7 +135,6 @@ Partial Public Class SyncPreview
     End Sub
 #End Region
 
-    Public Property PreviewIsReady As Boolean
     Private Property PreviewEventId As Integer
 
     Public ReadOnly Property NodesCollection As ObservableCollection(Of TreeNodeItem)
@@ -178,7 +177,7 @@ Partial Public Class SyncPreview
             ' below reports it.
             Thread.CurrentThread.Name = "Main Thread"
 
-            If CurrentSpi.ProductName = "MigratePro" Then
+            If cSPI.ProductName = "MigratePro" Then
                 Title = SPI_Msg(SPIMessages.MProWindowTitle)
                 Dim uriString As String = "pack://application:,,,/SyncStatusD;component/Graphics/MProSyncStatusD.ico"
                 Icon = BitmapFrame.Create(New System.Uri(uriString, System.UriKind.RelativeOrAbsolute))
@@ -186,17 +185,17 @@ Partial Public Class SyncPreview
 
             ' Logging is configured before SPIEnter so that the entry trace is written with this
             ' prefix and naming.
-            CurrentSpi.cMELRADEXLog.StartFileNameWithDate = False
-            CurrentSpi.cMELRADEXLog.LogFileNamePrefix = (CurrentSpi.ProductTracePrefix + "SyncPreview")
-            CurrentSpi.cMELRADEXLog.LogStart(True, True, 1000)
-            TraceId = CurrentSpi.MELRADEXEnter(ModuleName & ".SyncPreview_Initialized", SPILogIds.EnterExit1)
+            cSPI.cMELRADEXLog.StartFileNameWithDate = False
+            cSPI.cMELRADEXLog.LogFileNamePrefix = (cSPI.ProductTracePrefix + "SyncPreview")
+            cSPI.cMELRADEXLog.LogStart(True, True, 1000)
+            TraceId = cSPI.MELRADEXEnter(ModuleName & ".SyncPreview_Initialized", SPILogIds.EnterExit1)
         Catch excep As Exception
             SPI_AssertNotify(excep, "", "")
         Finally
             ' TraceId stays 0 if the Try fails before SPIEnter. SPIExit is only attempted when the
             ' common library reports it is initialized.
             If IsSPICommonInitialized Then
-                CurrentSpi.MELRADEXExit(TraceId)
+                cSPI.MELRADEXExit(TraceId)
             End If
         End Try
     End Sub
@@ -205,7 +204,7 @@ Partial Public Class SyncPreview
         Dim TraceId As Integer
 
         Try
-            TraceId = CurrentSpi.MELRADEXEnter(ModuleName & ".SyncPreview_Loaded", SPILogIds.EnterExit1)
+            TraceId = cSPI.MELRADEXEnter(ModuleName & ".SyncPreview_Loaded", SPILogIds.EnterExit1)
 
             Dim InitializeApp As AppInitializePreview
             ' This is assigned before AppInit so that anything reaching the window through
@@ -246,9 +245,9 @@ Partial Public Class SyncPreview
             ' A schedule name wins over the relation name. Len of Nothing is 0 in VB, so an unset
             ' ScheduleName falls through to RelationName.
             If (Len(ScheduleName) > 0) Then
-                Title = CurrentSpi.ProductName & " - " & ScheduleName   'Set Window Title
+                Title = cSPI.ProductName & " - " & ScheduleName   'Set Window Title
             Else
-                Title = CurrentSpi.ProductName & " - " & RelationName   'Set Window Title
+                Title = cSPI.ProductName & " - " & RelationName   'Set Window Title
             End If
             ' This runs after the title is set and before DataContext, so the window is placed on
             ' a visible screen before bindings populate it.
@@ -259,75 +258,75 @@ Partial Public Class SyncPreview
         Catch excep As Exception
             SPI_AssertNotify(excep, "", "")
         Finally
-            CurrentSpi.MELRADEXExit(TraceId)
+            cSPI.MELRADEXExit(TraceId)
         End Try
     End Sub
 
     Private Sub menuExit_Click(sender As Object, e As RoutedEventArgs)
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.MELRADEXEnter(ModuleName & ".menuExit_Click", SPILogIds.EnterExit1)
+            TraceId = cSPI.MELRADEXEnter(ModuleName & ".menuExit_Click", SPILogIds.EnterExit1)
 
             Me.Close()
         Catch excep As Exception
             g_WPFThemes.DebugNotify(excep, Me, "", "")
         Finally
-            CurrentSpi.MELRADEXExit(TraceId)
+            cSPI.MELRADEXExit(TraceId)
         End Try
     End Sub
 
     Private Sub btnHelp_Click(sender As Object, e As RoutedEventArgs)
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.MELRADEXEnter(ModuleName & ".btnHelp_Click", SPILogIds.EnterExit1)
+            TraceId = cSPI.MELRADEXEnter(ModuleName & ".btnHelp_Click", SPILogIds.EnterExit1)
             ' The ribbon Help button always opens topic "1". F1 uses m_HelpTopicId, which follows
             ' focus.
             cSyncCommon.DisplayHelpTopic("1")
         Catch excep As Exception
             g_WPFThemes.DebugNotify(excep, Me, "", "")
         Finally
-            CurrentSpi.MELRADEXExit(TraceId)
+            cSPI.MELRADEXExit(TraceId)
         End Try
     End Sub
 
     Private Sub btnAbout_Click(sender As Object, e As RoutedEventArgs)
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.MELRADEXEnter(ModuleName & ".About_Click", SPILogIds.EnterExit1)
+            TraceId = cSPI.MELRADEXEnter(ModuleName & ".About_Click", SPILogIds.EnterExit1)
             Dim sz As String
-            If CurrentSpi.ProductCategory = MELRADEXBase.ProductCategories.MigratePro Then
+            If cSPI.ProductCategory = MELRADEXBase.ProductCategories.MigratePro Then
                 sz = SPI_Msg(SPIMessages.MPAboutDesc)
             Else
                 sz = SPI_Msg(SPIMessages.About)
             End If
 
-            Dim aboutWindow As About = New About(CurrentSpi)
+            Dim aboutWindow As About = New About(cSPI)
             aboutWindow.Owner = Me             'Handles when the window is moved
-            aboutWindow.DisplayAbout(CurrentSpi.ProductName, sz, "1997-" + Year(Now()).ToString, SPI_ProductVersion() & " (" & FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly().Location).FileBuildPart & ")", "", "", "")
+            aboutWindow.DisplayAbout(cSPI.ProductName, sz, "1997-" + Year(Now()).ToString, SPI_ProductVersion() & " (" & FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly().Location).FileBuildPart & ")", "", "", "")
         Catch excep As Exception
             PreviewAssertNotify(excep, "", "", MsgBoxStyle.Critical)
         End Try
         ' SPIExit sits outside the Try, so it runs after the Catch as well as on success.
-        CurrentSpi.MELRADEXExit(TraceId)
+        cSPI.MELRADEXExit(TraceId)
     End Sub
 
     Private Sub btnWebSite_Click(sender As Object, e As RoutedEventArgs)
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.MELRADEXEnter(ModuleName & ".btnWebSite_Click", SPILogIds.EnterExit1)
+            TraceId = cSPI.MELRADEXEnter(ModuleName & ".btnWebSite_Click", SPILogIds.EnterExit1)
             ' The site address is built from the product name, so it differs between products.
-            System.Diagnostics.Process.Start("http://" + CurrentSpi.ProductName + ".com")
+            System.Diagnostics.Process.Start("http://" + cSPI.ProductName + ".com")
         Catch excep As Exception
             g_WPFThemes.DebugNotify(excep, Me, "", "")
         Finally
-            CurrentSpi.MELRADEXExit(TraceId)
+            cSPI.MELRADEXExit(TraceId)
         End Try
     End Sub
 
     Private Sub NodesTree_LoadOnDemand(sender As Object, e As Telerik.Windows.RadRoutedEventArgs)
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.MELRADEXEnter(ModuleName & ".NodesTree_LoadOnDemand", SPILogIds.EnterExit1)
+            TraceId = cSPI.MELRADEXEnter(ModuleName & ".NodesTree_LoadOnDemand", SPILogIds.EnterExit1)
 
             Dim node As TreeNodeItem
             Dim treeItem As RadTreeViewItem
@@ -345,14 +344,14 @@ Partial Public Class SyncPreview
         Catch excep As Exception
             PreviewAssertNotify(excep, "", "", MsgBoxStyle.Critical)
         Finally
-            CurrentSpi.MELRADEXExit(TraceId)
+            cSPI.MELRADEXExit(TraceId)
         End Try
     End Sub
 
     Private Sub btnFilterItemsClearAll_Click(sender As Object, e As RoutedEventArgs)
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.MELRADEXEnter(ModuleName & ".btnFilterItemsClearAll_Click", SPILogIds.EnterExit1)
+            TraceId = cSPI.MELRADEXEnter(ModuleName & ".btnFilterItemsClearAll_Click", SPILogIds.EnterExit1)
 
             ' Clearing every check box hides all action types and folders.
             chkDisplayAdds.IsChecked = False
@@ -365,14 +364,14 @@ Partial Public Class SyncPreview
         Catch excep As Exception
             g_WPFThemes.DebugNotify(excep, Me, "", "")
         Finally
-            CurrentSpi.MELRADEXExit(TraceId)
+            cSPI.MELRADEXExit(TraceId)
         End Try
     End Sub
 
     Private Sub btnFilterItemsSetAll_Click(sender As Object, e As RoutedEventArgs)
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.MELRADEXEnter(ModuleName & ".btnFilterItemsSetAll_Click", SPILogIds.EnterExit1)
+            TraceId = cSPI.MELRADEXEnter(ModuleName & ".btnFilterItemsSetAll_Click", SPILogIds.EnterExit1)
 
             chkDisplayAdds.IsChecked = True
             chkDisplayReplaces.IsChecked = True
@@ -384,27 +383,27 @@ Partial Public Class SyncPreview
         Catch excep As Exception
             g_WPFThemes.DebugNotify(excep, Me, "", "")
         Finally
-            CurrentSpi.MELRADEXExit(TraceId)
+            cSPI.MELRADEXExit(TraceId)
         End Try
     End Sub
 
     Private Sub Help_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.MELRADEXEnter(ModuleName & ".Help_CanExecute", SPILogIds.EnterExit1)
+            TraceId = cSPI.MELRADEXEnter(ModuleName & ".Help_CanExecute", SPILogIds.EnterExit1)
             ' Always true, so F1 is available whenever this window has focus.
             e.CanExecute = True
         Catch excep As Exception
             g_WPFThemes.DebugNotify(excep, Me, "", "")
         Finally
-            CurrentSpi.MELRADEXExit(TraceId)
+            cSPI.MELRADEXExit(TraceId)
         End Try
     End Sub
 
     Private Sub Help_Executed(sender As Object, e As ExecutedRoutedEventArgs)
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.MELRADEXEnter(ModuleName & ".Help_Executed", SPILogIds.EnterExit1)
+            TraceId = cSPI.MELRADEXEnter(ModuleName & ".Help_Executed", SPILogIds.EnterExit1)
 
             ' The topic depends on the last focused area, for example "82" after Actions got
             ' focus. It starts as "0".
@@ -414,21 +413,21 @@ Partial Public Class SyncPreview
         Catch excep As Exception
             g_WPFThemes.DebugNotify(excep, Me, "", "")
         Finally
-            CurrentSpi.MELRADEXExit(TraceId)
+            cSPI.MELRADEXExit(TraceId)
         End Try
     End Sub
 
     Private Sub Actions_GotFocus(sender As Object, e As RoutedEventArgs)
         Dim TraceId As Integer
         Try
-            TraceId = CurrentSpi.MELRADEXEnter(ModuleName & ".Actions_GotFocus", SPILogIds.EnterExit1)
+            TraceId = cSPI.MELRADEXEnter(ModuleName & ".Actions_GotFocus", SPILogIds.EnterExit1)
             ' Nothing shown resets this when focus leaves Actions, so F1 keeps opening this topic
             ' until another handler changes m_HelpTopicId.
             m_HelpTopicId = "82"                'preview syncs actions
         Catch excep As Exception
             g_WPFThemes.DebugNotify(excep, Me, "", "")
         Finally
-            CurrentSpi.MELRADEXExit(TraceId)
+            cSPI.MELRADEXExit(TraceId)
         End Try
     End Sub
 

@@ -66,7 +66,7 @@ Public Class TreeNodeItem
 
     Public ReadOnly Property DisplayName As String
         Get
-            Return CurrentSpi.MELRADEX_NoBackslashAtEnd(m_FolderName, "")
+            Return cSPI.MELRADEX_NoBackslashAtEnd(m_FolderName, "")
         End Get
     End Property
 

@@ -26,9 +26,6 @@ Partial Public Class SyncPreview
 
     Friend FilterPathList As ObservableCollection(Of RootPathItem)      ' List of root paths for the selected relation (checked state) shown on the filter path tab.
 
-    Friend WithEvents FilterPathsRelation As System.Windows.Controls.TextBlock
-    Friend WithEvents lbFilterPaths As System.Windows.Controls.ListBox
-    Friend WithEvents NodesTree As RadTreeView
 
     ''' <summary> Fills the tree with Relation Names and Backup Folders specified in the Action Keys </summary>
 
@@ -38,7 +35,7 @@ Partial Public Class SyncPreview
         ' on every exit path, including errors.
         Const ProcName As String = "PreviewForm.BuildTreeView"    ' This procedure's name for tracing and error handling
 
-        Dim rv As Integer = CurrentSpi.MELRADEXEnter(ProcName)
+        Dim rv As Integer = cSPI.MELRADEXEnter(ProcName)
 
         Try
 
@@ -91,7 +88,7 @@ Partial Public Class SyncPreview
 
         Finally
 
-            CurrentSpi.MELRADEXExit(rv)
+            cSPI.MELRADEXExit(rv)
 
         End Try
     End Sub
@@ -104,14 +101,14 @@ Partial Public Class SyncPreview
         ' Called once per preview row of a file: pass Nothing for the file's first row, then pass
         ' back the returned item for each later row so the path details accumulate on one item.
         Const ProcName As String = "PreviewForm.BuildFilePreviewItem"
-        Dim rv As Integer = CurrentSpi.MELRADEXEnter(ProcName)
+        Dim rv As Integer = cSPI.MELRADEXEnter(ProcName)
         ' This stays Nothing if an exception is raised before it is assigned, and Nothing is then
         ' returned.
         Dim ThisFilePreviewItem As FilePreviewItem = Nothing
 
         Try
-            If CurrentSpi.cMELRADEXLog.LogIsActive Then
-                CurrentSpi.cMELRADEXLog.InsertMsg("BuildFilePreviewItem called for '" & PreviewRow.FileName & "'")
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg("BuildFilePreviewItem called for '" & PreviewRow.FileName & "'")
             End If
 
             If CurrPreviewItem Is Nothing Then        ' Is this the first file action for this file?
@@ -311,7 +308,7 @@ Partial Public Class SyncPreview
                 End With
             End If
 
-            If CurrentSpi.cMELRADEXLog.LogIsActive Then CurrentSpi.cMELRADEXLog.InsertMsg("FilePreviewItem built for " & ThisFilePreviewItem.FileName)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("FilePreviewItem built for " & ThisFilePreviewItem.FileName)
 
         Catch ex As System.Exception
 
@@ -319,7 +316,7 @@ Partial Public Class SyncPreview
 
         Finally
 
-            CurrentSpi.MELRADEXExit(rv)
+            cSPI.MELRADEXExit(rv)
 
         End Try
 
@@ -332,7 +329,7 @@ Partial Public Class SyncPreview
 
         Const ProcName As String = "PreviewForm.BuildFilterPathsColl"    ' This procedure's name for tracing and error handling
 
-        Dim rv As Integer = CurrentSpi.MELRADEXEnter(ProcName)
+        Dim rv As Integer = cSPI.MELRADEXEnter(ProcName)
         Dim FilterItem As RootPathItem = Nothing
         Try
             RelationId = CurRelationId
@@ -369,7 +366,7 @@ Partial Public Class SyncPreview
 
         Finally
 
-            CurrentSpi.MELRADEXExit(rv)
+            cSPI.MELRADEXExit(rv)
 
         End Try
 
@@ -389,19 +386,19 @@ Partial Public Class SyncPreview
 
         Const ProcName As String = "PreviewForm.RegistryValuesGet"
 
-        Dim rv As Integer = CurrentSpi.MELRADEXEnter(ProcName)
+        Dim rv As Integer = cSPI.MELRADEXEnter(ProcName)
 
         Try
 
             ' The key is opened read-only; if it is missing it is created so a first run reads the
             ' defaults below.
-            rgBase = Registry.CurrentUser.OpenSubKey(CurrentSpi.ProductRegBaseKeyWithVer + "\Preview", False)
+            rgBase = Registry.CurrentUser.OpenSubKey(cSPI.ProductRegBaseKeyWithVer + "\Preview", False)
             If rgBase Is Nothing Then
-                rgBase = Registry.CurrentUser.CreateSubKey(CurrentSpi.ProductRegBaseKeyWithVer + "\Preview")
+                rgBase = Registry.CurrentUser.CreateSubKey(cSPI.ProductRegBaseKeyWithVer + "\Preview")
                 If rgBase Is Nothing Then
-                    CurrentSpi.MELRADEX_ErrAttach(1010,
-                                              "Unable to open registry key: " & CurrentSpi.ProductRegBaseKeyWithVer + "\Preview")
-                    CurrentSpi.MELRADEX_ErrRaise()
+                    cSPI.MELRADEX_ErrAttach(1010,
+                                              "Unable to open registry key: " & cSPI.ProductRegBaseKeyWithVer + "\Preview")
+                    cSPI.MELRADEX_ErrRaise()
                 End If
             End If
 
@@ -456,7 +453,7 @@ Partial Public Class SyncPreview
                 rgBase = Nothing
             End If
 
-            CurrentSpi.MELRADEXExit(rv)
+            cSPI.MELRADEXExit(rv)
 
         End Try
 
@@ -468,16 +465,16 @@ Partial Public Class SyncPreview
 
         Const ProcName As String = "PreviewForm.RegistryValuesSet"
 
-        Dim rv As Integer = CurrentSpi.MELRADEXEnter(ProcName)
+        Dim rv As Integer = cSPI.MELRADEXEnter(ProcName)
 
         Try
 
-            rgBase = Registry.CurrentUser.OpenSubKey(CurrentSpi.ProductRegBaseKeyWithVer + "\Preview", True)
+            rgBase = Registry.CurrentUser.OpenSubKey(cSPI.ProductRegBaseKeyWithVer + "\Preview", True)
             If rgBase Is Nothing Then
-                rgBase = Registry.CurrentUser.CreateSubKey(CurrentSpi.ProductRegBaseKeyWithVer + "\Preview")
+                rgBase = Registry.CurrentUser.CreateSubKey(cSPI.ProductRegBaseKeyWithVer + "\Preview")
                 If rgBase Is Nothing Then
-                    CurrentSpi.MELRADEX_ErrAttach(1010, "Unable to open registry key: " & CurrentSpi.ProductRegBaseKeyWithVer + "\Preview")
-                    CurrentSpi.MELRADEX_ErrRaise()
+                    cSPI.MELRADEX_ErrAttach(1010, "Unable to open registry key: " & cSPI.ProductRegBaseKeyWithVer + "\Preview")
+                    cSPI.MELRADEX_ErrRaise()
                 End If
             End If
 
@@ -508,7 +505,7 @@ Partial Public Class SyncPreview
                 rgBase = Nothing
             End If
 
-            CurrentSpi.MELRADEXExit(rv)
+            cSPI.MELRADEXExit(rv)
 
         End Try
 
@@ -541,7 +538,7 @@ Partial Public Class SyncPreview
 
         Const ProcName As String = "PreviewForm.GetFileActionIconString"    ' This procedure's name for tracing and error handling
 
-        Dim rv As Integer = CurrentSpi.MELRADEXEnter(ProcName)
+        Dim rv As Integer = cSPI.MELRADEXEnter(ProcName)
 
         Dim Result As String = ""
         Try
@@ -624,7 +621,7 @@ Partial Public Class SyncPreview
 
         Finally
 
-            CurrentSpi.MELRADEXExit(rv)
+            cSPI.MELRADEXExit(rv)
 
         End Try
 
