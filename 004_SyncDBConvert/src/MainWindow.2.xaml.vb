@@ -24,6 +24,7 @@ Partial Public Class MainWindow
         Dim bDbConverted As Boolean = False
         Try
             SetStatusMessage("Database conversion started.")
+            g_DBCopyStart = DateTime.UtcNow
             '   Attach to the legacy database
             cAdoNet.OpenDatabase()
 
@@ -280,7 +281,7 @@ Partial Public Class MainWindow
 
                     '   Only add security whose folder, schedule and relation were migrated
                     For Each cSecurity In m_MigratedSecurity
-                        If (From f In m_MigratedDesktopFolders Where f.Guid = cSecurity.FolderId Select (True)).FirstOrDefault Then
+                        If (From f In m_MigratedDesktopFolders Where f.DesktopFolderId = cSecurity.DesktopFolderId Select (True)).FirstOrDefault Then
                             ' A nonzero ScheduleId counts as True here, so zero means the row has
                             ' no schedule to check.
                             If (cSecurity.ScheduleId) Then

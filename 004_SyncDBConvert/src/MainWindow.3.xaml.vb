@@ -36,7 +36,7 @@ Partial Public Class MainWindow
         Dim enterLevel As Integer
         Dim sqlCmd As SqlCommand
         Dim oleDBCmd As OleDb.OleDbCommand
-        Dim pDbReader As Data.Common.DbDataReader = Nothing
+        Dim pDbReader As System.Data.Common.DbDataReader = Nothing
 
         Try
             ' enterLevel is matched by the SPIExit call in Finally, on every exit path.
@@ -224,7 +224,7 @@ Partial Public Class MainWindow
                     sqlCmd.CommandTimeout = 300
                     pDbReader = sqlCmd.ExecuteReader
                 Else
-                    oleDBCmd = New Data.OleDb.OleDbCommand("SELECT * from AlertFilters", cAdoNet.OleDBConnection)
+                    oleDBCmd = New System.Data.OleDb.OleDbCommand("SELECT * from AlertFilters", cAdoNet.OleDBConnection)
                     oleDBCmd.CommandTimeout = 300
                     pDbReader = oleDBCmd.ExecuteReader
                 End If
@@ -294,7 +294,7 @@ Partial Public Class MainWindow
         '              all of them to the CCT Database
         Dim enterLevel As Integer
         Dim dynSQL As String
-        Dim pDbReader As Data.Common.DbDataReader = Nothing
+        Dim pDbReader As System.Data.Common.DbDataReader = Nothing
         Dim nPortNumber As Integer
         Dim pServer As Server
         Dim nTimeoutSeconds As Integer
@@ -367,7 +367,7 @@ Partial Public Class MainWindow
                 pSqlServerCmd.CommandTimeout = 300
                 pDbReader = pSqlServerCmd.ExecuteReader
             Else
-                Dim pOleDBCmd As New Data.OleDb.OleDbCommand(dynSQL, cAdoNet.OleDBConnection)
+                Dim pOleDBCmd As New System.Data.OleDb.OleDbCommand(dynSQL, cAdoNet.OleDBConnection)
                 pOleDBCmd.CommandTimeout = 300
                 pDbReader = pOleDBCmd.ExecuteReader
             End If

@@ -55,19 +55,6 @@ Partial Public Class MainWindow
 
     Private m_AlertFiltersToUpgrade As List(Of AlertFilterUpgrade) = New List(Of AlertFilterUpgrade)
 
-    Friend WithEvents BusyIndicator As RadBusyIndicator
-    Friend WithEvents borderBusy As System.Windows.Controls.Border
-    Friend WithEvents panelBusy As System.Windows.Controls.StackPanel
-    Friend WithEvents panelOpenSureSyncDB As System.Windows.Controls.StackPanel
-    Friend WithEvents cmdOpenSureSyncDB As RadButton
-    Friend WithEvents grpMFTDB As System.Windows.Controls.GroupBox
-    Friend WithEvents panelCreateNewDB As System.Windows.Controls.StackPanel
-    Friend WithEvents cmdCreateDB As RadButton
-    Friend WithEvents cmdConvert As RadButton
-    Friend WithEvents cmdCancel As RadButton
-    Friend WithEvents cmdClose As RadButton
-    Friend WithEvents panelMessages As System.Windows.Controls.StackPanel
-    Friend WithEvents txtStatus As System.Windows.Controls.TextBox
 
 
     Public Sub New()
