@@ -78,7 +78,7 @@ namespace LandaRia
             Inputs = 3, L4_Init = 3, Form = 3, Component = 3, WorkTasks = 3, ProcessLockItem = 3, NonCriticalError = 3, InfoTrace = 3,
             TRACE_INFO = 3, spiTraceInfo = 3, BothDebugEnterLeaveAberrant = 3, ENTER_EXIT_TraceEvent = 3,
             Methods = 4, Function = 4, FunctionEnter = 4, FunctionEntryAndExit = 4, FunctionOnly = 4, FuncProcs = 4, Procedures = 4,
-            Routines = 4, AllRoutines = 4, PublicMethods = 4, ProgramFunctionTracing = 4, etl1MethodsExternal = 4, extlMethod = 4,
+            Routines = 4, AllRoutines = 4, Public = 4, PublicMethods = 4, ProgramFunctionTracing = 4, etl1MethodsExternal = 4, extlMethod = 4,
             fcnTL = 4, spioMethod = 4, traceMethod = 4,
             Detailed = 5, AllDetail = 5, mDetail = 5, FlowDetail = 5, Full = 5, High = 5, Verbose = 5, VerboseIO = 5, Diagnostics = 5,
             FunctionSpew = 5, Trace = 5, TraceLevel3 = 5,
