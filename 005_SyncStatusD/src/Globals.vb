@@ -91,7 +91,6 @@ Friend Module Globals
             SyncLock g_LockCurrentStatus
                 With g_CurrentStatus
                     For Each Sp In StatusPackages
-                        If Sp.JobId <> Guid.Empty AndAlso Sp.JobId <> g_JobIdForJob Then Continue For
                         If Sp.JobStatus IsNot Nothing Then .JobStatus = Sp.JobStatus
                         If Sp.JobStatistics IsNot Nothing Then .JobStatistics = Sp.JobStatistics
                         If Sp.DBConnectInfo IsNot Nothing Then .DBConnectInfo = Sp.DBConnectInfo
