@@ -415,7 +415,7 @@ AppInitExit:
 								' Only the UI culture of the current thread changes. A failure is
 								' reported and aborts the run after parsing.
 								Dim cultureRequested As New Globalization.CultureInfo(paramValue)
-								Threading.Thread.CurrentThread.CurrentUICulture = cultureRequested
+								System.Threading.Thread.CurrentThread.CurrentUICulture = cultureRequested
 							Catch ex As Exception
 								' Check to see if value passed is a .Net Culture Info or an LCID (Like 1033 for US English)
 								sb.Append(String.Format(SPI_Msg(2865), paramValue))

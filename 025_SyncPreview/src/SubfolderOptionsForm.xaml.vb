@@ -91,7 +91,7 @@ Public Class SubfolderOptionsForm
         Try
             ThisTraceLevel = cSPI.MELRADEXEnter(ThisMethod)
 
-            cSyncPreview.m_SubMethod = SubFolderMethods.DontProcess
+            cSyncPreview.m_SubMethod = SyncPreview.SubFolderMethods.DontProcess
 
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
@@ -110,7 +110,7 @@ Public Class SubfolderOptionsForm
         Try
             ThisTraceLevel = cSPI.MELRADEXEnter(ThisMethod)
 
-            cSyncPreview.m_SubMethod = SubFolderMethods.ProcessAll
+            cSyncPreview.m_SubMethod = SyncPreview.SubFolderMethods.ProcessAll
 
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
@@ -129,7 +129,7 @@ Public Class SubfolderOptionsForm
         Try
             ThisTraceLevel = cSPI.MELRADEXEnter(ThisMethod)
 
-            cSyncPreview.m_SubMethod = SubFolderMethods.AskUser
+            cSyncPreview.m_SubMethod = SyncPreview.SubFolderMethods.AskUser
 
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
@@ -152,7 +152,7 @@ Public Class SubfolderOptionsForm
         Try
             ThisTraceLevel = cSPI.MELRADEXEnter(ThisMethod)
 
-            cSyncPreview.m_SubMethod = SubFolderMethods.DontProcess
+            cSyncPreview.m_SubMethod = SyncPreview.SubFolderMethods.DontProcess
 
             ' Setting DialogResult closes a window opened with ShowDialog.
             DialogResult = False

@@ -63,7 +63,7 @@ Partial Public Class SyncPreview
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
 #Region "New (Code used to create this window dynamically)"
-    Friend Sub SetBusyIndicator(ByVal IsBusy As Boolean, ByVal ExpandTreeRoot As Boolean)
+    Friend Sub SetBusyIndicator(ByVal IsBusy As Boolean, Optional ByVal ExpandTreeRoot As Boolean = False)
         ' Worker threads may call this. Dispatcher.Invoke is synchronous, so the caller waits
         ' until the UI thread has applied the change.
         If Thread.CurrentThread Is Me.Dispatcher.Thread Then
