@@ -253,7 +253,7 @@ Partial Public Class SyncPreview
                         ' The source dates, size and attributes are still copied; only the action
                         ' and IsSourcePath change.
                         If PreviewRow.SourceRootId = Guid.Empty Then            ' The source root id being blank indicates no action for the source path
-                            .FileAction = MELRADEXFileIO.FileTaskRequest.ActionRequests.NoAction
+                            .FileAction = MELRADEXFileIO.FileTaskRequest.ActionRequests.None
                             .IsSourcePath = False
                         End If
                         .RootPath = RootPathDisplay(CurrRootPath)
@@ -300,7 +300,7 @@ Partial Public Class SyncPreview
                     .Flags = PreviewRow.Flags
 
                     ' If there's an action other than No-Action on the Dest path, mark the source path as some action so the 'Only those with action' works
-                    If GridViewFileAction <> MELRADEXFileIO.FileTaskRequest.ActionRequests.NoAction Then
+                    If GridViewFileAction <> MELRADEXFileIO.FileTaskRequest.ActionRequests.None Then
                         ' This is only ever set, never cleared, so one destination action on any
                         ' row marks the whole file.
                         ThisFilePreviewItem.Style = "StyleSomeActionIcon"
@@ -514,7 +514,7 @@ Partial Public Class SyncPreview
     Private Function GetOverriderFileAction(ByVal OverrideAction As OverrideMethods) As MELRADEXFileIO.FileTaskRequest.ActionRequests
 
         ' UndoOverride, IgnoreOverride, ArchiveVersion and any unlisted method return NoAction.
-        Dim Result As MELRADEXFileIO.FileTaskRequest.ActionRequests = MELRADEXFileIO.FileTaskRequest.ActionRequests.NoAction
+        Dim Result As MELRADEXFileIO.FileTaskRequest.ActionRequests = MELRADEXFileIO.FileTaskRequest.ActionRequests.None
         Select Case OverrideAction
             Case OverrideMethods.Compare
                 Result = CType(9, MELRADEXFileIO.FileTaskRequest.ActionRequests)
