@@ -34,7 +34,7 @@ Friend Class AppInitialize
             EnterID = cSPI.MELRADEXEnter("AppInitialize.AppInit", MELRADEXBase.EnterExitTraceLevels.Normal)
             ' Must come before ProcessCommandLine, which reads OptUITraceFolder and
             ' OptTraceUserInterface from the options loaded here.
-            cSyncCommon = New SyncCommonLib.SyncCommon(cSPI, SpiWrapper, True, Nothing)
+            cSyncCommon = New SyncCommonLib.SyncCommon(cSPI, cSPIW, True, Nothing)
             cSyncCommon.SyncOptionsGet()
 
             If Not ProcessCommandLine() Then

@@ -57,23 +57,10 @@ Friend Module SyncStatusGlobals
             ' AppPath is concatenated directly, so it must already end with a path separator.
             strPath = AppPath & "SyncLog.exe"
 
-            ' An empty or Nothing SQL database name selects Jet mode. The Jet file must exist, or
-            ' only an alert is shown and nothing is launched.
+            ' An empty or Nothing SQL database name was the Jet mode, which SyncLog no longer
+            ' has: only the alert is shown and nothing is launched.
             If Len(SQLDBName) = 0 Then
-                If IO.File.Exists(JetDBName) Then
-                    Parameters &= " /J""" & JetDBName & """ "
-                    If cSPI.cMELRADEXLog.LogIsActive Then
-                        cSPI.cMELRADEXLog.InsertMsg("Shell: " & strPath & " " & Parameters, True)
-                    End If
-                    ' Shell runs on a thread-pool task so the caller is not blocked while the
-                    ' process starts. A failure inside the task surfaces on the task, not in the
-                    ' Catch below.
-                    System.Threading.Tasks.Task.Factory.StartNew(Sub()
-                                                                     Shell(strPath & " " & Parameters, vbNormalFocus)
-                                                                 End Sub)
-                Else
-                    g_WPFThemes.DisplayAlert(SPI_Msg(6476) & String.Format(SPI_Msg(4383), JetDBName))
-                End If
+                g_WPFThemes.DisplayAlert(SPI_Msg(6476) & String.Format(SPI_Msg(4383), JetDBName))
             Else
                 ' SQL mode ignores JetDBName. For example, SQLDBName "Sync" and SQLServer "S1"
                 ' append ` /D"Sync" /I"S1" ...`. Values are quoted so spaces survive.
@@ -83,7 +70,7 @@ Friend Module SyncStatusGlobals
                 End If
                 System.Threading.Tasks.Task.Factory.StartNew(
                 Sub()
-                    Shell(strPath & " " & Parameters, vbNormalFocus)
+                    Interaction.Shell(strPath & " " & Parameters, vbNormalFocus)
                 End Sub)
             End If
         Catch ex As Exception
