@@ -45,7 +45,10 @@ namespace ZendaTec
 			// SyncCmd's /T choices: a plain trace (its own log starts unwrapped) and a web trace
 			// (its own log wraps).
 			Sync = TraceStart,
-			Web = TraceStartWrap
+			Web = TraceStartWrap,
+			// The agent's /T verbs per service (003): basic starts an unwrapped trace, full a wrapped one.
+			StartTraceBasic = TraceStart,
+			StartTraceFull = TraceStartWrap
 		}
 
 		/// <summary>
