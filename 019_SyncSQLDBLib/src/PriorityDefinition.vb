@@ -14,6 +14,8 @@ Public Class PriorityDefinition
     Public Property AlterUser As String
     Public Property PeakBandwidth As Integer
     Public Property MaxBlockSize As Integer
+    Public Property RelationPriority As Integer
+    Public Property StatisticPriority As Integer
 
     Public Overrides Function ToString() As String
         Dim sb As System.Text.StringBuilder

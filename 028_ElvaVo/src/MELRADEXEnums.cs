@@ -253,6 +253,37 @@ namespace ElvaVo {
             MELRADEX_STREAM_TYPE_MELRADEX_METADATA,
         }
 
+        /// <summary>
+        /// How a rule tracks changes (RelationRules.Method); 004 reads name tracking.
+        /// </summary>
+        public enum MELRADEX_ChangeTrackType {
+            ChangeTrackName = 1,
+        }
+
+        /// <summary>
+        /// RelationRules.Flags bits that 004's rule conversion sets and clears.
+        /// </summary>
+        [Flags]
+        public enum MELRADEX_RuleFlags {
+            RuleFlag_UseUSN = 0x1,
+            RuleFlag_UseRuleName = 0x2,
+        }
+
+        /// <summary>
+        /// RelationRules.Flags2 bit: folders use the file attribute filters.
+        /// </summary>
+        [Flags]
+        public enum RuleFlags2 {
+            Flag2_IncludeAttrFolder = 0x1,
+        }
+
+        /// <summary>
+        /// Key slot of SPICrypto.Symmetric.TranslateTo/From for stored Windows credentials (1 and 2 are the licence keys).
+        /// </summary>
+        public enum TranslateActions {
+            WinEncrypt = 3,
+        }
+
         public enum MonitorChangeEvents {
             ChangeReported = 0,
             ChangesMade,

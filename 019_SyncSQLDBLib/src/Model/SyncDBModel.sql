@@ -356,6 +356,8 @@ create table [dbo].[PriorityDefinitions] (
     [AlterUser] [nvarchar](max) null,
     [PeakBandwidth] [int] not null,
     [MaxBlockSize] [int] not null,
+    [RelationPriority] [int] not null,
+    [StatisticPriority] [int] not null,
     primary key ([PriorityId])
 )
 GO
