@@ -27,6 +27,12 @@ Public Class TaskQueueManagerTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         ' As the host stops the queue: cancel (the pump sees it is terminating), then dispose.
+        ' A request is handed back before its sender drops it from the busy list, so that is
+        ' awaited first: the busy ones here name no known agent.
+        Dim Until As Date = Date.UtcNow.AddSeconds(10)
+        While m_Queue.NumBusyRequests > 0 AndAlso Date.UtcNow < Until
+            Thread.Sleep(50)
+        End While
         m_Queue.CancelJob(False)
         m_Queue.Dispose()
         m_ServiceSet.Dispose()
