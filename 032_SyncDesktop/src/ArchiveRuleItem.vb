@@ -14,7 +14,6 @@ Imports SyncObjSecurityLib
 Imports SyncCommonLib
 Imports SyncCommonLib.SyncCommonDefs
 Imports SyncSQLDBLib
-Imports telerik = Telerik.Windows.Controls
 
 
 Namespace SyncDesktop

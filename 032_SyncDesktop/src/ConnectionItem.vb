@@ -260,9 +260,9 @@ Public Class ConnectionItem
         End Set
     End Property
 
-    Public ReadOnly Property DestConnections As List(Of AgentConfig)
+    Public ReadOnly Property DestConnections As List(Of QuaroTo.AgentConfig)
         Get
-            Dim lList = New List(Of AgentConfig)
+            Dim lList = New List(Of QuaroTo.AgentConfig)
             If DestAgentId <> 0 Then
                 Dim lServer = Globals.ServerSet.ServersById(DestAgentId)
                 If lServer IsNot Nothing Then lList.AddRange(lServer.AgentConfigs)

@@ -5,13 +5,6 @@ Partial Public Class MainWindow
     Inherits RadRibbonWindow
 
 #Region "Synce SQL Form"
-    ''' <summary>
-    ''' An unset value is 0, which reads as OverdueJob.
-    ''' </summary>
-    Public Enum LoadSchedPrompt
-        OverdueJob = 0
-        firstprompt = 1
-    End Enum
 #End Region
 
     ''' <summary>

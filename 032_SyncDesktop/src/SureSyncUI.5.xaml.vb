@@ -32,7 +32,6 @@ Partial Public Class SureSyncUI
 
 #Region "SureSyncUI Private variables"
 
-    Private Property m_DesktopFoldersSet As DesktopFoldersSet
 
     Public Property ParentWindow As MainWindow
 

@@ -21,6 +21,12 @@ namespace Telerik.Windows.Controls
     }
 }
 
+namespace Telerik.Windows.Controls.VisualStates
+{
+    /// <summary>The list a style sets as VisualStateGroups; named in the WPF presentation XAML namespace.</summary>
+    public class VisualStateGroupCollection : System.Collections.ObjectModel.Collection<VisualStateGroup> { }
+}
+
 namespace Telerik.Windows.Controls.Data.PropertyGrid
 {
     /// <summary>How many columns of a property grid's panel an element takes.</summary>

@@ -18,3 +18,4 @@ using System.Windows.Markup;
 [assembly: XmlnsDefinition("http://schemas.telerik.com/wpf", "Telerik.Windows.Controls.GridView")]
 [assembly: XmlnsDefinition("http://schemas.telerik.com/wpf", "Telerik.Windows.Controls.Data")]
 [assembly: XmlnsDefinition("http://schemas.telerik.com/wpf", "Telerik.Windows.Controls.Data.PropertyGrid")]
+[assembly: XmlnsDefinition("http://schemas.microsoft.com/winfx/2006/xaml/presentation", "Telerik.Windows.Controls.VisualStates")]

@@ -1,0 +1,6 @@
+Namespace SyncDesktop
+Public MustInherit Class DesktopScheduleItem
+    Inherits TreeObjectItem
+
+End Class
+End Namespace

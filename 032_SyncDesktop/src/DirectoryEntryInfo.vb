@@ -1,0 +1,5 @@
+Namespace SyncDesktop
+Public Class DirectoryEntryInfo
+
+End Class
+End Namespace

@@ -1,0 +1,6 @@
+Namespace SyncDesktop
+Public MustInherit Class ListenItem
+    Inherits TreeObjectItem
+
+End Class
+End Namespace

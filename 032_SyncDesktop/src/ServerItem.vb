@@ -1,0 +1,6 @@
+Namespace SyncDesktop
+Public MustInherit Class ServerItem
+    Inherits TreeObjectItem
+
+End Class
+End Namespace
