@@ -105,8 +105,7 @@ Module SPIServiceUpdate
 
                 ' The count is shown only when the user interface is enabled, by /V or /?.
                 If Not SPICommonSource.cSPI.NoUserInterface Then
-                    Dim wtheme As New WPFTheme(SPICommonSource.cSPI, System.Windows.Application.Current, "")
-                    wtheme.DisplayAlert($"{CopiedCount} files copied. ")
+                    DisplayAlert($"{CopiedCount} files copied. ")
                 End If
             End If
 
@@ -128,6 +127,13 @@ Module SPIServiceUpdate
 			SPICommonSource.cSPI.MELRADEXExit(Progress)
 		End Try
 
+	End Sub
+
+	' The WPF types are named here alone, so Main and ProcessCommandLine compile without WPF
+	' (Mono has none) and WPF is loaded only when an alert is shown.
+	Private Sub DisplayAlert(ByVal Msg As String)
+		Dim wtheme As New WPFTheme(SPICommonSource.cSPI, System.Windows.Application.Current, "")
+		wtheme.DisplayAlert(Msg)
 	End Sub
 
 	Private Function ProcessCommandLine() As Boolean
@@ -205,8 +211,7 @@ Module SPIServiceUpdate
                         Response &= vbCrLf
                         Response &= vbTab & vbTab & SPICommonSource.SPI_Msg(3797)
                         Response &= vbCrLf
-                        Dim wtheme As New WPFTheme(SPICommonSource.cSPI, System.Windows.Application.Current, "")
-                        wtheme.DisplayAlert(Response)
+                        DisplayAlert(Response)
                         Exit Function
                     Case "/T"
                         If UCase(argVal) = "W" Then
