@@ -249,8 +249,7 @@ Friend Class AppInitialize
             strHelpMsg.Append(vbNewLine)
             strHelpMsg.Append(vbNewLine)
 
-            Dim alertUsage = New GalbeTec.WPFTheme(cSPI, System.Windows.Application.Current, "")
-            alertUsage.DisplayAlert(strHelpMsg.ToString, Nothing, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400)
+            DisplayAlert(strHelpMsg.ToString)
             Exit Try
 
           ' A bad culture name does not end parsing. It becomes a message, so the run ends on the
@@ -544,8 +543,7 @@ Friend Class AppInitialize
       ' database check or action follows.
       If strHelpMsg.Length > 0 Then
         'show the result as error page
-        Dim alertHelp = New GalbeTec.WPFTheme(cSPI, System.Windows.Application.Current, "")
-        alertHelp.DisplayAlert(strHelpMsg.ToString, Nothing, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400)
+        DisplayAlert(strHelpMsg.ToString)
       Else
 
         ' The wait comes before the database is opened. For example, /W30 sleeps 30 * 1000 = 30000
@@ -585,5 +583,12 @@ Friend Class AppInitialize
     Return bRtn
 
   End Function
+
+  ' The WPF types are named here alone, so ProcessCommandLine compiles without WPF (Mono has
+  ' none) and WPF is loaded only when an alert is shown.
+  Private Sub DisplayAlert(ByVal Msg As String)
+    Dim alertHelp = New GalbeTec.WPFTheme(cSPI, System.Windows.Application.Current, "")
+    alertHelp.DisplayAlert(Msg, Nothing, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400)
+  End Sub
 
 End Class

@@ -167,8 +167,11 @@ Module MSyncCmd
         ServerSet = Nothing
       End If
 
-      Call cSyncCommon.Dispose()
-      cSyncCommon = Nothing
+      ' AppInit may fail before it creates cSyncCommon, as it does for the other objects.
+      If cSyncCommon IsNot Nothing Then
+        Call cSyncCommon.Dispose()
+        cSyncCommon = Nothing
+      End If
 
       If ServiceSet IsNot Nothing Then
         Call ServiceSet.Dispose()
