@@ -522,6 +522,11 @@ namespace GalbeTec
             SetControlToTheme(Window, null, null, null);
         }
 
+        public void SetControlToTheme(Control Ctl)
+        {
+            SetControlToTheme(Ctl, null, null, null);
+        }
+
         public void SetControlToTheme(Control Ctl, Brush ForegroundBrush, Brush BackgroundBrush, Brush BorderBrush, bool AlterContents = false)
         {
             int LogIndent = 0;
