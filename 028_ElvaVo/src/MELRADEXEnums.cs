@@ -314,6 +314,7 @@ namespace ElvaVo {
             EditRun                 = 0x00000002,
             EditPermissions         = EditRun,
             Action                  = EditRun,
+            ActionWrite             = EditRun,
             fEncryptDecompressFiles = EditRun,
             GrantAddDel             = 0x00000004,
             AddObjects              = GrantAddDel,

@@ -302,6 +302,8 @@ namespace ZendaTec
 			StatusPublish,
 			SyncOutputMsg,
 			UpdateAlertStatistics,
+			ConnectionVerification,					// A service checks that the preview program still answers (the preview replies)
+			JobException,							// The job behind a preview ended on an error (the preview replies and closes)
 
 			// Other names the programs use for the commands above (same values, so the sender's
 			// name and the scheduler's name meet).
