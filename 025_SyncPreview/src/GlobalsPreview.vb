@@ -141,16 +141,16 @@ Friend Module GlobalsPreview
         Dim CS1 As SPIComServiceSetLib.ComServiceItem = Nothing
         Try
             EnterExitId = SPICommonSource.cSPI.MELRADEXEnter("Globals.ServiceSet_StatusCommand")
-            ' This is Nothing when the id is not in the set. The StopPreview and
+            ' This is Nothing when the id is not in the set. The PreviewIsReady and
             ' ConnectionVerification replies are skipped in that case.
-            CS1 = ServiceSet(ComServiceId)
+            ServiceSet.TryGetValue(ComServiceId, CS1)
 
             If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then
                 SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(CommandRequest.ToString(), True)
             End If
 
 
-            If CommandRequest.CommandType = ZendaTec.CommandRequest.CommandTypes.StopPreview Then
+            If CommandRequest.CommandType = ZendaTec.CommandRequest.CommandTypes.PreviewIsReady Then
 
                 If CS1 IsNot Nothing Then
                     ' This is cleared before replying, so the completion sent back does not carry

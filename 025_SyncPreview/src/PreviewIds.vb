@@ -26,6 +26,17 @@ Public Enum TextMsgs
     eMsg5458 = 5458
 End Enum
 
+''' <summary> Message keys read through SPI_Msg by name (the resource keys are the names). </summary>
+Friend NotInheritable Class SPIMessages
+    Public Const MProWindowTitle As String = "MProWindowTitle"
+    Public Const Ready As String = "Ready"
+    Public Const BusyIndicatorMsg1 As String = "BusyIndicatorMsg1"
+    Public Const BusyIndicatorMsg2 As String = "BusyIndicatorMsg2"
+    Public Const PreviewWindowTitle As String = "PreviewWindowTitle"
+    Public Const MPAboutDesc As String = "MPAboutDesc"
+    Public Const About As String = "About"
+End Class
+
 ''' <summary> Trace levels passed to MELRADEXEnter. </summary>
 Public Enum SPILogIds
     EnterExit1 = LandaRia.MELRADEXBase.EnterExitTraceLevels.EnterExit

@@ -50,7 +50,7 @@ Partial Public Class SyncPreview
                     '    value   -   Relation Name
                     ' For each relation, put back-up folder names in nodes
 
-                    ' Get all the root folders where files are backed up for the particular session selected for the preview
+                    ' Get all the root folders of the relation: its folder rows without a parent folder
 
                     Dim RelationId As Integer = RelationItem.Key
                     ' ToList runs inside the lambda, so the rows are materialized before the
@@ -58,8 +58,8 @@ Partial Public Class SyncPreview
                     Dim BakupFolderList As List(Of SyncSql.FileAction) = SPIEnt.EntityHelper.ExecuteLinqQuery(Of List(Of SyncSql.FileAction))(
                         Function() (From react In DBContext.FileActions
                                     Where react.RelationId = RelationId And
-                                          react.RootFolders.ArchiveRunId = cArchiveRunId And
-                                          react.RootFolders.RootPathId = vbNullString
+                                          react.IsFolder And
+                                          react.ParentFileId Is Nothing
                                     Select react
                                     Distinct).ToList(),
                         "RootFolders")
@@ -155,7 +155,7 @@ Partial Public Class SyncPreview
                 ' Assign the method
                 Dim RulesForRelFileAction As IEnumerable(Of SyncSql.RelationRule) =
                        From r As SyncSql.RelationRule In g_RulesList
-                           Where r.RelationId = PreviewRow.RelationId And r.FileAction = PreviewRow.FileAction
+                           Where r.RelationId = PreviewRow.RelationId And r.RuleNumber = PreviewRow.RuleNum
                 ' With no rule for this relation and file action, FirstOrDefault yields the enum's
                 ' zero value.
                 Dim Method As SPIEnum.SureSyncEnums.RuleMethods = (From Meth As SyncSql.RelationRule In RulesForRelFileAction Select RuleMethod = Meth.Method).FirstOrDefault
