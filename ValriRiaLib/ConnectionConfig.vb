@@ -255,7 +255,18 @@ Public MustInherit Class OutboundConnection
 
     ''' <summary>The address of a service reached through this connection: base address, service name, encryption number.</summary>
     Public Function EndpointAddress(ServiceName As String) As Uri
-        Return New Uri(BaseUri.ToString & ServiceName & CInt(EncryptionTypeResolved).ToString)
+        Return New Uri(ServiceBaseUri(ServiceName).ToString & ServiceName & CInt(EncryptionTypeResolved).ToString)
+    End Function
+
+    ''' <summary>
+    ''' The base address a service of this connection listens on and is reached at: BaseUri. .NET shares a TCP port
+    ''' between the service hosts of a process; Mono gives each host its own listener, so under Mono the file I/O and
+    ''' journal services of a TCP connection take the two ports after the connection's port (status keeps it).
+    ''' </summary>
+    Public Function ServiceBaseUri(ServiceName As String) As Uri
+        Dim Offset As Integer = If(m_Parent Is Nothing, -1, Array.IndexOf({m_Parent.ServiceName_StatusService, m_Parent.ServiceName_FileIOService, m_Parent.ServiceName_JrnlService}, ServiceName))
+        If Type.GetType("Mono.Runtime") Is Nothing OrElse Offset <= 0 OrElse BaseUri.Scheme <> "net.tcp" Then Return BaseUri
+        Return New UriBuilder(BaseUri) With {.Port = PortResolved + Offset}.Uri
     End Function
 
     Public ReadOnly Property ConnectionNameDisplay As String

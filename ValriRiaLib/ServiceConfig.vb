@@ -334,7 +334,7 @@ Public Class ComputerConfig
         Dim lst As New List(Of Uri)
         For Each c In ListenPorts
             If c.BindingType <> BindingTypes.UDP Then
-                Dim u = c.BaseUri
+                Dim u = c.ServiceBaseUri(ServiceName)
                 If Not lst.Any(Function(x) x.Scheme = u.Scheme) Then lst.Add(u)
             End If
         Next

@@ -189,6 +189,8 @@ Public MustInherit Class MELRADEXServiceBase
                         End If
                         sAddr &= CInt(et).ToString
                         For Each uAddr As Uri In ipl.BaseAddrList
+                            ' Mono gives each service host its own TCP listener (.NET shares the port): there a service listens where its clients are sent.
+                            If Type.GetType("Mono.Runtime") IsNot Nothing Then uAddr = ipl.ServiceBaseUri(ServiceName)
                             If m_clsMELRADEX.cMELRADEXLog.LogIsActive Then
                                 m_clsMELRADEX.cMELRADEXLog.InsertMsg($"Creating Endpoint: {uAddr.ToString & sAddr}" & ControlChars.NewLine & ipl.ToString)
                             End If
