@@ -30,7 +30,7 @@ namespace ZendaTec
         [DataMember(Order = 8)]
         public MELRADEXEnums.JobObjectStatus NewStatus { get; set; }
         [Flags]
-        public enum ObjChangeFlags
+        public enum ObjChangeFlags : long
         {
             None = 0,
             Scheduled = 0x1,
@@ -73,6 +73,33 @@ namespace ZendaTec
 
             IsDbStateChange = 0x8000000,        // Status service: a database state change
             UpdatedDB = 0x10000000,             // Desktop: the database was updated
+
+            // Desktop names for the bits above (same bits).
+            Add = NewObj,
+            AddOrAttach = NewObj,
+            ocInsert = NewObj,
+            Remove = Deleted,
+            ocDelete = Deleted,
+            IsRestore = Restore,
+            AskPreview = Preview,
+            PermissionsChanged = SecurityChange,
+            SecurityChanged = SecurityChange,
+            LogReceiverJob = ForLogReceiver,
+            ocLogReceiverChanged = ForLogReceiver,
+
+            // Desktop: what part of a tree object changed. The int range is full, so these take
+            // the bits above it.
+            Enable = 0x100000000,               // permissions pushed to children from outside
+            AddOption = 0x200000000,
+            EndpointsChanged = 0x400000000,
+            RulesChanged = 0x800000000,
+            ocRuleChanged = RulesChanged,
+            ocDifferentialChanged = 0x1000000000,
+            ocDifferentialScheduleChanged = 0x2000000000,
+            ContainerChanged = 0x4000000000,    // the job's root set changed
+            RootChanged = ContainerChanged,
+            PropertiesChanged = 0x8000000000,
+            RootOptionsChanged = 0x10000000000,
         }
 
         /// <summary>
@@ -82,16 +109,16 @@ namespace ZendaTec
         public enum ObjectChangeFlags
         {
             None = 0,
-            Deleted = ObjChangeFlags.Deleted,
-            IsDbStateChange = ObjChangeFlags.IsDbStateChange
+            Deleted = (int)ObjChangeFlags.Deleted,
+            IsDbStateChange = (int)ObjChangeFlags.IsDbStateChange
         }
 
         [Flags]
         public enum ChangeFlags
         {
             None = 0,
-            Delete = ObjChangeFlags.Deleted,
-            UpdatedDB = ObjChangeFlags.UpdatedDB
+            Delete = (int)ObjChangeFlags.Deleted,
+            UpdatedDB = (int)ObjChangeFlags.UpdatedDB
         }
         [DataMember(Order = 9)]
         public ObjChangeFlags Flags { get; set; }
