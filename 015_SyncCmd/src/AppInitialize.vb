@@ -564,7 +564,7 @@ Friend Class AppInitialize
         End If
         ' A validation failure only goes to the event log, with no user interface, and the result
         ' is False.
-        Dim validationException As LandaRia.MELRADEXException = cSyncDBAccess.ValidateDB(SyncSQLDBLib.SyncSQLDB.ValidateDB_Options.None, cSignInOptions, Nothing)
+        Dim validationException As LandaRia.MELRADEXException = ValidateDB(cSignInOptions)
         If validationException IsNot Nothing Then
           cSPIW.SPI_LogEvent(String.Format("Error opening the {0} database. ", cSPI.ProductName) & vbNewLine & LandaRia.MELRADEXException.MELRADEX_ExceptionMessage(validationException), EventLogEntryType.Warning, 0)
           Exit Try
@@ -582,6 +582,11 @@ Friend Class AppInitialize
 
     Return bRtn
 
+  End Function
+
+  ' ValidateDB takes a WPF window (Nothing here), so it is named here alone, like the alert below.
+  Private Function ValidateDB(ByVal cSignInOptions As SyncSQLDBLib.DbMRUItem) As LandaRia.MELRADEXException
+    Return cSyncDBAccess.ValidateDB(SyncSQLDBLib.SyncSQLDB.ValidateDB_Options.None, cSignInOptions, Nothing)
   End Function
 
   ' The WPF types are named here alone, so ProcessCommandLine compiles without WPF (Mono has

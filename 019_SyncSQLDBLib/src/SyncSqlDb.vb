@@ -32,6 +32,19 @@ Partial Public Class SyncSQLDB
   ''' </summary>
   ''' <remarks></remarks>
   Friend Shared Property g_WPFThemes As GalbeTec.WPFTheme
+    Get
+      ' Made here, at first use, when the constructor was given none: the constructor then names
+      ' no WPF type and compiles where WPF is missing (Mono).
+      If _g_WPFThemes Is Nothing Then
+        _g_WPFThemes = New GalbeTec.WPFTheme(cSPI, Nothing, "")
+      End If
+      Return _g_WPFThemes
+    End Get
+    Set(value As GalbeTec.WPFTheme)
+      _g_WPFThemes = value
+    End Set
+  End Property
+  Private Shared _g_WPFThemes As GalbeTec.WPFTheme
 #End Region
 #End Region
 
@@ -371,9 +384,6 @@ Partial Public Class SyncSQLDB
       cSPI.TraceDLLVersion()
       SetMELRADEXCommon(clsSPI)
       g_WPFThemes = clsWPFThemes
-      If g_WPFThemes Is Nothing Then
-        g_WPFThemes = New GalbeTec.WPFTheme(clsSPI, Nothing, "")
-      End If
       ' This sets the shared connection string for every instance; an empty argument keeps any
       ' value already set.
       If Len(DBConnectionString) > 0 Then
