@@ -111,6 +111,12 @@ Public Class ComServiceItem
         End Get
     End Property
 
+    Public ReadOnly Property ClientCreatesConnection As Boolean
+        Get
+            Return m_ComputerConfig.ClientCreatesConnection
+        End Get
+    End Property
+
     ''' <summary>The connection in use (the last one connected), else the computer's first destination.</summary>
     Private ReadOnly Property CurrentConnection As ConnectionConfig
         Get

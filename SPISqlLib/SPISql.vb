@@ -1,0 +1,109 @@
+Imports System.Data.SqlClient
+Imports LandaRia
+Imports ZendaTec
+
+''' <summary>
+''' SQL Server work done in the calling process when the agent that serves a request runs on the
+''' local machine: the same browse requests an agent's file I/O service answers (FileIOBrowse),
+''' answered here through SqlClient. A browse runs as Start, Continue ... Close; each reply holds
+''' up to NumberToReturn objects, and EndOfEnumeration marks the last page.
+''' </summary>
+Public Class SPISql
+
+    Private ReadOnly m_SPI As MELRADEXBase
+    Private ReadOnly m_Owner As Object
+    Private m_Pending As New Queue(Of Object)
+
+    Public Sub New(SPI As MELRADEXBase, Optional Owner As Object = Nothing)
+        m_SPI = SPI
+        m_Owner = Owner
+    End Sub
+
+    ''' <summary>
+    ''' The databases of Request.SQLServer (Path names one database to look up alone), as
+    ''' MELRADEXSqlDatabase objects with their last full, differential and log backup dates.
+    ''' Errors come back in Request.ExceptionData.
+    ''' </summary>
+    Public Sub EnumerateServerDbs(Request As BrowseRequest)
+        Dim LogIndent As Integer = 0
+        Try
+            If m_SPI IsNot Nothing Then LogIndent = m_SPI.MELRADEXEnter("SPISql.EnumerateServerDbs")
+            Request.ExceptionData = Nothing
+            Select Case Request.RequestType
+                Case BrowseRequest.RequestTypes.StartSQLDbEnumeration
+                    m_Pending = New Queue(Of Object)(ReadDatabases(Request))
+                    NextPage(Request)
+                Case BrowseRequest.RequestTypes.ContinueSQLDbEnumeration
+                    NextPage(Request)
+                Case BrowseRequest.RequestTypes.CloseSQLDbEnumeration
+                    m_Pending.Clear()
+                    Request.EnumeratedObjects = Nothing
+                    Request.Flags = Request.Flags Or BrowseRequest.BrowseFlags.EndOfEnumeration
+            End Select
+        Catch ex As Exception
+            m_Pending.Clear()
+            Request.EnumeratedObjects = Nothing
+            Request.Flags = Request.Flags Or BrowseRequest.BrowseFlags.EndOfEnumeration
+            Request.ExceptionData = New MELRADEXExceptionData(ex)
+        Finally
+            If m_SPI IsNot Nothing Then m_SPI.MELRADEXExit(LogIndent)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The connection string for the request's server: integrated security, or the SQL login whose
+    ''' name and password travel encoded in SQLReg1 and SQLReg2 when UseSQLAuthorization is set.
+    ''' </summary>
+    Public Shared Function ConnectionString(Request As BrowseRequest) As String
+        Dim Builder As New SqlConnectionStringBuilder With {.DataSource = Request.SQLServer, .InitialCatalog = "master", .ConnectTimeout = 15}
+        If (Request.Flags And BrowseRequest.BrowseFlags.UseSQLAuthorization) <> 0 Then
+            Builder.IntegratedSecurity = False
+            Builder.UserID = SPILicenseLib.SPICrypto.Symmetric.TranslateFrom(Request.SQLReg1)
+            Builder.Password = SPILicenseLib.SPICrypto.Symmetric.TranslateFrom(Request.SQLReg2, 2)
+        Else
+            Builder.IntegratedSecurity = True
+        End If
+        Return Builder.ConnectionString
+    End Function
+
+    Private Function ReadDatabases(Request As BrowseRequest) As List(Of Object)
+        Dim Result As New List(Of Object)
+        Dim Sql As String = "SELECT d.name, d.state," &
+            " (SELECT MAX(b.backup_finish_date) FROM msdb.dbo.backupset b WHERE b.database_name = d.name AND b.type = 'D')," &
+            " (SELECT MAX(b.backup_finish_date) FROM msdb.dbo.backupset b WHERE b.database_name = d.name AND b.type = 'I')," &
+            " (SELECT MAX(b.backup_finish_date) FROM msdb.dbo.backupset b WHERE b.database_name = d.name AND b.type = 'L')" &
+            " FROM sys.databases d WHERE (@Name IS NULL OR d.name = @Name) ORDER BY d.name"
+        Using Conn As New SqlConnection(ConnectionString(Request))
+            Conn.Open()
+            Using Cmd As New SqlCommand(Sql, Conn)
+                Cmd.Parameters.AddWithValue("@Name", If(String.IsNullOrEmpty(Request.Path), CObj(DBNull.Value), Request.Path))
+                Using Reader As SqlDataReader = Cmd.ExecuteReader()
+                    While Reader.Read()
+                        Result.Add(New MELRADEXSqlDatabase With {
+                            .DBName = Reader.GetString(0),
+                            .Status = CInt(Reader.GetByte(1)),
+                            .LastBkupDate = If(Reader.IsDBNull(2), Date.MinValue, Reader.GetDateTime(2)),
+                            .LastDiffBackupDate = If(Reader.IsDBNull(3), Date.MinValue, Reader.GetDateTime(3)),
+                            .LastLogBackupDate = If(Reader.IsDBNull(4), Date.MinValue, Reader.GetDateTime(4))})
+                    End While
+                End Using
+            End Using
+        End Using
+        Return Result
+    End Function
+
+    Private Sub NextPage(Request As BrowseRequest)
+        Dim PageSize As Integer = If(Request.NumberToReturn > 0, Request.NumberToReturn, Integer.MaxValue)
+        Dim Page As New List(Of Object)
+        While m_Pending.Count > 0 AndAlso Page.Count < PageSize
+            Page.Add(m_Pending.Dequeue())
+        End While
+        Request.EnumeratedObjects = Page.ToArray
+        If m_Pending.Count = 0 Then
+            Request.Flags = Request.Flags Or BrowseRequest.BrowseFlags.EndOfEnumeration
+        Else
+            Request.Flags = Request.Flags And Not BrowseRequest.BrowseFlags.EndOfEnumeration
+        End If
+    End Sub
+
+End Class
