@@ -69,13 +69,13 @@ Class AppInitializeDesktop
             Globals.ServiceSet = New SPIComServiceSetLib.ComServiceSet(cSPI, clsValriRia)
             Globals.ServiceSet.JobDisplayId = cSPI.ProductTracePrefix & "Desktop"
 
-            ' The service set's trace job is set only when logging is active. /TW selects Trace,
-            ' and any other trace switch selects FTrace.
+            ' The service set's trace job is set only when logging is active. /TW selects a wrapped
+            ' trace, and any other trace switch a plain one.
             If cSPI.cMELRADEXLog.LogIsActive Then
                 If m_paramTraceWrap Then
-                    Globals.ServiceSet.TraceIOJob = ZendaTec.RequestTrace.RequestTypes.Trace
+                    Globals.ServiceSet.TraceIOJob = ZendaTec.RequestTrace.RequestTypes.TraceStartWrap
                 Else
-                    Globals.ServiceSet.TraceIOJob = ZendaTec.RequestTrace.RequestTypes.FTrace
+                    Globals.ServiceSet.TraceIOJob = ZendaTec.RequestTrace.RequestTypes.TraceStart
                 End If
             End If
 

@@ -243,7 +243,7 @@ Public Module Globals
         End Try
     End Sub
 
-    Friend Sub SendChangeRec(ByVal ObjChanges As ObjectChange, ByVal NewObjName As String)
+    Friend Sub SendChangeRec(ByVal ObjChanges As ObjectChange, Optional ByVal NewObjName As String = Nothing)
         Dim TraceEvent As Integer
         Dim NewJCT As PublisherInfo
         Try
@@ -252,7 +252,8 @@ Public Module Globals
             'Send an object change record so the UI manager will update the screen
             ObjChanges.DBGuid = New System.Guid(cSyncCommon.GetDatabaseGUID())
             ObjChanges.Flags = ObjChanges.Flags Or ObjectChange.ObjChangeFlags.Async
-            ObjChanges.JobName = NewObjName
+            ' Without a new name the change keeps the name it carries.
+            If NewObjName IsNot Nothing Then ObjChanges.JobName = NewObjName
             NewJCT = New PublisherInfo
             NewJCT.DBGuid = New System.Guid(cSyncCommon.GetDatabaseGUID())
             NewJCT.JobId = ServiceSet.JobId
@@ -323,7 +324,7 @@ Public Module Globals
                     Dim agents = ExecuteLinqQuery(Of List(Of Server))(
                            Function()
                                Return (From r In ctx.Servers.AsNoTracking
-                                       Where r.ProductUse <> ProductUse.Workstation
+                                       Where r.ProductUse <> CInt(ProductFlags.SureSyncEndpoint)
                                        Select r).ToList
                            End Function, "AgentList")
                     ' Counts every non-workstation server, with or without credentials. Zero means

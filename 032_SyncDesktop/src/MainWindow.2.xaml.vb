@@ -37,7 +37,7 @@ Partial Public Class MainWindow
             aHndl = cSPI.MELRADEXEnter("MainWindow.MainWindow_Loaded")
 
             g_WPFThemes.SetControlToTheme(Me) 'set overall theme
-            g_WPFThemes.SetControlToTheme(panelStatus, , , , True) 'gainsboro on status bar that we created so we can show the right color
+            g_WPFThemes.SetControlToTheme(panelStatus, Nothing, Nothing, Nothing, True) 'gainsboro on status bar that we created so we can show the right color
 
             'Hookup lv1 dispatcher to server set class so we can report scheduler status at lv1 remotely
             ServerSet.Dispatcher = Dispatcher
@@ -503,7 +503,7 @@ Partial Public Class MainWindow
         End Try
     End Sub 'ConfigureSchedulers
 
-    Public Function ActivateScheduler(ByRef Prompt As LoadSchedPrompt, ByVal ServerName As String) As Boolean
+    Public Function ActivateScheduler(ByRef Prompt As LoadSchedPrompt, Optional ByVal ServerName As String = "") As Boolean
         Static m_SchedPrompt As Boolean
         Dim aHndl As Integer
         Dim aActivateScheduler As Boolean = False

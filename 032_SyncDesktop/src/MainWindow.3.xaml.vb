@@ -427,9 +427,9 @@ Partial Public Class MainWindow
 
                 ' When both detail bits are set, /TTB wins over /TTH. Detail flags are passed only
                 ' while UI tracing is on.
-                If (cSPI.cMELRADEXLog.DetailLevel And ZendaTec.clsSPILog.LogDetailLevels.LogDetail_TTB) Then
+                If (cSPI.cMELRADEXLog.DetailLevel And ElvaVo.MELRADEXEnums.LogDetailLevels.LogDetail_TTB) Then
                     sCmdLine = sCmdLine & " /TTB"
-                ElseIf (cSPI.cMELRADEXLog.DetailLevel And ZendaTec.clsSPILog.LogDetailLevels.LogDetail_TTH) Then
+                ElseIf (cSPI.cMELRADEXLog.DetailLevel And ElvaVo.MELRADEXEnums.LogDetailLevels.LogDetail_TTH) Then
                     sCmdLine = sCmdLine & " /TTH"
                 End If
             End If
@@ -510,9 +510,9 @@ Partial Public Class MainWindow
                     sCmdLine = sCmdLine & " /T"
                 End If
 
-                If (cSPI.cMELRADEXLog.DetailLevel And ZendaTec.clsSPILog.LogDetailLevels.LogDetail_TTB) Then
+                If (cSPI.cMELRADEXLog.DetailLevel And ElvaVo.MELRADEXEnums.LogDetailLevels.LogDetail_TTB) Then
                     sCmdLine = sCmdLine & " /TTB"
-                ElseIf (cSPI.cMELRADEXLog.DetailLevel And ZendaTec.clsSPILog.LogDetailLevels.LogDetail_TTH) Then
+                ElseIf (cSPI.cMELRADEXLog.DetailLevel And ElvaVo.MELRADEXEnums.LogDetailLevels.LogDetail_TTH) Then
                     sCmdLine = sCmdLine & " /TTH"
                 End If
             End If

@@ -622,7 +622,7 @@ Partial Public Class MainWindow
     Private Sub ImportAgentsCommand_Executed(ByVal sender As Object, ByVal e As ExecutedRoutedEventArgs)
         Dim _spiTrace As Integer
         Try
-            Dim _DesktopFolder As DesktopFolderItem
+            Dim _DesktopFolder As DesktopFolder
             Dim _ParentServerId As Integer
             _spiTrace = SPICommonSource.cSPI.MELRADEXEnter("MainWindow.ImportAgentsCommand_Executed", MELRADEXBase.EnterExitTraceLevels.Normal)
 
@@ -637,8 +637,8 @@ Partial Public Class MainWindow
             _ParentServerId = 0
             ' The parent server id is set only when a Server node is selected, and is zero
             ' otherwise.
-            If _ThisTreeItem.FolderType = SyncObjSecurityLib.TreeObjectItem.TreeObjectType.Server Then
-                _ParentServerId = CType(_ThisTreeItem, SyncObjSecurityLib.ServerItem).ServerId
+            If _ThisTreeItem.FolderType = TreeObjectItem.TreeObjectType.Server Then
+                _ParentServerId = CType(_ThisTreeItem, ServerItem).ServerId
             End If
 
             ' The reload runs directly on the UI thread, and is otherwise marshalled there
@@ -653,10 +653,10 @@ Partial Public Class MainWindow
             Else
                 Application.Current.Dispatcher.Invoke(DispatcherPriority.Normal, New Action(Sub()
                                                                                                If _DesktopFolder.ServersSystemFolder IsNot Nothing Then
-                                                                                                   CType(_DesktopFolder.ServersSystemFolder, ServersSystemFolder).LoadServersAndWorkStations(_ParentServerId)
+                                                                                                   CType(_DesktopFolder.ServersSystemFolder, DesktopSystemFolder).LoadServersAndWorkStations(_ParentServerId)
                                                                                                End If
                                                                                                If _DesktopFolder.WorkstationSystemsFolder IsNot Nothing Then
-                                                                                                   CType(_DesktopFolder.WorkstationSystemsFolder, WorkstationSystemsFolder).LoadServersAndWorkStations(_ParentServerId)
+                                                                                                   CType(_DesktopFolder.WorkstationSystemsFolder, DesktopSystemFolder).LoadServersAndWorkStations(_ParentServerId)
                                                                                                End If
                                                                                            End Sub))
             End If

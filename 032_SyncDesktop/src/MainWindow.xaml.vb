@@ -15,7 +15,6 @@ Imports Telerik.Windows.Controls
 
 Namespace SyncDesktop
 
-<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class MainWindow
     Inherits RadRibbonWindow
     Implements INotifyPropertyChanged
@@ -287,101 +286,21 @@ Partial Public Class MainWindow
 
     Private _BusyProgressMessage As String
 
-    Friend WithEvents BusyIndicator As RadBusyIndicator
-    Friend WithEvents lblBusyTaskMessage As TextBlock
-    Friend WithEvents lblBusyProgressMessage As TextBlock
-    Friend WithEvents panelStatus As StatusBar
-    Friend WithEvents lblLicensedUser As TextBlock
-    Friend WithEvents lblDatabase As TextBlock
 
-    Friend WithEvents cmdScheduler As RadButton
-    Friend WithEvents iconScheduler As ContentControl
-    Friend WithEvents ribbonBar As RadRibbonView
 
-    Friend WithEvents lbMRUList As RadListBox
 
-    Friend WithEvents menuSwitchDB As RadRibbonBackstageItem
-    Friend WithEvents menuExportComAgent As RadButton
-    Friend WithEvents menuImportComAgent As RadButton
-    Friend WithEvents menuImportRelations As RadButton
-    Friend WithEvents menuReplaceMachineReferences2 As RadButton
 
-    Friend WithEvents menuSchedulers As RadRibbonBackstageItem
-    Friend WithEvents menuArchiveRules As RadRibbonBackstageItem
-    Friend WithEvents menuOptions As RadRibbonBackstageItem
-    Friend WithEvents menuLicenses As RadRibbonBackstageItem
-    Friend WithEvents menuRefreshTree As RadRibbonBackstageItem
-    Friend WithEvents rrbWebSite As RadButton
-    Friend WithEvents btnVideoLink As RadButton
-    Friend WithEvents btnCkUpdates As RadButton
-    Friend WithEvents linkGetUpdates As Documents.Hyperlink
-    Friend WithEvents linkSupportMail As Documents.Hyperlink
-    Friend WithEvents linkSalesMail As Documents.Hyperlink
-    Friend WithEvents linkSPIWebsite As Documents.Hyperlink
 
     'PPP 2/26/08 exit button added
-    Friend WithEvents menuExit As RadRibbonBackstageItem
 
     'PPP2554
 
-    Friend WithEvents tabSureSync As RadRibbonTab
-    Friend WithEvents rgrpRunning As RadRibbonGroup
-    Friend WithEvents btnRunJob As RadRibbonButton
-    Friend WithEvents btnCancelJob As RadRibbonButton
-    Friend WithEvents btnPreview As RadRibbonButton
-    Friend WithEvents btnShowStatus As RadRibbonButton
-    Friend WithEvents btnJobLog As RadRibbonButton
-    Friend WithEvents btnShowEntStatus As RadRibbonButton
-    Friend WithEvents btnNewRelation As RadRibbonButton
-    Friend WithEvents btnNewRule As RadRibbonDropDownButton
-    Friend WithEvents rmiNewRule As RadMenuItem
-
-    Friend WithEvents btnNewRestore As RadRibbonButton
-    Friend WithEvents btnNewSchedule As RadRibbonButton
-    Friend WithEvents btnNewMonitor As RadRibbonButton
-    Friend WithEvents btnNewFolder As RadRibbonButton
-    Friend WithEvents btnNewServer As RadRibbonButton
-    Friend WithEvents btnNewListener As RadRibbonButton
-    Friend WithEvents btnNewConnection As RadRibbonButton
-    Friend WithEvents btnDelete As RadRibbonButton
-    Friend WithEvents btnVideoLink2 As RadRibbonButton
-
-    Friend WithEvents tabSQLProtection As RadRibbonTab
-    Friend WithEvents rgrpSQLRun As RadRibbonGroup
-    Friend WithEvents btnSQLRunNow As RadRibbonDropDownButton
-    Friend WithEvents btnSQLCancelJob As RadRibbonButton
-    Friend WithEvents btnSQLShowStatus As RadRibbonButton
-    Friend WithEvents btnSQLJobLog As RadRibbonButton
-    Friend WithEvents btnSQLShowEntStatus As RadRibbonButton
-    Friend WithEvents btnSQLNewRelation As RadRibbonButton
-    Friend WithEvents btnSQLNewRestore As RadRibbonButton
-    Friend WithEvents btnSQLNewFolder As RadRibbonButton
-    Friend WithEvents btnNewSQLServer As RadRibbonButton
-    Friend WithEvents btnNewSQLListener As RadRibbonButton
-    Friend WithEvents btnNewSQLConnection As RadRibbonButton
-    Friend WithEvents btnSQLDelete As RadRibbonButton
-
-    Friend WithEvents tabSyncEndpoint As RadRibbonTab
-    Friend WithEvents rgrpLPRunning As RadRibbonGroup
-    Friend WithEvents cmdLpRunNow As RadRibbonButton
-    Friend WithEvents cmdLpCancelJob As RadRibbonButton
-    Friend WithEvents cmdLpLaunchDetailStatus As RadRibbonButton
-    Friend WithEvents cmdLpJobLog As RadRibbonButton
-    Friend WithEvents rgrpLPCreate As RadRibbonGroup
-    Friend WithEvents btnNewLPJob As RadRibbonButton
-    Friend WithEvents btnNewLPRule As RadRibbonDropDownButton
-    Friend WithEvents btnNewLPServer As RadRibbonButton
-    Friend WithEvents btnNewLPListener As RadRibbonButton
-    Friend WithEvents btnNewLPConnection As RadRibbonButton
-    Friend WithEvents cmdLpDelete As RadRibbonButton
 
 
-    Friend WithEvents LayoutRoot As Grid
-    Friend WithEvents grpUnlicensed As Grid
-    Friend WithEvents bdrUnlicensed As Border
-    Friend WithEvents UnlicensedText As TextBlock
 
-    Friend WithEvents ctlSureSyncUI As SureSyncUI
+
+
+
 
 #End Region
 

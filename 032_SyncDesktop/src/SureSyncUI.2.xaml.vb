@@ -331,7 +331,7 @@ Partial Public Class SureSyncUI
         ObjName = DesktopJob.ObjectName
       End If
 
-      JobName = SPICommonSource.SPI_Msg(MsgId:=739)
+      JobName = SPICommonSource.SPI_Msg(739)
 
       Dim FolderIdArg As Integer = 0
       Dim ScheduleIdArg As Integer = 0
@@ -385,9 +385,9 @@ Partial Public Class SureSyncUI
       If ConfirmRun AndAlso Not AsPreview Then
         Dim Result As Boolean
         If AsTrialRun Then
-          Result = g_WPFThemes.DisplayConfirm(String.Format(SPICommonSource.SPI_Msg(MsgId:=4678), ObjName) & vbCrLf &
-                                           SPICommonSource.SPI_Msg(MsgId:=4679) & SPICommonSource.SPI_Msg(MsgId:=5193) &
-                                           SPICommonSource.SPI_Msg(MsgId:=4681) & SPICommonSource.SPI_Msg(MsgId:=4682), , , , , 500)
+          Result = g_WPFThemes.DisplayConfirm(String.Format(SPICommonSource.SPI_Msg(4678), ObjName) & vbCrLf &
+                                           SPICommonSource.SPI_Msg(4679) & SPICommonSource.SPI_Msg(5193) &
+                                           SPICommonSource.SPI_Msg(4681) & SPICommonSource.SPI_Msg(4682), , , , , 500)
         Else
           Result = g_WPFThemes.DisplayConfirm(String.Format(JobName))
         End If
@@ -397,7 +397,7 @@ Partial Public Class SureSyncUI
       End If
 
       'Confirm Permission to run current user
-      If (DesktopObject.Permissions And TreeObjectItem.SpiSecDefs.spnextobjReadObject) = 0 Then
+      If (DesktopObject.Permissions And ElvaVo.MELRADEXEnums.PermissionGrantedFlags.Read) = 0 Then
         g_WPFThemes.DisplayAlert(String.Format(SPICommonSource.SPI_Msg(5194), DesktopObject.PropTypeName))
         Exit Sub
       End If
@@ -480,7 +480,7 @@ Partial Public Class SureSyncUI
       ' The command string is built before the task starts, so the task reads no UI state.
       Task.Factory.StartNew(
         Sub()
-          Shell(cCommand, AppWinStyle.NormalFocus, Wait:=False)
+          Interaction.Shell(cCommand, AppWinStyle.NormalFocus, Wait:=False)
         End Sub)
       ' This blocks the UI thread for two seconds while the busy indicator is still shown. The
       ' Finally block below clears it, so the indicator stays up until the launched process has

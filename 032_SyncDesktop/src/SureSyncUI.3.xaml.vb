@@ -419,7 +419,7 @@ Partial Public Class SureSyncUI
    ''' This should be called from the UI thread
    ''' </summary>
    ''' <param name="NewDB"></param>
-   Friend Sub ConnectToStatusServices(ByVal NewDB As Boolean)
+   Friend Sub ConnectToStatusServices(Optional ByVal NewDB As Boolean = False)
       Dim EnterExitFlowId As Integer
 
       Try

@@ -177,7 +177,7 @@ Partial Public Class SureSyncUI
                         ' instead.
                         If cSyncDBAccess.ExecuteSqlCommand(SSE,
                         "Update ck Set USNCheckpoint=0 from RootCheckpoints as ck inner join RootPaths as rp on rp.RootPathId = ck.RootPathId inner join JobDefinitions as d on d.RelationId = rp.RelationId inner join Schedules as s on s.scheduleId = d.ScheduleId Where d.ScheduleId=@P0 and s.Status<>@P1 and s.Status<>@P2 and ck.USNCheckpoint <> 0 ",
-                            Sched.ScheduleId, ScheduleStatus_Busy, ScheduleStatus_BetweenIntervals) > 0 Then
+                            Sched.ScheduleId, ElvaVo.SureSyncEnums.ScheduleStatus_Busy, ElvaVo.SureSyncEnums.ScheduleStatus_BetweenIntervals) > 0 Then
                             DisplayAlert(SPI_Msg(5215))
                         Else
                             DisplayAlert(String.Format(SPI_Msg(5216), Sched.PropTypeName))

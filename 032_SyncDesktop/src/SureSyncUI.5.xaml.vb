@@ -430,12 +430,12 @@ Partial Public Class SureSyncUI
             Globals.ServerSet.InitializeFromDatabase()
 
             ' The old licence object is disposed before a new SyncLicense is built.
-            ' cMELRADEXLicense is then taken from the new one.
-            Globals.cMELRADEXLicense.Dispose()
+            ' cSPILicense is then taken from the new one.
+            Globals.cSPILicense.Dispose()
 
             Globals.cSyncLicense = New SyncLicense(cSPI, Globals.cSPIW, Globals.cSyncCommon, Globals.ServiceSet, Globals.ServerSet, Globals.g_WPFThemes)
 
-            Globals.cMELRADEXLicense = Globals.cSyncLicense.cMELRADEXLicense
+            Globals.cSPILicense = Globals.cSyncLicense.cSPILicense
 
             Globals.cSyncLicense.VerifyLicense(False, True)
 

@@ -117,24 +117,6 @@ Friend NotInheritable Class iy
 End Class
 #End Region
 
-#Region "Branch_iz_Lambda"
-Friend NotInheritable Class iz
-    Public asf As String
-
-    Public Sub New(ByVal arg0 As iz)
-        If arg0 IsNot Nothing Then
-            asf = arg0.asf
-        End If
-    End Sub
-
-    Friend Sub asg()
-        ' Wait is False, so this returns as soon as the command starts; the timeout -1 has no
-        ' effect without waiting.
-        Shell(asf, AppWinStyle.NormalFocus, False, -1)
-    End Sub
-End Class
-#End Region
-
 #Region "Branch_ja_Lambda"
 Friend NotInheritable Class ja
     Public ash As ObjectChange
@@ -189,6 +171,7 @@ End Class
 ''' Powers of two, so values can be combined with Or and tested with And.
 ''' </summary>
 Friend Enum ExpNode_Flags As Integer
+    None = 0
     RootRels = 1
     RootScheds = 2
     RootMons = 4

@@ -56,7 +56,7 @@ Partial Public Class SureSyncUI
 
                     If Not treeObjects.SelectedItem Is Nothing Then
                         Dim treeItem As TreeObjectItem = DirectCast(treeObjects.SelectedItem, TreeObjectItem)
-                        If treeItem.FolderType <> TreeObjectItem.TreeObjectType.Folder Then
+                        If treeItem.FolderType <> TreeObjectItem.TreeObjectType.Root Then
                             treeParentFolder = treeItem.ParentDesktopFolder
                         Else
                             treeParentFolder = CType(treeItem, DesktopFolder)
@@ -85,7 +85,7 @@ Partial Public Class SureSyncUI
                     Dim treeParentFolder As DesktopFolder = Nothing
                     If Not treeObjects.SelectedItem Is Nothing Then
                         Dim treeItem As TreeObjectItem = DirectCast(treeObjects.SelectedItem, TreeObjectItem)
-                        If treeItem.FolderType <> TreeObjectItem.TreeObjectType.Folder Then
+                        If treeItem.FolderType <> TreeObjectItem.TreeObjectType.Root Then
                             treeParentFolder = treeItem.ParentDesktopFolder
                         Else
                             treeParentFolder = CType(treeItem, DesktopFolder)

@@ -1767,4 +1767,143 @@ Public Class TreeViewContextMenuItems
         Return m_MenuItems.Values.ToList()
     End Function
 End Class
+
+''' <summary>
+''' What a tree object allows by its type, its rights (TreeObjectItem.Permissions) and whether it
+''' runs: the rules behind the control's SelectedItemCan... answers.
+''' </summary>
+Public Module TreeItemRules
+
+    Private Function IsAnyOf(ByVal FolderType As TreeObjectItem.TreeObjectType, ByVal ParamArray Types() As TreeObjectItem.TreeObjectType) As Boolean
+        Return Array.IndexOf(Types, FolderType) >= 0
+    End Function
+
+    Private Function HasRight(ByVal Permissions As MELRADEXEnums.PermissionGrantedFlags, ByVal Right As MELRADEXEnums.PermissionGrantedFlags) As Boolean
+        Return (Permissions And Right) <> 0
+    End Function
+
+    Public Function IsRule(ByVal FolderType As TreeObjectItem.TreeObjectType) As Boolean
+        Return IsAnyOf(FolderType, TreeObjectItem.TreeObjectType.Rule, TreeObjectItem.TreeObjectType.RuleWrapper)
+    End Function
+
+    ''' <summary>
+    ''' Updating an object, or making one under it, needs the EditRun right (as CanUpdate reads it).
+    ''' </summary>
+    Public Function CanModify(ByVal Permissions As MELRADEXEnums.PermissionGrantedFlags) As Boolean
+        Return HasRight(Permissions, MELRADEXEnums.PermissionGrantedFlags.EditRun)
+    End Function
+
+    ''' <summary>
+    ''' Only schedules, jobs and rules are copied (CopyItemToClipboard beeps for anything else).
+    ''' </summary>
+    Public Function CanCopy(ByVal FolderType As TreeObjectItem.TreeObjectType) As Boolean
+        Return IsAnyOf(FolderType, TreeObjectItem.TreeObjectType.Schedule, TreeObjectItem.TreeObjectType.Job, TreeObjectItem.TreeObjectType.Rule)
+    End Function
+
+    ''' <summary>
+    ''' A paste lands in a folder, schedule, job or rule whose owner may add objects.
+    ''' </summary>
+    Public Function CanPaste(ByVal FolderType As TreeObjectItem.TreeObjectType, ByVal Permissions As MELRADEXEnums.PermissionGrantedFlags) As Boolean
+        Return IsAnyOf(FolderType, TreeObjectItem.TreeObjectType.Root, TreeObjectItem.TreeObjectType.SystemFolder, TreeObjectItem.TreeObjectType.Schedule,
+                       TreeObjectItem.TreeObjectType.Job, TreeObjectItem.TreeObjectType.JobDefinitions, TreeObjectItem.TreeObjectType.Rule) _
+            AndAlso HasRight(Permissions, MELRADEXEnums.PermissionGrantedFlags.AddObjects)
+    End Function
+
+    ''' <summary>
+    ''' Objects that stand on their own are deleted with the DeletePermissions right while idle; the
+    ''' system folders and the parts of a job (roots, rule sets, rule paths) are not.
+    ''' </summary>
+    Public Function CanDelete(ByVal FolderType As TreeObjectItem.TreeObjectType, ByVal Permissions As MELRADEXEnums.PermissionGrantedFlags, ByVal IsBusy As Boolean) As Boolean
+        If IsBusy Then Return False
+        If IsAnyOf(FolderType, TreeObjectItem.TreeObjectType.SystemFolder, TreeObjectItem.TreeObjectType.RootPath, TreeObjectItem.TreeObjectType.RootSet,
+                   TreeObjectItem.TreeObjectType.RuleSet, TreeObjectItem.TreeObjectType.RulePath) Then Return False
+        Return HasRight(Permissions, MELRADEXEnums.PermissionGrantedFlags.DeletePermissions)
+    End Function
+
+    ''' <summary>
+    ''' Jobs, schedules and what stands for a job in a schedule run while idle with the EditRun
+    ''' right; of the endpoint objects only a schedule (its monitor is released).
+    ''' </summary>
+    Public Function CanRun(ByVal FolderType As TreeObjectItem.TreeObjectType, ByVal Permissions As MELRADEXEnums.PermissionGrantedFlags, ByVal IsBusy As Boolean,
+                           ByVal IsSyncEndpointObject As Boolean) As Boolean
+        If IsBusy OrElse Not HasRight(Permissions, MELRADEXEnums.PermissionGrantedFlags.EditRun) Then Return False
+        If IsSyncEndpointObject Then Return FolderType = TreeObjectItem.TreeObjectType.Schedule
+        Return IsAnyOf(FolderType, TreeObjectItem.TreeObjectType.Job, TreeObjectItem.TreeObjectType.Schedule, TreeObjectItem.TreeObjectType.JobDefinitions,
+                       TreeObjectItem.TreeObjectType.RuleWrapper)
+    End Function
+
+    ''' <summary>
+    ''' Previews are of the main product's jobs only, on the same terms as a run.
+    ''' </summary>
+    Public Function CanPreview(ByVal FolderType As TreeObjectItem.TreeObjectType, ByVal Permissions As MELRADEXEnums.PermissionGrantedFlags, ByVal IsBusy As Boolean,
+                               ByVal IsSureSyncObject As Boolean) As Boolean
+        Return IsSureSyncObject AndAlso Not IsBusy AndAlso HasRight(Permissions, MELRADEXEnums.PermissionGrantedFlags.EditRun) _
+            AndAlso IsAnyOf(FolderType, TreeObjectItem.TreeObjectType.Job, TreeObjectItem.TreeObjectType.JobDefinitions, TreeObjectItem.TreeObjectType.RuleWrapper)
+    End Function
+
+    ''' <summary>
+    ''' A restore is made from the main product's objects by who may add objects.
+    ''' </summary>
+    Public Function CanArchive(ByVal Permissions As MELRADEXEnums.PermissionGrantedFlags, ByVal IsSureSyncObject As Boolean) As Boolean
+        Return IsSureSyncObject AndAlso HasRight(Permissions, MELRADEXEnums.PermissionGrantedFlags.AddObjects)
+    End Function
+
+    ''' <summary>
+    ''' Cancel and the detail status are for a run in progress.
+    ''' </summary>
+    Public Function CanCancelOrDisplay(ByVal FolderType As TreeObjectItem.TreeObjectType, ByVal IsBusy As Boolean) As Boolean
+        Return IsBusy AndAlso CanDisplayLog(FolderType)
+    End Function
+
+    Public Function CanDisplayLog(ByVal FolderType As TreeObjectItem.TreeObjectType) As Boolean
+        Return IsAnyOf(FolderType, TreeObjectItem.TreeObjectType.Job, TreeObjectItem.TreeObjectType.Schedule, TreeObjectItem.TreeObjectType.Rule,
+                       TreeObjectItem.TreeObjectType.JobDefinitions, TreeObjectItem.TreeObjectType.RuleWrapper, TreeObjectItem.TreeObjectType.LogReceiver)
+    End Function
+
+    ''' <summary>
+    ''' MoveSelectedItem moves SQL protection schedules, and endpoint schedules and job definitions;
+    ''' nothing on the main tab.
+    ''' </summary>
+    Public Function CanMoveToNode(ByVal FolderType As TreeObjectItem.TreeObjectType, ByVal Permissions As MELRADEXEnums.PermissionGrantedFlags, ByVal OnMainTab As Boolean,
+                                  ByVal IsSqlProtectionObject As Boolean, ByVal IsSyncEndpointObject As Boolean) As Boolean
+        If OnMainTab OrElse Not CanModify(Permissions) Then Return False
+        If IsSqlProtectionObject Then Return FolderType = TreeObjectItem.TreeObjectType.Schedule
+        If IsSyncEndpointObject Then Return IsAnyOf(FolderType, TreeObjectItem.TreeObjectType.Schedule, TreeObjectItem.TreeObjectType.JobDefinitions)
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' SQL protection and endpoint jobs are made in a selected schedule; other jobs anywhere the
+    ''' user may modify.
+    ''' </summary>
+    Public Function CanCreateJob(ByVal FolderType As TreeObjectItem.TreeObjectType, ByVal Permissions As MELRADEXEnums.PermissionGrantedFlags,
+                                 ByVal IsSqlProtectionObject As Boolean, ByVal IsSyncEndpointObject As Boolean) As Boolean
+        If Not CanModify(Permissions) Then Return False
+        If IsSqlProtectionObject OrElse IsSyncEndpointObject Then Return FolderType = TreeObjectItem.TreeObjectType.Schedule
+        Return True
+    End Function
+
+End Module
+End Namespace
+
+Namespace FileFolderAccessEnumLib
+
+''' <summary>
+''' The rights the tree's context menu tests on TreeObjectItem.Permissions, as bits of
+''' PermissionGrantedFlags.
+''' </summary>
+<Flags>
+Public Enum PermissionType
+    ''' <summary>Stop a run: the EditRun right that CancelJob checks.</summary>
+    CancelItem = ElvaVo.MELRADEXEnums.PermissionGrantedFlags.EditRun
+    ''' <summary>Watch a run in the detail status.</summary>
+    DetailItem = ElvaVo.MELRADEXEnums.PermissionGrantedFlags.Status
+    ''' <summary>Rescan files and backup folders (a job command).</summary>
+    RescanItem = ElvaVo.MELRADEXEnums.PermissionGrantedFlags.JobControl
+    ''' <summary>Hold or release a monitor (schedule control).</summary>
+    HoldItem = ElvaVo.MELRADEXEnums.PermissionGrantedFlags.ScheduleControl
+    ''' <summary>Full rights on the object, which stand for each of the others.</summary>
+    PrivilegedItem = ElvaVo.MELRADEXEnums.PermissionGrantedFlags.AlterRights
+End Enum
+
 End Namespace
