@@ -144,6 +144,12 @@ namespace ZendaTec
 			CloseBrowseSqlServers = CloseSQLDbEnumeration,
             BrowseRequest = StartEnumeration,
             CloseRequest = CloseEnumeration,
+            EnumerateDatabases = StartSQLDbEnumeration,
+            EnumerateDatabasesMore = ContinueSQLDbEnumeration,
+            EnumerateDatabasesDone = CloseSQLDbEnumeration,
+            SelectSQLDbFiles = StartSQLStagingPathEnumeration,
+            SelectSQLDbFilesMore = ContinueSQLStagingPathEnumeration,
+            SelectSqlDbFilesDone = CloseSQLStagingPathEnumeration,
         }
 
 		/// <summary>
@@ -169,6 +175,8 @@ namespace ZendaTec
 			LocalSqlOnly = SQLBrowseLocalServersOnly,
 			FilesOnly = ReturnFiles,
 			ReturnFileFindData = ProcessingFindData,
+			UseSQLPasswdCred = UseSQLAuthorization,
+			AllObjectsReturned = EndOfEnumeration,
             DisableLogging = 0x20,
             ReturnAll = 0x40,
             TerminateFound = 0x80,
