@@ -738,6 +738,13 @@ Public Class ActiveDirectoryHelper
     Private m_FilteredUsersAndGroups As New ObservableCollection(Of DirectoryEntryInfo)
     Private m_BusyMessage As String = ""
 
+    ''' <summary>
+    ''' Called by a DirectoryEntryInfo of this helper when its check mark changes.
+    ''' </summary>
+    Friend Sub CheckedChanged()
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("SelectedUserGroupCount"))
+    End Sub
+
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 End Class
 

@@ -508,9 +508,9 @@ Public Class AlertOptions
                         m_SMTPProfile.SmtpPort = m_SMTPPort
                     Case "SMTPUseTLS"
                         If m_SMTPUseTLS Then
-                            m_SMTPProfile.Flags = m_SMTPProfile.Flags Or SmtpProfile.SmtpProfile_Flags.UseStartTLS
+                            m_SMTPProfile.Flags = m_SMTPProfile.Flags Or ElvaVo.MFTEnums.SmtpProfile_Flags.UseTLSEncryption
                         Else
-                            m_SMTPProfile.Flags = m_SMTPProfile.Flags And (Not SmtpProfile.SmtpProfile_Flags.UseStartTLS)
+                            m_SMTPProfile.Flags = m_SMTPProfile.Flags And (Not ElvaVo.MFTEnums.SmtpProfile_Flags.UseTLSEncryption)
                         End If
                     Case "SMTPSenderName"
                         m_SMTPProfile.SenderName = m_SMTPSenderName
@@ -739,7 +739,7 @@ Public Class AlertOptions
                 m_SMTPPort = m_SMTPProfile.SmtpPort
                 CacheOriginalPropertyValue(NameOf(SMTPPort), RaiseChangeEvents)
                 ' Any nonzero result of the mask means STARTTLS is on.
-                m_SMTPUseTLS = CBool(m_SMTPProfile.Flags And SmtpProfile.SmtpProfile_Flags.UseStartTLS)
+                m_SMTPUseTLS = CBool(m_SMTPProfile.Flags And ElvaVo.MFTEnums.SmtpProfile_Flags.UseTLSEncryption)
                 CacheOriginalPropertyValue(NameOf(SMTPUseTLS), RaiseChangeEvents)
                 m_SMTPSenderName = m_SMTPProfile.SenderName
                 CacheOriginalPropertyValue(NameOf(SMTPSenderName), RaiseChangeEvents)
@@ -834,8 +834,8 @@ Public Class AlertOptions
             Using db = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted)
                 ' Only filters with ScheduleId and RelationId both 0 belong to the default list.
                 Dim q = EntityHelper.ExecuteLinqQuery(
-                    FunctionName:="SystemFilters",
-                    Func:=Function() (From r In db.AlertFilters.AsNoTracking
+                    Description:="SystemFilters",
+                    LinqFunction:=Function() (From r In db.AlertFilters.AsNoTracking
                                       Where r.AlertDefnId = m_DefaultAlertDfnId AndAlso r.ScheduleId = 0 AndAlso r.RelationId = 0
                                       Order By r.FilterType
                                       Select r Distinct).ToList()
@@ -919,8 +919,8 @@ Public Class AlertOptions
             ElseIf m_ChangedHash.Contains(NameOf(SMTPProfileName)) Then
                 Using db = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted)
                     If EntityHelper.ExecuteLinqQuery(Of Boolean)(
-                        FunctionName:="AlreadyExists",
-                        Func:=Function() ((From r In db.SmtpProfiles.AsNoTracking Where r.ProfileName = m_SMTPProfileName).FirstOrDefault() IsNot Nothing)
+                        Description:="AlreadyExists",
+                        LinqFunction:=Function() ((From r In db.SmtpProfiles.AsNoTracking Where r.ProfileName = m_SMTPProfileName).FirstOrDefault() IsNot Nothing)
                         ) Then
                         UpdatePropertyError(NameOf(SMTPProfileName), SPI_Msg(6549) & SPI_Msg(5985))
                         Exit Sub
@@ -1045,8 +1045,8 @@ Public Class AlertOptions
             ElseIf m_ChangedHash.Contains(NameOf(AlertDefnAlertName)) Then
                 Using db = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted)
                     If EntityHelper.ExecuteLinqQuery(Of Boolean)(
-                        FunctionName:="AlreadyExists",
-                        Func:=Function() ((From r In db.AlertDefns.AsNoTracking Where r.AlertName = m_AlertDefnAlertName).FirstOrDefault() IsNot Nothing)
+                        Description:="AlreadyExists",
+                        LinqFunction:=Function() ((From r In db.AlertDefns.AsNoTracking Where r.AlertName = m_AlertDefnAlertName).FirstOrDefault() IsNot Nothing)
                         ) Then
                         UpdatePropertyError(NameOf(AlertDefnAlertName), SPI_Msg(6550) & SPI_Msg(5985))
                         Exit Sub
@@ -1288,8 +1288,8 @@ Public Class AlertOptions
             Using db = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted)
 
                 Dim Q = EntityHelper.ExecuteLinqQuery(
-                    FunctionName:="DefnList",
-                    Func:=Function() (From r In db.AlertDefns.AsNoTracking Order By r.AlertName Select r).ToList
+                    Description:="DefnList",
+                    LinqFunction:=Function() (From r In db.AlertDefns.AsNoTracking Order By r.AlertName Select r).ToList
                     )
 
                 m_AlertDefinitions.Clear()
@@ -1308,8 +1308,8 @@ Public Class AlertOptions
         Try
             Using db = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted)
                 Dim Q = EntityHelper.ExecuteLinqQuery(
-                    FunctionName:="ProfileList",
-                    Func:=Function() (From r In db.SmtpProfiles.AsNoTracking Select r).ToList
+                    Description:="ProfileList",
+                    LinqFunction:=Function() (From r In db.SmtpProfiles.AsNoTracking Select r).ToList
                     )
                 m_SMTPProfiles.Clear()
                 For Each r In Q
@@ -1367,8 +1367,8 @@ Public Class AlertOptions
             Using db = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted)
                 ' This query tracks its results, so RemoveRange below needs no Attach.
                 Dim AlertDefns = EntityHelper.ExecuteLinqQuery(
-                 FunctionName:="DefnsForProfile",
-                 Func:=Function() (From r In db.AlertDefns
+                 Description:="DefnsForProfile",
+                 LinqFunction:=Function() (From r In db.AlertDefns
                                    Where r.SMTPProfileId = SmtpId
                                    Select r).ToList
                 )

@@ -44,6 +44,32 @@ Namespace SyncDesktop
             Public Property TypeName As String
         End Class
 
+        ''' <summary>
+        ''' Proxy kinds stored in FtpProfile.ProxyType (the values the agent's FTP client reads).
+        ''' </summary>
+        Public Enum FtpProxyType
+            pxNone = 0
+            pxSocks4 = 1
+            pxSocks4a = 2
+            pxSocks5 = 3
+            pxHttpCon = 4
+        End Enum
+
+        ''' <summary>
+        ''' TLS versions stored in FtpProfile.TlsProtocols, as MELRADEXFtpProperties.AllowedTlsProtocols
+        ''' reads them (MELRADEXEnums.TlsVersion bits). spAllowDefault is the set those properties
+        ''' start with (TLS 1.0, 1.1 and 1.2).
+        ''' </summary>
+        <Flags>
+        Public Enum ProtocolFlags
+            spNone = TlsVersion.None
+            spSSL3 = TlsVersion.SSL30
+            spTLS10 = TlsVersion.TLS10
+            spTLS11 = TlsVersion.TLS11
+            spTLS12 = TlsVersion.TLS12
+            spAllowDefault = TlsVersion.TLS10 Or TlsVersion.TLS11 Or TlsVersion.TLS12
+        End Enum
+
         Private m_ConnectionTypes As New ObservableCollection(Of FtpConnectionType)
         Private m_SecurityTypesCollection As New ObservableCollection(Of FtpSecurityType)
         Private m_CipherSuitesCollection As New ObservableCollection(Of CipherSuiteItem)
@@ -376,7 +402,7 @@ Namespace SyncDesktop
                 ' and refilled so bound controls keep their reference. Raising "FtpProfiles"
                 ' forces this reload.
                 m_FtpProfiles.Clear()
-                Using ctxSureSync = cSyncDBAccess.CreateDBContext(Data.IsolationLevel.ReadCommitted, 0, False)
+                Using ctxSureSync = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
                     ' The entities are loaded untracked, which is why ApplyUpdates has to attach
                     ' them before an update.
                     Dim sortedFtpProfiles = EntityHelper.ExecuteLinqQuery(Function() (From ProfList In ctxSureSync.FtpProfiles.AsNoTracking() Order By ProfList.ProfileName Select ProfList).ToList(), "ProfilesList")
@@ -448,27 +474,27 @@ Namespace SyncDesktop
                 If m_FtpProxyTypeCollection.Count = 0 Then
                     Dim newProxyType As New ProxyTypeItem
                     newProxyType.TypeName = "None"
-                    newProxyType.Type = MELRADEXFtpProperties.ProxyType.pxNone
+                    newProxyType.Type = FtpProxyType.pxNone
                     m_FtpProxyTypeCollection.Add(newProxyType)
 
                     newProxyType = New ProxyTypeItem
                     newProxyType.TypeName = "Socks4"
-                    newProxyType.Type = MELRADEXFtpProperties.ProxyType.pxSocks4
+                    newProxyType.Type = FtpProxyType.pxSocks4
                     m_FtpProxyTypeCollection.Add(newProxyType)
 
                     newProxyType = New ProxyTypeItem
                     newProxyType.TypeName = "Socks4a"
-                    newProxyType.Type = MELRADEXFtpProperties.ProxyType.pxSocks4a
+                    newProxyType.Type = FtpProxyType.pxSocks4a
                     m_FtpProxyTypeCollection.Add(newProxyType)
 
                     newProxyType = New ProxyTypeItem
                     newProxyType.TypeName = "Socks5"
-                    newProxyType.Type = MELRADEXFtpProperties.ProxyType.pxSocks5
+                    newProxyType.Type = FtpProxyType.pxSocks5
                     m_FtpProxyTypeCollection.Add(newProxyType)
 
                     newProxyType = New ProxyTypeItem
                     newProxyType.TypeName = "Http Connect"
-                    newProxyType.Type = MELRADEXFtpProperties.ProxyType.pxHttpCon
+                    newProxyType.Type = FtpProxyType.pxHttpCon
                     m_FtpProxyTypeCollection.Add(newProxyType)
 
                 End If
@@ -577,7 +603,7 @@ Namespace SyncDesktop
                     Exit Sub
                 End If
 
-                If ctxSureSync Is Nothing Then ctxSureSync = cSyncDBAccess.CreateDBContext(Data.IsolationLevel.ReadCommitted, 0, False)
+                If ctxSureSync Is Nothing Then ctxSureSync = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
                 Dim bTLSSet As Boolean = False
                 ' Only properties named in m_ChangedHash are copied onto the entity. Each Case
                 ' string must match the property name passed to OnPropertyChanged, or that edit is
@@ -617,11 +643,11 @@ Namespace SyncDesktop
                             ' Only AllCipherSuites is cleared before the chosen bit is set. A
                             ' stale SecureCipherSuitesOnly bit is harmless because
                             ' SetOriginalValues checks AllCipherSuites first.
-                            m_FtpProfile.Flags = m_FtpProfile.Flags And Not FtpProfileFlags2.AllCipherSuites
+                            m_FtpProfile.Flags = m_FtpProfile.Flags And Not MELRADEXFtpProperties.MELRADEXFtpProperties_Flags.FtpAllowAllCipherSuites
                             If m_TlsCipherSuites = MELRADEXFtpProperties.TlsCipherSuite.tcSecureSuitesOnly Then
-                                m_FtpProfile.Flags = m_FtpProfile.Flags Or FtpProfileFlags2.SecureCipherSuitesOnly
+                                m_FtpProfile.Flags = m_FtpProfile.Flags Or MELRADEXFtpProperties.MELRADEXFtpProperties_Flags.FtpAllowSecureCihperSuitsOnly
                             Else
-                                m_FtpProfile.Flags = m_FtpProfile.Flags Or FtpProfileFlags2.AllCipherSuites
+                                m_FtpProfile.Flags = m_FtpProfile.Flags Or MELRADEXFtpProperties.MELRADEXFtpProperties_Flags.FtpAllowAllCipherSuites
                             End If
                             ' The column is zeroed once the flag bits carry the choice, so on
                             ' reload the flags, not the Int32.MaxValue fallback, decide the value.
@@ -633,27 +659,27 @@ Namespace SyncDesktop
                             m_FtpProfile.UseClearCommandChannel = m_UseClearCommandChannel
                         Case "IgnoreCertErrors"
                             If m_IgnoreCertErrors Then
-                                m_FtpProfile.Flags = m_FtpProfile.Flags Or FtpProfileFlags2.IgnoreCertificateErrors
+                                m_FtpProfile.Flags = m_FtpProfile.Flags Or MELRADEXFtpProperties.MELRADEXFtpProperties_Flags.IgnoreCertificateErrors
                             Else
-                                m_FtpProfile.Flags = m_FtpProfile.Flags And Not FtpProfileFlags2.IgnoreCertificateErrors
+                                m_FtpProfile.Flags = m_FtpProfile.Flags And Not MELRADEXFtpProperties.MELRADEXFtpProperties_Flags.IgnoreCertificateErrors
                             End If
                         Case "IsFileCatalystServer"
                             If m_IsFileCatalystServer Then
-                                m_FtpProfile.Flags = m_FtpProfile.Flags Or FtpProfileFlags2.IsFileCatalystServer
+                                m_FtpProfile.Flags = m_FtpProfile.Flags Or MELRADEXFtpProperties.MELRADEXFtpProperties_Flags.IsFileCatalystServer
                             Else
-                                m_FtpProfile.Flags = m_FtpProfile.Flags And Not FtpProfileFlags2.IsFileCatalystServer
+                                m_FtpProfile.Flags = m_FtpProfile.Flags And Not MELRADEXFtpProperties.MELRADEXFtpProperties_Flags.IsFileCatalystServer
                             End If
                         Case "ForceUDP"
                             If m_ForceUDP Then
-                                m_FtpProfile.Flags = m_FtpProfile.Flags Or FtpProfileFlags2.Force
+                                m_FtpProfile.Flags = m_FtpProfile.Flags Or MELRADEXFtpProperties.MELRADEXFtpProperties_Flags.ForceUDP
                             Else
-                                m_FtpProfile.Flags = m_FtpProfile.Flags And Not FtpProfileFlags2.Force
+                                m_FtpProfile.Flags = m_FtpProfile.Flags And Not MELRADEXFtpProperties.MELRADEXFtpProperties_Flags.ForceUDP
                             End If
                         Case "UseCongestionControl"
                             If m_UseCongestionControl Then
-                                m_FtpProfile.Flags = m_FtpProfile.Flags Or FtpProfileFlags2.UseCongestionControl
+                                m_FtpProfile.Flags = m_FtpProfile.Flags Or MELRADEXFtpProperties.MELRADEXFtpProperties_Flags.UseCongestionControl
                             Else
-                                m_FtpProfile.Flags = m_FtpProfile.Flags And Not FtpProfileFlags2.UseCongestionControl
+                                m_FtpProfile.Flags = m_FtpProfile.Flags And Not MELRADEXFtpProperties.MELRADEXFtpProperties_Flags.UseCongestionControl
                             End If
                         Case "TargetTransferRate"
                             m_FtpProfile.CongestionControlStrategy = m_TargetTransferRate
@@ -727,7 +753,7 @@ Namespace SyncDesktop
                     'Verify the user intends to delete this profile
                     If g_WPFThemes.DisplayConfirm(String.Format(SPI_Msg(6597), m_FtpProfile.ProfileName), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400, True) Then
                         'Delete ftp profile and refresh the ftp profiles collection:
-                        Using ctxSureSync As SureSyncEntities = cSyncDBAccess.CreateDBContext(Data.IsolationLevel.ReadCommitted, 0, False)
+                        Using ctxSureSync As SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
                             ' The profile ID is passed as the @P0 parameter rather than
                             ' concatenated into the SQL text.
                             cSyncDBAccess.ExecuteSqlCommand(ctxSureSync, "Delete FTPProfiles Where FTPProfileId=@P0 ", m_FtpProfile.FtpProfileID)
@@ -807,7 +833,7 @@ Namespace SyncDesktop
                     m_IgnoreCertErrors = False
                     Me.OnPropertyChanged("IgnoreCertErrors", True, False)
 
-                    m_ProxyType = MELRADEXFtpProperties.ProxyType.pxNone
+                    m_ProxyType = FtpProxyType.pxNone
                     Me.OnPropertyChanged("ProxyType", True, False)
 
                     m_ProxyName = ""
@@ -870,9 +896,9 @@ Namespace SyncDesktop
                     ' is set. When both bits are set, AllCipherSuites wins, so a
                     ' SecureCipherSuitesOnly bit left behind by ApplyUpdates does not change what
                     ' is loaded.
-                    If m_FtpProfile.Flags And FtpProfileFlags2.SecureCipherSuitesOnly OrElse m_FtpProfile.Flags And FtpProfileFlags2.AllCipherSuites Then
+                    If m_FtpProfile.Flags And MELRADEXFtpProperties.MELRADEXFtpProperties_Flags.FtpAllowSecureCihperSuitsOnly OrElse m_FtpProfile.Flags And MELRADEXFtpProperties.MELRADEXFtpProperties_Flags.FtpAllowAllCipherSuites Then
                         m_TlsCipherSuites = MELRADEXFtpProperties.TlsCipherSuite.tcSecureSuitesOnly
-                        If m_FtpProfile.Flags And FtpProfileFlags2.AllCipherSuites Then m_TlsCipherSuites = MELRADEXFtpProperties.TlsCipherSuite.tcAllSuites
+                        If m_FtpProfile.Flags And MELRADEXFtpProperties.MELRADEXFtpProperties_Flags.FtpAllowAllCipherSuites Then m_TlsCipherSuites = MELRADEXFtpProperties.TlsCipherSuite.tcAllSuites
                         Me.CacheOriginalPropertyValue("TlsCipherSuites", RaiseChangeEvents)
                     Else
                         ' This is the fallback used only when neither cipher flag bit is set. Here
@@ -893,16 +919,16 @@ Namespace SyncDesktop
                     m_UseClearCommandChannel = m_FtpProfile.UseClearCommandChannel
                     Me.CacheOriginalPropertyValue("UseClearCommandChannel", RaiseChangeEvents)
 
-                    m_IgnoreCertErrors = (m_FtpProfile.Flags And FtpProfileFlags2.IgnoreCertificateErrors)
+                    m_IgnoreCertErrors = (m_FtpProfile.Flags And MELRADEXFtpProperties.MELRADEXFtpProperties_Flags.IgnoreCertificateErrors)
                     Me.CacheOriginalPropertyValue("IgnoreCertErrors", RaiseChangeEvents)
 
-                    m_IsFileCatalystServer = (m_FtpProfile.Flags And FtpProfileFlags2.IsFileCatalystServer)
+                    m_IsFileCatalystServer = (m_FtpProfile.Flags And MELRADEXFtpProperties.MELRADEXFtpProperties_Flags.IsFileCatalystServer)
                     Me.CacheOriginalPropertyValue("IsFileCatalystServer", RaiseChangeEvents)
 
-                    m_ForceUDP = (m_FtpProfile.Flags And FtpProfileFlags2.Force)
+                    m_ForceUDP = (m_FtpProfile.Flags And MELRADEXFtpProperties.MELRADEXFtpProperties_Flags.ForceUDP)
                     Me.CacheOriginalPropertyValue("ForceUDP", RaiseChangeEvents)
 
-                    m_UseCongestionControl = (m_FtpProfile.Flags And FtpProfileFlags2.UseCongestionControl)
+                    m_UseCongestionControl = (m_FtpProfile.Flags And MELRADEXFtpProperties.MELRADEXFtpProperties_Flags.UseCongestionControl)
                     Me.CacheOriginalPropertyValue("UseCongestionControl", RaiseChangeEvents)
 
                     m_TargetTransferRate = m_FtpProfile.CongestionControlStrategy
@@ -1040,7 +1066,7 @@ Namespace SyncDesktop
                         ' The profile's own ID is excluded from the match. existingId stays 0 when
                         ' there is no entity, so every row is compared.
                         If m_FtpProfile IsNot Nothing Then existingId = m_FtpProfile.FtpProfileID
-                        Using ctxSureSync As SureSyncEntities = cSyncDBAccess.CreateDBContext(Data.IsolationLevel.ReadCommitted, 0, False)
+                        Using ctxSureSync As SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
                             ' FirstOrDefault on Boolean yields False when no other profile has the
                             ' name. How the names compare is left to the database.
                             If EntityHelper.ExecuteLinqQuery(Of Boolean)(Function() (From NameCheck In ctxSureSync.FtpProfiles.AsNoTracking() Where NameCheck.ProfileName = m_ProfileName AndAlso NameCheck.FtpProfileID <> existingId Select True).FirstOrDefault(), "NameInUse") Then

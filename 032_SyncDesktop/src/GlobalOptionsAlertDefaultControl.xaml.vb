@@ -6,8 +6,6 @@ Namespace SyncDesktop
 Public Class GlobalOptionsAlertDefaultControl
 
 #Region "Form Declared Controls"
-    Friend WithEvents panelPage As Windows.Controls.StackPanel
-    Friend WithEvents rcbAlertDefns As Telerik.Windows.Controls.RadComboBox
 #End Region
 
     Private m_ControlLoaded As Boolean = False

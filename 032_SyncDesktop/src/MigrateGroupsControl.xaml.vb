@@ -18,7 +18,7 @@ Public Class MigrateGroupsControl
     ' Loaded can fire again when the control re-enters the visual tree. The flag limits theming to
     ' the first load.
     If Not m_ControlLoaded Then  'load only if hasnt yet been...
-      g_WPFThemes.SetControlToTheme(Me, , , , True)
+      g_WPFThemes.SetControlToTheme(Me, Nothing, Nothing, Nothing, True)
       g_WPFThemes.SetPanelToTheme(panelPage, , , , True)
       g_WPFThemes.SetPanelToTheme(panelLocalGroup, , , , True)
       m_ControlLoaded = True

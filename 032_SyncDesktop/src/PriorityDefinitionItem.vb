@@ -16,6 +16,18 @@ Public Class PriorityDefinitionItem
 
     Private Const ModuleName As String = "PriorityDefinitionItem"
 
+    ''' <summary>
+    ''' The Windows process priority classes a definition's TaskPriority holds.
+    ''' </summary>
+    Public Enum PRIORITY_CLASS
+        NORMAL_PRIORITY_CLASS = &H20
+        IDLE_PRIORITY_CLASS = &H40
+        HIGH_PRIORITY_CLASS = &H80
+        REALTIME_PRIORITY_CLASS = &H100
+        BELOW_NORMAL_PRIORITY_CLASS = &H4000
+        ABOVE_NORMAL_PRIORITY_CLASS = &H8000
+    End Enum
+
     '
     '-------------------------------------------
     '   Constructor

@@ -30,7 +30,7 @@ Public Class SQLBackupFiles
 
             pServerItem = ServerSet.Item(sqlBackupInfo.ServerId)
             If (dlg.GetFolder(sqlBackupInfo.AgentId, sqlBackupInfo.ServerId, pServerItem.AgentReg1, pServerItem.AgentReg2,
-                               sqlBackupInfo.StagingPath, True, True, pServerItem.TestMode) = True) Then
+                               sqlBackupInfo.StagingPath, True, True) = True) Then
             End If
 
         Catch ex As Exception

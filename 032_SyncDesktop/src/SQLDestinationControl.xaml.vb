@@ -78,7 +78,7 @@ Partial Public Class SQLDestinationControl
       If Me.DataContext Is Nothing Then Return
       Dim DI As DesktopJobItem = Me.DataContext
       ' Enumeration runs on a thread-pool thread, so the UI thread is not held while it runs.
-      Threading.ThreadPool.QueueUserWorkItem(AddressOf DI.DestSQLRootPath.EnumerateSQLServerDbs)
+      System.Threading.ThreadPool.QueueUserWorkItem(AddressOf DI.DestSQLRootPath.EnumerateSQLServerDbs)
     Catch ex As Exception
       g_WPFThemes.DebugNotify(ex, Me)
     End Try
@@ -142,7 +142,7 @@ Partial Public Class SQLDestinationControl
         ' refreshes. The value is compared with UtcNow, so it must be recorded in UTC.
         If RPI.LastSQLDbRefresh.AddMinutes(1) > Date.UtcNow Then Return     ' Don't refresh more than once per minute
       End If
-      Threading.ThreadPool.QueueUserWorkItem(AddressOf RPI.EnumerateSQLServerDbs)
+      System.Threading.ThreadPool.QueueUserWorkItem(AddressOf RPI.EnumerateSQLServerDbs)
     Catch ex As Exception
       g_WPFThemes.DebugNotify(ex, Me)
     End Try

@@ -1171,7 +1171,7 @@ Public Class SQLRestoreItem
 			If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Running with ExecId={m_Execid}", True, True)
 
 			BusyTaskMessage = String.Format(SPI_Msg(6056), SqlServerName, SqlDbName)
-			cSyncCommon.LogEvent(EventSeverity.Information, EventCategory.DefaultCategory, String.Format("{0} started: {1}\{2}, by {3} on {4}. Process ID={5}, Ver={6}.", "SQL Restore", SqlServerName, SqlDbName, Environment.UserDomainName & "\" & Environment.UserName, LocalMachine.ComputerName, CStr(WinAPIs.GetCurrentProcessId()), SPI_ProductVersion() & "." & CStr(FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly.Location).FileBuildPart)), Nothing, "", True, "", False, 0, 0, -1, False, True, Nothing, Nothing, 0, "", 0)
+			cSyncCommon.LogEvent(MELRADEXBase.EventSeverity.Information, MELRADEXBase.EventCategory.DefaultCategory, String.Format("{0} started: {1}\{2}, by {3} on {4}. Process ID={5}, Ver={6}.", "SQL Restore", SqlServerName, SqlDbName, Environment.UserDomainName & "\" & Environment.UserName, LocalMachine.ComputerName, CStr(WinAPIs.GetCurrentProcessId()), SPI_ProductVersion() & "." & CStr(FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly.Location).FileBuildPart)), Nothing, "", True, "", False, 0, 0, -1, False, True, Nothing, Nothing, 0, "", 0)
 
 
 			' Fill in the request status.
@@ -1397,7 +1397,7 @@ Public Class SQLRestoreItem
 			' or after completion. The statistics event, the zero event and the job log are
 			' produced in all of these cases.
 			Dim ElapsedTimeSpan As Double = (Date.Now - StartTime).TotalSeconds
-			cSyncCommon.LogEvent(EventSeverity.Information, EventCategory.RestoreStatistics, String.Format(SPI_Msg(6057) & SPI_Msg(6058), SqlServerName, SqlDbName, cSPI.SPI_FormatDuration(ElapsedTimeSpan, False, True, False)), Nothing, "", False, "", False, 0, 0, -1, False, True, Nothing, Nothing, 0, "", 0)
+			cSyncCommon.LogEvent(MELRADEXBase.EventSeverity.Information, MELRADEXBase.EventCategory.RestoreStatistics, String.Format(SPI_Msg(6057) & SPI_Msg(6058), SqlServerName, SqlDbName, cSPI.SPI_FormatDuration(ElapsedTimeSpan, False, True, False)), Nothing, "", False, "", False, 0, 0, -1, False, True, Nothing, Nothing, 0, "", 0)
 			' Force a zero.
 			cSyncCommon.LogEvent(0, 0, "", Nothing, "", False, "", False, 0, 0, -1, True, True, Nothing, Nothing, 0, "", 0)
 			LaunchJobLog()

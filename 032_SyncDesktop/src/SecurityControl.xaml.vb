@@ -21,7 +21,7 @@ Partial Public Class SecurityControl
           Dim ti As TreeObjectItem = Me.DataContext
           ' The And result is nonzero, and so True, when Permissions shares any bit with
           ' Full_Control.
-          SetSecurityControls(ti.Permissions And PermissionsEnum.Full_Control, ti.FolderType)
+          SetSecurityControls(ti.Permissions And PermissionGrantedFlags.FullControl, ti.FolderType)
         End If
         m_ControlLoaded = True
       End If

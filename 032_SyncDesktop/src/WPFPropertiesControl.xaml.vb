@@ -130,7 +130,7 @@ Public Class WPFPropertiesControl : Inherits System.Windows.Controls.UserControl
             ' Finish reports completion only without errors. Otherwise the user stays on the last
             ' page with the buttons refreshed.
             If m_WizNav.NextOperation = WizardNavigation.Direction.Finish AndAlso Not m_WizNav.HasErrors Then
-                WizardFormObject.WizardCompleted()
+                WizardFormObject.WizardCompleted(False)
             Else
                 If m_WizNav.HasNext = False Then
                     btnNext.Content = SPI_Msg(3205)
