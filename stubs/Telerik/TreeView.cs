@@ -48,6 +48,26 @@ namespace Telerik.Windows.Controls
         public bool IsOptionElementsEnabled { get { return (bool)GetValue(IsOptionElementsEnabledProperty); } set { SetValue(IsOptionElementsEnabledProperty, value); } }
         public string PathSeparator { get { return (string)GetValue(PathSeparatorProperty); } set { SetValue(PathSeparatorProperty, value); } }
 
+        /// <summary>
+        /// The selected data item. Setting it selects the item's container where the tree has realized it
+        /// (Nothing clears the selection).
+        /// </summary>
+        public new object SelectedItem
+        {
+            get { return base.SelectedItem; }
+            set
+            {
+                if (value == null)
+                {
+                    RadTreeViewItem current = base.SelectedItem == null ? null : ContainerFromItemRecursive(base.SelectedItem);
+                    if (current != null) current.IsSelected = false;
+                    return;
+                }
+                RadTreeViewItem container = ContainerFromItemRecursive(value);
+                if (container != null) container.IsSelected = true;
+            }
+        }
+
         /// <summary>The selected items (the one SelectedItem, or none).</summary>
         public System.Collections.ObjectModel.ObservableCollection<object> SelectedItems { get { return selectedItems; } }
 
