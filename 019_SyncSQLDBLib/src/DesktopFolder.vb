@@ -1,6 +1,16 @@
 Imports ElvaVo.MFTEnums
 
 Public Class DesktopFolder
+    ''' <summary>DesktopFolders.Flags bits under the names the desktop's folder set uses (the JobGroupFlags
+    ''' bits).</summary>
+    <Flags>
+    Public Enum DesktopFolders_Flags As Integer
+        dfRootFolder = ElvaVo.MELRADEXEnums.JobGroupFlags.IsRoot
+        dfLogReceiver = ElvaVo.MELRADEXEnums.JobGroupFlags.LogReceivers
+        dfSyncEndpointObj = ElvaVo.MELRADEXEnums.JobGroupFlags.EndpointSchedules
+        dfSQLProtection = ElvaVo.MELRADEXEnums.JobGroupFlags.SqlSchedules
+        dfAllDesktops = dfSyncEndpointObj Or dfSQLProtection
+    End Enum
 
     ''' <summary>
     ''' Collections start empty rather than Nothing, so callers can Add without a null check.

@@ -7,6 +7,13 @@ Public Class RelationJob
     Public Enum JobFlags As Integer
         ForceTestBusy = &H10
     End Enum
+    ''' <summary>RelationJobs.Flags bits the desktop tests and sets when it copies or moves jobs.</summary>
+    <Flags>
+    Public Enum RelationJobs_Flags As Integer
+        rfTempRelation = ElvaVo.SureSyncEnums.RelationFlags.TemporaryObject
+        rfAllowChanges = &H1000
+        rfEndPointMove = &H2000
+    End Enum
 
     Public Sub New()
         ' Every collection starts empty rather than Nothing, so callers can add related records

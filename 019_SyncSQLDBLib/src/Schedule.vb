@@ -9,6 +9,14 @@ Partial Public Class Schedule
         KeepForwardPaths = &H800
         SQLMailbox = &H40000
     End Enum
+    ''' <summary>Schedules.Flags bits the desktop tests when it copies a SQL protection schedule with its
+    ''' two hidden schedules (differential and log backup), found through PrimaryScheduleId.</summary>
+    <Flags>
+    Public Enum Schedule_Flags As Integer
+        ScheduleIsSQLDifferential = ElvaVo.SureSyncEnums.ScheduleFlags.IsSQLDifferential
+        ScheduleIsHiddenDifferential = &H1000
+        ScheduleIsHiddenLog = &H2000
+    End Enum
 
     ' Properties    
     Public Property ScheduleId As Integer

@@ -4,6 +4,12 @@ Imports ElvaVo.MFTEnums
 Imports ElvaVo.SureSyncEnums
 
 Public Class Server
+    ''' <summary>Servers.ProductUse bits under the names the desktop's folder set uses.</summary>
+    <Flags>
+    Public Enum Servers_ProductUse As Integer
+        SureSyncInstalled = ElvaVo.MFTEnums.ProductFlags.SureSync
+        SureSyncAgent = ElvaVo.MFTEnums.ProductFlags.ComAgent
+    End Enum
 
     ''' <summary>
     ''' Collections start empty rather than Nothing, so related records can be added to a new Server

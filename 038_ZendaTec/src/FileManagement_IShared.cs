@@ -256,6 +256,7 @@ namespace ZendaTec
       None = 0,
       LockingInstalled = 0x0001,
       DelayFileCopies = 0x0002,
+      SharedServices = 0x0004,    // the file I/O service runs shared services (the desktop mirrors it in Servers.Flags)
     }
     [DataMember(Order = 8)]
     public SystemFeatures SystemFeatureFlags

@@ -52,6 +52,8 @@ namespace ZendaTec
             IncludesMFTStatus = 0x2000000,              /* Subscriber takes MFT status; never passed on to publishers */
 
             IsPublisher = Publisher,
+            /* The desktop's name when it subscribes for the statistics of a tested agent. */
+            MergeStats = RelationStatistics,
             /* Every data channel; not the control bits Unsubscribe, Commands, Publisher and RelayedRequest. */
             AllNeeded = ObjChanges | Summary | Detailed | RelationStatus | DBConnectInfo | CommandResponses | FileActions
                 | PendingActions | LockStatusAll | SchedulerActions | StandAloneJobs | RuleSetGroup,
