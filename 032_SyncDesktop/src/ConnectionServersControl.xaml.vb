@@ -13,14 +13,6 @@ Public Class ConnectionServersControl
 
 #Region "Access to Controls"
     ' Need direct access to these tab items
-    Friend WithEvents panelTabConnections As StackPanel
-    Friend WithEvents rcbDestServer As Telerik.Windows.Controls.RadComboBox
-    Friend WithEvents rcbDestConnections As Telerik.Windows.Controls.RadComboBox
-    Friend WithEvents lblAccessName As Label
-    Friend WithEvents panelAccessName As Grid
-    Friend WithEvents txtAccessName As Telerik.Windows.Controls.RadWatermarkTextBox
-    Friend WithEvents panelTest As StackPanel
-    Friend WithEvents btnTestConnection As Telerik.Windows.Controls.RadButton
 
 #End Region
 

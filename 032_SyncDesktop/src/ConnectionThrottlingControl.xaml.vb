@@ -11,13 +11,6 @@ Public Class ConnectionThrottlingControl
 
 #Region "Access to Controls"
     ' Need direct access to these tab items
-    Friend WithEvents lblConnThrottle As Label
-    Friend WithEvents numConnThrottle As Telerik.Windows.Controls.RadNumericUpDown
-    Friend WithEvents lblConnThrottlePct As Label
-    Friend WithEvents numConnThrottlePct As Telerik.Windows.Controls.RadNumericUpDown
-    Friend WithEvents lblTimeoutSeconds As Label
-    Friend WithEvents numTimeoutSeconds As Telerik.Windows.Controls.RadNumericUpDown
-    Friend WithEvents cbCompression As CheckBox
 #End Region
     Private m_ControlLoaded As Boolean = False
 

@@ -55,7 +55,7 @@ Public Class DesktopFolder
                 ByVal AsWizard As Boolean, _
                 ByVal IsEndpointObject As Boolean, _
                 ByVal IsComputerRoot As Boolean, _
-                ByVal IsLogReceiver As Boolean)
+                Optional ByVal IsLogReceiver As Boolean = False)
 
         Dim EnterLevel As Integer
         Dim FolderName As String
@@ -743,10 +743,10 @@ Public Class DesktopFolder
             Permissions = cObjSecurity.EffectiveRights(m_DesktopFoldersRow.DesktopFolderId, 0, 0, False, CurUserSecurityGroups)
 
             'Now create the Servers sub folder to show all of the servers.
-            m_ServersSystemFolder = New DesktopSystemFolder(PropertyPageTypes.AttributesAllServers, Me, Permissions, Nothing)
+            m_ServersSystemFolder = New DesktopSystemFolder(PropertyPageTypes.ServersPage, Me, Permissions, Nothing)
             Me.FolderObjects.Add(m_ServersSystemFolder)
             'Now create the Workstations sub folder.
-            m_WorkstationsSystemFolder = New DesktopSystemFolder(PropertyPageTypes.AttributesAllWorkstations, Me, Permissions, Nothing)
+            m_WorkstationsSystemFolder = New DesktopSystemFolder(PropertyPageTypes.WorkstationsPage, Me, Permissions, Nothing)
             Me.FolderObjects.Add(m_WorkstationsSystemFolder)
 
         Catch ex As Exception
@@ -853,22 +853,22 @@ Public Class DesktopFolder
 
     Private Sub CreateSystemFolders()
         'Now create the Relations sub folder. 
-        m_RelationsSystemFolder = New DesktopSystemFolder(PropertyPageTypes.SystemFolderRelations, Me, Permissions, Nothing)
+        m_RelationsSystemFolder = New DesktopSystemFolder(PropertyPageTypes.JobsPage, Me, Permissions, Nothing)
         Me.FolderObjects.Add(m_RelationsSystemFolder)
         'If this is not a SQL Protection or Endpoint Folder, create the Restores sub folder. 
         If Not IsSqlProtectionObject AndAlso Not IsSyncEndpointObject Then
-            m_RestoresSystemFolder = New DesktopSystemFolder(PropertyPageTypes.SystemFolderRestores, Me, Permissions, Nothing)
+            m_RestoresSystemFolder = New DesktopSystemFolder(PropertyPageTypes.RestoreJobsPage, Me, Permissions, Nothing)
             Me.FolderObjects.Add(m_RestoresSystemFolder)
         End If
 
         If Not IsSyncEndpointObject Then
-            m_SchedulesSystemFolder = New DesktopSystemFolder(PropertyPageTypes.SystemFolderSqlSchedules, Me, Permissions, Nothing)
+            m_SchedulesSystemFolder = New DesktopSystemFolder(PropertyPageTypes.SchedulesPage, Me, Permissions, Nothing)
             Me.FolderObjects.Add(m_SchedulesSystemFolder)
         End If
 
         If Not IsSqlProtectionObject Then
             'Now create the Monitors sub folder.
-            m_MonitorsSystemFolder = New DesktopSystemFolder(PropertyPageTypes.SystemFolderEndpoint, Me, Permissions, Nothing)
+            m_MonitorsSystemFolder = New DesktopSystemFolder(PropertyPageTypes.RealTimeMonitorsPage, Me, Permissions, Nothing)
             Me.FolderObjects.Add(m_MonitorsSystemFolder)
         End If
 

@@ -343,7 +343,7 @@ Public Class DesktopFoldersSet
                         If XScheduleItem.ScheduleId = SchedId Then Return XScheduleItem
                     Next
                 End If
-                If DesktopFolder.IsSyncEndpointObject AndAlso DesktopFolder.FolderType <> TreeObjectItem.TreeObjectType.DesktopFolder Then
+                If DesktopFolder.IsSyncEndpointObject AndAlso DesktopFolder.FolderType <> TreeObjectItem.TreeObjectType.Root Then
                     For Each XScheduleItem As DesktopScheduleItem In DesktopFolder.FolderObjects
                         If XScheduleItem.ScheduleId = SchedId Then Return XScheduleItem
 
@@ -1709,7 +1709,7 @@ Exit_PasteRuleItem:
         Else
             Dim existingServerId As Integer = EntityHelper.ExecuteLinqQuery(Of Integer)(
                                                   Function() (From r In EntitiesContext.Servers.AsNoTracking
-                                                              Where r.ServerName = inServerRow.ServerName Select r.ServerId).FirstOrDefault, "ExistingServerId")
+                                                              Where r.ServerName = inServerRow.ServerName Select Id = r.ServerId).FirstOrDefault, "ExistingServerId")
 
             If existingServerId <> 0 Then
                 ServerId = existingServerId

@@ -66,7 +66,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 			' failure leaves Indent at 0 for SPIExit.
 			ModuleName = $"DesktopSystemFolder[{m_ObjectName}]"
 			Dim MethodName As String = System.Reflection.MethodInfo.GetCurrentMethod().Name
-			Indent = MELRADEXEnter(ModuleName & "." & MethodName, LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
+			Indent = cSPI.MELRADEXEnter(ModuleName & "." & MethodName, LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
 
 			'-------------------------------------------------------------------------------------------------The default for the Base property is Nothing which needed to be re-set.
 			'---------------------NOTE: Many System Folders have no properties defined for them!
@@ -109,7 +109,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 		Catch ex As Exception
 			g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 		Finally
-			MELRADEXExit(Indent)
+			cSPI.MELRADEXExit(Indent)
 		End Try
 	End Sub
 	Public Sub LoadJobItems()
@@ -120,7 +120,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 		Dim Indent As Int32 = 0
 		Try
 
-			Indent = MELRADEXEnter(ModuleName & ".LoadJobItems", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
+			Indent = cSPI.MELRADEXEnter(ModuleName & ".LoadJobItems", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
 
 			' Rows are read without tracking because they only seed tree items and the context is
 			' disposed at the end of the Using.
@@ -139,7 +139,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 						Dim jobitem As New DesktopJobItem(RelRow, ParentDesktopFolder, Me)
 						'---------------------------------------- Note each item is responsible for loading its grandchildren if it is expanded in the treeview
 						If (jobitem.Permissions And MELRADEXEnums.PermissionGrantedFlags.Read) Then
-							If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"Adding '{jobitem.ObjectName}' to '{ObjectName}'.", True, True)
+							If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Adding '{jobitem.ObjectName}' to '{ObjectName}'.", True, True)
 							FolderObjects.Add(jobitem) 'DON't NEED A LOCK HERE - assume that treeview will not expand with nothing in it and only check for existence of lock if there are children
 						End If
 					Next
@@ -156,7 +156,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 						Dim jobitem As New DesktopJobItem(RelRow, ParentDesktopFolder, Me)
 						'---------------------------------------- Note each item is responsible for loading its grandchildren if it is expanded in the treeview
 						If (jobitem.Permissions And MELRADEXEnums.PermissionGrantedFlags.Read) Then
-							If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"Adding '{jobitem.ObjectName}' to '{ObjectName}'.", True, True)
+							If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Adding '{jobitem.ObjectName}' to '{ObjectName}'.", True, True)
 							FolderObjects.Add(jobitem) 'DON't NEED A LOCK HERE - assume that treeview will not expand with nothing in it and only check for existence of lock if there are children
 						End If
 					Next
@@ -169,7 +169,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 			' reported.
 			Throw
 		Finally
-			MELRADEXExit(Indent)
+			cSPI.MELRADEXExit(Indent)
 		End Try
 	End Sub
 	''' <summary>
@@ -181,7 +181,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 		Dim Indent As Int32 = 0
 		Try
 			Dim MethodName As String = System.Reflection.MethodInfo.GetCurrentMethod().Name
-			Indent = MELRADEXEnter(ModuleName & "." & MethodName, LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
+			Indent = cSPI.MELRADEXEnter(ModuleName & "." & MethodName, LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
 
 			Using SyncDB As SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
 				If SystemFolderType = MELRADEXEnums.PropertyPageTypes.SchedulesPage Then
@@ -195,7 +195,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 					For Each SchedRow As Schedule In ScheduleList
 						Dim SchedItem As New DesktopScheduleItem(SchedRow, ParentDesktopFolder, Me, False)
 						If (SchedItem.Permissions And MELRADEXEnums.PermissionGrantedFlags.Read) Then
-							If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"Adding '{SchedItem.ObjectName}' to '{ObjectName}'.", True, True)
+							If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Adding '{SchedItem.ObjectName}' to '{ObjectName}'.", True, True)
 							FolderObjects.Add(SchedItem) 'DON't NEED A LOCK HERE - assume that treeview will not expand with nothing in it and only check for existence of lock if there are children
 						End If
 					Next
@@ -210,7 +210,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 					For Each SchedRow As Schedule In ScheduleList
 						Dim SchedItem As New DesktopScheduleItem(SchedRow, ParentDesktopFolder, Me, False)
 						If (SchedItem.Permissions And MELRADEXEnums.PermissionGrantedFlags.Read) Then
-							If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"Adding '{SchedItem.ObjectName}' to '{ObjectName}'.", True, True)
+							If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Adding '{SchedItem.ObjectName}' to '{ObjectName}'.", True, True)
 							FolderObjects.Add(SchedItem) 'DON't NEED A LOCK HERE - assume that treeview will not expand with nothing in it and only check for existence of lock if there are children
 						End If
 					Next
@@ -222,7 +222,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 			' left partly filled.
 			g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 		Finally
-			MELRADEXExit(Indent)
+			cSPI.MELRADEXExit(Indent)
 		End Try
 	End Sub
 	''' <summary>
@@ -233,7 +233,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 	Public Sub LoadServersAndWorkStations(Optional ByVal SelectServerId As Integer = 0)
 		Try
 			FolderObjects.Clear()
-			If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"Cleared FolderObjects in '{ObjectName}'", True, True)
+			If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Cleared FolderObjects in '{ObjectName}'", True, True)
 			' The expanded state is restored after the list is refilled, so rebuilding leaves the
 			' node open or closed as it was.
 			Dim OrgExpand As Boolean = IsExpanded
@@ -242,7 +242,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 					If ServItem.IsServer Then
 						Dim si As New ServerItem(ServItem, ParentDesktopFolder, Me)
 						si.IsSelected = (si.ServerId = SelectServerId)
-						If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"Adding '{si.ObjectName}' to '{ObjectName}'.", True, True)
+						If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Adding '{si.ObjectName}' to '{ObjectName}'.", True, True)
 						FolderObjects.Add(si)
 					End If
 				Next
@@ -253,7 +253,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 				For Each ServItem As MELRADEXServerItem In Globals.ServerSet.Servers.Where(Function(fn) fn.IsServer = False).OrderBy(Function(fn) fn.ServerName)
 					Dim si As New ServerItem(ServItem, ParentDesktopFolder, Me)
 					si.IsSelected = (si.ServerId = SelectServerId)
-					If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"Adding '{si.ObjectName}' to '{ObjectName}'.", True, True)
+					If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Adding '{si.ObjectName}' to '{ObjectName}'.", True, True)
 					FolderObjects.Add(si)
 				Next
 			End If
@@ -313,10 +313,10 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 		Dim Indent As Int32 = 0
 		Try
 
-			Indent = MELRADEXEnter(ModuleName & ".UpdateFolderItem", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
+			Indent = cSPI.MELRADEXEnter(ModuleName & ".UpdateFolderItem", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
 
 
-			If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"System DesktopFolderId={DesktopFolderId}, FolderName={ObjectName}{Environment.NewLine}{ObjectChange.ToString}", True, True)
+			If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"System DesktopFolderId={DesktopFolderId}, FolderName={ObjectName}{Environment.NewLine}{ObjectChange.ToString}", True, True)
 			Select Case SystemFolderType
 
 				Case MELRADEXEnums.PropertyPageTypes.SchedulesPage, MELRADEXEnums.PropertyPageTypes.RealTimeMonitorsPage
@@ -347,7 +347,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 																									Select r).FirstOrDefault, "NewSchedRow")
 							If NewSchedRow Is Nothing Then
 								'No need for special code to handle this condition, just log it.
-								If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"Unable to locate ScheduleRow for SchedId={ObjectChange.ScheduleId}, after creation.", True, True)
+								If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Unable to locate ScheduleRow for SchedId={ObjectChange.ScheduleId}, after creation.", True, True)
 							Else
 								'Since we have the update, see if the schedule is in the RT Monitors Folder Already (because the other if statement called an update for the folder? 
 								Dim RTMonitor As DesktopScheduleItem = ParentDesktopFolder.GetScheduleItem(ObjectChange.ScheduleId)
@@ -363,7 +363,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 
 					ElseIf Not SchedItem Is Nothing Then
 						If ObjectChange.Flags And ObjectChange.ObjChangeFlags.Delete Then
-							If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"Removing '{SchedItem.ObjectName}' from '{ObjectName}'.", True, True)
+							If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Removing '{SchedItem.ObjectName}' from '{ObjectName}'.", True, True)
 							FolderObjects.Remove(SchedItem)
 							ItemToBeChanged = Me
 						Else
@@ -372,7 +372,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 							' Read is dropped from the list, though its update result is still
 							' returned.
 							If (SchedItem.Permissions And MELRADEXEnums.PermissionGrantedFlags.Read) = 0 Then
-								If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"Removing '{SchedItem.ObjectName}' from '{ObjectName}'.", True, True)
+								If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Removing '{SchedItem.ObjectName}' from '{ObjectName}'.", True, True)
 								FolderObjects.Remove(SchedItem)
 							End If
 						End If
@@ -404,7 +404,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 																												Select r).FirstOrDefault, "RelationJobsRow")
 							If NewRelationalDataRow Is Nothing Then
 								'No need for special code to handle this condition, just log it.
-								If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"Unable to locate RelationJobsRow for RelationId={ObjectChange.RelationId}, after creation.", True, True)
+								If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Unable to locate RelationJobsRow for RelationId={ObjectChange.RelationId}, after creation.", True, True)
 							Else
 								' The lookup covers the whole desktop folder. If the job already
 								' exists, nothing is added and Nothing is returned.
@@ -437,7 +437,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 
 					ElseIf Not JobItem Is Nothing Then
 						If ObjectChange.Flags And ObjectChange.ObjChangeFlags.Delete AndAlso ObjectChange.PropertyType <> MELRADEXEnums.PropertyPageTypes.ScheduleBasicsPage Then
-							If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"Removing '{JobItem.ObjectName}' from '{ObjectName}'.", True, True)
+							If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Removing '{JobItem.ObjectName}' from '{ObjectName}'.", True, True)
 							FolderObjects.Remove(JobItem)
 							' Removing a job counts as a change to its folder, which is Me when
 							' the item was built here. Loaded schedule and monitor items then get
@@ -456,7 +456,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 						Else
 							ItemToBeChanged = JobItem.UpdateFolderItem(ObjectChange)
 							If (JobItem.Permissions And MELRADEXEnums.PermissionGrantedFlags.Read) = 0 Then
-								If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"Removing '{JobItem.ObjectName}' from '{ObjectName}'.", True, True)
+								If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Removing '{JobItem.ObjectName}' from '{ObjectName}'.", True, True)
 								FolderObjects.Remove(JobItem)
 							End If
 						End If
@@ -490,7 +490,7 @@ Public Class DesktopSystemFolder : Inherits TreeObjectItem
 		Catch ex As Exception
 			g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 		Finally
-			MELRADEXExit(Indent)
+			cSPI.MELRADEXExit(Indent)
 		End Try
 
 OutaHere:
@@ -504,7 +504,7 @@ OutaHere:
 		Dim Indent As Int32 = 0
 		Try
 			Dim MethodName As String = System.Reflection.MethodInfo.GetCurrentMethod().Name
-			Indent = MELRADEXEnter(ModuleName & "." & MethodName, LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
+			Indent = cSPI.MELRADEXEnter(ModuleName & "." & MethodName, LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
 
 			' Server names are matched without regard to case, so "Alpha" is not added when
 			' "ALPHA" is already listed. Select(True).FirstOrDefault yields False when nothing
@@ -530,7 +530,7 @@ OutaHere:
 			' IsServer is not checked here, so the caller must pick the Servers or the
 			' Workstations folder.
 			Dim si As New ServerItem(SrvrItem, ParentDesktopFolder, Me)
-			If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"Inserting '{si.ObjectName}' into '{ObjectName}'.", True, True)
+			If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Inserting '{si.ObjectName}' into '{ObjectName}'.", True, True)
 			FolderObjects.Insert(i, si)
 
 			' The new node is scrolled into view in the main tree.
@@ -539,7 +539,7 @@ OutaHere:
 		Catch ex As Exception
 			g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 		Finally
-			MELRADEXExit(Indent)
+			cSPI.MELRADEXExit(Indent)
 		End Try
 	End Sub
 	''' <summary>
@@ -550,7 +550,7 @@ OutaHere:
 		Dim Indent As Int32 = 0
 		Try
 
-			Indent = MELRADEXEnter(ModuleName & ".UpdateINheritedPermissions", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
+			Indent = cSPI.MELRADEXEnter(ModuleName & ".UpdateINheritedPermissions", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
 
 
 			If Not FolderObjects Is Nothing Then
@@ -572,7 +572,7 @@ OutaHere:
 			g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 			Throw
 		Finally
-			MELRADEXExit(Indent)
+			cSPI.MELRADEXExit(Indent)
 		End Try
 	End Sub
 

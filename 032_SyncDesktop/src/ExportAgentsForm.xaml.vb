@@ -317,7 +317,7 @@ Partial Public Class ExportAgentsForm
           Details.Append(vbTab)
 
 
-          If (CurrentServer.Flags And QuaroTo.MELRADEXServerItem.ServerInfoFlags.Compress) <> 0 Then Details.Append((CurrentServer.Flags And QuaroTo.MELRADEXServerItem.ServerInfoFlags.Compress) <> 0)
+          If (CurrentServer.Flags And ElvaVo.SureSyncEnums.ServersFlags.SFE_READ_COMPRESSED_DATA) <> 0 Then Details.Append((CurrentServer.Flags And ElvaVo.SureSyncEnums.ServersFlags.SFE_READ_COMPRESSED_DATA) <> 0)
           Details.Append(vbTab)
 
           ' Unlike the other switches, ValidateIP is always written, so it shows False as well as
@@ -434,13 +434,13 @@ Partial Public Class ExportAgentsForm
 
             ' Each flag is tested by its bit. A set flag writes True, and a clear one leaves the
             ' cell empty.
-            If (CurrentAgent.Flags And QuaroTo.AgentConfig.AgentFlags.IsConfiguredByMe) <> 0 Then Details.Append((CurrentAgent.Flags And QuaroTo.AgentConfig.AgentFlags.IsConfiguredByMe) <> 0)
+            If (CurrentAgent.Flags And ElvaVo.MFTEnums.AgentConfig_Flags.DefaultConfig) <> 0 Then Details.Append((CurrentAgent.Flags And ElvaVo.MFTEnums.AgentConfig_Flags.DefaultConfig) <> 0)
             Details.Append(vbTab)
 
-            If (CurrentAgent.Flags And QuaroTo.AgentConfig.AgentFlags.NonDefaultAgent) <> 0 Then Details.Append((CurrentAgent.Flags And QuaroTo.AgentConfig.AgentFlags.NonDefaultAgent) <> 0)
+            If (CurrentAgent.Flags And ElvaVo.MFTEnums.AgentConfig_Flags.ConnectToSureSyncService) <> 0 Then Details.Append((CurrentAgent.Flags And ElvaVo.MFTEnums.AgentConfig_Flags.ConnectToSureSyncService) <> 0)
             Details.Append(vbTab)
 
-            If (CurrentAgent.Flags And QuaroTo.AgentConfig.AgentFlags.IsAnnouncingPort) <> 0 Then Details.Append((CurrentAgent.Flags And QuaroTo.AgentConfig.AgentFlags.IsAnnouncingPort) <> 0)
+            If (CurrentAgent.Flags And ElvaVo.MFTEnums.AgentConfig_Flags.AnnounceOnSureSyncService) <> 0 Then Details.Append((CurrentAgent.Flags And ElvaVo.MFTEnums.AgentConfig_Flags.AnnounceOnSureSyncService) <> 0)
             Details.Append(vbTab)
 
             Details.Append(CurrentAgent.ListenAccessName)

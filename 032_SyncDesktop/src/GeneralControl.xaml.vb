@@ -6,11 +6,6 @@ Namespace SyncDesktop
 Public Class GeneralControl
 
 #Region "Form Declared Controls"
-    Friend WithEvents panelPage As Windows.Controls.Grid
-    Friend WithEvents lblJobName As Windows.Controls.Label
-    Friend WithEvents txtJobName As Telerik.Windows.Controls.RadWatermarkTextBox
-    Friend WithEvents txtDescription As Telerik.Windows.Controls.RadWatermarkTextBox
-    Friend WithEvents AdditonalContent As Windows.Controls.ContentControl
 #End Region
 
     Private m_ControlLoaded As Boolean = False

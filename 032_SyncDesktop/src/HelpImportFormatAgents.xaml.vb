@@ -9,7 +9,7 @@ Namespace SyncDesktop
         Private Sub btnPrint_Click(sender As Object, e As RoutedEventArgs) Handles btnPrint.Click
             Dim intRetVal As Integer
             Try
-                intRetVal = cSPI.MELRADEXEnter(ModuleName & ".btnPrint_Click", Globals.eSPIStdBase.cenetcTraceLvlTightLoop)
+                intRetVal = cSPI.MELRADEXEnter(ModuleName & ".btnPrint_Click", LandaRia.MELRADEXBase.EnterExitTraceLevels.All)
                 '' Prepare the dialog box object
                 Dim dialog As New System.Windows.Controls.PrintDialog()
 

@@ -1342,7 +1342,7 @@ Namespace SyncDesktop
                                 Dim excText As String = ""
                                 ' Failure is signalled by a non-empty excText, not by the return
                                 ' value. Such a row is reported and skipped.
-                                Dim spciConfig As ConnectionItem = DestinationServer.FindOrAddAgentConnection(MainServer.ServerId, wrkAgentConfig.AgentConfigsRow.AgentConfigId, excText, db)
+                                Dim spciConfig As QuaroTo.ConnectionItem = DestinationServer.FindOrAddAgentConnection(MainServer.ServerId, wrkAgentConfig.AgentConfigsRow.AgentConfigId, excText, db)
                                 If Len(excText) > 0 Then
                                     errorMsgs.Append(String.Format(SPI_Msg(6601), rowNumber) & excText & SPI_Msg(4660) & vbCrLf)
                                     Continue Do

@@ -89,7 +89,7 @@ Public Class TestConnection
                 ' The list is copied so that adding the exchange config does not change
                 ' DestinationConfigs. The exchange config is added only if it is not already
                 ' there, so it is tested once.
-                Dim ConnectionsLst = New List(Of ConnectionConfig)(ServiceConfig.DestinationConfigs)
+                Dim ConnectionsLst = New List(Of ValriRiaLib.ConnectionConfig)(ServiceConfig.DestinationConfigs)
                 If ServiceConfig.DestExchangeConfig IsNot Nothing AndAlso ConnectionsLst.Contains(ServiceConfig.DestExchangeConfig) = False Then ConnectionsLst.Add(ServiceConfig.DestExchangeConfig)
                 For Each objConn In ConnectionsLst
                     Dim Conn = objConn
@@ -104,9 +104,9 @@ Public Class TestConnection
                     ' default.
                     If EncryptionType = EncryptionTypes.Default Then
                         If (Conn.Flags And AgentConfig_Flags.UseOutboundProxySetting) <> 0 Then
-                            EncryptionType = ConnectionConfig.DefaultConfigEncryptionType
+                            EncryptionType = ValriRiaLib.ConnectionConfig.DefaultConfigEncryptionType
                         Else
-                            EncryptionType = ConnectionConfig.DefaultEncryptionType
+                            EncryptionType = ValriRiaLib.ConnectionConfig.DefaultEncryptionType
                         End If
                     End If
 
@@ -114,7 +114,7 @@ Public Class TestConnection
                     If DestServer.ServerName.ToUpperInvariant = MachineName.LocalMachine.ComputerNameUpper AndAlso
                    EncryptionType = EncryptionTypes.From_Settings_Default_AES256 Then Continue For
 
-                    Dim EncrFriendly As String = ConnectionConfig.EncryptionShortName(EncryptionType)
+                    Dim EncrFriendly As String = ValriRiaLib.ConnectionConfig.EncryptionShortName(EncryptionType)
                     If Conn.BindingType = BindingTypes.NamedPipe Then
                         DestTreeItem.BusyProgressMessage = String.Format("Connecting to {0} via local Named Pipes...", ServerName)
                     Else
@@ -196,7 +196,7 @@ Public Class TestConnection
                                     ' are compared against the uppercased source name, so the
                                     ' source's own entry is skipped only if the key is uppercase.
                                     For Each TestLatency In SourceServer.ComService.ConnectionsLatency
-                                        If TestLatency.Key <> SourceServer.ServerName.ToUpperInvariant AndAlso Conn.EnableUseForConfiguration = True Then
+                                        If TestLatency.Key <> SourceServer.ServerName.ToUpperInvariant AndAlso Conn.WantsAllDataOffMachine = True Then
                                             TestResult.Append(vbCrLf & vbCrLf)
                                             TestResult.AppendFormat("{0} to {1} Latency={2:n3}ms", SourceServer.ServerName, TestLatency.Key, TestLatency.Value)
                                         End If
@@ -208,7 +208,7 @@ Public Class TestConnection
                                         ' The SharedServiceEnabled flag mirrors whatever the
                                         ' destination's File I/O service reports, and is cleared
                                         ' or set to match.
-                                        If (DestServer.ComService.GetIOServiceStatus().SystemFeatureFlags And SPISystemDLL.Core.SystemFeatures.SharedServices) = 0 Then
+                                        If (DestServer.ComService.GetIOServiceStatus().SystemFeatureFlags And ZendaTec.IOServiceStatus.SystemFeatures.SharedServices) = 0 Then
                                             .Flags = .Flags And Not ElvaVo.SureSyncEnums.ServersFlags.SharedServiceEnabled
                                         Else
                                             .Flags = .Flags Or ElvaVo.SureSyncEnums.ServersFlags.SharedServiceEnabled
@@ -302,8 +302,8 @@ Public Class TestConnection
 
                 ' The lists are reloaded only when the item sits in the list that does not match
                 ' its kind: a non-server in the Servers list, or a server in the Computers list.
-                If (ParentSysFolder.SystemFolderType = PropertyPageTypes.Servers_AgentLocationList AndAlso DestServerItem.IsServer = False) OrElse
-                    (ParentSysFolder.SystemFolderType = PropertyPageTypes.Computers_AgentLocationList AndAlso DestServerItem.IsServer = True) Then
+                If (ParentSysFolder.SystemFolderType = PropertyPageTypes.ServersPage AndAlso DestServerItem.IsServer = False) OrElse
+                    (ParentSysFolder.SystemFolderType = PropertyPageTypes.WorkstationsPage AndAlso DestServerItem.IsServer = True) Then
                     ' LoadServersAndWorkStations must run on the UI thread. Invoke blocks the
                     ' calling thread until the reload finishes.
                     If Thread.CurrentThread Is Application.Current.Dispatcher.Thread Then

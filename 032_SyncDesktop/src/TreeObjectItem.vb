@@ -240,9 +240,9 @@ Namespace SyncDesktop
                         End If
                     Case TreeObjectType.SystemFolder
                         Dim SysFolder As DesktopSystemFolder = DirectCast(Me, DesktopSystemFolder)
-                        If SysFolder.SystemFolderType = CType(13, ElvaVo.MELRADEXEnums.PropertyPageTypes) Then
+                        If SysFolder.SystemFolderType = ElvaVo.MELRADEXEnums.PropertyPageTypes.ServersPage Then
                             NameText = SPI_Msg(6651)
-                        ElseIf SysFolder.SystemFolderType = CType(14, ElvaVo.MELRADEXEnums.PropertyPageTypes) Then
+                        ElseIf SysFolder.SystemFolderType = ElvaVo.MELRADEXEnums.PropertyPageTypes.WorkstationsPage Then
                             NameText = SPI_Msg(6652)
                         Else
                             NameText = SPI_Msg(3008)
@@ -381,21 +381,21 @@ Namespace SyncDesktop
                             Case CType(2, ElvaVo.MELRADEXEnums.PropertyPageTypes)
                             Case CType(4, ElvaVo.MELRADEXEnums.PropertyPageTypes)
                             Case CType(6, ElvaVo.MELRADEXEnums.PropertyPageTypes)
-                            Case CType(7, ElvaVo.MELRADEXEnums.PropertyPageTypes)
+                            Case ElvaVo.MELRADEXEnums.PropertyPageTypes.RealTimeMonitorsPage
                                 ImageBox = DirectCast(Application.Current.Resources("MonitorsIcon"), Viewbox)
-                            Case CType(1, ElvaVo.MELRADEXEnums.PropertyPageTypes)
+                            Case ElvaVo.MELRADEXEnums.PropertyPageTypes.JobsPage
                                 ImageBox = DirectCast(Application.Current.Resources("RelationsIcon"), Viewbox)
-                            Case CType(3, ElvaVo.MELRADEXEnums.PropertyPageTypes)
+                            Case ElvaVo.MELRADEXEnums.PropertyPageTypes.RestoreJobsPage
                                 ImageBox = DirectCast(Application.Current.Resources("RestoresIcon"), Viewbox)
-                            Case CType(5, ElvaVo.MELRADEXEnums.PropertyPageTypes)
+                            Case ElvaVo.MELRADEXEnums.PropertyPageTypes.SchedulesPage
                                 ImageBox = DirectCast(Application.Current.Resources("SchedulesIcon"), Viewbox)
-                            Case CType(13, ElvaVo.MELRADEXEnums.PropertyPageTypes)
+                            Case ElvaVo.MELRADEXEnums.PropertyPageTypes.ServersPage
                                 ImageBox = DirectCast(Application.Current.Resources("ServerRackIcon"), Viewbox)
-                            Case CType(14, ElvaVo.MELRADEXEnums.PropertyPageTypes)
+                            Case ElvaVo.MELRADEXEnums.PropertyPageTypes.WorkstationsPage
                                 ImageBox = DirectCast(Application.Current.Resources("WorkstationIcon"), Viewbox)
-                            Case CType(15, ElvaVo.MELRADEXEnums.PropertyPageTypes)
+                            Case ElvaVo.MELRADEXEnums.PropertyPageTypes.ListenConfigPage
                                 ImageBox = DirectCast(Application.Current.Resources("ListenIcon"), Viewbox)
-                            Case CType(16, ElvaVo.MELRADEXEnums.PropertyPageTypes)
+                            Case ElvaVo.MELRADEXEnums.PropertyPageTypes.Connections
                                 ImageBox = DirectCast(Application.Current.Resources("ConnectionIcon"), Viewbox)
                         End Select
                     Case TreeObjectType.RootPath
@@ -516,6 +516,14 @@ Namespace SyncDesktop
             Add = 1
             Delete = 2
             Update = 3
+        End Enum
+        ''' <summary>
+        ''' The state of a row an item edits in memory (SqlFileItem.State): Updated once a value
+        ''' was changed and must be written.
+        ''' </summary>
+        Public Enum DBObjectStates
+            Unchanged = 0
+            Updated = UpdateType.Update
         End Enum
         Public MustOverride Sub ApplyUpdates(Optional ByVal PassedContext As SyncSQLDBLib.SureSyncEntities = Nothing)
         Public MustOverride Sub DbUpdateCompleted(ByVal UpdatePerformed As UpdateType, Optional ByVal SkipObjectChanges As Boolean = False)
