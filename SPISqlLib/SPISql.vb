@@ -92,6 +92,76 @@ Public Class SPISql
         Return Result
     End Function
 
+
+    ''' <summary>
+    ''' The backup files in the staging folder Request.Path that Request.SQLServer can read, as
+    ''' MELRADEXSqlBackupFile objects (backup type from RESTORE HEADERONLY, database files from
+    ''' RESTORE FILELISTONLY). Files the server does not read as a backup are left out. Errors come
+    ''' back in Request.ExceptionData.
+    ''' </summary>
+    Public Sub EnumerateStagingPath(Request As BrowseRequest)
+        Dim LogIndent As Integer = 0
+        Try
+            If m_SPI IsNot Nothing Then LogIndent = m_SPI.MELRADEXEnter("SPISql.EnumerateStagingPath")
+            Request.ExceptionData = Nothing
+            Select Case Request.RequestType
+                Case BrowseRequest.RequestTypes.StartSQLStagingPathEnumeration
+                    m_Pending = New Queue(Of Object)(ReadBackupFiles(Request))
+                    NextPage(Request)
+                Case BrowseRequest.RequestTypes.ContinueSQLStagingPathEnumeration
+                    NextPage(Request)
+                Case BrowseRequest.RequestTypes.CloseSQLStagingPathEnumeration
+                    m_Pending.Clear()
+                    Request.EnumeratedObjects = Nothing
+                    Request.Flags = Request.Flags Or BrowseRequest.BrowseFlags.EndOfEnumeration
+            End Select
+        Catch ex As Exception
+            m_Pending.Clear()
+            Request.EnumeratedObjects = Nothing
+            Request.Flags = Request.Flags Or BrowseRequest.BrowseFlags.EndOfEnumeration
+            Request.ExceptionData = New MELRADEXExceptionData(ex)
+        Finally
+            If m_SPI IsNot Nothing Then m_SPI.MELRADEXExit(LogIndent)
+        End Try
+    End Sub
+
+    Private Function ReadBackupFiles(Request As BrowseRequest) As List(Of Object)
+        Dim Result As New List(Of Object)
+        Using Conn As New SqlConnection(ConnectionString(Request))
+            Conn.Open()
+            For Each FileName As String In IO.Directory.GetFiles(Request.Path).OrderBy(Function(f) f, StringComparer.OrdinalIgnoreCase)
+                Dim BackupFile As New MELRADEXSqlBackupFile With {.BkupFileName = FileName}
+                Try
+                    Using Cmd As New SqlCommand("RESTORE HEADERONLY FROM DISK = @File", Conn)
+                        Cmd.Parameters.AddWithValue("@File", FileName)
+                        Using Reader As SqlDataReader = Cmd.ExecuteReader()
+                            If Not Reader.Read() Then Continue For
+                            BackupFile.BackupType = CType(CInt(Reader("BackupType")), ElvaVo.MELRADEXEnums.SQL_BackupTypes)
+                        End Using
+                    End Using
+                    Dim Files As New List(Of SqlFileItem)
+                    Using Cmd As New SqlCommand("RESTORE FILELISTONLY FROM DISK = @File", Conn)
+                        Cmd.Parameters.AddWithValue("@File", FileName)
+                        Using Reader As SqlDataReader = Cmd.ExecuteReader()
+                            While Reader.Read()
+                                Files.Add(New SqlFileItem With {
+                                    .LogicalName = CStr(Reader("LogicalName")),
+                                    .FileName = CStr(Reader("PhysicalName")),
+                                    .GroupName = If(IsDBNull(Reader("FileGroupName")), "", CStr(Reader("FileGroupName"))),
+                                    .IsLogFile = (CStr(Reader("Type")) = "L")})
+                            End While
+                        End Using
+                    End Using
+                    BackupFile.FileItems = Files.ToArray
+                Catch ex As SqlException
+                    ' Not a backup the server can read.
+                    Continue For
+                End Try
+                Result.Add(BackupFile)
+            Next
+        End Using
+        Return Result
+    End Function
     Private Sub NextPage(Request As BrowseRequest)
         Dim PageSize As Integer = If(Request.NumberToReturn > 0, Request.NumberToReturn, Integer.MaxValue)
         Dim Page As New List(Of Object)
