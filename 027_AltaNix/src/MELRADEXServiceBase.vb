@@ -68,6 +68,8 @@ Public MustInherit Class MELRADEXServiceBase
             Optional ByVal MaxMessageSize As Integer = 0,
             Optional ByVal UdpServiceContractType As Type = Nothing) As ServiceHost
         Dim MELRADEXEnterDepth As Integer
+        ' The errors this library attaches go to the host's instance, where the Catch below reads them back.
+        cSPI = m_clsMELRADEX
         Try
             MELRADEXEnterDepth = m_clsMELRADEX.MELRADEXEnter(ModuleName & ".StartService")
             _ServiceName = ServiceName
