@@ -33,7 +33,7 @@ Public Class ArchiveRuleSet
         Dim ProcName As String = "LoadRules"
 
         Dim EnterExitTraceLevel As Integer
-        EnterExitTraceLevel = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & ProcName, EnterExitTraceLevelConstants.lEnterExitTraceLevelFunction)
+        EnterExitTraceLevel = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & ProcName, EnterExitTraceLevels.Function)
 
         Try
             ' Released in the Finally block, so it is freed even when loading fails.
@@ -95,7 +95,7 @@ Public Class ArchiveRuleSet
         Dim ProcName As String = "DeleteArchiveRule"
 
         Dim EnterExitTraceLevel As Integer
-        EnterExitTraceLevel = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & ProcName, EnterExitTraceLevelConstants.lEnterExitTraceLevelFunction)
+        EnterExitTraceLevel = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & ProcName, EnterExitTraceLevels.Function)
 
         Try
             ' Remove the entry in the database
@@ -136,7 +136,7 @@ Public Class ArchiveRuleSet
         Dim ProcName As String = "NewRule"
 
         Dim EnterExitTraceLevel As Integer
-        EnterExitTraceLevel = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & ProcName, EnterExitTraceLevelConstants.lEnterExitTraceLevelFunction)
+        EnterExitTraceLevel = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & ProcName, EnterExitTraceLevels.Function)
 
         Try
             Globals.cSyncCommon.LockTables.WaitOne()
@@ -160,7 +160,7 @@ SearchList:
                 Exit Do
             Loop
             ' We have a new unique name 
-            Dim Rule As New ArchiveRuleItem(Guid.NewGuid, ArchiveRuleName, IntervalTypeEnum.IntervalDay)
+            Dim Rule As New ArchiveRuleItem(Guid.NewGuid, ArchiveRuleName, ElvaVo.MFTEnums.ArchiveRuleInterval_Flags.IntervalFlag_Days)
             AddHandler Rule.PropertyChanged, AddressOf Me.RuleItem_PropertyChanged
             AddHandler Rule.ArchiveRuleIntervalChanged, AddressOf Me.RuleIntervalItem_PropertyChanged
             m_Rules.Add(Rule)
@@ -183,7 +183,7 @@ SearchList:
         Dim EnterExitTraceLevel As Integer
 
         Try
-            EnterExitTraceLevel = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & ProcName, EnterExitTraceLevelConstants.lEnterExitTraceLevelFunction)
+            EnterExitTraceLevel = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & ProcName, EnterExitTraceLevels.Function)
             Globals.cSyncCommon.LockTables.WaitOne()
 
             UpdateDatabase = True
@@ -224,7 +224,7 @@ SearchList:
                 SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("ArchiveRuleSet.Finalize called", True, True)
             End If
         Else
-            EnterExitTraceLevel = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & ProcName, EnterExitTraceLevelConstants.lEnterExitTraceLevelFunction)
+            EnterExitTraceLevel = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & ProcName, EnterExitTraceLevels.Function)
             Try
                 ' Destruction code here
                 For Each Rule As ArchiveRuleItem In Me.m_Rules
@@ -247,7 +247,7 @@ SearchList:
         Dim EnterExitTraceLevel As Integer
 
         Try
-            EnterExitTraceLevel = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & ProcName, EnterExitTraceLevelConstants.lEnterExitTraceLevelFunction)
+            EnterExitTraceLevel = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & ProcName, EnterExitTraceLevels.Function)
             Me.LoadRules()
         Catch ex As System.Exception
             SPICommonSource.SPI_AssertErrAttach(ex)

@@ -34,6 +34,27 @@ Namespace SyncDesktop
     End Class
 
     ''' <summary>
+    ''' One entry in the SQL authentication combo. TypeCode is the combo's selected value.
+    ''' </summary>
+    Public Class DBAuthItem
+      Public Property DisplayName As String
+      Public Property TypeCode As MELRADEXEnums.SQL_DBAuthenticationCodes
+    End Class
+
+    ''' <summary>
+    ''' The logons offered for a SQL server: the Windows account, a named Windows account set
+    ''' with the change-logon button, or a SQL Server login.
+    ''' </summary>
+    Private ReadOnly Property DBAuthTypes As List(Of DBAuthItem)
+      Get
+        Return New List(Of DBAuthItem) From {
+          New DBAuthItem With {.DisplayName = "Windows Authentication", .TypeCode = MELRADEXEnums.SQL_DBAuthenticationCodes.UseWindowsAuthentication},
+          New DBAuthItem With {.DisplayName = "Windows Account", .TypeCode = MELRADEXEnums.SQL_DBAuthenticationCodes.AuthWindowsAccount},
+          New DBAuthItem With {.DisplayName = "SQL Server Authentication", .TypeCode = MELRADEXEnums.SQL_DBAuthenticationCodes.UseSQLAuthentication}}
+      End Get
+    End Property
+
+    ''' <summary>
     ''' Carries one enumeration request to the background worker and its result back to
     ''' RunWorkerCompleted.
     ''' </summary>

@@ -983,7 +983,7 @@ Public Class DesktopJobItem
                 End If
                 ObjectChange.RelationId = JobId
                 If IsSureSyncObject Then ParentDesktopFolder.UpdateFolderItem(ObjectChange)
-                SendChangeRec(ObjectChange)
+                SendChangeRec(ObjectChange, ObjectName)
                 cSyncDBAccess.StartBackgroundDeletes()
             Else
                 If ParentFolder.FolderType = TreeObjectItem.TreeObjectType.JobDefinitions Then
@@ -1042,7 +1042,7 @@ Public Class DesktopJobItem
                 ' Wizard jobs build UpdateObjectChange here but do not raise or send it.
                 If Not AsWizard Then
                     ParentDesktopFoldersSet.RaiseInternalObjChanged(New DesktopFoldersSet.InteralObjectChangedArgs(UpdateObjectChange, True, ParentFolder))
-                    SendChangeRec(UpdateObjectChange)
+                    SendChangeRec(UpdateObjectChange, ObjectName)
                 End If
             End If
             If Not IsDeleted Then
@@ -1744,7 +1744,7 @@ Public Class DesktopJobItem
                             JumpThroughWizard = True
                         Else
                             If m_NewRuleItem Is Nothing Then
-                                m_NewRuleItem = m_RuleSet.GetNewRuleItem(RuleType.INCLUDE, True)
+                                m_NewRuleItem = m_RuleSet.GetNewRuleItem(1, True)
                                 m_RuleWizardNav = New WizardNavigation
                                 m_RuleWizardNav.NextOperation = WizardNavigation.Direction.Start
                                 m_RuleWizardNav.IsNestedWizard = True

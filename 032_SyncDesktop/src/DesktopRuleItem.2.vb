@@ -39,73 +39,73 @@ Partial Public Class DesktopRuleItem
                         ' in the other branches.
                         If m_HasArchivePaths Then
                             'If there are Archive Paths, then only Replicate is allowed
-                            Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eReplicate, m_HasArchivePaths), .Description = SPI_Msg(3028), .avo = RuleMethods.eReplicate}
+                            Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eReplicate, m_HasArchivePaths), .Description = SPI_Msg(3028), .RuleTypeNumber = RuleMethods.eReplicate}
                             m_RuleTypes.Add(Method)
                         ElseIf cSPI.ProductCategory = ProductCategories.Proc Then
                             'We only allow Move and Replace with Delta for Pro currently
                             Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eMoveAllReplaceChanged),
-                                             .avo = RuleMethods.eMoveAllReplaceChanged}
+                                             .RuleTypeNumber = RuleMethods.eMoveAllReplaceChanged}
                             ' Neither Proc entry has a Description set here, so MethodDescription
                             ' shows whatever RuleType holds by default for these two.
                             m_RuleTypes.Add(Method)
                             Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eMoveChangedReplaceChanged),
-                                             .avo = RuleMethods.eMoveChangedReplaceChanged}
+                                             .RuleTypeNumber = RuleMethods.eMoveChangedReplaceChanged}
                             m_RuleTypes.Add(Method)
                         Else
-                            Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eReplicate), .avo = RuleMethods.eReplicate}
+                            Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eReplicate), .RuleTypeNumber = RuleMethods.eReplicate}
                             Method.Description = SPI_Msg(3029)
                             m_RuleTypes.Add(Method)
-                            Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eMirror), .avo = RuleMethods.eMirror}
+                            Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eMirror), .RuleTypeNumber = RuleMethods.eMirror}
                             Method.Description = SPI_Msg(3030) & SPI_Msg(3031)
                             m_RuleTypes.Add(Method)
-                            Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eFullSynchronize), .avo = RuleMethods.eFullSynchronize}
+                            Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eFullSynchronize), .RuleTypeNumber = RuleMethods.eFullSynchronize}
                             Method.Description = SPI_Msg(3032) & SPI_Msg(3033) & SPI_Msg(3031)
                             m_RuleTypes.Add(Method)
-                            Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eCopyNewUpdatedFiles), .avo = RuleMethods.eCopyNewUpdatedFiles}
+                            Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eCopyNewUpdatedFiles), .RuleTypeNumber = RuleMethods.eCopyNewUpdatedFiles}
                             Method.Description = "Adds any new files and replaces files on a destination only when the Source File has a more recent modification date than on the destination. Files are not deleted. "
                             m_RuleTypes.Add(Method)
-                            Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eCopyNewSpecialFiles), .avo = RuleMethods.eCopyNewSpecialFiles}
+                            Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eCopyNewSpecialFiles), .RuleTypeNumber = RuleMethods.eCopyNewSpecialFiles}
                             Method.Description = "Adds any new files and replaces files on a destination whenever the Source File has a different modification date than on the destination. Files are not deleted. "
                             m_RuleTypes.Add(Method)
-                            Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eFreshenDestinationFiles), .avo = RuleMethods.eFreshenDestinationFiles}
+                            Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eFreshenDestinationFiles), .RuleTypeNumber = RuleMethods.eFreshenDestinationFiles}
                             Method.Description = SPI_Msg(3036) & SPI_Msg(3037) & SPI_Msg(3038) & SPI_Msg(3039)
                             m_RuleTypes.Add(Method)
-                            Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eMoveAllNoFileDelete), .avo = RuleMethods.eMoveAllNoFileDelete}
+                            Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eMoveAllNoFileDelete), .RuleTypeNumber = RuleMethods.eMoveAllNoFileDelete}
                             Method.Description = SPI_Msg(3034) & SPI_Msg(3041)
                             m_RuleTypes.Add(Method)
                             If cSPI.ProductCategory = ProductCategories.Proc Then
                                 Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eMoveAllReplaceChanged),
-                                                 .avo = RuleMethods.eMoveAllReplaceChanged}
+                                                 .RuleTypeNumber = RuleMethods.eMoveAllReplaceChanged}
                                 Method.Description = SPI_Msg(3035)
                                 m_RuleTypes.Add(Method)
                                 Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eMoveChangedReplaceChanged),
-                                                 .avo = RuleMethods.eMoveChangedReplaceChanged}
+                                                 .RuleTypeNumber = RuleMethods.eMoveChangedReplaceChanged}
                                 Method.Description = SPI_Msg(3034)
                                 m_RuleTypes.Add(Method)
                             End If
-                            Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eMirrorWithBackupDeck), .avo = RuleMethods.eMirrorWithBackupDeck}
+                            Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eMirrorWithBackupDeck), .RuleTypeNumber = RuleMethods.eMirrorWithBackupDeck}
                             Method.Description = SPI_Msg(5936) & SPI_Msg(5937)
                             m_RuleTypes.Add(Method)
                         End If
                     End If
                 End If
             Else
-                Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eRestoreToMatchPriorTime), .avo = RuleMethods.eRestoreToMatchPriorTime}
+                Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eRestoreToMatchPriorTime), .RuleTypeNumber = RuleMethods.eRestoreToMatchPriorTime}
                 Method.Description = "Restore files and folders, force replacing all existing files and deleting files to match the point in time specified. "
                 m_RuleTypes.Add(Method)
-                Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eRestoreAllFiles), .avo = RuleMethods.eRestoreAllFiles}
+                Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eRestoreAllFiles), .RuleTypeNumber = RuleMethods.eRestoreAllFiles}
                 Method.Description = SPI_Msg(3043) & SPI_Msg(3044)
                 m_RuleTypes.Add(Method)
-                Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eRestoreNewerFiles), .avo = RuleMethods.eRestoreNewerFiles}
+                Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eRestoreNewerFiles), .RuleTypeNumber = RuleMethods.eRestoreNewerFiles}
                 Method.Description = SPI_Msg(3045) & SPI_Msg(3046)
                 m_RuleTypes.Add(Method)
             End If
             ' Added in every case, including restore jobs and the archive-path case. MethodName
             ' receives m_HasArchivePaths here as well.
-            Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eArchive, m_HasArchivePaths), .avo = RuleMethods.eArchive}
+            Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eArchive, m_HasArchivePaths), .RuleTypeNumber = RuleMethods.eArchive}
             Method.Description = SPI_Msg(3040)
             m_RuleTypes.Add(Method)
-            Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eArchiveAndRemoveDups, m_HasArchivePaths), .avo = RuleMethods.eArchiveAndRemoveDups}
+            Method = New RuleType With {.RuleName = cSyncCommon.MethodName(RuleMethods.eArchiveAndRemoveDups, m_HasArchivePaths), .RuleTypeNumber = RuleMethods.eArchiveAndRemoveDups}
             Method.Description = SPI_Msg(1337)
             m_RuleTypes.Add(Method)
             Return m_RuleTypes

@@ -27,7 +27,7 @@ Namespace SyncDesktop
 #End Region
 
         ''' <summary>
-        ''' Reloads the rule row named by ObjectChange.ObjectId and the lists derived from it.
+        ''' Reloads the rule row named by ObjectChange.RelationId and RuleNumber, and the lists derived from it.
         ''' Errors are only reported, never rethrown, and Me is always returned.
         ''' </summary>
         Public Overrides Function UpdateFolderItem(ObjectChange As ZendaTec.ObjectChange) As TreeObjectItem
@@ -41,7 +41,7 @@ Namespace SyncDesktop
                     m_RelationRulesRow = EntityHelper.ExecuteLinqQuery(
                         Of RelationRule)(
                         Function() (From JobRule In DBContext.RelationRules
-                                    Where JobRule.IdRule = ObjectChange.ObjectId).FirstOrDefault,
+                                    Where JobRule.RelationId = ObjectChange.RelationId AndAlso JobRule.RuleNumber = ObjectChange.RuleNumber).FirstOrDefault,
                         "RelationJobsRow")
                 End Using
                 If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Updated m_RelationRulesRow", True, True)
@@ -299,10 +299,10 @@ Namespace SyncDesktop
                                 End If
                             End If
                         Case UIPropertyTabs.RuleRestoreOptions
-                            ' For backup methods this page is skipped. The control is still built,
+                            ' For the archive (backup) methods this page is skipped. The control is still built,
                             ' so if it is the last page, the Finish pass runs with it.
-                            If m_RuleMethod = SyncRuleMethods.BackupFiles OrElse
-                                                                m_RuleMethod = SyncRuleMethods.BackupFolder Then
+                            If m_RuleMethod = SureSyncEnums.RuleMethods.eArchive OrElse
+                                                                m_RuleMethod = SureSyncEnums.RuleMethods.eArchiveAndRemoveDups Then
                                 GoBack = True
                             End If
                             UserControl = New RuleRestoreOptionsControl()

@@ -43,8 +43,8 @@ Partial Public Class DesktopRuleItem
         Dim ScheduleId As Integer
         If m_AskForPreview Then ' Reset Journals
           Using ds As SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
-            ' The journal reset runs only when this job has a path error with code 263 to 265.
-            If EntityHelper.ExecuteLinqQuery(Of Boolean)(Function() ds.PathErrorsView.Where(Function(pe) pe.RelationId = m_JobId AndAlso (pe.ErrorCode >= 263 And pe.ErrorCode <= 265)).Any, "JobUsesJournal") Then
+            ' The journal reset runs only when this job has logged a path error with code 263 to 265.
+            If EntityHelper.ExecuteLinqQuery(Of Boolean)(Function() ds.JobLogs.Where(Function(pe) pe.RelationId = m_JobId AndAlso (pe.ErrNum >= 263 And pe.ErrNum <= 265)).Any, "JobUsesJournal") Then
               ' These three statements run in order: set bit 128 on the job's flags, drop
               ' checkpoints for every root path of the job, then drop its queued scans.
               cSyncDBAccess.ExecuteSqlCommand(ds, "Update RelationJobs Set Flags=Flags | @P0 Where RelationId=@P1 ", 128, m_JobId)

@@ -396,6 +396,15 @@ Partial Public Class DesktopRuleItem
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The rule path rows of this rule: those of its job with its rule number.
+    ''' </summary>
+    Private Function LoadQueryData(oContext As SureSyncEntities) As List(Of RelationRulePath)
+        Return (From rp In oContext.RelationRulePaths.AsNoTracking
+                Where rp.RelationId = m_JobId AndAlso rp.RuleNumber = m_RuleNumber
+                Select rp).ToList
+    End Function
+
     Public Sub LoadArchiveRules()
         Try
             m_ArchiveRules.Clear()

@@ -680,8 +680,8 @@ ExitProc:
                 '*******************************************************************************
                 Dim RelationRow As RelationJob = Nothing
                 ' This looks up the job being imported by its own name, not the template. Only
-                ' rows in the relations bag and not flagged Deleted count.
-                Dim TemplateRow As RelationJob = EntityHelper.ExecuteLinqQuery(Of RelationJob)(Function() (From r In DBContext.RelationJobs.AsNoTracking Where r.RelationName = RelationName AndAlso r.InRelationsBag AndAlso r.Flags <> SureSyncEnums.RelationFlags.Deleted Select r).FirstOrDefault, "RelationJobsRow")
+                ' rows in the relations bag (not marked 524288 for the background delete) and not flagged Deleted count.
+                Dim TemplateRow As RelationJob = EntityHelper.ExecuteLinqQuery(Of RelationJob)(Function() (From r In DBContext.RelationJobs.AsNoTracking Where r.RelationName = RelationName AndAlso (r.Flags And 524288) = 0 AndAlso r.Flags <> SureSyncEnums.RelationFlags.Deleted Select r).FirstOrDefault, "RelationJobsRow")
 
                 '*****************************************
                 '* TemplateName must exist
@@ -703,7 +703,7 @@ ExitProc:
                         NumErrors.Append(String.Format(SPI_Msg(5143), RelationName))
                         GoTo ExitProc
                     End If
-                    RelationRow = EntityHelper.ExecuteLinqQuery(Of RelationJob)(Function() (From r In DBContext.RelationJobs.AsNoTracking Where r.RelationName = TemplateName AndAlso r.InRelationsBag AndAlso r.Flags <> SureSyncEnums.RelationFlags.Deleted Select r).FirstOrDefault, "TemplateRow")
+                    RelationRow = EntityHelper.ExecuteLinqQuery(Of RelationJob)(Function() (From r In DBContext.RelationJobs.AsNoTracking Where r.RelationName = TemplateName AndAlso (r.Flags And 524288) = 0 AndAlso r.Flags <> SureSyncEnums.RelationFlags.Deleted Select r).FirstOrDefault, "TemplateRow")
                     If RelationRow Is Nothing Then
                         NumErrors.Append(String.Format(SPI_Msg(5144), RelationName))
                         GoTo ExitProc
@@ -873,7 +873,7 @@ ExitProc:
                     '*
                     Dim NewRootServer As MELRADEXServerItem = ServerSet.FindServerByName(PathInfo.ServerName(False))
                     If NewRootServer Is Nothing Then
-                        Dim NewRootServerRow As Server = ServerSet.CreateNewServersRow(PathInfo.ServerName(False))
+                        Dim NewRootServerRow As Server = ServerSet.CreateNewServersRow(PathInfo.ServerName(False), SureSyncEnums.ServersFlags.NoFlagsSet)
                         NewRootServer = ServerSet.CreateServerItem(NewRootServerRow, False)
                         ServerSet.UpdateDatabase(Nothing)
                     End If
@@ -885,7 +885,7 @@ ExitProc:
                     FtpProfileId = 0
                     ' A profile name that matches nothing gives FtpProfileID 0.
                     If Len(WantedRootPaths(IdxRootPath).FTPProfile) > 0 Then
-                        FtpProfileId = EntityHelper.ExecuteLinqQuery(Of Integer)(Function() (From r In DBContext.FtpProfiles Where r.ProfileName = WantedRootPaths(IdxRootPath).FTPProfile Select r.FtpProfileID).FirstOrDefault, "NewFTPProfileId")
+                        FtpProfileId = EntityHelper.ExecuteLinqQuery(Of Integer)(Function() (From r In DBContext.FtpProfiles Where r.ProfileName = WantedRootPaths(IdxRootPath).FTPProfile Select ProfileId = r.FtpProfileID).FirstOrDefault, "NewFTPProfileId")
                     End If
 
                     ' Bit 2 follows CreateRoot and bit 512 follows ArchivePath, and bit 256 is
@@ -1056,7 +1056,7 @@ ExitProc:
                         ' The new step is the highest existing step plus 1. For example, with
                         ' steps 1, 2 and 5 the new step is 6; an empty schedule gives 0 + 1 = 1.
                         ' The conversion to Short overflows above 32767.
-                        JobStep = CType(EntityHelper.ExecuteLinqQuery(Of Integer)(Function() (From r In DBContext.JobDefinitions Where r.ScheduleId = ToSchedId Order By r.JobStep Descending Select r.JobStep).FirstOrDefault, "MaxStep") + 1, Short)
+                        JobStep = CType(EntityHelper.ExecuteLinqQuery(Of Integer)(Function() (From r In DBContext.JobDefinitions Where r.ScheduleId = ToSchedId Order By r.JobStep Descending Select MaxStep = r.JobStep).FirstOrDefault, "MaxStep") + 1, Short)
                         Dim JobDefinition As JobDefinition = New JobDefinition()
                         With JobDefinition
                             .ScheduleId = ToSchedId
@@ -1149,7 +1149,7 @@ ExitProc:
                 '******************************************************************************************************
                 '* Lookup the Relation
                 '******************************************************************************************************
-                Dim RelationJobsRow As RelationJob = EntityHelper.ExecuteLinqQuery(Of RelationJob)(Function() (From r In DBContext.RelationJobs Where r.RelationName.ToUpper = UpperRelationName AndAlso r.InRelationsBag AndAlso r.Flags <> SureSyncEnums.RelationFlags.Deleted).FirstOrDefault, "InRelationsRow")
+                Dim RelationJobsRow As RelationJob = EntityHelper.ExecuteLinqQuery(Of RelationJob)(Function() (From r In DBContext.RelationJobs Where r.RelationName.ToUpper = UpperRelationName AndAlso (r.Flags And 524288) = 0 AndAlso r.Flags <> SureSyncEnums.RelationFlags.Deleted).FirstOrDefault, "InRelationsRow")
                 If RelationJobsRow Is Nothing Then
                     g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(5149), ToRelationName), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
                     GoTo ExitProc
@@ -1282,7 +1282,7 @@ ExitProc:
 
             Dim PathServer As MELRADEXServerItem = ServerSet.FindServerByName(PathInfo.ServerName(False))
             If PathServer Is Nothing Then
-                Dim ServerRow As Server = ServerSet.CreateNewServersRow(PathInfo.ServerName(False))
+                Dim ServerRow As Server = ServerSet.CreateNewServersRow(PathInfo.ServerName(False), SureSyncEnums.ServersFlags.NoFlagsSet)
                 PathServer = ServerSet.CreateServerItem(ServerRow, False)
                 ServerSet.UpdateDatabase(Nothing)
             End If

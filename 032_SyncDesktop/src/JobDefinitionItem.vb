@@ -143,8 +143,8 @@ Public Class JobDefinitionItem
 
             m_JobDefinitionsRow = JobDefinitionRow
 
-            If cMELRADEXLog.LogIsActive Then
-                cMELRADEXLog.InsertMsg(m_JobDefinitionsRow.ToString)
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg(m_JobDefinitionsRow.ToString)
             End If
 
             'copy db permissions in
@@ -322,8 +322,8 @@ Public Class JobDefinitionItem
                 m_JobDefinitionsRow.AlterDate = Date.UtcNow
                 m_JobDefinitionsRow.AlterUser = UserAndMachineNames
 
-                If cMELRADEXLog.LogIsActive Then
-                    cMELRADEXLog.InsertMsg("Adding: " & m_JobDefinitionsRow.ToString)
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg("Adding: " & m_JobDefinitionsRow.ToString)
                 End If
 
                 NeedSave = True
@@ -336,8 +336,8 @@ Public Class JobDefinitionItem
                 m_JobDefinitionsRow.AlterDate = Date.UtcNow
                 m_JobDefinitionsRow.AlterUser = UserAndMachineNames
 
-                If cMELRADEXLog.LogIsActive Then
-                    cMELRADEXLog.InsertMsg("Updating: " & m_JobDefinitionsRow.ToString)
+                If cSPI.cMELRADEXLog.LogIsActive Then
+                    cSPI.cMELRADEXLog.InsertMsg("Updating: " & m_JobDefinitionsRow.ToString)
                 End If
 
                 NeedSave = True
@@ -458,8 +458,8 @@ Public Class JobDefinitionItem
                     '  Delete
                     PassedContext.JobDefinitions.Remove(m_JobDefinitionsRow)
 
-                    If cMELRADEXLog.LogIsActive Then
-                        cMELRADEXLog.InsertMsg("Deleting: " & m_JobDefinitionsRow.ToString)
+                    If cSPI.cMELRADEXLog.LogIsActive Then
+                        cSPI.cMELRADEXLog.InsertMsg("Deleting: " & m_JobDefinitionsRow.ToString)
                     End If
 
                 Else
@@ -591,8 +591,8 @@ Public Class JobDefinitionItem
         Try
             ProcEnterSw = cSPI.MELRADEXEnter(ProcName)
 
-            If cMELRADEXLog.LogIsActive AndAlso JobItem IsNot Nothing Then
-                cMELRADEXLog.InsertMsg(String.Format("RelationId={0}, for JobName={1}", JobId, JobItem.ObjectName) & Environment.NewLine &
+            If cSPI.cMELRADEXLog.LogIsActive AndAlso JobItem IsNot Nothing Then
+                cSPI.cMELRADEXLog.InsertMsg(String.Format("RelationId={0}, for JobName={1}", JobId, JobItem.ObjectName) & Environment.NewLine &
                                   ObjectChange.ToString)
             End If
 
@@ -612,8 +612,8 @@ Public Class JobDefinitionItem
 
             End Using
 
-            If cMELRADEXLog.LogIsActive Then
-                cMELRADEXLog.InsertMsg("Updated m_JobDefinitionsRow")
+            If cSPI.cMELRADEXLog.LogIsActive Then
+                cSPI.cMELRADEXLog.InsertMsg("Updated m_JobDefinitionsRow")
             End If
 
             'and then look for our child

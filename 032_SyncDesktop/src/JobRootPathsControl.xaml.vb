@@ -156,10 +156,10 @@ Public Class JobRootPathsControl
             Dim RootItem As RootPathItem = CellPanel.DataContext
             Dim UCPath As String = RootItem.ObjectName.ToUpperInvariant
             If UCPath.StartsWith("FTP://") OrElse UCPath.StartsWith("SFTP://") OrElse UCPath.StartsWith("FTPS://") Then
-                Globals.DisplayAlert(SPI_Msg(6391), minwidth:=400)
+                Globals.DisplayAlert(SPI_Msg(6391), Width:=400)
                 Exit Sub
             ElseIf RootItem.ObjectName Like "*%*%*" Then
-                Globals.DisplayAlert(SPI_Msg(6392), minwidth:=400)
+                Globals.DisplayAlert(SPI_Msg(6392), Width:=400)
                 Exit Sub
             End If
             Dim RootSet As RootPathSet = DataContext
@@ -204,7 +204,7 @@ Public Class JobRootPathsControl
                 ' When validation fails without an exception, the method returns with no message.
                 If SPIEx IsNot Nothing Then
                     Dim ErrorText As String = String.Format(SPI_Msg(6394), ComSvr.ComService.DisplayName(), RootPathItem.ObjectName) & vbCrLf & vbCrLf & MELRADEXException.MELRADEX_ExceptionMessage(SPIEx)
-                    Globals.DisplayAlert(ErrorText, Me,minwidth:=400)
+                    Globals.DisplayAlert(ErrorText, Me,Width:=400)
                 End If
                 Exit Sub
             End If
@@ -212,11 +212,11 @@ Public Class JobRootPathsControl
             ' license check have run.
             RunningSvr.ForceNewServerInfo()
             RunningSvr.UseServer(ComSvr.ComService)
-            Globals.cSyncLicense.VerifyLicense(True)
+            Globals.cSyncLicense.VerifyLicense(True, True)
             Dim Msg As String = $"Successfully connected to '{ComSvr.ComService.DisplayName()}' and verified that '{RootPathItem.ObjectName}' exists. " & vbCrLf & vbCrLf &
                 RunningSvr.OperSysName & vbCrLf &
                 $"Machine Type={If(RunningSvr.IsServer, "Server", "Workstation")}"
-            Globals.DisplayAlert(Msg, Me, minwidth:=400)
+            Globals.DisplayAlert(Msg, Me, Width:=400)
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex,Me)
         Finally

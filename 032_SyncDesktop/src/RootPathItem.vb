@@ -2621,7 +2621,7 @@ Public Class RootPathItem
         RPI = New RootPathItem(m_AgentId, Guid.NewGuid, True, m_JobId)
       End If
       Dim BrowseFolder As BrowseFolderForm = New BrowseFolderForm With {.Owner = Application.Current.MainWindow}
-      Dim Result As Boolean = BrowseFolder.GetFolder(RPI)
+      Dim Result As Boolean = BrowseFolder.GetFolder(RPI, False)
       If Not Result Then Exit Sub
       If String.IsNullOrEmpty(RPI.ObjectName) Then
         If BackupRootPath Is Nothing Then Exit Try
@@ -2658,8 +2658,8 @@ Public Class RootPathItem
       If BackupRootPath Is Nothing OrElse BackupRootPath.IsDeleted OrElse String.IsNullOrEmpty(BackupRootPath.ObjectName) OrElse BackupRootPath.HasChanges = False Then
         Exit Sub
       End If
-      Dim BackupPath As ZendaTec.MELRADEXPathInfo = New ZendaTec.MELRADEXPathInfo(BackupRootPath.ObjectName)
-      Dim SourcePath As ZendaTec.MELRADEXPathInfo = New ZendaTec.MELRADEXPathInfo(m_ObjectName)
+      Dim BackupPath As VelvaTec.MELRADEXPathInfo = New VelvaTec.MELRADEXPathInfo(BackupRootPath.ObjectName)
+      Dim SourcePath As VelvaTec.MELRADEXPathInfo = New VelvaTec.MELRADEXPathInfo(m_ObjectName)
       ' Backup and source must be on the same drive or share.
       If Not String.Compare(BackupPath.DriveOrShare(), SourcePath.DriveOrShare(), StringComparison.CurrentCultureIgnoreCase) = 0 Then
         UpdatePropertyError("BackupPath", SPI_Msg(6639))
@@ -2677,7 +2677,7 @@ Public Class RootPathItem
                                                                                From r As RootPath In DBContext.RootPaths.AsNoTracking
                                                                                Where r.ServerId = BackupRootPath.ServerId AndAlso
                                                                                      (r.Flags And RootPathFlagValues.SqlRestoreRecoveryLeaveDbReadOnly) = 0 AndAlso
-                                                                                     Not (r.RelationId = m_ParentRootSet.ParentRowId AndAlso Not (r.Flags And RootPathFlagValues.SqlRestoreRecoveryLeaveDbReadOnly) = 0) AndAlso
+                                                                                     Not (r.RelationId = m_ParentRootSet.JobId AndAlso Not (r.Flags And RootPathFlagValues.SqlRestoreRecoveryLeaveDbReadOnly) = 0) AndAlso
                                                                                      (r.BackupRootPathId <> BackupRootPath.RootPathId OrElse Not r.IsBackupRoot) AndAlso
                                                                                      (r.Flags And RootPathFlagValues.SqlRestoreRecoveryLeaveDbReadOnly) = 0
                                                                                Select r).ToList, "RootRows")
@@ -2745,7 +2745,7 @@ Public Class RootPathItem
       Dim NewServerItem As MELRADEXServerItem = ServerSet.FindServerByName(ServerName.ToUpperInvariant)
       If NewServerItem Is Nothing Then
         Dim DBServersRow As Server = ServerSet.CreateNewServersRow(ServerName, SureSyncEnums.ServersFlags.NoFlagsSet)
-        NewServerItem = ServerSet.CreateServerItem(DBServersRow)
+        NewServerItem = ServerSet.CreateServerItem(DBServersRow, False)
         ServerSet.UpdateDatabase()
       End If
       ' The path is cleared only when the server actually changes, and the comparison has to run

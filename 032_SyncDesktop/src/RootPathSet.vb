@@ -389,7 +389,7 @@ Public Class RootPathSet
 					Next
 					If LocalRoots = 0 Then
 						Call g_WPFThemes.DisplayAlert("No Local Root on a " & _
-						  SPI_AppName(True) & " Solo/Client Workstation.  You will not be licensed to protect this machine. " & SPI_Msg(5261) & SPI_Msg(5258),
+						  cSPI.ProductName & " Solo/Client Workstation.  You will not be licensed to protect this machine. " & SPI_Msg(5261) & SPI_Msg(5258),
 						   Nothing, Nothing, WindowStartupLocation.CenterOwner, SPI_Msg(1290), 400)
 					End If
 				End If

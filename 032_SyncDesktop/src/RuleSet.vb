@@ -305,7 +305,7 @@ Public Class RuleSet
 
    ' The default SQL rule is always rule 1 with no archive paths, holding the source root path and
    ' then the destination root path.
-   NewRule = New DesktopRuleItem(ParentDesktopFolder, Me, False, Permissions, 1, JobId, IsRestore)
+   NewRule = New DesktopRuleItem(ParentDesktopFolder, Me, False, Permissions, 1, JobId, IsRestore, ParentJob.AsWizard)
    NewRule.AddNewRulePath(SourceSQLRoot)
    NewRule.AddNewRulePath(DestSQLRoot)
    m_Rules.Add(NewRule)

@@ -78,7 +78,7 @@ Public Class SyncEndpointRootPaths
 
             ' All selected rows are passed in one call, so a multi-row selection is deleted
             ' together.
-            curJob.RootSet.DeleteRootPaths(Me.rgvRootPaths.SelectedItems.ToArray)
+            curJob.RootSet.DeleteRootPaths(Me.rgvRootPaths.SelectedItems.Cast(Of Object).ToArray)
 
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
