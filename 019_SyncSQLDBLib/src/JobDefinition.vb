@@ -8,6 +8,10 @@ Public Class JobDefinition
     Public Property Flags As Integer
     Public Property AlterDate As Date
     Public Property AlterUser As String
+    ''' <summary>
+    ''' The kind of job this step runs (ElvaVo.MELRADEXEnums.JobTypes); 0 for a plain job.
+    ''' </summary>
+    Public Property JobType As Byte
     Public Overridable Property Schedule As Schedule
     Public Overridable Property RelationJob As RelationJob
 

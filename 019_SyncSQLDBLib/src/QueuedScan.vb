@@ -16,6 +16,10 @@ Public Class QueuedScan
     Public Property OpenRetryCount As Short
     Public Property Priority As Byte
     Public Property Flags As Integer
+    ''' <summary>
+    ''' What the scan reads (ElvaVo.MELRADEXEnums.ContentId_...).
+    ''' </summary>
+    Public Property JobContentId As Byte
 
     ''' <summary>
     ''' Overridable lets Entity Framework supply a lazy-loading proxy for the related job.

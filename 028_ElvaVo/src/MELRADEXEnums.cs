@@ -13,6 +13,27 @@ namespace ElvaVo {
         public const int Normal = 3;
 
         /// <summary>
+        /// QueuedScans.JobContentId of the scans the desktop queues for a job's backup folders (it
+        /// leaves the column at its default) and reads back by this name.
+        /// </summary>
+        public const byte ContentId_Database = 0;
+
+        /// <summary>
+        /// QueuedScans.ScanReason values the desktop writes and reads.
+        /// </summary>
+        public enum QueuedScanReason : short {
+            BackupFolderChanged = 24,
+        }
+
+        /// <summary>
+        /// JobDefinitions.JobType: 0 a plain job; rule-based jobs get no backup-folder scans.
+        /// </summary>
+        public enum JobTypes : byte {
+            Standard  = 0,
+            RuleBased = 1,
+        }
+
+        /// <summary>
         /// File masks of editor and office temporary files; jobs that skip temporary files compare
         /// each file name against these with Like.
         /// </summary>

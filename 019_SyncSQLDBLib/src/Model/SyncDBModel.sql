@@ -210,6 +210,7 @@ create table [dbo].[JobDefinitions] (
     [Flags] [int] not null,
     [AlterDate] [datetime2](7) not null,
     [AlterUser] [nvarchar](max) null,
+    [JobType] [tinyint] not null default 0,
     primary key ([ScheduleId], [JobStep])
 )
 GO
@@ -375,6 +376,7 @@ create table [dbo].[QueuedScans] (
     [OpenRetryCount] [smallint] not null,
     [Priority] [tinyint] not null,
     [Flags] [int] not null,
+    [JobContentId] [tinyint] not null default 0,
     primary key ([QueuedScanId])
 )
 GO
