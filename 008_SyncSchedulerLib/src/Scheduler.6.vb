@@ -372,13 +372,13 @@ Partial Public Class Scheduler
           End SyncLock
         End If
 
-        If ((CInt(ObjectChange.Flags) And 4) <> 0) Then
+        If ((CLng(ObjectChange.Flags) And 4) <> 0) Then
           Task.Factory.StartNew(AddressOf ServiceSet_RefreshAllSchedules)
         End If
 
         ' When this flag is set for a schedule, the job's status and text are written straight to
         ' the database and the scan is not woken.
-        If ((CInt(ObjectChange.Flags) And 131072) <> 0 AndAlso
+        If ((CLng(ObjectChange.Flags) And 131072) <> 0 AndAlso
             ObjectChange.ScheduleId <> 0) Then
           ' The lambda captures this ObjectChange, so the task works on the instance passed to
           ' this handler.
@@ -391,7 +391,7 @@ Partial Public Class Scheduler
           m_WakeServiceEvent.Set()
         End If
 
-      ElseIf ObjectChange.RelationId <> 0 AndAlso ObjectChange.ScheduleId = 0 AndAlso ((CInt(ObjectChange.Flags) And 4) <> 0) Then
+      ElseIf ObjectChange.RelationId <> 0 AndAlso ObjectChange.ScheduleId = 0 AndAlso ((CLng(ObjectChange.Flags) And 4) <> 0) Then
         Task.Factory.StartNew(AddressOf ServiceSet_RefreshRelation)
       End If
 
