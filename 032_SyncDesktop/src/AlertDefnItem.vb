@@ -205,9 +205,9 @@ Public Class AlertDefnItem
             If Me.HasChanges Then
                 ' Save the new object 
                 dbLocal.AlertDefns.Attach(m_AlertDefn)
-                dbLocal.Entry(m_AlertDefn).State = Data.Entity.EntityState.Modified
+                dbLocal.Entry(m_AlertDefn).State = System.Data.Entity.EntityState.Modified
                 m_AlertDefn.AlterDate = Date.UtcNow
-                m_AlertDefn.AlterUser = cSPI.UserAndMachineNames
+                m_AlertDefn.AlterUser = UserAndMachineNames
                 DidChanges = True
                 If cSPI.cMELRADEXLog.LogIsActive Then
                     cSPI.cMELRADEXLog.InsertMsg("Updating: " & m_AlertDefn.ToString)

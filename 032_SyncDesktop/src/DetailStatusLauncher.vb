@@ -8,7 +8,7 @@ Public Class DetailStatusLauncher
 
     Public Sub RunProcessD()
         Try
-            Shell(cmdline, AppWinStyle.NormalFocus, Wait:=False)
+            Microsoft.VisualBasic.Interaction.Shell(cmdline, AppWinStyle.NormalFocus, Wait:=False)
         Catch ex As Exception
             SPI_AssertErrAttach(ex, "", "")
         End Try

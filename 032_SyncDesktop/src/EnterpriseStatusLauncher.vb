@@ -8,7 +8,7 @@ Public Class EnterpriseStatusLauncher
 
     Public Sub RunProcess()
         Try
-            Shell(cmdline, AppWinStyle.NormalFocus, Wait:=False)
+            Microsoft.VisualBasic.Interaction.Shell(cmdline, AppWinStyle.NormalFocus, Wait:=False)
         Catch ex As Exception
             SPI_AssertErrAttach(ex, "", "")
         End Try

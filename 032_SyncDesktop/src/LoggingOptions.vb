@@ -557,7 +557,7 @@ Public Class LoggingOptions : Inherits TreeObjectItem
 			Const sProcName As String = "LoggingOptions.Reset_Click"
 			nEnterTraceLevel = cSPI.MELRADEXEnter(sProcName, EnterExitTraceLevels.AllRoutines)
 			'
-			Dim objdb As cSyncDBAccess = Globals.cSyncCommon.cSyncDBAccess
+			Dim objdb As SyncSQLDB = Globals.cSyncCommon.cSyncDBAccess
 
 			' Only the in-memory flags change here, and TraceFolder is left alone. Nothing is
 			' written until ApplyUpdates, which also clears the schedule flags.

@@ -44,6 +44,7 @@ Partial Public Class ScheduleFrequencyControl
             ' indeterminate, because Not on Nothing gives Nothing.
             For Each cbox As CheckBox In GridOfDaysOfMonth.Children.OfType(Of CheckBox)()
                 cbox.IsChecked = Not (cbox.IsChecked)
+                WritePatternBox(cbox)
             Next
         Catch ex As System.Exception
             Globals.g_WPFThemes.DebugNotify(ex, Me, "", "")
@@ -54,6 +55,7 @@ Partial Public Class ScheduleFrequencyControl
             ' cbLastDay is ticked along with days 1 to 31.
             For Each cbox As CheckBox In GridOfDaysOfMonth.Children.OfType(Of CheckBox)()
                 cbox.IsChecked = True
+                WritePatternBox(cbox)
             Next
         Catch ex As System.Exception
             Globals.g_WPFThemes.DebugNotify(ex, Me, "", "")
@@ -73,6 +75,50 @@ Partial Public Class ScheduleFrequencyControl
 
             m_ControlLoaded = True
         End If
+    End Sub
+    ''' <summary>
+    ''' The day, week and month boxes carry their pattern position in Tag ("W1" Sunday ... "M12"
+    ''' December); a click writes it into the schedule's pattern.
+    ''' </summary>
+    Private Sub PatternBox_Click(ByVal sender As System.Object, ByVal e As RoutedEventArgs)
+        Try
+            WritePatternBox(TryCast(sender, CheckBox))
+        Catch ex As System.Exception
+            Globals.g_WPFThemes.DebugNotify(ex, Me, "", "")
+        End Try
+    End Sub
+    Private Sub WritePatternBox(ByVal Box As CheckBox)
+        Dim Sched As DesktopScheduleItem = TryCast(DataContext, DesktopScheduleItem)
+        If Sched Is Nothing OrElse Box Is Nothing OrElse TypeOf Box.Tag IsNot String Then Exit Sub
+        Dim Position As String = CStr(Box.Tag)
+        Sched.SetPatternFlag(Position.Substring(0, 1), CInt(Position.Substring(1)), Box.IsChecked = True)
+    End Sub
+    Private Sub ShowPatterns()
+        Dim Sched As DesktopScheduleItem = TryCast(DataContext, DesktopScheduleItem)
+        If Sched Is Nothing Then Exit Sub
+        For Each PatternPanel As Panel In New Panel() {panelDays, panelWeeks, GridOfDaysOfMonth, panelMonths}
+            For Each Box As CheckBox In PatternPanel.Children.OfType(Of CheckBox)()
+                If TypeOf Box.Tag Is String Then
+                    Dim Position As String = CStr(Box.Tag)
+                    Box.IsChecked = Sched.GetPatternFlag(Position.Substring(0, 1), CInt(Position.Substring(1)))
+                End If
+            Next
+        Next
+    End Sub
+    ''' <summary>
+    ''' The boxes follow the schedule's patterns, also when an edit is cancelled.
+    ''' </summary>
+    Private Sub ScheduleFrequencyControl_DataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
+        Try
+            If TypeOf e.OldValue Is DesktopScheduleItem Then RemoveHandler DirectCast(e.OldValue, DesktopScheduleItem).PropertyChanged, AddressOf Schedule_PropertyChanged
+            If TypeOf e.NewValue Is DesktopScheduleItem Then AddHandler DirectCast(e.NewValue, DesktopScheduleItem).PropertyChanged, AddressOf Schedule_PropertyChanged
+            ShowPatterns()
+        Catch ex As System.Exception
+            Globals.g_WPFThemes.DebugNotify(ex, Me, "", "")
+        End Try
+    End Sub
+    Private Sub Schedule_PropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
+        If {"Weekdays", "Weeks", "DaysOfMonth", "Months"}.Contains(e.PropertyName) Then ShowPatterns()
     End Sub
     Public Sub New()
         InitializeComponent()
