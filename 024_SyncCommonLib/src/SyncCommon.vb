@@ -939,6 +939,41 @@ Implements IDisposable
         End Try
     End Function
     ''' <summary>
+    ''' Writes the properties of a desktop tree object (its name, type, ids, flags and states: every
+    ''' public property of a simple type) to the trace log, one name=value per line. Nothing writes
+    ''' only that no object was selected. A property that fails to read is logged with its error.
+    ''' </summary>
+    Public Sub GatherTreeProps(ByVal TreeItem As Object)
+        Dim TraceProcId As Integer
+        Try
+            TraceProcId = cSPI.MELRADEXEnter("SyncCommon.GatherTreeProps")
+            Dim Props As New System.Text.StringBuilder(4096)
+            If TreeItem Is Nothing Then
+                Props.Append("Tree properties: no tree object is selected. ")
+            Else
+                Props.AppendFormat("Tree properties of {0}:", TreeItem.GetType.Name)
+                For Each Prop As Reflection.PropertyInfo In TreeItem.GetType.GetProperties(Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance)
+                    Dim PropType As Type = If(Nullable.GetUnderlyingType(Prop.PropertyType), Prop.PropertyType)
+                    If Not Prop.CanRead OrElse Prop.GetIndexParameters.Length <> 0 Then Continue For
+                    If Not (PropType.IsPrimitive OrElse PropType.IsEnum OrElse PropType Is GetType(String) OrElse PropType Is GetType(Guid) _
+                            OrElse PropType Is GetType(Date) OrElse PropType Is GetType(Decimal)) Then Continue For
+                    Props.Append(Environment.NewLine).Append("    ").Append(Prop.Name).Append("=")
+                    Try
+                        Props.Append(Prop.GetValue(TreeItem, Nothing))
+                    Catch ex As Exception
+                        Props.Append("(").Append(ex.GetBaseException.Message).Append(")")
+                    End Try
+                Next
+            End If
+            cSPI.cMELRADEXLog.InsertMsg(Props.ToString, True, True)
+        Catch ex As Exception
+            SPI_AssertErrAttach(ex)
+        Finally
+            cSPI.MELRADEXExit(TraceProcId)
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Starts SyncLog.exe from AppPath, with database connection switches appended to the caller's
     ''' parameters. It does not wait for the viewer.
     ''' </summary>
