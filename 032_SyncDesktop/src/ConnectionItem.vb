@@ -423,6 +423,8 @@ Public Class ConnectionItem
         Dim lDone As Boolean
         Try
             lLevel = cSPI.MELRADEXEnter(ModuleName & ".RunWizard", MELRADEXBase.EnterExitTraceLevels.Function)
+            ' The test results of a wizard page go to the wizard's window.
+            If WizNav.WizardForm IsNot Nothing Then WizardForm = WizNav.WizardForm
             WizNav.HasErrors = False
             lDone = False
             ' Created on the first call, with the parent server as source and an empty config id.

@@ -265,6 +265,7 @@ Public Class ListenItem
         Dim lReturn As Object = Nothing
         Try
             lLevel = cSPI.MELRADEXEnter(ModuleName & ".RunWizard", MELRADEXBase.EnterExitTraceLevels.Function)
+            If WizNav.WizardForm IsNot Nothing Then WizardForm = WizNav.WizardForm
             WizNav.HasErrors = False
             Select Case WizNav.NextOperation
                 Case WizardNavigation.Direction.Start

@@ -497,6 +497,7 @@ Public Class ServerItem
         Dim lReturn As Object = Nothing
         Try
             lLevel = cSPI.MELRADEXEnter(ModuleName & ".RunWizard", MELRADEXBase.EnterExitTraceLevels.Function)
+            If WizNav.WizardForm IsNot Nothing Then WizardForm = WizNav.WizardForm
             Select Case WizNav.NextOperation
                 Case WizardNavigation.Direction.Start
                     WizPropertyIdx = 0
@@ -598,7 +599,7 @@ Public Class ServerItem
                 UpdatePropertyError(PropName, "")
                 If String.IsNullOrEmpty(m_ComputerName) Then
                     UpdatePropertyError(PropName, "You must enter the computer's name.")
-                ElseIf Globals.ServerSet.FindServerByName(m_ComputerName) IsNot Nothing Then
+                ElseIf Globals.ServerSet.FindServerByName(m_ComputerName) IsNot Nothing AndAlso Globals.ServerSet.FindServerByName(m_ComputerName) IsNot _Server Then
                     UpdatePropertyError(PropName, String.Format("Computer {0} is already configured.", m_ComputerName))
                 End If
             Case "UserName"
