@@ -152,16 +152,48 @@ Class AppInitializeDesktop
         Dim methodTraceLevel As Integer
         Dim success = False
 
-        Dim paramTraceOn As Boolean
-        Dim paramTracePrefix = ""
-        Dim cmdLine As String
-        Dim cmdLineWork As String
         Dim startupError As New System.Text.StringBuilder(512)
 
         Try
             methodTraceLevel = cSPI.MELRADEXEnter(ModuleName & ".ProcessCommandLine", MELRADEXBase.EnterExitTraceLevels.Normal)
 
-            cmdLine = Command()
+            If Not ParseCommandLine(Command(), startupError) Then
+                Globals.g_WPFThemes.DisplayAlert(startupError.ToString(), Nothing, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400)
+                ' Leaving here keeps success False, so asking for help stops startup
+                ' after the text is shown.
+                Exit Try
+            End If
+
+            ' Errors from all switches are gathered so the user sees them in one message. Any
+            ' error at all makes startup fail.
+            If startupError.Length > 0 Then
+                Err.Clear()
+                Globals.g_WPFThemes.DebugNotify(Nothing, Nothing, startupError.ToString(), "")
+            Else
+                success = True
+            End If
+
+        Catch ex As System.Exception
+            SPI_AssertErrAttach(ex, "", "")
+            Globals.g_WPFThemes.DebugNotify(ex, Nothing, "", "")
+
+        Finally
+            cSPI.MELRADEXExit(methodTraceLevel)
+        End Try
+        Return success
+
+    End Function
+
+    ''' <summary>
+    ''' Parses the switches of cmdLine into the fields and starts tracing. The message of each bad
+    ''' switch is appended to startupError. Returns False when the help text was asked for:
+    ''' startupError then holds it.
+    ''' </summary>
+    Friend Function ParseCommandLine(ByVal cmdLine As String, ByVal startupError As System.Text.StringBuilder) As Boolean
+
+        Dim paramTraceOn As Boolean
+        Dim paramTracePrefix = ""
+        Dim cmdLineWork As String
 
             Do While Len(cmdLine) <> 0
                 Dim cmdLineParm As String
@@ -256,10 +288,7 @@ Class AppInitializeDesktop
                                 .Append(ControlChars.CrLf)
                                 .Append(ControlChars.CrLf)
                             End With
-                            Globals.g_WPFThemes.DisplayAlert(startupError.ToString(), Nothing, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400)
-                            ' Leaving here keeps success False, so asking for help stops startup
-                            ' after the text is shown.
-                            Exit Try
+                            Return False
 
                         '  Determine whether a culture was specified 
 
@@ -398,23 +427,7 @@ Class AppInitializeDesktop
                 cSPI.cMELRADEXLog.LogStart(True, True, 0)
             End If
 
-            ' Errors from all switches are gathered so the user sees them in one message. Any
-            ' error at all makes startup fail.
-            If startupError.Length > 0 Then
-                Err.Clear()
-                Globals.g_WPFThemes.DebugNotify(Nothing, Nothing, startupError.ToString(), "")
-            Else
-                success = True
-            End If
-
-        Catch ex As System.Exception
-            SPI_AssertErrAttach(ex, "", "")
-            Globals.g_WPFThemes.DebugNotify(ex, Nothing, "", "")
-
-        Finally
-            cSPI.MELRADEXExit(methodTraceLevel)
-        End Try
-        Return success
+        Return True
 
     End Function
 
@@ -431,20 +444,7 @@ Class AppInitializeDesktop
         Try
             methodTraceLevel = cSPI.MELRADEXEnter(ModuleName & ".InitializeDatabase", MELRADEXBase.EnterExitTraceLevels.Normal)
 
-            Dim customDbConfig As SyncSQLDBLib.DbMRUItem = Nothing
-
-            ' Instance, failover partner and licence switches take effect here only when /D named
-            ' a database. Without it, customDbConfig stays Nothing. Each run gets a new config id.
-            If Len(m_paramSQLDB) > 0 Then  ' If a SQL database name was specified on the command line
-                customDbConfig = New SyncSQLDBLib.DbMRUItem With {
-                    .DBConfigId = Guid.NewGuid,
-                    .Register1 = m_paramReg1,
-                    .Register2 = m_paramReg2,
-                    .DatabaseName = m_paramSQLDB,
-                    .SQLFailoverPartner = m_paramSQLFailServer,
-                    .SQLInstanceName = m_paramSQLServer
-                }
-            End If
+            Dim customDbConfig As SyncSQLDBLib.DbMRUItem = CommandLineDbConfig()
 
             ' ValidateDB reports failure by returning the exception, not by throwing it.
             Dim ex = Globals.cSyncDBAccess.ValidateDB(SyncSQLDBLib.SyncSQLDB.ValidateDB_Options.ValidateFromParams, customDbConfig, Nothing)
@@ -465,6 +465,27 @@ Class AppInitializeDesktop
         End Try
         Return success
 
+    End Function
+
+    ''' <summary>
+    ''' The database the switches name, or Nothing.
+    ''' </summary>
+    Friend Function CommandLineDbConfig() As SyncSQLDBLib.DbMRUItem
+        Dim customDbConfig As SyncSQLDBLib.DbMRUItem = Nothing
+
+        ' Instance, failover partner and licence switches take effect here only when /D named
+        ' a database. Without it, customDbConfig stays Nothing. Each run gets a new config id.
+        If Len(m_paramSQLDB) > 0 Then  ' If a SQL database name was specified on the command line
+            customDbConfig = New SyncSQLDBLib.DbMRUItem With {
+                .DBConfigId = Guid.NewGuid,
+                .Register1 = m_paramReg1,
+                .Register2 = m_paramReg2,
+                .DatabaseName = m_paramSQLDB,
+                .SQLFailoverPartner = m_paramSQLFailServer,
+                .SQLInstanceName = m_paramSQLServer
+            }
+        End If
+        Return customDbConfig
     End Function
 
     Private Sub SyncLicense_GettingServerInfo(ByVal ServerName As String)

@@ -53,6 +53,10 @@ Public Module Globals
     Friend g_IsLicensedForSQL As Boolean = False
     Friend g_IsLicensedForSyncEndpoint As Boolean = False
     Friend g_IsLicensedForSuresync As Boolean = False
+    ''' <summary>
+    ''' The culture of texts that are read back by code (trace lines), whatever the user's culture.
+    ''' </summary>
+    Friend g_enUS As New System.Globalization.CultureInfo("en-US")
     Public Initialized As Boolean
     Public OptTraceWrap As Boolean
     Private _JobPriorityListItems As New ObservableCollection(Of JobPriorityListItem)

@@ -31,15 +31,20 @@ Public Enum MsgNum
     TabLabelPriority
 End Enum
 
-Public Enum SPIMSG
-    Msg2935 = 2935
-    Msg5343 = 5343
-    Msg5344 = 5344
-    Msg5345 = 5345
-    Msg5346 = 5346
-    Msg6115 = 6115
-    Msg6432 = 6432
-End Enum
+Public Class SPIMSG
+    Public Const Msg2935 As Integer = 2935
+    Public Const Msg5343 As Integer = 5343
+    Public Const Msg5344 As Integer = 5344
+    Public Const Msg5345 As Integer = 5345
+    Public Const Msg5346 As Integer = 5346
+    Public Const Msg6115 As Integer = 6115
+    Public Const Msg6432 As Integer = 6432
+
+    Public Enum eSyncDesktopMsg
+        ChangeUILogoff
+        SaveNotSuccessful
+    End Enum
+End Class
 
 Public Enum shortMessageIdsCommon
     MSG5153 = 5153

@@ -291,9 +291,9 @@ Partial Public Class SureSyncUI
             wcd.Owner = Application.Current.MainWindow
             If wcd.ShowDialog() <> True Then Exit Sub
 
-            m_DesktopFoldersSet.UpdateDesktopItem(NewItem.UpdateObjectChange, TryCast(treeObjects.SelectedItem, TreeObjectItem))
-            CheckActionsForInternalObjectChange(NewItem.UpdateObjectChange, True, Nothing)
-            Globals.SendChangeRec(NewItem.UpdateObjectChange, "")
+            ' The wizard saved the item (and told the other consoles); it joins its computer's folder.
+            NewItem.ParentFolder.AddChildObject(NewItem)
+            ScrollTreeNodeIntoView(NewItem)
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
@@ -303,7 +303,7 @@ Partial Public Class SureSyncUI
 
     ''' <summary>
     ''' Deletes the selected object; the object asks for confirmation and updates the tree itself.
-    ''' A rule shown under a job definition is deleted as that rule.
+    ''' A rule, also one shown under a job definition, is deleted through its rule set.
     ''' </summary>
     Public Sub DeleteSyncObject()
         Dim hEnter As Integer
@@ -314,7 +314,13 @@ Partial Public Class SureSyncUI
             If SelItem.FolderType = TreeObjectItem.TreeObjectType.RuleWrapper Then
                 SelItem = CType(SelItem, DesktopRuleWrapper).RuleItem
             End If
-            SelItem.DeleteItem()
+            If SelItem.FolderType = TreeObjectItem.TreeObjectType.Rule Then
+                ' A rule goes through its rule set, which asks, renumbers the rules after it and saves.
+                Dim Rule As DesktopRuleItem = CType(SelItem, DesktopRuleItem)
+                Rule.ParentRuleSet.DeleteRuleItem(Rule, True)
+            Else
+                SelItem.DeleteItem()
+            End If
             CommandManager.InvalidateRequerySuggested()
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")

@@ -336,13 +336,13 @@ Public Class TreeViewContextMenuItems
                         ' DirectCast requires a DesktopSystemFolder. Any other type throws, and
                         ' the Catch stops the pass with the assignments above already applied.
                         Dim folder As DesktopSystemFolder = DirectCast(SelectedObject, DesktopSystemFolder)
-                        ' Only a ConnectionsGroup folder offers New Outbound Connection, and only
-                        ' a ListenGroup folder offers New Listen Configuration. Any other system
+                        ' Only a Connections folder offers New Outbound Connection, and only
+                        ' a ListenConfigPage folder offers New Listen Configuration. Any other system
                         ' folder offers neither.
-                        If folder.SystemFolderType = MELRADEXEnums.PropertyPageTypes.ConnectionsGroup Then
+                        If folder.SystemFolderType = MELRADEXEnums.PropertyPageTypes.Connections Then
                             m_MenuItems("new").SubItems("newlistener").Visibility = Visibility.Collapsed
                             m_MenuItems("new").SubItems("newconnection").Visibility = Visibility.Visible
-                        ElseIf folder.SystemFolderType = MELRADEXEnums.PropertyPageTypes.ListenGroup Then
+                        ElseIf folder.SystemFolderType = MELRADEXEnums.PropertyPageTypes.ListenConfigPage Then
                             m_MenuItems("new").SubItems("newlistener").Visibility = Visibility.Visible
                             m_MenuItems("new").SubItems("newconnection").Visibility = Visibility.Collapsed
                         Else
@@ -381,10 +381,10 @@ Public Class TreeViewContextMenuItems
                         m_MenuItems("new").SubItems("newlistener").Visibility = Visibility.Collapsed
                         m_MenuItems("new").SubItems("newconnection").Visibility = Visibility.Collapsed
                         Dim folder As DesktopSystemFolder = DirectCast(SelectedObject, DesktopSystemFolder)
-                        If folder.SystemFolderType = MELRADEXEnums.PropertyPageTypes.ConnectionsGroup Then
+                        If folder.SystemFolderType = MELRADEXEnums.PropertyPageTypes.Connections Then
                             m_MenuItems("new").SubItems("newlistener").Visibility = Visibility.Collapsed
                             m_MenuItems("new").SubItems("newconnection").Visibility = Visibility.Visible
-                        ElseIf folder.SystemFolderType = MELRADEXEnums.PropertyPageTypes.ListenGroup Then
+                        ElseIf folder.SystemFolderType = MELRADEXEnums.PropertyPageTypes.ListenConfigPage Then
                             m_MenuItems("new").SubItems("newlistener").Visibility = Visibility.Visible
                             m_MenuItems("new").SubItems("newconnection").Visibility = Visibility.Collapsed
                         Else
@@ -422,10 +422,10 @@ Public Class TreeViewContextMenuItems
                         m_MenuItems("new").SubItems("newlistener").Visibility = Visibility.Collapsed
                         m_MenuItems("new").SubItems("newconnection").Visibility = Visibility.Collapsed
                         Dim folder As DesktopSystemFolder = DirectCast(SelectedObject, DesktopSystemFolder)
-                        If folder.SystemFolderType = MELRADEXEnums.PropertyPageTypes.ConnectionsGroup Then
+                        If folder.SystemFolderType = MELRADEXEnums.PropertyPageTypes.Connections Then
                             m_MenuItems("new").SubItems("newlistener").Visibility = Visibility.Collapsed
                             m_MenuItems("new").SubItems("newconnection").Visibility = Visibility.Visible
-                        ElseIf folder.SystemFolderType = MELRADEXEnums.PropertyPageTypes.ListenGroup Then
+                        ElseIf folder.SystemFolderType = MELRADEXEnums.PropertyPageTypes.ListenConfigPage Then
                             m_MenuItems("new").SubItems("newlistener").Visibility = Visibility.Visible
                             m_MenuItems("new").SubItems("newconnection").Visibility = Visibility.Collapsed
                         Else
