@@ -2,6 +2,7 @@
 ''' The agent's start options (SPIComService.ProcessCommandLine, run by OnStart before any service
 ''' is built): which trace each service starts with, where the trace goes, and what is refused.
 ''' </summary>
+<Collection("SPIComService")>
 Public Class CommandLineTests
     Implements IDisposable
 
