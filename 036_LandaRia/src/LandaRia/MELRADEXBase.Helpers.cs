@@ -456,13 +456,17 @@ namespace LandaRia
             return Microsoft.VisualBasic.CompilerServices.LikeOperator.LikeString(Text ?? "", Mask ?? "", Microsoft.VisualBasic.CompareMethod.Binary);
         }
 
-        /// <summary>Puts the characters Like reads as a pattern ([, ?, #) in brackets so that they match themselves.</summary>
+        /// <summary>
+        /// Puts the characters that Like reads as a pattern but a file or folder name may hold ([ and #) in
+        /// brackets so that they match themselves. * and ? stay wildcards: no name holds them, and the
+        /// masks of a rule (RuleMasks) are matched with them.
+        /// </summary>
         public string SPI_RemoveLikeCharacters(string Text)
         {
             StringBuilder Result = new StringBuilder();
             foreach (char C in Text ?? "")
             {
-                if (C == '[' || C == '?' || C == '#' || C == '*')
+                if (C == '[' || C == '#')
                     Result.Append('[').Append(C).Append(']');
                 else
                     Result.Append(C);
