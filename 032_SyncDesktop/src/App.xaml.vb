@@ -29,6 +29,15 @@ Partial Public Class Application
     End Sub
 
     ''' <summary>
+    ''' The SQL authentication choices (code and text) the views list.
+    ''' </summary>
+    Public ReadOnly Property DBAuthenticationOptionList As Dictionary(Of Integer, String)
+        Get
+            Return DBAuthenticationOptionConverter.Options()
+        End Get
+    End Property
+
+    ''' <summary>
     ''' Returns the Product description of the Assembly that creates the window.  This is set in the AssemblyInfo.vb file.
     ''' </summary>
     Friend Shadows ReadOnly Property Info() As Microsoft.VisualBasic.ApplicationServices.AssemblyInfo

@@ -57,6 +57,14 @@ Public Module Globals
     ''' The culture of texts that are read back by code (trace lines), whatever the user's culture.
     ''' </summary>
     Friend g_enUS As New System.Globalization.CultureInfo("en-US")
+    ''' <summary>
+    ''' The one converter of SQL authentication codes the views bind through (x:Static).
+    ''' </summary>
+    Public ReadOnly g_DBAuthenticationOptionConverter As New DBAuthenticationOptionConverter
+    ''' <summary>
+    ''' The converter that tells the views whether an authentication code asks for a user and password.
+    ''' </summary>
+    Public ReadOnly g_DBAuthToIsNotOSAuth As New DBAuthToIsNotOSAuthConverter
     Public Initialized As Boolean
     Public OptTraceWrap As Boolean
     Private _JobPriorityListItems As New ObservableCollection(Of JobPriorityListItem)
