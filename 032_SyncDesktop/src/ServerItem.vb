@@ -336,6 +336,24 @@ Public Class ServerItem
     End Property
 
     ''' <summary>
+    ''' The computer's Compress setting, the bit the agents import and export files carry as
+    ''' "Compress".
+    ''' </summary>
+    Public Property CompressTransmissions As Boolean
+        Get
+            Return (Server.Flags And SureSyncEnums.ServersFlags.SFE_READ_COMPRESSED_DATA) <> 0
+        End Get
+        Set(value As Boolean)
+            If value Then
+                Server.Flags = Server.Flags Or SureSyncEnums.ServersFlags.SFE_READ_COMPRESSED_DATA
+            Else
+                Server.Flags = Server.Flags And Not SureSyncEnums.ServersFlags.SFE_READ_COMPRESSED_DATA
+            End If
+            OnPropertyChanged("HasChanges", True)
+        End Set
+    End Property
+
+    ''' <summary>
     ''' Wizard: the name of the new computer (DNS name or IP address).
     ''' </summary>
     Public Property ComputerName As String
