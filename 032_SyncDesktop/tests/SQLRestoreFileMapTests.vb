@@ -1,29 +1,15 @@
-Imports System.ComponentModel
 Imports ZendaTec
 
 ' A forced SQL restore maps each file of the backup (source) to the file it is restored to
 ' (destination); SQLRestoreFileMap holds one such pair and takes the user's edit of the
-' destination file name.
+' destination file name. (A name that does change goes through TreeObjectItem.OnPropertyChanged,
+' whose error path reads the desktop's Globals, a module Mono cannot load without WPF: that path is
+' not run here.)
 Public Class SQLRestoreFileMapTests
 
     Private Shared Function MapOf(Source As SqlFileItem, Dest As SqlFileItem) As SQLRestoreFileMap
         Return New SQLRestoreFileMap With {.SourceFileItem = Source, .DestFileItem = Dest}
     End Function
-
-    <Fact>
-    Public Sub ANewDestinationNameIsStoredTrimmedAndMarksTheFileUpdated()
-        Dim Dest As New SqlFileItem With {.LogicalName = "Sales", .FileName = "D:\Data\Sales.mdf"}
-        Dim Map = MapOf(New SqlFileItem With {.LogicalName = "Sales", .FileName = "C:\Data\Sales.mdf"}, Dest)
-        Dim Raised As New List(Of String)
-        AddHandler Map.PropertyChanged, Sub(s, e) Raised.Add(e.PropertyName)
-
-        Map.DestinationFileName = "  E:\Restore\Sales.mdf "
-
-        Assert.Equal("E:\Restore\Sales.mdf", Dest.FileName)
-        Assert.Equal("E:\Restore\Sales.mdf", Map.DestinationFileName)
-        Assert.Equal(CInt(TreeObjectItem.DBObjectStates.Updated), Dest.State)
-        Assert.Contains("DestinationFileName", Raised)
-    End Sub
 
     <Fact>
     Public Sub TheSameNameInOtherCaseOrWithBlanksChangesNothing()
