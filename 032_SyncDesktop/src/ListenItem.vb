@@ -137,6 +137,25 @@ Public Class ListenItem
         End Set
     End Property
 
+    ''' <summary>
+    ''' The "For Config" setting the agents import and export files carry: the config's
+    ''' DefaultConfig bit.
+    ''' </summary>
+    Public Property ForConfig As Boolean
+        Get
+            Return m_AgentConfig IsNot Nothing AndAlso (m_AgentConfig.Flags And MFTEnums.AgentConfig_Flags.DefaultConfig) <> 0
+        End Get
+        Set(value As Boolean)
+            If m_AgentConfig Is Nothing Then Exit Property
+            If value Then
+                m_AgentConfig.Flags = m_AgentConfig.Flags Or MFTEnums.AgentConfig_Flags.DefaultConfig
+            Else
+                m_AgentConfig.Flags = m_AgentConfig.Flags And Not MFTEnums.AgentConfig_Flags.DefaultConfig
+            End If
+            OnPropertyChanged("HasChanges", True)
+        End Set
+    End Property
+
     Public Property ListenAccessName As String
         Get
             If m_AgentConfig Is Nothing Then Return ""
