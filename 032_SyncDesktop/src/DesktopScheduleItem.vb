@@ -877,7 +877,6 @@ Public Class DesktopScheduleItem
             m_MonitorIntervals.Remove(Interval)
             ' An interval never saved has no row to delete.
             If Not Interval.IsNew Then m_DeletedMonitorIntervals.Add(Interval)
-            ValidateProperty("MonitorIntervals")
             RaiseHasChanges()
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
@@ -1604,7 +1603,6 @@ Public Class DesktopScheduleItem
             If UITabType = UIPropertyTabs.None OrElse UITabType = UIPropertyTabs.General Then ValidateProperty("ObjectName")
             If UITabType = UIPropertyTabs.None OrElse UITabType = UIPropertyTabs.ScheduleFrequency Then ValidateProperty("SchedInterval")
             If UITabType = UIPropertyTabs.None OrElse UITabType = UIPropertyTabs.ScheduleJobs Then ValidateProperty("JobsInSchedule")
-            If UITabType = UIPropertyTabs.None OrElse UITabType = UIPropertyTabs.MonitorIntervals Then ValidateProperty("MonitorIntervals")
             If (UITabType = UIPropertyTabs.None AndAlso Not m_AsWizard) OrElse UITabType = UIPropertyTabs.Security Then
                 ValidateProperty("SelectedSecurityItem")
             End If
@@ -1636,12 +1634,6 @@ Public Class DesktopScheduleItem
                     ' A monitor without a job has nothing to watch.
                     If m_IsMonitor AndAlso IsSureSyncObject AndAlso Not JobsInSchedule.Any Then
                         UpdatePropertyError(PropName, "A Real-Time Monitor must run at least one Job. ")
-                    Else
-                        UpdatePropertyError(PropName, Nothing)
-                    End If
-                Case "MonitorIntervals"
-                    If m_IsMonitor AndAlso Not m_AsWizard AndAlso m_MonitorIntervals.Count = 0 Then
-                        UpdatePropertyError(PropName, "A Real-Time Monitor needs at least one monitor interval. ")
                     Else
                         UpdatePropertyError(PropName, Nothing)
                     End If
