@@ -330,8 +330,9 @@ Public Class DesktopFoldersSet
         Dim ScheduleItem As DesktopScheduleItem = Nothing
         Try
             ' Search order is schedules, then monitors, then the direct children of endpoint
-            ' folders whose type is not DesktopFolder. The first match wins, and the result is
-            ' Nothing when no folder holds the id.
+            ' folders, which hold their monitors directly. The computers root, which holds system
+            ' folders, is skipped (every folder here is a DesktopFolder of type Root). The first
+            ' match wins, and the result is Nothing when no folder holds the id.
             For Each DesktopFolder As DesktopFolder In m_DesktopFoldersCollection
                 If DesktopFolder.SchedulesSystemFolder IsNot Nothing Then
                     For Each XScheduleItem As DesktopScheduleItem In DesktopFolder.SchedulesSystemFolder.FolderObjects
@@ -343,7 +344,7 @@ Public Class DesktopFoldersSet
                         If XScheduleItem.ScheduleId = SchedId Then Return XScheduleItem
                     Next
                 End If
-                If DesktopFolder.IsSyncEndpointObject AndAlso DesktopFolder.FolderType <> TreeObjectItem.TreeObjectType.Root Then
+                If DesktopFolder.IsSyncEndpointObject AndAlso Not DesktopFolder.IsComputerRoot Then
                     For Each XScheduleItem As DesktopScheduleItem In DesktopFolder.FolderObjects
                         If XScheduleItem.ScheduleId = SchedId Then Return XScheduleItem
 
