@@ -1058,8 +1058,11 @@ Public Class DesktopScheduleItem
                 LoadJobs()
                 LoadMonitorIntervals()
                 LoadAlertFilters()
+                SetOriginalValues(False, True)
+            Else
+                ' A status change leaves pending edits alone.
+                RefreshRunState()
             End If
-            SetOriginalValues(False, True)
             CurItem = Me
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
@@ -1378,18 +1381,8 @@ Public Class DesktopScheduleItem
                 CacheOriginalPropertyValue("LogPath", RaiseChangeEvents)
                 m_SelectedPriorityId = .PriorityId
                 CacheOriginalPropertyValue("SelectedPriorityId", RaiseChangeEvents)
-                ' Run-time values are refreshed but never cached, so they never count as changes.
-                m_Status = StatusFromText(.Status)
-                m_ExecId = .ExecId
-                m_BusyAgentId = .BusyAgentId
-                m_BusyMachine = .BusyMachine & ""
-                m_BusyJobId = .BusyJobId
-                m_JobKey = .JobKey
-                m_NextExecution = .NextExecution
-                m_LastStarted = .LastStarted
-                m_LastAlterDate = .AlterDate
-                m_LastAlterUser = .AlterUser & ""
             End With
+            RefreshRunState()
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
             Throw
@@ -1397,6 +1390,23 @@ Public Class DesktopScheduleItem
             OnPropertyChanged("CanUpdate", True)
             cSPI.MELRADEXExit(AELogId)
         End Try
+    End Sub
+    ''' <summary>
+    ''' Run-time values are refreshed from the row but never cached, so they never count as changes.
+    ''' </summary>
+    Private Sub RefreshRunState()
+        With m_SchedulesRow
+            m_Status = StatusFromText(.Status)
+            m_ExecId = .ExecId
+            m_BusyAgentId = .BusyAgentId
+            m_BusyMachine = .BusyMachine & ""
+            m_BusyJobId = .BusyJobId
+            m_JobKey = .JobKey
+            m_NextExecution = .NextExecution
+            m_LastStarted = .LastStarted
+            m_LastAlterDate = .AlterDate
+            m_LastAlterUser = .AlterUser & ""
+        End With
     End Sub
     ''' <summary>
     ''' Builds the in-memory row only; ApplyUpdates adds it when the schedule is first saved. The id
