@@ -40,16 +40,12 @@ Public Module Globals
     Friend cSyncLicense As SyncLicense
     Friend cSPILicense As SPILicense
     Friend StatusServices As New List(Of ComServiceItem)
-    Friend WithEvents g_SplashWindow As Splash = Nothing
     'Global parameter constants
     Friend g_SchedulerServiceName As String
-    Friend g_MainIcon As ImageSource
-    Friend g_SelectedRibbonTab As MainWindow.SelectedTabType = 0
     Friend g_SyncEndpointRootFolderId As Integer = 0
     Friend g_SQLRootFolderId As Integer = 0
     Friend g_ComputersFolderId As Integer = -9
     Friend g_HelpTopicId As String = ""
-    Friend g_MainWindow As MainWindow
     Friend g_IsLicensedForSQL As Boolean = False
     Friend g_IsLicensedForSyncEndpoint As Boolean = False
     Friend g_IsLicensedForSuresync As Boolean = False
@@ -60,14 +56,76 @@ Public Module Globals
     ''' <summary>
     ''' The one converter of SQL authentication codes the views bind through (x:Static).
     ''' </summary>
-    Public ReadOnly g_DBAuthenticationOptionConverter As New DBAuthenticationOptionConverter
+    Public ReadOnly Property g_DBAuthenticationOptionConverter As DBAuthenticationOptionConverter
+        Get
+            Return WindowGlobals.DBAuthenticationOptionConverter
+        End Get
+    End Property
     ''' <summary>
     ''' The converter that tells the views whether an authentication code asks for a user and password.
     ''' </summary>
-    Public ReadOnly g_DBAuthToIsNotOSAuth As New DBAuthToIsNotOSAuthConverter
+    Public ReadOnly Property g_DBAuthToIsNotOSAuth As DBAuthToIsNotOSAuthConverter
+        Get
+            Return WindowGlobals.DBAuthToIsNotOSAuth
+        End Get
+    End Property
     Public Initialized As Boolean
     Public OptTraceWrap As Boolean
     Private _JobPriorityListItems As New ObservableCollection(Of JobPriorityListItem)
+
+    ''' <summary>
+    ''' The window-typed globals live here and not in fields of the module, so the module loads
+    ''' where there is no WPF (its non-visual helpers run in the tests under Mono).
+    ''' </summary>
+    Private NotInheritable Class WindowGlobals
+        Friend Shared SplashWindow As Splash = Nothing
+        Friend Shared MainIcon As ImageSource
+        Friend Shared SelectedRibbonTab As MainWindow.SelectedTabType = 0
+        Friend Shared MainWindow As MainWindow
+        Friend Shared ReadOnly DBAuthenticationOptionConverter As New DBAuthenticationOptionConverter
+        Friend Shared ReadOnly DBAuthToIsNotOSAuth As New DBAuthToIsNotOSAuthConverter
+    End Class
+
+    ''' <summary>
+    ''' The splash window AppInit shows; its Closed event runs g_SplashWindow_Closed.
+    ''' </summary>
+    Friend Property g_SplashWindow As Splash
+        Get
+            Return WindowGlobals.SplashWindow
+        End Get
+        Set(value As Splash)
+            If WindowGlobals.SplashWindow IsNot Nothing Then RemoveHandler WindowGlobals.SplashWindow.Closed, AddressOf g_SplashWindow_Closed
+            WindowGlobals.SplashWindow = value
+            If value IsNot Nothing Then AddHandler value.Closed, AddressOf g_SplashWindow_Closed
+        End Set
+    End Property
+
+    Friend Property g_MainIcon As ImageSource
+        Get
+            Return WindowGlobals.MainIcon
+        End Get
+        Set(value As ImageSource)
+            WindowGlobals.MainIcon = value
+        End Set
+    End Property
+
+    Friend Property g_SelectedRibbonTab As MainWindow.SelectedTabType
+        Get
+            Return WindowGlobals.SelectedRibbonTab
+        End Get
+        Set(value As MainWindow.SelectedTabType)
+            WindowGlobals.SelectedRibbonTab = value
+        End Set
+    End Property
+
+    Friend Property g_MainWindow As MainWindow
+        Get
+            Return WindowGlobals.MainWindow
+        End Get
+        Set(value As MainWindow)
+            WindowGlobals.MainWindow = value
+        End Set
+    End Property
 
     Friend ReadOnly Property CurUserSecurityGroups() As String
         Get
@@ -425,7 +483,7 @@ Public Module Globals
         End Try
     End Sub
 
-    Private Sub g_SplashWindow_Closed(ByVal sender As Object, ByVal e As System.EventArgs) Handles g_SplashWindow.Closed
+    Private Sub g_SplashWindow_Closed(ByVal sender As Object, ByVal e As System.EventArgs)
         'Tell the user when no jobs are defined and show the help topic.
         If cSPI.MELRADEX_TerminateProgram Then Exit Sub
         If cSyncDBAccess Is Nothing OrElse Len(cSyncDBAccess.SQLDatabaseName) = 0 Then Exit Sub
