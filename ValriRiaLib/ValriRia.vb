@@ -102,7 +102,7 @@ Public Class ValriRia
 
     Public ReadOnly Property ServiceName_StatusService As String
         Get
-            Return "SPIStatus"
+            Return "MELRADEXStatus"
         End Get
     End Property
 
@@ -114,7 +114,7 @@ Public Class ValriRia
 
     Public ReadOnly Property ServiceName_JrnlService As String
         Get
-            Return "SPIFileJrnl"
+            Return "MELRADEXFileJrnl"
         End Get
     End Property
 

@@ -65,7 +65,7 @@ Public Class ComServiceSetTests
             Dim ex As MELRADEXException = Nothing
             Assert.False(Item.StatusConnectToService(ex))
             Assert.NotNull(ex)
-            Assert.Contains("Connection to SPIStatus at localhost", ex.Message)
+            Assert.Contains("Connection to MELRADEXStatus at localhost", ex.Message)
             Assert.False(Item.StatusConnected)
         End Using
     End Sub

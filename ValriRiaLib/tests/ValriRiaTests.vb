@@ -101,7 +101,7 @@ Public Class ValriRiaTests
         Dim c = Svc.ListenPorts.Single
         ' TCP without a port: the default TCP port; the service name and encryption number follow.
         Assert.Equal(New Uri("net.tcp://Host1:9033/"), c.BaseUri)
-        Assert.Equal("net.tcp://host1:9033/SPIStatus" & CInt(ConnectionConfig.DefaultEncryptionType).ToString, c.EndpointAddress(v.ServiceName_StatusService).ToString)
+        Assert.Equal("net.tcp://host1:9033/MELRADEXStatus" & CInt(ConnectionConfig.DefaultEncryptionType).ToString, c.EndpointAddress(v.ServiceName_StatusService).ToString)
         c.Port = 9200
         c.AccessName = "host1.example"
         Assert.Equal(New Uri("net.tcp://host1.example:9200/"), c.BaseUri)
