@@ -41,6 +41,22 @@ Public Class SQLBackupFiles
 
     Private m_ControlLoaded As Boolean = False
 
+    ''' <summary>
+    ''' The backup files selected in the grid are the files the restore uses (FilesToRestore).
+    ''' </summary>
+    Private Sub gridBackupInfo_SelectionChanged(sender As Object, e As Telerik.Windows.Controls.SelectionChangeEventArgs) Handles gridBackupInfo.SelectionChanged
+        Try
+            Dim sqlBackupInfo As SQLRestoreItem = TryCast(Me.DataContext, SQLRestoreItem)
+            If sqlBackupInfo Is Nothing Then Return
+            sqlBackupInfo.FilesToRestore.Clear()
+            For Each backupFile As ZendaTec.MELRADEXSqlBackupFile In gridBackupInfo.SelectedItems
+                sqlBackupInfo.FilesToRestore.Add(backupFile)
+            Next
+        Catch ex As Exception
+            g_WPFThemes.DebugNotify(ex, Me, "", "")
+        End Try
+    End Sub
+
     Private Sub SQLBackupFiles_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
 
 

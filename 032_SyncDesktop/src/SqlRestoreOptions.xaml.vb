@@ -10,6 +10,15 @@ Public Class SQLRestoreOptions
     ''' </summary>
     Private m_ControlLoaded As Boolean = False
 
+    ''' <summary>
+    ''' The recovery states a restore may leave the database in (the recovery state list).
+    ''' </summary>
+    Public Shared ReadOnly Property RecoveryStates As SQL_RecoveryStates()
+        Get
+            Return {SQL_RecoveryStates.RestoreToSourceState, SQL_RecoveryStates.RecoverDatabaseAfterRestore, SQL_RecoveryStates.NoRecoveryRestoringMore}
+        End Get
+    End Property
+
 #Region " Constructors and Destructors "
     ''' <summary>
     ''' Constructor
