@@ -183,7 +183,7 @@ Partial Public Class SureSyncUI
 	End Sub
 
 	Private _SchedulerActive As Boolean? = Nothing
-	Private Sub m_DesktopFoldersSet_InternalObjectChanged1(sender As Object, args As DesktopFoldersSet.InteralObjectChangedArgs)
+	Private Sub m_DesktopFoldersSet_InternalObjectChanged1(sender As Object, args As DesktopFoldersSet.InteralObjectChangedArgs) Handles m_DesktopFoldersSet.InternalObjectChanged
 		Try
 			CheckActionsForInternalObjectChange(args.ObjChange, args.ExternalSignalSent, args.ParentFolder)
 		Catch ex As Exception

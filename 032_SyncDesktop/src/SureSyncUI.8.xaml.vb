@@ -45,14 +45,17 @@ Partial Public Class SureSyncUI
     End Property
 
     ''' <summary>
-    ''' Called by MainWindow_Loaded once AppInit has succeeded: binds the tree to the desktop
-    ''' folders, loads them, checks the agents and schedulers, and closes the splash window that
-    ''' AppInit left open.
+    ''' Called by MainWindow_Loaded once AppInit has succeeded: joins the status services' object
+    ''' changes, binds the tree to the desktop folders, loads them, checks the agents and schedulers,
+    ''' and closes the splash window that AppInit left open.
     ''' </summary>
     Public Sub InitializeSureSyncUI()
         Dim hEnter As Integer
         Try
             hEnter = cSPI.MELRADEXEnter("SureSyncUI.InitializeSureSyncUI", MELRADEXBase.EnterExitTraceLevels.Normal)
+
+            ' Object changes the status services report reach the tree through the change processor.
+            AddHandler Globals.ServiceSet.StatusObjectChange, AddressOf ServiceSet_StatusObjectChange
 
             treeObjects.ItemTemplateSelector = New DesktopFolderTemplateSelector
             treeObjects.ItemsSource = m_DesktopFoldersSet.DesktopFoldersCollection
