@@ -99,6 +99,18 @@ Public Class SelectGroupsForm
             g_WPFThemes.DebugNotify(ex)
         End Try
     End Sub
+    ''' <summary>
+    ''' The node picked in the tree is the source the users and groups are looked up in.
+    ''' </summary>
+    Private Sub DETree_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs)
+        Try
+            If Me.DataContext Is Nothing OrElse e.AddedItems Is Nothing OrElse e.AddedItems.Count = 0 Then Return
+            DirectCast(Me.DataContext, ActiveDirectoryHelper).SelectedDirectoryEntryInfo = TryCast(e.AddedItems(0), DirectoryEntryInfo)
+        Catch ex As Exception
+            g_WPFThemes.DebugNotify(ex)
+        End Try
+    End Sub
+
 #Region "Busy Indicator"
     Private Sub BusyTaskMessage_Updated(sender As System.Object, e As System.Windows.Data.DataTransferEventArgs)
         'This routine handles setting the IsBusyIndicator status automatically each time
