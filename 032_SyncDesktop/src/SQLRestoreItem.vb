@@ -810,7 +810,7 @@ Public Class SQLRestoreItem
 			'Goes first in routine
 			TraceToken = cSPI.MELRADEXEnter(ModuleName & "." & NameOf(ValidateInput), EnterExitTraceLevels.Top)
 
-			If UITabType = UIPropertyTabs.All OrElse UITabType = UIPropertyTabs.SQLServer Then
+			If UITabType = UIPropertyTabs.None OrElse UITabType = UIPropertyTabs.SQLServer Then
 				ValidateProperty(NameOf(SqlServerName))
 				ValidateProperty(NameOf(SqlAuthorizationType))
 				ValidateProperty(NameOf(SqlUserName))
@@ -818,12 +818,12 @@ Public Class SQLRestoreItem
 				RaisePropChngOnChangedPropertyErrors()
 			End If
 
-			If UITabType = UIPropertyTabs.All OrElse UITabType = UIPropertyTabs.SQLDatabase Then
+			If UITabType = UIPropertyTabs.None OrElse UITabType = UIPropertyTabs.SQLDatabase Then
 				ValidateProperty(NameOf(SqlDbName))
 				RaisePropChngOnChangedPropertyErrors()
 			End If
 
-			If UITabType = UIPropertyTabs.All OrElse UITabType = UIPropertyTabs.SQLBackupFiles Then
+			If UITabType = UIPropertyTabs.None OrElse UITabType = UIPropertyTabs.SQLBackupFiles Then
 				If Not ShouldRecoverDatabase Then
 					ValidateProperty(NameOf(StagingPath))
 					ValidateProperty(NameOf(FilesToRestore))
@@ -832,12 +832,12 @@ Public Class SQLRestoreItem
 				RaisePropChngOnChangedPropertyErrors()
 			End If
 
-			If UITabType = UIPropertyTabs.All OrElse UITabType = UIPropertyTabs.SQLRestoreOptions Then
+			If UITabType = UIPropertyTabs.None OrElse UITabType = UIPropertyTabs.SQLRestoreOptions Then
 				ValidateProperty(NameOf(SqlRestoreRecoveryState))
 				RaisePropChngOnChangedPropertyErrors()
 			End If
 
-			If UITabType = UIPropertyTabs.All OrElse UITabType = UIPropertyTabs.RestoreFiles Then
+			If UITabType = UIPropertyTabs.None OrElse UITabType = UIPropertyTabs.RestoreFiles Then
 				RaisePropChngOnChangedPropertyErrors()
 			End If
 

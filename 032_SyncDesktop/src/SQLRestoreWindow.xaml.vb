@@ -51,7 +51,7 @@ Public Class SQLRestoreWindow
             Dim CurrentItem As SQLRestoreItem = DirectCast(DataContext, SQLRestoreItem)
             ' Run validates all input again, because CanExecute only reads the HasErrors state
             ' left by earlier checks.
-            CurrentItem.ValidateInput(TreeObjectItem.UIPropertyTabs.All)
+            CurrentItem.ValidateInput(TreeObjectItem.UIPropertyTabs.None)
             If CurrentItem.HasErrors Then
                 g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(6260) & vbNewLine & "{0}", CurrentItem.Error))
             Else
