@@ -162,6 +162,7 @@ Partial Public Class SureSyncUI
     ''' </summary>
     Private Sub TreeContextMenu_Opened(sender As Object, e As RoutedEventArgs)
         Try
+            ReleaseMenuIcons(TreeContextMenu.Items)
             TreeContextMenu.Items.Clear()
             Dim SelItem As TreeObjectItem = TryCast(treeObjects.SelectedItem, TreeObjectItem)
             If SelItem Is Nothing Then
@@ -175,6 +176,18 @@ Partial Public Class SureSyncUI
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The icons of the last menu go back, so the next menu can show the same icon resources.
+    ''' </summary>
+    Private Sub ReleaseMenuIcons(ByVal Items As ItemCollection)
+        For Each OldItem As Object In Items
+            Dim OldMenuItem As MenuItem = TryCast(OldItem, MenuItem)
+            If OldMenuItem Is Nothing Then Continue For
+            ReleaseMenuIcons(OldMenuItem.Items)
+            OldMenuItem.Icon = Nothing
+        Next
+    End Sub
+
     Private Sub AddContextMenuItems(ByVal Target As ItemCollection, ByVal MenuItems As IEnumerable(Of ContextMenuItem))
         For Each Item As ContextMenuItem In MenuItems
             If Item.Visibility <> Visibility.Visible Then Continue For
@@ -182,7 +195,15 @@ Partial Public Class SureSyncUI
                 Target.Add(New Separator)
                 Continue For
             End If
-            Dim NewItem As New RadMenuItem With {.Header = Item.Text, .Icon = Item.Icon, .IsEnabled = Item.IsEnabled}
+            ' An image resource is shown through an Image of its own; an element resource only while no
+            ' other element holds it.
+            Dim Icon As Object = Item.Icon
+            If TypeOf Icon Is Media.ImageSource Then
+                Icon = New Image With {.Source = CType(Icon, Media.ImageSource), .Width = 16, .Height = 16}
+            ElseIf TypeOf Icon Is FrameworkElement AndAlso CType(Icon, FrameworkElement).Parent IsNot Nothing Then
+                Icon = Nothing
+            End If
+            Dim NewItem As New RadMenuItem With {.Header = Item.Text, .Icon = Icon, .IsEnabled = Item.IsEnabled}
             If Item.Command IsNot Nothing Then
                 NewItem.Command = Item.Command
                 NewItem.CommandParameter = Item.Key
