@@ -462,7 +462,8 @@ Partial Public Class SureSyncUI
     Public ReadOnly Property SelectedItemCanCreateRule As Boolean
         Get
             Dim Job As DesktopJobItem = SelectedRuleJob(SelectedTreeItem)
-            Return Job IsNot Nothing AndAlso Job.IsSureSyncObject AndAlso Job.CanUpdate
+            ' Main product and endpoint jobs take rules (as their context menus offer); SQL jobs do not.
+            Return Job IsNot Nothing AndAlso Not Job.IsSqlProtectionObject AndAlso Job.CanUpdate
         End Get
     End Property
 
