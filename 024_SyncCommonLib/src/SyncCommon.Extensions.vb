@@ -31,10 +31,14 @@ Partial Public Class SyncCommon
             cSPI.MELRADEXExit(currentProcId)
         Catch ex As Exception
             SPI_AssertErrAttach(ex)
-            Dim ThemeObject = New GalbeTec.WPFTheme(CType(cSPI, MELRADEXBase),
-                                                     System.Windows.Application.Current)
-            ThemeObject.DebugNotify(ex)
+            DebugNotifyDispose(ex)
         End Try
+    End Sub
+    ' The WPF types are named here alone, so Dispose compiles without WPF (Mono has none).
+    Private Sub DebugNotifyDispose(ByVal ex As Exception)
+        Dim ThemeObject = New GalbeTec.WPFTheme(CType(cSPI, MELRADEXBase),
+                                                 System.Windows.Application.Current)
+        ThemeObject.DebugNotify(ex)
     End Sub
 #End Region
 
