@@ -69,7 +69,7 @@ Public Class ArchiveRuleInterval
 			Dim tNumGroups As Integer = Me.IntervalEndNumGroups
 
 		Catch ex As Exception
-			g_WPFThemes.DebugNotify(ex, Nothing, "", "")
+			NotifyError(ex)
 		Finally
 			cSPI.MELRADEXExit(tEnter)
 			cSyncCommon.LockTables.ReleaseMutex()
@@ -460,6 +460,11 @@ Public Class ArchiveRuleInterval
 	Public Event PropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs) Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
 
 #End Region
+
+	' The WPF theme is named here alone, so the methods that report through it compile without WPF (Mono has none).
+	Private Sub NotifyError(ex As Exception)
+		g_WPFThemes.DebugNotify(ex, Nothing, "", "")
+	End Sub
 
 End Class
 End Namespace

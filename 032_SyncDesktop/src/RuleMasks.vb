@@ -247,7 +247,7 @@ Public Class RuleMasks
             ApplyToDir = pFileMasks(1).mask = "*.*" Or pFileMasks(1).mask = "*" Or pFileMasks(1).mask = "*." Or FolderForce
 
         Catch ex As Exception
-            g_WPFThemes.DebugNotify(ex, Nothing, "", "")
+            NotifyError(ex)
         Finally
             cSPI.MELRADEXExit(el)
         End Try
@@ -808,6 +808,11 @@ Public Class RuleMasks
         Next
 
     End Function
+
+    ' The WPF theme is named here alone, so the methods that report through it compile without WPF (Mono has none).
+    Private Sub NotifyError(ex As Exception)
+        g_WPFThemes.DebugNotify(ex, Nothing, "", "")
+    End Sub
 
 End Class
 End Namespace

@@ -94,10 +94,6 @@ Namespace SyncDesktop
             ScheduleAlertFilters
             ServerOptions
             ServerUsage
-            ''' <summary>
-            ''' Another name for None, the value passed to ValidateInput to check every page.
-            ''' </summary>
-            All = None
         End Enum
         ''' <summary>
         ''' Stays -1 until a caller sets a page index.

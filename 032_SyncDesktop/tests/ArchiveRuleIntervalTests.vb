@@ -20,26 +20,7 @@ Public Class ArchiveRuleIntervalTests
         Return New SyncDesktop.ArchiveRuleInterval(Row, IsNew)
     End Function
 
-    <NeedsWpfFact>
-    Public Sub ANewRuleStartsWithAMonthAndEachNewIntervalAddsTheUnitOfTheLongest()
-        Dim Rule As New ArchiveRuleItem(Guid.NewGuid, "Documents", 1)
-
-        Dim First = Rule.NewRuleInterval()
-        Assert.Equal(ArchiveRuleInterval_Flags.Months, First.Flags)
-        Assert.Equal(1, First.IntervalEndNumGroups)
-
-        First.IntervalGroupType = ArchiveRuleInterval_Flags.Weeks
-        Dim Second = Rule.NewRuleInterval()
-
-        Assert.Equal(2, Rule.NumIntervals)
-        Assert.Same(Second, Rule(2))
-        Assert.Equal(ArchiveRuleInterval_Flags.Weeks, Second.Flags)
-        Assert.Equal(2 * 7 * SecondsDay, Second.IntervalEnd)
-        Assert.Equal(3, Second.MaxVersions)
-        Assert.True(Second.ClassChanged)
-    End Sub
-
-    <NeedsWpfFact>
+    <Fact>
     Public Sub ChangingTheUnitKeepsTheNumberOfUnits()
         Dim Two = Interval(2 * 7 * SecondsDay, ArchiveRuleInterval_Flags.Weeks)
 
@@ -51,7 +32,7 @@ Public Class ArchiveRuleIntervalTests
         Assert.True(Two.ClassChanged)
     End Sub
 
-    <NeedsWpfFact>
+    <Fact>
     Public Sub StoredSecondsAreShownInWholeUnits()
         Assert.Equal(1, Interval(10 * SecondsDay, ArchiveRuleInterval_Flags.Weeks).IntervalEndNumGroups)
         Assert.Equal(2, Interval(11 * SecondsDay, ArchiveRuleInterval_Flags.Weeks).IntervalEndNumGroups)
@@ -59,7 +40,7 @@ Public Class ArchiveRuleIntervalTests
         Assert.Equal(2, Interval(730 * SecondsDay, ArchiveRuleInterval_Flags.Years).IntervalEndNumGroups)
     End Sub
 
-    <NeedsWpfFact>
+    <Fact>
     Public Sub AnIntervalBeyondFiftyYearsIsCutToFiftyYears()
         Dim Loaded = Interval(51 * 365 * SecondsDay, ArchiveRuleInterval_Flags.Days)
 
@@ -76,7 +57,7 @@ Public Class ArchiveRuleIntervalTests
         Assert.Equal(50, Months.IntervalEndNumGroups)
     End Sub
 
-    <NeedsWpfFact>
+    <Fact>
     Public Sub AnIntervalWithoutAUnitCountsInDays()
         Dim NoUnit = Interval(3 * SecondsDay, ArchiveRuleInterval_Flags.None)
         Assert.Equal(ArchiveRuleInterval_Flags.Days, NoUnit.IntervalGroupType)

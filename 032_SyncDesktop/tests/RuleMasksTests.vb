@@ -13,7 +13,7 @@ Public Class RuleMasksTests
         Return RM.TestFileMasks(FileName)
     End Function
 
-    <NeedsWpfFact>
+    <Fact>
     Public Sub TheLastMatchingFileMaskDecides()
         Dim RM = Masks("", "*.* | -*.tmp | keep.tmp")
 
@@ -22,7 +22,7 @@ Public Class RuleMasksTests
         Assert.True(Takes(RM, "keep.tmp"))
     End Sub
 
-    <NeedsWpfFact>
+    <Fact>
     Public Sub AFileNoMaskMatchesIsLeftOut()
         Dim RM = Masks("", "*.doc | *.xls")
 
@@ -30,7 +30,7 @@ Public Class RuleMasksTests
         Assert.False(Takes(RM, "a.txt"))
     End Sub
 
-    <NeedsWpfFact>
+    <Fact>
     Public Sub AMaskWithoutADotOnlyMatchesNamesWithoutAnExtension()
         Dim RM = Masks("", "readme | data*")
 
@@ -41,7 +41,7 @@ Public Class RuleMasksTests
         Assert.True(Takes(RM, "database"))
     End Sub
 
-    <NeedsWpfFact>
+    <Fact>
     Public Sub NamesWithLikeCharactersMatchThemselves()
         Dim RM = Masks("", "report[1].doc | #*.txt")
 
@@ -51,7 +51,7 @@ Public Class RuleMasksTests
         Assert.False(Takes(RM, "5notes.txt"))
     End Sub
 
-    <NeedsWpfFact>
+    <Fact>
     Public Sub FileMasksWithPathCharactersOrRepeatedAreRejected()
         Dim RM = Masks("", "*.txt | docs\*.doc | *.TXT | a:b")
 
@@ -60,14 +60,14 @@ Public Class RuleMasksTests
         Assert.Equal("docs\*.doc | *.TXT | a:b", RM.BadFileMasks)
     End Sub
 
-    <NeedsWpfFact>
+    <Fact>
     Public Sub AllFilesMasksApplyTheRuleToFolders()
         Assert.True(Masks("", "*.*").ApplyRuleToDir)
         Assert.True(Masks("", "*").ApplyRuleToDir)
         Assert.False(Masks("", "*.doc").ApplyRuleToDir)
     End Sub
 
-    <NeedsWpfFact>
+    <Fact>
     Public Sub FolderMasksAreMadeRelativeToTheRoot()
         Dim RM = Masks("docs | -docs/temp | \work\", "*.*")
 
@@ -75,7 +75,7 @@ Public Class RuleMasksTests
         Assert.Equal("\docs\ | -\docs/temp\ | \work\", RM.AllDirMasks)
     End Sub
 
-    <NeedsWpfFact>
+    <Fact>
     Public Sub FolderMasksThatLeaveTheRootAreRejected()
         Dim RM = Masks("docs | ..\up | C:\abs | a\\b | docs", "*.*")
 
@@ -83,7 +83,7 @@ Public Class RuleMasksTests
         Assert.Equal("..\up | C:\abs | a\\b | \docs\", RM.BadDirMasks)
     End Sub
 
-    <NeedsWpfFact>
+    <Fact>
     Public Sub AnEmptyFolderListIsTheRootUnlessAllowed()
         Assert.Equal("\", Masks("", "*.*").AllDirMasks)
 
@@ -93,7 +93,7 @@ Public Class RuleMasksTests
         Assert.False(RM.MaskIncludesSubfolder("\"))
     End Sub
 
-    <NeedsWpfFact>
+    <Fact>
     Public Sub SubfoldersAreIncludedOnlyWhenTheRuleDoesSubfolders()
         Dim Flat = Masks("docs", "*.*")
         Assert.True(Flat.MaskIncludesSubfolder("\docs"))
@@ -107,7 +107,7 @@ Public Class RuleMasksTests
         Assert.Equal("-\docs\temp\*", Deep.SubDir(2))
     End Sub
 
-    <NeedsWpfFact>
+    <Fact>
     Public Sub AFolderAboveAnIncludedFolderIsItsParent()
         Dim RM = Masks("a\b\c | -a\x", "*.doc")
         Dim IsParent As Boolean = False
@@ -122,7 +122,7 @@ Public Class RuleMasksTests
         Assert.False(IsParent)
     End Sub
 
-    <NeedsWpfFact>
+    <Fact>
     Public Sub ASkipRuleMarksNoParents()
         Dim RM = Masks("a\b", "*.*")
         Dim IsParent As Boolean = False
@@ -135,7 +135,7 @@ Public Class RuleMasksTests
         Assert.False(IsParent)
     End Sub
 
-    <NeedsWpfFact>
+    <Fact>
     Public Sub SubfolderMasksBelowAFolderAreFound()
         Dim RM = Masks("a\b | -a\c", "*.*", True)
 
