@@ -604,11 +604,6 @@ namespace ElvaVo {
             MonitorTypes,
             Options,
             OptionsObject,
-            PPT_Folders,
-            PPT_Group,
-            PPT_Monitors,
-            PPT_Restores,
-            PPT_Schedules,
             Queue_Status,
             RealTimeMonitorsPage,
             Relation_Status,
@@ -656,6 +651,12 @@ namespace ElvaVo {
             ptSchedules,
             ptSysRelationJobs,
             ptUserProfile,
+            // The ribbon's names for the wizard pages (one page each).
+            PPT_Folders = FolderObject,
+            PPT_Group = FolderPairObject,
+            PPT_Restores = FolderPairTemplateObject,
+            PPT_Schedules = ScheduleObject,
+            PPT_Monitors = ScheduleTemplateObject,
         }
 
         /// <summary>
