@@ -25,29 +25,42 @@ Public Class SPISql
     ''' Errors come back in Request.ExceptionData.
     ''' </summary>
     Public Sub EnumerateServerDbs(Request As BrowseRequest)
+        Enumerate(Request, "SPISql.EnumerateServerDbs", BrowseRequest.RequestTypes.StartSQLDbEnumeration,
+                  BrowseRequest.RequestTypes.ContinueSQLDbEnumeration, BrowseRequest.RequestTypes.CloseSQLDbEnumeration, AddressOf ReadDatabases)
+    End Sub
+
+    ''' <summary>
+    ''' One browse of either kind: Start reads all the objects (ReadAll) and returns the first page,
+    ''' Continue the next, Close ends it; an error ends it with the error in Request.ExceptionData.
+    ''' </summary>
+    Private Sub Enumerate(Request As BrowseRequest, ProcName As String, StartType As BrowseRequest.RequestTypes,
+                          ContinueType As BrowseRequest.RequestTypes, CloseType As BrowseRequest.RequestTypes,
+                          ReadAll As Func(Of BrowseRequest, List(Of Object)))
         Dim LogIndent As Integer = 0
         Try
-            If m_SPI IsNot Nothing Then LogIndent = m_SPI.MELRADEXEnter("SPISql.EnumerateServerDbs")
+            If m_SPI IsNot Nothing Then LogIndent = m_SPI.MELRADEXEnter(ProcName)
             Request.ExceptionData = Nothing
             Select Case Request.RequestType
-                Case BrowseRequest.RequestTypes.StartSQLDbEnumeration
-                    m_Pending = New Queue(Of Object)(ReadDatabases(Request))
+                Case StartType
+                    m_Pending = New Queue(Of Object)(ReadAll(Request))
                     NextPage(Request)
-                Case BrowseRequest.RequestTypes.ContinueSQLDbEnumeration
+                Case ContinueType
                     NextPage(Request)
-                Case BrowseRequest.RequestTypes.CloseSQLDbEnumeration
-                    m_Pending.Clear()
-                    Request.EnumeratedObjects = Nothing
-                    Request.Flags = Request.Flags Or BrowseRequest.BrowseFlags.EndOfEnumeration
+                Case CloseType
+                    EndEnumeration(Request)
             End Select
         Catch ex As Exception
-            m_Pending.Clear()
-            Request.EnumeratedObjects = Nothing
-            Request.Flags = Request.Flags Or BrowseRequest.BrowseFlags.EndOfEnumeration
+            EndEnumeration(Request)
             Request.ExceptionData = New MELRADEXExceptionData(ex)
         Finally
             If m_SPI IsNot Nothing Then m_SPI.MELRADEXExit(LogIndent)
         End Try
+    End Sub
+
+    Private Sub EndEnumeration(Request As BrowseRequest)
+        m_Pending.Clear()
+        Request.EnumeratedObjects = Nothing
+        Request.Flags = Request.Flags Or BrowseRequest.BrowseFlags.EndOfEnumeration
     End Sub
 
     ''' <summary>
@@ -100,29 +113,8 @@ Public Class SPISql
     ''' back in Request.ExceptionData.
     ''' </summary>
     Public Sub EnumerateStagingPath(Request As BrowseRequest)
-        Dim LogIndent As Integer = 0
-        Try
-            If m_SPI IsNot Nothing Then LogIndent = m_SPI.MELRADEXEnter("SPISql.EnumerateStagingPath")
-            Request.ExceptionData = Nothing
-            Select Case Request.RequestType
-                Case BrowseRequest.RequestTypes.StartSQLStagingPathEnumeration
-                    m_Pending = New Queue(Of Object)(ReadBackupFiles(Request))
-                    NextPage(Request)
-                Case BrowseRequest.RequestTypes.ContinueSQLStagingPathEnumeration
-                    NextPage(Request)
-                Case BrowseRequest.RequestTypes.CloseSQLStagingPathEnumeration
-                    m_Pending.Clear()
-                    Request.EnumeratedObjects = Nothing
-                    Request.Flags = Request.Flags Or BrowseRequest.BrowseFlags.EndOfEnumeration
-            End Select
-        Catch ex As Exception
-            m_Pending.Clear()
-            Request.EnumeratedObjects = Nothing
-            Request.Flags = Request.Flags Or BrowseRequest.BrowseFlags.EndOfEnumeration
-            Request.ExceptionData = New MELRADEXExceptionData(ex)
-        Finally
-            If m_SPI IsNot Nothing Then m_SPI.MELRADEXExit(LogIndent)
-        End Try
+        Enumerate(Request, "SPISql.EnumerateStagingPath", BrowseRequest.RequestTypes.StartSQLStagingPathEnumeration,
+                  BrowseRequest.RequestTypes.ContinueSQLStagingPathEnumeration, BrowseRequest.RequestTypes.CloseSQLStagingPathEnumeration, AddressOf ReadBackupFiles)
     End Sub
 
     Private Function ReadBackupFiles(Request As BrowseRequest) As List(Of Object)
