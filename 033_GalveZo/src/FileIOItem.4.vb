@@ -43,8 +43,8 @@ Partial Friend Class FileIOItem
 
 #Region "Safe Shared Variables"
 
-	Private Shared s_LockCloseFunction As SemaphoreSlim
-	Private Shared s_LimitCloses As Semaphore
+	Private Shared s_LockCloseFunction As New SemaphoreSlim(1, 1)
+	Private Shared s_LimitCloses As New Semaphore(Environment.ProcessorCount, Environment.ProcessorCount) ' a value chosen here: one close per processor at a time
 #End Region 'Safe Shared Variables
 
 #Region "Dispose Pattern"

@@ -22,7 +22,7 @@ Partial Friend Class FileIOItem
    ''' <summary>
    ''' Shared by all instances, so CreateDirectory calls are serialized across every FileIOItem.
    ''' </summary>
-   Private Shared s_LockCreateFolder As MELRADEXMutexTraced
+   Private Shared s_LockCreateFolder As New MELRADEXMutexTraced("s_LockCreateFolder")
 
 #End Region
 
