@@ -203,11 +203,14 @@ Partial Public Class SureSyncUI
             ElseIf TypeOf Icon Is FrameworkElement AndAlso CType(Icon, FrameworkElement).Parent IsNot Nothing Then
                 Icon = Nothing
             End If
-            Dim NewItem As New RadMenuItem With {.Header = Item.Text, .Icon = Icon, .IsEnabled = Item.IsEnabled}
+            ' An item with a command takes its enabled state from the command.
+            Dim NewItem As New RadMenuItem With {.Header = Item.Text, .Icon = Icon}
             If Item.Command IsNot Nothing Then
                 NewItem.Command = Item.Command
                 NewItem.CommandParameter = Item.Key
                 NewItem.CommandTarget = treeObjects
+            Else
+                NewItem.IsEnabled = Item.IsEnabled
             End If
             If Item.SubItems.Count > 0 Then AddContextMenuItems(NewItem.Items, Item.SubItems.Values)
             Target.Add(NewItem)

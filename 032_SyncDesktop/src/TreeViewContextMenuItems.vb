@@ -41,26 +41,24 @@ Public Class TreeViewContextMenuItems
         MenuItem = New ContextMenuItem("run", "Run", "RunNowIcon", False, Visibility.Visible, SureSyncCommands.RunJobNow)
         m_MenuItems.Add(MenuItem.Key, MenuItem)
 
-        ' Key, text and icon of this entry all come from the message table, so its key is fixed
-        ' only when the messages are loaded. If it collides with another key added here, Add
-        ' throws and construction fails.
-        MenuItem = New ContextMenuItem(SPICommonSource.SPI_Msg(6098), SPICommonSource.SPI_Msg(6099), SPICommonSource.SPI_Msg(6100), _
+        ' Text and icon of this entry come from the message table; GetMenuItems reads it as "runsql".
+        MenuItem = New ContextMenuItem("runsql", SPICommonSource.SPI_Msg(6099), SPICommonSource.SPI_Msg(6100), _
                                        False, Visibility.Collapsed, Nothing)
         m_MenuItems.Add(MenuItem.Key, MenuItem)
         ' SubItem aliases the entry just added, so the children below land in its SubItems rather
         ' than at the top level.
         Dim SubItem As ContextMenuItem = MenuItem
-        ' All three children bind RunJobNow, the same command as the plain run entry. They differ
-        ' only in key and text, which also come from the message table.
-        Dim ChildItem As ContextMenuItem = New ContextMenuItem(SPICommonSource.SPI_Msg(6101), SPICommonSource.SPI_Msg(6102), _
+        ' All three children bind RunJobNow, the same command as the plain run entry. Their keys are
+        ' the parameters RunJobNowCommand_Executed compares; their texts come from the message table.
+        Dim ChildItem As ContextMenuItem = New ContextMenuItem("runsqlfull", SPICommonSource.SPI_Msg(6102), _
                                                                "", False, Visibility.Visible, SureSyncCommands.RunJobNow)
         SubItem.SubItems.Add(ChildItem.Key, ChildItem)
 
-        ChildItem = New ContextMenuItem(SPICommonSource.SPI_Msg(6103), SPICommonSource.SPI_Msg(6104), _
+        ChildItem = New ContextMenuItem("runsqldiff", SPICommonSource.SPI_Msg(6104), _
                                         String.Empty, False, Visibility.Visible, SureSyncCommands.RunJobNow)
         SubItem.SubItems.Add(ChildItem.Key, ChildItem)
 
-        ChildItem = New ContextMenuItem(SPICommonSource.SPI_Msg(6105), SPICommonSource.SPI_Msg(6106), _
+        ChildItem = New ContextMenuItem("runsqllog", SPICommonSource.SPI_Msg(6106), _
                                         String.Empty, False, Visibility.Visible, SureSyncCommands.RunJobNow)
         SubItem.SubItems.Add(ChildItem.Key, ChildItem)
         ' Clearing the alias ends this submenu. It is reassigned to the "new" entry before its
