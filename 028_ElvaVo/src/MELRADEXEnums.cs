@@ -626,7 +626,6 @@ namespace ElvaVo {
             Scheduler,
             SchedulesPage,
             SecurityDefn,
-            ServerComm,
             ServerObject,
             ServerSettings,
             ServersPage,
@@ -657,6 +656,8 @@ namespace ElvaVo {
             PPT_Restores = FolderPairTemplateObject,
             PPT_Schedules = ScheduleObject,
             PPT_Monitors = ScheduleTemplateObject,
+            // The computer page of the New Computer command.
+            ServerComm = ServerObject,
         }
 
         /// <summary>
