@@ -35,14 +35,34 @@ namespace Telerik.Windows.Controls
             typeof(EventHandler<RadRoutedEventArgs>), typeof(RadRibbonView));
 
         private readonly Popup backstagePopup;
+        private bool selectionPending;
 
         public RadRibbonView()
         {
             backstagePopup = new Popup { PlacementTarget = this, Placement = PlacementMode.Bottom, StaysOpen = false };
             backstagePopup.Closed += (s, e) => SetCurrentValue(IsBackstageOpenProperty, false);
             AddLogicalChild(backstagePopup);
-            Loaded += (s, e) => ShowTitle();
+            Loaded += (s, e) =>
+            {
+                ShowTitle();
+                if (selectionPending && SelectionChanged != null)
+                    SelectionChanged(this, new SelectionChangedEventArgs(SelectionChangedEvent, new object[0], new[] { SelectedItem }) { Source = this });
+                selectionPending = false;
+            };
             Template = RibbonTemplate();
+        }
+
+        /// <summary>
+        /// Raised when this ribbon's own selected tab changes, not for the lists inside it (the backstage); a tab selected
+        /// before the ribbon is loaded is reported once it is.
+        /// </summary>
+        public new event SelectionChangedEventHandler SelectionChanged;
+
+        protected override void OnSelectionChanged(SelectionChangedEventArgs e)
+        {
+            base.OnSelectionChanged(e);
+            selectionPending = !IsLoaded;
+            if (!selectionPending && SelectionChanged != null) SelectionChanged(this, e);
         }
 
         /// <summary>Top row: application button (toggles the backstage), tab headers, quick access tool bar, help button; below: the selected tab's groups.</summary>
