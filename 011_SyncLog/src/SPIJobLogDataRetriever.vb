@@ -84,6 +84,9 @@ Namespace SyncLog
                 LogsQuery = (From r In m_EntitiesContext.JobLogs
                              Select r)
                 ApplyFiltersToQuery(LogsQuery)
+                ' The grid pages the query with Skip/Take, which Entity Framework takes only on
+                ' ordered input: the column the user sorted on, else (and after it) the log's own order.
+                LogsQuery = OrderedQuery(LogsQuery)
                 ' The previous view is disposed before it is replaced. The entity context stays
                 ' shared across rebuilds.
                 If Not VirtualCollection Is Nothing Then
@@ -101,6 +104,25 @@ Namespace SyncLog
                 cSPI.MELRADEXExit(MELRADEXTrace)
             End Try
         End Sub
+
+        Private Function OrderedQuery(Query As IQueryable(Of JobLog)) As IQueryable(Of JobLog)
+            Dim Descending As Boolean = (SortDirection = SortingState.Descending)
+            Dim Ordered As IOrderedQueryable(Of JobLog)
+            ' The grid's column names (UniqueName) and the JobLog member each one shows.
+            Select Case If(SortDirection = SortingState.None, "", SortColumn)
+                Case "EventTime"
+                    Ordered = If(Descending, Query.OrderByDescending(Function(r) r.EventTime), Query.OrderBy(Function(r) r.EventTime))
+                Case "EventDescription"
+                    Ordered = If(Descending, Query.OrderByDescending(Function(r) r.EventDesc), Query.OrderBy(Function(r) r.EventDesc))
+                Case "AgentName"
+                    Ordered = If(Descending, Query.OrderByDescending(Function(r) r.AgentName), Query.OrderBy(Function(r) r.AgentName))
+                Case "FileName"
+                    Ordered = If(Descending, Query.OrderByDescending(Function(r) r.FileName), Query.OrderBy(Function(r) r.FileName))
+                Case Else
+                    Return Query.OrderBy(Function(r) r.ExecId).ThenBy(Function(r) r.EventNum)
+            End Select
+            Return Ordered.ThenBy(Function(r) r.ExecId).ThenBy(Function(r) r.EventNum)
+        End Function
 
         ''' <summary>
         ''' ByRef because each filter wraps the query in a new IQueryable that must replace the

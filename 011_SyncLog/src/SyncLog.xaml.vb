@@ -253,10 +253,12 @@ Partial Public Class SyncLog
 
             BusyTaskMessage = "Sorting log entries..."
 
-            ' Only the sort column and direction are recorded on the data provider. The grid's own
-            ' sorting event is left to continue.
+            ' The sort column and direction are recorded on the data provider, whose query is
+            ' rebuilt in that order. The grid's own sorting event is left to continue.
             m_JobLogDataProvider.SortColumn = e.Column.UniqueName
             m_JobLogDataProvider.SortDirection = e.NewSortingState
+            m_JobLogDataProvider.CreateNewVirtualList()
+            rgvLog.ItemsSource = m_JobLogDataProvider.VirtualCollection
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
