@@ -13,7 +13,7 @@ Partial Public Class SyncLog
 #Region "FIELDS"
 
     ''' <summary>
-    ''' SwitchDatabase resets this event and waits on it after queuing RefreshJobList.
+    ''' SwitchDatabase resets this event and waits on it after running RefreshJobList.
     ''' </summary>
     Private m_RefreshJobListExited As System.Threading.ManualResetEvent
 
@@ -325,10 +325,11 @@ Partial Public Class SyncLog
 
             ' REFRESH THE JOBLIST...reset schedule and monitor filter list combo
             BusyTaskMessage = "Switching databases..."
-            ' The event is reset before queuing, so WaitOne waits for this refresh and not for a
-            ' signal left by an earlier one.
+            ' The event is reset before the refresh, so WaitOne waits for this refresh and not for a
+            ' signal left by an earlier one. This is the UI thread: Invoke runs RefreshJobList here
+            ' before the wait (a queued one could not run while the wait blocks the thread).
             m_RefreshJobListExited.Reset()
-            Dispatcher.BeginInvoke(
+            Dispatcher.Invoke(
                 Sub()
                     RefreshJobList()
                 End Sub)
