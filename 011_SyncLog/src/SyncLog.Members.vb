@@ -246,36 +246,15 @@ Partial Public Class SyncLog
     End Property
 
     ''' <summary>
-    ''' Loads the job list: one entry per run (ExecId) in the job log, named by its job or schedule, that
-    ''' passes the job filters (schedule, job, start between the dates); newest first. Reselects the run
-    ''' that was selected before and signals m_RefreshJobListExited when done.
+    ''' Loads the job list (JobListItem.LoadJobList with the job filters) into the jobs combo. Reselects
+    ''' the run that was selected before and signals m_RefreshJobListExited when done.
     ''' </summary>
     Private Sub RefreshJobList()
         Dim nEntryId As Integer
         Try
             nEntryId = cSPI.MELRADEXEnter("MainWindow.RefreshJobList", EnterExitTraceLevels.FunctionOnly)
-            Dim schedFilter As Integer = JobScheduleFilter
-            Dim relFilter As Integer = JobRelationFilter
-            Dim startFilter As DateTime = JobStartDateFilter
-            Dim endFilter As DateTime = JobEndDateFilter
             Using db As SyncSQLDBLib.SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
-                Dim runs = (From l In db.JobLogs
-                            Where l.ExecId <> 0 AndAlso (schedFilter = 0 OrElse l.ScheduleId = schedFilter) AndAlso (relFilter = 0 OrElse l.RelationId = relFilter)
-                            Group l By l.ExecId Into g = Group
-                            Select New With {.ExecId = ExecId, .EventTime = g.Min(Function(x) x.EventTime), .ScheduleId = g.Max(Function(x) x.ScheduleId), .RelationId = g.Max(Function(x) x.RelationId)}).ToList()
-                Dim jobs As New List(Of JobListItem)
-                For Each r In runs.Where(Function(x) x.EventTime >= startFilter AndAlso x.EventTime <= endFilter).OrderByDescending(Function(x) x.EventTime)
-                    Dim relItem As JobNameListItem = Nothing
-                    Dim schItem As ScheduleNameListItem = Nothing
-                    Dim name As String = ""
-                    If g_JobNameDictionary.TryGetValue(r.RelationId, relItem) Then
-                        name = relItem.RelationName
-                    ElseIf g_ScheduleNameDictionary.TryGetValue(r.ScheduleId, schItem) Then
-                        name = schItem.ScheduleName
-                    End If
-                    jobs.Add(New JobListItem With {.ExecId = r.ExecId, .EventTime = r.EventTime.ToLocalTime, .JobName = name, .RelationId = r.RelationId, .ScheduleId = r.ScheduleId})
-                Next
-                rcbJobs.ItemsSource = jobs
+                rcbJobs.ItemsSource = JobListItem.LoadJobList(db, JobScheduleFilter, JobRelationFilter, JobStartDateFilter, JobEndDateFilter)
             End Using
             If m_SelectedExecIdOnRefresh = -1 AndAlso rcbJobs.Items.Count > 0 Then
                 rcbJobs.SelectedIndex = 0

@@ -67,18 +67,6 @@ Partial Public Class SyncLog
     End Class
 
     ''' <summary>
-    ''' Plain data holder for one job entry; the auto-implemented properties do no validation.
-    ''' </summary>
-    Public Class JobListItem
-        Property JobName As String
-        Property SchedFlags As SchedulesFlags
-        Property EventTime As Date
-        Property ExecId As Integer
-        Property RelationId As Integer
-        Property ScheduleId As Integer
-    End Class
-
-    ''' <summary>
     ''' Callback shape for any handler that takes one string argument.
     ''' </summary>
     Private Delegate Sub OneParmDelegate(value As String)
