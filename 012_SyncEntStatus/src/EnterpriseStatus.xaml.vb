@@ -6,8 +6,8 @@ Imports SPIComServiceSetLib
 Imports ZendaTec
 
 ''' <summary>
-''' Main window: starts the program (AppInit), shows all schedulers' jobs from g_cStatusMon and
-''' hands the commands on to the cancel, trace, select-scheduler and job-log code.
+''' Main window: starts the program (AppInit), shows all schedulers' jobs from g_cStatusMon and hands
+''' 040's commands on to the start, cancel, trace, details (SyncStatusD), alerts (023) and job-log code.
 ''' </summary>
 Partial Public Class EnterpriseStatus
     Const ModuleName As String = "EnterpriseStatus"
@@ -92,8 +92,41 @@ Partial Public Class EnterpriseStatus
     End Sub
 
     Private Sub CmdStart_Executed(sender As Object, e As ExecutedRoutedEventArgs)
-        Dim Job = SelectedJob
-        If Job Is Nothing Then Exit Sub
+        If SelectedJob IsNot Nothing Then StartJob(SelectedJob)
+    End Sub
+
+    Private Sub CmdSQLStart_Executed(sender As Object, e As ExecutedRoutedEventArgs)
+        If SelectedJob IsNot Nothing AndAlso SelectedJob.IsSQLProtect Then StartJob(SelectedJob)
+    End Sub
+
+    ''' <summary>
+    ''' Start All Monitors: every real-time monitor that is not running.
+    ''' </summary>
+    Private Sub CmdStartAll_Executed(sender As Object, e As ExecutedRoutedEventArgs)
+        For Each Job In AllJobs.Where(Function(j) j.JobType = ElvaVo.MELRADEXEnums.SyncObjectTypes.Monitor AndAlso Not j.IsBusy)
+            StartJob(Job)
+        Next
+    End Sub
+
+    Private Sub CmdStopAll_Executed(sender As Object, e As ExecutedRoutedEventArgs)
+        For Each Job In AllJobs.Where(Function(j) j.IsBusy AndAlso ServiceOf(j) IsNot Nothing)
+            SendRequest(ServiceOf(Job), NewRequest(Job, CommandRequest.CommandTypes.CancelJob))
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' A copy of the jobs shown, taken under the lock StatusMon changes them under.
+    ''' </summary>
+    Private Function AllJobs() As List(Of JobStatusItem)
+        SyncLock g_cStatusMon.JobStatusItems
+            Return g_cStatusMon.JobStatusItems.ToList
+        End SyncLock
+    End Function
+
+    ''' <summary>
+    ''' Sends StartJob to the job's scheduler; where several may run it, the user picks one.
+    ''' </summary>
+    Private Sub StartJob(Job As JobStatusItem)
         Dim Servers As New List(Of ComServiceItem)
         For Each Id In Job.SchedulerList.Values
             Dim Svc As ComServiceItem = Nothing
@@ -116,6 +149,45 @@ Partial Public Class EnterpriseStatus
         Dim Req = NewRequest(Job, CommandRequest.CommandTypes.Trace)
         Req.RequestTrace = New RequestTrace
         Call (New TraceOptions With {.Owner = Me}).ShowForm(ServiceOf(Job), Req)
+    End Sub
+
+    ''' <summary>
+    ''' Details: SyncStatusD follows the job's run (/6 job, /7 database) through the status service of its
+    ''' scheduler (/5 binding!encryption!port!, /8 server, /9 access name), as the desktop starts it.
+    ''' </summary>
+    Private Sub CmdDetails_Executed(sender As Object, e As ExecutedRoutedEventArgs)
+        Dim Job = SelectedJob
+        If Job Is Nothing OrElse ServiceOf(Job) Is Nothing Then Exit Sub
+        Try
+            Dim Svc = ServiceOf(Job)
+            Dim Conn = g_cStatusMon.ServiceSet.clsValriRia.FindOrCreateServiceConfig(Svc.ComServerName).DestExchangeConfig
+            Dim CmdLine = String.Format("""{0}SyncStatusD.exe"" /C""{1}"" /U""{2}"" /6{3} /7{4} /5""{5}!{6}!{7}!"" /8""{8}"" /9""{9}"" ", AppPath,
+                Replace(SPIStdBaseWLib.MachineName.LocalMachine.ComputerName, """", """"""), Replace(Environment.UserDomainName & "\" & Environment.UserName, """", """"""),
+                Job.JobId, Job.DBGuid, CInt(Conn.BindingType), CInt(Conn.EncryptionType), Conn.Port, Replace(Svc.ComServerName, """", """"""), Replace(Conn.AccessName, """", """"""))
+            If Len(cSPI.cMELRADEXLog.LogFolder) > 0 Then CmdLine &= String.Format("/P""{0}"" ", cSPI.cMELRADEXLog.LogFolder)
+            If cSyncCommon.OptTraceUserInterface Then CmdLine &= If(WrapTracingOn, "/TW", "/T")
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Shell: " & CmdLine, True)
+            System.Threading.Tasks.Task.Factory.StartNew(Sub() Interaction.Shell(CmdLine, AppWinStyle.NormalFocus))
+        Catch ex As Exception
+            g_WPFThemes.DebugNotify(ex, Me)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Alerts: 023's alerts window for the selected job (or the first one), over all the jobs shown.
+    ''' </summary>
+    Private Sub CmdAlerts_Executed(sender As Object, e As ExecutedRoutedEventArgs)
+        Try
+            Dim Jobs = AllJobs()
+            Dim Job = If(SelectedJob, Jobs.FirstOrDefault)
+            If Job Is Nothing Then Exit Sub
+            Dim Schedules = (From j In Jobs Select New WeldaTix.ScheduleListItem With {.DBGUID = j.DBGuid, .RuleSetId = j.RuleSetId, .ScheduleId = j.ScheduleId,
+                                 .JobKey = j.JobKey, .ServerName = j.SchedulerName, .ScheduleName = j.ScheduleName}).ToList
+            Dim Manager As New WeldaTix.AlertsManager(cSPI, g_cStatusMon.ServiceSet, SecurityUserGroups, Nothing, g_WPFThemes)
+            Call (New WeldaTix.AlertsWindow(Icon, Manager) With {.Owner = Me}).DisplayWindow(Job.SchedulerName, Job.ScheduleId, Job.RuleSetId, Schedules)
+        Catch ex As Exception
+            g_WPFThemes.DebugNotify(ex, Me)
+        End Try
     End Sub
 
     Private Sub CmdJobLog_Executed(sender As Object, e As ExecutedRoutedEventArgs)
