@@ -18,6 +18,8 @@ Public Class ValriRia
     ''' <summary>The port of a TCP connection that names none.</summary>
     Public Const DefaultTCPPortNumber As Integer = 9033
     Public Const ConfigFileName As String = "ValriRiaConfig.xml"
+    ''' <summary>The folder of the configuration in the shared data folder: the agent's (003), for every program of the machine.</summary>
+    Public Const ConfigFolderName As String = "SPIComService"
 
     ''' <summary>
     ''' Trace options of the service configuration word (Server_ServiceConfigsFlags) as the agent host
@@ -133,14 +135,11 @@ Public Class ValriRia
 #End Region
 
 #Region "XML database"
-    ''' <summary>The XML file of the configuration: the product's shared data folder.</summary>
+    ''' <summary>The XML file of the configuration: one for all programs of the machine, whatever their product.</summary>
     Public Property ConfigPath As String
         Get
             If m_ConfigPath Is Nothing Then
-                Dim Folder = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
-                Dim Product = If(m_cSPI Is Nothing, "", m_cSPI.ProductTracePrefix)
-                If Len(Product) > 0 Then Folder = Path.Combine(Folder, Product)
-                m_ConfigPath = Path.Combine(Folder, ConfigFileName)
+                m_ConfigPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), ConfigFolderName, ConfigFileName)
             End If
             Return m_ConfigPath
         End Get

@@ -8,7 +8,8 @@ Public Class StartTests
 
     Private ReadOnly m_Service As New SyncAgent.SPIComService
     Private ReadOnly m_Folder As String = Path.Combine(Path.GetTempPath(), "SyncAgentStart" & Guid.NewGuid.ToString("N")) & Path.DirectorySeparatorChar
-    Private m_ConfigFolder As String
+    Private m_ConfigPath As String
+    Private m_ConfigFound As Byte()
 
     Private Function Member(Name As String) As Object
         Return GetType(SyncAgent.SPIComService).GetField(Name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(m_Service)
@@ -35,12 +36,12 @@ Public Class StartTests
 
     <Fact>
     Public Sub OnStart_OpensTheThreeServicesWhereTheirClientsAreSent()
-        ' The agent reads the configuration file of its product: a product name of the test's own, with
-        ' one plain TCP listen connection.
+        ' The agent reads the machine's configuration file: for the test it holds one plain TCP listen
+        ' connection, and what it held before is put back afterwards.
         Dim cSPI = CType(GetType(SyncAgent.SPIComService).Assembly.GetTypes.Single(Function(t) t.Name = "SPICommonSource").GetProperty("cSPI", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), MELRADEXBase)
-        cSPI.ProductName = "SyncAgentTests" & Guid.NewGuid.ToString("N")
         Dim Config As New ValriRia(cSPI)
-        m_ConfigFolder = Path.GetDirectoryName(Config.ConfigPath)
+        m_ConfigPath = Config.ConfigPath
+        If File.Exists(m_ConfigPath) Then m_ConfigFound = File.ReadAllBytes(m_ConfigPath) : File.Delete(m_ConfigPath)
         Config.InitServiceConfig2(False)
         Dim Conn = Config.FindOrCreateServiceConfig(MachineName.LocalMachine.ComputerName, "localhost", AgentConfig_Flags.None, BindingTypes.NetTcp, EncryptionTypes.None, FreePorts).ListenPorts.Single
         Config.WriteXMLDatabase()
@@ -57,8 +58,11 @@ Public Class StartTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         GetType(SyncAgent.SPIComService).GetMethod("OnStop", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(m_Service, Nothing)
-        For Each f In {m_Folder, m_ConfigFolder}
-            If f IsNot Nothing AndAlso Directory.Exists(f) Then Directory.Delete(f, True)
-        Next
+        If Directory.Exists(m_Folder) Then Directory.Delete(m_Folder, True)
+        If m_ConfigFound IsNot Nothing Then
+            File.WriteAllBytes(m_ConfigPath, m_ConfigFound)
+        ElseIf m_ConfigPath IsNot Nothing AndAlso File.Exists(m_ConfigPath) Then
+            File.Delete(m_ConfigPath)
+        End If
     End Sub
 End Class

@@ -22,6 +22,65 @@ Public Class ValriRiaTests
         If Directory.Exists(m_Folder) Then Directory.Delete(m_Folder, True)
     End Sub
 
+    ''' <summary>A test on the machine's own configuration file, which is put back as it was afterwards.</summary>
+    Private Shared Sub OnMachineConfig(Test As Action)
+        Dim MachinePath = New ValriRia(Nothing).ConfigPath
+        Dim Found = If(File.Exists(MachinePath), File.ReadAllBytes(MachinePath), Nothing)
+        Try
+            If Found IsNot Nothing Then File.Delete(MachinePath)
+            Test()
+        Finally
+            If Found IsNot Nothing Then
+                File.WriteAllBytes(MachinePath, Found)
+            ElseIf File.Exists(MachinePath) Then
+                File.Delete(MachinePath)
+            End If
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Connection_SavedAsTheConfigurationWindowSavesIt_IsTheOneEveryProgramReads()
+        OnMachineConfig(
+            Sub()
+                ' The configuration window (006) loads the configuration (its defaults written at once),
+                ' adds a listen connection, edits and saves it, then removes the defaults and saves.
+                Dim Window As New ValriRia(New MELRADEXBase("MELRADEXComService", MELRADEXBase.ProductIds.Agent6, "1.0", "1.0"), MELRADEXBase.ProductIds.None)
+                Window.ForLocalConfigUtility = True
+                Window.InitServiceConfig2(False, True)
+                Dim Local = Window.FindOrCreateServiceConfig(m_Local, "")
+                Window.WriteXMLDatabase()
+                Dim Added = Window.FindOrCreateServiceConfig(m_Local.ToUpperInvariant, "").AddConnection
+                Added.AccessName = "127.0.0.1"
+                Added.Port = 9133
+                Added.EncryptionType = EncryptionTypes.None
+                Added.Flags = Added.Flags And Not AgentConfig_Flags.UserHasHitCancelOnFirstConnectPopup
+                Local.Flags = Local.Flags Or Server_ServiceConfigsFlags.UseUniqueListenPorts2
+                Window.WriteXMLDatabase()
+                For Each Defaulted In Local.ListenPorts.Where(Function(c) c IsNot Added).ToList
+                    Local.DeleteConnection(Defaulted.AgentConfigId)
+                Next
+                Window.WriteXMLDatabase()
+
+                ' The agent (003) and the desktop, each under its own product, read that connection.
+                For Each Product In {"SPIComService", "SureSync"}
+                    Dim Reader As New ValriRia(New MELRADEXBase(Product, MELRADEXBase.ProductIds.Undefined, "1.0", "1.0"))
+                    Reader.InitServiceConfig2(True, True)
+                    Dim Computer = Reader.FindOrCreateComputerConfig(m_Local)
+                    Assert.Equal({New Uri("net.tcp://127.0.0.1:9133/")}, Computer.BaseAddresses(Reader.ServiceName_StatusService, False))
+                    Assert.Equal(Added.AgentConfigId, Computer.DestExchangeConfig.AgentConfigId)
+                Next
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Port_OutOfRange_GivesTheAgentNoAddress()
+        Dim v = NewConfig()
+        v.FindOrCreateServiceConfig(m_Local, "").ListenPorts.Single(Function(c) c.BindingType = BindingTypes.NetTcp).Port = 70000
+        v.WriteXMLDatabase()
+        Dim Agent = NewConfig()
+        Assert.Throws(Of UriFormatException)(Function() Agent.FindOrCreateComputerConfig(m_Local).BaseAddresses(Agent.ServiceName_StatusService, False))
+    End Sub
+
     <Fact>
     Public Sub Configuration_WrittenAndReadBack()
         Dim v = NewConfig()
