@@ -105,7 +105,7 @@ Public Class MainWindow
                     tabsMain.SelectedItem = m_LastTabSelected
                     Exit Sub
                 End If
-                LoadConfigValuesOntoForm()
+                btnCancelOptions_Click(sender, e) ' discards as the Cancel buttons do, then reloads the form
             End If
 
             m_LastTabSelected = CType(tabsMain(tabsMain.SelectedIndex), RadTabItem)
