@@ -157,10 +157,13 @@ Public Class ServiceConfig
         End Set
     End Property
 
-    Public ReadOnly Property HasScheduler As Boolean
+    Public Property HasScheduler As Boolean
         Get
             Return GetFlag(Server_ServiceConfigsFlags.Scheduler)
         End Get
+        Set(value As Boolean)
+            SetFlag(Server_ServiceConfigsFlags.Scheduler, value)
+        End Set
     End Property
 
     Public ReadOnly Property ClientCreatesConnection As Boolean

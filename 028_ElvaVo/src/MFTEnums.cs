@@ -1010,7 +1010,8 @@ namespace ElvaVo {
             ErrorCheckFailover               = 0x20000000,
             IsDirty                          = 0x40000000,
             RequireHTTPS                     = unchecked((int)0x80000000),
-            WmiScanTasks                     = IsWorkstation,
+            // 017 gives a computer it adds this flag and lists the computers with Scheduler.
+            WmiScanTasks                     = Scheduler,
             // 021 StatusMon: registering with a scheduler leaves its disabled schedules disabled (no part sets it).
             AglFlag_LeaveEnabled             = TraceHubServiceWrap,
         }
