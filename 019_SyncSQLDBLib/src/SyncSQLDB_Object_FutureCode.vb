@@ -30,7 +30,7 @@ Partial Public Class SyncSQLDB
             Using DBContext = CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
                 If ExecuteLinqQuery(Of Boolean)(Function() IsNothing(( _
                      From r In DBContext.ArchiveRules
-                     ).FirstOrDefault), "HasRules") = False Then
+                     ).FirstOrDefault), "HasRules") Then
                     'We don't have any rules, so create some default ones.
 
                     Dim ArchRule As ArchiveRule = New ArchiveRule
@@ -226,8 +226,8 @@ Partial Public Class SyncSQLDB
 
             Using DBContext = CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
 
-                ' Exit Try skips both the insert and the FolderId control value below.
-                If ExecuteLinqQuery(Of Boolean)(Function() IsNothing(( _
+                ' A table that already holds a folder skips both the insert and the FolderId control value below.
+                If Not ExecuteLinqQuery(Of Boolean)(Function() IsNothing(( _
                          From dt In DBContext.DesktopFolders
                          ).FirstOrDefault), "HasFolders") Then Exit Try
 
