@@ -188,4 +188,26 @@ Public Class SyncSQLDBTests
         Assert.Equal("SPI_Controls", CStr(ControlTable.MetadataProperties("Table").Value))
     End Sub
 
+    ''' <summary>
+    ''' The code sets every key itself (a new server takes the highest ServerId + 1, 016's
+    ''' CreateNewServersRow; 004 copies servers with the ids their root paths name), so neither the
+    ''' conceptual nor the store model lets the database number a key, and EF inserts the given value.
+    ''' </summary>
+    <Fact>
+    Public Sub NoKeyOfTheModelIsStoreGeneratedSoServerIdsAreInsertedAsTheCodeSetsThem()
+        Dim Workspace As New MetadataWorkspace({"res://*/SyncDBModel.csdl", "res://*/SyncDBModel.ssdl", "res://*/SyncDBModel.msl"}, {GetType(SureSyncEntities).Assembly})
+        For Each Model In {DataSpace.CSpace, DataSpace.SSpace}
+            Dim Types = Workspace.GetItems(Of EntityType)(Model)
+            Dim Servers = Types.Single(Function(t) t.Name = If(Model = DataSpace.CSpace, "Server", "Servers"))
+            Assert.Equal("ServerId", Servers.KeyMembers.Single.Name)
+            For Each Table In Types
+                For Each Key As EdmProperty In Table.KeyMembers
+                    ' The conceptual model keeps it as an annotation, the store model as a facet.
+                    Dim Generated = Key.MetadataProperties.Where(Function(m) m.Name.EndsWith("StoreGeneratedPattern")).Select(Function(m) m.Value.ToString)
+                    Assert.True(Key.StoreGeneratedPattern = StoreGeneratedPattern.None AndAlso Generated.All(Function(v) v = "None"), $"{Model} {Table.Name}.{Key.Name}")
+                Next
+            Next
+        Next
+    End Sub
+
 End Class

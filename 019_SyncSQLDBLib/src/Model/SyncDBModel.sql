@@ -581,7 +581,7 @@ create table [dbo].[SecurityDefns] (
 )
 GO
 create table [dbo].[Servers] (
-    [ServerId] [int] not null identity,
+    [ServerId] [int] not null,
     [ServerName] [nvarchar](max) null,
     [IsEnabled] [bit] not null,
     [SV_Type] [int] not null,
