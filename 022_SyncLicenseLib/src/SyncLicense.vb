@@ -1366,10 +1366,10 @@ Public Class SyncLicense
 		End Get
 	End Property
 
-	Public Sub LoadLicenses()
+	Public Sub LoadLicenses(Optional ForceScan As Boolean = False, Optional UpdateServers As Boolean = False)
 		Try
-			' Loads licenses without a scan, without updating servers and without a dialog.
-			GetLicenses(False, False, False, Nothing, "")
+			' Loads licenses without a dialog (by default without a scan and without updating servers).
+			GetLicenses(ForceScan, False, UpdateServers, Nothing, "")
 		Catch ex As Exception
 			'ignore errors during load licenses
 		End Try
@@ -1385,7 +1385,7 @@ Public Class SyncLicense
 			ExitIndent = cSPI.MELRADEXEnter("SyncLicense.VerifyLicense")
 
 			Try
-				GetLicenses(ForceScan, False, UpdateServers, Nothing, "")
+				LoadLicenses(ForceScan, UpdateServers)
 			Catch ex As Exception
 				'ignore errors during startup/update/activation
 			End Try
@@ -1427,13 +1427,7 @@ Public Class SyncLicense
 
 			If Len(licErrMsg) > 0 Then
 
-				If Not cSPI.NoUserInterface Then
-
-					g_WPFThemes.DisplayAlert(licErrMsg)
-					If UseProductName Then
-						GetSureSyncLicenses(Nothing, True)
-					End If
-				End If
+				If Not cSPI.NoUserInterface Then DisplayLicenseAlert(licErrMsg, UseProductName)
 
 				' The console logs to the sync event log with a severity that depends on validity.
 				' Other programs write a Windows event log warning and set the warning status.
@@ -1456,7 +1450,7 @@ Public Class SyncLicense
 			End If
 
 		Catch ex As Exception
-			g_WPFThemes.DebugNotify(ex)
+			DebugNotifyLicense(ex)
 		Finally
 			cSPI.MELRADEXExit(ExitIndent)
 		End Try
@@ -1464,6 +1458,18 @@ Public Class SyncLicense
 		Return Valid
 
 	End Function
+
+	' The WPF types are named here alone, so VerifyLicense compiles without WPF (Mono has none).
+	Private Sub DisplayLicenseAlert(licErrMsg As String, UseProductName As Boolean)
+		g_WPFThemes.DisplayAlert(licErrMsg)
+		If UseProductName Then
+			GetSureSyncLicenses(Nothing, True)
+		End If
+	End Sub
+
+	Private Sub DebugNotifyLicense(ex As Exception)
+		g_WPFThemes.DebugNotify(ex)
+	End Sub
 
 	Public Function GetSureSyncLicenses(ParentForm As Window, DisplayLicenses As Boolean) As Boolean
 		Dim ExitIndent As Integer
