@@ -118,13 +118,13 @@ Partial Public Class SPILicense
         End Get
     End Property
 
-    ''' <summary>The summary of a product; a product the licence does not name gets an empty one.</summary>
+    ''' <summary>
+    ''' The summary of a product. LicenseSummaries holds only the products a loaded licence names; any
+    ''' other product gets an empty summary that is not added, so a lookup licenses nothing.
+    ''' </summary>
     Public Function LicenseSummary(ProductId As MELRADEXBase.ProductIds) As SPI_LicenseSummary
         Dim lsum As SPI_LicenseSummary = Nothing
-        If Not m_Summaries.TryGetValue(ProductId, lsum) Then
-            lsum = New SPI_LicenseSummary()
-            m_Summaries.Add(ProductId, lsum)
-        End If
+        If Not m_Summaries.TryGetValue(ProductId, lsum) Then lsum = New SPI_LicenseSummary()
         Return lsum
     End Function
 
@@ -175,7 +175,9 @@ Partial Public Class SPILicense
         End If
         m_TempLicense = Doc
         For Each m In Doc.Elements("Machine")
-            Dim lsum = LicenseSummary(CType(CInt(m.@Product), MELRADEXBase.ProductIds))
+            Dim ProductId = CType(CInt(m.@Product), MELRADEXBase.ProductIds)
+            If Not m_Summaries.ContainsKey(ProductId) Then m_Summaries.Add(ProductId, New SPI_LicenseSummary())
+            Dim lsum = m_Summaries(ProductId)
             If lsum.ActiveMachines Is Nothing Then lsum.ActiveMachines = New Dictionary(Of String, SPI_ActiveMachine)(StringComparer.OrdinalIgnoreCase)
             Dim am As New SPI_ActiveMachine With {
                 .ComputerName = m.@Name, .SID = m.@SID, .NICMAC = m.@NICMAC,

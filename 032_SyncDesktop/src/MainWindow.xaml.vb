@@ -194,8 +194,8 @@ Partial Public Class MainWindow
 
             ' The expiration line is added only when a real date is set. A blank line separates it
             ' from the organization line.
-            If cSPILicense.LicenseSummaries(cSPILicense.PrimaryProductId).Expiration <> MELRADEXBase.DBDateZero Then
-                sRc &= vbNewLine & vbNewLine & String.Format(SPI_Msg(FormStrings.MessageValues.eLicensedTo4, New String() {}), cSPILicense.LicenseSummaries(cSPILicense.PrimaryProductId).Expiration)
+            If cSPILicense.LicenseSummary(cSPILicense.PrimaryProductId).Expiration <> MELRADEXBase.DBDateZero Then
+                sRc &= vbNewLine & vbNewLine & String.Format(SPI_Msg(FormStrings.MessageValues.eLicensedTo4, New String() {}), cSPILicense.LicenseSummary(cSPILicense.PrimaryProductId).Expiration)
             End If
 
             Return sRc

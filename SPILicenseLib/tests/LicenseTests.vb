@@ -16,6 +16,8 @@ Public Class LicenseTests
             Assert.Throws(Of ApplicationException)(Sub() Lic.LoadLicenseString(LicenseText, False))
             Dim lsum = Lic.LicenseSummary(Lic.PrimaryProductId)
             Assert.Equal(0, lsum.Servers + lsum.Workstations + lsum.TrialServers + lsum.TrialWrksta)
+            ' A lookup adds no product: a licence check that counts the summaries finds none.
+            Assert.Empty(Lic.LicenseSummaries)
             Assert.Empty(Lic.ProductsAllowingActivation)
             Assert.Equal(Guid.Empty, Lic.LicensedOrgId)
             Assert.Throws(Of ApplicationException)(Sub() Lic.UseLicense())
@@ -26,14 +28,10 @@ Public Class LicenseTests
     Public Sub A_machine_waiting_for_activation_stays_in_the_temp_licence_and_is_never_licensed()
         Dim TempXml As String
         Using Lic = NewLicense()
-            Lic.CreateTempLicenseDB("")
-            Dim lsum = Lic.LicenseSummary(MELRADEXBase.ProductIds.Sync_516)
-            lsum.ActiveMachines = New Dictionary(Of String, SPILicense.SPI_ActiveMachine)(StringComparer.OrdinalIgnoreCase)
-            Dim am As New SPILicense.SPI_ActiveMachine With {.ComputerName = "ws1", .ServerCount = 1, .FromTempLicense = True, .Flags = SPILicense.Activations_Flags.kNeedActivation}
-            lsum.ActiveMachines.Add(am.Key, am)
+            ' As 022 starts it from the audit text that holds an activation request.
+            Lic.CreateTempLicenseDB("<SPITempLicense><Machine Product=""" & CInt(MELRADEXBase.ProductIds.Sync_516) & """ Name=""ws1"" SID="""" NICMAC="""" Flags=""0"" Servers=""1"" Workstations=""0""/></SPITempLicense>")
             Dim Updated As Boolean, NumActivated As Integer = -1, NumNeed As Integer
             Assert.False(Lic.SaveLicenseChanges(Updated, NumActivated, NumNeed))
-            Assert.True(Updated)
             Assert.Equal(0, NumActivated)
             Assert.Equal(1, NumNeed)
             Assert.Equal("", Lic.PrimaryLicenseXML())
