@@ -627,7 +627,7 @@ Public Class AzureBlobStorage
 
             Dim BlockBlob As BlockBlobClient = GetBlobReference(ContainerName, BlobName)
             Select Case AccessType
-                Case MELRADEXEnums.AccessFlags.FileRead
+                Case MELRADEXEnums.AccessFlags.FileRead, MELRADEXEnums.AccessFlags.GENERIC_READ
                     ' With allowModifications False, the read fails if the blob changes while it
                     ' is being read.
                     Dim BlobOpenReadOptions As New BlobOpenReadOptions(allowModifications:=False) With {
@@ -638,7 +638,7 @@ Public Class AzureBlobStorage
 
                     GetBlobStream = BlockBlob.OpenRead(BlobOpenReadOptions)
 
-                Case MELRADEXEnums.AccessFlags.FileWrite
+                Case MELRADEXEnums.AccessFlags.FileWrite, MELRADEXEnums.AccessFlags.GENERIC_WRITE
                     Dim BlockBlobOpenWriteOptions As New BlockBlobOpenWriteOptions With {
                         .BufferSize = buffersize2use}
                     ' An existing blob is replaced. The data is committed when the stream is
@@ -646,8 +646,8 @@ Public Class AzureBlobStorage
                     GetBlobStream = BlockBlob.OpenWrite(overwrite:=True, options:=BlockBlobOpenWriteOptions)
 
                 Case Else
-                    ' Only a value equal to exactly FileRead or FileWrite is accepted, so combined
-                    ' flags end up here.
+                    ' Only a value equal to exactly FileRead/GENERIC_READ or FileWrite/GENERIC_WRITE
+                    ' (what FileIOItem's opens pass) is accepted, so combined flags end up here.
                     Throw New ArgumentException("Invalid access flag passed", "AccessType")
             End Select
 

@@ -146,7 +146,11 @@ Partial Friend Class FileIOItem
     Friend ReadOnly Property HashValue As Byte()
         Get
             If m_clsHash Is Nothing Then Return Nothing
-            Return m_clsHash.Value.Bytes
+            Try
+                Return m_clsHash.Value.Bytes
+            Catch ex As Security.Cryptography.CryptographicUnexpectedOperationException
+                Return Nothing   ' the last block has not gone through it yet
+            End Try
         End Get
     End Property
     Friend ReadOnly Property HashValueString As String
@@ -185,6 +189,25 @@ Partial Friend Class FileIOItem
                 Member.FileId = (CLng(Info.nFileIndexHigh) << 32) Or (CLng(Info.nFileIndexLow) And &HFFFFFFFFL)
             End If
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' Win32 CreateFile, which FileIOItem opens its files with. Off Windows there is no kernel32:
+    ''' the same open goes through .NET's FileStream, which throws where CreateFile would fail.
+    ''' </summary>
+    Private Shared Function CreateFile(FileName As String, DesiredAccess As Integer, ShareMode As Integer, SecurityAttributes As IntPtr,
+                                       CreationDisposition As Integer, FlagsAndAttributes As Integer, TemplateFile As IntPtr) As SafeFileHandle
+        If Environment.OSVersion.Platform = PlatformID.Win32NT Then Return WinAPIs.CreateFile(FileName, DesiredAccess, ShareMode, SecurityAttributes, CreationDisposition, FlagsAndAttributes, TemplateFile)
+        Dim Access As FileAccess = If((DesiredAccess And WinAPIs.GENERIC_WRITE) = 0, FileAccess.Read, If((DesiredAccess And WinAPIs.GENERIC_READ) = 0, FileAccess.Write, FileAccess.ReadWrite))
+        ' The Win32 dispositions 1 to 5 are FileMode's CreateNew, Create, Open, OpenOrCreate, Truncate.
+        Dim Stream As New FileStream(FileName.Replace("\\?\", ""), CType(CreationDisposition, FileMode), Access, CType(ShareMode And 3, FileShare))
+        GC.SuppressFinalize(Stream)   ' the handle goes on in the caller's own FileStream
+        Return Stream.SafeFileHandle
+    End Function
+
+    ''' <summary>Win32 SetLastError; off Windows the next call sets its own error.</summary>
+    Private Shared Sub SetLastError(ErrorCode As Integer)
+        If Environment.OSVersion.Platform = PlatformID.Win32NT Then WinAPIs.SetLastError(ErrorCode)
     End Sub
 
     ''' <summary>Holds the write back so this destination stays under its bandwidth limit.</summary>

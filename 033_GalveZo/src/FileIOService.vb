@@ -367,12 +367,27 @@ Namespace Global.MELRADEXFileIOService
                 .Flags = Path.OpenFlags,
                 .FileRequest2 = Path.SuperOpenParams}
             Item.PathServerName = Path.ServerName
-            If Item.OpenFile(OpenRequest, Nothing, Nothing, New CopyStats, False, SPILicenseLib.SPICrypto.Hash.Provider.Default) Then
+            Dim Opened As Boolean, OpenError As Exception = Nothing
+            Try
+                ' Cloud paths open as FileIOItem closes them: by the path's storage type.
+                Select Case Path.StorageType
+                    Case MELRADEXFileRequest.MELRADEX_File_Storage_Types.AZURE_BLOB
+                        Opened = Item.OpenAzureBlob(Request, Path.IdxPath, New CopyStats, OpenRequest.FileName, Request.MaxDataBlocksize, SPILicenseLib.SPICrypto.Hash.Provider.Default, Request.ThreadPriority)
+                    Case MELRADEXFileRequest.MELRADEX_File_Storage_Types.AMAZON_S3_OBJECT
+                        Opened = Item.OpenAmazonS3(Request, Path.IdxPath, New CopyStats, OpenRequest.FileName, SPILicenseLib.SPICrypto.Hash.Provider.Default, Request.ThreadPriority)
+                    Case Else
+                        Opened = Item.OpenFile(OpenRequest, Nothing, Nothing, New CopyStats, False, SPILicenseLib.SPICrypto.Hash.Provider.Default)
+                End Select
+            Catch ex As Exception
+                OpenError = ex
+            End Try
+            If Opened Then
                 Path.FileIOGuid = Item.FileIOGuid
                 Path.ActionResult = ActionPath.ActionResults.NotAttempted
             Else
+                ' A failed open, thrown or returned, goes back on its path with the request.
                 Path.ActionResult = ActionPath.ActionResults.Failed
-                Path.ResultEx = New MELRADEXException(m_clsMELRADEX, Nothing, OpenRequest.ErrorCode, $"Open of {OpenRequest.FileName.FullPath} failed, error {OpenRequest.ErrorCode}.")
+                Path.ResultEx = New MELRADEXException(m_clsMELRADEX, OpenError, OpenRequest.ErrorCode, $"Open of {OpenRequest.FileName.FullPath} failed, error {OpenRequest.ErrorCode}. {OpenError?.Message}")
                 FileIOItem.DisposeFileIOClass(Item)
             End If
         End Sub
