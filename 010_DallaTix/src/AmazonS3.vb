@@ -186,6 +186,10 @@ Public Class AmazonS3
                                                          .FullPath = $"{o.BucketName}:\{o.Key}".Replace("/", "\"), .ObjLength = o.Size,
                                                          .CreateDate = o.LastModified.ToUniversalTime, .ModificationDate = o.LastModified.ToUniversalTime})
                 Next
+                ' FileIOItem's listings ask for find data (FindDataMembers) rather than CloudObjects.
+                If (Request.Flags And BrowseRequest.BrowseFlags.ReturnFileFindData) <> 0 Then
+                    ObjectList = ObjectList.Select(Function(o) CObj(ToFindData(CType(o, CloudObject)))).ToList
+                End If
                 If Resp.IsTruncated Then
                     m_ListRequest.ContinuationToken = Resp.NextContinuationToken
                 Else
@@ -201,6 +205,13 @@ Public Class AmazonS3
             cSPI.MELRADEXExit(Method)
         End Try
     End Sub
+
+    Private Shared Function ToFindData(Item As CloudObject) As MELRADEXFindDataMember
+        Return New MELRADEXFindDataMember With {.FileName = Item.Name, .FileSize = Item.ObjLength,
+                                                .dwFileAttributes = If(Item.ObjType = CloudObject.ObjTypes.AmazonFolder, WinAPIs.FileAttributes.FILE_ATTRIBUTE_DIRECTORY, 0),
+                                                .ftCreationTime = Item.CreateDate.ToFileTimeUtc, .ftLastWriteTime = Item.ModificationDate.ToFileTimeUtc,
+                                                .ftLastAccessTime = Item.ModificationDate.ToFileTimeUtc}
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If m_Client IsNot Nothing Then

@@ -85,18 +85,18 @@ Partial Friend Class FileIOItem : Implements IDisposable
           .AgentReg2 = ""
           .BrowseClassId = Guid.Empty
           .ExceptionData = Nothing
-          .Flags = ZendaTec.BrowseRequest.BrowseFlags.ReturnAll Or ZendaTec.BrowseRequest.BrowseFlags.DisableLogging
+          .Flags = ZendaTec.BrowseRequest.BrowseFlags.ReturnAll Or ZendaTec.BrowseRequest.BrowseFlags.DisableLogging Or ZendaTec.BrowseRequest.BrowseFlags.ReturnFiles Or ZendaTec.BrowseRequest.BrowseFlags.ReturnFileFindData
           .NumberToReturn = FindData.FilesToReturn
           .RequestId = Guid.NewGuid
-          .RequestType = ZendaTec.BrowseRequest.RequestTypes.BrowseRequest
+          .RequestType = ZendaTec.BrowseRequest.RequestTypes.ContinueEnumeration
           .StorageAccessName = ""
           .StorageType = 2
           .Path = FindData.SearchPath.FullPath
         End With
         m_AzureBlobServices.EnumerateAzure(AzureBrowseReq)
-        ' For cloud listings, end of data is signalled only by the TerminateFound flag that the
-        ' enumeration sets on the request.
-        AtEOF = (AzureBrowseReq.Flags And ZendaTec.BrowseRequest.BrowseFlags.TerminateFound) <> 0
+        ' The listing FindFirstFile started goes on; its end is the FinalBatch flag the cloud class
+        ' sets on the request.
+        AtEOF = (AzureBrowseReq.Flags And ZendaTec.BrowseRequest.BrowseFlags.FinalBatch) <> 0
         ' When nothing is returned, this gives an empty array with an upper bound of -1, not
         ' Nothing. Callers can read Length without a null check.
         ReDim FindData.FindDataMembers(CType(AzureBrowseReq.EnumeratedObjects, Object()).Count - 1)
@@ -120,17 +120,17 @@ Partial Friend Class FileIOItem : Implements IDisposable
           .AgentReg2 = ""
           .BrowseClassId = Guid.Empty
           .ExceptionData = Nothing
-          .Flags = ZendaTec.BrowseRequest.BrowseFlags.ReturnAll Or ZendaTec.BrowseRequest.BrowseFlags.DisableLogging
+          .Flags = ZendaTec.BrowseRequest.BrowseFlags.ReturnAll Or ZendaTec.BrowseRequest.BrowseFlags.DisableLogging Or ZendaTec.BrowseRequest.BrowseFlags.ReturnFiles Or ZendaTec.BrowseRequest.BrowseFlags.ReturnFileFindData
           .NumberToReturn = FindData.FilesToReturn
           .RequestId = Guid.NewGuid
-          .RequestType = ZendaTec.BrowseRequest.RequestTypes.BrowseRequest
+          .RequestType = ZendaTec.BrowseRequest.RequestTypes.ContinueEnumeration
           .StorageAccessName = ""
           .StorageType = 6
           .Path = FindData.SearchPath.FullPath
           .StorageRegion = FindData.AmazonRegionName
         End With
         m_AmazonS3Services.EnumerateS3(AzureBrowseReq)
-        AtEOF = (AzureBrowseReq.Flags And ZendaTec.BrowseRequest.BrowseFlags.TerminateFound) <> 0
+        AtEOF = (AzureBrowseReq.Flags And ZendaTec.BrowseRequest.BrowseFlags.FinalBatch) <> 0
         ReDim FindData.FindDataMembers(CType(AzureBrowseReq.EnumeratedObjects, Object()).Count - 1)
         If CType(AzureBrowseReq.EnumeratedObjects, Object()).Count <> 0 Then
           CType(AzureBrowseReq.EnumeratedObjects, Object()).CopyTo(FindData.FindDataMembers, 0)

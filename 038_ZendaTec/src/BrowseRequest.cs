@@ -142,7 +142,6 @@ namespace ZendaTec
 			BrowseSqlServerDbs = StartSQLDbEnumeration,
 			ContinueBrowseSqlServerDbs = ContinueSQLDbEnumeration,
 			CloseBrowseSqlServers = CloseSQLDbEnumeration,
-            BrowseRequest = StartEnumeration,
             CloseRequest = CloseEnumeration,
             EnumerateDatabases = StartSQLDbEnumeration,
             EnumerateDatabasesMore = ContinueSQLDbEnumeration,
@@ -179,7 +178,6 @@ namespace ZendaTec
 			AllObjectsReturned = EndOfEnumeration,
             DisableLogging = 0x20,
             ReturnAll = 0x40,
-            TerminateFound = 0x80,
         }
 
 
