@@ -273,20 +273,13 @@ Friend Class DeltaSignatureItem
         m_EOF = True
     End Sub
 
-    ''' <summary>A read-only copy of Length bytes from Offset (0 = to the end).</summary>
-    Public Function GetReadView(Offset As Long, Length As Long) As Stream
+    ''' <summary>A read-only view of Length bytes from Offset (0 = to the end) of the mapped file.</summary>
+    Public Function GetReadView(Offset As Long, Length As Long) As IO.MemoryMappedFiles.MemoryMappedViewStream
+        m_Stream.Flush()
         If Length <= 0 OrElse Offset + Length > m_Stream.Length Then Length = Math.Max(0, m_Stream.Length - Offset)
-        Dim Bytes(CInt(Length) - 1) As Byte
-        Dim Save As Long = m_Stream.Position
-        m_Stream.Position = Offset
-        Dim Done As Integer = 0
-        Do While Done < Length
-            Dim n As Integer = m_Stream.Read(Bytes, Done, CInt(Length) - Done)
-            If n <= 0 Then Exit Do
-            Done += n
-        Loop
-        m_Stream.Position = Save
-        Return New MemoryStream(Bytes, 0, Done, False)
+        Using Map = IO.MemoryMappedFiles.MemoryMappedFile.CreateFromFile(m_Stream, Nothing, 0, IO.MemoryMappedFiles.MemoryMappedFileAccess.ReadWrite, Nothing, HandleInheritability.None, True)
+            Return Map.CreateViewStream(Offset, Length, IO.MemoryMappedFiles.MemoryMappedFileAccess.Read)
+        End Using
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -210,6 +210,34 @@ Partial Friend Class FileIOItem
         If Environment.OSVersion.Platform = PlatformID.Win32NT Then WinAPIs.SetLastError(ErrorCode)
     End Sub
 
+    ''' <summary>
+    ''' The delta of this open file, made on first use: a destination's seed is the file it
+    ''' replaces (DeltaPath); a source makes its own signatures. Nothing when the seed can't be opened.
+    ''' </summary>
+    Friend Function GetDelta(ParentTask As FileTask, CopyStats As CopyStats) As MELRADEXDelta
+        If m_MELRADEXDelta Is Nothing Then
+            Dim Delta As New MELRADEXDelta(Me, TraceLogId, ParentTask.DataBlockSize)
+            If (m_OpenDesiredAccess And MELRADEXEnums.AccessFlags.GenericWrite) <> 0 AndAlso Not Delta.Open(m_DeltaPath.InternalPath, CopyStats, m_HashProvider) Then
+                Delta.Dispose()
+                Return Nothing
+            End If
+            m_MELRADEXDelta = Delta
+        End If
+        Return m_MELRADEXDelta
+    End Function
+
+    ''' <summary>Reads up to Count bytes from Offset into Buffer: the number read (fewer at the end of the file), -1 on error.</summary>
+    Friend Function ReadAt(Offset As Long, Buffer As Byte(), Count As Integer) As Integer
+        If Not SetFilePosition(Offset, SeekOrigin.Begin) Then Return -1
+        Dim Done As Integer = 0, NumRead As Integer
+        Do While Done < Count
+            If Not ReadBlock(Buffer, Done, Count - Done, NumRead) Then Return -1
+            If NumRead = 0 Then Exit Do
+            Done += NumRead
+        Loop
+        Return Done
+    End Function
+
     ''' <summary>Holds the write back so this destination stays under its bandwidth limit.</summary>
     Private Sub ThrottleDestinationWrites(NumBytes As Integer, DestLimitBytesPerMS As Single, DestMachineUpper As String)
         If DestLimitBytesPerMS <= 0 OrElse NumBytes <= 0 Then Exit Sub

@@ -309,9 +309,18 @@ Namespace Global.MELRADEXFileIOService
                 Select Case Request.FileAction
                     Case FileTaskRequest.ActionRequests.OpenFile, FileTaskRequest.ActionRequests.PrepareForCopy
                         For Each Path In From ap In Request.ActionPaths Where ap IsNot Nothing AndAlso Not ap.IsSourcePath
-                            OpenDestination(Job, Request, Path)
+                            OpenPath(Job, Request, Path)
                         Next
                         Return FileTaskRequestComplete(Request)
+
+                    Case FileTaskRequest.ActionRequests.StartDeltaCopy
+                        Return StartDeltaCopy(Job, Request)
+
+                    Case FileTaskRequest.ActionRequests.DeltaRequest
+                        Return ServeDeltaRequest(Request)
+
+                    Case FileTaskRequest.ActionRequests.ReturningDeltas
+                        Return ReceiveDeltas(Request)
 
                     Case FileTaskRequest.ActionRequests.WriteFileBlock
                         SyncLock m_DelayedCopies
@@ -356,14 +365,17 @@ Namespace Global.MELRADEXFileIOService
             End Try
         End Function
 
-        ''' <summary>Opens the destination file of one path for writing; its FileIOGuid goes back on the path.</summary>
-        Private Sub OpenDestination(Job As JobStateItem, Request As FileTaskRequest, Path As ActionPath)
+        ''' <summary>
+        ''' Opens the file of one path: a destination for writing, a source (of a delta copy) for reading.
+        ''' Its FileIOGuid goes back on the path.
+        ''' </summary>
+        Private Sub OpenPath(Job As JobStateItem, Request As FileTaskRequest, Path As ActionPath)
             Dim Item As FileIOItem = FileIOItem.CreateFileIOItem(Job, Request.OriginFileTaskId, 0)
             Dim OpenRequest As New MELRADEXFileRequest With {
                 .FileName = New VelvaTec.MELRADEXPathInfo(Request.FullPath(Path.IdxPath)),
-                .FileAccess = MELRADEXEnums.AccessFlags.GenericWrite,
+                .FileAccess = If(Path.IsSourcePath, MELRADEXEnums.AccessFlags.GenericRead, MELRADEXEnums.AccessFlags.GenericWrite),
                 .FileShareMode = MELRADEXEnums.ShareFlags.FileShareRead,
-                .FileDisposition = MELRADEXEnums.CreationFlags.CREATE_ALWAYS,
+                .FileDisposition = If(Path.IsSourcePath, MELRADEXEnums.CreationFlags.OPEN_EXISTING, MELRADEXEnums.CreationFlags.CREATE_ALWAYS),
                 .Flags = Path.OpenFlags,
                 .FileRequest2 = Path.SuperOpenParams}
             Item.PathServerName = Path.ServerName

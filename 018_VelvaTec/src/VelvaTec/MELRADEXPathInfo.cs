@@ -358,7 +358,9 @@ namespace VelvaTec
                                 m_DriveOrShare = m_FullPath.Substring(0, m_IdxDirectory);
                             }
                         }
-                        else
+                        // A rooted "/dir/file" path (off Windows) has no drive: its directory
+                        // starts at 0.
+                        else if (!m_FullPath.StartsWith("/"))
                         {
                             m_IdxDirectory = m_FullPath.Length;
                             m_DriveOrShare = m_FullPath.Substring(0, m_IdxDirectory);
