@@ -146,7 +146,11 @@ Partial Friend Class FileIOItem
     Friend ReadOnly Property HashValue As Byte()
         Get
             If m_clsHash Is Nothing Then Return Nothing
-            Return m_clsHash.Value.Bytes
+            Try
+                Return m_clsHash.Value.Bytes
+            Catch ex As Security.Cryptography.CryptographicUnexpectedOperationException
+                Return Nothing   ' the last block has not gone through it yet
+            End Try
         End Get
     End Property
     Friend ReadOnly Property HashValueString As String
@@ -186,6 +190,53 @@ Partial Friend Class FileIOItem
             End If
         End Using
     End Sub
+
+    ''' <summary>
+    ''' Win32 CreateFile, which FileIOItem opens its files with. Off Windows there is no kernel32:
+    ''' the same open goes through .NET's FileStream, which throws where CreateFile would fail.
+    ''' </summary>
+    Private Shared Function CreateFile(FileName As String, DesiredAccess As Integer, ShareMode As Integer, SecurityAttributes As IntPtr,
+                                       CreationDisposition As Integer, FlagsAndAttributes As Integer, TemplateFile As IntPtr) As SafeFileHandle
+        If Environment.OSVersion.Platform = PlatformID.Win32NT Then Return WinAPIs.CreateFile(FileName, DesiredAccess, ShareMode, SecurityAttributes, CreationDisposition, FlagsAndAttributes, TemplateFile)
+        Dim Access As FileAccess = If((DesiredAccess And WinAPIs.GENERIC_WRITE) = 0, FileAccess.Read, If((DesiredAccess And WinAPIs.GENERIC_READ) = 0, FileAccess.Write, FileAccess.ReadWrite))
+        ' The Win32 dispositions 1 to 5 are FileMode's CreateNew, Create, Open, OpenOrCreate, Truncate.
+        Dim Stream As New FileStream(FileName.Replace("\\?\", ""), CType(CreationDisposition, FileMode), Access, CType(ShareMode And 3, FileShare))
+        GC.SuppressFinalize(Stream)   ' the handle goes on in the caller's own FileStream
+        Return Stream.SafeFileHandle
+    End Function
+
+    ''' <summary>Win32 SetLastError; off Windows the next call sets its own error.</summary>
+    Private Shared Sub SetLastError(ErrorCode As Integer)
+        If Environment.OSVersion.Platform = PlatformID.Win32NT Then WinAPIs.SetLastError(ErrorCode)
+    End Sub
+
+    ''' <summary>
+    ''' The delta of this open file, made on first use: a destination's seed is the file it
+    ''' replaces (DeltaPath); a source makes its own signatures. Nothing when the seed can't be opened.
+    ''' </summary>
+    Friend Function GetDelta(ParentTask As FileTask, CopyStats As CopyStats) As MELRADEXDelta
+        If m_MELRADEXDelta Is Nothing Then
+            Dim Delta As New MELRADEXDelta(Me, TraceLogId, ParentTask.DataBlockSize)
+            If (m_OpenDesiredAccess And MELRADEXEnums.AccessFlags.GenericWrite) <> 0 AndAlso Not Delta.Open(m_DeltaPath.InternalPath, CopyStats, m_HashProvider) Then
+                Delta.Dispose()
+                Return Nothing
+            End If
+            m_MELRADEXDelta = Delta
+        End If
+        Return m_MELRADEXDelta
+    End Function
+
+    ''' <summary>Reads up to Count bytes from Offset into Buffer: the number read (fewer at the end of the file), -1 on error.</summary>
+    Friend Function ReadAt(Offset As Long, Buffer As Byte(), Count As Integer) As Integer
+        If Not SetFilePosition(Offset, SeekOrigin.Begin) Then Return -1
+        Dim Done As Integer = 0, NumRead As Integer
+        Do While Done < Count
+            If Not ReadBlock(Buffer, Done, Count - Done, NumRead) Then Return -1
+            If NumRead = 0 Then Exit Do
+            Done += NumRead
+        Loop
+        Return Done
+    End Function
 
     ''' <summary>Holds the write back so this destination stays under its bandwidth limit.</summary>
     Private Sub ThrottleDestinationWrites(NumBytes As Integer, DestLimitBytesPerMS As Single, DestMachineUpper As String)
