@@ -1,5 +1,5 @@
 ' The Windows service that runs the scheduler (SyncSchedulerLib.Scheduler): it creates the scheduler
-' and hands the service's start and stop on to it.
+' and hands the service's start, stop, pause, continue and shutdown on to it.
 Public Class SchedulerService
     Inherits System.ServiceProcess.ServiceBase
 
@@ -7,6 +7,8 @@ Public Class SchedulerService
 
     Public Sub New()
         ServiceName = "SureSyncScheduler9"
+        CanPauseAndContinue = True
+        CanShutdown = True
     End Sub
 
     Shared Sub Main()
@@ -20,5 +22,17 @@ Public Class SchedulerService
 
     Protected Overrides Sub OnStop()
         m_Scheduler.OnStop()
+    End Sub
+
+    Protected Overrides Sub OnPause()
+        m_Scheduler.OnPause()
+    End Sub
+
+    Protected Overrides Sub OnContinue()
+        m_Scheduler.OnContinue()
+    End Sub
+
+    Protected Overrides Sub OnShutdown()
+        m_Scheduler.OnShutdown()
     End Sub
 End Class
