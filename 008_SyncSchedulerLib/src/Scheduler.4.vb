@@ -182,7 +182,7 @@ Partial Public Class Scheduler
 			sFile = sFile & "SyncFiles.exe "
 
 			If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Starting Job Package: " & sFile & sb.ToString, True)
-			Dim P As Process = Process.Start(New System.Diagnostics.ProcessStartInfo(sFile, sb.ToString))
+			Dim P As Process = Process.Start(New System.Diagnostics.ProcessStartInfo(Trim(sFile), sb.ToString))
 
 			' A failed start and any exception both go to RescheduleOrHold, even after the row has
 			' been claimed.
