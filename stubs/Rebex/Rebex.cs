@@ -170,10 +170,11 @@ namespace Rebex.Net
 
         public FtpSettings Settings { get; } = new FtpSettings();
         public FtpTransferMode TransferMode { get; set; } = FtpTransferMode.Binary;
+        /// <summary>Handed on as FluentFTP's TransferChunkSize (Settings.UseLargeBuffers has no FluentFTP counterpart).</summary>
         public int UploadBufferLength { get; set; } = 65536;
         /// <summary>Milliseconds; 0 is no limit.</summary>
         public int Timeout { get; set; }
-        /// <summary>Bytes a second; 0 is no limit.</summary>
+        /// <summary>Bytes a second; 0 is no limit. Handed on as FluentFTP's rate limits (kilobytes a second), which hold for its own transfers (PutFile), not for the opened streams.</summary>
         public int MaxDownloadSpeed { get; set; }
         public int MaxUploadSpeed { get; set; }
         public Rebex.FileLogWriter LogWriter { get; set; }
@@ -218,19 +219,28 @@ namespace Rebex.Net
             if (Proxy != null && Proxy.ProxyType != FtpProxyType.None) throw new FtpException("FTP proxies are not supported by this stand-in.");
             _host = serverName; _port = serverPort; _security = security;
             _client?.Dispose();
-            _client = new FtpClient(serverName) { Port = serverPort > 0 ? serverPort : (security == SslMode.Implicit ? 990 : 21) };
+            _client = new FtpClient(serverName) { Port = serverPort > 0 ? serverPort : (security == SslMode.Implicit ? 990 : 21), Credentials = null };
             _client.Config.EncryptionMode = security == SslMode.Implicit ? FtpEncryptionMode.Implicit : security == SslMode.Explicit ? FtpEncryptionMode.Explicit : FtpEncryptionMode.None;
             _client.Config.DataConnectionType = Passive ? FtpDataConnectionType.AutoPassive : FtpDataConnectionType.AutoActive;
             if (Timeout > 0) { _client.Config.ConnectTimeout = Timeout; _client.Config.ReadTimeout = Timeout; _client.Config.DataConnectionReadTimeout = Timeout; }
+            _client.Config.TransferChunkSize = UploadBufferLength;
+            _client.Config.DownloadRateLimit = (uint)((MaxDownloadSpeed + 1023) / 1024);
+            _client.Config.UploadRateLimit = (uint)((MaxUploadSpeed + 1023) / 1024);
             _client.LegacyLogger = (level, line) =>
             {
                 LogWriter?.Write(line);
                 if (line.StartsWith(">")) CommandSent?.Invoke(this, new FtpCommandSentEventArgs(line.TrimStart('>', ' ')));
                 else if (line.StartsWith("<")) ResponseRead?.Invoke(this, new FtpResponseReadEventArgs(line.TrimStart('<', ' ')));
             };
+            // Without credentials FluentFTP connects and reads the server's features (EnabledExtensions); its Connect
+            // ends with a PWD, which a server refuses before the login (530): the connection stands.
+            try { _client.Connect(); }
+            catch (FluentFTP.Exceptions.FtpCommandException ex) when (ex.CompletionCode == "530" && _client.IsConnected) { }
+            catch (Exception ex) { SetState(FtpState.Disconnected); throw new FtpException(ex.Message, ex); }
             SetState(FtpState.Connected);
         }
 
+        /// <summary>Logs in through FluentFTP's own Connect, which opens the connection again with the credentials.</summary>
         public void Login(string userName, string password)
         {
             _client.Credentials = new System.Net.NetworkCredential(userName ?? "anonymous", password ?? "");
