@@ -1,6 +1,6 @@
 // Stand-in for the paid Rebex FTP/SFTP libraries (Rebex.Net.Ftp, Rebex.Net.Sftp, Rebex.FileLogWriter), which are not
 // served. Only the members 033 GalveZo (MELRADEXFtp.vb) calls. Ftp hands each call on to FluentFTP's FtpClient;
-// Sftp is a plain stand-in without an SSH engine: Connect fails with an SftpException.
+// Sftp hands each call on to SSH.NET's SftpClient.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -352,50 +352,106 @@ namespace Rebex.Net
         }
     }
 
-    /// <summary>SFTP client stand-in: there is no SSH engine here, so Connect fails; the other calls need a connection.</summary>
+    /// <summary>
+    /// SFTP client: each call is handed on to SSH.NET. SSH logs in as it connects, so Connect keeps the server and Login
+    /// connects. SSH.NET sizes its requests from the server's limits and resolves paths itself, so Settings stay unused;
+    /// it raises no command, response or progress events.
+    /// </summary>
     public class Sftp : IDisposable
     {
+        private Renci.SshNet.SftpClient _client;
         private SftpState _state = SftpState.Disconnected;
+        private string _host;
+        private int _port;
         public SftpSettings Settings { get; } = new SftpSettings();
+        /// <summary>Milliseconds; 0 is no limit.</summary>
         public int Timeout { get; set; }
         public Rebex.FileLogWriter LogWriter { get; set; }
         public Proxy Proxy { get; set; }
-        public SftpState State => _state;
+        public SftpState State => _state == SftpState.Connected && _client?.IsConnected != true ? SftpState.Disconnected : _state;
 
         public event EventHandler<SftpTransferProgressChangedEventArgs> TransferProgressChanged;
         public event EventHandler<SftpCommandSentEventArgs> CommandSent;
         public event EventHandler<SftpResponseReadEventArgs> ResponseRead;
         public event EventHandler<SftpStateChangedEventArgs> StateChanged;
 
-        public void Connect(string serverName, int serverPort)
+        private void SetState(SftpState s)
         {
-            LogWriter?.Write($"SFTP connect to {serverName}:{serverPort} refused: no SFTP engine in this build.");
-            throw new SftpException($"SFTP is not available in this build (connect to {serverName}:{serverPort}).");
+            var old = _state; _state = s;
+            LogWriter?.Write($"SFTP {_host}:{_port} {old} -> {s}");
+            if (old != s) StateChanged?.Invoke(this, new SftpStateChangedEventArgs { OldState = old, NewState = s });
         }
 
-        private static Exception NotConnected() => new SftpException("Not connected.");
-        public void Login(string userName, string password) => throw NotConnected();
-        public string GetCurrentDirectory() => throw NotConnected();
-        public void ChangeDirectory(string path) => throw NotConnected();
-        public bool DirectoryExists(string path) => throw NotConnected();
-        public bool FileExists(string path) => throw NotConnected();
-        public string CreateDirectory(string path) => throw NotConnected();
-        public void RemoveDirectory(string path) => throw NotConnected();
-        public void DeleteFile(string path) => throw NotConnected();
-        public void Rename(string fromPath, string toPath) => throw NotConnected();
-        public long GetFileLength(string path) => throw NotConnected();
-        public DateTime GetFileDateTime(string path) => throw NotConnected();
-        public void SetFileDateTime(string path, DateTime value) => throw NotConnected();
-        public SftpItemCollection GetList() => throw NotConnected();
-        public SftpItemCollection GetList(string mask) => throw NotConnected();
-        public Stream GetUploadStream(string remotePath) => throw NotConnected();
-        public Stream GetDownloadStream(string remotePath) => throw NotConnected();
+        private T Run<T>(Func<Renci.SshNet.SftpClient, T> call)
+        {
+            if (State != SftpState.Connected) throw new SftpException("Not connected.");
+            try { return call(_client); }
+            catch (Exception ex) when (ex is Renci.SshNet.Common.SshException || ex is IOException || ex is TimeoutException || ex is System.Net.Sockets.SocketException)
+            { throw new SftpException(ex.Message, ex); }
+        }
+        private void Run(Action<Renci.SshNet.SftpClient> call) => Run<object>(c => { call(c); return null; });
+        private Renci.SshNet.Sftp.SftpFileAttributes Attributes(string path) => Run(c => c.Exists(path) ? c.GetAttributes(path) : null);
+
+        public void Connect(string serverName, int serverPort)
+        {
+            _host = serverName; _port = serverPort > 0 ? serverPort : 22;
+        }
+
+        public void Login(string userName, string password)
+        {
+            var auth = new Renci.SshNet.PasswordAuthenticationMethod(userName ?? "", password ?? "");
+            var p = Proxy;
+            var info = p == null || p.ProxyType == ProxyType.None
+                ? new Renci.SshNet.ConnectionInfo(_host, _port, userName ?? "", auth)
+                : new Renci.SshNet.ConnectionInfo(_host, _port, userName ?? "", p.ProxyType == ProxyType.Socks5 ? Renci.SshNet.ProxyTypes.Socks5 : p.ProxyType == ProxyType.HttpConnect ? Renci.SshNet.ProxyTypes.Http : Renci.SshNet.ProxyTypes.Socks4,
+                                                  p.Host, p.Port, p.UserName, p.Password, auth);
+            if (Timeout > 0) info.Timeout = TimeSpan.FromMilliseconds(Timeout);
+            _client?.Dispose();
+            _client = new Renci.SshNet.SftpClient(info);
+            if (Timeout > 0) _client.OperationTimeout = TimeSpan.FromMilliseconds(Timeout);
+            try { _client.Connect(); }
+            catch (Exception ex) { SetState(SftpState.Disconnected); throw new SftpException(ex.Message, ex); }
+            SetState(SftpState.Connected);
+        }
+
+        public string GetCurrentDirectory() => Run(c => c.WorkingDirectory);
+        public void ChangeDirectory(string path) => Run(c => c.ChangeDirectory(path));
+        public bool DirectoryExists(string path) => Attributes(path)?.IsDirectory == true;
+        public bool FileExists(string path) => Attributes(path)?.IsRegularFile == true;
+        public string CreateDirectory(string path) => Run(c => { c.CreateDirectory(path); return path; });
+        public void RemoveDirectory(string path) => Run(c => c.DeleteDirectory(path));
+        public void DeleteFile(string path) => Run(c => c.DeleteFile(path));
+        public void Rename(string fromPath, string toPath) => Run(c => c.RenameFile(fromPath, toPath));
+        public long GetFileLength(string path) => Run(c => c.GetAttributes(path).Size);
+        public DateTime GetFileDateTime(string path) => Run(c => c.GetLastWriteTime(path));
+        public void SetFileDateTime(string path, DateTime value) => Run(c => c.SetLastWriteTime(path, value));
+        public SftpItemCollection GetList() => GetList("*");
+
+        /// <summary>The current folder's items whose names fit the mask (* and ?).</summary>
+        public SftpItemCollection GetList(string mask)
+        {
+            var fits = new System.Text.RegularExpressions.Regex("^" + System.Text.RegularExpressions.Regex.Escape(mask).Replace(@"\*", ".*").Replace(@"\?", ".") + "$");
+            var list = new SftpItemCollection();
+            foreach (var f in Run(c => c.ListDirectory(c.WorkingDirectory)))
+                if (f.Name != "." && f.Name != ".." && fits.IsMatch(f.Name))
+                    list.Add(new SftpItem { Name = f.Name, Length = f.Length, IsDirectory = f.IsDirectory, IsFile = f.IsRegularFile, Modified = f.LastWriteTime, LastAccessTime = f.LastAccessTime });
+            return list;
+        }
+
+        /// <summary>Seekable streams: 033 sets their Position to resume.</summary>
+        public Stream GetUploadStream(string remotePath) => Run(c => c.Open(remotePath, FileMode.OpenOrCreate, FileAccess.Write));
+        public Stream GetDownloadStream(string remotePath) => Run(c => c.OpenRead(remotePath));
 
         public void Disconnect()
         {
-            var old = _state; _state = SftpState.Disconnected;
-            if (old != _state) StateChanged?.Invoke(this, new SftpStateChangedEventArgs { OldState = old, NewState = _state });
+            if (_client?.IsConnected == true) _client.Disconnect();
+            SetState(SftpState.Disconnected);
         }
-        public void Dispose() { _state = SftpState.Disposed; }
+        public void Dispose()
+        {
+            _client?.Dispose();
+            _client = null;
+            _state = SftpState.Disposed;
+        }
     }
 }
