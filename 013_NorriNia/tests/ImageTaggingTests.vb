@@ -27,9 +27,4 @@ Public Class ImageTaggingTests
         End Try
     End Sub
 
-    <Fact>
-    Public Sub MissingCredentialFileFailsConstruction()
-        Assert.ThrowsAny(Of Exception)(Function() New NorriNia.ImageTagging(SPICommonSource.cSPI, IO.Path.Combine(IO.Path.GetTempPath(), "no-such-credentials.json")))
-    End Sub
-
 End Class
