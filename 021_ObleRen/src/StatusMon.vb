@@ -1281,8 +1281,8 @@ Public Class StatusMon
         End If
 
         ' The whole tree is searched for a group whose DesktopFolderId, RuleSetId and DBGuid
-        ' match this item's DesktopFolderId, DesktopFolderIdGuid and DBGuid. A SureSync folder
-        ' group holds its own folder id there, so it looks for the folder of its ParentNode.
+        ' match this item's DesktopFolderId, DesktopFolderIdGuid and DBGuid. A folder group of
+        ' the program holds its own folder id there, so it looks for the folder of its ParentNode.
         Dim TopJobGroup As JobStatusItem = FindParentWithChildrenToUpdate(DBGuid:=NewItem.DBGuid,
                 ParentGroupId:=If(NewItem.IsGroup AndAlso Not NewItem.IsMFT, NewItem.ParentNode.DesktopFolderId, NewItem.DesktopFolderId),
                 ParentGroupIdGuid:=NewItem.DesktopFolderIdGuid,

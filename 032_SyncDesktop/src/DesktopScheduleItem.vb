@@ -706,8 +706,8 @@ Public Class DesktopScheduleItem
         End Try
     End Sub
     ''' <summary>
-    ''' Fills AvailableJobs with the loaded jobs of every desktop folder that this SureSync
-    ''' schedule does not run yet. SQL and endpoint schedules make their own jobs.
+    ''' Fills AvailableJobs with the loaded jobs of every desktop folder that this schedule of
+    ''' the program does not run yet. SQL and endpoint schedules make their own jobs.
     ''' </summary>
     Public Sub LoadAvailableJobs()
         Try
@@ -770,7 +770,7 @@ Public Class DesktopScheduleItem
     ''' <summary>
     ''' Adds a job to the schedule. With Nothing, a SQL or endpoint schedule runs the wizard for a
     ''' new job of its own and saves it. An existing job gets a job definition after the last step;
-    ''' SQL and endpoint schedules save it at once, SureSync schedules with ApplyUpdates.
+    ''' SQL and endpoint schedules save it at once, schedules of the program with ApplyUpdates.
     ''' </summary>
     Public Sub AddNewJob(ByVal JobItem As DesktopJobItem)
         Dim AELogId As Integer
