@@ -65,9 +65,18 @@ Partial Public Class MELRADEXStatus
         StartService(GetType(ISPIStatus), clsValriRia.ServiceName_StatusService, clsValriRia)
     End Sub
 
+    ''' <summary>
+    ''' A requester that has not subscribed is subscribed for the command's completion on the
+    ''' channel it sends from.
+    ''' </summary>
     Public Function SendCommand(CommandRequest As CommandRequest) As MELRADEXExceptionData Implements ISPIStatus.SendCommand
         cSPI.LogTaskId = m_ServiceLogTaskId
-        Return SendCommandOrResponse(CommandRequest)
+        If CommandRequest.RequestorJobId <> Guid.Empty AndAlso FindSubscription(CommandRequest.RequestorJobId) Is Nothing Then
+            Subscribe(New SubscribeRequest With {.SubscriberType = CommandRequest.ProgramType, .RequestorJobId = CommandRequest.RequestorJobId,
+                .ComServiceId = CommandRequest.ComServiceId, .RequestorMachine = CommandRequest.RequestorMachine, .RequestorUserId = CommandRequest.RequestorUserId,
+                .RequestorGroups = CommandRequest.RequestorGroups, .DetailsNeeded = SubscribeRequest.StatusDetailFlags.CommandResponses})
+        End If
+        Return SendCommandOrResponse(CommandRequest, True)
     End Function
 
     ''' <summary>
@@ -80,25 +89,36 @@ Partial Public Class MELRADEXStatus
     End Function
 
     ''' <summary>
-    ''' Queues a command on the subscription of its JobId; the worker sends it on its next pass.
+    ''' Queues a command on the subscription of its JobId; a command that names no job
+    ''' (ToScheduler) goes to the schedulers, the subscribers of the command channel, of its
+    ''' database (of every database when it names none). The worker sends it on its next pass.
     ''' </summary>
-    Private Function SendCommandOrResponse(Cmd As CommandRequest) As MELRADEXExceptionData
+    Private Function SendCommandOrResponse(Cmd As CommandRequest, Optional ToScheduler As Boolean = False) As MELRADEXExceptionData
         Dim intCurEnter As Integer
         Try
             intCurEnter = cSPI.MELRADEXEnter(ModuleName & ".SendCommandOrResponse")
             If cSPI.cMELRADEXLog.LogIsActive Then
                 cSPI.cMELRADEXLog.InsertMsg(Cmd.ToString, True, True)
             End If
-            Dim DestSub As Subscription = FindSubscription(Cmd.JobId)
-            If DestSub Is Nothing OrElse DestSub.SubscriptionLock Is Nothing Then
-                Return New MELRADEXExceptionData(0, $"No subscriber for JobId={Cmd.JobId}. ", EventSeverity.Warning, EventCategory.General)
+            Dim DestSubs As List(Of Subscription)
+            If ToScheduler AndAlso Cmd.JobId = Guid.Empty Then
+                DestSubs = SubscriptionDictionary.Values.Where(Function(s) (s.Request.DetailsNeeded And SubscribeRequest.StatusDetailFlags.Commands) <> 0 AndAlso
+                                                                   (Cmd.DBGuid = Guid.Empty OrElse s.Request.DBGuid = Cmd.DBGuid)).ToList
+            Else
+                DestSubs = New List(Of Subscription) From {FindSubscription(Cmd.JobId)}
             End If
-            Using MELRADEXReaderWriterWait.CreateWriteLock(DestSub.SubscriptionLock)
-                If DestSub.Commands Is Nothing Then
-                    DestSub.Commands = New Queue(Of CommandRequest)
-                End If
-                DestSub.Commands.Enqueue(Cmd)
-            End Using
+            DestSubs.RemoveAll(Function(s) s Is Nothing OrElse s.SubscriptionLock Is Nothing)
+            If DestSubs.Count = 0 Then
+                Return New MELRADEXExceptionData(0, $"No subscriber for JobId={Cmd.JobId}, DBGuid={Cmd.DBGuid}. ", EventSeverity.Warning, EventCategory.General)
+            End If
+            For Each DestSub In DestSubs
+                Using MELRADEXReaderWriterWait.CreateWriteLock(DestSub.SubscriptionLock)
+                    If DestSub.Commands Is Nothing Then
+                        DestSub.Commands = New Queue(Of CommandRequest)
+                    End If
+                    DestSub.Commands.Enqueue(If(DestSubs.Count = 1, Cmd, Cmd.Clone))
+                End Using
+            Next
             m_NextSendToSubscribers = DBDateZero
             m_WorkPending.Set()
             Return Nothing

@@ -246,7 +246,13 @@ Partial Public Class MELRADEXStatus
                                         MELRADEXMsgHeader(Of String).SetCurrent("SourceMachine", m_ServiceSet.LocalServiceItem.ComServerNameUpper)
                                         MELRADEXMsgHeader(Of Guid).SetCurrent("SourceId", m_ServiceSet.SourceId)
                                         MELRADEXMsgHeader(Of String).SetCurrent("Action", "CallbackCommandWithReply")
-                                        Callback.CallbackCommandWithReply(Cmd, SubscriberComServiceId)
+                                        ' Under Mono the service's own dispatcher takes the client's reply to a
+                                        ' callback, so the callback waits in vain: there it goes one-way.
+                                        If Type.GetType("Mono.Runtime") Is Nothing Then
+                                            Callback.CallbackCommandWithReply(Cmd, SubscriberComServiceId)
+                                        Else
+                                            Callback.CallbackCommand(Cmd, SubscriberComServiceId)
+                                        End If
                                     End Using
                                 End If
                                 ' Same pacing as above for clients below m_MultiSegmentSupported,
@@ -304,7 +310,11 @@ Partial Public Class MELRADEXStatus
                 MELRADEXMsgHeader(Of String).SetCurrent("DestMachine", CommandRequest.RequesterMachine.ToUpperInvariant)
                 MELRADEXMsgHeader(Of String).SetCurrent("SourceMachine", m_ServiceSet.LocalServiceItem.ComServerNameUpper)
                 MELRADEXMsgHeader(Of Guid).SetCurrent("SourceId", m_ServiceSet.SourceId)
-                CallBack.CallbackCommandCompletedWithReply(CommandRequest, ComServiceId)
+                If Type.GetType("Mono.Runtime") Is Nothing Then
+                    CallBack.CallbackCommandCompletedWithReply(CommandRequest, ComServiceId)
+                Else
+                    CallBack.CallbackCommandCompleted(CommandRequest, ComServiceId)    ' one-way under Mono, as above
+                End If
             End Using
         End If
     End Sub
