@@ -410,8 +410,13 @@ Public Class ComServiceItem
         Return m_Status
     End Function
 
+    ''' <summary>Subscribes under the set's job id, as this machine, user and program where the caller names no other.</summary>
     Public Function StatusSubscribe(Request As SubscribeRequest) As MELRADEXExceptionData
         If Request.ComServiceId = Guid.Empty Then Request.ComServiceId = ComServerGuid
+        If Request.RequestorJobId = Guid.Empty Then Request.RequestorJobId = m_Parent.JobId
+        If Len(Request.RequestorMachine) = 0 Then Request.RequestorMachine = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
+        If Len(Request.RequestorUserId) = 0 Then Request.RequestorUserId = Environment.UserName
+        If Request.SubscriberType = 0 Then Request.SubscriberType = CType(ProgramType(), MELRADEXBase.MELRADEXProgramIds)
         Return ThrowIfError(StatusChannel.Subscribe(Request))
     End Function
 
@@ -419,16 +424,52 @@ Public Class ComServiceItem
         Return ThrowIfError(StatusChannel.Publish(PublisherInfo))
     End Function
 
-    Public Function StatusSendCommand(Request As CommandRequest) As MELRADEXExceptionData
+    ''' <summary>The requester of a command (set's job id, this machine, user and program) where the caller names none.</summary>
+    Private Sub FillRequestor(Request As CommandRequest)
         If Request.RequestId = Guid.Empty Then Request.RequestId = Guid.NewGuid
-        Return ThrowIfError(StatusChannel.SendCommand(Request))
+        If Request.ComServiceId = Guid.Empty Then Request.ComServiceId = ComServerGuid
+        If Request.RequestorJobId = Guid.Empty Then Request.RequestorJobId = m_Parent.JobId
+        If Len(Request.RequestorMachine) = 0 Then Request.RequestorMachine = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
+        If Len(Request.RequestorUserId) = 0 Then Request.RequestorUserId = Environment.UserName
+        If Request.ProgramType = 0 Then Request.ProgramType = CType(ProgramType(), MELRADEXBase.MELRADEXProgramIds)
+    End Sub
+
+    ''' <summary>Sends a command; what the service answers (e.g. no subscriber for it) is also set as its ExData.</summary>
+    Public Function StatusSendCommand(Request As CommandRequest) As MELRADEXExceptionData
+        FillRequestor(Request)
+        Dim exData = ThrowIfError(StatusChannel.SendCommand(Request))
+        If exData IsNot Nothing Then Request.ExData = exData
+        Return exData
     End Function
 
+    ''' <summary>
+    ''' Sends a command and waits for its completion (within the connection's timeout, at least
+    ''' 60 s): the fields of the completion but its routing JobId are copied into Request. Returns
+    ''' Request.ExData: the completion's, the service's answer when it was not sent on, or a timeout.
+    ''' </summary>
     Public Function StatusSendCommandAsync(Request As CommandRequest) As Task(Of MELRADEXExceptionData)
-        Return Task.Run(Function() StatusSendCommand(Request))
+        FillRequestor(Request)
+        Return Task.Run(Function()
+                            Dim Pending = m_Parent.AddPending(Request.RequestId)
+                            Try
+                                If StatusSendCommand(Request) IsNot Nothing Then Return Request.ExData
+                                If Not Pending.Done.Wait(TimeSpan.FromSeconds(Math.Max(60, CurrentTimeoutSeconds))) OrElse Pending.Aborted Then
+                                    Request.ExData = New MELRADEXExceptionData(New TimeoutException(String.Format("No completion of {0} from {1}.", Request.CommandType, m_ComServerName)))
+                                    Return Request.ExData
+                                End If
+                                For Each p In GetType(CommandRequest).GetProperties
+                                    If p.IsDefined(GetType(Runtime.Serialization.DataMemberAttribute), False) AndAlso p.Name <> NameOf(CommandRequest.JobId) Then p.SetValue(Request, p.GetValue(Pending.Response))
+                                Next
+                                Return Request.ExData
+                            Finally
+                                m_Parent.RemovePending(Request.RequestId)
+                            End Try
+                        End Function)
     End Function
 
+    ''' <summary>Sends the completion of a command back to its requester.</summary>
     Public Function StatusSendCommandCompletion(Request As CommandRequest) As MELRADEXExceptionData
+        FillRequestor(Request)
         Return ThrowIfError(StatusChannel.SendCommandCompletion(Request))
     End Function
 
@@ -687,14 +728,20 @@ Public Class ComServiceItem
             CallbackStatusPackages(StatusPackages, ComServiceId)
             Return ""
         End Function
+        ''' <summary>A command that names this set as its requester is the completion of one it sent: it goes to the caller waiting for it.</summary>
         Public Sub CallbackCommand(CommandRequest As CommandRequest, ComServiceId As Guid) Implements ISPIStatusCallback.CallbackCommand
-            SetOf.OnStatusCommand(CommandRequest, ComServiceId)
+            If CommandRequest.RequestorJobId = SetOf.JobId Then
+                CallbackCommandCompleted(CommandRequest, ComServiceId)
+            Else
+                SetOf.OnStatusCommand(CommandRequest, ComServiceId)
+            End If
         End Sub
         Public Function CallbackCommandWithReply(CommandRequest As CommandRequest, ComServiceId As Guid) As String Implements ISPIStatusCallback.CallbackCommandWithReply
             CallbackCommand(CommandRequest, ComServiceId)
             Return ""
         End Function
         Public Sub CallbackCommandCompleted(CommandRequest As CommandRequest, ComServiceId As Guid) Implements ISPIStatusCallback.CallbackCommandCompleted
+            SetOf.CompletePending(CommandRequest.RequestId, CommandRequest)
         End Sub
         Public Function CallbackCommandCompletedWithReply(CommandRequest As CommandRequest, ComServiceId As Guid) As String Implements ISPIStatusCallback.CallbackCommandCompletedWithReply
             CallbackCommandCompleted(CommandRequest, ComServiceId)
@@ -712,9 +759,14 @@ Public Class ComServiceItem
                 Return New MELRADEXExceptionData(ex)
             End Try
         End Function
+        ''' <summary>The service sends status packages serialized (StatusPackages) over a connection.</summary>
         Public Sub CallbackMELRADEXSerialized(MELRADEXSerialized As MELRADEXSerialized) Implements ISPIStatusCallback.CallbackMELRADEXSerialized
+            If MELRADEXSerialized.ObjectType <> MELRADEXSerialized.ObjectTypes.StatusPackages Then Return
+            Dim Pkgs = MELRADEXSerialized.Deserialize(Of StatusPackages)()
+            SetOf.OnStatusPackages(Pkgs.Packages, Pkgs.ComServiceId)
         End Sub
         Public Function CallbackMELRADEXSerializedWithReply(MELRADEXSerialized As MELRADEXSerialized) As MELRADEXSerialized Implements ISPIStatusCallback.CallbackMELRADEXSerializedWithReply
+            CallbackMELRADEXSerialized(MELRADEXSerialized)
             Return Nothing
         End Function
         Public Function CallbackTraceRequest(Request As RequestTrace) As MELRADEXExceptionData Implements ISPIStatusCallback.CallbackTraceRequest

@@ -163,6 +163,93 @@ Public Class StatusServiceTests
         Assert.Equal(MELRADEXBase.EventSeverity.Warning, Result.EventSeverity)
     End Sub
 
+    ''' <summary>A program's client set, its status connection made as the programs make it.</summary>
+    Private Function NewClient() As SPIComServiceSetLib.ComServiceSet
+        Return New SPIComServiceSetLib.ComServiceSet(m_cSPI, m_Config)
+    End Function
+
+    ''' <summary>
+    ''' Subscribes as the scheduler does (command channel of its database) and answers each command
+    ''' as its ProcessCommand does, on a thread of its own as the scheduler's service thread.
+    ''' </summary>
+    Private Sub SubscribeAsScheduler(Scheduler As SPIComServiceSetLib.ComServiceSet, DBGuid As Guid, Received As Concurrent.BlockingCollection(Of CommandRequest))
+        Dim Item = Scheduler.LocalServiceItem
+        AddHandler Scheduler.StatusCommand, Sub(Command, ComServiceId)
+                                                Received.Add(Command)
+                                                Command.PermissionsGranted = ElvaVo.MELRADEXEnums.PermissionGrantedFlags.None
+                                                Command.ExData = New MELRADEXExceptionData(0, "No start permission. ", MELRADEXBase.EventSeverity.Err, MELRADEXBase.EventCategory.CommandFailure)
+                                                Task.Run(Sub() Item.StatusSendCommandCompletion(Command))
+                                            End Sub
+        Assert.Null(Item.StatusSubscribe(New SubscribeRequest With {.RequestId = Guid.NewGuid, .DBGuid = DBGuid,
+            .DetailsNeeded = CType(33, SubscribeRequest.StatusDetailFlags), .JobId = Guid.Empty, .RequestorGroups = ""}))
+    End Sub
+
+    ' SyncCmd's /XStart command names no job: it reaches the scheduler of its database with the
+    ' sender's identity, and the scheduler's completion reaches the sender awaiting it, its fields
+    ' copied into the request sent. The scheduler stays subscribed for the next one.
+    <Fact>
+    Public Sub StartCommand_ReachesTheSchedulerAndItsCompletionTheSender()
+        Dim DBGuid = Guid.NewGuid
+        Dim Received As New Concurrent.BlockingCollection(Of CommandRequest)
+        Using Scheduler = NewClient(), Sender = NewClient()
+            SubscribeAsScheduler(Scheduler, DBGuid, Received)
+            For Each Job In {" /S""Nightly""", " /R""Copy"""}
+                Dim Request As New CommandRequest With {.CommandText = Job & " /C""HOST"" /U""DOM\user""", .CommandType = CommandRequest.CommandTypes.StyLaunchQry,
+                    .DBGuid = DBGuid, .RequestorGroups = "DOM/Operators", .PermissionsGranted = ElvaVo.MELRADEXEnums.PermissionGrantedFlags.Status}
+                Dim Reply = Sender.LocalServiceItem.StatusSendCommandAsync(Request).Result
+
+                Dim Got = Received.Take
+                Assert.Equal(CommandRequest.CommandTypes.CommandStartScheduleJob, Got.CommandType)
+                Assert.Equal(Request.CommandText, Got.CommandText)
+                Assert.Equal(Sender.JobId, Got.RequestorJobId)
+                Assert.Equal(m_Local, Got.RequestorMachine)
+                Assert.Equal("No start permission. ", Reply.Message)
+                Assert.Same(Reply, Request.ExData)
+                Assert.Equal(ElvaVo.MELRADEXEnums.PermissionGrantedFlags.None, Request.PermissionsGranted)
+                Assert.Equal(Guid.Empty, Request.JobId)
+            Next
+        End Using
+    End Sub
+
+    ' A command that names no job goes only to the scheduler of its own database: for another
+    ' database the sender is told at once that nobody takes it.
+    <Fact>
+    Public Sub StartCommand_ForAnotherDatabaseIsAWarning()
+        Dim Received As New Concurrent.BlockingCollection(Of CommandRequest)
+        Using Scheduler = NewClient(), Sender = NewClient()
+            SubscribeAsScheduler(Scheduler, Guid.NewGuid, Received)
+            Dim Request As New CommandRequest With {.CommandType = CommandRequest.CommandTypes.StyLaunchQry, .DBGuid = Guid.NewGuid}
+            Dim Reply = Sender.LocalServiceItem.StatusSendCommandAsync(Request).Result
+            Assert.Equal(MELRADEXBase.EventSeverity.Warning, Reply.EventSeverity)
+            Assert.Same(Reply, Request.ExData)
+            Dim Got As CommandRequest = Nothing
+            Assert.False(Received.TryTake(Got, TimeSpan.FromSeconds(3)))
+        End Using
+    End Sub
+
+    ' Two programs subscribed to one agent keep their own subscriptions (each under its set's job
+    ' id): a job's published status reaches both.
+    <Fact>
+    Public Sub TwoSubscribers_KeepTheirOwnSubscriptions()
+        Using First = NewClient(), Second = NewClient()
+            Dim Reached As New Concurrent.ConcurrentDictionary(Of Guid, Boolean)
+            Dim Both As New Threading.ManualResetEventSlim(False)
+            For Each Client In {First, Second}
+                AddHandler Client.StatusPackages, Sub(Pkgs, ComServiceId)
+                                                      If Pkgs.Any(Function(p) p.Messages = "Scanning") Then Reached(ComServiceId) = True
+                                                      If Reached.Count = 2 Then Both.Set()
+                                                  End Sub
+                Assert.Null(Client.LocalServiceItem.StatusSubscribe(New SubscribeRequest With {.DetailsNeeded = SubscribeRequest.StatusDetailFlags.Summary, .RequestorGroups = ""}))
+            Next
+            Assert.Null(RalveTec.MELRADEXStatusBus.Publish(New PublisherInfo With {
+                .PublisherType = MELRADEXBase.MELRADEXProgramIds.SPIFE, .JobId = Guid.NewGuid, .DBGuid = Guid.NewGuid, .ScheduleId = 3,
+                .PublisherMachine = m_Local, .Messages = "Scanning", .SendImmediately = True, .StatusChange = PublisherInfo.StatusChangeFlags.Basic}))
+            Assert.True(Both.Wait(TimeSpan.FromSeconds(30)), "The status did not reach both subscribers.")
+            Assert.Contains(First.LocalServiceItem.ComServerGuid, Reached.Keys)
+            Assert.Contains(Second.LocalServiceItem.ComServerGuid, Reached.Keys)
+        End Using
+    End Sub
+
     ' A configuration can come in parts: each part but the last is kept, the first one drops what an
     ' earlier unfinished send left, and the last one merges the whole into this machine's configuration.
     <Fact>
