@@ -110,24 +110,4 @@ Friend Module Globals
         End Try
     End Sub
 
-    ''' <summary>
-    ''' Starts SyncLog.exe on the database of this job.
-    ''' </summary>
-    Friend Sub ShowJobLog()
-        Dim Entered As Integer = cSPI.MELRADEXEnter(ModuleName & ".ShowJobLog")
-        Try
-            Dim Parameters As String
-            If Len(g_SQLDBName) = 0 Then
-                Parameters = String.Format(" /J""{0}"" ", g_JetPath)
-            Else
-                Parameters = String.Format(" /D""{0}"" /I""{1}"" /H""{2}"" /$""{3}"" /#""{4}"" ", g_SQLDBName, g_SQLDBServerName, g_SQLFailServer, g_Register1, g_Register2)
-            End If
-            Process.Start(AppPath & "SyncLog.exe", Parameters)
-        Catch ex As Exception
-            g_WPFThemes.DebugNotify(ex)
-        Finally
-            cSPI.MELRADEXExit(Entered)
-        End Try
-    End Sub
-
 End Module

@@ -6,7 +6,7 @@ Imports GalbeTec
 
 ''' <summary>
 ''' The job status window: runs AppInitialize, starts the job named on the command line, subscribes
-''' to its status and offers cancel, trace options and the job log.
+''' to its status and offers cancel and trace options.
 ''' </summary>
 Partial Public Class MainWindow
     Private Const ModuleName As String = "MainWindow"
@@ -39,20 +39,23 @@ Partial Public Class MainWindow
             StatusServer.StatusSubscribe(Subscribe)
 
             ' A job named by /6 is already running; any other is started here with the operands
-            ' AppInitialize built.
-            If Not g_ActiveJob Then
+            ' AppInitialize built: by the scheduler (/L), which starts SyncFiles.exe with them,
+            ' else by starting SyncFiles.exe here.
+            If g_ViaScheduler Then
                 Dim req As New CommandRequest
                 With req
                     .CommandText = g_StartCmdOperands.ToString
-                    .CommandType = CommandRequest.CommandTypes.StartJob
+                    .CommandType = CommandRequest.CommandTypes.CommandStartScheduleJob
                     .DBGuid = g_DBGuid
-                    .JobId = g_JobIdForJob
                     .RequestorGroups = SecurityUserGroups
                 End With
                 Await StatusServer.StatusSendCommandAsync(req)
                 If req.ExData IsNot Nothing Then
                     g_WPFThemes.DisplayAlert(req.ExData.Message, Me)
                 End If
+            ElseIf Not g_ActiveJob Then
+                cSPI.cMELRADEXLog.InsertMsg("Starting Process: " & AppPath & "SyncFiles.exe " & g_StartCmdOperands.ToString, True, True)
+                Process.Start(New ProcessStartInfo(AppPath & "SyncFiles.exe", g_StartCmdOperands.ToString) With {.WorkingDirectory = AppPath})
             End If
             ShowStatus()
         Catch ex As Exception
@@ -112,10 +115,6 @@ Partial Public Class MainWindow
     Private Sub btnTraceOptions_Click(sender As Object, e As RoutedEventArgs) Handles btnTraceOptions.Click
         Dim dlg As New TraceOptions With {.Owner = Me}
         dlg.ShowDialog()
-    End Sub
-
-    Private Sub btnShowLog_Click(sender As Object, e As RoutedEventArgs) Handles btnShowLog.Click
-        ShowJobLog()
     End Sub
 
 End Class
