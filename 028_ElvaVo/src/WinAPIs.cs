@@ -303,6 +303,7 @@ namespace ElvaVo {
         }
 
         public enum SID_NAME_USE : int {
+            SidTypeNone = 0,   // not looked up yet (a new ServerInfo): a value serialization can send
             SidTypeUser = 1,
             SidTypeGroup,
             SidTypeDomain,

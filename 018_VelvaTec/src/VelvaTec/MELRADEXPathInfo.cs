@@ -581,7 +581,8 @@ namespace VelvaTec
                 // The buffer is unmanaged and is released in the finally block, whatever path the
                 // method exits by.
                 ptrNetResource = Marshal.AllocHGlobal((int)dwBuffer);
-                if (WinAPIs.WNetGetResourceInformation(ref LocalNetResource, ptrNetResource, ref dwBuffer, ref ptrNetworkProvider) == 0)
+                // Only Windows has network providers to ask; elsewhere the fallbacks below name the server.
+                if (Environment.OSVersion.Platform == PlatformID.Win32NT && WinAPIs.WNetGetResourceInformation(ref LocalNetResource, ptrNetResource, ref dwBuffer, ref ptrNetworkProvider) == 0)
                 {
                     if (ptrNetworkProvider != IntPtr.Zero)
                     {

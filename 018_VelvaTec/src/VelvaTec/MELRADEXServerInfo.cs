@@ -132,9 +132,9 @@ namespace VelvaTec
 				{
 					pid = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter(ModuleName + ".ServerName_Set", MELRADEXBase.EnterExitTraceLevels.Low);
 
+					m_SvrInfo = new ServerInfo();
 					WinAPIs.SetLastError(0);
 					m_LastError = 0;
-					m_SvrInfo = new ServerInfo();
 					// The server flag starts out set and is cleared at the end if this process is
 					// not running as a server.
 					m_SvrInfo.Flags = ServerInfo.MELRADEXServerInfoFlags.MELRADEX_Server_Info_Flag_IsServer;
