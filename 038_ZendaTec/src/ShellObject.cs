@@ -72,7 +72,10 @@ namespace ZendaTec
 
 		[DataMember(Order = 6)]
 		public byte[] ItemImage { get; set; }
-		private ToggleState m_ObjectRuleState;
+		// The rule state as ToggleState numbers it (0 Off, 1 On, 2 Indeterminate): a member of that
+		// WPF automation type keeps the class from loading where the type is missing (Mono), and the
+		// agent sends ShellObjects from there.
+		private int m_ObjectRuleState;
 
 		[DataMember(Order = 7)]
 		public byte[] PidlBytes
@@ -147,7 +150,7 @@ namespace ZendaTec
 		/// <summary>  
 		/// Gets/sets the rule state.  
 		/// </summary>  
-		public ToggleState ObjectRuleState
+		public int ObjectRuleState
 		{
 			get { return m_ObjectRuleState; }
 			set
