@@ -131,20 +131,7 @@ Public Class SPISql
                             BackupFile.BackupType = CType(CInt(Reader("BackupType")), ElvaVo.MELRADEXEnums.SQL_BackupTypes)
                         End Using
                     End Using
-                    Dim Files As New List(Of SqlFileItem)
-                    Using Cmd As New SqlCommand("RESTORE FILELISTONLY FROM DISK = @File", Conn)
-                        Cmd.Parameters.AddWithValue("@File", FileName)
-                        Using Reader As SqlDataReader = Cmd.ExecuteReader()
-                            While Reader.Read()
-                                Files.Add(New SqlFileItem With {
-                                    .LogicalName = CStr(Reader("LogicalName")),
-                                    .FileName = CStr(Reader("PhysicalName")),
-                                    .GroupName = If(IsDBNull(Reader("FileGroupName")), "", CStr(Reader("FileGroupName"))),
-                                    .IsLogFile = (CStr(Reader("Type")) = "L")})
-                            End While
-                        End Using
-                    End Using
-                    BackupFile.FileItems = Files.ToArray
+                    BackupFile.FileItems = FileList(Conn, FileName).ToArray
                 Catch ex As SqlException
                     ' Not a backup the server can read.
                     Continue For
@@ -154,6 +141,85 @@ Public Class SPISql
         End Using
         Return Result
     End Function
+    ''' <summary>The database files a backup holds (RESTORE FILELISTONLY): logical name, where they were, group, data or log.</summary>
+    Private Shared Function FileList(Conn As SqlConnection, BackupFile As String) As List(Of SqlFileItem)
+        Dim Files As New List(Of SqlFileItem)
+        Using Cmd As New SqlCommand("RESTORE FILELISTONLY FROM DISK = @File", Conn)
+            Cmd.Parameters.AddWithValue("@File", BackupFile)
+            Using Reader As SqlDataReader = Cmd.ExecuteReader()
+                While Reader.Read()
+                    Files.Add(New SqlFileItem With {
+                        .LogicalName = CStr(Reader("LogicalName")),
+                        .FileName = CStr(Reader("PhysicalName")),
+                        .GroupName = If(IsDBNull(Reader("FileGroupName")), "", CStr(Reader("FileGroupName"))),
+                        .IsLogFile = (CStr(Reader("Type")) = "L")})
+                End While
+            End Using
+        End Using
+        Return Files
+    End Function
+
+    ''' <summary>
+    ''' Restores the database of Request's first path (server RootPath, database FileName, the SQL
+    ''' login PathUserId/PathPassword when SQLAuthType asks SQL authentication) from the backup files
+    ''' of its other paths, in their order: each checked first when the database path asks
+    ''' InvokeSqlVerify, restored WITH NORECOVERY, the last WITH RECOVERY when it asks
+    ''' InvokeSqlRecovery; a full backup moves the database files as the relocation flags say (to the
+    ''' passed files, or all data and log files to the passed folders). Each path gets its result, the
+    ''' database path the error; Cancel stops the statement running.
+    ''' </summary>
+    Public Sub RestoreDatabase(Request As FileTaskRequest, Cancel As Threading.CancellationToken)
+        Dim Db As ActionPath = Request.ActionPaths(0)
+        Dim Server As New BrowseRequest With {.SQLServer = Db.RootPath, .SQLReg1 = Db.PathUserId, .SQLReg2 = Db.PathPassword,
+            .Flags = If(Db.SQLAuthType = ElvaVo.MELRADEXEnums.SQL_DBAuthenticationCodes.UseSQLAuthentication, BrowseRequest.BrowseFlags.UseSQLAuthorization, 0)}
+        Try
+            Using Conn As New SqlConnection(ConnectionString(Server))
+                Conn.Open()
+                For i As Integer = 1 To Request.ActionPaths.Length - 1
+                    Dim Backup As ActionPath = Request.ActionPaths(i)
+                    Dim BackupFile As String = IO.Path.Combine(Backup.RootPath, Backup.FileName)
+                    If (Db.Flags And ActionPath.ActionPathFlags.InvokeSqlVerify) <> 0 Then Run(Conn, "RESTORE VERIFYONLY FROM DISK = @File", Cancel, "@File", BackupFile)
+                    Dim Args As New List(Of Object) From {"@Db", Db.FileName, "@File", BackupFile}
+                    Dim Sql As String = If(Backup.SQLBackupFileType = MELRADEXSqlBackupFile.SQLBackupFileTypes.TransactionLogBackup, "RESTORE LOG", "RESTORE DATABASE") &
+                        " @Db FROM DISK = @File WITH " & If(i = Request.ActionPaths.Length - 1 AndAlso (Db.Flags And ActionPath.ActionPathFlags.InvokeSqlRecovery) <> 0, "RECOVERY", "NORECOVERY")
+                    If Backup.SQLBackupFileType = MELRADEXSqlBackupFile.SQLBackupFileTypes.FullBackup Then
+                        Sql &= ", REPLACE"
+                        Dim Given As SqlFileItem() = If(Db.SQLRelocationFiles, New SqlFileItem() {})
+                        Dim Moves As IEnumerable(Of SqlFileItem) = Given
+                        If (Db.Flags And ActionPath.ActionPathFlags.InvokeSqlRelocation) <> 0 Then
+                            Moves = From f In FileList(Conn, BackupFile) Let Folder = Given.FirstOrDefault(Function(g) g.IsLogFile = f.IsLogFile) Where Folder IsNot Nothing
+                                    Select New SqlFileItem With {.LogicalName = f.LogicalName, .FileName = IO.Path.Combine(Folder.FileName, IO.Path.GetFileName(f.FileName))}
+                        ElseIf (Db.Flags And ActionPath.ActionPathFlags.RelocateSqlFilesToPassedPaths) = 0 Then
+                            Moves = New SqlFileItem() {}
+                        End If
+                        For Each Move In Moves
+                            Sql &= $", MOVE @L{Args.Count} TO @P{Args.Count}"
+                            Args.AddRange({$"@L{Args.Count}", Move.LogicalName, $"@P{Args.Count}", Move.FileName})
+                        Next
+                    End If
+                    Run(Conn, Sql, Cancel, Args.ToArray)
+                    Backup.ActionResult = ActionPath.ActionResults.Success
+                Next
+            End Using
+            Db.ActionResult = ActionPath.ActionResults.Success
+        Catch ex As Exception
+            Db.ActionResult = ActionPath.ActionResults.Failed
+            Db.ResultEx = New MELRADEXException(m_SPI, ex, 0, $"The restore of {Db.FileName} on {Db.RootPath} failed. ")
+        End Try
+    End Sub
+
+    ''' <summary>Runs one statement with its parameters (name, value, ...) for as long as it takes, or until Cancel.</summary>
+    Private Shared Sub Run(Conn As SqlConnection, Sql As String, Cancel As Threading.CancellationToken, ParamArray NamesAndValues As Object())
+        Using Cmd As New SqlCommand(Sql, Conn) With {.CommandTimeout = 0}
+            For p As Integer = 0 To NamesAndValues.Length - 1 Step 2
+                Cmd.Parameters.AddWithValue(CStr(NamesAndValues(p)), NamesAndValues(p + 1))
+            Next
+            Using Cancel.Register(AddressOf Cmd.Cancel)
+                Cmd.ExecuteNonQuery()
+            End Using
+        End Using
+    End Sub
+
     Private Sub NextPage(Request As BrowseRequest)
         Dim PageSize As Integer = If(Request.NumberToReturn > 0, Request.NumberToReturn, Integer.MaxValue)
         Dim Page As New List(Of Object)
