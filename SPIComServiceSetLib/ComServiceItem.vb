@@ -551,15 +551,19 @@ Public Class ComServiceItem
         Return FileIOChannel.GetCopyProgress(New CopyProgressRequest With {.JobId = m_Parent.JobId, .ComServiceId = ComServerGuid, .RequestId = Guid.NewGuid})
     End Function
 
-    ''' <summary>Has the agent test its outbound connection to another computer (all its connections when DestConfigId is empty).</summary>
+    ''' <summary>
+    ''' Has the agent test its outbound connection to another computer (all its connections when
+    ''' DestConfigId is empty). The agent's report comes back, passed (ErrNumber 0) or failed;
+    ''' Nothing when it sent none.
+    ''' </summary>
     Public Function FileIOTestOutboundConnection(DestComputerName As String, DestConfigId As Guid, Options As Integer) As MELRADEXException
         Try
             Dim Channel = FileIOChannel()
             Dim Watch = Stopwatch.StartNew
             Dim exData = Channel.TestOutboundConnection(Guid.NewGuid, m_Parent.JobDisplayId, DestComputerName, DestConfigId, Options)
-            If exData IsNot Nothing AndAlso exData.ErrNumber <> 0 Then Return exData.CreateMELRADEXException(cSPI)
-            ConnectionsLatency(DestComputerName.ToUpperInvariant) = Watch.Elapsed.TotalMilliseconds
-            Return Nothing
+            If exData Is Nothing Then Return Nothing
+            If exData.ErrNumber = 0 Then ConnectionsLatency(DestComputerName.ToUpperInvariant) = Watch.Elapsed.TotalMilliseconds
+            Return exData.CreateMELRADEXException(cSPI)
         Catch ex As MELRADEXException
             Return ex
         Catch ex As Exception
@@ -621,7 +625,12 @@ Public Class ComServiceItem
         _DelayFileCopies = (Status.ConnStatus And ConnectionStatus.ConnectionStatuses.DelayFileCopies) <> 0
     End Sub
 
+    ''' <summary>An answer of the agent: its errors, sent in their serialized form, are set again as exceptions (ex, each path's ResultEx).</summary>
     Friend Sub OnFileIOResponse(Request As FileTaskRequest)
+        If Request.exData IsNot Nothing Then Request.ex = Request.exData.CreateMELRADEXException(cSPI)
+        For Each Path In If(Request.ActionPaths, {}).Where(Function(ap) ap IsNot Nothing AndAlso ap.ResultExData IsNot Nothing)
+            Path.ResultEx = Path.ResultExData.CreateMELRADEXException(cSPI)
+        Next
         m_Parent.CompletePending(Request.RequestId, Request)
     End Sub
 

@@ -17,6 +17,10 @@ Namespace Global.MELRADEXFileIOService
         Private ReadOnly m_Credentials As New Dictionary(Of String, MELRADEXCredentials)(StringComparer.OrdinalIgnoreCase)
         Private ReadOnly m_DelayedCopies As New Queue(Of FileTaskRequest)
         Private ReadOnly m_SymKeys As New Dictionary(Of String, String)
+        Private ReadOnly m_Browses As New Concurrent.ConcurrentDictionary(Of Guid, Object)
+        Private ReadOnly m_Restores As New Concurrent.ConcurrentDictionary(Of Guid, CancellationTokenSource)
+        Private ReadOnly m_DiskIOMS As New Concurrent.ConcurrentDictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase)
+        Private ReadOnly m_ValueKey As New Security.Cryptography.RSACryptoServiceProvider(2048) With {.PersistKeyInCsp = False}
         Private m_TraceIOServices As Boolean
         Private m_Disposed As Boolean
 
@@ -77,25 +81,45 @@ Namespace Global.MELRADEXFileIOService
             Loop
         End Sub
 
-        ''' <summary>A stored (encrypted) value as the service uses it; values are kept as given here.</summary>
+        ''' <summary>
+        ''' A value a client sealed with the public key ConnectToService hands out, decrypted; any
+        ''' other value (a stored "*8" form, plain text) as given.
+        ''' </summary>
         Friend Function ProcessValue(Value As String) As String
-            Return Value
+            If String.IsNullOrEmpty(Value) OrElse Value.StartsWith("*8", StringComparison.Ordinal) Then Return If(Value, "")
+            Try
+                Return Text.Encoding.UTF8.GetString(m_ValueKey.Decrypt(Convert.FromBase64String(Value), True))
+            Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is Security.Cryptography.CryptographicException
+                Return Value
+            End Try
         End Function
 
-        ''' <summary>Holds disk I/O back while the volume is over its I/O budget (none is configured here).</summary>
+        ''' <summary>Counts the disk I/O time of the volume (no I/O budget is configured, so nothing is held back).</summary>
         Friend Sub DelayDiskIO(DriveOrShare As String, ioTime As Double, DataBytes As Long)
+            m_DiskIOMS.AddOrUpdate(DriveOrShare, ioTime, Function(k, v) v + ioTime)
         End Sub
 
-        ''' <summary>Seconds between forced flushes for the volume; 0 = no forced flush.</summary>
+        ''' <summary>Seconds of disk I/O on the volume since its last flush (then counted from 0 again); above 0 the flush goes to disk.</summary>
         Friend Function NeedDiskFlush(DriveOrShare As String) As Single
-            Return 0
+            Dim MS As Double = 0
+            m_DiskIOMS.TryRemove(DriveOrShare, MS)
+            Return CSng(MS / 1000)
         End Function
 
-        ''' <summary>Sends a finished request back to the side that asked for it.</summary>
+        ''' <summary>
+        ''' Sends a finished request back to the side that asked for it: through the callback kept
+        ''' from its request (a client's channel, or the bus for this process), else to its origin.
+        ''' </summary>
         Friend Function FileTaskRequestComplete(Request As FileTaskRequest) As MELRADEXException
             Try
-                If SPIIOBus.ptrFileIOResponse IsNot Nothing Then
-                    SPIIOBus.ptrFileIOResponse.Invoke(Request)
+                ' The errors travel in their serialized form.
+                If Request.ex IsNot Nothing Then Request.exData = New MELRADEXExceptionData(Request.ex)
+                For Each Path In If(Request.ActionPaths, {}).Where(Function(ap) ap IsNot Nothing AndAlso ap.ResultEx IsNot Nothing)
+                    Path.ResultExData = New MELRADEXExceptionData(Path.ResultEx)
+                Next
+                Dim Callback = TryCast(Request.ServiceItem, IFileIOCallback)
+                If Callback IsNot Nothing Then
+                    Callback.FileIOResponse(Request)
                 Else
                     Dim Item As ComServiceItem = If(ServiceSet Is Nothing, Nothing, ServiceSet.FindServiceByComputerName(Request.OriginComServerName))
                     If Item Is Nothing Then Return New MELRADEXException(m_clsMELRADEX, Nothing, 0, $"No connection to {Request.OriginComServerName} to return request {Request.RequestId}.")
@@ -134,6 +158,12 @@ Namespace Global.MELRADEXFileIOService
             Return True
         End Function
 
+        ''' <summary>The way back to the caller of the running operation: the WCF client's callback, else (a call in this process) the bus.</summary>
+        Private Shared Function CallerCallback() As IFileIOCallback
+            If OperationContext.Current Is Nothing Then Return New SPIIOBus
+            Return OperationContext.Current.GetCallbackChannel(Of IFileIOCallback)()
+        End Function
+
         Private Function GetJob(JobId As Guid, JobDisplayId As String) As JobStateItem
             SyncLock m_Jobs
                 Dim Job As JobStateItem = Nothing
@@ -156,6 +186,7 @@ Namespace Global.MELRADEXFileIOService
                 .JobKey = JobId
                 .ViaServiceBus = ClientData IsNot Nothing AndAlso ClientData.ViaServiceBus
                 .VersionString = GetType(FileIOService).Assembly.GetName.Version.ToString
+                .PublicCert = m_ValueKey.ToXmlString(False)
             End With
             Return Reply
         End Function
@@ -180,10 +211,12 @@ Namespace Global.MELRADEXFileIOService
         End Sub
 
         Public Sub FileIORequest(Request As FileTaskRequest) Implements IFileIOService.FileIORequest
+            Request.ServiceItem = CallerCallback()
             ThreadPool.QueueUserWorkItem(Sub() ProcessRequest(Request))
         End Sub
 
         Public Function FileIORequestWithReply(Request As FileTaskRequest) As FileTaskRequestReply Implements IFileIOService.FileIORequestWithReply
+            Request.ServiceItem = CallerCallback()
             Dim ex As MELRADEXException = ProcessRequest(Request)
             Return New FileTaskRequestReply With {.Message = If(ex Is Nothing, "", ex.Message)}
         End Function
@@ -235,22 +268,68 @@ Namespace Global.MELRADEXFileIOService
             End SyncLock
         End Function
 
-        ''' <summary>Browse of local folders: the first batch of entries of BrowseRequest.Path.</summary>
         Public Sub Browse(BrowseRequest As BrowseRequest) Implements IFileIOService.Browse
             BrowseWithReply(BrowseRequest)
         End Sub
 
+        ''' <summary>
+        ''' One step of a browse, answered through BrowseResponse: Start reads the folders of Path
+        ''' (with ReturnFiles its files too; an empty Path lists the drives) as ShellObjects, or the
+        ''' SQL databases or staging folder backups through SPISqlLib; each Start or Continue answers
+        ''' the next NumberToReturn of them (EndOfEnumeration with the last), Close ends the browse.
+        ''' </summary>
         Public Function BrowseWithReply(BrowseRequest As BrowseRequest) As FileTaskRequestReply Implements IFileIOService.BrowseWithReply
+            Dim Id As Guid = BrowseRequest.BrowseClassId
+            Dim Session As Object = Nothing
             Try
-                Dim Folder As New IO.DirectoryInfo(BrowseRequest.Path)
-                BrowseRequest.EnumeratedObjects = Folder.EnumerateFileSystemInfos().Select(Function(i) CObj(i.FullName)).ToArray
-                BrowseRequest.Flags = BrowseRequest.Flags Or BrowseRequest.BrowseFlags.FinalBatch
-                Return New FileTaskRequestReply With {.Message = ""}
+                BrowseRequest.ExceptionData = Nothing
+                If Id = Guid.Empty Then Id = Guid.NewGuid : BrowseRequest.BrowseClassId = Id
+                Select Case BrowseRequest.RequestType
+                    Case BrowseRequest.RequestTypes.StartEnumeration
+                        m_Browses(Id) = New Queue(Of Object)(ShellObjects(BrowseRequest))
+                        NextBrowsePage(BrowseRequest)
+                    Case BrowseRequest.RequestTypes.ContinueEnumeration, BrowseRequest.RequestTypes.CloseEnumeration
+                        NextBrowsePage(BrowseRequest)
+                    Case BrowseRequest.RequestTypes.StartSQLDbEnumeration To BrowseRequest.RequestTypes.CloseSQLStagingPathEnumeration
+                        If BrowseRequest.RequestType = BrowseRequest.RequestTypes.StartSQLDbEnumeration OrElse BrowseRequest.RequestType = BrowseRequest.RequestTypes.StartSQLStagingPathEnumeration OrElse
+                           Not m_Browses.TryGetValue(Id, Session) Then Session = New SPISqlLib.SPISql(m_clsMELRADEX) : m_Browses(Id) = Session
+                        If BrowseRequest.RequestType <= BrowseRequest.RequestTypes.CloseSQLDbEnumeration Then CType(Session, SPISqlLib.SPISql).EnumerateServerDbs(BrowseRequest) Else CType(Session, SPISqlLib.SPISql).EnumerateStagingPath(BrowseRequest)
+                    Case Else
+                        BrowseRequest.ExceptionData = New MELRADEXExceptionData(0, $"{BrowseRequest.RequestType} is not served by the file I/O service on {MachineName.LocalMachine.DisplayName}. ", MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.FileIO)
+                End Select
             Catch ex As Exception
                 BrowseRequest.ExceptionData = New MELRADEXExceptionData(m_clsMELRADEX, ex)
-                Return New FileTaskRequestReply With {.Message = ex.Message}
             End Try
+            If BrowseRequest.ExceptionData IsNot Nothing OrElse (BrowseRequest.Flags And BrowseRequest.BrowseFlags.EndOfEnumeration) <> 0 Then m_Browses.TryRemove(Id, Session)
+            CallerCallback.BrowseResponse(BrowseRequest)
+            Return New FileTaskRequestReply With {.Message = If(BrowseRequest.ExceptionData Is Nothing, "", BrowseRequest.ExceptionData.Message)}
         End Function
+
+        ''' <summary>The drives (empty path), or the subfolders and, with ReturnFiles, the files of the browsed folder.</summary>
+        Private Shared Function ShellObjects(BrowseRequest As BrowseRequest) As IEnumerable(Of Object)
+            If String.IsNullOrEmpty(BrowseRequest.Path) Then
+                Return From d In IO.DriveInfo.GetDrives Select CObj(New ShellObject With {.DisplayName = d.Name, .ParseName = d.Name,
+                    .DescriptionId = If(d.DriveType = IO.DriveType.Fixed, ShellObject.SHDID.SHDID_COMPUTER_FIXED, If(d.DriveType = IO.DriveType.Removable, ShellObject.SHDID.SHDID_COMPUTER_REMOVABLE, ShellObject.SHDID.SHDID_COMPUTER_OTHER))})
+            End If
+            Dim WithFiles As Boolean = (BrowseRequest.Flags And BrowseRequest.BrowseFlags.ReturnFiles) <> 0
+            Return From i In New IO.DirectoryInfo(BrowseRequest.Path).EnumerateFileSystemInfos
+                   Let IsFolder = (i.Attributes And IO.FileAttributes.Directory) <> 0
+                   Where IsFolder OrElse WithFiles
+                   Select CObj(New ShellObject With {.DisplayName = i.Name, .ParseName = i.FullName, .Attributes = CInt(i.Attributes),
+                                                     .DescriptionId = If(IsFolder, ShellObject.SHDID.SHDID_FS_DIRECTORY, ShellObject.SHDID.SHDID_FS_FILE)})
+        End Function
+
+        ''' <summary>The next NumberToReturn objects of the browse (all when 0); none, with EndOfEnumeration, once it is done or closed.</summary>
+        Private Sub NextBrowsePage(BrowseRequest As BrowseRequest)
+            Dim Session As Object = Nothing
+            Dim Pending = If(BrowseRequest.RequestType <> BrowseRequest.RequestTypes.CloseEnumeration AndAlso m_Browses.TryGetValue(BrowseRequest.BrowseClassId, Session), CType(Session, Queue(Of Object)), New Queue(Of Object))
+            Dim Page As New List(Of Object)
+            Do While Pending.Count > 0 AndAlso (BrowseRequest.NumberToReturn <= 0 OrElse Page.Count < BrowseRequest.NumberToReturn)
+                Page.Add(Pending.Dequeue)
+            Loop
+            BrowseRequest.EnumeratedObjects = Page.ToArray
+            If Pending.Count = 0 Then BrowseRequest.Flags = BrowseRequest.Flags Or BrowseRequest.BrowseFlags.EndOfEnumeration Else BrowseRequest.Flags = BrowseRequest.Flags And Not BrowseRequest.BrowseFlags.EndOfEnumeration
+        End Sub
 
         Public Function BrowseResponseDirect(BrowseRequest As BrowseRequest) As FileTaskRequestReply Implements IFileIOService.BrowseResponseDirect
             Return BrowseWithReply(BrowseRequest)
@@ -259,7 +338,10 @@ Namespace Global.MELRADEXFileIOService
         Public Sub SendConnectionStatus(ConnectionStatus As ConnectionStatus) Implements IFileIOService.SendConnectionStatus
         End Sub
 
+        ''' <summary>A probe of the connection: the reply says this machine is connected.</summary>
         Public Function SendConnectionStatusWithReply(ConnectionStatus As ConnectionStatus) As ConnectionStatus Implements IFileIOService.SendConnectionStatusWithReply
+            ConnectionStatus.DestMachineName = MachineName.LocalMachine.ComputerName
+            ConnectionStatus.ConnStatus = ConnectionStatus.ConnStatus Or ConnectionStatus.ConnectionStatuses.Connected Or ConnectionStatus.ConnectionStatuses.TestConnectionResponse
             Return ConnectionStatus
         End Function
 
@@ -279,20 +361,34 @@ Namespace Global.MELRADEXFileIOService
             Return Nothing
         End Function
 
-        ''' <summary>Checks that this agent reaches the destination's file I/O service.</summary>
+        ''' <summary>
+        ''' Connects this agent to the destination's file I/O service (over DestConfigId, else its
+        ''' connections in turn; a computer the configuration lacks only with CreateDefaultIfNeeded)
+        ''' and reports the result: ErrNumber 0 when it answered.
+        ''' </summary>
         Public Function TestOutboundConnection(RequestId As Guid, JobDisplayId As String, DestComputerName As String, DestConfigId As Guid, Options As Integer) As MELRADEXExceptionData Implements IFileIOService.TestOutboundConnection
-            If ServiceSet Is Nothing Then Return New MELRADEXExceptionData(m_clsMELRADEX, New InvalidOperationException("No service set."))
-            Dim Item As ComServiceItem = ServiceSet.FindServiceByComputerName(DestComputerName)
-            If Item Is Nothing Then Return New MELRADEXExceptionData(m_clsMELRADEX, New InvalidOperationException($"{DestComputerName} is not configured."))
-            Dim ex As MELRADEXException = Item.FileIOTestOutboundConnection(DestComputerName, DestConfigId, Options)
-            Return If(ex Is Nothing, Nothing, New MELRADEXExceptionData(m_clsMELRADEX, ex))
+            Try
+                Dim Local As String = MachineName.LocalMachine.DisplayName
+                If (Options And MFTEnums.TestConnection_Options.CreateDefaultIfNeeded) = 0 AndAlso Not ServiceSet.clsValriRia.ServiceConfigList.Any(Function(c) c.ComputerNameUpper = DestComputerName.Trim.ToUpperInvariant) Then
+                    Return New MELRADEXExceptionData(CInt(MELRADEXException.ExceptionCodes.Undefined_Exception), $"{DestComputerName} is not in the configuration of {Local}. ", MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.General)
+                End If
+                Dim Item As ComServiceItem = ServiceSet.FindOrCreateServiceItem(DestComputerName)
+                Dim Watch = Stopwatch.StartNew
+                Dim ex As MELRADEXException = Nothing
+                If Not Item.FileIOConnectToService(DestConfigId, ex, Guid.Empty, JobDisplayId, (Options And MFTEnums.TestConnection_Options.DropExistingConnection) <> 0) Then Return New MELRADEXExceptionData(ex)
+                Return New MELRADEXExceptionData(0, $"{Local} connected to the file I/O service {Item.FileSvcDLLVersion} of {Item.DisplayName} in {Watch.ElapsedMilliseconds:n0} ms. ", MELRADEXBase.EventSeverity.Information, MELRADEXBase.EventCategory.General)
+            Catch ex As Exception
+                Return New MELRADEXExceptionData(m_clsMELRADEX, ex)
+            End Try
         End Function
 
         Public Sub SendSPISerialized(MELRADEXSerialized As MELRADEXSerialized) Implements IFileIOService.SendSPISerialized
+            SendSPISerializedWithReply(MELRADEXSerialized)
         End Sub
 
+        ''' <summary>The file I/O service takes no serialized objects: the caller gets a fault naming the type.</summary>
         Public Function SendSPISerializedWithReply(MELRADEXSerialized As MELRADEXSerialized) As MELRADEXSerialized Implements IFileIOService.SendSPISerializedWithReply
-            Return MELRADEXSerialized
+            Throw New FaultException($"The file I/O service does not accept serialized {MELRADEXSerialized.ObjectType}. ")
         End Function
 #End Region
 
@@ -338,7 +434,67 @@ Namespace Global.MELRADEXFileIOService
                         Next
                         Return FileTaskRequestComplete(Request)
 
-                    Case FileTaskRequest.ActionRequests.CancelFileActions
+                    Case FileTaskRequest.ActionRequests.FindData
+                        Return ServePaths(Job, Request, Sub(Item, Path, FullPath)
+                                                            Request.FindData = New MELRADEXFindData With {.SearchPath = FullPath, .ServerName = Path.ComServerName, .RequiredPrivileges = Path.RequiredPrivileges}
+                                                            If Item.GetFindData(Request.FindData) Then
+                                                                Path.ActionResult = ActionPath.ActionResults.Success
+                                                            Else
+                                                                Dim Err As Integer = Request.FindData.ErrorCode
+                                                                Path.ActionResult = If(Err = WinAPIs.APIErrors.ERROR_FILE_NOT_FOUND OrElse Err = ERROR_PATH_NOT_FOUND, ActionPath.ActionResults.Does_Not_Exist, ActionPath.ActionResults.Failed)
+                                                                Path.ResultEx = New MELRADEXException(m_clsMELRADEX, Nothing, -Err, $"No information on {FullPath.FullPath}. ")
+                                                            End If
+                                                        End Sub)
+
+                    Case FileTaskRequest.ActionRequests.ConnectToPath
+                        Return ServePaths(Job, Request, Sub(Item, Path, FullPath)
+                                                            If Item.FolderExists(FullPath) Then
+                                                                Path.ActionResult = ActionPath.ActionResults.Success
+                                                            Else
+                                                                Path.ActionResult = ActionPath.ActionResults.Failed
+                                                                Path.ResultEx = New MELRADEXException(m_clsMELRADEX, Nothing, -CInt(Item.LastError), $"{FullPath.FullPath} is no folder this agent reaches. ")
+                                                            End If
+                                                        End Sub)
+
+                    Case FileTaskRequest.ActionRequests.PathInfo
+                        With Request.PathRequest
+                            .FilePathInfo = New MELRADEXPathInfo(.FilePath, (.Flags And MELRADEXPathRequest.MELRADEX_PathParts_Flags.MELRADEX_PathParts_Flag_Expand) <> 0,
+                                                                 (.Flags And MELRADEXPathRequest.MELRADEX_PathParts_Flags.MELRADEX_PathParts_Flag_SetServer) <> 0, .RootPathLength,
+                                                                 (.Flags And MELRADEXPathRequest.MELRADEX_PathParts_Flags.MELRADEX_PathParts_Flag_MakeUNC) <> 0, .NetType, .ServerName)
+                            .ErrorCode = .FilePathInfo.LastError
+                        End With
+                        Return FileTaskRequestComplete(Request)
+
+                    Case FileTaskRequest.ActionRequests.ServerInfo
+                        Dim Info As New MELRADEXServerInfo With {.ServerName = Request.ServerInfo.ServerName}
+                        Dim Privileges As MELRADEXEnums.TokenPrivileges = Request.ServerInfo.RequiredPrivileges
+                        Info.EnablePrivileges(Privileges, Request.ServerInfo.ServerName)
+                        Request.ServerInfo = Info.ServerInfo
+                        Request.ServerInfo.RequiredPrivileges = Privileges
+                        Return FileTaskRequestComplete(Request)
+
+                    Case FileTaskRequest.ActionRequests.RefreshConfig
+                        ServiceSet.clsValriRia.ReloadComputerConfig(MachineName.LocalMachine.ComputerName)
+                        For Each Item In ServiceSet.Values
+                            Item.RefreshComputerConfig()
+                        Next
+                        Return FileTaskRequestComplete(Request)
+
+                    Case FileTaskRequest.ActionRequests.SQLRestoreDb
+                        Using Cancel As New CancellationTokenSource
+                            m_Restores(Request.RequestId) = Cancel
+                            Try
+                                Call New SPISqlLib.SPISql(m_clsMELRADEX).RestoreDatabase(Request, Cancel.Token)
+                            Finally
+                                m_Restores.TryRemove(Request.RequestId, Nothing)
+                            End Try
+                        End Using
+                        Return FileTaskRequestComplete(Request)
+
+                    Case FileTaskRequest.ActionRequests.CancelFileActions, FileTaskRequest.ActionRequests.CancelRequest
+                        ' A cancel is a copy of the request it stops: a restore under that id, the copy of its file task.
+                        Dim Restore As CancellationTokenSource = Nothing
+                        If m_Restores.TryGetValue(Request.RequestId, Restore) Then Restore.Cancel()
                         TerminateCopyBlockTask(Request.OriginFileTaskId)
                         FileIOItem.ReleaseFileIOForFileTaskId(Request.OriginFileTaskId)
                         Return Nothing
@@ -348,12 +504,31 @@ Namespace Global.MELRADEXFileIOService
                         Return Nothing
 
                     Case Else
-                        Return New MELRADEXException(m_clsMELRADEX, Nothing, 0, $"FileAction {Request.FileAction} is not served by this file I/O service.")
+                        Throw New NotSupportedException($"FileAction {Request.FileAction} is not served by this file I/O service.")
                 End Select
             Catch ex As Exception
+                ' The request goes back with the error; an API only Windows has is named as such.
                 SPI_AssertErrAttach(ex)
-                Return New MELRADEXException(m_clsMELRADEX, ex, 0, ex.Message)
+                Dim Failure As New MELRADEXException(m_clsMELRADEX, ex, 0, If(TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException,
+                    $"{Request.FileAction} needs a Windows API that the file I/O service on {MachineName.LocalMachine.DisplayName} does not have. ", ex.Message))
+                Request.exData = New MELRADEXExceptionData(Failure)
+                FileTaskRequestComplete(Request)
+                Return Failure
             End Try
+        End Function
+
+        ''' <summary>Runs Serve on a FileIOItem of the job for each path of the request, with the path's full name; the request goes back with the results.</summary>
+        Private Function ServePaths(Job As JobStateItem, Request As FileTaskRequest, Serve As Action(Of FileIOItem, ActionPath, MELRADEXPathInfo)) As MELRADEXException
+            For i As Integer = 0 To Request.ActionPaths.Length - 1
+                If Request.ActionPaths(i) Is Nothing Then Continue For
+                Dim Item As FileIOItem = FileIOItem.CreateFileIOItem(Job, Request.OriginFileTaskId, 0)
+                Try
+                    Serve(Item, Request.ActionPaths(i), New MELRADEXPathInfo(Request.FullPath(i)))
+                Finally
+                    FileIOItem.DisposeFileIOClass(Item)
+                End Try
+            Next
+            Return FileTaskRequestComplete(Request)
         End Function
 
         ''' <summary>Opens the destination file of one path for writing; its FileIOGuid goes back on the path.</summary>
