@@ -1,0 +1,221 @@
+''' <summary>
+''' The file I/O service as the agent (003) hosts it, on free ports of this machine, asked by a
+''' client built as the desktop builds it: a ComServiceSet item of the computer "IOAgent", which the
+''' shared configuration reaches at localhost. The answers come back through the client's callback.
+''' </summary>
+Public Class FileIOServiceClientTests
+    Implements IDisposable
+
+    Private ReadOnly m_Folder As String = Path.Combine(Path.GetTempPath(), "FileIOServiceClientTests" & Guid.NewGuid.ToString("N"))
+    Private ReadOnly m_cSPI As LandaRia.MELRADEXBase = SPICommonSource.cSPI
+    Private ReadOnly m_AgentSet As ComServiceSet
+    Private ReadOnly m_Service As MELRADEXFileIOService.FileIOService
+    Private ReadOnly m_ClientSet As ComServiceSet
+    Private ReadOnly m_Agent As ComServiceItem
+    Private ReadOnly m_Port As Integer
+
+    Public Sub New()
+        Directory.CreateDirectory(m_Folder)
+        Dim ConfigPath = Path.Combine(m_Folder, "Config.xml")
+        m_Port = FreePorts()
+        Dim AgentConfig As New ValriRia(m_cSPI) With {.ConfigPath = ConfigPath}
+        AgentConfig.InitServiceConfig2(False)
+        For Each Computer In {SPIStdBaseWLib.MachineName.LocalMachine.ComputerName, "IOAgent"}
+            AgentConfig.FindOrCreateServiceConfig(Computer, "localhost", AgentConfig_Flags.None, BindingTypes.NetTcp, EncryptionTypes.None, m_Port)
+        Next
+        AgentConfig.WriteXMLDatabase()
+        m_AgentSet = New ComServiceSet(m_cSPI, AgentConfig)
+        m_Service = New MELRADEXFileIOService.FileIOService(RequestTrace.RequestTypes.None, 0, False, m_cSPI, New SPIStdBaseWLib.SPIBaseW(m_cSPI), m_AgentSet)
+
+        Dim ClientConfig As New ValriRia(m_cSPI) With {.ConfigPath = ConfigPath}
+        ClientConfig.InitServiceConfig2(False)
+        m_ClientSet = New ComServiceSet(m_cSPI, ClientConfig)
+        m_Agent = m_ClientSet.FindOrCreateServiceItem("IOAgent")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        m_ClientSet.Dispose()
+        m_Service.Dispose()
+        m_AgentSet.Dispose()
+        Directory.Delete(m_Folder, True)
+    End Sub
+
+    ''' <summary>A port with the two after it free (under Mono the file I/O service listens on the next).</summary>
+    Private Shared Function FreePorts() As Integer
+        Do
+            Dim l As New TcpListener(IPAddress.Any, 0)
+            l.Start()
+            Dim Port = CType(l.LocalEndpoint, IPEndPoint).Port
+            l.Stop()
+            Try
+                For Each p In {Port + 1, Port + 2}
+                    Dim t As New TcpListener(IPAddress.Any, p)
+                    t.Start()
+                    t.Stop()
+                Next
+                Return Port
+            Catch ex As SocketException
+            End Try
+        Loop
+    End Function
+
+    ''' <summary>Sends a request and returns the agent's answer to it.</summary>
+    Private Function Ask(Request As FileTaskRequest) As FileTaskRequest
+        Dim Answer = m_Agent.FileIOFileTaskRequest(Request, True, 30000)
+        Assert.NotNull(Answer)
+        Return Answer
+    End Function
+
+    ' The parts of a path, worked out by the agent.
+    <Fact>
+    Public Sub PathInfo_IsWorkedOutByTheAgent()
+        Dim ex As LandaRia.MELRADEXException = Nothing
+        Dim Info = m_Agent.GetFilePathInfo(m_Folder & "/", False, True, False, 0, 0, "", 0, "", "", ex)
+        Assert.Null(ex)
+        Assert.Equal(m_Folder, Info.FullPath)
+        Assert.Equal(SPIStdBaseWLib.MachineName.LocalMachine.ComputerName, Info.ServerName)
+    End Sub
+
+    ' A browse answers ShellObjects a page at a time: the subfolders, with ReturnFiles the files too.
+    <Fact>
+    Public Sub Browse_AnswersTheFolderAsShellObjects()
+        Dim Folder = Path.Combine(m_Folder, "Browse")
+        Directory.CreateDirectory(Path.Combine(Folder, "Sub"))
+        File.WriteAllText(Path.Combine(Folder, "a.txt"), "a")
+        File.WriteAllText(Path.Combine(Folder, "b.txt"), "b")
+        Dim Br As New BrowseRequest With {.Path = Folder, .RequestType = BrowseRequest.RequestTypes.BrowseFirst, .Flags = BrowseRequest.BrowseFlags.ReturnFiles, .NumberToReturn = 2}
+        m_Agent.FileIOBrowse(Br)
+        Assert.Null(Br.ExceptionData)
+        Dim Found = Br.EnumeratedObjects.Cast(Of ShellObject).ToList
+        Assert.Equal(2, Found.Count)
+        Assert.Equal(0, Br.Flags And BrowseRequest.BrowseFlags.CloseBrowser)
+        Br.RequestType = BrowseRequest.RequestTypes.GetNextSet
+        Br.EnumeratedObjects = Nothing
+        m_Agent.FileIOBrowse(Br)
+        Found.AddRange(Br.EnumeratedObjects.Cast(Of ShellObject))
+        Assert.NotEqual(0, Br.Flags And BrowseRequest.BrowseFlags.CloseBrowser)
+        Assert.Equal({"Sub", "a.txt", "b.txt"}, Found.Select(Function(o) o.DisplayName).OrderBy(Function(n) n, StringComparer.Ordinal))
+        Assert.False(Found.Single(Function(o) o.DisplayName = "Sub").IsFile)
+        Assert.Equal(Path.Combine(Folder, "a.txt"), Found.Single(Function(o) o.DisplayName = "a.txt").ParseName)
+        Assert.True(Found.Single(Function(o) o.DisplayName = "a.txt").IsFile)
+
+        Dim FoldersOnly As New BrowseRequest With {.Path = Folder, .RequestType = BrowseRequest.RequestTypes.BrowseFirst, .NumberToReturn = 20}
+        m_Agent.FileIOBrowse(FoldersOnly)
+        Assert.Equal("Sub", FoldersOnly.EnumeratedObjects.Cast(Of ShellObject).Single.DisplayName)
+    End Sub
+
+    ' A destination opens, takes a copy's blocks (the last one is answered once written) and closes
+    ' with the data in place.
+    <Fact>
+    Public Sub Destination_IsOpenedWrittenAndClosed()
+        Dim Data(300000) As Byte
+        Call New Random(5).NextBytes(Data)
+        Dim Open As New FileTaskRequest(1) With {.FileAction = FileTaskRequest.ActionRequests.OpenFile, .OriginFileTaskId = Guid.NewGuid, .Subfolder = "", .PrimaryFileName = "out.bin"}
+        Open.ActionPaths(0).RootPath = m_Folder & "/"
+        Open.ActionPaths(0).ServerName = "IOAgent"
+        Dim Dest = Ask(Open).ActionPaths(0)
+        Assert.NotEqual(Guid.Empty, Dest.FileIOGuid)
+
+        For Seq As Integer = 1 To 2
+            Dim Part As Byte() = Data.Skip((Seq - 1) * 150000).Take(If(Seq = 1, 150000, Data.Length)).ToArray
+            Dim Block As New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.WriteFileBlock, .OriginFileTaskId = Open.OriginFileTaskId, .ActionPaths = {Dest},
+                .Buffer = New FileBuffer With {.SequenceNumber = Seq, .Buffer = Part, .DataInBuffer = Part.Length, .StreamId = ElvaVo.WinAPIs.StreamIds.BACKUP_DATA,
+                                               .BlockType = FileBuffer.sectDescFlags.secData Or If(Seq = 2, FileBuffer.sectDescFlags.secEndOfData Or FileBuffer.sectDescFlags.ResetDestFile, 0)}}
+            If Seq = 1 Then
+                m_Agent.FileIOFileTaskRequest(Block, False, 0)
+            Else
+                Assert.Equal(ActionPath.ActionResults.Success, Ask(Block).ActionPaths(0).ActionResult)
+            End If
+        Next
+
+        Dim Close = Ask(New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.CloseFile, .ActionPaths = {Dest}})
+        Assert.Equal(ActionPath.ActionResults.Success, Close.ActionPaths(0).ActionResult)
+        Assert.Equal(Data, File.ReadAllBytes(Path.Combine(m_Folder, "out.bin")))
+    End Sub
+
+    ' The agent tests its connection to a computer of its configuration (its own file I/O service
+    ' here) and refuses one it doesn't know, until another program adds it and asks for a refresh.
+    <Fact>
+    Public Sub OutboundTest_ReachesTheComputersOfTheConfiguration()
+        Dim Passed = m_Agent.FileIOTestOutboundConnection("IOAgent", Guid.Empty, 0)
+        Assert.Equal(0, Passed.ErrNumber)
+        Assert.Contains("connected to the file I/O service", Passed.Message)
+        Dim Unknown = m_Agent.FileIOTestOutboundConnection("Later", Guid.Empty, 0)
+        Assert.NotEqual(0, Unknown.ErrNumber)
+        Assert.Contains("Later is not in the configuration", Unknown.Message)
+
+        Dim Editor As New ValriRia(m_cSPI) With {.ConfigPath = Path.Combine(m_Folder, "Config.xml")}
+        Editor.InitServiceConfig2(False)
+        Editor.FindOrCreateServiceConfig("Later", "localhost", AgentConfig_Flags.None, BindingTypes.NetTcp, EncryptionTypes.None, m_Port)
+        Editor.WriteXMLDatabase()
+        Ask(New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.RefreshConfig})
+        Assert.Equal(0, m_Agent.FileIOTestOutboundConnection("Later", Guid.Empty, 0).ErrNumber)
+    End Sub
+
+    ' Requests that fail come back failed: one the service has no handler for, the close of a file
+    ' it doesn't hold, a block for such a file (the origin is told to pause).
+    <Fact>
+    Public Sub Failures_ComeBackToTheClient()
+        Dim Unserved = Ask(New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.SQLBackupDb})
+        Assert.Contains("SQLBackupDb is not served", Unserved.exData.Message)
+
+        Dim Gone As New ActionPath With {.FileIOGuid = Guid.NewGuid, .ServerName = "IOAgent"}
+        Dim Close = Ask(New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.CloseFile, .ActionPaths = {Gone}})
+        Assert.Equal(ActionPath.ActionResults.Failed, Close.ActionPaths(0).ActionResult)
+
+        Dim Block = Ask(New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.WriteFileBlock, .OriginFileTaskId = Guid.NewGuid, .ActionPaths = {Gone},
+                        .Buffer = New FileBuffer With {.SequenceNumber = 1, .Buffer = New Byte(15) {}, .DataInBuffer = 16}})
+        Assert.Equal(FileTaskRequest.ActionRequests.ReportPause, Block.FileAction)
+        Assert.Equal(ActionPath.ActionResults.Failed, Block.ActionPaths(0).ActionResult)
+    End Sub
+
+    ' A SQL restore comes back with its outcome on the database path: here the server named does
+    ' not answer, and none of the backup files is restored.
+    <Fact>
+    Public Sub SqlRestore_ReportsItsFailureOnTheDatabasePath()
+        Dim Restore As New FileTaskRequest(2) With {.FileAction = FileTaskRequest.ActionRequests.SqlRestoreDb}
+        Restore.ActionPaths(0).RootPath = "127.0.0.1," & FreePorts()
+        Restore.ActionPaths(0).FileName = "Sales"
+        Restore.ActionPaths(1).RootPath = m_Folder
+        Restore.ActionPaths(1).FileName = "Sales.bak"
+        Dim Answer = Ask(Restore)
+        Assert.Equal(ActionPath.ActionResults.Failed, Answer.ActionPaths(0).ActionResult)
+        Assert.Contains("The restore of Sales on 127.0.0.1", Answer.ActionPaths(0).ResultEx.Message)
+        Assert.Equal(ActionPath.ActionResults.NoAction, Answer.ActionPaths(1).ActionResult)
+    End Sub
+
+    ' A step that needs a Windows API the agent's machine lacks (Mono) answers with an error that
+    ' says so: a file's information, what the agent knows of a server.
+    <Fact>
+    Public Sub WindowsOnlySteps_AnswerWithAnHonestError()
+        Dim OnMono = Type.GetType("Mono.Runtime") IsNot Nothing
+        Dim Find As New FileTaskRequest(1) With {.FileAction = FileTaskRequest.ActionRequests.GetSingleFileInfo, .IsFolder = True}
+        Find.ActionPaths(0).RootPath = m_Folder
+        Dim Found = Ask(Find)
+        Dim ex As LandaRia.MELRADEXException = Nothing
+        m_Agent.GetServerInfo("", "", "", 0, ex)
+        If OnMono Then
+            Assert.Contains("FindData needs a Windows API", Found.exData.Message)
+            Assert.Contains("ServerInfo needs a Windows API", ex.Message)
+        Else
+            Assert.Equal(ActionPath.ActionResults.Success, Found.ActionPaths(0).ActionResult)
+            Assert.Null(ex)
+        End If
+    End Sub
+
+    ' A cancel gets no answer: a caller waiting for one stops when the request is aborted.
+    <Fact>
+    Public Sub UnansweredRequest_StopsWaitingWhenAborted()
+        Dim Cancel As New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.CancelFileActions, .RequestId = Guid.NewGuid, .OriginFileTaskId = Guid.NewGuid}
+        Dim ex As LandaRia.MELRADEXException = Nothing
+        Assert.True(m_Agent.FileIOConnectToService(ex))
+        Dim Answer As FileTaskRequest = Cancel
+        Dim Waiting As New Threading.Thread(Sub() Answer = m_Agent.FileIOFileTaskRequest(Cancel, True, 60000))
+        Waiting.Start()
+        Assert.False(Waiting.Join(1000))
+        m_ClientSet.FileIORequestAborted(Cancel.RequestId)
+        Assert.True(Waiting.Join(TimeSpan.FromSeconds(10)))
+        Assert.Null(Answer)
+    End Sub
+
+End Class
