@@ -426,10 +426,10 @@ Partial Friend Class FileIOItem
             End If
 
             '* this approach is much fater but fails for invalid characters which means nou disk I/O delay
-            Dim FileAttr As FileAttributes = ElvaVo.WinAPIs.GetFileAttributes(FullPath.InternalPath)
+            Dim FileAttr As FileAttributes = GetFileAttributes(FullPath.InternalPath)
             If FileAttr = -1 Then
                 '*  Looks like the directory doesn't exist
-                m_LastError = Marshal.GetLastWin32Error
+                m_LastError = GetLastWin32Error
                 If cSPI.cMELRADEXLog.LogIsActive Then
                     cSPI.cMELRADEXLog.InsertMsg(String.Format("Error in GetFileAttributes for {0}. ErrorCode={1} {2}", FullPath, m_LastError, SPIBaseW.DecodeAPIError(m_LastError)))
                 End If

@@ -360,7 +360,7 @@ Partial Friend Class FileIOItem : Implements IDisposable
       ''The GetFileAttributesEx Windows API function returns very few attributes, but it is all that we need for our initial application.
       ''We can use GetFileAttributes to get FILE_ATTRIBUTE_ARCHIVE. FILE_ATTRIBUTE_COMPRESSED is not reported by either method.
       If Not GetFileAttributesEx(FindData.SearchPath.InternalPath(False), GET_FILEEX_INFO_LEVELS.GetFileExInfoStandard, FileAttribData) Then
-        m_LastError = CType(Marshal.GetLastWin32Error, APIErrors)
+        m_LastError = CType(GetLastWin32Error, APIErrors)
         FindData.ErrorCode = m_LastError
         Exit Try
       End If

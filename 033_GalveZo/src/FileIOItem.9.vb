@@ -323,7 +323,7 @@ Partial Friend Class FileIOItem
                CurFileTime = LV_Win32Data.ftLastWriteTime
                LV_File_Attributes = LV_Win32Data.dwFileAttributes
             Else
-               m_LastError = CType(Marshal.GetLastWin32Error(), APIErrors)
+               m_LastError = CType(GetLastWin32Error(), APIErrors)
                If cSPI.cMELRADEXLog.LogIsActive Then
                   cSPI.cMELRADEXLog.InsertMsg(String.Format("Error on GetFileAttributesEx. ErrorCode={0} {1}",
                                                m_LastError, SPIBaseW.DecodeAPIError(m_LastError)) & Environment.NewLine &

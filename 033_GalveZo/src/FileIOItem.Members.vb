@@ -210,6 +210,44 @@ Partial Friend Class FileIOItem
         If Environment.OSVersion.Platform = PlatformID.Win32NT Then WinAPIs.SetLastError(ErrorCode)
     End Sub
 
+    ''' <summary>Off Windows, the Win32 error that the last of these replacements failed with on this thread.</summary>
+    <ThreadStatic> Private Shared t_LastError As Integer
+
+    ''' <summary>Marshal.GetLastWin32Error; off Windows the error kept by the replacements here.</summary>
+    Private Shared Function GetLastWin32Error() As Integer
+        If Environment.OSVersion.Platform = PlatformID.Win32NT Then Return Marshal.GetLastWin32Error
+        Return t_LastError
+    End Function
+
+    ''' <summary>
+    ''' Win32 GetFileAttributesEx, which FileIOItem reads a file's or folder's attributes, times and
+    ''' size with. Off Windows the same facts come from .NET's FileInfo or DirectoryInfo; a missing
+    ''' path fails with Win32's error for it.
+    ''' </summary>
+    Private Shared Function GetFileAttributesEx(FileName As String, InfoLevel As WinAPIs.GET_FILEEX_INFO_LEVELS, ByRef Data As WinAPIs.WIN32_FILE_ATTRIBUTE_DATA) As Boolean
+        If Environment.OSVersion.Platform = PlatformID.Win32NT Then Return WinAPIs.GetFileAttributesEx(FileName, InfoLevel, Data)
+        Dim Info As FileSystemInfo = New FileInfo(FileName.Replace("\\?\", ""))
+        If Not Info.Exists Then Info = New DirectoryInfo(Info.FullName)
+        If Not Info.Exists Then
+            t_LastError = If(Directory.Exists(Path.GetDirectoryName(Info.FullName)), WinAPIs.APIErrors.ERROR_FILE_NOT_FOUND, WinAPIs.APIErrors.ERROR_PATH_NOT_FOUND)
+            Return False
+        End If
+        Data.dwFileAttributes = CType(Info.Attributes, WinAPIs.FileAttributes)
+        Data.ftCreationTime = Info.CreationTimeUtc.ToFileTimeUtc
+        Data.ftLastAccessTime = Info.LastAccessTimeUtc.ToFileTimeUtc
+        Data.ftLastWriteTime = Info.LastWriteTimeUtc.ToFileTimeUtc
+        If TypeOf Info Is FileInfo Then MELRADEXBase.MELRADEX_LongToIntegers(Data.nFileSizeHigh, Data.nFileSizeLow, CType(Info, FileInfo).Length)
+        Return True
+    End Function
+
+    ''' <summary>Win32 GetFileAttributes: the attributes, or -1 when the path can't be read (its error as GetFileAttributesEx keeps it).</summary>
+    Private Shared Shadows Function GetFileAttributes(FileName As String) As Integer
+        If Environment.OSVersion.Platform = PlatformID.Win32NT Then Return WinAPIs.GetFileAttributes(FileName)
+        Dim Data As New WinAPIs.WIN32_FILE_ATTRIBUTE_DATA
+        If Not GetFileAttributesEx(FileName, WinAPIs.GET_FILEEX_INFO_LEVELS.GetFileExInfoStandard, Data) Then Return -1
+        Return Data.dwFileAttributes
+    End Function
+
     ''' <summary>
     ''' The delta of this open file, made on first use: a destination's seed is the file it
     ''' replaces (DeltaPath); a source makes its own signatures. Nothing when the seed can't be opened.

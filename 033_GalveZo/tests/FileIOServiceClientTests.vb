@@ -184,21 +184,51 @@ Public Class FileIOServiceClientTests
         Assert.Equal(ActionPath.ActionResults.NoAction, Answer.ActionPaths(1).ActionResult)
     End Sub
 
+    ' Find answers a file's name, size, time and attributes; a missing file comes back as not
+    ' existing, with the agent's error.
+    <Fact>
+    Public Sub Find_AnswersAFilesInfo_AndAMissingFileAsNotExisting()
+        Dim Written As New DateTime(2024, 3, 1, 12, 0, 0, DateTimeKind.Utc)
+        File.WriteAllText(Path.Combine(m_Folder, "info.txt"), "twelve bytes")
+        File.SetLastWriteTimeUtc(Path.Combine(m_Folder, "info.txt"), Written)
+        Dim Answers = {"info.txt", "gone.txt"}.Select(Function(Name)
+                                                          Dim Find As New FileTaskRequest(1) With {.FileAction = FileTaskRequest.ActionRequests.GetSingleFileInfo, .Subfolder = "", .PrimaryFileName = Name}
+                                                          Find.ActionPaths(0).RootPath = m_Folder & "/"
+                                                          Return Ask(Find)
+                                                      End Function).ToArray
+        Assert.Equal(ActionPath.ActionResults.Success, Answers(0).ActionPaths(0).ActionResult)
+        Dim Member = Answers(0).FindData.FindDataMembers.Single
+        Assert.Equal("info.txt", Member.FileName)
+        Assert.Equal(12, Member.FileSize)
+        Assert.Equal(Written, Member.Modified)
+        Assert.Equal(0, Member.FileIOAttributes And FileAttributes.Directory)
+
+        Assert.Equal(ActionPath.ActionResults.Does_Not_Exist, Answers(1).ActionPaths(0).ActionResult)
+        Assert.Contains("No information on " & Path.Combine(m_Folder, "gone.txt"), Answers(1).ActionPaths(0).ResultEx.Message)
+    End Sub
+
+    ' Connecting to a path reaches a folder of the agent and refuses one that is missing.
+    <Fact>
+    Public Sub ConnectToPath_ReachesAFolder_AndRefusesAMissingOne()
+        Dim Results = {m_Folder, Path.Combine(m_Folder, "gone")}.Select(Function(Folder)
+                                                                            Dim Connect As New FileTaskRequest(1) With {.FileAction = FileTaskRequest.ActionRequests.ConnectToPath}
+                                                                            Connect.ActionPaths(0).RootPath = Folder
+                                                                            Return Ask(Connect).ActionPaths(0)
+                                                                        End Function).ToArray
+        Assert.Equal(ActionPath.ActionResults.Success, Results(0).ActionResult)
+        Assert.Equal(ActionPath.ActionResults.Failed, Results(1).ActionResult)
+        Assert.Contains("is no folder this agent reaches", Results(1).ResultEx.Message)
+    End Sub
+
     ' A step that needs a Windows API the agent's machine lacks (Mono) answers with an error that
-    ' says so: a file's information, what the agent knows of a server.
+    ' says so: what the agent knows of a server.
     <Fact>
     Public Sub WindowsOnlySteps_AnswerWithAnHonestError()
-        Dim OnMono = Type.GetType("Mono.Runtime") IsNot Nothing
-        Dim Find As New FileTaskRequest(1) With {.FileAction = FileTaskRequest.ActionRequests.GetSingleFileInfo, .IsFolder = True}
-        Find.ActionPaths(0).RootPath = m_Folder
-        Dim Found = Ask(Find)
         Dim ex As LandaRia.MELRADEXException = Nothing
         m_Agent.GetServerInfo("", "", "", 0, ex)
-        If OnMono Then
-            Assert.Contains("FindData needs a Windows API", Found.exData.Message)
+        If Type.GetType("Mono.Runtime") IsNot Nothing Then
             Assert.Contains("ServerInfo needs a Windows API", ex.Message)
         Else
-            Assert.Equal(ActionPath.ActionResults.Success, Found.ActionPaths(0).ActionResult)
             Assert.Null(ex)
         End If
     End Sub
