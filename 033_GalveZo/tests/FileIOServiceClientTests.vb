@@ -220,16 +220,21 @@ Public Class FileIOServiceClientTests
         Assert.Contains("is no folder this agent reaches", Results(1).ResultEx.Message)
     End Sub
 
-    ' A step that needs a Windows API the agent's machine lacks (Mono) answers with an error that
-    ' says so: what the agent knows of a server.
+    ' What the agent knows of its own machine: its name and system. The account (SID) is a Windows
+    ' fact: elsewhere it stays empty and the answer carries ERROR_NOT_SUPPORTED.
     <Fact>
-    Public Sub WindowsOnlySteps_AnswerWithAnHonestError()
+    Public Sub ServerInfo_NamesTheAgentsMachineAndSystem()
         Dim ex As LandaRia.MELRADEXException = Nothing
-        m_Agent.GetServerInfo("", "", "", 0, ex)
+        Dim Info = m_Agent.GetServerInfo("", "", "", 0, ex)
+        Assert.Null(ex)
+        Assert.Equal(SPIStdBaseWLib.MachineName.LocalMachine.ComputerName, Info.ServerName)
+        Assert.True(Info.VersionMajor > 0)
         If Type.GetType("Mono.Runtime") IsNot Nothing Then
-            Assert.Contains("ServerInfo needs a Windows API", ex.Message)
+            Assert.Equal(CInt(PlatformID.Unix), Info.PlatformID)
+            Assert.Equal("", Info.SID)
+            Assert.Equal(50, Info.ErrorCode)
         Else
-            Assert.Null(ex)
+            Assert.NotEqual("", Info.SID)
         End If
     End Sub
 

@@ -21,6 +21,13 @@ namespace VelvaTec
         private const string ModuleName = "MELRADEXServerInfo";
 
 		private const int SE_PRIVILEGE_ENABLED = 0x00000002;
+		private const int ERROR_NOT_SUPPORTED = 50;
+
+		/// <summary>
+		/// Only Windows has the network, server and account APIs read here: elsewhere each of them
+		/// answers ERROR_NOT_SUPPORTED, and GetServerInfoNT's fallback reads the OS facts from .NET.
+		/// </summary>
+		private static bool IsWindows => Environment.OSVersion.Platform == PlatformID.Win32NT;
 
 		private int m_LastError;
 		private ServerInfo m_SvrInfo;
@@ -133,7 +140,7 @@ namespace VelvaTec
 					pid = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter(ModuleName + ".ServerName_Set", MELRADEXBase.EnterExitTraceLevels.Low);
 
 					m_SvrInfo = new ServerInfo();
-					WinAPIs.SetLastError(0);
+					if (IsWindows) WinAPIs.SetLastError(0);
 					m_LastError = 0;
 					// The server flag starts out set and is cleared at the end if this process is
 					// not running as a server.
@@ -185,7 +192,7 @@ namespace VelvaTec
 					{
 						blnRetry = false;
 						pv = IOHelper.g_cBaseW.SPI_MemoryAllocate(cbLength);
-                        Err = WinAPIs.WNetGetResourceInformation(ref np, pv, ref cbLength, ref MorePtr);
+                        Err = IsWindows ? WinAPIs.WNetGetResourceInformation(ref np, pv, ref cbLength, ref MorePtr) : ERROR_NOT_SUPPORTED;
 
                         if (Err == 0)
 						{
@@ -282,7 +289,7 @@ namespace VelvaTec
                     // 20 bytes, the Int16 padded to 4, then two ints), so both assignments give
                     // WNetGetNetworkInformation the same size.
                     NetInfoStruct.cbStructure = 32;
-                    Err = WNetGetNetworkInformation(Provider, ref NetInfoStruct);
+                    Err = IsWindows ? WNetGetNetworkInformation(Provider, ref NetInfoStruct) : ERROR_NOT_SUPPORTED;
 					if (Err != 0)
 					{
 						m_SvrInfo.NetType = 0;
@@ -897,12 +904,12 @@ TheExit:
 			try
 			{
 				pid = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter(ModuleName + ".GetServerInfoNT", MELRADEXBase.EnterExitTraceLevels.Low);
-				WinAPIs.SetLastError(0);
+				if (IsWindows) WinAPIs.SetLastError(0);
 				m_LastError = 0;
 				m_SvrInfo.SID = string.Empty;
 
 				// Get the Server Information - Better than looking at the registry - What WinNt thinks of itself
-				Err = WinAPIs.NetServerGetInfo(m_ServerName, 101, ref pBufServerInfo101);
+				Err = IsWindows ? WinAPIs.NetServerGetInfo(m_ServerName, 101, ref pBufServerInfo101) : ERROR_NOT_SUPPORTED;
 				if (Err != 0)
 				{
 					m_LastError = Err;
@@ -916,7 +923,7 @@ TheExit:
 					{
 						// See if we can get the local machien information
 						m_LastError = 0;
-						Err = WinAPIs.NetServerGetInfo(null, 101, ref pBufServerInfo101);
+						Err = IsWindows ? WinAPIs.NetServerGetInfo(null, 101, ref pBufServerInfo101) : ERROR_NOT_SUPPORTED;
 						if (Err != 0)
 						{
 							m_LastError = Err;
@@ -971,9 +978,9 @@ TheExit:
 
 				WinAPIs.SID_NAME_USE eUse = default(WinAPIs.SID_NAME_USE);
 				string LookUpSystemName = LookupName;
-                if (WinAPIs.LookupAccountName(LookupName, LookUpSystemName, pBufSID, ref cbSIDLength, sbDomainName, ref cbDomainLength, ref eUse) == false)
+                if (!IsWindows || WinAPIs.LookupAccountName(LookupName, LookUpSystemName, pBufSID, ref cbSIDLength, sbDomainName, ref cbDomainLength, ref eUse) == false)
                 {
-                    m_LastError = Marshal.GetLastWin32Error();
+                    m_LastError = IsWindows ? Marshal.GetLastWin32Error() : ERROR_NOT_SUPPORTED;
                     if (m_LastError == WinAPIs.ERROR_NONE_MAPPED)
 					{
                         // A computer's domain account is named with a trailing "$", so the lookup
