@@ -128,6 +128,9 @@ Namespace Global.MELRADEXFileIOService
             Dest.CopyStats = New CopyStats With {.HashValue = Item.HashValue, .BytesCopied = Item.DataStreamSum}
             Request.Buffer = Nothing
             Request.FileAction = FileTaskRequest.ActionRequests.StartDeltaCopy
+            ' Each delta message is a clone with its own id; the answer goes back under the id of the
+            ' StartDeltaCopy they were split from, the root of their chain, which the asker waits on.
+            Request.RequestId = Request.ParentRequestId
             Return FileTaskRequestComplete(Request)
         End Function
 

@@ -78,36 +78,4 @@ Public Class FileEngineTests
         Assert.Contains("missing/out.bin", Dest.ResultEx.Message)
     End Sub
 
-    ' A delta copy between two versions of a file: the destination, written to a temporary file
-    ' beside the old version, is rebuilt from the old one's unchanged parts and the source's
-    ' changed ones, asked for level by level.
-    <Fact>
-    Public Sub DeltaCopyRebuildsTheNewVersionFromTheOld()
-        Dim Lines = Enumerable.Range(0, 40000).Select(Function(i) $"line {i}: the quick brown fox jumps over the lazy dog").ToList
-        Dim OldText As String = String.Join(vbLf, Lines)
-        Lines.RemoveRange(12000, 50)
-        Lines.Insert(30000, "an inserted line")
-        Lines(35000) = "a changed line"
-        Dim NewData As Byte() = Text.Encoding.UTF8.GetBytes(String.Join(vbLf, Lines))
-        Dim Source = Destination("src/", 0)
-        Source.IsSourcePath = True
-        IO.File.WriteAllBytes(Source.RootPath & "doc.txt", NewData)
-        Dim Dest = Destination("dst/", MELRADEXFileRequest.MELRADEX_File_Request_Flags.CopyToTempFileName Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseSPIHash)
-        IO.File.WriteAllText(Dest.RootPath & "doc.txt", OldText)
-
-        m_Service.FileIORequestWithReply(NewRequest(FileTaskRequest.ActionRequests.OpenFile, "doc.txt", Dest))
-        Dim Start = NewRequest(FileTaskRequest.ActionRequests.StartDeltaCopy, "doc.txt", Source, Dest)
-        m_Service.FileIORequestWithReply(Start)
-        Assert.NotEqual(Guid.Empty, Source.FileIOGuid)
-        Dim Rebuilt = GalveZo.FileIOItem.GetFileIOClass(Dest.FileIOGuid)
-        Assert.Equal(New Security.Cryptography.SHA256Managed().ComputeHash(NewData), Rebuilt.HashValue)
-        Assert.Equal(CLng(NewData.Length), Rebuilt.DataStreamSum)
-
-        Close(Source)
-        Close(Dest)
-        Dim Written = IO.Directory.GetFiles(Dest.RootPath).Single(Function(f) Not f.EndsWith("doc.txt"))
-        Assert.Equal(NewData, IO.File.ReadAllBytes(Written))
-        Assert.Equal(OldText, IO.File.ReadAllText(Dest.RootPath & "doc.txt"))
-    End Sub
-
 End Class

@@ -133,6 +133,44 @@ Public Class FileIOServiceClientTests
         Assert.Equal(Data, File.ReadAllBytes(Path.Combine(m_Folder, "out.bin")))
     End Sub
 
+    ' A delta copy between two versions of a file: the destination, written to a temporary file
+    ' beside the old version, is rebuilt from the old one's unchanged parts and the source's changed
+    ' ones, asked for level by level; the StartDeltaCopy is answered with the destination done.
+    <Fact>
+    Public Sub DeltaCopy_RebuildsTheNewVersionFromTheOld()
+        Dim Lines = Enumerable.Range(0, 40000).Select(Function(i) $"line {i}: the quick brown fox jumps over the lazy dog").ToList
+        Dim OldText As String = String.Join(vbLf, Lines)
+        Lines.RemoveRange(12000, 50)
+        Lines.Insert(30000, "an inserted line")
+        Lines(35000) = "a changed line"
+        Dim NewData As Byte() = Text.Encoding.UTF8.GetBytes(String.Join(vbLf, Lines))
+        Dim Source As New ActionPath With {.RootPath = Path.Combine(m_Folder, "src") & "/", .ServerName = "IOAgent", .IsSourcePath = True}
+        Directory.CreateDirectory(Source.RootPath)
+        File.WriteAllBytes(Source.RootPath & "doc.txt", NewData)
+        Dim Open As New FileTaskRequest(1) With {.FileAction = FileTaskRequest.ActionRequests.OpenFile, .OriginFileTaskId = Guid.NewGuid, .Subfolder = "", .PrimaryFileName = "doc.txt"}
+        Open.ActionPaths(0).RootPath = Path.Combine(m_Folder, "dst") & "/"
+        Open.ActionPaths(0).ServerName = "IOAgent"
+        Open.ActionPaths(0).OpenFlags = MELRADEXFileRequest.MELRADEX_File_Request_Flags.CopyToTempFileName Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseSPIHash
+        Directory.CreateDirectory(Open.ActionPaths(0).RootPath)
+        File.WriteAllText(Open.ActionPaths(0).RootPath & "doc.txt", OldText)
+        Dim Dest = Ask(Open).ActionPaths(0)
+        Dest.IdxPath = 1
+
+        Dim Done = Ask(New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.StartDeltaCopy, .OriginFileTaskId = Open.OriginFileTaskId,
+                                                 .Subfolder = "", .PrimaryFileName = "doc.txt", .ActionPaths = {Source, Dest}})
+        Assert.Equal(FileTaskRequest.ActionRequests.StartDeltaCopy, Done.FileAction)
+        Assert.Equal(ActionPath.ActionResults.SuccessfulComplete, Done.ActionPaths(1).ActionResult)
+        Assert.Equal(New Security.Cryptography.SHA256Managed().ComputeHash(NewData), Done.ActionPaths(1).CopyStats.HashValue)
+        Assert.Equal(CLng(NewData.Length), Done.ActionPaths(1).CopyStats.BytesCopied)
+
+        For Each Opened In Done.ActionPaths
+            Assert.Equal(ActionPath.ActionResults.Success, Ask(New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.CloseFile, .ActionPaths = {Opened}}).ActionPaths(0).ActionResult)
+        Next
+        Dim Written = Directory.GetFiles(Dest.RootPath).Single(Function(f) Not f.EndsWith("doc.txt"))
+        Assert.Equal(NewData, File.ReadAllBytes(Written))
+        Assert.Equal(OldText, File.ReadAllText(Dest.RootPath & "doc.txt"))
+    End Sub
+
     ' The agent tests its connection to a computer of its configuration (its own file I/O service
     ' here) and refuses one it doesn't know, until another program adds it and asks for a refresh.
     <Fact>
