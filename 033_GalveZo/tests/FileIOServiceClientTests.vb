@@ -133,6 +133,44 @@ Public Class FileIOServiceClientTests
         Assert.Equal(Data, File.ReadAllBytes(Path.Combine(m_Folder, "out.bin")))
     End Sub
 
+    ' A delta copy between two versions of a file: the destination, written to a temporary file
+    ' beside the old version, is rebuilt from the old one's unchanged parts and the source's changed
+    ' ones, asked for level by level; the StartDeltaCopy is answered with the destination done.
+    <Fact>
+    Public Sub DeltaCopy_RebuildsTheNewVersionFromTheOld()
+        Dim Lines = Enumerable.Range(0, 40000).Select(Function(i) $"line {i}: the quick brown fox jumps over the lazy dog").ToList
+        Dim OldText As String = String.Join(vbLf, Lines)
+        Lines.RemoveRange(12000, 50)
+        Lines.Insert(30000, "an inserted line")
+        Lines(35000) = "a changed line"
+        Dim NewData As Byte() = Text.Encoding.UTF8.GetBytes(String.Join(vbLf, Lines))
+        Dim Source As New ActionPath With {.RootPath = Path.Combine(m_Folder, "src") & "/", .ServerName = "IOAgent", .IsSourcePath = True}
+        Directory.CreateDirectory(Source.RootPath)
+        File.WriteAllBytes(Source.RootPath & "doc.txt", NewData)
+        Dim Open As New FileTaskRequest(1) With {.FileAction = FileTaskRequest.ActionRequests.OpenFile, .OriginFileTaskId = Guid.NewGuid, .Subfolder = "", .PrimaryFileName = "doc.txt"}
+        Open.ActionPaths(0).RootPath = Path.Combine(m_Folder, "dst") & "/"
+        Open.ActionPaths(0).ServerName = "IOAgent"
+        Open.ActionPaths(0).OpenFlags = MELRADEXFileRequest.MELRADEX_File_Request_Flags.CopyToTempFileName Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseSPIHash
+        Directory.CreateDirectory(Open.ActionPaths(0).RootPath)
+        File.WriteAllText(Open.ActionPaths(0).RootPath & "doc.txt", OldText)
+        Dim Dest = Ask(Open).ActionPaths(0)
+        Dest.IdxPath = 1
+
+        Dim Done = Ask(New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.StartDeltaCopy, .OriginFileTaskId = Open.OriginFileTaskId,
+                                                 .Subfolder = "", .PrimaryFileName = "doc.txt", .ActionPaths = {Source, Dest}})
+        Assert.Equal(FileTaskRequest.ActionRequests.StartDeltaCopy, Done.FileAction)
+        Assert.Equal(ActionPath.ActionResults.SuccessfulComplete, Done.ActionPaths(1).ActionResult)
+        Assert.Equal(New Security.Cryptography.SHA256Managed().ComputeHash(NewData), Done.ActionPaths(1).CopyStats.HashValue)
+        Assert.Equal(CLng(NewData.Length), Done.ActionPaths(1).CopyStats.BytesCopied)
+
+        For Each Opened In Done.ActionPaths
+            Assert.Equal(ActionPath.ActionResults.Success, Ask(New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.CloseFile, .ActionPaths = {Opened}}).ActionPaths(0).ActionResult)
+        Next
+        Dim Written = Directory.GetFiles(Dest.RootPath).Single(Function(f) Not f.EndsWith("doc.txt"))
+        Assert.Equal(NewData, File.ReadAllBytes(Written))
+        Assert.Equal(OldText, File.ReadAllText(Dest.RootPath & "doc.txt"))
+    End Sub
+
     ' The agent tests its connection to a computer of its configuration (its own file I/O service
     ' here) and refuses one it doesn't know, until another program adds it and asks for a refresh.
     <Fact>
@@ -184,22 +222,57 @@ Public Class FileIOServiceClientTests
         Assert.Equal(ActionPath.ActionResults.NoAction, Answer.ActionPaths(1).ActionResult)
     End Sub
 
-    ' A step that needs a Windows API the agent's machine lacks (Mono) answers with an error that
-    ' says so: a file's information, what the agent knows of a server.
+    ' Find answers a file's name, size, time and attributes; a missing file comes back as not
+    ' existing, with the agent's error.
     <Fact>
-    Public Sub WindowsOnlySteps_AnswerWithAnHonestError()
-        Dim OnMono = Type.GetType("Mono.Runtime") IsNot Nothing
-        Dim Find As New FileTaskRequest(1) With {.FileAction = FileTaskRequest.ActionRequests.GetSingleFileInfo, .IsFolder = True}
-        Find.ActionPaths(0).RootPath = m_Folder
-        Dim Found = Ask(Find)
+    Public Sub Find_AnswersAFilesInfo_AndAMissingFileAsNotExisting()
+        Dim Written As New DateTime(2024, 3, 1, 12, 0, 0, DateTimeKind.Utc)
+        File.WriteAllText(Path.Combine(m_Folder, "info.txt"), "twelve bytes")
+        File.SetLastWriteTimeUtc(Path.Combine(m_Folder, "info.txt"), Written)
+        Dim Answers = {"info.txt", "gone.txt"}.Select(Function(Name)
+                                                          Dim Find As New FileTaskRequest(1) With {.FileAction = FileTaskRequest.ActionRequests.GetSingleFileInfo, .Subfolder = "", .PrimaryFileName = Name}
+                                                          Find.ActionPaths(0).RootPath = m_Folder & "/"
+                                                          Return Ask(Find)
+                                                      End Function).ToArray
+        Assert.Equal(ActionPath.ActionResults.Success, Answers(0).ActionPaths(0).ActionResult)
+        Dim Member = Answers(0).FindData.FindDataMembers.Single
+        Assert.Equal("info.txt", Member.FileName)
+        Assert.Equal(12, Member.FileSize)
+        Assert.Equal(Written, Member.Modified)
+        Assert.Equal(0, Member.FileIOAttributes And FileAttributes.Directory)
+
+        Assert.Equal(ActionPath.ActionResults.Does_Not_Exist, Answers(1).ActionPaths(0).ActionResult)
+        Assert.Contains("No information on " & Path.Combine(m_Folder, "gone.txt"), Answers(1).ActionPaths(0).ResultEx.Message)
+    End Sub
+
+    ' Connecting to a path reaches a folder of the agent and refuses one that is missing.
+    <Fact>
+    Public Sub ConnectToPath_ReachesAFolder_AndRefusesAMissingOne()
+        Dim Results = {m_Folder, Path.Combine(m_Folder, "gone")}.Select(Function(Folder)
+                                                                            Dim Connect As New FileTaskRequest(1) With {.FileAction = FileTaskRequest.ActionRequests.ConnectToPath}
+                                                                            Connect.ActionPaths(0).RootPath = Folder
+                                                                            Return Ask(Connect).ActionPaths(0)
+                                                                        End Function).ToArray
+        Assert.Equal(ActionPath.ActionResults.Success, Results(0).ActionResult)
+        Assert.Equal(ActionPath.ActionResults.Failed, Results(1).ActionResult)
+        Assert.Contains("is no folder this agent reaches", Results(1).ResultEx.Message)
+    End Sub
+
+    ' What the agent knows of its own machine: its name and system. The account (SID) is a Windows
+    ' fact: elsewhere it stays empty and the answer carries ERROR_NOT_SUPPORTED.
+    <Fact>
+    Public Sub ServerInfo_NamesTheAgentsMachineAndSystem()
         Dim ex As LandaRia.MELRADEXException = Nothing
-        m_Agent.GetServerInfo("", "", "", 0, ex)
-        If OnMono Then
-            Assert.Contains("FindData needs a Windows API", Found.exData.Message)
-            Assert.Contains("ServerInfo needs a Windows API", ex.Message)
+        Dim Info = m_Agent.GetServerInfo("", "", "", 0, ex)
+        Assert.Null(ex)
+        Assert.Equal(SPIStdBaseWLib.MachineName.LocalMachine.ComputerName, Info.ServerName)
+        Assert.True(Info.VersionMajor > 0)
+        If Type.GetType("Mono.Runtime") IsNot Nothing Then
+            Assert.Equal(CInt(PlatformID.Unix), Info.PlatformID)
+            Assert.Equal("", Info.SID)
+            Assert.Equal(50, Info.ErrorCode)
         Else
-            Assert.Equal(ActionPath.ActionResults.Success, Found.ActionPaths(0).ActionResult)
-            Assert.Null(ex)
+            Assert.NotEqual("", Info.SID)
         End If
     End Sub
 
