@@ -281,6 +281,7 @@ Public MustInherit Class MELRADEXServiceBase
             End If
             If Extension IsNot Nothing Then m_ServiceHost.Extensions.Add(Extension)
             m_ServiceHost.Open()
+            If Type.GetType("Mono.Runtime") IsNot Nothing Then WaitForListenerLoops()
             Return m_ServiceHost
         Catch ex As Exception
             SPI_AssertErrAttach(ex, "Unexpected Exception" & ControlChars.NewLine & ex.ToString)
@@ -292,6 +293,21 @@ Public MustInherit Class MELRADEXServiceBase
             m_clsMELRADEX.MELRADEXExit(MELRADEXEnterDepth)
         End Try
     End Function
+
+    ''' <summary>
+    ''' Mono's channel dispatcher accepts on a loop thread whose first step sets its run flag; a Close
+    ''' that comes before that step is lost: the loop runs on, the Close waits its whole timeout (60 s)
+    ''' and then aborts the TCP listener, whose pending accept may then crash the process ("Not
+    ''' listening"). Under Mono the host is handed back once each dispatcher's loop has started.
+    ''' </summary>
+    Private Sub WaitForListenerLoops()
+        Const Flags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+        For Each HostDispatcher In m_ServiceHost.ChannelDispatchers
+            Dim LoopManager = HostDispatcher.GetType.GetField("loop_manager", Flags)?.GetValue(HostDispatcher)
+            Dim LoopStarted = LoopManager?.GetType.GetField("loop", Flags)
+            If LoopStarted IsNot Nothing Then SpinWait.SpinUntil(Function() CBool(LoopStarted.GetValue(LoopManager)), 10000)
+        Next
+    End Sub
 
     Protected Sub EnablePerformanceCounters()
         Dim MELRADEXEnterDepth As Integer
