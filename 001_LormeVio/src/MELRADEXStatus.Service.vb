@@ -25,7 +25,10 @@ Partial Public Class MELRADEXStatus
         m_ServiceSet = ServiceSet
         m_ServiceBusSessionId = Guid.NewGuid.ToString
 
-        m_LimitSendWorkers = New Threading.Semaphore(10, 10)
+        ' Mono's WCF is not safe for concurrent sends through one listener (its channels share one
+        ' binary encoder's dictionary session, and the callback formatter fills its serializer cache
+        ' unlocked): there the status packages go out to one subscriber at a time.
+        m_LimitSendWorkers = If(Type.GetType("Mono.Runtime") Is Nothing, New Threading.Semaphore(10, 10), New Threading.Semaphore(1, 1))
         m_PublishWorkersSemaphore = New Threading.Semaphore(10, 10)
         m_LockSubscriptionDictionary = New MELRADEXReaderWriterLockSlim("SubscriptionDictionary", Threading.LockRecursionPolicy.SupportsRecursion)
         m_LockLicenseCheck = New MELRADEXReaderWriterLockSlim("LicenseCheck", Threading.LockRecursionPolicy.SupportsRecursion)
