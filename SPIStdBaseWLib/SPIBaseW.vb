@@ -88,7 +88,7 @@ Public Class SPIBaseW
     Private Shared Function RtlGetVersion(ByRef lpVersionInformation As OSVERSIONINFOEX) As Integer
     End Function
 
-    Private Shared ReadOnly Property IsWindows() As Boolean
+    Public Shared ReadOnly Property IsWindows() As Boolean
         Get
             Return Environment.OSVersion.Platform = PlatformID.Win32NT
         End Get

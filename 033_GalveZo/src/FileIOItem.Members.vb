@@ -197,7 +197,7 @@ Partial Friend Class FileIOItem
     ''' </summary>
     Private Shared Function CreateFile(FileName As String, DesiredAccess As Integer, ShareMode As Integer, SecurityAttributes As IntPtr,
                                        CreationDisposition As Integer, FlagsAndAttributes As Integer, TemplateFile As IntPtr) As SafeFileHandle
-        If Environment.OSVersion.Platform = PlatformID.Win32NT Then Return WinAPIs.CreateFile(FileName, DesiredAccess, ShareMode, SecurityAttributes, CreationDisposition, FlagsAndAttributes, TemplateFile)
+        If SPIBaseW.IsWindows Then Return WinAPIs.CreateFile(FileName, DesiredAccess, ShareMode, SecurityAttributes, CreationDisposition, FlagsAndAttributes, TemplateFile)
         Dim Access As FileAccess = If((DesiredAccess And WinAPIs.GENERIC_WRITE) = 0, FileAccess.Read, If((DesiredAccess And WinAPIs.GENERIC_READ) = 0, FileAccess.Write, FileAccess.ReadWrite))
         ' The Win32 dispositions 1 to 5 are FileMode's CreateNew, Create, Open, OpenOrCreate, Truncate.
         Dim Stream As New FileStream(FileName.Replace("\\?\", ""), CType(CreationDisposition, FileMode), Access, CType(ShareMode And 3, FileShare))
@@ -207,7 +207,7 @@ Partial Friend Class FileIOItem
 
     ''' <summary>Win32 SetLastError; off Windows the next call sets its own error.</summary>
     Private Shared Sub SetLastError(ErrorCode As Integer)
-        If Environment.OSVersion.Platform = PlatformID.Win32NT Then WinAPIs.SetLastError(ErrorCode)
+        If SPIBaseW.IsWindows Then WinAPIs.SetLastError(ErrorCode)
     End Sub
 
     ''' <summary>Off Windows, the Win32 error that the last of these replacements failed with on this thread.</summary>
@@ -215,7 +215,7 @@ Partial Friend Class FileIOItem
 
     ''' <summary>Marshal.GetLastWin32Error; off Windows the error kept by the replacements here.</summary>
     Private Shared Function GetLastWin32Error() As Integer
-        If Environment.OSVersion.Platform = PlatformID.Win32NT Then Return Marshal.GetLastWin32Error
+        If SPIBaseW.IsWindows Then Return Marshal.GetLastWin32Error
         Return t_LastError
     End Function
 
@@ -225,7 +225,7 @@ Partial Friend Class FileIOItem
     ''' path fails with Win32's error for it.
     ''' </summary>
     Private Shared Function GetFileAttributesEx(FileName As String, InfoLevel As WinAPIs.GET_FILEEX_INFO_LEVELS, ByRef Data As WinAPIs.WIN32_FILE_ATTRIBUTE_DATA) As Boolean
-        If Environment.OSVersion.Platform = PlatformID.Win32NT Then Return WinAPIs.GetFileAttributesEx(FileName, InfoLevel, Data)
+        If SPIBaseW.IsWindows Then Return WinAPIs.GetFileAttributesEx(FileName, InfoLevel, Data)
         Dim Info As FileSystemInfo = New FileInfo(FileName.Replace("\\?\", ""))
         If Not Info.Exists Then Info = New DirectoryInfo(Info.FullName)
         If Not Info.Exists Then
@@ -242,7 +242,7 @@ Partial Friend Class FileIOItem
 
     ''' <summary>Win32 GetFileAttributes: the attributes, or -1 when the path can't be read (its error as GetFileAttributesEx keeps it).</summary>
     Private Shared Shadows Function GetFileAttributes(FileName As String) As Integer
-        If Environment.OSVersion.Platform = PlatformID.Win32NT Then Return WinAPIs.GetFileAttributes(FileName)
+        If SPIBaseW.IsWindows Then Return WinAPIs.GetFileAttributes(FileName)
         Dim Data As New WinAPIs.WIN32_FILE_ATTRIBUTE_DATA
         If Not GetFileAttributesEx(FileName, WinAPIs.GET_FILEEX_INFO_LEVELS.GetFileExInfoStandard, Data) Then Return -1
         Return Data.dwFileAttributes

@@ -584,7 +584,7 @@ namespace VelvaTec
                 // method exits by.
                 ptrNetResource = Marshal.AllocHGlobal((int)dwBuffer);
                 // Only Windows has network providers to ask; elsewhere the fallbacks below name the server.
-                if (Environment.OSVersion.Platform == PlatformID.Win32NT && WinAPIs.WNetGetResourceInformation(ref LocalNetResource, ptrNetResource, ref dwBuffer, ref ptrNetworkProvider) == 0)
+                if (SPIBaseW.IsWindows && WinAPIs.WNetGetResourceInformation(ref LocalNetResource, ptrNetResource, ref dwBuffer, ref ptrNetworkProvider) == 0)
                 {
                     if (ptrNetworkProvider != IntPtr.Zero)
                     {

@@ -23,11 +23,8 @@ namespace VelvaTec
 		private const int SE_PRIVILEGE_ENABLED = 0x00000002;
 		private const int ERROR_NOT_SUPPORTED = 50;
 
-		/// <summary>
-		/// Only Windows has the network, server and account APIs read here: elsewhere each of them
-		/// answers ERROR_NOT_SUPPORTED, and GetServerInfoNT's fallback reads the OS facts from .NET.
-		/// </summary>
-		private static bool IsWindows => Environment.OSVersion.Platform == PlatformID.Win32NT;
+		// Only Windows has the network, server and account APIs read here: elsewhere (SPIBaseW.IsWindows)
+		// each of them answers ERROR_NOT_SUPPORTED, and GetServerInfoNT's fallback reads the OS facts from .NET.
 
 		private int m_LastError;
 		private ServerInfo m_SvrInfo;
@@ -140,7 +137,7 @@ namespace VelvaTec
 					pid = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter(ModuleName + ".ServerName_Set", MELRADEXBase.EnterExitTraceLevels.Low);
 
 					m_SvrInfo = new ServerInfo();
-					if (IsWindows) WinAPIs.SetLastError(0);
+					if (SPIBaseW.IsWindows) WinAPIs.SetLastError(0);
 					m_LastError = 0;
 					// The server flag starts out set and is cleared at the end if this process is
 					// not running as a server.
@@ -192,7 +189,7 @@ namespace VelvaTec
 					{
 						blnRetry = false;
 						pv = IOHelper.g_cBaseW.SPI_MemoryAllocate(cbLength);
-                        Err = IsWindows ? WinAPIs.WNetGetResourceInformation(ref np, pv, ref cbLength, ref MorePtr) : ERROR_NOT_SUPPORTED;
+                        Err = SPIBaseW.IsWindows ? WinAPIs.WNetGetResourceInformation(ref np, pv, ref cbLength, ref MorePtr) : ERROR_NOT_SUPPORTED;
 
                         if (Err == 0)
 						{
@@ -289,7 +286,7 @@ namespace VelvaTec
                     // 20 bytes, the Int16 padded to 4, then two ints), so both assignments give
                     // WNetGetNetworkInformation the same size.
                     NetInfoStruct.cbStructure = 32;
-                    Err = IsWindows ? WNetGetNetworkInformation(Provider, ref NetInfoStruct) : ERROR_NOT_SUPPORTED;
+                    Err = SPIBaseW.IsWindows ? WNetGetNetworkInformation(Provider, ref NetInfoStruct) : ERROR_NOT_SUPPORTED;
 					if (Err != 0)
 					{
 						m_SvrInfo.NetType = 0;
@@ -904,12 +901,12 @@ TheExit:
 			try
 			{
 				pid = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter(ModuleName + ".GetServerInfoNT", MELRADEXBase.EnterExitTraceLevels.Low);
-				if (IsWindows) WinAPIs.SetLastError(0);
+				if (SPIBaseW.IsWindows) WinAPIs.SetLastError(0);
 				m_LastError = 0;
 				m_SvrInfo.SID = string.Empty;
 
 				// Get the Server Information - Better than looking at the registry - What WinNt thinks of itself
-				Err = IsWindows ? WinAPIs.NetServerGetInfo(m_ServerName, 101, ref pBufServerInfo101) : ERROR_NOT_SUPPORTED;
+				Err = SPIBaseW.IsWindows ? WinAPIs.NetServerGetInfo(m_ServerName, 101, ref pBufServerInfo101) : ERROR_NOT_SUPPORTED;
 				if (Err != 0)
 				{
 					m_LastError = Err;
@@ -923,7 +920,7 @@ TheExit:
 					{
 						// See if we can get the local machien information
 						m_LastError = 0;
-						Err = IsWindows ? WinAPIs.NetServerGetInfo(null, 101, ref pBufServerInfo101) : ERROR_NOT_SUPPORTED;
+						Err = SPIBaseW.IsWindows ? WinAPIs.NetServerGetInfo(null, 101, ref pBufServerInfo101) : ERROR_NOT_SUPPORTED;
 						if (Err != 0)
 						{
 							m_LastError = Err;
@@ -978,9 +975,9 @@ TheExit:
 
 				WinAPIs.SID_NAME_USE eUse = default(WinAPIs.SID_NAME_USE);
 				string LookUpSystemName = LookupName;
-                if (!IsWindows || WinAPIs.LookupAccountName(LookupName, LookUpSystemName, pBufSID, ref cbSIDLength, sbDomainName, ref cbDomainLength, ref eUse) == false)
+                if (!SPIBaseW.IsWindows || WinAPIs.LookupAccountName(LookupName, LookUpSystemName, pBufSID, ref cbSIDLength, sbDomainName, ref cbDomainLength, ref eUse) == false)
                 {
-                    m_LastError = IsWindows ? Marshal.GetLastWin32Error() : ERROR_NOT_SUPPORTED;
+                    m_LastError = SPIBaseW.IsWindows ? Marshal.GetLastWin32Error() : ERROR_NOT_SUPPORTED;
                     if (m_LastError == WinAPIs.ERROR_NONE_MAPPED)
 					{
                         // A computer's domain account is named with a trailing "$", so the lookup
