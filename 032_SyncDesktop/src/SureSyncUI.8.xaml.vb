@@ -203,14 +203,16 @@ Partial Public Class SureSyncUI
             ElseIf TypeOf Icon Is FrameworkElement AndAlso CType(Icon, FrameworkElement).Parent IsNot Nothing Then
                 Icon = Nothing
             End If
-            ' An item with a command takes its enabled state from the command.
+            ' An item with a command takes its enabled state from the command. One with sub-entries is
+            ' enabled, so that they show their own states: ContextMenuItem disables a collapsed entry,
+            ' and showing it again doesn't enable it.
             Dim NewItem As New RadMenuItem With {.Header = Item.Text, .Icon = Icon}
             If Item.Command IsNot Nothing Then
                 NewItem.Command = Item.Command
                 NewItem.CommandParameter = Item.Key
                 NewItem.CommandTarget = treeObjects
             Else
-                NewItem.IsEnabled = Item.IsEnabled
+                NewItem.IsEnabled = Item.IsEnabled OrElse Item.SubItems.Count > 0
             End If
             If Item.SubItems.Count > 0 Then AddContextMenuItems(NewItem.Items, Item.SubItems.Values)
             Target.Add(NewItem)
