@@ -170,11 +170,11 @@ namespace Rebex.Net
 
         public FtpSettings Settings { get; } = new FtpSettings();
         public FtpTransferMode TransferMode { get; set; } = FtpTransferMode.Binary;
-        /// <summary>Handed on as FluentFTP's TransferChunkSize (Settings.UseLargeBuffers has no FluentFTP counterpart).</summary>
+        /// <summary>Kept as set; this stand-in doesn't apply it.</summary>
         public int UploadBufferLength { get; set; } = 65536;
         /// <summary>Milliseconds; 0 is no limit.</summary>
         public int Timeout { get; set; }
-        /// <summary>Bytes a second; 0 is no limit. Handed on as FluentFTP's rate limits (kilobytes a second), which hold for its own transfers (PutFile), not for the opened streams.</summary>
+        /// <summary>Bytes a second; 0 is no limit. Kept as set; this stand-in doesn't apply them.</summary>
         public int MaxDownloadSpeed { get; set; }
         public int MaxUploadSpeed { get; set; }
         public Rebex.FileLogWriter LogWriter { get; set; }
@@ -223,9 +223,6 @@ namespace Rebex.Net
             _client.Config.EncryptionMode = security == SslMode.Implicit ? FtpEncryptionMode.Implicit : security == SslMode.Explicit ? FtpEncryptionMode.Explicit : FtpEncryptionMode.None;
             _client.Config.DataConnectionType = Passive ? FtpDataConnectionType.AutoPassive : FtpDataConnectionType.AutoActive;
             if (Timeout > 0) { _client.Config.ConnectTimeout = Timeout; _client.Config.ReadTimeout = Timeout; _client.Config.DataConnectionReadTimeout = Timeout; }
-            _client.Config.TransferChunkSize = UploadBufferLength;
-            _client.Config.DownloadRateLimit = (uint)((MaxDownloadSpeed + 1023) / 1024);
-            _client.Config.UploadRateLimit = (uint)((MaxUploadSpeed + 1023) / 1024);
             _client.LegacyLogger = (level, line) =>
             {
                 LogWriter?.Write(line);
@@ -355,7 +352,7 @@ namespace Rebex.Net
     /// <summary>
     /// SFTP client: each call is handed on to SSH.NET. SSH logs in as it connects, so Connect keeps the server and Login
     /// connects. SSH.NET sizes its requests from the server's limits and resolves paths itself, so Settings stay unused;
-    /// it raises no command, response or progress events.
+    /// it raises no command, response or progress events and writes no log.
     /// </summary>
     public class Sftp : IDisposable
     {
@@ -378,7 +375,6 @@ namespace Rebex.Net
         private void SetState(SftpState s)
         {
             var old = _state; _state = s;
-            LogWriter?.Write($"SFTP {_host}:{_port} {old} -> {s}");
             if (old != s) StateChanged?.Invoke(this, new SftpStateChangedEventArgs { OldState = old, NewState = s });
         }
 
