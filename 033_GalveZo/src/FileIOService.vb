@@ -373,10 +373,9 @@ Namespace Global.MELRADEXFileIOService
                     Return New MELRADEXExceptionData(CInt(MELRADEXException.ExceptionCodes.Undefined_Exception), $"{DestComputerName} is not in the configuration of {Local}. ", MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.General)
                 End If
                 Dim Item As ComServiceItem = ServiceSet.FindOrCreateServiceItem(DestComputerName)
-                Dim Watch = Stopwatch.StartNew
                 Dim ex As MELRADEXException = Nothing
                 If Not Item.FileIOConnectToService(DestConfigId, ex, Guid.Empty, JobDisplayId, (Options And MFTEnums.TestConnection_Options.DropExistingConnection) <> 0) Then Return New MELRADEXExceptionData(ex)
-                Return New MELRADEXExceptionData(0, $"{Local} connected to the file I/O service {Item.FileSvcDLLVersion} of {Item.DisplayName} in {Watch.ElapsedMilliseconds:n0} ms. ", MELRADEXBase.EventSeverity.Information, MELRADEXBase.EventCategory.General)
+                Return New MELRADEXExceptionData(0, $"{Local} connected to the file I/O service {Item.FileSvcDLLVersion} of {Item.DisplayName}. ", MELRADEXBase.EventSeverity.Information, MELRADEXBase.EventCategory.General)
             Catch ex As Exception
                 Return New MELRADEXExceptionData(m_clsMELRADEX, ex)
             End Try
