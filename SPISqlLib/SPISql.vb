@@ -169,10 +169,12 @@ Public Class SPISql
     ''' database path the error; Cancel stops the statement running.
     ''' </summary>
     Public Sub RestoreDatabase(Request As FileTaskRequest, Cancel As Threading.CancellationToken)
+        Dim LogIndent As Integer = 0
         Dim Db As ActionPath = Request.ActionPaths(0)
         Dim Server As New BrowseRequest With {.SQLServer = Db.RootPath, .SQLReg1 = Db.PathUserId, .SQLReg2 = Db.PathPassword,
             .Flags = If(Db.SQLAuthType = ElvaVo.MELRADEXEnums.SQL_DBAuthenticationCodes.UseSQLAuthentication, BrowseRequest.BrowseFlags.UseSQLAuthorization, 0)}
         Try
+            If m_SPI IsNot Nothing Then LogIndent = m_SPI.MELRADEXEnter("SPISql.RestoreDatabase")
             Using Conn As New SqlConnection(ConnectionString(Server))
                 Conn.Open()
                 For i As Integer = 1 To Request.ActionPaths.Length - 1
@@ -205,6 +207,8 @@ Public Class SPISql
         Catch ex As Exception
             Db.ActionResult = ActionPath.ActionResults.Failed
             Db.ResultEx = New MELRADEXException(m_SPI, ex, 0, $"The restore of {Db.FileName} on {Db.RootPath} failed. ")
+        Finally
+            If m_SPI IsNot Nothing Then m_SPI.MELRADEXExit(LogIndent)
         End Try
     End Sub
 
