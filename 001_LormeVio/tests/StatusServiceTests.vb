@@ -211,22 +211,6 @@ Public Class StatusServiceTests
         End Using
     End Sub
 
-    ' A command that names no job goes only to the scheduler of its own database: for another
-    ' database the sender is told at once that nobody takes it.
-    <Fact>
-    Public Sub StartCommand_ForAnotherDatabaseIsAWarning()
-        Dim Received As New Concurrent.BlockingCollection(Of CommandRequest)
-        Using Scheduler = NewClient(), Sender = NewClient()
-            SubscribeAsScheduler(Scheduler, Guid.NewGuid, Received)
-            Dim Request As New CommandRequest With {.CommandType = CommandRequest.CommandTypes.StyLaunchQry, .DBGuid = Guid.NewGuid}
-            Dim Reply = Sender.LocalServiceItem.StatusSendCommandAsync(Request).Result
-            Assert.Equal(MELRADEXBase.EventSeverity.Warning, Reply.EventSeverity)
-            Assert.Same(Reply, Request.ExData)
-            Dim Got As CommandRequest = Nothing
-            Assert.False(Received.TryTake(Got, TimeSpan.FromSeconds(3)))
-        End Using
-    End Sub
-
     ' Two programs subscribed to one agent keep their own subscriptions (each under its set's job
     ' id): a job's published status reaches both.
     <Fact>

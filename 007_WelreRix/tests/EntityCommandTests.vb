@@ -85,7 +85,7 @@ End Class
 <Collection("EntityHelper")>
 Public Class EntityCommandTests
 
-	Const ConnectionString As String = "Data Source=dbhost;Initial Catalog=SureSync;Integrated Security=True"
+	Const ConnectionString As String = "Data Source=dbhost;Initial Catalog=SyncData;Integrated Security=True"
 
 	Private Shared Function RunCommand(Interceptor As FailingOpen) As MELRADEXException
 		DbInterception.Add(Interceptor)

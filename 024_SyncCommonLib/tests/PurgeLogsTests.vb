@@ -18,7 +18,7 @@ Public Class PurgeLogsTests
 
     ''' <summary>Runs the purge as a non-desktop program does (on every start) and returns the commands sent.</summary>
     Private Shared Function RunPurge(Db As FakeDatabase) As List(Of FakeDatabase.Command)
-        SyncSQLDB.DBProviderConnectionString = "Data Source=localhost,1;Initial Catalog=SureSync;Integrated Security=True;Connect Timeout=1"
+        SyncSQLDB.DBProviderConnectionString = "Data Source=localhost,1;Initial Catalog=SyncData;Integrated Security=True;Connect Timeout=1"
         Dim Access = CType(FormatterServices.GetUninitializedObject(GetType(SyncSQLDB)), SyncSQLDB)
         DbInterception.Add(Db)
         Try

@@ -15,7 +15,7 @@ Public Class SPIBaseWTests
             Assert.Null(cSPIW.SPI_UNCPath(Nothing))
             ' A drive that is not connected to a share (Q: is none here) keeps the typed path,
             ' so the caller's own checks (starts with \\ or has X:) still see it.
-            Assert.Equal("Q:\Data\SureSync.mdb", cSPIW.SPI_UNCPath("Q:\Data\SureSync.mdb"))
+            Assert.Equal("Q:\Data\Sync.mdb", cSPIW.SPI_UNCPath("Q:\Data\Sync.mdb"))
         End Using
     End Sub
 

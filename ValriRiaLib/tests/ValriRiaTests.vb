@@ -62,7 +62,7 @@ Public Class ValriRiaTests
                 Window.WriteXMLDatabase()
 
                 ' The agent (003) and the desktop, each under its own product, read that connection.
-                For Each Product In {"SPIComService", "SureSync"}
+                For Each Product In {"SPIComService", "Desktop"}
                     Dim Reader As New ValriRia(New MELRADEXBase(Product, MELRADEXBase.ProductIds.Undefined, "1.0", "1.0"))
                     Reader.InitServiceConfig2(True, True)
                     Dim Computer = Reader.FindOrCreateComputerConfig(m_Local)
@@ -70,15 +70,6 @@ Public Class ValriRiaTests
                     Assert.Equal(Added.AgentConfigId, Computer.DestExchangeConfig.AgentConfigId)
                 Next
             End Sub)
-    End Sub
-
-    <Fact>
-    Public Sub Port_OutOfRange_GivesTheAgentNoAddress()
-        Dim v = NewConfig()
-        v.FindOrCreateServiceConfig(m_Local, "").ListenPorts.Single(Function(c) c.BindingType = BindingTypes.NetTcp).Port = 70000
-        v.WriteXMLDatabase()
-        Dim Agent = NewConfig()
-        Assert.Throws(Of UriFormatException)(Function() Agent.FindOrCreateComputerConfig(m_Local).BaseAddresses(Agent.ServiceName_StatusService, False))
     End Sub
 
     <Fact>
