@@ -172,6 +172,8 @@ Public Class AmazonS3
                     Dim Colon As Integer = Request.Path.IndexOf(":"c)
                     Dim Bucket As String = If(Colon < 0, Request.Path, Request.Path.Substring(0, Colon))
                     Dim Prefix As String = If(Colon < 0, "", Request.Path.Substring(Colon + 1).TrimStart("\"c).Replace("\", "/"))
+                    ' A lone "*" as the last part means all of its folder, as in the Azure listing.
+                    If Prefix = "*" OrElse Prefix.EndsWith("/*") Then Prefix = Prefix.Substring(0, Prefix.Length - 1)
                     m_ListRequest = New ListObjectsV2Request With {.BucketName = Bucket, .Prefix = Prefix, .Delimiter = "/",
                                                                    .MaxKeys = If(Request.NumberToReturn > 0, Request.NumberToReturn, 1000)}
                 End If

@@ -97,19 +97,18 @@ Partial Friend Class FileIOItem : Implements IDisposable
         ' The listing FindFirstFile started goes on; its end is the FinalBatch flag the cloud class
         ' sets on the request.
         AtEOF = (AzureBrowseReq.Flags And ZendaTec.BrowseRequest.BrowseFlags.FinalBatch) <> 0
+        ' A failed enumeration has no members: the call returns False with ErrorCode set.
+        If AzureBrowseReq.ExceptionData IsNot Nothing Then
+          FindData.ErrorCode = AzureBrowseReq.ExceptionData.ErrNumber
+          Exit Try
+        End If
         ' When nothing is returned, this gives an empty array with an upper bound of -1, not
         ' Nothing. Callers can read Length without a null check.
         ReDim FindData.FindDataMembers(CType(AzureBrowseReq.EnumeratedObjects, Object()).Count - 1)
         If CType(AzureBrowseReq.EnumeratedObjects, Object()).Count <> 0 Then
           CType(AzureBrowseReq.EnumeratedObjects, Object()).CopyTo(FindData.FindDataMembers, 0)
         End If
-        ' Members are copied even when the enumeration reported an exception. In that case the
-        ' call returns False with ErrorCode set.
-        If AzureBrowseReq.ExceptionData IsNot Nothing Then
-          FindData.ErrorCode = AzureBrowseReq.ExceptionData.ErrNumber
-        Else
-          FindNextFile = True
-        End If
+        FindNextFile = True
 
       ElseIf FindData.StorageType = 6 Then 'Amazon S3
         ' S3 reuses the BrowseRequest type; StorageRegion is the only extra field.
@@ -131,15 +130,15 @@ Partial Friend Class FileIOItem : Implements IDisposable
         End With
         m_AmazonS3Services.EnumerateS3(AzureBrowseReq)
         AtEOF = (AzureBrowseReq.Flags And ZendaTec.BrowseRequest.BrowseFlags.FinalBatch) <> 0
+        If AzureBrowseReq.ExceptionData IsNot Nothing Then
+          FindData.ErrorCode = AzureBrowseReq.ExceptionData.ErrNumber
+          Exit Try
+        End If
         ReDim FindData.FindDataMembers(CType(AzureBrowseReq.EnumeratedObjects, Object()).Count - 1)
         If CType(AzureBrowseReq.EnumeratedObjects, Object()).Count <> 0 Then
           CType(AzureBrowseReq.EnumeratedObjects, Object()).CopyTo(FindData.FindDataMembers, 0)
         End If
-        If AzureBrowseReq.ExceptionData IsNot Nothing Then
-          FindData.ErrorCode = AzureBrowseReq.ExceptionData.ErrNumber
-        Else
-          FindNextFile = True
-        End If
+        FindNextFile = True
 
       Else
         ' Entries are budgeted by bytes, not by count. Each accepted entry costs ClassSize * 1.3

@@ -169,16 +169,15 @@ Partial Friend Class FileIOItem
                     m_AmazonS3Services.EnumerateS3(S3BrowseRequest)
                     AtEOF = (S3BrowseRequest.Flags And BrowseRequest.BrowseFlags.AtEOF)
 
-                    ' Unlike the Azure branch, members are copied even when ExceptionData is set.
-                    ' The error then goes to ErrorCode and False is returned.
-                    ReDim FindData.FindDataMembers(CType(S3BrowseRequest.EnumeratedObjects, Object()).Count - 1)
-                    If CType(S3BrowseRequest.EnumeratedObjects, Object()).Count <> 0 Then CType(S3BrowseRequest.EnumeratedObjects, Object()).CopyTo(FindData.FindDataMembers, 0)
-
+                    ' A failed listing (a missing bucket) has no members: its error goes to
+                    ' ErrorCode and False is returned.
                     If S3BrowseRequest.ExceptionData IsNot Nothing Then
                         FindData.ErrorCode = S3BrowseRequest.ExceptionData.ErrNumber
-                    Else
-                        ReturnValue = True
+                        Exit While
                     End If
+                    ReDim FindData.FindDataMembers(CType(S3BrowseRequest.EnumeratedObjects, Object()).Count - 1)
+                    If CType(S3BrowseRequest.EnumeratedObjects, Object()).Count <> 0 Then CType(S3BrowseRequest.EnumeratedObjects, Object()).CopyTo(FindData.FindDataMembers, 0)
+                    ReturnValue = True
                     Exit While
                 Else
                     'Local or Network
