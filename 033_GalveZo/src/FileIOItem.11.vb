@@ -408,6 +408,12 @@ Partial Friend Class FileIOItem
                 Exit Function
             End If
 
+            If m_IsFtp Then
+                ' FTP folders are asked of the FTP class, as FileExists asks it for files.
+                FolderExists = m_FtpClass.FolderExists(FullPath.FullPath, JobState)
+                Exit Function
+            End If
+
             ' The trailing backslash makes "c:" and "c:\" both three characters, so drive roots
             ' take the shortcut below.
             Dim tstring As String = cSPI.MELRADEX_BackslashAtEnd(FullPath.FullPath)

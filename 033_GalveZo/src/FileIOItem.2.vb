@@ -336,7 +336,7 @@ Partial Friend Class FileIOItem : Implements IDisposable
   End Function
   ''' <summary>
   ''' Fills FindData with exactly one member describing the single file at SearchPath. Only
-  ''' StorageType 0 is handled.
+  ''' StorageType 0 is handled, FTP paths included.
   ''' </summary>
   Public Function GetFindData(ByVal FindData As ZendaTec.MELRADEXFindData) As Boolean
     Dim idx As Integer
@@ -353,6 +353,16 @@ Partial Friend Class FileIOItem : Implements IDisposable
       ' Other storage types return False without setting ErrorCode.
       If FindData.StorageType <> 0 Then 'NFS or local
         If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"StorageType={CType(FindData.StorageType, MFTEnums.StorageTypes)} is not supported. ", True, True)
+        Exit Try
+      End If
+
+      If FindData.IsFTPPath Then
+        ' An FTP path's entry comes from the listing of its folder, narrowed to its name.
+        Dim Found As New Queue(Of ZendaTec.MELRADEXFindDataMember), Room As Integer = Integer.MaxValue
+        FindFirstFile(FindData, Found, Room, False)
+        FindData.FindDataMembers = Found.ToArray
+        GetFindData = (Found.Count = 1)
+        If Not GetFindData Then FindData.ErrorCode = APIErrors.ERROR_FILE_NOT_FOUND
         Exit Try
       End If
 

@@ -160,6 +160,12 @@ Partial Friend Class FileIOItem
         End Get
     End Property
 
+    ''' <summary>Takes this item's paths as FTP or SFTP paths of the server Properties names (as an FTP open does).</summary>
+    Friend Sub ConnectFtp(Properties As MELRADEXFtpProperties)
+        m_FtpClass = MELRADEXFtp.GetFTPConnection(Properties)
+        m_IsFtp = True
+    End Sub
+
     ''' <summary>
     ''' Adds the Azure error code and status to the MELRADEX exception; True when it did (the
     ''' caller then throws the enriched exception).

@@ -444,8 +444,11 @@ Namespace Global.MELRADEXFileIOService
                         Return FileTaskRequestComplete(Request)
 
                     Case FileTaskRequest.ActionRequests.FindData
+                        If Request.FindData IsNot Nothing AndAlso Request.FindData.RequestType >= MELRADEXFindData.MELRADEXFindData_Requests.FindFirst AndAlso
+                           Request.FindData.RequestType <= MELRADEXFindData.MELRADEXFindData_Requests.FindClose Then Return ServeListing(Job, Request)
                         Return ServePaths(Job, Request, Sub(Item, Path, FullPath)
-                                                            Request.FindData = New MELRADEXFindData With {.SearchPath = FullPath, .ServerName = Path.ComServerName, .RequiredPrivileges = Path.RequiredPrivileges}
+                                                            Request.FindData = New MELRADEXFindData With {.SearchPath = FullPath, .ServerName = Path.ComServerName, .RequiredPrivileges = Path.RequiredPrivileges,
+                                                                                                          .IsFTPPath = Path.IsFTP, .FtpProperties = Path.FtpProperties}
                                                             If Item.GetFindData(Request.FindData) Then
                                                                 Path.ActionResult = ActionPath.ActionResults.Success
                                                             Else
@@ -457,6 +460,7 @@ Namespace Global.MELRADEXFileIOService
 
                     Case FileTaskRequest.ActionRequests.ConnectToPath
                         Return ServePaths(Job, Request, Sub(Item, Path, FullPath)
+                                                            If Path.IsFTP Then Item.ConnectFtp(Path.FtpProperties)
                                                             If Item.FolderExists(FullPath) Then
                                                                 Path.ActionResult = ActionPath.ActionResults.Success
                                                             Else
@@ -541,6 +545,31 @@ Namespace Global.MELRADEXFileIOService
         End Function
 
         ''' <summary>
+        ''' One step of the listing the request's FindData names (its search path, storage, credentials
+        ''' or FTP properties): FindFirst starts it on a FileIOItem of the job, whose FileIOGuid goes back
+        ''' on the FindData, and FindNext goes on with it; their entries go back as FindDataMembers, a
+        ''' failure as its ErrorCode. A listing that is done, has failed or is closed (FindClose) ends
+        ''' here, and a later FindNext answers no entries.
+        ''' </summary>
+        Private Function ServeListing(Job As JobStateItem, Request As FileTaskRequest) As MELRADEXException
+            Dim Find As MELRADEXFindData = Request.FindData
+            Dim First As Boolean = Find.RequestType = MELRADEXFindData.MELRADEXFindData_Requests.FindFirst
+            Dim Item As FileIOItem = If(First, FileIOItem.CreateFileIOItem(Job, Request.OriginFileTaskId, 0), FileIOItem.GetFileIOClass(Find.FileIOGuid))
+            Dim Found As New Queue(Of MELRADEXFindDataMember), Room As Integer = Math.Max(Request.MaxDataBlocksize, 262144), AtEOF As Boolean = True
+            Find.FindDataMembers = {}
+            If Item IsNot Nothing AndAlso Find.RequestType <> MELRADEXFindData.MELRADEXFindData_Requests.FindClose Then
+                Find.FileIOGuid = Item.FileIOGuid
+                If Not If(First, Item.FindFirstFile(Find, Found, Room, AtEOF), Item.FindNextFile(Find, Found, Room, AtEOF)) AndAlso Find.ErrorCode = 0 Then Find.ErrorCode = Item.LastError
+                If Found.Count > 0 Then Find.FindDataMembers = Found.ToArray
+            End If
+            If Item IsNot Nothing AndAlso (AtEOF OrElse Find.ErrorCode <> 0 OrElse Find.RequestType = MELRADEXFindData.MELRADEXFindData_Requests.FindClose) Then
+                Item.FindClose(Find)
+                FileIOItem.DisposeFileIOClass(Item)
+            End If
+            Return FileTaskRequestComplete(Request)
+        End Function
+
+        ''' <summary>
         ''' Opens the file of one path: a destination for writing, a source (of a delta copy) for reading.
         ''' Its FileIOGuid goes back on the path.
         ''' </summary>
@@ -563,10 +592,13 @@ Namespace Global.MELRADEXFileIOService
                     Case MELRADEXFileRequest.MELRADEX_File_Storage_Types.AMAZON_S3_OBJECT
                         Opened = Item.OpenAmazonS3(Request, Path.IdxPath, New CopyStats, OpenRequest.FileName, SPILicenseLib.SPICrypto.Hash.Provider.Default, Request.ThreadPriority)
                     Case Else
-                        Opened = Item.OpenFile(OpenRequest, Nothing, Nothing, New CopyStats, False, SPILicenseLib.SPICrypto.Hash.Provider.Default)
+                        Opened = Item.OpenFile(OpenRequest, Path.FtpProperties, New FileTask(Request, Nothing), New CopyStats, False, SPILicenseLib.SPICrypto.Hash.Provider.Default)
+                        ' An FTP file's transfer stream is asked for once it is open.
+                        If Opened AndAlso Item.IsFtp Then Item.PrepareFtpForCopy(0, False)
                 End Select
             Catch ex As Exception
                 OpenError = ex
+                Opened = False
             End Try
             If Opened Then
                 Path.FileIOGuid = Item.FileIOGuid

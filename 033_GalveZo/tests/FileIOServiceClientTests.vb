@@ -258,6 +258,43 @@ Public Class FileIOServiceClientTests
         Assert.Contains("is no folder this agent reaches", Results(1).ResultEx.Message)
     End Sub
 
+    ' FTP paths are served as the request's paths name them (IsFTP, FtpProperties), on a local FTP
+    ' server: the root is reached, a file's find data and a folder's listing come back, and a
+    ' destination is opened, written and closed there.
+    <Fact>
+    Public Sub FtpPaths_AreServedOnTheFtpServer()
+        Using Ftp As New FtpTests
+            Dim Props As New MELRADEXFtpProperties With {.FtpConnectionType = 1, .HostName = "127.0.0.1", .PortNumber = Ftp.m_Port, .UsePassive = True,
+                                                         .UserName = SPILicenseLib.SPICrypto.Symmetric.TranslateTo("user", 1), .UserPassword = SPILicenseLib.SPICrypto.Symmetric.TranslateTo("secret", 2)}
+            Dim OnFtp = Function(Action As FileTaskRequest.ActionRequests, Root As String, Name As String)
+                            Dim Request As New FileTaskRequest(1) With {.FileAction = Action, .OriginFileTaskId = Guid.NewGuid, .Subfolder = "", .PrimaryFileName = Name}
+                            With Request.ActionPaths(0)
+                                .RootPath = Root : .ServerName = "IOAgent" : .IsFTP = True : .FtpProperties = Props
+                            End With
+                            Return Request
+                        End Function
+            Assert.Equal(ActionPath.ActionResults.Success, Ask(OnFtp(FileTaskRequest.ActionRequests.TestRootPath, "ftp://127.0.0.1/in", "")).ActionPaths(0).ActionResult)
+            Dim Info = Ask(OnFtp(FileTaskRequest.ActionRequests.GetSingleFileInfo, "ftp://127.0.0.1/in/", "b.txt"))
+            Assert.Equal(ActionPath.ActionResults.Success, Info.ActionPaths(0).ActionResult)
+            Assert.Equal(11L, Info.FindData.FindDataMembers.Single.FileSize)
+            Dim List = OnFtp(FileTaskRequest.ActionRequests.FindData, "", "")
+            List.FindData = New MELRADEXFindData With {.RequestType = MELRADEXFindData.MELRADEXFindData_Requests.FindFirst, .IsFTPPath = True, .FtpProperties = Props,
+                                                       .SearchPath = New VelvaTec.MELRADEXPathInfo("ftp://127.0.0.1/in/*")}
+            Assert.Equal({"a.txt", "b.txt"}, Ask(List).FindData.FindDataMembers.Select(Function(m) m.FileName).OrderBy(Function(n) n))
+
+            Dim Open = OnFtp(FileTaskRequest.ActionRequests.OpenFile, "ftp://127.0.0.1/in/", "c.txt")
+            Dim Dest = Ask(Open).ActionPaths(0)
+            Assert.NotEqual(Guid.Empty, Dest.FileIOGuid)
+            Dim Data = Text.Encoding.ASCII.GetBytes("charlie")
+            Dim Block As New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.WriteFileBlock, .OriginFileTaskId = Open.OriginFileTaskId, .ActionPaths = {Dest},
+                .Buffer = New FileBuffer With {.SequenceNumber = 1, .Buffer = Data, .DataInBuffer = Data.Length, .StreamId = ElvaVo.WinAPIs.StreamIds.BACKUP_DATA,
+                                               .BlockType = FileBuffer.sectDescFlags.secData Or FileBuffer.sectDescFlags.secEndOfData Or FileBuffer.sectDescFlags.ResetDestFile}}
+            Assert.Equal(ActionPath.ActionResults.Success, Ask(Block).ActionPaths(0).ActionResult)
+            Assert.Equal(ActionPath.ActionResults.Success, Ask(New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.CloseFile, .ActionPaths = {Dest}}).ActionPaths(0).ActionResult)
+            Assert.Equal("charlie", File.ReadAllText(Path.Combine(Ftp.m_Root, "in", "c.txt")))
+        End Using
+    End Sub
+
     ' What the agent knows of its own machine: its name and system. The account (SID) is a Windows
     ' fact: elsewhere it stays empty and the answer carries ERROR_NOT_SUPPORTED.
     <Fact>

@@ -14,9 +14,9 @@ Public Class FtpTests
     Implements IDisposable
 
     Private ReadOnly m_Folder As String = Path.Combine(Path.GetTempPath(), "FtpTests" & Guid.NewGuid.ToString("N"))
-    Private ReadOnly m_Root As String = Path.Combine(m_Folder, "ftp")
+    Friend ReadOnly m_Root As String = Path.Combine(m_Folder, "ftp")
     Private ReadOnly m_Server As Process
-    Private ReadOnly m_Port As Integer
+    Friend ReadOnly m_Port As Integer
 
     Public Sub New()
         Directory.CreateDirectory(Path.Combine(m_Root, "in"))
