@@ -164,6 +164,7 @@ Partial Friend Class FileIOItem
     Friend Sub ConnectFtp(Properties As MELRADEXFtpProperties)
         m_FtpClass = MELRADEXFtp.GetFTPConnection(Properties)
         m_IsFtp = True
+        m_FtpClass.Connect(JobState, "", "")
     End Sub
 
     ''' <summary>
