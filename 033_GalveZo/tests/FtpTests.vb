@@ -22,7 +22,7 @@ Public Class FtpTests
         Directory.CreateDirectory(Path.Combine(m_Root, "in"))
         File.WriteAllText(Path.Combine(m_Root, "in", "a.txt"), "alpha")
         File.WriteAllText(Path.Combine(m_Root, "in", "b.txt"), "bravo bravo")
-        m_Server = Process.Start(New ProcessStartInfo("/usr/bin/python3", $"-m pyftpdlib -i 127.0.0.1 -p 0 -w -u user -P secret -d ""{m_Root}""") With {
+        m_Server = Process.Start(New ProcessStartInfo("python3", $"-m pyftpdlib -i 127.0.0.1 -p 0 -w -u user -P secret -d ""{m_Root}""") With {
                                  .UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True})
         Do
             Dim Line = m_Server.StandardError.ReadLine()
