@@ -410,9 +410,13 @@ Public Class ComServiceItem
         Return m_Status
     End Function
 
-    ''' <summary>Subscribes under the set's job id, as this machine, user and program where the caller names no other.</summary>
+    ''' <summary>
+    ''' Subscribes under the set's job id, as this machine, user and program where the caller names no
+    ''' other; a request that names no details subscribes to all status messages.
+    ''' </summary>
     Public Function StatusSubscribe(Request As SubscribeRequest) As MELRADEXExceptionData
         If Request.ComServiceId = Guid.Empty Then Request.ComServiceId = ComServerGuid
+        If Request.DetailsNeeded = SubscribeRequest.StatusDetailFlags.None Then Request.DetailsNeeded = SubscribeRequest.StatusDetailFlags.AllNeeded
         If Request.RequestorJobId = Guid.Empty Then Request.RequestorJobId = m_Parent.JobId
         If Len(Request.RequestorMachine) = 0 Then Request.RequestorMachine = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
         If Len(Request.RequestorUserId) = 0 Then Request.RequestorUserId = Environment.UserName
@@ -420,7 +424,11 @@ Public Class ComServiceItem
         Return ThrowIfError(StatusChannel.Subscribe(Request))
     End Function
 
+    ''' <summary>Publishes as this program, machine and user where the publisher names no other.</summary>
     Public Function StatusPublish(PublisherInfo As PublisherInfo) As MELRADEXExceptionData
+        If PublisherInfo.PublisherType = 0 Then PublisherInfo.PublisherType = CType(ProgramType(), MELRADEXBase.MELRADEXProgramIds)
+        If Len(PublisherInfo.PublisherMachine) = 0 Then PublisherInfo.PublisherMachine = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
+        If Len(PublisherInfo.PublisherUserId) = 0 Then PublisherInfo.PublisherUserId = Environment.UserName
         Return ThrowIfError(StatusChannel.Publish(PublisherInfo))
     End Function
 

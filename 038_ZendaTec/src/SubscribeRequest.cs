@@ -54,9 +54,10 @@ namespace ZendaTec
             IsPublisher = Publisher,
             /* The desktop's name when it subscribes for the statistics of a tested agent. */
             MergeStats = RelationStatistics,
-            /* Every data channel; not the control bits Unsubscribe, Commands, Publisher and RelayedRequest. */
+            /* Every data channel, what other than job publishers publish included; not the control bits Unsubscribe,
+               Commands, Publisher and RelayedRequest. */
             AllNeeded = ObjChanges | Summary | Detailed | RelationStatus | DBConnectInfo | CommandResponses | FileActions
-                | PendingActions | LockStatusAll | SchedulerActions | StandAloneJobs | RuleSetGroup,
+                | PendingActions | LockStatusAll | SchedulerActions | StandAloneJobs | RuleSetGroup | IndicateDirectPublisherStatus,
         };
 
         public SubscribeRequest() { }

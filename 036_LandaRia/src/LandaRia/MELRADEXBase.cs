@@ -52,9 +52,11 @@ namespace LandaRia
             SPIEngineService, SPIFE, SPIFileIOPublisher, SPIFileIOServices, SPISC, SPI_ComRemote, SPI_Desktop, SPI_Preview,
             SPI_Scheduler, SPI_Status, SPI_StatusD, SPI_SyncFiles, SS_Authenticated_Trusted, SS_Pulse, SS_Scheduler, Scheduler,
             SchedulerPRO, ServiceBusUM, StartupLogger, StatusClient, StatusPgm, StatusProxy, StatusService, SureSync, SureSyncAgent,
-            SureSyncEndpoint, SureSyncEndpointService, SyncCmd, SyncPreview, SyncRam, SyncRpt64, SyncSchedMgr, SyncSchedulerGUI,
+            SureSyncEndpoint, SureSyncEndpointService, SyncPreview, SyncRam, SyncRpt64, SyncSchedMgr, SyncSchedulerGUI,
             SyncServ64, SyncView, VaultSvcs, WebController, eDesktop, eSyncDesktop, kSQLSyncConsole, kSQLSyncScheduler,
-            melradexMELRADEX, melradexMELRADEXBatch, melradexMFT, melradexSPMgr, mftwmi
+            melradexMELRADEX, melradexMELRADEXBatch, melradexMFT, melradexSPMgr, mftwmi,
+            // The scheduler runs as SyncCmd (008) and is SPISC to the status service (001): one program.
+            SyncCmd = SPISC
         }
 
         public enum ProductCategories
