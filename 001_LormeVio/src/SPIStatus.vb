@@ -175,6 +175,11 @@ Partial Public Class MELRADEXStatus
 
                             AddSubscriptionToList(cSub, "Subscribe Request", False)
                         End With
+                        ' A command subscriber subscribing again (a restarted scheduler) replaces its older subscription.
+                        For Each OldSub In SubscriptionDictionary.Values.Where(Function(s) s.Key <> Request.RequestorJobId AndAlso (s.Request.DetailsNeeded And Request.DetailsNeeded And SubscribeRequest.StatusDetailFlags.Commands) <> 0 AndAlso
+                                s.Request.SubscriberType = Request.SubscriberType AndAlso s.Request.DBGuid = Request.DBGuid AndAlso String.Equals(s.Request.RequestorMachine, Request.RequestorMachine, StringComparison.OrdinalIgnoreCase))
+                            DeleteSubscription(OldSub.Key, "Replaced by a new subscription of its subscriber. ")
+                        Next
                     End If
                 Else
                     If (Request.DetailsNeeded And StatusDetailsNeededValues.CheckSubscriber) Then
