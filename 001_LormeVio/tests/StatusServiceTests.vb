@@ -211,6 +211,76 @@ Public Class StatusServiceTests
         End Using
     End Sub
 
+    ''' <summary>A scheduler's client set: 008 runs as program SyncCmd.</summary>
+    Private Function NewScheduler() As SPIComServiceSetLib.ComServiceSet
+        Return New SPIComServiceSetLib.ComServiceSet(New MELRADEXBase("Scheduler", MELRADEXBase.ProductIds.Undefined, "1.0", "1.0", False, MELRADEXBase.MELRADEXProgramIds.SyncCmd), m_Config)
+    End Function
+
+    ' What the scheduler publishes as 008 builds it (no publisher type, machine or user; a schedule's
+    ' job status, and an object change under the scheduler's own job id after it subscribed) reaches
+    ' a monitor subscribed as 021's StatusMon subscribes.
+    <Fact>
+    Public Sub SchedulerPublish_ReachesAStatusMonitor()
+        Dim DBGuid = Guid.NewGuid
+        Dim JobId = Guid.NewGuid
+        Dim Packages As New Concurrent.BlockingCollection(Of StatusPackage)
+        Using Scheduler = NewScheduler(), Monitor = NewClient()
+            AddHandler Monitor.StatusPackages, Sub(Pkgs, ComServiceId)
+                                                   For Each p In Pkgs
+                                                       Packages.Add(p)
+                                                   Next
+                                               End Sub
+            Assert.Null(Monitor.LocalServiceItem.StatusSubscribe(New SubscribeRequest With {.DBGuid = Guid.Empty, .DetailsNeeded = SubscribeRequest.StatusDetailFlags.AllNeeded, .JobId = Guid.Empty}))
+            SubscribeAsScheduler(Scheduler, DBGuid, New Concurrent.BlockingCollection(Of CommandRequest))
+
+            Assert.Null(Scheduler.LocalServiceItem.StatusPublish(New PublisherInfo With {.DBGuid = DBGuid, .Flags = 0, .JobId = JobId, .ScheduleId = 5,
+                .JobKey = Guid.NewGuid, .PublisherDetailLevel = SubscribeRequest.StatusDetailFlags.JobStatus,
+                .StatusChange = PublisherInfo.StatusChangeFlags.RelationRunTime Or PublisherInfo.StatusChangeFlags.JobStatus Or PublisherInfo.StatusChangeFlags.JobStatistics,
+                .DBConnectInfo = New DBConnectInfo With {.DBGuid = DBGuid, .JetPath = "", .SQLDBName = "Sync", .SQLServerName = m_Local},
+                .JobStatus = New JobStatus With {.DBGuid = DBGuid, .JobName = "Nightly", .ScheduleId = 5, .NumSteps = 1, .ServerName = m_Local,
+                    .Status = ElvaVo.MELRADEXEnums.JobObjectStatus.ScheduledAndReady, .JobType = ElvaVo.MELRADEXEnums.SyncObjectTypes.JobTypeDaily},
+                .JobStatistics = New JobStatistics With {.FilesScanned = 12}}))
+            Dim Pkg As StatusPackage = Nothing
+            Assert.True(Packages.TryTake(Pkg, TimeSpan.FromSeconds(30)), "The schedule's status did not reach the monitor.")
+            Assert.Equal(JobId, Pkg.JobId)
+            Assert.Equal(5, Pkg.ScheduleId)
+            Assert.Equal(ElvaVo.MELRADEXEnums.JobObjectStatus.ScheduledAndReady, Pkg.JobStatus.Status)
+            Assert.Equal(MELRADEXBase.MELRADEXProgramIds.SPISC, Pkg.PublisherType)
+            Assert.Equal(m_Local, Pkg.PublisherMachine)
+
+            Assert.Null(Scheduler.LocalServiceItem.StatusPublish(New PublisherInfo With {.DBGuid = DBGuid, .JobId = Scheduler.JobId, .ScheduleId = 5,
+                .StatusChange = PublisherInfo.StatusChangeFlags.Schedule_UnitChange,
+                .ObjectChange = New ObjectChange With {.DBGuid = DBGuid, .JobId = Scheduler.JobId, .JobName = "Nightly", .ScheduleId = 5,
+                    .Flags = ObjectChange.ObjChangeFlags.JobStatusChange Or ObjectChange.ObjChangeFlags.NewJob, .PropertyType = ElvaVo.MELRADEXEnums.PropertyPageTypes.Sync}}))
+            Do
+                Assert.True(Packages.TryTake(Pkg, TimeSpan.FromSeconds(30)), "The schedule's object change did not reach the monitor.")
+            Loop Until Pkg.ObjectChangeList IsNot Nothing
+            Assert.Equal("Nightly", Pkg.ObjectChangeList.Single.JobName)
+            Assert.Equal(MELRADEXBase.MELRADEXProgramIds.SPISC, Pkg.ObjectChangeList.Single.PublisherType)
+        End Using
+    End Sub
+
+    ' A restarted scheduler subscribes under a new job id while the old one's subscription is still
+    ' there: the first start is answered by the new scheduler, not failed by the gone one.
+    <Fact>
+    Public Sub StartCommand_AfterTheSchedulerRestarted_IsAnsweredByTheNewScheduler()
+        Dim DBGuid = Guid.NewGuid
+        Dim Received As New Concurrent.BlockingCollection(Of CommandRequest)
+        Using Sender = NewClient()
+            Using Gone = NewScheduler()
+                SubscribeAsScheduler(Gone, DBGuid, New Concurrent.BlockingCollection(Of CommandRequest))
+            End Using
+            Using Restarted = NewScheduler()
+                SubscribeAsScheduler(Restarted, DBGuid, Received)
+                Dim Request As New CommandRequest With {.CommandText = " /R""Copy""", .CommandType = CommandRequest.CommandTypes.StyLaunchQry, .DBGuid = DBGuid, .RequestorGroups = ""}
+                Dim Reply = Sender.LocalServiceItem.StatusSendCommandAsync(Request).Result
+                Assert.Equal(CommandRequest.CommandTypes.CommandStartScheduleJob, Received.Take.CommandType)
+                Assert.Equal("No start permission. ", Reply.Message)
+                Assert.NotEqual(CommandRequest.CommandTypes.CommandFailed, Request.CommandType)
+            End Using
+        End Using
+    End Sub
+
     ' A command that names no job goes only to the scheduler of its own database: for another
     ' database the sender is told at once that nobody takes it.
     <Fact>
