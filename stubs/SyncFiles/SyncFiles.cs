@@ -1,6 +1,6 @@
 // Plain stand-in for the job engine SyncFiles.exe, which is not in the tree (a whole engine is not rebuilt here).
 // The scheduler (RunJob, a start command) and SyncPreview start it with a job's command line; this stand-in
-// writes that command line to its trace (SyncFiles <machine> <time>.MELRADEX_Log in the shared Traces folder)
+// writes that command line to its trace (<yyMMdd> <HHmmss> SyncFiles <MACHINE>.MELRADEX_Log in the shared Traces folder)
 // and ends. It synchronizes nothing.
 using System;
 using LandaRia;
