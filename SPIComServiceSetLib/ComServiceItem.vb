@@ -202,15 +202,21 @@ Public Class ComServiceItem
     ''' without that key the value goes as stored.
     ''' </summary>
     Public Function ProcessValue(Value As String) As String
-        If String.IsNullOrEmpty(Value) Then Return ""
-        If String.IsNullOrEmpty(m_PublicKey) Then Return Value
-        Dim Plain As String = Value
-        If Value.StartsWith("*8", StringComparison.Ordinal) Then Plain = SPILicenseLib.SPICrypto.Symmetric.TranslateFrom(Value, 1)
-        Using Rsa As New Security.Cryptography.RSACryptoServiceProvider()
-            Rsa.PersistKeyInCsp = False
-            Rsa.FromXmlString(m_PublicKey)
-            Return Convert.ToBase64String(Rsa.Encrypt(Text.Encoding.UTF8.GetBytes(Plain), True))
-        End Using
+        Dim EnterExitId As Integer
+        Try
+            EnterExitId = cSPI.MELRADEXEnter("ComServiceItem.ProcessValue")
+            If String.IsNullOrEmpty(Value) Then Return ""
+            If String.IsNullOrEmpty(m_PublicKey) Then Return Value
+            Dim Plain As String = Value
+            If Value.StartsWith("*8", StringComparison.Ordinal) Then Plain = SPILicenseLib.SPICrypto.Symmetric.TranslateFrom(Value, 1)
+            Using Rsa As New Security.Cryptography.RSACryptoServiceProvider()
+                Rsa.PersistKeyInCsp = False
+                Rsa.FromXmlString(m_PublicKey)
+                Return Convert.ToBase64String(Rsa.Encrypt(Text.Encoding.UTF8.GetBytes(Plain), True))
+            End Using
+        Finally
+            cSPI.MELRADEXExit(EnterExitId)
+        End Try
     End Function
     Private m_PublicKey As String
 
@@ -290,36 +296,43 @@ Public Class ComServiceItem
     Private Function Connect(Of T)(ServiceName As String, Callback As Object, AgentConfigId As Guid, MaxMessageSize As Integer,
                                    Check As Action(Of T), ByRef Factory As DuplexChannelFactory(Of T), ByRef Channel As T,
                                    ByRef ex As MELRADEXException) As Boolean
-        ex = Nothing
-        Dim Tried = Candidates(AgentConfigId)
-        If Tried.Count = 0 Then
-            ex = New MELRADEXException(cSPI, Nothing, 0, String.Format("No connection is configured for {0}. ", m_ComServerName))
+        Dim EnterExitId As Integer
+        Try
+            EnterExitId = cSPI.MELRADEXEnter("ComServiceItem.Connect")
+            ex = Nothing
+            Dim Tried = Candidates(AgentConfigId)
+            If Tried.Count = 0 Then
+                ex = New MELRADEXException(cSPI, Nothing, 0, String.Format("No connection is configured for {0}. ", m_ComServerName))
+                Return False
+            End If
+            Dim ValriRia = m_Parent.clsValriRia
+            For Each Conn In Tried
+                Dim NewFactory As DuplexChannelFactory(Of T) = Nothing
+                Try
+                    Dim Binding = ValriRia.CreateBinding(Conn.BindingType, Conn.EncryptionTypeResolved, MaxMessageSize, False, Conn.TimeoutSeconds)
+                    Dim Address As New EndpointAddress(Conn.EndpointAddress(ServiceName))
+                    NewFactory = New DuplexChannelFactory(Of T)(New InstanceContext(Callback), Binding, Address)
+                    Dim NewChannel As T = NewFactory.CreateChannel
+                    CType(NewChannel, ICommunicationObject).Open()
+                    If Check IsNot Nothing Then Check(NewChannel)
+                    Dim ServiceNameLost = ServiceName
+                    AddHandler CType(NewChannel, ICommunicationObject).Faulted, Sub(s, e) ChannelLost(ServiceNameLost)
+                    Factory = NewFactory
+                    Channel = NewChannel
+                    m_Connection = Conn
+                    m_ComputerConfig.CurConnAgentConfigId = Conn.AgentConfigId
+                    ex = Nothing
+                    Return True
+                Catch e As Exception
+                    If NewFactory IsNot Nothing Then NewFactory.Abort()
+                    ex = New MELRADEXException(cSPI, e, 0, String.Format("Connection to {0} at {1} failed. ", ServiceName, Conn.ConnectionNameDisplay))
+                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(ex.Message, True, True)
+                End Try
+            Next
             Return False
-        End If
-        Dim ValriRia = m_Parent.clsValriRia
-        For Each Conn In Tried
-            Dim NewFactory As DuplexChannelFactory(Of T) = Nothing
-            Try
-                Dim Binding = ValriRia.CreateBinding(Conn.BindingType, Conn.EncryptionTypeResolved, MaxMessageSize, False, Conn.TimeoutSeconds)
-                Dim Address As New EndpointAddress(Conn.EndpointAddress(ServiceName))
-                NewFactory = New DuplexChannelFactory(Of T)(New InstanceContext(Callback), Binding, Address)
-                Dim NewChannel As T = NewFactory.CreateChannel
-                CType(NewChannel, ICommunicationObject).Open()
-                If Check IsNot Nothing Then Check(NewChannel)
-                Dim ServiceNameLost = ServiceName
-                AddHandler CType(NewChannel, ICommunicationObject).Faulted, Sub(s, e) ChannelLost(ServiceNameLost)
-                Factory = NewFactory
-                Channel = NewChannel
-                m_Connection = Conn
-                m_ComputerConfig.CurConnAgentConfigId = Conn.AgentConfigId
-                ex = Nothing
-                Return True
-            Catch e As Exception
-                If NewFactory IsNot Nothing Then NewFactory.Abort()
-                ex = New MELRADEXException(cSPI, e, 0, String.Format("Connection to {0} at {1} failed. ", ServiceName, Conn.ConnectionNameDisplay))
-            End Try
-        Next
-        Return False
+        Finally
+            cSPI.MELRADEXExit(EnterExitId)
+        End Try
     End Function
 
     Private Sub ChannelLost(ServiceName As String)
@@ -341,17 +354,23 @@ Public Class ComServiceItem
 
     ''' <summary>Closes the connections; those asked to be kept stay open.</summary>
     Public Sub DropConnections(KeepStatus As Boolean, KeepFileIO As Boolean, KeepJrnl As Boolean, LogTaskId As String)
-        SyncLock m_Lock
-            m_Dropping = True
-            Try
-                If Not KeepStatus Then CloseFactory(m_StatusFactory, m_Status)
-                If Not KeepFileIO Then CloseFactory(m_FileIOFactory, m_FileIO)
-                If Not KeepJrnl Then CloseFactory(m_JrnlFactory, m_Jrnl)
-                If Not KeepStatus AndAlso Not KeepFileIO AndAlso Not KeepJrnl Then m_Connection = Nothing
-            Finally
-                m_Dropping = False
-            End Try
-        End SyncLock
+        Dim EnterExitId As Integer
+        Try
+            EnterExitId = cSPI.MELRADEXEnter("ComServiceItem.DropConnections")
+            SyncLock m_Lock
+                m_Dropping = True
+                Try
+                    If Not KeepStatus Then CloseFactory(m_StatusFactory, m_Status)
+                    If Not KeepFileIO Then CloseFactory(m_FileIOFactory, m_FileIO)
+                    If Not KeepJrnl Then CloseFactory(m_JrnlFactory, m_Jrnl)
+                    If Not KeepStatus AndAlso Not KeepFileIO AndAlso Not KeepJrnl Then m_Connection = Nothing
+                Finally
+                    m_Dropping = False
+                End Try
+            End SyncLock
+        Finally
+            cSPI.MELRADEXExit(EnterExitId)
+        End Try
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -373,11 +392,17 @@ Public Class ComServiceItem
 
     ''' <summary>Sends the trace requests set on the item (when connecting, or when forced).</summary>
     Private Sub SendTraceRequest(RequestType As RequestTrace.RequestTypes, Send As Func(Of RequestTrace, MELRADEXExceptionData))
-        If RequestType = 0 AndAlso Not ForceSendingTraceCommand Then Return
-        Dim Req As New RequestTrace With {.JobId = m_Parent.JobId, .ComServiceId = ComServerGuid, .JobDisplayId = m_Parent.JobDisplayId,
-                                          .RequestType = RequestType, .LogDetailLevel = m_Parent.LogDetailLevel, .RequestId = Guid.NewGuid,
-                                          .RequestorMachine = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName, .RequestorUserId = Environment.UserName}
-        Send(Req)
+        Dim EnterExitId As Integer
+        Try
+            EnterExitId = cSPI.MELRADEXEnter("ComServiceItem.SendTraceRequest")
+            If RequestType = 0 AndAlso Not ForceSendingTraceCommand Then Return
+            Dim Req As New RequestTrace With {.JobId = m_Parent.JobId, .ComServiceId = ComServerGuid, .JobDisplayId = m_Parent.JobDisplayId,
+                                              .RequestType = RequestType, .LogDetailLevel = m_Parent.LogDetailLevel, .RequestId = Guid.NewGuid,
+                                              .RequestorMachine = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName, .RequestorUserId = Environment.UserName}
+            Send(Req)
+        Finally
+            cSPI.MELRADEXExit(EnterExitId)
+        End Try
     End Sub
 #End Region
 
@@ -387,21 +412,27 @@ Public Class ComServiceItem
     End Function
 
     Public Function StatusConnectToService(AgentConfigId As Guid, ByRef ex As MELRADEXException, Optional KeepCurrent As Boolean = True) As Boolean
-        SyncLock m_Lock
-            If KeepCurrent AndAlso StatusConnected AndAlso (AgentConfigId = Guid.Empty OrElse (m_Connection IsNot Nothing AndAlso m_Connection.AgentConfigId = AgentConfigId)) Then
-                ex = Nothing
-                Return True
-            End If
-            CloseFactory(m_StatusFactory, m_Status)
-            Dim Local = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
-            Dim Ok = Connect(Of ISPIStatus)(m_Parent.clsValriRia.ServiceName_StatusService, m_StatusCallback, AgentConfigId, m_Parent.clsValriRia.DefaultMaxBuffSize,
-                                            Sub(ch)
-                                                Dim st = ch.GetServiceStatus(m_Parent.JobId, ProgramType, Local, ClientVersion, 0)
-                                                If st IsNot Nothing Then _ServerTimeDiff = st.CurrentUTCTime - Date.UtcNow
-                                            End Sub, m_StatusFactory, m_Status, ex)
-            If Ok Then SendTraceRequest(If(StatusTracingService <> 0, StatusTracingService, m_Parent.TraceStatusServices), Function(r) m_Status.TraceRequest(r))
-            Return Ok
-        End SyncLock
+        Dim EnterExitId As Integer
+        Try
+            EnterExitId = cSPI.MELRADEXEnter("ComServiceItem.StatusConnectToService")
+            SyncLock m_Lock
+                If KeepCurrent AndAlso StatusConnected AndAlso (AgentConfigId = Guid.Empty OrElse (m_Connection IsNot Nothing AndAlso m_Connection.AgentConfigId = AgentConfigId)) Then
+                    ex = Nothing
+                    Return True
+                End If
+                CloseFactory(m_StatusFactory, m_Status)
+                Dim Local = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
+                Dim Ok = Connect(Of ISPIStatus)(m_Parent.clsValriRia.ServiceName_StatusService, m_StatusCallback, AgentConfigId, m_Parent.clsValriRia.DefaultMaxBuffSize,
+                                                Sub(ch)
+                                                    Dim st = ch.GetServiceStatus(m_Parent.JobId, ProgramType, Local, ClientVersion, 0)
+                                                    If st IsNot Nothing Then _ServerTimeDiff = st.CurrentUTCTime - Date.UtcNow
+                                                End Sub, m_StatusFactory, m_Status, ex)
+                If Ok Then SendTraceRequest(If(StatusTracingService <> 0, StatusTracingService, m_Parent.TraceStatusServices), Function(r) m_Status.TraceRequest(r))
+                Return Ok
+            End SyncLock
+        Finally
+            cSPI.MELRADEXExit(EnterExitId)
+        End Try
     End Function
 
     Private Function StatusChannel() As ISPIStatus
@@ -415,21 +446,35 @@ Public Class ComServiceItem
     ''' other; a request that names no details subscribes to all status messages.
     ''' </summary>
     Public Function StatusSubscribe(Request As SubscribeRequest) As MELRADEXExceptionData
-        If Request.ComServiceId = Guid.Empty Then Request.ComServiceId = ComServerGuid
-        If Request.DetailsNeeded = SubscribeRequest.StatusDetailFlags.None Then Request.DetailsNeeded = SubscribeRequest.StatusDetailFlags.AllNeeded
-        If Request.RequestorJobId = Guid.Empty Then Request.RequestorJobId = m_Parent.JobId
-        If Len(Request.RequestorMachine) = 0 Then Request.RequestorMachine = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
-        If Len(Request.RequestorUserId) = 0 Then Request.RequestorUserId = Environment.UserName
-        If Request.SubscriberType = 0 Then Request.SubscriberType = CType(ProgramType(), MELRADEXBase.MELRADEXProgramIds)
-        Return ThrowIfError(StatusChannel.Subscribe(Request))
+        Dim EnterExitId As Integer
+        Try
+            EnterExitId = cSPI.MELRADEXEnter("ComServiceItem.StatusSubscribe")
+            If Request.ComServiceId = Guid.Empty Then Request.ComServiceId = ComServerGuid
+            If Request.DetailsNeeded = SubscribeRequest.StatusDetailFlags.None Then Request.DetailsNeeded = SubscribeRequest.StatusDetailFlags.AllNeeded
+            If Request.RequestorJobId = Guid.Empty Then Request.RequestorJobId = m_Parent.JobId
+            If Len(Request.RequestorMachine) = 0 Then Request.RequestorMachine = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
+            If Len(Request.RequestorUserId) = 0 Then Request.RequestorUserId = Environment.UserName
+            If Request.SubscriberType = 0 Then Request.SubscriberType = CType(ProgramType(), MELRADEXBase.MELRADEXProgramIds)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(Request.ToString, True, True)
+            Return ThrowIfError(StatusChannel.Subscribe(Request))
+        Finally
+            cSPI.MELRADEXExit(EnterExitId)
+        End Try
     End Function
 
     ''' <summary>Publishes as this program, machine and user where the publisher names no other.</summary>
     Public Function StatusPublish(PublisherInfo As PublisherInfo) As MELRADEXExceptionData
-        If PublisherInfo.PublisherType = 0 Then PublisherInfo.PublisherType = CType(ProgramType(), MELRADEXBase.MELRADEXProgramIds)
-        If Len(PublisherInfo.PublisherMachine) = 0 Then PublisherInfo.PublisherMachine = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
-        If Len(PublisherInfo.PublisherUserId) = 0 Then PublisherInfo.PublisherUserId = Environment.UserName
-        Return ThrowIfError(StatusChannel.Publish(PublisherInfo))
+        Dim EnterExitId As Integer
+        Try
+            EnterExitId = cSPI.MELRADEXEnter("ComServiceItem.StatusPublish")
+            If PublisherInfo.PublisherType = 0 Then PublisherInfo.PublisherType = CType(ProgramType(), MELRADEXBase.MELRADEXProgramIds)
+            If Len(PublisherInfo.PublisherMachine) = 0 Then PublisherInfo.PublisherMachine = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
+            If Len(PublisherInfo.PublisherUserId) = 0 Then PublisherInfo.PublisherUserId = Environment.UserName
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(PublisherInfo.ToString, True, True)
+            Return ThrowIfError(StatusChannel.Publish(PublisherInfo))
+        Finally
+            cSPI.MELRADEXExit(EnterExitId)
+        End Try
     End Function
 
     ''' <summary>The requester of a command (set's job id, this machine, user and program) where the caller names none.</summary>
@@ -444,10 +489,17 @@ Public Class ComServiceItem
 
     ''' <summary>Sends a command; what the service answers (e.g. no subscriber for it) is also set as its ExData.</summary>
     Public Function StatusSendCommand(Request As CommandRequest) As MELRADEXExceptionData
-        FillRequestor(Request)
-        Dim exData = ThrowIfError(StatusChannel.SendCommand(Request))
-        If exData IsNot Nothing Then Request.ExData = exData
-        Return exData
+        Dim EnterExitId As Integer
+        Try
+            EnterExitId = cSPI.MELRADEXEnter("ComServiceItem.StatusSendCommand")
+            FillRequestor(Request)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(Request.ToString, True, True)
+            Dim exData = ThrowIfError(StatusChannel.SendCommand(Request))
+            If exData IsNot Nothing Then Request.ExData = exData
+            Return exData
+        Finally
+            cSPI.MELRADEXExit(EnterExitId)
+        End Try
     End Function
 
     ''' <summary>
@@ -458,8 +510,10 @@ Public Class ComServiceItem
     Public Function StatusSendCommandAsync(Request As CommandRequest) As Task(Of MELRADEXExceptionData)
         FillRequestor(Request)
         Return Task.Run(Function()
+                            Dim EnterExitId As Integer
                             Dim Pending = m_Parent.AddPending(Request.RequestId)
                             Try
+                                EnterExitId = cSPI.MELRADEXEnter("ComServiceItem.StatusSendCommandAsync")
                                 If StatusSendCommand(Request) IsNot Nothing Then Return Request.ExData
                                 If Not Pending.Done.Wait(TimeSpan.FromSeconds(Math.Max(60, CurrentTimeoutSeconds))) OrElse Pending.Aborted Then
                                     Request.ExData = New MELRADEXExceptionData(New TimeoutException(String.Format("No completion of {0} from {1}.", Request.CommandType, m_ComServerName)))
@@ -471,14 +525,22 @@ Public Class ComServiceItem
                                 Return Request.ExData
                             Finally
                                 m_Parent.RemovePending(Request.RequestId)
+                                cSPI.MELRADEXExit(EnterExitId)
                             End Try
                         End Function)
     End Function
 
     ''' <summary>Sends the completion of a command back to its requester.</summary>
     Public Function StatusSendCommandCompletion(Request As CommandRequest) As MELRADEXExceptionData
-        FillRequestor(Request)
-        Return ThrowIfError(StatusChannel.SendCommandCompletion(Request))
+        Dim EnterExitId As Integer
+        Try
+            EnterExitId = cSPI.MELRADEXEnter("ComServiceItem.StatusSendCommandCompletion")
+            FillRequestor(Request)
+            If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(Request.ToString, True, True)
+            Return ThrowIfError(StatusChannel.SendCommandCompletion(Request))
+        Finally
+            cSPI.MELRADEXExit(EnterExitId)
+        End Try
     End Function
 
     Public Function StatusGetServiceStatus(Optional Flags As StatusServiceStatus.Status_Flags = 0) As StatusServiceStatus
@@ -506,33 +568,39 @@ Public Class ComServiceItem
 
     ''' <summary>Connects to the file I/O service (for the given job, the set's own job when none); Reconnect drops an open connection first.</summary>
     Public Function FileIOConnectToService(AgentConfigId As Guid, ByRef ex As MELRADEXException, JobId As Guid, JobDisplayId As String, Reconnect As Boolean) As Boolean
-        SyncLock m_Lock
-            If Not Reconnect AndAlso FileIOConnected AndAlso (AgentConfigId = Guid.Empty OrElse (m_Connection IsNot Nothing AndAlso m_Connection.AgentConfigId = AgentConfigId)) Then
-                ex = Nothing
-                Return True
-            End If
-            CloseFactory(m_FileIOFactory, m_FileIO)
-            If JobId = Guid.Empty Then JobId = m_Parent.JobId
-            If Len(JobDisplayId) = 0 Then JobDisplayId = m_Parent.JobDisplayId
-            Dim ConnectReply As FileIOConnectData = Nothing
-            Dim Ok = Connect(Of IFileIOService)(m_Parent.clsValriRia.ServiceName_FileIOService, m_FileIOCallback, AgentConfigId, m_Parent.clsValriRia.DefaultIOMaxBuffSize,
-                                                Sub(ch)
-                                                    Dim ClientData As New FileIOConnectData With {.ComputerName = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName,
-                                                        .VersionString = ClientVersion(), .JobKey = ComServerGuid}
-                                                    ConnectReply = ch.ConnectToService(ProgramType, AccessName, JobId, JobDisplayId, ClientData)
-                                                    If ConnectReply IsNot Nothing Then ThrowIfError(ConnectReply.ExData)
-                                                End Sub, m_FileIOFactory, m_FileIO, ex)
-            If Ok Then
-                If ConnectReply IsNot Nothing Then
-                    _FileSvcDLLVersion = If(ConnectReply.VersionString, "")
-                    _AgentVersion = ConnectReply.VersionInt
-                    m_PublicKey = ConnectReply.PublicCert
+        Dim EnterExitId As Integer
+        Try
+            EnterExitId = cSPI.MELRADEXEnter("ComServiceItem.FileIOConnectToService")
+            SyncLock m_Lock
+                If Not Reconnect AndAlso FileIOConnected AndAlso (AgentConfigId = Guid.Empty OrElse (m_Connection IsNot Nothing AndAlso m_Connection.AgentConfigId = AgentConfigId)) Then
+                    ex = Nothing
+                    Return True
                 End If
-                Dim TraceType = If(TracingIOService <> 0, TracingIOService, m_Parent.TraceIOJob)
-                SendTraceRequest(TraceType, Function(r) m_FileIO.ExecuteRequest(r))
-            End If
-            Return Ok
-        End SyncLock
+                CloseFactory(m_FileIOFactory, m_FileIO)
+                If JobId = Guid.Empty Then JobId = m_Parent.JobId
+                If Len(JobDisplayId) = 0 Then JobDisplayId = m_Parent.JobDisplayId
+                Dim ConnectReply As FileIOConnectData = Nothing
+                Dim Ok = Connect(Of IFileIOService)(m_Parent.clsValriRia.ServiceName_FileIOService, m_FileIOCallback, AgentConfigId, m_Parent.clsValriRia.DefaultIOMaxBuffSize,
+                                                    Sub(ch)
+                                                        Dim ClientData As New FileIOConnectData With {.ComputerName = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName,
+                                                            .VersionString = ClientVersion(), .JobKey = ComServerGuid}
+                                                        ConnectReply = ch.ConnectToService(ProgramType, AccessName, JobId, JobDisplayId, ClientData)
+                                                        If ConnectReply IsNot Nothing Then ThrowIfError(ConnectReply.ExData)
+                                                    End Sub, m_FileIOFactory, m_FileIO, ex)
+                If Ok Then
+                    If ConnectReply IsNot Nothing Then
+                        _FileSvcDLLVersion = If(ConnectReply.VersionString, "")
+                        _AgentVersion = ConnectReply.VersionInt
+                        m_PublicKey = ConnectReply.PublicCert
+                    End If
+                    Dim TraceType = If(TracingIOService <> 0, TracingIOService, m_Parent.TraceIOJob)
+                    SendTraceRequest(TraceType, Function(r) m_FileIO.ExecuteRequest(r))
+                End If
+                Return Ok
+            End SyncLock
+        Finally
+            cSPI.MELRADEXExit(EnterExitId)
+        End Try
     End Function
 
     Private Function FileIOChannel() As IFileIOService
@@ -547,42 +615,54 @@ Public Class ComServiceItem
     ''' was aborted; else Nothing at once.
     ''' </summary>
     Public Function FileIOFileTaskRequest(Request As FileTaskRequest, WaitForResponse As Boolean, TimeoutMS As Integer) As FileTaskRequest
-        If Request.RequestId = Guid.Empty Then Request.RequestId = Guid.NewGuid
-        If Request.JobId = Guid.Empty Then Request.JobId = m_Parent.JobId
-        If Len(Request.JobDisplayId) = 0 Then Request.JobDisplayId = m_Parent.JobDisplayId
-        Dim Channel = FileIOChannel()
-        If Not WaitForResponse Then
-            Channel.FileIORequest(Request)
-            Return Nothing
-        End If
-        Dim Pending = m_Parent.AddPending(Request.RequestId)
+        Dim EnterExitId As Integer
         Try
-            Channel.FileIORequest(Request)
-            If Not Pending.Done.Wait(If(TimeoutMS <= 0, Threading.Timeout.Infinite, TimeoutMS)) OrElse Pending.Aborted Then Return Nothing
-            Return TryCast(Pending.Response, FileTaskRequest)
+            EnterExitId = cSPI.MELRADEXEnter("ComServiceItem.FileIOFileTaskRequest")
+            If Request.RequestId = Guid.Empty Then Request.RequestId = Guid.NewGuid
+            If Request.JobId = Guid.Empty Then Request.JobId = m_Parent.JobId
+            If Len(Request.JobDisplayId) = 0 Then Request.JobDisplayId = m_Parent.JobDisplayId
+            Dim Channel = FileIOChannel()
+            If Not WaitForResponse Then
+                Channel.FileIORequest(Request)
+                Return Nothing
+            End If
+            Dim Pending = m_Parent.AddPending(Request.RequestId)
+            Try
+                Channel.FileIORequest(Request)
+                If Not Pending.Done.Wait(If(TimeoutMS <= 0, Threading.Timeout.Infinite, TimeoutMS)) OrElse Pending.Aborted Then Return Nothing
+                Return TryCast(Pending.Response, FileTaskRequest)
+            Finally
+                m_Parent.RemovePending(Request.RequestId)
+            End Try
         Finally
-            m_Parent.RemovePending(Request.RequestId)
+            cSPI.MELRADEXExit(EnterExitId)
         End Try
     End Function
 
     ''' <summary>Runs a browse step at the agent and fills Request with its answer (objects, exception, flags).</summary>
     Public Sub FileIOBrowse(ByRef Request As BrowseRequest)
-        If Request.RequestId = Guid.Empty Then Request.RequestId = Guid.NewGuid
-        If Len(Request.JobDisplayId) = 0 Then Request.JobDisplayId = m_Parent.JobDisplayId
-        Request.SourceMachine = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
-        Request.SourceId = m_Parent.SourceId
-        Dim Channel = FileIOChannel()
-        Dim Pending = m_Parent.AddPending(Request.RequestId)
+        Dim EnterExitId As Integer
         Try
-            Channel.BrowseWithReply(Request)
-            If Pending.Done.Wait(TimeSpan.FromSeconds(Math.Max(60, CurrentTimeoutSeconds))) AndAlso Not Pending.Aborted Then
-                Dim Answer = TryCast(Pending.Response, BrowseRequest)
-                If Answer IsNot Nothing Then Request = Answer
-            Else
-                Request.ExceptionData = New MELRADEXExceptionData(New TimeoutException("No browse answer from " & m_ComServerName & "."))
-            End If
+            EnterExitId = cSPI.MELRADEXEnter("ComServiceItem.FileIOBrowse")
+            If Request.RequestId = Guid.Empty Then Request.RequestId = Guid.NewGuid
+            If Len(Request.JobDisplayId) = 0 Then Request.JobDisplayId = m_Parent.JobDisplayId
+            Request.SourceMachine = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
+            Request.SourceId = m_Parent.SourceId
+            Dim Channel = FileIOChannel()
+            Dim Pending = m_Parent.AddPending(Request.RequestId)
+            Try
+                Channel.BrowseWithReply(Request)
+                If Pending.Done.Wait(TimeSpan.FromSeconds(Math.Max(60, CurrentTimeoutSeconds))) AndAlso Not Pending.Aborted Then
+                    Dim Answer = TryCast(Pending.Response, BrowseRequest)
+                    If Answer IsNot Nothing Then Request = Answer
+                Else
+                    Request.ExceptionData = New MELRADEXExceptionData(New TimeoutException("No browse answer from " & m_ComServerName & "."))
+                End If
+            Finally
+                m_Parent.RemovePending(Request.RequestId)
+            End Try
         Finally
-            m_Parent.RemovePending(Request.RequestId)
+            cSPI.MELRADEXExit(EnterExitId)
         End Try
     End Sub
 
@@ -606,17 +686,23 @@ Public Class ComServiceItem
     ''' Nothing when it sent none.
     ''' </summary>
     Public Function FileIOTestOutboundConnection(DestComputerName As String, DestConfigId As Guid, Options As Integer) As MELRADEXException
+        Dim EnterExitId As Integer
         Try
-            Dim Channel = FileIOChannel()
-            Dim Watch = Stopwatch.StartNew
-            Dim exData = Channel.TestOutboundConnection(Guid.NewGuid, m_Parent.JobDisplayId, DestComputerName, DestConfigId, Options)
-            If exData Is Nothing Then Return Nothing
-            If exData.ErrNumber = 0 Then ConnectionsLatency(DestComputerName.ToUpperInvariant) = Watch.Elapsed.TotalMilliseconds
-            Return exData.CreateMELRADEXException(cSPI)
-        Catch ex As MELRADEXException
-            Return ex
-        Catch ex As Exception
-            Return New MELRADEXException(cSPI, ex, 0, "Test of the outbound connection failed. ")
+            EnterExitId = cSPI.MELRADEXEnter("ComServiceItem.FileIOTestOutboundConnection")
+            Try
+                Dim Channel = FileIOChannel()
+                Dim Watch = Stopwatch.StartNew
+                Dim exData = Channel.TestOutboundConnection(Guid.NewGuid, m_Parent.JobDisplayId, DestComputerName, DestConfigId, Options)
+                If exData Is Nothing Then Return Nothing
+                If exData.ErrNumber = 0 Then ConnectionsLatency(DestComputerName.ToUpperInvariant) = Watch.Elapsed.TotalMilliseconds
+                Return exData.CreateMELRADEXException(cSPI)
+            Catch ex As MELRADEXException
+                Return ex
+            Catch ex As Exception
+                Return New MELRADEXException(cSPI, ex, 0, "Test of the outbound connection failed. ")
+            End Try
+        Finally
+            cSPI.MELRADEXExit(EnterExitId)
         End Try
     End Function
 
@@ -627,47 +713,59 @@ Public Class ComServiceItem
     Public Function GetFilePathInfo(FilePath As String, ExpandVariables As Boolean, SetServerName As Boolean, SetUNCPath As Boolean,
                                     RootPathLength As Integer, NetType As Integer, ServerName As String, Privileges As MELRADEXEnums.TokenPrivileges,
                                     AgentReg1 As String, AgentReg2 As String, ByRef ex As MELRADEXException) As MELRADEXPathInfo
-        ex = Nothing
+        Dim EnterExitId As Integer
         Try
-            If OnLocalMachine Then
-                Return New MELRADEXPathInfo(FilePath, ExpandVariables, SetServerName, RootPathLength, SetUNCPath, NetType, ServerName)
-            End If
-            Dim Flags = MELRADEXPathRequest.MELRADEX_PathParts_Flags.None
-            If ExpandVariables Then Flags = Flags Or MELRADEXPathRequest.MELRADEX_PathParts_Flags.MELRADEX_PathParts_Flag_Expand
-            If SetServerName Then Flags = Flags Or MELRADEXPathRequest.MELRADEX_PathParts_Flags.MELRADEX_PathParts_Flag_SetServer
-            If SetUNCPath Then Flags = Flags Or MELRADEXPathRequest.MELRADEX_PathParts_Flags.MELRADEX_PathParts_Flag_MakeUNC
-            Dim Req As New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.PathInfo, .AgentReg1 = AgentReg1, .AgentReg2 = AgentReg2,
-                .PathRequest = New MELRADEXPathRequest With {.FilePath = FilePath, .Flags = Flags, .RootPathLength = RootPathLength, .NetType = NetType, .ServerName = ServerName}}
-            Dim Answer = FileIOFileTaskRequest(Req, True, 60000)
-            If Answer Is Nothing Then Throw New TimeoutException(String.Format("No path information from {0} for {1}.", m_ComServerName, FilePath))
-            If Answer.exData IsNot Nothing AndAlso Answer.exData.ErrNumber <> 0 Then Throw Answer.exData.CreateMELRADEXException(cSPI)
-            If Answer.PathRequest Is Nothing OrElse Answer.PathRequest.FilePathInfo Is Nothing Then Throw New InvalidOperationException(String.Format("{0} returned no path information for {1}.", m_ComServerName, FilePath))
-            Return Answer.PathRequest.FilePathInfo
-        Catch e As MELRADEXException
-            ex = e
-        Catch e As Exception
-            ex = New MELRADEXException(cSPI, e, 0, "Path information not had. ")
+            EnterExitId = cSPI.MELRADEXEnter("ComServiceItem.GetFilePathInfo")
+            ex = Nothing
+            Try
+                If OnLocalMachine Then
+                    Return New MELRADEXPathInfo(FilePath, ExpandVariables, SetServerName, RootPathLength, SetUNCPath, NetType, ServerName)
+                End If
+                Dim Flags = MELRADEXPathRequest.MELRADEX_PathParts_Flags.None
+                If ExpandVariables Then Flags = Flags Or MELRADEXPathRequest.MELRADEX_PathParts_Flags.MELRADEX_PathParts_Flag_Expand
+                If SetServerName Then Flags = Flags Or MELRADEXPathRequest.MELRADEX_PathParts_Flags.MELRADEX_PathParts_Flag_SetServer
+                If SetUNCPath Then Flags = Flags Or MELRADEXPathRequest.MELRADEX_PathParts_Flags.MELRADEX_PathParts_Flag_MakeUNC
+                Dim Req As New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.PathInfo, .AgentReg1 = AgentReg1, .AgentReg2 = AgentReg2,
+                    .PathRequest = New MELRADEXPathRequest With {.FilePath = FilePath, .Flags = Flags, .RootPathLength = RootPathLength, .NetType = NetType, .ServerName = ServerName}}
+                Dim Answer = FileIOFileTaskRequest(Req, True, 60000)
+                If Answer Is Nothing Then Throw New TimeoutException(String.Format("No path information from {0} for {1}.", m_ComServerName, FilePath))
+                If Answer.exData IsNot Nothing AndAlso Answer.exData.ErrNumber <> 0 Then Throw Answer.exData.CreateMELRADEXException(cSPI)
+                If Answer.PathRequest Is Nothing OrElse Answer.PathRequest.FilePathInfo Is Nothing Then Throw New InvalidOperationException(String.Format("{0} returned no path information for {1}.", m_ComServerName, FilePath))
+                Return Answer.PathRequest.FilePathInfo
+            Catch e As MELRADEXException
+                ex = e
+            Catch e As Exception
+                ex = New MELRADEXException(cSPI, e, 0, "Path information not had. ")
+            End Try
+            Return Nothing
+        Finally
+            cSPI.MELRADEXExit(EnterExitId)
         End Try
-        Return Nothing
     End Function
 
     ''' <summary>What the agent knows of a server (platform, version, domain, SID, the privileges it holds there). Ex is set when that failed.</summary>
     Public Function GetServerInfo(ServerName As String, AgentReg1 As String, AgentReg2 As String, Privileges As MELRADEXEnums.TokenPrivileges,
                                   ByRef ex As MELRADEXException) As ServerInfo
-        ex = Nothing
+        Dim EnterExitId As Integer
         Try
-            Dim Req As New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.ServerInfo, .AgentReg1 = AgentReg1, .AgentReg2 = AgentReg2,
-                .ServerInfo = New ServerInfo With {.ServerName = ServerName, .RequiredPrivileges = Privileges}}
-            Dim Answer = FileIOFileTaskRequest(Req, True, 60000)
-            If Answer Is Nothing Then Throw New TimeoutException(String.Format("No server information from {0} for {1}.", m_ComServerName, ServerName))
-            If Answer.exData IsNot Nothing AndAlso Answer.exData.ErrNumber <> 0 Then Throw Answer.exData.CreateMELRADEXException(cSPI)
-            Return Answer.ServerInfo
-        Catch e As MELRADEXException
-            ex = e
-        Catch e As Exception
-            ex = New MELRADEXException(cSPI, e, 0, "Server information not had. ")
+            EnterExitId = cSPI.MELRADEXEnter("ComServiceItem.GetServerInfo")
+            ex = Nothing
+            Try
+                Dim Req As New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.ServerInfo, .AgentReg1 = AgentReg1, .AgentReg2 = AgentReg2,
+                    .ServerInfo = New ServerInfo With {.ServerName = ServerName, .RequiredPrivileges = Privileges}}
+                Dim Answer = FileIOFileTaskRequest(Req, True, 60000)
+                If Answer Is Nothing Then Throw New TimeoutException(String.Format("No server information from {0} for {1}.", m_ComServerName, ServerName))
+                If Answer.exData IsNot Nothing AndAlso Answer.exData.ErrNumber <> 0 Then Throw Answer.exData.CreateMELRADEXException(cSPI)
+                Return Answer.ServerInfo
+            Catch e As MELRADEXException
+                ex = e
+            Catch e As Exception
+                ex = New MELRADEXException(cSPI, e, 0, "Server information not had. ")
+            End Try
+            Return Nothing
+        Finally
+            cSPI.MELRADEXExit(EnterExitId)
         End Try
-        Return Nothing
     End Function
 
     Friend Sub OnConnectionStatus(Status As ConnectionStatus)
@@ -676,11 +774,17 @@ Public Class ComServiceItem
 
     ''' <summary>An answer of the agent: its errors, sent in their serialized form, are set again as exceptions (ex, each path's ResultEx).</summary>
     Friend Sub OnFileIOResponse(Request As FileTaskRequest)
-        If Request.exData IsNot Nothing Then Request.ex = Request.exData.CreateMELRADEXException(cSPI)
-        For Each Path In If(Request.ActionPaths, {}).Where(Function(ap) ap IsNot Nothing AndAlso ap.ResultExData IsNot Nothing)
-            Path.ResultEx = Path.ResultExData.CreateMELRADEXException(cSPI)
-        Next
-        m_Parent.CompletePending(Request.RequestId, Request)
+        Dim EnterExitId As Integer
+        Try
+            EnterExitId = cSPI.MELRADEXEnter("ComServiceItem.OnFileIOResponse")
+            If Request.exData IsNot Nothing Then Request.ex = Request.exData.CreateMELRADEXException(cSPI)
+            For Each Path In If(Request.ActionPaths, {}).Where(Function(ap) ap IsNot Nothing AndAlso ap.ResultExData IsNot Nothing)
+                Path.ResultEx = Path.ResultExData.CreateMELRADEXException(cSPI)
+            Next
+            m_Parent.CompletePending(Request.RequestId, Request)
+        Finally
+            cSPI.MELRADEXExit(EnterExitId)
+        End Try
     End Sub
 
     Friend Sub OnBrowseResponse(Request As BrowseRequest)
@@ -694,18 +798,24 @@ Public Class ComServiceItem
     End Function
 
     Public Function JrnlConnectToService(AgentConfigId As Guid, ByRef ex As MELRADEXException) As Boolean
-        SyncLock m_Lock
-            If JrnlConnected AndAlso (AgentConfigId = Guid.Empty OrElse (m_Connection IsNot Nothing AndAlso m_Connection.AgentConfigId = AgentConfigId)) Then
-                ex = Nothing
-                Return True
-            End If
-            CloseFactory(m_JrnlFactory, m_Jrnl)
-            Dim Local = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
-            Dim Ok = Connect(Of ISPIFileJrnl)(m_Parent.clsValriRia.ServiceName_JrnlService, m_JrnlCallback, AgentConfigId, m_Parent.clsValriRia.DefaultMaxBuffSize,
-                                              Sub(ch) ch.GetServiceStatus(m_Parent.JobId, ProgramType, Local, ClientVersion, 0), m_JrnlFactory, m_Jrnl, ex)
-            If Ok Then SendTraceRequest(JrnlTracingService, Function(r) m_Jrnl.ExecuteRequest(r))
-            Return Ok
-        End SyncLock
+        Dim EnterExitId As Integer
+        Try
+            EnterExitId = cSPI.MELRADEXEnter("ComServiceItem.JrnlConnectToService")
+            SyncLock m_Lock
+                If JrnlConnected AndAlso (AgentConfigId = Guid.Empty OrElse (m_Connection IsNot Nothing AndAlso m_Connection.AgentConfigId = AgentConfigId)) Then
+                    ex = Nothing
+                    Return True
+                End If
+                CloseFactory(m_JrnlFactory, m_Jrnl)
+                Dim Local = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
+                Dim Ok = Connect(Of ISPIFileJrnl)(m_Parent.clsValriRia.ServiceName_JrnlService, m_JrnlCallback, AgentConfigId, m_Parent.clsValriRia.DefaultMaxBuffSize,
+                                                  Sub(ch) ch.GetServiceStatus(m_Parent.JobId, ProgramType, Local, ClientVersion, 0), m_JrnlFactory, m_Jrnl, ex)
+                If Ok Then SendTraceRequest(JrnlTracingService, Function(r) m_Jrnl.ExecuteRequest(r))
+                Return Ok
+            End SyncLock
+        Finally
+            cSPI.MELRADEXExit(EnterExitId)
+        End Try
     End Function
 #End Region
 
@@ -768,12 +878,18 @@ Public Class ComServiceItem
             Return SetOf.OnLicenseUpdate(ServiceLicenses)
         End Function
         Public Function MergeConfigCallback(ConnectionDB As String, JobDisplayId As String, Options As Integer) As MELRADEXExceptionData Implements ISPIStatusCallback.MergeConfigCallback
+            Dim EnterExitId As Integer
             Try
-                Dim ds = SetOf.clsValriRia.ReadAndValidateDB(ConnectionDB, True)
-                SetOf.clsValriRia.MergeConfiguration(ds, m_Item.ComServerName)
-                Return Nothing
-            Catch ex As Exception
-                Return New MELRADEXExceptionData(ex)
+                EnterExitId = m_Item.cSPI.MELRADEXEnter("ComServiceItem.MergeConfigCallback")
+                Try
+                    Dim ds = SetOf.clsValriRia.ReadAndValidateDB(ConnectionDB, True)
+                    SetOf.clsValriRia.MergeConfiguration(ds, m_Item.ComServerName)
+                    Return Nothing
+                Catch ex As Exception
+                    Return New MELRADEXExceptionData(ex)
+                End Try
+            Finally
+                m_Item.cSPI.MELRADEXExit(EnterExitId)
             End Try
         End Function
         ''' <summary>The service sends status packages serialized (StatusPackages) over a connection.</summary>
