@@ -35,7 +35,7 @@ Namespace Global.MELRADEXFileIOService
         Friend Const MELRADEXFileUtility_Set_LastAcc As MELRADEXFileUtility.MELRADEX_File_Utility_Flags = MELRADEXFileUtility.MELRADEX_File_Utility_Flags.ioLastAccessTime
         Friend Const MELRADEXFileUtility_Set_LastWrt As MELRADEXFileUtility.MELRADEX_File_Utility_Flags = MELRADEXFileUtility.MELRADEX_File_Utility_Flags.ioLastWriteTime
         Friend Const MELRADEXFileUtility_CloseFileArchive As MELRADEXFileUtility.MELRADEX_File_Utility_Flags = MELRADEXFileUtility.MELRADEX_File_Utility_Flags.ioIsArchiveFile
-        Friend Const MELRADEXFileUtility_CloseFileBackup As MELRADEXFileUtility.MELRADEX_File_Utility_Flags = CType(&H2000, MELRADEXFileUtility.MELRADEX_File_Utility_Flags)
+        Friend Const MELRADEXFileUtility_CloseFileBackup As MELRADEXFileUtility.MELRADEX_File_Utility_Flags = MELRADEXFileUtility.MELRADEX_File_Utility_Flags.ioCloseSuccess
         Friend Const MELRADEXFileUtility_CloseFileArchiveTargetToFTPSrc As MELRADEXFileUtility.MELRADEX_File_Utility_Flags = CType(&H4000, MELRADEXFileUtility.MELRADEX_File_Utility_Flags)
     End Module
 

@@ -439,6 +439,7 @@ Namespace Global.MELRADEXFileIOService
                             If Request.FileAction = FileTaskRequest.ActionRequests.CloseFileSuccess Then Utility.Flags = Utility.Flags Or MELRADEXFileUtility.MELRADEX_File_Utility_Flags.ioCloseSuccess
                             Dim ok As Boolean = Item.ExecuteFileUtility(Utility, New CopyStats, SPILicenseLib.SPICrypto.Hash.Provider.Default, New FileActionStatus, Request, Path)
                             Path.ActionResult = If(ok, ActionPath.ActionResults.SuccessfulComplete, ActionPath.ActionResults.Failed)
+                            If Not ok Then Path.ResultEx = New MELRADEXException(m_clsMELRADEX, Item.LastMELRADEXException, If(Item.LastMELRADEXException Is Nothing, -Utility.ErrorCode, 0), $"{Request.FileAction} failed. ")
                             If Utility.Request = MELRADEXFileUtility.MELRADEX_File_Utility_Req.ioReqClose Then FileIOItem.DisposeFileIOClass(Item)
                         Next
                         Return FileTaskRequestComplete(Request)
