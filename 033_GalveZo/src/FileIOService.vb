@@ -22,6 +22,7 @@ Namespace Global.MELRADEXFileIOService
         Private ReadOnly m_DiskIOMS As New Concurrent.ConcurrentDictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase)
         Private ReadOnly m_ValueKey As New Security.Cryptography.RSACryptoServiceProvider(2048) With {.PersistKeyInCsp = False}
         Private m_TraceIOServices As Boolean
+        Private ReadOnly m_InactivityTimer As Timer
         Private m_Disposed As Boolean
 
         ''' <summary>Copies counted as busy at once before further incoming copies wait in the delayed queue.</summary>
@@ -50,6 +51,8 @@ Namespace Global.MELRADEXFileIOService
             SPIIOBus.ptrSendConnectionStatus = AddressOf SendConnectionStatus
             SPIIOBus.ptrPingCopyBlockTask = AddressOf PingCopyBlockTask
             SPIIOBus.ptrSetCredentials = AddressOf SetCredentials
+            ' Each minute every copy task checks its inactivity: one left idle too long ends.
+            m_InactivityTimer = New Timer(AddressOf CheckCopyBlockTasks, Nothing, TimeSpan.FromMinutes(1), TimeSpan.FromMinutes(1))
 
             If ServiceSet IsNot Nothing AndAlso ServiceSet.clsValriRia IsNot Nothing Then
                 StartService(GetType(IFileIOService), ServiceSet.clsValriRia.ServiceName_FileIOService, ServiceSet.clsValriRia)
@@ -145,6 +148,16 @@ Namespace Global.MELRADEXFileIOService
                 If m_CopyBlockTasks.TryGetValue(OriginFileTaskId, Task) Then m_CopyBlockTasks.Remove(OriginFileTaskId)
             End SyncLock
             If Task IsNot Nothing Then Task.Dispose()
+        End Sub
+
+        Private Sub CheckCopyBlockTasks(State As Object)
+            Dim Tasks As List(Of CopyBlockTask)
+            SyncLock m_CopyBlockTasks
+                Tasks = m_CopyBlockTasks.Values.ToList
+            End SyncLock
+            For Each t In Tasks
+                t.InactivityCheck()
+            Next
         End Sub
 
         ''' <summary>Waits until every handle is signaled or the time is up; False on time-out.</summary>
@@ -605,6 +618,7 @@ Namespace Global.MELRADEXFileIOService
         Public Overloads Sub Dispose() Implements IDisposable.Dispose
             If m_Disposed Then Exit Sub
             m_Disposed = True
+            m_InactivityTimer.Dispose()
             Dim Jobs As List(Of Guid)
             SyncLock m_Jobs
                 Jobs = m_Jobs.Keys.ToList
