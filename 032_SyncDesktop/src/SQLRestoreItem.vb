@@ -1208,6 +1208,8 @@ Public Class SQLRestoreItem
 				.ThreadPriority = ThreadPriority.Normal
 				.Flags = FileTaskRequest.RequestFlags.None
 				.JobId = ServiceSet.JobId
+				' The cancel below is cloned from this request: its ParentRequestId is this id.
+				.RequestId = Guid.NewGuid
 			End With
 
 			Dim PathCntr As Integer

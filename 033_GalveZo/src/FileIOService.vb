@@ -515,9 +515,9 @@ Namespace Global.MELRADEXFileIOService
                         Return FileTaskRequestComplete(Request)
 
                     Case FileTaskRequest.ActionRequests.CancelFileActions, FileTaskRequest.ActionRequests.CancelRequest
-                        ' A cancel is a copy of the request it stops: a restore under that id, the copy of its file task.
+                        ' A cancel is a clone of the request it stops: a restore under the id it was cloned from, the copy of its file task.
                         Dim Restore As CancellationTokenSource = Nothing
-                        If m_Restores.TryGetValue(Request.RequestId, Restore) Then Restore.Cancel()
+                        If m_Restores.TryGetValue(Request.ParentRequestId, Restore) Then Restore.Cancel()
                         TerminateCopyBlockTask(Request.OriginFileTaskId)
                         FileIOItem.ReleaseFileIOForFileTaskId(Request.OriginFileTaskId)
                         Return Nothing
