@@ -588,7 +588,7 @@ Namespace Global.MELRADEXFileIOService
             Else
                 ' A failed open, thrown or returned, goes back on its path with the request.
                 Path.ActionResult = ActionPath.ActionResults.Failed
-                Path.ResultEx = New MELRADEXException(m_clsMELRADEX, OpenError, OpenRequest.ErrorCode, $"Open of {OpenRequest.FileName.FullPath} failed, error {OpenRequest.ErrorCode}. {OpenError?.Message}")
+                Path.ResultEx = New MELRADEXException(m_clsMELRADEX, OpenError, OpenRequest.ErrorCode, $"Open of {OpenRequest.FileName.FullPath} failed: {If(OpenError?.Message, $"error {OpenRequest.ErrorCode}.")}")
                 FileIOItem.DisposeFileIOClass(Item)
             End If
         End Sub
