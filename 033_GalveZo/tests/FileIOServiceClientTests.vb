@@ -104,18 +104,12 @@ Public Class FileIOServiceClientTests
         Assert.Equal("Sub", FoldersOnly.EnumeratedObjects.Cast(Of ShellObject).Single.DisplayName)
     End Sub
 
-    ' A destination opens, takes a copy's blocks (the last one is answered once written) and closes
-    ' with the data in place.
-    <Fact>
-    Public Sub Destination_IsOpenedWrittenAndClosed()
-        Dim Data(300000) As Byte
-        Call New Random(5).NextBytes(Data)
+    ''' <summary>Opens a destination of the agent and writes Data to it in two blocks; the answer to the last block.</summary>
+    Private Function OpenAndWrite(Dest As ActionPath, Data As Byte()) As ActionPath
         Dim Open As New FileTaskRequest(1) With {.FileAction = FileTaskRequest.ActionRequests.OpenFile, .OriginFileTaskId = Guid.NewGuid, .Subfolder = "", .PrimaryFileName = "out.bin"}
-        Open.ActionPaths(0).RootPath = m_Folder & "/"
-        Open.ActionPaths(0).ServerName = "IOAgent"
-        Dim Dest = Ask(Open).ActionPaths(0)
+        Open.ActionPaths(0) = Dest
+        Dest = Ask(Open).ActionPaths(0)
         Assert.NotEqual(Guid.Empty, Dest.FileIOGuid)
-
         For Seq As Integer = 1 To 2
             Dim Part As Byte() = Data.Skip((Seq - 1) * 150000).Take(If(Seq = 1, 150000, Data.Length)).ToArray
             Dim Block As New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.WriteFileBlock, .OriginFileTaskId = Open.OriginFileTaskId, .ActionPaths = {Dest},
@@ -124,13 +118,59 @@ Public Class FileIOServiceClientTests
             If Seq = 1 Then
                 m_Agent.FileIOFileTaskRequest(Block, False, 0)
             Else
-                Assert.Equal(ActionPath.ActionResults.Success, Ask(Block).ActionPaths(0).ActionResult)
+                Dest = Ask(Block).ActionPaths(0)
+                Assert.Equal(ActionPath.ActionResults.Success, Dest.ActionResult)
             End If
         Next
+        Return Dest
+    End Function
+
+    ' A destination opens, takes a copy's blocks (the last one is answered once written, with the
+    ' hash of what was written) and closes with the data in place.
+    <Fact>
+    Public Sub Destination_IsOpenedWrittenHashedAndClosed()
+        Dim Data(300000) As Byte
+        Call New Random(5).NextBytes(Data)
+        Dim Dest = OpenAndWrite(New ActionPath With {.RootPath = m_Folder & "/", .ServerName = "IOAgent", .OpenFlags = MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseSPIHash}, Data)
+        Assert.Equal(New Security.Cryptography.SHA256Managed().ComputeHash(Data), Dest.CopyStats.HashValue)
 
         Dim Close = Ask(New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.CloseFile, .ActionPaths = {Dest}})
         Assert.Equal(ActionPath.ActionResults.Success, Close.ActionPaths(0).ActionResult)
         Assert.Equal(Data, File.ReadAllBytes(Path.Combine(m_Folder, "out.bin")))
+    End Sub
+
+    ' The successful close of a destination written to a temporary file replaces the old file by
+    ' it. Off Windows the replace (Windows API code) fails, and the close says so on its path.
+    <Fact>
+    Public Sub CloseFileSuccess_ReplacesTheOldFile()
+        Dim Data(300000) As Byte
+        Call New Random(6).NextBytes(Data)
+        File.WriteAllText(Path.Combine(m_Folder, "out.bin"), "old")
+        Dim Dest = OpenAndWrite(New ActionPath With {.RootPath = m_Folder & "/", .ServerName = "IOAgent", .OpenFlags = MELRADEXFileRequest.MELRADEX_File_Request_Flags.CopyToTempFileName,
+                                                     .SuperOpenParams = New MELRADEXFileRequest2 With {.Flags = MELRADEXFileRequest2.MELRADEX_File_Request_Flags2.MELRADEX_Overwrite_Always, .NewFileSize = Data.Length}}, Data)
+
+        Dim Closed = Ask(New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.CloseFileSuccess, .ActionPaths = {Dest}}).ActionPaths(0)
+        If SPIStdBaseWLib.SPIBaseW.IsWindows Then
+            Assert.Equal(ActionPath.ActionResults.SuccessfulComplete, Closed.ActionResult)
+            Assert.Equal(Data, File.ReadAllBytes(Path.Combine(m_Folder, "out.bin")))
+        Else
+            Assert.Equal(ActionPath.ActionResults.Failed, Closed.ActionResult)
+            Assert.Contains("CloseFileSuccess failed", Closed.ResultEx.Message)
+            Assert.Equal("old", File.ReadAllText(Path.Combine(m_Folder, "out.bin")))
+        End If
+    End Sub
+
+    ' An open that fails (here its folder is missing) goes back failed on its path, with the open's error.
+    <Fact>
+    Public Sub FailedOpen_IsReturnedOnItsPath()
+        Dim Open As New FileTaskRequest(1) With {.FileAction = FileTaskRequest.ActionRequests.OpenFile, .OriginFileTaskId = Guid.NewGuid, .Subfolder = "", .PrimaryFileName = "out.bin"}
+        Open.ActionPaths(0).RootPath = Path.Combine(m_Folder, "missing") & "/"
+        Open.ActionPaths(0).ServerName = "IOAgent"
+        Dim Failed = Ask(Open).ActionPaths(0)
+        Assert.Equal(ActionPath.ActionResults.Failed, Failed.ActionResult)
+        Assert.Equal(Guid.Empty, Failed.FileIOGuid)
+        Assert.Contains($"Open of {Path.Combine(m_Folder, "missing", "out.bin")} failed: ", Failed.ResultEx.Message)
+        Assert.DoesNotContain("error 0", Failed.ResultEx.Message)
     End Sub
 
     ' A delta copy between two versions of a file: the destination, written to a temporary file
