@@ -22,6 +22,7 @@ Namespace Global.MELRADEXFileIOService
         Private ReadOnly m_DiskIOMS As New Concurrent.ConcurrentDictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase)
         Private ReadOnly m_ValueKey As New Security.Cryptography.RSACryptoServiceProvider(2048) With {.PersistKeyInCsp = False}
         Private m_TraceIOServices As Boolean
+        Private ReadOnly m_InactivityTimer As Timer
         Private m_Disposed As Boolean
 
         ''' <summary>Copies counted as busy at once before further incoming copies wait in the delayed queue.</summary>
@@ -50,6 +51,8 @@ Namespace Global.MELRADEXFileIOService
             SPIIOBus.ptrSendConnectionStatus = AddressOf SendConnectionStatus
             SPIIOBus.ptrPingCopyBlockTask = AddressOf PingCopyBlockTask
             SPIIOBus.ptrSetCredentials = AddressOf SetCredentials
+            ' Each minute every copy task checks its inactivity: one left idle too long ends.
+            m_InactivityTimer = New Timer(AddressOf CheckCopyBlockTasks, Nothing, TimeSpan.FromMinutes(1), TimeSpan.FromMinutes(1))
 
             If ServiceSet IsNot Nothing AndAlso ServiceSet.clsValriRia IsNot Nothing Then
                 StartService(GetType(IFileIOService), ServiceSet.clsValriRia.ServiceName_FileIOService, ServiceSet.clsValriRia)
@@ -145,6 +148,16 @@ Namespace Global.MELRADEXFileIOService
                 If m_CopyBlockTasks.TryGetValue(OriginFileTaskId, Task) Then m_CopyBlockTasks.Remove(OriginFileTaskId)
             End SyncLock
             If Task IsNot Nothing Then Task.Dispose()
+        End Sub
+
+        Private Sub CheckCopyBlockTasks(State As Object)
+            Dim Tasks As List(Of CopyBlockTask)
+            SyncLock m_CopyBlockTasks
+                Tasks = m_CopyBlockTasks.Values.ToList
+            End SyncLock
+            For Each t In Tasks
+                t.InactivityCheck()
+            Next
         End Sub
 
         ''' <summary>Waits until every handle is signaled or the time is up; False on time-out.</summary>
@@ -438,6 +451,7 @@ Namespace Global.MELRADEXFileIOService
                             If Request.FileAction = FileTaskRequest.ActionRequests.CloseFileSuccess Then Utility.Flags = Utility.Flags Or MELRADEXFileUtility.MELRADEX_File_Utility_Flags.ioCloseSuccess
                             Dim ok As Boolean = Item.ExecuteFileUtility(Utility, New CopyStats, SPILicenseLib.SPICrypto.Hash.Provider.Default, New FileActionStatus, Request, Path)
                             Path.ActionResult = If(ok, ActionPath.ActionResults.SuccessfulComplete, ActionPath.ActionResults.Failed)
+                            If Not ok Then Path.ResultEx = New MELRADEXException(m_clsMELRADEX, Item.LastMELRADEXException, If(Item.LastMELRADEXException Is Nothing, -Utility.ErrorCode, 0), $"{Request.FileAction} failed. ")
                             If Utility.Request = MELRADEXFileUtility.MELRADEX_File_Utility_Req.ioReqClose Then FileIOItem.DisposeFileIOClass(Item)
                         Next
                         Return FileTaskRequestComplete(Request)
@@ -504,9 +518,9 @@ Namespace Global.MELRADEXFileIOService
                         Return FileTaskRequestComplete(Request)
 
                     Case FileTaskRequest.ActionRequests.CancelFileActions, FileTaskRequest.ActionRequests.CancelRequest
-                        ' A cancel is a copy of the request it stops: a restore under that id, the copy of its file task.
+                        ' A cancel is a clone of the request it stops: a restore under the id it was cloned from, the copy of its file task.
                         Dim Restore As CancellationTokenSource = Nothing
-                        If m_Restores.TryGetValue(Request.RequestId, Restore) Then Restore.Cancel()
+                        If m_Restores.TryGetValue(Request.ParentRequestId, Restore) Then Restore.Cancel()
                         TerminateCopyBlockTask(Request.OriginFileTaskId)
                         FileIOItem.ReleaseFileIOForFileTaskId(Request.OriginFileTaskId)
                         Return Nothing
@@ -605,7 +619,7 @@ Namespace Global.MELRADEXFileIOService
             Else
                 ' A failed open, thrown or returned, goes back on its path with the request.
                 Path.ActionResult = ActionPath.ActionResults.Failed
-                Path.ResultEx = New MELRADEXException(m_clsMELRADEX, OpenError, OpenRequest.ErrorCode, $"Open of {OpenRequest.FileName.FullPath} failed, error {OpenRequest.ErrorCode}. {OpenError?.Message}")
+                Path.ResultEx = New MELRADEXException(m_clsMELRADEX, OpenError, OpenRequest.ErrorCode, $"Open of {OpenRequest.FileName.FullPath} failed: {If(OpenError?.Message, $"error {OpenRequest.ErrorCode}.")}")
                 FileIOItem.DisposeFileIOClass(Item)
             End If
         End Sub
@@ -635,6 +649,7 @@ Namespace Global.MELRADEXFileIOService
         Public Overloads Sub Dispose() Implements IDisposable.Dispose
             If m_Disposed Then Exit Sub
             m_Disposed = True
+            m_InactivityTimer.Dispose()
             Dim Jobs As List(Of Guid)
             SyncLock m_Jobs
                 Jobs = m_Jobs.Keys.ToList
