@@ -125,8 +125,10 @@ Friend Class ThreadPoolItem
     ''' Enables the backup/restore/security privileges again for I/O on the given server.
     ''' </summary>
     Public Function ResetPrivileges(ServerName As String) As Boolean
+        Dim MELRADEXEnterId As Integer
         Dim Token As IntPtr = IntPtr.Zero
         Try
+            MELRADEXEnterId = cSPI.MELRADEXEnter("ThreadPoolItem.ResetPrivileges")
             Const TOKEN_ADJUST_PRIVILEGES As Integer = &H20, TOKEN_QUERY As Integer = &H8, SE_PRIVILEGE_ENABLED As Integer = 2
             If Not WinAPIs.OpenProcessToken(Process.GetCurrentProcess.Handle, TOKEN_ADJUST_PRIVILEGES Or TOKEN_QUERY, Token) Then Return False
             For Each Name In {"SeBackupPrivilege", "SeRestorePrivilege", "SeSecurityPrivilege"}
@@ -141,6 +143,7 @@ Friend Class ThreadPoolItem
             Return False
         Finally
             If Token <> IntPtr.Zero Then WinAPIs.CloseHandle(Token)
+            cSPI.MELRADEXExit(MELRADEXEnterId)
         End Try
     End Function
 End Class
@@ -191,15 +194,21 @@ Friend Class FileTask
 
     ''' <summary>Sends one delta block back to the side that asked for it.</summary>
     Public Sub ReturnDeltaBlock(Block As FileBuffer, State As DeltaRequestState)
-        Dim Reply As FileTaskRequest = CurrentFileTaskRequest.Clone(False, False, False)
-        Reply.Buffer = Block
-        Reply.FileBuffers = Nothing
-        If State IsNot Nothing AndAlso State.DestFileTaskId <> Guid.Empty Then Reply.DestinationFileTaskId = State.DestFileTaskId
-        If RequestComplete IsNot Nothing Then
-            RequestComplete.Invoke(Reply)
-        ElseIf g_cFileIOService IsNot Nothing Then
-            g_cFileIOService.FileTaskRequestComplete(Reply)
-        End If
+        Dim MELRADEXEnterId As Integer
+        Try
+            MELRADEXEnterId = cSPI.MELRADEXEnter("FileTask.ReturnDeltaBlock")
+            Dim Reply As FileTaskRequest = CurrentFileTaskRequest.Clone(False, False, False)
+            Reply.Buffer = Block
+            Reply.FileBuffers = Nothing
+            If State IsNot Nothing AndAlso State.DestFileTaskId <> Guid.Empty Then Reply.DestinationFileTaskId = State.DestFileTaskId
+            If RequestComplete IsNot Nothing Then
+                RequestComplete.Invoke(Reply)
+            ElseIf g_cFileIOService IsNot Nothing Then
+                g_cFileIOService.FileTaskRequestComplete(Reply)
+            End If
+        Finally
+            cSPI.MELRADEXExit(MELRADEXEnterId)
+        End Try
     End Sub
 End Class
 

@@ -186,16 +186,22 @@ Partial Friend Class FileIOItem
 
     ''' <summary>Puts the file id (FRN) of a folder into the find data member.</summary>
     Private Sub GetFRNForDataMember(WinFindData As WinAPIs.WIN32_FIND_DATA, FindData As MELRADEXFindData, Member As MELRADEXFindDataMember)
-        Dim Folder As String = FindData.SearchPath.InternalPath
-        Folder = Folder.Substring(0, Math.Max(0, Folder.LastIndexOf("\"c)))
-        Using h As SafeFileHandle = WinAPIs.CreateFile(Folder & "\" & WinFindData.cFileName, 0, MELRADEXEnums.ShareFlags.ReadWrite, IntPtr.Zero,
-                                                       MELRADEXEnums.CreationFlags.OpenExisting, MELRADEXEnums.AttributeFlags.BackupSemantics, IntPtr.Zero)
-            If h.IsInvalid Then Exit Sub
-            Dim Info As New WinAPIs.BY_HANDLE_FILE_INFORMATION
-            If WinAPIs.GetFileInformationByHandle(h, Info) Then
-                Member.FileId = (CLng(Info.nFileIndexHigh) << 32) Or (CLng(Info.nFileIndexLow) And &HFFFFFFFFL)
-            End If
-        End Using
+        Dim MELRADEXEnterId As Integer
+        Try
+            MELRADEXEnterId = cSPI.MELRADEXEnter(ModuleName & ".GetFRNForDataMember")
+            Dim Folder As String = FindData.SearchPath.InternalPath
+            Folder = Folder.Substring(0, Math.Max(0, Folder.LastIndexOf("\"c)))
+            Using h As SafeFileHandle = WinAPIs.CreateFile(Folder & "\" & WinFindData.cFileName, 0, MELRADEXEnums.ShareFlags.ReadWrite, IntPtr.Zero,
+                                                           MELRADEXEnums.CreationFlags.OpenExisting, MELRADEXEnums.AttributeFlags.BackupSemantics, IntPtr.Zero)
+                If h.IsInvalid Then Exit Sub
+                Dim Info As New WinAPIs.BY_HANDLE_FILE_INFORMATION
+                If WinAPIs.GetFileInformationByHandle(h, Info) Then
+                    Member.FileId = (CLng(Info.nFileIndexHigh) << 32) Or (CLng(Info.nFileIndexLow) And &HFFFFFFFFL)
+                End If
+            End Using
+        Finally
+            cSPI.MELRADEXExit(MELRADEXEnterId)
+        End Try
     End Sub
 
     ''' <summary>
@@ -260,27 +266,39 @@ Partial Friend Class FileIOItem
     ''' replaces (DeltaPath); a source makes its own signatures. Nothing when the seed can't be opened.
     ''' </summary>
     Friend Function GetDelta(ParentTask As FileTask, CopyStats As CopyStats) As MELRADEXDelta
-        If m_MELRADEXDelta Is Nothing Then
-            Dim Delta As New MELRADEXDelta(Me, TraceLogId, ParentTask.DataBlockSize)
-            If (m_OpenDesiredAccess And MELRADEXEnums.AccessFlags.GenericWrite) <> 0 AndAlso Not Delta.Open(m_DeltaPath.InternalPath, CopyStats, m_HashProvider) Then
-                Delta.Dispose()
-                Return Nothing
+        Dim MELRADEXEnterId As Integer
+        Try
+            MELRADEXEnterId = cSPI.MELRADEXEnter(ModuleName & ".GetDelta")
+            If m_MELRADEXDelta Is Nothing Then
+                Dim Delta As New MELRADEXDelta(Me, TraceLogId, ParentTask.DataBlockSize)
+                If (m_OpenDesiredAccess And MELRADEXEnums.AccessFlags.GenericWrite) <> 0 AndAlso Not Delta.Open(m_DeltaPath.InternalPath, CopyStats, m_HashProvider) Then
+                    Delta.Dispose()
+                    Return Nothing
+                End If
+                m_MELRADEXDelta = Delta
             End If
-            m_MELRADEXDelta = Delta
-        End If
-        Return m_MELRADEXDelta
+            Return m_MELRADEXDelta
+        Finally
+            cSPI.MELRADEXExit(MELRADEXEnterId)
+        End Try
     End Function
 
     ''' <summary>Reads up to Count bytes from Offset into Buffer: the number read (fewer at the end of the file), -1 on error.</summary>
     Friend Function ReadAt(Offset As Long, Buffer As Byte(), Count As Integer) As Integer
-        If Not SetFilePosition(Offset, SeekOrigin.Begin) Then Return -1
-        Dim Done As Integer = 0, NumRead As Integer
-        Do While Done < Count
-            If Not ReadBlock(Buffer, Done, Count - Done, NumRead) Then Return -1
-            If NumRead = 0 Then Exit Do
-            Done += NumRead
-        Loop
-        Return Done
+        Dim MELRADEXEnterId As Integer
+        Try
+            MELRADEXEnterId = cSPI.MELRADEXEnter(ModuleName & ".ReadAt")
+            If Not SetFilePosition(Offset, SeekOrigin.Begin) Then Return -1
+            Dim Done As Integer = 0, NumRead As Integer
+            Do While Done < Count
+                If Not ReadBlock(Buffer, Done, Count - Done, NumRead) Then Return -1
+                If NumRead = 0 Then Exit Do
+                Done += NumRead
+            Loop
+            Return Done
+        Finally
+            cSPI.MELRADEXExit(MELRADEXEnterId)
+        End Try
     End Function
 
     ''' <summary>Holds the write back so this destination stays under its bandwidth limit.</summary>

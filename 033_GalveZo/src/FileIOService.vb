@@ -32,31 +32,37 @@ Namespace Global.MELRADEXFileIOService
                        clsMELRADEX As MELRADEXBase, clsMELRADEXW As SPIBaseW, ServiceSet As ComServiceSet)
             ModuleName = "FileIOService"
             m_clsMELRADEX = clsMELRADEX
-            ' The trace the host asked for on its command line starts with the service.
-            If TraceRequestFlags <> 0 Then m_clsMELRADEX.cMELRADEXLog.DetailLevel = m_clsMELRADEX.cMELRADEXLog.DetailLevel Or TraceRequestFlags
-            ApplyTraceRequest(TraceIOServices)
-            Me.ServiceSet = ServiceSet
-            If clsMELRADEXW IsNot Nothing Then VelvaTec.IOHelper.SetMELRADEXBase(clsMELRADEX, clsMELRADEXW)
-            g_cFileIOService = Me
+            Dim MELRADEXEnterId As Integer
+            Try
+                MELRADEXEnterId = m_clsMELRADEX.MELRADEXEnter(ModuleName & ".New")
+                ' The trace the host asked for on its command line starts with the service.
+                If TraceRequestFlags <> 0 Then m_clsMELRADEX.cMELRADEXLog.DetailLevel = m_clsMELRADEX.cMELRADEXLog.DetailLevel Or TraceRequestFlags
+                ApplyTraceRequest(TraceIOServices)
+                Me.ServiceSet = ServiceSet
+                If clsMELRADEXW IsNot Nothing Then VelvaTec.IOHelper.SetMELRADEXBase(clsMELRADEX, clsMELRADEXW)
+                g_cFileIOService = Me
 
-            ' The in-process bus hands calls from this agent's own components to this instance.
-            SPIIOBus.ptrConnectToService = AddressOf ConnectToService
-            SPIIOBus.ptrDisconnectFromService = AddressOf DisconnectFromService
-            SPIIOBus.ptrFileIORequest = AddressOf FileIORequest
-            SPIIOBus.ptrFileIOResponseViaService = AddressOf FileIOResponseViaService
-            SPIIOBus.ptrExecuteRequest = AddressOf ExecuteRequest
-            SPIIOBus.ptrGetServiceStatus = AddressOf GetServiceStatus
-            SPIIOBus.ptrGetCopyProgress = AddressOf GetCopyProgress
-            SPIIOBus.ptrBrowse = AddressOf Browse
-            SPIIOBus.ptrSendConnectionStatus = AddressOf SendConnectionStatus
-            SPIIOBus.ptrPingCopyBlockTask = AddressOf PingCopyBlockTask
-            SPIIOBus.ptrSetCredentials = AddressOf SetCredentials
-            ' Each minute every copy task checks its inactivity: one left idle too long ends.
-            m_InactivityTimer = New Timer(AddressOf CheckCopyBlockTasks, Nothing, TimeSpan.FromMinutes(1), TimeSpan.FromMinutes(1))
+                ' The in-process bus hands calls from this agent's own components to this instance.
+                SPIIOBus.ptrConnectToService = AddressOf ConnectToService
+                SPIIOBus.ptrDisconnectFromService = AddressOf DisconnectFromService
+                SPIIOBus.ptrFileIORequest = AddressOf FileIORequest
+                SPIIOBus.ptrFileIOResponseViaService = AddressOf FileIOResponseViaService
+                SPIIOBus.ptrExecuteRequest = AddressOf ExecuteRequest
+                SPIIOBus.ptrGetServiceStatus = AddressOf GetServiceStatus
+                SPIIOBus.ptrGetCopyProgress = AddressOf GetCopyProgress
+                SPIIOBus.ptrBrowse = AddressOf Browse
+                SPIIOBus.ptrSendConnectionStatus = AddressOf SendConnectionStatus
+                SPIIOBus.ptrPingCopyBlockTask = AddressOf PingCopyBlockTask
+                SPIIOBus.ptrSetCredentials = AddressOf SetCredentials
+                ' Each minute every copy task checks its inactivity: one left idle too long ends.
+                m_InactivityTimer = New Timer(AddressOf CheckCopyBlockTasks, Nothing, TimeSpan.FromMinutes(1), TimeSpan.FromMinutes(1))
 
-            If ServiceSet IsNot Nothing AndAlso ServiceSet.clsValriRia IsNot Nothing Then
-                StartService(GetType(IFileIOService), ServiceSet.clsValriRia.ServiceName_FileIOService, ServiceSet.clsValriRia)
-            End If
+                If ServiceSet IsNot Nothing AndAlso ServiceSet.clsValriRia IsNot Nothing Then
+                    StartService(GetType(IFileIOService), ServiceSet.clsValriRia.ServiceName_FileIOService, ServiceSet.clsValriRia)
+                End If
+            Finally
+                m_clsMELRADEX.MELRADEXExit(MELRADEXEnterId)
+            End Try
         End Sub
 
         Public ReadOnly Property ServiceSet As ComServiceSet
@@ -74,14 +80,20 @@ Namespace Global.MELRADEXFileIOService
 
         ''' <summary>Starts the delayed incoming copies while there is room under MaxActiveFileCopies.</summary>
         Friend Sub QueueDelayedFileCopies()
-            Do
-                Dim Request As FileTaskRequest = Nothing
-                SyncLock m_DelayedCopies
-                    If m_DelayedCopies.Count = 0 OrElse m_NumActiveFileCopies >= MaxActiveFileCopies Then Exit Do
-                    Request = m_DelayedCopies.Dequeue()
-                End SyncLock
-                ThreadPool.QueueUserWorkItem(Sub() ProcessRequest(Request))
-            Loop
+            Dim MELRADEXEnterId As Integer
+            Try
+                MELRADEXEnterId = m_clsMELRADEX.MELRADEXEnter(ModuleName & ".QueueDelayedFileCopies")
+                Do
+                    Dim Request As FileTaskRequest = Nothing
+                    SyncLock m_DelayedCopies
+                        If m_DelayedCopies.Count = 0 OrElse m_NumActiveFileCopies >= MaxActiveFileCopies Then Exit Do
+                        Request = m_DelayedCopies.Dequeue()
+                    End SyncLock
+                    ThreadPool.QueueUserWorkItem(Sub() ProcessRequest(Request))
+                Loop
+            Finally
+                m_clsMELRADEX.MELRADEXExit(MELRADEXEnterId)
+            End Try
         End Sub
 
         ''' <summary>
@@ -89,11 +101,17 @@ Namespace Global.MELRADEXFileIOService
         ''' other value (a stored "*8" form, plain text) as given.
         ''' </summary>
         Friend Function ProcessValue(Value As String) As String
-            If String.IsNullOrEmpty(Value) OrElse Value.StartsWith("*8", StringComparison.Ordinal) Then Return If(Value, "")
+            Dim MELRADEXEnterId As Integer
             Try
-                Return Text.Encoding.UTF8.GetString(m_ValueKey.Decrypt(Convert.FromBase64String(Value), True))
-            Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is Security.Cryptography.CryptographicException
-                Return Value
+                MELRADEXEnterId = m_clsMELRADEX.MELRADEXEnter(ModuleName & ".ProcessValue")
+                If String.IsNullOrEmpty(Value) OrElse Value.StartsWith("*8", StringComparison.Ordinal) Then Return If(Value, "")
+                Try
+                    Return Text.Encoding.UTF8.GetString(m_ValueKey.Decrypt(Convert.FromBase64String(Value), True))
+                Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is Security.Cryptography.CryptographicException
+                    Return Value
+                End Try
+            Finally
+                m_clsMELRADEX.MELRADEXExit(MELRADEXEnterId)
             End Try
         End Function
 
@@ -114,7 +132,9 @@ Namespace Global.MELRADEXFileIOService
         ''' from its request (a client's channel, or the bus for this process), else to its origin.
         ''' </summary>
         Friend Function FileTaskRequestComplete(Request As FileTaskRequest) As MELRADEXException
+            Dim MELRADEXEnterId As Integer
             Try
+                MELRADEXEnterId = m_clsMELRADEX.MELRADEXEnter(ModuleName & ".FileTaskRequestComplete")
                 ' The errors travel in their serialized form.
                 If Request.ex IsNot Nothing Then Request.exData = New MELRADEXExceptionData(Request.ex)
                 For Each Path In If(Request.ActionPaths, {}).Where(Function(ap) ap IsNot Nothing AndAlso ap.ResultEx IsNot Nothing)
@@ -131,6 +151,8 @@ Namespace Global.MELRADEXFileIOService
                 Return Nothing
             Catch ex As Exception
                 Return New MELRADEXException(m_clsMELRADEX, ex, 0, ex.Message)
+            Finally
+                m_clsMELRADEX.MELRADEXExit(MELRADEXEnterId)
             End Try
         End Function
 
@@ -143,11 +165,17 @@ Namespace Global.MELRADEXFileIOService
         End Sub
 
         Friend Sub TerminateCopyBlockTask(OriginFileTaskId As Guid)
-            Dim Task As CopyBlockTask = Nothing
-            SyncLock m_CopyBlockTasks
-                If m_CopyBlockTasks.TryGetValue(OriginFileTaskId, Task) Then m_CopyBlockTasks.Remove(OriginFileTaskId)
-            End SyncLock
-            If Task IsNot Nothing Then Task.Dispose()
+            Dim MELRADEXEnterId As Integer
+            Try
+                MELRADEXEnterId = m_clsMELRADEX.MELRADEXEnter(ModuleName & ".TerminateCopyBlockTask")
+                Dim Task As CopyBlockTask = Nothing
+                SyncLock m_CopyBlockTasks
+                    If m_CopyBlockTasks.TryGetValue(OriginFileTaskId, Task) Then m_CopyBlockTasks.Remove(OriginFileTaskId)
+                End SyncLock
+                If Task IsNot Nothing Then Task.Dispose()
+            Finally
+                m_clsMELRADEX.MELRADEXExit(MELRADEXEnterId)
+            End Try
         End Sub
 
         Private Sub CheckCopyBlockTasks(State As Object)
@@ -192,35 +220,47 @@ Namespace Global.MELRADEXFileIOService
 
 #Region " IFileIOService"
         Public Function ConnectToService(Type As Integer, AccessName As String, JobId As Guid, JobDisplayId As String, ClientData As FileIOConnectData) As FileIOConnectData Implements IFileIOService.ConnectToService
-            GetJob(JobId, JobDisplayId)
-            Dim Reply As New FileIOConnectData
-            With Reply
-                .ComputerName = Environment.MachineName
-                .JobKey = JobId
-                .ViaServiceBus = ClientData IsNot Nothing AndAlso ClientData.ViaServiceBus
-                .VersionString = GetType(FileIOService).Assembly.GetName.Version.ToString
-                .PublicCert = m_ValueKey.ToXmlString(False)
-            End With
-            Return Reply
+            Dim MELRADEXEnterId As Integer
+            Try
+                MELRADEXEnterId = m_clsMELRADEX.MELRADEXEnter(ModuleName & ".ConnectToService")
+                GetJob(JobId, JobDisplayId)
+                Dim Reply As New FileIOConnectData
+                With Reply
+                    .ComputerName = Environment.MachineName
+                    .JobKey = JobId
+                    .ViaServiceBus = ClientData IsNot Nothing AndAlso ClientData.ViaServiceBus
+                    .VersionString = GetType(FileIOService).Assembly.GetName.Version.ToString
+                    .PublicCert = m_ValueKey.ToXmlString(False)
+                End With
+                Return Reply
+            Finally
+                m_clsMELRADEX.MELRADEXExit(MELRADEXEnterId)
+            End Try
         End Function
 
         ''' <summary>Ends the job here: its copy tasks and open files are released.</summary>
         Public Sub DisconnectFromService(JobId As Guid) Implements IFileIOService.DisconnectFromService
-            Dim Job As JobStateItem = Nothing
-            SyncLock m_Jobs
-                If m_Jobs.TryGetValue(JobId, Job) Then m_Jobs.Remove(JobId)
-            End SyncLock
-            Dim Tasks As List(Of CopyBlockTask)
-            SyncLock m_CopyBlockTasks
-                Tasks = m_CopyBlockTasks.Values.Where(Function(t) t.JobId = JobId).ToList
+            Dim MELRADEXEnterId As Integer
+            Try
+                MELRADEXEnterId = m_clsMELRADEX.MELRADEXEnter(ModuleName & ".DisconnectFromService")
+                Dim Job As JobStateItem = Nothing
+                SyncLock m_Jobs
+                    If m_Jobs.TryGetValue(JobId, Job) Then m_Jobs.Remove(JobId)
+                End SyncLock
+                Dim Tasks As List(Of CopyBlockTask)
+                SyncLock m_CopyBlockTasks
+                    Tasks = m_CopyBlockTasks.Values.Where(Function(t) t.JobId = JobId).ToList
+                    For Each t In Tasks
+                        m_CopyBlockTasks.Remove(t.OriginFileTaskId)
+                    Next
+                End SyncLock
                 For Each t In Tasks
-                    m_CopyBlockTasks.Remove(t.OriginFileTaskId)
+                    t.Dispose()
                 Next
-            End SyncLock
-            For Each t In Tasks
-                t.Dispose()
-            Next
-            If Job IsNot Nothing Then FileIOItem.ReleaseFileIOForJob(Job)
+                If Job IsNot Nothing Then FileIOItem.ReleaseFileIOForJob(Job)
+            Finally
+                m_clsMELRADEX.MELRADEXExit(MELRADEXEnterId)
+            End Try
         End Sub
 
         Public Sub FileIORequest(Request As FileTaskRequest) Implements IFileIOService.FileIORequest
@@ -244,11 +284,16 @@ Namespace Global.MELRADEXFileIOService
 
         ''' <summary>Trace requests start, wrap, split or stop this service's trace log.</summary>
         Public Function ExecuteRequest(Request As RequestTrace) As MELRADEXExceptionData Implements IFileIOService.ExecuteRequest
+            Dim MELRADEXEnterId As Integer
             Try
+                MELRADEXEnterId = m_clsMELRADEX.MELRADEXEnter(ModuleName & ".ExecuteRequest")
+                If m_clsMELRADEX.cMELRADEXLog.LogIsActive Then m_clsMELRADEX.cMELRADEXLog.InsertMsg(Request.ToString, True, True)
                 ApplyTraceRequest(Request.RequestType)
                 Return Nothing
             Catch ex As Exception
                 Return New MELRADEXExceptionData(m_clsMELRADEX, ex)
+            Finally
+                m_clsMELRADEX.MELRADEXExit(MELRADEXEnterId)
             End Try
         End Function
 
@@ -292,30 +337,37 @@ Namespace Global.MELRADEXFileIOService
         ''' the next NumberToReturn of them (EndOfEnumeration with the last), Close ends the browse.
         ''' </summary>
         Public Function BrowseWithReply(BrowseRequest As BrowseRequest) As FileTaskRequestReply Implements IFileIOService.BrowseWithReply
-            Dim Id As Guid = BrowseRequest.BrowseClassId
-            Dim Session As Object = Nothing
+            Dim MELRADEXEnterId As Integer
             Try
-                BrowseRequest.ExceptionData = Nothing
-                If Id = Guid.Empty Then Id = Guid.NewGuid : BrowseRequest.BrowseClassId = Id
-                Select Case BrowseRequest.RequestType
-                    Case BrowseRequest.RequestTypes.StartEnumeration
-                        m_Browses(Id) = New Queue(Of Object)(ShellObjects(BrowseRequest))
-                        NextBrowsePage(BrowseRequest)
-                    Case BrowseRequest.RequestTypes.ContinueEnumeration, BrowseRequest.RequestTypes.CloseEnumeration
-                        NextBrowsePage(BrowseRequest)
-                    Case BrowseRequest.RequestTypes.StartSQLDbEnumeration To BrowseRequest.RequestTypes.CloseSQLStagingPathEnumeration
-                        If BrowseRequest.RequestType = BrowseRequest.RequestTypes.StartSQLDbEnumeration OrElse BrowseRequest.RequestType = BrowseRequest.RequestTypes.StartSQLStagingPathEnumeration OrElse
-                           Not m_Browses.TryGetValue(Id, Session) Then Session = New SPISqlLib.SPISql(m_clsMELRADEX) : m_Browses(Id) = Session
-                        If BrowseRequest.RequestType <= BrowseRequest.RequestTypes.CloseSQLDbEnumeration Then CType(Session, SPISqlLib.SPISql).EnumerateServerDbs(BrowseRequest) Else CType(Session, SPISqlLib.SPISql).EnumerateStagingPath(BrowseRequest)
-                    Case Else
-                        BrowseRequest.ExceptionData = New MELRADEXExceptionData(0, $"{BrowseRequest.RequestType} is not served by the file I/O service on {MachineName.LocalMachine.DisplayName}. ", MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.FileIO)
-                End Select
-            Catch ex As Exception
-                BrowseRequest.ExceptionData = New MELRADEXExceptionData(m_clsMELRADEX, ex)
+                MELRADEXEnterId = m_clsMELRADEX.MELRADEXEnter(ModuleName & ".BrowseWithReply")
+                If m_clsMELRADEX.cMELRADEXLog.LogIsActive Then m_clsMELRADEX.cMELRADEXLog.InsertMsg(BrowseRequest.ToString, True, True)
+                Dim Id As Guid = BrowseRequest.BrowseClassId
+                Dim Session As Object = Nothing
+                Try
+                    BrowseRequest.ExceptionData = Nothing
+                    If Id = Guid.Empty Then Id = Guid.NewGuid : BrowseRequest.BrowseClassId = Id
+                    Select Case BrowseRequest.RequestType
+                        Case BrowseRequest.RequestTypes.StartEnumeration
+                            m_Browses(Id) = New Queue(Of Object)(ShellObjects(BrowseRequest))
+                            NextBrowsePage(BrowseRequest)
+                        Case BrowseRequest.RequestTypes.ContinueEnumeration, BrowseRequest.RequestTypes.CloseEnumeration
+                            NextBrowsePage(BrowseRequest)
+                        Case BrowseRequest.RequestTypes.StartSQLDbEnumeration To BrowseRequest.RequestTypes.CloseSQLStagingPathEnumeration
+                            If BrowseRequest.RequestType = BrowseRequest.RequestTypes.StartSQLDbEnumeration OrElse BrowseRequest.RequestType = BrowseRequest.RequestTypes.StartSQLStagingPathEnumeration OrElse
+                               Not m_Browses.TryGetValue(Id, Session) Then Session = New SPISqlLib.SPISql(m_clsMELRADEX) : m_Browses(Id) = Session
+                            If BrowseRequest.RequestType <= BrowseRequest.RequestTypes.CloseSQLDbEnumeration Then CType(Session, SPISqlLib.SPISql).EnumerateServerDbs(BrowseRequest) Else CType(Session, SPISqlLib.SPISql).EnumerateStagingPath(BrowseRequest)
+                        Case Else
+                            BrowseRequest.ExceptionData = New MELRADEXExceptionData(0, $"{BrowseRequest.RequestType} is not served by the file I/O service on {MachineName.LocalMachine.DisplayName}. ", MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.FileIO)
+                    End Select
+                Catch ex As Exception
+                    BrowseRequest.ExceptionData = New MELRADEXExceptionData(m_clsMELRADEX, ex)
+                End Try
+                If BrowseRequest.ExceptionData IsNot Nothing OrElse (BrowseRequest.Flags And BrowseRequest.BrowseFlags.EndOfEnumeration) <> 0 Then m_Browses.TryRemove(Id, Session)
+                CallerCallback.BrowseResponse(BrowseRequest)
+                Return New FileTaskRequestReply With {.Message = If(BrowseRequest.ExceptionData Is Nothing, "", BrowseRequest.ExceptionData.Message)}
+            Finally
+                m_clsMELRADEX.MELRADEXExit(MELRADEXEnterId)
             End Try
-            If BrowseRequest.ExceptionData IsNot Nothing OrElse (BrowseRequest.Flags And BrowseRequest.BrowseFlags.EndOfEnumeration) <> 0 Then m_Browses.TryRemove(Id, Session)
-            CallerCallback.BrowseResponse(BrowseRequest)
-            Return New FileTaskRequestReply With {.Message = If(BrowseRequest.ExceptionData Is Nothing, "", BrowseRequest.ExceptionData.Message)}
         End Function
 
         ''' <summary>The drives (empty path), or the subfolders and, with ReturnFiles, the files of the browsed folder.</summary>
@@ -367,11 +419,17 @@ Namespace Global.MELRADEXFileIOService
         End Sub
 
         Public Function SetCredentials(Credentials As MELRADEXCredentials) As MELRADEXExceptionData Implements IFileIOService.SetCredentials
-            If Credentials Is Nothing Then Return New MELRADEXExceptionData(m_clsMELRADEX, New ArgumentNullException(NameOf(Credentials)))
-            SyncLock m_Credentials
-                m_Credentials(Credentials.ToString) = Credentials
-            End SyncLock
-            Return Nothing
+            Dim MELRADEXEnterId As Integer
+            Try
+                MELRADEXEnterId = m_clsMELRADEX.MELRADEXEnter(ModuleName & ".SetCredentials")
+                If Credentials Is Nothing Then Return New MELRADEXExceptionData(m_clsMELRADEX, New ArgumentNullException(NameOf(Credentials)))
+                SyncLock m_Credentials
+                    m_Credentials(Credentials.ToString) = Credentials
+                End SyncLock
+                Return Nothing
+            Finally
+                m_clsMELRADEX.MELRADEXExit(MELRADEXEnterId)
+            End Try
         End Function
 
         ''' <summary>
@@ -380,7 +438,9 @@ Namespace Global.MELRADEXFileIOService
         ''' and reports the result: ErrNumber 0 when it answered.
         ''' </summary>
         Public Function TestOutboundConnection(RequestId As Guid, JobDisplayId As String, DestComputerName As String, DestConfigId As Guid, Options As Integer) As MELRADEXExceptionData Implements IFileIOService.TestOutboundConnection
+            Dim MELRADEXEnterId As Integer
             Try
+                MELRADEXEnterId = m_clsMELRADEX.MELRADEXEnter(ModuleName & ".TestOutboundConnection")
                 Dim Local As String = MachineName.LocalMachine.DisplayName
                 If (Options And MFTEnums.TestConnection_Options.CreateDefaultIfNeeded) = 0 AndAlso Not ServiceSet.clsValriRia.ServiceConfigList.Any(Function(c) c.ComputerNameUpper = DestComputerName.Trim.ToUpperInvariant) Then
                     Return New MELRADEXExceptionData(CInt(MELRADEXException.ExceptionCodes.Undefined_Exception), $"{DestComputerName} is not in the configuration of {Local}. ", MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.General)
@@ -391,6 +451,8 @@ Namespace Global.MELRADEXFileIOService
                 Return New MELRADEXExceptionData(0, $"{Local} connected to the file I/O service {Item.FileSvcDLLVersion} of {Item.DisplayName}. ", MELRADEXBase.EventSeverity.Information, MELRADEXBase.EventCategory.General)
             Catch ex As Exception
                 Return New MELRADEXExceptionData(m_clsMELRADEX, ex)
+            Finally
+                m_clsMELRADEX.MELRADEXExit(MELRADEXEnterId)
             End Try
         End Function
 
@@ -412,7 +474,10 @@ Namespace Global.MELRADEXFileIOService
         ''' results on its paths.
         ''' </summary>
         Friend Function ProcessRequest(Request As FileTaskRequest) As MELRADEXException
+            Dim MELRADEXEnterId As Integer
             Try
+                MELRADEXEnterId = m_clsMELRADEX.MELRADEXEnter(ModuleName & ".ProcessRequest")
+                If m_clsMELRADEX.cMELRADEXLog.LogIsActive Then m_clsMELRADEX.cMELRADEXLog.InsertMsg(Request.ToString, True, True)
                 Dim Job As JobStateItem = GetJob(Request.JobId, Request.JobDisplayId)
                 Select Case Request.FileAction
                     Case FileTaskRequest.ActionRequests.OpenFile, FileTaskRequest.ActionRequests.PrepareForCopy
@@ -540,21 +605,29 @@ Namespace Global.MELRADEXFileIOService
                 Request.exData = New MELRADEXExceptionData(Failure)
                 FileTaskRequestComplete(Request)
                 Return Failure
+            Finally
+                m_clsMELRADEX.MELRADEXExit(MELRADEXEnterId)
             End Try
         End Function
 
         ''' <summary>Runs Serve on a FileIOItem of the job for each path of the request, with the path's full name; the request goes back with the results.</summary>
         Private Function ServePaths(Job As JobStateItem, Request As FileTaskRequest, Serve As Action(Of FileIOItem, ActionPath, MELRADEXPathInfo)) As MELRADEXException
-            For i As Integer = 0 To Request.ActionPaths.Length - 1
-                If Request.ActionPaths(i) Is Nothing Then Continue For
-                Dim Item As FileIOItem = FileIOItem.CreateFileIOItem(Job, Request.OriginFileTaskId, 0)
-                Try
-                    Serve(Item, Request.ActionPaths(i), New MELRADEXPathInfo(Request.FullPath(i)))
-                Finally
-                    FileIOItem.DisposeFileIOClass(Item)
-                End Try
-            Next
-            Return FileTaskRequestComplete(Request)
+            Dim MELRADEXEnterId As Integer
+            Try
+                MELRADEXEnterId = m_clsMELRADEX.MELRADEXEnter(ModuleName & ".ServePaths")
+                For i As Integer = 0 To Request.ActionPaths.Length - 1
+                    If Request.ActionPaths(i) Is Nothing Then Continue For
+                    Dim Item As FileIOItem = FileIOItem.CreateFileIOItem(Job, Request.OriginFileTaskId, 0)
+                    Try
+                        Serve(Item, Request.ActionPaths(i), New MELRADEXPathInfo(Request.FullPath(i)))
+                    Finally
+                        FileIOItem.DisposeFileIOClass(Item)
+                    End Try
+                Next
+                Return FileTaskRequestComplete(Request)
+            Finally
+                m_clsMELRADEX.MELRADEXExit(MELRADEXEnterId)
+            End Try
         End Function
 
         ''' <summary>
@@ -565,21 +638,27 @@ Namespace Global.MELRADEXFileIOService
         ''' here, and a later FindNext answers no entries.
         ''' </summary>
         Private Function ServeListing(Job As JobStateItem, Request As FileTaskRequest) As MELRADEXException
-            Dim Find As MELRADEXFindData = Request.FindData
-            Dim First As Boolean = Find.RequestType = MELRADEXFindData.MELRADEXFindData_Requests.FindFirst
-            Dim Item As FileIOItem = If(First, FileIOItem.CreateFileIOItem(Job, Request.OriginFileTaskId, 0), FileIOItem.GetFileIOClass(Find.FileIOGuid))
-            Dim Found As New Queue(Of MELRADEXFindDataMember), Room As Integer = Math.Max(Request.MaxDataBlocksize, 262144), AtEOF As Boolean = True
-            Find.FindDataMembers = {}
-            If Item IsNot Nothing AndAlso Find.RequestType <> MELRADEXFindData.MELRADEXFindData_Requests.FindClose Then
-                Find.FileIOGuid = Item.FileIOGuid
-                If Not If(First, Item.FindFirstFile(Find, Found, Room, AtEOF), Item.FindNextFile(Find, Found, Room, AtEOF)) AndAlso Find.ErrorCode = 0 Then Find.ErrorCode = Item.LastError
-                If Found.Count > 0 Then Find.FindDataMembers = Found.ToArray
-            End If
-            If Item IsNot Nothing AndAlso (AtEOF OrElse Find.ErrorCode <> 0 OrElse Find.RequestType = MELRADEXFindData.MELRADEXFindData_Requests.FindClose) Then
-                Item.FindClose(Find)
-                FileIOItem.DisposeFileIOClass(Item)
-            End If
-            Return FileTaskRequestComplete(Request)
+            Dim MELRADEXEnterId As Integer
+            Try
+                MELRADEXEnterId = m_clsMELRADEX.MELRADEXEnter(ModuleName & ".ServeListing")
+                Dim Find As MELRADEXFindData = Request.FindData
+                Dim First As Boolean = Find.RequestType = MELRADEXFindData.MELRADEXFindData_Requests.FindFirst
+                Dim Item As FileIOItem = If(First, FileIOItem.CreateFileIOItem(Job, Request.OriginFileTaskId, 0), FileIOItem.GetFileIOClass(Find.FileIOGuid))
+                Dim Found As New Queue(Of MELRADEXFindDataMember), Room As Integer = Math.Max(Request.MaxDataBlocksize, 262144), AtEOF As Boolean = True
+                Find.FindDataMembers = {}
+                If Item IsNot Nothing AndAlso Find.RequestType <> MELRADEXFindData.MELRADEXFindData_Requests.FindClose Then
+                    Find.FileIOGuid = Item.FileIOGuid
+                    If Not If(First, Item.FindFirstFile(Find, Found, Room, AtEOF), Item.FindNextFile(Find, Found, Room, AtEOF)) AndAlso Find.ErrorCode = 0 Then Find.ErrorCode = Item.LastError
+                    If Found.Count > 0 Then Find.FindDataMembers = Found.ToArray
+                End If
+                If Item IsNot Nothing AndAlso (AtEOF OrElse Find.ErrorCode <> 0 OrElse Find.RequestType = MELRADEXFindData.MELRADEXFindData_Requests.FindClose) Then
+                    Item.FindClose(Find)
+                    FileIOItem.DisposeFileIOClass(Item)
+                End If
+                Return FileTaskRequestComplete(Request)
+            Finally
+                m_clsMELRADEX.MELRADEXExit(MELRADEXEnterId)
+            End Try
         End Function
 
         ''' <summary>
@@ -587,41 +666,47 @@ Namespace Global.MELRADEXFileIOService
         ''' Its FileIOGuid goes back on the path.
         ''' </summary>
         Private Sub OpenPath(Job As JobStateItem, Request As FileTaskRequest, Path As ActionPath)
-            Dim Item As FileIOItem = FileIOItem.CreateFileIOItem(Job, Request.OriginFileTaskId, 0)
-            Dim OpenRequest As New MELRADEXFileRequest With {
-                .FileName = New VelvaTec.MELRADEXPathInfo(Request.FullPath(Path.IdxPath)),
-                .FileAccess = If(Path.IsSourcePath, MELRADEXEnums.AccessFlags.GenericRead, MELRADEXEnums.AccessFlags.GenericWrite),
-                .FileShareMode = MELRADEXEnums.ShareFlags.FileShareRead,
-                .FileDisposition = If(Path.IsSourcePath, MELRADEXEnums.CreationFlags.OPEN_EXISTING, MELRADEXEnums.CreationFlags.CREATE_ALWAYS),
-                .Flags = Path.OpenFlags,
-                .FileRequest2 = Path.SuperOpenParams}
-            Item.PathServerName = Path.ServerName
-            Dim Opened As Boolean, OpenError As Exception = Nothing
+            Dim MELRADEXEnterId As Integer
             Try
-                ' Cloud paths open as FileIOItem closes them: by the path's storage type.
-                Select Case Path.StorageType
-                    Case MELRADEXFileRequest.MELRADEX_File_Storage_Types.AZURE_BLOB
-                        Opened = Item.OpenAzureBlob(Request, Path.IdxPath, New CopyStats, OpenRequest.FileName, Request.MaxDataBlocksize, SPILicenseLib.SPICrypto.Hash.Provider.Default, Request.ThreadPriority)
-                    Case MELRADEXFileRequest.MELRADEX_File_Storage_Types.AMAZON_S3_OBJECT
-                        Opened = Item.OpenAmazonS3(Request, Path.IdxPath, New CopyStats, OpenRequest.FileName, SPILicenseLib.SPICrypto.Hash.Provider.Default, Request.ThreadPriority)
-                    Case Else
-                        Opened = Item.OpenFile(OpenRequest, Path.FtpProperties, New FileTask(Request, Nothing), New CopyStats, False, SPILicenseLib.SPICrypto.Hash.Provider.Default)
-                        ' An FTP file's transfer stream is asked for once it is open.
-                        If Opened AndAlso Item.IsFtp Then Item.PrepareFtpForCopy(0, False)
-                End Select
-            Catch ex As Exception
-                OpenError = ex
-                Opened = False
+                MELRADEXEnterId = m_clsMELRADEX.MELRADEXEnter(ModuleName & ".OpenPath")
+                Dim Item As FileIOItem = FileIOItem.CreateFileIOItem(Job, Request.OriginFileTaskId, 0)
+                Dim OpenRequest As New MELRADEXFileRequest With {
+                    .FileName = New VelvaTec.MELRADEXPathInfo(Request.FullPath(Path.IdxPath)),
+                    .FileAccess = If(Path.IsSourcePath, MELRADEXEnums.AccessFlags.GenericRead, MELRADEXEnums.AccessFlags.GenericWrite),
+                    .FileShareMode = MELRADEXEnums.ShareFlags.FileShareRead,
+                    .FileDisposition = If(Path.IsSourcePath, MELRADEXEnums.CreationFlags.OPEN_EXISTING, MELRADEXEnums.CreationFlags.CREATE_ALWAYS),
+                    .Flags = Path.OpenFlags,
+                    .FileRequest2 = Path.SuperOpenParams}
+                Item.PathServerName = Path.ServerName
+                Dim Opened As Boolean, OpenError As Exception = Nothing
+                Try
+                    ' Cloud paths open as FileIOItem closes them: by the path's storage type.
+                    Select Case Path.StorageType
+                        Case MELRADEXFileRequest.MELRADEX_File_Storage_Types.AZURE_BLOB
+                            Opened = Item.OpenAzureBlob(Request, Path.IdxPath, New CopyStats, OpenRequest.FileName, Request.MaxDataBlocksize, SPILicenseLib.SPICrypto.Hash.Provider.Default, Request.ThreadPriority)
+                        Case MELRADEXFileRequest.MELRADEX_File_Storage_Types.AMAZON_S3_OBJECT
+                            Opened = Item.OpenAmazonS3(Request, Path.IdxPath, New CopyStats, OpenRequest.FileName, SPILicenseLib.SPICrypto.Hash.Provider.Default, Request.ThreadPriority)
+                        Case Else
+                            Opened = Item.OpenFile(OpenRequest, Path.FtpProperties, New FileTask(Request, Nothing), New CopyStats, False, SPILicenseLib.SPICrypto.Hash.Provider.Default)
+                            ' An FTP file's transfer stream is asked for once it is open.
+                            If Opened AndAlso Item.IsFtp Then Item.PrepareFtpForCopy(0, False)
+                    End Select
+                Catch ex As Exception
+                    OpenError = ex
+                    Opened = False
+                End Try
+                If Opened Then
+                    Path.FileIOGuid = Item.FileIOGuid
+                    Path.ActionResult = ActionPath.ActionResults.NotAttempted
+                Else
+                    ' A failed open, thrown or returned, goes back on its path with the request.
+                    Path.ActionResult = ActionPath.ActionResults.Failed
+                    Path.ResultEx = New MELRADEXException(m_clsMELRADEX, OpenError, OpenRequest.ErrorCode, $"Open of {OpenRequest.FileName.FullPath} failed: {If(OpenError?.Message, $"error {OpenRequest.ErrorCode}.")}")
+                    FileIOItem.DisposeFileIOClass(Item)
+                End If
+            Finally
+                m_clsMELRADEX.MELRADEXExit(MELRADEXEnterId)
             End Try
-            If Opened Then
-                Path.FileIOGuid = Item.FileIOGuid
-                Path.ActionResult = ActionPath.ActionResults.NotAttempted
-            Else
-                ' A failed open, thrown or returned, goes back on its path with the request.
-                Path.ActionResult = ActionPath.ActionResults.Failed
-                Path.ResultEx = New MELRADEXException(m_clsMELRADEX, OpenError, OpenRequest.ErrorCode, $"Open of {OpenRequest.FileName.FullPath} failed: {If(OpenError?.Message, $"error {OpenRequest.ErrorCode}.")}")
-                FileIOItem.DisposeFileIOClass(Item)
-            End If
         End Sub
 
         Private Function HasCopyTask(OriginFileTaskId As Guid) As Boolean
@@ -647,24 +732,30 @@ Namespace Global.MELRADEXFileIOService
 #End Region
 
         Public Overloads Sub Dispose() Implements IDisposable.Dispose
-            If m_Disposed Then Exit Sub
-            m_Disposed = True
-            m_InactivityTimer.Dispose()
-            Dim Jobs As List(Of Guid)
-            SyncLock m_Jobs
-                Jobs = m_Jobs.Keys.ToList
-            End SyncLock
-            For Each JobId In Jobs
-                DisconnectFromService(JobId)
-            Next
-            If ServiceHost IsNot Nothing Then
-                Try
-                    ServiceHost.Close()
-                Catch ex As Exception
-                    ServiceHost.Abort()
-                End Try
-            End If
-            If g_cFileIOService Is Me Then g_cFileIOService = Nothing
+            Dim MELRADEXEnterId As Integer
+            Try
+                MELRADEXEnterId = m_clsMELRADEX.MELRADEXEnter(ModuleName & ".Dispose")
+                If m_Disposed Then Exit Sub
+                m_Disposed = True
+                m_InactivityTimer.Dispose()
+                Dim Jobs As List(Of Guid)
+                SyncLock m_Jobs
+                    Jobs = m_Jobs.Keys.ToList
+                End SyncLock
+                For Each JobId In Jobs
+                    DisconnectFromService(JobId)
+                Next
+                If ServiceHost IsNot Nothing Then
+                    Try
+                        ServiceHost.Close()
+                    Catch ex As Exception
+                        ServiceHost.Abort()
+                    End Try
+                End If
+                If g_cFileIOService Is Me Then g_cFileIOService = Nothing
+            Finally
+                m_clsMELRADEX.MELRADEXExit(MELRADEXEnterId)
+            End Try
         End Sub
     End Class
 
