@@ -32,6 +32,8 @@ Namespace Global.MELRADEXFileIOService
                        clsMELRADEX As MELRADEXBase, clsMELRADEXW As SPIBaseW, ServiceSet As ComServiceSet)
             ModuleName = "FileIOService"
             m_clsMELRADEX = clsMELRADEX
+            ' The file engine (FileIOItem, CopyBlockTask) traces through this library's cSPI: the host's instance.
+            cSPI = clsMELRADEX
             Dim MELRADEXEnterId As Integer
             Try
                 MELRADEXEnterId = m_clsMELRADEX.MELRADEXEnter(ModuleName & ".New")
