@@ -21,7 +21,6 @@ Namespace Global.MELRADEXFileIOService
         Private ReadOnly m_Restores As New Concurrent.ConcurrentDictionary(Of Guid, CancellationTokenSource)
         Private ReadOnly m_DiskIOMS As New Concurrent.ConcurrentDictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase)
         Private ReadOnly m_ValueKey As New Security.Cryptography.RSACryptoServiceProvider(2048) With {.PersistKeyInCsp = False}
-        Private m_TraceIOServices As Boolean
         Private ReadOnly m_InactivityTimer As Timer
         Private m_Disposed As Boolean
 
@@ -307,7 +306,6 @@ Namespace Global.MELRADEXFileIOService
                 Case RequestTrace.RequestTypes.TraceStop : Log.LogStop()
                 Case RequestTrace.RequestTypes.TraceSplit : Log.LogStop() : Log.LogStart()
             End Select
-            m_TraceIOServices = Log.LogIsActive
         End Sub
 
         Public Function GetServiceStatus(JobId As Guid, ProgramType As Integer, RequestorMachine As String) As IOServiceStatus Implements IFileIOService.GetServiceStatus
