@@ -43,9 +43,9 @@ Public Class SPISql
             Select Case Request.RequestType
                 Case StartType
                     m_Pending = New Queue(Of Object)(ReadAll(Request))
-                    NextPage(Request)
+                    NextPage(Request, m_Pending)
                 Case ContinueType
-                    NextPage(Request)
+                    NextPage(Request, m_Pending)
                 Case CloseType
                     EndEnumeration(Request)
             End Select
@@ -224,14 +224,15 @@ Public Class SPISql
         End Using
     End Sub
 
-    Private Sub NextPage(Request As BrowseRequest)
+    ''' <summary>Answers the next NumberToReturn objects of Pending (all when 0), with EndOfEnumeration once none are left.</summary>
+    Public Shared Sub NextPage(Request As BrowseRequest, Pending As Queue(Of Object))
         Dim PageSize As Integer = If(Request.NumberToReturn > 0, Request.NumberToReturn, Integer.MaxValue)
         Dim Page As New List(Of Object)
-        While m_Pending.Count > 0 AndAlso Page.Count < PageSize
-            Page.Add(m_Pending.Dequeue())
+        While Pending.Count > 0 AndAlso Page.Count < PageSize
+            Page.Add(Pending.Dequeue())
         End While
         Request.EnumeratedObjects = Page.ToArray
-        If m_Pending.Count = 0 Then
+        If Pending.Count = 0 Then
             Request.Flags = Request.Flags Or BrowseRequest.BrowseFlags.EndOfEnumeration
         Else
             Request.Flags = Request.Flags And Not BrowseRequest.BrowseFlags.EndOfEnumeration

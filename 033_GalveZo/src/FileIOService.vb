@@ -388,12 +388,7 @@ Namespace Global.MELRADEXFileIOService
         Private Sub NextBrowsePage(BrowseRequest As BrowseRequest)
             Dim Session As Object = Nothing
             Dim Pending = If(BrowseRequest.RequestType <> BrowseRequest.RequestTypes.CloseEnumeration AndAlso m_Browses.TryGetValue(BrowseRequest.BrowseClassId, Session), CType(Session, Queue(Of Object)), New Queue(Of Object))
-            Dim Page As New List(Of Object)
-            Do While Pending.Count > 0 AndAlso (BrowseRequest.NumberToReturn <= 0 OrElse Page.Count < BrowseRequest.NumberToReturn)
-                Page.Add(Pending.Dequeue)
-            Loop
-            BrowseRequest.EnumeratedObjects = Page.ToArray
-            If Pending.Count = 0 Then BrowseRequest.Flags = BrowseRequest.Flags Or BrowseRequest.BrowseFlags.EndOfEnumeration Else BrowseRequest.Flags = BrowseRequest.Flags And Not BrowseRequest.BrowseFlags.EndOfEnumeration
+            SPISqlLib.SPISql.NextPage(BrowseRequest, Pending)
         End Sub
 
         Public Function BrowseResponseDirect(BrowseRequest As BrowseRequest) As FileTaskRequestReply Implements IFileIOService.BrowseResponseDirect
