@@ -162,9 +162,15 @@ Partial Friend Class FileIOItem
 
     ''' <summary>Takes this item's paths as FTP or SFTP paths of the server Properties names (as an FTP open does).</summary>
     Friend Sub ConnectFtp(Properties As MELRADEXFtpProperties)
-        m_FtpClass = MELRADEXFtp.GetFTPConnection(Properties)
-        m_IsFtp = True
-        m_FtpClass.Connect(JobState, "", "")
+        Dim idx As Integer
+        Try
+            idx = cSPI.MELRADEXEnter(ModuleName & ".ConnectFtp", MELRADEXBase.EnterExitTraceLevels.Normal)
+            m_FtpClass = MELRADEXFtp.GetFTPConnection(Properties)
+            m_IsFtp = True
+            m_FtpClass.Connect(JobState, "", "")
+        Finally
+            cSPI.MELRADEXExit(idx)
+        End Try
     End Sub
 
     ''' <summary>
@@ -186,9 +192,9 @@ Partial Friend Class FileIOItem
 
     ''' <summary>Puts the file id (FRN) of a folder into the find data member.</summary>
     Private Sub GetFRNForDataMember(WinFindData As WinAPIs.WIN32_FIND_DATA, FindData As MELRADEXFindData, Member As MELRADEXFindDataMember)
-        Dim MELRADEXEnterId As Integer
+        Dim idx As Integer
         Try
-            MELRADEXEnterId = cSPI.MELRADEXEnter(ModuleName & ".GetFRNForDataMember")
+            idx = cSPI.MELRADEXEnter(ModuleName & ".GetFRNForDataMember", MELRADEXBase.EnterExitTraceLevels.Normal)
             Dim Folder As String = FindData.SearchPath.InternalPath
             Folder = Folder.Substring(0, Math.Max(0, Folder.LastIndexOf("\"c)))
             Using h As SafeFileHandle = WinAPIs.CreateFile(Folder & "\" & WinFindData.cFileName, 0, MELRADEXEnums.ShareFlags.ReadWrite, IntPtr.Zero,
@@ -200,7 +206,7 @@ Partial Friend Class FileIOItem
                 End If
             End Using
         Finally
-            cSPI.MELRADEXExit(MELRADEXEnterId)
+            cSPI.MELRADEXExit(idx)
         End Try
     End Sub
 
@@ -266,9 +272,9 @@ Partial Friend Class FileIOItem
     ''' replaces (DeltaPath); a source makes its own signatures. Nothing when the seed can't be opened.
     ''' </summary>
     Friend Function GetDelta(ParentTask As FileTask, CopyStats As CopyStats) As MELRADEXDelta
-        Dim MELRADEXEnterId As Integer
+        Dim idx As Integer
         Try
-            MELRADEXEnterId = cSPI.MELRADEXEnter(ModuleName & ".GetDelta")
+            idx = cSPI.MELRADEXEnter(ModuleName & ".GetDelta", MELRADEXBase.EnterExitTraceLevels.Normal)
             If m_MELRADEXDelta Is Nothing Then
                 Dim Delta As New MELRADEXDelta(Me, TraceLogId, ParentTask.DataBlockSize)
                 If (m_OpenDesiredAccess And MELRADEXEnums.AccessFlags.GenericWrite) <> 0 AndAlso Not Delta.Open(m_DeltaPath.InternalPath, CopyStats, m_HashProvider) Then
@@ -279,15 +285,15 @@ Partial Friend Class FileIOItem
             End If
             Return m_MELRADEXDelta
         Finally
-            cSPI.MELRADEXExit(MELRADEXEnterId)
+            cSPI.MELRADEXExit(idx)
         End Try
     End Function
 
     ''' <summary>Reads up to Count bytes from Offset into Buffer: the number read (fewer at the end of the file), -1 on error.</summary>
     Friend Function ReadAt(Offset As Long, Buffer As Byte(), Count As Integer) As Integer
-        Dim MELRADEXEnterId As Integer
+        Dim idx As Integer
         Try
-            MELRADEXEnterId = cSPI.MELRADEXEnter(ModuleName & ".ReadAt")
+            idx = cSPI.MELRADEXEnter(ModuleName & ".ReadAt", MELRADEXBase.EnterExitTraceLevels.Normal)
             If Not SetFilePosition(Offset, SeekOrigin.Begin) Then Return -1
             Dim Done As Integer = 0, NumRead As Integer
             Do While Done < Count
@@ -297,7 +303,7 @@ Partial Friend Class FileIOItem
             Loop
             Return Done
         Finally
-            cSPI.MELRADEXExit(MELRADEXEnterId)
+            cSPI.MELRADEXExit(idx)
         End Try
     End Function
 

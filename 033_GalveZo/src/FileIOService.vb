@@ -180,13 +180,19 @@ Namespace Global.MELRADEXFileIOService
         End Sub
 
         Private Sub CheckCopyBlockTasks(State As Object)
-            Dim Tasks As List(Of CopyBlockTask)
-            SyncLock m_CopyBlockTasks
-                Tasks = m_CopyBlockTasks.Values.ToList
-            End SyncLock
-            For Each t In Tasks
-                t.InactivityCheck()
-            Next
+            Dim MELRADEXEnterId As Integer
+            Try
+                MELRADEXEnterId = m_clsMELRADEX.MELRADEXEnter(ModuleName & ".CheckCopyBlockTasks")
+                Dim Tasks As List(Of CopyBlockTask)
+                SyncLock m_CopyBlockTasks
+                    Tasks = m_CopyBlockTasks.Values.ToList
+                End SyncLock
+                For Each t In Tasks
+                    t.InactivityCheck()
+                Next
+            Finally
+                m_clsMELRADEX.MELRADEXExit(MELRADEXEnterId)
+            End Try
         End Sub
 
         ''' <summary>Waits until every handle is signaled or the time is up; False on time-out.</summary>
