@@ -517,8 +517,6 @@ Namespace Global.MELRADEXFileIOService
                         Return FileTaskRequestComplete(Request)
 
                     Case FileTaskRequest.ActionRequests.FindData
-                        If Request.FindData IsNot Nothing AndAlso Request.FindData.RequestType >= MELRADEXFindData.MELRADEXFindData_Requests.FindFirst AndAlso
-                           Request.FindData.RequestType <= MELRADEXFindData.MELRADEXFindData_Requests.FindClose Then Return ServeListing(Job, Request)
                         Return ServePaths(Job, Request, Sub(Item, Path, FullPath)
                                                             Request.FindData = New MELRADEXFindData With {.SearchPath = FullPath, .ServerName = Path.ComServerName, .RequiredPrivileges = Path.RequiredPrivileges,
                                                                                                           .IsFTPPath = Path.IsFTP, .FtpProperties = Path.FtpProperties}
@@ -612,44 +610,21 @@ Namespace Global.MELRADEXFileIOService
                 MELRADEXEnterId = m_clsMELRADEX.MELRADEXEnter(ModuleName & ".ServePaths")
                 For i As Integer = 0 To Request.ActionPaths.Length - 1
                     If Request.ActionPaths(i) Is Nothing Then Continue For
+                    Dim Path As ActionPath = Request.ActionPaths(i), FullPath As New MELRADEXPathInfo(Request.FullPath(i))
+                    If FullPath.IsFTP AndAlso Path.FtpProperties Is Nothing Then
+                        ' A path the desktop names by its ftp, ftps or sftp root alone is served on that server, with the user and password it stored on the path.
+                        Dim Server As New Uri(FullPath.DriveOrShare), Scheme As Integer = Array.IndexOf({"ftp", "sftp", "ftps"}, Server.Scheme)
+                        Path.IsFTP = True
+                        Path.FtpProperties = New MELRADEXFtpProperties With {.FtpConnectionType = If(Scheme = 1, 2, 1), .HostName = Server.Host, .PortNumber = If(Server.Port > 0, Server.Port, {21, 22, 990}(Scheme)),
+                                                                             .FtpSecurityType = If(Scheme = 2, MELRADEXEnums.SslMode.Implicit, MELRADEXEnums.SslMode.None), .UserName = Path.PathUserId, .UserPassword = Path.PathPassword}
+                    End If
                     Dim Item As FileIOItem = FileIOItem.CreateFileIOItem(Job, Request.OriginFileTaskId, 0)
                     Try
-                        Serve(Item, Request.ActionPaths(i), New MELRADEXPathInfo(Request.FullPath(i)))
+                        Serve(Item, Path, FullPath)
                     Finally
                         FileIOItem.DisposeFileIOClass(Item)
                     End Try
                 Next
-                Return FileTaskRequestComplete(Request)
-            Finally
-                m_clsMELRADEX.MELRADEXExit(MELRADEXEnterId)
-            End Try
-        End Function
-
-        ''' <summary>
-        ''' One step of the listing the request's FindData names (its search path, storage, credentials
-        ''' or FTP properties): FindFirst starts it on a FileIOItem of the job, whose FileIOGuid goes back
-        ''' on the FindData, and FindNext goes on with it; their entries go back as FindDataMembers, a
-        ''' failure as its ErrorCode. A listing that is done, has failed or is closed (FindClose) ends
-        ''' here, and a later FindNext answers no entries.
-        ''' </summary>
-        Private Function ServeListing(Job As JobStateItem, Request As FileTaskRequest) As MELRADEXException
-            Dim MELRADEXEnterId As Integer
-            Try
-                MELRADEXEnterId = m_clsMELRADEX.MELRADEXEnter(ModuleName & ".ServeListing")
-                Dim Find As MELRADEXFindData = Request.FindData
-                Dim First As Boolean = Find.RequestType = MELRADEXFindData.MELRADEXFindData_Requests.FindFirst
-                Dim Item As FileIOItem = If(First, FileIOItem.CreateFileIOItem(Job, Request.OriginFileTaskId, 0), FileIOItem.GetFileIOClass(Find.FileIOGuid))
-                Dim Found As New Queue(Of MELRADEXFindDataMember), Room As Integer = Math.Max(Request.MaxDataBlocksize, 262144), AtEOF As Boolean = True
-                Find.FindDataMembers = {}
-                If Item IsNot Nothing AndAlso Find.RequestType <> MELRADEXFindData.MELRADEXFindData_Requests.FindClose Then
-                    Find.FileIOGuid = Item.FileIOGuid
-                    If Not If(First, Item.FindFirstFile(Find, Found, Room, AtEOF), Item.FindNextFile(Find, Found, Room, AtEOF)) AndAlso Find.ErrorCode = 0 Then Find.ErrorCode = Item.LastError
-                    If Found.Count > 0 Then Find.FindDataMembers = Found.ToArray
-                End If
-                If Item IsNot Nothing AndAlso (AtEOF OrElse Find.ErrorCode <> 0 OrElse Find.RequestType = MELRADEXFindData.MELRADEXFindData_Requests.FindClose) Then
-                    Item.FindClose(Find)
-                    FileIOItem.DisposeFileIOClass(Item)
-                End If
                 Return FileTaskRequestComplete(Request)
             Finally
                 m_clsMELRADEX.MELRADEXExit(MELRADEXEnterId)

@@ -994,6 +994,9 @@ Public Class MELRADEXFtp
         Else
             StripFtpRoot = Path
         End If
+        ' A port the path names after the host goes with the host.
+        Dim HostPort As String = m_Properties.HostName & ":" & m_Properties.PortNumber
+        If StripFtpRoot.StartsWith(HostPort, StringComparison.OrdinalIgnoreCase) Then StripFtpRoot = m_Properties.HostName & StripFtpRoot.Substring(HostPort.Length)
 
         If String.IsNullOrEmpty(m_Properties.HostName) = False AndAlso LCase(Left(StripFtpRoot, Len(m_Properties.HostName))) = LCase(m_Properties.HostName) Then
             If Len(StripFtpRoot) > Len(m_Properties.HostName) Then

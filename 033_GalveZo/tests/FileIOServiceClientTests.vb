@@ -299,8 +299,8 @@ Public Class FileIOServiceClientTests
     End Sub
 
     ' FTP paths are served as the request's paths name them (IsFTP, FtpProperties), on a local FTP
-    ' server: the root is reached, a file's find data and a folder's listing come back, and a
-    ' destination is opened, written and closed there.
+    ' server: the root is reached, a file's find data comes back, a root named by its path alone is
+    ' tested, and a destination is opened, written and closed there.
     <Fact>
     Public Sub FtpPaths_AreServedOnTheFtpServer()
         Using Ftp As New FtpTests
@@ -317,10 +317,15 @@ Public Class FileIOServiceClientTests
             Dim Info = Ask(OnFtp(FileTaskRequest.ActionRequests.GetSingleFileInfo, "ftp://127.0.0.1/in/", "b.txt"))
             Assert.Equal(ActionPath.ActionResults.Success, Info.ActionPaths(0).ActionResult)
             Assert.Equal(11L, Info.FindData.FindDataMembers.Single.FileSize)
-            Dim List = OnFtp(FileTaskRequest.ActionRequests.FindData, "", "")
-            List.FindData = New MELRADEXFindData With {.RequestType = MELRADEXFindData.MELRADEXFindData_Requests.FindFirst, .IsFTPPath = True, .FtpProperties = Props,
-                                                       .SearchPath = New VelvaTec.MELRADEXPathInfo("ftp://127.0.0.1/in/*")}
-            Assert.Equal({"a.txt", "b.txt"}, Ask(List).FindData.FindDataMembers.Select(Function(m) m.FileName).OrderBy(Function(n) n))
+            ' A root as the desktop's Browse tests it: its path alone, with the credentials it stored.
+            Dim Roots = {"in", "gone"}.Select(Function(Folder)
+                                                  Dim Test As New FileTaskRequest(1) With {.FileAction = FileTaskRequest.ActionRequests.TestRootPath, .IsFolder = True}
+                                                  With Test.ActionPaths(0)
+                                                      .RootPath = $"ftp://127.0.0.1:{Ftp.m_Port}/{Folder}" : .PathUserId = Props.UserName : .PathPassword = Props.UserPassword
+                                                  End With
+                                                  Return Ask(Test).ActionPaths(0).ActionResult
+                                              End Function).ToArray
+            Assert.Equal({ActionPath.ActionResults.Success, ActionPath.ActionResults.Failed}, Roots)
 
             Dim Open = OnFtp(FileTaskRequest.ActionRequests.OpenFile, "ftp://127.0.0.1/in/", "c.txt")
             Dim Dest = Ask(Open).ActionPaths(0)
