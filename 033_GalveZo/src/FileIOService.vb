@@ -621,7 +621,7 @@ Namespace Global.MELRADEXFileIOService
                         ' A path the desktop names by its ftp, ftps or sftp root alone is served on that server, with the user and password it stored on the path.
                         Dim Server As New Uri(FullPath.DriveOrShare), Scheme As Integer = Array.IndexOf({"ftp", "sftp", "ftps"}, Server.Scheme)
                         Path.IsFTP = True
-                        Path.FtpProperties = New MELRADEXFtpProperties With {.FtpConnectionType = If(Scheme = 1, 2, 1), .HostName = Server.Host, .PortNumber = If(Server.Port > 0, Server.Port, {21, 22, 990}(Scheme)),
+                        Path.FtpProperties = New MELRADEXFtpProperties With {.FtpConnectionType = If(Scheme = 1, MELRADEXFtpProperties.ConnectionType.SFTP, MELRADEXFtpProperties.ConnectionType.FTP), .HostName = Server.Host, .PortNumber = If(Server.Port > 0, Server.Port, {21, 22, 990}(Scheme)),
                                                                              .FtpSecurityType = If(Scheme = 2, MELRADEXEnums.SslMode.Implicit, MELRADEXEnums.SslMode.None), .UserName = Path.PathUserId, .UserPassword = Path.PathPassword}
                     End If
                     Dim Item As FileIOItem = FileIOItem.CreateFileIOItem(Job, Request.OriginFileTaskId, 0)
