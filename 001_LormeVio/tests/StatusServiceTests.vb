@@ -217,8 +217,9 @@ Public Class StatusServiceTests
     End Function
 
     ' What the scheduler publishes as 008 builds it (no publisher type, machine or user; a schedule's
-    ' job status, and an object change under the scheduler's own job id after it subscribed) reaches
-    ' a monitor subscribed as 021's StatusMon subscribes.
+    ' job status with the empty permission lists of a job without security records, and an object
+    ' change under the scheduler's own job id after it subscribed) reaches a monitor subscribed as
+    ' 021's StatusMon subscribes; the permission lists arrive as the lists StatusMon reads.
     <Fact>
     Public Sub SchedulerPublish_ReachesAStatusMonitor()
         Dim DBGuid = Guid.NewGuid
@@ -236,7 +237,8 @@ Public Class StatusServiceTests
             Assert.Null(Scheduler.LocalServiceItem.StatusPublish(New PublisherInfo With {.DBGuid = DBGuid, .Flags = 0, .JobId = JobId, .ScheduleId = 5,
                 .JobKey = Guid.NewGuid, .PublisherDetailLevel = SubscribeRequest.StatusDetailFlags.JobStatus,
                 .StatusChange = PublisherInfo.StatusChangeFlags.RelationRunTime Or PublisherInfo.StatusChangeFlags.JobStatus Or PublisherInfo.StatusChangeFlags.JobStatistics,
-                .DBConnectInfo = New DBConnectInfo With {.DBGuid = DBGuid, .JetPath = "", .SQLDBName = "Sync", .SQLServerName = m_Local},
+                .DBConnectInfo = New DBConnectInfo With {.DBGuid = DBGuid, .JetPath = "", .SQLDBName = "Sync", .SQLServerName = m_Local,
+                    .PermissionsGroups = New String() {}, .PermissionsGranted = New MELRADEXEnumerations.PermissionGrantedFlags() {}},
                 .JobStatus = New JobStatus With {.DBGuid = DBGuid, .JobName = "Nightly", .ScheduleId = 5, .NumSteps = 1, .ServerName = m_Local,
                     .Status = ElvaVo.MELRADEXEnums.JobObjectStatus.ScheduledAndReady, .JobType = ElvaVo.MELRADEXEnums.SyncObjectTypes.JobTypeDaily},
                 .JobStatistics = New JobStatistics With {.FilesScanned = 12}}))
@@ -247,6 +249,8 @@ Public Class StatusServiceTests
             Assert.Equal(ElvaVo.MELRADEXEnums.JobObjectStatus.ScheduledAndReady, Pkg.JobStatus.Status)
             Assert.Equal(MELRADEXBase.MELRADEXProgramIds.SPISC, Pkg.PublisherType)
             Assert.Equal(m_Local, Pkg.PublisherMachine)
+            Assert.Empty(Pkg.DBConnectInfo.PermissionsGroups)
+            Assert.Empty(Pkg.DBConnectInfo.PermissionsGranted)
 
             Assert.Null(Scheduler.LocalServiceItem.StatusPublish(New PublisherInfo With {.DBGuid = DBGuid, .JobId = Scheduler.JobId, .ScheduleId = 5,
                 .StatusChange = PublisherInfo.StatusChangeFlags.Schedule_UnitChange,

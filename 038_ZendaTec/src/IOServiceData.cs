@@ -954,6 +954,8 @@ namespace ZendaTec
 		}
 		public DBConnectInfo()
 		{
+			PermissionsGroups = new string[0];
+			PermissionsGranted = new MELRADEXEnumerations.PermissionGrantedFlags[0];
 		}
 		/// <summary>
 		/// MemberwiseClone shares every reference. Only the two permission arrays are rebuilt, and
