@@ -168,7 +168,7 @@ Partial Public Class Scheduler
                                 ' The permission groups and flags come back through the ByRef
                                 ' arguments.
                                 cSyncObjSecurity.JobPermissions(Schedule.DesktopFolderId, Schedule.ScheduleId, 0, (Schedule.Flags And &H8) <> 0, .PermissionsGroups, PermissionsGranted)
-                                .PermissionsGranted = PermissionsGranted
+                                .PermissionsGranted = Array.ConvertAll(PermissionsGranted, Function(p) CType(p, ZendaTec.MELRADEXEnumerations.PermissionGrantedFlags))
                             End With
                             ' we get the job status portion first.
                             .JobStatus = New JobStatus

@@ -104,7 +104,7 @@ Partial Public Class Scheduler
                                         ' PermissionsGroups and PermGrantedFlags, and the flags
                                         ' are copied in on the next line.
                                         cObjSecurity.JobPermissions(Job.DesktopFolderId, 0, Job.RelationId, CBool(Job.Flags And 2048), .PermissionsGroups, PermGrantedFlags)
-                                        .PermissionsGranted = PermGrantedFlags
+                                        .PermissionsGranted = Array.ConvertAll(PermGrantedFlags, Function(p) CType(p, ZendaTec.MELRADEXEnumerations.PermissionGrantedFlags))
                                     End With
                                     'Include the JobStatus information (this was previously packaged into the
                                     ' JOB_COMPONENTRUNNING publish. This way, when it completes, the user will
