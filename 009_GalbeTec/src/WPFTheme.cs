@@ -1254,10 +1254,10 @@ namespace GalbeTec
                 }
                 RadWindow.Prompt(oParams);
 
-                // A cancelled prompt still returns the reply text, since only a null result gives
-                // an empty string. OnPromptClosed turns a null result into false, so a stale or
-                // cancelled reply can come through.
-                if (m_DialogResult != null)
+                // Only a confirmed prompt returns the reply text. A cancelled or closed prompt
+                // gives an empty string, though a stale reply could come through if the Closed
+                // handler did not run.
+                if (m_DialogResult == true)
                 {
                     rtn = m_DialogReply ?? "";
                 }
