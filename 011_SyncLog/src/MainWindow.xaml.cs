@@ -1477,7 +1477,7 @@ namespace SyncLog
                     {
                         JobsQuery = JobsQuery.Where(r => r.EventTime >= ExportStartDate);
                     }
-                    var JobsList = JobsQuery.OrderBy(r => r.ExecId).ThenBy(r => r.EventTime).Distinct().ToList();
+                    var JobsList = JobsQuery.Distinct().OrderBy(r => r.ExecId).ThenBy(r => r.EventTime).ToList();
 
                     DateTime LastEventTime = MELRADEXBase.DBDateZero;
                     int PreviousExecId = -2;
@@ -2197,7 +2197,7 @@ namespace SyncLog
                     }
                     else if (DeleteOlderThan != MELRADEXBase.DBDateZero)
                     {
-                        if (!KeepUnscheduled)
+                        if (KeepUnscheduled)
                         {
                             DelJobLog(DeleteOlderThan, LogFilter, EntitiesContext);
                             if (LogFilter >= MELRADEXBase.EventSeverity.Info)

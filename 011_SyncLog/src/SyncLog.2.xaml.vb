@@ -52,7 +52,7 @@ Partial Public Class SyncLog
             End If
 
             ' Sort by execution id and event time for all items to export
-            Dim lp = (From r In q Order By r.ExecId Ascending, r.EventTime Select r).Distinct.ToList
+            Dim lp = (From r In q.Distinct Order By r.ExecId Ascending, r.EventTime Select r).ToList
 
             ' Get a list of instances/last Modify dates for all instances
             FirstEventDateExported = MELRADEXBase.DBDateZero
