@@ -402,7 +402,7 @@ namespace RenveRix
                                 }
                                 else if (ItemName == "DBVersion")
                                 {
-                                    if (BigIntValueIdx >= 0)
+                                    if (BigIntValueIdx >= 0 && !dr.IsDBNull(BigIntValueIdx))
                                     {
                                         DatabaseData.DBVersion = Convert.ToInt32(dr.GetInt64(BigIntValueIdx));
                                     }
