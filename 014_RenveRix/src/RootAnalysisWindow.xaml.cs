@@ -135,6 +135,9 @@ namespace RenveRix
                     sb.AppendFormat("{0} - {1} {2}", Item.DatabaseNumber, Item.DatabaseInstance, Item.DatabaseName);
                 }
                 DatabaseLegend = sb.ToString();
+                // Rebinds so the legend binding reads the new legend.
+                DataContext = null;
+                DataContext = this;
 
                 // The list is filled before Show so the window opens with the grid already
                 // populated.

@@ -80,6 +80,9 @@ namespace RenveRix
                     DatabaseInfo.AppendFormat("{0} - {1} {2}", dbData.DatabaseNumber, dbData.DatabaseInstance, dbData.DatabaseName);
                 }
                 DatabaseLegend = DatabaseInfo.ToString();
+                // Rebinds so the tooltip reads the new legend.
+                DataContext = null;
+                DataContext = this;
 
                 string exceptionsList = "";
                 // Problems found while loading come back through the ref string and are shown
