@@ -109,7 +109,7 @@ namespace RenveRix
 
                     if (values[3] != DependencyProperty.UnsetValue)
                     {
-                        Int32.TryParse(values[3].ToString(), out entitles);
+                        Int32.TryParse(values[3].ToString(), out activations);
                     }
 
                     if (values[4] != DependencyProperty.UnsetValue)
