@@ -35,6 +35,7 @@ namespace SelriTo
         private Guid m_TestAgentConfigId;
         private string m_ClientConfigFile;
         private bool EventsSubscribed;
+        private bool m_CloseAfterTest;
         #endregion
         #region Private Properties
         /// <summary>
@@ -199,15 +200,14 @@ namespace SelriTo
                     if (m_TestConnectionThread != null)
                     {
                         // CancelAsync only sets CancellationPending; the worker checks it once,
-                        // after the status call, so the loop below may wait for that call to
-                        // finish.
-                        m_TestConnectionThread.CancelAsync();  // The Test Connection thread probably will be sleeping waiting for results.
-                        // The wait blocks the UI thread, so RunWorkerCompleted, which is
-                        // marshalled back to this thread, cannot run until the loop ends and the
-                        // window goes on closing.
-                        while (m_TestConnectionThread.IsBusy)
+                        // after the status call, so the close is put off until RunWorkerCompleted
+                        // runs on this thread and closes the window again.
+                        if (m_TestConnectionThread.IsBusy)
                         {
-                            Thread.Sleep(250);
+                            m_TestConnectionThread.CancelAsync();  // The Test Connection thread probably will be sleeping waiting for results.
+                            m_CloseAfterTest = true;
+                            e.Cancel = true;
+                            return;
                         }
                         // Setting null runs the property setter, which unhooks DoWork and
                         // RunWorkerCompleted from the old worker.
@@ -885,6 +885,13 @@ namespace SelriTo
             // Runs on the UI thread after the worker finishes. It hides the busy overlay and shows
             // the message the test built, then clears it for the next test.
             BusyIndicator.IsBusy = false;
+            if (m_CloseAfterTest)
+            {
+                m_CloseAfterTest = false;
+                m_TestConnectionMessage = "";
+                Close();
+                return;
+            }
             ClientConfigGlobals.g_WPFThemes.DisplayAlert(m_TestConnectionMessage, this);
             m_TestConnectionMessage = "";
         }
