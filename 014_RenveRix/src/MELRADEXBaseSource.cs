@@ -191,7 +191,7 @@ internal static class MELRADEXBaseSource
     internal static string MELRADEX_Msg(int MsgNumber, params string[] Inserts)
     {
         string englishMsg = "";
-        string Result = "";
+        string Result = null;
 
 
         try

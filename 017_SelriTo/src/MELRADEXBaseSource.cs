@@ -276,7 +276,7 @@ internal static class MELRADEXBaseSource
     internal static string MELRADEX_Msg(int MsgNumber, params string[] Inserts)
     {
         string Eng = "";
-        string Msg = "";
+        string Msg = null;
 
         try
         {

@@ -224,7 +224,7 @@ internal static class MELRADEXBaseSource
     internal static string MELRADEX_Msg(int MsgNumber, params string[] Inserts)
     {
         string englishMsg = "";
-        string msg = "";
+        string msg = null;
         try
         {
             ResourceManager resourceMgr = TextResourceMgr(false);

@@ -196,7 +196,7 @@ internal static class MELRADEXBaseSource
   internal static string MELRADEX_Msg(int MsgNumber, params string[] Inserts)
   {
     string LogMsg = "";
-    string result = "";
+    string result = null;
     try {
       var localTextResourceMgr = TextResourceMgr(); //makes this method able to be called from multiple threads
       if (localTextResourceMgr != null) {

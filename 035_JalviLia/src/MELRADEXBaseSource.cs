@@ -294,9 +294,7 @@ internal static class MELRADEXBaseSource
     {
         // English language version of msg if currently in a non-english culture.
         string tEngMsg = "";
-        // Starts as "" rather than null. A null from GetString below is still replaced with the
-        // "Undefined Msg" text.
-        string tMsg = "";
+        string tMsg = null;
         try
         {
             ResourceManager tResourceMgr = TextResourceMgr();

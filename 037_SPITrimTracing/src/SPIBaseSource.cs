@@ -265,7 +265,7 @@ internal static class MELRADEXBaseSource
 	/// <returns>Localized string</returns>
 	internal static string MELRADEX_Msg(int MsgNumber, params string[] Inserts)
 	{
-		string sResult = "";
+		string sResult = null;
 		var sEnglish = default(string);
 		try
 		{

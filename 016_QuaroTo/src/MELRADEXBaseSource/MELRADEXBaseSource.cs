@@ -225,7 +225,7 @@ namespace MELRADEXBaseSource
     /// If not found, "Undefined Msg: " + MsgNumber is returned. </returns>
     internal static string MELRADEX_Msg(int MsgNumber, params string[] Inserts)
     {
-      string outMsg = "";
+      string outMsg = null;
       String outMsgEnglish = "";
       try
       {
