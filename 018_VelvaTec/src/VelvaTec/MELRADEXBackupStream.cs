@@ -1009,14 +1009,15 @@ namespace VelvaTec
 
             // The remaining distance is measured from the absolute target. For example, a target
             // of 1,000 with 600 moved leaves 400 to seek in the next stream.
-            BytesToSeek = OriginOffset - BytesMoved;
+            BytesToSeek = OriginOffset - m_CurFilePosition - BytesMoved;
 
 
             m_CurrentHeaderIndex++;
-            // The positions advance here because the loop may exit on the next pass with a further
-            // move. Those last bytes are added after the loop.
+            // The file position advances here and the stream position restarts for the new stream,
+            // because the loop may exit on the next pass with a further move. Those last bytes are
+            // added after the loop.
             m_CurFilePosition += BytesMoved;
-            m_CurStreamPosn += BytesMoved;
+            m_CurStreamPosn = 0;
             m_BytesLeftInStream = h.Size;
             retry = true;
           }
@@ -1026,9 +1027,9 @@ namespace VelvaTec
         m_CurFilePosition += BytesMoved;
         m_CurStreamPosn += BytesMoved;
         m_BytesLeftInStream -= BytesMoved;
-        // The return value is the number of bytes moved by the last BackupSeek call, not the
-        // absolute position. The Position setter stores this return value as the new position.
-        retVal = BytesMoved;
+        // The return value is the new absolute position. The Position setter stores this return
+        // value as the new position.
+        retVal = m_CurFilePosition;
       }
       catch (Exception xe)
       {
@@ -1157,9 +1158,9 @@ namespace VelvaTec
 
           NumBytesRead += ln;
 
-          // This branch is only entered when tryAgain is true. tryAgain is cleared just above, so
-          // a short read falls through here without a retry.
-          if ((ln < expectedSize) && tryAgain)
+          // A short read of a started header is retried for the remaining bytes. No bytes at all
+          // marks the end of the backup sequence and is not retried.
+          if ((ln < expectedSize) && (NumBytesRead != 0))
           {
             //bug in shadow copy,sometimes doesn't read the entire header
             if (cMELRADEX.cMELRADEXLog.LogIsActive)
@@ -1172,7 +1173,7 @@ namespace VelvaTec
             {
               Thread.Sleep(500);
               expectedSize -= ln;
-              position += NumBytesRead;
+              position += ln;
               retries++;
               tryAgain = true;
             }
