@@ -36,6 +36,17 @@ namespace VelvaTec.Tests
             Assert.Equal(@"\\?\C:\file.txt", p.InternalPath());
         }
 
+        [Fact]
+        public void DrivePathWithForwardSlashesSplitsLikeBackslashes()
+        {
+            var p = new MELRADEXPathInfo("C:/a/b.txt");
+
+            Assert.Equal(@"C:\a\b.txt", p.FullPath);
+            Assert.Equal(@"\a\", p.Directory);
+            Assert.Equal("b", p.FileName);
+            Assert.Equal(".txt", p.FileExt);
+        }
+
         [Theory]
         [InlineData(@"\\?\C:\a\b.txt", @"C:\a\b.txt", "C:", @"\a\")]
         [InlineData(@"\\?\UNC\srv\share\a\b.txt", @"\\srv\share\a\b.txt", @"\\srv\share", @"\a\")]

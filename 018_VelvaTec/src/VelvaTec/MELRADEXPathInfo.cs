@@ -312,6 +312,7 @@ namespace VelvaTec
                     // For "C:\a\b.txt" the directory starts at index 2, just after the drive "C:".
                     m_IdxDirectory = 2;
                     m_FullPath = m_FullPath.Replace("/", @"\");
+                    m_PathSeparator = @"\";
                 }
                 else
                 {
@@ -391,7 +392,7 @@ namespace VelvaTec
                 {
                     if (m_FullPath[m_RootPathLen - 1].ToString() == m_PathSeparator[0].ToString())
                     {
-                        m_RootPathLen = m_RootPathLen - m_RootPathLen;
+                        m_RootPathLen = m_RootPathLen - 1;
                     }
                 }
             }
@@ -564,7 +565,7 @@ namespace VelvaTec
             {
                 if (!string.IsNullOrEmpty(m_ServerName))
                 {
-                    ServerName = m_ServerName;
+                    ServerName = Prefixed ? "\\\\" + m_ServerName : m_ServerName;
                     return ServerName;
                 }
                 LocalUNCPath = UNCPath;
@@ -961,9 +962,20 @@ namespace VelvaTec
                         {
                             m_UNCPath += SubPath;
                         }
-                        // Writing m_FullPath directly skips the setter, so the DFS fields just set
-                        // are not cleared.
-                        m_FullPath = m_UNCPath;
+                        // The setter re-parses the new path and clears the DFS fields, so they are
+                        // set again after it.
+                        string DfsUNCPath = m_UNCPath;
+                        string DfsDriveOrShare = m_DriveOrShare;
+                        int DfsRootLen = m_RootPathLen;
+                        m_RootPathLen = 0;
+                        FullPath = DfsUNCPath;
+                        m_RootPathLen = DfsRootLen;
+                        m_TestedDFS = true;
+                        m_IsDFS = true;
+                        m_ServerName = Storage.ServerName;
+                        m_UNCPath = DfsUNCPath;
+                        m_DriveOrShare = DfsDriveOrShare;
+                        m_IdxDirectory = DfsDriveOrShare.Length;
                     }
                     WinAPIs.NetApiBufferFree(ResultPtr);
                 }
