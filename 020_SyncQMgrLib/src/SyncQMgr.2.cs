@@ -118,9 +118,12 @@ namespace SyncQMgrLib
                                 }
                                 else if (matchedJrnlItem.TriggerPathIdx >= 0)
                                 {
-                                    if (!Request.Subfolder.Equals(matchedJrnlItem.Subfolder, StringComparison.InvariantCultureIgnoreCase)
-                                            || !Request.PrimaryFileName.Equals(matchedJrnlItem.ActionPaths[matchedJrnlItem.TriggerPathIdx].NewFileName,
-                                                                                    StringComparison.InvariantCultureIgnoreCase))
+                                    string MatchedNewName = matchedJrnlItem.ActionPaths[matchedJrnlItem.TriggerPathIdx].NewFileName;
+                                    if (string.IsNullOrEmpty(MatchedNewName))
+                                    {
+                                        MatchedNewName = matchedJrnlItem.Subfolder + matchedJrnlItem.PrimaryFileName;
+                                    }
+                                    if (!(Request.Subfolder + Request.PrimaryFileName).Equals(MatchedNewName, StringComparison.InvariantCultureIgnoreCase))
                                     {
                                         RenameMatched = true;
                                         if (cMELRADEX.cMELRADEXLog.LogIsActive)

@@ -290,8 +290,9 @@ Partial Public Class TaskQueueManager
                                     ' A difference in folder or name, ignoring case, is a full
                                     ' rename. Names equal ignoring case are only a case change,
                                     ' and RenameMatched stays False.
-                                    If Not .Subfolder.Equals(ExistingRequest.Subfolder, StringComparison.InvariantCultureIgnoreCase) OrElse
-                                                Not .PrimaryFileName.Equals(ExistingRequest.ActionPaths(ExistingRequest.TriggerPathIdx).NewFileName, StringComparison.InvariantCultureIgnoreCase) Then
+                                    Dim MatchedNewName As String = ExistingRequest.ActionPaths(ExistingRequest.TriggerPathIdx).NewFileName
+                                    If Len(MatchedNewName) = 0 Then MatchedNewName = ExistingRequest.Subfolder & ExistingRequest.PrimaryFileName
+                                    If Not (.Subfolder & .PrimaryFileName).Equals(MatchedNewName, StringComparison.InvariantCultureIgnoreCase) Then
                                         RenameMatched = True
                                         If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Matched for full rename on JrnlItemNumber={0}. NewName={1}", ExistingRequest.JrnlItemNumber, .Subfolder & .PrimaryFileName), True, True)
                                     Else

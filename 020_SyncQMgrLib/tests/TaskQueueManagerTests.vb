@@ -165,4 +165,25 @@ Public Class TaskQueueManagerTests
         Assert.Same(Item, Assert.Single(Released))
         Assert.Equal(0, m_Queue.PendingLockCloses)
     End Sub
+
+    ' A rename comes as a Rename Old then a Rename New event for one file id; they merge, and
+    ' RenameMatched tells a rename to another name from a change of case only.
+    <Fact>
+    Public Sub RenameNewEvent_MergesIntoRenameOld_RenameMatchedOnlyForAnotherName()
+        Dim Rename = Function(FileName As String, Reason As ElvaVo.MELRADEXEnums.USN_ReasonCodes, FileId As Long) As Boolean
+                         Dim Request = NewRequest(FileTaskRequest.ActionRequests.JournalEvent, FileName, False, "NOSUCHAGENT", Date.UtcNow.AddHours(1), True)
+                         Request.Subfolder = "Docs\"
+                         Request.MonReason = Reason
+                         Request.TriggerPathIdx = 0
+                         Request.ActionPaths(0).VolumeKey = "C"
+                         Request.ActionPaths(0).FRN = New FRN With {.FRN1 = FileId}
+                         Dim RenameMatched As Boolean = True
+                         m_Queue.QueueJrnlWork(Request, RenameMatched)
+                         Return RenameMatched
+                     End Function
+        Assert.False(Rename("a.txt", ElvaVo.MELRADEXEnums.USN_ReasonCodes.RENAME_OLD_NAME, 5))
+        Assert.False(Rename("A.TXT", ElvaVo.MELRADEXEnums.USN_ReasonCodes.RENAME_NEW_NAME, 5))
+        Assert.False(Rename("c.txt", ElvaVo.MELRADEXEnums.USN_ReasonCodes.RENAME_OLD_NAME, 6))
+        Assert.True(Rename("d.txt", ElvaVo.MELRADEXEnums.USN_ReasonCodes.RENAME_NEW_NAME, 6))
+    End Sub
 End Class
