@@ -329,7 +329,7 @@ namespace SyncQMgrLib
                                     (ftRequest.IsFolder && ftRequest.FileAction == FileTaskRequest.ActionRequests.MoveRenameFile &&
                                         (CurActionPath.Flags & ActionPath.ActionPathFlags.IsRootRenameBecauseFolderized) != 0 &&
                                         ((CurActionPath.SuperOpenParams.CurAttributes & System.IO.FileAttributes.Directory) != 0)),
-                                    ftRequest.IsFolder && ftRequest.FileAction == FileTaskRequest.ActionRequests.Securefolder && CurActionPath.SuperOpenParams.SecurityDescriptor != null);
+                                    ftRequest.IsFolder && ftRequest.FileAction == FileTaskRequest.ActionRequests.SecureFolder && CurActionPath.SuperOpenParams.SecurityDescriptor != null);
 
                                 // Filter first parent folder without triggering an IsFolderTrunc check at this level (last parameter = false) or triggering a securitity change event (second last parameter = false)
                                 Path = cMELRADEX.MELRADEX_NoBackslashAtEnd(ftRequest.Subfolder, "").ToUpperInvariant();
