@@ -644,7 +644,14 @@ namespace SyncQMgrLib
                         if (lRequestTasks.Count > 0)
                         {
                             Task[] arrTasks = lRequestTasks.ToArray();
-                            Task.WaitAll(arrTasks);
+                            try
+                            {
+                                Task.WaitAll(arrTasks);
+                            }
+                            catch (AggregateException)
+                            {
+                                // All tasks have finished; each failed one is handled on its own below.
+                            }
 
                             for (Int32 I = 0; I < lRequestTasks.Count; I += 1)
                             {
