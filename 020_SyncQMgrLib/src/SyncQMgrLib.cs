@@ -544,6 +544,8 @@ namespace SyncQMgrLib
         public string DisplayAllQueued()
         {
             var x = new StringBuilder(4096);
+            using (new MELRADEXMutexWait(LockJrnlQueues))
+            {
 
             x.AppendFormat("m_CompletedJrnlWork={0:n0}", m_CompletedJrnlWork.Count);
             foreach (var Request in m_CompletedJrnlWork)
@@ -624,6 +626,7 @@ namespace SyncQMgrLib
                 x.AppendFormat("QueuedFolderDeletes: RequestId={0}, Path={1}",Request.Value,Request.Key);
             }
             return x.ToString();
+            }
         }
 
 
