@@ -1261,7 +1261,7 @@ namespace SyncPreview
         Args.Append("/XP ");
 
         // Embedded quotes are doubled. A schedule named A "B" gives /S"A ""B""".
-        if (GlobalsPreview.ScheduleName.Length > 0)
+        if ((GlobalsPreview.ScheduleName ?? string.Empty).Length > 0)
         {
           Args.Append("/S\"");
           Args.Append(GlobalsPreview.ScheduleName.Replace("\"", "\"\""));
@@ -1665,15 +1665,13 @@ namespace SyncPreview
         }
         else
         {
-          // Without the path dialog, no source root is set. Destinations are either every root of
-          // GlobalsPreview.RelationId or none. GlobalsPreview.RelationId is the relation last
-          // passed to BuildFilterPathsColl, which after BuildTreeView is the last relation loaded
-          // unless a root folder was selected since.
+          // Without the path dialog, no source root is set. Destinations are every root of the
+          // selected item's relation for an all-paths request or Undo, and none otherwise.
           OverrideSourcePathId = Guid.Empty;
           OverrideDestRootIds.Clear();
-          if (AlterAllPaths)
+          if (AlterAllPaths || Action == GlobalsPreview.OverrideMethods.UndoOverride)
           {
-            OverrideDestRootIds = GlobalsPreview.g_RootList.Where(rp => rp.RelationId == GlobalsPreview.RelationId).Select(rp => rp.RootPathId).ToList();
+            OverrideDestRootIds = GlobalsPreview.g_RootList.Where(rp => rp.RelationId == RelationId).Select(rp => rp.RootPathId).ToList();
           }
         }
 
@@ -1748,6 +1746,7 @@ namespace SyncPreview
         }
         else if (NodeList != null)
         {
+          m_SubMethod = SubFolderMethods.Unknown;
           foreach (TreeNodeItem FolderToUpdate in NodeList)
           {
             // The first folder that returns false ends the run, and later selected folders are not
@@ -1914,7 +1913,7 @@ namespace SyncPreview
             // So above added all potential DestRootId's
             foreach (Guid DestRootId in OverrideDestRootIds)
             {
-              TargetFilePreviewRow = ExistingPreviewRows.Where(p => p.DestRootId == DestRootId).FirstOrDefault();
+              TargetFilePreviewRow = ExistingPreviewRows.Where(p => p.DestRootId == DestRootId || p.OrigDestRootId == DestRootId).FirstOrDefault();
               if (TargetFilePreviewRow == null)
               {
                 if (Action == GlobalsPreview.OverrideMethods.UndoOverride)
@@ -2115,13 +2114,13 @@ namespace SyncPreview
           return RetVal;
         }
 
-        // Undo always works on every root of GlobalsPreview.RelationId, so any row of the file
+        // Undo always works on every root of the file's relation, so any row of the file
         // that once had one of those roots as a destination can be restored. Whatever the path
         // dialog chose is replaced.
         if (Action == GlobalsPreview.OverrideMethods.UndoOverride)
         {
           OverrideDestRootIds.Clear();
-          OverrideDestRootIds = GlobalsPreview.g_RootList.Where(rp => rp.RelationId == GlobalsPreview.RelationId).Select(rp => rp.RootPathId).ToList();
+          OverrideDestRootIds = GlobalsPreview.g_RootList.Where(rp => rp.RelationId == SelectedFile.RelationId).Select(rp => rp.RootPathId).ToList();
         }
 
         List<Preview> ExistingPreviewRows = EntityHelper.ExecuteLinqQuery(() => EntitiesContext.Previews.Where(r => r.RelationId == SelectedFile.RelationId && r.FolderId == SelectedFile.FolderId && r.FileName == SelectedFile.FileName).OrderBy(r => r.SourceRootId).ThenBy(r => r.OrigDestRootId).ToList()
@@ -3271,6 +3270,8 @@ namespace SyncPreview
       int RoutineIdx = 0;
       FileDetailsForPath NewFileAtPath = null;
       bool ReqeryGrid = false;
+      // Browsed files are merged into the grid only when the grid shows the browsed folder.
+      bool GridShowsFolder = SelectedFolder != null && SelectedFolder.RelationId == BrowseRequest.RelationId && SelectedFolder.FolderId == BrowseRequest.NodeId;
 
       try
       {
@@ -3288,7 +3289,7 @@ namespace SyncPreview
             if (FileInfo != null)
             {
               bool AddNewItem = true;
-              if (m_CurrentFileGridObjects != null)
+              if (m_CurrentFileGridObjects != null && GridShowsFolder)
               {
                 foreach (FilePreviewItem Item in m_CurrentFileGridObjects)
                 {
@@ -3317,7 +3318,12 @@ namespace SyncPreview
                   }
                 }
               }
-              // A file found only by browsing gets a grid row and a new Preview row. That row has
+              else if (!GridShowsFolder)
+              {
+                AddNewItem = !EntitiesContext.Previews.Any(r => r.RelationId == BrowseRequest.RelationId && r.FolderId == BrowseRequest.NodeId && r.FileName == FileInfo.FileName);
+              }
+              // A file found only by browsing gets a new Preview row, and a grid row when the grid
+              // shows its folder. That row has
               // the same root as source and destination and action None, so it appears as a file
               // with no planned action.
               if (AddNewItem)
@@ -3399,6 +3405,10 @@ namespace SyncPreview
                 TargetFilePreviewRow.SourceAttr = TargetFilePreviewRow.DestAttr;
 
                 EntitiesContext.Previews.Add(TargetFilePreviewRow);
+                if (!GridShowsFolder)
+                {
+                  continue;
+                }
                 if (m_CurrentFileGridObjects == null)
                 {
                   m_CurrentFileGridObjects = new ObservableCollection<FilePreviewItem>();

@@ -108,7 +108,7 @@ Partial Public Class SyncPreview
                     Next
 
                     For Each DestRootId As Guid In OverrideDestRootIds
-                        Dim TargetFilePreviewRow As SyncSQLDBLib.Preview = ExistingPreviewRows.Where(Function(p) p.DestRootId = DestRootId).FirstOrDefault()
+                        Dim TargetFilePreviewRow As SyncSQLDBLib.Preview = ExistingPreviewRows.Where(Function(p) p.DestRootId = DestRootId OrElse p.OrigDestRootId = DestRootId).FirstOrDefault()
                         If TargetFilePreviewRow Is Nothing Then
                             If Action = OverrideMethods.UndoOverride Then
                                 Continue For
@@ -230,10 +230,10 @@ Partial Public Class SyncPreview
                 Return RetVal
             End If
 
-            ' Undo always works on every root of the relation, whatever the path dialog chose.
+            ' Undo always works on every root of the file's relation, whatever the path dialog chose.
             If Action = OverrideMethods.UndoOverride Then
                 OverrideDestRootIds.Clear()
-                OverrideDestRootIds = g_RootList.Where(Function(rp) rp.RelationId = GlobalsPreview.RelationId).Select(Function(rp) rp.RootPathId).ToList()
+                OverrideDestRootIds = g_RootList.Where(Function(rp) rp.RelationId = SelectedFile.RelationId).Select(Function(rp) rp.RootPathId).ToList()
             End If
 
             Dim ExistingPreviewRows As List(Of SyncSQLDBLib.Preview) = EntityHelper.ExecuteLinqQuery(Function() EntitiesContext.Previews.Where(Function(r) r.RelationId = SelectedFile.RelationId AndAlso r.FolderId = SelectedFile.FolderId AndAlso r.FileName = SelectedFile.FileName).OrderBy(Function(r) r.SourceRootId).ThenBy(Function(r) r.OrigDestRootId).ToList(), "ExistingPreviewRows")
@@ -431,11 +431,13 @@ Partial Public Class SyncPreview
     End Sub
 
     ''' <summary> Merges one chunk of a browse reply into the file grid: a file already listed gets the
-    '''           new root path, a file found only by browsing gets a grid row and a Preview row. </summary>
+    '''           new root path, a file found only by browsing gets a Preview row, and a grid row when the grid shows its folder. </summary>
     Private Sub ProcessReturnedBrowseInfo(ByVal BrowseRequest As CommandRequest)
         Dim RoutineIdx As Integer = 0
         Dim NewFileAtPath As FileDetailsForPath = Nothing
         Dim RequeryGrid As Boolean = False
+        ' Browsed files are merged into the grid only when the grid shows the browsed folder.
+        Dim GridShowsFolder As Boolean = SelectedFolder IsNot Nothing AndAlso SelectedFolder.RelationId = BrowseRequest.RelationId AndAlso SelectedFolder.FolderId = BrowseRequest.NodeId
 
         Try
             RoutineIdx = cSPI.MELRADEXEnter("PreviewForm.ProcessReturnedBrowseInfo", LandaRia.MELRADEXBase.EnterExitTraceLevels.Methods)
@@ -446,7 +448,7 @@ Partial Public Class SyncPreview
                 For Each FileInfo As FileVersion In BrowseRequest.FileVerisons
                     If FileInfo Is Nothing Then Continue For
                     Dim AddNewItem As Boolean = True
-                    If m_CurrentFileGridObjects IsNot Nothing Then
+                    If m_CurrentFileGridObjects IsNot Nothing AndAlso GridShowsFolder Then
                         For Each Item As FilePreviewItem In m_CurrentFileGridObjects
                             ' Files are matched to grid rows by name, ignoring case; a path already
                             ' listed is left unchanged.
@@ -459,6 +461,8 @@ Partial Public Class SyncPreview
                                 End If
                             End If
                         Next
+                    ElseIf Not GridShowsFolder Then
+                        AddNewItem = Not EntitiesContext.Previews.Any(Function(r) r.RelationId = BrowseRequest.RelationId AndAlso r.FolderId = BrowseRequest.NodeId AndAlso r.FileName = FileInfo.FileName)
                     End If
                     ' A file found only by browsing gets a Preview row with the same root as source and
                     ' destination and action None: a file with no planned action.
@@ -491,6 +495,7 @@ Partial Public Class SyncPreview
                             .SourceAttr = CInt(FileInfo.FileAttributes)}
                         PreviewEventId -= 1
                         EntitiesContext.Previews.Add(TargetFilePreviewRow)
+                        If Not GridShowsFolder Then Continue For
 
                         If m_CurrentFileGridObjects Is Nothing Then
                             m_CurrentFileGridObjects = New ObservableCollection(Of FilePreviewItem)

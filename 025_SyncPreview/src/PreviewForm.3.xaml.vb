@@ -224,10 +224,10 @@ Partial Class SyncPreview
                 'Get DestIDList here.
                 OverrideSourcePathId = Guid.Empty
                 ' The destination roots are cleared on this path. They are refilled with every
-                ' root path of the target relation only when AlterAllPaths is set; otherwise they
-                ' stay empty.
+                ' root path of the target relation when AlterAllPaths is set or for Undo; otherwise
+                ' they stay empty.
                 OverrideDestRootIds.Clear()
-                If AlterAllPaths Then
+                If AlterAllPaths OrElse Action = OverrideMethods.UndoOverride Then
                     OverrideDestRootIds = (From rp In g_RootList
                         Where rp.RelationId = targetRelId
                         Select rp.RootPathId).ToList()
@@ -288,6 +288,7 @@ Partial Class SyncPreview
             ''Handle a list of Nodes.
             If nodesToProcess IsNot Nothing Then
                 'Can never get the version of this selected folder.  It has a different ChangeHeaderId for each folder.
+                m_SubMethod = SubFolderMethods.Unknown
                 For Each item In nodesToProcess
                     selectedNode = item
                     ' A failed folder override stops processing of the remaining nodes.
