@@ -575,10 +575,16 @@ namespace SyncSchedMgr
         AddSchedulerForm AddSchedFrm = new AddSchedulerForm();
         if (AddSchedFrm.ShowDialog() == true)
         {
-          RefreshServerList();
-          // Runs after the refresh so the server set reflects the new scheduler. Its rethrown
-          // errors land in this method's catch.
-          CheckSchedulerDBChange();
+          // Runs before the refresh so its reload of the server set does not overlap the
+          // background reload. Its rethrown errors land in this method's catch.
+          try
+          {
+            CheckSchedulerDBChange();
+          }
+          finally
+          {
+            RefreshServerList();
+          }
         }
 
       }

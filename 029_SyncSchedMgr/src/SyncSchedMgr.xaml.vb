@@ -493,9 +493,12 @@ Partial Public Class SyncSchedMgr
             ' CheckSchedulerDBChange rethrows its errors, and they end up in the catch below.
             AddScheduler = New AddSchedulerForm
             If AddScheduler.ShowDialog Then
-                RefreshServerList()
                 ' Check if the scheduler database needs to change and make any changes. ' 
-                CheckSchedulerDBChange()
+                Try
+                    CheckSchedulerDBChange()
+                Finally
+                    RefreshServerList()
+                End Try
             End If
 
         Catch ex As Exception
