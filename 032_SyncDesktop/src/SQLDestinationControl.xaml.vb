@@ -62,6 +62,7 @@ Partial Public Class SQLDestinationControl
           txtDestUserName.CurrentText = SqlUserName
           IgnorePasswordChange = True
           txtDestPassword.Password = SqlPassword
+          RPI.SqlPassword = SqlPassword
         End If
       End If
     Catch ex As Exception

@@ -141,6 +141,7 @@ namespace SyncDesktop
             this.txtSourceUserName.CurrentText = SPICrypto.Symmetric.TranslateFrom(User, 1);
             IgnorePasswordChange = true;
             this.txtSourcePassword.Password = SPICrypto.Symmetric.TranslateFrom(Password, 2);
+            cRoot.SqlPassword = Password;
           }
         } else {
           cRoot.SqlAuthorizationType = Auth;

@@ -116,6 +116,7 @@ Partial Public Class SQLSourceControl
                 txtSourceUserName.CurrentText = Symmetric.TranslateFrom(sUserId, 1)
                 IgnorePasswordChange = True
                 txtSourcePassword.Password = Symmetric.TranslateFrom(sPwd, 2)
+                poRootPath.SqlPassword = sPwd
             End If
 
         Catch ex As Exception
