@@ -166,6 +166,28 @@ namespace JalviLia.Tests
 		}
 
 		[Fact]
+		public void ReadMessage_OfAMalformedBufferFailsInsteadOfReturningNoMessage()
+		{
+			var Encoder = NewEncoder();
+			byte[] Bytes = Encoding.UTF8.GetBytes("<not a soap envelope");
+
+			Assert.ThrowsAny<Exception>(() => Encoder.ReadMessage(new ArraySegment<byte>(Bytes), Buffers, Plain.ContentType));
+		}
+
+		class BrokenStream : MemoryStream
+		{
+			public override void Write(byte[] buffer, int offset, int count) { throw new IOException("connection dropped"); }
+		}
+
+		[Fact]
+		public void StreamedWrite_ThatFailsIsReportedToTheCaller()
+		{
+			var Encoder = NewEncoder("streamhost:808");
+
+			Assert.Throws<IOException>(() => Encoder.WriteMessage(NewMessage(5000), new BrokenStream()));
+		}
+
+		[Fact]
 		public void CountingStream_ReadPassesDataThroughAndCountsEveryByte()
 		{
 			var Data = new byte[10000];

@@ -102,9 +102,11 @@ namespace JalviLia
             }
             catch (Exception MELRADEXEx)
             {
-                // Exceptions are attached and swallowed. The method then returns whatever message
-                // was set, which is null if the inner read failed.
+                // Exceptions are attached. If the inner read failed the exception is rethrown;
+                // otherwise the message that was read is returned.
                 MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrAttach(0, "", false, -1, false, MELRADEXBase.EventSeverity.Information, MELRADEXBase.EventCategory.GenericText, MELRADEXEx);
+                if (message is null)
+                    throw;
             }
             finally
             {
@@ -149,6 +151,8 @@ namespace JalviLia
             catch (Exception MELRADEXEx)
             {
                 MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrAttach(0, "", false, -1, false, MELRADEXBase.EventSeverity.Information, MELRADEXBase.EventCategory.GenericText, MELRADEXEx);
+                if (message is null)
+                    throw;
             }
             finally
             {
@@ -191,6 +195,8 @@ namespace JalviLia
             catch (Exception MELRADEXEx)
             {
                 MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrAttach(0, "", false, -1, false, MELRADEXBase.EventSeverity.Information, MELRADEXBase.EventCategory.GenericText, MELRADEXEx);
+                if (message is null)
+                    throw;
             }
             finally
             {
@@ -231,6 +237,8 @@ namespace JalviLia
             catch (Exception MELRADEXEx)
             {
                 MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrAttach(0, "", false, -1, false, MELRADEXBase.EventSeverity.Information, MELRADEXBase.EventCategory.GenericText, MELRADEXEx);
+                if (message is null)
+                    throw;
             }
             finally
             {
@@ -329,6 +337,7 @@ namespace JalviLia
         {
             // Save and restore possibly wrong LogTaskId if this is called within another WCF service context.
             string OriginalLogTaskId = MELRADEXBaseSource.cMELRADEX.LogTaskId;
+            bool MessageWritten = false;
             try
             {
                 // Create bound stream wrapper to count bytes received on Read streams.
@@ -341,6 +350,7 @@ namespace JalviLia
                 // Writes through a counting wrapper. The bytes are counted by CountingStream
                 // rather than passed to the throttle.
                 m_InnerEncoder.WriteMessage(message, new CountingStream(m_BindingElement, stream, SessionId, JobID, MachineNameFromURI(m_BindingElement.EndpointAddress)));
+                MessageWritten = true;
                 if (SPIThrottle.cSPIThrottle is not null)
                 {
                     var CurServiceType = m_BindingElement.ServiceType;
@@ -358,6 +368,8 @@ namespace JalviLia
             catch (Exception MELRADEXEx)
             {
                 MELRADEXBaseSource.cMELRADEX.MELRADEX_ErrAttach(0, "", false, -1, false, MELRADEXBase.EventSeverity.Information, MELRADEXBase.EventCategory.GenericText, MELRADEXEx);
+                if (!MessageWritten)
+                    throw;
             }
             finally
             {
