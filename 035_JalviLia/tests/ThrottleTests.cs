@@ -309,6 +309,36 @@ namespace JalviLia.Tests
 		}
 
 		[Fact]
+		public void AckBelowTheTimedMessage_KeepsTheTimingForTheCoveringAck()
+		{
+			var Encoder = NewEncoder();
+			SPIThrottle.cSPIThrottle.SaveConnectionInfo("LATEACKHOST", 0.0, 0.5);
+			Encoder.WriteMessage(NewMessage(50000, "DestMachine", "LATEACKHOST", "Sequence", Sequence("urn:uuid:s1", 8)), int.MaxValue, Buffers);
+
+			foreach (long Upper in new long[] { 5, 10 })
+				Encoder.ReadMessage(Plain.WriteMessage(NewMessage(10, "SourceMachine", "LATEACKHOST", "Ack", Ack("urn:uuid:s1", 1, Upper)), int.MaxValue, Buffers), Buffers, Plain.ContentType);
+
+			Endpoint("LATEACKHOST", out _, out double Max);
+			Assert.True(Max > 0.0);
+		}
+
+		[Fact]
+		public void TimingWhoseSessionNeverAcks_GivesWayToANewTimingAfterItsScope()
+		{
+			var Encoder = NewEncoder();
+			SPIThrottle.cSPIThrottle.SaveConnectionInfo("LOSTACKHOST", 0.0, 0.5);
+			Encoder.WriteMessage(NewMessage(50000, "DestMachine", "LOSTACKHOST", "Sequence", Sequence("urn:uuid:lost", 8)), int.MaxValue, Buffers);
+			Thread.Sleep(1100);
+			Encoder.ReadMessage(Plain.WriteMessage(NewMessage(10, "SourceMachine", "LOSTACKHOST", "Ack", Ack("urn:uuid:s2", 1, 1)), int.MaxValue, Buffers), Buffers, Plain.ContentType);
+
+			Encoder.WriteMessage(NewMessage(50000, "DestMachine", "LOSTACKHOST", "Sequence", Sequence("urn:uuid:s2", 2)), int.MaxValue, Buffers);
+			Encoder.ReadMessage(Plain.WriteMessage(NewMessage(10, "SourceMachine", "LOSTACKHOST", "Ack", Ack("urn:uuid:s2", 1, 2)), int.MaxValue, Buffers), Buffers, Plain.ContentType);
+
+			Endpoint("LOSTACKHOST", out _, out double Max);
+			Assert.True(Max > 0.0);
+		}
+
+		[Fact]
 		public void AcknowledgementOfAnotherSession_LeavesTheRateUnmeasured()
 		{
 			long TimedBytes, AckBytes;

@@ -770,9 +770,9 @@ namespace JalviLia
 						// Add the bytes to every endpoint that is running a timed message
 						foreach (TransmissionStats TransStatsData in m_TransStatsByEndpoint.Values)
 						{
-							EndpointStats = TransStatsData;
 							if (TransStatsData.TimedMsgNumber > 0)
 							{
+								EndpointStats = TransStatsData;
 								// increment timed message read bytes if we are collecting counters.
 								TransStatsData.LastWriteReadBytes = TransStatsData.LastWriteReadBytes + EncodedBytesRead;
 								TimedProcessed = true;
@@ -941,6 +941,7 @@ namespace JalviLia
 			// the TimedMsgNumber is used to figure the roundtrip time and the MaxBytesPerMS is adjusted if appropriate. After the 
 			// timing is complete, the TimedMsgNumber is cleared so a processed slot opens up for another message to start a timed sequence.
 			
+			bool KeepTiming = false;
 			try
 			{
 				// Include the response that is being read to try to account for total round trip timing of the message.
@@ -954,6 +955,8 @@ namespace JalviLia
                 // reliable session. Otherwise the timing stays open for a later ack.
                 if (MsgNum < EndpointStats.TimedMsgNumber || AckSession != EndpointStats.TimedMsgSessionId)
                 {
+                    // A timing past the 1000 ms scope can give no measurement, so it is not kept.
+                    KeepTiming = SPIBaseW.HighResTimer() - EndpointStats.TimedMsgStart <= 1000.0;
                     return;
                 }
 
@@ -1010,9 +1013,12 @@ namespace JalviLia
 			}
 			finally
 			{
-				// The slot is always cleared, even after an error or an early return, so the next
-				// large write can start a new timing.
-				EndpointStats.TimedMsgNumber = 0L;
+				// The slot is cleared after a measurement, an error or an out-of-scope ack, so the
+				// next large write can start a new timing. It stays open for a later covering ack.
+				if (!KeepTiming)
+				{
+					EndpointStats.TimedMsgNumber = 0L;
+				}
 			}
 		}
 
