@@ -148,11 +148,17 @@ namespace LandaRia
                     // Don't let anything bad happen. Like someone decided to write a log to a drive that went offline.
                     try
                     {
-                        while (WriteQueue.Count>0)
-                            LogWriterToWork.m_LogStream.WriteLine( WriteQueue.Dequeue() );
-                        // AutoFlush is off, so this explicit flush is what pushes each batch to
-                        // disk.
-                        LogWriterToWork.m_LogStream.Flush();
+                        lock (LogWriterToWork)
+                        {
+                            if (LogWriterToWork.m_LogStream != null)
+                            {
+                                while (WriteQueue.Count>0)
+                                    LogWriterToWork.m_LogStream.WriteLine( WriteQueue.Dequeue() );
+                                // AutoFlush is off, so this explicit flush is what pushes each batch to
+                                // disk.
+                                LogWriterToWork.m_LogStream.Flush();
+                            }
+                        }
 
                         // The check runs under the queue lock, because WriteLine may have enqueued
                         // more lines into the new queue during the write.
@@ -257,7 +263,11 @@ namespace LandaRia
                                 s_LogsWithWork.Remove(m_LogsWithWorkNode);
                                 m_LogsWithWorkNode = null;
                             }
+                            s_MsgCount -= m_MsgQueue.Count;
+                            m_MsgQueue.Clear();
                         }
+                        lock (this)
+                        {
                         if (m_LogStream != null)
                         {
                             try
@@ -271,6 +281,7 @@ namespace LandaRia
                                 // No big deal, just stop writing to log. 
                             }
                             m_LogStream = null;
+                        }
                         }
                         if (m_WriterListNode != null)
                         {
