@@ -122,7 +122,7 @@ namespace LandaRia
             m_Message = (Message == null ? "" : Message);
             // The inner exception's trace is reused with parenthesized parts stripped. The current
             // call stack is captured only if that leaves nothing.
-            m_StackTrace = MELRADEXBase.MELRADEX_RemoveStringsInParens(InnerException.StackTrace);
+            m_StackTrace = (InnerException == null ? "" : MELRADEXBase.MELRADEX_RemoveStringsInParens(InnerException.StackTrace));
             if (string.IsNullOrWhiteSpace(m_StackTrace)) {
                 if (m_cMELRADEX != null)
                     m_StackTrace = MELRADEXBase.StackTrace(m_cMELRADEX.DebugMode, 2);
