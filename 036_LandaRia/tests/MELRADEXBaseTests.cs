@@ -123,6 +123,27 @@ namespace LandaRia.Tests
         }
 
         [Fact]
+        public void LogStopWritesTheLinesThatOtherThreadsHeldBack()
+        {
+            MELRADEXLog Log = m_Base.cMELRADEXLog;
+            Log.LogFolder = m_Folder;
+            Log.LogStart(true, true, 0);
+            var Worker = new System.Threading.Thread(() =>
+            {
+                Log.BufferedLinesMax = 50;
+                Log.InsertMsg("held line 1");
+                Log.InsertMsg("held line 2");
+            });
+            Worker.Start();
+            Worker.Join();
+
+            Log.LogStop();
+            string Text = File.ReadAllText(LogFiles().Single());
+            Assert.Contains("held line 1", Text);
+            Assert.Contains("held line 2", Text);
+        }
+
+        [Fact]
         public void ErrAttachKeepsTheErrorOfTheThreadUntilCleared()
         {
             MELRADEXException Attached = m_Base.MELRADEX_ErrAttach(0, "Copy failed", Exception: new FileNotFoundException("gone.txt missing"));

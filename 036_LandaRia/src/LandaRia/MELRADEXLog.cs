@@ -942,7 +942,7 @@ namespace LandaRia
 		private Dictionary<string, TaskOptions> m_TaskOptionList = new Dictionary<string, TaskOptions>(StringComparer.Ordinal);
 		public void FlushBufferedLinesAllThreads()
 		{
-			this.FlushBufferedLinesSince(double.MaxValue);
+			this.FlushBufferedLinesSince(0);
 		}
 
 		/// <summary>
