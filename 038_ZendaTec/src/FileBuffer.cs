@@ -175,7 +175,7 @@ namespace ZendaTec
             if (this.Buffer != null && this.DataInBuffer > 0)
             {
                 Destination.Buffer = BufferManager.GetBuffer(this.DataInBuffer, false);
-                Array.Copy(this.Buffer, 0, Destination.Buffer, 0, this.DataInBuffer);
+                Array.Copy(this.Buffer, this.BufferOffset, Destination.Buffer, 0, this.DataInBuffer);
             }
         }
     }
