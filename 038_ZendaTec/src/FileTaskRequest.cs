@@ -804,8 +804,8 @@ namespace ZendaTec
         static long s_InstanceId;
         /// <summary>
         /// InstanceId is assigned once in the constructors and is not serialized. A deserialized
-        /// request, being constructed afresh, gets a new id; a cloned one keeps the source's id,
-        /// because MemberwiseClone copies the field.
+        /// request, being constructed afresh, gets a new id; a copy made by CloneExact keeps the
+        /// source's id, because MemberwiseClone copies the field, while Clone assigns a new one.
         /// </summary>
         internal long InstanceId
         {
@@ -1193,6 +1193,7 @@ namespace ZendaTec
             // has one, otherwise the source itself. Nested objects other than ActionPaths remain
             // shared with the source.
             FileTaskRequest Cloned = (FileTaskRequest) this.MemberwiseClone();
+            Cloned._InstanceId = Interlocked.Increment(ref s_InstanceId);
             Cloned.ServiceItem = this.ServiceItem;
             Cloned.FileActionsRow = null;
             Cloned.RequestId = Guid.NewGuid();

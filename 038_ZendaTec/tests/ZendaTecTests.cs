@@ -145,5 +145,19 @@ namespace ZendaTec.Tests
             Assert.Null(cloned.ComServerNameUpper);
             Assert.Equal("SRV-A", received.ComServerNameUpper);
         }
+
+        [Fact]
+        public void ClonedRequestQueuesBesideItsSource()
+        {
+            // The journal work queue (020) is a SortedList keyed by RequestKeyValue.
+            var source = new FileTaskRequest { WhenToProcess = new DateTime(2024, 3, 5, 10, 0, 0) };
+            var clone = source.Clone(false, true, false);
+            var queue = new SortedList<FileTaskRequest.RequestKey, FileTaskRequest>();
+            queue.Add(source.RequestKeyValue, source);
+            queue.Add(clone.RequestKeyValue, clone);
+
+            Assert.Same(source, queue[source.RequestKeyValue]);
+            Assert.Same(clone, queue[clone.RequestKeyValue]);
+        }
     }
 }
