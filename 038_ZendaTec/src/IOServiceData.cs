@@ -975,7 +975,7 @@ namespace ZendaTec
 				Array.Copy(this.PermissionsGroups, dbc.PermissionsGroups, this.PermissionsGroups.Length);
 				if (this.PermissionsGranted != null)
 				{
-					for (int Ptr = 0;Ptr < this.PermissionsGranted.Length;Ptr ++)
+					for (int Ptr = 0;Ptr < this.PermissionsGranted.Length && Ptr < dbc.PermissionsGranted.Length;Ptr ++)
 					{
 						dbc.PermissionsGranted[Ptr] = this.PermissionsGranted[Ptr];
 					}
