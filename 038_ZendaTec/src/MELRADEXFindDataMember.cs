@@ -224,26 +224,26 @@ namespace ZendaTec
 		/// </summary>
 		private void ConvertTimeToUTC()
 		{
-			DateTime LocalTime = System.DateTime.FromFileTime(m_LastWriteTime);
+			DateTime LocalTime = System.DateTime.SpecifyKind(System.DateTime.FromFileTimeUtc(m_LastWriteTime), DateTimeKind.Local);
 			LocalTime = LocalTime.ToUniversalTime();
 			m_LastWriteTime = LocalTime.ToFileTimeUtc();
 
-			LocalTime = System.DateTime.FromFileTime(m_CreationTime);
+			LocalTime = System.DateTime.SpecifyKind(System.DateTime.FromFileTimeUtc(m_CreationTime), DateTimeKind.Local);
 			LocalTime = LocalTime.ToUniversalTime();
 			m_CreationTime = LocalTime.ToFileTimeUtc();
 
-			LocalTime = System.DateTime.FromFileTime(m_LastAccessTime);
+			LocalTime = System.DateTime.SpecifyKind(System.DateTime.FromFileTimeUtc(m_LastAccessTime), DateTimeKind.Local);
 			LocalTime = LocalTime.ToUniversalTime();
 			m_LastAccessTime = LocalTime.ToFileTimeUtc();
 		}
 
 		private void FixTimeZone()
 		{
-			// A single current offset is applied to every date. TotalMinutes * 60000 counts ticks
-			// in units of 60000 per minute. A +60 minute offset subtracts 3,600,000.
-			m_LastWriteTime = System.Convert.ToInt64(m_LastWriteTime - (System.TimeZone.CurrentTimeZone.GetUtcOffset(System.DateTime.Now).TotalMinutes * 60000));
-			m_CreationTime = System.Convert.ToInt64(m_CreationTime - (System.TimeZone.CurrentTimeZone.GetUtcOffset(System.DateTime.Now).TotalMinutes * 60000));
-			m_LastAccessTime = System.Convert.ToInt64(m_LastAccessTime - (System.TimeZone.CurrentTimeZone.GetUtcOffset(System.DateTime.Now).TotalMinutes * 60000));
+			// A single current offset is applied to every date. TotalMinutes * TicksPerMinute gives
+			// the offset in FILETIME ticks.
+			m_LastWriteTime = System.Convert.ToInt64(m_LastWriteTime - (System.TimeZone.CurrentTimeZone.GetUtcOffset(System.DateTime.Now).TotalMinutes * TimeSpan.TicksPerMinute));
+			m_CreationTime = System.Convert.ToInt64(m_CreationTime - (System.TimeZone.CurrentTimeZone.GetUtcOffset(System.DateTime.Now).TotalMinutes * TimeSpan.TicksPerMinute));
+			m_LastAccessTime = System.Convert.ToInt64(m_LastAccessTime - (System.TimeZone.CurrentTimeZone.GetUtcOffset(System.DateTime.Now).TotalMinutes * TimeSpan.TicksPerMinute));
 		}
 
 		public int ClassSize
