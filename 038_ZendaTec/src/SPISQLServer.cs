@@ -296,7 +296,7 @@ namespace ZendaTec
         /// <summary>
         /// Not a data member, so the database list is not sent with the server.
         /// </summary>
-        public ObservableCollection<MELRADEXSqlDatabase> DataBases { get { return m_DataBases; } }
+        public ObservableCollection<MELRADEXSqlDatabase> DataBases { get { return m_DataBases ?? (m_DataBases = new ObservableCollection<MELRADEXSqlDatabase>()); } }
 
         #endregion Public Properties
 
