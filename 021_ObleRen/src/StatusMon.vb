@@ -1932,8 +1932,8 @@ FoundCollectionToAddTo:
                                     JobStatusItem.StatusLine2 = StatusLine2
 
                                 Case JobObjectStatus.Completed
-                                    ' BUG 7401 Add Next Run date to completed status as well
-                                    ' BUG 7401 Also add time last started bug, 7705
+                                    ' Add Next Run date to completed status as well
+                                    ' Also add time last started
                                     Dim StatusLine2 As String = JobStatusItem.JobStatusDisplay
                                     If JobStatusItem.JobStartTime > MELRADEXBase.DBDateZero Then
                                         StatusLine2 &= Environment.NewLine &

@@ -107,7 +107,7 @@ Partial Public Class DesktopRuleItem
 
             If (m_RuleMethod = SureSyncEnums.RuleMethods.MirrorCopy OrElse m_RuleMethod = SureSyncEnums.RuleMethods.TwoWaySync) Then
                 m_MultiwayVisibility = Visibility.Visible
-            Else    'CR #3223 - we no longer display this control for any other rule method, 25APR2013,ID=4458
+            Else    'we no longer display this control for any other rule method
                 m_MultiwayVisibility = Visibility.Collapsed
             End If
 

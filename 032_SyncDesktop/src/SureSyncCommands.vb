@@ -7,7 +7,6 @@ Namespace SyncDesktop
 ''' </summary>
 Public Class SureSyncCommands
 
-    'OTRSUP FB#1152
     Public Shared Property SchedulerCommand As RoutedUICommand
 
     ''' <summary>
@@ -113,7 +112,6 @@ Public Class SureSyncCommands
     Public Shared Property ScanBackup As RoutedUICommand
     Public Shared Property DeleteFileHistory As RoutedUICommand
 
-    'OTRSUP FB#1152
     Public Shared Property Refresh As RoutedUICommand
 
     Public Shared Property SwitchDatabase As RoutedUICommand

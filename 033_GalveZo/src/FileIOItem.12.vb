@@ -187,7 +187,7 @@ Partial Friend Class FileIOItem
 
                             ' A header buffer is allocated on every pass, so the previous one is
                             ' freed first or it would be lost. The last one is freed in Finally.
-                            If pPacket <> IntPtr.Zero Then                      'issue 7950
+                            If pPacket <> IntPtr.Zero Then
                                 g_cBaseW.SPI_MemoryFree(pPacket)
                             End If
                             pPacket = g_cBaseW.SPI_MemoryAllocate(Marshal.SizeOf(StreamHdr))
@@ -315,7 +315,7 @@ Partial Friend Class FileIOItem
                             If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("GetNamedSecurity returned error=1314, will retry after setting privileges.", True, True)
                             ' Privileges can only be reset through a thread pool item. Without
                             ' one, the privilege error is returned as is.
-                            If CurThreadPoolItem Is Nothing Then                  'issue 8969
+                            If CurThreadPoolItem Is Nothing Then
                                 m_LastError = cAPIError
                                 Exit Try
                             Else

@@ -37,7 +37,7 @@ Public Class MELRADEXCompress
         Const ProcName As String = ModuleName & ".Initialize"
         Dim AssertLocalMethodHandle As Integer
         Try
-            AssertLocalMethodHandle = cSPI.MELRADEXEnter(ProcName, MELRADEXBase.EnterExitTraceLevels.Standard) 'MELRADEXAssert Issue 11894
+            AssertLocalMethodHandle = cSPI.MELRADEXEnter(ProcName, MELRADEXBase.EnterExitTraceLevels.Standard)
 
             If (ZlibMode = CompressionMode.Compress) Then
                 m_Codec.InitializeDeflate()
@@ -63,7 +63,7 @@ Public Class MELRADEXCompress
         Const ProcName As String = ModuleName & ".SetInputBuffer"
         Dim AssertLocalMethodHandle As Integer
         Try
-            AssertLocalMethodHandle = cSPI.MELRADEXEnter(ProcName, MELRADEXBase.EnterExitTraceLevels.Standard) 'MELRADEXAssert Issue 11894
+            AssertLocalMethodHandle = cSPI.MELRADEXEnter(ProcName, MELRADEXBase.EnterExitTraceLevels.Standard)
 
             m_Codec.InputBuffer = InputBuffer
             m_Codec.NextIn = InputBufferOffset
@@ -81,7 +81,7 @@ Public Class MELRADEXCompress
         Const ProcName As String = ModuleName & ".SetOutputBuffer"
         Dim AssertLocalMethodHandle As Integer
         Try
-            AssertLocalMethodHandle = cSPI.MELRADEXEnter(ProcName, MELRADEXBase.EnterExitTraceLevels.Standard) 'MELRADEXAssert Issue 11894
+            AssertLocalMethodHandle = cSPI.MELRADEXEnter(ProcName, MELRADEXBase.EnterExitTraceLevels.Standard)
 
             m_Codec.OutputBuffer = OutputBuffer
             m_Codec.NextOut = OutputBufferOffset
@@ -104,7 +104,7 @@ Public Class MELRADEXCompress
         Dim InpDtaLen As Integer = 0
         Dim OutDtaLen As Integer = 0
         Try
-            AssertLocalMethodHandle = cSPI.MELRADEXEnter(ProcName, MELRADEXBase.EnterExitTraceLevels.Standard) 'MELRADEXAssert Issue 11894
+            AssertLocalMethodHandle = cSPI.MELRADEXEnter(ProcName, MELRADEXBase.EnterExitTraceLevels.Standard)
 
             Dim FlushMode As FlushType = FlushType.None
             If (FinishDeflate) Then FlushMode = FlushType.Finish
@@ -192,7 +192,7 @@ Public Class MELRADEXCompress
         Dim InpDtaLen As Integer = 0
         Dim OutDtaLen As Integer
         Try
-            AssertLocalMethodHandle = cSPI.MELRADEXEnter(ProcName, MELRADEXBase.EnterExitTraceLevels.Standard) 'MELRADEXAssert Issue 11894
+            AssertLocalMethodHandle = cSPI.MELRADEXEnter(ProcName, MELRADEXBase.EnterExitTraceLevels.Standard)
 
             Dim FlushMode As FlushType = FlushType.None
             If (FinishInflate) Then FlushMode = FlushType.Finish
