@@ -395,7 +395,7 @@ Public Class ComServiceItem
         Dim EnterExitId As Integer
         Try
             EnterExitId = cSPI.MELRADEXEnter("ComServiceItem.SendTraceRequest")
-            If RequestType = 0 AndAlso Not ForceSendingTraceCommand Then Return
+            If RequestType = RequestTrace.RequestTypes.None AndAlso Not ForceSendingTraceCommand Then Return
             Dim Req As New RequestTrace With {.JobId = m_Parent.JobId, .ComServiceId = ComServerGuid, .JobDisplayId = m_Parent.JobDisplayId,
                                               .RequestType = RequestType, .LogDetailLevel = m_Parent.LogDetailLevel, .RequestId = Guid.NewGuid,
                                               .RequestorMachine = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName, .RequestorUserId = Environment.UserName}
@@ -427,7 +427,7 @@ Public Class ComServiceItem
                                                     Dim st = ch.GetServiceStatus(m_Parent.JobId, ProgramType, Local, ClientVersion, 0)
                                                     If st IsNot Nothing Then _ServerTimeDiff = st.CurrentUTCTime - Date.UtcNow
                                                 End Sub, m_StatusFactory, m_Status, ex)
-                If Ok Then SendTraceRequest(If(StatusTracingService <> 0, StatusTracingService, m_Parent.TraceStatusServices), Function(r) m_Status.TraceRequest(r))
+                If Ok Then SendTraceRequest(If(StatusTracingService <> RequestTrace.RequestTypes.None, StatusTracingService, m_Parent.TraceStatusServices), Function(r) m_Status.TraceRequest(r))
                 Return Ok
             End SyncLock
         Finally
@@ -454,7 +454,7 @@ Public Class ComServiceItem
             If Request.RequestorJobId = Guid.Empty Then Request.RequestorJobId = m_Parent.JobId
             If Len(Request.RequestorMachine) = 0 Then Request.RequestorMachine = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
             If Len(Request.RequestorUserId) = 0 Then Request.RequestorUserId = Environment.UserName
-            If Request.SubscriberType = 0 Then Request.SubscriberType = CType(ProgramType(), MELRADEXBase.MELRADEXProgramIds)
+            If Request.SubscriberType = MELRADEXBase.MELRADEXProgramIds.Unknown Then Request.SubscriberType = CType(ProgramType(), MELRADEXBase.MELRADEXProgramIds)
             If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(Request.ToString, True, True)
             Return ThrowIfError(StatusChannel.Subscribe(Request))
         Finally
@@ -467,7 +467,7 @@ Public Class ComServiceItem
         Dim EnterExitId As Integer
         Try
             EnterExitId = cSPI.MELRADEXEnter("ComServiceItem.StatusPublish")
-            If PublisherInfo.PublisherType = 0 Then PublisherInfo.PublisherType = CType(ProgramType(), MELRADEXBase.MELRADEXProgramIds)
+            If PublisherInfo.PublisherType = MELRADEXBase.MELRADEXProgramIds.Unknown Then PublisherInfo.PublisherType = CType(ProgramType(), MELRADEXBase.MELRADEXProgramIds)
             If Len(PublisherInfo.PublisherMachine) = 0 Then PublisherInfo.PublisherMachine = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
             If Len(PublisherInfo.PublisherUserId) = 0 Then PublisherInfo.PublisherUserId = Environment.UserName
             If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(PublisherInfo.ToString, True, True)
@@ -484,7 +484,7 @@ Public Class ComServiceItem
         If Request.RequestorJobId = Guid.Empty Then Request.RequestorJobId = m_Parent.JobId
         If Len(Request.RequestorMachine) = 0 Then Request.RequestorMachine = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
         If Len(Request.RequestorUserId) = 0 Then Request.RequestorUserId = Environment.UserName
-        If Request.ProgramType = 0 Then Request.ProgramType = CType(ProgramType(), MELRADEXBase.MELRADEXProgramIds)
+        If Request.ProgramType = MELRADEXBase.MELRADEXProgramIds.Unknown Then Request.ProgramType = CType(ProgramType(), MELRADEXBase.MELRADEXProgramIds)
     End Sub
 
     ''' <summary>Sends a command; what the service answers (e.g. no subscriber for it) is also set as its ExData.</summary>
@@ -543,7 +543,7 @@ Public Class ComServiceItem
         End Try
     End Function
 
-    Public Function StatusGetServiceStatus(Optional Flags As StatusServiceStatus.Status_Flags = 0) As StatusServiceStatus
+    Public Function StatusGetServiceStatus(Optional Flags As StatusServiceStatus.Status_Flags = StatusServiceStatus.Status_Flags.None) As StatusServiceStatus
         Dim st = StatusChannel.GetServiceStatus(m_Parent.JobId, ProgramType, SPIStdBaseWLib.MachineName.LocalMachine.ComputerName, ClientVersion, CInt(Flags))
         If st IsNot Nothing Then _ServerTimeDiff = st.CurrentUTCTime - Date.UtcNow
         Return st
@@ -593,7 +593,7 @@ Public Class ComServiceItem
                         _AgentVersion = ConnectReply.VersionInt
                         m_PublicKey = ConnectReply.PublicCert
                     End If
-                    Dim TraceType = If(TracingIOService <> 0, TracingIOService, m_Parent.TraceIOJob)
+                    Dim TraceType = If(TracingIOService <> RequestTrace.RequestTypes.None, TracingIOService, m_Parent.TraceIOJob)
                     SendTraceRequest(TraceType, Function(r) m_FileIO.ExecuteRequest(r))
                 End If
                 Return Ok

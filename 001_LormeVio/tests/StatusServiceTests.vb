@@ -181,7 +181,7 @@ Public Class StatusServiceTests
                                                 Task.Run(Sub() Item.StatusSendCommandCompletion(Command))
                                             End Sub
         Assert.Null(Item.StatusSubscribe(New SubscribeRequest With {.RequestId = Guid.NewGuid, .DBGuid = DBGuid,
-            .DetailsNeeded = CType(33, SubscribeRequest.StatusDetailFlags), .JobId = Guid.Empty, .RequestorGroups = ""}))
+            .DetailsNeeded = SubscribeRequest.StatusDetailFlags.ObjChanges Or SubscribeRequest.StatusDetailFlags.Commands, .JobId = Guid.Empty, .RequestorGroups = ""}))
     End Sub
 
     ' SyncCmd's /XStart command names no job: it reaches the scheduler of its database with the

@@ -50,7 +50,7 @@ Public Class LogQueryTests
 
         ' Newest run first; LoadJobsInSchedule shows the endpoint filter for the push/pull schedule's run.
         Assert.Equal({23, 22, 21}, Jobs.Select(Function(j) j.ExecId).ToArray)
-        Assert.Equal({CType(0, SchedulesFlags), 0, SchedulesFlags.cOnlyPushPull}, Jobs.Select(Function(j) j.SchedFlags).ToArray)
+        Assert.Equal({SchedulesFlags.None, SchedulesFlags.None, SchedulesFlags.cOnlyPushPull}, Jobs.Select(Function(j) j.SchedFlags).ToArray)
     End Sub
 
 End Class

@@ -286,13 +286,13 @@ Partial Public Class SyncPreview
                     ' Only the displayed icon uses this adjusted value; FileAction above keeps the
                     ' row's own action.
                     Dim GridViewFileAction As MELRADEXFileIO.FileTaskRequest.ActionRequests = CType(PreviewRow.FileAction, MELRADEXFileIO.FileTaskRequest.ActionRequests)
-                    ' Actions 1 and 2 both map to the replace icon; when the destination has no
-                    ' modification date later than DBDateZero they are shown with action 10's add
+                    ' Copy and Move both map to the replace icon; when the destination has no
+                    ' modification date later than DBDateZero they are shown with Create's add
                     ' icon instead.
-                    If GridViewFileAction = CType(1, MELRADEXFileIO.FileTaskRequest.ActionRequests) Or
-                            GridViewFileAction = CType(2, MELRADEXFileIO.FileTaskRequest.ActionRequests) Then
+                    If GridViewFileAction = MELRADEXFileIO.FileTaskRequest.ActionRequests.Copy Or
+                            GridViewFileAction = MELRADEXFileIO.FileTaskRequest.ActionRequests.Move Then
                         If .ModDate <= MELRADEXBase.MELRADEXBase.DBDateZero Then
-                            GridViewFileAction = CType(10, MELRADEXFileIO.FileTaskRequest.ActionRequests)
+                            GridViewFileAction = MELRADEXFileIO.FileTaskRequest.ActionRequests.Create
                         End If
                     End If
                     .IsSourcePath = False
@@ -517,13 +517,13 @@ Partial Public Class SyncPreview
         Dim Result As MELRADEXFileIO.FileTaskRequest.ActionRequests = MELRADEXFileIO.FileTaskRequest.ActionRequests.None
         Select Case OverrideAction
             Case OverrideMethods.Compare
-                Result = CType(9, MELRADEXFileIO.FileTaskRequest.ActionRequests)
+                Result = MELRADEXFileIO.FileTaskRequest.ActionRequests.Compare
             Case OverrideMethods.Copy
-                Result = CType(1, MELRADEXFileIO.FileTaskRequest.ActionRequests)
+                Result = MELRADEXFileIO.FileTaskRequest.ActionRequests.Copy
             Case OverrideMethods.Delete
-                Result = CType(3, MELRADEXFileIO.FileTaskRequest.ActionRequests)
+                Result = MELRADEXFileIO.FileTaskRequest.ActionRequests.Delete
             Case OverrideMethods.Move
-                Result = CType(2, MELRADEXFileIO.FileTaskRequest.ActionRequests)
+                Result = MELRADEXFileIO.FileTaskRequest.ActionRequests.Move
             Case OverrideMethods.UndoOverride
             Case OverrideMethods.IgnoreOverride
             Case OverrideMethods.ArchiveVersion               ' Archive a current version of a file (as obtained from the preview version)

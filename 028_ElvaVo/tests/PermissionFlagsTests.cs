@@ -23,7 +23,7 @@ namespace ElvaVo.Tests {
                                   | PermissionGroupFlags.InhGrantAddDel | PermissionGroupFlags.AlterRights | PermissionGroupFlags.AlterRightsInh));
             // Whoever may add or delete is given User, and may then see and update the object.
             Assert.NotEqual(PermissionGrantedFlags.None, PermissionGrantedFlags.User & PermissionGrantedFlags.Read);
-            Assert.NotEqual(PermissionGrantedFlags.None, PermissionGrantedFlags.User & (PermissionGrantedFlags)2);
+            Assert.NotEqual(PermissionGrantedFlags.None, PermissionGrantedFlags.User & PermissionGrantedFlags.EditRun);
         }
 
         [Fact]

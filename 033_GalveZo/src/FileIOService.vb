@@ -37,7 +37,7 @@ Namespace Global.MELRADEXFileIOService
             Try
                 MELRADEXEnterId = m_clsMELRADEX.MELRADEXEnter(ModuleName & ".New")
                 ' The trace the host asked for on its command line starts with the service.
-                If TraceRequestFlags <> 0 Then m_clsMELRADEX.cMELRADEXLog.DetailLevel = m_clsMELRADEX.cMELRADEXLog.DetailLevel Or TraceRequestFlags
+                If TraceRequestFlags <> MELRADEXEnums.LogDetailLevels.None Then m_clsMELRADEX.cMELRADEXLog.DetailLevel = m_clsMELRADEX.cMELRADEXLog.DetailLevel Or TraceRequestFlags
                 ApplyTraceRequest(TraceIOServices)
                 Me.ServiceSet = ServiceSet
                 If clsMELRADEXW IsNot Nothing Then VelvaTec.IOHelper.SetMELRADEXBase(clsMELRADEX, clsMELRADEXW)
