@@ -315,8 +315,7 @@ Public Class ComServiceItem
                     Dim NewChannel As T = NewFactory.CreateChannel
                     CType(NewChannel, ICommunicationObject).Open()
                     If Check IsNot Nothing Then Check(NewChannel)
-                    Dim ServiceNameLost = ServiceName
-                    AddHandler CType(NewChannel, ICommunicationObject).Faulted, Sub(s, e) ChannelLost(ServiceNameLost)
+                    AddHandler CType(NewChannel, ICommunicationObject).Faulted, Sub(s, e) ChannelLost(ServiceName)
                     Factory = NewFactory
                     Channel = NewChannel
                     m_Connection = Conn

@@ -57,8 +57,7 @@ Public Class ComServiceSet
     ''' <summary>The bandwidth limit of this machine (bytes per millisecond, 0 for none) from its configuration.</summary>
     Public ReadOnly Property SystemLimitBytesPerMS As Single
         Get
-            Dim row = LocalServiceItem.ComputerConfig
-            Return row.SystemLimitBytesPerMS
+            Return LocalServiceItem.ComputerConfig.SystemLimitBytesPerMS
         End Get
     End Property
 #End Region

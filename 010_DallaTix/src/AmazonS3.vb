@@ -143,8 +143,7 @@ Public Class AmazonS3
 
     ''' <summary>A read stream of the object (the access flag is read only).</summary>
     Public Function GetS3FileStream(ByVal Bucket As String, ByVal ObjectName As String, ByVal AccessType As MELRADEXEnums.AccessFlags) As Stream
-        Dim Resp = m_Client.GetObject(New GetObjectRequest With {.BucketName = Bucket, .Key = ObjectName})
-        Return Resp.ResponseStream
+        Return m_Client.GetObject(New GetObjectRequest With {.BucketName = Bucket, .Key = ObjectName}).ResponseStream
     End Function
 
     ''' <summary>
