@@ -300,13 +300,13 @@ Public Class ComServiceItem
         Try
             EnterExitId = cSPI.MELRADEXEnter("ComServiceItem.Connect")
             ex = Nothing
-            Dim Tried = Candidates(AgentConfigId)
-            If Tried.Count = 0 Then
+            Dim ToTry = Candidates(AgentConfigId)
+            If ToTry.Count = 0 Then
                 ex = New MELRADEXException(cSPI, Nothing, 0, String.Format("No connection is configured for {0}. ", m_ComServerName))
                 Return False
             End If
             Dim ValriRia = m_Parent.clsValriRia
-            For Each Conn In Tried
+            For Each Conn In ToTry
                 Dim NewFactory As DuplexChannelFactory(Of T) = Nothing
                 Try
                     Dim Binding = ValriRia.CreateBinding(Conn.BindingType, Conn.EncryptionTypeResolved, MaxMessageSize, False, Conn.TimeoutSeconds)
