@@ -951,17 +951,17 @@ namespace JalviLia
 				long LowMsgNum = 0;
 				string AckSession = null;
 				long MsgNum = GetSeqAck(Message, ref LowMsgNum, ref AckSession, "r:");
+                double MessageDuration = SPIBaseW.HighResTimer() - EndpointStats.TimedMsgStart;
                 // The acknowledgement has to cover the timed message and belong to the same
                 // reliable session. Otherwise the timing stays open for a later ack.
                 if (MsgNum < EndpointStats.TimedMsgNumber || AckSession != EndpointStats.TimedMsgSessionId)
                 {
                     // A timing past the 1000 ms scope can give no measurement, so it is not kept.
-                    KeepTiming = SPIBaseW.HighResTimer() - EndpointStats.TimedMsgStart <= 1000.0;
+                    KeepTiming = MessageDuration <= 1000.0;
                     return;
                 }
 
                 // We have a hit, figure out how many KBytes/sec the transmission was at
-                double MessageDuration = SPIBaseW.HighResTimer() - EndpointStats.TimedMsgStart;
 				// Make sure the time isn't outside of the desired scope, or the calculate would be too
 				// inaccurate for purposes of throttling.
                 if (((LowMsgNum > EndpointStats.TimedMsgNumber) || (MessageDuration > 1000.0)))
