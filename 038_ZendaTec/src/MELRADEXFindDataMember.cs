@@ -239,11 +239,11 @@ namespace ZendaTec
 
 		private void FixTimeZone()
 		{
-			// A single current offset is applied to every date. TotalMinutes * TicksPerMinute gives
-			// the offset in FILETIME ticks.
-			m_LastWriteTime = System.Convert.ToInt64(m_LastWriteTime - (System.TimeZone.CurrentTimeZone.GetUtcOffset(System.DateTime.Now).TotalMinutes * TimeSpan.TicksPerMinute));
-			m_CreationTime = System.Convert.ToInt64(m_CreationTime - (System.TimeZone.CurrentTimeZone.GetUtcOffset(System.DateTime.Now).TotalMinutes * TimeSpan.TicksPerMinute));
-			m_LastAccessTime = System.Convert.ToInt64(m_LastAccessTime - (System.TimeZone.CurrentTimeZone.GetUtcOffset(System.DateTime.Now).TotalMinutes * TimeSpan.TicksPerMinute));
+			// A single current offset is applied to every date; its ticks are FILETIME's 100 ns units.
+			long OffsetTicks = System.TimeZone.CurrentTimeZone.GetUtcOffset(System.DateTime.Now).Ticks;
+			m_LastWriteTime -= OffsetTicks;
+			m_CreationTime -= OffsetTicks;
+			m_LastAccessTime -= OffsetTicks;
 		}
 
 		public int ClassSize
