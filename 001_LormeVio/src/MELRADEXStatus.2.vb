@@ -79,6 +79,8 @@ Partial Public Class MELRADEXStatus
                 rowSrcDBSvc1.Flags = 0
                 rowSrcDBSvc1.SchemaVersion = m_clsValriRia.DBSchemaVersion
                 SourceConfig2.SourceDatabases.AddSourceDatabasesRow(rowSrcDBSvc1)
+                ' Maps each source service ID to its re-keyed copy in the subset.
+                Dim dictSvcCopies As New Dictionary(Of Guid, DBAgentConfig.ServiceConfigsRow)
                 For Each rowSvcSrc As DBAgentConfig.ServiceConfigsRow In AgentConfig.ServiceConfigs.Rows
                     ' If this option bit is not set, the loop copies nothing and the subset holds
                     ' only the caller and its connections.
@@ -98,6 +100,7 @@ Partial Public Class MELRADEXStatus
                                 ' dataset. Agents below are linked to this new ID, so it must be
                                 ' set before they are copied.
                                 rowSvcNew.ServiceConfigId = Guid.NewGuid
+                                dictSvcCopies(rowSvcSrc.ServiceConfigId) = rowSvcNew
                                 SourceConfig2.ServiceConfigs.AddServiceConfigsRow(rowSvcNew)
 
                                 ' Add public agents for this service
@@ -193,7 +196,8 @@ Partial Public Class MELRADEXStatus
                                     Select a, s).FirstOrDefault
 
                     ' If not already there, then copy needed Route service and agent.
-                    Dim rowSvc As DBAgentConfig.ServiceConfigsRow = SourceConfig2.ServiceConfigs.Where(Function(srv) srv.ServiceConfigId = rowConnDest.RouteServiceConfigId).Select(Function(srv) srv).FirstOrDefault
+                    Dim rowSvc As DBAgentConfig.ServiceConfigsRow = Nothing
+                    dictSvcCopies.TryGetValue(rowConnSrc.RouteServiceConfigId, rowSvc)
                     If rowSvc Is Nothing Then
                         rowSvc = SourceConfig2.ServiceConfigs.NewServiceConfigsRow
                         CopyDataRow(AgentConfig.ServiceConfigs, rowRoute.s, rowSvc)
@@ -201,6 +205,7 @@ Partial Public Class MELRADEXStatus
                         rowSvc.Flags = rowSvc.Flags And Not 1024
                         rowSvc.ServiceConfigId = Guid.NewGuid
                         SourceConfig2.ServiceConfigs.AddServiceConfigsRow(rowSvc)
+                        dictSvcCopies(rowConnSrc.RouteServiceConfigId) = rowSvc
                         Dim rowAgent As DBAgentConfig.AgentConfigsRow = SourceConfig2.AgentConfigs.NewAgentConfigsRow
                         CopyDataRow(AgentConfig.AgentConfigs, rowRoute.a, rowAgent)
                         With rowAgent
@@ -252,13 +257,15 @@ Partial Public Class MELRADEXStatus
                         ' The join that built listAgentConnections already required
                         ' DestServiceConfigId to resolve, so this lookup finds a row.
                         Dim rowSvcSrc2 As DBAgentConfig.ServiceConfigsRow = AgentConfig.ServiceConfigs.Where(Function(srv) srv.ServiceConfigId = rowConnSrc.DestServiceConfigId).Select(Function(srv) srv).FirstOrDefault
-                        Dim rowSvc2 As DBAgentConfig.ServiceConfigsRow = SourceConfig2.ServiceConfigs.Where(Function(srv) srv.ServiceConfigId = rowSvcSrc2.ServiceConfigId).Select(Function(srv) srv).FirstOrDefault
+                        Dim rowSvc2 As DBAgentConfig.ServiceConfigsRow = Nothing
+                        dictSvcCopies.TryGetValue(rowSvcSrc2.ServiceConfigId, rowSvc2)
                         If rowSvc2 Is Nothing Then
                             rowSvc2 = SourceConfig2.ServiceConfigs.NewServiceConfigsRow
                             CopyDataRow(AgentConfig.ServiceConfigs, rowSvcSrc2, rowSvc2)
                             rowSvc2.DBGUID = DDLGUID
                             rowSvc2.Flags = rowSvc2.Flags And Not 1024
                             rowSvc2.ServiceConfigId = Guid.NewGuid
+                            dictSvcCopies(rowSvcSrc2.ServiceConfigId) = rowSvc2
                             SourceConfig2.ServiceConfigs.AddServiceConfigsRow(rowSvc2)
                         End If
                         rowConnDest.DestServiceConfigId = rowSvc2.ServiceConfigId
