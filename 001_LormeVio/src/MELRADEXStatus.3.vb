@@ -584,7 +584,7 @@ Partial Public Class MELRADEXStatus
               PubCallback = Subscriber.CallbackContext
               ServiceId = Subscriber.Request.ComServiceId
               PubJob = Subscriber.Request.RequestorJobId
-              PubMachine = Subscriber.Request.RequesterMachine
+              PubMachine = Subscriber.Request.RequestorMachine
               Subscriber.PublisherDetailLevel = NeedsDetailedPubStatus
               Subscriber.PublisherNeedsRefresh = False
               Exit For
