@@ -89,6 +89,7 @@ Partial Public Class MELRADEXStatus
                                 Dim StatusAlertBytes As Integer = 0
                                 Do
                                     Dim StatusAlertList As New List(Of StatusAlert)
+                                    StatusAlertBytes = 0
 
                                     Do While StatusAlertsQueue.Count > 0
                                         Dim StatusAlertx As StatusAlert = StatusAlertsQueue.Dequeue
@@ -122,7 +123,7 @@ Partial Public Class MELRADEXStatus
                                     If cSPI.cMELRADEXLog.LogIsActive Then
                                         cSPI.cMELRADEXLog.InsertMsg("CallbackCommandCompletedWithReply to SubscriberType=" & SubscriberType.ToString & ", JobId=" & SubscriberJobId.ToString & ", SubscriberUser=" & SubscriberUser & " on " & SubscriberMachine & ", SubscriberDetailsNeeded=" & SubscriberDetailsNeeded.ToString & Environment.NewLine & Cmd.ToString, True, True)
                                     End If
-                                    SendCommandCompleted(OpContext, Callback, Cmd, SubscriberComServiceId, StatusAlertBytes)
+                                    SendCommandCompleted(OpContext, Callback, Cmd, SubscriberComServiceId, StatusAlertListx.Sum(Function(ByVal a As StatusAlert) a.ClassSize))
                                     ' The same Cmd object is resent for every segment. CommandText
                                     ' and StatusAlertQuery are cleared after the first send so
                                     ' they travel only once, not again with each slice of alerts.
@@ -137,6 +138,7 @@ Partial Public Class MELRADEXStatus
                                 Dim LogRecordBytes As Integer = 0
                                 Do
                                     Dim LogRecordList As New List(Of LogRecord)
+                                    LogRecordBytes = 0
 
                                     Do While LogRecordsQueue.Count > 0
                                         Dim LogRecordx As LogRecord = LogRecordsQueue.Dequeue
@@ -164,7 +166,7 @@ Partial Public Class MELRADEXStatus
                                     If cSPI.cMELRADEXLog.LogIsActive Then
                                         cSPI.cMELRADEXLog.InsertMsg("CallbackCommandCompletedWithReply to SubscriberType=" & SubscriberType.ToString & ", JobId=" & SubscriberJobId.ToString & ", SubscriberUser=" & SubscriberUser & " on " & SubscriberMachine & ", SubscriberDetailsNeeded=" & SubscriberDetailsNeeded.ToString & Environment.NewLine & Cmd.ToString, True, True)
                                     End If
-                                    SendCommandCompleted(OpContext, Callback, Cmd, SubscriberComServiceId, LogRecordBytes)
+                                    SendCommandCompleted(OpContext, Callback, Cmd, SubscriberComServiceId, LogRecordListx.Sum(Function(ByVal r As LogRecord) r.ClassSize))
                                     ' In the same way, CommandText goes only with the first
                                     ' segment. LogRecords is cleared here and refilled from the
                                     ' next slice at the top of the loop, so after the last segment
@@ -214,6 +216,7 @@ Partial Public Class MELRADEXStatus
                         Exit Do
                     End Try
                 Else
+                    Dim FullCommandText As String = Cmd.CommandText
                     Try
                         With Cmd
                             Dim CommandText As String = .CommandText
@@ -273,6 +276,7 @@ Partial Public Class MELRADEXStatus
                         ' subscriber that failed.
                         DropSubscription(SubscriberJobId, SubscriberType)
                         Cmd.ExData = New MELRADEXExceptionData(ex)
+                        Cmd.CommandText = FullCommandText
                         Cmd.CommandType = CommandRequest.CommandTypes.CommandFailed
                         Cmd.JobId = Cmd.RequestorJobId
                         SendCommandOrResponse(Cmd)
