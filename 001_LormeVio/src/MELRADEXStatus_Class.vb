@@ -229,7 +229,8 @@ Partial Public Class MELRADEXStatus
 									End If
 								ElseIf SubscriberClientMachine = PublisherMachine Then
 									Dim SaveStatusChange As ZendaTec.PublisherInfo.StatusChangeFlags = PublisherInfo.StatusChange
-									PublisherInfo = Pub_EndpointClientStatus(SubscriberClientMachine)
+									Dim ClientInfo As ZendaTec.PublisherInfo = Nothing
+									If Pub_EndpointClientStatus IsNot Nothing AndAlso Pub_EndpointClientStatus.TryGetValue(SubscriberClientMachine, ClientInfo) Then PublisherInfo = ClientInfo
 									' Switching from the summary back to a single client forces a
 									' full refresh.
 									If .ReportingEndpointSummary Then
