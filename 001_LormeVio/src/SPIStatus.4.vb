@@ -304,7 +304,7 @@ Partial Public Class MELRADEXStatus
                         pComputer.ComputerConfig = m_clsValriRia.ReloadComputerConfig(pComputer.ComServerName)
                     Next
                     clsComputerConfig = m_ServiceSet.LocalServiceItem.ComputerConfig
-                    If Len(sPriorTrace) = 0 AndAlso
+                    If Not String.Equals(sPriorTrace, clsComputerConfig.TracePath, StringComparison.OrdinalIgnoreCase) AndAlso
                       Len(clsComputerConfig.TracePath) > 0 AndAlso
                       Not cSPI.cMELRADEXLog.LogFolder.ToUpperInvariant = cSPI.MELRADEX_BackslashAtEnd(clsComputerConfig.TracePath).ToUpperInvariant Then
                         'TracePath parameter has changed. Close trace so a new trace will be created in new path.
