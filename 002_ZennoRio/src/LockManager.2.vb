@@ -318,6 +318,7 @@ Partial Friend Class LockManager
                      If CBool(ExistingItem.LockStatus.Flags And LockStatus.LockStatus_Flags.IsClosed) Then
                         ' A reopen of a closed lock revives it instead of creating a new one.
                         With NewEvent
+                           .LockStartTime = Date.UtcNow
                            .NextLockTestTime = MELRADEXBase.DBDateZero
                            If CBool(.Flags And LockStatus.LockStatus_Flags.UseMasterlist) Then
                               .NextLockTestTime = Date.UtcNow.AddSeconds(10)
