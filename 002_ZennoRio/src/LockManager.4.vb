@@ -323,6 +323,7 @@ Partial Friend Class LockManager
             End Using 'MELRADEX_EnterReaderSyncEnter(s_LockLockManager)
 
             'Filter the lock list to locks known to be open
+            Using MELRADEXReaderWriterWait.CreateWriteLock(s_LockLockManager)
             For i As Integer = lockList.Locks.Count - 1 To 0 Step -1
                 With lockList.Locks(i)
                     For Each Root In Job.RootPaths
@@ -348,6 +349,7 @@ Partial Friend Class LockManager
                     Next
                 End With
             Next
+            End Using
             If Job.SendLockListToJob(lockList) Then
                 Using MELRADEXReaderWriterWait.CreateWriteLock(s_LockLockManager)
                     ' The full-list flags are cleared only after the job accepted the batch. A
