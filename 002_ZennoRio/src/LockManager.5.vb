@@ -303,6 +303,9 @@ Partial Friend Class LockManager : Implements IDisposable
 						cSPI.cMELRADEXLog.InsertMsg($"Created file handle for {FullPathUpper}", True, True)
 					End If
 				End If
+				If sfh IsNot Nothing AndAlso Not m_FolderLockList.ContainsKey(FolderPath) Then
+					sfh.Dispose() : sfh = Nothing
+				End If
 				FL.LockKeysInFolder.Add(FileName, sfh)
 			End If
 		End If
@@ -439,7 +442,7 @@ Partial Friend Class LockManager : Implements IDisposable
 				If Not m_ActiveJobs.TryGetValue(Root.Job.JobKey, ActiveJob) Then
 					Exit Sub
 				End If
-				Dim rpu As String = RelativePath.ToUpperInvariant()
+				Dim rpu As String = Root.Request.RelationId & RelativePath.ToUpperInvariant()
 				' ToList takes a snapshot, so ActiveLocks can change while the loop runs.
 				For Each LS As LockStatus In (From kvp In ActiveJob.ActiveLocks Where kvp.Key.StartsWith(rpu) Select kvp.Value).ToList()
 					' A clone is queued so the active entry stays unchanged. Its test node is
