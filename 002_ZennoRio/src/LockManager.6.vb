@@ -96,7 +96,7 @@ Partial Friend Class LockManager : Implements IDisposable
             sb.AppendFormat(", LogFileMode={0}", LogFileMode.ToString())
             sb.Append(System.Environment.NewLine)
             sb.AppendFormat("FlushTimer={0:n0}", FlushTimer)
-            sb.AppendFormat(", EnableFlags=0x{0}", EnableFlags)
+            sb.AppendFormat(", EnableFlags=0x{0:x}", EnableFlags)
             sb.AppendFormat(", NumberOfBuffers={0:n0}", NumberOfBuffers)
             sb.AppendFormat(", FreeBuffers={0:n0}", FreeBuffers)
             sb.AppendFormat(", EventsLost={0:n0}", EventsLost)
@@ -104,7 +104,7 @@ Partial Friend Class LockManager : Implements IDisposable
             sb.AppendFormat("BuffersWritten={0:n0}", BuffersWritten)
             sb.AppendFormat(", LogBuffersLost={0:n0}", LogBuffersLost)
             sb.AppendFormat(", RealTimeBuffersLost={0:n0}", RealTimeBuffersLost)
-            sb.AppendFormat(", LoggerThreadId=0x{0}", CType(LoggerThreadId, System.IntPtr).ToInt64())
+            sb.AppendFormat(", LoggerThreadId=0x{0:x}", CType(LoggerThreadId, System.IntPtr).ToInt64())
             sb.AppendFormat(", LogFileNameOffset={0:n0}", LogFileNameOffset)
             sb.AppendFormat(", LoggerNameOffset={0:n0}", LoggerNameOffset)
             Dim f As String
