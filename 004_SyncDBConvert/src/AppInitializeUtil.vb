@@ -69,7 +69,7 @@ ExitNow:
         Dim sKeyWord As String
         Dim Value As String
         Dim Operand As String
-        Dim OK As Boolean = True
+        Dim OK As Boolean = False
         Dim paramLogFolder As String = ""
         Dim ErrorMessages As New Text.StringBuilder(512)
 
