@@ -42,6 +42,7 @@ Partial Public Class MainWindow
         Const MODULE_NAME As String = "MainWindow.CopyJobDefinitionsTable"
         Dim lWeDidThis As Integer = cSPI.MELRADEXEnter(MODULE_NAME, LandaRia.MELRADEXBase.EnterExitTraceLevels.Component)
 
+        Dim ADONETReader As System.Data.Common.DbDataReader = Nothing
         Try
             BusyTaskMessage = "Converting JobDefinitions..."
             Copy_ResetCounter()
@@ -86,7 +87,6 @@ Partial Public Class MainWindow
             Dim lCommand = "SELECT * from JobDefinitions"
 
             'Connect Reader
-            Dim ADONETReader As System.Data.Common.DbDataReader
             If cAdoNet.IsSqlServer Then
                 Dim SQLDBCmd As New System.Data.SqlClient.SqlCommand(lCommand, cAdoNet.SQLDBConnection)
                 ' 300 seconds, so a large table has five minutes before the reader command times
@@ -187,6 +187,7 @@ Partial Public Class MainWindow
             cSyncDBAccess.Tables.JobDefinitions.Clear()
 
         Catch ex As Exception
+            If (ADONETReader IsNot Nothing) Then ADONETReader.Close()
             ' A bare Throw keeps the original stack trace, which Throw ex would reset.
             Throw 'do not consume just throw
         End Try
