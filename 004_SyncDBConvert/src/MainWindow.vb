@@ -526,14 +526,14 @@ Partial Public Class MainWindow
                 Dim pArchiveRule As ArchiveRule = Nothing
                 Dim newDailyNeeded As Integer = 0
                 Dim bDatabasePrepared As Boolean = False
-                ' Zero means no rule seen yet. A row starts a new rule only when its ArchiveRuleId
+                ' The first row always starts a rule. Later, a row starts a new rule only when its ArchiveRuleId
                 ' differs from the previous row's. Later rows with the same id add intervals to
                 ' that rule and never create a second one.
                 Dim LastArchiveRuleId = 0
                 Do While oSqlReader.Read()
                     Copy_TestCancel(100)
                     Dim archiveRuleId = .GetInt32(ndxArchiveRuleId)
-                    If archiveRuleId <> LastArchiveRuleId Then
+                    If pArchiveRule Is Nothing OrElse archiveRuleId <> LastArchiveRuleId Then
                         LastArchiveRuleId = archiveRuleId
                         'First write a rule - copying the oldest information.
                         pArchiveRule = New ArchiveRule
