@@ -211,7 +211,7 @@ Partial Public Class MainWindow
                 End If
                 _BusyProgressMessage = value
                 ' ElapsedMessage is recomputed only when its change is raised, so the elapsed time
-                ' refreshes only on UI-thread progress updates.
+                ' refreshes only on progress updates.
                 If Me.Dispatcher.CheckAccess() Then
                     WindowPropertyChanged("BusyProgressMessage")
                     WindowPropertyChanged("ElapsedMessage")
@@ -221,7 +221,7 @@ Partial Public Class MainWindow
                     Me.Dispatcher.InvokeAsync(
                         Sub()
                             WindowPropertyChanged("BusyProgressMessage")
-
+                            WindowPropertyChanged("ElapsedMessage")
                         End Sub)
                 End If
             End If
