@@ -155,6 +155,7 @@ Public Class TraceOptions
                 g_WPFThemes.DisplayAlert(SPI_Msg(5546), Me)
             End If
 
+            Me.IsEnabled = True
             Me.Close()
         Catch ex As MELRADEXException
             g_WPFThemes.DisplayAlert(MELRADEXException.MELRADEX_ExceptionMessage(ex), Me)
@@ -220,6 +221,7 @@ Public Class TraceOptions
                 g_WPFThemes.DisplayAlert(SPI_Msg(5549), Me)
             End If
 
+            Me.IsEnabled = True
             Me.Close()
         Catch ex As MELRADEXException
             g_WPFThemes.DisplayAlert(MELRADEXException.MELRADEX_ExceptionMessage(ex), Me)
