@@ -91,7 +91,7 @@ Partial Public Class EntityHelper
 			End If
 		Next
 
-		If IsSevereError AndAlso SevereDBErrorCallback IsNot Nothing Then
+		If IsSevereError Then
 			' Execute the callback before adding in the entire exception
 			If Not String.IsNullOrEmpty(DBProviderConnectionString) Then
 				Dim csb As New SqlClient.SqlConnectionStringBuilder
@@ -108,7 +108,7 @@ Partial Public Class EntityHelper
 			Using MELRADEX As New SPIBaseW(cSPI)
 				MELRADEX.SPI_LogEvent(MsgBuilder.ToString, EventLogEntryType.Error, 0)
 			End Using
-			SevereDBErrorCallback(MsgBuilder.ToString)
+			If SevereDBErrorCallback IsNot Nothing Then SevereDBErrorCallback(MsgBuilder.ToString)
 		Else
 			ProcessSQLException = MsgBuilder.ToString
 		End If
