@@ -129,7 +129,7 @@ Partial Public Class Scheduler
                     'If it is, generate the PublishCommand directly to the machine running the job, instead of the one that generated the alert
                     Dim ComService As SPIComServiceSetLib.ComServiceItem = Nothing
                     If Alert.RelationId > 0 AndAlso Len(Alert.FileName) > 0 Then
-                        Dim SchedRow = ExecuteLinqQuery(Of Schedule)(Function() (From sch In ctx.Schedules Where sch.ScheduleId = Command.ScheduleId
+                        Dim SchedRow = ExecuteLinqQuery(Of Schedule)(Function() (From sch In ctx.Schedules Where sch.ScheduleId = Alert.ScheduleId
                                                                                  Select sch).FirstOrDefault, "SchedRow")
                         If SchedRow IsNot Nothing Then
                             ' Only Busy or BetweenIntervals schedules route the retry to the agent
