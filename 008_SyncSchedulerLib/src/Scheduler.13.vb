@@ -39,8 +39,10 @@ Partial Public Class Scheduler
                         ' Add throws on a duplicate key. That cannot happen here because the
                         ' lookup and insert both run under LockTables.
                         m_RemoteToLocalValues.Add(Command.JobKey, RemoteJobInfo)
+                        'Update shared memory.
+                        PublishRemoteToLocalValues()
                         ' Exit Try jumps straight to Finally, so a mapping found in the database
-                        ' is cached but not published to shared memory.
+                        ' is published here before leaving.
                         Exit Try
                     Else
                         'If row doesn't exist, we need to create a Schedule row for it.
