@@ -199,6 +199,7 @@ Partial Public Class Scheduler
 					If Not m_StartedSchedules.ContainsKey(dt.ScheduleId) Then m_StartedSchedules.Add(dt.ScheduleId, P.Id)
 				End SyncLock
 			End If
+			P.Dispose()
 
 			' adjust m_AllowedSchedules to reflect if the schedule processed was a task or monitor schedule
 			If dt.ScheduleType = ScheduleType.Monitor Then
@@ -267,7 +268,7 @@ Partial Public Class Scheduler
 				If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("{0:n0} Schedule records will be processed. ", List.Count), True)
 
 				' add up the remotetolocal values
-				Dim rmtval = (From s In List Where s.ScheduleType = ScheduleType.Remote Select New With {.RmtJobKey = s.JobKey, .ScheduleId = s.ScheduleId, .ExecId = s.ExecId, .LastStarted = s.LastStarted}).ToList
+				Dim rmtval = (From s In sdb.Schedules Where s.ScheduleType = ScheduleType.Remote Select New With {.RmtJobKey = s.JobKey, .ScheduleId = s.ScheduleId, .ExecId = s.ExecId, .LastStarted = s.LastStarted}).ToList
 
 				Dim NewRemoteToLocalValues As New Dictionary(Of Guid, RemoteJobInfo)
 				For Each row In rmtval
@@ -478,7 +479,7 @@ Partial Public Class Scheduler
 				Me.m_NextRunUTC = NextExecutionUTC
 			Else
 				'If it is a relation this should give all the jobs a chance to be executed before the time chance execution.
-				If (NextExecutionUTC.AddMinutes(5) < Me.m_NextRunUTC) Then
+				If (Me.m_NextRunUTC = Global.LandaRia.MELRADEXBase.DBDateZero OrElse NextExecutionUTC.AddMinutes(5) < Me.m_NextRunUTC) Then
 					Me.m_NextRunUTC = NextExecutionUTC.AddMinutes(5)
 				End If
 			End If

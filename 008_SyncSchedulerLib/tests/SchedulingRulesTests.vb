@@ -34,6 +34,14 @@ Public Class SchedulingRulesTests
     End Sub
 
     <Fact>
+    Public Sub NextRunTime_NothingPending_RelationJobIsTakenWithFiveMinutes()
+        Dim S As New Scheduler()
+        Dim T0 As New Date(2026, 1, 10, 10, 0, 0, DateTimeKind.Utc)
+        Call_(S, "SetNextRunTime", T0, False, New SyncSQLDBLib.Schedule With {.ScheduleId = 1})
+        Assert.Equal(T0.AddMinutes(5), Field(Of Date)(S, "m_NextRunUTC"))
+    End Sub
+
+    <Fact>
     Public Sub NextScanTime_EarlierAlarmWins_IntervalOverridesAlarm_AndWakesWorker()
         Dim S As New Scheduler()
         ' The worker (ServiceThread) starts with no scan pending: DBDateZero.
