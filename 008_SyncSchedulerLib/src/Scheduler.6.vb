@@ -450,10 +450,10 @@ Partial Public Class Scheduler
 
         ' Call to UPDATE for efficiency.
         With cSchedule
-          ' Only Status, ScheduleName and Description are written, and only by this UPDATE. The
+          ' Only Status, ScheduleName, Description and Flags are written, and only by this UPDATE. The
           ' tracked entity is never saved.
-          cSyncDBAccess.ExecuteSqlCommand(dbCtx, "Update Schedules Set Status=@P0, ScheduleName=@P1, Description=@P2 Where ScheduleId=@P3",
-                  .Status, .ScheduleName, .Description, .ScheduleId)
+          cSyncDBAccess.ExecuteSqlCommand(dbCtx, "Update Schedules Set Status=@P0, ScheduleName=@P1, Description=@P2, Flags=@P3 Where ScheduleId=@P4",
+                  .Status, .ScheduleName, .Description, .Flags, .ScheduleId)
         End With
 
       End Using
