@@ -318,20 +318,24 @@ Partial Public Class Scheduler
                         Else
                             rji.LocalExecId = GetLocalExecId
                         End If
-                        Sched.ExecId = GetLocalExecId
-                        Sched.LastStarted = LogRecord.EventTime
+                        If Sched IsNot Nothing Then
+                            Sched.ExecId = GetLocalExecId
+                            Sched.LastStarted = LogRecord.EventTime
 
-                        'Update Schedule.Status here, because the local DB can get out of sync with the Remote
-                        Sched.Status = ScheduleStatus_Busy
-                        Sched.BusyAgentId = ServerSet.LocalServer.ServerId
-                        Sched.BusyJobId = JobId
-                        cSyncDBAccess.SaveChanges(cDbAccess)
+                            'Update Schedule.Status here, because the local DB can get out of sync with the Remote
+                            Sched.Status = ScheduleStatus_Busy
+                            Sched.BusyAgentId = ServerSet.LocalServer.ServerId
+                            Sched.BusyJobId = JobId
+                            cSyncDBAccess.SaveChanges(cDbAccess)
+                        End If
                         PublishRemoteToLocalValues()
                     ElseIf LogRecord.EventCategory = LandaRia.MELRADEXBase.EventCategory.PartEndJob OrElse LogRecord.EventCategory = LandaRia.MELRADEXBase.EventCategory.ExceptionRollbackAlertThird Then
                         'Post completion information
-                        Sched.LastCompleted = LogRecord.EventTime
-                        Sched.LastDuration = LogRecord.Duration
-                        cSyncDBAccess.SaveChanges(cDbAccess)
+                        If Sched IsNot Nothing Then
+                            Sched.LastCompleted = LogRecord.EventTime
+                            Sched.LastDuration = LogRecord.Duration
+                            cSyncDBAccess.SaveChanges(cDbAccess)
+                        End If
                     End If
                 End Using
             End Using
