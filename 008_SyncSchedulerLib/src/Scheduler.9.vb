@@ -63,6 +63,7 @@ Partial Public Class Scheduler
                                                      AndAlso rw.Flags >= 0 _
                                                      AndAlso (rw.SystemFlags Is Nothing OrElse (rw.SystemFlags And MELRADEXEnumerations.ServerFolderSystemFlags.SystemFolder_Recycle) = 0)
                                                     Select rw.Flags, rw.FolderDescription, rw.FolderName).FirstOrDefault
+                                    If DFolders Is Nothing Then Continue For
                                     ' Under Option Strict Off the masked integer converts to
                                     ' Boolean, so any nonzero result counts. Folder flag 16
                                     ' becomes publish flag 32, and folder flag 32 becomes publish
