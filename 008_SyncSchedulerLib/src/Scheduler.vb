@@ -375,7 +375,7 @@ Partial Public Class Scheduler
             lIndent = SPICommonSource.cSPI.MELRADEXEnter("Scheduler.Terminate", LandaRia.MELRADEXBase.EnterExitTraceLevels.EnterExit)
 
             'Set status that we are quiting
-            MarkSchedulerAsStoppedInDB(ServerSet.LocalServer) 'Send status back
+            If ServerSet IsNot Nothing Then MarkSchedulerAsStoppedInDB(ServerSet.LocalServer) 'Send status back
 
             'do not logstop yet, so we still have error logging for termination errors
             SPICommonSource.cSPI.MELRADEX_TerminateProgram = False
@@ -394,7 +394,7 @@ Partial Public Class Scheduler
             'Attempt to stop the windows scheduler  - do not do so if we have an error on startup (the service would already be marked as stopped and we would fail to stop it)
             If m_TerminationPending = False Then 'if we are shutting down due to an internal error, then not
                 Try
-                    Dim sc As New ServiceProcess.ServiceController
+                    Using sc As New ServiceProcess.ServiceController
                     sc.MachineName = MachineName.LocalMachine.ComputerName
                     sc.ServiceName = cSPI.ProductName & "Scheduler9"
 
@@ -406,6 +406,7 @@ Partial Public Class Scheduler
                         If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Attempting to stop the Scheduler service.")
                         If sc.CanStop Then sc.Stop()
                     End If
+                    End Using
                 Catch ex As Exception
                     SPICommonSource.cSPI.MELRADEX_ErrAttach(, , , , , , , ex)
                 End Try

@@ -66,6 +66,17 @@ Public Class SchedulingRulesTests
     End Sub
 
     <Fact>
+    Public Sub Terminate_AfterAStartThatBuiltNoServerSet_StillStopsTheLog()
+        Dim S As New Scheduler()
+        S.OnStart(New String() {}) ' stops at the signature check: no server set is built
+        Dim Log = CType(GetType(Scheduler).Assembly.GetTypes().First(Function(T) T.Name = "SPICommonSource") _
+            .GetProperty("cSPI", BindingFlags.Static Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(Nothing), LandaRia.MELRADEXBase).cMELRADEXLog
+        Assert.True(Log.LogIsActive)
+        Call_(S, "Terminate")
+        Assert.False(Log.LogIsActive)
+    End Sub
+
+    <Fact>
     Public Sub MissedRun_NeverRun_StartsNothingAndAsksNoRecheck()
         Dim S As New Scheduler()
         Dim Sched As New SyncSQLDBLib.Schedule With {.ScheduleId = 7, .Status = ScheduleStatus_Waiting,
