@@ -607,7 +607,7 @@ namespace SyncLog
                 // Covers widths saved with "." under a culture that uses another decimal
                 // separator. For example, "123.5" first parses as 1235 where "." groups thousands.
                 // As "123,5" it gives 123.5. This retry checks only the upper bound.
-                RegValue = RegValue.Replace(".", Thread.CurrentThread.CurrentUICulture.NumberFormat.NumberDecimalSeparator);
+                RegValue = RegValue.Replace(".", Thread.CurrentThread.CurrentCulture.NumberFormat.NumberDecimalSeparator);
                 if (double.TryParse(RegValue, out ColumnWidth) && ColumnWidth <= 1000)
                 {
                     rgvLog.Columns[ColumnName].Width = new GridViewLength(ColumnWidth);

@@ -290,7 +290,7 @@ Partial Public Class SyncLog
                     ' Example, with a current and UI culture that both use "," for decimals and
                     ' "." for groups: "120.5" first parses as 1205. Replacing "." gives "120,5",
                     ' which parses as 120.5.
-                    RegValue = RegValue.Replace(".", Thread.CurrentThread.CurrentUICulture.NumberFormat.NumberDecimalSeparator)
+                    RegValue = RegValue.Replace(".", Thread.CurrentThread.CurrentCulture.NumberFormat.NumberDecimalSeparator)
                     ' This retry checks only the upper bound, so a reparsed value below 50 is
                     ' accepted.
                     If Double.TryParse(RegValue, ColumnWidth) AndAlso (ColumnWidth <= 1000) Then
