@@ -7,7 +7,7 @@ Namespace SyncLog
 Public Class PathConverter
    Implements IMultiValueConverter
    Public Function Convert(ByVal values() As Object, ByVal targetType As System.Type, ByVal parameter As Object, ByVal culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IMultiValueConverter.Convert
-      If values(0) Is System.Windows.DependencyProperty.UnsetValue Then
+      If values(0) Is System.Windows.DependencyProperty.UnsetValue OrElse values(1) Is System.Windows.DependencyProperty.UnsetValue Then
          Return ""
       End If
 
