@@ -2327,6 +2327,7 @@ namespace SyncLog
                     }
                     LogDetail.Append(MELRADEXBaseSource.MELRADEX_Msg(5394));
                     LogDetail.Append(JobLogRow.EventDesc);
+                    LogDetail.Append("\r\n");
                     if ((JobLogRow.FileName ?? string.Empty).Length > 0)
                     {
                         LogDetail.AppendFormat("Path: [{0}]{1}", JobLogRow.AgentName, JobLogRow.FileName);

@@ -225,9 +225,10 @@ Partial Public Class SyncLog
 
                 'Write out event description
                 InfoMsgBuilder.Append(SPI_Msg(MsgID.MID_log_msg_Message))
-                ' No line break follows the description. The path, or the next section when there
-                ' is no file name, continues on the same line.
+                ' A line break follows the description. The path, or the next section when there
+                ' is no file name, starts on its own line.
                 InfoMsgBuilder.Append(.EventDesc)
+                InfoMsgBuilder.Append(vbNewLine)
                 ' Len returns 0 for Nothing, so a null or empty file name both skip the path line.
                 If Len(.FileName) > 0 Then
                     InfoMsgBuilder.AppendFormat("Path: [{0}]{1}", .AgentName, .FileName)
