@@ -312,6 +312,11 @@ Partial Public Class SyncLog
                 ExceptionText = SPI_Msg(5382)
             End If
 
+            If (ExceptionText <> "") Then
+                BusyTaskMessage = ""
+                Throw New Exception(ExceptionText)
+            End If
+
             ' The delete runs on a thread-pool task, so only the captured locals and the
             ' dispatcher are used inside it. RefreshLog is marshalled back to the UI thread once a
             ' delete succeeds.
@@ -334,7 +339,12 @@ Partial Public Class SyncLog
                                           Catch ex As Exception
                                               DbAttempts += 1
                                               If (DbAttempts >= MaxDbAttempts) Then
-                                                  Throw
+                                                  Dim DeleteEx As Exception = ex
+                                                  Dispatcher.BeginInvoke(Sub()
+                                                                             BusyTaskMessage = ""
+                                                                             g_WPFThemes.DebugNotify(DeleteEx, Me)
+                                                                         End Sub)
+                                                  Exit While
                                               Else
                                                   cSPI.cMELRADEXLog.InsertMsg(DebugMsg & " Retrying")
                                               End If
