@@ -154,6 +154,7 @@ Public Class TraceOptions
                 If (chkTraceJob.IsChecked = True) Then .LogDetailLevel = .LogDetailLevel Or LogDetailLevels.Job
                 If (chkTraceIO.IsChecked = True) Then .LogDetailLevel = .LogDetailLevel Or LogDetailLevels.IO
                 If (chkTraceJrnl.IsChecked = True) Then .LogDetailLevel = .LogDetailLevel Or LogDetailLevels.Journal
+                If (chkTraceMemory.IsChecked = True) Then .LogDetailLevel = .LogDetailLevel Or LogDetailLevels.Memory
 
                 If .LogDetailLevel = LogDetailLevels.None Then
                     g_WPFThemes.DisplayAlert(SPI_Msg(5547), Me)
