@@ -206,7 +206,7 @@ Module MSyncCmd
           If RelationId <> Nothing Then
             If Not EntityHelper.ExecuteLinqQuery(Function() As Boolean
                                                    Return (From r In Dbcontext.RelationJobs
-                                                          Where r.RelationId = RelationId AndAlso r.BusyProcessId = 0 Select True).FirstOrDefault
+                                                          Where r.RelationId = RelationId AndAlso r.BusyProcessId <> 0 Select True).FirstOrDefault
 
                                                  End Function, "JobIsBusy") Then
               Exit While
@@ -214,7 +214,7 @@ Module MSyncCmd
           Else
             If Not EntityHelper.ExecuteLinqQuery(Function() As Boolean
                                                    Return (From r In Dbcontext.Schedules
-                                                          Where r.ScheduleId = ScheduleId AndAlso r.BusyProcessId = 0 Select True).FirstOrDefault
+                                                          Where r.ScheduleId = ScheduleId AndAlso r.BusyProcessId <> 0 Select True).FirstOrDefault
 
                                                  End Function, "ScheduleIsBusy") Then
               Exit While
@@ -246,7 +246,7 @@ Module MSyncCmd
                                                                               Return (From s In Dbcontext.Schedules
                                                                                       Where (s.Status = SureSyncEnums.ScheduleStatus_Busy OrElse
                                                                                        s.Status = SureSyncEnums.ScheduleStatus_BetweenIntervals) AndAlso
-                                                                                       (s.Flags And MFTEnums.AgentConfig_Flags.Agent_DoNotUse) <> 0
+                                                                                       (s.Flags And MFTEnums.AgentConfig_Flags.Agent_DoNotUse) = 0
                                                                                       Select s).ToList
 
                                                                             End Function, "ScheduleList")
@@ -283,6 +283,7 @@ Module MSyncCmd
 
           For Each srcsched In srcscheds
             If mapvalues.Contains(srcsched.ScheduleId) Then
+              Dbcontext.Entry(srcsched).Reload()
               If srcsched.Status <> SureSyncEnums.ScheduleStatus_Busy AndAlso srcsched.Status <> SureSyncEnums.ScheduleStatus_BetweenIntervals Then
                 mapvalues.Remove(srcsched.ScheduleId)
               End If
@@ -1067,8 +1068,11 @@ Module MSyncCmd
             SchedCtl.Start()
             ServiceStarted = True
 
+          ElseIf SchedCtl.Status = ServiceControllerStatus.StopPending OrElse SchedCtl.Status = ServiceControllerStatus.ContinuePending OrElse SchedCtl.Status = ServiceControllerStatus.PausePending Then
+            Threading.Thread.Sleep(500)
           Else
             cSPIW.SPI_LogEvent(String.Format(SPI_Msg(5045), SchedCtl.ServiceName), EventLogEntryType.Warning)
+            Exit Function
           End If
         Catch ex As Exception
           If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Error stopping service {0} - {1}", ServiceName, ex.Message), True, True)
@@ -1148,7 +1152,7 @@ ContinuePending:
         SchedCtl.Refresh()
 
         'Stop running services.
-        If SchedCtl.CanStop = False Then
+        If SchedCtl.CanStop = False AndAlso SchedCtl.Status <> ServiceControllerStatus.Stopped AndAlso SchedCtl.Status <> ServiceControllerStatus.StopPending Then
           cSPI.cMELRADEXLog.InsertMsg(SchedCtl.ServiceName & " service cannot be stopped. ", True, True)
           Exit While
 
