@@ -163,6 +163,7 @@ Public Sub InitializeFromDatabase(ByVal OnlySchedulers As Boolean)
                     'DON'T delete it from the database, only from the cached ServerSet
                     RemoveHandler SvrItem.GettingServerInfo, AddressOf m_Server_GettingServerInfo
                     m_ServersById.Remove(SvrItem.ServerId)
+                    If SvrItem Is _LocalServer Then _LocalServer = Nothing
                     SvrItem.Dispose()
                     Servers.RemoveAt(i)
 				End If
@@ -259,10 +260,11 @@ Private Sub BuildDBConfigDataset(ByVal OnlySchedulers As Boolean)
 			End If
 
 			Dim SvrNameSvrConfigIds As New Dictionary(Of Integer, Guid)
+			Dim LocalSvr As MELRADEXServerItem = LocalServer
 			For Each SvrItem In Servers
 				' Only running agents and the local server get a service config row. Connections
 				' that refer to any other server are dropped further down.
-				If SvrItem.AgentRunning OrElse SvrItem Is LocalServer Then
+				If SvrItem.AgentRunning OrElse SvrItem Is LocalSvr Then
 					If Not OnlySchedulers OrElse SvrItem.HasScheduler Then
 						Dim ComputerNameUpper As String = SvrItem.ServerName.ToUpperInvariant()
 						'look for matching ServiceConfigsRow on ComputerName for current SourceDBRow
@@ -584,6 +586,7 @@ Public Sub Remove(ByVal ServerId As Integer, Optional ByVal DeleteServerRow As B
 
             m_ServersById.Remove(ServerId)
             Me.Servers.Remove(SvrItem)
+            If SvrItem Is _LocalServer Then _LocalServer = Nothing
 
             ' The row is deleted by direct SQL only after the item has left the cache.
             If DeleteServerRow Then
