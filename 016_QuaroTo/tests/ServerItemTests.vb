@@ -71,4 +71,16 @@ Public Class ServerItemTests
         Dim Added As New ConnectionItem(Nothing, Row.Clone(), False)
         Assert.True(Added.ConnectionHasChanges)
     End Sub
+
+    ' A server-default HTTP listen config stored with port 0 stays the server's default: nothing to write.
+    <Fact>
+    Public Sub StoredServerDefaultConfig_WithPortUnset_IsNotRewritten()
+        Dim Row As New SyncSQLDBLib.AgentConfig With {.AgentConfigId = Guid.NewGuid, .AgentId = 3, .PortNumber = 0,
+                                                      .BindingType = MFTEnums.BindingTypes.wcf_WSDualHttpBinding, .EncryptionType = 0,
+                                                      .ListenAccessName = "", .Flags = MFTEnums.AgentConfig_Flags.ServerDefaultConfig, .AlterUser = ""}
+        Dim Config As New QuaroTo.AgentConfig(Nothing, Row, True)
+        Config.PrepareForWrite(Nothing)
+        Assert.Equal(MFTEnums.AgentConfig_Flags.ServerDefaultConfig, Config.Flags)
+        Assert.False(Config.AgentConfigHasChanges)
+    End Sub
 End Class

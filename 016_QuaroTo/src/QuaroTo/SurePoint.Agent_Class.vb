@@ -89,7 +89,7 @@ Public Class AgentConfig
     ' then written.
     If ((Flags And AgentConfig_Flags.ServerDefaultConfig) <> AgentConfig_Flags.None) _
     Then
-      If ((Me.EncryptionType <> 0) OrElse ((Me.PortNumber <> 0) AndAlso (Me.PortNumber <> ServerSetGlobals.g_ServiceSet.clsValriRia.DefaultTCPPort))) Then
+      If ((Me.EncryptionType <> 0) OrElse ((Me.PortConfigured <> 0) AndAlso (Me.PortConfigured <> ServerSetGlobals.g_ServiceSet.clsValriRia.DefaultTCPPort))) Then
         Flags = Flags And Not AgentConfig_Flags.ServerDefaultConfig     'no-longer applies
         AgentConfigHasChanges = True
       End If
