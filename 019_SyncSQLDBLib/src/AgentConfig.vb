@@ -55,9 +55,19 @@ Public Class AgentConfig
     ''' </remarks>
     ''' <returns></returns>
     Public Function Clone() As AgentConfig
-        ' MemberwiseClone copies every scalar column, so a new scalar column is copied without
-        ' changes here; only navigation properties need resetting below.
-        Dim theClone As AgentConfig = DirectCast(MemberwiseClone(), AgentConfig)
+        ' A plain object gets a copy of each scalar column, so a new scalar column must be
+        ' added here; navigation properties are reset below.
+        Dim theClone As New AgentConfig With {
+            .AgentConfigId = AgentConfigId,
+            .AgentId = AgentId,
+            .PortNumber = PortNumber,
+            .BindingType = BindingType,
+            .EncryptionType = EncryptionType,
+            .ListenAccessName = ListenAccessName,
+            .Flags = Flags,
+            .AlterDate = AlterDate,
+            .AlterUser = AlterUser
+        }
         ' A fresh empty set keeps the clone from sharing the original's collection, so adding
         ' to one does not change the other.
         theClone.AgentConnections = New HashSet(Of AgentConnection)
