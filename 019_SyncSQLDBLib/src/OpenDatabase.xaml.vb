@@ -65,9 +65,9 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
             ' never shows.
             BusyProgressMessage = ""    'Force reset when going busy
             If NewBusy Then
-               ' Resetting the start time to DBDateZero keeps BusyElapsedMessage blank until a
-               ' start time is set for this busy period.
-               m_BusyStartTime = DBDateZero
+               ' Each busy period measures its elapsed time from now, and the timer refreshes it.
+               m_BusyStartTime = Date.UtcNow
+               m_BusyElapsedTimer.Enabled = True
             Else
                m_BusyElapsedTimer.Enabled = False
                BusyProgressMessage = ""      'Clear messages on busy completion
@@ -514,7 +514,7 @@ Partial Public Class OpenDatabase : Inherits Window : Implements INotifyProperty
 
          ' CreateDBWorker sets this flag when creation fails. No config record is written, and the
          ' dialog stays open so the user can correct the input.
-         If m_BusyCancelRequested Then Exit Sub
+         If (m_CreatingDB OrElse m_InitDb) AndAlso m_BusyCancelRequested Then Exit Sub
 
          m_ConfigToReturn =
             (From c In m_SyncDb.SyncDBConfig.DBConfig
