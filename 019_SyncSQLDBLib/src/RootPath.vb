@@ -50,8 +50,8 @@ Public Class RootPath
     Public Overridable Property RelationRulePaths As ICollection(Of RelationRulePath)
 
     ''' <summary>
-    ''' MemberwiseClone gives a shallow copy. RelationRulePaths is not cleared, so the copy shares
-    ''' the same collection instance as the original.
+    ''' MemberwiseClone gives a shallow copy. RelationRulePaths is replaced with a new empty set, so
+    ''' the copy does not share the original's collection instance.
     ''' </summary>
     Public Function Clone() As RootPath
         Dim cr As RootPath = CType(MemberwiseClone(), RootPath)
@@ -60,6 +60,7 @@ Public Class RootPath
         cr.Server = Nothing
         cr.Server1 = Nothing
         cr.RelationJob = Nothing
+        cr.RelationRulePaths = New HashSet(Of RelationRulePath)
         Return cr
     End Function
 
