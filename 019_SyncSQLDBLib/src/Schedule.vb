@@ -90,6 +90,7 @@ Partial Public Class Schedule
         ' set.
         that.JobDefinitions = New HashSet(Of JobDefinition)
         that.MonitorIntervals = New HashSet(Of MonitorInterval)
+        that.MonitorIntervals1 = New HashSet(Of MonitorInterval)
         Return that
     End Function
 
