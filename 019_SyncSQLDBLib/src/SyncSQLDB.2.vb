@@ -504,10 +504,22 @@ Partial Public Class SyncSQLDB
             ' Blank lines are dropped here.
             Dim Scripts() As String = SQLScript.Replace(vbTab, " ").Split(New String() {Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
             Dim Script As String = ""
+            Dim InBlockComment As Boolean = False
             For Each txt As String In Scripts
                 txt = txt.Trim
+                ' Lines inside a block comment are skipped up to its closing */, and any text
+                ' after the closing */ on that line is kept.
+                If InBlockComment OrElse txt.StartsWith("/*") Then
+                    Dim EndIndex As Integer = txt.IndexOf("*/", If(InBlockComment, 0, 2))
+                    If EndIndex < 0 Then
+                        InBlockComment = True
+                        Continue For
+                    End If
+                    InBlockComment = False
+                    txt = txt.Substring(EndIndex + 2).Trim
+                End If
                 ' Whole-line comments and blank lines never reach a batch.
-                If txt.StartsWith("/*") OrElse txt.StartsWith("--") OrElse Len(txt) = 0 Then Continue For
+                If txt.StartsWith("--") OrElse Len(txt) = 0 Then Continue For
                 Dim CharIndex As Integer = txt.IndexOf("--")
                 ' A trailing -- comment is cut off. Index 0 cannot occur here because such lines
                 ' were skipped above. Without the cut, joining lines with spaces would turn every
