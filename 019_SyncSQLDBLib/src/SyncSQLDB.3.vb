@@ -574,6 +574,7 @@ NoAudit:
             If Not AuditErr Is Nothing Then
                 'Discard any partial open
                 DBProviderConnectionString = SaveDBProviderConnectionString
+                _EntityConnectionString = Nothing
             End If
 
             Lic.Dispose()

@@ -454,6 +454,7 @@ Partial Public Class SyncSQLDB
         End If
       End With
       DBProviderConnectionString = DBConnectionBuilder.ConnectionString
+      _EntityConnectionString = ""
       DBConnectionBuilder = Nothing
       Using EntitiesContext As SureSyncEntities = CreateDBContext()
         If Not EntitiesContext.Database.Exists() Then
