@@ -367,6 +367,7 @@ Friend Class WorkerThreadItem
                     ' be wiped out by a later Reset.
                     m_WaitForWork.Reset()
                     m_IdleExpiration = DateTime.UtcNow.AddMinutes(2)
+                    If m_IdleExpiration < m_NextIdleExpire Then m_NextIdleExpire = m_IdleExpiration
                     m_ActiveWorkerThreads.Remove(Me)
                     m_IdleThreadPool.AddFirst(Me)
                 End SyncLock
