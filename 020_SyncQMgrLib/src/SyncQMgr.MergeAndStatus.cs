@@ -309,11 +309,19 @@ namespace SyncQMgrLib
 								goto RequestNotMerged;
 							}
 						}
+					}
+				} // foreach(ftRequest.ActionPath)
 
+				foreach (ActionPath thisActionPath in ftRequest.ActionPaths)
+				{
+					if ((ftRequest.ActionPaths[thisActionPath.IdxPath].ActionResult ==
+					     ActionPath.ActionResults.READY) &&
+					    (!ftRequest.ActionPaths[thisActionPath.IdxPath].IsSourcePath))
+					{
 						// Okay, merge this completed path present in the queued path
 						queuedRequest.ActionPaths[thisActionPath.IdxPath] = thisActionPath;
 					}
-				} // foreach(ftRequest.ActionPath)
+				}
 
 				// If we've made it here, the Request has been completed by the current operation.
 				if (cMELRADEX.cMELRADEXLog.LogIsActive)

@@ -260,6 +260,14 @@ Partial Public Class TaskQueueManager
                                 Exit Try
                             End If
                         Next op
+                    End If
+                End With
+            Next ppath
+
+            For Each ppath As ActionPath In ftRequest.ActionPaths
+                With ppath
+                    If ftRequest.ActionPaths(.IdxPath).ActionResult = ActionPath.ActionResults.Comparison AndAlso
+                                    Not ftRequest.ActionPaths(.IdxPath).IsSourcePath Then
                         ' The queued request takes the new request's version of each path it will
                         ' copy. Source paths and paths not set to Comparison keep the queued
                         ' values.

@@ -186,4 +186,23 @@ Public Class TaskQueueManagerTests
         Assert.False(Rename("c.txt", ElvaVo.MELRADEXEnums.USN_ReasonCodes.RENAME_OLD_NAME, 6))
         Assert.True(Rename("d.txt", ElvaVo.MELRADEXEnums.USN_ReasonCodes.RENAME_NEW_NAME, 6))
     End Sub
+
+    ' A request whose merge is refused for a clash of destination types is queued by itself and
+    ' leaves the queued request's paths as they were.
+    <Fact>
+    Public Sub RefusedMerge_LeavesTheQueuedRequestsPaths()
+        Dim Make = Function() As FileTaskRequest
+                       Dim Request = NewRequest(FileTaskRequest.ActionRequests.Delete, "x.txt", False, "NOSUCHAGENT", Date.UtcNow.AddHours(1), True)
+                       Request.ActionPaths = {New ActionPath With {.IdxPath = 0, .IsSourcePath = True},
+                           New ActionPath With {.IdxPath = 1, .ActionResult = ActionPath.ActionResults.Comparison},
+                           New ActionPath With {.IdxPath = 2, .ActionResult = ActionPath.ActionResults.Comparison, .DestinationTypeFlag = ActionPath.DestinationTypeFlags.IsEFS}}
+                       Return Request
+                   End Function
+        Dim Queued = Make()
+        Dim Later = Make()
+        m_Queue.QueueFileTaskRequest(Queued)
+        m_Queue.QueueFileTaskRequest(Later)
+        Assert.Equal(2, m_Queue.RequestQueueCount)
+        Assert.NotSame(Later.ActionPaths(1), Queued.ActionPaths(1))
+    End Sub
 End Class
