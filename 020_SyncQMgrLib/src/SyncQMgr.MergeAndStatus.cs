@@ -729,6 +729,8 @@ namespace SyncQMgrLib
 					// Report for active request queue origins
 					foreach (FileTaskRequest queuedRequest in m_DelayedRequestQueue)
 					{
+						if ((StatusList != null) && (StatusList.Count >= 20))
+							break;
 						// Only report up to 20 requests to user
 						if (queuedRequest.PrimaryFileName != SureSyncTempFolder)
 						{

@@ -106,6 +106,9 @@ Partial Public Class TaskQueueManager
                     End If
                 Next
                 For Each RequestInfo In m_DelayedRequestQueue
+                    If StatusList IsNot Nothing AndAlso StatusList.Count >= 20 Then
+                        Exit For
+                    End If
 
                     If Not RequestInfo.PrimaryFileName = SureSyncTempFolder Then
                         If StatusList Is Nothing Then
