@@ -321,6 +321,7 @@ namespace SyncQMgrLib
                         m_RequestQueue.Remove(m_RequestQueue.Keys.ElementAt(I));
                     }
                 }
+                lRequests.Reverse();
                 foreach (FileTaskRequest Request in lRequests)
                 {
                     // The key holds the scheduling time, so a request must be removed and re-added
@@ -345,6 +346,7 @@ namespace SyncQMgrLib
                         m_JrnlWorkQueue.Remove(m_JrnlWorkQueue.Keys[I]);
                     }
                 }
+                lRequests.Reverse();
                 foreach (FileTaskRequest Request in lRequests)
                 {
                     Request.WhenToProcess = DateTime.UtcNow;

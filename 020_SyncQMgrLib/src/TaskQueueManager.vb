@@ -289,7 +289,8 @@ Namespace SyncQMgrLib
                 Next
                 ' They are re-added rather than edited in place because the key embeds
                 ' WhenToProcess. Each re-added request gets a new suffix, so their relative order
-                ' follows the list built in reverse.
+                ' follows the list, which is first put back in its original queue order.
+                ReqList.Reverse()
                 For Each Req In ReqList
                     Req.WhenToProcess = DateTime.UtcNow
                     Suffix = Interlocked.Increment(m_FileTaskRequestSuffix)
@@ -309,6 +310,7 @@ Namespace SyncQMgrLib
                         m_JrnlWorkQueue.Remove(m_JrnlWorkQueue.Keys(JIndex))
                     End If
                 Next
+                ReqList.Reverse()
                 For Each JrnlReq As FileTaskRequest In ReqList
                     JrnlReq.WhenToProcess = DateTime.UtcNow
                     m_JrnlWorkQueue.Add(JrnlReq.RequestKeyValue, JrnlReq)

@@ -187,6 +187,34 @@ Public Class TaskQueueManagerTests
         Assert.True(Rename("d.txt", ElvaVo.MELRADEXEnums.USN_ReasonCodes.RENAME_NEW_NAME, 6))
     End Sub
 
+    ' Requests held back while their relation's path was unreachable go out in the order they
+    ' were queued once the path is back.
+    <Fact>
+    Public Sub PathRestored_RequeuesHeldRequestsInTheirOrder()
+        Dim Held As New List(Of FileTaskRequest)
+        ' Held so the pump sees them only once they are due again.
+        m_Queue.LockJrnlQueues.WaitOne()
+        Try
+            For Each Name In {"a.txt", "b.txt", "c.txt"}
+                Dim Request = NewRequest(FileTaskRequest.ActionRequests.Delete, Name, False, "NOSUCHAGENT", MELRADEXBase.DBDateSafeMax, False)
+                Request.IdxRel = 4
+                m_Queue.QueueFileTaskRequest(Request)
+                Held.Add(Request)
+            Next
+            m_Queue.PathRestored(4)
+        Finally
+            m_Queue.LockJrnlQueues.ReleaseMutex()
+        End Try
+
+        Dim Order As New List(Of Guid)
+        For i As Integer = 1 To 3
+            Dim Completed = NextCompleted()
+            Assert.NotNull(Completed)
+            Order.Add(Completed.RequestId)
+        Next
+        Assert.Equal(Held.Select(Function(r) r.RequestId).ToArray, Order.ToArray)
+    End Sub
+
     ' A request whose merge is refused for a clash of destination types is queued by itself and
     ' leaves the queued request's paths as they were.
     <Fact>
