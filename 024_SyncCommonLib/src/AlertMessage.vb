@@ -589,8 +589,6 @@ Public Class AlertMessage
                      lBody.Append(ControlChars.Tab)
                      lBody.Append(vbCrLf)
 
-                     lEventLogBody.Append(lSubject)
-                     lEventLogBody.Append(vbCrLf)
                      If lAlert.IsResolved Then
                         lEventLogBody.AppendFormat("RESOLVED: Alert Type={0}", AlertFilter_FilterTypeName(CType(lAlert.AlertType,
                                         MFTEnums.AlertFilter_FilterTypes)))
