@@ -259,6 +259,7 @@ Public Class MELRADEXSyncBusy
         Dim ScheduleRecord = ExecuteLinqQuery(Function() (From s In tempDBContext.Schedules
                                                           Where s.ScheduleId = ScheduleId
                                                           Select s).FirstOrDefault, "ScheduleRecord")
+        If ScheduleRecord Is Nothing Then Throw New ApplicationException("Schedule record was not found. ")
         With ScheduleRecord
           .Status = ScheduleStatus_Done
           .BusyProcessId = 0
