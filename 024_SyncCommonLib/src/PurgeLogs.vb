@@ -124,7 +124,7 @@ Public Class PurgeLogs
                 For Each iExecId In iExecIdsToPurge
                     ' Runs only for the ExecIds selected above. Rows at or after dtPurgeBefore
                     ' are kept either way.
-                    If Not EntityHelper.ExecuteLinqQuery(Function() (From s In dbEntities.JobLogs Where s.ExecId = iExecId AndAlso s.EventSeverity <> 20 AndAlso s.EventCategory <> 1 Select True).FirstOrDefault, "HasLogRecords") Then
+                    If Not EntityHelper.ExecuteLinqQuery(Function() (From s In dbEntities.JobLogs Where s.ExecId = iExecId AndAlso Not (s.EventSeverity = 20 AndAlso s.EventCategory = 1) Select True).FirstOrDefault, "HasLogRecords") Then
                         ' If we do not have any Jobs logs for this ExecId, go ahead and purge the Exec Logs
                         cSyncDBAccess.ExecuteSqlCommand(dbEntities, "Delete Joblogs WHERE ExecId = @P0 and EventTime < @P1", iExecId, dtPurgeBefore)
                     End If
