@@ -26,10 +26,11 @@ Partial Public Class SyncCommon
             ' never replaced. Below that, any value is accepted, including a lower one, so
             ' LogEvent checks before raising.
             Do Until OldSyncStatus >= SyncStsTypes.SyncTerminated
-                Threading.Interlocked.CompareExchange(m_SyncStatus, CType(Value, Integer), OldSyncStatus)
-                If m_SyncStatus = Value Then
+                Dim ObservedSyncStatus As Integer = Threading.Interlocked.CompareExchange(m_SyncStatus, CType(Value, Integer), OldSyncStatus)
+                If ObservedSyncStatus = OldSyncStatus Then
                     Exit Do
                 End If
+                OldSyncStatus = ObservedSyncStatus
             Loop
 
             ' Logs only actual changes.
