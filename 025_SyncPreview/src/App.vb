@@ -99,7 +99,7 @@ Public Class FilePreviewItem : Implements INotifyPropertyChanged
         Set(value As Guid)
             If (m_SourceRootId <> value) Then
                 m_SourceRootId = value
-                OnPropertyChanged("SourceRootIdx")
+                OnPropertyChanged("SourceRootId")
             End If
         End Set
     End Property
@@ -185,7 +185,7 @@ Public Class FilePreviewItem : Implements INotifyPropertyChanged
         Set(value As Long)
             If (m_NewNodeId <> value) Then
                 m_NewNodeId = value
-                OnPropertyChanged("NewNodeId")
+                OnPropertyChanged("NewFolderId")
             End If
         End Set
     End Property
@@ -346,7 +346,7 @@ Public Class FileDetailsForPath : Implements INotifyPropertyChanged
         Set(value As Guid)
             If (value <> m_DestRootIdx) Then
                 m_DestRootIdx = value
-                OnPropertyChanged("DestRootIdx")
+                OnPropertyChanged("DestRootId")
             End If
         End Set
     End Property
@@ -421,6 +421,8 @@ Public Class FileDetailsForPath : Implements INotifyPropertyChanged
                 ' IsOverridden is read from the Overridden bit of Flags, so it must be
                 ' re-announced with Flags.
                 OnPropertyChanged("IsOverridden")
+                m_FileActionStr = String.Empty
+                OnPropertyChanged("FileActionStr")
             End If
         End Set
     End Property
