@@ -193,11 +193,13 @@ Friend Module GlobalsPreview
 
 
             ElseIf CommandRequest.CommandType = ZendaTec.CommandRequest.CommandTypes.JobException Then
-                CommandRequest.ExData = Nothing
-                Task.Factory.StartNew(
-                    Sub()
-                        SendCommandCompletion(CS1, CommandRequest)
-                    End Sub, TaskCreationOptions.LongRunning)
+                If CS1 IsNot Nothing Then
+                    CommandRequest.ExData = Nothing
+                    Task.Factory.StartNew(
+                        Sub()
+                            SendCommandCompletion(CS1, CommandRequest)
+                        End Sub, TaskCreationOptions.LongRunning)
+                End If
 
                 g_WPFThemes.DisplayAlert("SyncFiles encountered an error and terminated the Job.  Check the job log for more information.")
 
