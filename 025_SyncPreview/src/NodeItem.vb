@@ -227,7 +227,7 @@ Public Class NodeItem
 #Region "IComparable"
 
     Public Function CompareTo(other As NodeItem) As Integer Implements IComparable(Of NodeItem).CompareTo
-        Return other.FullSubFolder.ToUpperInvariant.CompareTo(FullSubFolder.ToUpperInvariant)
+        Return FullSubFolder.ToUpperInvariant.CompareTo(other.FullSubFolder.ToUpperInvariant)
     End Function
 
 #End Region
@@ -265,6 +265,7 @@ Public Class NodeItem
                     SubNode.Dispose()
                 Next
                 _SubNodes = Nothing
+                s_Nodes.Remove(NodeItemId)
             End If
         End If
         Me.disposedValue = True
