@@ -158,7 +158,6 @@ Public Class OverrideForm
             ' Item(0) is the "Select All" row added by Initialize. Initialize must therefore have
             ' filled the list, or this line throws and the error goes to DebugNotify.
             If m_OverrideDestinationPaths.Item(0).CheckedState = True Then 'The "Select All" checkbox has been selected
-                HasSelectedItem = True
                 For idx = 0 To (m_OverrideDestinationPaths.Count - 1)
                     ' The Guid.Empty test drops the "Select All" row itself. The source test keeps
                     ' a path from being both source and destination. For example, with paths A, B
@@ -167,6 +166,7 @@ Public Class OverrideForm
                         m_OverrideDestinationPaths.Item(idx).RootPathId <> cSyncPreview.OverrideSourcePathId Then
                         'Only add the root paths that are "real"...(no null guids or Source path) to the list
                         cSyncPreview.OverrideDestRootIds.Add(m_OverrideDestinationPaths.Item(idx).RootPathId)
+                        HasSelectedItem = True
                     End If
                 Next idx
             Else
