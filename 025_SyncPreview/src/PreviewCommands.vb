@@ -27,7 +27,7 @@ Public Class PreviewCommands
     Public Shared Property OverrideMove() As New RoutedUICommand("Move", "OverrideMove", GetType(PreviewCommands))
     Public Shared Property OverrideDeleteAll() As New RoutedUICommand("Delete All", "OverrideDeleteAll", GetType(PreviewCommands))
     Public Shared Property OverrideDeleteSome() As New RoutedUICommand("Delete Some", "OverrideDeleteSome", GetType(PreviewCommands))
-    Public Shared Property OverrideSkipSome() As New RoutedUICommand("Skip All", "OverrideSkipSome", GetType(PreviewCommands))
+    Public Shared Property OverrideSkipSome() As New RoutedUICommand("Skip Some", "OverrideSkipSome", GetType(PreviewCommands))
     Public Shared Property OverrideSkipAll() As New RoutedUICommand("Skip All", "OverrideSkipAll", GetType(PreviewCommands))
     Public Shared Property OverrideUndo() As New RoutedUICommand("Undo Overrides", "UndoOverrides", GetType(PreviewCommands))
     Public Shared Property BrowseFolder() As New RoutedUICommand("Browse Folder", "BrowseFolder", GetType(PreviewCommands))
