@@ -193,6 +193,7 @@ Partial Public Class SyncPreview
                         If PrevRecord Is Nothing Then
                             'add current item to FileItems
                             FileItems.Add(NewItem)
+                            PrevRecord = NewItem
                         End If
                     Next
                     ' Rows existed but all were filtered out, so a placeholder keeps the grid from
