@@ -68,7 +68,7 @@ internal static class MELRADEXBaseSource
                 {
                     // Picks the first manifest resource ending in ".spitext.resources",
                     // case-insensitively.
-                    if (res.ToLower().EndsWith(".spitext.resources") == true)
+                    if (res.ToLowerInvariant().EndsWith(".spitext.resources") == true)
                     {
                         // Strips the trailing ".resources" (10 characters) because ResourceManager
                         // takes the base name; "App.MelradexText.resources" becomes

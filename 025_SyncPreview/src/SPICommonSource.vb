@@ -74,7 +74,7 @@ Module SPICommonSource
             If m_TextResourceMgr Is Nothing Then
                Dim ResourceNames() As String = System.Reflection.Assembly.GetCallingAssembly().GetManifestResourceNames
                For Each ResourceName As String In ResourceNames
-                  If ResourceName.ToLower.EndsWith(".spitext.resources") Then
+                  If ResourceName.ToLowerInvariant.EndsWith(".spitext.resources") Then
                      ' Cuts the 10-character ".resources" suffix because ResourceManager takes the
                      ' base name, e.g. "App.SPIText.resources" becomes "App.SPIText". Resources
                      ' are searched in the calling assembly, not in this one.
@@ -236,18 +236,19 @@ Module SPICommonSource
          'Message text may not match the inserts: replace each {N} that is found.
          Dim i As Integer = 0
          Dim Pending As String = ""
+         Dim PendingEnglish As String = ""
          Dim [Single] As String
          For Each Insert As String In Inserts
             [Single] = Replace(SPI_Msg, "{" & i & "}", Insert)
             If [Single] = SPI_Msg Then
-               Pending &= " " & [Single]
+               Pending &= " " & Insert
             Else
                SPI_Msg = [Single]
             End If
             If Len(English) > 0 Then
                [Single] = Replace(English, "{" & i & "}", Insert)
                If [Single] = English Then
-                  Pending &= " " & [Single]
+                  PendingEnglish &= " " & Insert
                Else
                   English = [Single]
                End If
@@ -256,7 +257,7 @@ Module SPICommonSource
          Next
          SPI_Msg &= Pending
          If Len(English) > 0 Then
-            English &= Pending
+            English &= PendingEnglish
          End If
 
       Catch ex As System.Resources.MissingManifestResourceException

@@ -68,7 +68,7 @@ internal static class MELRADEXBaseSource {
                 var sList = Assembly.GetCallingAssembly().GetManifestResourceNames();
                 for (var I = 0; I < sList.Length; I++) {
                     var s = sList[I];
-                    if (s.ToLower().EndsWith(".spitext.resources")) {
+                    if (s.ToLowerInvariant().EndsWith(".spitext.resources")) {
                         // Stripping the last 10 characters removes ".resources", leaving the base
                         // name ResourceManager expects; for example "X.spitext.resources" becomes
                         // "X.spitext".
@@ -224,6 +224,7 @@ internal static class MELRADEXBaseSource {
             // { b".
             var istep = 0;
             var sappend = "";
+            var sappendenglish = "";
             string sNmessage = null;
             foreach (var sInsert in Inserts) {
                 sNmessage = Msg.Replace("{" + istep + "}", sInsert);
@@ -235,7 +236,7 @@ internal static class MELRADEXBaseSource {
                 if (!string.IsNullOrWhiteSpace(xenglish)) {
                     sNmessage = xenglish.Replace("{" + istep + "}", sInsert);
                     if (sNmessage == xenglish)
-                        sappend = sappend + " " + sInsert;
+                        sappendenglish = sappendenglish + " " + sInsert;
                     else
                         xenglish = sNmessage;
                 }
@@ -243,7 +244,7 @@ internal static class MELRADEXBaseSource {
             }
             Msg = Msg + sappend;
             if (!string.IsNullOrWhiteSpace(xenglish)) /*TRACKINGCODESKIP*/
-                xenglish = xenglish + sappend;
+                xenglish = xenglish + sappendenglish;
         }
         catch (MissingManifestResourceException ex) {
             if (IsMELRADEXCommonInitialized)

@@ -118,7 +118,7 @@ internal static class MELRADEXBaseSource
                 {
                     // Find any resource mgr named "????.MELRADEXTexts".
                     // If there is more than one such file in this assembly then use the first one found.
-                    if (tResourceName.ToLower().EndsWith(".spitext.resources"))
+                    if (tResourceName.ToLowerInvariant().EndsWith(".spitext.resources"))
                     {
                         // Dropping the last 10 characters removes ".resources", which gives
                         // ResourceManager its base name. For example, "A.B.MelradexText.resources"
@@ -347,12 +347,13 @@ internal static class MELRADEXBaseSource
             int i = 0;
             // Append any Extra Inserts.
             string tExtraInserts = "";
+            string tExtraEngInserts = "";
             string tStr = null;
             foreach (string InsertStr in Inserts)
             {
                 tStr = tMsg.Replace("{" + i.ToString() + "}", InsertStr);
                 if (tStr == tMsg)
-                    tExtraInserts += " " + tStr;
+                    tExtraInserts += " " + InsertStr;
                 else
                     tMsg = tStr;
 
@@ -362,7 +363,7 @@ internal static class MELRADEXBaseSource
                 {
                     tStr = tEngMsg.Replace("{" + i.ToString() + "}", InsertStr);
                     if (tStr == tEngMsg)
-                        tExtraInserts += " " + tStr;
+                        tExtraEngInserts += " " + InsertStr;
                     else
                         tEngMsg = tStr;
                 }
@@ -370,10 +371,10 @@ internal static class MELRADEXBaseSource
                 i += 1;
             }
 
-            // Whatever collected in tExtraInserts is appended to both texts.
+            // The inserts that found no placeholder are appended to each text.
             tMsg += tExtraInserts;
             if (!string.IsNullOrWhiteSpace(tEngMsg))
-                tEngMsg += tExtraInserts;
+                tEngMsg += tExtraEngInserts;
         }
         // This misses the ContentHasMELRADEXText test for the MELRADEXText.resource file when using in this shared file.
         // But the exception properties are detailed in such cases anyway. Disable future attempts to use msgs.

@@ -69,7 +69,7 @@ internal static class MELRADEXBaseSource
                 // Find the embedded text resources and strip the ".resources" suffix to get the base name.
                 foreach (string ResourceName in Assembly.GetCallingAssembly().GetManifestResourceNames())
                 {
-                    if (ResourceName.ToLower().EndsWith(".spitext.resources"))
+                    if (ResourceName.ToLowerInvariant().EndsWith(".spitext.resources"))
                     {
                         // Removes the trailing ".resources" (10 characters) to get the base name
                         // that ResourceManager expects.

@@ -96,7 +96,7 @@ internal static class MELRADEXBaseSource
 				var callingAssembly = Assembly.GetCallingAssembly();
 				foreach (string n in callingAssembly.GetManifestResourceNames())
 				{
-					if (n.ToLower().EndsWith(".spitext.resources"))
+					if (n.ToLowerInvariant().EndsWith(".spitext.resources"))
 					{
 						// Drops the trailing ".resources" (10 characters) so the ResourceManager
 						// gets the base name it expects, e.g. "App.SPIText.resources" becomes
@@ -317,13 +317,14 @@ internal static class MELRADEXBaseSource
 		{
 			int I = 0;
 			string sExtra = "";
+			string sExtraEnglish = "";
 			var sTest = default(string);
 			foreach (string Var in Inserts)
 			{
 				sTest = sResult.Replace("{" + I + "}", Var);
 				if (sTest == sResult)
 				{
-					sExtra += " " + sTest;
+					sExtra += " " + Var;
 				}
 				else
 				{
@@ -334,7 +335,7 @@ internal static class MELRADEXBaseSource
 					sTest = sEnglish.Replace("{" + I + "}", Var);
 					if (sTest == sEnglish)
 					{
-						sExtra += " " + sTest;
+						sExtraEnglish += " " + Var;
 					}
 					else
 					{
@@ -346,7 +347,7 @@ internal static class MELRADEXBaseSource
 			sResult += sExtra;
 			if (!string.IsNullOrWhiteSpace(sEnglish))
 			{
-				sEnglish += sExtra;
+				sEnglish += sExtraEnglish;
 			}
 		}
 		catch (MissingManifestResourceException e)
