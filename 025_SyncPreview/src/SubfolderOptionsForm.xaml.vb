@@ -223,8 +223,6 @@ Public Class SubfolderOptionsForm
 
             AskText = SPI_Msg(5460)
 
-            Visibility = Visibility.Visible
-
             If Not Me.ShowDialog Then
                 Exit Try
 
