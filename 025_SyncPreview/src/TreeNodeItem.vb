@@ -89,7 +89,7 @@ Public Class TreeNodeItem
         Set(ByVal value As Long)
             If m_FolderId <> value Then
                 m_FolderId = value
-                OnPropertyChanged("NodeId")
+                OnPropertyChanged("FolderId")
             End If
         End Set
     End Property
@@ -101,7 +101,8 @@ Public Class TreeNodeItem
         Set(ByVal value As Long)
             If m_ParentFolderId <> value Then
                 m_ParentFolderId = value
-                OnPropertyChanged("ParentNodeId")
+                OnPropertyChanged("ParentFolderId")
+                OnPropertyChanged("Icon")
             End If
         End Set
     End Property
