@@ -334,6 +334,10 @@ Public Class SyncObjSecurity : Implements IDisposable
                 'Get next SecurityId from table ...  
                 Dim securityId = cSyncDBContext.SecurityDefns.AsNoTracking().OrderByDescending(Function(s) s.SecurityId).Select(Function(s) s.SecurityId).FirstOrDefault
                 folderItem.NextSecurityId = securityId + 1
+                If Not cSyncDBContext.DesktopFolders.Any(Function(f) f.DesktopFolderId = ComputerFolderId) Then
+                    cSyncDBContext.DesktopFolders.Add(folderItem)
+                    cSyncDBAccess.SaveChanges(cSyncDBContext)
+                End If
 
                 ' Add default security rows for Computers...
 
@@ -938,9 +942,11 @@ Public Class SyncObjSecurity : Implements IDisposable
                     ElseIf Len(SecurityRow.SID) = 0 OrElse SecurityRow.SID.IndexOf("|") < 0 Then
                         'This is a shadow copy built from the password record, but ...
                         SecurityRow.SID = EncryptSID(WinSecurityIdentifier, SecurityRow)
+                        cSyncDBContext.Entry(SecurityRow).State = EntityState.Modified
                     End If
 
                 Next
+                cSyncDBAccess.SaveChanges(cSyncDBContext)
             End Using
 
         Catch ex As Exception
@@ -1083,7 +1089,7 @@ Public Class SyncObjSecurity : Implements IDisposable
                 SecurityItem.AlterUser = SPIBaseW.UserAndMachineNames
                 Dim WinSecurityIdentifier As String
                 WinSecurityIdentifier = GetAccountSIDFromDE(SecurityItem.GroupName)
-                EncryptSID(WinSecurityIdentifier, SecurityItem)
+                SecurityItem.SID = EncryptSID(WinSecurityIdentifier, SecurityItem)
                 cSyncDBAccess.SaveChanges(EntitiesContext)
             End If
         Else
@@ -1102,7 +1108,7 @@ Public Class SyncObjSecurity : Implements IDisposable
 
             Dim WinSecurityIdentifier As String
             WinSecurityIdentifier = GetAccountSIDFromDE(SecurityItem1.GroupName)
-            EncryptSID(WinSecurityIdentifier, SecurityItem1)
+            SecurityItem1.SID = EncryptSID(WinSecurityIdentifier, SecurityItem1)
             EntitiesContext.SecurityDefns.Add(SecurityItem1)
             cSyncDBAccess.SaveChanges(EntitiesContext)
         End If
