@@ -172,16 +172,16 @@ Public MustInherit Class MELRADEXServiceBase
                             OrElse ipl.BindingType = BindingTypes.WebHTTP _
                             OrElse ipl.BindingType = BindingTypes.ComplexUDP Then
                         Dim et As EncryptionTypes = .EncryptionType
+                        Dim intMaxMessageSize As Integer = MaxMessageSize
                         If ipl.BindingType = BindingTypes.ComplexUDP Then
                             et = 255
-                            MaxMessageSize = 65507
-                            m_MaxMessageSize = MaxMessageSize
+                            intMaxMessageSize = 65507
+                            m_MaxMessageSize = intMaxMessageSize
                         ElseIf ipl.BindingType = BindingTypes.NetNamedPipeBinding Then
                             et = 255
                         ElseIf et = 0 Then
                             et = ConnectionConfig.DefaultEncryptionType ' Parameter validation.
                         End If
-                        Dim intMaxMessageSize As Integer = MaxMessageSize
                         If et = EncryptionTypes.TransportCertEncryption Then
                             bUsesTransportCertEncrypt = True
                         End If
@@ -317,6 +317,7 @@ Public MustInherit Class MELRADEXServiceBase
             'Diagnostic, MessageLogging, PerformanceCounters, WmiProviderEnabled, EventLogging
             Dim ServiceModelSectionGroup = System.ServiceModel.Configuration.ServiceModelSectionGroup.GetSectionGroup(config)
             ServiceModelSectionGroup.Diagnostic.PerformanceCounters = System.ServiceModel.Diagnostics.PerformanceCounterScope.All
+            config.Save()
         Catch ex As Exception
             SPI_AssertErrAttach(ex, "Performance Counters may be corrupted. " & ControlChars.NewLine & ex.ToString)
             Using oSPIW = New SPIBaseW(m_clsMELRADEX)
@@ -436,7 +437,11 @@ Public MustInherit Class MELRADEXServiceBase
                                 _ServerCert = Nothing
                                 Dim store = New X509Store(StoreName.My, StoreLocation.LocalMachine)
                                 store.Open(OpenFlags.ReadWrite Or OpenFlags.OpenExistingOnly)
-                                store.Remove(problemCert)
+                                Try
+                                    store.Remove(problemCert)
+                                Finally
+                                    store.Close()
+                                End Try
                             Catch ex As Exception
                                 SPI_AssertErrAttach(ex, $"Unable to delete problem certificate. ")
                             End Try
