@@ -57,10 +57,18 @@ Public Class AddSchedulerForm
                 ServerItem = DirectCast(ServerList.SelectedItem, ServerListItem).Server
                 ' Both fields are set on the shared ServerSet item before UpdateDatabase writes
                 ' it. If UpdateDatabase throws, DialogResult stays unset, the dialog stays open,
-                ' and the item keeps the changed values.
+                ' and the item's previous values are put back.
+                Dim OldHasScheduler = ServerItem.HasScheduler
+                Dim OldSchedBusyProcessId = ServerItem.SchedBusyProcessId
                 ServerItem.HasScheduler = True
                 ServerItem.SchedBusyProcessId = 0
-                ServerSet.UpdateDatabase(Nothing)
+                Try
+                    ServerSet.UpdateDatabase(Nothing)
+                Catch
+                    ServerItem.HasScheduler = OldHasScheduler
+                    ServerItem.SchedBusyProcessId = OldSchedBusyProcessId
+                    Throw
+                End Try
                 DialogResult = True
 
             End If

@@ -546,9 +546,20 @@ namespace SyncSchedMgr
           ServerSelect = ((ServerListItem)listServers.SelectedItem).Server;
           // Only the database record changes here. No service is stopped or removed on that
           // machine.
+          bool OldHasScheduler = ServerSelect.HasScheduler;
+          int OldSchedBusyProcessId = ServerSelect.SchedBusyProcessId;
           ServerSelect.HasScheduler = false;
           ServerSelect.SchedBusyProcessId = 0;
-          SchedMgrGlobals.ServerSet.UpdateDatabase();
+          try
+          {
+            SchedMgrGlobals.ServerSet.UpdateDatabase();
+          }
+          catch
+          {
+            ServerSelect.HasScheduler = OldHasScheduler;
+            ServerSelect.SchedBusyProcessId = OldSchedBusyProcessId;
+            throw;
+          }
 
           RefreshServerList();
         }

@@ -469,9 +469,17 @@ Partial Public Class SyncSchedMgr
             ' Clears the Scheduler flag and the busy process id in the database only. The service
             ' on that machine is not touched.
             ServerItem = DirectCast(Me.listServers.SelectedItem, ServerListItem).Server
+            Dim OldHasScheduler = ServerItem.HasScheduler
+            Dim OldSchedBusyProcessId = ServerItem.SchedBusyProcessId
             ServerItem.HasScheduler = False
             ServerItem.SchedBusyProcessId = 0
-            ServerSet.UpdateDatabase()
+            Try
+                ServerSet.UpdateDatabase()
+            Catch
+                ServerItem.HasScheduler = OldHasScheduler
+                ServerItem.SchedBusyProcessId = OldSchedBusyProcessId
+                Throw
+            End Try
 
             RefreshServerList()
 
