@@ -156,6 +156,10 @@ Class SPIBrowse
                 GetSHMalloc().Free(pidl)
             End If
 
+            If Not I.pidlRoot.Equals(IntPtr.Zero) Then
+                GetSHMalloc().Free(I.pidlRoot)
+            End If
+
             cSPIW.SPI_MemoryFree(SpacePointer)
 
 
