@@ -149,14 +149,15 @@ Public Class ActiveDirectoryHelper
             ' The placeholder node and Nothing have no directory to probe for LDAP.
             If m_SelectedDirectoryEntryInfo Is Nothing OrElse
                 m_SelectedDirectoryEntryInfo.SchemaType = DirectoryEntryInfo.DeschemaType.dummy Then Return
+            m_CanUseLDAP = False
             BusyMessage = SPI_Msg(6512) & SPI_Msg(3729)
             Dim tsk As Task = Task.Factory.StartNew(
                Sub()
                    ' Reading Name forces the LDAP bind, which a bare constructor does not do.
                    ' Success sets m_CanUseLDAP so GetGroupsAndUsers queries by LDAP; any failure
-                   ' leaves it False, and the WinNT provider is used instead. The probe runs on a
-                   ' background task, so a search started before it finishes sees the previous
-                   ' value.
+                   ' leaves it False, and the WinNT provider is used instead. The flag is reset
+                   ' before the probe starts, so a search started before it finishes uses the
+                   ' WinNT provider.
                    Dim m_de As New System.DirectoryServices.DirectoryEntry("LDAP://" & m_SelectedDirectoryEntryInfo.Name)
                    Try
                        Dim prop As String = m_de.Name
@@ -457,9 +458,13 @@ Public Class ActiveDirectoryHelper
                                                                   End Sub)
 
                         End If
+                        DirEntry.Dispose()
                     End If
 
                 Next
+                src.Dispose()
+                ds.Dispose()
+                deParent.Dispose()
                 ' Built-in groups are appended after the search results and pass through the same
                 ' text filter.
                 AddWellKnownGroups()
