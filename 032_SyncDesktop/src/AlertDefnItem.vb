@@ -538,6 +538,7 @@ Public Class AlertDefnItem
 #Region "Public Methods"
     Public Function CreateWithWizard(Optional IsNested As Boolean = False) As Boolean
         Dim RetVal As Boolean = False
+        Dim WasWizard As Boolean = m_AsWizard
         Dim TraceLvl As Integer
         Try
             TraceLvl = cSPI.MELRADEXEnter(ModuleName & ".CreateWithWizard")
@@ -569,7 +570,7 @@ Public Class AlertDefnItem
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            If AsWizard = False Then m_AsWizard = False
+            m_AsWizard = WasWizard
             m_WizardWindow = Nothing
             cSPI.MELRADEXExit(TraceLvl)
         End Try
