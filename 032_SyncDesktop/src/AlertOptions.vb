@@ -949,7 +949,7 @@ Public Class AlertOptions
     Private Sub ValidateSMTPSenderName()
         Try
             UpdatePropertyError(NameOf(SMTPSenderName), "")
-            If String.IsNullOrEmpty(m_SMTPSenderAddress) Then
+            If String.IsNullOrEmpty(m_SMTPSenderName) Then
                 UpdatePropertyError(NameOf(SMTPSenderName), SPI_Msg(2544))
                 Exit Sub
             End If
@@ -1270,6 +1270,21 @@ Public Class AlertOptions
 
                 ' Filter rows for this definition are removed by SQL in a separate context.
                 DeleteAlertFiltersByAlertDefId(m_AlertDefn.AlertDefnId)
+
+                If Not m_AlertDfnIsNew Then
+                    Using db = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted)
+                        ' The definition comes from an AsNoTracking query, so it is attached
+                        ' before Remove.
+                        db.AlertDefns.Attach(m_AlertDefn)
+                        db.AlertDefns.Remove(m_AlertDefn)
+
+                        If cSPI.cMELRADEXLog.LogIsActive Then
+                            cSPI.cMELRADEXLog.InsertMsg("Deleting: " & m_AlertDefn.ToString(), True)
+                        End If
+
+                        cSyncDBAccess.SaveChanges(db)
+                    End Using
+                End If
 
                 AlertDefinitions.Remove(m_AlertDefn)
                 SetOriginalValues(, True)
