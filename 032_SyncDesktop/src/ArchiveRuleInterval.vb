@@ -320,6 +320,7 @@ Public Class ArchiveRuleInterval
 				End If
 				cSyncDBAccess.SaveChanges(tEntities)
 			End Using
+			m_IsNewRuleInterval = False
 			tItemAdded = True
 			' On failure ClassChanged stays True and the function returns False.
 			Me.ClassChanged = False
