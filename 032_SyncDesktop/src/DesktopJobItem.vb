@@ -903,7 +903,7 @@ Public Class DesktopJobItem
                 ' left holding the pending changes.
                 If HasErrors Then Exit Try
                 ChangesMade = True
-                m_ForceRescan = m_RootSet.NeedReScan
+                m_ForceRescan = m_ForceRescan OrElse m_RootSet.NeedReScan
                 m_AskForPreview = m_AskForPreview OrElse m_ForceRescan
             End If
             If m_RuleSet IsNot Nothing AndAlso m_RuleSet.HasChanges Then
@@ -986,8 +986,8 @@ Public Class DesktopJobItem
                 SendChangeRec(ObjectChange, ObjectName)
                 cSyncDBAccess.StartBackgroundDeletes()
             Else
-                If ParentFolder.FolderType = TreeObjectItem.TreeObjectType.JobDefinitions Then
-                    Dim IxParentJobDef = CType(ParentFolder, JobDefinitionItem)
+                If m_ParentJobDef IsNot Nothing Then
+                    Dim IxParentJobDef = m_ParentJobDef
                     Using IxDB As SureSyncEntities = cSyncDBAccess.CreateDBContext
                         Dim SchedRow = ExecuteLinqQuery(Of Schedule)(Function() ( _
                             From r In IxDB.Schedules Where _
@@ -995,7 +995,7 @@ Public Class DesktopJobItem
                         If SchedRow IsNot Nothing AndAlso SchedRow.ScheduleType = MELRADEXEnums.ScheduleType.Monitor _
                             AndAlso (SchedRow.Flags And 8192) <> 0 _
                             AndAlso Me.m_RootSet.HasChanges _
-                            AndAlso (SchedRow.Flags And 8192) = 0 Then
+                            AndAlso (SchedRow.Flags And 524288) = 0 Then
                             SchedRow.Flags = SchedRow.Flags Or 524288
                             cSyncDBAccess.SaveChanges(IxDB)
                         End If

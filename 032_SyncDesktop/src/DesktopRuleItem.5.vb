@@ -71,10 +71,10 @@ Partial Public Class DesktopRuleItem
         End If
 
         ScheduleId = 0
-        ' A schedule id exists only when the rule sits under a JobDefinitions folder. Everywhere
+        ' A schedule id exists only when the rule's job sits under a job definition. Everywhere
         ' else it stays 0 and the schedule step is skipped.
-        If m_RuleSet.ParentFolder.FolderType = TreeObjectType.JobDefinitions Then
-          ScheduleId = CType(Me.ParentFolder, JobDefinitionItem).ScheduleId
+        If m_RuleSet.ParentJob.ParentJobDef IsNot Nothing Then
+          ScheduleId = m_RuleSet.ParentJob.ParentJobDef.ScheduleId
         End If
         If ScheduleId <> 0 Then
           ' See if this Backup job should be set as always logging history.
