@@ -152,7 +152,7 @@ Namespace SyncDesktop
                                 WizNav.HasErrors = True
                                 Exit Do
                             End If
-                            If WizNav.SkipApplyUpdates Then
+                            If Not WizNav.SkipApplyUpdates Then
                                 ApplyUpdates(Nothing)
                             End If
                             If Not HasErrors Then
