@@ -63,7 +63,7 @@ Partial Public Class DesktopRuleItem
                         m_RelationRulesRow.Method = CShort(m_RuleMethod)
                         m_AskForPreview = True
                         'if changing to file compare, force file contents compares to ON
-                        If m_RuleMethod = 10 AndAlso m_CompareFileContents Then
+                        If m_RuleMethod = 10 OrElse m_CompareFileContents Then
                             m_RelationRulesRow.Flags = m_RelationRulesRow.Flags Or 524288
                         Else
                             m_RelationRulesRow.Flags = m_RelationRulesRow.Flags And (Not 524288)
