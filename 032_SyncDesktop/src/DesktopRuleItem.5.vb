@@ -307,6 +307,7 @@ Partial Public Class DesktopRuleItem
       Me.RowCloned = True
     Catch ex As Exception
       g_WPFThemes.DebugNotify(ex, Nothing, "", "")
+      Throw
     Finally
       cSPI.MELRADEXExit(Ent)
     End Try
