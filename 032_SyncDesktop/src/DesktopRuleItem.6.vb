@@ -356,7 +356,7 @@ Partial Public Class DesktopRuleItem
             If UITabType = UIPropertyTabs.None OrElse
                 UITabType = UIPropertyTabs.RuleDates Then
                 'Do not display an error both dates must be set they adjust automatically
-                If m_DateLow > m_DateHigh And m_DateLow <> DBDateZero Then
+                If m_DateLow > m_DateHigh AndAlso m_DateLow <> DBDateZero AndAlso m_DateHigh <> DBDateZero Then
                     Dim Tmp As Date = m_DateLow
                     m_DateLow = m_DateHigh
                     m_DateHigh = Tmp
@@ -381,7 +381,7 @@ Partial Public Class DesktopRuleItem
                 ElseIf m_ExludeAttrs = 134 Then
                     UpdatePropertyError(SPI_Msg(1797), SPI_Msg(5325))   'File attr/You have excluded every type of file that can be backed up. Include some type of file.
                 Else
-                    UpdatePropertyError("Attributes", "")
+                    UpdatePropertyError(SPI_Msg(1797), "")
                 End If
 
                 ''''''''''''' Open files warning
