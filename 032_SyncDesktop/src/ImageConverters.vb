@@ -26,8 +26,7 @@ Public Class BitmapToBitmapSource
             ' Values other than a byte array give Nothing.
             If TypeOf value Is Byte() Then
                 Dim ImageData() As Byte = CType(value, Byte())
-                Using ms As New MemoryStream(ImageData)
-                    Dim bitmap As New System.Drawing.Bitmap(System.Drawing.Image.FromStream(ms))
+                Using ms As New MemoryStream(ImageData), sourceImage As System.Drawing.Image = System.Drawing.Image.FromStream(ms), bitmap As New System.Drawing.Bitmap(sourceImage)
                     ' GetHbitmap allocates a GDI object owned by this method, and it is deleted in
                     ' Finally on both success and failure.
                     hBitmap = bitmap.GetHbitmap
