@@ -960,7 +960,7 @@ Namespace SyncDesktop
                                     errorMsgs.Append(String.Format(SPI_Msg(4242), rowNumber, "Listen Port", HeaderNames(PortColumn)) & SPI_Msg(4660) & vbCrLf)
                                     Continue Do
                                 End If
-                                If ListenPortNum < 0 OrElse ListenPortNum > 65536 Then
+                                If ListenPortNum < 0 OrElse ListenPortNum > 65535 Then
                                     errorMsgs.Append(String.Format(SPI_Msg(4242), rowNumber, "Listen Port", HeaderNames(PortColumn)) & SPI_Msg(4660) & vbCrLf)
                                     Continue Do
                                 End If
@@ -1248,7 +1248,7 @@ Namespace SyncDesktop
                                     errorMsgs.Append(String.Format(SPI_Msg(4242), rowNumber, "Destination Port", HeaderNames(PortColumn)) & SPI_Msg(4660) & vbCrLf)
                                     Continue Do
                                 End If
-                                If DestPortNum < 0 OrElse DestPortNum > 65536 Then
+                                If DestPortNum < 0 OrElse DestPortNum > 65535 Then
                                     errorMsgs.Append(String.Format(SPI_Msg(4242), rowNumber, "Destination Port", HeaderNames(PortColumn)) & SPI_Msg(4660) & vbCrLf)
                                     Continue Do
                                 End If
@@ -1285,6 +1285,7 @@ Namespace SyncDesktop
                                 If Double.TryParse(HeaderNames(MaxDataRateColumn), MaxDataRate) = False OrElse MaxDataRate < 0 Then
                                     errorMsgs.Append(String.Format(SPI_Msg(4242), rowNumber, "MaxDataRate", HeaderNames(MaxDataRateColumn)) & SPI_Msg(4244) & vbCrLf)
                                     HeaderNames(MaxDataRateColumn) = ""
+                                    MaxDataRate = 0
                                 End If
                             End If
                             Dim MaxDynLoad As Double
@@ -1292,6 +1293,7 @@ Namespace SyncDesktop
                                 If Double.TryParse(HeaderNames(MaxDynLoadColumn), MaxDynLoad) = False OrElse MaxDynLoad < 0 Then
                                     errorMsgs.Append(String.Format(SPI_Msg(4242), rowNumber, "MaxDynLoad", HeaderNames(MaxDynLoadColumn)) & SPI_Msg(4244) & vbCrLf)
                                     HeaderNames(MaxDynLoadColumn) = ""
+                                    MaxDynLoad = 0
                                 Else
                                     ' The value is capped at 100, so the fraction written below
                                     ' never exceeds 1.0.
@@ -1305,6 +1307,7 @@ Namespace SyncDesktop
                                 If Int16.TryParse(HeaderNames(TimeoutSecondsColumn), TimeoutSeconds) = False OrElse TimeoutSeconds < 0 Then
                                     errorMsgs.Append(String.Format(SPI_Msg(4242), rowNumber, "Timeout Seconds", HeaderNames(TimeoutSecondsColumn)) & SPI_Msg(4244) & vbCrLf)
                                     HeaderNames(TimeoutSecondsColumn) = ""
+                                    TimeoutSeconds = 0
                                 End If
                             End If
                             ' Adding or updating an outbound
