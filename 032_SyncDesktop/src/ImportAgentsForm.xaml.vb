@@ -397,7 +397,7 @@ Namespace SyncDesktop
                     ' Leading lines that are empty or hold only tabs and spaces are skipped.
                     ' rowNumber counts physical lines, skipped ones included, so the row numbers
                     ' in messages match the file.
-                    While Len(Replace(LineIn, vbTab, "").Trim()) = 0
+                    While Len(LineIn.Replace(vbTab, "").Trim()) = 0
                         ' Ignore rows that contain only a tab
                         If ImportFile.EndOfStream Then
                             errorMsgs.Append("The AgentComputers.txt file is empty. ")
@@ -849,7 +849,7 @@ Namespace SyncDesktop
                     LineIn = ImportFile.ReadLine()
                     rowNumber = 1
                     ' The header search and row numbering work as in AgentComputers.txt.
-                    While Len(Replace(LineIn, vbTab, "").Trim()) = 0
+                    While Len(LineIn.Replace(vbTab, "").Trim()) = 0
                         ' Ignore rows that contain only a tab
                         If ImportFile.EndOfStream Then
                             errorMsgs.Append("The AgentListening.txt file is empty. ")
@@ -1118,7 +1118,7 @@ Namespace SyncDesktop
                     End If
                     LineIn = ImportFile.ReadLine()
                     rowNumber = 1
-                    While Len(Replace(LineIn, vbTab, "").Trim()) = 0
+                    While Len(LineIn.Replace(vbTab, "").Trim()) = 0
                         ' Ignore rows that contain only a tab
                         If ImportFile.EndOfStream Then
                             errorMsgs.Append("The AgentOutbound.txt file is empty. ")

@@ -223,7 +223,7 @@ Public Partial Class ImportRelationsForm
             CurLineNumber = 1
             ' Leading lines that are blank or hold only tabs are skipped before the header. They
             ' are still counted in CurLineNumber, so later messages match the file's line numbers.
-            Do While Len(Replace(TabSepLine, vbTab, "").Trim) = 0
+            Do While Len(TabSepLine.Replace(vbTab, "").Trim) = 0
                 If sr.EndOfStream Then
                     NumErrors.Append(SPI_Msg(4230)) ' Import file is empty.
                     GoTo ExitProc

@@ -23,7 +23,7 @@ Public Class ImportSyncEndpointClientRoots
   Private m_ProgressMessage As String = ""
   Private m_JobId As Integer = 0
   ''' <summary>
-  ''' This list is never cleared. Rows added before an exception stay in it when Import runs again.
+  ''' This list is cleared at the start of each import, so rows from an earlier failed run are not kept.
   ''' </summary>
   Private m_ImportedRoots As List(Of SyncSQLDBLib.RootPath) = New List(Of SyncSQLDBLib.RootPath)
 
@@ -174,6 +174,8 @@ Public Class ImportSyncEndpointClientRoots
       Me.BusyMessage = SPI_Msg(5136)
       Me.BusyIndicator.IsBusy = True
 
+      m_ImportedRoots.Clear()
+
       sr = New IO.StreamReader(ImportPath)
 
       'Get the first line.  If it is blank, then exit.
@@ -188,7 +190,7 @@ Public Class ImportSyncEndpointClientRoots
       lineIdx = 1
       ' The first line that holds anything besides tabs and spaces is taken as the header. lineIdx
       ' counts physical lines from 1, so messages match the file's line numbers.
-      Do Until Len(Replace(sLine, vbTab, "").Trim) <> 0
+      Do Until Len(sLine.Replace(vbTab, "").Trim) <> 0
         If sr.EndOfStream Then
           sb.Append(SPI_Msg(4230))
           GoTo Exit_Import
@@ -319,7 +321,7 @@ Public Class ImportSyncEndpointClientRoots
           ' The client must already exist as a server. Otherwise the line is reported and skipped.
           svrItm = ServerSet.FindServerByName(sClientName)
           If svrItm Is Nothing Then
-            sb.Append(String.Format(SPI_Msg(6622), lineIdx, sClientName, sColumnNames(enabledNum)) & SPI_Msg(4238) & vbCrLf)
+            sb.Append(String.Format(SPI_Msg(6622), lineIdx, sClientName, If(enabledNum >= 0, sColumnNames(enabledNum), "")) & SPI_Msg(4238) & vbCrLf)
             GoTo Next_Line
           Else
             Using dbTasksCtx As SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
