@@ -383,6 +383,7 @@ Public Class JobDefinitionItem
 
             'now tell everyone else of the official changes
             If UpdatePerformed <> UpdateType.Delete Then
+                m_IsNewRecord = False
                 m_ChangedHash.Clear()
                 SetOriginalValues()
 
@@ -497,6 +498,9 @@ Public Class JobDefinitionItem
             End If
 
             'we made it this far
+            If m_DesktopJobItem IsNot Nothing Then
+                RemoveHandler m_DesktopJobItem.RuleSet.RuleSetChanged, AddressOf RuleSetChangedRaised
+            End If
             DeleteItem = True
 
         Catch ex As Exception
@@ -679,7 +683,7 @@ Public Class JobDefinitionItem
                     'Now create the root row of relationJob definition so that we can build the relationJob Item
                     Dim RelRoot As SyncSQLDBLib.RelationJob = ExecuteLinqQuery(Function()
                                                                                    Dim EntitySet = From r In TheContext.RelationJobs.AsNoTracking
-                                                                                                   Where r.RelationId = m_JobDefinitionsRow.RelationId AndAlso (r.Flags And 524288) = 0
+                                                                                                   Where r.RelationId = m_JobId AndAlso (r.Flags And 524288) = 0
                                                                                                    Select r
                                                                                    Return EntitySet.FirstOrDefault
                                                                                End Function, "RelRoot")
@@ -797,7 +801,7 @@ Public Class JobDefinitionItem
         Get
             ' Endpoint objects return the job item's own collection. The Clear and Add calls in
             ' WrapRulesForJob then act on that collection, not on MyBase.FolderObjects.
-            If IsSyncEndpointObject Then
+            If IsSyncEndpointObject AndAlso JobItem IsNot Nothing Then
                 'this node represent a real job as a child - so use the real JobItem's rule conditions
                 FolderObjects = JobItem.FolderObjects
             Else
