@@ -242,7 +242,8 @@ Public Class ArchiveRuleInterval
 				Exit Sub
 			End If
 			Using tDBContext = cSyncDBAccess.CreateDBContext(System.Data.IsolationLevel.ReadCommitted)
-				m_RuleIntervalRow = EntityHelper.ExecuteLinqQuery(Function() (From r In tDBContext.ArchiveRuleIntervals Where r.ArchiveRuleIntervalId = Me.m_RuleIntervalRow.ArchiveRuleIntervalId Select r).FirstOrDefault, "m_RuleIntervalRow")
+				Dim freshRow As SyncSQLDBLib.ArchiveRuleInterval = EntityHelper.ExecuteLinqQuery(Function() (From r In tDBContext.ArchiveRuleIntervals Where r.ArchiveRuleIntervalId = Me.m_RuleIntervalRow.ArchiveRuleIntervalId Select r).FirstOrDefault, "m_RuleIntervalRow")
+				If freshRow IsNot Nothing Then m_RuleIntervalRow = freshRow
 			End Using
 			OnPropertyChanged("IntervalEndNumGroups")
 			OnPropertyChanged("IntervalGroupType")

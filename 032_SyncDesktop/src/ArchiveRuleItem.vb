@@ -420,9 +420,10 @@ Public Class ArchiveRuleItem : Implements IDisposable : Implements INotifyProper
                      Where (r.ArchiveRuleId = Me.m_ArchiveRuleRow.ArchiveRuleId)
                      Select r
 
-        ' FirstOrDefault returns Nothing if the row is gone. Only the rule row is reloaded.
-        ' Intervals in m_Intervals are left as they are.
-        m_ArchiveRuleRow = ExecuteLinqQuery(Of ArchiveRule)(Function() query1.FirstOrDefault, "m_ArchiveRuleRow")
+        ' FirstOrDefault returns Nothing if the row is gone; the cached row is then kept. Only
+        ' the rule row is reloaded. Intervals in m_Intervals are left as they are.
+        Dim freshRow As ArchiveRule = ExecuteLinqQuery(Of ArchiveRule)(Function() query1.FirstOrDefault, "m_ArchiveRuleRow")
+        If freshRow IsNot Nothing Then m_ArchiveRuleRow = freshRow
 
         ' Raise changed events for every potentially changed item
         OnPropertyChanged("ArchiveRuleName")

@@ -192,9 +192,10 @@ Public Class LogReceiverItem
 
             'Read the latest schedule from the database
             Using DbCtx As SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted)
-                ' The row is re-read by the current row's id with no tracking, and it replaces the
-                ' cached row before SetOriginalValues copies from it.
-                m_SchedulesRow = ExecuteLinqQuery(Function() (From r In DbCtx.Schedules.AsNoTracking Where r.ScheduleId = m_SchedulesRow.ScheduleId Select r).FirstOrDefault, "m_SchedulesRow")
+                ' The row is re-read by the current row's id with no tracking, and when found it
+                ' replaces the cached row before SetOriginalValues copies from it.
+                Dim freshRow As Schedule = ExecuteLinqQuery(Function() (From r In DbCtx.Schedules.AsNoTracking Where r.ScheduleId = m_SchedulesRow.ScheduleId Select r).FirstOrDefault, "m_SchedulesRow")
+                If freshRow IsNot Nothing Then m_SchedulesRow = freshRow
             End Using
 
             ' Change events are raised so bound controls show the refreshed values.
@@ -237,14 +238,14 @@ Public Class LogReceiverItem
                 String.Format("Are you sure you want to delete Log Receiver {0}",
                                           Me.ObjectName)) Then Exit Try
 
-            ' The tree entry is removed before the row is deleted. If the delete throws, the
+            ' The tree entry is removed after the row is deleted. If the delete throws, the
             ' exception is reported below and the method returns False.
-            Me.ParentFolder.RemoveChildObject(Me)
-
             Using dbctx As SureSyncEntities = cSyncDBAccess.CreateDBContext(System.Data.IsolationLevel.ReadCommitted)
                 ' @P0 is bound to the schedule id as a parameter.
                 cSyncDBAccess.ExecuteSqlCommand(dbctx, "Delete Schedules Where ScheduleId=@P0 ", Me.m_SchedulesRow.ScheduleId)
             End Using
+
+            Me.ParentFolder.RemoveChildObject(Me)
 
             Me.IsDeleted = True  ' No return value check and we know for sure it worked.
 

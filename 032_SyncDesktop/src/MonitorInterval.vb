@@ -761,10 +761,11 @@ Public Class MonitorInterval
             If m_MonitorIntervalsRow IsNot Nothing Then
                 Using cContext As SureSyncEntities = cSyncDBAccess.CreateDBContext()
                     'Get Original DB Values
-                    m_MonitorIntervalsRow = EntityHelper.ExecuteLinqQuery(Function() _
+                    Dim freshRow As SyncSQLDBLib.MonitorInterval = EntityHelper.ExecuteLinqQuery(Function() _
                                                 (From r In cContext.MonitorIntervals.AsNoTracking()
                                                  Where r.ScheduleId = m_MonitorIntervalsRow.ScheduleId AndAlso r.Weekdays = m_MonitorIntervalsRow.Weekdays AndAlso r.StartTime = m_MonitorIntervalsRow.StartTime
                                                  Select r).FirstOrDefault(), "m_MonitorIntervalsRow")
+                    If freshRow IsNot Nothing Then m_MonitorIntervalsRow = freshRow
                 End Using
             End If
 
