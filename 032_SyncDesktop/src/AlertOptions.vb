@@ -654,9 +654,11 @@ Public Class AlertOptions
             End If
 
             ' Finally also runs after the validation exits above. HasErrors is then True, so
-            ' wizard mode and the selection stay as they are.
+            ' wizard mode, the new-item flags and the selection stay as they are.
             If Not HasErrors Then
                 m_AsWizard = False
+                m_SMTPProfileIsNew = False
+                m_AlertDfnIsNew = False
 
                 If m_SMTPProfile IsNot Nothing Then
                     ' LoadSMTPProfiles replaces the list items, so the profile is reselected by
@@ -679,11 +681,6 @@ Public Class AlertOptions
                 OnPropertyChanged(NameOf(AsWizard), True)
                 OnPropertyChanged(NameOf(HasChanges), True)
             End If
-
-            ' These flags are cleared on every exit path, including the validation exits and
-            ' exceptions.
-            m_SMTPProfileIsNew = False
-            m_AlertDfnIsNew = False
 
             cSPI.MELRADEXExit(Trace)
         End Try

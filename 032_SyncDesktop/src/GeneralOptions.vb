@@ -110,8 +110,7 @@ Namespace SyncDesktop
                 If HasErrors Then
                     g_WPFThemes.DisplayAlert(String.Format("{0}{1}{2}", SPI_Msg(SPIMsg.eSyncDesktopMsg.SaveNotSuccessful), vbCrLf, [Error]))
                     RaisePropChngOnChangedPropertyErrors()
-                    ' Nothing has been written yet. The Finally block below still reloads the
-                    ' stored values.
+                    ' Nothing has been written yet, and the pending edits are kept.
                     Exit Sub
                 End If
 
@@ -158,9 +157,9 @@ Namespace SyncDesktop
                 Globals.g_WPFThemes.DebugNotify(ex)
                 Throw
             Finally
-                ' This runs on success, on validation failure and on exception. Afterward the
-                ' object holds the stored values and has no pending changes.
-                SetOriginalValues()
+                ' This runs on success, on validation failure and on exception. Unless validation
+                ' failed, the object afterward holds the stored values and has no pending changes.
+                If Not HasErrors Then SetOriginalValues()
                 'Raise the Has changes event.
                 RaiseHasChanges()
                 cSPI.MELRADEXExit(entEnter)

@@ -379,11 +379,13 @@ Public Class LoggingOptions : Inherits TreeObjectItem
 			Call Globals.g_WPFThemes.DebugNotify(ex)
 			Throw
 		Finally
-			' Finally runs even after the validation Return above. The reset flag is always
-			' cleared, and the baseline is reloaded from the database, so m_ChangedHash ends up
-			' empty.
-			m_TracingReset = False
-			Call SetOriginalValues(False, False)
+			' Finally runs even after the validation Return above. Unless validation failed, the
+			' reset flag is cleared and the baseline is reloaded from the database, so
+			' m_ChangedHash ends up empty.
+			If Not HasErrors Then
+				m_TracingReset = False
+				Call SetOriginalValues(False, False)
+			End If
 			Call RaiseHasChanges()
 			Call cSPI.MELRADEXExit(nEnterTraceLevel)
 		End Try
