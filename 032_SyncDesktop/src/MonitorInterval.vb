@@ -606,10 +606,9 @@ Public Class MonitorInterval
 
             Else
                 Using cSyncCtx As SureSyncEntities = cSyncDBAccess.CreateDBContext()
-                    ' Rows are matched by ScheduleId, Weekdays and StartTime rather than
-                    ' IntervalId, so every row sharing all three values is removed.
-                    cSyncDBAccess.ExecuteSqlCommand(cSyncCtx, "Delete MonitorIntervals Where ScheduleId=@P0 and Weekdays=@P1 and StartTime=@P2 ",
-                                                    m_MonitorIntervalsRow.ScheduleId, m_MonitorIntervalsRow.Weekdays, m_MonitorIntervalsRow.StartTime)
+                    ' The row is matched by its IntervalId, so only this interval is removed.
+                    cSyncDBAccess.ExecuteSqlCommand(cSyncCtx, "Delete MonitorIntervals Where IntervalId=@P0 ",
+                                                    m_MonitorIntervalsRow.IntervalId)
                 End Using
             End If
 
@@ -730,7 +729,9 @@ Public Class MonitorInterval
                     m_StartTime = DBDateZero.Date + m_StartTime.TimeOfDay
                     ' Goes through the EndTime setter so that EndTime and its display text raise
                     ' change notifications.
-                    If m_EndTime < m_StartTime Then EndTime = m_EndTime.AddDays(1)
+                    Dim newEnd As DateTime = DBDateZero.Date + m_EndTime.TimeOfDay
+                    If newEnd < m_StartTime Then newEnd = newEnd.AddDays(1)
+                    EndTime = newEnd
 
                 Case NameOf(MonitorInterval.EndTime)
                     m_EndTime = DBDateZero.Date + m_EndTime.TimeOfDay
@@ -758,12 +759,12 @@ Public Class MonitorInterval
             End If
 
             'Now get DB values
-            If m_MonitorIntervalsRow IsNot Nothing Then
+            If m_MonitorIntervalsRow IsNot Nothing AndAlso Not m_IsNewItem Then
                 Using cContext As SureSyncEntities = cSyncDBAccess.CreateDBContext()
                     'Get Original DB Values
                     Dim freshRow As SyncSQLDBLib.MonitorInterval = EntityHelper.ExecuteLinqQuery(Function() _
                                                 (From r In cContext.MonitorIntervals.AsNoTracking()
-                                                 Where r.ScheduleId = m_MonitorIntervalsRow.ScheduleId AndAlso r.Weekdays = m_MonitorIntervalsRow.Weekdays AndAlso r.StartTime = m_MonitorIntervalsRow.StartTime
+                                                 Where r.IntervalId = m_MonitorIntervalsRow.IntervalId
                                                  Select r).FirstOrDefault(), "m_MonitorIntervalsRow")
                     If freshRow IsNot Nothing Then m_MonitorIntervalsRow = freshRow
                 End Using
