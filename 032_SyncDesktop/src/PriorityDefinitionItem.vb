@@ -208,11 +208,11 @@ Public Class PriorityDefinitionItem
             Return CType(ParentFolder, PriorityOptions).DefaultPriorityId = m_PriorityDefintion.PriorityId
         End Get
         Set(ByVal value As Boolean)
-            ' Setting False writes 0 to the parent. The change notification is raised on every
-            ' set, even when the value is the same.
+            ' Setting False writes 0 to the parent only when this item is the current default. The
+            ' change notification is raised on every set, even when the value is the same.
             If value = True Then
                 CType(ParentFolder, PriorityOptions).DefaultPriorityId = m_PriorityDefintion.PriorityId
-            Else
+            ElseIf CType(ParentFolder, PriorityOptions).DefaultPriorityId = m_PriorityDefintion.PriorityId Then
                 CType(ParentFolder, PriorityOptions).DefaultPriorityId = 0
             End If
             OnPropertyChanged("UseAsDefault", False, False)
@@ -391,9 +391,8 @@ Public Class PriorityDefinitionItem
                 ' The item is flagged deleted even when the delete is only queued on a caller's
                 ' context.
                 IsDeleted = True
-                ' This uses the default flag snapshot taken in SetOriginalValues, not the parent's
-                ' current value.
-                If m_UseAsDefault = True Then
+                ' This uses the parent's current default value.
+                If CType(ParentFolder, PriorityOptions).DefaultPriorityId = m_PriorityDefintion.PriorityId Then
                     CType(ParentFolder, PriorityOptions).DefaultPriorityId = 0
                 End If
                 DeleteSucceeded = True
@@ -479,7 +478,7 @@ Public Class PriorityDefinitionItem
             m_MaxNetLoad = m_PriorityDefintion.MaxNetLoad
             CacheOriginalPropertyValue("MaxNetLoad", RaiseChangeEvents)
 
-            ' This snapshot of the default flag is what DeleteItem checks.
+            ' This is a snapshot of the default flag.
             m_UseAsDefault = (m_PriorityDefintion.PriorityId = CType(ParentFolder, PriorityOptions).DefaultPriorityId)
             CacheOriginalPropertyValue("UseAsDefault", RaiseChangeEvents)
 
