@@ -166,7 +166,7 @@ Public Class PriorityOptions
             Next
 
             'If we are managing the DB Context here, then save all of the changes
-            If UpdatesMade AndAlso
+            If (UpdatesMade OrElse MyBase.HasChanges) AndAlso
                PassedContext Is Nothing Then
                 cSyncDBAccess.SaveChanges(DbContextPass)
 
