@@ -457,7 +457,7 @@ Partial Public Class PropertiesControl
                 Exit Sub
             End If
             g_MainWindow.DesktopBusyStart("Saving Changes...")
-            Await Task.Delay(0)
+            Await System.Windows.Threading.Dispatcher.Yield(System.Windows.Threading.DispatcherPriority.Background)
 
             Dim SelectedItem As TreeObjectItem = CType(Me.DataContext, TreeObjectItem)
             ' The Apply button is bound to CanUpdate in XAML, but it is checked again at click
