@@ -144,10 +144,10 @@ Partial Public Class ReplaceServerForm
 						End If
 						' Only roots with flag 16384 set get their SQL instance name rewritten.
 						If rootPath.Flags And 16384 Then
-							' Case-insensitive prefix match on the old server name.
+							' Case-insensitive match on the old server name, alone or before a backslash.
 							' "OLDSRV\SQLEXPRESS" becomes "NEWSRV\SQLEXPRESS", and a bare "OLDSRV"
 							' becomes "NEWSRV".
-							If rootPath.SQLInstance.ToUpperInvariant.StartsWith(CurrentServer.ServerName.ToUpperInvariant) Then
+							If rootPath.SQLInstance.ToUpperInvariant = CurrentServer.ServerName.ToUpperInvariant OrElse rootPath.SQLInstance.ToUpperInvariant.StartsWith(CurrentServer.ServerName.ToUpperInvariant & "\") Then
 								Dim pos As Integer = rootPath.SQLInstance.IndexOf("\"c)
 								If pos = -1 Then
 									rootPath.SQLInstance = NewServer.ServerName
