@@ -385,11 +385,11 @@ Public Class RootPathItem
             m_SqlServerName = MachineName.LocalMachine.ComputerNameUpper
           End If
         End If
+        ValidateProperty("SqlServerName")
+        ProcessSqlServerNameChange()
         ' The enumeration runs on a pool thread and reads ServerId and the credentials whenever it
         ' starts.
         ThreadPool.QueueUserWorkItem(AddressOf EnumerateSQLServerDbs)
-        ValidateProperty("SqlServerName")
-        ProcessSqlServerNameChange()
         OnPropertyChanged("SqlServerName")
       End If
     End Set
@@ -1256,8 +1256,8 @@ Public Class RootPathItem
             m_RootPathsRow.Flags = m_RootPathsRow.Flags And Not (RootPathFlagValues.SqlDbFile Or RootPathFlagValues.SqlDbFileSource Or RootPathFlagValues.SqlDbFileLog)
             If m_IsSqlDatabaseFile Then
               m_RootPathsRow.Flags = m_RootPathsRow.Flags Or RootPathFlagValues.SqlDbFile
-              If Not IsSqlDbFileForDest Then m_RootPathsRow.Flags = m_RootPathsRow.Flags Or RootPathFlagValues.SqlDbFileSource
-              If Not IsSqlDbLogFile Then m_RootPathsRow.Flags = m_RootPathsRow.Flags Or RootPathFlagValues.SqlDbFileLog
+              If IsSqlDbFileForDest Then m_RootPathsRow.Flags = m_RootPathsRow.Flags Or RootPathFlagValues.SqlDbFileSource
+              If IsSqlDbLogFile Then m_RootPathsRow.Flags = m_RootPathsRow.Flags Or RootPathFlagValues.SqlDbFileLog
             End If
           Case "SqlDbFileLogicalName"
             If String.IsNullOrEmpty(m_SqlDbFileLogicalName) Then
