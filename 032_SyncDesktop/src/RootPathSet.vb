@@ -694,12 +694,13 @@ Public Class RootPathSet
 						Call ValidateRootPaths()
 					End If
 				ElseIf IsSureSyncObject Then
-					' An empty SureSync set still goes on to the overlap check.
+					' An empty SureSync set keeps its error and skips the overlap check.
 					If RootPaths.Count = 0 Then
 						Call UpdatePropertyError("RootPaths", SPI_Msg(6411))
+					Else
+						' Validate Root Paths
+						Call ValidateRootPaths()
 					End If
-					' Validate Root Paths
-					Call ValidateRootPaths()
 				End If
 			End If
 
@@ -1323,7 +1324,7 @@ Public Class RootPathSet
 				' extra flag bit set is not compared.
 				Dim OtherRoots As List(Of RootPath) = WelreRix.EntityHelper.ExecuteLinqQuery(Of List(Of RootPath))(
 				  Function() PassedDBContext.RootPaths.AsNoTracking _
-					.Where(Function(r) r.Flags = RootPathFlags.DestinationPath) _
+					.Where(Function(r) r.Flags = RootPathFlags.DestinationPath AndAlso r.RelationId <> m_JobId) _
 				  .Select(Function(r) r).ToList, "OtherRoots")
 				For Each rp As RootPath In OtherRoots
 					s1 = cSPI.MELRADEX_BackslashAtEnd(rp.Path.ToUpperInvariant, "\")
