@@ -742,14 +742,14 @@ Public Class RuleMasks
                         ' For example, a mask path of "\a\b\c\" cut to the length of "\a\" gives
                         ' "\a\", so "\a\" is marked as a parent. When SubDir is longer than the
                         ' mask path, it must match the whole mask path.
-                        If SubDir Like LCase(Left(pDirMasks(ptr).DirPath, Len(SubDir))) Then
+                        If SubDir Like cSPI.SPI_RemoveLikeCharacters(LCase(Left(pDirMasks(ptr).DirPath, Len(SubDir)))) Then
                             ' multi character but SubDir is too short
                             IsParentDir = True
                         End If
                     Else
                         ' For example, "\a\*\x\" has its first wildcard at position 3, so only the
                         ' first three characters, "\a\", are compared.
-                        If Left(SubDir, IsParentDirPtr) Like LCase(Left(pDirMasks(ptr).DirPath, IsParentDirPtr)) Then
+                        If Left(SubDir, IsParentDirPtr) Like cSPI.SPI_RemoveLikeCharacters(LCase(Left(pDirMasks(ptr).DirPath, IsParentDirPtr))) Then
                             IsParentDir = True
                         End If
                     End If

@@ -123,6 +123,15 @@ Public Class RuleMasksTests
     End Sub
 
     <Fact>
+    Public Sub AFolderNamedWithLikeCharactersIsAParent()
+        Dim RM = Masks("a[1]\b", "*.doc")
+        Dim IsParent As Boolean = False
+
+        Assert.False(RM.TestDirMasks("a[1]", IsParent, False, "\"))
+        Assert.True(IsParent)
+    End Sub
+
+    <Fact>
     Public Sub ASkipRuleMarksNoParents()
         Dim RM = Masks("a\b", "*.*")
         Dim IsParent As Boolean = False
