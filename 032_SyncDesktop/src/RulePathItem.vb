@@ -273,7 +273,7 @@ Public Class RulePathItem : Inherits TreeObjectItem
         Try
             MyBase.CancelUpdates()
 
-            If m_RulePathsRow IsNot Nothing Then
+            If m_RulePathsRow IsNot Nothing AndAlso Not IsNewItem Then
                 Using Context As SureSyncEntities = cSyncDBAccess.CreateDBContext
                     ' The row's key fields still hold the saved values, because edits stay in
                     ' fields until ApplyUpdates. AsNoTracking keeps the result detached from the
