@@ -151,7 +151,7 @@ Public Class RuleSet
    Dim ObjChanged As Boolean = MyBase.HasChanges
 
    ' Pending deletions count as a change even when every remaining rule is unchanged.
-   ObjChanged = m_DeletedRules.Count <> 0
+   ObjChanged = ObjChanged OrElse m_DeletedRules.Count <> 0
    If Not ObjChanged Then
     For Each RuleItem As TreeObjectItem In m_Rules
      ObjChanged = RuleItem.HasChanges
@@ -196,7 +196,7 @@ Public Class RuleSet
    Next
 
    For Each Rule As DesktopRuleItem In DeletedRules
-    Rule.DeleteItem()
+    m_Rules.Remove(Rule)
     m_DeletedRules.Add(Rule)
    Next
 
