@@ -52,6 +52,7 @@ Public Class SQLRestoreItem
 #End Region
 
 	Private WithEvents m_ProgressTimer As System.Timers.Timer
+	Private ReadOnly m_ProgressTimerLock As New Object
 	Private m_RestoreServerItem As QuaroTo.MELRADEXServerItem = Nothing
 
 	''' <summary>
@@ -1162,8 +1163,11 @@ Public Class SQLRestoreItem
 
 			' Get a SuperExecId.
 			cSyncCommon.LockTables.WaitOne()
-			m_Execid = CInt(cSyncDBAccess.ControlNumIncrement("ExecId", 1, False, 0, 0))
-			cSyncCommon.LockTables.ReleaseMutex()
+			Try
+				m_Execid = CInt(cSyncDBAccess.ControlNumIncrement("ExecId", 1, False, 0, 0))
+			Finally
+				cSyncCommon.LockTables.ReleaseMutex()
+			End Try
 
 			' The ExecId is set here, before any of the restore's events are logged.
 			cSyncCommon.ExecId = m_Execid
@@ -1406,10 +1410,12 @@ Public Class SQLRestoreItem
 
 			' Setting the WithEvents field to Nothing unhooks m_ProgressTimer_Elapsed from this
 			' timer instance.
-			If Not m_ProgressTimer Is Nothing Then
-				m_ProgressTimer.Enabled = False
-				m_ProgressTimer = Nothing
-			End If
+			SyncLock m_ProgressTimerLock
+				If Not m_ProgressTimer Is Nothing Then
+					m_ProgressTimer.Enabled = False
+					m_ProgressTimer = Nothing
+				End If
+			End SyncLock
 
 			m_RestoreRequest = Nothing
 			m_CancelRestoreRequest = Nothing
@@ -1462,7 +1468,11 @@ Public Class SQLRestoreItem
 			g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 		Finally
 			'Setup for next event.
-			m_ProgressTimer.Enabled = True
+			SyncLock m_ProgressTimerLock
+				If Not m_ProgressTimer Is Nothing Then
+					m_ProgressTimer.Enabled = True
+				End If
+			End SyncLock
 		End Try
 	End Sub
 
