@@ -105,14 +105,14 @@ Public Class SQLRestoreWindow
                 ' Only the tab being left is validated. HasErrors is still checked below when
                 ' nothing was removed.
                 If e.RemovedItems.Count <> 0 Then
-                    Select Case DirectCast(e.RemovedItems.Item(0), RadTabItem).Uid
+                    Select Case DirectCast(e.RemovedItems.Item(0), RadTabItem).Uid.Split("|"c)(1)
                         Case "tabsqlserver"
                             CurrentItem.ValidateInput(TreeObjectItem.UIPropertyTabs.SQLServer)
                         Case "tabsqldatabase"
                             CurrentItem.ValidateInput(TreeObjectItem.UIPropertyTabs.SQLDatabase)
                         Case "tabsqlbackupfiles"
                             CurrentItem.ValidateInput(TreeObjectItem.UIPropertyTabs.SQLBackupFiles)
-                        Case "tabrestoreoptions"
+                        Case "tabsqlrestoreoptions"
                             CurrentItem.ValidateInput(TreeObjectItem.UIPropertyTabs.SQLRestoreOptions)
                     End Select
                 End If
@@ -148,7 +148,7 @@ Public Class SQLRestoreWindow
                 Return
             End If
             ' Uids are lowercased before they are matched to help topics.
-            Select Case DirectCast(e.AddedItems.Item(0), RadTabItem).Uid.ToLower()
+            Select Case DirectCast(e.AddedItems.Item(0), RadTabItem).Uid.Split("|"c)(1).ToLower()
                 Case "tabsqlserver"
                     HelpTopicId = "425"
                 Case "tabsqldatabase"
