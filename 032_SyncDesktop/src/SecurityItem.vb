@@ -435,6 +435,7 @@ Namespace SyncDesktop
         ''' </summary>
         Public Sub ApplyUpdates()
             Dim FTN As Integer
+            Dim OldPermissions = m_SecurityRow.Permissions
             Try
                 FTN = SPICommonSource.cSPI.MELRADEXEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name, CType(1, LandaRia.MELRADEXBase.EnterExitTraceLevels))
 
@@ -480,6 +481,8 @@ Namespace SyncDesktop
                     End If
                 End Using
             Catch ex As Exception
+                ' Put the stored mask back, so HasChanges stays True and a later call saves again.
+                m_SecurityRow.Permissions = OldPermissions
                 Globals.g_WPFThemes.DebugNotify(ex, Nothing, "", "")
             Finally
                 SPICommonSource.cSPI.MELRADEXExit(FTN)
