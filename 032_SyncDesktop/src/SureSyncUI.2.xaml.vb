@@ -163,7 +163,7 @@ Partial Public Class SureSyncUI
         'From scheduler
         Dim SchedItem As DesktopScheduleItem = m_DesktopFoldersSet.GetScheduleBySchedDesktopIds(CType(ObjChange.FolderId, TreeObjectItem.TreeObjectType), ObjChange.ScheduleId)
         If SchedItem IsNot Nothing Then
-          If SchedItem.IsSyncEndpointObject Then
+          If Not SchedItem.IsSyncEndpointObject Then
             RunJobNow(SchedItem, False)
           End If
         End If
@@ -353,9 +353,9 @@ Partial Public Class SureSyncUI
           End If
           JobName = String.Format(SPICommonSource.SPI_Msg(6072), ObjName, SQLBkupMsg)
           CmdLineSB.Append(" /S""" & Replace(ObjName, """", """""") & """ ")
-          ' The backup type is passed only when a confirmation was requested. Without it, the /B
-          ' switch is left off.
-          If ConfirmRun Then
+          ' The backup type is passed when a confirmation was requested or a specific type was
+          ' given. Otherwise, the /B switch is left off.
+          If ConfirmRun OrElse SQLBkupType <> ElvaVo.MELRADEXEnums.SQL_BackupTypes.Unknown Then
             CmdLineSB.AppendFormat(" /B{0} ", CInt(SQLBkupType))
           End If
         Else
