@@ -428,8 +428,8 @@ Partial Public Class SureSyncUI
                         End If
                     End With
                 End If
+                DisplayAlert(String.Format(SPI_Msg(5218), PropTypeName))
             End If
-            DisplayAlert(String.Format(SPI_Msg(5218), PropTypeName))
 
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
@@ -478,8 +478,8 @@ Partial Public Class SureSyncUI
                         End If
                     End With
                 End If
+                DisplayAlert($"Your Backup Folder scan request has been transmitted to the active {PropTypeName}. ")
             End If
-            DisplayAlert($"Your Backup Folder scan request has been transmitted to the active {PropTypeName}. ")
 
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
