@@ -322,7 +322,7 @@ Partial Public Class SureSyncUI
 
                     ' Gather information about the path including special names not stored in the databaase.
                     ServerSet.ParsePath(sServerName, PathInfo, ComService, True, True, False, False)
-                    If Not PathInfo.IsUNC AndAlso Not PathInfo.IsFTP Then
+                    If Not PathInfo.IsUNC AndAlso Not PathInfo.IsFTP AndAlso ComService IsNot Nothing Then
                         Dim AccessName As String = ComService.AccessName
                     End If
                     Dim ProxyId As Integer
@@ -335,13 +335,7 @@ Partial Public Class SureSyncUI
                         g_WPFThemes.DisplayAlert(String.Format("The machine name of '{0}' is not defined. ", PathInfo.ServerName(False)), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
                         Exit Sub
                     End If
-                    ' Increment reference count since it is getting invoked by this relation
                     ProxyId = oServer.ServerId
-                    ' The reference count rises once per imported line, including lines that only
-                    ' update an existing root, and is written through ServerSet on every line,
-                    ' before the import itself is saved.
-                    oServer.RootRefCount += 1
-                    ServerSet.UpdateDatabase(Nothing)
                     Dim iFtpProfileID As Integer = 0
                     ' An unknown profile name is reported but not fatal: the root is still saved
                     ' with FtpProfileID 0.
@@ -425,6 +419,10 @@ Partial Public Class SureSyncUI
                     End With
                     If Not bRootAlreadyExists Then
                         db.RootPaths.Add(oRoot)
+                        ' Increment reference count since it is getting invoked by this relation
+                        ' The reference count rises once per new root and is written through
+                        ' ServerSet after the import itself is saved.
+                        oServer.RootRefCount += 1
                     End If
                     ' keepThisInclude is never reset, so when several lines ask for it the last
                     ' one wins, and it stays set for the rest of the import.
@@ -469,6 +467,11 @@ Partial Public Class SureSyncUI
                                                                                                                                         rct.RelationId = aDesktopJob.JobId _
                                                                                                                                                 AndAlso rct.RuleNumber = rl.RuleNumber
                                                                                                                                             Select rct).ToList, "OldRuleRows")
+                    For Each lp As RelationRulePath In db.RelationRulePaths.Local
+                        If lp.RelationId = aDesktopJob.JobId AndAlso lp.RuleNumber = rl.RuleNumber AndAlso Not OldRuleRows_3.Contains(lp) Then
+                            OldRuleRows_3.Add(lp)
+                        End If
+                    Next
                     ' Copy, mirror, move and sync style methods need at least two paths on the
                     ' rule, the two delete methods need one, and any other method needs two; a
                     ' rule that falls short stops the whole import.
@@ -557,6 +560,7 @@ Partial Public Class SureSyncUI
                 End If
 
                 cSyncDBAccess.SaveChanges(db)
+                ServerSet.UpdateDatabase(Nothing)
             End Using
             g_WPFThemes.DisplayAlert(SPI_Msg(4047), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
         Catch ex As Exception
