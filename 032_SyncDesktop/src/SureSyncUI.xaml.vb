@@ -47,7 +47,7 @@ Partial Public Class SureSyncUI
                     ' other selection nothing is created, and the wizard below is skipped.
                     If IsSqlObject OrElse IsEndpointObject Then
                         Dim treeItem As TreeObjectItem = DirectCast(treeObjects.SelectedItem, TreeObjectItem)
-                        If treeItem.FolderType = TreeObjectItem.TreeObjectType.Schedule Then
+                        If treeItem IsNot Nothing AndAlso treeItem.FolderType = TreeObjectItem.TreeObjectType.Schedule Then
                             Dim scheduleFolder As DesktopScheduleItem = CType(treeItem, DesktopScheduleItem)
                             scheduleFolder.AddNewJob(Nothing)
                         End If
