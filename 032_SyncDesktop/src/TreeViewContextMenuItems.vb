@@ -289,6 +289,7 @@ Public Class TreeViewContextMenuItems
                         m_MenuItems("deletehistory").Visibility = Visibility.Collapsed
 
                         m_MenuItems("new").IsEnabled = True
+                        m_MenuItems("new").Visibility = Visibility.Visible
                         m_MenuItems("new").SubItems("newgroupfolder").Visibility = Visibility.Visible
                         m_MenuItems("new").SubItems("newrelation").Visibility = Visibility.Visible
                         m_MenuItems("new").SubItems("newrestore").Visibility = Visibility.Visible
@@ -323,6 +324,7 @@ Public Class TreeViewContextMenuItems
                         m_MenuItems("deletehistory").Visibility = Visibility.Collapsed
 
                         m_MenuItems("new").IsEnabled = True
+                        m_MenuItems("new").Visibility = Visibility.Visible
                         m_MenuItems("new").SubItems("newgroupfolder").Visibility = Visibility.Visible
                         m_MenuItems("new").SubItems("newrelation").Visibility = Visibility.Visible
                         m_MenuItems("new").SubItems("newrestore").Visibility = Visibility.Visible
@@ -467,6 +469,7 @@ Public Class TreeViewContextMenuItems
                         End If
 
                         m_MenuItems("new").IsEnabled = True
+                        m_MenuItems("new").Visibility = Visibility.Visible
                         m_MenuItems("new").SubItems("newgroupfolder").Visibility = Visibility.Visible
                         m_MenuItems("new").SubItems("newrelation").Visibility = Visibility.Visible
                         m_MenuItems("new").SubItems("newrestore").Visibility = Visibility.Visible
@@ -649,6 +652,7 @@ Public Class TreeViewContextMenuItems
                         m_MenuItems("deletehistory").Visibility = Visibility.Collapsed
 
                         m_MenuItems("new").IsEnabled = True
+                        m_MenuItems("new").Visibility = Visibility.Visible
                         m_MenuItems("new").SubItems("newgroupfolder").Visibility = Visibility.Visible
                         m_MenuItems("new").SubItems("newrelation").Visibility = Visibility.Visible
                         m_MenuItems("new").SubItems("newrestore").Visibility = Visibility.Visible
@@ -728,6 +732,7 @@ Public Class TreeViewContextMenuItems
                         m_MenuItems("deletehistory").Visibility = Visibility.Collapsed
 
                         m_MenuItems("new").IsEnabled = True
+                        m_MenuItems("new").Visibility = Visibility.Visible
                         m_MenuItems("new").SubItems("newgroupfolder").Visibility = Visibility.Visible
                         m_MenuItems("new").SubItems("newrelation").Visibility = Visibility.Visible
                         m_MenuItems("new").SubItems("newrestore").Visibility = Visibility.Collapsed
@@ -812,6 +817,7 @@ Public Class TreeViewContextMenuItems
                         End If
 
                         m_MenuItems("new").IsEnabled = True
+                        m_MenuItems("new").Visibility = Visibility.Visible
                         m_MenuItems("new").SubItems("newgroupfolder").Visibility = Visibility.Visible
                         m_MenuItems("new").SubItems("newrelation").Visibility = Visibility.Visible
                         m_MenuItems("new").SubItems("newrestore").Visibility = Visibility.Visible
@@ -854,8 +860,8 @@ Public Class TreeViewContextMenuItems
                             m_MenuItems("preview").Visibility = Visibility.Visible
                             m_MenuItems("preview").Text = "Preview Schedule Now"
                             m_MenuItems("stop").Text = "Stop Schedule"
-                            ' This arm assigns only the log viewer's text, not its visibility.
-                            ' Whether it is shown therefore stays as the previous pass left it.
+                            ' This arm shows the log viewer and assigns its text.
+                            m_MenuItems("lastjoblog").Visibility = Visibility.Visible
                             m_MenuItems("lastjoblog").Text = "Log Viewer for Schedule"
                         End If
 
@@ -1052,6 +1058,7 @@ Public Class TreeViewContextMenuItems
                         End If
 
                         m_MenuItems("new").IsEnabled = True
+                        m_MenuItems("new").Visibility = Visibility.Visible
                         m_MenuItems("new").SubItems("newgroupfolder").Visibility = Visibility.Visible
                         m_MenuItems("new").SubItems("newrelation").Visibility = Visibility.Visible
                         m_MenuItems("new").SubItems("newrestore").Visibility = Visibility.Visible
@@ -1255,6 +1262,7 @@ Public Class TreeViewContextMenuItems
                         m_MenuItems("deletehistory").Visibility = Visibility.Collapsed
 
                         m_MenuItems("new").IsEnabled = True
+                        m_MenuItems("new").Visibility = Visibility.Visible
                         m_MenuItems("new").SubItems("newgroupfolder").Visibility = Visibility.Visible
                         m_MenuItems("new").SubItems("newrelation").Visibility = Visibility.Visible
                         m_MenuItems("new").SubItems("newrestore").Visibility = Visibility.Visible
@@ -1340,6 +1348,7 @@ Public Class TreeViewContextMenuItems
                         m_MenuItems("deletehistory").Visibility = Visibility.Collapsed
 
                         m_MenuItems("new").IsEnabled = True
+                        m_MenuItems("new").Visibility = Visibility.Visible
                         m_MenuItems("new").SubItems("newgroupfolder").Visibility = Visibility.Visible
                         m_MenuItems("new").SubItems("newrelation").Visibility = Visibility.Visible
                         m_MenuItems("new").SubItems("newrestore").Visibility = Visibility.Collapsed
