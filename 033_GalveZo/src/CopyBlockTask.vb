@@ -306,9 +306,9 @@ Friend Class CopyBlockTask
 							ErrorFileTaskReq.FileBuffers = Nothing
 							ErrorFileTaskReq.FileAction = ActionRequests.ReportPause
 							ErrorFileTaskReq.DestinationFileTaskId = ErrorFileTaskReq.OriginFileTaskId
-							For Each InvalidPath As ActionPath In From ActionPath In ErrorFileTaskReq.ActionPaths Where Not ActionPath Is Nothing
+							For Each InvalidPath As ActionPath In (From ActionPath In ErrorFileTaskReq.ActionPaths Where Not ActionPath Is Nothing).ToList()
 								If InvalidPath.ActionResult <> ActionPath.ActionResults.Skipped AndAlso InvalidPath.ActionResult <> ActionPath.ActionResults.Failed Then
-									Request.ActionPaths(InvalidPath.IdxPath) = Nothing
+									ErrorFileTaskReq.ActionPaths(InvalidPath.IdxPath) = Nothing
 								End If
 							Next
 							m_RequestComplete(ErrorFileTaskReq)
@@ -324,7 +324,7 @@ Friend Class CopyBlockTask
 					If m_FileCopyStates.Count <> 0 Then
 						If Not CancelCopy Then
 							' If encrypted block, decrypt
-							If Len(Request.SymKey) > 0 AndAlso (Request.Flags And FileTaskRequest.FileTaskFlags.DoNotUseEncrypt) <> 0 AndAlso (FileBuf.BlockType And FileBuffer.sectDescFlags.EncryptListPaths) AndAlso FileBuf.Buffer IsNot Nothing AndAlso FileBuf.DataInBuffer > 0 Then
+							If Len(Request.SymKey) > 0 AndAlso (Request.Flags And FileTaskRequest.FileTaskFlags.DoNotUseEncrypt) = 0 AndAlso (FileBuf.BlockType And FileBuffer.sectDescFlags.EncryptListPaths) AndAlso FileBuf.Buffer IsNot Nothing AndAlso FileBuf.DataInBuffer > 0 Then
 								If m_SymCrypto Is Nothing Then m_SymCrypto = New SPICrypto.Symmetric(Request.SymKeyType, True)
 								g_cFileIOService.GetSymKey(Request.SymKey)
 
@@ -349,6 +349,8 @@ Friend Class CopyBlockTask
 								' From here FileBuf.Buffer is the decrypted array, and the
 								' received array goes back to the pool.
 								FileBuf.Buffer = OutData.Bytes
+								FileBuf.BufferOffset = 0
+								FileBuf.DataInBuffer = FileBuf.Buffer.Length
 
 								' Release intermediate byte array used for encryption
 								If Not ByteArrayLoc Is Nothing Then
@@ -421,6 +423,7 @@ Friend Class CopyBlockTask
 											' Completed, inform origin entire checksum for path is correct.
 											DestinationPath.ActionResult = ActionPath.ActionResults.SuccessfulComplete
 											DestinationPath.ResultEx = CopyState.CopyError
+											CopyState.CopyError = Nothing
 											' Clear the copy error var in case it grabbed a warning earlier
 											CopyState.FIOItem.LastWriteBlockSeqNumber = 0
 											CopyState.FIOItem.InitializeNewHash(CopyState.HashProvider)
@@ -570,6 +573,8 @@ Friend Class CopyBlockTask
 									m_MissingBlockTimer.Interval = 300
 									m_MissingBlockTimer.Enabled = True
 								End If
+								m_BuffersOutOfSequence.Add(FBuf.SequenceNumber, Request)
+								Return
 							ElseIf m_BuffersOutOfSequence.Count > FileTask.s_MaxOutOfSequence OrElse Math.Abs(FBuf.SequenceNumber - LastSequenceNumberQueued) > FileTask.s_MaxOutOfSequence Then
 								' As soon as one comes in too far out of the current sequence, we drop going forward looking for further ones
 								CancelCopy = True
@@ -590,7 +595,7 @@ Friend Class CopyBlockTask
 										ap.ResultEx = MELRADEXEx
 									Next
 									Request.DestinationFileTaskId = Request.OriginFileTaskId
-									m_FileCopyStates.Clear()
+									m_FileCopyStates = New List(Of CopyState)
 									QueueComplete = True
 								End If
 								Return
@@ -1035,7 +1040,7 @@ Friend Class CopyBlockTask
 					If LastSequenceNumberQueued = 0 Then
 						Exit Sub
 					Else
-						If LastActivityTime <= DateTime.UtcNow.AddMilliseconds(200) Then
+						If LastActivityTime <= DateTime.UtcNow.AddMilliseconds(-200) Then
 							' Assume that we will be asking for last packet to be re-sent.  In the event this value is lower
 							' than the expected final packet, then the sender will resend everything...
 							m_LowestMissingSequenceNumber = LastSequenceNumberQueued + 1

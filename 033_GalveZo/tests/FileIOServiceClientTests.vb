@@ -105,7 +105,7 @@ Public Class FileIOServiceClientTests
     End Sub
 
     ''' <summary>Opens a destination of the agent and writes Data to it in two blocks; the answer to the last block.</summary>
-    Private Function OpenAndWrite(Dest As ActionPath, Data As Byte()) As ActionPath
+    Private Function OpenAndWrite(Dest As ActionPath, Data As Byte(), Optional Encrypt As Boolean = False) As ActionPath
         Dim Open As New FileTaskRequest(1) With {.FileAction = FileTaskRequest.ActionRequests.OpenFile, .OriginFileTaskId = Guid.NewGuid, .Subfolder = "", .PrimaryFileName = "out.bin"}
         Open.ActionPaths(0) = Dest
         Dest = Ask(Open).ActionPaths(0)
@@ -115,6 +115,13 @@ Public Class FileIOServiceClientTests
             Dim Block As New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.WriteFileBlock, .OriginFileTaskId = Open.OriginFileTaskId, .ActionPaths = {Dest},
                 .Buffer = New FileBuffer With {.SequenceNumber = Seq, .Buffer = Part, .DataInBuffer = Part.Length, .StreamId = ElvaVo.WinAPIs.StreamIds.BACKUP_DATA,
                                                .BlockType = FileBuffer.sectDescFlags.secData Or If(Seq = 2, FileBuffer.sectDescFlags.secEndOfData Or FileBuffer.sectDescFlags.ResetDestFile, 0)}}
+            If Encrypt Then
+                ' As a sender encrypts a block for the wire: the block flagged, the request naming a key.
+                Block.SymKey = "key"
+                Block.Buffer.Buffer = New SPILicenseLib.SPICrypto.Symmetric(SPILicenseLib.SPICrypto.Symmetric.Provider.Crypto, True).Encrypt(New SPILicenseLib.SPICrypto.Data(Part)).Bytes
+                Block.Buffer.DataInBuffer = Block.Buffer.Buffer.Length
+                Block.Buffer.BlockType = Block.Buffer.BlockType Or FileBuffer.sectDescFlags.EncryptListPaths
+            End If
             If Seq = 1 Then
                 m_Agent.FileIOFileTaskRequest(Block, False, 0)
             Else
@@ -136,6 +143,16 @@ Public Class FileIOServiceClientTests
 
         Dim Close = Ask(New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.CloseFile, .ActionPaths = {Dest}})
         Assert.Equal(ActionPath.ActionResults.Success, Close.ActionPaths(0).ActionResult)
+        Assert.Equal(Data, File.ReadAllBytes(Path.Combine(m_Folder, "out.bin")))
+    End Sub
+
+    ' Blocks that come encrypted are written as they were before they were encrypted.
+    <Fact>
+    Public Sub EncryptedBlocks_AreWrittenDecrypted()
+        Dim Data(300000) As Byte
+        Call New Random(8).NextBytes(Data)
+        Dim Dest = OpenAndWrite(New ActionPath With {.RootPath = m_Folder & "/", .ServerName = "IOAgent"}, Data, True)
+        Assert.Equal(ActionPath.ActionResults.Success, Ask(New FileTaskRequest With {.FileAction = FileTaskRequest.ActionRequests.CloseFile, .ActionPaths = {Dest}}).ActionPaths(0).ActionResult)
         Assert.Equal(Data, File.ReadAllBytes(Path.Combine(m_Folder, "out.bin")))
     End Sub
 
