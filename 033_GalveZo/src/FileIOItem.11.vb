@@ -720,9 +720,9 @@ Partial Friend Class FileIOItem
         Dim hMELRADEX As Integer
 
 
-        ' Checked before MoveMethod is looked at, so an offset equal to the current position
-        ' returns True for any origin, without logging or touching the stream.
-        If FileOffset = CurrentFilePosition Then
+        ' A SeekOrigin.Begin offset equal to the current position returns True without logging
+        ' or touching the stream.
+        If MoveMethod = SeekOrigin.Begin AndAlso FileOffset = CurrentFilePosition Then
             SetFilePosition = True
             Exit Function
         End If
