@@ -210,9 +210,9 @@ Partial Friend Class FileIOItem
                             End If
                             StreamHdr = DirectCast(Marshal.PtrToStructure(pPacket, GetType(WinAPIs.MELRADEX_SimStream)), WinAPIs.MELRADEX_SimStream)
                             If StreamHdr.Type <> MELRADEXEnums.MELRADEX_SimStreamTypes.MELRADEX_SimStreamTypes_Security Then          'Advance to the next header
-                                ' This skips only the DataLength bytes of a non-security record to
-                                ' reach the next header.
-                                If Not WinAPIs.SetFilePointerEx(hFile, StreamHdr.DataLength, 0, IO.SeekOrigin.Current) Then
+                                ' This skips the DataLength and NameLength bytes of a non-security
+                                ' record to reach the next header.
+                                If Not WinAPIs.SetFilePointerEx(hFile, StreamHdr.DataLength + StreamHdr.NameLength, 0, IO.SeekOrigin.Current) Then
                                     m_LastError = CType(Marshal.GetLastWin32Error(), WinAPIs.APIErrors)
                                     If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Error repositioning to next stream header: Error={0}, sizeof(StreamHdr)={1:n0}", m_LastError, Marshal.SizeOf(StreamHdr)), True, True)
                                     Exit Try

@@ -182,9 +182,9 @@ Partial Friend Class FileIOItem
                         ' ***** Not the archive dates header, just continue until EOF or found.
                         Dim WorkPosition As Long
                         WorkPosition = m_FileStream.Position
-                        ' Skips DataLength bytes from just after the header to reach the next
-                        ' header.
-                        m_FileStream.Seek(StreamHdr.DataLength, SeekOrigin.Current)
+                        ' Skips the NameLength and DataLength bytes from just after the header
+                        ' to reach the next header.
+                        m_FileStream.Seek(StreamHdr.DataLength + StreamHdr.NameLength, SeekOrigin.Current)
 
                     Loop Until StreamHdr.Type = MELRADEXEnums.MELRADEX_SimStreamTypes.MELRADEX_STREAMTYPE_ARCHIVEDATES
                     Array.Resize(ManagedBuff, 0)

@@ -382,9 +382,9 @@ Partial Friend Class FileIOItem
                     ReDim ByteArray(-1)
                     Exit Try
                 Else
-                    ' Skips DataLength bytes only. Each record is taken as header plus data with
-                    ' no name bytes, as SetArchiveFileAttributes writes it with NameLength 0.
-                    m_FileStream.Seek(SimTmp.DataLength, SeekOrigin.Current)
+                    ' Skips the NameLength and DataLength bytes of the record to reach the next
+                    ' header.
+                    m_FileStream.Seek(SimTmp.DataLength + SimTmp.NameLength, SeekOrigin.Current)
                 End If
             Loop While SimTmp.Type <> MELRADEXEnums.MELRADEX_SimStreamTypes.ArchAttr
 
