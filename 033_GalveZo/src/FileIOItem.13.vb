@@ -43,6 +43,9 @@ Partial Friend Class FileIOItem
 			' DataLength=120 and header size plus 120 bytes written. Write errors are logged and
 			' swallowed.
 			If IsCloudPath Then
+				If MelradexSD.SecurityDescriptor Is Nothing Then
+					Return True
+				End If
 				' Serialize a version of the MELRADEX_SecurityDescriptor (SO)
 				SOLength = Runtime.InteropServices.Marshal.SizeOf(SO)
 				SO.DataLength = MelradexSD.SecurityDescriptor.BinaryLength
@@ -70,6 +73,7 @@ Partial Friend Class FileIOItem
 						m_FileStream.Write(bData, 0, SOLength)
 						m_FileStream.Write(sdData, 0, sdData.Length)
 					End If
+					rStatus = True
 				Catch ex As Exception
 					If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("WriteFile error writing archive dates stream. Error={0}",
 						 ex.Message), True, True)
