@@ -287,6 +287,7 @@ Partial Friend Class FileIOItem
                         ' *   in the archive if StreamInfo does not fit in 32K bytes.
                         ' ******************************************************************
                         If StreamHdr.Type <> ElvaVo.MELRADEXEnums.MELRADEX_SimStreamTypes.MELRADEX_STREAMTYPE_ARCHIVEDATES Then
+                            OffsetToArchiveDates = CLng(StreamHdr.DataLength) + StreamHdr.NameLength
                             If Not SetFilePointerEx(hASAFile, OffsetToArchiveDates, 0, SeekOrigin.Current) Then
                                 Me.m_LastError = CType(Marshal.GetLastWin32Error, WinAPIs.APIErrors)
                                 If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Error repositioning to end of sim stream: Error={0}, sizeof(StreamHdr)={1:n0}", Me.m_LastError, Marshal.SizeOf(StreamHdr)), True, True)
@@ -457,10 +458,10 @@ ExitProc:
             ' of the file's own data. False means they are written alone into the
             ' ':~MELRADEXCr' alternate data stream. Types other than these three return False.
             Select Case ArchType
-                Case MELRADEXEnums.ArchInternalTypes.SPIARCH_FILECREATEINSIMSTREAM
+                Case MELRADEXEnums.ArchInternalTypes.SPIARCH_FILECREATEINSIMSTREAM,
+                     MELRADEXEnums.ArchInternalTypes.SPIARCH_DIRADDCREATEINSIMSTREAM
                     bADSStream = False
-                Case MELRADEXEnums.ArchInternalTypes.SPIARCH_DIRADDCREATEINSIMSTREAM,
-                     MELRADEXEnums.ArchInternalTypes.SPIARCH_ATTRCREATEINSIMSTREAM
+                Case MELRADEXEnums.ArchInternalTypes.SPIARCH_ATTRCREATEINSIMSTREAM
                     bADSStream = True
                 Case Else
                     GoTo ExitProc
@@ -527,6 +528,7 @@ ExitProc:
                     Else
                         m_FileStream.Write(WriteBuffer, 0, StreamHdrLength + ArchiveDatesLength)
                     End If
+                    LoadedArchiveDates = True
                 Catch ex As Exception
                     ' Write failures here are only logged and are not rethrown.
                     If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("WriteFile error writing archive dates stream. Error={0}", ex.Message), True, True)
