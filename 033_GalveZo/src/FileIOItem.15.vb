@@ -506,8 +506,7 @@ Partial Friend Class FileIOItem
             NewSD.Flags = 0
             NewSD.NetType = 0
             NewSD.SecInfo = SECURITY_INFORMATION.LABEL_SECURITY_INFORMATION Or
-                SECURITY_INFORMATION.OWNER_SECURITY_INFORMATION Or
-                SECURITY_INFORMATION.GROUP_SECURITY_INFORMATION
+                SECURITY_INFORMATION.DACL_SECURITY_INFORMATION
             NewSD.SecurityDescriptor = New CommonSecurityDescriptor(False,
                                                                     False,
                                                                     ControlFlags.DiscretionaryAclAutoInherited Or ControlFlags.SystemAclAutoInherited,
