@@ -171,7 +171,7 @@ Partial Friend Class FileIOItem
 				If WriteBuffer Then
 
 					'pass the buffer thru firstly to reserve any needed space in the header
-					ThrottleDestinationWrites(NumBytesToWrite, DestLimitBytesPerMS, DestMachineUpper)
+					ThrottleDestinationWrites(NumberBytesToWrite, DestLimitBytesPerMS, DestMachineUpper)
 
 					If Not WriteBlock(WriteBufferToDisk, NumberBytesToWrite, tmpNumBytesWritten, tmpNumDataBytesWritten, BlockType, HeaderBytesInBuffer, FlushStream) Then
 						Return False
