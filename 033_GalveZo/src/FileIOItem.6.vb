@@ -112,11 +112,11 @@ Partial Friend Class FileIOItem
         If WriteBlockInternal(Buffer, 0, NumBytesToWrite, (BlockType And sectDescFlags.SECT_DESC_LAST_DATA) <> 0, FlushStream) Then
           ' Write to the file succeeded.
           WriteBlock = True
-        End If
 
-        ' Increment the total number of bytes written.
-        NumBytesWritten += NumBytesToWrite
-        DataBytesWritten += NumBytesToWrite 'Primary stream DataBytesWritten
+          ' Increment the total number of bytes written.
+          NumBytesWritten += NumBytesToWrite
+          DataBytesWritten += NumBytesToWrite 'Primary stream DataBytesWritten
+        End If
 
         Exit Function
       End If
@@ -632,7 +632,7 @@ Partial Friend Class FileIOItem
       NumBytesWritten += NumBytesToWrite
 
       ' Increment the number of data bytes written.
-      If m_PrimaryStream Then DataBytesWritten += NumBytesToWrite
+      If m_PrimaryStream Then DataBytesWritten += iMaxBufPos - iBufPos
 
       ' All's well that ends well.
       WriteBlock = True
@@ -727,7 +727,7 @@ Partial Friend Class FileIOItem
           Exit Function
         End If
 
-        FileCopyStatus.BytesCopied += 1
+        FileCopyStatus.BytesCopied += iBytesRead
         If (g_cFileIOService.ServiceSet.RetransmitsPerSecond > FileCopyStatus.RetransmitsPerSec) Then FileCopyStatus.RetransmitsPerSec = g_cFileIOService.ServiceSet.RetransmitsPerSecond
 
       Loop While iBytesRead > 0 AndAlso Not EndOfStream
