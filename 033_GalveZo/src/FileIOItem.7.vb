@@ -127,8 +127,11 @@ Partial Friend Class FileIOItem : Implements IDisposable
 					' is restored afterwards.
 					Dim flg As Boolean = CalculateCRC
 					CalculateCRC = True
-					flag = ReReadForCRC(RequestInfo, HashProvider, FileCopyStatus)
-					CalculateCRC = flg
+					Try
+						flag = ReReadForCRC(RequestInfo, HashProvider, FileCopyStatus)
+					Finally
+						CalculateCRC = flg
+					End Try
 					' A failed re-read must never return with error code 0, so a failure that set
 					' no code gets 1223.
 					If Not flag AndAlso RequestInfo.ErrorCode = 0 Then RequestInfo.ErrorCode = 1223
