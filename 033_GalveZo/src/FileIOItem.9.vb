@@ -71,18 +71,18 @@ Partial Friend Class FileIOItem
             LV_BytesTransferred = NumBytesRead
 
             If m_FilePathInfo IsNot Nothing Then
+               m_TotalReadBytes += NumBytesRead
                If cSPI.cMELRADEXLog.LogIsActive Then
-                  m_TotalReadBytes += NumBytesRead
                   cSPI.cMELRADEXLog.InsertMsg(String.Format("Read  File Offset={0:n0}, Stream Offset={1:n0}, Bytes={2:n0}, m_TotalReadBytes={3:n0}",
                                          CurrentFilePosition - NumBytesRead, CurrentStreamPosition - NumBytesRead, NumBytesRead, m_TotalReadBytes) & Environment.NewLine &
                                          "Path=" & m_FilePathInfo.FullPath, True)
+               End If
 
-                  If Not EOF AndAlso Not m_UseBackupRead AndAlso CurrentStreamPosition > 0 Then
-                     If IsEFS Then
-                        EOF = DirectCast(m_FileStream, SPIEFSStream).EOF
-                     Else
-                        EOF = CurrentFilePosition >= CurrentFileSize
-                     End If
+               If Not EOF AndAlso Not m_UseBackupRead AndAlso CurrentStreamPosition > 0 Then
+                  If IsEFS Then
+                     EOF = DirectCast(m_FileStream, SPIEFSStream).EOF
+                  Else
+                     EOF = CurrentFilePosition >= CurrentFileSize
                   End If
                End If
             End If
