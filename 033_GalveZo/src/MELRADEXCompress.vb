@@ -230,9 +230,10 @@ Public Class MELRADEXCompress
                     Exit Sub
                 End If
             Loop While (m_Codec.AvailableBytesIn <> 0 AndAlso
-                        m_Codec.AvailableBytesOut <> 0)
+                        m_Codec.AvailableBytesOut <> 0 AndAlso
+                        Status <> ZlibConstants.Z_STREAM_END)
 
-            InputBufferComplete = m_Codec.AvailableBytesIn = 0
+            InputBufferComplete = m_Codec.AvailableBytesIn = 0 OrElse Status = ZlibConstants.Z_STREAM_END
             'Output buffer has nothing after these NextIn and NextOut values
             OutputDataLength = m_Codec.NextOut
             'returned informational value

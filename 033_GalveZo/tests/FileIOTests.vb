@@ -17,13 +17,13 @@ Public Class CompressTests
         Return Result.ToArray
     End Function
 
-    Private Shared Function Inflate(Data As Byte(), Size As Integer) As Byte()
+    Private Shared Function Inflate(Data As Byte(), Size As Integer, Optional ByRef InputDone As Boolean = False) As Byte()
         Dim Codec As New GalveZo.MELRADEXCompress()
         Codec.Initialize(Ionic.Zlib.CompressionMode.Decompress)
         Codec.SetInputBuffer(Data, 0, Data.Length)
         Dim Output(Size - 1) As Byte
         Codec.SetOutputBuffer(Output, 0)
-        Dim InputDone As Boolean, OutLen As Integer, Full As Boolean
+        Dim OutLen As Integer, Full As Boolean
         Dim Err As LandaRia.MELRADEXException = Nothing
         Codec.InflateBuffer(True, InputDone, OutLen, Full, Err)
         If Err IsNot Nothing Then Throw Err
@@ -50,6 +50,19 @@ Public Class CompressTests
         Dim Packed As Byte() = Deflate(Data, 1024)
         Assert.True(Packed.Length > 1024)
         Assert.Equal(Data, Inflate(Packed, Data.Length))
+    End Sub
+
+    ' Bytes after the end of the compressed stream end the call: the block is inflated and its
+    ' input reported done, so a caller looping until then goes on.
+    <Fact>
+    Public Sub BytesAfterTheStreamsEndEndTheCall()
+        Dim Data As Byte() = System.Text.Encoding.UTF8.GetBytes(String.Join(",", Enumerable.Range(0, 5000)))
+        Dim Packed As Byte() = Deflate(Data, 65536).Concat(New Byte(99) {}).ToArray
+        Dim InputDone As Boolean
+        Dim Inflating = Threading.Tasks.Task.Run(Function() Inflate(Packed, Data.Length * 2, InputDone))
+        Assert.True(Inflating.Wait(10000), "InflateBuffer did not return")
+        Assert.Equal(Data, Inflating.Result)
+        Assert.True(InputDone)
     End Sub
 
 End Class
