@@ -84,6 +84,7 @@ Module SPIServiceUpdate
                                     File.SetAttributes(destName, _
                                         File.GetAttributes(destName) And (Not FileAttributes.ReadOnly))
                                 End If
+                                Directory.CreateDirectory(Path.GetDirectoryName(destName))
                                 ' File.Copy keeps the source's last write time, so an unchanged
                                 ' file matches on the next run and is skipped.
                                 File.Copy(updFile.FullName, destName, True)

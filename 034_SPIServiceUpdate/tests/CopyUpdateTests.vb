@@ -61,6 +61,17 @@ Public Class CopyUpdateTests
 		Assert.Equal("kept", File.ReadAllText(Path.Combine(m_Dest, "only.dll")))
 	End Sub
 
+	' A file in a folder the destination lacks is copied into a new folder of that name.
+	<Fact>
+	Public Sub AFileInAFolderNewToTheDestinationIsCopiedIntoThatFolder()
+		Directory.CreateDirectory(Path.Combine(m_Update, "new"))
+		Write(Path.Combine(m_Update, "new", "c.dll"), "new c", Date.UtcNow)
+
+		Run($"/U{m_Update} /D{m_Dest}")
+
+		Assert.Equal("new c", File.ReadAllText(Path.Combine(m_Dest, "new", "c.dll")))
+	End Sub
+
 	<Fact>
 	Public Sub AnUnknownSwitchStopsTheRunBeforeAnythingIsCopied()
 		Write(Path.Combine(m_Update, "a.dll"), "new a", Date.UtcNow)
