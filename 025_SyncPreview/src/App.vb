@@ -177,14 +177,14 @@ Public Class FilePreviewItem : Implements INotifyPropertyChanged
 
         End Set
     End Property
-    Private m_NewNodeId As Long = 0
+    Private m_NewFolderId As Long = 0
     Public Property NewFolderId As Long
         Get
-            Return m_NewNodeId
+            Return m_NewFolderId
         End Get
         Set(value As Long)
-            If (m_NewNodeId <> value) Then
-                m_NewNodeId = value
+            If (m_NewFolderId <> value) Then
+                m_NewFolderId = value
                 OnPropertyChanged("NewFolderId")
             End If
         End Set
@@ -338,14 +338,14 @@ Public Class FileDetailsForPath : Implements INotifyPropertyChanged
     Private Sub OnPropertyChanged(ByVal propName As String)
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propName))
     End Sub
-    Private m_DestRootIdx As Guid
+    Private m_DestRootId As Guid
     Public Property DestRootId As Guid
         Get
-            Return m_DestRootIdx
+            Return m_DestRootId
         End Get
         Set(value As Guid)
-            If (value <> m_DestRootIdx) Then
-                m_DestRootIdx = value
+            If (value <> m_DestRootId) Then
+                m_DestRootId = value
                 OnPropertyChanged("DestRootId")
             End If
         End Set
