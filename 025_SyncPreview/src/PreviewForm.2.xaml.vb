@@ -113,8 +113,6 @@ Partial Public Class SyncPreview
 
 #Region "Misc"
     Public Async Function BuildFileList(RelationId As Integer, FolderId As Long) As Task
-        Dim SequenceNumber As Integer = RelationId
-        Dim SequenceTag As Long = FolderId
         Dim TraceId As Integer
         Try
             TraceId = cSPI.MELRADEXEnter("PreviewForm.BuildFileList")
@@ -126,7 +124,7 @@ Partial Public Class SyncPreview
             cStatusBarMsg.BusyIndicatorMessage = SPI_Msg(5464)
 
             If cSPI.cMELRADEXLog.LogIsActive Then
-                cSPI.cMELRADEXLog.InsertMsg("BuildFileList called for RelationId=" & SequenceNumber & ", FolderId=" & SequenceTag, True)
+                cSPI.cMELRADEXLog.InsertMsg("BuildFileList called for RelationId=" & RelationId & ", FolderId=" & FolderId, True)
             End If
 
             Dim NewItem As FilePreviewItem
@@ -136,7 +134,7 @@ Partial Public Class SyncPreview
             Dim FileItems As New ObservableCollection(Of FilePreviewItem)
             Dim ProcessedCount As Integer = 0
             Using DbContext As SureSyncEntities = cSyncDBAccess.CreateDBContext()
-                Dim Query = From r In DbContext.Previews.AsNoTracking() Where r.RelationId = SequenceNumber AndAlso r.FolderId = SequenceTag Select r
+                Dim Query = From r In DbContext.Previews.AsNoTracking() Where r.RelationId = RelationId AndAlso r.FolderId = FolderId Select r
                 Query = AddPreviewFilter(Query)
                 Dim previewList = Await ExecuteLinqQuery(Function() Query.ToListAsync(), "RelationJobsRow")
 
