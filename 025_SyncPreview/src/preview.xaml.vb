@@ -122,7 +122,7 @@ Partial Public Class SyncPreview
                     .EventId = PreviewRow.EventId
                     ' Bit 4096 of Flags is read as the override marker here and again below for
                     ' later rows.
-                    .HasOverrides = (PreviewRow.Flags And 4096) <> 0
+                    .HasOverrides = (PreviewRow.Flags And PreviewUserActionFlag) <> 0
                     .RuleNum = PreviewRow.RuleNum
                     .ArchiveFileVerNum = PreviewRow.ArchiveFileVerNum
                     .USN = PreviewRow.USN
@@ -222,7 +222,7 @@ Partial Public Class SyncPreview
             End If
 
             ' Note overrides, either a new file preview-item (if the first file-action is overridden) or an existing file preview-item
-            If (PreviewRow.Flags And 4096) <> 0 Then
+            If (PreviewRow.Flags And PreviewUserActionFlag) <> 0 Then
                 ThisFilePreviewItem.HasOverrides = True
                 ' Once set, "(Overridden)" is never replaced, because later rows do not reassign
                 ' Method.
