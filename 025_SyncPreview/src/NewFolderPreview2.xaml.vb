@@ -28,52 +28,50 @@ Partial Public Class SyncPreview
         m_DisplayFolders = chkDisplayFolders.IsChecked
 
         ' Get list of file action numbers (from display options) to display according to display display options.
-        Dim FolderIds As New List(Of Integer)
+        Dim ActionsList As New List(Of Integer)
         ' IsChecked is a nullable Boolean. An indeterminate (Nothing) box counts as unchecked
         ' here.
         If chkDisplayAdds.IsChecked Then
-            FolderIds.Add(10)
+            ActionsList.Add(10)
         End If
         If chkDisplayReplaces.IsChecked Then
-            FolderIds.Add(40)
+            ActionsList.Add(40)
         End If
         If chkDisplayDeletes.IsChecked Then
             ' Deletes map to two action codes (3 and 7) and alters to three (4, 8 and 5). Ticking
             ' one box adds every code for that kind.
-            FolderIds.Add(3)
-            FolderIds.Add(7)
+            ActionsList.Add(3)
+            ActionsList.Add(7)
         End If
         If chkDisplayAlters.IsChecked Then
-            FolderIds.Add(4)
-            FolderIds.Add(8)
-            FolderIds.Add(5)
+            ActionsList.Add(4)
+            ActionsList.Add(8)
+            ActionsList.Add(5)
         End If
         If chkDisplayNoAction.IsChecked Then
-            FolderIds.Add(0)
+            ActionsList.Add(0)
         End If
 
         ' If We need a filtered query.
-        If FolderIds.Count > 0 Then
+        If ActionsList.Count > 0 Then
             ' Checkbox values are copied into locals so the query captures plain values rather
-            ' than the controls. Note the pairing goes by checkbox, not by name: the source box
-            ' drives IncludeSubFolders, the replaces box drives ConfirmOverwrite, and the adds box
-            ' drives ReplaceExisting.
-            Dim IncludeSubFolders As Boolean? = chkDisplaySource.IsChecked
-            Dim ConfirmOverwrite As Boolean? = chkDisplayReplaces.IsChecked
-            Dim ReplaceExisting As Boolean? = chkDisplayAdds.IsChecked
+            ' than the controls.
+            Dim IncludeSource As Boolean? = chkDisplaySource.IsChecked
+            Dim IncludeReplace As Boolean? = chkDisplayReplaces.IsChecked
+            Dim IncludeAdds As Boolean? = chkDisplayAdds.IsChecked
             ' Rows are split on whether DestModDate equals this DBDateZero value. For action 1,
             ' equal dates show under the adds box and other dates under the replaces box.
-            Dim LastRun As Date = LandaRia.MELRADEXBase.DBDateZero
+            Dim DateZero As Date = LandaRia.MELRADEXBase.DBDateZero
 
             ' Any row whose FileAction differs from OrigFileAction is always kept once any filter
             ' applies, so overridden rows stay visible whichever kinds are ticked. When the source
             ' box is checked, rows with a non-empty SourceRootId are also kept, unless their
             ' action is 0.
             Query = From r In Query
-                    Where FolderIds.Contains(CInt(r.FileAction)) OrElse r.FileAction <> r.OrigFileAction OrElse
-                            (IncludeSubFolders AndAlso r.SourceRootId <> Guid.Empty AndAlso CInt(r.FileAction) <> 0) OrElse
-                            (ReplaceExisting AndAlso r.DestModDate = LastRun AndAlso (CInt(r.FileAction) = 1 OrElse CInt(r.FileAction) = 6)) OrElse
-                            (ConfirmOverwrite AndAlso r.DestModDate <> LastRun AndAlso CInt(r.FileAction) = 1)
+                    Where ActionsList.Contains(CInt(r.FileAction)) OrElse r.FileAction <> r.OrigFileAction OrElse
+                            (IncludeSource AndAlso r.SourceRootId <> Guid.Empty AndAlso CInt(r.FileAction) <> 0) OrElse
+                            (IncludeAdds AndAlso r.DestModDate = DateZero AndAlso (CInt(r.FileAction) = 1 OrElse CInt(r.FileAction) = 6)) OrElse
+                            (IncludeReplace AndAlso r.DestModDate <> DateZero AndAlso CInt(r.FileAction) = 1)
                     Select r
         End If
 
