@@ -32,7 +32,7 @@ Partial Public Class SyncPreview
         ' IsChecked is a nullable Boolean. An indeterminate (Nothing) box counts as unchecked
         ' here.
         If chkDisplayAdds.IsChecked Then
-            ActionsList.Add(10)
+            ActionsList.Add(ZendaTec.FileTaskRequest.ActionRequests.Create)
         End If
         If chkDisplayReplaces.IsChecked Then
             ActionsList.Add(40)
@@ -40,16 +40,16 @@ Partial Public Class SyncPreview
         If chkDisplayDeletes.IsChecked Then
             ' Deletes map to two action codes (3 and 7) and alters to three (4, 8 and 5). Ticking
             ' one box adds every code for that kind.
-            ActionsList.Add(3)
-            ActionsList.Add(7)
+            ActionsList.Add(ZendaTec.FileTaskRequest.ActionRequests.Delete)
+            ActionsList.Add(ZendaTec.FileTaskRequest.ActionRequests.ArchiveDelete)
         End If
         If chkDisplayAlters.IsChecked Then
-            ActionsList.Add(4)
-            ActionsList.Add(8)
+            ActionsList.Add(ZendaTec.FileTaskRequest.ActionRequests.Alter)
+            ActionsList.Add(ZendaTec.FileTaskRequest.ActionRequests.ArchiveAlter)
             ActionsList.Add(5)
         End If
         If chkDisplayNoAction.IsChecked Then
-            ActionsList.Add(0)
+            ActionsList.Add(ZendaTec.FileTaskRequest.ActionRequests.None)
         End If
 
         ' If We need a filtered query.
