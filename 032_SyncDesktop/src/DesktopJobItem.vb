@@ -987,11 +987,10 @@ Public Class DesktopJobItem
                 cSyncDBAccess.StartBackgroundDeletes()
             Else
                 If m_ParentJobDef IsNot Nothing Then
-                    Dim IxParentJobDef = m_ParentJobDef
                     Using IxDB As SureSyncEntities = cSyncDBAccess.CreateDBContext
                         Dim SchedRow = ExecuteLinqQuery(Of Schedule)(Function() ( _
                             From r In IxDB.Schedules Where _
-                             r.ScheduleId = IxParentJobDef.ScheduleId Select r).FirstOrDefault, "SchedulesRow")
+                             r.ScheduleId = m_ParentJobDef.ScheduleId Select r).FirstOrDefault, "SchedulesRow")
                         If SchedRow IsNot Nothing AndAlso SchedRow.ScheduleType = MELRADEXEnums.ScheduleType.Monitor _
                             AndAlso (SchedRow.Flags And 8192) <> 0 _
                             AndAlso Me.m_RootSet.HasChanges _
