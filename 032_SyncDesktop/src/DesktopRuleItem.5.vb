@@ -84,9 +84,9 @@ Partial Public Class DesktopRuleItem
                                                                                  ToList.
                                                                                  FirstOrDefault, "SchedulesRow")
 
-            ' The schedule is saved only when bit 524288 must be added: type 1, bit 8192 set, and
+            ' The schedule is saved only when bit 524288 must be added: a monitor, bit 8192 set, and
             ' 524288 not yet set. A second pass changes nothing.
-            If sched IsNot Nothing AndAlso sched.ScheduleType = 1 _
+            If sched IsNot Nothing AndAlso sched.ScheduleType = MELRADEXEnums.ScheduleType.Monitor _
                         AndAlso (sched.Flags And 8192) <> 0 _
                         AndAlso (sched.Flags And 524288) = 0 Then
               sched.Flags = sched.Flags Or 524288
