@@ -322,9 +322,6 @@ Partial Public Class SureSyncUI
 
                     ' Gather information about the path including special names not stored in the databaase.
                     ServerSet.ParsePath(sServerName, PathInfo, ComService, True, True, False, False)
-                    If Not PathInfo.IsUNC AndAlso Not PathInfo.IsFTP AndAlso ComService IsNot Nothing Then
-                        Dim AccessName As String = ComService.AccessName
-                    End If
                     Dim ProxyId As Integer
                     ' This lookup uses the machine name taken from the path itself, which may
                     ' differ from the agent server in the first column; an unknown name aborts the
