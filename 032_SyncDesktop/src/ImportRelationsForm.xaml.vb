@@ -862,11 +862,6 @@ ExitProc:
                     End If
 
                     ServerSet.ParsePath(WantedRootPaths(IdxRootPath).RootPath, PathInfo, WantedRootPaths(IdxRootPath).Comservice, True, True, False, False)
-                    If (Not PathInfo.IsUNC) AndAlso (Not PathInfo.IsFTP) Then
-                        If WantedRootPaths(IdxRootPath).Comservice IsNot Nothing Then
-                            Dim TmpLoginName = WantedRootPaths(IdxRootPath).Comservice.AccessName
-                        End If
-                    End If
 
                     '**************************************************
                     '* Lookup ServerId for the root Path server name
@@ -1274,11 +1269,6 @@ ExitProc:
             '*
             Dim PathInfo As MELRADEXPathInfo = Nothing
             ServerSet.ParsePath(NewRootInfo.RootPath, PathInfo, NewRootInfo.Comservice, True, True, False, False)
-            If (Not PathInfo.IsUNC) AndAlso (Not PathInfo.IsFTP) Then
-                If NewRootInfo.Comservice IsNot Nothing Then
-                    Dim TmpLoginName = NewRootInfo.Comservice.AccessName
-                End If
-            End If
 
             Dim PathServer As MELRADEXServerItem = ServerSet.FindServerByName(PathInfo.ServerName(False))
             If PathServer Is Nothing Then
