@@ -438,7 +438,7 @@ Partial Public Class SureSyncUI
                         For Each rl In OldRuleRows
                             Dim RelPath As New RelationRulePath()
                             RelPath.Action = 5
-                            RelPath.Flags = 1
+                            RelPath.Flags = SureSyncEnums.RelationRulePathFlagValues.DestNode
                             RelPath.AlterDate = Date.UtcNow
                             RelPath.AlterUser = SPIBaseW.UserAndMachineNames
                             RelPath.RelationId = aDesktopJob.JobId
@@ -491,17 +491,17 @@ Partial Public Class SureSyncUI
                                 If keepThisInclude <> Guid.Empty Then
                                     ' in this case, we are interested to keep this specific include path and not someother one.
                                     ' so we alter the pathrows accordingly
-                                    rp.Flags = 1
+                                    rp.Flags = SureSyncEnums.RelationRulePathFlagValues.DestNode
                                     rp.Action = 5
                                     If rp.RootPathId = keepThisInclude Then
-                                        rp.Flags = rp.Flags And Not 1
+                                        rp.Flags = rp.Flags And Not SureSyncEnums.RelationRulePathFlagValues.DestNode
                                         IncludeId = rp.RootPathId
                                         rp.Action = 4
                                     End If
                                 Else
                                     ' Without a kept include, the last path found with bit 1 clear
                                     ' is taken as the rule's include.
-                                    If (rp.Flags And 1) = 0 Then
+                                    If (rp.Flags And SureSyncEnums.RelationRulePathFlagValues.DestNode) = 0 Then
                                         IncludeId = rp.RootPathId
                                     End If
                                 End If
@@ -511,7 +511,7 @@ Partial Public Class SureSyncUI
                             ' need it.
                             If IncludeId = Guid.Empty Then
                                 Dim fix As RelationRulePath = OldRuleRows_3(0)
-                                fix.Flags = fix.Flags And Not 1
+                                fix.Flags = fix.Flags And Not SureSyncEnums.RelationRulePathFlagValues.DestNode
                                 fix.Action = 4
                                 If Not FatalSetupErrorShown Then
                                     FatalSetupErrorShown = True
