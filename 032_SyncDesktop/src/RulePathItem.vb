@@ -386,7 +386,7 @@ Public Class RulePathItem : Inherits TreeObjectItem
             ' the row.
             m_RootPathId = m_RulePathsRow.RootPathId
             ' Flags bit 1 is the destination flag; other bits are ignored here.
-            m_IsDestination = CBool(m_RulePathsRow.Flags And 1)
+            m_IsDestination = CBool(m_RulePathsRow.Flags And SureSyncEnums.RelationRulePathFlagValues.DestNode)
             m_OriginalHash.Add("IsDestination", m_IsDestination)
 
         Catch ex As System.Exception
