@@ -421,9 +421,7 @@ Public Class ActiveDirectoryHelper
                 searchString &= ")"
 
                 ds.Filter = searchString
-                Dim src As DirectoryServices.SearchResultCollection = Nothing
-
-                src = ds.FindAll
+                Dim src As DirectoryServices.SearchResultCollection = ds.FindAll
 
                 For Each srIDX As System.DirectoryServices.SearchResult In src
                     Dim DirEntry As System.DirectoryServices.DirectoryEntry
