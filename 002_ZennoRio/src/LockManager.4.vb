@@ -324,31 +324,31 @@ Partial Friend Class LockManager
 
             'Filter the lock list to locks known to be open
             Using MELRADEXReaderWriterWait.CreateWriteLock(s_LockLockManager)
-            For i As Integer = lockList.Locks.Count - 1 To 0 Step -1
-                With lockList.Locks(i)
-                    For Each Root In Job.RootPaths
-                        If Root.Request.RelationId = .RelationId Then
-                            Dim LockPath As String = (Root.FullRootPath & .Folder & .FileName).ToUpperInvariant()
-                            Dim LocalLock As MasterLockItem = Nothing
-                            ' Marking the master status as reported lets QueueLockEventToSend tell
-                            ' a close of a reported lock from one the job never saw.
-                            If m_MasterLockList.TryGetValue(LockPath, LocalLock) Then
-                                LocalLock.LockStatus.Flags = LocalLock.LockStatus.Flags Or LockStatus.LockStatus_Flags.ReportedToJob
-                            Else
-                                ' Entries with no master lock are discarded only when they are
-                                ' held locks. Releases, which have an empty ComputerName, are
-                                ' always kept.
-                                If Len(.ComputerName) <> 0 Then
-                                    'Other instances will filter this list and remove it, but it seems to be 
-                                    'Required at this instance for the list to properly be returned. 20090415
-                                    If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Discarding lock to send because it no longer exists. " & Environment.NewLine & .ToString(), True, True)
-                                    lockList.Locks.RemoveAt(i)
+                For i As Integer = lockList.Locks.Count - 1 To 0 Step -1
+                    With lockList.Locks(i)
+                        For Each Root In Job.RootPaths
+                            If Root.Request.RelationId = .RelationId Then
+                                Dim LockPath As String = (Root.FullRootPath & .Folder & .FileName).ToUpperInvariant()
+                                Dim LocalLock As MasterLockItem = Nothing
+                                ' Marking the master status as reported lets QueueLockEventToSend tell
+                                ' a close of a reported lock from one the job never saw.
+                                If m_MasterLockList.TryGetValue(LockPath, LocalLock) Then
+                                    LocalLock.LockStatus.Flags = LocalLock.LockStatus.Flags Or LockStatus.LockStatus_Flags.ReportedToJob
+                                Else
+                                    ' Entries with no master lock are discarded only when they are
+                                    ' held locks. Releases, which have an empty ComputerName, are
+                                    ' always kept.
+                                    If Len(.ComputerName) <> 0 Then
+                                        'Other instances will filter this list and remove it, but it seems to be 
+                                        'Required at this instance for the list to properly be returned. 20090415
+                                        If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Discarding lock to send because it no longer exists. " & Environment.NewLine & .ToString(), True, True)
+                                        lockList.Locks.RemoveAt(i)
+                                    End If
                                 End If
                             End If
-                        End If
-                    Next
-                End With
-            Next
+                        Next
+                    End With
+                Next
             End Using
             If Job.SendLockListToJob(lockList) Then
                 Using MELRADEXReaderWriterWait.CreateWriteLock(s_LockLockManager)
