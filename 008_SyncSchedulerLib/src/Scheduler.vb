@@ -395,17 +395,17 @@ Partial Public Class Scheduler
             If m_TerminationPending = False Then 'if we are shutting down due to an internal error, then not
                 Try
                     Using sc As New ServiceProcess.ServiceController
-                    sc.MachineName = MachineName.LocalMachine.ComputerName
-                    sc.ServiceName = cSPI.ProductName & "Scheduler9"
+                        sc.MachineName = MachineName.LocalMachine.ComputerName
+                        sc.ServiceName = cSPI.ProductName & "Scheduler9"
 
-                    sc.Refresh()
-                    ' Stop is attempted only when the service is running and accepts a stop. A
-                    ' failure is logged and not rethrown, so LogStop still runs.
-                    If sc.Status = ServiceProcess.ServiceControllerStatus.Running Then
-                        'if the service is running then we should stop - if not then no need
-                        If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Attempting to stop the Scheduler service.")
-                        If sc.CanStop Then sc.Stop()
-                    End If
+                        sc.Refresh()
+                        ' Stop is attempted only when the service is running and accepts a stop. A
+                        ' failure is logged and not rethrown, so LogStop still runs.
+                        If sc.Status = ServiceProcess.ServiceControllerStatus.Running Then
+                            'if the service is running then we should stop - if not then no need
+                            If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg("Attempting to stop the Scheduler service.")
+                            If sc.CanStop Then sc.Stop()
+                        End If
                     End Using
                 Catch ex As Exception
                     SPICommonSource.cSPI.MELRADEX_ErrAttach(, , , , , , , ex)
