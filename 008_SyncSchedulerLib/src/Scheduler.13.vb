@@ -103,7 +103,7 @@ Partial Public Class Scheduler
                             .ScheduleId = CInt(cSyncDBAccess.ControlNumIncrement("ScheduleId", 1, False, 0, 0))
                             .ScheduleName = Command.FileName
                             .SchedulerUsed = SPIStdBaseWLib.MachineName.LocalMachine.ComputerNameUpper
-                            .ScheduleType = 2
+                            .ScheduleType = ScheduleType.Remote
                             .ScriptOnFinish = ""
                             .ScriptOnStart = ""
                             .ScriptWait = 0
