@@ -199,11 +199,11 @@ Partial Public Class Scheduler
                                     Case Else
                                         .Status = JobObjectStatus.NoJobStatusAvailable
                                 End Select
-                                If Schedule.ScheduleType = 1 Then
+                                If Schedule.ScheduleType = ScheduleType.Monitor Then
                                     .JobType = SyncObjectTypes.JobTypeInterval
-                                ElseIf Schedule.ScheduleType = 0 Then
+                                ElseIf Schedule.ScheduleType = ScheduleType.Task Then
                                     .JobType = SyncObjectTypes.JobTypeDaily
-                                ElseIf Schedule.ScheduleType = 2 Then
+                                ElseIf Schedule.ScheduleType = ScheduleType.Remote Then
                                     .JobType = SyncObjectTypes.JobTypeAtStartup
                                 Else
                                     ' This throws into the outer Catch, so any jobs remaining in
@@ -287,7 +287,7 @@ Partial Public Class Scheduler
                                 ' Alert refresh is only reached when no remote statistics exist
                                 ' for the job. At-startup jobs (ScheduleType 2) are never asked to
                                 ' refresh.
-                                If RefreshAlerts AndAlso Schedule.ScheduleType <> 2 Then
+                                If RefreshAlerts AndAlso Schedule.ScheduleType <> ScheduleType.Remote Then
                                     ' if the job is busy or between intervals, just tell its agent to republish the alerts.
                                     If Schedule.Status = ScheduleStatus_Busy OrElse
                                         Schedule.Status = ScheduleStatus_BetweenIntervals Then
