@@ -423,8 +423,8 @@ Friend Class CopyBlockTask
 											' Completed, inform origin entire checksum for path is correct.
 											DestinationPath.ActionResult = ActionPath.ActionResults.SuccessfulComplete
 											DestinationPath.ResultEx = CopyState.CopyError
-											CopyState.CopyError = Nothing
 											' Clear the copy error var in case it grabbed a warning earlier
+											CopyState.CopyError = Nothing
 											CopyState.FIOItem.LastWriteBlockSeqNumber = 0
 											CopyState.FIOItem.InitializeNewHash(CopyState.HashProvider)
 											CopyState.FIOItem.LastMELRADEXException = Nothing
