@@ -451,18 +451,18 @@ ExitProc:
             SySProcName = ModuleName & ".SetArchiveDates"
             SySRetVal = cSPI.MELRADEXEnter(SySProcName, MELRADEXBase.EnterExitTraceLevels.Level1)
             If ArchPath.FileExt <> ".~~A" Then GoTo ExitProc
-            Dim bADSStream As Boolean = False
+            Dim bAppendToFile As Boolean = False
             Dim ArchType As MELRADEXEnums.ArchInternalTypes
             ArchType = ArchiveExtractType(ArchPath.FileNameAndExt)
-            ' bADSStream True means the dates are appended, with a stream header, to the end
+            ' bAppendToFile True means the dates are appended, with a stream header, to the end
             ' of the file's own data. False means they are written alone into the
             ' ':~MELRADEXCr' alternate data stream. Types other than these three return False.
             Select Case ArchType
                 Case MELRADEXEnums.ArchInternalTypes.SPIARCH_FILECREATEINSIMSTREAM,
                      MELRADEXEnums.ArchInternalTypes.SPIARCH_DIRADDCREATEINSIMSTREAM
-                    bADSStream = False
+                    bAppendToFile = False
                 Case MELRADEXEnums.ArchInternalTypes.SPIARCH_ATTRCREATEINSIMSTREAM
-                    bADSStream = True
+                    bAppendToFile = True
                 Case Else
                     GoTo ExitProc
             End Select
@@ -550,7 +550,7 @@ ExitProc:
             ' *    the Set EOF before the Create Archive Dates stream.
             ' ****************************************************************
             NumBytesWritten = 0
-            If bADSStream Then
+            If bAppendToFile Then
                 If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Writing archive dates to: " & InternalPath, True, True)
                 ' Opened for exclusive write with OPEN_EXISTING, so the call fails if the
                 ' archive is missing or open elsewhere. The failure is logged and False is
@@ -571,7 +571,7 @@ ExitProc:
 
             End If
 
-            If bADSStream Then
+            If bAppendToFile Then
                 ' ***********************************************************************
                 ' *               Seek to EOF before writing the header stream
                 ' *
@@ -606,7 +606,7 @@ ExitProc:
             Marshal.StructureToPtr(ArchiveInfoCreateSimStream, StreamHdrHandle, False)
             ' Only the appended form carries a header. The alternate data stream holds the
             ' bare dates structure, which is what GetArchiveDates reads from ':~MELRADEXCr'.
-            If bADSStream Then
+            If bAppendToFile Then
                 If Not WriteFile(hASAFile, StreamHdrHandle, Marshal.SizeOf(ArchiveInfoCreateSimStream), NumBytesWritten, IntPtr.Zero) Then
                     Me.m_LastError = CType(Marshal.GetLastWin32Error, WinAPIs.APIErrors)
                     If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("WriteFile error writing sim header. Error={0} {1}", Me.m_LastError, SPIBaseW.DecodeAPIError(CInt(Me.m_LastError))), True, True)
