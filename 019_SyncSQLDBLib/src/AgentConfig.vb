@@ -105,7 +105,7 @@ Public Class AgentConfig
     Public ReadOnly Property DisplayName As String
         Get
             Dim dispName As String = ""
-            If (Flags And 64) <> 0 Then
+            If (Flags And MFTEnums.AgentConfig_Flags.UseForConfiguration) <> 0 Then
                 dispName &= "(Config) "
             End If
             ' Binding type 1 shows neither port nor encryption. For BindingType 2 and port
