@@ -212,13 +212,12 @@ Public Class PriorityDefinitionItem
             ' change notification is raised on every set, even when the value is the same.
             If value = True Then
                 CType(ParentFolder, PriorityOptions).DefaultPriorityId = m_PriorityDefintion.PriorityId
-            ElseIf CType(ParentFolder, PriorityOptions).DefaultPriorityId = m_PriorityDefintion.PriorityId Then
+            ElseIf UseAsDefault Then
                 CType(ParentFolder, PriorityOptions).DefaultPriorityId = 0
             End If
             OnPropertyChanged("UseAsDefault", False, False)
         End Set
     End Property
-    Private m_UseAsDefault As Boolean = False
     '
     '------------------------------------------------------------------
     '   Max Net Load
@@ -392,7 +391,7 @@ Public Class PriorityDefinitionItem
                 ' context.
                 IsDeleted = True
                 ' This uses the parent's current default value.
-                If CType(ParentFolder, PriorityOptions).DefaultPriorityId = m_PriorityDefintion.PriorityId Then
+                If UseAsDefault Then
                     CType(ParentFolder, PriorityOptions).DefaultPriorityId = 0
                 End If
                 DeleteSucceeded = True
@@ -478,8 +477,6 @@ Public Class PriorityDefinitionItem
             m_MaxNetLoad = m_PriorityDefintion.MaxNetLoad
             CacheOriginalPropertyValue("MaxNetLoad", RaiseChangeEvents)
 
-            ' This is a snapshot of the default flag.
-            m_UseAsDefault = (m_PriorityDefintion.PriorityId = CType(ParentFolder, PriorityOptions).DefaultPriorityId)
             CacheOriginalPropertyValue("UseAsDefault", RaiseChangeEvents)
 
         Catch ex As Exception
