@@ -201,22 +201,14 @@ Partial Public Class MainWindow
                         Dim ProfileName As String
                         Dim _SMTPProfileId As Object = Nothing
                         ProfileName = .GetString(ordAlertProfile)
-                        'Find ProfileID for ProfileName
-                        If cAdoNet.IsJet Then
-                            ' Jet takes positional ? placeholders and SQL Server named ones; the
-                            ' same parameter name array serves both.
-                            cAdoNet.ExecuteCmd("Select SMTPProfileId from SmtpProfiles Where ProfileName=?", CommandType.Text, 600, New Object() {ProfileName}, New String() {"@ProfileName"}, _SMTPProfileId, True)
-                        Else
-                            cAdoNet.ExecuteCmd("Select SMTPProfileId from SmtpProfiles Where ProfileName=@ProfileName", CommandType.Text, 600, New Object() {ProfileName}, New String() {"@ProfileName"}, _SMTPProfileId, True)
-                        End If
+                        'Find the SMTPProfileId that ConvertSmtpProfiles gave ProfileName; the source table has no such column
+                        _SMTPProfileId = (From p In m_MigratedSmtpProfiles Where String.Equals(p.ProfileName, ProfileName, StringComparison.OrdinalIgnoreCase) Select CObj(p.SMTPProfileId)).FirstOrDefault
                         If _SMTPProfileId Is Nothing Then
                             'Bad Alert. The SmtpProfile missing. User must re-create profile
                             If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Failed to file SMTP profile={0}", ProfileName), True, True)
                             Continue While
                         Else
-                            ' The looked-up id comes back as a string and is parsed into a Guid; a
-                            ' malformed value throws.
-                            cAlertDefn.SMTPProfileId = New Guid(CType(_SMTPProfileId, String))
+                            cAlertDefn.SMTPProfileId = CType(_SMTPProfileId, Guid)
                         End If
                     End If
                     ' Versions 50 and up keep the source audit date and user. Older rows get the
