@@ -524,6 +524,8 @@ Partial Public Class MainWindow
             SetStatusMessage(Msg)
             Continue Do
           End If
+          oRootPath.AgentId = oServer.ServerId
+          oRootPath.ServerId = oAgent.ServerId
 
           oRootPath.FtpProfileID = .GetInt32(FtpProfileIdCol)
           oRootPath.FtpRegister1 = .GetString(FtpRegister1Col)
