@@ -70,7 +70,7 @@ Partial Public Class MainWindow
                 End If
 
                 '   Remove all predefined priority definitions
-                If m_MigratedDesktopFolders.Count Then
+                If m_MigratedPriorityDefinitions.Count Then
                     cSPI.cMELRADEXLog.InsertMsg("Removing default PriorityDefinitions.", True, True)
                     ' The existing priority rows are loaded once so each migrated definition can
                     ' be matched in memory. A match needs the same RelationPriority and
