@@ -1029,6 +1029,7 @@ Public Class DesktopFolder
                 If m_IsNewObject Then
                     UpdateEventType = UpdateType.Add
                 End If
+                m_IsNewObject = False
 
                 ' Rights are read after the save, so the update message sent next carries the
                 ' folder's stored permissions.
