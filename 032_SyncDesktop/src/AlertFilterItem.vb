@@ -215,6 +215,7 @@ Namespace SyncDesktop
                     MyContext.AlertFilters.Remove(m_AlertFilter)
 
                     If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Deleting: " & m_AlertFilter.ToString)
+                    If PassedContext Is Nothing Then cSyncDBAccess.SaveChanges(MyContext)
 
                     ' The item becomes unsaved again, with a new AlertFilterId, the current
                     ' definition, type, job and schedule, and Flags 0. If Alert or Block is picked
