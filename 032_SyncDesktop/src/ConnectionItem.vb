@@ -400,7 +400,7 @@ Public Class ConnectionItem
                     .Flags = ObjectChange.ObjChangeFlags.Deleted
                     .FolderId = DesktopFolderId
                     .NextExecution = MELRADEXBase.DBDateZero
-                    .PropertyType = MELRADEXEnums.PropertyPageTypes.Schedule
+                    .PropertyType = MELRADEXEnums.PropertyPageTypes.Connection
                     .RelationId = 0
                     .RuleNumber = 0
                     .ScheduleId = 0
