@@ -2117,6 +2117,7 @@ Namespace SyncDesktop
 
     Private Sub ShellObj_PropertyChanged(ByVal sender As Object, ByVal e As PropertyChangedEventArgs)
       Dim TraceId As Integer
+      Dim HeldCheckState As Boolean = False
       Try
         TraceId = cSPI.MELRADEXEnter(ModuleName & ".ShellObj_PropertyChanged", MELRADEXBase.EnterExitTraceLevels.Normal)
         If e.PropertyName.ToLower <> "ischecked" Then Exit Sub
@@ -2128,8 +2129,10 @@ Namespace SyncDesktop
         ' masks.
         If m_InternallyUpdatingCheckState Then Exit Sub 'VERSION 8.3 BUG FIX (property changed coded icausing extra dir masks to be added)
         ' Held true for the rest of this handler so the child, parent and root-clone updates below
-        ' do not re-enter it. Finally always clears it.
+        ' do not re-enter it. Finally clears it only when this call set it, so the early exits
+        ' above leave a caller's hold in place.
         m_InternallyUpdatingCheckState = True
+        HeldCheckState = True
 
         ' IsChecked is a nullable Boolean. An indeterminate value (Nothing) matches neither the If
         ' nor the ElseIf below, so only a definite check or uncheck changes the masks. The clone
@@ -2197,7 +2200,7 @@ Namespace SyncDesktop
       Catch ex As Exception
         g_WPFThemes.DebugNotify(ex, Me, "", "")
       Finally
-        m_InternallyUpdatingCheckState = False
+        If HeldCheckState Then m_InternallyUpdatingCheckState = False
         cSPI.MELRADEXExit(TraceId)
       End Try
 
