@@ -251,8 +251,8 @@ Partial Public Class SyncLog
                      End If
                   End Using
 
-                  ' Move to next start date
-                  FirstEventTime = SplitStartDate
+                  ' Move to next start date once the day is done; a full batch keeps the day
+                  If ExportedEvents.Count < 64000 Then FirstEventTime = SplitStartDate
                Loop
 
             Next
