@@ -738,8 +738,8 @@ namespace SyncQMgrLib
             }
         }
         /// <summary>
-        /// Completion is judged only by m_QueueIndexes being empty; the other counts are just
-        /// logged.
+        /// Completion is judged by m_QueueIndexes being empty; entries left while every queue is
+        /// empty are logged and count as complete.
         /// </summary>
         public bool AllTaskRequestsComplete()
         {
@@ -772,26 +772,25 @@ namespace SyncQMgrLib
                                             $"DelayedRequestQueue={m_DelayedRequestQueue.Count:n0}, " +
                                             $"RequestQueue={m_RequestQueue.Count:n0}, " +
                                             $"CompletedRequestQueue={m_CompletedRequestQueue.Count:n0}");
-                        // Indexes remain but no queue holds work; this is treated as complete so
-                        // the caller is not kept waiting on leftover index entries. It is only
-                        // reached when logging is active.
-                        if (m_BusyRequests.Count == 0 && m_SentToServiceCount == 0 && m_RequestQueue.Count == 0 && m_DelayedRequestQueue.Count == 0 && m_CompletedRequestQueue.Count == 0)
+                    }
+                    // Indexes remain but no queue holds work; this is treated as complete so
+                    // the caller is not kept waiting on leftover index entries.
+                    if (m_BusyRequests.Count == 0 && m_SentToServiceCount == 0 && m_RequestQueue.Count == 0 && m_DelayedRequestQueue.Count == 0 && m_CompletedRequestQueue.Count == 0)
+                    {
+                        // Inconsistency that may require special handling.
+                        StringBuilder LogOut = new StringBuilder(1024);
+                        foreach (var ixQueueIndex in m_QueueIndexes)
                         {
-                            // Inconsistency that may require special handling.
-                            StringBuilder LogOut = new StringBuilder(1024);
-                            foreach (var ixQueueIndex in m_QueueIndexes)
-                            {
-                                LogOut.Append("Unexpected QueueIndex Key=");
-                                LogOut.Append(ixQueueIndex.Key);
-                                LogOut.Append(", Value=");
-                                LogOut.Append(ixQueueIndex.Value);
-                                LogOut.Append("\r\n");
-                            }
-                            // The length test keeps an empty message out of the log.
-                            if (LogOut.Length > 0)
-                                MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(LogOut.ToString());
-                            return true;
+                            LogOut.Append("Unexpected QueueIndex Key=");
+                            LogOut.Append(ixQueueIndex.Key);
+                            LogOut.Append(", Value=");
+                            LogOut.Append(ixQueueIndex.Value);
+                            LogOut.Append("\r\n");
                         }
+                        // The length test keeps an empty message out of the log.
+                        if (LogOut.Length > 0)
+                            MELRADEXBaseSource.cMELRADEX.cMELRADEXLog.InsertMsg(LogOut.ToString());
+                        return true;
                     }
                     return false;
                 }

@@ -425,8 +425,8 @@ SkipTS:
                 Return True
             End If
 
-            ' Leftover entries in m_QueueIndexes are what mark task requests as unfinished, not
-            ' the queue counts themselves.
+            ' Entries in m_QueueIndexes are what mark task requests as unfinished, unless every
+            ' queue is empty (leftovers, below).
             If m_QueueIndexes.Count > 0 Then
                 If cSPI.cMELRADEXLog.LogIsActive Then
                     cSPI.cMELRADEXLog.InsertMsg($"QueueIndexes={m_QueueIndexes.Count:n0}, " _
@@ -434,25 +434,24 @@ SkipTS:
                                       & vbCrLf _
                                       & $"SentToService={m_SentToServiceCount:n0}, DelayedRequestQueue={m_DelayedRequestQueue.Count:n0}, RequestQueue={m_RequestQueue.Count:n0}, " _
                                       & $"CompletedRequestQueue={m_CompletedRequestQueue.Count:n0}", True, True)
+                End If
 
-                    ' JrnlWorkQueue & CompletedJrnlWork pruning is asynchronous and should finish before any request reach this point in the code.
-                    If m_BusyRequests.Count = 0 AndAlso m_SentToServiceCount = 0 AndAlso m_RequestQueue.Count = 0 AndAlso m_DelayedRequestQueue.Count = 0 AndAlso m_CompletedRequestQueue.Count = 0 Then
-                        ' This block runs only while the log is active and every queue and the
-                        ' sent count are zero. The remaining index entries are then treated as
-                        ' leftovers: they are logged and completion is reported.
-                        Dim msg As New Text.StringBuilder(1024)
-                        With msg
-                            For Each qikvp As KeyValuePair(Of String, Integer) In m_QueueIndexes
-                                .Append("Unexpected QueueIndex Key=")
-                                .Append(qikvp.Key)
-                                .Append(", Value=")
-                                .Append(qikvp.Value)
-                                .Append(vbCrLf)
-                            Next
-                        End With
-                        If msg.Length > 0 Then cSPI.cMELRADEXLog.InsertMsg(msg.ToString, True, True)
-                        Return True
-                    End If
+                ' JrnlWorkQueue & CompletedJrnlWork pruning is asynchronous and should finish before any request reach this point in the code.
+                If m_BusyRequests.Count = 0 AndAlso m_SentToServiceCount = 0 AndAlso m_RequestQueue.Count = 0 AndAlso m_DelayedRequestQueue.Count = 0 AndAlso m_CompletedRequestQueue.Count = 0 Then
+                    ' With every queue and the sent count at zero, the remaining index entries
+                    ' are leftovers: they are logged (when the log is active) and completion is reported.
+                    Dim msg As New Text.StringBuilder(1024)
+                    With msg
+                        For Each qikvp As KeyValuePair(Of String, Integer) In m_QueueIndexes
+                            .Append("Unexpected QueueIndex Key=")
+                            .Append(qikvp.Key)
+                            .Append(", Value=")
+                            .Append(qikvp.Value)
+                            .Append(vbCrLf)
+                        Next
+                    End With
+                    If msg.Length > 0 Then cSPI.cMELRADEXLog.InsertMsg(msg.ToString, True, True)
+                    Return True
                 End If
 
                 ' m_SentToServiceCount will be >0 if Agent is slow to respond, and no need to keep sending Task Requests.

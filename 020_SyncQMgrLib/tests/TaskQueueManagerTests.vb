@@ -233,4 +233,13 @@ Public Class TaskQueueManagerTests
         Assert.Equal(2, m_Queue.RequestQueueCount)
         Assert.NotSame(Later.ActionPaths(1), Queued.ActionPaths(1))
     End Sub
+
+    ' An index entry left with every queue empty counts as complete whether or not the log is on.
+    <Fact>
+    Public Sub StaleQueueIndex_WithQueuesEmpty_IsComplete_LogOff()
+        Assert.False(m_cSPI.cMELRADEXLog.LogIsActive)
+        Dim Indexes = CType(GetType(TaskQueueManager).GetField("m_QueueIndexes", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(m_Queue), Dictionary(Of String, Integer))
+        Indexes.Add("1|DATA\", 1)
+        Assert.True(m_Queue.AllTaskRequestsComplete())
+    End Sub
 End Class
