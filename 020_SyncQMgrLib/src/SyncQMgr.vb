@@ -372,7 +372,11 @@ Friend Class WorkerThreadItem
                     m_IdleThreadPool.AddFirst(Me)
                 End SyncLock
             End While
-            ' The thread may exit from either list, so it is removed from whichever one holds it.
+        Catch ex As Exception
+            SPI_AssertNotify(ex, "", "")
+        Finally
+            ' The thread may exit from either list, also after an exception, so it is removed from
+            ' whichever one holds it before it disposes itself.
             SyncLock m_LockThreadPool
                 m_WaitForWork.Reset()
                 If m_ActiveWorkerThreads.Contains(Me) Then
@@ -382,9 +386,6 @@ Friend Class WorkerThreadItem
                     m_IdleThreadPool.Remove(Me)
                 End If
             End SyncLock
-        Catch ex As Exception
-            SPI_AssertNotify(ex, "", "")
-        Finally
             cSPI.MELRADEXExit(EnterLevel)
             ' The thread disposes its own item on every exit path, including after an exception.
             Me.Dispose()

@@ -157,8 +157,8 @@ namespace SyncQMgrLib {
 
                     SyncQMgr.cTaskQueueManager.AsyncSendRequests(m_RequestsToSend);
 
-                    // Breaking here leaves this task in the active list; the cleanup after the
-                    // loop removes it.
+                    // Breaking here leaves this task in the active list; the cleanup in finally
+                    // removes it.
                     if (TerminateTask) //Got a signal to terminate but still active, continue here, where data exists if it happens to still be set
                         break;
 
@@ -183,6 +183,11 @@ namespace SyncQMgrLib {
                     }
                 } //while
 
+            }
+            catch (Exception ex) {
+                MELRADEX_AssertErrAttach(ex);
+            }
+            finally {
                 lock (m_LockThreadPool) {
 
                     m_WaitForWork.Reset(); //make sure the signal has been cleared.  Do not configure AutoReset because we need extra waits
@@ -192,12 +197,6 @@ namespace SyncQMgrLib {
                         m_IdleTaskPool.Remove(this);
 
                 } //lock
-
-            }
-            catch (Exception ex) {
-                MELRADEX_AssertErrAttach(ex);
-            }
-            finally {
                 cMELRADEX.MELRADEXExit(iEnter);
                 // The task disposes itself on exit, including its wait event, after leaving both
                 // lists.
