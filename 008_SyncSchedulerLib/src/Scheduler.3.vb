@@ -149,7 +149,9 @@ Partial Public Class Scheduler
                                                                 schedBusyCtrl.StringValue, schedBusyCtrl.DateValue.ToLocalTime()), True, True)
                         End If
                         ' Another server holds the lock. Retrying after a random delay between
-                        ' 2000 and 10000 keeps competing servers from retrying in step.
+                        ' 2000 and 10000 keeps competing servers from retrying in step. The row is
+                        ' that server's, so Finally must not clear it.
+                        schedBusyCtrl = Nothing
                         SetNextScanTime(cSPI.GetRandomNumber(2000, 10000), Nothing)
                         Exit Sub
                     End If
@@ -430,9 +432,9 @@ Partial Public Class Scheduler
         Catch ex As System.Exception
             cSyncCommon.DebugNotify(ex, "", MsgBoxStyle.Critical)
         Finally
-            ' schedBusyCtrl is set as soon as the SchedControl row is read or created. From then
-            ' on every exit, including the early returns and exceptions, resets the row to an
-            ' empty owner and DBDateZero.
+            ' schedBusyCtrl is set as soon as the SchedControl row is read or created, and cleared
+            ' again when another server holds it. While it is set, every exit, including the early
+            ' returns and exceptions, resets the row to an empty owner and DBDateZero.
             If schedBusyCtrl IsNot Nothing Then
                 Using cSPIM As New MELRADEXMutexWait(cSyncCommon.LockTables)
                     Using dbContext = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted)
