@@ -29,22 +29,21 @@ Partial Public Class Scheduler
 
         Using cEntities As SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
 
-          ' A hold is only considered for schedule type 0 that already has bit 4 set, and only
-          ' once the counter is above 14. Otherwise this branch writes nothing.
+          ' A schedule of type 0 that already has bit 4 set is held once the counter is above 14.
+          ' Until then, and for other schedules, the Else branch counts the check and moves
+          ' NextExecution on.
           If ScheduleItem.ScheduleType = 0 AndAlso
-            (ScheduleItem.Flags And 4) <> 0 _
+            (ScheduleItem.Flags And 4) <> 0 AndAlso ScheduleItem.LastNumFilesScanned > 14 _
           Then
-            If ScheduleItem.LastNumFilesScanned > 14 Then
-              ScheduleItem.Status = SureSyncEnums.ScheduleStatus_Hold
-              iRowsAffected = cSyncDBAccess.ExecuteSqlCommand(
-              cEntities,
-                "Update Schedules Set Status=@P0 " &
-                "Where ScheduleId=@P1 ",
-              ScheduleItem.Status, ScheduleItem.ScheduleId)
-              cSPI.cMELRADEXLog.InsertMsg(String.Format("Schedule Status set to {0} for {1}.", ScheduleItem.Status, ScheduleItem.ScheduleName),
-                                     True, True)
-              MELRADEXBase.SPI_LogEvent(String.Format(SPI_Msg(313), ScheduleItem.ScheduleName), EventLogEntryType.Warning, 0)
-            End If
+            ScheduleItem.Status = SureSyncEnums.ScheduleStatus_Hold
+            iRowsAffected = cSyncDBAccess.ExecuteSqlCommand(
+            cEntities,
+              "Update Schedules Set Status=@P0 " &
+              "Where ScheduleId=@P1 ",
+            ScheduleItem.Status, ScheduleItem.ScheduleId)
+            cSPI.cMELRADEXLog.InsertMsg(String.Format("Schedule Status set to {0} for {1}.", ScheduleItem.Status, ScheduleItem.ScheduleName),
+                                   True, True)
+            MELRADEXBase.SPI_LogEvent(String.Format(SPI_Msg(313), ScheduleItem.ScheduleName), EventLogEntryType.Warning, 0)
           Else
             ScheduleItem.Status = SureSyncEnums.ScheduleStatus_Waiting
             ' The counter is reset only when bit 4 is first set, so it counts checks made from
