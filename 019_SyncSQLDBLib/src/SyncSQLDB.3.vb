@@ -203,7 +203,8 @@ Public Partial Class SyncSQLDB
 
             If Not MRUItem Is Nothing Then
                 ' An empty id means an unsaved entry, so a fresh id is assigned.
-                ' NewDBConfigRow creates a row that is not yet in the table.
+                ' NewDBConfigRow creates a row that is not yet in the table; it is added once
+                ' the database has opened.
                 If MRUItem.DBConfigId = Guid.Empty Then
                     If SyncDBConfig.DBConfig.Count = 0 Then
                         If Not cSPI.NoUserInterface Then
@@ -521,6 +522,9 @@ SearchAgain:
             ' left as is.
             DBInfo.LastAccess = Date.UtcNow
             m_LastConfigOpened = DBInfo
+            ' An entry built above from an MRU item is not in the table yet. It joins it now that
+            ' the database has opened, so it is saved and listed.
+            If DBInfo.RowState = DataRowState.Detached Then SyncDBConfig.DBConfig.AddDBConfigRow(DBInfo)
             SaveSyncDbConfig(DBInfo)
 
 NoAudit:
