@@ -119,10 +119,12 @@ Partial Public Class SyncSQLDB
                     '
                     '   Now add delete roots requests for roots no longer in use
                     '
+                    ' Only roots that still carry the delete flag (2048) are taken: their request
+                    ' deletes the root or clears the flag, so a later scan does not take them again.
                     Dim RootsToProcess As List(Of RootPath) = ExecuteLinqQuery(Of List(Of RootPath))(
                     Function()
                         Return (From r In ctx.RootPaths
-                                Where r.BackupRootPathId = Guid.Empty OrElse r.RootPathId = Guid.Empty
+                                Where (r.Flags And 2048) <> 0 AndAlso (r.BackupRootPathId = Guid.Empty OrElse r.RootPathId = Guid.Empty)
                                 Select r).ToList
                     End Function, "RootsToProcess")
 
