@@ -629,6 +629,8 @@ Partial Public Class SyncDBAccess
                     lRows = 1
                 Else
                     If IsDBNull(oValue) Then oValue = 0
+                    ' The update below matches the value as stored, before any restart.
+                    Dim StoredValue As Integer = CInt(oValue)
                     ' The threshold is computed in Decimal, so Integer.MaxValue - Increment cannot
                     ' overflow when Increment is negative. Once the stored value reaches it,
                     ' counting restarts from 1.
@@ -645,7 +647,7 @@ Partial Public Class SyncDBAccess
                     EndOfRange = RetVal + Increment - 1
                     If EndOfRange < RetVal Then EndOfRange = RetVal
                     lRows = cADONet.ExecuteCmd(m_SQLIncrCtl, CommandType.Text, 600,
-                        New Object() {EndOfRange, Date.UtcNow, cSPI.MELRADEX_GetLogonId(), ItemName, CInt(oValue)},
+                        New Object() {EndOfRange, Date.UtcNow, cSPI.MELRADEX_GetLogonId(), ItemName, StoredValue},
                         New String() {"@IntegerValue", "@AlterDate", "@AlterUser", "@ItemName", "@Original_IntegerValue"}, Nothing, False)
                 End If
             Loop
