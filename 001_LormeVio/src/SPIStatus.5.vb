@@ -282,6 +282,7 @@ Partial Public Class MELRADEXStatus
 
             GetStatusPkgForPublisher(SubItem, StatusPkg, PublisherInfo)
             With StatusPkg
+                Dim SchedulerStatusChanged As Boolean = False
                 If PublisherInfo.PublisherType = MELRADEXProgramIds.JobScheduler Then
                     ' Internal Property Details Flags are sent by Scheduler (JobPrep) to indicate when a JobPrep
                     ' was initiated from the package and the status when JobPrep started. 
@@ -303,6 +304,7 @@ Partial Public Class MELRADEXStatus
                             .JobStatus.Status = PublisherInfo.JobStatus.Status
                             ' This timestamp drives the two-minute hold below.
                             .LastChangeDate = Date.UtcNow
+                            SchedulerStatusChanged = True
 
                         End If
                     ElseIf .JobStatus Is Nothing AndAlso PublisherInfo.JobStatus IsNot Nothing Then
@@ -310,6 +312,7 @@ Partial Public Class MELRADEXStatus
                         ' The publisher's JobStatus object itself is taken, not a copy.
                         .JobStatus = PublisherInfo.JobStatus
                         .LastChangeDate = Date.UtcNow
+                        SchedulerStatusChanged = True
                     End If
 
                 End If
@@ -382,7 +385,7 @@ Partial Public Class MELRADEXStatus
                 End If
 
                 If PublisherInfo.JobStatus IsNot Nothing Then
-                    If .JobStatus Is Nothing OrElse
+                    If .JobStatus Is Nothing OrElse SchedulerStatusChanged OrElse
                     .JobStatus.CurStep <> PublisherInfo.JobStatus.CurStep OrElse
                     .JobStatus.RelationId <> PublisherInfo.JobStatus.RelationId OrElse
                     .JobStatus.JobCompletedTime <> PublisherInfo.JobStatus.JobCompletedTime OrElse

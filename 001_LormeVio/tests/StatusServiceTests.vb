@@ -123,6 +123,30 @@ Public Class StatusServiceTests
         End Try
     End Sub
 
+    ' A job scheduler's new status for a job is a job status change of the package kept for a
+    ' subscriber, whether the package still holds the status it had or holds none since its last send.
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub SchedulerJobStatus_IsAJobStatusChangeOfThePackage(PackageHoldsStatus As Boolean)
+        Dim JobId = Guid.NewGuid
+        Dim DBGuid = Guid.NewGuid
+        Dim SubType = GetType(MELRADEXStatus).Assembly.GetType("LormeVio.Subscription")
+        Dim SubItem = Activator.CreateInstance(SubType, Guid.NewGuid)
+        SubType.GetProperty("Request").SetValue(SubItem, New SubscribeRequest With {
+            .SubscriberType = MELRADEXBase.MELRADEXProgramIds.StatusPgm, .DetailsNeeded = SubscribeRequest.StatusDetailFlags.Summary})
+        Dim Pkg As New StatusPackage With {.JobId = JobId, .DBGuid = DBGuid, .ScheduleId = 5, .PublisherMachine = m_Local,
+            .PublisherType = MELRADEXBase.MELRADEXProgramIds.JobScheduler}
+        If PackageHoldsStatus Then Pkg.JobStatus = New JobStatus With {.Status = ElvaVo.MELRADEXEnums.JobObjectStatus.JobRunning}
+        Dim Pub As New PublisherInfo With {.PublisherType = MELRADEXBase.MELRADEXProgramIds.JobScheduler, .JobId = JobId, .DBGuid = DBGuid,
+            .ScheduleId = 5, .PublisherMachine = m_Local, .JobStatus = New JobStatus With {.Status = ElvaVo.MELRADEXEnums.JobObjectStatus.ScheduledAndReady}}
+
+        Assert.True(CBool(GetType(MELRADEXStatus).GetMethod("PassSummaryInfo", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(m_Status, {SubItem, Pub, Pkg})))
+        Assert.Equal(ElvaVo.MELRADEXEnums.JobObjectStatus.ScheduledAndReady, Pkg.JobStatus.Status)
+        Assert.True((Pkg.StatusChange And PublisherInfo.StatusChangeFlags.JobStatus) <> 0)
+        Assert.True(Pkg.ChangesPending)
+    End Sub
+
     ' A command for a job goes to that job's subscription and is delivered through its callback
     ' (here the in-process bus); the completion goes back to the job that asked.
     <Fact>
