@@ -240,7 +240,7 @@ Partial Friend Class LockManager
                         m_DriverLoaded = True
                         If m_DriverSystemLock Is Nothing Then
                             m_DriverSystemLock = New Mutex(False, String.Format("MELRADEXLockManager-{0}", CInt(SPICommonSource.cSPI.MELRADEX_ProductId)))
-                            If m_DriverSystemLock.WaitOne(0) Then
+                            If Not m_DriverSystemLock.WaitOne(0) Then
                                 If SPICommonSource.cSPI.cMELRADEXLog.LogIsActive Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("Failed to lock MELRADEXLockManager-{0}", CInt(SPICommonSource.cSPI.MELRADEX_ProductId)), True, True)
                                 m_DriverSystemLock.Dispose()
                                 m_DriverSystemLock = Nothing
