@@ -199,16 +199,15 @@ Partial Public Class MainWindow
                         If Len(SMTPProfileId) > 0 Then cAlertDefn.SMTPProfileId = New Guid(SMTPProfileId)
                     Else
                         Dim ProfileName As String
-                        Dim _SMTPProfileId As Object = Nothing
                         ProfileName = .GetString(ordAlertProfile)
-                        'Find the SMTPProfileId that ConvertSmtpProfiles gave ProfileName; the source table has no such column
-                        _SMTPProfileId = (From p In m_MigratedSmtpProfiles Where String.Equals(p.ProfileName, ProfileName, StringComparison.OrdinalIgnoreCase) Select CObj(p.SMTPProfileId)).FirstOrDefault
-                        If _SMTPProfileId Is Nothing Then
+                        'Find the profile that ConvertSmtpProfiles made for ProfileName; the source table has no SMTPProfileId column
+                        Dim MigratedProfile As SmtpProfile = m_MigratedSmtpProfiles.FirstOrDefault(Function(p) String.Equals(p.ProfileName, ProfileName, StringComparison.OrdinalIgnoreCase))
+                        If MigratedProfile Is Nothing Then
                             'Bad Alert. The SmtpProfile missing. User must re-create profile
                             If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Failed to file SMTP profile={0}", ProfileName), True, True)
                             Continue While
                         Else
-                            cAlertDefn.SMTPProfileId = CType(_SMTPProfileId, Guid)
+                            cAlertDefn.SMTPProfileId = MigratedProfile.SMTPProfileId
                         End If
                     End If
                     ' Versions 50 and up keep the source audit date and user. Older rows get the

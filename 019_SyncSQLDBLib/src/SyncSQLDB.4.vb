@@ -141,8 +141,8 @@ Partial Public Class SyncSQLDB
                         If Not BaseRequest Then
 
                             Dim Request As New DeleteJobRequest With {.DeleteJob = False,
-                                .DeleteRootPath = ((Root.Flags And 2048) <> 0), .RelationId = Root.RelationId}
-                            Request.RootPathId = If(Request.DeleteRootPath, Root.RootPathId, Guid.Empty)
+                                .DeleteRootPath = True, .RelationId = Root.RelationId}
+                            Request.RootPathId = Root.RootPathId
                             SyncLock m_DeleteQueue
                                 If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg($"Queuing: " & Request.ToString)
                                 m_DeleteQueue.Add(Request)
