@@ -173,7 +173,7 @@ Partial Public Class MainWindow
             ' id.
             Dim _Request As New CommandRequest With {
                 .CommandText = "",
-                .CommandType = CommandRequest.CommandTypes.REQUEST_STATUS,
+                .CommandType = CommandRequest.CommandTypes.CancelJob,
                 .DBGuid = New Guid(cSyncCommon.GetDatabaseGUID(False)),
                 .FolderId = DesktopFolderId,
                 .JobId = BusyJobId,
