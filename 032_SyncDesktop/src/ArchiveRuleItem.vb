@@ -590,8 +590,9 @@ Public Class ArchiveRuleItem : Implements IDisposable : Implements INotifyProper
       End Using
 
       ' Intervals are written after the rule row has been saved.
+      WriteArchiveRule = True
       For Index = NumIntervals - 1 To 0 Step -1
-        WriteArchiveRule = m_Intervals(Index).WriteArchiveRulesInterval()
+        If Not m_Intervals(Index).WriteArchiveRulesInterval() Then WriteArchiveRule = False
       Next
 
       ClassChanged = False
@@ -601,7 +602,6 @@ Public Class ArchiveRuleItem : Implements IDisposable : Implements INotifyProper
       ' failed.
       Globals.cSyncCommon.DebugNotify(ex, SPI_Msg(2315, ArchiveRuleName, Index.ToString), MsgBoxStyle.Exclamation)
     Finally
-      WriteArchiveRule = True
       cSPI.MELRADEXExit(EnterLevel)
       ' Release Locked Tables
       Globals.cSyncCommon.LockTables.ReleaseMutex()
