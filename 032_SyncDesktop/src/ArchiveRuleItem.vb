@@ -586,6 +586,7 @@ Public Class ArchiveRuleItem : Implements IDisposable : Implements INotifyProper
         End If
 
         Globals.cSyncDBAccess.SaveChanges(db)
+        m_IsNewArchiveRule = False
 
       End Using
 
