@@ -134,9 +134,12 @@ Partial Public Class SyncSQLDB
                         '
                         '   Queue the delete root request if not received yet
                         '
-                        Dim BaseRequest As Boolean = (From r In m_DeleteQueue
-                                                      Where r.RelationId = Root.RelationId AndAlso r.DeleteRootPath AndAlso r.RootPathId = Guid.Empty).
-                                                        Select(Function(r) True).FirstOrDefault
+                        Dim BaseRequest As Boolean
+                        SyncLock m_DeleteQueue
+                            BaseRequest = (From r In m_DeleteQueue
+                                           Where r.RelationId = Root.RelationId AndAlso r.DeleteRootPath AndAlso r.RootPathId = Guid.Empty).
+                                             Select(Function(r) True).FirstOrDefault
+                        End SyncLock
                         ' A queued whole-job request for the relation already covers this root.
                         If Not BaseRequest Then
 
