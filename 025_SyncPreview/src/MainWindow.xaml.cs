@@ -3454,7 +3454,7 @@ namespace SyncPreview
       try
       {
         RoutineIdx = MELRADEXBaseSource.cMELRADEX.MELRADEXEnter("PreviewForm.SelectArchiveVersionCommand_Executed", MELRADEXBase.EnterExitTraceLevels.Methods);
-        ProcessOverrideRequest(GlobalsPreview.OverrideMethods.ArchiveVersion, false, false);
+        ProcessOverrideRequest(GlobalsPreview.OverrideMethods.ArchiveVersion, false, true);
       }
       catch (Exception ex)
       {

@@ -187,7 +187,7 @@ Partial Public Class SyncPreview
             ' written even when the override request throws.
             TraceLevel = cSPI.MELRADEXEnter("PreviewForm.SelectArchiveVersionCommand_Executed", LandaRia.MELRADEXBase.EnterExitTraceLevels.Normal)
 
-            ProcessOverrideRequest(GlobalsPreview.OverrideMethods.ArchiveVersion, False, False)
+            ProcessOverrideRequest(GlobalsPreview.OverrideMethods.ArchiveVersion, False, True)
         Catch ex As Exception
             ' Failures are reported and swallowed, so a bad override request does not close the
             ' preview window.
