@@ -276,7 +276,7 @@ Partial Public Class SyncDBAccess
                         ' block still releases the mutex.
                         Exit Try
                     End If
-                    lRows = cADONet.ExecuteCmd("UPDATE MELRADEX_Control SET StringValue = @StringValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and StringValue = @Original_StringValue", CommandType.Text, 600,
+                    lRows = cADONet.ExecuteCmd("UPDATE MELRADEX_Control SET StringValue = @StringValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and (StringValue = @Original_StringValue OR StringValue IS NULL)", CommandType.Text, 600,
                         New Object() {NewValue, Date.UtcNow, cSPI.MELRADEX_GetLogonId(), ItemName, cSPI.MELRADEX_StringFromObj(oValue)},
                         New String() {"@StringValue", "@AlterDate", "@AlterUser", "@ItemName", "@Original_StringValue"}, Nothing, False)
                 End If
