@@ -567,6 +567,7 @@ Namespace SyncDesktop
                 m_AsWizard = True
                 OnPropertyChanged("AsWizard", True, False)
                 Me.CreateNewFtpProfile()
+                Me.IsDeleted = False
                 ' The new entity's defaults become the original values, so only what the user
                 ' edits afterwards counts as a change.
                 SetOriginalValues(False, True)
@@ -761,9 +762,9 @@ Namespace SyncDesktop
                         ' Resetting the selection through the setter also raises EnableDetailGrid.
                         SelectedFtpProfileId = 0
                         OnPropertyChanged("FtpProfiles", True, False)
+                        Me.IsDeleted = True
                     End If
                 End If
-                Me.IsDeleted = True
                 RetVal = True
             Catch ex As Exception
                 g_WPFThemes.DebugNotify(ex, Nothing, "", "")
