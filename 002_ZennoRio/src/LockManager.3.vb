@@ -423,17 +423,17 @@ Partial Friend Class LockManager
 	Friend Function LockingProcessCloseJrnlEntry(ByVal MonEvent As MonitorEvent, ByVal Root As RootPath) As Boolean
 		Dim Result As Boolean = False
 		Dim JobInfo As ActiveJob = Nothing
-		If m_ActiveJobs.TryGetValue(Root.Job.JobKey, JobInfo) Then
-			Dim LockKey As String
-			Dim ExistingLock As LockStatus
-			With MonEvent
-				' The key is the relation id plus the uppercased path from the root's last
-				' character on. With an 8-character RootPathUpper, the substring starts at
-				' index 7. The event path must begin with the root path.
-				LockKey = CStr(.RelationId) & (.Subfolder & .FileName).Substring(Root.RootPathUpper.Length - 1).ToUpperInvariant()
-			End With
-			ExistingLock = Nothing
-			Using MELRADEXReaderWriterWait.CreateWriteLock(s_LockLockManager)
+		Using MELRADEXReaderWriterWait.CreateWriteLock(s_LockLockManager)
+			If m_ActiveJobs.TryGetValue(Root.Job.JobKey, JobInfo) Then
+				Dim LockKey As String
+				Dim ExistingLock As LockStatus
+				With MonEvent
+					' The key is the relation id plus the uppercased path from the root's last
+					' character on. With an 8-character RootPathUpper, the substring starts at
+					' index 7. The event path must begin with the root path.
+					LockKey = CStr(.RelationId) & (.Subfolder & .FileName).Substring(Root.RootPathUpper.Length - 1).ToUpperInvariant()
+				End With
+				ExistingLock = Nothing
 				If JobInfo.ActiveLocks.TryGetValue(LockKey, ExistingLock) Then
 					' The same key owned by another relation or root is not this root's lock,
 					' so False is returned.
@@ -455,8 +455,8 @@ Partial Friend Class LockManager
 						Root.Job.RequestPending.Set()
 					End If
 				End If
-			End Using
-		End If
+			End If
+		End Using
 		Return Result
 	End Function
 
