@@ -379,6 +379,7 @@ Partial Friend Class LockManager
                         l_rc = FilterDetach(m_LockDriverName, l_VolumeLock, m_LockDriverInstanceName)
                         If l_rc Then SPICommonSource.cSPI.cMELRADEXLog.InsertMsg(String.Format("Error Code=0x{0:x} returned from FilterDetach", l_rc), True, True)
                     Next
+                    m_VolumeLocks.Clear()
                 End If
 
                 ' These blocks are freed only after the port handle is closed, so no pending I/O
