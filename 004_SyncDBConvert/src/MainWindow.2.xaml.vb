@@ -280,7 +280,7 @@ Partial Public Class MainWindow
                                                 Where Not m_RelationIdsToSkip.Contains(j.RelationId)).Select(Function(j) j).ToList
 
                     '   Only add security whose folder, schedule and relation were migrated
-                    For Each cSecurity In m_MigratedSecurity
+                    For Each cSecurity In cSecurities
                         If (From f In m_MigratedDesktopFolders Where f.DesktopFolderId = cSecurity.DesktopFolderId Select (True)).FirstOrDefault Then
                             ' A nonzero ScheduleId counts as True here, so zero means the row has
                             ' no schedule to check.
