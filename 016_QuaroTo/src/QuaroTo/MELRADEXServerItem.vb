@@ -2211,7 +2211,7 @@ Public Class MELRADEXServerItem
                 With cNewConnection
                     .AlterDate = DateTime.UtcNow
                     .AccessName = ""
-                    .AgentConfigId = Guid.Empty
+                    .AgentConfigId = AgentConfigId
                     .BestBytesPerMS = 0
                     .Compression = 0
                     .ConnectionId = System.Guid.NewGuid()
