@@ -88,7 +88,7 @@ Partial Friend Class FileIOItem
               '  then retry deleting the directory.
               If SkipTemporaryFiles OrElse SkipHiddenSystemFiles Then
                 RetryingFolderNotEmpty = True
-                DeleteFolderContents(DirPath, CopyStats, Not DelContents, NeedRetry, MaxTruncTime, SkipTemporaryFiles, SkipHiddenSystemFiles, RetryingFolderNotEmpty)
+                DeleteFolderContents(DirPath, CopyStats, False, NeedRetry, MaxTruncTime, SkipTemporaryFiles, SkipHiddenSystemFiles, RetryingFolderNotEmpty)
                 RetryDelete = True
                 ' Continue Do jumps to the Loop While test, and RetryDelete is True, so removal is
                 ' attempted again.
