@@ -558,6 +558,10 @@ Friend Class MELRADEXDelta : Implements IDisposable
       Dim rdcComparator As IRdcComparator = Nothing
 
       rdcError = m_IRDCLibrary.CreateComparator(SeedSigReader, m_InputBufferSize, rdcComparator)
+      If rdcError <> 0 Then
+        m_GenerateSignaturesError = New MELRADEXException(cSPI, Nothing, 0 - rdcError, String.Format("Failed to create the RdcComparator. Error={0}", rdcError), MELRADEXBase.EventSeverity.Error, MELRADEXBase.EventCategory.DeltaCopy, "")
+        Exit Function
+      End If
 
       'Setup generator input buffer
       ReadBuffer = BufferManager.GetBuffer(m_InputBufferSize)
