@@ -1352,7 +1352,7 @@ ExitProc:
 
                 ' Only new rows are added. Rows already loaded by this context are saved through
                 ' change tracking.
-                If IsNewRoot Then
+                If EntitiesContext.Entry(RootPathsRow).State = System.Data.Entity.EntityState.Detached Then
                     EntitiesContext.RootPaths.Add(RootPathsRow)
                 End If
             End With
