@@ -1214,8 +1214,9 @@ ExitProc:
                 Loop
 
                 '*****************************************************************
-                '* Update the rule paths for this relation
+                '* Save the root paths, then update the rule paths for this relation
                 '*
+                cSyncDBAccess.SaveChanges(DBContext)
                 UpdateRulePaths(RelationId, DBContext)
 
                 '**************************************************************************************
@@ -1383,7 +1384,7 @@ ExitProc:
             '*
             Dim InRules As List(Of RelationRule) = EntityHelper.ExecuteLinqQuery(Of List(Of RelationRule))(Function() (From r In EntitiesContext.RelationRules Where r.RelationId = ToRelationId Order By r.RuleNumber Select r).ToList, "InRules")
             Dim InRulePaths As List(Of RelationRulePath) = EntityHelper.ExecuteLinqQuery(Of List(Of RelationRulePath))(Function() (From r In EntitiesContext.RelationRulePaths Where r.RelationId = ToRelationId Order By r.RuleNumber Select r).ToList, "InRulePaths")
-            Dim InRootPaths As List(Of RootPath) = EntityHelper.ExecuteLinqQuery(Of List(Of RootPath))(Function() (From r In EntitiesContext.RootPaths Where r.RelationId = ToRelationId AndAlso r.Flags <> SureSyncEnums.RootPathFlags.Deleted Select r).ToList, "InRulePaths")
+            Dim InRootPaths As List(Of RootPath) = EntityHelper.ExecuteLinqQuery(Of List(Of RootPath))(Function() (From r In EntitiesContext.RootPaths Where r.RelationId = ToRelationId AndAlso (r.Flags And SureSyncEnums.RootPathFlags.Deleted) = 0 Select r).ToList, "InRulePaths")
 
             For Each InRule In InRules
 
