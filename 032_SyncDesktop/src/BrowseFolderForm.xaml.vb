@@ -2002,10 +2002,13 @@ Namespace SyncDesktop
           ' fills this node's visible children.
           StartingRoot.Children = New ObservableCollection(Of Object)
           ' m_EnumCompleteEvent is manual-reset, so it is cleared here before the enumeration
-          ' starts. It is set again only in RunWorkerCompleted.
+          ' starts. It is set again only in RunWorkerCompleted. The worker's adds and
+          ' RunWorkerCompleted run on this thread, so the wait keeps the dispatcher pumping.
           m_EnumCompleteEvent.Reset()
           EnumerateShellInBackground(eargs)
-          m_EnumCompleteEvent.WaitOne() 'Catch A BCKGR Error for folders that contain sudirs we don;t have priv for placed at end of alphabetical list
+          Do Until m_EnumCompleteEvent.WaitOne(10) 'Catch A BCKGR Error for folders that contain sudirs we don;t have priv for placed at end of alphabetical list
+            WPFTheme.DoEvents()
+          Loop
           ' No children after enumeration means the path cannot be followed further, and the
           ' result stays Nothing.
           If StartingRoot.Children.Count = 0 Then Exit Function
