@@ -1341,7 +1341,7 @@ DeleteFolder:
                         NewSchedItem.ApplyUpdates(EntityContext)
                         'Handle the SSS objects. 
                         For Each FolderItem As JobDefinitionItem In NewSchedItem.FolderObjects
-                            FolderItem.DesktopFolderId = Me.DesktopFolderId
+                            FolderItem.DesktopFolderId = NewFolderId
                             FolderItem.ApplyUpdates(EntityContext)
                         Next
                         UpdMsg = New ZendaTec.ObjectChange
