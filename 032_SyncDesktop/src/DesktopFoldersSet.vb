@@ -1281,8 +1281,9 @@ Exit_PasteJobItem:
 
                             ' This builds a nested copy of the referenced job into the target
                             ' folder. The new relation id comes back through the ByRef NewJobId,
-                            ' not through the Boolean result.
-                            PasteJobItem(PasteStr, NewDesktopFolderId, NewScheduleId, NewJobId, NewRuleNumber, True)
+                            ' not through the Boolean result. A False result means no job was
+                            ' saved, so this step is skipped.
+                            If Not PasteJobItem(PasteStr, NewDesktopFolderId, NewScheduleId, NewJobId, NewRuleNumber, True) Then Continue For
                             '   Since the job in the master may be different than the Job ID of our template desktop we
                             '   will save the JOBID returned from resultant copy process.
                             RelationId = NewJobId
