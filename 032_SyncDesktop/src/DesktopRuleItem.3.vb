@@ -47,12 +47,12 @@ Namespace SyncDesktop
                 If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg("Updated m_RelationRulesRow", True, True)
                 ' Original values are captured before the dependent lists are reloaded.
                 SetOriginalValues(False, True)
-                ' Multi-way sources are loaded only when m_RuleMethod is 2. The paths and
-                ' destinations below load for every method.
+                ' Multi-way sources are loaded only when m_RuleMethod is 2, from the paths
+                ' reloaded just before. The paths and destinations load for every method.
+                LoadRulePaths()
                 If m_RuleMethod = 2 Then
                     LoadPossibleMultiWaySources()
                 End If
-                LoadRulePaths()
                 LoadPossibleDests()
             Catch ex As Exception
                 Globals.g_WPFThemes.DebugNotify(ex, Nothing, "", "")

@@ -316,12 +316,12 @@ Partial Public Class DesktopRuleItem
     End Sub
 
     Friend Sub RefreshRulePaths()
-        ' LoadPossibleMultiWaySources reads m_RulePaths, so here it sees the paths held before
-        ' LoadRulePaths reloads them.
+        ' LoadPossibleMultiWaySources reads m_RulePaths, so it runs after LoadRulePaths has
+        ' reloaded them.
+        LoadRulePaths()
         If m_RuleMethod = SureSyncEnums.RuleMethods.TwoWaySync Then
             LoadPossibleMultiWaySources()
         End If
-        LoadRulePaths()
     End Sub
 
     Private Sub LoadRulePaths()
@@ -445,6 +445,8 @@ Partial Public Class DesktopRuleItem
 
 
 
+            ' Clearing the list clears a combo selection bound to it, so the source is put back below.
+            Dim SourceRoot As RootPathItem = m_SelectedSourceRoot
             m_PossibleMultiWaySources.Clear()
             If m_EmptyRootForMultiWaySource Is Nothing Then
                 m_EmptyRootForMultiWaySource = New RootPathItem
@@ -461,6 +463,7 @@ Partial Public Class DesktopRuleItem
             Next
 
             OnPropertyChanged("PossibleMultiWaySources")
+            SelectedSourceRoot = SourceRoot
 
         Catch ex As Exception
             Globals.g_WPFThemes.DebugNotify(ex)

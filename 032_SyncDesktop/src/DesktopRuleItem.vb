@@ -196,11 +196,11 @@ Partial Public Class DesktopRuleItem
             SetOriginalValues(False, False)
             SetUIProperties()
             ' m_RuleMethod starts at 0, so this branch runs only when something before this point
-            ' has set it to 2. Keep this check after the calls above.
+            ' has set it to 2. Keep this check after the calls above; it reads the loaded paths.
+            LoadRulePaths()
             If m_RuleMethod = 2 Then
                 LoadPossibleMultiWaySources()
             End If
-            LoadRulePaths()
             LoadPossibleDests()
             LoadArchiveRules()
             PathName = "Rule" & row.RuleNumber.ToString()
