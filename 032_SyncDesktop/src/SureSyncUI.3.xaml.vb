@@ -427,11 +427,15 @@ Partial Public Class SureSyncUI
 
       ' The status list and the log agent are rebuilt on every call. The agent stays unset, and
       ' MustConnectToServerLogAgent stays True, unless a log-receiver server is found below.
+      ' Scheduler tests run this on several tasks at once, so the list is changed under its lock;
+      ' InitializeFromDatabase runs outside it, as it waits on the UI thread.
+      SyncLock (Globals.StatusServices)
       If (Globals.StatusServices Is Nothing) Then
          Globals.StatusServices = New List(Of ComServiceItem)
       Else
          Globals.StatusServices.Clear()
       End If
+      End SyncLock
 
       ' Since any server may be client to any scheduler, then this check is needed
       '  Noting that it could be a bottleneck, however deemed necessary at this time
@@ -450,6 +454,7 @@ Partial Public Class SureSyncUI
       Dim ServiceItem As ComServiceItem = ServiceSet.LocalServiceItem
       ' 1687 - also must distinguish between the two if DB has just been created 
       ' 1717
+      SyncLock (Globals.StatusServices)
       If (NewDB OrElse ServiceItem.StatusConnected = False) Then
          ' Then it must register for updated status messages
          Try
@@ -470,6 +475,7 @@ Partial Public Class SureSyncUI
          ' Already connected, so simply add it to the list
          Globals.StatusServices.Add(ServiceItem)
       End If
+      End SyncLock
       ServiceItem = Nothing
 
       If (cSPI.MELRADEX_TerminateProgram) Then
@@ -481,6 +487,7 @@ Partial Public Class SureSyncUI
 
       ' Only servers whose scheduler holds a busy process, or the log receiver, are subscribed.
       ' The Contains checks keep a single entry when a service is already listed.
+      SyncLock (Globals.StatusServices)
       For Each Server As MELRADEXServerItem In Globals.ServerSet.Servers
          If ((Server.HasScheduler AndAlso Server.SchedBusyProcessId <> 0) _
               OrElse Server.IsLogReceiver) Then
@@ -515,6 +522,7 @@ Partial Public Class SureSyncUI
             End If
          End If
       Next
+      End SyncLock
 
       Catch ex As MELRADEXException
          g_WPFThemes.DisplayAlert(MELRADEXException.MELRADEX_ExceptionMessage(ex), Nothing, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
