@@ -344,8 +344,9 @@ Public Class ConnectionItem
             RaiseHasChangesOnAll()
             SetOriginalValues()
         Catch ex As Exception
-            ' Exceptions are reported and not rethrown, so callers return normally after a failed
-            ' save.
+            ' Exceptions are reported and not rethrown; the error is kept under AgentConfigId, so
+            ' callers see HasErrors after a failed save. The next validation clears it.
+            UpdatePropertyError("AgentConfigId", ex.Message)
             Globals.g_WPFThemes.DebugNotify(ex)
         Finally
             cSPI.MELRADEXExit(lLevel)
@@ -697,8 +698,9 @@ Public Class ConnectionItem
                 Exit Sub
             End If
             ' Pending changes are saved first so the test runs against the settings the agent will
-            ' see.
+            ' see; a failed save stops the test.
             ApplyUpdates()
+            If HasErrors Then Exit Sub
             Dim lTheAgent = (From s In AvailableServers Where s.ServerId = DestAgentId Select s).FirstOrDefault()
             If lTheAgent Is Nothing Then
                 Globals.g_WPFThemes.DisplayAlert("Destination machine was not found. ")
