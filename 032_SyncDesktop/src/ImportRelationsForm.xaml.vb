@@ -970,8 +970,9 @@ ExitProc:
                 '* Copy the RelationRules for this Relation
                 '*******************************************************************************
                 Dim ToRules As List(Of RelationRule) = EntityHelper.ExecuteLinqQuery(Of List(Of RelationRule))(Function() (From r In DBContext.RelationRules Where r.RelationId = TemplateRelId AndAlso r.Flags <> SureSyncEnums.RelationFlags.Deleted Order By r.RuleNumber Select r).ToList, "InRules")
+                ' A template without rules still gets its schedule step below.
                 If ToRules.Count = 0 Then
-                    Exit Function
+                    GoTo AttachSchedule
                 End If
 
                 For Each RuleItem In ToRules
@@ -1035,6 +1036,7 @@ ExitProc:
                 '*
                 cSyncDBAccess.SaveChanges(DBContext)
 
+AttachSchedule:
                 '******************************************************************************
                 '* Optionally, attach to a schedule
                 '*
