@@ -1290,8 +1290,8 @@ Namespace SyncDesktop
         Br.RequestType = BrowseRequest.RequestTypes.EndSqlServerBrowse
         Br.EnumeratedObjects = Nothing
         m_ComService.FileIOBrowse(Br)
-        ' m_ComService is cleared after every SQL browse, so BrowseSQLServers_Click does nothing
-        ' until Agents_SelectionChanged sets it again.
+        ' m_ComService is cleared after every SQL browse; Agents_SelectionChanged and
+        ' BrowseSQLServers_Click set it again before the next one.
         m_ComService = Nothing
       Catch ex As Exception
         g_WPFThemes.DebugNotify(ex, Nothing, "", "")
@@ -2297,8 +2297,10 @@ Namespace SyncDesktop
 
         Dim eargs As New EnumerateArgs()
         eargs.ServerItem = ServerSet(m_ServerId)
+        ' EnumerateSqlServers clears the service after each browse, so it is taken again from
+        ' the agent, as Agents_SelectionChanged does. Nothing starts without a service.
+        m_ComService = eargs.ServerItem.ComService
         BusyMessage = SPI_Msg(5897)
-        ' Nothing starts without a service. EnumerateSqlServers clears it after each browse.
         If m_ComService IsNot Nothing Then
           Task.Factory.StartNew(Sub() EnumerateShellInBackground(eargs))
         End If
