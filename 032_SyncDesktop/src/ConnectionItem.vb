@@ -364,6 +364,8 @@ Public Class ConnectionItem
                     Globals.ServerSet.UpdateDatabase()
                 Else
                     AgentConnection.RejectChanges()
+                    ' The cached destination id follows the reverted connection.
+                    m_DestAgentId = AgentConnection.DestAgentId
                 End If
             End If
             If Not AsWizard Then RaiseHasChangesOnAll()
