@@ -677,6 +677,7 @@ Partial Public Class SureSyncUI
             Dim TreeObjectItem As TreeObjectItem = CType(treeObjects.SelectedItem, TreeObjectItem)
             If (TreeObjectItem Is Nothing) Then
                treeObjects.SelectedItem = m_DesktopFoldersSet.DesktopFoldersCollection(0)
+               TreeObjectItem = m_DesktopFoldersSet.DesktopFoldersCollection(0)
             End If
 
             ' Select all the nodes on the path which are currently to be expanded
