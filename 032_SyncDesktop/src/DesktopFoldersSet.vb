@@ -849,6 +849,9 @@ Public Class DesktopFoldersSet
                                                     Select r).ToList, "InRulePaths")
 
                     For Each inRulePath In inRulePaths
+                        ' A root path skipped above because its server or agent could not be
+                        ' resolved has no entry in AgentMap, so its rule paths are skipped too.
+                        If Not AgentMap.ContainsKey(inRulePath.RootPathId) Then Continue For
                         Dim RuleRow = New SyncSQLDBLib.RelationRulePath
                         With RuleRow
                             .Action = inRulePath.Action
@@ -857,11 +860,7 @@ Public Class DesktopFoldersSet
                             .Flags = inRulePath.Flags
                             .RelationId = JobRelation.RelationId
                             ' AgentMap maps each source RootPathId to the new RootPathId created
-                            ' in the root-path loop. The indexer needs every rule path's root path
-                            ' to have been copied there. A root path skipped because its server or
-                            ' agent could not be resolved has no entry, so the indexer throws
-                            ' KeyNotFoundException. That ends the paste in the general handler and
-                            ' returns False.
+                            ' in the root-path loop.
                             .RootPathId = AgentMap(inRulePath.RootPathId)
                             .RuleNumber = inRulePath.RuleNumber
                         End With
