@@ -1571,7 +1571,7 @@ DeleteFolder:
                                                 Where r.DesktopFolderId = Me.DesktopFolderId _
                                             Select r).ToList, "SchedRows")
                 For Each SchedRow As SyncSQLDBLib.Schedule In SchedRows
-                    Dim NewObject As New DesktopScheduleItem(SchedRow, Me, Me, False)
+                    Dim NewObject As New LogReceiverItem(SchedRow, Me, Me)
                     Me.FolderObjects.Add(NewObject)
                 Next
             End Using
