@@ -42,8 +42,8 @@ Namespace SyncDesktop
         End Sub
 
         ''' <summary>
-        ''' Setting DialogResult on a window shown with ShowDialog also closes it. False leads
-        ''' Closing to cancel the wizard, and True skips that.
+        ''' Setting DialogResult on a window shown with ShowDialog also closes it. Either value
+        ''' tells Closing that the wizard has finished or been cancelled already.
         ''' </summary>
         Friend Sub WizardCompleted(ByVal Canceled As Boolean)
 
@@ -205,13 +205,13 @@ Namespace SyncDesktop
         End Sub
 
         ''' <summary>
-        ''' Runs for every close, including the title-bar button. Only a close after
-        ''' WizardCompleted(False) or no result at all cancels the wizard, because a Nothing
-        ''' DialogResult tests as False.
+        ''' Runs for every close, including the title-bar button. Only a close without a
+        ''' DialogResult, as from the title-bar button, cancels the wizard; a False comes from
+        ''' CancelWizard, which has already run the Cancel step.
         ''' </summary>
         Private Sub WizardForm_Closing(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
             Try
-                If DialogResult Then
+                If DialogResult.HasValue Then
                     Return
                 End If
                 If WPFHost IsNot Nothing Then
