@@ -169,7 +169,7 @@ Public Class ArchiveRuleItem : Implements IDisposable : Implements INotifyProper
       m_ArchiveRuleRow = New ArchiveRule
 
       With m_ArchiveRuleRow
-        .ArchiveRetention = 30
+        .ArchiveRetention = 30 * 86400.0
         .ArchiveRuleId = NewRuleId
         .ArchiveRuleName = NewArchiveRuleName
         .Flags = 0

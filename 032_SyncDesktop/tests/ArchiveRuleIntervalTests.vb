@@ -58,6 +58,12 @@ Public Class ArchiveRuleIntervalTests
     End Sub
 
     <Fact>
+    Public Sub ANewRuleKeepsVersionsThirtyDays()
+        Dim Rule As New SyncDesktop.ArchiveRuleItem(Guid.NewGuid, "Documents", 3)
+        Assert.Equal(30, Rule.ArchiveRetentionDays)
+    End Sub
+
+    <Fact>
     Public Sub AnIntervalWithoutAUnitCountsInDays()
         Dim NoUnit = Interval(3 * SecondsDay, ArchiveRuleInterval_Flags.None)
         Assert.Equal(ArchiveRuleInterval_Flags.Days, NoUnit.IntervalGroupType)
