@@ -900,7 +900,6 @@ Namespace SyncDesktop
                     If m_FtpProfile.Flags And MELRADEXFtpProperties.MELRADEXFtpProperties_Flags.FtpAllowSecureCihperSuitsOnly OrElse m_FtpProfile.Flags And MELRADEXFtpProperties.MELRADEXFtpProperties_Flags.FtpAllowAllCipherSuites Then
                         m_TlsCipherSuites = MELRADEXFtpProperties.TlsCipherSuite.tcSecureSuitesOnly
                         If m_FtpProfile.Flags And MELRADEXFtpProperties.MELRADEXFtpProperties_Flags.FtpAllowAllCipherSuites Then m_TlsCipherSuites = MELRADEXFtpProperties.TlsCipherSuite.tcAllSuites
-                        Me.CacheOriginalPropertyValue("TlsCipherSuites", RaiseChangeEvents)
                     Else
                         ' This is the fallback used only when neither cipher flag bit is set. Here
                         ' the TlsCipherSuites column decides: Int32.MaxValue reads as all suites,
@@ -912,6 +911,7 @@ Namespace SyncDesktop
                             m_TlsCipherSuites = MELRADEXFtpProperties.TlsCipherSuite.tcSecureSuitesOnly
                         End If
                     End If
+                    Me.CacheOriginalPropertyValue("TlsCipherSuites", RaiseChangeEvents)
 
 
                     m_UsePassive = m_FtpProfile.Passive
