@@ -624,7 +624,7 @@ Public Class MELRADEXFtp
             Dim DestServerName As String = String.Empty
             Connect(JobState, SourceServerName, DestServerName)
 
-            DeleteFolderContents(NormalizedPath, CopyStats, Not DeleteContents, JobState)
+            DeleteFolderContents(DirectoryPath, CopyStats, Not DeleteContents, JobState)
 
             If m_Properties.IsSftp = False Then
                 m_FtpClient.RemoveDirectory(NormalizedPath)
@@ -668,13 +668,14 @@ Public Class MELRADEXFtp
         End Try
     End Function
 
-    Private Function DeleteFolderContents(FtpPath As String, CopyStats As ZendaTec.CopyStats, OnlyTempFolder As Boolean, JobState As JobStateItem) As Boolean
+    Private Function DeleteFolderContents(DirectoryPath As String, CopyStats As ZendaTec.CopyStats, OnlyTempFolder As Boolean, JobState As JobStateItem) As Boolean
         Dim EnterExit As Integer
         Dim CurrentDirectory As String = ""
         DeleteFolderContents = False
 
         Try
             EnterExit = cSPI.MELRADEXEnter(ModuleName & ".DeleteFolderContents", MELRADEXLogLevel)
+            Dim FtpPath As String = NormalizePath(DirectoryPath, m_Properties.FtpPathIsAbsolute)
 
             If m_Properties.IsSftp = False Then
                 CurrentDirectory = m_FtpClient.GetCurrentDirectory()
@@ -690,9 +691,9 @@ Public Class MELRADEXFtp
                     For Each FtpItemDetails As FtpItem In FileList
                         If OnlyTempFolder = False OrElse FtpItemDetails.Name = SureSyncTempFolder() Then
                             If FtpItemDetails.IsDirectory Then
-                                RemoveDirectory(FtpPath & "/" & FtpItemDetails.Name, True, CopyStats, JobState)
+                                RemoveDirectory(DirectoryPath & "/" & FtpItemDetails.Name, True, CopyStats, JobState)
                             Else
-                                DeleteFile(FtpPath & "/" & FtpItemDetails.Name, CopyStats, JobState)
+                                DeleteFile(DirectoryPath & "/" & FtpItemDetails.Name, CopyStats, JobState)
                             End If
                         End If
                     Next
@@ -716,9 +717,9 @@ Public Class MELRADEXFtp
                     For Each FtpItemDetails As SftpItem In FileList
                         If OnlyTempFolder = False OrElse FtpItemDetails.Name = SureSyncTempFolder() Then
                             If FtpItemDetails.IsDirectory Then
-                                RemoveDirectory(FtpPath & "/" & FtpItemDetails.Name, True, CopyStats, JobState)
+                                RemoveDirectory(DirectoryPath & "/" & FtpItemDetails.Name, True, CopyStats, JobState)
                             Else
-                                DeleteFile(FtpPath & "/" & FtpItemDetails.Name, CopyStats, JobState)
+                                DeleteFile(DirectoryPath & "/" & FtpItemDetails.Name, CopyStats, JobState)
                             End If
                         End If
                     Next
