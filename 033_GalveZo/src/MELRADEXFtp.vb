@@ -798,7 +798,7 @@ Public Class MELRADEXFtp
                 Try
                     Dim Created As String = ""
                     If m_Properties.IsSftp = False Then
-                        Created = m_FtpClient.CreateDirectory(Directory)
+                        Created = m_FtpClient.CreateDirectory(NormalizePath(Directory, m_Properties.FtpPathIsAbsolute))
                     Else
                         Created = m_SftpClient.CreateDirectory(NormalizePath(Directory, m_Properties.FtpPathIsAbsolute))
                     End If
@@ -807,7 +807,7 @@ Public Class MELRADEXFtp
                     Dim FolderExists As Boolean = False
                     Try
                         If m_Properties.IsSftp = False Then
-                            FolderExists = m_FtpClient.DirectoryExists(Directory)
+                            FolderExists = m_FtpClient.DirectoryExists(NormalizePath(Directory, m_Properties.FtpPathIsAbsolute))
                         Else
                             FolderExists = m_SftpClient.DirectoryExists(NormalizePath(Directory, m_Properties.FtpPathIsAbsolute))
                         End If

@@ -22,7 +22,23 @@ Public Class FtpTests
         Directory.CreateDirectory(Path.Combine(m_Root, "in"))
         File.WriteAllText(Path.Combine(m_Root, "in", "a.txt"), "alpha")
         File.WriteAllText(Path.Combine(m_Root, "in", "b.txt"), "bravo bravo")
-        m_Server = Process.Start(New ProcessStartInfo("python3", $"-m pyftpdlib -i 127.0.0.1 -p 0 -w -u user -P secret -d ""{m_Root}""") With {
+        ' The server that "python3 -m pyftpdlib -w -u user -P secret" starts, plus a user "sub" whose login folder is /home,
+        ' below the served root, as on servers whose home is not their root.
+        File.WriteAllText(Path.Combine(m_Folder, "server.py"), "import sys
+from pyftpdlib.authorizers import DummyAuthorizer
+from pyftpdlib.handlers import FTPHandler
+from pyftpdlib.servers import FTPServer
+from pyftpdlib.log import config_logging
+class Handler(FTPHandler):
+    def on_login(self, username):
+        if username == 'sub': self.fs.cwd = '/home'
+Handler.authorizer = DummyAuthorizer()
+for name in ('user', 'sub'): Handler.authorizer.add_user(name, 'secret', sys.argv[1], perm='elradfmwMT')
+config_logging()
+FTPServer(('127.0.0.1', 0), Handler).serve_forever()
+")
+        Directory.CreateDirectory(Path.Combine(m_Root, "home"))
+        m_Server = Process.Start(New ProcessStartInfo("python3", $"""{Path.Combine(m_Folder, "server.py")}"" ""{m_Root}""") With {
                                  .UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True})
         Do
             Dim Line = m_Server.StandardError.ReadLine()
@@ -95,6 +111,27 @@ Public Class FtpTests
         End Using
         cSPI.cMELRADEXLog.FlushBufferedLinesAllThreads()
         Assert.Contains("Enabled extensions:", File.ReadAllText(Directory.GetFiles(m_Folder, "*.MELRADEX_Log").Single))
+    End Sub
+
+    <Fact>
+    Public Sub FtpCreateFolder_RelativePath_IsMadeUnderTheLoginFolder()
+        Dim cSPI = GalveZo.SyncPreview.SPICommonSource.cSPI
+        Dim Config As New ValriRiaLib.ValriRia(cSPI) With {.ConfigPath = Path.Combine(m_Folder, "Config.xml")}
+        Config.InitServiceConfig2(False)
+        Config.FindOrCreateServiceConfig(SPIStdBaseWLib.MachineName.LocalMachine.ComputerName, "127.0.0.1", ElvaVo.MFTEnums.AgentConfig_Flags.None,
+                                         ElvaVo.MFTEnums.BindingTypes.NetTcp, ElvaVo.MFTEnums.EncryptionTypes.None, FreePort() - 1)
+        Using ServiceSet As New SPIComServiceSetLib.ComServiceSet(cSPI, Config),
+              Service As New MELRADEXFileIOService.FileIOService(ZendaTec.RequestTrace.RequestTypes.None, 0, False, cSPI, Nothing, ServiceSet)
+            Dim Props As New ZendaTec.MELRADEXFtpProperties With {.FtpConnectionType = 1, .HostName = "127.0.0.1", .PortNumber = m_Port, .UsePassive = True,
+                                                                 .UserName = Symmetric.TranslateTo("sub", 1), .UserPassword = Symmetric.TranslateTo("secret", 2)}
+            Dim Job As New GalveZo.JobStateItem(Guid.NewGuid, "FTP")
+            Dim Ftp = GalveZo.MELRADEXFtp.GetFTPConnection(Props)
+            Ftp.CreateFolder("/out/x/y", 0, New ZendaTec.CopyStats, Job)
+            Assert.True(Ftp.FolderExists("/out/x/y", Job))
+            GalveZo.MELRADEXFtp.ReleaseFTPConnection(Ftp)
+        End Using
+        Assert.True(Directory.Exists(Path.Combine(m_Root, "home", "out", "x", "y")))
+        Assert.False(Directory.Exists(Path.Combine(m_Root, "out")))
     End Sub
 
 End Class
