@@ -471,6 +471,7 @@ Partial Friend Class FileIOItem
 					'--- Couldn't get the time, don't update the time.
 					PreserveDates = False
 					Dim ReturnValue As Integer = Marshal.GetLastWin32Error
+					SaveHandle.Close()
 					If cSPI.cMELRADEXLog.LogIsActive Then _
 					cSPI.cMELRADEXLog.InsertMsg($"GetFileTime failed. Error=0x{ReturnValue:x} {SPIBaseW.DecodeAPIError(ReturnValue)}")
 				End If ' if get cr\l\a times successful
