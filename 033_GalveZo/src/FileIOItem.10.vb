@@ -378,7 +378,7 @@ TestDelete:
       If (AttributeBlock.Flags And MELRADEXAttributes.SetFlags.IOAttributes) <> 0 Then
         'We have to open a temp file with backup mode to set the Compression Flag
         '  on a directory
-        If m_FileHandle.IsInvalid Then
+        If m_FileHandle Is Nothing OrElse m_FileHandle.IsInvalid Then
           ' BackupSemantics is required to open a directory handle at all; without it the
           ' compression step could only handle files.
           m_FileHandle = WinAPIs.CreateFile(AttributeBlock.FilePath.FullPath, MELRADEXEnums.AccessFlags.GenericRead Or MELRADEXEnums.AccessFlags.GenericWrite, MELRADEXEnums.ShareFlags.ReadWrite Or MELRADEXEnums.ShareFlags.Write,
