@@ -593,7 +593,7 @@ Friend Class MELRADEXDelta : Implements IDisposable
         'Set output buffer to read back one need.
         currentNeed.Size = 256
         currentNeed.Used = 0
-        currentNeed.Data = g_cBaseW.SPI_MemoryAllocate(Marshal.SizeOf(GetType(RdcNeed)) * 256)
+        If currentNeed.Data = IntPtr.Zero Then currentNeed.Data = g_cBaseW.SPI_MemoryAllocate(Marshal.SizeOf(GetType(RdcNeed)) * 256)
         If cSPI.cMELRADEXLog.LogIsActive Then cSPI.cMELRADEXLog.InsertMsg(String.Format("Before eof={4}, eofoutput={5}, Comparator.Process InputPointer size={0:n0}, used={1:n0}" & Environment.NewLine & "OutputPointer size={2:n0}, used={3:n0}", inputPointer.Size, inputPointer.Used, currentNeed.Size, currentNeed.Used, eof, eofOutput))
 
         'Process the next needs block
