@@ -1195,15 +1195,15 @@ Friend Class MELRADEXDelta : Implements IDisposable
   ' IDisposable
   Protected Overridable Sub Dispose(ByVal disposing As Boolean)
     ' The cancel flag is set first so the generator stops at its next read. The generator gets
-    ' up to 5 seconds before the files and signature items it writes to are disposed.
+    ' up to 5 seconds before the files and signature items it writes to are disposed; a task
+    ' still running then is left undisposed.
     If Not Me.disposedValue Then
       If disposing Then
         'Release managed resources
         m_CancelDeltas = True
 
         If m_SigTask IsNot Nothing Then
-          m_SigTask.Wait(5000)
-          m_SigTask.Dispose()
+          If m_SigTask.Wait(5000) Then m_SigTask.Dispose()
           m_SigTask = Nothing
         End If
 

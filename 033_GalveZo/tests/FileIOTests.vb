@@ -89,3 +89,35 @@ Public Class FileIOItemRegistryTests
     End Sub
 
 End Class
+
+Public Class DeltaTests
+
+    ' Closing a delta while its seed signatures are still being generated past the five second
+    ' wait (the seed's read stalls, as on a slow share; a FIFO here) still releases the seed file.
+    <Fact>
+    Public Sub DisposeWithSignaturesStillRunningReleasesTheSeed()
+        Dim Fifo = Path.Combine(Path.GetTempPath(), "DeltaTests" & Guid.NewGuid.ToString("N"))
+        Process.Start("mkfifo", Fifo).WaitForExit()
+        ' A writer that holds the FIFO open and writes nothing, until it is ended.
+        Dim Writer = Process.Start("sh", $"-c ""exec sleep 60 > '{Fifo}'""")
+        If VelvaTec.IOHelper.g_cBaseW Is Nothing Then VelvaTec.IOHelper.SetMELRADEXBase(SPICommonSource.cSPI, New SPIStdBaseWLib.SPIBaseW(SPICommonSource.cSPI))
+        Dim Job As New GalveZo.JobStateItem(Guid.NewGuid, "A")
+        Dim Delta As New GalveZo.MELRADEXDelta(GalveZo.FileIOItem.CreateFileIOItem(Job, Guid.NewGuid, 0), "", 0)
+        Try
+            Assert.True(Delta.Open(Fifo, New CopyStats, Nothing))
+            Dim Seed = Delta.SeedFile.FileIOGuid
+            Delta.StartSignatureGeneration(Delta.SeedFile, Nothing)
+            Threading.Thread.Sleep(1000)   ' the generator now waits in its first read
+            Dim Watch = Stopwatch.StartNew
+            Delta.Dispose()
+            Assert.True(Watch.ElapsedMilliseconds >= 4900, "the generator was not running")
+            Assert.Null(GalveZo.FileIOItem.GetFileIOClass(Seed))
+        Finally
+            Writer.Kill()
+            Writer.WaitForExit()
+            File.Delete(Fifo)
+            GalveZo.FileIOItem.ReleaseFileIOForJob(Job)
+        End Try
+    End Sub
+
+End Class
