@@ -207,12 +207,12 @@ Partial Friend Class LockManager : Implements IDisposable
 
     End Structure
     ''' <summary>
-    '''   So we can cast an IntPtr to a SafeWaitHandle and vise versa
+    '''   So we can cast a Long to the IntPtr handle that a SafeWaitHandle wraps and vise versa
     ''' </summary>
     <StructLayout(LayoutKind.Explicit)>
     Friend Structure IntPtr64
         <FieldOffset(0)>
-        Public Pointer As SafeWaitHandle
+        Public Pointer As IntPtr
         <FieldOffset(0)>
         Public Long64 As Long                      'It's important that the offset for this stays 0
     End Structure

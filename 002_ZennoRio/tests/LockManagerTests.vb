@@ -102,6 +102,17 @@ Public Class LockManagerTests
     End Sub
 
     <Fact>
+    Public Sub IntPtr64_GivesTheHandleOfAPointerValueToAWaitHandle()
+        Using Signalled As New Threading.ManualResetEvent(False), Waiter As New Threading.ManualResetEvent(False)
+            Dim Value As New LockManager.IntPtr64 With {.Long64 = Signalled.SafeWaitHandle.DangerousGetHandle().ToInt64()}
+            Dim Handle As Object = Value.Pointer
+            Waiter.SafeWaitHandle = New Microsoft.Win32.SafeHandles.SafeWaitHandle(CType(Handle, IntPtr), False)
+            Signalled.Set()
+            Assert.True(Waiter.WaitOne(0))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub OpenOfTheLockedRootItselfIsLetThrough()
         SendFromJob(RemoteLock("OTHERPC", "DOM\bob"))
         Dim Master = CType(GetField(m_LockManager, "m_MasterLockList"), IDictionary)
