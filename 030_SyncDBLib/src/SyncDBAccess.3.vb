@@ -21,11 +21,11 @@ Partial Public Class SyncDBAccess
     Private Const m_SQLInsertCtl As String = "INSERT INTO [MELRADEX_Control] ([CurrencyValue], [DateValue], [FloatValue], [IntegerValue], [Integer2Value], [ItemDescription], [ItemName], [AlterDate], [AlterUser], [StringValue]) VALUES (@CurrencyValue, @DateValue, @FloatValue, @IntegerValue, @Integer2Value, @ItemDescription, @ItemName, @AlterDate, @AlterUser, @StringValue)"
     ''' <summary>
     ''' Optimistic concurrency: the update matches only while IntegerValue still holds the value
-    ''' read before it. A concurrent change makes it affect 0 rows, and the calling loop reads again
-    ''' and retries.
+    ''' read before it, or is still NULL (read as 0). A concurrent change makes it affect 0 rows, and
+    ''' the calling loop reads again and retries.
     ''' </summary>
-    Private Const m_SQLIncrCtl As String = "UPDATE MELRADEX_Control SET IntegerValue = @IntegerValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and IntegerValue = @Original_IntegerValue"
-    Private Const m_SQLIncrDecCtl As String = "UPDATE MELRADEX_Control SET CurrencyValue = @CurrencyValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and CurrencyValue = @Original_CurrencyValue"
+    Private Const m_SQLIncrCtl As String = "UPDATE MELRADEX_Control SET IntegerValue = @IntegerValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and (IntegerValue = @Original_IntegerValue OR IntegerValue IS NULL)"
+    Private Const m_SQLIncrDecCtl As String = "UPDATE MELRADEX_Control SET CurrencyValue = @CurrencyValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and (CurrencyValue = @Original_CurrencyValue OR CurrencyValue IS NULL)"
 
     ''' <summary>
     ''' Returns DefaultValue when no row exists for ItemName or its StringValue is NULL.
@@ -417,7 +417,7 @@ Partial Public Class SyncDBAccess
                         cSPI.cMELRADEXLog.InsertMsg("No change in value. NewValue=" & NewValue, True, True)
                         lRows = 1
                     Else
-                        lRows = cADONet.ExecuteCmd("UPDATE MELRADEX_Control SET DateValue = @DateValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and DateValue = @Original_DateValue", CommandType.Text, 600,
+                        lRows = cADONet.ExecuteCmd("UPDATE MELRADEX_Control SET DateValue = @DateValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and (DateValue = @Original_DateValue OR DateValue IS NULL)", CommandType.Text, 600,
                             New Object() {NewValue, Date.UtcNow, cSPI.MELRADEX_GetLogonId(), ItemName, CDate(oValue)},
                             New String() {"@DateValue", "@AlterDate", "@AlterUser", "@ItemName", "@Original_DateValue"}, Nothing, False)
                     End If
@@ -463,7 +463,7 @@ Partial Public Class SyncDBAccess
                         cSPI.cMELRADEXLog.InsertMsg("No change in value. NewValue=" & NewValue, True, True)
                         lRows = 1
                     Else
-                        lRows = cADONet.ExecuteCmd("UPDATE MELRADEX_Control SET FloatValue = @FloatValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and FloatValue = @Original_FloatValue", CommandType.Text, 600,
+                        lRows = cADONet.ExecuteCmd("UPDATE MELRADEX_Control SET FloatValue = @FloatValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and (FloatValue = @Original_FloatValue OR FloatValue IS NULL)", CommandType.Text, 600,
                             New Object() {NewValue, Date.UtcNow, cSPI.MELRADEX_GetLogonId(), ItemName, CDbl(oValue)},
                             New String() {"@FloatValue", "@AlterDate", "@AlterUser", "@ItemName", "@Original_FloatValue"}, Nothing, False)
                     End If
