@@ -1423,8 +1423,8 @@ Implements IDisposable
                     Function()
                         Dim x = From i In cn.MonitorIntervals.AsNoTracking
                                 Where i.ScheduleId = Me.ScheduleId
-                                Select New TInterval(i)
-                        Return x.ToList
+                                Select i
+                        Return x.AsEnumerable.Select(Function(i) New TInterval(i)).ToList
                     End Function,
                     "IntervalList")
             End Using
