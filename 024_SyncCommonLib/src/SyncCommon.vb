@@ -1366,11 +1366,12 @@ Implements IDisposable
             Dim BackupType As MELRADEXEnums.SQL_BackupTypes = MELRADEXEnums.SQL_BackupTypes.Full
             ' Clears both backup type bits before choosing.
             ScheduleItem.Flags = ScheduleItem.Flags And Not &HC00000
-            ' The log run wins only if it is earlier than both the full and the differential run.
-            ' The differential is checked only when the log did not win. Example: full at 02:00,
-            ' differential at 01:00 and log at 00:30 gives 00:30 with &H800000.
+            ' The log run wins only if it is earlier than the full run and, where there is a
+            ' differential schedule, the differential run. The differential is checked only when
+            ' the log did not win. Example: full at 02:00, differential at 01:00 and log at 00:30
+            ' gives 00:30 with &H800000.
             If HasLogSchedule AndAlso LogScheduleItem.NextExecution < ScheduleItem.NextExecution AndAlso
-                    LogScheduleItem.NextExecution < DiffScheduleItem.NextExecution Then
+                    (Not HasDiffSchedule OrElse LogScheduleItem.NextExecution < DiffScheduleItem.NextExecution) Then
                 ScheduleItem.NextExecution = LogScheduleItem.NextExecution
                 ScheduleItem.Flags = ScheduleItem.Flags Or &H800000
                 LogEventCategory = LogCategory
