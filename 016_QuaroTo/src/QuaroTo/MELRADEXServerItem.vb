@@ -320,9 +320,9 @@ Public Class MELRADEXServerItem
                 For Each tConnection In ConnectionsFromAgent
                     tConnection.RejectChanges(EntitiesContext)
                 Next
-                ' Clear leaves the collection empty rather than Nothing. The lazy getter of
-                ' ConnectionsFromAgent therefore does not reload it from the database.
-                ConnectionsFromAgent.Clear()
+                ' Dropped, so the lazy getter of ConnectionsFromAgent reloads the saved
+                ' connections from the database on the next read.
+                _ConnectionsFromAgent = Nothing
                 ' Signalled last, so bindings read the reloaded row and the flag ends False.
                 SignalAllPropertiesChanged()
             Catch ex As Exception
