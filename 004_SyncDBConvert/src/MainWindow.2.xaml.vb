@@ -118,12 +118,13 @@ Partial Public Class MainWindow
                         ' The domain suffix is the host's fully qualified name with the computer
                         ' name cut off the front, upper-cased so the test below ignores case. For
                         ' example, "PC1.corp.local" with computer name "PC1" gives ".CORP.LOCAL",
-                        ' leading dot included, so "FS2.corp.local" becomes "FS2".
+                        ' leading dot included, so "FS2.corp.local" becomes "FS2". A host without a
+                        ' domain suffix gives an empty suffix, and no name is changed.
                         Dim cDomainName As String = System.Net.Dns.GetHostEntry("localhost").HostName.Substring(SPIStdBaseWLib.MachineName.LocalMachine.ComputerName.Length).ToUpperInvariant
                         For Each cServer In m_MigratedServers.Values
                             ' Servers with flag bit 64 set keep their qualified name even when it
                             ' ends in the local domain.
-                            If (cServer.ServerName.ToUpperInvariant.EndsWith(cDomainName)) AndAlso ((cServer.Flags And 64) = 0) Then
+                            If (cDomainName.Length > 0) AndAlso (cServer.ServerName.ToUpperInvariant.EndsWith(cDomainName)) AndAlso ((cServer.Flags And 64) = 0) Then
                                 Dim cName As String = cServer.ServerName.Substring(0, cServer.ServerName.Length - cDomainName.Length)
                                 ' Rename only if no other migrated server already has the short
                                 ' name. Otherwise the qualified name is kept and the user is told
