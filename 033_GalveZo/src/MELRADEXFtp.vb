@@ -426,7 +426,7 @@ Public Class MELRADEXFtp
                 Dim NormalizedPath As String = NormalizePath(m_FilePath.FullPath, m_Properties.FtpPathIsAbsolute)
                 If m_FileAccess = AccessFlags.GENERIC_WRITE Then
                     If m_Properties.IsSftp Then
-                        m_FileStream = m_SftpClient.GetUploadStream(NormalizedPath)
+                        m_FileStream = m_SftpClient.GetStream(NormalizedPath, If(ResumeOffset > 0, FileMode.Open, FileMode.Create), FileAccess.Write)
                         m_FileStream.Position = ResumeOffset
                     Else
                         m_FileStream = m_FtpClient.GetUploadStream(NormalizedPath, SeekOrigin.Begin, ResumeOffset)

@@ -435,7 +435,7 @@ namespace Rebex.Net
         }
 
         /// <summary>Seekable streams: 033 sets their Position to resume.</summary>
-        public Stream GetUploadStream(string remotePath) => Run(c => c.Open(remotePath, FileMode.OpenOrCreate, FileAccess.Write));
+        public Stream GetStream(string remotePath, FileMode mode, FileAccess access) => Run(c => c.Open(remotePath, mode, access));
         public Stream GetDownloadStream(string remotePath) => Run(c => c.OpenRead(remotePath));
 
         public void Disconnect()
