@@ -222,6 +222,9 @@ Public Class ListenItem
             RaiseHasChangesOnAll()
             SetOriginalValues()
         Catch ex As Exception
+            ' Kept under ListenPort, as a failed FindOrAddListenPort is, so callers see HasErrors
+            ' after a failed save; the next validation clears it.
+            UpdatePropertyError("ListenPort", ex.Message)
             Globals.g_WPFThemes.DebugNotify(ex)
         Finally
             cSPI.MELRADEXExit(lLevel)
@@ -407,7 +410,7 @@ Public Class ListenItem
                 Exit Sub
             End If
             If m_AgentConfig Is Nothing OrElse HasChanges Then ApplyUpdates()
-            If m_AgentConfig Is Nothing Then Exit Sub
+            If m_AgentConfig Is Nothing OrElse HasErrors Then Exit Sub
             Dim lDest = m_ParentServer.Server
             Dim lSource = Globals.ServerSet.LocalServer
             If lSource Is Nothing Then lSource = lDest
