@@ -1235,8 +1235,8 @@ Implements IDisposable
     ''' Sets the schedule's next run and saves through EntitiesContext. Only schedule types 0 and 1
     ''' are handled; Exit Sub still runs Finally, so LockTables is released.
     ''' </summary>
-    Public Sub Reschedule(ByVal LogEventSeverity As MELRADEXBase.EventSeverity, ByVal LogEventCategory As MELRADEXBase.EventCategory,
-                          ByVal LogEventDesc As String, ByVal ScheduleItem As SyncSQLDBLib.Schedule,
+    Public Sub Reschedule(ByRef LogEventSeverity As MELRADEXBase.EventSeverity, ByRef LogEventCategory As MELRADEXBase.EventCategory,
+                          ByRef LogEventDesc As String, ByVal ScheduleItem As SyncSQLDBLib.Schedule,
                           ByVal EntitiesContext As SyncSQLDBLib.SureSyncEntities,
                           Optional ByVal MissedSchedule As Boolean = False, Optional ByVal SQLPartial As Boolean = False)
         Dim TraceProcId As Integer
@@ -1332,8 +1332,8 @@ Implements IDisposable
     ''' and &amp;H400000 as a differential; neither flag means a full backup. Changes made after the
     ''' last Reschedule call are not saved here, so the caller must save EntitiesContext.
     ''' </summary>
-    Public Sub RescheduleSQL(ByVal LogEventSeverity As MELRADEXBase.EventSeverity, ByVal LogEventCategory As MELRADEXBase.EventCategory,
-                             ByVal LogEventDesc As String, ByVal ScheduleItem As SyncSQLDBLib.Schedule,
+    Public Sub RescheduleSQL(ByRef LogEventSeverity As MELRADEXBase.EventSeverity, ByRef LogEventCategory As MELRADEXBase.EventCategory,
+                             ByRef LogEventDesc As String, ByVal ScheduleItem As SyncSQLDBLib.Schedule,
                              ByVal DiffScheduleItem As SyncSQLDBLib.Schedule, ByVal LogScheduleItem As SyncSQLDBLib.Schedule,
                              ByVal EntitiesContext As SyncSQLDBLib.SureSyncEntities, Optional ByVal MissedSchedule As Boolean = False)
         Dim TraceProcId As Integer
@@ -1376,7 +1376,7 @@ Implements IDisposable
                 ScheduleItem.Flags = ScheduleItem.Flags Or &H800000
                 LogEventCategory = LogCategory
                 LogEventDesc = LogDesc
-                LogSeverity = LogSeverity
+                LogEventSeverity = LogSeverity
                 BackupType = MELRADEXEnums.SQL_BackupTypes.Log
             End If
             If BackupType = MELRADEXEnums.SQL_BackupTypes.Full Then
@@ -1385,7 +1385,7 @@ Implements IDisposable
                     ScheduleItem.Flags = ScheduleItem.Flags Or &H400000
                     LogEventCategory = DiffCategory
                     LogEventDesc = DiffDesc
-                    LogSeverity = DiffSeverity
+                    LogEventSeverity = DiffSeverity
                     BackupType = MELRADEXEnums.SQL_BackupTypes.Differential
                 End If
             End If
