@@ -105,8 +105,7 @@ Public Class LockManagerTests
     Public Sub IntPtr64_GivesTheHandleOfAPointerValueToAWaitHandle()
         Using Signalled As New Threading.ManualResetEvent(False), Waiter As New Threading.ManualResetEvent(False)
             Dim Value As New LockManager.IntPtr64 With {.Long64 = Signalled.SafeWaitHandle.DangerousGetHandle().ToInt64()}
-            Dim Handle As Object = Value.Pointer
-            Waiter.SafeWaitHandle = New Microsoft.Win32.SafeHandles.SafeWaitHandle(CType(Handle, IntPtr), False)
+            Waiter.SafeWaitHandle = New Microsoft.Win32.SafeHandles.SafeWaitHandle(Value.Pointer, False)
             Signalled.Set()
             Assert.True(Waiter.WaitOne(0))
         End Using
