@@ -1204,12 +1204,18 @@ Public Class MELRADEXFtp
                 Try
                     EnterExit = cSPI.MELRADEXEnter(ModuleName & ".Dispose", MELRADEXLogLevel)
                     If m_FtpClient IsNot Nothing Then
-                        m_FtpClient.Disconnect()
+                        Try
+                            m_FtpClient.Disconnect()
+                        Catch
+                        End Try
                         m_FtpClient.Dispose()
                         m_FtpClient = Nothing
                     ElseIf m_SftpClient IsNot Nothing Then
                         If m_SftpClient IsNot Nothing Then
-                            m_SftpClient.Disconnect()
+                            Try
+                                m_SftpClient.Disconnect()
+                            Catch
+                            End Try
                             m_SftpClient.Dispose()
                             m_SftpClient = Nothing
                         End If
