@@ -62,19 +62,28 @@ FTPServer(('127.0.0.1', 0), Handler).serve_forever()
         l.Stop()
     End Function
 
+    ''' <summary>The local agent's configuration that the file I/O service under 033's FTP path reads; under Mono file I/O listens on port + 1.</summary>
+    Private Function LocalAgentConfig(cSPI As LandaRia.MELRADEXBase) As ValriRiaLib.ValriRia
+        LocalAgentConfig = New ValriRiaLib.ValriRia(cSPI) With {.ConfigPath = Path.Combine(m_Folder, "Config.xml")}
+        LocalAgentConfig.InitServiceConfig2(False)
+        LocalAgentConfig.FindOrCreateServiceConfig(SPIStdBaseWLib.MachineName.LocalMachine.ComputerName, "127.0.0.1", ElvaVo.MFTEnums.AgentConfig_Flags.None,
+                                                   ElvaVo.MFTEnums.BindingTypes.NetTcp, ElvaVo.MFTEnums.EncryptionTypes.None, FreePort() - 1)
+    End Function
+
+    ''' <summary>The test server's FTP connection for one of its users.</summary>
+    Private Function Login(UserName As String) As ZendaTec.MELRADEXFtpProperties
+        Return New ZendaTec.MELRADEXFtpProperties With {.FtpConnectionType = 1, .HostName = "127.0.0.1", .PortNumber = m_Port, .UsePassive = True,
+                                                        .UserName = Symmetric.TranslateTo(UserName, 1), .UserPassword = Symmetric.TranslateTo("secret", 2)}
+    End Function
+
     <Fact>
     Public Sub FtpPath_ListsCopiesAndMakesFolders_WithTheTraceOn()
         Dim cSPI = GalveZo.SyncPreview.SPICommonSource.cSPI ' the base 033's FTP code traces through
         cSPI.cMELRADEXLog.LogFolder = m_Folder & "/"
         cSPI.cMELRADEXLog.LogStart()
-        Dim Config As New ValriRiaLib.ValriRia(cSPI) With {.ConfigPath = Path.Combine(m_Folder, "Config.xml")}
-        Config.InitServiceConfig2(False)
-        Config.FindOrCreateServiceConfig(SPIStdBaseWLib.MachineName.LocalMachine.ComputerName, "127.0.0.1", ElvaVo.MFTEnums.AgentConfig_Flags.None,
-                                         ElvaVo.MFTEnums.BindingTypes.NetTcp, ElvaVo.MFTEnums.EncryptionTypes.None, FreePort() - 1) ' under Mono file I/O listens on port + 1
-        Using ServiceSet As New SPIComServiceSetLib.ComServiceSet(cSPI, Config),
+        Using ServiceSet As New SPIComServiceSetLib.ComServiceSet(cSPI, LocalAgentConfig(cSPI)),
               Service As New MELRADEXFileIOService.FileIOService(ZendaTec.RequestTrace.RequestTypes.None, 0, False, cSPI, Nothing, ServiceSet)
-            Dim Props As New ZendaTec.MELRADEXFtpProperties With {.FtpConnectionType = 1, .HostName = "127.0.0.1", .PortNumber = m_Port, .UsePassive = True,
-                                                                 .UserName = Symmetric.TranslateTo("user", 1), .UserPassword = Symmetric.TranslateTo("secret", 2)}
+            Dim Props = Login("user")
             Dim Job As New GalveZo.JobStateItem(Guid.NewGuid, "FTP")
             Dim Stats As New ZendaTec.CopyStats
 
@@ -116,14 +125,9 @@ FTPServer(('127.0.0.1', 0), Handler).serve_forever()
     <Fact>
     Public Sub FtpCreateFolder_RelativePath_IsMadeUnderTheLoginFolder()
         Dim cSPI = GalveZo.SyncPreview.SPICommonSource.cSPI
-        Dim Config As New ValriRiaLib.ValriRia(cSPI) With {.ConfigPath = Path.Combine(m_Folder, "Config.xml")}
-        Config.InitServiceConfig2(False)
-        Config.FindOrCreateServiceConfig(SPIStdBaseWLib.MachineName.LocalMachine.ComputerName, "127.0.0.1", ElvaVo.MFTEnums.AgentConfig_Flags.None,
-                                         ElvaVo.MFTEnums.BindingTypes.NetTcp, ElvaVo.MFTEnums.EncryptionTypes.None, FreePort() - 1)
-        Using ServiceSet As New SPIComServiceSetLib.ComServiceSet(cSPI, Config),
+        Using ServiceSet As New SPIComServiceSetLib.ComServiceSet(cSPI, LocalAgentConfig(cSPI)),
               Service As New MELRADEXFileIOService.FileIOService(ZendaTec.RequestTrace.RequestTypes.None, 0, False, cSPI, Nothing, ServiceSet)
-            Dim Props As New ZendaTec.MELRADEXFtpProperties With {.FtpConnectionType = 1, .HostName = "127.0.0.1", .PortNumber = m_Port, .UsePassive = True,
-                                                                 .UserName = Symmetric.TranslateTo("sub", 1), .UserPassword = Symmetric.TranslateTo("secret", 2)}
+            Dim Props = Login("sub")
             Dim Job As New GalveZo.JobStateItem(Guid.NewGuid, "FTP")
             Dim Ftp = GalveZo.MELRADEXFtp.GetFTPConnection(Props)
             Ftp.CreateFolder("/out/x/y", 0, New ZendaTec.CopyStats, Job)
