@@ -676,8 +676,8 @@ Partial Public Class SureSyncUI
          If (Len(Path) > 0) Then
             Dim TreeObjectItem As TreeObjectItem = CType(treeObjects.SelectedItem, TreeObjectItem)
             If (TreeObjectItem Is Nothing) Then
-               treeObjects.SelectedItem = m_DesktopFoldersSet.DesktopFoldersCollection(0)
                TreeObjectItem = m_DesktopFoldersSet.DesktopFoldersCollection(0)
+               treeObjects.SelectedItem = TreeObjectItem
             End If
 
             ' Select all the nodes on the path which are currently to be expanded
